@@ -1,0 +1,6 @@
+''' <summary>
+''' This class declares no members and adds no behavior.
+''' </summary>
+Public Class VeltaNoQuickSetupFrame
+
+End Class

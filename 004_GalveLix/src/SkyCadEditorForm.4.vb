@@ -1,0 +1,457 @@
+Imports GalveLix.SkyCadControl
+Imports ElviNo.SkyCadEnumerations
+Imports WW.Cad.Model
+
+
+Partial Public Class SkyCadEditorForm
+    Inherits GalveLix.SkyCadForm
+    Implements ElviNo.SkyCadInterfaces.ISkyCadMainEditor
+
+
+#Region "Special cases"
+    ''' <summary>
+    ''' Moves every object on the active layout's current layer onto another layout the user
+    ''' picks. Objects on other layers stay where they are.
+    ''' </summary>
+    Private Sub TransferOnOtherLayout() '<<========================================================================Special case <<======================================================================== 
+        If MainEditorContainer.ViewTray.ActiveView Is Nothing Then Exit Sub
+        Dim ActiveLayoutBlock As ElviNo.SkyCadLayoutBlock = TryCast(MainEditorContainer.ViewTray.ActiveView.RootObject, ElviNo.SkyCadLayoutBlock)
+        If ActiveLayoutBlock Is Nothing Then Exit Sub
+        Dim QueryToUse As ElviNo.SkyCadExplorerQuery = ActiveLayoutBlock.RootWorkObject.Class.AllClassQueries("Location layouts")
+        ' The explorer is limited to the "Location layouts" query of the root work object's
+        ' class.
+        Dim ListOfSelectedSkyCadObjects As List(Of ElviNo.SkyCadObject) = ShowExplorer(ActiveLayoutBlock.RootWorkObject, ElviNo.SkyCadInterfaces.SkyCadViewSetups.Integrated, ElviNo.SkyCadInterfaces.TreeViewSetups.OnlyCurrentQuery, , QueryToUse, True, , , )
+        If ListOfSelectedSkyCadObjects Is Nothing OrElse ListOfSelectedSkyCadObjects.Count = 0 Then Exit Sub
+        ' Only the first object picked in the explorer is used. Anything that is not a layout
+        ' block ends the move.
+        Dim OtherLayoutBlock As ElviNo.SkyCadLayoutBlock = TryCast(ListOfSelectedSkyCadObjects(0), ElviNo.SkyCadLayoutBlock)
+        If OtherLayoutBlock Is Nothing Then Exit Sub
+        ' Moving a layout onto itself is refused before anything is cut.
+        If OtherLayoutBlock Is ActiveLayoutBlock Then Exit Sub
+        ' Cleared first so that the paste below carries only the objects cut in the loop, and
+        ' nothing copied earlier.
+        ElviNo.SkyCadGlobalStuff.Session.ClipBoard.Clear()
+        For Each obj As ElviNo.SkyCadGraphicalObject In ActiveLayoutBlock.CurrentLayer.AssociatedGraphicalObjects.List
+            obj.Cut(False, True, True)
+        Next
+        Dim RootGraphicalObjects As List(Of ElviNo.SkyCadGraphicalObject) = OtherLayoutBlock.Paste(True, False, False)
+    End Sub
+#End Region
+
+
+
+
+    ''' <summary>
+    ''' Nothing happens unless GetSelectedGraphicalIO returns an I/O object.
+    ''' </summary>
+    Private Sub AssignIOToSingleChannel()
+        Dim module1 As ElviNo.SkyCadGraphicalIO = GetSelectedGraphicalIO()
+        If module1 Is Nothing Then Exit Sub
+        module1.AssignAndGenerateIO(MainEditorContainer.LibraryEditor.CurrentLibrary)
+    End Sub
+    ''' <summary>
+    ''' Every selected work block gets commons from the current library. Other items are
+    ''' skipped.
+    ''' </summary>
+    Private Sub AutoInsertPLCCommons()
+        For Each Element As ElviNo.SkyCadInterfaces.ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
+            Dim WorkBlock As ElviNo.SkyCadWorkBlock = TryCast(Element.SourceSkyCadObject, ElviNo.SkyCadWorkBlock)
+            If WorkBlock IsNot Nothing Then WorkBlock.AutoInsertCommons(MainEditorContainer.LibraryEditor.CurrentLibrary)
+        Next
+    End Sub
+    ''' <summary>
+    ''' Only the first selected item is considered.
+    ''' </summary>
+    Private Sub AssignIOsToModule()
+        Dim WorkBlock As ElviNo.SkyCadWorkBlock = TryCast(Me.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject, ElviNo.SkyCadWorkBlock)
+        If WorkBlock IsNot Nothing Then WorkBlock.AssignIOsToModule(MainEditorContainer.LibraryEditor.CurrentLibrary, Nothing)
+    End Sub
+    Private Sub OpenConnectorTableView()
+        If SelectedSkyCadUIItems.Count = 0 Then Exit Sub
+        Dim GraphicalConnectorPin As ElviNo.SkyCadGraphicalConnectorPin = TryCast(Me.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject, ElviNo.SkyCadGraphicalConnectorPin)
+        Dim WorkBlock As ElviNo.SkyCadWorkBlock = TryCast(Me.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject, ElviNo.SkyCadWorkBlock)
+        Dim Connector As ElviNo.SkyCadConnector = TryCast(Me.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject, ElviNo.SkyCadConnector)
+        ' Only the first selected item picks the branch, and the first match wins in the order
+        ' pin, work block, connector. A selection whose first item is none of these opens
+        ' nothing.
+        Select Case True
+            ' Reads as (GraphicalConnectorPin Is Nothing) = False, so the branch runs when the
+            ' pin is set. Comparison operators share one precedence level and group left to
+            ' right, and the other Select Case True branches use the same form.
+            Case GraphicalConnectorPin Is Nothing = False
+                If GraphicalConnectorPin Is Nothing Then Exit Sub
+                If GraphicalConnectorPin.RepresentedPin Is Nothing Then Exit Sub
+                ' Every selected pin that has a parent connector is collected, not just the
+                ' first, so the connector table opens with all of them selected.
+                Dim Pins As New ElviNo.SkyCadDictionary
+                For Each UI As ElviNo.SkyCadInterfaces.ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
+                    GraphicalConnectorPin = TryCast(UI.SourceSkyCadObject, ElviNo.SkyCadGraphicalConnectorPin)
+                    If GraphicalConnectorPin IsNot Nothing Then
+                        If GraphicalConnectorPin.RepresentedPin IsNot Nothing Then
+                            If GraphicalConnectorPin.RepresentedPin.ParentConnector IsNot Nothing Then Pins.Add(GraphicalConnectorPin.RepresentedPin, "")
+                        End If
+                    End If
+                Next
+                Connector = GraphicalConnectorPin.RepresentedPin.ParentConnector
+                If Connector Is Nothing Then Exit Sub
+                Dim QueryToUse As ElviNo.SkyCadExplorerQuery = Connector.ExplorerQueries("Connector table")
+                Dim view As GalveLix.SkyCadView = MainEditorContainer.ViewTray.AddView(Connector, QueryToUse, True, False)
+                view.TreeView.MakeSureObjectsAreSelected(Pins)
+            ' A work block opens a connector table only when the object it represents is a
+            ' connector.
+            Case WorkBlock Is Nothing = False
+                If WorkBlock.RepresentedWorkObject Is Nothing Then Exit Sub
+                Connector = TryCast(WorkBlock.RepresentedWorkObject, ElviNo.SkyCadConnector)
+                If Connector IsNot Nothing Then
+                    Dim QueryToUse2 As ElviNo.SkyCadExplorerQuery = Connector.ExplorerQueries("Connector table")
+                    Dim view2 As GalveLix.SkyCadView = MainEditorContainer.ViewTray.AddView(Connector, QueryToUse2, True, False)
+                End If
+            Case Connector Is Nothing = False
+                Dim QueryToUse2 As ElviNo.SkyCadExplorerQuery = Connector.ExplorerQueries("Connector table")
+                Dim view2 As GalveLix.SkyCadView = MainEditorContainer.ViewTray.AddView(Connector, QueryToUse2, True, False)
+        End Select
+    End Sub
+    ''' <summary>
+    ''' An explicit SourceTerminalStrip wins over the selection. The method still returns
+    ''' without opening anything when the selection is empty, even if a strip is passed.
+    ''' </summary>
+    Public Sub OpenTerminalStripView(Optional ByVal SourceTerminalStrip As ElviNo.SkyCadTerminalStrip = Nothing)
+        If SelectedSkyCadUIItems.Count = 0 Then Exit Sub
+        Dim GraphicalTerminalJunction As ElviNo.SkyCadGraphicalTerminalJunction = TryCast(Me.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject, ElviNo.SkyCadGraphicalTerminalJunction)
+        Dim TerminalStripListHeader As ElviNo.SkyCadTerminalStripListHeader = TryCast(Me.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject, ElviNo.SkyCadTerminalStripListHeader)
+        Dim ConnectionPointBlock As ElviNo.SkyCadConnectionPointBlock = TryCast(Me.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject, ElviNo.SkyCadConnectionPointBlock)
+        Select Case True
+            Case SourceTerminalStrip Is Nothing = False
+                Dim TerminalQuery As ElviNo.SkyCadExplorerQuery = Nothing
+                Select Case True
+                    Case SourceTerminalStrip.HasStackedTerminals = True
+                        TerminalQuery = SourceTerminalStrip.ExplorerQueries("Stacked terminal view")
+                    Case Else
+                        TerminalQuery = SourceTerminalStrip.ExplorerQueries("Single level view")
+                End Select
+                Dim view As GalveLix.SkyCadView = MainEditorContainer.ViewTray.AddView(SourceTerminalStrip, TerminalQuery, True, False)
+            Case GraphicalTerminalJunction Is Nothing = False
+                If GraphicalTerminalJunction.RepresentedJunction Is Nothing Then Exit Sub
+                ' TerminalStrips holds each junction's parent terminal, not strips. The
+                ' stacked view selects junction rows and the single level view selects
+                ' terminal rows.
+                Dim TerminalStrips As New ElviNo.SkyCadDictionary
+                Dim Junctions As New ElviNo.SkyCadDictionary
+                For Each UI As ElviNo.SkyCadInterfaces.ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
+                    GraphicalTerminalJunction = TryCast(UI.SourceSkyCadObject, ElviNo.SkyCadGraphicalTerminalJunction)
+                    If GraphicalTerminalJunction IsNot Nothing Then
+                        Dim ThisJunction As ElviNo.SkyCadTerminalJunction = GraphicalTerminalJunction.GetRepresentedJunction
+                        If ThisJunction IsNot Nothing Then
+                            If ThisJunction.ParentTerminal IsNot Nothing Then
+                                Junctions.Add(ThisJunction, "")
+                                TerminalStrips.Add(ThisJunction.ParentTerminal, "")
+                            End If
+                        End If
+                    End If
+                Next
+                Dim TerminalStripToUse As ElviNo.SkyCadTerminalStrip = GraphicalTerminalJunction.RepresentedJunction.ParentTerminalStrip
+                If TerminalStripToUse Is Nothing Then Exit Sub
+                Dim Query As ElviNo.SkyCadExplorerQuery = Nothing
+                Dim JunctionsAndTerminalsToSelect As ElviNo.SkyCadDictionary = Nothing
+                ' Stacked strips show one row per junction, so junctions are selected.
+                ' Otherwise one row per terminal, so terminals are selected.
+                Select Case True
+                    Case TerminalStripToUse.HasStackedTerminals = True
+                        Query = TerminalStripToUse.ExplorerQueries("Stacked terminal view")
+                        JunctionsAndTerminalsToSelect = Junctions
+                    Case Else
+                        Query = TerminalStripToUse.ExplorerQueries("Single level view")
+                        JunctionsAndTerminalsToSelect = TerminalStrips
+                End Select
+                Dim view As GalveLix.SkyCadView = MainEditorContainer.ViewTray.AddView(TerminalStripToUse, Query, True, False, True)
+                ' The editor selection is emptied before the new view's tree selects the
+                ' collected rows.
+                Me.SelectedSkyCadUIItems.Clear()
+                view.TreeView.MakeSureObjectsAreSelected(JunctionsAndTerminalsToSelect)
+            ' Each distinct selected strip header opens its own view, and each strip picks its
+            ' query by its own stacked flag.
+            Case TerminalStripListHeader Is Nothing = False
+                Dim TerminalStrips As New ElviNo.SkyCadDictionary
+                For Each UI As ElviNo.SkyCadInterfaces.ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
+                    Dim TerminalStripsListHeaderToUse As ElviNo.SkyCadTerminalStripListHeader = TryCast(UI.SourceSkyCadObject, ElviNo.SkyCadTerminalStripListHeader)
+                    If TerminalStripsListHeaderToUse Is Nothing Then Continue For
+                    Dim TerminalStripToUse As ElviNo.SkyCadTerminalStrip = TryCast(TerminalStripsListHeaderToUse.RepresentedWorkObject, ElviNo.SkyCadTerminalStrip)
+                    If TerminalStripToUse IsNot Nothing Then TerminalStrips.Add(TerminalStripsListHeaderToUse.RepresentedWorkObject)
+                Next
+                For Each TerminalStripToUse As ElviNo.SkyCadTerminalStrip In TerminalStrips.List
+                    Dim Query As ElviNo.SkyCadExplorerQuery = Nothing
+                    Select Case True
+                        Case TerminalStripToUse.HasStackedTerminals = True
+                            Query = TerminalStripToUse.ExplorerQueries("Stacked terminal view")
+                        Case Else
+                            Query = TerminalStripToUse.ExplorerQueries("Single level view")
+                    End Select
+                    Dim view As GalveLix.SkyCadView = MainEditorContainer.ViewTray.AddView(TerminalStripToUse, Query, True, False)
+                Next
+            Case ConnectionPointBlock Is Nothing = False
+                If ConnectionPointBlock.RepresentedTerminalJunction Is Nothing Then Exit Sub
+                Dim TerminalStrips As New ElviNo.SkyCadDictionary
+                Dim Junctions As New ElviNo.SkyCadDictionary
+                For Each UI As ElviNo.SkyCadInterfaces.ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
+                    ConnectionPointBlock = TryCast(UI.SourceSkyCadObject, ElviNo.SkyCadConnectionPointBlock)
+                    If ConnectionPointBlock IsNot Nothing Then
+                        If ConnectionPointBlock.RepresentedTerminalJunction IsNot Nothing Then
+                            ' Several selected connection point blocks can represent the same
+                            ' junction. Checking the ID adds each junction and its terminal
+                            ' once.
+                            If Junctions.ContainsKey(ConnectionPointBlock.RepresentedTerminalJunction.ID) = False Then
+                                Junctions.Add(ConnectionPointBlock.RepresentedTerminalJunction, "")
+                                If ConnectionPointBlock.RepresentedTerminalJunction.ParentTerminal IsNot Nothing Then TerminalStrips.Add(ConnectionPointBlock.RepresentedTerminalJunction.ParentTerminal)
+                            End If
+                        End If
+                    End If
+                Next
+                Dim TerminalStripToUse As ElviNo.SkyCadTerminalStrip = ConnectionPointBlock.RepresentedTerminalJunction.ParentTerminalStrip
+                If TerminalStripToUse Is Nothing Then Exit Sub
+                Dim Query As ElviNo.SkyCadExplorerQuery = Nothing
+                Dim JunctionsAndTerminalsToSelect As ElviNo.SkyCadDictionary = Nothing
+                Select Case True
+                    Case TerminalStripToUse.HasStackedTerminals = True
+                        Query = TerminalStripToUse.ExplorerQueries("Stacked terminal view")
+                        JunctionsAndTerminalsToSelect = Junctions
+                    Case Else
+                        Query = TerminalStripToUse.ExplorerQueries("Single level view")
+                        JunctionsAndTerminalsToSelect = TerminalStrips
+                End Select
+                Dim view As GalveLix.SkyCadView = MainEditorContainer.ViewTray.AddView(TerminalStripToUse, Query, True, False, True)
+                Me.SelectedSkyCadUIItems.Clear()
+                view.TreeView.MakeSureObjectsAreSelected(JunctionsAndTerminalsToSelect)
+        End Select
+    End Sub
+    ''' <summary>
+    ''' Opens the "Wires" query of the selected cable. Nothing opens without a cable.
+    ''' </summary>
+    Private Sub OpenWireListView()
+        Dim SelectedCable As ElviNo.SkyCadCable = GetSelectedCable()
+        If SelectedCable Is Nothing Then Exit Sub
+        Dim QueryToShow As ElviNo.SkyCadExplorerQuery = SelectedCable.ExplorerQueries("Wires")
+        Dim view As GalveLix.SkyCadView = MainEditorContainer.ViewTray.AddView(SelectedCable, QueryToShow, True, False)
+    End Sub
+    ''' <summary>
+    ''' Needs exactly one selected item. A work block is swapped for the work object it
+    ''' represents.
+    ''' </summary>
+    Private Sub OpenLayoutView()
+        If Me.SelectedSkyCadUIItems.Count <> 1 Then Exit Sub
+        Dim workobject As ElviNo.SkyCadWorkObject = TryCast(Me.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject, ElviNo.SkyCadWorkObject)
+        If workobject Is Nothing Then Exit Sub
+        Dim workblock As ElviNo.SkyCadWorkBlock = TryCast(workobject, ElviNo.SkyCadWorkBlock)
+        If workblock IsNot Nothing Then
+            workobject = workblock.RepresentedWorkObject
+            If workobject Is Nothing Then Exit Sub
+        End If
+        ' A single child layout opens directly. Zero or several layouts both fall to Case
+        ' Else, and the user picks one in the explorer.
+        Select Case workobject.ChildrenLayouts.Count
+            Case 1
+                MainEditorContainer.ViewTray.AddView(DirectCast(workobject.ChildrenLayouts.List(0), ElviNo.SkyCadLayoutBlock), True)
+            Case Else
+                Dim QueryToUse As ElviNo.SkyCadExplorerQuery = workobject.ExplorerQueries("Layout")
+                Dim ListOfSelectedSkyCadObjects As List(Of ElviNo.SkyCadObject) = ShowExplorer(workobject, ElviNo.SkyCadInterfaces.SkyCadViewSetups.Integrated, ElviNo.SkyCadInterfaces.TreeViewSetups.OnlyCurrentQuery, , QueryToUse, True, , , )
+                If ListOfSelectedSkyCadObjects Is Nothing OrElse ListOfSelectedSkyCadObjects.Count = 0 Then Exit Sub
+                Dim qblock As ElviNo.SkyCadLayoutBlock = TryCast(ListOfSelectedSkyCadObjects(0), ElviNo.SkyCadLayoutBlock)
+                ' This opens the picked layout without the arguments used for the
+                ' single-layout case.
+                If qblock Is Nothing = False Then MainEditorContainer.ViewTray.AddView(qblock, Nothing, False, False, False)
+        End Select
+    End Sub
+    Private Sub InitialiseAddWireDuct(ByVal RibbonItem As ElviNo.SkyCadRibbonItem)
+        If IsShownElementLayoutBlock() Then
+            Dim LayoutBlock As ElviNo.SkyCadLayoutBlock = TryCast(Me.MainEditorContainer.ViewTray.ActiveView.GraphicalDisplay.RootGraphicalEditorItem.SourceSkyCadObject, ElviNo.SkyCadLayoutBlock)
+            ' The Ducting layer is set before SetRibbon so the ribbon shows the layer in use.
+            ' Unchecking the ribbon item puts the editor back to idle.
+            LayoutBlock.ActiveLayer = ElviNo.SkyCadLayoutBlock.Layers.Ducting
+            Me.SetRibbon()
+            If RibbonItem.Status = ElviNo.SkyCadRibbonItem.Statuses.Unchecked Then
+                SetToIdle(True)
+            Else
+                Dim WireDuct As ElviNo.SkyCadWireDuct = ElviNo.SkyCadGlobalStuff.Session.CurrentLibrary.LastUsedWireDuct
+            End If
+        End If
+    End Sub
+    Private Sub InitialiseAddRail(ByVal RibbonItem As ElviNo.SkyCadRibbonItem)
+        If IsShownElementLayoutBlock() Then
+            Dim LayoutBlock As ElviNo.SkyCadLayoutBlock = TryCast(Me.MainEditorContainer.ViewTray.ActiveView.GraphicalDisplay.RootGraphicalEditorItem.SourceSkyCadObject, ElviNo.SkyCadLayoutBlock)
+            ' The Ducting layer is set before SetRibbon so the ribbon shows the layer in use.
+            ' Unchecking the ribbon item puts the editor back to idle.
+            LayoutBlock.ActiveLayer = ElviNo.SkyCadLayoutBlock.Layers.Ducting
+            Me.SetRibbon()
+            If RibbonItem.Status = ElviNo.SkyCadRibbonItem.Statuses.Unchecked Then
+                SetToIdle(True)
+            Else
+                Dim Rail As ElviNo.SkyCadRail = ElviNo.SkyCadGlobalStuff.Session.CurrentLibrary.LastUsedRail
+            End If
+        End If
+    End Sub
+    ''' <summary>
+    ''' Needs exactly one selected item. It opens the layout block the selected instance is an
+    ''' instance of.
+    ''' </summary>
+    Private Sub OpenLayoutInView()
+        If Me.SelectedSkyCadUIItems.Count <> 1 Then Exit Sub
+        Dim LayoutInstance As ElviNo.SkyCadLayoutInstance = TryCast(Me.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject, ElviNo.SkyCadLayoutInstance)
+        If LayoutInstance Is Nothing Then Exit Sub
+        MainEditorContainer.ViewTray.AddView(LayoutInstance.InstanceOf, True)
+    End Sub
+    ''' <summary>
+    ''' Needs an element layout on screen and a layout instance selected. The layout block the
+    ''' instance is an instance of becomes the element whose parts are laid out.
+    ''' </summary>
+    Private Sub LayoutSubParts()
+        If Not IsShownElementLayoutBlock() Then Exit Sub
+        If Not IsSelectedElementLayoutInstance() Then Exit Sub
+        Dim view As GalveLix.SkyCadView = TryCast(Me.ActiveView, GalveLix.SkyCadView)
+        If view Is Nothing Then Exit Sub
+        Dim li As ElviNo.SkyCadLayoutInstance = DirectCast(Me.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject, ElviNo.SkyCadLayoutInstance)
+        If li Is Nothing Then Exit Sub
+        Dim Element As ElviNo.SkyCadLayoutBlock = li.InstanceOf
+        If Element Is Nothing Then Exit Sub
+        ' The Ducting layer is made active before the ribbon is refreshed, so the ribbon
+        ' reflects that layer.
+        Element.ActiveLayer = ElviNo.SkyCadLayoutBlock.Layers.Ducting
+        Me.SetRibbon()
+        Me.SetToIdle(True)
+        ' A pending list is kept, so the explorer is only shown while ElementsToLayout is
+        ' Nothing. If the explorer is cancelled or nothing is picked, it stays Nothing and the
+        ' next call asks again.
+        If Me.ElementsToLayout Is Nothing Then
+            Dim QueryToUse As ElviNo.SkyCadExplorerQuery = Element.Class.AllClassQueries("Elements to layout")
+            Dim ListOfSelectedSkyCadObjects As List(Of ElviNo.SkyCadObject) = ShowExplorer(Element, ElviNo.SkyCadInterfaces.SkyCadViewSetups.Integrated, ElviNo.SkyCadInterfaces.TreeViewSetups.OnlyCurrentQuery, , QueryToUse, True,, , , )
+            If ListOfSelectedSkyCadObjects Is Nothing OrElse ListOfSelectedSkyCadObjects.Count = 0 Then Exit Sub
+            Me.ElementsToLayout = New ElviNo.SkyCadDictionary
+            For Each SkyCadObject As ElviNo.SkyCadObject In ListOfSelectedSkyCadObjects
+                Dim LayoutBlock As ElviNo.SkyCadLayoutBlock = TryCast(SkyCadObject, ElviNo.SkyCadLayoutBlock)
+                If LayoutBlock IsNot Nothing Then
+                    ' The element itself is left out, so it is never laid out inside itself.
+                    If LayoutBlock IsNot Element Then Me.ElementsToLayout.Add(LayoutBlock)
+                End If
+            Next
+        End If
+    End Sub
+    ''' <summary>
+    ''' Same flow as LayoutSubParts. Here the element is the root object of the active view's
+    ''' tree, and that root row is selected.
+    ''' </summary>
+    Private Sub LayoutElement()
+        If Not IsShownElementLayoutBlock() Then Exit Sub
+        Dim view As GalveLix.SkyCadView = TryCast(Me.ActiveView, GalveLix.SkyCadView)
+        If view Is Nothing Then Exit Sub
+        Dim EditorForm As GalveLix.SkyCadEditorForm = view.ParentSkyCadEditorForm
+        If EditorForm Is Nothing Then Exit Sub
+        Dim LayoutView As GalveLix.SkyCadView = EditorForm.MainEditorContainer.ViewTray.ActiveView
+        If LayoutView Is Nothing Then Exit Sub
+        Dim Element As ElviNo.SkyCadLayoutBlock = TryCast(LayoutView.TreeView.RootRow.SourceSkyCadObject, ElviNo.SkyCadLayoutBlock)
+        If Element Is Nothing Then Exit Sub
+        Element.ActiveLayer = ElviNo.SkyCadLayoutBlock.Layers.Ducting
+        Me.SetRibbon()
+        Me.SetToIdle(True)
+        LayoutView.TreeView.RootRow.Selected = True
+        If Me.ElementsToLayout Is Nothing Then
+            Dim QueryToUse As ElviNo.SkyCadExplorerQuery = Element.Class.AllClassQueries("Elements to layout")
+            Dim ListOfSelectedSkyCadObjects As List(Of ElviNo.SkyCadObject) = ShowExplorer(Element, ElviNo.SkyCadInterfaces.SkyCadViewSetups.Integrated, ElviNo.SkyCadInterfaces.TreeViewSetups.OnlyCurrentQuery, , QueryToUse, True,, , , )
+            If ListOfSelectedSkyCadObjects Is Nothing OrElse ListOfSelectedSkyCadObjects.Count = 0 Then Exit Sub
+            Me.ElementsToLayout = New ElviNo.SkyCadDictionary
+            For Each SkyCadObject As ElviNo.SkyCadObject In ListOfSelectedSkyCadObjects
+                Dim LayoutBlock As ElviNo.SkyCadLayoutBlock = TryCast(SkyCadObject, ElviNo.SkyCadLayoutBlock)
+                If LayoutBlock IsNot Nothing Then
+                    If LayoutBlock IsNot Element Then Me.ElementsToLayout.Add(LayoutBlock)
+                End If
+            Next
+        End If
+    End Sub
+    ''' <summary>
+    ''' The list is always cleared first, so groupings from an earlier toggle never remain. When
+    ''' checked, only selected items whose source is a graphical grouping are kept.
+    ''' </summary>
+    Private Sub SetGraphicalObjectToImplement(ByVal RibbonItem As ElviNo.SkyCadRibbonItem)
+        Select Case RibbonItem.Status
+            Case ElviNo.SkyCadRibbonItem.Statuses.Checked
+                GraphicalObjectsToImplement.Clear()
+                For Each SkyCadUIItem As ElviNo.SkyCadInterfaces.ISkyCadUIItem In Me.SelectedSkyCadUIItems.InnerList
+                    Dim GraphicalGrouping As ElviNo.SkyCadGraphicalGrouping = TryCast(SkyCadUIItem.SourceSkyCadObject, ElviNo.SkyCadGraphicalGrouping)
+                    If GraphicalGrouping IsNot Nothing Then GraphicalObjectsToImplement.Add(GraphicalGrouping)
+                Next
+            Case Else
+                GraphicalObjectsToImplement.Clear()
+        End Select
+    End Sub
+    ''' <summary>
+    ''' Unchecking drops the painter source. Otherwise the first selected item becomes the
+    ''' source, and the painter starts only if it is a graphical object and the active view is a
+    ''' SkyCadView.
+    ''' </summary>
+    Private Sub SetFormatPainter(ByVal RibbonItem As ElviNo.SkyCadRibbonItem)
+        Select Case RibbonItem.Status
+            Case ElviNo.SkyCadRibbonItem.Statuses.Unchecked
+                SourceFormatPainterGraphicalObject = Nothing
+                Exit Sub
+            Case Else
+        End Select
+        Dim view As GalveLix.SkyCadView = TryCast(Me.ActiveView, GalveLix.SkyCadView)
+        If view IsNot Nothing Then
+            If Me.IsSelectedObjectGraphicalObject() Then
+                SourceFormatPainterGraphicalObject = DirectCast(Me.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject, ElviNo.SkyCadGraphicalObject)
+                view.GraphicalDisplay.StartFormatPainter()
+            End If
+        End If
+    End Sub
+    ''' <summary>
+    ''' RibbonItem is not read here. The active view is only invalidated so its next paint
+    ''' reflects the cursor cross setting.
+    ''' </summary>
+    Private Sub DisplayOrHideLargeCursorCross(ByVal RibbonItem As ElviNo.SkyCadRibbonItem)
+        If MainEditorContainer.ViewTray.ActiveView IsNot Nothing Then MainEditorContainer.ViewTray.ActiveView.Invalidate()
+    End Sub
+    ''' <summary>
+    ''' The object comes from the argument if given, else the selected graphical block, else the
+    ''' selected grouping. It is reloaded from its own file, and the first loaded object opens
+    ''' in a new view with its root item selected.
+    ''' </summary>
+    Public Sub OpenSelectedEditableGraphicalObject(Optional ByVal SelectedEditableGraphicalObject As ElviNo.SkyCadGraphicalObject = Nothing)
+        If SelectedEditableGraphicalObject Is Nothing Then SelectedEditableGraphicalObject = GetSelectedGraphicalBlock()
+        If SelectedEditableGraphicalObject Is Nothing Then SelectedEditableGraphicalObject = GetSelectedGraphicalGrouping()
+        If SelectedEditableGraphicalObject Is Nothing Then Exit Sub
+        Dim Objects As List(Of ElviNo.SkyCadObject) = ElviNo.SkyCadGlobalStuff.Session.LoadWorkObject(SelectedEditableGraphicalObject.GetFullFilePath, False, Nothing)
+        ' A failed or empty load opens nothing.
+        If Objects Is Nothing OrElse Objects.Count = 0 Then Exit Sub
+        Dim GraphicalObj As ElviNo.SkyCadGraphicalObject = TryCast(Objects(0), ElviNo.SkyCadGraphicalObject)
+        If GraphicalObj Is Nothing Then Exit Sub
+        Dim view As GalveLix.SkyCadView = MainEditorContainer.ViewTray.AddView(GraphicalObj, True)
+        Me.AddToSelectedItems(view.GraphicalDisplay.RootGraphicalEditorItem)
+    End Sub
+    ''' <summary>
+    ''' Returns Nothing unless exactly one item is selected and that item is itself a graphical
+    ''' editor item.
+    ''' </summary>
+    Public Function GetSelectedGraphicalElement() As ElviNo.SkyCadGraphicalElement
+        If SelectedSkyCadUIItems.Count <> 1 Then Return Nothing
+        Dim ThisGraphicalEditorItem As SkyCadGraphicalEditorItem = TryCast(Me.SelectedSkyCadUIItems.InnerList(0), SkyCadGraphicalEditorItem)
+        If ThisGraphicalEditorItem Is Nothing Then Return Nothing
+        Dim GraphicalElement As ElviNo.SkyCadGraphicalElement = TryCast(ThisGraphicalEditorItem.SourceSkyCadObject, ElviNo.SkyCadGraphicalElement)
+        If GraphicalElement IsNot Nothing Then Return GraphicalElement
+        Return Nothing
+    End Function
+    ''' <summary>
+    ''' Returns Nothing unless exactly one item is selected.
+    ''' </summary>
+    Public Function GetSelectedGraphicalObject() As ElviNo.SkyCadGraphicalObject
+        If SelectedSkyCadUIItems.Count <> 1 Then Return Nothing
+        Dim GraphicalObjectToReturn As ElviNo.SkyCadGraphicalObject = TryCast(Me.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject, ElviNo.SkyCadGraphicalObject)
+        If GraphicalObjectToReturn IsNot Nothing Then Return GraphicalObjectToReturn
+        Return Nothing
+    End Function
+    ''' <summary>
+    ''' Returns Nothing unless exactly one item is selected.
+    ''' </summary>
+    Public Function GetSelectedGraphicalBlock() As ElviNo.SkyCadGraphicalBlock
+        If SelectedSkyCadUIItems.Count <> 1 Then Return Nothing
+        Dim GraphicalBlockToReturn As ElviNo.SkyCadGraphicalBlock = TryCast(Me.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject, ElviNo.SkyCadGraphicalBlock)
+        If GraphicalBlockToReturn IsNot Nothing Then Return GraphicalBlockToReturn
+        Return Nothing
+    End Function
+End Class

@@ -1,0 +1,914 @@
+Imports ElviNo
+Imports ElviNo.SkyCadInterfaces
+Imports System.Drawing.Drawing2D
+
+Partial Public Class SkyCadGridRow
+    Implements ISkyCadGridRowItem
+    Implements ISkyCadMenuCaller
+
+#Region " Private variables "
+
+    Private _CalculatedTop As Integer
+
+    Private _ParentQuery As SkyCadGridRowExecutedQuery
+    Private _RowHeader As SkyCadGridRowHeader
+
+    Private _BeingRemoved As Boolean
+
+#End Region
+
+#Region " Currently selected revision "
+
+    ''' <summary>
+    ''' Returns Nothing unless exactly one item is selected, it is a work object, and its
+    ''' configuration tools have a root parent. A root object with child configuration tools is
+    ''' returned before any revision check.
+    ''' </summary>
+    Private Function GetSelectedPertinentRevisionItem() As SkyCadObject
+        If GetView.ParentSkyCadUI.SelectedSkyCadUIItems.Count <> 1 Then
+            Return Nothing
+        Else
+            Dim SelectedObject As SkyCadWorkObject = TryCast(GetView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject,  _
+                                                             SkyCadWorkObject)
+            If SelectedObject Is Nothing Then
+                Return Nothing
+            Else
+                If SelectedObject.ConfigurationTools(Nothing, False) Is Nothing OrElse SelectedObject.ConfigurationTools(Nothing, False).Parent(False).IsRootObject = False Then
+                    Return Nothing
+                Else
+                    Dim FoundObject As SkyCadRevision = TryCast(SelectedObject, SkyCadRevision)
+                    Dim FoundRev As SkyCadRevision = TryCast(SelectedObject, SkyCadRevision)
+                    Select Case True
+                        Case SelectedObject.IsRootObject AndAlso Not SelectedObject.ChildConfigurationTools Is Nothing
+                            Return SelectedObject
+                        Case Not FoundRev Is Nothing
+                            Return FoundRev
+                        Case Not FoundObject Is Nothing
+                            Return FoundObject
+                        Case Else
+                            Return Nothing
+                    End Select
+                End If
+            End If
+        End If
+
+    End Function
+
+#End Region
+
+#Region " PopupMenu "
+
+    '*** Location PopupMenu ***!
+    Private Function AreSelectedItemsLocations() As Boolean
+        ' An empty selection returns True because the loop never runs. Otherwise every selected
+        ' item must be a grid row whose source is a location.
+        If GetView Is Nothing OrElse GetView.ParentSkyCadUI Is Nothing Then Return False
+        For Each SkyCadUIItem As ISkyCadUIItem In GetView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList
+            Dim SelectedRow As SkyCadGridRow = TryCast(SkyCadUIItem, SkyCadGridRow)
+            If SelectedRow Is Nothing Then Return False
+            Dim SelectedLocation As SkyCadLocation = TryCast(SelectedRow.SourceSkyCadObject, SkyCadLocation)
+            If SelectedLocation Is Nothing Then Return False
+        Next
+        Return True
+    End Function
+
+    '*** System Folder PopupMenu ***!
+    Private Function IsSystemFolder() As Boolean
+        Dim sourcefolder As SkyCadFolder = TryCast(SourceSkyCadObject, SkyCadFolder)
+        If sourcefolder IsNot Nothing AndAlso sourcefolder.ParentSystem IsNot Nothing Then Return True
+
+        Return False
+
+    End Function
+
+    '*** 'Execute' query PopupMenu ***!
+    Private Function IsExecuteQueryClassCatalogueQuery() As Boolean
+        ' True only when the root row holds exactly one executed query and that query is named
+        ' "Catalogue". The name comparison is case-sensitive.
+        Dim RootRow As SkyCadGridRow = ParentQuery.ParentTreeView.RootRow
+        If RootRow.ExecutedQueries.Count <> 1 Then Return False
+
+        If RootRow.ExecutedQueries(0).SourceQuery.Name = "Catalogue" Then Return True
+        Return False
+
+    End Function
+
+    '*** Is shown from catalogue ***!
+    Private Function IsShownFromCatalogue() As Boolean
+
+        ' True when this row's parent row shows a class and the parent query is named "Catalogue".
+        ' Any exception gives False.
+        Try
+            Dim ScFromCatalogue As SkyCadClass = Nothing
+
+            If ParentQuery IsNot Nothing AndAlso ParentQuery.ParentRow IsNot Nothing AndAlso Not ParentQuery.ParentRow.SourceSkyCadObject Is Nothing Then
+                ScFromCatalogue = TryCast(ParentQuery.ParentRow.SourceSkyCadObject, SkyCadClass)
+
+                If ScFromCatalogue IsNot Nothing AndAlso ParentQuery.SourceQuery.Name = "Catalogue" Then
+                    Return True
+                End If
+            End If
+
+            Return False
+
+        Catch ex As Exception
+            Return False
+        End Try
+
+    End Function
+
+    '*** Is the selected object a Terminal Strip Element? ***' 
+    Private Function IsSelectedObjectTerminalStripElement() As Boolean
+
+        Dim SelectedView As SkyCadView = TryCast(GetView, SkyCadView)
+        If SelectedView Is Nothing Then Return False
+        If SelectedView.ParentSkyCadUI Is Nothing Then Return False
+        If SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.Count <> 1 Then Return False
+
+        Dim SelectedObject As SkyCadWorkObject = TryCast(SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject,  _
+                                                         SkyCadWorkObject)
+        If SelectedObject Is Nothing Then Return False
+        If Not SelectedObject.Class.IsSubClassOf("Terminal strip element", True) Then Return False
+
+        Return True
+
+    End Function
+
+    '*** Is the selected object a Project or a System? ***!
+    Private Function IsSelectedObjectProjectOrSystem() As Boolean
+
+        Dim SelectedView As SkyCadView = TryCast(GetView, SkyCadView)
+        If SelectedView Is Nothing Then Return False
+        If SelectedView.ParentSkyCadUI Is Nothing Then Return False
+        If SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.Count <> 1 Then Return False
+
+        Dim SelectedObject As SkyCadWorkObject = TryCast(SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject,  _
+                                                         SkyCadWorkObject)
+        If SelectedObject Is Nothing Then Return False
+        If Not SelectedObject.Class.IsSubClassOf("Project", True) AndAlso Not SelectedObject.Class.IsSubClassOf("System", True) Then Return False
+
+        Return True
+
+    End Function
+
+    '*** Get the selected PLC ***!
+    Private Function GetSelectedPLC() As SkyCadPLC
+        Dim SelectedView As SkyCadView = TryCast(GetView, SkyCadView)
+        If SelectedView Is Nothing Then Return Nothing
+        If SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.Count <> 1 Then Return Nothing
+
+        Dim SelectedPLC As SkyCadPLC = TryCast(SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject,  _
+                                               SkyCadPLC)
+        If Not SelectedPLC Is Nothing Then
+            Return SelectedPLC
+        Else
+            Return Nothing
+        End If
+    End Function
+
+    Private Function GetSelectedRevision() As SkyCadRevision
+        Dim SelectedView As SkyCadView = TryCast(GetView, SkyCadView)
+        If SelectedView Is Nothing Then Return Nothing
+        If SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.Count <> 1 Then Return Nothing
+
+        Dim SelectedRevision As SkyCadRevision = TryCast(SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject,  _
+                                               SkyCadRevision)
+        If Not SelectedRevision Is Nothing Then
+            Return SelectedRevision
+        Else
+            Return Nothing
+        End If
+    End Function
+
+    '*** To know if the selected object is a revision ***!
+    Private Function IsSelectedObjectRevision() As Boolean
+        If Not GetSelectedRevision() Is Nothing Then
+            Return True
+        Else
+            Return False
+        End If
+    End Function
+
+    '*** To know if the selected object is a PLC ***!
+    Private Function IsSelectedObjectPLC() As Boolean
+        If Not GetSelectedPLC() Is Nothing Then
+            Return True
+        Else
+            Return False
+        End If
+    End Function
+
+    '*** Get the selected PLC Module ***!
+    Private Function GetSelectedPLCModule() As SkyCadPLCModule
+
+        Dim SelectedView As SkyCadView = TryCast(GetView, SkyCadView)
+        If SelectedView Is Nothing Then Return Nothing
+        If SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.Count <> 1 Then Return Nothing
+
+        Dim SelectedPLCModule As SkyCadPLCModule = TryCast(SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject,  _
+                                                           SkyCadPLCModule)
+        If Not SelectedPLCModule Is Nothing Then
+            Return SelectedPLCModule
+        Else
+            Return Nothing
+        End If
+    End Function
+
+    '*** To know if the selected object is a PLC module ***!
+    Private Function IsSelectedObjectPLCModule() As Boolean
+        If Not GetSelectedPLCModule() Is Nothing Then
+            Return True
+        Else
+            Return False
+        End If
+    End Function
+
+    '*** Wire PopupMenu ***!
+    Private Function AreSelectedObjectsWires() As Boolean
+        ' An empty selection returns True. Any selected item whose source is not a wire gives
+        ' False.
+        Dim SelectedView As SkyCadView = TryCast(GetView, SkyCadView)
+        If SelectedView Is Nothing Then Return False
+        If SelectedView.ParentSkyCadUI Is Nothing Then Return False
+        For Each SelectedObject As ISkyCadUIItem In SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList
+            Dim SelectedWire As SkyCadWire = TryCast(SelectedObject.SourceSkyCadObject, SkyCadWire)
+            If SelectedWire Is Nothing Then Return False
+        Next
+
+        Return True
+    End Function
+
+    '*** To know if the 2 selected objects are linked ***!
+    Private Function AreSelectedObjectsLinked() As Boolean
+        Dim SelectedView As SkyCadView = TryCast(GetView, SkyCadView)
+        If SelectedView Is Nothing Then Return False
+        If SelectedView.ParentSkyCadUI Is Nothing Then Return False
+        ' Exactly two items must be selected. Only the second is looked for among the first's
+        ' links, in both directions and with an empty link name.
+        If SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.Count <> 2 Then Return False
+
+        Dim FirstSelectedObject As SkyCadObject = SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.Item(0).SourceSkyCadObject
+        Dim SecondSelectedObject As SkyCadObject = SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.Item(1).SourceSkyCadObject
+
+        Dim LinkedObjects As List(Of SkyCadObject) = FirstSelectedObject.GetLinkedObjects(SkyCadRelationalLink.LinkDirections.Both, "")
+
+        If LinkedObjects.Contains(SecondSelectedObject) Then Return True
+
+        Return False
+
+    End Function
+
+#End Region
+
+#Region " Does SourceObject has catalogue "
+
+    '*** Does the SourceObject has a Catalogue item ID property ***!
+    Private Function DoesSourceObjectHasCatalogue(ByVal SourceObject As SkyCadObject) As Boolean
+        ' The session always counts as having a catalogue.
+        If SourceObject Is Session Then Return True
+
+        Dim SourceWorkObject As SkyCadWorkObject = TryCast(SourceObject, SkyCadWorkObject)
+        If SourceWorkObject Is Nothing Then Return False
+
+        If SourceWorkObject.Class.AllowSelectFromCatalogue = False Then Return False
+        If SourceWorkObject.CatalogueIDProperty Is Nothing Then Return False
+
+        Return True
+
+    End Function
+
+#End Region
+
+#Region " Can source object be located "
+
+    '*** Can the SourceObject be located ***!
+    Private Function CanSourceObjectBeLocated(ByVal SourceObject As SkyCadObject) As Boolean
+        Dim SourceWorkObject As SkyCadWorkObject = TryCast(SourceObject, SkyCadWorkObject)
+        If SourceWorkObject Is Nothing Then Return False
+
+        If SourceWorkObject.Class.CanBeLocated = False Then Return False
+
+        Return True
+
+    End Function
+
+#End Region
+
+#Region " Remove "
+
+    ''' <summary>
+    ''' Removal is guarded so that a second call made while the cells, queries or header are being
+    ''' taken down returns at once instead of removing the row twice. The flag is never reset, so a
+    ''' removed row stays removed.
+    ''' </summary>
+    Public Sub Remove()
+        If _BeingRemoved Then Exit Sub
+        _BeingRemoved = True
+
+        ' The selection is dropped before any child is removed, so nothing selected still points
+        ' at cells that are about to go.
+        Selected = False
+
+        ' Counting down keeps the remaining indexes valid if removing a cell takes it out of
+        ' Cells.
+        For Icpt As Integer = Cells.Count - 1 To 0 Step -1
+            Cells(Icpt).Remove()
+        Next
+
+        ClearQueries()
+
+        If Not _RowHeader Is Nothing Then
+            _RowHeader.Remove()
+        End If
+
+        ' The row leaves its parent's collection while _ParentQuery is still set. Clearing
+        ' _SourceSkyCadObject afterwards also detaches the WithEvents handlers below, so a removed
+        ' row gets no more object events.
+        ParentQuery.Rows.Remove(Me)
+        _ParentQuery = Nothing
+        _SourceSkyCadObject = Nothing
+
+    End Sub
+
+    ''' <summary>
+    ''' Clears all executed queries under the row
+    ''' </summary>
+    Public Sub ClearQueries()
+        For Icpt As Integer = ExecutedQueries.Count - 1 To 0 Step -1
+            ExecutedQueries(Icpt).Remove()
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Clears the executed queries for the current row alone
+    ''' </summary>
+    Private Sub RemoveQueriesForCurrentRow()
+        Dim SkyCadView As SkyCadView = GetView
+        For Icpt As Integer = ExecutedQueries.Count - 1 To 0 Step -1
+            ExecutedQueries(Icpt).Remove()
+        Next
+        ' The UI and ribbon are refreshed after the queries are removed, so that menus match the
+        ' emptied row.
+        GetView.ParentSkyCadUI.Refresh()
+        GetView.ParentSkyCadUI.SetRibbon()
+    End Sub
+
+#End Region
+
+#Region " Refreshes "
+
+    Public Sub RefreshSourceObject() Implements ISkyCadGridRowItem.RefreshSourceObject
+
+        If _SourceSkyCadObject Is Nothing Then Exit Sub
+        ' The reference is replaced by the refreshed object, which may be Nothing.
+        _SourceSkyCadObject = _SourceSkyCadObject.RefreshObject()
+
+    End Sub
+
+    Public Sub Refresh(Optional ByVal Redraw As Boolean = True) Implements ISkyCadGridRowItem.Refresh
+
+        Try
+
+            ' Nothing is done while the session suspends refreshes, or when no user function call
+            ' has happened since this row last refreshed.
+            If Session.SuspendRefresh Then Exit Sub
+
+            If SkyCadSession.LastFunctionCallTime < LastRefreshTime Then Exit Sub
+
+            ' The time is stamped before the work starts, so a nested refresh of the same row
+            ' triggered during this one exits at the check above.
+            LastRefreshTime = Now()
+
+            ' A Nothing result means the object no longer exists, and the row removes itself
+            ' instead of showing stale data.
+            Dim ObjectRefreshed As SkyCadObject = SourceSkyCadObject.RefreshObject()
+            If ObjectRefreshed Is Nothing Then
+                'The SourceObject does not exist anymore so we remove the row...
+                Remove()
+                Exit Sub
+            Else
+                _SourceSkyCadObject = ObjectRefreshed
+            End If
+
+            'Refresh rowheader
+            RowHeader.Refresh(False)
+
+            ' The row counts as hidden only when its view belongs to a known tab that is not
+            ' active. The row header has already been refreshed either way.
+            Dim Displayed As Boolean = True
+            Dim ParentSkyCadView As SkyCadView = TryCast(GetView, SkyCadView)
+
+            If Not ParentSkyCadView Is Nothing AndAlso Not ParentSkyCadView.ParentViewTab Is Nothing AndAlso Not ParentSkyCadView.ParentViewTab.IsActiveTab Then
+                Displayed = False
+            End If
+
+            If Displayed Then
+                ' Sub rows are refreshed only for tree-node rows or when the parent query has a
+                ' secondary query.
+                If ParentQuery.RowDisplayType = SkyCadGridRowExecutedQuery.RowDisplayTypes.TreeViewNode OrElse Not ParentQuery.SecondaryQuery Is Nothing Then
+                    'we refresh the subrows
+                    For Each ExecutedQuery As SkyCadGridRowExecutedQuery In ExecutedQueries
+                        ' Children are refreshed with Redraw False so that the tree view is
+                        ' invalidated only once, at the end of this row's refresh.
+                        ExecutedQuery.Refresh(False)
+                    Next
+                End If
+
+                'Refresh cells
+                'In reverse order in case all cells are destroyed (for option for instance)
+                For Icpt As Integer = Cells.Count - 1 To 0 Step -1
+                    Dim SkyCadGridCell As SkyCadGridCell = Cells(Icpt)
+                    SkyCadGridCell.Refresh(False)
+                Next
+
+                'Redraw the treeview if we are currently looking at it...
+                If Redraw Then
+                    ParentQuery.ParentTreeView.Invalidate()
+                End If
+            End If
+
+
+        Catch ex As Exception
+
+        End Try
+
+    End Sub
+
+#End Region
+
+#Region " Initialise / Close user function "
+
+    Public Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean Implements ISkyCadGridRowItem.InitialiseUserFunctionCall
+
+        Return SkyCadSession.SharedInitialiseFunctionCall(FunctionCall, SuspendRefresh)
+
+    End Function
+
+    Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements ISkyCadGridRowItem.CloseUserFunctionCall
+
+        SkyCadSession.SharedCloseFunctionCall(FunctionCall, False)
+
+    End Sub
+
+#End Region
+
+#Region " Can paste? "
+
+    Public Function CanPasteOn(ByVal GridItemToPasteOn As ISkyCadUIItem) As Boolean Implements ISkyCadGridRowItem.CanPasteOn
+        ' Pasting is allowed on any target, whatever is passed in.
+        Return True
+    End Function
+
+#End Region
+
+#Region " Ask for alternative selected grid item "
+
+    ''' <summary>
+    ''' Sets the alternative selected item in case the current one is going to be removed
+    ''' </summary>
+    Public Function SetAlternativeSelectedItem() As ISkyCadUIItem Implements ISkyCadUIItem.SetAlternativeSelectedItem
+
+        Dim SelectedRow As SkyCadGridRow
+
+        Select Case True
+            ' The replacement is the next sibling if there is one, then the parent row, then the
+            ' root row. For example, with 3 rows the one at Index 2 fails 2 < 2 and falls back to
+            ' its parent.
+            Case Index < ParentQuery.Rows.Count - 1
+                'There are items left
+                SelectedRow = ParentQuery.Rows(Index + 1)
+            Case Me IsNot ParentQuery.ParentTreeView.RootRow
+                SelectedRow = ParentQuery.ParentRow
+            Case Not ParentQuery.ParentTreeView.RootRow.BeingRemoved
+                SelectedRow = ParentQuery.ParentTreeView.RootRow
+            Case Else
+                Return Nothing
+        End Select
+
+        ' If the chosen row is also being removed, the search carries on from that row, one level
+        ' further.
+        If SelectedRow.BeingRemoved Then
+            SelectedRow = SelectedRow.SetAlternativeSelectedItem  'Try the next row up or down
+        End If
+
+        Return SelectedRow
+
+    End Function
+
+    Public Function GetRowBySourceObject(ByVal SourceObject As SkyCadObject) As SkyCadGridRow Implements ISkyCadGridRowItem.GetRowBySourceObject
+
+        ' Only expanded sub rows are searched. The row's own source object is never compared, so
+        ' Nothing is returned for it.
+        If Me.SubRowsExpanded Then
+            For Each ExecutedQuery As SkyCadGridRowExecutedQuery In ExecutedQueries
+                Dim FoundRow As SkyCadGridRow = ExecutedQuery.GetRowBySourceObject(SourceObject)
+                If Not FoundRow Is Nothing Then Return FoundRow
+            Next
+        End If
+
+        Return Nothing
+
+    End Function
+
+#End Region
+
+#Region " Draw indirect selection "
+
+    Public Sub DrawIndirectSelection(ByVal ControlGraphics As System.Drawing.Graphics, ByVal MousePosition As System.Drawing.Point) Implements ISkyCadGridRowItem.DrawIndirectSelection
+
+        'Draw indirect selection if first row is selected indirectly (which means it is not the source object of the selection)
+        If SelectedIndirect And Not SourceSkyCadObject Is Session Then
+            DrawContour(ControlGraphics)
+        End If
+
+        'Draw indirect selection if row is equivalent to selected option/revision
+        If Not TypeOf SourceSkyCadObject Is SkyCadRevision AndAlso TryCast(SourceSkyCadObject, SkyCadOption) Is Nothing Then
+            For Each SkyCadObjectHolder As KeyValuePair(Of SkyCadObject, SkyCadDictionary) In  _
+                ParentQuery.ParentTreeView.ParentSkyCadContainer.ParentSkyCadForm.ObjectsPerOptionOrRevision
+
+                Dim ParentObject As SkyCadObject = SkyCadObjectHolder.Key
+                Dim SkyCadObjects As SkyCadDictionary = SkyCadObjectHolder.Value
+                ' Each option or revision gets its own brush in its own highlight colour, disposed
+                ' after its objects have been checked.
+                Dim TempBrush As New SolidBrush(ParentObject.HighlightedColor)
+
+                For Each FoundObject As SkyCadObject In SkyCadObjects.List
+
+                    'First we check if the row source object is the object for current option/revision
+                    If SourceSkyCadObject Is FoundObject Then
+                        'Fill rounded rectangle
+                        ControlGraphics.SmoothingMode = SmoothingMode.AntiAlias
+                        Dim RoundedRectangle As GraphicsPath = GetRowBorderPath()
+                        Using TransMat As New Drawing2D.Matrix
+                            ' The row path is in content coordinates and is shifted up by the
+                            ' scroll offset. For example, a row at 300 with an offset of 120 is
+                            ' drawn at 180.
+                            TransMat.Translate(0, -ParentQuery.ParentTreeView.VerticalOffSet)
+                            RoundedRectangle.Transform(TransMat)
+                        End Using
+                        ControlGraphics.FillPath(TempBrush, RoundedRectangle)
+                        RoundedRectangle.Dispose()
+                    End If
+
+                Next
+
+                TempBrush.Dispose()
+            Next
+
+        End If
+
+        If SubRowsExpanded Then
+            For Each ExecutedQuery As SkyCadGridRowExecutedQuery In ExecutedQueries
+                ExecutedQuery.DrawIndirectSelection(ControlGraphics, MousePosition)
+            Next
+        End If
+
+    End Sub
+
+    Private Sub DrawContour(ByVal ControlGraphics As Graphics, Optional ByVal Width As Integer = -1, Optional ByVal PenColor As Color = Nothing)
+
+        ControlGraphics.SmoothingMode = SmoothingMode.AntiAlias
+        Dim RoundedRectangle As GraphicsPath = GetRowBorderPath()
+        Using TransMat As New Drawing2D.Matrix
+            TransMat.Translate(0, -ParentQuery.ParentTreeView.VerticalOffSet)
+            RoundedRectangle.Transform(TransMat)
+        End Using
+        Dim ObjectPen As Pen = Nothing
+        Select Case True
+            Case Width > 0 And Not PenColor.IsEmpty
+                ObjectPen = New Pen(PenColor, Width)
+            Case Else
+                ObjectPen = ParentQuery.ParentTreeView.RowIndirectSelectionBorderPen.Clone
+        End Select
+        ControlGraphics.DrawPath(ParentQuery.ParentTreeView.RowIndirectSelectionBorderPen, RoundedRectangle)
+
+        RoundedRectangle.Dispose()
+        ObjectPen.Dispose()
+
+    End Sub
+
+#End Region
+
+#Region " Draw mouse over "
+
+    Public Sub DrawMouseOver(ByVal ControlGraphics As Graphics) Implements ISkyCadGridRowItem.DrawMouseOver
+
+
+    End Sub
+
+#End Region
+
+#Region " Get cell from valueholder name "
+
+    Public Function GetCellFromValueHolderName(ByVal PropertyName As String) As SkyCadGridCell Implements ISkyCadGridRowItem.GetCellFromValueHolderName
+        ' Names are trimmed and compared without regard to case. Cells without a value holder are
+        ' skipped and the first match wins.
+        For Each Cell As SkyCadGridCell In Cells
+            If Not Cell.SourceSkyCadValueHolder Is Nothing AndAlso  _
+                Cell.SourceSkyCadValueHolder.Name.Trim.ToUpper = PropertyName.Trim.ToUpper Then Return Cell
+        Next
+        Return Nothing
+    End Function
+
+#End Region
+
+#Region " Expand tree and generate queries "
+
+    Public Sub ExpandTree()
+        ' Only tree-node rows expand. Each executed query then expands its own rows recursively.
+        If ParentQuery.RowDisplayType = SkyCadGridRowExecutedQuery.RowDisplayTypes.TreeViewNode Then
+            'Expands the current node and its executed queries
+            Me.SubRowsExpanded = True
+            For Each TreeNodeForm As SkyCadGridRowExecutedQuery In ExecutedQueries
+                TreeNodeForm.ExpandTree()
+            Next
+        End If
+
+    End Sub
+
+#End Region
+
+#Region " Get UI state for grid row "
+
+    Public Function GetUIStateForGridRow() As String Implements ISkyCadGridRowItem.GetUIStateForGridRow
+
+        ' Gives the object path followed by each query path, joined by ";", for example
+        ' "ObjPath;Query1;Query2". SetQueriesAtItemLoad reads this format back.
+        Dim QueryString As String = SourceSkyCadObject.HierarchicalPathByString
+        For Each TreeNodeForm As SkyCadGridRowExecutedQuery In ExecutedQueries
+            QueryString &= ";" & TreeNodeForm.SourceQuery.HierarchicalPathByString
+        Next
+
+        Return QueryString
+
+    End Function
+
+    Public Function SetQueriesAtItemLoad(ByVal QuerieHPaths As String) As Boolean
+        Me.ClearQueries()
+
+        Dim IsActive As Boolean = False
+
+        ' Entry 0 is the object path and is skipped. Query paths are processed from the last one
+        ' back to index 1.
+        Dim HPathArray As String() = QuerieHPaths.Split(";")
+        For icpt As Integer = HPathArray.GetUpperBound(0) To 1 Step -1
+            Dim HPath As String = HPathArray(icpt)
+            Dim FoundQuery As SkyCadExplorerQuery = SourceSkyCadObject.Session.GetObjectByHierarchicalPath(HPath)
+            If Not FoundQuery Is Nothing Then
+                ' The executed query is constructed with this row as its parent. The local is not
+                ' used afterwards.
+                Dim NewExecutedQuery As New SkyCadGridRowExecutedQuery(Me, FoundQuery)
+            Else
+                ' An entry that is not a known path is ignored, except "IsActive", which sets the
+                ' return value.
+                If HPath = "IsActive" Then IsActive = True
+            End If
+        Next
+
+        SubRowsExpanded = True
+
+        Return IsActive
+
+    End Function
+
+#End Region
+
+#Region " Draw BridgeLinesForTerminalBridgeColumn "
+
+    Public Sub DrawPotentialBridgelinesPassingOver(ByVal ControlGraphics As Graphics) Implements ISkyCadGridRowItem.DrawPotentialBridgelinesPassingOver
+        If Not ParentQuery.AssociatedChildColumn Is Nothing Then
+            ' Only the first included query's terminal bridge column is drawn.
+            If ParentQuery.AssociatedChildColumn.IncludedQueries.Count > 0 AndAlso  _
+                Not ParentQuery.AssociatedChildColumn.IncludedQueries(0).TerminalBridgeColumn Is Nothing Then
+                ParentQuery.AssociatedChildColumn.IncludedQueries(0).TerminalBridgeColumn.DrawBridgeLinesForCells(ControlGraphics)
+            End If
+        End If
+    End Sub
+
+#End Region
+
+#Region " Private assign junction to terminal strip - Mouse down "
+
+    Private Sub AssignJunctionToTerminalStrip()
+
+        Dim SelectedTerminalJunction As SkyCadTerminalJunction = TryCast(SourceSkyCadObject, SkyCadTerminalJunction)
+        If SelectedTerminalJunction Is Nothing Then Exit Sub
+
+        If SelectedTerminalJunction.Session.ActiveUI Is Nothing Then Exit Sub
+        Dim SelectedLocation As SkyCadLocation = SelectedTerminalJunction.ParentLocation
+        ' The explorer is opened on the junction's location with its "Terminal strips" class
+        ' query, and only the first object returned is used.
+        Dim TerminalStripQuery As SkyCadExplorerQuery = SelectedLocation.Class.AllClassQueries(Nothing)("Terminal strips")
+
+        'Send UI back to consumption view...
+        Dim AllObjects As List(Of SkyCadObject) = SelectedTerminalJunction.Session.ActiveUI.ShowExplorer(SelectedLocation, SkyCadViewSetups.None,  _
+                                                                                                         TreeViewSetups.NewTreeForm, "", TerminalStripQuery, True, "",  _
+                                                                                                         False, False, False, False)
+        If AllObjects Is Nothing OrElse AllObjects.Count = 0 Then Exit Sub
+
+        Dim SelectedTerminalStrip As SkyCadTerminalStrip = TryCast(AllObjects(0), SkyCadTerminalStrip)
+        If SelectedTerminalStrip Is Nothing Then
+            SelectedTerminalJunction.Session.ShowMessage(SelectedTerminalJunction.Session.Messages.GetMessage("SkyCadGridRow_AssignJunctionToTerminalStrip"))
+            Exit Sub
+        End If
+
+        ' Every selected terminal junction on the form is assigned, not just this row's junction.
+        ' Other selected items are skipped.
+        For Each SkyCadUIItem As ISkyCadUIItem In ParentQuery.ParentTreeView.GetView.ParentSkyCadForm.SelectedSkyCadUIItems.InnerList
+            Dim TerminalJunction As SkyCadTerminalJunction = TryCast(SkyCadUIItem.SourceSkyCadObject,  _
+                                                                     SkyCadTerminalJunction)
+            If Not TerminalJunction Is Nothing Then
+                TerminalJunction.AssignToTerminalStrip(SelectedTerminalStrip)
+            End If
+
+        Next
+
+    End Sub
+
+#End Region
+
+#Region " IMenu caller Cut / Copy / Paste "
+
+    Public Sub Cut() Implements ISkyCadMenuCaller.Cut
+        If Not SourceSkyCadObject Is Nothing Then
+            SourceSkyCadObject.Cut(False, False, True)
+        End If
+    End Sub
+
+    Public Sub Copy() Implements ISkyCadMenuCaller.Copy
+        If Not SourceSkyCadObject Is Nothing Then
+            SourceSkyCadObject.Copy(False, False)
+        End If
+    End Sub
+
+    Public Sub Paste() Implements ISkyCadMenuCaller.Paste
+        ' The package check runs first, so a read-only package reports that reason even when the
+        ' object is also revision locked.
+        If Not SourceSkyCadObject Is Nothing AndAlso SourceSkyCadObject.RootObject.Environment(True).IsPackage Then
+            Session.ShowMessage(SourceSkyCadObject.RootObject.DisplayedLabel(False) & " is in read-only mode because it is part of a SkyCAD package.  You must import it within your standard environment to be able to modify it.", _
+                                MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            Exit Sub
+        End If
+        ' Only the AffectedOnlyDuetoChildobjects lock status blocks the paste here. Other statuses
+        ' go through to Paste.
+        If Not SourceSkyCadObject Is Nothing AndAlso SourceSkyCadObject.IsObjectRevisionLocked(Nothing, False) = SkyCadBaseObject.RevisionLockStatuses.AffectedOnlyDuetoChildobjects Then
+            Session.ShowMessage(SourceSkyCadObject.DisplayedLabel(False) & " is revision locked.  Can't paste object.", _
+                                MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            Exit Sub
+        End If
+
+        If Not SourceSkyCadObject Is Nothing Then
+            SourceSkyCadObject.Paste(False, False, True, Nothing)
+        End If
+
+    End Sub
+
+#End Region
+
+#Region " Get all cells "
+
+    Public Function GetAllCells(Optional ByVal ExitingCells As List(Of SkyCadGridCell) = Nothing) As List(Of SkyCadGridCell) Implements ISkyCadGridRowItem.GetAllCells
+        If ExitingCells Is Nothing Then
+            ' The first call copies Cells into a new list, so the caller never gets the row's own
+            ' collection. Deeper calls append this row's cells and then each query's cells,
+            ' depth-first.
+            ExitingCells = New List(Of SkyCadGridCell)(Cells)
+        Else
+            ExitingCells.AddRange(Cells)
+        End If
+
+        For Each SubRow As SkyCadGridRowExecutedQuery In ExecutedQueries
+            ExitingCells = SubRow.GetAllCells(ExitingCells)
+        Next
+
+        Return ExitingCells
+    End Function
+
+#End Region
+
+#Region " Does row's SkyCadWorkObject use modified class "
+
+    Public Sub UpdateCellsAccordingToClass(ByVal ModifiedClass As SkyCadClass) Implements ISkyCadGridRowItem.UpdateCellsAccordingToClass
+
+        If Me.SourceSkyCadWorkObject Is Nothing Then Exit Sub
+        ' Only rows whose class is the very same instance as the modified class are rebuilt.
+        If Not SourceSkyCadWorkObject.Class Is ModifiedClass Then Exit Sub
+
+        'Remove the cells and re create them!
+        For icpt As Integer = Cells.Count - 1 To 0 Step -1
+            Dim Cell As SkyCadGridCell = Cells(icpt)
+            Cell.Remove()
+        Next
+
+        Me.AddCells()
+
+    End Sub
+
+#End Region
+
+#Region " Set top value "
+
+    ''' <summary>
+    ''' Stores the top position and marks it as calculated. _TopCalculated stays True once set.
+    ''' </summary>
+    Public Sub SetTopValue(ByVal TopValue As Integer)
+        _CalculatedTop = TopValue
+        _TopCalculated = True
+    End Sub
+
+#End Region
+
+#Region " Add QueryForm "
+
+    Public Function AddExecutedQuery(ByVal SourceQuery As SkyCadExplorerQuery) Implements ISkyCadGridRowItem.AddExecutedQuery
+
+        Dim ExecutedQuery As New SkyCadGridRowExecutedQuery(Me, SourceQuery)
+        ' A new executed query is marked as displayed and the tree view's updater is cleared. The
+        ' row is then expanded so that the new results are shown.
+        ExecutedQuery.ParentTreeView.BeingUpdatedBy = Nothing
+        ExecutedQuery.HasBeenDisplayed = True
+
+        If Not SubRowsExpanded Then SubRowsExpanded = True
+
+        Return ExecutedQuery
+    End Function
+
+#End Region
+
+#Region " Is row shown in the context of the given treeview query "
+
+    Public Function IsShownInContextOf(ByVal TreeViewQueryName As String) As Boolean Implements ISkyCadGridRowItem.IsShownInContextOf
+
+        If ParentQuery Is Nothing Then Return False
+        If ParentQuery.SourceQuery Is Nothing Then Return False
+
+        If ParentQuery.SourceQuery.Name.Trim.ToUpper = TreeViewQueryName.Trim.ToUpper Then
+            Return True
+        Else
+            Return False
+        End If
+
+    End Function
+
+#End Region
+
+#Region " Events "
+
+    Private Sub _SourceSkyCadObject_ObjectChildAdded(ByVal SourceObject As SkyCadObject) Handles _SourceSkyCadObject.ObjectChildAdded
+
+        Dim ChildSetting As SkyCadSetting = TryCast(SourceObject, SkyCadSetting)
+        If ChildSetting Is Nothing Then Exit Sub
+
+        ' No cell is made for settings that are not displayed, or when DoNotAddToUI is set.
+        If Not ChildSetting.Displayed OrElse SkyCadSetting.DoNotAddToUI Then Exit Sub
+
+        Dim NewCell As New SkyCadGridCell(Me, ChildSetting, "", False)
+        'New Cell is created and put in the cells collection by itself
+        ParentQuery.ParentTreeView.ResetDisplay(False)
+
+    End Sub
+
+    Private Sub _SourceSkyCadObject_ObjectValueChanged(ByVal SourceObject As SkyCadObject, ByVal ValueHolder As ISkyCadValueHolder) Handles _SourceSkyCadObject.ObjectValueChanged
+        Try
+            If SourceSkyCadObject Is Nothing Then Exit Sub
+            ' The reference is refreshed before use, and handling stops if the object is gone or
+            ' the tree view is hidden.
+            _SourceSkyCadObject = SourceSkyCadObject.RefreshObject
+            If SourceSkyCadObject Is Nothing Then Exit Sub
+            If Not ParentQuery.ParentTreeView.Visible Then Exit Sub
+            If Session.SuspendRefresh Then Exit Sub
+
+            If Not RowHeader Is Nothing Then
+                RowHeader.ResetRowHeaderWidth(Me.IsRootRow)
+
+                ' The tree view is not invalidated while a threading process is running.
+                If Not SkyCadThreadingProcess.ThreadingInProcess Then
+                    ParentQuery.ParentTreeView.Invalidate()
+                End If
+
+                Dim SelectedProperty As SkyCadProperty = TryCast(ValueHolder, SkyCadProperty)
+                ' The ribbon is rebuilt only when a valid "Assembly" property changed.
+                If SelectedProperty IsNot Nothing AndAlso SelectedProperty.IsValid(False, False) AndAlso SelectedProperty.Name = "Assembly" Then
+                    'Reset ribbon to get PLC ribbon size for instance...
+                    ParentQuery.ParentTreeView.ParentSkyCadContainer.ParentSkyCadForm.SetRibbon()
+                End If
+            End If
+
+            ' The view tab tray is refreshed even when the row has no header.
+            If ParentQuery IsNot Nothing AndAlso ParentQuery.ParentTreeView IsNot Nothing Then
+                'if parentform is shown we update the VIEWTABTAB
+                Dim ParentSCForm As SkyCadEditorForm = TryCast(SkyCadControlDisplayTools.GetParentSkyCadForm(ParentQuery.ParentTreeView), SkyCadEditorForm)
+                If Not ParentSCForm Is Nothing Then
+                    ParentSCForm.MainEditorContainer.ViewTray.ViewTabTray.Refresh()
+                End If
+            End If
+
+        Catch ex As Exception
+
+        End Try
+
+    End Sub
+
+#End Region
+
+End Class

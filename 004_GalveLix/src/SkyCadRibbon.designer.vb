@@ -1,0 +1,3 @@
+Partial Class SkyCadRibbon
+
+End Class

@@ -1,0 +1,61 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class VeltaNoVideoViewer
+    Inherits System.Windows.Forms.Form
+
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.IdeaIconPicturebox = New System.Windows.Forms.PictureBox()
+        Me.Browser = New System.Windows.Forms.WebBrowser()
+        CType(Me.IdeaIconPicturebox, System.ComponentModel.ISupportInitialize).BeginInit()
+        Me.SuspendLayout()
+        '
+        'IdeaIconPicturebox
+        '
+        Me.IdeaIconPicturebox.Location = New System.Drawing.Point(590, 34)
+        Me.IdeaIconPicturebox.Name = "IdeaIconPicturebox"
+        Me.IdeaIconPicturebox.Size = New System.Drawing.Size(41, 39)
+        Me.IdeaIconPicturebox.TabIndex = 1
+        Me.IdeaIconPicturebox.TabStop = False
+        '
+        'Browser
+        '
+        Me.Browser.Location = New System.Drawing.Point(172, 69)
+        Me.Browser.MinimumSize = New System.Drawing.Size(20, 20)
+        Me.Browser.Name = "Browser"
+        Me.Browser.Size = New System.Drawing.Size(303, 154)
+        Me.Browser.TabIndex = 2
+        '
+        'VeltaNoVideoViewer
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.ClientSize = New System.Drawing.Size(728, 379)
+        Me.Controls.Add(Me.Browser)
+        Me.Controls.Add(Me.IdeaIconPicturebox)
+        Me.Name = "VeltaNoVideoViewer"
+        Me.Text = "VeltaNoTutorialViewer"
+        CType(Me.IdeaIconPicturebox, System.ComponentModel.ISupportInitialize).EndInit()
+        Me.ResumeLayout(False)
+
+    End Sub
+    Friend WithEvents IdeaIconPicturebox As System.Windows.Forms.PictureBox
+    Friend WithEvents Browser As System.Windows.Forms.WebBrowser
+End Class

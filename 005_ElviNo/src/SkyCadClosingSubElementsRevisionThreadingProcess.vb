@@ -1,0 +1,140 @@
+''' <summary>
+''' Closes, for each file path key, the open revision whose ID is the dictionary value for that
+''' path.
+''' </summary>
+Public Class SkyCadClosingSubElementsRevisionThreadingProcess
+    Inherits SkyCadThreadingProcess
+
+    Public Sub New(ByVal FilePaths As Dictionary(Of String, String), _
+                   ByVal CallingObject As SkyCadWorkObject, _
+                   ByVal RevisionApprovedBy As String, _
+                   ByVal RevDescription As String)
+
+        MyBase.New("Closing" & vbCrLf & "revision...")
+
+        ' Any missing or blank argument makes the constructor return with nothing done and no
+        ' error.
+        If FilePaths Is Nothing OrElse FilePaths.Count = 0 OrElse _
+           CallingObject Is Nothing OrElse _
+           RevisionApprovedBy Is Nothing OrElse RevisionApprovedBy.Trim = "" OrElse _
+           RevDescription Is Nothing OrElse RevDescription.Trim = "" Then Exit Sub
+
+        _FilePaths = FilePaths
+        ' Only the outermost process sets the progress range, so nested runs leave it alone.
+        If SkyCadThreadingProcess.ThreadingInProcess = False Then Me.MaxProgressValue = FilePaths.Count
+        _CallingObject = CallingObject
+        _RevApprovedBy = RevisionApprovedBy
+        _RevDescription = RevDescription
+        _LocalThread = New Threading.Thread(AddressOf CloseSubElementsRevision)
+
+
+        ' When another process is already running, the work runs inline on the current thread.
+        ' Otherwise it runs on a worker while the UI thread pumps messages every 10 ms until the
+        ' worker ends.
+        Select Case True
+            Case SkyCadThreadingProcess.ThreadingInProcess
+                Me.CloseSubElementsRevision()
+
+            Case Else
+                SkyCadThreadingProcess.ThreadingInProcess = True
+                SkyCadThreadingProcess._CurrentFirstThread = Me
+                LocalThread.Start()
+
+                Try
+                    Do
+                        Application.DoEvents()
+                        Threading.Thread.Sleep(10)
+                        If LocalThread.IsAlive = False Then Exit Do
+                    Loop
+                Catch ex As Exception
+
+                Finally
+                    ' Cleared in Finally so a failure in the wait loop does not leave later
+                    ' processes running inline.
+                    SkyCadThreadingProcess.ThreadingInProcess = False
+                    Me.ProgressBar.Dispose()
+                End Try
+
+                ' An exception caught on the worker is rethrown here on the calling thread.
+                If Me.OccuredException IsNot Nothing Then
+                    Throw OccuredException
+                End If
+        End Select
+
+    End Sub
+
+    ' ************************************************************************************************
+    ' Description:
+    '   - FilePaths: List of path of files for which the revision has to be closed on their sub elements.
+    ' ************************************************************************************************
+    Private ReadOnly Property FilePaths() As Dictionary(Of String, String)
+        Get
+            Return _FilePaths
+        End Get
+    End Property
+    Private ReadOnly Property CallingObject() As SkyCadWorkObject
+        Get
+            Return _CallingObject
+        End Get
+    End Property
+
+    Private ReadOnly Property RevDescription() As String
+        Get
+            Return _RevDescription
+        End Get
+    End Property
+    Private ReadOnly Property RevApprovedBy() As String
+        Get
+            Return _RevApprovedBy
+        End Get
+    End Property
+
+    Private ReadOnly Property CurrentFirstThread() As SkyCadThreadingProcess
+        Get
+            Return _CurrentFirstThread
+        End Get
+    End Property
+
+
+    Public Sub CloseSubElementsRevision()
+        Try
+            For Each de As KeyValuePair(Of String, String) In FilePaths
+                ' Progress advances only for the outermost process, since a nested run does not
+                ' set CurrentFirstThread to itself.
+                If CurrentFirstThread Is Me Then Me.CurrentProgressValue += 1
+                Dim FilePath As String = de.Key
+                Dim RevisionID As String = de.Value
+                Dim LoadedObjects As List(Of SkyCadObject) = SkyCadGlobalStuff.Session.LoadWorkObject(FilePath, True, Nothing)
+                Dim TargetWorkObject As SkyCadWorkObject = Nothing
+
+                If LoadedObjects IsNot Nothing AndAlso LoadedObjects.Count > 0 Then
+                    TargetWorkObject = TryCast(LoadedObjects(0), SkyCadWorkObject)
+
+                    If TargetWorkObject IsNot Nothing AndAlso TargetWorkObject.ChildConfigurationTools IsNot Nothing Then
+                        Dim Rev As SkyCadRevision = TargetWorkObject.ChildConfigurationTools.GetRevisionByObjectID(RevisionID)
+
+                        ' Only revisions still Open are changed and saved.
+                        If Rev IsNot Nothing AndAlso Rev.Status = SkyCadRevision.RevisionStatus.Open Then
+                            Rev.ClosedDate = Now
+                            Rev.ApprovedBy = RevApprovedBy
+                            Rev.Description = RevDescription
+                            Rev.Status = SkyCadRevision.RevisionStatus.Closed
+
+
+                            TargetWorkObject.Save(True, True, False, False, False)
+                            TargetWorkObject.CloseObject(False)
+                        End If
+                    End If
+                End If
+
+            Next
+        Catch ex As Exception
+            ' A failure stops the remaining files. The first stack trace recorded in the session
+            ' is kept.
+            Me.OccuredException = ex
+            If SkyCadGlobalStuff.Session.LastStackTrace.Trim = "" Then SkyCadGlobalStuff.Session.LastStackTrace = ex.StackTrace
+        End Try
+
+    End Sub
+
+End Class

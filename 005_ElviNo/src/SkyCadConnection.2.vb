@@ -1,0 +1,26 @@
+Imports System.Windows.Forms
+Imports WW
+Imports WW.Cad.Base
+Imports WW.Cad.Drawing
+Imports WW.Cad.Drawing.GDI
+Imports WW.Cad.Geometry
+Imports WW.Cad.IO
+Imports WW.Cad.Model
+Imports WW.Cad.Model.Entities
+Imports WW.Cad.Model.Objects
+Imports WW.Cad.Model.Tables
+Imports WW.Drawing
+Imports WW.Math
+Imports SkyCadInterfaces
+Imports System.Drawing.Drawing2D
+Imports System.Drawing.Brush
+Imports System.Drawing.Imaging
+Imports WW.Drawing.Animation
+Imports WW.Drawing.Colors
+Imports WW.Cad.Export.Svg
+
+Partial Public Class SkyCadConnection
+    Inherits SkyCadGraphicalBlock
+
+
+End Class

@@ -1,0 +1,63 @@
+''' <summary>
+''' Polyline record: the drawing-object fields, then closed flag, fill flag and fill colour as an
+''' ARGB integer.
+''' </summary>
+Public Class SkyCadExportedPolyLineObject
+    Inherits SkyCadExportedDrawingObject
+
+    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+        MyBase.New(BlankCreationFlag)
+    End Sub
+
+    Public Sub New(ByVal Points As List(Of System.Drawing.Point), ByVal LineColor As System.Drawing.Color,
+                   ByVal LineWidth As Single, ByVal LineStyle As SkyCadDrawingObject.LineStyles, ByVal Closed As Boolean, ByVal Fill As Boolean, ByVal FillColor As System.Drawing.Color)
+        MyBase.New(Points, LineColor, LineWidth, LineStyle)
+        _Closed = Closed
+        _Fill = Fill
+        _FillColor = FillColor
+    End Sub
+
+    Private _Closed As Boolean
+    Public ReadOnly Property Closed As Boolean
+        Get
+            Return _Closed
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' False on a blank object until LoadFromFile sets it.
+    ''' </summary>
+    Private _Fill As Boolean = False
+    Public ReadOnly Property Filled As Boolean
+        Get
+            Return _Fill
+        End Get
+    End Property
+
+    Private _FillColor As System.Drawing.Color
+    Public ReadOnly Property FillColor As System.Drawing.Color
+        Get
+            Return _FillColor
+        End Get
+    End Property
+
+    Public Overrides Function SaveToFile(ByRef CurrentTextStream As System.IO.StreamWriter) As Boolean
+        If Not MyBase.SaveToFile(CurrentTextStream) Then Return False
+        'Closed
+        CurrentTextStream.WriteLine(Closed.ToString())
+        'Fill
+        CurrentTextStream.WriteLine(_Fill.ToString())
+        CurrentTextStream.WriteLine(_FillColor.ToArgb().ToString())
+
+        Return True
+    End Function
+
+    Public Overrides Function LoadFromFile(ByRef CurrentTextStream As System.IO.StreamReader) As Boolean
+        If Not MyBase.LoadFromFile(CurrentTextStream) Then Return False
+        ' Read in the order SaveToFile wrote: closed, fill, colour.
+        _Closed = CType(CurrentTextStream.ReadLine(), Boolean)
+        _Fill = CType(CurrentTextStream.ReadLine(), Boolean)
+        _FillColor = Drawing.Color.FromArgb(CType(CurrentTextStream.ReadLine(), Integer))
+        Return True
+    End Function
+End Class

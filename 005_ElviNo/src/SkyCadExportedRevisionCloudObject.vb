@@ -1,0 +1,24 @@
+''' <summary>
+''' Adds no fields of its own, so its record is exactly the drawing-object record. Closed is always
+''' True and is never stored.
+''' </summary>
+Public Class SkyCadExportedRevisionCloudObject
+    Inherits SkyCadExportedDrawingObject
+
+
+    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+        MyBase.New(BlankCreationFlag)
+
+    End Sub
+
+    Public Sub New(ByVal Points As List(Of System.Drawing.Point), ByVal LineColor As System.Drawing.Color, ByVal LineWidth As Single, ByVal LineStyle As SkyCadDrawingObject.LineStyles)
+        MyBase.New(Points, LineColor, LineWidth, LineStyle)
+    End Sub
+
+    Public ReadOnly Property Closed As Boolean
+        Get
+            Return True
+        End Get
+    End Property
+
+End Class

@@ -1,0 +1,73 @@
+Imports RalraRia.SkyCadGraphicalEditor
+
+''' <summary>
+''' Tree keyed by SkyCadObject, with one level per entry of a hierarchy path.
+''' </summary>
+Public Class SkyCadHierarchicalHashSet
+
+#Region "Contained objects"
+
+    Private _SubObjects As New Dictionary(Of SkyCadObject, SkyCadHierarchicalHashSet)
+#End Region
+
+#Region "Contained overrides"
+
+#End Region
+
+#Region "Exposed properties"
+    Private ReadOnly Property SubObjects() As Dictionary(Of SkyCadObject, SkyCadHierarchicalHashSet)
+        Get
+            Return _SubObjects
+        End Get
+    End Property
+#End Region
+
+    Public Sub New()
+
+    End Sub
+
+#Region "Exposed methods"
+    Public Sub Clear()
+        Me.SubObjects.Clear()
+    End Sub
+
+    ''' <summary>
+    ''' The path is consumed: its first entry is removed at each level as the call descends. An
+    ''' empty path clears this node's children.
+    ''' </summary>
+    Public Sub AddObject(ByVal ObjectHierarchy As SkyCadDictionary)
+        If ObjectHierarchy Is Nothing Then
+            Exit Sub
+        ElseIf ObjectHierarchy.Count = 0 Then
+            Select Case True
+                Case Me.SubObjects.Count = 0
+                    'Do nothing...
+                Case Me.SubObjects.Count > 0
+                    Me.SubObjects.Clear()
+            End Select
+        Else
+            Dim CurrentObject As SkyCadObject = ObjectHierarchy.List.Item(0)
+            ObjectHierarchy.Remove(CurrentObject)
+            Dim CurrentHashset As SkyCadHierarchicalHashSet = Nothing
+            If Me.SubObjects.Count = 0 Then Exit Sub
+            If Not Me.SubObjects.ContainsKey(CurrentObject) Then
+                CurrentHashset = New SkyCadHierarchicalHashSet
+                Me.SubObjects.Add(CurrentObject, CurrentHashset)
+            Else
+                CurrentHashset = Me.SubObjects.Item(CurrentObject)
+            End If
+            CurrentHashset.AddObject(ObjectHierarchy)
+        End If
+    End Sub
+
+#End Region
+
+#Region "Exposed functions"
+
+#End Region
+
+#Region "Private methods"
+
+#End Region
+
+End Class

@@ -1,0 +1,765 @@
+Imports System.Drawing
+Imports System.Windows.Forms
+
+''' <summary>
+''' Shared enums and interfaces between the kernel and the user interface. Changing a member
+''' signature here forces every implementing class to change with it.
+''' </summary>
+Public Module SkyCadInterfaces
+
+
+    ''' <summary>
+    ''' This enum represents the Setups for the various types of user interface, i.e. options and main interface.
+    ''' </summary>
+    ''' <remarks>This is used by the view class as two setups are passed instead of the object. It is also used by the Explorer Queries.</remarks>
+    Public Enum SkyCadViewSetups
+        ''' <summary>
+        ''' Values are explicit, so reordering the members keeps their integer values.
+        ''' </summary>
+        TreeViewOnly = 0
+        TreeViewAndGraphicalDisplay = 1
+        GraphicalDisplayOnly = 2
+        ForOptionTreeView = 3
+    End Enum
+
+    'This enum defines the setup for tree views.
+    Public Enum TreeViewSetups
+        ''' <summary>
+        ''' Explicit values; any code that stores or compares these as integers depends on them.
+        ''' </summary>
+        RootObjectOnly = 0
+        RootObjectWithFields = 1
+        RootObjectWithQuery = 2
+        RootObjectWithQueryAndWorkSheet = 3
+        RootObjectWithQueryAndFields = 4
+    End Enum
+
+#Region "SkyCadUIObject"
+
+    ''' <summary>
+    ''' Contract implemented by each user interface window. The ShowMessage overloads are told apart
+    ''' only by their parameter types, so a new overload must not repeat an existing parameter list.
+    ''' </summary>
+    Public Interface ISkyCadUI
+
+        ReadOnly Property HasFocus As Boolean
+
+        ReadOnly Property Handle As IntPtr
+
+        ''' <summary>
+        ''' This function displays a message and returns the respons.
+        ''' </summary>
+        Function ShowMessage(ByVal MessageText As String, ByVal Buttons As MessageBoxButtons, ByVal Icon As MessageBoxIcon) As System.Windows.Forms.DialogResult
+
+        ''' <summary>
+        ''' This function gets a message and it returns a string representing the ID of the button clicked.
+        ''' </summary>
+        Function ShowMessage(ByVal Message As SkyCadMessage) As String
+
+        ''' <summary>
+        ''' This overload takes a ribbon item and returns a DialogResult, unlike the SkyCadMessage
+        ''' overload, which returns a String.
+        ''' </summary>
+        Function ShowMessage(ByVal RibbonItem As SkyCadRibbonItem) As System.Windows.Forms.DialogResult
+
+        ''' <summary>
+        ''' This function shows the message text associated with the given tutorial ID.
+        ''' </summary>
+        Function ShowMessage(ByVal MessageText As String, ByVal TutorialID As String) As String
+
+        Property CancelSelectOnDoubleClick As Boolean
+        ''' <summary>
+        ''' Returns the entered text as a String; Buttons and Icon are the Windows Forms enums.
+        ''' </summary>
+        Function GetUserInput(ByVal MessageText As String, ByVal DefaultResponse As String, ByVal Buttons As System.Windows.Forms.MessageBoxButtons, ByVal Icon As System.Windows.Forms.MessageBoxIcon) As String
+
+        Sub Refresh()
+        Sub RefreshSelectedObjects()
+
+        ReadOnly Property SelectedSkyCadUIItems() As SkyCadSelectedUIItemList
+        ''' <summary>
+        ''' All three optional flags default to False.
+        ''' </summary>
+        Sub AddToSelectedItems(ByVal Item As ISkyCadUIItem, Optional ByVal SkipSetRibbon As Boolean = False, Optional DontClearSelection As Boolean = False, Optional ByVal FromMutiSelection As Boolean = False)
+
+        ''' <summary>
+        ''' This procedure will select an object in the SkyCad UI as soon as one is available. It
+        ''' is typically called after an objects is deleted.
+        ''' </summary>
+        Sub EnsureAnObjectIsSelected()
+        Property ShowGrid As Boolean
+        ''' <summary>
+        ''' This property gets or sets the ShowSubGrid property.
+        ''' </summary>
+        Property ShowSubGrid As Boolean
+
+        ''' <summary>
+        ''' This read/write property is set to True indicates when the UI is in selection mode and a selection area is in process.
+        ''' </summary>
+        Property SelectionAreaInProcess As Boolean
+
+        ''' <summary>
+        ''' This read only boolean property returns a boolean which is true when the view is modal.
+        ''' </summary>
+        ReadOnly Property Modal As Boolean
+
+        Sub SetRibbon()
+
+        ''' <summary>
+        ''' This property sets or gets which raibbon item is displayed in red. This is typically used by the UserD-efinedFunction procedure.
+        ''' </summary>
+        Property ActiveDrawingObjectRibbonItem As SkyCadRibbonItem
+
+        ''' <summary>
+        ''' This procedure selects the last created object.
+        ''' </summary>
+        Sub SelectLastCreatedObject()
+        ''' <summary>
+        ''' Keyed by string; the default Dictionary comparer is case-sensitive unless the
+        ''' implementation supplies another.
+        ''' </summary>
+        ReadOnly Property SkyCadResourcesIcons As Dictionary(Of String, System.Drawing.Image)
+
+        ''' <summary>
+        ''' ISkyCadRibbon declares a member with the same name and signature.
+        ''' </summary>
+        Sub ResetIdleFunctions()
+
+        ''' <summary>
+        '''This read/write boolean property states when a use action is in process. When True, some UI action will be disallowed. 
+        ''' </summary>
+        Property UserActionInProcess() As Boolean
+
+        ''' <summary>
+        ''' SelectedPath and Prompt default to empty strings, and AllowCreate defaults to True.
+        ''' </summary>
+        Function BrowseForFolder(Optional ByVal SelectedPath As String = "", Optional ByVal Prompt As String = "", Optional ByVal AllowCreate As Boolean = True) As String
+
+        ''' <summary>
+        ''' This function invalidates the statusbar.
+        ''' </summary>
+        Sub InvalidateStatusBar()
+
+        ''' <summary>
+        ''' Point here is System.Drawing.Point, from the file's Imports.
+        ''' </summary>
+        Sub SetLastMouseCoordinate(ByVal CurrentMouseCoordinates As Point)
+
+        ''' <summary>
+        ''' This procedure sets the last zoom ratio.
+        ''' </summary>
+        Sub SetLastZoomRatio(ByVal ZoomRatio As Single)
+
+        ''' <summary>
+        ''' This procedure sets the current graphical editor user function call. This is typically only used by the RalraRia assembly.
+        ''' </summary>
+        Sub SetLastIdleFunction(ByVal FunctionCall As String)
+
+        ''' <summary>
+        ''' This read only property returns true if an option is highlighted (such as referenced field).
+        ''' </summary>
+        ReadOnly Property OptionsHighlighted As Boolean
+
+        ''' <summary>
+        ''' This property is set with a function and it returns with the ribbon item currently set as highlighted. A highlighted item is highlighted in orange.
+        ''' </summary>
+        Property OptionHighlightRibbonItem() As SkyCadRibbonItem
+
+        ''' <summary>
+        ''' This procedure intializes or uninitalizes a userfunctioncall.
+        ''' </summary>
+        ''' <param name="FunctionCall">This string can start with "Initialise_" or "Uninitialise_". INitialise will initilise the function and Uninitialise will close it.</param>
+        Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False)
+
+        ''' <summary>
+        ''' This function opens an Open File Dialog.
+        ''' </summary>
+        ''' <param name="ExtensionFilter">This is the extension filter. For example "XML Files (*.xml)|*.xml"</param>
+        ''' <returns>Returns "" if nothing should be returned.</returns>
+        Function ShowOpenFileDialog(ByVal DefaultDirectory As String, Optional ByVal DefaultFileName As String = "", Optional ByVal ExtensionFilter As String = "") As String
+
+        ''' <summary>
+        ''' This function opens a save as dialog and returns the selected file path.
+        ''' </summary>
+        Function ShowSaveAsFileDialog(ByVal DefaultDirectory As String, Optional ByVal DefaultFileName As String = "", Optional ByVal ExtensionFilter As String = "") As String
+
+        ''' <summary>
+        ''' This procedure sets the UI after a a control is selected.
+        ''' </summary>
+        Sub SetUIAfterMultiSelect(ByVal Item As ISkyCadUIItem, ByVal CurrentView As ISkyCadView)
+
+        ''' <summary>
+        ''' This function returns the object for the opended editor.
+        ''' </summary>
+        Function GetOpenedEditor() As SkyCadInterfaces.ISkyCadUI
+
+        ''' <summary>
+        ''' This function returns the object for the opened library selector.
+        ''' </summary>
+        Function GetOpenedLibrarySelector() As SkyCadInterfaces.ISkyCadUI
+
+        ''' <summary>
+        ''' This function opens or sets a view of a library or work file.
+        ''' </summary>
+        ''' <param name="FullFilePath">This string represents the full path of the file, library, KMX file, a module, etc.</param>
+        ''' <returns>Returns the view.</returns>
+        Function OpenView(ByVal FullFilePath As String) As ISkyCadView
+
+
+        Sub SetHighlightPerOption()
+
+        ''' <summary>
+        ''' This procedure selects an alternative selected object. If the parent item is acceptting the alternative selected object, which is actually the selected item in the ribbon of figure 5, the is returned. Otherwise a search
+        ''' is performed for the last child acceptting the alternatie selected item. This procedure is called in the SkyCadItemMouseUp procedure.
+        ''' </summary>
+        Sub SelectAlternativeSelectedObjectIfRequired()
+
+        Sub ClearPressedKeys()
+
+        ''' <summary>
+        ''' This property gets the library editor UI.
+        ''' </summary>
+        ReadOnly Property LibraryEditor() As ISkyCadLibraryEditor
+
+        ''' <summary>
+        ''' This read/write property is used by the userform sub to temporarily store the control that is underneath the mouse cursor.
+        ''' </summary>
+        Property ControlUnderMouse As ISkyCadScrollableControl
+        Sub ZoomAll()
+        Sub UpdateLicenceIndication()
+
+        ''' <summary>
+        ''' This procedure sets all the opened UI in Idle mode. The active ribbon is passed and refreshed.
+        ''' </summary>
+        ''' <param name="SelectActiveTab">If this boolean is True then the active ribbon tab will be selected before being refreshed.</param>
+        Sub SetToIdle(Optional SelectActiveTab As Boolean = True,
+                      Optional ByVal CloseGraphicalEditorUserFunctionCallRequired As Boolean = True)
+        Sub Close()
+
+        ''' <summary>
+        ''' This function fires the tooltipform with the given tooltip ID and returns true if a tooltip is shown.
+        ''' </summary>
+        ''' <param name="ToolTipID">This string represents the tooltip ID. This is a string created with a enum. The text is extracted and used as a tooltip for slection.</param>
+        ''' <returns>Returns true if the tooltip is set to display.</returns>
+        ''' <remarks>If the option to shpw the tool tips is set to false this procedure does not do aniything.</remarks>
+        Function ShowToolTip(ToolTipID As SkyCadTooTipsManager.ToolTipsIDs) As Boolean
+
+        ReadOnly Property ToolTipShown As Boolean
+
+        ''' <summary>
+        ''' This procedure is called when the Quick Setup form has been closed and the Apply button has been pressed. WHen this procedure is called the SkyCAD session knows how many new units/Modules/Works should be added and the various setting results.
+        ''' This procedure simply adds these object to the current SkyCADUI.
+        ''' </summary>
+        Sub ApplyQuickSetupResults(QuickSetupResultsToProcess As SkyCadQuickSetupResults,
+                                   Optional ByVal ShowFinalMessage As Boolean = True)
+
+        Sub ReloadCurrentLibrary()
+        Sub InvalidateViews()
+        Sub ShowOptionsView()
+        Sub HideOptionsView()
+
+        ''' <summary>
+        ''' This procedure can be called when the option view is being hidden. If no object are currently selected this will make sure the option view is indeed hidden.
+        ''' </summary>
+        Sub ShowOptionsViewIfNeeded()
+
+        ''' <summary>
+        ''' This procedure freezes the display of the graphical component of the UI.
+        ''' </summary>
+        ''' <remarks>This is used to avoid flickering when adding big elements.</remarks>
+        Sub FreezeGalveLixDisplay()
+
+        ''' <summary>
+        ''' This procedure thaws the display of the graphical component of the UI.
+        ''' </summary>
+        Sub ThawGalveLixDisplay()
+        Sub ResetRibbonSettings()
+
+        ''' <summary>
+        ''' This function returns the list of keyboard shortcuts for the UI.
+        ''' </summary>
+        Function GetKeyBoardShortCutForFunctionCall(ByVal FunctionCall As String) As HashSet(Of System.Windows.Forms.Keys)
+
+        ''' <summary>
+        ''' This function returns the function call for the given keyboard shortcut, if one is found.
+        ''' </summary>
+        ''' <param name="PressedKeys">This parameter shall be a list of integer values specifying the key codes in the HashSet(of System.Windows.Forms.Keys).</param>
+        Function GetFunctionCallForKeyBoardShortCut(ByVal PressedKeys As HashSet(Of Integer)) As String
+
+        ''' <summary>
+        ''' Shortcuts are set and read as Windows Forms Keys, while
+        ''' GetFunctionCallForKeyBoardShortCut takes integer key codes, so callers convert between
+        ''' the two.
+        ''' </summary>
+        Sub SetKeyBoardShortCutForFunctionCall(ByVal FunctionCall As String, ByVal KeyboardShortcuts As HashSet(Of System.Windows.Forms.Keys))
+
+        ''' <summary>
+        ''' This function shows a message on top of screen similar to the ShowMessage.
+        ''' </summary>
+        Function ShowMessage(ByVal MessageText As String, ByVal Buttons As List(Of String), ByVal Icon As System.Windows.Forms.MessageBoxIcon) As String
+
+    End Interface
+
+    ''' <summary>
+    ''' Explicit values; SubHitTest receives one of these as its MouseAction.
+    ''' </summary>
+    Public Enum MouseActions
+        Click = 0
+        DoubleClick = 1
+        MouseDown = 2
+        MouseUp = 3
+        MouseMove = 4
+    End Enum
+
+    ''' <summary>
+    ''' HitTest returns an item rather than a Boolean, so the result can be a different item from
+    ''' the one asked.
+    ''' </summary>
+    Public Interface ISkyCadUIItem
+
+        ''' <summary>
+        ''' This function tests if the mouse is over a UIItem. If so then the UIItem being hit is returned.
+        ''' </summary>
+        ''' <param name="MousePosition">This read only property is the unscaled mouse position.</param>
+        ''' <param name="SurfaceTest">This boolean is set to true if only surfaces are tested.</param>
+        Function HitTest(ByVal MousePosition As Point, Optional ByVal SurfaceTest As Boolean = False) As ISkyCadUIItem
+
+        Property Selected As Boolean
+        ''' <summary>
+        ''' Unlike Selected, this has no setter, so implementations compute it.
+        ''' </summary>
+        ReadOnly Property SelectedIndirect As Boolean
+        Property MouseOver As Boolean
+        Property IndirectMouseOver As Boolean
+
+        ''' <summary>
+        ''' Unlike HitTest, this receives the mouse action and button and returns nothing.
+        ''' </summary>
+        Sub SubHitTest(ByVal MousePosition As Point, ByVal MouseAction As MouseActions, ByVal MouseButton As Windows.Forms.MouseButtons)
+
+        ''' <summary>
+        ''' This procedure is used to set the tooltip in the grid.
+        ''' </summary>
+        Sub SetGridToolTip()
+
+        ''' <summary>
+        ''' This procedure invalidated the items area.
+        ''' </summary>
+        Sub Refresh(Optional Redraw As Boolean = True)
+
+        ''' <summary>
+        ''' This procedure draws the selected object.
+        ''' </summary>
+        Sub DrawSelected(ByVal GridGraphics As System.Drawing.Graphics,
+                          ByVal BackColor As System.Drawing.Color,
+                          Optional ByVal Delta As Point = Nothing)
+
+        ''' <summary>
+        ''' Declared as a read-only property despite its Get prefix.
+        ''' </summary>
+        ReadOnly Property GetView As SkyCadInterfaces.ISkyCadView
+
+        ''' <summary>
+        ''' This function draws the mouse over for this object.
+        ''' </summary>
+        Sub DrawIndirectSelection(ByVal ControlGraphics As System.Drawing.Graphics,
+                               ByVal MousePosition As Point)
+
+        ''' <summary>
+        ''' This procedure draws the mouse over for this item.
+        ''' </summary>
+        Sub DrawMouseOver(ByVal ControlGraphics As System.Drawing.Graphics)
+
+        ReadOnly Property GraphicsOwnerControl As Control
+
+        ReadOnly Property InducedParenthoodLevel As Integer
+
+    End Interface
+
+    Public Interface ISkyCadSplashScreen
+
+        Property ProgressBarValue As Integer
+        Sub UpdateProgressBar()
+        Sub Show()
+        Sub Close()
+
+    End Interface
+
+    Public Interface ISkyCadView
+
+        Sub Invalidate()
+        ReadOnly Property ParentSkyCadUI As ISkyCadUI
+        ''' <summary>
+        ''' Same signature as on ISkyCadMenuCaller: pass a template to extend, or Nothing for a new
+        ''' one, and use the returned template. The shown implementations create a new template when
+        ''' given Nothing.
+        ''' </summary>
+        Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+        Function IsActiveView() As Boolean
+
+
+        ''' <summary>
+        '''This boolean is used to see if the the grapical display is shown.
+        ''' </summary>
+        Property GraphicalDisplayShown As Boolean
+        Property TreeViewShown As Boolean
+        ''' <summary>
+        ''' This procedure treats hot key entry to this view.
+        ''' </summary>
+        ''' <param name="KeyCode">This parameter is the code of the pressed key.</param>
+        Sub ReactToKeyPress(ByVal KeyCode As System.Windows.Forms.Keys)
+
+    End Interface
+
+    ''' <summary>
+    ''' ISkyCadUI.LibraryEditor returns this type; it also carries every ISkyCadView member.
+    ''' </summary>
+    Public Interface ISkyCadLibraryEditor
+        Inherits ISkyCadView
+
+
+        ReadOnly Property ContourPen As System.Drawing.Pen
+
+        Property MouseOverObject As ISkyCadUIItem
+
+
+        ''' <summary>
+        ''' Width and Font are writable, while the pen, brush, icons and colours declared here are
+        ''' read-only.
+        ''' </summary>
+        Property Width As Integer
+
+        Property Font As Font
+
+        ReadOnly Property FontBrush As SolidBrush
+
+        Property BackColor As System.Drawing.Color
+
+
+        ReadOnly Property ExpendedIcon As System.Drawing.Image
+        ReadOnly Property CollapsedIcon As System.Drawing.Image
+
+        Property MultiPhaseItem As SkyCadRibbonItem
+
+        Sub Refresh()
+
+        Sub SetThumbnailsPositions()
+
+        Property SuspendRefresh As Boolean
+
+        ReadOnly Property BackGroundColor As Color
+
+        ReadOnly Property SelectedBackGroundColor As Color
+
+        ReadOnly Property MouseOverBackGroundColor As Color
+
+        ''' <summary>
+        ''' This procedure executes shortcut keys.
+        ''' </summary>
+        ''' <returns>Returns True if a key has been executed.</returns>
+        Function ExecuteShortcutKeys(ByVal PressedKeys As HashSet(Of Integer)) As Boolean
+
+
+    End Interface
+
+    ''' <summary>
+    ''' Left, Top, Right and Bottom are read-only, while Width and Height are writable.
+    ''' </summary>
+    Public Interface ISkyCadTreeViewItem
+        Inherits ISkyCadUIItem
+
+        ReadOnly Property Left As Integer
+
+        ReadOnly Property Top As Integer
+
+        Property Width As Integer
+
+        Property Height As Integer
+
+        ReadOnly Property Right As Integer
+
+        ReadOnly Property Bottom As Integer
+
+
+        ReadOnly Property ItemRegion As Region
+
+
+        Sub ResetPositions()
+
+
+        Sub FreezeCalculatedPositions()
+
+        Sub Remove()
+
+        ReadOnly Property SelectableArea As Rectangle
+        ReadOnly Property HighlightedArea As Rectangle
+
+
+        Property SelectedBackColor As Color
+        Property MouseOverBackColor As Color
+
+        Sub DrawDraggedOver(ByVal GridGraphics As Drawing.Graphics)
+
+        Function CanPasteOn(ByVal GridItemToPasteOn As ISkyCadUIItem) As Boolean
+
+        Function SetAlternativeSelectedItem() As ISkyCadUIItem
+
+        Sub Cut()
+        Sub Copy()
+        Sub Paste()
+
+
+    End Interface
+
+    ''' <summary>
+    ''' Its Remove has the same signature as ISkyCadTreeViewItem.Remove.
+    ''' </summary>
+    Public Interface ISkyCadGraphicalEditorItem
+        Inherits ISkyCadUIItem
+
+        Sub Remove()
+        Sub SetSelection()
+
+    End Interface
+
+    Public Interface ISkyCadGridRowExecutedQuery
+        Sub RemoveOwnerView()
+    End Interface
+
+#End Region
+
+#Region "Value holder"
+
+
+    ''' <summary>
+    ''' RawList takes an optional ProcessQuery that defaults to True, so reading or writing RawList
+    ''' without an argument passes True.
+    ''' </summary>
+    Public Interface ISkyCadValueHolder
+
+        ''' <summary>
+        ''' This read write property gets or sets the name of the value holder object.
+        ''' </summary>
+        Property Name() As String
+
+        ''' <summary>
+        ''' This property gets or sets the raw value of the value holder.
+        ''' </summary>
+        Property RawList(Optional ByVal ProcessQuery As Boolean = True) As String
+
+        ''' <summary>
+        ''' Uses the same SkyCadQueryResult type as ISkyCadQueryResultCarrier.
+        ''' </summary>
+        Sub ResetValue(ByVal NewQueryResult As SkyCadQueryResult)
+
+        ReadOnly Property QueryResults As List(Of SkyCadQueryResult)
+
+
+        ''' <summary>
+        '''This read only boolean property indicates if the value can be typed in.
+        ''' </summary>
+        ''' <returns>Returns True if the value can be typed in and false if it can not.</returns>
+        ReadOnly Property ValueCanBeTypedIn() As Boolean
+
+        ''' <summary>
+        ''' This read-only property returns the clean name of the value holder.
+        ''' </summary>
+        ReadOnly Property CleanName As String
+
+
+        ''' <summary>
+        ''' This read/write boolean property states when the connection point is from a renumbering process. This is used between the two renumbering phases, renumbering process and renumbering execuation. Before running a renumbering the link queries will not
+        ''' be resolved. For this is is set, again for performance reason. This property is only used within the Kernel, never from Viewer or from Editor.
+        ''' </summary>
+        Property FromRenumberingProcess As Boolean
+
+        ReadOnly Property IsVisibleValueHolder As Boolean
+        ReadOnly Property IsValueTypeNumerical As Boolean
+
+        ''' <summary>
+        ''' This writable flag is separate from the ProcessQuery argument of RawList.
+        ''' </summary>
+        Property ProcessQueries As Boolean
+
+    End Interface
+
+#End Region
+
+#Region "Rest of SkyCadInterfaces"
+    ''' <summary>
+    ''' This interface is used by the Connection points and sub connection points to implement connection points copy/paste functionnality.
+    ''' </summary>
+    Public Interface ISkyCadConnectionPointCarrier
+        ''' <summary>
+        ''' The brackets only escape the identifiers; the members are ConnectionPoints and
+        ''' AllSubConnectionPoints.
+        ''' </summary>
+        ReadOnly Property [ConnectionPoints] As SkyCadDictionary
+        ReadOnly Property [AllSubConnectionPoints] As SkyCadDictionary
+        ''' <summary>
+        ''' Has the same interface type, so carriers can form a parent chain.
+        ''' </summary>
+        ReadOnly Property ParentConnectionPointCarrier As ISkyCadConnectionPointCarrier
+
+        ''' <summary>
+        '''This procedure adds a new connection point to the given object. To be still directly added to he parent of this connection point this object must implement ISkyCadConnectionPointCarrier interface. This is done for DeviceModel.
+        ''' Cable work and theline types.
+        '''The connection point is not added to the parent port, that is left to the task of procedure calling this.
+        ''' </summary>
+        ''' <param name="ScaledMousePosition">This parameter is omitted if the function is not called from a mouse up within the graphical display of a SkyCadSheet.</param>
+        Sub AddConnectionPoint(ByVal ScaledMousePosition As Point)
+    End Interface
+
+    ''' <summary>
+    ''' SetQueryResults has a single-result overload and a list overload; RemoveQueryResults takes
+    ''' an optional replacement that defaults to Nothing.
+    ''' </summary>
+    Public Interface ISkyCadQueryResultCarrier
+        ReadOnly Property QueryResults As List(Of ElviNo.SkyCadQueryResult)
+        Sub SetQueryResults(ByVal QueryResult As SkyCadQueryResult)
+        Sub SetQueryResults(ByVal QueryResults As List(Of SkyCadQueryResult))
+        Sub RemoveQueryResults(Optional NewQueryResult As SkyCadQueryResult = Nothing)
+        Sub QueryResultRequeried(ByVal NewQueryResult As SkyCadQueryResult)
+    End Interface
+
+    Public Interface ISkyCadToolTipForm
+        Sub SetToolTip(ToolTipID As SkyCadTooTipsManager.ToolTipsIDs)
+        Sub ShowForm()
+        ReadOnly Property FormVisible As Boolean
+        ReadOnly Property FormDisposed As Boolean
+
+    End Interface
+
+
+    ''' <summary>
+    ''' SkyCadCustomRibbonItem.AddToMenuAndRibbonTemplate takes its CallerObject as this type and
+    ''' hands it to the ribbon item together with the item's FunctionCall text.
+    ''' </summary>
+    Public Interface ISkyCadMenuCaller
+        ''' <summary>
+        '''This sub performs a specific SkyCad function. This function is typically being called by a hot key or the context menu or a ribbon item.
+        ''' </summary>
+        ''' <param name="RibbonItem">This parameter indicates if the call originates from a ribbon item. This makes some ribbon adjustment easier.</param>
+        Sub ExecuteFunctionCall(ByVal RibbonItem As SkyCadRibbonItem,
+                                Optional ByVal MultiItems As Boolean = False)
+
+        ''' <summary>
+        ''' Follows the same template convention as ISkyCadView.GetRibbonTemplate.
+        ''' </summary>
+        Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+        ''' <summary>
+        ''' This procedure intializes or uninitalizes a userfunctioncall.
+        ''' </summary>
+        ''' <param name="FunctionCall">This string can start with "Initialise_" or "Uninitialise_". Initialise will initilise the function and Uninitialise will close it.</param>
+        ''' <param name="SuspendRefresh">This boolean when set to true does not refresh the screen.</param>
+        ''' <returns>Returns true if the user function call is initiated.</returns>
+        Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean
+
+        ''' <summary>
+        ''' This procedure intializes or uninitalizes a userfunctioncall.
+        ''' </summary>
+        ''' <param name="FunctionCall">This string can start with "Initialise_" or "Uninitialise_". INitialise will initilise the function and Uninitialise will close it.</param>
+        Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False)
+
+    End Interface
+
+    Public Interface ISkyCadMainEditor
+        Sub SelectSession()
+    End Interface
+
+    ''' <summary>
+    ''' ISkyCadUI.ControlUnderMouse is of this type. FreezeControlDrawing and ThawControlDrawing are
+    ''' declared as a pair.
+    ''' </summary>
+    Public Interface ISkyCadScrollableControl
+
+        Sub ReactToMouseScroll(ByVal e As MouseEventArgs)
+
+
+        Sub FreezeControlDrawing()
+
+        Sub ThawControlDrawing()
+
+    End Interface
+
+    ''' <summary>
+    ''' ParentSkyCadForm links the ribbon back to its owning ISkyCadUI.
+    ''' </summary>
+    Public Interface ISkyCadRibbon
+
+        ''' <summary>
+        ''' Two overloads: one takes the rectangle to invalidate, the other takes no area.
+        ''' </summary>
+        Sub RibbonInvalidate(ByVal invalidatedArea As Rectangle)
+        Sub RibbonInvalidate()
+        ReadOnly Property RibbonWidth As Integer
+        ReadOnly Property ToolTipHelp As ToolTip
+        Property PreviousItemHit As SkyCadRibbonItem
+
+        Function IsIdleItem(ByVal RibbtonItem As SkyCadRibbonItem) As Boolean
+        Sub SetToolTipText(ByVal ToolTipText As String,
+                           ByVal ToolTipDescription As String,
+                           ByVal MousePosition As Point)
+
+        Property PreviousActiveTabName As String
+
+        ReadOnly Property ParentFormIsModal As Boolean
+
+        ReadOnly Property ParentSkyCadForm As ISkyCadUI
+
+        Sub ResetIdleFunctions()
+
+        ''' <summary>
+        ''' This procedure adds a ribbon item to the list of idle functions.
+        ''' </summary>
+        Sub AddToIdleItems(ByVal RibbonItem As SkyCadRibbonItem)
+
+        ''' <summary>
+        ''' This function returns the ribbon item when a function call is passed as parameter. It returns nothing if the function call is not found.
+        ''' </summary>
+        ''' <param name="FunctionCall">This string represents the function call.</param>
+        Function GetIdleItemByFunctionCall(ByVal FunctionCall As String) As SkyCadRibbonItem
+
+        ''' <summary>
+        ''' Returns the idle function as a String; GetIdleItemByFunctionCall maps such a string to
+        ''' its SkyCadRibbonItem, or to Nothing if it is not found.
+        ''' </summary>
+        Function GetCurrentIdleFunction() As String
+        ReadOnly Property RibbonHeight As Integer
+
+    End Interface
+
+    Public Interface ISkyCadSubRoutedElement
+
+        ReadOnly Property IsRouted As Boolean
+
+        ReadOnly Property DerivedLength As Integer
+    End Interface
+
+    Public Interface ISkyCadRoutableElement
+
+        ReadOnly Property [RoutedThroughConnections] As SkyCadDictionary
+
+        Sub RouteThroughHarness()
+        ReadOnly Property [HarnessExtremityConnectionPoints] As SkyCadDictionary
+        Sub ResetLength()
+
+
+    End Interface
+
+    Public Interface ISkyCadGraphicalDisplay
+        Sub PasteGraphicalObjects()
+    End Interface
+
+    Public Interface ISkyCadBasicWire
+        ReadOnly Property [ConnectedPorts] As SkyCadDictionary
+        ReadOnly Property ID As String
+
+    End Interface
+
+    Public Interface ISkyCadRepresentativeObject
+        Function GetSecondaryObjectsToCopy() As SkyCadDictionary
+    End Interface
+#End Region
+
+End Module

@@ -1,0 +1,280 @@
+Imports WW.Cad.Drawing.GDI
+Imports ElviNo.TransferElviNoLayer
+Imports System.Windows.Forms.Application
+
+<Serializable>
+Partial Public Class SkyCadSession
+    Inherits SkyCadObject
+
+    Private Sub RecalculateConnectionPointsByLocationOnTopLevelGraphicalObject()
+        ' Only direct children that are work objects are visited.
+        For Each currentSkyCadObject As SkyCadObject In Children.List
+            Dim currentWorkObject As SkyCadWorkObject = TryCast(currentSkyCadObject, SkyCadWorkObject)
+            If currentWorkObject IsNot Nothing Then
+                Dim l As SkyCadDictionary = currentWorkObject.GetSubSkyCadObjectsCollection(Nothing, False, False)
+                For Each currentObj As SkyCadObject In l.List
+                    Dim currentSkyCadGraphicalObject As SkyCadGraphicalObject = TryCast(currentObj, SkyCadGraphicalObject)
+                    ' Connection points are only rebuilt for top-level graphical objects. The
+                    ' object's own list is passed in to be refilled from positions.
+                    If currentSkyCadGraphicalObject IsNot Nothing AndAlso currentSkyCadGraphicalObject.IsTopLevelGraphicalObject = True Then
+                        currentSkyCadGraphicalObject.ListConnectionPointsByPosition(currentSkyCadGraphicalObject.ConnectionPointList)
+                    End If
+                Next
+            End If
+        Next
+    End Sub
+
+#Region "UNDO REDO"
+    Public Sub CancelLastUndoStack()
+        Try
+            ' Stack.Pop throws on an empty stack, so the count is checked first. Any other error
+            ' is ignored.
+            If _UndoStack.Count > 0 Then
+                _UndoStack.Pop()
+            End If
+        Catch ex As Exception
+        End Try
+    End Sub
+#End Region
+
+    Public Overrides Sub AssignToCurrentRev(ByVal ContextualConfigurationTools As SkyCadConfigurationTools)
+    End Sub
+
+    Public Overrides Sub AssignToActiveLeafOptions(ByVal ContextualConfigurationTools As SkyCadConfigurationTools, Optional ByVal Reset As Boolean = True)
+    End Sub
+
+
+#Region "Handling user settings"
+    ''' <summary>
+    ''' Handles the effects of the changed values on the settings
+    ''' </summary>
+    ''' <param name="SourceObject">Object which value was changed, should always be a SkyCadSession! if not -> Put a breakpoint in here to see why...</param>
+    ''' <param name="ValueHolder">The value holder that provoked the event</param>
+    ''' <remarks></remarks>
+    Private Sub SkyCadSession_ObjectValueChanged(ByVal SourceObject As SkyCadObject, ByVal ValueHolder As SkyCadInterfaces.ISkyCadValueHolder)
+        Dim ValueHolderAsSetting As SkyCadSetting = TryCast(ValueHolder, SkyCadSetting)
+        If ValueHolderAsSetting IsNot Nothing Then
+            ' Setting names are compared trimmed and upper-cased, so matching ignores case and
+            ' surrounding spaces.
+            Select Case ValueHolderAsSetting.Name.Trim.ToUpper
+                Case cstSkyCadSettingsDefaultEnvironmentPathName.Trim.ToUpper
+                    ' No prompt is shown while the environment paths are being set during startup.
+                    If ModifyingEnvironmentPathsOnStartup = False Then
+                        If ShowMessage("Modifying this value could result in your SkyCAD installation not running properly.  Are you sure you wish to continue?", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) = Windows.Forms.DialogResult.No Then
+                            'Restore previous setting value
+                            Undo(True)
+                        End If
+                    End If
+                Case "DEFAULT ENVIRONMENT"
+                    If FormattingDefaultEnvironmentValue = True Then
+                        Exit Sub
+                    End If
+                    ' A folder that is not a SkyCAD environment is rejected by restoring the
+                    ' previous value.
+                    If SkyCadEnvironment.IsEnvironmentFolder(ValueHolderAsSetting.Value(True), True) = False Then
+                        'Not a skyCad environment. Undo the operation
+                        Undo(True)
+                    Else
+                        FormattingDefaultEnvironmentValue = True
+                        ' Only the last path segment is kept, so "X\Y\Main" is stored as "Main".
+                        ValueHolderAsSetting.Value(True) = System.IO.Path.GetFileName(ValueHolderAsSetting.Value(True))
+                        FormattingDefaultEnvironmentValue = False
+                    End If
+                Case cstSkyCadSettingOPRPotentialPositionColor.Trim.ToUpper
+                    If _OPRInsertionCirclePen IsNot Nothing Then
+                        ' The pen is disposed and cleared so it is not used again with the
+                        ' previous colour.
+                        _OPRInsertionCirclePen.Dispose()
+                        _OPRInsertionCirclePen = Nothing
+                    End If
+                Case cstSkyCadSettingCrossReferenceDisplayMode.Trim.ToUpper
+                    _CashedCrossReferenceDisplayModeSetting = Nothing
+                    RefreshGUIs()
+                Case cstSkyCadSettingDimensionUnitDisplay.Trim.ToUpper
+                    _CashedDisplayDimensionUnitSetting = Nothing
+                    RefreshGUIs()
+                Case cstSkyCadSettingPrintInMonochrome.Trim.ToUpper
+                    For Each ui As SkyCadInterfaces.ISkyCadUI In OpenedUIs
+                        ui.SetRibbon()
+                    Next
+                Case cstSkyCadSettingShowExternalWires.Trim.ToUpper
+                    'Refresh the value of the cashed values depending on status
+                    SetShowExternalWiresStatus()
+                Case cstSkyCadSettingShowRedundantCrossReferences.ToUpper
+                    _CashedShowRedundantCrossReferencesSetting = Nothing
+                    RefreshGUIs()
+            End Select
+        End If
+    End Sub
+
+    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ValueHolder As SkyCadInterfaces.ISkyCadValueHolder = Nothing)
+        If ValueHolder IsNot Nothing Then
+            Select Case ValueHolder.Name
+                Case cstSkyCadSettingsUnits, "Show attribute names", "Display connection points", cstSkyCadSettingLangage
+                    ResetCashedValues(False)
+                    ResetCashedValuesOnOpenedWorkObjects()
+                    ResetRibbonOnUIs()
+                    RefreshGUIs()
+                    Exit Sub
+                Case cstSkyCadSettingStretchConnections
+                    _CashedStretchConnectionSetting = Nothing
+                    ResetRibbonOnUIs()
+                    Exit Sub
+                Case cstSkyCadSettingExtensionAxisSnap
+                    ResetRibbonOnUIs()
+                    Exit Sub
+                Case cstSkyCadSettingCSVDelimiter
+                    ResetCashedValues(False)
+                Case cstSkyCadSettingDefaultGridDisplay, cstSkyCadSettingDefaultSnapStatus, cstSkyCadSettingShowExternalWires
+                    'Nothing to be done here for these settings
+                    Exit Sub
+                Case cstSkyCadSettingShowToolTips
+                    _ShowToolTipsCashed = False
+                    RefreshGUIs()
+                    Exit Sub
+                Case cstSkyCadSettingAutoRotateSymbol
+                    _CashedAutoRotateSymbolSetting = Nothing
+                    RefreshGUIs()
+                    Exit Sub
+                Case cstSkyCadSettingAutoSave
+                    ' The timer may not exist yet, so it is only started or stopped when present.
+                    If ShouldAutoSave() = True Then
+                        If AutoSaveTimer IsNot Nothing Then
+                            AutoSaveTimer.Start()
+                        End If
+                    Else
+                        If AutoSaveTimer IsNot Nothing Then
+                            AutoSaveTimer.Stop()
+                        End If
+                    End If
+                    RefreshGUIs()
+                    Exit Sub
+                Case cstSkyCadSettingShowHiddenCatalogueParts
+                    _CashedShowHiddenCataloguePartsSetting = Nothing
+                Case cstSkyCadSettingOptionTreeViewDisplayed
+                    ' Exit Sub is only reached when there is an active UI. Otherwise the base
+                    ' event is still raised.
+                    If ActiveUI IsNot Nothing Then
+                        ActiveUI.SetRibbon()
+                        Exit Sub
+                    End If
+                Case cstSkyCadSettingLastOpenedFileFolder
+                    Exit Sub
+                Case cstSkyCadSettingOpenedElements
+                    Exit Sub
+                Case cstSkyCadSettingLastSavedParts
+                    Exit Sub
+                Case cstSkyCadSettingShowRibbonItemTexts
+                    _ShowRibbonItemTextsCashed = False
+                    If OpenedUIs IsNot Nothing AndAlso OpenedUIs.Count > 0 Then
+                        For Each currentUI As SkyCadInterfaces.ISkyCadUI In OpenedUIs
+                            currentUI.ResetRibbonSettings()
+                        Next
+                    End If
+                Case cstSkyCadSettingLatestVersionDownloadDecline, cstSkyCadSettingDisplayedToolTips, cstSkyCadSettingShowWelcomeForm, cstSkyCadSettingLastExplorerSize, cstSkyCadSettingRibbonTabOrder, cstSkyCadSettingForceGraphicalObjectsDisplay, cstSkyCadSettingLastDrawingImportUnitsUsed, cstSkyCadSettingLastDrawingImportColorUsed, cstKeyBoardShortcutsSetting, cstSkyCadSettingLibraryFolderOrderDisplay
+                    ResetCashedValues(False)
+                    Exit Sub
+            End Select
+
+
+            MyBase.RaiseEvent_ObjectValueChanged(ValueHolder)
+            ' Dark mode is handled after the base event has been raised.
+            If ValueHolder.Name = cstSkyCadSettingDarkMode Then
+                RefreshGUIs()
+                ResetRibbonOnUIs()
+            End If
+        End If
+    End Sub
+
+
+#End Region
+
+#Region "OPENED WORK OBJECTs"
+    Public Sub ResetCashedValuesOnOpenedWorkObjects()
+        For Each currentWorkObject As SkyCadWorkObject In OpenedWorkObjects(Nothing).List
+            currentWorkObject.ResetCashedValues(True)
+        Next
+    End Sub
+#End Region
+
+#Region "Printing"
+    Private Sub _SessionPrintDocument_PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs)
+        Try
+            ' With nothing queued the handler returns without drawing, and HasMorePages keeps its
+            ' default of False, so printing ends.
+            If ObjectsToPrint.Count = 0 Then
+                Exit Sub
+            End If
+            Dim CurrentGraphicalObject As SkyCadGraphicalObject = CType(ObjectsToPrint.Item(0), SkyCadGraphicalObject)
+            e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
+            'Set the right margins
+            Dim _PrintablePagePrintArea As RectangleF
+            ' In landscape the printable area is reported in portrait orientation, so width and
+            ' height are swapped. An 800 x 1100 area becomes 1100 x 800.
+            If e.PageSettings.Landscape = False Then
+                _PrintablePagePrintArea = e.PageSettings.PrintableArea
+            Else
+                _PrintablePagePrintArea.X = e.PageSettings.PrintableArea.X
+                _PrintablePagePrintArea.Y = e.PageSettings.PrintableArea.Y
+                _PrintablePagePrintArea.Width = e.PageSettings.PrintableArea.Height
+                _PrintablePagePrintArea.Height = e.PageSettings.PrintableArea.Width
+            End If
+
+            ' The Single values are converted to whole numbers for Rectangle.
+            Dim _PrintablePagePrintBounds As New Rectangle(_PrintablePagePrintArea.X, _PrintablePagePrintArea.Y, _PrintablePagePrintArea.Width, _PrintablePagePrintArea.Height)
+            InvertGraphicsCoordinatesPrint(e.Graphics, _PrintablePagePrintBounds)
+            ' The object's cached values are reset before and after printing so that values built
+            ' for print drawing and for screen drawing are never mixed.
+            CurrentGraphicalObject.ResetCashedValues(True)
+            SkyCadGlobalStuff.DrawForPrint = True
+            'OK receieved request to print an object
+            CurrentGraphicalObject.Print(e.Graphics, _PrintablePagePrintBounds, e.PageBounds)
+            SkyCadGlobalStuff.DrawForPrint = False
+            CurrentGraphicalObject.ResetCashedValues(True)
+            ' During a print preview the queue is not consumed and HasMorePages stays False, so
+            ' only the first queued object is rendered.
+            If PrintForPrintPreview = False Then
+                ObjectsToPrint.Remove(CurrentGraphicalObject)
+                e.HasMorePages = (ObjectsToPrint.Count > 0)
+            End If
+
+            InvertGraphicsCoordinates(e.Graphics, CurrentGraphicalObject)
+
+        Catch ex As Exception
+            ' Any error empties the queue, so a later page event stops printing instead of
+            ' retrying the same object.
+            ObjectsToPrint.Clear()
+        End Try
+    End Sub
+
+#End Region
+
+#Region "Current View Handling code"
+    ''' <summary>
+    ''' Quits SkyCAD
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private Sub _CurrentView_LogginErrorOccured()
+        ' A failed licence check ends the session.
+        Quit(False, "")
+    End Sub
+
+    ''' <summary>
+    ''' Updates the controls having to do with the currentview handling
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private Sub _CurrentView_ViewControlled()
+        For Each ui As SkyCadInterfaces.ISkyCadUI In OpenedUIs
+            ui.UpdateLicenceIndication()
+        Next
+        ' Stores the date and level of the latest check.
+        LastLevelCheckDate = CurrentView.GetCurrentViewStateDate()
+        LastLevelCheckValue = CurrentView.GetCurrentViewStateLevel()
+    End Sub
+#End Region
+
+    Private Sub _AutoSaveTimer_Tick(sender As Object, e As EventArgs)
+        LaunchAutoSave(False)
+    End Sub
+
+End Class

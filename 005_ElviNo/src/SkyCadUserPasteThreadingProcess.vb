@@ -1,0 +1,64 @@
+''' <summary>
+''' Pastes the clipboard into ParentObject. It runs inline when another process is running or when
+''' NoneAsynchronusPaste is set.
+''' </summary>
+Public Class SkyCadUserPasteThreadingProcess
+    Inherits SkyCadThreadingProcess
+
+    Public Sub New(ByVal ParentObject As SkyCadObject)
+
+        MyBase.New("Pasting...")
+
+        _ParentObject = ParentObject
+        _LocalThread = New Threading.Thread(AddressOf ProcessPaste)
+
+
+        Select Case True
+            Case SkyCadThreadingProcess.ThreadingInProcess
+                Me.ProcessPaste()
+
+            Case SkyCadGlobalStuff.Session.ClipBoard.NoneAsynchronusPaste
+                Me.ProcessPaste()
+
+            Case Else
+                SkyCadThreadingProcess.ThreadingInProcess = True
+                LocalThread.Start()
+
+                Try
+                    Do
+                        Application.DoEvents()
+                        Threading.Thread.Sleep(10)
+                        If LocalThread.IsAlive = False Then Exit Do
+                    Loop
+                Catch ex As Exception
+
+                Finally
+                    SkyCadThreadingProcess.ThreadingInProcess = False
+                    Me.ProgressBar.Dispose()
+                End Try
+
+                If Me.OccuredException IsNot Nothing Then
+                    Throw OccuredException
+                End If
+
+        End Select
+
+    End Sub
+
+    Private ReadOnly Property ParentObject() As SkyCadObject
+        Get
+            Return _ParentObject
+        End Get
+    End Property
+
+    Public Sub ProcessPaste()
+        Try
+            ' Any exception is kept and rethrown by the constructor once the worker ends, rather
+            ' than being lost on the worker thread.
+            ParentObject.Paste(False, False, True, Nothing)
+        Catch ex As Exception
+            Me.OccuredException = ex
+            If SkyCadGlobalStuff.Session.LastStackTrace.Trim = "" Then SkyCadGlobalStuff.Session.LastStackTrace = ex.StackTrace
+        End Try
+    End Sub
+End Class
