@@ -1,4 +1,4 @@
-Public Class SkyCadViewState
+Public Class VeltaNoViewState
     Private _SignatureCheckePassed As Boolean = False
     Private _LogginError As Boolean = False
     Private _UserToken As String = ""
@@ -13,15 +13,15 @@ Public Class SkyCadViewState
     Private Shared _InstallationID As String = ""
     Public Shared _ViewQueryInProcess As Boolean = False
 
-    Private _SkyCADUserName As String = ""
-    Private _SkyCADUserEmail As String = ""
-    Private _SkyCADObfuscatedUserEmail As String = Nothing
-    Private _SkyCADPublicDisplayedUserInfo As String = Nothing
-    Private _SkyCADUserFirstName As String = ""
-    Private _SkyCADUserLastName As String = ""
-    Private _SkyCADUserCommunityCatalogueLicense As String = ""
+    Private _VeltaNoUserName As String = ""
+    Private _VeltaNoUserEmail As String = ""
+    Private _VeltaNoObfuscatedUserEmail As String = Nothing
+    Private _VeltaNoPublicDisplayedUserInfo As String = Nothing
+    Private _VeltaNoUserFirstName As String = ""
+    Private _VeltaNoUserLastName As String = ""
+    Private _VeltaNoUserCommunityCatalogueLicense As String = ""
 
-    Private _SkyCADLicenseNumber As String = ""
+    Private _VeltaNoLicenseNumber As String = ""
 
 
     ''' <summary>
@@ -40,22 +40,22 @@ Public Class SkyCadViewState
     Public Sub New(ByVal UserToken As String,
                    ByVal ViewLevel As Integer,
                    ByVal SignatureCheckePassed As Boolean,
-                   ByVal SkyCADUserName As String,
-                   ByVal SkyCADUserEmail As String,
-                   ByVal SkyCADUserFirstName As String,
-                   ByVal SkyCADUserLastName As String,
-                   ByVal SkyCADUserCommunityCatalogueLicense As String,
+                   ByVal VeltaNoUserName As String,
+                   ByVal VeltaNoUserEmail As String,
+                   ByVal VeltaNoUserFirstName As String,
+                   ByVal VeltaNoUserLastName As String,
+                   ByVal VeltaNoUserCommunityCatalogueLicense As String,
                    ByVal LicenseNumber As String)
 
         _UserToken = UserToken
         _ViewLevel = ViewLevel
         _SignatureCheckePassed = SignatureCheckePassed
-        _SkyCADUserName = SkyCADUserName
-        _SkyCADUserEmail = SkyCADUserEmail
-        _SkyCADUserFirstName = SkyCADUserFirstName
-        _SkyCADUserLastName = SkyCADUserLastName
-        _SkyCADUserCommunityCatalogueLicense = SkyCADUserCommunityCatalogueLicense
-        _SkyCADLicenseNumber = LicenseNumber
+        _VeltaNoUserName = VeltaNoUserName
+        _VeltaNoUserEmail = VeltaNoUserEmail
+        _VeltaNoUserFirstName = VeltaNoUserFirstName
+        _VeltaNoUserLastName = VeltaNoUserLastName
+        _VeltaNoUserCommunityCatalogueLicense = VeltaNoUserCommunityCatalogueLicense
+        _VeltaNoLicenseNumber = LicenseNumber
 
     End Sub
 
@@ -130,79 +130,79 @@ Public Class SkyCadViewState
             _FunctionCallArray = value
         End Set
     End Property
-    Public ReadOnly Property SkyCADUserName As String
+    Public ReadOnly Property VeltaNoUserName As String
         Get
-            Return _SkyCADUserName
+            Return _VeltaNoUserName
         End Get
     End Property
-    Public ReadOnly Property SkyCADUserEmail As String
+    Public ReadOnly Property VeltaNoUserEmail As String
         Get
-            Return _SkyCADUserEmail
+            Return _VeltaNoUserEmail
         End Get
     End Property
-    Public ReadOnly Property SkyCADObfuscatedUserEmail As String
+    Public ReadOnly Property VeltaNoObfuscatedUserEmail As String
         Get
             ' Nothing means not yet computed, and an empty string means computed with no usable
             ' address. The result is cached for the instance's lifetime.
-            If _SkyCADObfuscatedUserEmail Is Nothing Then
-                _SkyCADObfuscatedUserEmail = ""
+            If _VeltaNoObfuscatedUserEmail Is Nothing Then
+                _VeltaNoObfuscatedUserEmail = ""
                 Try
-                    If Trim(SkyCADUserEmail) <> "" Then
-                        Dim splitr As String() = SkyCADUserEmail.Split("@"c)
+                    If Trim(VeltaNoUserEmail) <> "" Then
+                        Dim splitr As String() = VeltaNoUserEmail.Split("@"c)
                         If splitr.GetUpperBound(0) > 0 Then
-                            _SkyCADObfuscatedUserEmail = splitr(0) & "@*********.***"
+                            _VeltaNoObfuscatedUserEmail = splitr(0) & "@*********.***"
                         End If
                     End If
                 Catch ex As Exception
-                    _SkyCADObfuscatedUserEmail = ""
+                    _VeltaNoObfuscatedUserEmail = ""
                 End Try
             End If
-            Return _SkyCADObfuscatedUserEmail
+            Return _VeltaNoObfuscatedUserEmail
         End Get
     End Property
-    Public ReadOnly Property SkyCADPublicDisplayedUserInfo As String
+    Public ReadOnly Property VeltaNoPublicDisplayedUserInfo As String
         Get
             ' The result is cached on first read, including the empty string stored after an
             ' exception. A Nothing first or last name throws on Trim and so ends up as "".
-            If _SkyCADPublicDisplayedUserInfo Is Nothing Then
+            If _VeltaNoPublicDisplayedUserInfo Is Nothing Then
                 Try
                     Dim Indice As Boolean = True
                     ' Comparing with Indice (True) is the same as testing the condition directly.
-                    If Indice = (SkyCADUserFirstName.Trim() <> "" AndAlso
-                                  SkyCADUserLastName.Trim() <> "") Then
-                        _SkyCADPublicDisplayedUserInfo = SkyCADUserFirstName.Trim() & " " & SkyCADUserLastName.Trim()
+                    If Indice = (VeltaNoUserFirstName.Trim() <> "" AndAlso
+                                  VeltaNoUserLastName.Trim() <> "") Then
+                        _VeltaNoPublicDisplayedUserInfo = VeltaNoUserFirstName.Trim() & " " & VeltaNoUserLastName.Trim()
                     Else
                         ' With no full name, the result has the form "jdoe (jdoe@*********.***)",
                         ' or "jdoe ()" when the e-mail cannot be masked.
-                        _SkyCADPublicDisplayedUserInfo = SkyCADUserName & " (" & SkyCADObfuscatedUserEmail & ")"
+                        _VeltaNoPublicDisplayedUserInfo = VeltaNoUserName & " (" & VeltaNoObfuscatedUserEmail & ")"
                     End If
 
                 Catch ex As Exception
-                    _SkyCADPublicDisplayedUserInfo = ""
+                    _VeltaNoPublicDisplayedUserInfo = ""
                 End Try
             End If
-            Return _SkyCADPublicDisplayedUserInfo
+            Return _VeltaNoPublicDisplayedUserInfo
         End Get
     End Property
-    Public ReadOnly Property SkyCADUserFirstName As String
+    Public ReadOnly Property VeltaNoUserFirstName As String
         Get
-            Return _SkyCADUserFirstName
+            Return _VeltaNoUserFirstName
         End Get
     End Property
-    Public ReadOnly Property SkyCADUserLastName As String
+    Public ReadOnly Property VeltaNoUserLastName As String
         Get
-            Return _SkyCADUserLastName
+            Return _VeltaNoUserLastName
         End Get
     End Property
-    Public ReadOnly Property SkyCADUserCommunityCatalogueLicense As Boolean
+    Public ReadOnly Property VeltaNoUserCommunityCatalogueLicense As Boolean
         Get
             Dim Indice As Boolean = True
             ' Only the exact, case-sensitive text "TRUE", ignoring surrounding spaces, grants the
             ' licence. Nothing or any other value gives False.
-            If Indice = (_SkyCADUserCommunityCatalogueLicense Is Nothing) Then
+            If Indice = (_VeltaNoUserCommunityCatalogueLicense Is Nothing) Then
                 Return False
             Else
-                If Indice = (_SkyCADUserCommunityCatalogueLicense.Trim() = "TRUE") Then
+                If Indice = (_VeltaNoUserCommunityCatalogueLicense.Trim() = "TRUE") Then
                     Return True
                 Else
                     Return False
@@ -210,9 +210,9 @@ Public Class SkyCadViewState
             End If
         End Get
     End Property
-    Public ReadOnly Property SkyCADLicenseNumber As String
+    Public ReadOnly Property VeltaNoLicenseNumber As String
         Get
-            Return _SkyCADLicenseNumber
+            Return _VeltaNoLicenseNumber
         End Get
     End Property
     ''' <summary>

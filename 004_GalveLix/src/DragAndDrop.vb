@@ -4,29 +4,29 @@ Imports ElviNo
 ''' Tracks the gap between two folders in the tray under the drag cursor, so a dragged folder can be
 ''' dropped between them.
 ''' </summary>
-Public Class SkyCadLibraryFolderMovingPosition
+Public Class VeltaNoLibraryFolderMovingPosition
   Private Const cstPositionLineOffSet As Integer = 4
 
-  Private _ParentLibraryEditor As SkyCadLibraryEditor
-  Public Sub New(ParentLibraryEditor As SkyCadLibraryEditor)
+  Private _ParentLibraryEditor As VeltaNoLibraryEditor
+  Public Sub New(ParentLibraryEditor As VeltaNoLibraryEditor)
     _ParentLibraryEditor = ParentLibraryEditor
   End Sub
 
-  Private _FolderOver As SkyCadLibraryFolder
-  Public ReadOnly Property FolderOver() As SkyCadLibraryFolder
+  Private _FolderOver As VeltaNoLibraryFolder
+  Public ReadOnly Property FolderOver() As VeltaNoLibraryFolder
     Get
       Return _FolderOver
     End Get
   End Property
 
-  Private _FolderUnder As SkyCadLibraryFolder
-  Public ReadOnly Property FolderUnder() As SkyCadLibraryFolder
+  Private _FolderUnder As VeltaNoLibraryFolder
+  Public ReadOnly Property FolderUnder() As VeltaNoLibraryFolder
     Get
       Return _FolderUnder
     End Get
   End Property
 
-  Public ReadOnly Property ParentLibraryEditor As SkyCadLibraryEditor
+  Public ReadOnly Property ParentLibraryEditor As VeltaNoLibraryEditor
     Get
       Return _ParentLibraryEditor
     End Get
@@ -69,10 +69,10 @@ Public Class SkyCadLibraryFolderMovingPosition
     ' Probes 5 px above and below the cursor. If both probes hit the same folder, or both hit
     ' nothing, the cursor is not in a gap and both neighbours are cleared.
     Dim ptUp As New Point(CursorPosition.X, CursorPosition.Y - 5)
-    _FolderOver = TryCast(Me.ParentLibraryEditor.HitTest(ptUp, False), SkyCadLibraryFolder)
+    _FolderOver = TryCast(Me.ParentLibraryEditor.HitTest(ptUp, False), VeltaNoLibraryFolder)
 
     Dim ptDown As New Point(CursorPosition.X, CursorPosition.Y + 5)
-    _FolderUnder = TryCast(Me.ParentLibraryEditor.HitTest(ptDown, False), SkyCadLibraryFolder)
+    _FolderUnder = TryCast(Me.ParentLibraryEditor.HitTest(ptDown, False), VeltaNoLibraryFolder)
 
     If Me.FolderOver Is Me.FolderUnder Then
       _FolderOver = Nothing
@@ -109,14 +109,14 @@ Public Class SkyCadLibraryFolderMovingPosition
     LibraryFolderTrayGraphics.DrawLine(Me.ParentLibraryEditor.MovingFolderPen, PositionLine(0), PositionLine(1))
   End Sub
   ''' <summary>
-  ''' Returns FolderUnder's SourceSkyCadObject, while ExecuteMoveFolder passes the folder itself.
+  ''' Returns FolderUnder's SourceVeltaNoObject, while ExecuteMoveFolder passes the folder itself.
   ''' </summary>
-  Public Function GetPositionBefore() As SkyCadObject
-    Dim PositionBefore As SkyCadObject = Nothing
+  Public Function GetPositionBefore() As VeltaNoObject
+    Dim PositionBefore As VeltaNoObject = Nothing
 
     Select Case True
       Case Me.FolderUnder IsNot Nothing
-        PositionBefore = Me.FolderUnder.SourceSkyCadObject
+        PositionBefore = Me.FolderUnder.SourceVeltaNoObject
 
       Case Me.FolderOver IsNot Nothing
         'the moved folder will always be inserted before the next folder(*)
@@ -131,7 +131,7 @@ Public Class SkyCadLibraryFolderMovingPosition
     If Me.PositionLine Is Nothing Then Return False
     If Me.ParentLibraryEditor.MouseOverFolder Is Nothing Then Return False
 
-    Dim PositionBefore As SkyCadLibraryFolder = Nothing
+    Dim PositionBefore As VeltaNoLibraryFolder = Nothing
     If Me.FolderUnder IsNot Nothing Then
       PositionBefore = Me.FolderUnder
     ElseIf Me.FolderOver IsNot Nothing Then
@@ -142,9 +142,9 @@ Public Class SkyCadLibraryFolderMovingPosition
     End If
 
     ' Both calls use the same name and bracket only the MoveChild call.
-    SkyCadGlobalStuff.Session.InitialiseUserFunctionCall("Move library folder", True)
+    VeltaNoGlobalStuff.Session.InitialiseUserFunctionCall("Move library folder", True)
     Dim MoveOK As Boolean = Me.ParentLibraryEditor.MouseOverFolder.Parent.MoveChild(Me.ParentLibraryEditor.MouseOverFolder, PositionBefore, True)
-    SkyCadGlobalStuff.Session.CloseUserFunctionCall("Move library folder", False)
+    VeltaNoGlobalStuff.Session.CloseUserFunctionCall("Move library folder", False)
 
     Me.ParentLibraryEditor.Refresh()
 
@@ -156,28 +156,28 @@ End Class
 ''' <summary>
 ''' Same gap tracking for thumbnails, which sit side by side, so the probes go left and right.
 ''' </summary>
-Public Class SkyCadThumbnailMovingPosition
+Public Class VeltaNoThumbnailMovingPosition
   Private Const cstPositionLineOffSet As Integer = 4
 
-  Private _ThumbnailBefore As SkyCadGraphicalObject
-  Public ReadOnly Property ThumbnailBefore() As SkyCadGraphicalObject
+  Private _ThumbnailBefore As VeltaNoGraphicalObject
+  Public ReadOnly Property ThumbnailBefore() As VeltaNoGraphicalObject
     Get
       Return _ThumbnailBefore
     End Get
   End Property
 
-  Private _ThumbnailAfter As SkyCadGraphicalObject
-  Public ReadOnly Property ThumbnailAfter() As SkyCadGraphicalObject
+  Private _ThumbnailAfter As VeltaNoGraphicalObject
+  Public ReadOnly Property ThumbnailAfter() As VeltaNoGraphicalObject
     Get
       Return _ThumbnailAfter
     End Get
   End Property
 
-  Private _ParentThumbnailViewer As SkyCadThumbnailViewer
-  Public Sub New(ParentThumbnailViewer As SkyCadThumbnailViewer)
+  Private _ParentThumbnailViewer As VeltaNoThumbnailViewer
+  Public Sub New(ParentThumbnailViewer As VeltaNoThumbnailViewer)
     _ParentThumbnailViewer = ParentThumbnailViewer
   End Sub
-  Public ReadOnly Property ParentThumbnailViewer As SkyCadThumbnailViewer
+  Public ReadOnly Property ParentThumbnailViewer As VeltaNoThumbnailViewer
     Get
       Return _ParentThumbnailViewer
     End Get
@@ -261,8 +261,8 @@ Public Class SkyCadThumbnailMovingPosition
   ''' With only ThumbnailBefore set, this returns Nothing rather than the next sibling picked by
   ''' ExecuteMoveThumbnail.
   ''' </summary>
-  Public Function GetPositionBefore() As SkyCadObject
-    Dim PositionBefore As SkyCadObject = Nothing
+  Public Function GetPositionBefore() As VeltaNoObject
+    Dim PositionBefore As VeltaNoObject = Nothing
 
     Select Case True
       Case Me.ThumbnailAfter IsNot Nothing
@@ -279,18 +279,18 @@ Public Class SkyCadThumbnailMovingPosition
     If Me.ParentThumbnailViewer.CurrentLibraryFolder.DisplayAsList Then Exit Sub
     If Me.ParentThumbnailViewer.MouseOverThumbnail Is Nothing Then Exit Sub
 
-    Dim ThumbnailCopy As SkyCadGraphicalObject = Nothing
+    Dim ThumbnailCopy As VeltaNoGraphicalObject = Nothing
     ThumbnailCopy = Me.ThumbnailAfter
     ' The moved thumbnail takes the size of the thumbnail to its right, or of the one to its left
     ' at the end of the row.
     If ThumbnailCopy Is Nothing Then ThumbnailCopy = Me.ThumbnailBefore
     If ThumbnailCopy Is Nothing Then Exit Sub
 
-    Dim Size As SkyCadLibraryFolder.ThumbnailSizes = Me.ParentThumbnailViewer.CurrentLibraryFolder.GetThumbnailSize(ThumbnailCopy)
+    Dim Size As VeltaNoLibraryFolder.ThumbnailSizes = Me.ParentThumbnailViewer.CurrentLibraryFolder.GetThumbnailSize(ThumbnailCopy)
     ' The move uses the object returned here, not MouseOverThumbnail.
-    Dim Thumbnail As SkyCadGraphicalObject = Me.ParentThumbnailViewer.CurrentLibraryFolder.SetThumbnailSize(Me.ParentThumbnailViewer.MouseOverThumbnail, Size)
+    Dim Thumbnail As VeltaNoGraphicalObject = Me.ParentThumbnailViewer.CurrentLibraryFolder.SetThumbnailSize(Me.ParentThumbnailViewer.MouseOverThumbnail, Size)
 
-    Dim PositionBefore As SkyCadObject = Nothing
+    Dim PositionBefore As VeltaNoObject = Nothing
     Select Case True
       Case Me.ThumbnailAfter IsNot Nothing
         PositionBefore = Me.ThumbnailAfter

@@ -10,14 +10,14 @@ Imports ElviNo
 ''' One vertical bridge lane in the bridge column. It holds the bridge families drawn in that lane,
 ''' in the order they were started.
 ''' </summary>
-Public Class SkyCadBridgeLineIndex
+Public Class VeltaNoBridgeLineIndex
 
 #Region "Constructor"
   ''' <summary>
   ''' Registering with the indexer here is what gives the lane its number, since Index is its
   ''' position in that list.
   ''' </summary>
-  Public Sub New(ByVal ParentIndexer As SkyCadBridgeLineIndexer)
+  Public Sub New(ByVal ParentIndexer As VeltaNoBridgeLineIndexer)
     MyBase.New()
     _ParentIndexer = ParentIndexer
     ParentIndexer.BridgeLineIndexes.Add(Me)
@@ -25,8 +25,8 @@ Public Class SkyCadBridgeLineIndex
 #End Region
 
 #Region "Variables"
-  Private _ParentIndexer As SkyCadBridgeLineIndexer
-  Private _BridgeFamilies As New List(Of SkyCadTerminalBridgeFamily)
+  Private _ParentIndexer As VeltaNoBridgeLineIndexer
+  Private _BridgeFamilies As New List(Of VeltaNoTerminalBridgeFamily)
 #End Region
 
 #Region "Enumerations"
@@ -39,12 +39,12 @@ Public Class SkyCadBridgeLineIndex
 #End Region
 
 #Region "Properties"
-  Private ReadOnly Property ParentIndexer() As SkyCadBridgeLineIndexer
+  Private ReadOnly Property ParentIndexer() As VeltaNoBridgeLineIndexer
     Get
       Return _ParentIndexer
     End Get
   End Property
-  Public ReadOnly Property BridgeFamilies() As List(Of SkyCadTerminalBridgeFamily)
+  Public ReadOnly Property BridgeFamilies() As List(Of VeltaNoTerminalBridgeFamily)
     Get
       Return _BridgeFamilies
     End Get
@@ -53,10 +53,10 @@ Public Class SkyCadBridgeLineIndex
   ''' Only the most recently started family can still take levels, so an earlier family in the lane
   ''' is never reopened.
   ''' </summary>
-  Public ReadOnly Property LastOpenBridgeFamily() As SkyCadTerminalBridgeFamily
+  Public ReadOnly Property LastOpenBridgeFamily() As VeltaNoTerminalBridgeFamily
     Get
       If Me.BridgeFamilies.Count = 0 Then Return Nothing
-      Dim BridgeFamily As SkyCadTerminalBridgeFamily = BridgeFamilies(Me.BridgeFamilies.Count - 1)
+      Dim BridgeFamily As VeltaNoTerminalBridgeFamily = BridgeFamilies(Me.BridgeFamilies.Count - 1)
       If BridgeFamily.IsFilled Then Return Nothing
       Return BridgeFamily
     End Get
@@ -77,27 +77,27 @@ Public Class SkyCadBridgeLineIndex
   ''' Called for each cell from top to bottom. While the lane's last family is open, every cell gets
   ''' a line in this lane, so the lane also runs through rows between the family's members.
   ''' </summary>
-  Public Sub SetLineForCell(ByVal TerminalJunctionCell As SkyCadGridCell, ByVal ThroughRefresh As Boolean)
+  Public Sub SetLineForCell(ByVal TerminalJunctionCell As VeltaNoGridCell, ByVal ThroughRefresh As Boolean)
     Try
-      Dim NewBridgeLine As SkyCadTerminalBridgeLine = Nothing
-      Dim CurrentBridgeFamily As SkyCadTerminalBridgeFamily = Me.LastOpenBridgeFamily
+      Dim NewBridgeLine As VeltaNoTerminalBridgeLine = Nothing
+      Dim CurrentBridgeFamily As VeltaNoTerminalBridgeFamily = Me.LastOpenBridgeFamily
       If CurrentBridgeFamily IsNot Nothing AndAlso Not CurrentBridgeFamily.IsFilled Then
-        NewBridgeLine = New SkyCadTerminalBridgeLine(TerminalJunctionCell, Me.Index)
+        NewBridgeLine = New VeltaNoTerminalBridgeLine(TerminalJunctionCell, Me.Index)
       End If
       ' A terminal row stands for its first junction.
-      Dim SadEarDiode As SkyCadTerminal = TryCast(TerminalJunctionCell.ParentRow.SourceSkyCadObject, SkyCadTerminal)
-      Dim SourceTerminalJunction As SkyCadTerminalJunction = Nothing
+      Dim SadEarDiode As VeltaNoTerminal = TryCast(TerminalJunctionCell.ParentRow.SourceVeltaNoObject, VeltaNoTerminal)
+      Dim SourceTerminalJunction As VeltaNoTerminalJunction = Nothing
       If SadEarDiode IsNot Nothing Then
-        SourceTerminalJunction = TryCast(SadEarDiode.Junctions.List(0), SkyCadTerminalJunction)
+        SourceTerminalJunction = TryCast(SadEarDiode.Junctions.List(0), VeltaNoTerminalJunction)
       Else
-        SourceTerminalJunction = TryCast(TerminalJunctionCell.ParentRow.SourceSkyCadObject, SkyCadTerminalJunction)
+        SourceTerminalJunction = TryCast(TerminalJunctionCell.ParentRow.SourceVeltaNoObject, VeltaNoTerminalJunction)
       End If
       If SourceTerminalJunction Is Nothing Then Exit Sub
 
       ' A new family is started only when no lane holds this junction's family yet.
-      If NewBridgeLine Is Nothing And SourceTerminalJunction.IsBridged And Me.ParentIndexer.BridgeFamilyStatus(SourceTerminalJunction) = SkyCadBridgeLineIndex.BridgeFamilyStatus.Undefined Then
-        NewBridgeLine = New SkyCadTerminalBridgeLine(TerminalJunctionCell, Me.Index)
-        CurrentBridgeFamily = New SkyCadTerminalBridgeFamily(SourceTerminalJunction, Me)
+      If NewBridgeLine Is Nothing And SourceTerminalJunction.IsBridged And Me.ParentIndexer.BridgeFamilyStatus(SourceTerminalJunction) = VeltaNoBridgeLineIndex.BridgeFamilyStatus.Undefined Then
+        NewBridgeLine = New VeltaNoTerminalBridgeLine(TerminalJunctionCell, Me.Index)
+        CurrentBridgeFamily = New VeltaNoTerminalBridgeFamily(SourceTerminalJunction, Me)
       End If
 
       ' Cells whose level belongs to the family also get a dot. Without ThroughRefresh, the
@@ -110,15 +110,15 @@ Public Class SkyCadBridgeLineIndex
           Select Case True
             Case CurrentBridgeFamily.IsFilled
               If ThroughRefresh Then
-                NewBridgeLine.Style = SkyCadTerminalBridgeLine.Styles.MidLow
+                NewBridgeLine.Style = VeltaNoTerminalBridgeLine.Styles.MidLow
               Else
-                NewBridgeLine.Style = SkyCadTerminalBridgeLine.Styles.MidHigh
+                NewBridgeLine.Style = VeltaNoTerminalBridgeLine.Styles.MidHigh
               End If
             Case CurrentBridgeFamily.RepresentedLevelsCount = 1
               If ThroughRefresh Then
-                NewBridgeLine.Style = SkyCadTerminalBridgeLine.Styles.MidHigh
+                NewBridgeLine.Style = VeltaNoTerminalBridgeLine.Styles.MidHigh
               Else
-                NewBridgeLine.Style = SkyCadTerminalBridgeLine.Styles.MidLow
+                NewBridgeLine.Style = VeltaNoTerminalBridgeLine.Styles.MidLow
               End If
           End Select
 
@@ -130,8 +130,8 @@ Public Class SkyCadBridgeLineIndex
   ''' <summary>
   ''' Returns the family in this lane that contains the junction, or Nothing.
   ''' </summary>
-  Public Function GetBridgeFamily(ByVal TerminalJunction As SkyCadTerminalJunction) As SkyCadTerminalBridgeFamily
-    For Each _BridgeFamily As SkyCadTerminalBridgeFamily In Me.BridgeFamilies
+  Public Function GetBridgeFamily(ByVal TerminalJunction As VeltaNoTerminalJunction) As VeltaNoTerminalBridgeFamily
+    For Each _BridgeFamily As VeltaNoTerminalBridgeFamily In Me.BridgeFamilies
       If _BridgeFamily.IsInSourceFamily(TerminalJunction) Then Return _BridgeFamily
     Next
     Return Nothing

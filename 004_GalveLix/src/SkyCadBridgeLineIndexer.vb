@@ -8,27 +8,27 @@ Imports ElviNo
 ''' <summary>
 ''' Owns the bridge lanes of one column. The lane count sets the width the column needs.
 ''' </summary>
-Public Class SkyCadBridgeLineIndexer
+Public Class VeltaNoBridgeLineIndexer
 
 #Region "Constructor"
-  Public Sub New(ByVal ParentColumn As SkyCadTerminalBridgeColumn)
+  Public Sub New(ByVal ParentColumn As VeltaNoTerminalBridgeColumn)
     MyBase.New()
     _ParentColumn = ParentColumn
   End Sub
 #End Region
 
 #Region "Variables"
-  Private _ParentColumn As SkyCadTerminalBridgeColumn
-  Private _BridgeLineIndexes As New List(Of SkyCadBridgeLineIndex)
+  Private _ParentColumn As VeltaNoTerminalBridgeColumn
+  Private _BridgeLineIndexes As New List(Of VeltaNoBridgeLineIndex)
 #End Region
 
 #Region "Properties"
-  Private ReadOnly Property ParentColumn() As SkyCadTerminalBridgeColumn
+  Private ReadOnly Property ParentColumn() As VeltaNoTerminalBridgeColumn
     Get
       Return _ParentColumn
     End Get
   End Property
-  Public ReadOnly Property BridgeLineIndexes() As List(Of SkyCadBridgeLineIndex)
+  Public ReadOnly Property BridgeLineIndexes() As List(Of VeltaNoBridgeLineIndex)
     Get
       Return _BridgeLineIndexes
     End Get
@@ -53,25 +53,25 @@ Public Class SkyCadBridgeLineIndexer
   ''' Existing lanes run first, so a level joins an open family before a new lane is considered. A
   ''' new lane is created only for a bridged level whose cell has no bridge drawn yet.
   ''' </summary>
-  Public Sub SetBridgeLinesForCell(ByVal TerminalJunctionGridCell As SkyCadGridCell, ByVal ThroughRefresh As Boolean)
-    If TerminalJunctionGridCell.ParentRow.SourceSkyCadObject Is Nothing Then Exit Sub
+  Public Sub SetBridgeLinesForCell(ByVal TerminalJunctionGridCell As VeltaNoGridCell, ByVal ThroughRefresh As Boolean)
+    If TerminalJunctionGridCell.ParentRow.SourceVeltaNoObject Is Nothing Then Exit Sub
 
-    For Each Index As SkyCadBridgeLineIndex In Me.BridgeLineIndexes
+    For Each Index As VeltaNoBridgeLineIndex In Me.BridgeLineIndexes
       Index.SetLineForCell(TerminalJunctionGridCell, ThroughRefresh)
     Next
     ' A terminal row stands for its first junction. A terminal with no junctions falls back to the
     ' row object itself.
-    Dim SadEarDiode As SkyCadTerminal = TryCast(TerminalJunctionGridCell.ParentRow.SourceSkyCadObject.RefreshObject, SkyCadTerminal)
-    Dim SourceTerminalJunction As SkyCadTerminalJunction = Nothing
+    Dim SadEarDiode As VeltaNoTerminal = TryCast(TerminalJunctionGridCell.ParentRow.SourceVeltaNoObject.RefreshObject, VeltaNoTerminal)
+    Dim SourceTerminalJunction As VeltaNoTerminalJunction = Nothing
     If SadEarDiode IsNot Nothing AndAlso SadEarDiode.Junctions.Count > 0 Then
-      SourceTerminalJunction = TryCast(SadEarDiode.Junctions.List(0), SkyCadTerminalJunction)
+      SourceTerminalJunction = TryCast(SadEarDiode.Junctions.List(0), VeltaNoTerminalJunction)
     Else
-      SourceTerminalJunction = TryCast(TerminalJunctionGridCell.ParentRow.SourceSkyCadObject,  _
-                                       SkyCadTerminalJunction)
+      SourceTerminalJunction = TryCast(TerminalJunctionGridCell.ParentRow.SourceVeltaNoObject,  _
+                                       VeltaNoTerminalJunction)
     End If
     If SourceTerminalJunction IsNot Nothing Then
       If SourceTerminalJunction.IsBridged AndAlso Not TerminalJunctionGridCell.BridgeDrawn Then
-        Dim BridgeLineIndex As New SkyCadBridgeLineIndex(Me)
+        Dim BridgeLineIndex As New VeltaNoBridgeLineIndex(Me)
         BridgeLineIndex.SetLineForCell(TerminalJunctionGridCell, ThroughRefresh)
       End If
     End If
@@ -79,7 +79,7 @@ Public Class SkyCadBridgeLineIndexer
   ''' <summary>
   ''' One-based, so the first lane is 1 and a lane not in the list gives 0.
   ''' </summary>
-  Public Function GetIndex(ByVal SourceIndex As SkyCadBridgeLineIndex) As Integer
+  Public Function GetIndex(ByVal SourceIndex As VeltaNoBridgeLineIndex) As Integer
     Return Me.BridgeLineIndexes.IndexOf(SourceIndex) + 1
   End Function
   ''' <summary>
@@ -87,17 +87,17 @@ Public Class SkyCadBridgeLineIndexer
   ''' junction is bridged but no lane holds it. Unrequired means it is not bridged, or there are no
   ''' lanes yet.
   ''' </summary>
-  Public Function BridgeFamilyStatus(ByVal TerminalJunction As SkyCadTerminalJunction) As SkyCadBridgeLineIndex.BridgeFamilyStatus
-    If Not TerminalJunction.IsBridged(True) Then Return SkyCadBridgeLineIndex.BridgeFamilyStatus.Unrequired
-    Dim Response As SkyCadBridgeLineIndex.BridgeFamilyStatus = SkyCadBridgeLineIndex.BridgeFamilyStatus.Unrequired
-    For Each Index As SkyCadBridgeLineIndex In Me.BridgeLineIndexes
-      Dim BridgeFamily As SkyCadTerminalBridgeFamily = Index.GetBridgeFamily(TerminalJunction)
+  Public Function BridgeFamilyStatus(ByVal TerminalJunction As VeltaNoTerminalJunction) As VeltaNoBridgeLineIndex.BridgeFamilyStatus
+    If Not TerminalJunction.IsBridged(True) Then Return VeltaNoBridgeLineIndex.BridgeFamilyStatus.Unrequired
+    Dim Response As VeltaNoBridgeLineIndex.BridgeFamilyStatus = VeltaNoBridgeLineIndex.BridgeFamilyStatus.Unrequired
+    For Each Index As VeltaNoBridgeLineIndex In Me.BridgeLineIndexes
+      Dim BridgeFamily As VeltaNoTerminalBridgeFamily = Index.GetBridgeFamily(TerminalJunction)
       Select Case BridgeFamily Is Nothing
         Case True
-          Response = SkyCadBridgeLineIndex.BridgeFamilyStatus.Undefined
+          Response = VeltaNoBridgeLineIndex.BridgeFamilyStatus.Undefined
         Case Else
-          If BridgeFamily.IsFilled Then Return SkyCadBridgeLineIndex.BridgeFamilyStatus.Closed
-          Return SkyCadBridgeLineIndex.BridgeFamilyStatus.Open
+          If BridgeFamily.IsFilled Then Return VeltaNoBridgeLineIndex.BridgeFamilyStatus.Closed
+          Return VeltaNoBridgeLineIndex.BridgeFamilyStatus.Open
       End Select
     Next
     Return Response

@@ -1,13 +1,13 @@
 Imports System.Drawing
 Imports System.Drawing.Text
 Imports System.Drawing.Drawing2D
-Imports ElviNo.SkyCadCommonControlTools
+Imports ElviNo.VeltaNoCommonControlTools
 
 ''' <summary>
 ''' A PictureBox that paints its own icon and prompt, and toggles between Checked and Unchecked on a
 ''' mouse press.
 ''' </summary>
-Public Class SkyCadCheckBoxControl
+Public Class VeltaNoCheckBoxControl
     Inherits PictureBox
     Dim _Prompt As String = "" 'Text to be displayed
     Dim _Value As Values = Values.Unchecked
@@ -99,7 +99,7 @@ Public Class SkyCadCheckBoxControl
         End Set
     End Property
 
-    Private Sub SkyCadCheckBoxControl_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
+    Private Sub VeltaNoCheckBoxControl_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
         ' A press toggles only while the pointer is over the control, as set by MouseEnter and
         ' MouseLeave.
         If MouseOver Then
@@ -112,15 +112,15 @@ Public Class SkyCadCheckBoxControl
         End If
     End Sub
 
-    Private Sub SkyCadCheckBoxControl_MouseEnter(sender As Object, e As EventArgs) Handles Me.MouseEnter
+    Private Sub VeltaNoCheckBoxControl_MouseEnter(sender As Object, e As EventArgs) Handles Me.MouseEnter
         MouseOver = True
     End Sub
 
-    Private Sub SkyCadCheckBoxControl_MouseLeave(sender As Object, e As EventArgs) Handles Me.MouseLeave
+    Private Sub VeltaNoCheckBoxControl_MouseLeave(sender As Object, e As EventArgs) Handles Me.MouseLeave
         MouseOver = False
     End Sub
 
-    Private Sub SkyCadCheckBoxControl_Paint(sender As Object, e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+    Private Sub VeltaNoCheckBoxControl_Paint(sender As Object, e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         e.Graphics.SmoothingMode = SmoothingMode.AntiAlias
         'Draw icon..
         Dim Location As Rectangle = New Rectangle

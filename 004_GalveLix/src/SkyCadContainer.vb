@@ -2,15 +2,15 @@ Imports ElviNo
 Imports System.ComponentModel
 Imports System.Windows.Forms.VisualStyles.VisualStyleElement
 Imports ElviNo.FileTools
-Imports ElviNo.SkyCadInterfaces
+Imports ElviNo.VeltaNoInterfaces
 Imports System.Windows.Forms.VisualStyles.VisualStyleElement.Button
 ''' <summary>
 ''' Cloison modulable
 ''' </summary>
 ''' <remarks></remarks>
-Public Class SkyCadContainer
+Public Class VeltaNoContainer
     Inherits System.Windows.Forms.Panel
-    Implements SkyCadInterfaces.ISkyCadScrollableControl
+    Implements VeltaNoInterfaces.IVeltaNoScrollableControl
 
     ''' <summary>
     ''' One wheel step multiplies or divides ZoomRatio by this. For example, 1.0 becomes 1.15 when
@@ -23,8 +23,8 @@ Public Class SkyCadContainer
 
     Private WithEvents _DisplayedArea As New Panel
     Private WithEvents _RealArea As New Panel
-    Private WithEvents _VerticalScrollBar As New SkyCadScrollBar(16)
-    Private WithEvents _HorizontalScrollBar As New SkyCadScrollBar(16)
+    Private WithEvents _VerticalScrollBar As New VeltaNoScrollBar(16)
+    Private WithEvents _HorizontalScrollBar As New VeltaNoScrollBar(16)
     Private _MinimumWidth As Integer = cstMinimalThumbnailMargin
     Private _ZoomInProcess As Boolean = False
 
@@ -46,12 +46,12 @@ Public Class SkyCadContainer
     ''' ControlAdded would move the scroll bars and DisplayedArea into RealArea.
     ''' </summary>
     Public Sub New()
-        VerticalScrollBar.Orientation = SkyCadScrollBar.Orientations.Vertical
+        VerticalScrollBar.Orientation = VeltaNoScrollBar.Orientations.Vertical
         VerticalScrollBar.Dock = System.Windows.Forms.DockStyle.Right
         VerticalScrollBar.Visible = False
         Me.Controls.Add(VerticalScrollBar)
 
-        HorizontalScrollBar.Orientation = SkyCadScrollBar.Orientations.Horizontal
+        HorizontalScrollBar.Orientation = VeltaNoScrollBar.Orientations.Horizontal
         HorizontalScrollBar.Dock = System.Windows.Forms.DockStyle.Bottom
         HorizontalScrollBar.Visible = False
         Me.Controls.Add(HorizontalScrollBar)
@@ -79,13 +79,13 @@ Public Class SkyCadContainer
         End Get
     End Property
 
-    Public ReadOnly Property VerticalScrollBar As SkyCadScrollBar
+    Public ReadOnly Property VerticalScrollBar As VeltaNoScrollBar
         Get
             Return _VerticalScrollBar
         End Get
     End Property
 
-    Public ReadOnly Property HorizontalScrollBar As SkyCadScrollBar
+    Public ReadOnly Property HorizontalScrollBar As VeltaNoScrollBar
         Get
             Return _HorizontalScrollBar
         End Get
@@ -173,9 +173,9 @@ Public Class SkyCadContainer
         End Get
     End Property
 
-    Public ReadOnly Property ParentSkyCadForm As SkyCadForm
+    Public ReadOnly Property ParentVeltaNoForm As VeltaNoForm
         Get
-            Return SkyCadControlDisplayTools.GetParentSkyCadForm(Me)
+            Return VeltaNoControlDisplayTools.GetParentVeltaNoForm(Me)
         End Get
     End Property
 
@@ -201,22 +201,22 @@ Public Class SkyCadContainer
     ''' The child controls are scanned on every access and the first graphical display found is
     ''' returned. AllowZoom depends on this lookup.
     ''' </summary>
-    Private ReadOnly Property ChildGraphicalDisplay As SkyCadGraphicalDisplay
+    Private ReadOnly Property ChildGraphicalDisplay As VeltaNoGraphicalDisplay
         Get
             For Each CurrentControl As Control In Me.RealArea.Controls
-                If TypeOf CurrentControl Is SkyCadGraphicalDisplay Then
-                    Return TryCast(CurrentControl, SkyCadGraphicalDisplay)
+                If TypeOf CurrentControl Is VeltaNoGraphicalDisplay Then
+                    Return TryCast(CurrentControl, VeltaNoGraphicalDisplay)
                 End If
             Next
             Return Nothing
         End Get
     End Property
 
-    Private ReadOnly Property ChildTreeView As SkyCadTreeView
+    Private ReadOnly Property ChildTreeView As VeltaNoTreeView
         Get
             For Each CurrentControl As Control In Me.RealArea.Controls
-                If TypeOf CurrentControl Is SkyCadTreeView Then
-                    Return TryCast(CurrentControl, SkyCadTreeView)
+                If TypeOf CurrentControl Is VeltaNoTreeView Then
+                    Return TryCast(CurrentControl, VeltaNoTreeView)
                 End If
             Next
             Return Nothing
@@ -254,15 +254,15 @@ Public Class SkyCadContainer
 
     ''' <summary>
     ''' Starting at the parent, returns the nearest ancestor that implements
-    ''' ISkyCadScrollableControl, or Nothing when none does.
+    ''' IVeltaNoScrollableControl, or Nothing when none does.
     ''' </summary>
-    Public ReadOnly Property NextSkyCadScrollableControl As ISkyCadScrollableControl Implements ISkyCadScrollableControl.NextSkyCadScrollableControl
+    Public ReadOnly Property NextVeltaNoScrollableControl As IVeltaNoScrollableControl Implements IVeltaNoScrollableControl.NextVeltaNoScrollableControl
         Get
             Dim CurrentControl As Control = Me.Parent
             Do
-                Dim MyNextSkyCadScrollableControl As ISkyCadScrollableControl = TryCast(CurrentControl, ISkyCadScrollableControl)
-                If MyNextSkyCadScrollableControl IsNot Nothing Then
-                    Return MyNextSkyCadScrollableControl
+                Dim MyNextVeltaNoScrollableControl As IVeltaNoScrollableControl = TryCast(CurrentControl, IVeltaNoScrollableControl)
+                If MyNextVeltaNoScrollableControl IsNot Nothing Then
+                    Return MyNextVeltaNoScrollableControl
                 Else
                     CurrentControl = CurrentControl.Parent
                     If CurrentControl Is Nothing Then
@@ -273,9 +273,9 @@ Public Class SkyCadContainer
         End Get
     End Property
 
-    Public ReadOnly Property GetView As SkyCadView Implements ElviNo.SkyCadInterfaces.ISkyCadScrollableControl.GetView
+    Public ReadOnly Property GetView As VeltaNoView Implements ElviNo.VeltaNoInterfaces.IVeltaNoScrollableControl.GetView
         Get
-            Return SkyCadControlDisplayTools.GetViewForSkyCadControl(Me)
+            Return VeltaNoControlDisplayTools.GetViewForVeltaNoControl(Me)
         End Get
     End Property
 
@@ -289,7 +289,7 @@ Public Class SkyCadContainer
                 _StandardBackGroundColor = Color.FromArgb(255, 245, 245, 245)
                 _DarkModeBackGroundColor = Color.FromArgb(255, 78, 78, 78)
             End If
-            Select Case SkyCadGlobalStuff.Session.DarkMode
+            Select Case VeltaNoGlobalStuff.Session.DarkMode
                 Case True
                     Return _DarkModeBackGroundColor
                 Case Else
@@ -336,31 +336,31 @@ Public Class SkyCadContainer
     Private Sub ProcessScrollWithoutZoom(ByVal e As MouseEventArgs)
         If e.Delta = 0 Then Exit Sub
         Dim Delta As Integer = CInt(e.Delta / Math.Abs(e.Delta))
-        Dim CurrentScrollBar As SkyCadScrollBar = Nothing
-        Dim SkyCadContainer As SkyCadContainer
+        Dim CurrentScrollBar As VeltaNoScrollBar = Nothing
+        Dim VeltaNoContainer As VeltaNoContainer
         Select Case True
             Case My.Computer.Keyboard.CtrlKeyDown
                 CurrentScrollBar = HorizontalScrollBar
             Case Else
                 CurrentScrollBar = VerticalScrollBar
         End Select
-        SkyCadContainer = SkyCadControlDisplayTools.GetSkyCadContainer(Me.Parent)
+        VeltaNoContainer = VeltaNoControlDisplayTools.GetVeltaNoContainer(Me.Parent)
         Select Case Delta
             ' A negative delta scrolls toward Position 1, the end of travel. Once the bar is
             ' already there, or hidden, the event is handed to the container returned for the
             ' parent, so nested containers chain the scroll outward.
             Case -1
                 If CurrentScrollBar.Position = 1 Or Not CurrentScrollBar.Visible Then
-                    If SkyCadContainer IsNot Nothing Then
-                        SkyCadContainer.ProcessScrollWithoutZoom(e)
+                    If VeltaNoContainer IsNot Nothing Then
+                        VeltaNoContainer.ProcessScrollWithoutZoom(e)
                     End If
                 Else
                     CurrentScrollBar.Scroll(e)
                 End If
             Case Else
                 If CurrentScrollBar.Position = 0 Or Not CurrentScrollBar.Visible Then
-                    If SkyCadContainer IsNot Nothing Then
-                        SkyCadContainer.ProcessScrollWithoutZoom(e)
+                    If VeltaNoContainer IsNot Nothing Then
+                        VeltaNoContainer.ProcessScrollWithoutZoom(e)
                     End If
                 Else
                     CurrentScrollBar.Scroll(e)
@@ -393,7 +393,7 @@ Public Class SkyCadContainer
                     ChildGraphicalDisplay.RotateEnabled = False And
                     ChildGraphicalDisplay.OrientableConnectionPointsWindowDisplayed = False Then
                     Dim MouseLocation As Point = Me.PointToClient(e.Location)
-                    MouseLocation.Offset(Me.ParentSkyCadForm.Location)
+                    MouseLocation.Offset(Me.ParentVeltaNoForm.Location)
                     MouseLocation.Offset(New Point(0, cstMinimalThumbnailMargin))
                     ZoomFromScroll(MouseLocation, e.Delta, cstZoomDevider)
                 End If
@@ -411,7 +411,7 @@ Public Class SkyCadContainer
         If Not AllowZoom Then Exit Sub
         Raise_ZoomOccuring()
         If Delta = 0 Then Exit Sub
-        If ChildGraphicalDisplay.SourceSkyCadGraphicalElement Is Nothing Then Exit Sub
+        If ChildGraphicalDisplay.SourceVeltaNoGraphicalElement Is Nothing Then Exit Sub
         Dim PreviousPosition As Point = ChildGraphicalDisplay.RootGraphicalEditorItem.GetScaledMousePosition(MouseLocation, False)
         Select Case True
             Case Delta < 0
@@ -537,12 +537,12 @@ Public Class SkyCadContainer
         Else
             'Il faut que le display principal soit défini
             If ChildGraphicalDisplay Is Nothing Then Exit Sub
-            If ChildGraphicalDisplay.MainSkyCadGraphicalElement Is Nothing Then Exit Sub
-            If ChildGraphicalDisplay.MainSkyCadGraphicalElement.ExtendedDisplayedArea.Width = 0 Or ChildGraphicalDisplay.MainSkyCadGraphicalElement.ExtendedDisplayedArea.Width = 0 Then Exit Sub
+            If ChildGraphicalDisplay.MainVeltaNoGraphicalElement Is Nothing Then Exit Sub
+            If ChildGraphicalDisplay.MainVeltaNoGraphicalElement.ExtendedDisplayedArea.Width = 0 Or ChildGraphicalDisplay.MainVeltaNoGraphicalElement.ExtendedDisplayedArea.Width = 0 Then Exit Sub
             ChildGraphicalDisplay.ZoomWindowEnabled = False
             Raise_ZoomOccuring()
-            Dim XRatio As Double = ChildGraphicalDisplay.Width / ChildGraphicalDisplay.MainSkyCadGraphicalElement.ExtendedDisplayedArea.Width
-            Dim YRatio As Double = ChildGraphicalDisplay.Height / ChildGraphicalDisplay.MainSkyCadGraphicalElement.ExtendedDisplayedArea.Height
+            Dim XRatio As Double = ChildGraphicalDisplay.Width / ChildGraphicalDisplay.MainVeltaNoGraphicalElement.ExtendedDisplayedArea.Width
+            Dim YRatio As Double = ChildGraphicalDisplay.Height / ChildGraphicalDisplay.MainVeltaNoGraphicalElement.ExtendedDisplayedArea.Height
             Dim MinimumRatio As Double
             Select Case True
                 Case XRatio < YRatio
@@ -551,8 +551,8 @@ Public Class SkyCadContainer
                     MinimumRatio = YRatio
             End Select
             ChildGraphicalDisplay.ZoomRatio = CSng(MinimumRatio)
-            Dim XCenter As Integer = CInt((ChildGraphicalDisplay.Width - (ChildGraphicalDisplay.MainSkyCadGraphicalElement.ExtendedDisplayedArea.Width * MinimumRatio)) / 2)
-            Dim YCenter As Integer = CInt((ChildGraphicalDisplay.Height - (ChildGraphicalDisplay.MainSkyCadGraphicalElement.ExtendedDisplayedArea.Height * MinimumRatio)) / 2)
+            Dim XCenter As Integer = CInt((ChildGraphicalDisplay.Width - (ChildGraphicalDisplay.MainVeltaNoGraphicalElement.ExtendedDisplayedArea.Width * MinimumRatio)) / 2)
+            Dim YCenter As Integer = CInt((ChildGraphicalDisplay.Height - (ChildGraphicalDisplay.MainVeltaNoGraphicalElement.ExtendedDisplayedArea.Height * MinimumRatio)) / 2)
             ChildGraphicalDisplay.OffSet = New Point(XCenter, YCenter)
             Raise_ZoomFinished()
         End If
@@ -568,8 +568,8 @@ Public Class SkyCadContainer
         Try
             ChildGraphicalDisplay.ZoomWindowEnabled = False
             Dim InitialZoom As Single = ChildGraphicalDisplay.ZoomRatio
-            Dim XRatio As Double = ChildGraphicalDisplay.Width / ChildGraphicalDisplay.MainSkyCadGraphicalElement.ExtendedDisplayedArea.Width
-            Dim YRatio As Double = ChildGraphicalDisplay.Height / ChildGraphicalDisplay.MainSkyCadGraphicalElement.ExtendedDisplayedArea.Height
+            Dim XRatio As Double = ChildGraphicalDisplay.Width / ChildGraphicalDisplay.MainVeltaNoGraphicalElement.ExtendedDisplayedArea.Width
+            Dim YRatio As Double = ChildGraphicalDisplay.Height / ChildGraphicalDisplay.MainVeltaNoGraphicalElement.ExtendedDisplayedArea.Height
             Dim MinimumRatio As Double
             Select Case True
                 Case XRatio < YRatio
@@ -595,8 +595,8 @@ Public Class SkyCadContainer
             Dim ZoomRatioIncrement As Double = (MinimumRatio - InitialZoom) / IterationsCount
 
             Dim CurrentOffSet As Point = ChildGraphicalDisplay.OffSet
-            Dim XCenter As Integer = CInt((ChildGraphicalDisplay.Width - (ChildGraphicalDisplay.MainSkyCadGraphicalElement.ExtendedDisplayedArea.Width * MinimumRatio)) / 2)
-            Dim YCenter As Integer = CInt((ChildGraphicalDisplay.Height - (ChildGraphicalDisplay.MainSkyCadGraphicalElement.ExtendedDisplayedArea.Height * MinimumRatio)) / 2)
+            Dim XCenter As Integer = CInt((ChildGraphicalDisplay.Width - (ChildGraphicalDisplay.MainVeltaNoGraphicalElement.ExtendedDisplayedArea.Width * MinimumRatio)) / 2)
+            Dim YCenter As Integer = CInt((ChildGraphicalDisplay.Height - (ChildGraphicalDisplay.MainVeltaNoGraphicalElement.ExtendedDisplayedArea.Height * MinimumRatio)) / 2)
             Dim XOffSetAbsoluteIncrement As Double = (XCenter - CurrentOffSet.X) / CDbl(IterationsCount)
             Dim YOffSetAbsoluteIncrement As Double = (YCenter - CurrentOffSet.Y) / CDbl(IterationsCount)
 
@@ -669,7 +669,7 @@ Public Class SkyCadContainer
             SourceImage = ImageThumbnail
         ElseIf NothingToPreview Then
             NoPositionImage = True
-            SourceImage = SkyCadForm.UIIcons("NoPreview")
+            SourceImage = VeltaNoForm.UIIcons("NoPreview")
         Else
             Exit Sub
         End If
@@ -701,7 +701,7 @@ Public Class SkyCadContainer
     ''' DisplayedArea is refreshed separately only when a thumbnail is set.
     ''' </summary>
     Public Overrides Sub Refresh()
-        If SkyCadGlobalStuff.Session.SuspendRefresh Then Exit Sub
+        If VeltaNoGlobalStuff.Session.SuspendRefresh Then Exit Sub
         MyBase.Refresh()
         If Not ChildGraphicalDisplay Is Nothing Then
             ChildGraphicalDisplay.Refresh()
@@ -717,7 +717,7 @@ Public Class SkyCadContainer
     ''' </summary>
     Private Sub DrawDisplayedAreaBackGround(ByVal DisplayedAreaGraphics As Graphics)
         Dim ColorGradient As System.Drawing.Drawing2D.LinearGradientBrush = Nothing
-        Select Case SkyCadGlobalStuff.Session.DarkMode
+        Select Case VeltaNoGlobalStuff.Session.DarkMode
             Case True
                 ColorGradient = New System.Drawing.Drawing2D.LinearGradientBrush(New Point(10, 0), New Point(10, Me.DisplayedArea.DisplayRectangle.Height), Color.FromArgb(255, 100, 100, 100), Color.FromArgb(255, 78, 78, 78))
             Case Else
@@ -727,15 +727,15 @@ Public Class SkyCadContainer
         ColorGradient.Dispose()
     End Sub
 
-    Public Sub ReactToMouseScroll(e As MouseEventArgs) Implements ISkyCadScrollableControl.ReactToMouseScroll
+    Public Sub ReactToMouseScroll(e As MouseEventArgs) Implements IVeltaNoScrollableControl.ReactToMouseScroll
         ProcessScroll(e)
     End Sub
 
-    Public Sub FreezeControlDrawing() Implements ISkyCadScrollableControl.FreezeControlDrawing
+    Public Sub FreezeControlDrawing() Implements IVeltaNoScrollableControl.FreezeControlDrawing
 
     End Sub
 
-    Public Sub ThawControlDrawing() Implements ISkyCadScrollableControl.ThawControlDrawing
+    Public Sub ThawControlDrawing() Implements IVeltaNoScrollableControl.ThawControlDrawing
 
     End Sub
 
@@ -743,7 +743,7 @@ Public Class SkyCadContainer
     ''' <summary>
     ''' This also overwrites any colour set through PaddingColor on DisplayedArea.
     ''' </summary>
-    Private Sub SkyCadContainer_BackColorChanged(sender As Object, e As System.EventArgs) Handles Me.BackColorChanged
+    Private Sub VeltaNoContainer_BackColorChanged(sender As Object, e As System.EventArgs) Handles Me.BackColorChanged
         Me.RealArea.BackColor = Me.BackColor
         Me.DisplayedArea.BackColor = Me.BackColor
     End Sub
@@ -753,11 +753,11 @@ Public Class SkyCadContainer
     ''' has one parent, so it leaves Me.Controls. The scroll bars and DisplayedArea are added while
     ''' InitialisationOccuring is True, which is why they stay direct children.
     ''' </summary>
-    Private Sub SkyCadContainer_ControlAdded(sender As Object, e As System.Windows.Forms.ControlEventArgs) Handles Me.ControlAdded
+    Private Sub VeltaNoContainer_ControlAdded(sender As Object, e As System.Windows.Forms.ControlEventArgs) Handles Me.ControlAdded
         If Not InitialisationOccuring Then
             Me.RealArea.Controls.Add(e.Control)
             e.Control.BringToFront()
-            Dim AddedGraphicDisplay = TryCast(e.Control, SkyCadGraphicalDisplay)
+            Dim AddedGraphicDisplay = TryCast(e.Control, VeltaNoGraphicalDisplay)
             ' Ordinary content gets size and move handlers so RealArea tracks the content's
             ' bounds. A graphical display instead fills the area and does its own panning through
             ' OffSet.
@@ -765,7 +765,7 @@ Public Class SkyCadContainer
                 AddHandler e.Control.SizeChanged, AddressOf ContentMovedOrResized
                 AddHandler e.Control.Move, AddressOf ContentMovedOrResized
                 AddHandler e.Control.MouseEnter, AddressOf ChildContentMouseEnter
-                SkyCadControlDisplayTools.SizeControlBasedOnContent(Me.RealArea, True)
+                VeltaNoControlDisplayTools.SizeControlBasedOnContent(Me.RealArea, True)
             Else
                 AddedGraphicDisplay.Dock = DockStyle.Fill
                 Me.RealArea.Dock = DockStyle.Fill
@@ -778,7 +778,7 @@ Public Class SkyCadContainer
     ''' drawn only behind a graphical display.
     ''' </summary>
     Private Sub _DisplayedArea_Paint(sender As Object, e As System.Windows.Forms.PaintEventArgs) Handles _DisplayedArea.Paint
-        Dim MyCurrentView As SkyCadView = Me.GetView
+        Dim MyCurrentView As VeltaNoView = Me.GetView
         If MyCurrentView IsNot Nothing Then
             If Not MyCurrentView.IsDisplayed Then
                 Exit Sub
@@ -868,14 +868,14 @@ Public Class SkyCadContainer
         End If
     End Sub
 
-    Private Sub SkyCadContainer_Disposed(sender As Object, e As System.EventArgs) Handles Me.Disposed
+    Private Sub VeltaNoContainer_Disposed(sender As Object, e As System.EventArgs) Handles Me.Disposed
     End Sub
 
-    Private Sub SkyCadContainer_MouseMove(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
-        If Me.ParentSkyCadForm IsNot Nothing Then Me.ParentSkyCadForm.ControlUnderMouse = Me
+    Private Sub VeltaNoContainer_MouseMove(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
+        If Me.ParentVeltaNoForm IsNot Nothing Then Me.ParentVeltaNoForm.ControlUnderMouse = Me
     End Sub
 
-    Private Sub SkyCadContainer_MouseWheel(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseWheel
+    Private Sub VeltaNoContainer_MouseWheel(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseWheel
     End Sub
 
     Private Sub _HorizontalScrollBar_SliderClick() Handles _HorizontalScrollBar.SliderClick
@@ -890,7 +890,7 @@ Public Class SkyCadContainer
     ''' In thumbnail mode, RealArea is pinned to the visible area at the origin, so the thumbnail
     ''' drawn on it is centred the same way as on DisplayedArea.
     ''' </summary>
-    Private Sub SkyCadContainer_SizeChanged(sender As Object, e As System.EventArgs) Handles Me.SizeChanged
+    Private Sub VeltaNoContainer_SizeChanged(sender As Object, e As System.EventArgs) Handles Me.SizeChanged
         If Me.ImageThumbnail IsNot Nothing Then
             Me.RealArea.Width = Me.DisplayedArea.Width
             Me.RealArea.Height = Me.DisplayedArea.Height
@@ -901,7 +901,7 @@ Public Class SkyCadContainer
 
     Private Sub ContentMovedOrResized(ByVal sender As Object, ByVal e As System.EventArgs)
         If ChildGraphicalDisplay Is Nothing Then
-            SkyCadControlDisplayTools.SizeControlBasedOnContent(Me.RealArea, InitialisationOccuring)
+            VeltaNoControlDisplayTools.SizeControlBasedOnContent(Me.RealArea, InitialisationOccuring)
         End If
     End Sub
 
@@ -936,7 +936,7 @@ Public Class SkyCadContainer
         Else
             If Not Me._RealArea.Visible Then
                 Me.DisplayedArea.BackgroundImageLayout = ImageLayout.Center
-                Me.DisplayedArea.BackgroundImage = SkyCadGlobalStuff.Session.SystemIcons("NoPreview")
+                Me.DisplayedArea.BackgroundImage = VeltaNoGlobalStuff.Session.SystemIcons("NoPreview")
             Else
                 Me.DisplayedArea.BackgroundImage = Nothing
             End If
@@ -973,7 +973,7 @@ Public Class SkyCadContainer
     ''' BackColor is reassigned only when the theme colour differs, so each paint does not reassign
     ''' it. The assignment passes through BackColorChanged to RealArea and DisplayedArea.
     ''' </summary>
-    Private Sub SkyCadContainer_Paint(sender As Object, e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+    Private Sub VeltaNoContainer_Paint(sender As Object, e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         If Me.BackColor <> BackGroundColor Then Me.BackColor = BackGroundColor
     End Sub
 

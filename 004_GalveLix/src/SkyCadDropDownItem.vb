@@ -4,9 +4,9 @@ Imports ElviNo
 ''' A label holding one drop-down value: String values show as Arial 9 text, while Color values have
 ''' no text and are painted as a swatch.
 ''' </summary>
-Public Class SkyCadDropDownItem
+Public Class VeltaNoDropDownItem
     Inherits Label
-    Implements ElviNo.SkyCadInterfaces.ISkyCadScrollableControl
+    Implements ElviNo.VeltaNoInterfaces.IVeltaNoScrollableControl
 
 
     Public Sub New(Value As Object)
@@ -42,16 +42,16 @@ Public Class SkyCadDropDownItem
     End Property
 
     ''' <summary>
-    ''' The walk starts at Parent, and IsSubclassOf matches only types derived from SkyCadDropDown,
+    ''' The walk starts at Parent, and IsSubclassOf matches only types derived from VeltaNoDropDown,
     ''' not that exact class.
     ''' </summary>
-    Private ReadOnly Property ParentDropDown As SkyCadDropDown
+    Private ReadOnly Property ParentDropDown As VeltaNoDropDown
         Get
             If Parent Is Nothing Then Return Nothing
 
             Dim MyParent As Control = Parent
             Do
-                If MyParent.GetType.IsSubclassOf(GetType(SkyCadDropDown)) Then
+                If MyParent.GetType.IsSubclassOf(GetType(VeltaNoDropDown)) Then
                     Return MyParent
                 End If
                 If MyParent.Parent Is Nothing Then
@@ -62,19 +62,19 @@ Public Class SkyCadDropDownItem
         End Get
     End Property
 
-    Private ReadOnly Property ParentSkyCadContainer As SkyCadContainer
+    Private ReadOnly Property ParentVeltaNoContainer As VeltaNoContainer
         Get
             If Parent Is Nothing Then Return Nothing
 
-            Dim SkyCadMother As Control = Parent
+            Dim VeltaNoMother As Control = Parent
             Do
-                If SkyCadMother.GetType.IsSubclassOf(GetType(SkyCadContainer)) Then
-                    Return SkyCadMother
+                If VeltaNoMother.GetType.IsSubclassOf(GetType(VeltaNoContainer)) Then
+                    Return VeltaNoMother
                 End If
-                If SkyCadMother.Parent Is Nothing Then
+                If VeltaNoMother.Parent Is Nothing Then
                     Return Nothing
                 End If
-                SkyCadMother = SkyCadMother.Parent
+                VeltaNoMother = VeltaNoMother.Parent
             Loop
         End Get
     End Property
@@ -113,7 +113,7 @@ Public Class SkyCadDropDownItem
         End Get
     End Property
 
-    Public Shared Sub DrawColor(ItemGraphics As Graphics, Item As SkyCadDropDownItem)
+    Public Shared Sub DrawColor(ItemGraphics As Graphics, Item As VeltaNoDropDownItem)
         Dim Color As Color = Item.Value
         ' Insets the swatch 4 px on the left and 6 px on the other sides, so a 200 by 20 item gets
         ' a 190 by 8 swatch.
@@ -133,7 +133,7 @@ Public Class SkyCadDropDownItem
         End Try
     End Sub
 
-    Public Sub SetSize(Optional ParentDropDown As SkyCadDropDown = Nothing)
+    Public Sub SetSize(Optional ParentDropDown As VeltaNoDropDown = Nothing)
         If ParentDropDown Is Nothing Then
             If Me.ParentDropDown Is Nothing Then Exit Sub
             ParentDropDown = Me.ParentDropDown
@@ -153,42 +153,42 @@ Public Class SkyCadDropDownItem
     End Sub
 
     ''' <summary>
-    ''' Required by ISkyCadScrollableControl; the item has nothing to suspend.
+    ''' Required by IVeltaNoScrollableControl; the item has nothing to suspend.
     ''' </summary>
-    Public Sub FreezeControlDrawing() Implements SkyCadInterfaces.ISkyCadScrollableControl.FreezeControlDrawing
+    Public Sub FreezeControlDrawing() Implements VeltaNoInterfaces.IVeltaNoScrollableControl.FreezeControlDrawing
 
     End Sub
 
-    Public Sub ThawControlDrawing() Implements SkyCadInterfaces.ISkyCadScrollableControl.ThawControlDrawing
+    Public Sub ThawControlDrawing() Implements VeltaNoInterfaces.IVeltaNoScrollableControl.ThawControlDrawing
 
     End Sub
 
 #Region "Control Events"
-    Private Sub SkyCadDropDownItem_MouseClick(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseClick
+    Private Sub VeltaNoDropDownItem_MouseClick(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseClick
         Raise_ItemClicked()
     End Sub
 
-    Private Sub SkyCadDropDownItem_MouseEnter(sender As Object, e As System.EventArgs) Handles Me.MouseEnter
+    Private Sub VeltaNoDropDownItem_MouseEnter(sender As Object, e As System.EventArgs) Handles Me.MouseEnter
         BackColor = MouseOverBackColor
-        If ParentSkyCadContainer IsNot Nothing Then
-            ParentSkyCadContainer.ParentSkyCadForm.ControlUnderMouse = Me
+        If ParentVeltaNoContainer IsNot Nothing Then
+            ParentVeltaNoContainer.ParentVeltaNoForm.ControlUnderMouse = Me
         End If
     End Sub
 
-    Private Sub SkyCadDropDownItem_MouseLeave(sender As Object, e As System.EventArgs) Handles Me.MouseLeave
+    Private Sub VeltaNoDropDownItem_MouseLeave(sender As Object, e As System.EventArgs) Handles Me.MouseLeave
         ' Restores White, not whatever BackColor the item had before the hover.
         BackColor = Color.White
-        If ParentSkyCadContainer IsNot Nothing Then
-            ParentSkyCadContainer.ParentSkyCadForm.ControlUnderMouse = Nothing
+        If ParentVeltaNoContainer IsNot Nothing Then
+            ParentVeltaNoContainer.ParentVeltaNoForm.ControlUnderMouse = Nothing
         End If
     End Sub
 
-    Private Sub SkyCadDropDownItem_Paint(sender As Object, e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+    Private Sub VeltaNoDropDownItem_Paint(sender As Object, e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         ' The Label draws text items itself, so only colour items need painting.
         If Value.GetType = GetType(Color) Then DrawColor(e.Graphics, Me)
     End Sub
 
-    Private Sub SkyCadDropDownItem_ParentChanged(sender As Object, e As System.EventArgs) Handles Me.ParentChanged
+    Private Sub VeltaNoDropDownItem_ParentChanged(sender As Object, e As System.EventArgs) Handles Me.ParentChanged
         ' ParentChanged also fires on removal, when there is nothing to size against.
         If Parent Is Nothing Then Exit Sub
         SetSize()
@@ -197,14 +197,14 @@ Public Class SkyCadDropDownItem
 #End Region
 
 #Region "Raisings"
-    Public Event ItemClicked(Item As SkyCadDropDownItem)
+    Public Event ItemClicked(Item As VeltaNoDropDownItem)
     Public Sub Raise_ItemClicked()
         RaiseEvent ItemClicked(Me)
     End Sub
 
-    Public Sub ReactToMouseScroll(e As System.Windows.Forms.MouseEventArgs) Implements ElviNo.SkyCadInterfaces.ISkyCadScrollableControl.ReactToMouseScroll
+    Public Sub ReactToMouseScroll(e As System.Windows.Forms.MouseEventArgs) Implements ElviNo.VeltaNoInterfaces.IVeltaNoScrollableControl.ReactToMouseScroll
         ' Wheel input over an item scrolls the enclosing container instead.
-        If ParentSkyCadContainer IsNot Nothing Then ParentSkyCadContainer.ReactToMouseScroll(e)
+        If ParentVeltaNoContainer IsNot Nothing Then ParentVeltaNoContainer.ReactToMouseScroll(e)
     End Sub
 #End Region
 

@@ -6,8 +6,8 @@ Imports ElviNo
 ''' Popup under a text editor listing its grid cell's allowed values. Clicking one applies it and
 ''' hides both the popup and the editor.
 ''' </summary>
-Public Class SkyCadDropDownWindow : Inherits SkyCadContainer
-    Sub New(SourceTextValueEditor As SkyCadTextValueEditor)
+Public Class VeltaNoDropDownWindow : Inherits VeltaNoContainer
+    Sub New(SourceTextValueEditor As VeltaNoTextValueEditor)
         MyBase.New()
         _ParentTextValueEditor = SourceTextValueEditor
         RoundedCorners = False
@@ -15,8 +15,8 @@ Public Class SkyCadDropDownWindow : Inherits SkyCadContainer
         MaxHeight = 300
     End Sub
 
-    Private _ItemList As New List(Of SkyCadDropDownItem)
-    Public ReadOnly Property ItemList As List(Of SkyCadDropDownItem)
+    Private _ItemList As New List(Of VeltaNoDropDownItem)
+    Public ReadOnly Property ItemList As List(Of VeltaNoDropDownItem)
         Get
             Return _ItemList
         End Get
@@ -32,8 +32,8 @@ Public Class SkyCadDropDownWindow : Inherits SkyCadContainer
         End Set
     End Property
 
-    Private _ParentTextValueEditor As SkyCadTextValueEditor
-    Public ReadOnly Property ParentTextValueEditor As SkyCadTextValueEditor
+    Private _ParentTextValueEditor As VeltaNoTextValueEditor
+    Public ReadOnly Property ParentTextValueEditor As VeltaNoTextValueEditor
         Get
             Return _ParentTextValueEditor
         End Get
@@ -52,14 +52,14 @@ Public Class SkyCadDropDownWindow : Inherits SkyCadContainer
         ItemList.Clear()
 
         For Each SettingKey In ParentTextValueEditor.SourceGridCell.ListOfValues
-            Dim NewItem As SkyCadDropDownItem
-            Select Case ParentTextValueEditor.SourceGridCell.SourceSkyCadValueHolder.ValueType
-                Case ElviNo.SkyCadSetting.Types.RgbColor
+            Dim NewItem As VeltaNoDropDownItem
+            Select Case ParentTextValueEditor.SourceGridCell.SourceVeltaNoValueHolder.ValueType
+                Case ElviNo.VeltaNoSetting.Types.RgbColor
                     ' Colour settings are stored as decimal ARGB strings, and CInt throws on any
                     ' value that is not an integer.
-                    NewItem = New SkyCadDropDownItem(Color.FromArgb(CInt(SettingKey)))
+                    NewItem = New VeltaNoDropDownItem(Color.FromArgb(CInt(SettingKey)))
                 Case Else
-                    NewItem = New SkyCadDropDownItem(SettingKey)
+                    NewItem = New VeltaNoDropDownItem(SettingKey)
             End Select
 
             NewItem.Width = Width - ParentTextValueEditor.ParentTreeView.DropDownIconWidth
@@ -96,13 +96,13 @@ Public Class SkyCadDropDownWindow : Inherits SkyCadContainer
         Show()
     End Sub
 
-    Private Sub ItemClicked(Item As SkyCadDropDownItem)
+    Private Sub ItemClicked(Item As VeltaNoDropDownItem)
         ' Text values only fill the editor's text box, while colour values are written to the
         ' setting at once.
-        If ParentTextValueEditor.SourceGridCell.SourceSkyCadValueHolder.ValueType <> SkyCadSetting.Types.RgbColor Then
+        If ParentTextValueEditor.SourceGridCell.SourceVeltaNoValueHolder.ValueType <> VeltaNoSetting.Types.RgbColor Then
             ParentTextValueEditor.TextBox.Text = Item.BaseStringValue
         Else
-            ParentTextValueEditor.SourceGridCell.SourceSkyCadValueHolder.SetValue(ParentTextValueEditor.SourceGridCell.ParentRow.SourceSkyCadObject, Item.BaseStringValue, True, False)
+            ParentTextValueEditor.SourceGridCell.SourceVeltaNoValueHolder.SetValue(ParentTextValueEditor.SourceGridCell.ParentRow.SourceVeltaNoObject, Item.BaseStringValue, True, False)
         End If
 
         Visible = False

@@ -1,24 +1,24 @@
 #Region "Imports directives"
 Imports System.Windows.Forms
 Imports ElviNo
-Imports ElviNo.SkyCadInterfaces
-Imports ElviNo.SkyCadGlobalStuff
+Imports ElviNo.VeltaNoInterfaces
+Imports ElviNo.VeltaNoGlobalStuff
 
 #End Region
 
-Partial Public Class SkyCadEditorForm
-    Inherits SkyCadForm
-    Implements SkyCadInterfaces.ISkyCadMainEditor
+Partial Public Class VeltaNoEditorForm
+    Inherits VeltaNoForm
+    Implements VeltaNoInterfaces.IVeltaNoMainEditor
 
     Public Function CanAddConnectionPointsOnSelectedGraphicalObject() As Boolean
-        If SelectedSkyCadUIItems.Count <> 1 Then Return False
+        If SelectedVeltaNoUIItems.Count <> 1 Then Return False
         ' Exactly one item must be selected, and it must be a graphical editor item whose source
         ' is a graphical block. The block then decides whether points can be added.
-        Dim SkyCadGraphicalEditorItem As SkyCadGraphicalEditorItem = TryCast(SelectedSkyCadUIItems.InnerList(0), SkyCadGraphicalEditorItem)
-        If SkyCadGraphicalEditorItem Is Nothing Then Return False
-        Dim SkyCadGraphicalBlock As SkyCadGraphicalBlock = TryCast(SkyCadGraphicalEditorItem.SourceSkyCadObject, SkyCadGraphicalBlock)
-        If SkyCadGraphicalBlock Is Nothing Then Return False
-        Return SkyCadGraphicalBlock.CanAddConnectionPoint
+        Dim VeltaNoGraphicalEditorItem As VeltaNoGraphicalEditorItem = TryCast(SelectedVeltaNoUIItems.InnerList(0), VeltaNoGraphicalEditorItem)
+        If VeltaNoGraphicalEditorItem Is Nothing Then Return False
+        Dim VeltaNoGraphicalBlock As VeltaNoGraphicalBlock = TryCast(VeltaNoGraphicalEditorItem.SourceVeltaNoObject, VeltaNoGraphicalBlock)
+        If VeltaNoGraphicalBlock Is Nothing Then Return False
+        Return VeltaNoGraphicalBlock.CanAddConnectionPoint
 
     End Function
 
@@ -30,11 +30,11 @@ Partial Public Class SkyCadEditorForm
         Try
 
 
-            For Each SkyCadUIItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-                Dim SkyCadGraphicalEditorItem As SkyCadGraphicalEditorItem = TryCast(SkyCadUIItem, SkyCadGraphicalEditorItem)
-                If SkyCadGraphicalEditorItem IsNot Nothing Then
-                    Dim SkyCadWorkBlock As SkyCadWorkBlock = TryCast(SkyCadGraphicalEditorItem.SourceSkyCadGraphicalObject, SkyCadWorkBlock)
-                    If SkyCadWorkBlock IsNot Nothing Then Return True
+            For Each VeltaNoUIItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+                Dim VeltaNoGraphicalEditorItem As VeltaNoGraphicalEditorItem = TryCast(VeltaNoUIItem, VeltaNoGraphicalEditorItem)
+                If VeltaNoGraphicalEditorItem IsNot Nothing Then
+                    Dim VeltaNoWorkBlock As VeltaNoWorkBlock = TryCast(VeltaNoGraphicalEditorItem.SourceVeltaNoGraphicalObject, VeltaNoWorkBlock)
+                    If VeltaNoWorkBlock IsNot Nothing Then Return True
                 End If
             Next
             Return False
@@ -43,23 +43,23 @@ Partial Public Class SkyCadEditorForm
         End Try
     End Function
     Private Function ShouldDisplayPinOutOptions() As Boolean
-        If SelectedSkyCadUIItems.Count <> 1 Then Return False
-        With SelectedSkyCadUIItems.InnerList(0)
+        If SelectedVeltaNoUIItems.Count <> 1 Then Return False
+        With SelectedVeltaNoUIItems.InnerList(0)
             'Pins out are only displayed if the selected object is a work object
-            Dim SkyCadWorkBlock As SkyCadWorkBlock = TryCast(.SourceSkyCadObject, SkyCadWorkBlock)
-            Dim SkyCadWorkObject As SkyCadWorkObject = TryCast(.SourceSkyCadObject, SkyCadWorkObject)
+            Dim VeltaNoWorkBlock As VeltaNoWorkBlock = TryCast(.SourceVeltaNoObject, VeltaNoWorkBlock)
+            Dim VeltaNoWorkObject As VeltaNoWorkObject = TryCast(.SourceVeltaNoObject, VeltaNoWorkObject)
             ' A selected work block stands for the work object it represents, so selecting either
             ' the block or the object leads to the same pin-out checks.
-            If SkyCadWorkBlock IsNot Nothing Then SkyCadWorkObject = SkyCadWorkBlock.RepresentedWorkObject
-            If SkyCadWorkObject IsNot Nothing Then
+            If VeltaNoWorkBlock IsNot Nothing Then VeltaNoWorkObject = VeltaNoWorkBlock.RepresentedWorkObject
+            If VeltaNoWorkObject IsNot Nothing Then
                 'Disabled if root work object
                 Select Case True
                     ' Select Case True stops at the first true case, so a root object never shows
                     ' pin-outs, even if it has sub-ports.
-                    Case SkyCadWorkObject.IsRootObject : Return False
+                    Case VeltaNoWorkObject.IsRootObject : Return False
                     ' Pin-outs need at least one sub-port. With zero sub-ports this falls through
                     ' to Return False.
-                    Case SkyCadWorkObject.AllSubPorts(Nothing).Count > 0 : Return True
+                    Case VeltaNoWorkObject.AllSubPorts(Nothing).Count > 0 : Return True
                 End Select
             End If
             Return False
@@ -72,9 +72,9 @@ Partial Public Class SkyCadEditorForm
     Private Function IsSelectedObjectWorkObject() As Boolean
         Try
 
-            For Each SkyCadUIItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-                Dim SkyCadWorkObject As SkyCadWorkObject = TryCast(SkyCadUIItem.SourceSkyCadObject, SkyCadWorkObject)
-                If SkyCadWorkObject IsNot Nothing Then Return True
+            For Each VeltaNoUIItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+                Dim VeltaNoWorkObject As VeltaNoWorkObject = TryCast(VeltaNoUIItem.SourceVeltaNoObject, VeltaNoWorkObject)
+                If VeltaNoWorkObject IsNot Nothing Then Return True
             Next
             Return False
         Catch ex As Exception
@@ -87,21 +87,21 @@ Partial Public Class SkyCadEditorForm
     ''' skipped and this returns True.
     ''' </summary>
     Public Function CheckForCreateGraphicalBlock() As Boolean
-        ' Expects ActiveView to be a SkyCadView. Otherwise the member access inside the With block
+        ' Expects ActiveView to be a VeltaNoView. Otherwise the member access inside the With block
         ' throws.
-        With TryCast(ActiveView, SkyCadView)
+        With TryCast(ActiveView, VeltaNoView)
             If .GraphicalDisplay.RootGraphicalEditorItem Is Nothing Then Return False
             If .GraphicalDisplay.RootGraphicalEditorItem.Selected Then Return False
-            For Each SkyCadUIItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
+            For Each VeltaNoUIItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
                 'Must have an graphical element
                 Dim Clickable As Boolean = False
-                Dim SkyCadDrawingObject As SkyCadDrawingObject = TryCast(SkyCadUIItem.SourceSkyCadObject, SkyCadDrawingObject)
-                Dim SkyCadTextObject As SkyCadTextObject = TryCast(SkyCadUIItem.SourceSkyCadObject, SkyCadTextObject)
-                Dim SkyCadGraphicalBlock As SkyCadGraphicalBlock = TryCast(SkyCadUIItem.SourceSkyCadObject, SkyCadGraphicalBlock)
+                Dim VeltaNoDrawingObject As VeltaNoDrawingObject = TryCast(VeltaNoUIItem.SourceVeltaNoObject, VeltaNoDrawingObject)
+                Dim VeltaNoTextObject As VeltaNoTextObject = TryCast(VeltaNoUIItem.SourceVeltaNoObject, VeltaNoTextObject)
+                Dim VeltaNoGraphicalBlock As VeltaNoGraphicalBlock = TryCast(VeltaNoUIItem.SourceVeltaNoObject, VeltaNoGraphicalBlock)
                 Select Case True
-                    Case SkyCadDrawingObject IsNot Nothing : Clickable = True
-                    Case SkyCadTextObject IsNot Nothing : Clickable = True
-                    Case SkyCadGraphicalBlock IsNot Nothing : Clickable = True
+                    Case VeltaNoDrawingObject IsNot Nothing : Clickable = True
+                    Case VeltaNoTextObject IsNot Nothing : Clickable = True
+                    Case VeltaNoGraphicalBlock IsNot Nothing : Clickable = True
                 End Select
                 If Not Clickable Then Return False
             Next
@@ -117,18 +117,18 @@ Partial Public Class SkyCadEditorForm
     ''' </summary>
     Public Function CheckForCreateGroupingEnable() As Boolean
         'No selection
-        If SelectedSkyCadUIItems.Count < 1 Then Return False
-        For Each SkyCadUIItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
+        If SelectedVeltaNoUIItems.Count < 1 Then Return False
+        For Each VeltaNoUIItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
             'If any selected items is not a graphical object, then return false
-            Dim SkyCadGraphicalEditorItem As SkyCadInterfaces.ISkyCadGraphicalEditorItem = TryCast(SkyCadUIItem, SkyCadInterfaces.ISkyCadGraphicalEditorItem)
-            If SkyCadGraphicalEditorItem Is Nothing Then Return False
-            Dim SkyCadGraphicalObject As SkyCadGraphicalObject = TryCast(SkyCadUIItem.SourceSkyCadObject, SkyCadGraphicalObject)
-            If SkyCadGraphicalObject Is Nothing Then Return False
+            Dim VeltaNoGraphicalEditorItem As VeltaNoInterfaces.IVeltaNoGraphicalEditorItem = TryCast(VeltaNoUIItem, VeltaNoInterfaces.IVeltaNoGraphicalEditorItem)
+            If VeltaNoGraphicalEditorItem Is Nothing Then Return False
+            Dim VeltaNoGraphicalObject As VeltaNoGraphicalObject = TryCast(VeltaNoUIItem.SourceVeltaNoObject, VeltaNoGraphicalObject)
+            If VeltaNoGraphicalObject Is Nothing Then Return False
             'If any sub element of Layout Instance are selected ,cant not group them
-            Dim SkyCadLayoutInstance As SkyCadLayoutInstance = TryCast(SkyCadUIItem.SourceSkyCadObject, SkyCadLayoutInstance)
-            If SkyCadLayoutInstance IsNot Nothing Then Return False
+            Dim VeltaNoLayoutInstance As VeltaNoLayoutInstance = TryCast(VeltaNoUIItem.SourceVeltaNoObject, VeltaNoLayoutInstance)
+            If VeltaNoLayoutInstance IsNot Nothing Then Return False
             ' An object with no parent graphical object blocks grouping for the whole selection.
-            If SkyCadGraphicalObject.ParentGraphicalObject Is Nothing Then Return False
+            If VeltaNoGraphicalObject.ParentGraphicalObject Is Nothing Then Return False
         Next
         'No unclickable items found open item enable
         Return True
@@ -144,15 +144,15 @@ Partial Public Class SkyCadEditorForm
         If IsSelectedElementLayoutInstance() Then Return RetValue
         If IsSelectedGraphicalItemLayoutBlock() Then Return RetValue
         ' Reads index 0, so at least one item must be selected.
-        Dim SkyCadGraphicalEditorItem As SkyCadGraphicalEditorItem = TryCast(SelectedSkyCadUIItems(0), SkyCadGraphicalEditorItem)
-        If SkyCadGraphicalEditorItem Is Nothing Then Return RetValue
+        Dim VeltaNoGraphicalEditorItem As VeltaNoGraphicalEditorItem = TryCast(SelectedVeltaNoUIItems(0), VeltaNoGraphicalEditorItem)
+        If VeltaNoGraphicalEditorItem Is Nothing Then Return RetValue
 
-        Dim SkyCadGraphicalObject As SkyCadGraphicalObject = TryCast(SkyCadGraphicalEditorItem.SourceSkyCadObject, SkyCadGraphicalObject)
-        If SkyCadGraphicalObject Is Nothing Then Return RetValue
-        If Not SkyCadGraphicalObject.AllowRotate Then Return RetValue
-        Dim SkyCadView As SkyCadView = TryCast(ActiveView, SkyCadView)
+        Dim VeltaNoGraphicalObject As VeltaNoGraphicalObject = TryCast(VeltaNoGraphicalEditorItem.SourceVeltaNoObject, VeltaNoGraphicalObject)
+        If VeltaNoGraphicalObject Is Nothing Then Return RetValue
+        If Not VeltaNoGraphicalObject.AllowRotate Then Return RetValue
+        Dim VeltaNoView As VeltaNoView = TryCast(ActiveView, VeltaNoView)
         ' Disabled while an object is still being created in the active view.
-        If SkyCadView.GraphicalDisplay.ObjectInCreation IsNot Nothing Then Return RetValue
+        If VeltaNoView.GraphicalDisplay.ObjectInCreation IsNot Nothing Then Return RetValue
         If IsSelectedElementLayoutRepresentation() Then Return RetValue
         Return True
     End Function
@@ -163,17 +163,17 @@ Partial Public Class SkyCadEditorForm
     ''' </summary>
     Public Function CheckForRotateEnable() As Boolean
         Dim RetValue As Boolean = False
-        If SelectedSkyCadUIItems.Count <> 1 Then Return RetValue
+        If SelectedVeltaNoUIItems.Count <> 1 Then Return RetValue
         If IsSelectedElementLayoutInstance() Then Return RetValue
         If IsSelectedGraphicalItemLayoutBlock() Then Return RetValue
-        Dim SkyCadGraphicalEditorItem As SkyCadGraphicalEditorItem = TryCast(SelectedSkyCadUIItems(0), SkyCadGraphicalEditorItem)
-        Dim SkyCadThumbnailViewerItem As SkyCadThumbnailViewerItem = TryCast(SelectedSkyCadUIItems(0), SkyCadThumbnailViewerItem)
-        If SkyCadGraphicalEditorItem Is Nothing And SkyCadThumbnailViewerItem Is Nothing Then Return RetValue
-        Dim SkyCadGraphicalObject As SkyCadGraphicalObject = TryCast(SkyCadGraphicalEditorItem.SourceSkyCadObject, SkyCadGraphicalObject)
-        If SkyCadGraphicalObject Is Nothing Then Return RetValue
-        If Not SkyCadGraphicalObject.AllowRotate Then Return RetValue
-        Dim SkyCadView As SkyCadView = TryCast(ActiveView, SkyCadView)
-        If SkyCadView.GraphicalDisplay.ObjectInCreation IsNot Nothing Then Return RetValue
+        Dim VeltaNoGraphicalEditorItem As VeltaNoGraphicalEditorItem = TryCast(SelectedVeltaNoUIItems(0), VeltaNoGraphicalEditorItem)
+        Dim VeltaNoThumbnailViewerItem As VeltaNoThumbnailViewerItem = TryCast(SelectedVeltaNoUIItems(0), VeltaNoThumbnailViewerItem)
+        If VeltaNoGraphicalEditorItem Is Nothing And VeltaNoThumbnailViewerItem Is Nothing Then Return RetValue
+        Dim VeltaNoGraphicalObject As VeltaNoGraphicalObject = TryCast(VeltaNoGraphicalEditorItem.SourceVeltaNoObject, VeltaNoGraphicalObject)
+        If VeltaNoGraphicalObject Is Nothing Then Return RetValue
+        If Not VeltaNoGraphicalObject.AllowRotate Then Return RetValue
+        Dim VeltaNoView As VeltaNoView = TryCast(ActiveView, VeltaNoView)
+        If VeltaNoView.GraphicalDisplay.ObjectInCreation IsNot Nothing Then Return RetValue
 
 
         Return True
@@ -185,20 +185,20 @@ Partial Public Class SkyCadEditorForm
     ''' </summary>
     Public Function CheckForRotateOrFlip() As Boolean
         'WorkBlock Cannot be rotate or flipped
-        With TryCast(ActiveView, SkyCadView)
+        With TryCast(ActiveView, VeltaNoView)
             If .GraphicalDisplay.RootGraphicalEditorItem Is Nothing Then Return False
             If .GraphicalDisplay.RootGraphicalEditorItem.Selected Then Return False
             ' A selection made only of thumbnails can never be rotated or flipped.
             If AreSelectedObjectsThumbnails() Then Return False
 
 
-            For Each SkyCadUIItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
+            For Each VeltaNoUIItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
                 'Disallow rotate if unclickable item
-                Dim SkyCadGraphicalEditorItem As ISkyCadGraphicalEditorItem = TryCast(SkyCadUIItem, ISkyCadGraphicalEditorItem)
-                If SkyCadGraphicalEditorItem Is Nothing Then Return False
-                Dim SkyCadGraphicalObject As SkyCadGraphicalObject = TryCast(SkyCadUIItem.SourceSkyCadObject, SkyCadGraphicalObject)
-                If SkyCadGraphicalObject Is Nothing Then Return False
-                If Not SkyCadGraphicalObject.AllowRotate Then Return False
+                Dim VeltaNoGraphicalEditorItem As IVeltaNoGraphicalEditorItem = TryCast(VeltaNoUIItem, IVeltaNoGraphicalEditorItem)
+                If VeltaNoGraphicalEditorItem Is Nothing Then Return False
+                Dim VeltaNoGraphicalObject As VeltaNoGraphicalObject = TryCast(VeltaNoUIItem.SourceVeltaNoObject, VeltaNoGraphicalObject)
+                If VeltaNoGraphicalObject Is Nothing Then Return False
+                If Not VeltaNoGraphicalObject.AllowRotate Then Return False
             Next
 
             Return True
@@ -210,17 +210,17 @@ Partial Public Class SkyCadEditorForm
     ''' first, so the result depends on selection order.
     ''' </summary>
     Public Function IsSelectedObjectTextObject() As Boolean
-        With TryCast(ActiveView, SkyCadView)
+        With TryCast(ActiveView, VeltaNoView)
             If .GraphicalDisplay.RootGraphicalEditorItem Is Nothing Then Return False
             If .GraphicalDisplay.RootGraphicalEditorItem.Selected Then Return False
             If AreSelectedObjectsThumbnails() Then Return False
 
 
-            For Each SkyCadUIItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-                Dim SkyCadGraphicalEditorItem As ISkyCadGraphicalEditorItem = TryCast(SkyCadUIItem, ISkyCadGraphicalEditorItem)
-                If SkyCadGraphicalEditorItem Is Nothing Then Return False
-                Dim SkyCadTextObject As SkyCadTextObject = TryCast(SkyCadUIItem.SourceSkyCadObject, SkyCadTextObject)
-                If SkyCadTextObject IsNot Nothing Then Return True
+            For Each VeltaNoUIItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+                Dim VeltaNoGraphicalEditorItem As IVeltaNoGraphicalEditorItem = TryCast(VeltaNoUIItem, IVeltaNoGraphicalEditorItem)
+                If VeltaNoGraphicalEditorItem Is Nothing Then Return False
+                Dim VeltaNoTextObject As VeltaNoTextObject = TryCast(VeltaNoUIItem.SourceVeltaNoObject, VeltaNoTextObject)
+                If VeltaNoTextObject IsNot Nothing Then Return True
             Next
 
             Return False
@@ -231,16 +231,16 @@ Partial Public Class SkyCadEditorForm
     ''' Returns Nothing unless exactly one graphical editor item is selected and its source is a
     ''' text object.
     ''' </summary>
-    Public Function GetSelectedTextObject() As SkyCadTextObject
-        With TryCast(ActiveView, SkyCadView)
+    Public Function GetSelectedTextObject() As VeltaNoTextObject
+        With TryCast(ActiveView, VeltaNoView)
             If .GraphicalDisplay.RootGraphicalEditorItem Is Nothing Then Return Nothing
             If .GraphicalDisplay.RootGraphicalEditorItem.Selected Then Return Nothing
-            If SelectedSkyCadUIItems.Count <> 1 Then Return Nothing
-            With SelectedSkyCadUIItems.InnerList(0)
-                Dim SkyCadGraphicalEditorItem As ISkyCadGraphicalEditorItem = TryCast(SelectedSkyCadUIItems.InnerList(0), ISkyCadGraphicalEditorItem)
-                If SkyCadGraphicalEditorItem Is Nothing Then Return Nothing
-                Dim SkyCadTextObject As SkyCadTextObject = TryCast(.SourceSkyCadObject, SkyCadTextObject)
-                If SkyCadTextObject IsNot Nothing Then Return SkyCadTextObject
+            If SelectedVeltaNoUIItems.Count <> 1 Then Return Nothing
+            With SelectedVeltaNoUIItems.InnerList(0)
+                Dim VeltaNoGraphicalEditorItem As IVeltaNoGraphicalEditorItem = TryCast(SelectedVeltaNoUIItems.InnerList(0), IVeltaNoGraphicalEditorItem)
+                If VeltaNoGraphicalEditorItem Is Nothing Then Return Nothing
+                Dim VeltaNoTextObject As VeltaNoTextObject = TryCast(.SourceVeltaNoObject, VeltaNoTextObject)
+                If VeltaNoTextObject IsNot Nothing Then Return VeltaNoTextObject
                 Return Nothing
             End With
         End With
@@ -249,9 +249,9 @@ Partial Public Class SkyCadEditorForm
         If Not IsSelectedObjectGraphicalBloc() Then Return False
         ' This cast cannot fail, because IsSelectedObjectGraphicalBloc has just confirmed a single
         ' selected graphical block.
-        Dim SkyCadGraphicalObject As SkyCadGraphicalObject = DirectCast(SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject, SkyCadGraphicalObject)
+        Dim VeltaNoGraphicalObject As VeltaNoGraphicalObject = DirectCast(SelectedVeltaNoUIItems.InnerList(0).SourceVeltaNoObject, VeltaNoGraphicalObject)
         ' A block is topmost when its top-level parent is itself.
-        If SkyCadGraphicalObject Is SkyCadGraphicalObject.TopLevelParentGraphicalObject Then Return True
+        If VeltaNoGraphicalObject Is VeltaNoGraphicalObject.TopLevelParentGraphicalObject Then Return True
         Return False
 
     End Function
@@ -260,19 +260,19 @@ Partial Public Class SkyCadEditorForm
     ''' True only for a single selected graphical editor item whose source is a graphical object.
     ''' </summary>
     Public Function IsSelectedObjectGraphicalObject() As Boolean
-        With TryCast(ActiveView, SkyCadView)
+        With TryCast(ActiveView, VeltaNoView)
             'Cant rotate if root item is selected
             If .GraphicalDisplay.RootGraphicalEditorItem Is Nothing Then Return False
             If .GraphicalDisplay.RootGraphicalEditorItem.Selected Then Return False
             'Cant rotate thumbnails
             If AreSelectedObjectsThumbnails() Then Return False
-            If SelectedSkyCadUIItems.Count <> 1 Then Return False
-            With SelectedSkyCadUIItems.InnerList(0)
+            If SelectedVeltaNoUIItems.Count <> 1 Then Return False
+            With SelectedVeltaNoUIItems.InnerList(0)
                 'Cant be rotated if unclickable item
-                Dim SkyCadGraphicalEditorItem As ISkyCadGraphicalEditorItem = TryCast(SelectedSkyCadUIItems.InnerList(0), ISkyCadGraphicalEditorItem)
-                If SkyCadGraphicalEditorItem Is Nothing Then Return False
-                Dim SkyCadGraphicalObject As SkyCadGraphicalObject = TryCast(SkyCadGraphicalEditorItem.SourceSkyCadObject, SkyCadGraphicalObject)
-                If SkyCadGraphicalObject IsNot Nothing Then Return True
+                Dim VeltaNoGraphicalEditorItem As IVeltaNoGraphicalEditorItem = TryCast(SelectedVeltaNoUIItems.InnerList(0), IVeltaNoGraphicalEditorItem)
+                If VeltaNoGraphicalEditorItem Is Nothing Then Return False
+                Dim VeltaNoGraphicalObject As VeltaNoGraphicalObject = TryCast(VeltaNoGraphicalEditorItem.SourceVeltaNoObject, VeltaNoGraphicalObject)
+                If VeltaNoGraphicalObject IsNot Nothing Then Return True
                 Return False
             End With
         End With
@@ -282,18 +282,18 @@ Partial Public Class SkyCadEditorForm
     ''' Every selected item must be a rectangle. An empty selection returns True.
     ''' </summary>
     Public Function IsSelectedObjectRectangleObject() As Boolean
-        With TryCast(ActiveView, SkyCadView)
+        With TryCast(ActiveView, VeltaNoView)
             If .GraphicalDisplay.RootGraphicalEditorItem Is Nothing Then Return False
             If .GraphicalDisplay.RootGraphicalEditorItem.Selected Then Return False
             If AreSelectedObjectsThumbnails() Then Return False
 
 
-            For Each SkyCadUIItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
+            For Each VeltaNoUIItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
                 'Cant be reshaped if unclickable item
-                Dim SkyCadGraphicalEditorItem As ISkyCadGraphicalEditorItem = TryCast(SkyCadUIItem, ISkyCadGraphicalEditorItem)
-                If SkyCadGraphicalEditorItem Is Nothing Then Return False
-                Dim SkyCadRectangleObject As SkyCadRectangleObject = TryCast(SkyCadUIItem.SourceSkyCadObject, SkyCadRectangleObject)
-                If SkyCadRectangleObject Is Nothing Then Return False
+                Dim VeltaNoGraphicalEditorItem As IVeltaNoGraphicalEditorItem = TryCast(VeltaNoUIItem, IVeltaNoGraphicalEditorItem)
+                If VeltaNoGraphicalEditorItem Is Nothing Then Return False
+                Dim VeltaNoRectangleObject As VeltaNoRectangleObject = TryCast(VeltaNoUIItem.SourceVeltaNoObject, VeltaNoRectangleObject)
+                If VeltaNoRectangleObject Is Nothing Then Return False
             Next
 
             Return True
@@ -302,9 +302,9 @@ Partial Public Class SkyCadEditorForm
     End Function
 
     Private Function IsSelectedObjectGraphicalBloc() As Boolean
-        If SelectedSkyCadUIItems.Count <> 1 Then Return False
-        Dim SkyCadGraphicalBlock As SkyCadGraphicalBlock = TryCast(SelectedSkyCadUIItems(0).SourceSkyCadObject, SkyCadGraphicalBlock)
-        If SkyCadGraphicalBlock Is Nothing Then Return False
+        If SelectedVeltaNoUIItems.Count <> 1 Then Return False
+        Dim VeltaNoGraphicalBlock As VeltaNoGraphicalBlock = TryCast(SelectedVeltaNoUIItems(0).SourceVeltaNoObject, VeltaNoGraphicalBlock)
+        If VeltaNoGraphicalBlock Is Nothing Then Return False
         Return True
     End Function
 
@@ -313,8 +313,8 @@ Partial Public Class SkyCadEditorForm
         Select Case True
             ' The two cases cover both values of ConnectionPointsDisplay, so the ribbon item
             ' always mirrors the session setting.
-            Case ElviNo.SkyCadGlobalStuff.Session.ConnectionPointsDisplay = True : ShowConnectionPointRibbonItem.Status = SkyCadRibbonItem.Statuses.Checked
-            Case ElviNo.SkyCadGlobalStuff.Session.ConnectionPointsDisplay = False : ShowConnectionPointRibbonItem.Status = SkyCadRibbonItem.Statuses.NotChecked
+            Case ElviNo.VeltaNoGlobalStuff.Session.ConnectionPointsDisplay = True : ShowConnectionPointRibbonItem.Status = VeltaNoRibbonItem.Statuses.Checked
+            Case ElviNo.VeltaNoGlobalStuff.Session.ConnectionPointsDisplay = False : ShowConnectionPointRibbonItem.Status = VeltaNoRibbonItem.Statuses.NotChecked
         End Select
     End Sub
     Public Function IsActiveTabGraphicalElement() As Boolean
@@ -340,11 +340,11 @@ Partial Public Class SkyCadEditorForm
 
             ' An empty selection counts as not thumbnails, so callers that reject thumbnails are
             ' not blocked by it.
-            If SelectedSkyCadUIItems.Count = 0 Then Return False
+            If SelectedVeltaNoUIItems.Count = 0 Then Return False
             'Return True only if every selected element is a thumbnail
-            For Each SkyCadUIItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-                Dim SkyCadThumbnailViewerItem As SkyCadThumbnailViewerItem = TryCast(SkyCadUIItem, SkyCadThumbnailViewerItem)
-                If SkyCadThumbnailViewerItem Is Nothing Then
+            For Each VeltaNoUIItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+                Dim VeltaNoThumbnailViewerItem As VeltaNoThumbnailViewerItem = TryCast(VeltaNoUIItem, VeltaNoThumbnailViewerItem)
+                If VeltaNoThumbnailViewerItem Is Nothing Then
                     Return False
                 End If
             Next
@@ -355,7 +355,7 @@ Partial Public Class SkyCadEditorForm
     End Function
 
 
-    Private Function GetRibbonItemToCallOnDoubleClick(ByVal UIMenuAndRibbonTemplate As ElviNo.SkyCadMenuAndRibbonTemplate) As ElviNo.SkyCadRibbonItem
+    Private Function GetRibbonItemToCallOnDoubleClick(ByVal UIMenuAndRibbonTemplate As ElviNo.VeltaNoMenuAndRibbonTemplate) As ElviNo.VeltaNoRibbonItem
 
         ' Cases are tried in order. A layout representation opens a view from any view, other
         ' graphical elements open a view only from the main view, and everything else runs

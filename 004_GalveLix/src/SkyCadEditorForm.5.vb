@@ -1,13 +1,13 @@
 Imports WW
 Imports System.Drawing.Drawing2D
 Imports ElviNo
-Imports ElviNo.SkyCadInterfaces
+Imports ElviNo.VeltaNoInterfaces
 Imports RalraRia
 
 
-Partial Public Class SkyCadEditorForm
-    Inherits SkyCadForm
-    Implements ISkyCadMainEditor
+Partial Public Class VeltaNoEditorForm
+    Inherits VeltaNoForm
+    Implements IVeltaNoMainEditor
 
 
 #Region "Private Methods"
@@ -20,32 +20,32 @@ Partial Public Class SkyCadEditorForm
         End If
         ' Grid snap is checked first, so it wins when both items are selected.
         Select Case True
-            Case GraphicalDisplaySnapOrUnsnapToGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Selected
-                SkyCadGlobalStuff.Session.DefaultSnapStatus = SkyCadGraphicalElement.GridSnapStatuses.GridSnap
-            Case GraphicalDisplaySnapOrUnSnapToSubGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Selected
-                SkyCadGlobalStuff.Session.DefaultSnapStatus = SkyCadGraphicalElement.GridSnapStatuses.SubGridSnap
+            Case GraphicalDisplaySnapOrUnsnapToGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Selected
+                VeltaNoGlobalStuff.Session.DefaultSnapStatus = VeltaNoGraphicalElement.GridSnapStatuses.GridSnap
+            Case GraphicalDisplaySnapOrUnSnapToSubGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Selected
+                VeltaNoGlobalStuff.Session.DefaultSnapStatus = VeltaNoGraphicalElement.GridSnapStatuses.SubGridSnap
             Case Else
-                SkyCadGlobalStuff.Session.DefaultSnapStatus = SkyCadGraphicalElement.GridSnapStatuses.Inactive
+                VeltaNoGlobalStuff.Session.DefaultSnapStatus = VeltaNoGraphicalElement.GridSnapStatuses.Inactive
         End Select
     End Sub
 
 
-    Private Sub ShowOrHideGrid(ByVal RibbonItem As SkyCadRibbonItem)
+    Private Sub ShowOrHideGrid(ByVal RibbonItem As VeltaNoRibbonItem)
         ' Grid and sub-grid display are toggled as a pair, so showing or hiding one sets the other
         ' item back to idle.
-        GraphicalDisplayShowOrHideSubGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Idle
-        SkyCadGlobalStuff.Session.CloseUserFunctionCall(RibbonItem.FunctionCall)
+        GraphicalDisplayShowOrHideSubGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Idle
+        VeltaNoGlobalStuff.Session.CloseUserFunctionCall(RibbonItem.FunctionCall)
         Me.Refresh()
     End Sub
 
-    Private Sub ShowOrHideSubGrid(ByVal RibbonItem As SkyCadRibbonItem)
-        GraphicalDisplayShowOrHideGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Idle
-        SkyCadGlobalStuff.Session.CloseUserFunctionCall(RibbonItem.FunctionCall)
+    Private Sub ShowOrHideSubGrid(ByVal RibbonItem As VeltaNoRibbonItem)
+        GraphicalDisplayShowOrHideGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Idle
+        VeltaNoGlobalStuff.Session.CloseUserFunctionCall(RibbonItem.FunctionCall)
         Me.Refresh()
     End Sub
 
 
-    Private Sub CheckForViewFunctions(ByVal RibbonItem As ElviNo.SkyCadRibbonItem)
+    Private Sub CheckForViewFunctions(ByVal RibbonItem As ElviNo.VeltaNoRibbonItem)
         If ActiveView Is MainView Then
             Exit Sub
         End If
@@ -75,10 +75,10 @@ Partial Public Class SkyCadEditorForm
         If MainEditorContainer.ViewTray.ActiveView IsNot Nothing Then
             MainEditorContainer.ViewTray.ActiveView.GraphicalDisplayZoomAll(True)
         End If
-        SkyCadGlobalStuff.Session.CloseUserFunctionCall("Zoom all")
+        VeltaNoGlobalStuff.Session.CloseUserFunctionCall("Zoom all")
     End Sub
 
-    Protected Overrides Sub ZoomWindow(ByVal RibbonItem As SkyCadRibbonItem)
+    Protected Overrides Sub ZoomWindow(ByVal RibbonItem As VeltaNoRibbonItem)
         MainView.GraphicalDisplay.SetZoomWindow(RibbonItem)
         If MainEditorContainer.ViewTray.ActiveView IsNot Nothing Then
             MainEditorContainer.ViewTray.ActiveView.GraphicalDisplay.SetZoomWindow(RibbonItem)
@@ -95,7 +95,7 @@ Partial Public Class SkyCadEditorForm
             Dim CurrentIdleFunction As String = FormRibbon.CurrentIdleFunction
             If CurrentIdleFunction <> "" Then
                 FormRibbon.ResetIdleFunctions()
-                Dim CurrentView = TryCast(ActiveView, SkyCadView)
+                Dim CurrentView = TryCast(ActiveView, VeltaNoView)
                 If CurrentView IsNot Nothing AndAlso CloseGraphicalEditorUserFunctionCallRequired Then
                     CurrentView.GraphicalDisplay.CloseGraphicalEditorUserFunctionCall(CurrentIdleFunction)
                 End If
@@ -108,7 +108,7 @@ Partial Public Class SkyCadEditorForm
             LayoutInstancesToLink = Nothing
 
             If SymbolsOnAxisItem IsNot Nothing Then
-                SymbolsOnAxisItem.Status = SkyCadRibbonItem.Statuses.Idle
+                SymbolsOnAxisItem.Status = VeltaNoRibbonItem.Statuses.Idle
             End If
 
             MainEditorContainer.LibraryEditor.ThumbnailLocked = False
@@ -119,11 +119,11 @@ Partial Public Class SkyCadEditorForm
             RailBeingInserted = Nothing
             ElementsToLayout = Nothing
             ListBlockToSplit = Nothing
-            SkyCadStretchableLayoutInstance.Point1BeingMoved = False
-            SkyCadGlobalStuff.Session.ListViewBeingInserted = Nothing
-            SkyCadConstructionPoint.MouseCapturedConstructionPoint = Nothing
-            SkyCadConstructionPoint.DrawObjectFromMovedConstructionPoint = False
-            SkyCadConstructionPoint.ConstructionPointMouseDelta = New Point
+            VeltaNoStretchableLayoutInstance.Point1BeingMoved = False
+            VeltaNoGlobalStuff.Session.ListViewBeingInserted = Nothing
+            VeltaNoConstructionPoint.MouseCapturedConstructionPoint = Nothing
+            VeltaNoConstructionPoint.DrawObjectFromMovedConstructionPoint = False
+            VeltaNoConstructionPoint.ConstructionPointMouseDelta = New Point
         Catch ex As Exception
 
         End Try
@@ -131,8 +131,8 @@ Partial Public Class SkyCadEditorForm
         ' main element. Otherwise the tree root row is selected.
         If SelectActiveTab Then
             Try
-                If MainEditorContainer.ViewTray.ActiveView IsNot Nothing AndAlso MainEditorContainer.ViewTray.ActiveView.TreeView.RootRow.SourceSkyCadObject IsNot Nothing Then
-                    If Not (MainEditorContainer.ViewTray.ActiveView.GraphicalDisplayShown AndAlso MainEditorContainer.ViewTray.ActiveView.GraphicalDisplay.MainSkyCadGraphicalElement IsNot Nothing) Then
+                If MainEditorContainer.ViewTray.ActiveView IsNot Nothing AndAlso MainEditorContainer.ViewTray.ActiveView.TreeView.RootRow.SourceVeltaNoObject IsNot Nothing Then
+                    If Not (MainEditorContainer.ViewTray.ActiveView.GraphicalDisplayShown AndAlso MainEditorContainer.ViewTray.ActiveView.GraphicalDisplay.MainVeltaNoGraphicalElement IsNot Nothing) Then
                         MainEditorContainer.ViewTray.ActiveView.TreeView.RootRow.Selected = True
                     Else
                         MainEditorContainer.ViewTray.ActiveView.GraphicalDisplay.RootGraphicalEditorItem.Selected = True
@@ -149,10 +149,10 @@ Partial Public Class SkyCadEditorForm
     ''' of them skips the whole refresh, including the undo/redo statuses.
     ''' </summary>
     Public Overrides Sub Refresh()
-        If SkyCadThreadingProcess.ThreadingInProcess Then
+        If VeltaNoThreadingProcess.ThreadingInProcess Then
             Exit Sub
         End If
-        If SkyCadGlobalStuff.Session.SuspendRefresh Then
+        If VeltaNoGlobalStuff.Session.SuspendRefresh Then
             Exit Sub
         End If
         If Not Visible Then
@@ -177,7 +177,7 @@ Partial Public Class SkyCadEditorForm
         If DarkScreen IsNot Nothing AndAlso FormRibbon IsNot Nothing Then
             If FormRibbon.RibbonTemplate IsNot Nothing Then
                 Dim DefineKeyBoardShortCutRibbonItem = FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("DefineKeyBoardShortCut")
-                If DefineKeyBoardShortCutRibbonItem IsNot Nothing AndAlso DefineKeyBoardShortCutRibbonItem.Status = SkyCadRibbonItem.Statuses.Selected Then
+                If DefineKeyBoardShortCutRibbonItem IsNot Nothing AndAlso DefineKeyBoardShortCutRibbonItem.Status = VeltaNoRibbonItem.Statuses.Selected Then
                     If Not MainEditorContainer.LowerSplitContainer.Panel2Collapsed Then
                         ' With the lower panel open, the width covers the collapse button, the
                         ' main view, the view tray and one splitter. With it collapsed, the width
@@ -198,26 +198,26 @@ Partial Public Class SkyCadEditorForm
     ''' below works from the items selected on entry. Grid rows are passed as rows and other items
     ''' as their source objects.
     ''' </summary>
-    Private Overloads Function OpenView() As ISkyCadView
-        Dim LastAddedView As SkyCadView = Nothing
+    Private Overloads Function OpenView() As IVeltaNoView
+        Dim LastAddedView As VeltaNoView = Nothing
         Dim ListObjectsToShow As New List(Of Object)
-        For Each CurrentUIItem In SelectedSkyCadUIItems.InnerList
-            If CurrentUIItem.SourceSkyCadObject IsNot Nothing Then
-                Dim CurrentGridRow = TryCast(CurrentUIItem, SkyCadGridRow)
+        For Each CurrentUIItem In SelectedVeltaNoUIItems.InnerList
+            If CurrentUIItem.SourceVeltaNoObject IsNot Nothing Then
+                Dim CurrentGridRow = TryCast(CurrentUIItem, VeltaNoGridRow)
                 If CurrentGridRow IsNot Nothing Then
                     ListObjectsToShow.Add(CurrentGridRow)
                 Else
-                    ListObjectsToShow.Add(CurrentUIItem.SourceSkyCadObject)
+                    ListObjectsToShow.Add(CurrentUIItem.SourceVeltaNoObject)
                 End If
 
             End If
         Next
         For Each CurrentSourceObject In ListObjectsToShow
-            Dim CurrentGridRow = TryCast(CurrentSourceObject, SkyCadGridRow)
-            Dim CurrentFunctionCall = TryCast(CurrentSourceObject, SkyCadGraphicalObject)
-            Dim CurrentLibrary = TryCast(CurrentSourceObject, SkyCadLibrary)
-            Dim CurrentLayoutRepresentation = TryCast(CurrentSourceObject, SkyCadLayoutRepresentation)
-            Dim CurrentLayoutInstance = TryCast(CurrentSourceObject, SkyCadLayoutInstance)
+            Dim CurrentGridRow = TryCast(CurrentSourceObject, VeltaNoGridRow)
+            Dim CurrentFunctionCall = TryCast(CurrentSourceObject, VeltaNoGraphicalObject)
+            Dim CurrentLibrary = TryCast(CurrentSourceObject, VeltaNoLibrary)
+            Dim CurrentLayoutRepresentation = TryCast(CurrentSourceObject, VeltaNoLayoutRepresentation)
+            Dim CurrentLayoutInstance = TryCast(CurrentSourceObject, VeltaNoLayoutInstance)
             ' Objects of any other type are skipped. The result is the last view added, or Nothing
             ' if no view was added.
             Select Case True
@@ -226,7 +226,7 @@ Partial Public Class SkyCadEditorForm
                 Case CurrentGridRow IsNot Nothing
                     LastAddedView = MainEditorContainer.ViewTray.AddView(CurrentGridRow)
                 Case CurrentLayoutRepresentation IsNot Nothing AndAlso CurrentLayoutRepresentation.RepresentationOf IsNot Nothing
-                    LastAddedView = MainEditorContainer.ViewTray.AddView(CType(CurrentLayoutRepresentation.RepresentationOf, SkyCadGraphicalElement))
+                    LastAddedView = MainEditorContainer.ViewTray.AddView(CType(CurrentLayoutRepresentation.RepresentationOf, VeltaNoGraphicalElement))
                 Case CurrentFunctionCall IsNot Nothing
                     LastAddedView = MainEditorContainer.ViewTray.AddView(CurrentFunctionCall)
             End Select
@@ -236,7 +236,7 @@ Partial Public Class SkyCadEditorForm
     End Function
 
 
-    Public Overrides Sub AddToSelectedItems(Item As ElviNo.SkyCadInterfaces.ISkyCadUIItem, Optional ByVal SkipSetRibbon As Boolean = False, Optional ByVal DontClearSelection As Boolean = False,
+    Public Overrides Sub AddToSelectedItems(Item As ElviNo.VeltaNoInterfaces.IVeltaNoUIItem, Optional ByVal SkipSetRibbon As Boolean = False, Optional ByVal DontClearSelection As Boolean = False,
                                             Optional ByVal FromMultiSelection As Boolean = False)
         'set selected library or view in option panel
         If MainEditorContainer Is Nothing Then
@@ -248,19 +248,19 @@ Partial Public Class SkyCadEditorForm
 
         If Not SkipSetRibbon Then
             If MainEditorContainer.LibraryEditor.CurrentLibrary IsNot Nothing Then
-                MainEditorContainer.LibraryEditor.SetLibrary(Item.SourceSkyCadObject)
+                MainEditorContainer.LibraryEditor.SetLibrary(Item.SourceVeltaNoObject)
             End If
             ' The preview in MainView follows the selection only for items from other views that
             ' are not thumbnail viewer items. Items from MainView leave the preview as it is.
             If MainView IsNot Nothing AndAlso Item.GetView IsNot MainView Then
-                Dim CurrentThumbnailViewerItem = TryCast(Item, SkyCadThumbnailViewerItem)
-                If CurrentThumbnailViewerItem Is Nothing And Item.SourceSkyCadObject IsNot Nothing Then
-                    Dim CurrentBlock = TryCast(Item.SourceSkyCadObject, SkyCadWorkBlock)
-                    Dim CurrentWorkObject = TryCast(Item.SourceSkyCadObject, SkyCadWorkObject)
-                    Dim CurrentGraphicalElement = TryCast(Item.SourceSkyCadObject, SkyCadGraphicalElement)
-                    Dim CurrentLayoutInstance = TryCast(Item.SourceSkyCadObject, SkyCadLayoutInstance)
-                    Dim CurrentGraphicalTerminalJunction = TryCast(Item.SourceSkyCadObject, SkyCadGraphicalTerminalJunction)
-                    Dim CurrentGraphicalGrouping = TryCast(Item.SourceSkyCadObject, SkyCadGraphicalGrouping)
+                Dim CurrentThumbnailViewerItem = TryCast(Item, VeltaNoThumbnailViewerItem)
+                If CurrentThumbnailViewerItem Is Nothing And Item.SourceVeltaNoObject IsNot Nothing Then
+                    Dim CurrentBlock = TryCast(Item.SourceVeltaNoObject, VeltaNoWorkBlock)
+                    Dim CurrentWorkObject = TryCast(Item.SourceVeltaNoObject, VeltaNoWorkObject)
+                    Dim CurrentGraphicalElement = TryCast(Item.SourceVeltaNoObject, VeltaNoGraphicalElement)
+                    Dim CurrentLayoutInstance = TryCast(Item.SourceVeltaNoObject, VeltaNoLayoutInstance)
+                    Dim CurrentGraphicalTerminalJunction = TryCast(Item.SourceVeltaNoObject, VeltaNoGraphicalTerminalJunction)
+                    Dim CurrentGraphicalGrouping = TryCast(Item.SourceVeltaNoObject, VeltaNoGraphicalGrouping)
                     ' The first matching case wins. A work block with an image shows its
                     ' represented work object. A work object that is not a graphical element shows
                     ' itself. A layout instance shows the parent work object of what it
@@ -269,17 +269,17 @@ Partial Public Class SkyCadEditorForm
                     ' Anything else clears the preview.
                     Select Case True
                         Case CurrentBlock IsNot Nothing AndAlso CurrentBlock.RepresentedWorkObject IsNot Nothing AndAlso CurrentBlock.RepresentedWorkObject.HasImageDefined
-                            MainView.GraphicalDisplay.SourceSkyCadObject = CurrentBlock.RepresentedWorkObject
+                            MainView.GraphicalDisplay.SourceVeltaNoObject = CurrentBlock.RepresentedWorkObject
                         Case CurrentWorkObject IsNot Nothing And CurrentGraphicalElement Is Nothing
-                            MainView.GraphicalDisplay.SourceSkyCadObject = CurrentWorkObject
+                            MainView.GraphicalDisplay.SourceVeltaNoObject = CurrentWorkObject
                         Case CurrentLayoutInstance IsNot Nothing AndAlso CurrentLayoutInstance.InstanceOf IsNot Nothing AndAlso CurrentLayoutInstance.InstanceOf.ParentWorkObject IsNot Nothing
-                            MainView.GraphicalDisplay.SourceSkyCadObject = CurrentLayoutInstance.InstanceOf.ParentWorkObject
-                        Case CurrentGraphicalTerminalJunction IsNot Nothing AndAlso CurrentGraphicalTerminalJunction.RepresentedJunction IsNot Nothing AndAlso CurrentGraphicalTerminalJunction.RepresentedJunction.ParentTerminal IsNot Nothing AndAlso CType(CurrentGraphicalTerminalJunction.RepresentedJunction.ParentTerminal, SkyCadWorkObject).HasImageDefined
-                            MainView.GraphicalDisplay.SourceSkyCadObject = CurrentGraphicalTerminalJunction.RepresentedJunction.ParentTerminal
+                            MainView.GraphicalDisplay.SourceVeltaNoObject = CurrentLayoutInstance.InstanceOf.ParentWorkObject
+                        Case CurrentGraphicalTerminalJunction IsNot Nothing AndAlso CurrentGraphicalTerminalJunction.RepresentedJunction IsNot Nothing AndAlso CurrentGraphicalTerminalJunction.RepresentedJunction.ParentTerminal IsNot Nothing AndAlso CType(CurrentGraphicalTerminalJunction.RepresentedJunction.ParentTerminal, VeltaNoWorkObject).HasImageDefined
+                            MainView.GraphicalDisplay.SourceVeltaNoObject = CurrentGraphicalTerminalJunction.RepresentedJunction.ParentTerminal
                         Case CurrentGraphicalGrouping IsNot Nothing AndAlso CurrentGraphicalGrouping.TopLevelParentGraphicalObject Is CurrentGraphicalGrouping
-                            MainView.GraphicalDisplay.SourceSkyCadObject = CurrentGraphicalGrouping
+                            MainView.GraphicalDisplay.SourceVeltaNoObject = CurrentGraphicalGrouping
                         Case Else
-                            MainView.GraphicalDisplay.SourceSkyCadObject = Nothing
+                            MainView.GraphicalDisplay.SourceVeltaNoObject = Nothing
                     End Select
                 End If
             End If
@@ -288,25 +288,25 @@ Partial Public Class SkyCadEditorForm
         ' Library cells kept from the previous selection are filled with the newly selected item
         ' before the list is rebuilt. A cell selected now is therefore filled by the next
         ' selection, not this one.
-        For Each CurrentSkyCadLibraryObjectGraphicalCell In LastSelectedLibraryObjectCells
-            CurrentSkyCadLibraryObjectGraphicalCell.FillValueHolderValueIfRequired(Item)
+        For Each CurrentVeltaNoLibraryObjectGraphicalCell In LastSelectedLibraryObjectCells
+            CurrentVeltaNoLibraryObjectGraphicalCell.FillValueHolderValueIfRequired(Item)
         Next
         LastSelectedLibraryObjectCells.Clear()
 
         ' This runs after the base call, so the list is rebuilt from the selection that includes
         ' Item.
-        For Each CurrentUIItem In SelectedSkyCadUIItems.InnerList
-            Dim CurrentSkyCadLibraryObjectGraphicalCell = TryCast(CurrentUIItem, SkyCadLibraryObjectGridCell)
-            If CurrentSkyCadLibraryObjectGraphicalCell IsNot Nothing Then
-                LastSelectedLibraryObjectCells.Add(CurrentSkyCadLibraryObjectGraphicalCell)
+        For Each CurrentUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim CurrentVeltaNoLibraryObjectGraphicalCell = TryCast(CurrentUIItem, VeltaNoLibraryObjectGridCell)
+            If CurrentVeltaNoLibraryObjectGraphicalCell IsNot Nothing Then
+                LastSelectedLibraryObjectCells.Add(CurrentVeltaNoLibraryObjectGraphicalCell)
             End If
         Next
 
         ' Selecting a main tree row whose object already has an open tab activates that tab
         ' instead of opening another.
-        Dim CurrentSkyCadGridRow = TryCast(Item, SkyCadGridRow)
-        If CurrentSkyCadGridRow IsNot Nothing AndAlso CurrentSkyCadGridRow.GetView Is MainView Then
-            Dim CurrentWorkObject = TryCast(CurrentSkyCadGridRow.SourceSkyCadObject, SkyCadGraphicalObject)
+        Dim CurrentVeltaNoGridRow = TryCast(Item, VeltaNoGridRow)
+        If CurrentVeltaNoGridRow IsNot Nothing AndAlso CurrentVeltaNoGridRow.GetView Is MainView Then
+            Dim CurrentWorkObject = TryCast(CurrentVeltaNoGridRow.SourceVeltaNoObject, VeltaNoGraphicalObject)
             If CurrentWorkObject IsNot Nothing Then
                 Dim CurrentOpenedView = MainEditorContainer.ViewTray.GetViewFromRootGraphicalObject(CurrentWorkObject)
                 If CurrentOpenedView IsNot Nothing Then
@@ -327,9 +327,9 @@ Partial Public Class SkyCadEditorForm
     ''' The preview is replaced only when the block's work object has an image. Otherwise the
     ''' current preview stays.
     ''' </summary>
-    Public Sub ResetMainViewGraphicalDisplaySourceObject(NewSourceWorkBlock As SkyCadWorkBlock)
+    Public Sub ResetMainViewGraphicalDisplaySourceObject(NewSourceWorkBlock As VeltaNoWorkBlock)
         If NewSourceWorkBlock IsNot Nothing AndAlso NewSourceWorkBlock.RepresentedWorkObject IsNot Nothing AndAlso NewSourceWorkBlock.RepresentedWorkObject.HasImageDefined Then
-            MainView.GraphicalDisplay.SourceSkyCadObject = NewSourceWorkBlock.RepresentedWorkObject
+            MainView.GraphicalDisplay.SourceVeltaNoObject = NewSourceWorkBlock.RepresentedWorkObject
         End If
     End Sub
 
@@ -337,17 +337,17 @@ Partial Public Class SkyCadEditorForm
     ''' The fallback selection is the active view's graphical root for graphical editor items, and
     ''' its tree root row for anything else. Without an active view, the base rule applies.
     ''' </summary>
-    Protected Overrides Sub SetAlternativeSelectedItem(ByVal CurrentlySelectedItem As SkyCadInterfaces.ISkyCadUIItem)
+    Protected Overrides Sub SetAlternativeSelectedItem(ByVal CurrentlySelectedItem As VeltaNoInterfaces.IVeltaNoUIItem)
         If MainEditorContainer Is Nothing Then
             Exit Sub
         End If
-        Dim ActiveSkyCadView = MainEditorContainer.ViewTray.ActiveView
-        If ActiveSkyCadView IsNot Nothing Then
+        Dim ActiveVeltaNoView = MainEditorContainer.ViewTray.ActiveView
+        If ActiveVeltaNoView IsNot Nothing Then
             Select Case True
-                Case TypeOf CurrentlySelectedItem Is SkyCadGraphicalEditorItem
-                    AlternativeSelectedItem = ActiveSkyCadView.GraphicalDisplay.RootGraphicalEditorItem
+                Case TypeOf CurrentlySelectedItem Is VeltaNoGraphicalEditorItem
+                    AlternativeSelectedItem = ActiveVeltaNoView.GraphicalDisplay.RootGraphicalEditorItem
                 Case Else
-                    AlternativeSelectedItem = ActiveSkyCadView.TreeView.RootRow
+                    AlternativeSelectedItem = ActiveVeltaNoView.TreeView.RootRow
             End Select
         Else
             MyBase.SetAlternativeSelectedItem(CurrentlySelectedItem)
@@ -358,13 +358,13 @@ Partial Public Class SkyCadEditorForm
     ''' If the Delete item targets the active view's root object, that caller is swapped for the
     ''' view itself, so Delete is routed to the view. This needs an active view.
     ''' </summary>
-    Private Sub ReplaceDeleteForRootObjectIfNeeded(ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate)
-        Dim CurrentRibbonItem As SkyCadRibbonItem
+    Private Sub ReplaceDeleteForRootObjectIfNeeded(ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate)
+        Dim CurrentRibbonItem As VeltaNoRibbonItem
         CurrentRibbonItem = UIMenuAndRibbonTemplate.GetRibbonItemByFunctionCall("Delete")
         If CurrentRibbonItem IsNot Nothing Then
-            Dim CurrentCallerObject As ISkyCadMenuCaller = Nothing
+            Dim CurrentCallerObject As IVeltaNoMenuCaller = Nothing
             For Each UIItemCurrentCallerObject In CurrentRibbonItem.CallerObjects
-                If UIItemCurrentCallerObject Is MainEditorContainer.ViewTray.ActiveView.TreeView.RootRow.SourceSkyCadObject Then
+                If UIItemCurrentCallerObject Is MainEditorContainer.ViewTray.ActiveView.TreeView.RootRow.SourceVeltaNoObject Then
                     CurrentCallerObject = UIItemCurrentCallerObject
                 End If
             Next
@@ -393,16 +393,16 @@ Partial Public Class SkyCadEditorForm
     ''' The form closes only if the session agrees to quit.
     ''' </summary>
     Public Overrides Sub Close()
-        If SkyCadGlobalStuff.Session.Quit(False) Then
+        If VeltaNoGlobalStuff.Session.Quit(False) Then
             MyBase.Close()
         End If
     End Sub
 
-    Public Overloads Function OpenView(UItem As ISkyCadUIItem) As ISkyCadView Implements ISkyCadMainEditor.OpenView
+    Public Overloads Function OpenView(UItem As IVeltaNoUIItem) As IVeltaNoView Implements IVeltaNoMainEditor.OpenView
         Return MainEditorContainer.ViewTray.AddView(UItem)
     End Function
 
-    Public Overrides Function OpenView(ByVal SourceGraphicalElement As SkyCadGraphicalElement) As ISkyCadView
+    Public Overrides Function OpenView(ByVal SourceGraphicalElement As VeltaNoGraphicalElement) As IVeltaNoView
         Return MainEditorContainer.ViewTray.AddView(SourceGraphicalElement, True)
     End Function
 
@@ -414,7 +414,7 @@ Partial Public Class SkyCadEditorForm
     ''' <param name="SkipRootSelection"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Overrides Function OpenView(ByVal SourceObject As SkyCadObject, Optional ByVal ApplyFullZoom As Boolean = False, Optional ByVal SkipRootSelection As Boolean = False) As ISkyCadView
+    Public Overrides Function OpenView(ByVal SourceObject As VeltaNoObject, Optional ByVal ApplyFullZoom As Boolean = False, Optional ByVal SkipRootSelection As Boolean = False) As IVeltaNoView
         Return MainEditorContainer.ViewTray.AddView(SourceObject, , , ApplyFullZoom, SkipRootSelection)
     End Function
 
@@ -422,13 +422,13 @@ Partial Public Class SkyCadEditorForm
     ''' An empty or whitespace path returns Nothing. Only the first loaded object is used. It must
     ''' be a work object and an active UI must exist, and it opens with full zoom.
     ''' </summary>
-    Public Overrides Function OpenView(ByVal FullFilePath As String) As ISkyCadView
-        Dim ReturnedView As ISkyCadView = Nothing
+    Public Overrides Function OpenView(ByVal FullFilePath As String) As IVeltaNoView
+        Dim ReturnedView As IVeltaNoView = Nothing
         If FullFilePath IsNot Nothing AndAlso FullFilePath.Trim <> "" Then
-            Dim ListNewBaseObjects = SkyCadGlobalStuff.Session.LoadWorkObject(FullFilePath, False)
+            Dim ListNewBaseObjects = VeltaNoGlobalStuff.Session.LoadWorkObject(FullFilePath, False)
             If ListNewBaseObjects IsNot Nothing AndAlso ListNewBaseObjects.Count > 0 Then
-                Dim NewWorkObject = TryCast(ListNewBaseObjects(0), SkyCadWorkObject)
-                If NewWorkObject IsNot Nothing AndAlso SkyCadGlobalStuff.Session.ActiveUI IsNot Nothing Then
+                Dim NewWorkObject = TryCast(ListNewBaseObjects(0), VeltaNoWorkObject)
+                If NewWorkObject IsNot Nothing AndAlso VeltaNoGlobalStuff.Session.ActiveUI IsNot Nothing Then
                     ReturnedView = OpenView(NewWorkObject, True)
                 End If
             End If
@@ -448,26 +448,26 @@ Partial Public Class SkyCadEditorForm
     ''' active tab gets ";IsActive". Example: "S0" + newline + "S1" + newline + "S2;IsActive". Any
     ''' exception makes the whole result "".
     ''' </summary>
-    Public Overrides Function GetUIStatsForWorkObject(ByVal WorkObject As SkyCadWorkObject) As String
+    Public Overrides Function GetUIStatsForWorkObject(ByVal WorkObject As VeltaNoWorkObject) As String
         Dim ReturnedValue As String = ""
         Try
             If MainView Is Nothing Then
                 Return ReturnedValue
             End If
             For Each CurrentGridRowExecutedQuery In MainView.TreeView.RootRow.ExecutedQueries
-                For Each CurrentSkyCadGridRow In CurrentGridRowExecutedQuery.Rows
-                    If CurrentSkyCadGridRow.SourceSkyCadObject Is WorkObject Then
-                        ReturnedValue = CurrentSkyCadGridRow.GetUIStateForGridRow
+                For Each CurrentVeltaNoGridRow In CurrentGridRowExecutedQuery.Rows
+                    If CurrentVeltaNoGridRow.SourceVeltaNoObject Is WorkObject Then
+                        ReturnedValue = CurrentVeltaNoGridRow.GetUIStateForGridRow
                         ' Exit For leaves only the inner loop, so a later executed query that also
                         ' holds the object overwrites the value.
                         Exit For
                     End If
                 Next
             Next
-            For Each SkyCadViewTab In MainEditorContainer.ViewTray.ViewTabTray.Tabs
-                If SkyCadViewTab.View.TreeView.RootRow.SourceSkyCadObject.IsSubObjectOf(WorkObject) Then
-                    ReturnedValue += vbNewLine + SkyCadViewTab.View.TreeView.RootRow.GetUIStateForGridRow
-                    If MainEditorContainer.ViewTray.ActiveView Is SkyCadViewTab.View Then
+            For Each VeltaNoViewTab In MainEditorContainer.ViewTray.ViewTabTray.Tabs
+                If VeltaNoViewTab.View.TreeView.RootRow.SourceVeltaNoObject.IsSubObjectOf(WorkObject) Then
+                    ReturnedValue += vbNewLine + VeltaNoViewTab.View.TreeView.RootRow.GetUIStateForGridRow
+                    If MainEditorContainer.ViewTray.ActiveView Is VeltaNoViewTab.View Then
                         ReturnedValue += ";IsActive"
                     End If
                 End If
@@ -483,7 +483,7 @@ Partial Public Class SkyCadEditorForm
     ''' nothing. So does a work object that has no row in the main tree, and that check comes before
     ''' refresh is suspended.
     ''' </summary>
-    Public Overrides Sub SetUIStatsForWorkObject(ByVal WorkObject As SkyCadWorkObject)
+    Public Overrides Sub SetUIStatsForWorkObject(ByVal WorkObject As VeltaNoWorkObject)
         If WorkObject.UIStateWhenLastClosed.Trim = "" Then
             Return
         End If
@@ -494,10 +494,10 @@ Partial Public Class SkyCadEditorForm
         End If
         ' While SuspendRefresh is True, Refresh returns at once, so the views opened below do not
         ' each repaint the window. It is set back to False at the end of this method.
-        SkyCadGlobalStuff.Session.SuspendRefresh = True
+        VeltaNoGlobalStuff.Session.SuspendRefresh = True
         RootGridRow.SetQueriesAtItemLoad(StateArray(0))
         IsAutomaticallyOpeningViews = True
-        Dim ViewToBeActivated As SkyCadView = Nothing
+        Dim ViewToBeActivated As VeltaNoView = Nothing
         ' Entries are replayed from the last one down to index 1, and index 0 has already been
         ' applied to the main tree row. When several entries report True, the one with the lowest
         ' index ends up as the tab to activate.
@@ -505,9 +505,9 @@ Partial Public Class SkyCadEditorForm
             Dim CurrentStateArray = StateArray(CurrentIndex).Split(";"c)
             ' The first ';' field of each entry is a hierarchical path. Entries whose object can
             ' no longer be found by that path are skipped.
-            Dim CurrentSkyCadObject = SkyCadGlobalStuff.Session.GetObjectByHierarchicalPath(CurrentStateArray(0))
-            If CurrentSkyCadObject IsNot Nothing Then
-                Dim NewView = MainEditorContainer.ViewTray.AddView(CurrentSkyCadObject, , , False)
+            Dim CurrentVeltaNoObject = VeltaNoGlobalStuff.Session.GetObjectByHierarchicalPath(CurrentStateArray(0))
+            If CurrentVeltaNoObject IsNot Nothing Then
+                Dim NewView = MainEditorContainer.ViewTray.AddView(CurrentVeltaNoObject, , , False)
                 If NewView.TreeView.RootRow.SetQueriesAtItemLoad(StateArray(CurrentIndex)) Then
                     ViewToBeActivated = NewView
                 End If
@@ -519,40 +519,40 @@ Partial Public Class SkyCadEditorForm
             MainEditorContainer.ViewTray.ViewTabTray.ActiveTab = ViewToBeActivated.ParentViewTab
         End If
         ShowOptionsViewIfNeeded()
-        SkyCadGlobalStuff.Session.SuspendRefresh = False
+        VeltaNoGlobalStuff.Session.SuspendRefresh = False
     End Sub
 
     Public Sub InitaliseZoomAllForAllViews()
-        MainView.GraphicalDisplay.ParentSkyCadContainer.ZoomAll()
-        For Each CurrentSkyCadViewTab In MainEditorContainer.ViewTray.ViewTabTray.Tabs
-            CurrentSkyCadViewTab.View.GraphicalDisplay.ParentSkyCadContainer.ZoomAll()
+        MainView.GraphicalDisplay.ParentVeltaNoContainer.ZoomAll()
+        For Each CurrentVeltaNoViewTab In MainEditorContainer.ViewTray.ViewTabTray.Tabs
+            CurrentVeltaNoViewTab.View.GraphicalDisplay.ParentVeltaNoContainer.ZoomAll()
         Next
     End Sub
 
     ''' <summary>
     ''' Only closing the main view closes the form. Other views are ignored here.
     ''' </summary>
-    Public Overrides Sub CloseView(ByVal CurrentView As SkyCadView)
+    Public Overrides Sub CloseView(ByVal CurrentView As VeltaNoView)
         If CurrentView Is MainView Then
             Close()
         End If
     End Sub
 
     Public Overrides Sub SelectLastCreatedObject()
-        Dim CurrentSkyCadTreeView = TryCast(ActiveView, SkyCadView)
-        If CurrentSkyCadTreeView Is Nothing Then
+        Dim CurrentVeltaNoTreeView = TryCast(ActiveView, VeltaNoView)
+        If CurrentVeltaNoTreeView Is Nothing Then
             Exit Sub
         End If
-        If CurrentSkyCadTreeView.Panel1Collapsed Then
+        If CurrentVeltaNoTreeView.Panel1Collapsed Then
             Exit Sub
         End If
-        Dim CurrentSkyCadSheet = TryCast(SkyCadGlobalStuff.Session.LastCreatedObject, SkyCadSheet)
-        If CurrentSkyCadSheet IsNot Nothing Then
-            CurrentSkyCadTreeView.TreeView.SelectLastCreatedObject()
+        Dim CurrentVeltaNoSheet = TryCast(VeltaNoGlobalStuff.Session.LastCreatedObject, VeltaNoSheet)
+        If CurrentVeltaNoSheet IsNot Nothing Then
+            CurrentVeltaNoTreeView.TreeView.SelectLastCreatedObject()
         End If
     End Sub
 
-    Public Overrides Sub SizeMainViewWidthAccordingToTreeView(TreeView As SkyCadTreeView)
+    Public Overrides Sub SizeMainViewWidthAccordingToTreeView(TreeView As VeltaNoTreeView)
         If MainEditorContainer IsNot Nothing AndAlso TreeView.GetView Is MainEditorContainer.MainView Then
             ' Leaves a 20-pixel margin, with a minimum of 200. A 150 tree gives 200 and a 300 tree
             ' gives 320.
@@ -564,14 +564,14 @@ Partial Public Class SkyCadEditorForm
         End If
     End Sub
 
-    Public Overrides Sub UpdateAllWorkObjectPropertyDisplay(ByVal ModifiedClass As SkyCadClass)
+    Public Overrides Sub UpdateAllWorkObjectPropertyDisplay(ByVal ModifiedClass As VeltaNoClass)
         ' Any exception stops the update for the remaining views without being reported.
         Try
             MainEditorContainer.MainView.TreeView.UpdateAllWorkObjectPropertyDisplay(ModifiedClass)
             MainEditorContainer.MainView.TreeView.ResetDisplay(False)
-            For Each SkyCadViewTab In MainEditorContainer.ViewTray.ViewTabTray.Tabs
-                SkyCadViewTab.View.TreeView.UpdateAllWorkObjectPropertyDisplay(ModifiedClass)
-                SkyCadViewTab.View.TreeView.ResetDisplay(False)
+            For Each VeltaNoViewTab In MainEditorContainer.ViewTray.ViewTabTray.Tabs
+                VeltaNoViewTab.View.TreeView.UpdateAllWorkObjectPropertyDisplay(ModifiedClass)
+                VeltaNoViewTab.View.TreeView.ResetDisplay(False)
             Next
         Catch ex As Exception
 
@@ -579,15 +579,15 @@ Partial Public Class SkyCadEditorForm
     End Sub
 
     Protected Overrides Sub FormRefresh()
-        SkyCadGlobalStuff.Session.RefreshCollaborativeInfo()
+        VeltaNoGlobalStuff.Session.RefreshCollaborativeInfo()
 
         ' Cached values and query results are cleared before the main view refreshes, so it
         ' recomputes them instead of showing stale results.
-        For Each CurrentBaseObject In SkyCadGlobalStuff.Session.OpenedWorkObjects().List
-            Dim CurrentWorkObject = CType(CurrentBaseObject, SkyCadWorkObject)
+        For Each CurrentBaseObject In VeltaNoGlobalStuff.Session.OpenedWorkObjects().List
+            Dim CurrentWorkObject = CType(CurrentBaseObject, VeltaNoWorkObject)
             CurrentWorkObject.ResetCashedValues(True)
         Next
-        SkyCadQueryResult.CashedQueryResults.Clear()
+        VeltaNoQueryResult.CashedQueryResults.Clear()
         MainEditorContainer.MainView.Refresh()
 
         If MainEditorContainer.ViewTray.ActiveView IsNot Nothing Then
@@ -596,9 +596,9 @@ Partial Public Class SkyCadEditorForm
                 'This resets the validity status of work objects.
                 Select Case True
                     Case MainEditorContainer.ViewTray.ActiveView.RootObject Is MainEditorContainer.ViewTray.ActiveView.RootObject.Session
-                        'Session is a SkyCadObject and not a Workobject. It does not have Validation status.
-                        For Each CurrentBaseObject In CType(MainEditorContainer.ViewTray.ActiveView.RootObject.Session, SkyCadObject).ChildrenWorkObjects.List
-                            Dim CurrentWorkObject = CType(CurrentBaseObject, SkyCadWorkObject)
+                        'Session is a VeltaNoObject and not a Workobject. It does not have Validation status.
+                        For Each CurrentBaseObject In CType(MainEditorContainer.ViewTray.ActiveView.RootObject.Session, VeltaNoObject).ChildrenWorkObjects.List
+                            Dim CurrentWorkObject = CType(CurrentBaseObject, VeltaNoWorkObject)
                             CurrentWorkObject.ResetValidationStatus()
                         Next
                     Case Else

@@ -1,31 +1,31 @@
 Imports ElviNo
-Imports ElviNo.SkyCadInterfaces
+Imports ElviNo.VeltaNoInterfaces
 
 ''' <summary>Base class for main Editor forms and dialogs.</summary>
-Partial Public Class SkyCadEditorForm
-    Inherits SkyCadForm
-    Implements ISkyCadMainEditor
+Partial Public Class VeltaNoEditorForm
+    Inherits VeltaNoForm
+    Implements IVeltaNoMainEditor
 
 #Region "Main container"
 
     ''' <summary>If no active view yet, open active sheet view.</summary>
-    Private Function GetOrOpenActiveSheetView(ByVal ReferenceObject As SkyCadWorkObject) As ISkyCadView
+    Private Function GetOrOpenActiveSheetView(ByVal ReferenceObject As VeltaNoWorkObject) As IVeltaNoView
         If ReferenceObject Is Nothing OrElse ReferenceObject.RootWorkObject Is Nothing Then Return Nothing
         If MainEditorContainer Is Nothing Then Return Nothing
         If MainEditorContainer.ViewTray Is Nothing Then Return Nothing
         ' An open view is reused only when its root object is a sheet; any other active view
         ' falls through to the sheet picker.
         If MainEditorContainer.ViewTray.ActiveView IsNot Nothing Then
-            Dim ActiveSheet As SkyCadSheet = TryCast(MainEditorContainer.ViewTray.ActiveView.RootObject, SkyCadSheet)
+            Dim ActiveSheet As VeltaNoSheet = TryCast(MainEditorContainer.ViewTray.ActiveView.RootObject, VeltaNoSheet)
             If ActiveSheet IsNot Nothing Then Return MainEditorContainer.ViewTray.ActiveView
         End If
         'Get first Sheet
         If Not ReferenceObject.RootWorkObject.ExplorerQueries().ContainsKey("Sheets") Then Return Nothing
-        Dim OpenableQuery As SkyCadExplorerQuery = ReferenceObject.RootWorkObject.ExplorerQueries()("Sheets")
+        Dim OpenableQuery As VeltaNoExplorerQuery = ReferenceObject.RootWorkObject.ExplorerQueries()("Sheets")
         ' Only the "Sheets" query is offered, and only the first selected item is used.
-        Dim SelectedSheets As List(Of SkyCadObject) = ShowExplorer(ReferenceObject.RootWorkObject, SkyCadInterfaces.SkyCadViewSetups.Sheets, SkyCadInterfaces.TreeViewSetups.NoTreeView, "", OpenableQuery, True, "Object.Sheet", False, False, False, False)
+        Dim SelectedSheets As List(Of VeltaNoObject) = ShowExplorer(ReferenceObject.RootWorkObject, VeltaNoInterfaces.VeltaNoViewSetups.Sheets, VeltaNoInterfaces.TreeViewSetups.NoTreeView, "", OpenableQuery, True, "Object.Sheet", False, False, False, False)
         If SelectedSheets Is Nothing OrElse SelectedSheets.Count = 0 Then Return Nothing
-        Dim FirstSheet As SkyCadSheet = TryCast(SelectedSheets(0), SkyCadSheet)
+        Dim FirstSheet As VeltaNoSheet = TryCast(SelectedSheets(0), VeltaNoSheet)
         ' If the first selected item is not a sheet, nothing is opened and the other
         ' selections are not tried.
         If FirstSheet Is Nothing Then Return Nothing
@@ -45,34 +45,34 @@ Partial Public Class SkyCadEditorForm
 
 #End Region
 
-    Private Sub SkyCadEditorForm_Disposed(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub VeltaNoEditorForm_Disposed(ByVal sender As Object, ByVal e As System.EventArgs)
         ' Drop this form from the session's list of open UIs before its views are disposed.
-        If SkyCadGlobalStuff.Session.OpenedUIs.Contains(Me) Then SkyCadGlobalStuff.Session.OpenedUIs.Remove(Me)
+        If VeltaNoGlobalStuff.Session.OpenedUIs.Contains(Me) Then VeltaNoGlobalStuff.Session.OpenedUIs.Remove(Me)
         If MainView IsNot Nothing Then MainView.Dispose()
         If MainEditorContainer Is Nothing Then Exit Sub
         If MainEditorContainer.ViewTray Is Nothing Then Exit Sub
         If MainEditorContainer.ViewTray.ViewTabTray Is Nothing Then Exit Sub
         If MainEditorContainer.ViewTray.ViewTabTray.Tabs Is Nothing Then Exit Sub
         'Close Views
-        For Each Tab As SkyCadViewTab In MainEditorContainer.ViewTray.ViewTabTray.Tabs
+        For Each Tab As VeltaNoViewTab In MainEditorContainer.ViewTray.ViewTabTray.Tabs
             Tab.View.Dispose()
         Next
     End Sub
 
-    Private Sub SkyCadEditorForm_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs)
+    Private Sub VeltaNoEditorForm_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs)
         ' Grid statuses are saved before quitting, so they are kept even if the close is then
         ' cancelled.
         If MainEditorContainer.ViewTray.ActiveView IsNot Nothing Then MainEditorContainer.ViewTray.ActiveView.SaveGridStatuses()
         ' The form closes only when the session quit returns True.
-        e.Cancel = Not SkyCadGlobalStuff.Session.Quit(False, "")
+        e.Cancel = Not VeltaNoGlobalStuff.Session.Quit(False, "")
     End Sub
 
-    Private Sub SkyCadEditorForm_Load(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub VeltaNoEditorForm_Load(ByVal sender As Object, ByVal e As System.EventArgs)
         MainEditorContainer.SetSizesOnFirstDisplay()
         MainEditorContainer.LibraryEditor.Initialise()
     End Sub
 
-    Private Sub SkyCadEditorForm_Shown(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub VeltaNoEditorForm_Shown(ByVal sender As Object, ByVal e As System.EventArgs)
         Try
             ' With a width of 1200 the splitter sits at 950, leaving 250 pixels to its right.
             MainEditorContainer.LowerSplitContainer.SplitterDistance = Me.Width - 250
@@ -83,7 +83,7 @@ Partial Public Class SkyCadEditorForm
         End Try
     End Sub
 
-    Private Sub SkyCadEditorForm_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub VeltaNoEditorForm_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs)
         SetDarkScreenSizeAndTextIfNeeded()
     End Sub
 End Class

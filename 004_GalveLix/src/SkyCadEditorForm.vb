@@ -1,13 +1,13 @@
 Imports ElviNo
-Imports ElviNo.SkyCadInterfaces
-Partial Public Class SkyCadEditorForm
-    Inherits SkyCadForm
-    Implements ISkyCadMainEditor
+Imports ElviNo.VeltaNoInterfaces
+Partial Public Class VeltaNoEditorForm
+    Inherits VeltaNoForm
+    Implements IVeltaNoMainEditor
 
-    Private _MainEditorContainer As SkyCadMainEditorContainer
-    Public Sub New(CurrentSession As SkyCadSession)
+    Private _MainEditorContainer As VeltaNoMainEditorContainer
+    Public Sub New(CurrentSession As VeltaNoSession)
         MyBase.New(CurrentSession)
-        Text = "SkyCAD Electrical (Version " & CurrentSession.StarterAppVersion & " - " & CurrentSession.CurrentView.LicenceDisplayedLabel & " license)"
+        Text = "VeltaNo Electrical (Version " & CurrentSession.StarterAppVersion & " - " & CurrentSession.CurrentView.LicenceDisplayedLabel & " license)"
         BackColor = Color.White
         WindowState = FormWindowState.Maximized
 
@@ -20,7 +20,7 @@ Partial Public Class SkyCadEditorForm
         ' it last and places it below any other top-docked controls in MainContainer.
         TitleBarSeparator.BringToFront()
 
-        _MainEditorContainer = New SkyCadMainEditorContainer(CurrentSession, MainContainer)
+        _MainEditorContainer = New VeltaNoMainEditorContainer(CurrentSession, MainContainer)
 
         Controls.Add(Statusbar)
         Statusbar.Dock = DockStyle.Bottom
@@ -49,8 +49,8 @@ Partial Public Class SkyCadEditorForm
 
         ' Opening the "Work Objects" query goes through its ribbon item, just as a user click
         ' would; nothing opens if no ribbon item is bound to that query.
-        Dim qr As SkyCadExplorerQuery = CType(SkyCadGlobalStuff.Session, SkyCadObject).ExplorerQueries(Nothing).Item("Work Objects")
-        Dim ri As SkyCadRibbonItem = Me.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("ExecuteQuery|" & qr.Name)
+        Dim qr As VeltaNoExplorerQuery = CType(VeltaNoGlobalStuff.Session, VeltaNoObject).ExplorerQueries(Nothing).Item("Work Objects")
+        Dim ri As VeltaNoRibbonItem = Me.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("ExecuteQuery|" & qr.Name)
         If ri IsNot Nothing Then ri.IconOrMenuClicked()
 
         ' The root row is expanded after the query has run.
@@ -58,8 +58,8 @@ Partial Public Class SkyCadEditorForm
 
         ' The quick setup dialog is shown only on first start-up, and its results are applied only
         ' if it was not cancelled.
-        If SkyCadGlobalStuff.Session.FirstStartUp Then
-            Dim qsf As New SkyCadQuickSetupForm
+        If VeltaNoGlobalStuff.Session.FirstStartUp Then
+            Dim qsf As New VeltaNoQuickSetupForm
             qsf.ShowDialog()
             If Not qsf.Cancelled Then
                 ApplyQuickSetupResults(qsf.SetupResult, True)
@@ -73,15 +73,15 @@ Partial Public Class SkyCadEditorForm
         ' form still counts as initialising.
         _Initialising = False
     End Sub
-    Public ReadOnly Property MainEditorContainer As SkyCadMainEditorContainer
+    Public ReadOnly Property MainEditorContainer As VeltaNoMainEditorContainer
         Get
             Return _MainEditorContainer
         End Get
     End Property
-    Public Overrides ReadOnly Property DefaultTitleBlocks(SheetClass As ElviNo.SkyCadClass) As ElviNo.SkyCadDictionary
+    Public Overrides ReadOnly Property DefaultTitleBlocks(SheetClass As ElviNo.VeltaNoClass) As ElviNo.VeltaNoDictionary
         Get
             ' Returns an empty dictionary, not Nothing, when no library is open.
-            Dim res As New ElviNo.SkyCadDictionary
+            Dim res As New ElviNo.VeltaNoDictionary
             If MainEditorContainer.LibraryEditor.CurrentLibrary IsNot Nothing Then
                 res = MainEditorContainer.LibraryEditor.CurrentLibrary.DefaultTitleBlocks(SheetClass)
             End If
@@ -89,11 +89,11 @@ Partial Public Class SkyCadEditorForm
         End Get
     End Property
 
-    Public Property GraphicalDisplaySnapOrUnsnapToGridRibbonItem As ElviNo.SkyCadRibbonItem
+    Public Property GraphicalDisplaySnapOrUnsnapToGridRibbonItem As ElviNo.VeltaNoRibbonItem
 
-    Public Property GraphicalDisplaySnapOrUnSnapToSubGridRibbonItem As SkyCadRibbonItem
+    Public Property GraphicalDisplaySnapOrUnSnapToSubGridRibbonItem As VeltaNoRibbonItem
 
-    Public Property GraphicalDisplayCreateGroupingItem As SkyCadRibbonItem
+    Public Property GraphicalDisplayCreateGroupingItem As VeltaNoRibbonItem
 
 
     ''' <summary>
@@ -102,38 +102,38 @@ Partial Public Class SkyCadEditorForm
     ''' </summary>
     Public ReadOnly Property DrawingObjectCreationPending As String
         Get
-            Dim ri As SkyCadRibbonItem = FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateLineSegment)
+            Dim ri As VeltaNoRibbonItem = FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateLineSegment)
             If ri Is Nothing Then
                 Return Nothing
             Else
                 ' Select Case True takes the first case that is true, so if several tools were
                 ' checked, the one listed earlier wins.
                 Select Case True
-                    Case ri.Status = SkyCadRibbonItem.Statuses.Checked
+                    Case ri.Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateLineSegment
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateRectangle).Status = SkyCadRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateRectangle).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateRectangle
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateCircleDiameter).Status = SkyCadRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateCircleDiameter).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateCircleDiameter
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateCircleRadius).Status = SkyCadRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateCircleRadius).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateCircleRadius
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreatePolyline).Status = SkyCadRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreatePolyline).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreatePolyline
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateSpline).Status = SkyCadRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateSpline).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateSpline
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateArc).Status = SkyCadRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateArc).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateArc
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateEllipse).Status = SkyCadRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateEllipse).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateEllipse
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateText).Status = SkyCadRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateText).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateText
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateImage).Status = SkyCadRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateImage).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateImage
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateLayoutRepresentation).Status = SkyCadRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateLayoutRepresentation).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateLayoutRepresentation
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateDimension).Status = SkyCadRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateDimension).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateDimension
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateRevisionCloud).Status = SkyCadRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateRevisionCloud).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateRevisionCloud
                     Case Else
                         Return Nothing
@@ -151,26 +151,26 @@ Partial Public Class SkyCadEditorForm
         End Set
     End Property
 
-    Public Property GraphicalBlockToLink As SkyCadDictionary
-    Public Property TextObjectToLink As SkyCadDictionary
+    Public Property GraphicalBlockToLink As VeltaNoDictionary
+    Public Property TextObjectToLink As VeltaNoDictionary
 
-    Public Property LayoutInstancesToLink As SkyCadDictionary
+    Public Property LayoutInstancesToLink As VeltaNoDictionary
 
-    Public Property OPRInsertionProcessItem As ElviNo.SkyCadRibbonItem
+    Public Property OPRInsertionProcessItem As ElviNo.VeltaNoRibbonItem
 
-    Public Property SourceOPRForInsertionProcess As ElviNo.SkyCadOPR
+    Public Property SourceOPRForInsertionProcess As ElviNo.VeltaNoOPR
 
-    Public Property OrientedConnectionsProcessItem As ElviNo.SkyCadRibbonItem Implements SkyCadInterfaces.ISkyCadMainEditor.OrientedConnectionsProcessItem
+    Public Property OrientedConnectionsProcessItem As ElviNo.VeltaNoRibbonItem Implements VeltaNoInterfaces.IVeltaNoMainEditor.OrientedConnectionsProcessItem
 
-    Public Property CableIndicatorInsertionItem As ElviNo.SkyCadRibbonItem Implements SkyCadInterfaces.ISkyCadMainEditor.CableIndicatorInsertionItem
+    Public Property CableIndicatorInsertionItem As ElviNo.VeltaNoRibbonItem Implements VeltaNoInterfaces.IVeltaNoMainEditor.CableIndicatorInsertionItem
 
-    Public ReadOnly Property SymbolsOnAxisItem As SkyCadRibbonItem
+    Public ReadOnly Property SymbolsOnAxisItem As VeltaNoRibbonItem
 
-    Private ReadOnly Property LastSelectedLibraryObjectCells As New List(Of SkyCadLibraryObjectGridCell)
+    Private ReadOnly Property LastSelectedLibraryObjectCells As New List(Of VeltaNoLibraryObjectGridCell)
 
-    Public Property SourceFormatPainterGraphicalObject As ElviNo.SkyCadGraphicalObject
+    Public Property SourceFormatPainterGraphicalObject As ElviNo.VeltaNoGraphicalObject
 
-    Public ReadOnly Property GraphicalObjectsToImplement As New ElviNo.SkyCadDictionary
+    Public ReadOnly Property GraphicalObjectsToImplement As New ElviNo.VeltaNoDictionary
 
     Public ReadOnly Property ActiveIdleFunction As String
         Get
@@ -178,9 +178,9 @@ Partial Public Class SkyCadEditorForm
         End Get
     End Property
 
-    Public Property LayoutBeingInserted As SkyCadLayoutBlock
+    Public Property LayoutBeingInserted As VeltaNoLayoutBlock
 
-    Public Property RailBeingInserted As ElviNo.SkyCadRail = Nothing
+    Public Property RailBeingInserted As ElviNo.VeltaNoRail = Nothing
 
     Public Property TerminalStripLayoutBeingInserted As Boolean = False
 
@@ -188,17 +188,17 @@ Partial Public Class SkyCadEditorForm
     ''' Builds a new list on every call, keeping only selected items that are graphical editor
     ''' items; other UI items are skipped.
     ''' </summary>
-    Public ReadOnly Property SelectedGraphicaObjects As List(Of SkyCadGraphicalEditorItem)
+    Public ReadOnly Property SelectedGraphicaObjects As List(Of VeltaNoGraphicalEditorItem)
         Get
-            Dim res As New List(Of SkyCadGraphicalEditorItem)
-            For Each item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-                Dim g As SkyCadGraphicalEditorItem = TryCast(item, SkyCadGraphicalEditorItem)
+            Dim res As New List(Of VeltaNoGraphicalEditorItem)
+            For Each item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+                Dim g As VeltaNoGraphicalEditorItem = TryCast(item, VeltaNoGraphicalEditorItem)
                 If g IsNot Nothing Then res.Add(g)
             Next
             Return res
         End Get
     End Property
-    Public Overrides ReadOnly Property LibraryEditor As ISkyCadLibraryEditor Implements ISkyCadMainEditor.LibraryEditor
+    Public Overrides ReadOnly Property LibraryEditor As IVeltaNoLibraryEditor Implements IVeltaNoMainEditor.LibraryEditor
         Get
             ' Guards against calls made before the container exists, such as during base-class
             ' construction.
@@ -210,13 +210,13 @@ Partial Public Class SkyCadEditorForm
         End Get
     End Property
 
-    Public Property ElementsToLayout As ElviNo.SkyCadDictionary Implements SkyCadInterfaces.ISkyCadMainEditor.ElementsToLayout
+    Public Property ElementsToLayout As ElviNo.VeltaNoDictionary Implements VeltaNoInterfaces.IVeltaNoMainEditor.ElementsToLayout
 
-    Public Property ListBlockToSplit As ElviNo.SkyCadWorkBlock Implements SkyCadInterfaces.ISkyCadMainEditor.ListBlockToSplit
+    Public Property ListBlockToSplit As ElviNo.VeltaNoWorkBlock Implements VeltaNoInterfaces.IVeltaNoMainEditor.ListBlockToSplit
 
-    Private ReadOnly Property PLCEditorRibbonGenerator As New SkyCadPLCEditorRibbonTemplateGenerator(Me)
+    Private ReadOnly Property PLCEditorRibbonGenerator As New VeltaNoPLCEditorRibbonTemplateGenerator(Me)
 
-    Public Property IsAutomaticallyOpeningViews As Boolean = False Implements ISkyCadMainEditor.IsAutomaticallyOpeningViews
+    Public Property IsAutomaticallyOpeningViews As Boolean = False Implements IVeltaNoMainEditor.IsAutomaticallyOpeningViews
 
 
 End Class

@@ -1,25 +1,25 @@
 Imports ElviNo
-Imports ElviNo.SkyCadGlobalStuff
-Imports ElviNo.SkyCadInterfaces
+Imports ElviNo.VeltaNoGlobalStuff
+Imports ElviNo.VeltaNoInterfaces
 Imports System.ComponentModel
 
 ''' <summary>
 ''' Manage project navigation for one or several work objects,
 ''' allows to reach parent or related work objects.
 ''' </summary>
-Public Class SkyCadExplorerForm
-    Inherits SkyCadForm
+Public Class VeltaNoExplorerForm
+    Inherits VeltaNoForm
 #Region "Variables"
 
-    Private _MainSelectedObject As SkyCadObject
+    Private _MainSelectedObject As VeltaNoObject
     Private _GridPreviewSplitter As New SplitContainer
-    Private _GridContainer As New SkyCadContainer
+    Private _GridContainer As New VeltaNoContainer
     Private _SelectionCancelled As Boolean = True
-    Private _UserInputPanel As New SkyCadUserInputPanel
+    Private _UserInputPanel As New VeltaNoUserInputPanel
     Private _ForUserInput As Boolean = False
     Private _WasCalledModal As Boolean = False
-    Private _InitialQuery As SkyCadExplorerQuery = Nothing
-    Private _View As SkyCadView
+    Private _InitialQuery As VeltaNoExplorerQuery = Nothing
+    Private _View As VeltaNoView
     Private _Initialising As Boolean = True
 #End Region
 
@@ -29,11 +29,11 @@ Public Class SkyCadExplorerForm
     ''' Main entry point. Builds the shell first and then the view, and clears _Initialising only
     ''' once both steps have run.
     ''' </summary>
-    Public Sub New(ByVal RootObject As SkyCadObject,
-                   Optional ByVal InitialViewSetup As SkyCadViewSetups = SkyCadViewSetups.Default,
+    Public Sub New(ByVal RootObject As VeltaNoObject,
+                   Optional ByVal InitialViewSetup As VeltaNoViewSetups = VeltaNoViewSetups.Default,
                    Optional ByVal InitialGridViewSetup As TreeViewSetups = TreeViewSetups.Default,
                    Optional ByVal EditPropertyName As String = "",
-                   Optional ByVal InitialQuery As SkyCadExplorerQuery = Nothing,
+                   Optional ByVal InitialQuery As VeltaNoExplorerQuery = Nothing,
                    Optional ByVal ActiveRibbonTab As String = "",
                    Optional ByVal DefaultSelectAll As Boolean = False,
                    Optional ByVal Modal As Boolean = False)
@@ -47,8 +47,8 @@ Public Class SkyCadExplorerForm
         Me._Initialising = False
 
     End Sub
-    Public Sub New(ByVal RootObject As SkyCadObject,
-                   ByVal InitialQuery As SkyCadExplorerQuery,
+    Public Sub New(ByVal RootObject As VeltaNoObject,
+                   ByVal InitialQuery As VeltaNoExplorerQuery,
                    Optional ByVal Prompt As String = "Enter value:",
                    Optional ByVal DefaultValue As String = "")
 
@@ -60,8 +60,8 @@ Public Class SkyCadExplorerForm
 
         ' Input mode is always modal, so the OK item is offered and SelectionCancelled is
         ' meaningful to the caller.
-        Me.InitialiseExplorerView(RootObject, SkyCadViewSetups.Default, TreeViewSetups.Query, "", InitialQuery, "", True, False, True)
-        Me.FinaliseInitialisationForRootObject(RootObject, SkyCadViewSetups.Default, TreeViewSetups.Query, "", InitialQuery, "", True, False)
+        Me.InitialiseExplorerView(RootObject, VeltaNoViewSetups.Default, TreeViewSetups.Query, "", InitialQuery, "", True, False, True)
+        Me.FinaliseInitialisationForRootObject(RootObject, VeltaNoViewSetups.Default, TreeViewSetups.Query, "", InitialQuery, "", True, False)
 
         Me.UserInputPanel.Prompt = Prompt
         Me.UserInputPanel.TextBox.Text = DefaultValue
@@ -74,11 +74,11 @@ Public Class SkyCadExplorerForm
     ''' <summary>
     ''' Wraps an existing view. No query is run, no ribbon tab is chosen, and the form is not modal.
     ''' </summary>
-    Public Sub New(ByVal SourceView As SkyCadView)
+    Public Sub New(ByVal SourceView As VeltaNoView)
 
         MyBase.New(SourceView.RootObject.Session)
 
-        InitialiseExplorerView(SourceView.RootObject, SkyCadViewSetups.Default, TreeViewSetups.Query, "", Nothing, "", False, False, False)
+        InitialiseExplorerView(SourceView.RootObject, VeltaNoViewSetups.Default, TreeViewSetups.Query, "", Nothing, "", False, False, False)
 
         Me._View = SourceView
         MainContainer.Controls.Add(Me.View)
@@ -97,16 +97,16 @@ Public Class SkyCadExplorerForm
 
     End Sub
 
-    Private Sub InitialiseExplorerView(ByVal RootObject As SkyCadObject,
-                                        ByVal InitialViewSetup As SkyCadViewSetups,
+    Private Sub InitialiseExplorerView(ByVal RootObject As VeltaNoObject,
+                                        ByVal InitialViewSetup As VeltaNoViewSetups,
                                         ByVal InitialGridViewSetup As TreeViewSetups,
                                         ByVal EditPropertyName As String,
-                                        ByVal InitialQuery As SkyCadExplorerQuery,
+                                        ByVal InitialQuery As VeltaNoExplorerQuery,
                                         ByVal ActiveRibbonTab As String,
                                         ByVal ForUserInput As Boolean,
                                         ByVal DefaultSelectAll As Boolean,
                                         ByVal Modal As Boolean)
-        Text = "SkyCAD Explorer"
+        Text = "VeltaNo Explorer"
 
         BackColor = Color.White
         Dim i As New PictureBox
@@ -133,23 +133,23 @@ Public Class SkyCadExplorerForm
             Me.MinimumSize = New Size(650, 400)
         End If
         ' MinimumSize is set first, so a stored size smaller than the minimum is raised to it.
-        Me.Size = SkyCadGlobalStuff.Session.GetLastExplorerSize(InitialQuery)
+        Me.Size = VeltaNoGlobalStuff.Session.GetLastExplorerSize(InitialQuery)
         Me.StartPosition = FormStartPosition.CenterScreen
         ' Recorded here because the Modal override returns this flag, not how the form was
         ' actually shown.
         WasCalledModal = Modal
 
     End Sub
-    Private Sub FinaliseInitialisationForRootObject(ByVal RootObject As SkyCadObject,
-                                        ByVal InitialViewSetup As SkyCadViewSetups,
+    Private Sub FinaliseInitialisationForRootObject(ByVal RootObject As VeltaNoObject,
+                                        ByVal InitialViewSetup As VeltaNoViewSetups,
                                         ByVal InitialGridViewSetup As TreeViewSetups,
                                         ByVal EditPropertyName As String,
-                                        ByVal InitialQuery As SkyCadExplorerQuery,
+                                        ByVal InitialQuery As VeltaNoExplorerQuery,
                                         ByVal ActiveRibbonTab As String,
                                         ByVal ForUserInput As Boolean,
                                         ByVal DefaultSelectAll As Boolean)
 
-        _View = New SkyCadView(RootObject,
+        _View = New VeltaNoView(RootObject,
                                InitialViewSetup, Nothing, Orientation.Vertical, Nothing, Nothing, True)
 
         View.Orientation = Orientation.Vertical
@@ -168,7 +168,7 @@ Public Class SkyCadExplorerForm
         SetPopupDisplay(InitialGridViewSetup, InitialViewSetup, EditPropertyName, InitialQuery, DefaultSelectAll, True)
         ' An unknown tab name is ignored and the default tab stays active.
         If ActiveRibbonTab <> "" Then
-            Dim r As SkyCadRibbonTab = FormRibbon.RibbonTemplate.GetRibbonTabByName(ActiveRibbonTab, False)
+            Dim r As VeltaNoRibbonTab = FormRibbon.RibbonTemplate.GetRibbonTabByName(ActiveRibbonTab, False)
             If r IsNot Nothing Then
                 FormRibbon.RibbonTemplate.ActiveTab = r
             End If
@@ -180,7 +180,7 @@ Public Class SkyCadExplorerForm
 
 #Region "Property"
 
-    Private ReadOnly Property View As SkyCadView
+    Private ReadOnly Property View As VeltaNoView
         Get
             Return _View
         End Get
@@ -192,7 +192,7 @@ Public Class SkyCadExplorerForm
         End Get
     End Property
 
-    Public ReadOnly Property GridContainer() As SkyCadContainer
+    Public ReadOnly Property GridContainer() As VeltaNoContainer
         Get
             Return Me._GridContainer
         End Get
@@ -203,7 +203,7 @@ Public Class SkyCadExplorerForm
         End Get
     End Property
 
-    Private ReadOnly Property UserInputPanel As SkyCadUserInputPanel
+    Private ReadOnly Property UserInputPanel As VeltaNoUserInputPanel
         Get
             Return _UserInputPanel
         End Get
@@ -219,7 +219,7 @@ Public Class SkyCadExplorerForm
         End Get
     End Property
 
-    Public ReadOnly Property MainSelectedObject() As SkyCadObject
+    Public ReadOnly Property MainSelectedObject() As VeltaNoObject
         Get
             Return Me._MainSelectedObject
         End Get
@@ -243,7 +243,7 @@ Public Class SkyCadExplorerForm
 
     End Property
 
-    Private ReadOnly Property InitialQuery As SkyCadExplorerQuery
+    Private ReadOnly Property InitialQuery As VeltaNoExplorerQuery
         Get
             Return Me._InitialQuery
         End Get
@@ -303,7 +303,7 @@ Public Class SkyCadExplorerForm
 
     End Sub
 
-    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As SkyCadRibbonItem, Optional MultiItems As Boolean = False)
+    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As VeltaNoRibbonItem, Optional MultiItems As Boolean = False)
 
         ' Opens the user function call before dispatch. Unhandled calls go to the base form.
         InitialiseUserFunctionCall("ExplorerForm action", False)
@@ -321,24 +321,24 @@ Public Class SkyCadExplorerForm
 
     End Sub
 
-    Private Sub OpenViewInEditor(ByVal RibbonItem As SkyCadRibbonItem)
+    Private Sub OpenViewInEditor(ByVal RibbonItem As VeltaNoRibbonItem)
 
-        Dim SkyCadForm As SkyCadEditorForm = GetOpenedEditorForm()
+        Dim VeltaNoForm As VeltaNoEditorForm = GetOpenedEditorForm()
         ' With no editor open nothing happens and the explorer stays open.
-        If SkyCadForm Is Nothing Then Exit Sub
+        If VeltaNoForm Is Nothing Then Exit Sub
 
-        For Each i As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
+        For Each i As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
             ' Only grid rows are opened. Selected cells are skipped.
-            Dim RowItem As SkyCadGridRow = TryCast(i, SkyCadGridRow)
+            Dim RowItem As VeltaNoGridRow = TryCast(i, VeltaNoGridRow)
             If RowItem IsNot Nothing Then
-                Dim GraphicalElement As SkyCadGraphicalElement = TryCast(RowItem.SourceSkyCadObject, SkyCadGraphicalElement)
+                Dim GraphicalElement As VeltaNoGraphicalElement = TryCast(RowItem.SourceVeltaNoObject, VeltaNoGraphicalElement)
                 Select Case True
                     Case GraphicalElement IsNot Nothing
                         ' Graphical elements open their top-level parent rather than the element
                         ' itself.
-                        SkyCadForm.OpenView(GraphicalElement.TopLevelParentGraphicalElement)
+                        VeltaNoForm.OpenView(GraphicalElement.TopLevelParentGraphicalElement)
                     Case Else
-                        SkyCadForm.OpenView(RowItem)
+                        VeltaNoForm.OpenView(RowItem)
                 End Select
             End If
         Next
@@ -349,31 +349,31 @@ Public Class SkyCadExplorerForm
     ''' <summary>
     ''' Closes even when no editor is open, and returns Nothing in that case.
     ''' </summary>
-    Public Overrides Function OpenView(ByVal SourceObject As SkyCadObject, Optional ByVal ApplyFullZoom As Boolean = False, Optional ByVal SkipRootSelection As Boolean = False) As ISkyCadView
+    Public Overrides Function OpenView(ByVal SourceObject As VeltaNoObject, Optional ByVal ApplyFullZoom As Boolean = False, Optional ByVal SkipRootSelection As Boolean = False) As IVeltaNoView
 
-        Dim ViewCreated As SkyCadView = Nothing
-        Dim SkyCadForm As SkyCadEditorForm = GetOpenedEditorForm()
-        If SkyCadForm IsNot Nothing Then
-            ViewCreated = SkyCadForm.OpenView(SourceObject, ApplyFullZoom, SkipRootSelection)
+        Dim ViewCreated As VeltaNoView = Nothing
+        Dim VeltaNoForm As VeltaNoEditorForm = GetOpenedEditorForm()
+        If VeltaNoForm IsNot Nothing Then
+            ViewCreated = VeltaNoForm.OpenView(SourceObject, ApplyFullZoom, SkipRootSelection)
         End If
 
         Me.Close()
         Return ViewCreated
 
     End Function
-    Public Overrides Function OpenView(ByVal SourceGraphicalElement As SkyCadGraphicalElement) As ISkyCadView
+    Public Overrides Function OpenView(ByVal SourceGraphicalElement As VeltaNoGraphicalElement) As IVeltaNoView
 
         'We don't open graphical elements from explorer form
         Return Nothing
 
     End Function
-    Public Overrides Function OpenView(ByVal FullFilePath As String) As ISkyCadView
+    Public Overrides Function OpenView(ByVal FullFilePath As String) As IVeltaNoView
 
-        Dim SkyCadForm As SkyCadEditorForm = GetOpenedEditorForm()
-        If SkyCadForm IsNot Nothing Then
+        Dim VeltaNoForm As VeltaNoEditorForm = GetOpenedEditorForm()
+        If VeltaNoForm IsNot Nothing Then
             ' Here the form closes only when an editor received the file. The result is always
             ' Nothing.
-            SkyCadForm.OpenView(FullFilePath)
+            VeltaNoForm.OpenView(FullFilePath)
             Me.Close()
         End If
         Return Nothing
@@ -386,61 +386,61 @@ Public Class SkyCadExplorerForm
         Session.CloseUserFunctionCall("Zoom all", False)
 
     End Sub
-    Protected Overrides Sub ZoomWindow(ByVal RibbonItem As ElviNo.SkyCadRibbonItem)
+    Protected Overrides Sub ZoomWindow(ByVal RibbonItem As ElviNo.VeltaNoRibbonItem)
 
         MainView.GraphicalDisplay.SetZoomWindow(RibbonItem)
 
     End Sub
 
-    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As ElviNo.SkyCadMenuAndRibbonTemplate = Nothing) As ElviNo.SkyCadMenuAndRibbonTemplate
+    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As ElviNo.VeltaNoMenuAndRibbonTemplate = Nothing) As ElviNo.VeltaNoMenuAndRibbonTemplate
 
         ' Without a supplied template a new one is created and becomes the form ribbon's template.
         If UIMenuAndRibbonTemplate Is Nothing Then
-            UIMenuAndRibbonTemplate = New ElviNo.SkyCadMenuAndRibbonTemplate
+            UIMenuAndRibbonTemplate = New ElviNo.VeltaNoMenuAndRibbonTemplate
             FormRibbon.RibbonTemplate = UIMenuAndRibbonTemplate
         End If
 
-        Dim HomeTab As ElviNo.SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Home")
+        Dim HomeTab As ElviNo.VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Home")
 
         UIMenuAndRibbonTemplate = MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
 
         ' "Open in new tab" appears only while an editor form is open to receive the view.
         If GetOpenedEditorForm() IsNot Nothing Then
-            Dim HomeSectionOpen As ElviNo.SkyCadRibbonTabSection = HomeTab.GetOrCreateSection("OpenView", "")
-            Dim OpenViewItem As SkyCadRibbonItem = HomeSectionOpen.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.MultiItemsAllowed, False, "AddViewTabLarge", SkyCadRibbonItem.Sizes.One, "Open in new tab", Me, "OpenView", True, False, Nothing, False, "")
+            Dim HomeSectionOpen As ElviNo.VeltaNoRibbonTabSection = HomeTab.GetOrCreateSection("OpenView", "")
+            Dim OpenViewItem As VeltaNoRibbonItem = HomeSectionOpen.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.MultiItemsAllowed, False, "AddViewTabLarge", VeltaNoRibbonItem.Sizes.One, "Open in new tab", Me, "OpenView", True, False, Nothing, False, "")
         End If
 
-        For Each i As ISkyCadUIItem In Me.SelectedSkyCadUIItems.InnerList
-            ' Every selected item must be an ISkyCadMenuCaller, otherwise DirectCast throws.
-            UIMenuAndRibbonTemplate = DirectCast(i, ISkyCadMenuCaller).GetRibbonTemplate(UIMenuAndRibbonTemplate)
+        For Each i As IVeltaNoUIItem In Me.SelectedVeltaNoUIItems.InnerList
+            ' Every selected item must be an IVeltaNoMenuCaller, otherwise DirectCast throws.
+            UIMenuAndRibbonTemplate = DirectCast(i, IVeltaNoMenuCaller).GetRibbonTemplate(UIMenuAndRibbonTemplate)
         Next
 
         RemovePasteIfNeeded(UIMenuAndRibbonTemplate)
-        For Each TabToManage As SkyCadRibbonTab In UIMenuAndRibbonTemplate.Tabs
+        For Each TabToManage As VeltaNoRibbonTab In UIMenuAndRibbonTemplate.Tabs
             ' Removing and re-inserting at index 0 makes Selection the first section on every tab,
             ' whether it was just created or already existed.
-            Dim SelectionSection As SkyCadRibbonTabSection = TabToManage.GetOrCreateSection("Selection", "")
+            Dim SelectionSection As VeltaNoRibbonTabSection = TabToManage.GetOrCreateSection("Selection", "")
             TabToManage.Sections.Remove(SelectionSection)
             TabToManage.Sections.Insert(0, SelectionSection)
 
             ' OK exists only in modal use. Cancel is added on every tab in both modes.
             If Modal Then
                 SelectionSection.MaxLargeItemsPerColumn = 1
-                Dim OkItem As SkyCadRibbonItem = SelectionSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.SingleItemOfManyAllowed,
-            True, "OK", SkyCadRibbonItem.Sizes.One, "OK", Me,
+                Dim OkItem As VeltaNoRibbonItem = SelectionSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleItemOfManyAllowed,
+            True, "OK", VeltaNoRibbonItem.Sizes.One, "OK", Me,
             "ValidateSelection", False, False, Nothing, False, "")
             End If
 
-            Dim CancelItem As SkyCadRibbonItem = SelectionSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.SingleItemOfManyAllowed,
-            True, "Cancel", SkyCadRibbonItem.Sizes.One, "Cancel", Me,
+            Dim CancelItem As VeltaNoRibbonItem = SelectionSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleItemOfManyAllowed,
+            True, "Cancel", VeltaNoRibbonItem.Sizes.One, "Cancel", Me,
             "CancelSelection", False, False, Nothing, False, "")
         Next
 
 
         ' Grouping needs at least two connection points.
         If Me.GetSelectedConnectionPoints.Count > 1 Then
-            Dim ConnectionPointsSection As SkyCadRibbonTabSection = HomeTab.GetOrCreateSection("Connection points Tools", "")
-            ConnectionPointsSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.SingleItemOfManyAllowed, True, cstGroupConnectionPoints, SkyCadRibbonItem.Sizes.One, "Group connection points together", Me, cstGroupConnectionPoints, True, False, Nothing, False, "")
+            Dim ConnectionPointsSection As VeltaNoRibbonTabSection = HomeTab.GetOrCreateSection("Connection points Tools", "")
+            ConnectionPointsSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleItemOfManyAllowed, True, cstGroupConnectionPoints, VeltaNoRibbonItem.Sizes.One, "Group connection points together", Me, cstGroupConnectionPoints, True, False, Nothing, False, "")
         End If
 
         UIMenuAndRibbonTemplate.PositionTabLast("Catalogue tools")
@@ -448,9 +448,9 @@ Public Class SkyCadExplorerForm
         Return UIMenuAndRibbonTemplate
 
     End Function
-    Private Function SetExplorerFormRibbonItems() As SkyCadMenuAndRibbonTemplate
+    Private Function SetExplorerFormRibbonItems() As VeltaNoMenuAndRibbonTemplate
 
-        Dim RibbonItems As New SkyCadMenuAndRibbonTemplate
+        Dim RibbonItems As New VeltaNoMenuAndRibbonTemplate
         Return RibbonItems
 
     End Function
@@ -458,14 +458,14 @@ Public Class SkyCadExplorerForm
     ''' <summary>
     ''' Items without a source object are left out, so the list can be shorter than the selection.
     ''' </summary>
-    Public Function GetSelectedSkyCadObjects() As List(Of SkyCadObject)
+    Public Function GetSelectedVeltaNoObjects() As List(Of VeltaNoObject)
 
-        Dim SelectedSkyCadData As New List(Of SkyCadObject)
-        For Each i As ISkyCadUIItem In Me.SelectedSkyCadUIItems.InnerList
-            If i.SourceSkyCadObject IsNot Nothing Then SelectedSkyCadData.Add(i.SourceSkyCadObject)
+        Dim SelectedVeltaNoData As New List(Of VeltaNoObject)
+        For Each i As IVeltaNoUIItem In Me.SelectedVeltaNoUIItems.InnerList
+            If i.SourceVeltaNoObject IsNot Nothing Then SelectedVeltaNoData.Add(i.SourceVeltaNoObject)
         Next
 
-        Return SelectedSkyCadData
+        Return SelectedVeltaNoData
 
     End Function
 
@@ -473,14 +473,14 @@ Public Class SkyCadExplorerForm
     ''' Looks only at the first selected item. The result is empty when nothing is selected or that
     ''' item is not a cell, and never holds more than one object.
     ''' </summary>
-    Public Function GetParentOfSelectedValueHolders() As List(Of SkyCadObject)
+    Public Function GetParentOfSelectedValueHolders() As List(Of VeltaNoObject)
 
-        Dim RootObject As New List(Of SkyCadObject)
-        Dim SelectedGridItems As List(Of ISkyCadUIItem) = SelectedSkyCadUIItems.InnerList
+        Dim RootObject As New List(Of VeltaNoObject)
+        Dim SelectedGridItems As List(Of IVeltaNoUIItem) = SelectedVeltaNoUIItems.InnerList
         If SelectedGridItems.Count > 0 Then
-            Dim SelectedValueHolder As SkyCadGridCell = TryCast(SelectedGridItems(0), SkyCadGridCell)
+            Dim SelectedValueHolder As VeltaNoGridCell = TryCast(SelectedGridItems(0), VeltaNoGridCell)
             If SelectedValueHolder IsNot Nothing Then
-                RootObject.Add(SelectedValueHolder.ParentRow.SourceSkyCadObject)
+                RootObject.Add(SelectedValueHolder.ParentRow.SourceVeltaNoObject)
             End If
         End If
 
@@ -489,16 +489,16 @@ Public Class SkyCadExplorerForm
     End Function
 
     Private Sub SetPopupDisplay(ByVal TreeViewSetup As TreeViewSetups,
-                                ByVal InitialViewSetup As SkyCadViewSetups,
+                                ByVal InitialViewSetup As VeltaNoViewSetups,
                                 ByVal EditPropertyName As String,
-                                ByVal QueryToExecute As SkyCadExplorerQuery,
+                                ByVal QueryToExecute As VeltaNoExplorerQuery,
                                 ByVal DefaultSelectAll As Boolean,
                                 Optional ByVal NoThreadingOnQuery As Boolean = False)
 
         If QueryToExecute IsNot Nothing Then
             ' Tree plus grid needs more room, so the width is forced to 1100 regardless of the
             ' stored size.
-            If InitialViewSetup = SkyCadViewSetups.ShowAllWithTree And QueryToExecute.ShowAsGrid Then Me.Width = 1100
+            If InitialViewSetup = VeltaNoViewSetups.ShowAllWithTree And QueryToExecute.ShowAsGrid Then Me.Width = 1100
         End If
 
         Select Case TreeViewSetup
@@ -511,7 +511,7 @@ Public Class SkyCadExplorerForm
 
                 View.TreeView.RootRow.FieldsExpanded = True
                 If EditPropertyName.Trim <> "" Then
-                    Dim PropertyItem As SkyCadGridCell = View.TreeView.RootRow.GetCellFromValueHolderName(EditPropertyName)
+                    Dim PropertyItem As VeltaNoGridCell = View.TreeView.RootRow.GetCellFromValueHolderName(EditPropertyName)
                     If PropertyItem IsNot Nothing Then
                         PropertyItem.Selected = True
                         ' Selects the named property and opens its text editor at once. An unknown
@@ -526,22 +526,22 @@ Public Class SkyCadExplorerForm
                 If QueryToExecute IsNot Nothing Then QueryName = QueryToExecute.Name
                 ' With no query the name is empty. If no ribbon item matches the built call, no
                 ' query runs and nothing is preselected.
-                Dim FunctionCall As String = SkyCadRibbonItem.GetComplexeFunctionCall("ExecuteQuery", QueryName)
-                Dim ExecuteQueryItem As SkyCadRibbonItem = FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(FunctionCall)
+                Dim FunctionCall As String = VeltaNoRibbonItem.GetComplexeFunctionCall("ExecuteQuery", QueryName)
+                Dim ExecuteQueryItem As VeltaNoRibbonItem = FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(FunctionCall)
                 If ExecuteQueryItem IsNot Nothing Then
-                    ExecuteQueryItem.Status = SkyCadRibbonItem.Statuses.Checked
-                    Dim NewQueryExecution As SkyCadGridRowExecutedQuery = View.TreeView.RootRow.ExecuteQuery(ExecuteQueryItem, NoThreadingOnQuery)
+                    ExecuteQueryItem.Status = VeltaNoRibbonItem.Statuses.Checked
+                    Dim NewQueryExecution As VeltaNoGridRowExecutedQuery = View.TreeView.RootRow.ExecuteQuery(ExecuteQueryItem, NoThreadingOnQuery)
                     ' Expects the query just run to be the first entry in ExecutedQueries.
-                    If TreeViewSetup = TreeViewSetups.NewQuery Then View.TreeView.RootRow.ExecutedQueries(0).RowDisplayType = SkyCadGridRowExecutedQuery.RowDisplayTypes.GridRow
+                    If TreeViewSetup = TreeViewSetups.NewQuery Then View.TreeView.RootRow.ExecutedQueries(0).RowDisplayType = VeltaNoGridRowExecutedQuery.RowDisplayTypes.GridRow
                     If DefaultSelectAll Then
-                        For Each RowToSelect As SkyCadGridRow In NewQueryExecution.Rows
+                        For Each RowToSelect As VeltaNoGridRow In NewQueryExecution.Rows
                             ' Adds rows without clearing the selection and without rebuilding the
                             ' ribbon each time. The root row is excluded.
                             If RowToSelect IsNot View.TreeView.RootRow Then AddToSelectedItems(RowToSelect, True, True)
                         Next
                         ' Drops the root row selected during initialisation, then builds the
                         ' ribbon once for the whole selection.
-                        SelectedSkyCadUIItems.Remove(View.TreeView.RootRow)
+                        SelectedVeltaNoUIItems.Remove(View.TreeView.RootRow)
                         Me.SetRibbon()
                     End If
                 End If
@@ -588,7 +588,7 @@ Public Class SkyCadExplorerForm
 
     End Sub
 
-    Public Overrides Sub AddToSelectedItems(Item As ISkyCadUIItem, Optional SkipSetRibbon As Boolean = False, Optional DontClearSelection As Boolean = False, Optional FromMultiSelection As Boolean = False)
+    Public Overrides Sub AddToSelectedItems(Item As IVeltaNoUIItem, Optional SkipSetRibbon As Boolean = False, Optional DontClearSelection As Boolean = False, Optional FromMultiSelection As Boolean = False)
 
         ' Layout is suspended during selection, and ResumeLayout(False) does not force an
         ' immediate layout pass.
@@ -597,19 +597,19 @@ Public Class SkyCadExplorerForm
         MyBase.AddToSelectedItems(Item, SkipSetRibbon, DontClearSelection, FromMultiSelection)
         ' In input mode the text box shows the label of the item added last. Its source object
         ' must not be Nothing here.
-        If ForUserInput Then Me.UserInputPanel.TextBox.Text = Item.SourceSkyCadObject.DisplayedLabel(False)
+        If ForUserInput Then Me.UserInputPanel.TextBox.Text = Item.SourceVeltaNoObject.DisplayedLabel(False)
 
         Me.ResumeLayout(False)
 
     End Sub
 
-    Public Overrides Sub CloseView(ByVal CurrentView As SkyCadView)
+    Public Overrides Sub CloseView(ByVal CurrentView As VeltaNoView)
 
         Me.Close()
 
     End Sub
 
-    Public Overrides Sub SizeMainViewWidthAccordingToTreeView(ByVal TreeView As SkyCadTreeView)
+    Public Overrides Sub SizeMainViewWidthAccordingToTreeView(ByVal TreeView As VeltaNoTreeView)
         Try
             If TreeView.GetView Is MainView Then
                 ' Tree width plus 20, at least 200, e.g. 150 gives 200 and 300 gives 320. Only the
@@ -626,7 +626,7 @@ Public Class SkyCadExplorerForm
 
     End Sub
 
-    Public Overrides Sub UpdateAllWorkObjectPropertyDisplay(ByVal ModifiedClass As ElviNo.SkyCadClass)
+    Public Overrides Sub UpdateAllWorkObjectPropertyDisplay(ByVal ModifiedClass As ElviNo.VeltaNoClass)
 
         If MainView Is Nothing Then Exit Sub
         If MainView.TreeView Is Nothing Then Exit Sub
@@ -651,12 +651,12 @@ Public Class SkyCadExplorerForm
 
 #Region "Private events"
 
-    Private Sub SkyCadExplorerForm_Disposed(sender As Object, e As System.EventArgs) Handles Me.Disposed
+    Private Sub VeltaNoExplorerForm_Disposed(sender As Object, e As System.EventArgs) Handles Me.Disposed
         ' Unregisters from the session so it no longer counts as an open UI.
         If Session.OpenedUIs.Contains(Me) Then Session.OpenedUIs.Remove(Me)
         MainView.Dispose()
     End Sub
-    Private Sub SkyCadExplorerForm_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub VeltaNoExplorerForm_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
         ' If this is the last open UI, closing quits the session. A refused quit cancels the
         ' close.
@@ -668,10 +668,10 @@ Public Class SkyCadExplorerForm
         End If
 
     End Sub
-    Private Sub SkyCadExplorerForm_Shown(sender As Object, e As System.EventArgs) Handles Me.Shown
+    Private Sub VeltaNoExplorerForm_Shown(sender As Object, e As System.EventArgs) Handles Me.Shown
 
         ' Zooming happens here rather than in the constructor, once the form has its final size.
-        View.GraphicalDisplay.ParentSkyCadContainer.ZoomAll(False)
+        View.GraphicalDisplay.ParentVeltaNoContainer.ZoomAll(False)
         If ForUserInput Then Me.UserInputPanel.TextBox.Focus()
 
         ' Scrolls the tree back to the top before redrawing it.

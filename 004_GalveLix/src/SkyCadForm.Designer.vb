@@ -1,5 +1,5 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
-Partial Public MustInherit Class SkyCadForm
+Partial Public MustInherit Class VeltaNoForm
     Inherits System.Windows.Forms.Form
 
     'Form overrides dispose to clean up the component list.
@@ -21,14 +21,14 @@ Partial Public MustInherit Class SkyCadForm
     Private Sub InitializeComponent()
         Me.SuspendLayout()
         '
-        'SkyCadForm
+        'VeltaNoForm
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(292, 273)
-        Me.Name = "SkyCadForm"
+        Me.Name = "VeltaNoForm"
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
-        Me.Text = "SkyCadExplorer"
+        Me.Text = "VeltaNoExplorer"
         Me.ResumeLayout(False)
 
     End Sub

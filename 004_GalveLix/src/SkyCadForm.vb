@@ -1,19 +1,19 @@
 Imports ElviNo
-Imports ElviNo.SkyCadGlobalStuff
-Imports ElviNo.SkyCadInterfaces
+Imports ElviNo.VeltaNoGlobalStuff
+Imports ElviNo.VeltaNoInterfaces
 Imports RalraRia
 Imports InputDialogLibrary
 
-Partial Public MustInherit Class SkyCadForm
-    Implements ISkyCadMenuCaller
-    Implements ISkyCadUI
+Partial Public MustInherit Class VeltaNoForm
+    Implements IVeltaNoMenuCaller
+    Implements IVeltaNoUI
 
     ''' <summary>
     ''' Builds the form chrome, registers the form with the session and creates two ribbon items
     ''' that call back into this form. Initialising stays True until the end, for code that must
     ''' tell construction apart from later changes.
     ''' </summary>
-    Public Sub New(CurrentSession As SkyCadSession)
+    Public Sub New(CurrentSession As VeltaNoSession)
 
         ' This call is required by the designer.
         InitializeComponent()
@@ -35,7 +35,7 @@ Partial Public MustInherit Class SkyCadForm
 
         ' Lookups such as GetOpenedEditor and GetUIStatsForWorkObject walk OpenedUIs, so the
         ' form can be found from here on.
-        SkyCadGlobalStuff.Session.OpenedUIs.Add(Me)
+        VeltaNoGlobalStuff.Session.OpenedUIs.Add(Me)
 
         ' Scaling switches from the designer's font mode to DPI.
         Me.AutoScaleMode = Windows.Forms.AutoScaleMode.Dpi
@@ -69,20 +69,20 @@ Partial Public MustInherit Class SkyCadForm
         ' KeyPreview lets this form's key handlers see keys before the focused control does,
         ' which shortcut handling depends on.
         Me.KeyPreview = True
-        Me.Icon = My.Resources.SkyCadLogoIconFilled
+        Me.Icon = My.Resources.VeltaNoLogoIconFilled
 
         ' Both items name this form as caller, so their clicks return to ExecuteFunctionCall
         ' as "HighlightPerOption" and "ZoomWindow".
-        OptionHighlightRibbonItem = New SkyCadRibbonItem(Nothing, SkyCadRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "HighlightOptions", SkyCadRibbonItem.Sizes.Large, "Highlight selected options", Me, "HighlightPerOption", True, Nothing, True)
+        OptionHighlightRibbonItem = New VeltaNoRibbonItem(Nothing, VeltaNoRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "HighlightOptions", VeltaNoRibbonItem.Sizes.Large, "Highlight selected options", Me, "HighlightPerOption", True, Nothing, True)
 
-        GraphicalDisplayZoomWindowRibbonItem = New SkyCadRibbonItem(Nothing, SkyCadRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "ZoomWindow", SkyCadRibbonItem.Sizes.Small, "Zoom window", Me, "ZoomWindow", False, Nothing, True)
+        GraphicalDisplayZoomWindowRibbonItem = New VeltaNoRibbonItem(Nothing, VeltaNoRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "ZoomWindow", VeltaNoRibbonItem.Sizes.Small, "Zoom window", Me, "ZoomWindow", False, Nothing, True)
 
         _Initialising = False
     End Sub
 
 #Region "Control drawing variables"
-    Private WithEvents _TitleBar As New SkyCadFormTitleBar
-    Public ReadOnly Property TitleBar As SkyCadFormTitleBar
+    Private WithEvents _TitleBar As New VeltaNoFormTitleBar
+    Public ReadOnly Property TitleBar As VeltaNoFormTitleBar
         Get
             Return _TitleBar
         End Get
@@ -174,12 +174,12 @@ Partial Public MustInherit Class SkyCadForm
         End Set
     End Property
 
-    Private _FormRibbon As SkyCadRibbon
-    Public ReadOnly Property FormRibbon As SkyCadRibbon
+    Private _FormRibbon As VeltaNoRibbon
+    Public ReadOnly Property FormRibbon As VeltaNoRibbon
         Get
             ' Created on first access, so FormRibbon is never Nothing once read.
             If _FormRibbon Is Nothing Then
-                _FormRibbon = New SkyCadRibbon
+                _FormRibbon = New VeltaNoRibbon
             End If
             Return _FormRibbon
         End Get
@@ -191,19 +191,19 @@ Partial Public MustInherit Class SkyCadForm
     ''' Exposes the base window handle through the interface. Reading it creates the handle if
     ''' it does not exist yet.
     ''' </summary>
-    Public Shadows ReadOnly Property Handle As IntPtr Implements ISkyCadUI.Handle
+    Public Shadows ReadOnly Property Handle As IntPtr Implements IVeltaNoUI.Handle
         Get
             Return MyBase.Handle
         End Get
     End Property
-    Private _SelectedSkyCadIUItems As New SkyCadSelectedUIItemList
-    Public ReadOnly Property SelectedSkyCadUIItems As SkyCadSelectedUIItemList Implements ISkyCadUI.SelectedSkyCadUIItems
+    Private _SelectedVeltaNoIUItems As New VeltaNoSelectedUIItemList
+    Public ReadOnly Property SelectedVeltaNoUIItems As VeltaNoSelectedUIItemList Implements IVeltaNoUI.SelectedVeltaNoUIItems
         Get
-            Return _SelectedSkyCadIUItems
+            Return _SelectedVeltaNoIUItems
         End Get
     End Property
-    Private _ActiveView As ISkyCadView
-    Public ReadOnly Property ActiveView As ISkyCadView Implements ISkyCadUI.ActiveView
+    Private _ActiveView As IVeltaNoView
+    Public ReadOnly Property ActiveView As IVeltaNoView Implements IVeltaNoUI.ActiveView
         Get
 
 
@@ -212,7 +212,7 @@ Partial Public MustInherit Class SkyCadForm
             If _ActiveView Is Nothing Then
                 Return Nothing
             Else
-                If _ActiveView.ParentSkyCadUI Is Nothing Then
+                If _ActiveView.ParentVeltaNoUI Is Nothing Then
                     Return MainView
                 Else
                     Return _ActiveView
@@ -221,32 +221,32 @@ Partial Public MustInherit Class SkyCadForm
 
         End Get
     End Property
-    Public ReadOnly Property HasFocus As Boolean Implements ISkyCadUI.HasFocus
+    Public ReadOnly Property HasFocus As Boolean Implements IVeltaNoUI.HasFocus
         Get
             Return ContainsFocus
         End Get
     End Property
-    Private _AlternativeSelectedItem As ISkyCadUIItem
+    Private _AlternativeSelectedItem As IVeltaNoUIItem
     ''' <summary>
     ''' The fallback selection used once the real selection empties. A stored item is returned
     ''' only while its object is valid. A stored item with no object gives the main tree's root
     ''' row at once. An invalid one gives that root only if the root is valid, otherwise
     ''' Nothing. MainView must be set before this is read.
     ''' </summary>
-    Protected Property AlternativeSelectedItem As ISkyCadUIItem
+    Protected Property AlternativeSelectedItem As IVeltaNoUIItem
         Get
             If _AlternativeSelectedItem Is Nothing Then
-                If MainView.TreeView.RootRow.SourceSkyCadObject.IsValid Then
+                If MainView.TreeView.RootRow.SourceVeltaNoObject.IsValid Then
                     Return MainView.TreeView.RootRow
                 Else
                     Return Nothing
                 End If
             Else
-                If _AlternativeSelectedItem.SourceSkyCadObject Is Nothing Then
+                If _AlternativeSelectedItem.SourceVeltaNoObject Is Nothing Then
                     Return MainView.TreeView.RootRow
-                ElseIf _AlternativeSelectedItem.SourceSkyCadObject.IsValid = False Then
+                ElseIf _AlternativeSelectedItem.SourceVeltaNoObject.IsValid = False Then
 
-                    If MainView.TreeView.RootRow.SourceSkyCadObject.IsValid Then
+                    If MainView.TreeView.RootRow.SourceVeltaNoObject.IsValid Then
                         Return MainView.TreeView.RootRow
                     Else
                         Return Nothing
@@ -258,11 +258,11 @@ Partial Public MustInherit Class SkyCadForm
             End If
 
         End Get
-        Set(value As ISkyCadUIItem)
+        Set(value As IVeltaNoUIItem)
             _AlternativeSelectedItem = value
         End Set
     End Property
-    Public Property ShowGrid As Boolean Implements ISkyCadUI.ShowGrid
+    Public Property ShowGrid As Boolean Implements IVeltaNoUI.ShowGrid
         Get
             If GraphicalDisplayShowOrHideGridRibbonItem Is Nothing Then
                 Return False
@@ -270,7 +270,7 @@ Partial Public MustInherit Class SkyCadForm
                 ' Grid visibility lives in the ribbon item's status rather than in a field;
                 ' with no item, the grid counts as hidden.
                 Select Case GraphicalDisplayShowOrHideGridRibbonItem.Status
-                    Case SkyCadRibbonItem.Statuses.Selected
+                    Case VeltaNoRibbonItem.Statuses.Selected
                         Return True
                     Case Else
                         Return False
@@ -284,24 +284,24 @@ Partial Public MustInherit Class SkyCadForm
             Select Case value
                 Case True
 
-                    GraphicalDisplayShowOrHideGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Selected
+                    GraphicalDisplayShowOrHideGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Selected
                     GraphicalDisplayShowOrHideGridRibbonItem.ItemText = "Hide grid"
                 Case False
-                    GraphicalDisplayShowOrHideGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Unselected
+                    GraphicalDisplayShowOrHideGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Unselected
                     GraphicalDisplayShowOrHideGridRibbonItem.ItemText = "Show grid"
             End Select
             Refresh()
         End Set
     End Property
 
-    Public Property GraphicalDisplayShowOrHideGridRibbonItem As SkyCadRibbonItem Implements ISkyCadUI.GraphicalDisplayShowOrHideGridRibbonItem
-    Public Property ShowSubGrid As Boolean Implements ISkyCadUI.ShowSubGrid
+    Public Property GraphicalDisplayShowOrHideGridRibbonItem As VeltaNoRibbonItem Implements IVeltaNoUI.GraphicalDisplayShowOrHideGridRibbonItem
+    Public Property ShowSubGrid As Boolean Implements IVeltaNoUI.ShowSubGrid
         Get
             If GraphicalDisplayShowOrHideSubGridRibbonItem Is Nothing Then
                 Return False
             Else
                 Select Case GraphicalDisplayShowOrHideSubGridRibbonItem.Status
-                    Case SkyCadRibbonItem.Statuses.Selected
+                    Case VeltaNoRibbonItem.Statuses.Selected
                         Return True
                     Case Else
                         Return False
@@ -314,21 +314,21 @@ Partial Public MustInherit Class SkyCadForm
             Select Case value
                 Case True
 
-                    GraphicalDisplayShowOrHideSubGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Selected
+                    GraphicalDisplayShowOrHideSubGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Selected
                     GraphicalDisplayShowOrHideSubGridRibbonItem.ItemText = "Hide Sub-grid"
                 Case False
-                    GraphicalDisplayShowOrHideSubGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Unselected
+                    GraphicalDisplayShowOrHideSubGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Unselected
                     GraphicalDisplayShowOrHideSubGridRibbonItem.ItemText = "Show Sub-grid"
             End Select
             Refresh()
         End Set
     End Property
-    Private _GraphicalDisplayShowOrHideSubGridRibbonItem As SkyCadRibbonItem
-    Public Property GraphicalDisplayShowOrHideSubGridRibbonItem As SkyCadRibbonItem
+    Private _GraphicalDisplayShowOrHideSubGridRibbonItem As VeltaNoRibbonItem
+    Public Property GraphicalDisplayShowOrHideSubGridRibbonItem As VeltaNoRibbonItem
         Get
             Return _GraphicalDisplayShowOrHideSubGridRibbonItem
         End Get
-        Set(value As SkyCadRibbonItem)
+        Set(value As VeltaNoRibbonItem)
             _GraphicalDisplayShowOrHideSubGridRibbonItem = value
         End Set
     End Property
@@ -345,9 +345,9 @@ Partial Public MustInherit Class SkyCadForm
         Set(Value As Boolean)
             _SelectionAreaInProcess = Value
             If SelectionAreaInProcess Then
-                SkyCadGlobalStuff.Session.SuspendRefresh = True
+                VeltaNoGlobalStuff.Session.SuspendRefresh = True
             Else
-                SkyCadGlobalStuff.Session.SuspendRefresh = False
+                VeltaNoGlobalStuff.Session.SuspendRefresh = False
             End If
         End Set
     End Property
@@ -362,19 +362,19 @@ Partial Public MustInherit Class SkyCadForm
             Return _PressedKeys
         End Get
     End Property
-    Private _MainView As SkyCadView
+    Private _MainView As VeltaNoView
 
 
-    Public Property MainView As SkyCadView
+    Public Property MainView As VeltaNoView
         Get
             Return _MainView
         End Get
-        Set(value As SkyCadView)
+        Set(value As VeltaNoView)
             _MainView = value
         End Set
     End Property
 
-    Public Overridable ReadOnly Property Modal As Boolean Implements ISkyCadUI.Modal
+    Public Overridable ReadOnly Property Modal As Boolean Implements IVeltaNoUI.Modal
         Get
             Return MyBase.Modal
         End Get
@@ -384,7 +384,7 @@ Partial Public MustInherit Class SkyCadForm
     ''' </summary>
     Public Shared ReadOnly Property UIIcons As Dictionary(Of String, Image)
         Get
-            If SkyCadGlobalStuff.Session.DarkMode = True Then
+            If VeltaNoGlobalStuff.Session.DarkMode = True Then
                 Return _DarkModeUIIcons
             Else
                 Return _StandardUIIcons
@@ -398,24 +398,24 @@ Partial Public MustInherit Class SkyCadForm
         End Get
     End Property
 
-    Public ReadOnly Property SkyCadResourcesIcons() As Dictionary(Of String, Image) Implements ISkyCadUI.SkyCadResourcesIcons
+    Public ReadOnly Property VeltaNoResourcesIcons() As Dictionary(Of String, Image) Implements IVeltaNoUI.VeltaNoResourcesIcons
         Get
             Return UIIcons
         End Get
     End Property
 
-    Private _ShowConnectionPointRibbonItem As SkyCadRibbonItem
-    Public Property ShowConnectionPointRibbonItem As SkyCadRibbonItem Implements ISkyCadUI.ShowConnectionPointRibbonItem
+    Private _ShowConnectionPointRibbonItem As VeltaNoRibbonItem
+    Public Property ShowConnectionPointRibbonItem As VeltaNoRibbonItem Implements IVeltaNoUI.ShowConnectionPointRibbonItem
         Get
             Return _ShowConnectionPointRibbonItem
         End Get
-        Set(value As SkyCadRibbonItem)
+        Set(value As VeltaNoRibbonItem)
             _ShowConnectionPointRibbonItem = value
         End Set
     End Property
     Private _ZoomWindowEnabled As Boolean = False
 
-    Public Property ZoomWindowEnabled As Boolean Implements ISkyCadUI.ZoomWindowEnabled
+    Public Property ZoomWindowEnabled As Boolean Implements IVeltaNoUI.ZoomWindowEnabled
         Get
             Return _ZoomWindowEnabled
         End Get
@@ -424,33 +424,33 @@ Partial Public MustInherit Class SkyCadForm
         End Set
     End Property
 
-    Private _GraphicalDisplayZoomAllRibbonItem As SkyCadRibbonItem
-    Public Property GraphicalDisplayZoomAllRibbonItem As SkyCadRibbonItem Implements ISkyCadUI.GraphicalDisplayZoomAllRibbonItem
+    Private _GraphicalDisplayZoomAllRibbonItem As VeltaNoRibbonItem
+    Public Property GraphicalDisplayZoomAllRibbonItem As VeltaNoRibbonItem Implements IVeltaNoUI.GraphicalDisplayZoomAllRibbonItem
         Get
             Return _GraphicalDisplayZoomAllRibbonItem
         End Get
-        Set(value As SkyCadRibbonItem)
+        Set(value As VeltaNoRibbonItem)
             _GraphicalDisplayZoomAllRibbonItem = value
         End Set
     End Property
 
-    Private _GraphicalDisplayZoomWindowRibbonItem As SkyCadRibbonItem
-    Public Property GraphicalDisplayZoomWindowRibbonItem As SkyCadRibbonItem Implements ISkyCadUI.GraphicalDisplayZoomWindowRibbonItem
+    Private _GraphicalDisplayZoomWindowRibbonItem As VeltaNoRibbonItem
+    Public Property GraphicalDisplayZoomWindowRibbonItem As VeltaNoRibbonItem Implements IVeltaNoUI.GraphicalDisplayZoomWindowRibbonItem
         Get
             Return _GraphicalDisplayZoomWindowRibbonItem
         End Get
-        Set(value As SkyCadRibbonItem)
+        Set(value As VeltaNoRibbonItem)
             _GraphicalDisplayZoomWindowRibbonItem = value
         End Set
     End Property
 
-    Private _OptionHighlightRibbonItem As SkyCadRibbonItem
+    Private _OptionHighlightRibbonItem As VeltaNoRibbonItem
 
-    Public Property OptionHighlightRibbonItem As SkyCadRibbonItem Implements ISkyCadUI.OptionHighlightRibbonItem
+    Public Property OptionHighlightRibbonItem As VeltaNoRibbonItem Implements IVeltaNoUI.OptionHighlightRibbonItem
         Get
             Return _OptionHighlightRibbonItem
         End Get
-        Set(value As SkyCadRibbonItem)
+        Set(value As VeltaNoRibbonItem)
             _OptionHighlightRibbonItem = value
         End Set
     End Property
@@ -458,12 +458,12 @@ Partial Public MustInherit Class SkyCadForm
     ''' <summary>
     ''' Taken from the first opened editor form; an empty dictionary when there is none.
     ''' </summary>
-    Public Overridable ReadOnly Property DefaultTitleBlocks(SheetClass As SkyCadClass) As SkyCadDictionary Implements ISkyCadUI.DefaultTitleBlocks
+    Public Overridable ReadOnly Property DefaultTitleBlocks(SheetClass As VeltaNoClass) As VeltaNoDictionary Implements IVeltaNoUI.DefaultTitleBlocks
         Get
-            Dim ReturnDictionary As New SkyCadDictionary
+            Dim ReturnDictionary As New VeltaNoDictionary
 
 
-            Dim ReferenceEditor As SkyCadEditorForm = TryCast(GetOpenedEditor(), SkyCadEditorForm)
+            Dim ReferenceEditor As VeltaNoEditorForm = TryCast(GetOpenedEditor(), VeltaNoEditorForm)
 
 
             If ReferenceEditor IsNot Nothing Then
@@ -473,19 +473,19 @@ Partial Public MustInherit Class SkyCadForm
             Return ReturnDictionary
         End Get
     End Property
-    Private _ActiveDrawingObjectRibbonItem As SkyCadRibbonItem
+    Private _ActiveDrawingObjectRibbonItem As VeltaNoRibbonItem
 
-    Public Property ActiveDrawingObjectRibbonItem As SkyCadRibbonItem Implements ISkyCadUI.ActiveDrawingObjectRibbonItem
+    Public Property ActiveDrawingObjectRibbonItem As VeltaNoRibbonItem Implements IVeltaNoUI.ActiveDrawingObjectRibbonItem
         Get
             Return _ActiveDrawingObjectRibbonItem
         End Get
-        Set(value As SkyCadRibbonItem)
+        Set(value As VeltaNoRibbonItem)
             _ActiveDrawingObjectRibbonItem = value
         End Set
     End Property
     Private _UserActionInProcess As Boolean
 
-    Public Overridable Property UserActionInProcess As Boolean Implements ISkyCadUI.UserActionInProcess
+    Public Overridable Property UserActionInProcess As Boolean Implements IVeltaNoUI.UserActionInProcess
         Get
             Return _UserActionInProcess
         End Get
@@ -493,19 +493,19 @@ Partial Public MustInherit Class SkyCadForm
             _UserActionInProcess = value
         End Set
     End Property
-    Private _ElasticStartPoint As SkyCadElasticStartPoint
+    Private _ElasticStartPoint As VeltaNoElasticStartPoint
 
-    Public Property ElasticStartPoint As SkyCadElasticStartPoint Implements ISkyCadUI.ElasticStartPoint
+    Public Property ElasticStartPoint As VeltaNoElasticStartPoint Implements IVeltaNoUI.ElasticStartPoint
         Get
             Return _ElasticStartPoint
         End Get
-        Set(value As SkyCadElasticStartPoint)
+        Set(value As VeltaNoElasticStartPoint)
             _ElasticStartPoint = value
         End Set
     End Property
 
-    Protected WithEvents _Statusbar As New SkyCadStatusBar
-    Public Overridable ReadOnly Property Statusbar As SkyCadStatusBar Implements ISkyCadUI.Statusbar
+    Protected WithEvents _Statusbar As New VeltaNoStatusBar
+    Public Overridable ReadOnly Property Statusbar As VeltaNoStatusBar Implements IVeltaNoUI.Statusbar
         Get
             Return _Statusbar
         End Get
@@ -513,14 +513,14 @@ Partial Public MustInherit Class SkyCadForm
     ''' <summary>
     ''' Highlighting counts as on only while the highlight ribbon item is Selected.
     ''' </summary>
-    Public ReadOnly Property OptionsHighlighted As Boolean Implements ISkyCadUI.OptionsHighlighted
+    Public ReadOnly Property OptionsHighlighted As Boolean Implements IVeltaNoUI.OptionsHighlighted
         Get
 
             If OptionHighlightRibbonItem Is Nothing Then
                 Return False
             Else
                 Select Case OptionHighlightRibbonItem.Status
-                    Case SkyCadRibbonItem.Statuses.Selected
+                    Case VeltaNoRibbonItem.Statuses.Selected
                         Return True
                     Case Else
                         Return False
@@ -531,40 +531,40 @@ Partial Public MustInherit Class SkyCadForm
     ''' <summary>
     ''' Filled by SetHighlightPerOption, with one entry per selected option or revision.
     ''' </summary>
-    Private _ObjectsPerOptionOrRevision As New Dictionary(Of SkyCadObject, SkyCadDictionary)
+    Private _ObjectsPerOptionOrRevision As New Dictionary(Of VeltaNoObject, VeltaNoDictionary)
 
-    Public ReadOnly Property ObjectsPerOptionOrRevision As Dictionary(Of SkyCadObject, SkyCadDictionary)
+    Public ReadOnly Property ObjectsPerOptionOrRevision As Dictionary(Of VeltaNoObject, VeltaNoDictionary)
         Get
             Return _ObjectsPerOptionOrRevision
         End Get
     End Property
-    Private _SourceNavigationObject As SkyCadWorkObject
+    Private _SourceNavigationObject As VeltaNoWorkObject
 
-    Public Property SourceNavigationObject As SkyCadWorkObject Implements ISkyCadUI.SourceNavigationObject
+    Public Property SourceNavigationObject As VeltaNoWorkObject Implements IVeltaNoUI.SourceNavigationObject
         Get
             Return _SourceNavigationObject
         End Get
-        Set(value As SkyCadWorkObject)
+        Set(value As VeltaNoWorkObject)
             _SourceNavigationObject = value
         End Set
     End Property
-    Private _DisplayLargeCursorCrossItem As SkyCadRibbonItem
+    Private _DisplayLargeCursorCrossItem As VeltaNoRibbonItem
 
-    Protected Property DisplayLargeCursorCrossItem As SkyCadRibbonItem
+    Protected Property DisplayLargeCursorCrossItem As VeltaNoRibbonItem
         Get
             Return _DisplayLargeCursorCrossItem
         End Get
-        Set(value As SkyCadRibbonItem)
+        Set(value As VeltaNoRibbonItem)
             _DisplayLargeCursorCrossItem = value
         End Set
     End Property
-    Public ReadOnly Property DisplayLargeCursorCross As Boolean Implements ISkyCadUI.DisplayLargeCursorCross
+    Public ReadOnly Property DisplayLargeCursorCross As Boolean Implements IVeltaNoUI.DisplayLargeCursorCross
         Get
             If DisplayLargeCursorCrossItem Is Nothing Then
                 Return False
             Else
                 Select Case DisplayLargeCursorCrossItem.Status
-                    Case SkyCadRibbonItem.Statuses.Selected
+                    Case VeltaNoRibbonItem.Statuses.Selected
                         Return True
                     Case Else
                         Return False
@@ -572,17 +572,17 @@ Partial Public MustInherit Class SkyCadForm
             End If
         End Get
     End Property
-    Private _ControlUnderMouse As ISkyCadScrollableControl
+    Private _ControlUnderMouse As IVeltaNoScrollableControl
 
-    Public Property ControlUnderMouse As ISkyCadScrollableControl Implements ISkyCadUI.ControlUnderMouse
+    Public Property ControlUnderMouse As IVeltaNoScrollableControl Implements IVeltaNoUI.ControlUnderMouse
         Get
             Return _ControlUnderMouse
         End Get
-        Set(value As ISkyCadScrollableControl)
+        Set(value As IVeltaNoScrollableControl)
             _ControlUnderMouse = value
         End Set
     End Property
-    Public Overridable ReadOnly Property LibraryEditor As ISkyCadLibraryEditor Implements ISkyCadUI.LibraryEditor
+    Public Overridable ReadOnly Property LibraryEditor As IVeltaNoLibraryEditor Implements IVeltaNoUI.LibraryEditor
         Get
             Return Nothing
         End Get
@@ -620,9 +620,9 @@ Partial Public MustInherit Class SkyCadForm
         End Set
     End Property
 
-    Public ReadOnly Property ToolTipShown As Boolean Implements ISkyCadUI.ToolTipShown
+    Public ReadOnly Property ToolTipShown As Boolean Implements IVeltaNoUI.ToolTipShown
         Get
-            Return SkyCadToolTipViewer.ToolTipWindowShown
+            Return VeltaNoToolTipViewer.ToolTipWindowShown
         End Get
     End Property
 
@@ -639,7 +639,7 @@ Partial Public MustInherit Class SkyCadForm
     ''' InitialiseUserFunctionCall and CloseUserFunctionCall. Where the initialise result is
     ''' tested, False skips both the work and the close.
     ''' </summary>
-    Public Overridable Sub ExecuteFunctionCall(RibbonItem As SkyCadRibbonItem, Optional MultiItems As Boolean = False) Implements ISkyCadUI.ExecuteFunctionCall, ISkyCadMenuCaller.ExecuteFunctionCall
+    Public Overridable Sub ExecuteFunctionCall(RibbonItem As VeltaNoRibbonItem, Optional MultiItems As Boolean = False) Implements IVeltaNoUI.ExecuteFunctionCall, IVeltaNoMenuCaller.ExecuteFunctionCall
         Select Case RibbonItem.FunctionCall
             Case "ZoomAll"
 
@@ -647,7 +647,7 @@ Partial Public MustInherit Class SkyCadForm
 
             Case "ZoomWindow"
                 ' The call under this name is closed before ZoomWindow runs.
-                SkyCadGlobalStuff.Session.CloseUserFunctionCall(RibbonItem.FunctionCall)
+                VeltaNoGlobalStuff.Session.CloseUserFunctionCall(RibbonItem.FunctionCall)
                 ZoomWindow(RibbonItem)
 
             Case "HighlightPerOption"
@@ -657,7 +657,7 @@ Partial Public MustInherit Class SkyCadForm
                 Else
                     ' When the call cannot start, the toggle goes back to unselected so the
                     ' ribbon does not show highlighting as on.
-                    RibbonItem.Status = SkyCadRibbonItem.Statuses.Unselected
+                    RibbonItem.Status = VeltaNoRibbonItem.Statuses.Unselected
                 End If
 
             Case "Refresh"
@@ -746,12 +746,12 @@ Partial Public MustInherit Class SkyCadForm
 
             Case "SortAccordingToSideAItems"
                 InitialiseUserFunctionCall("SortAccordingToSideAItems", True)
-                SortTerminalsByConnectedItems(SkyCadTerminalStrip.Sides.SideA)
+                SortTerminalsByConnectedItems(VeltaNoTerminalStrip.Sides.SideA)
                 CloseUserFunctionCall("SortAccordingToSideAItems")
 
             Case "SortAccordingToSideBItems"
                 InitialiseUserFunctionCall("SortAccordingToSideBItems", True)
-                SortTerminalsByConnectedItems(SkyCadTerminalStrip.Sides.SideB)
+                SortTerminalsByConnectedItems(VeltaNoTerminalStrip.Sides.SideB)
                 CloseUserFunctionCall("SortAccordingToSideBItems")
 
             Case "ResolveConnectedToOnTerminals"
@@ -807,10 +807,10 @@ Partial Public MustInherit Class SkyCadForm
     Private Sub UnassignedSelectedIOsFromDevice()
         If AreAssignedIOsSelected() = False Then Exit Sub   'Operation not permitted
 
-        Dim ReferenceRootObject As SkyCadObject = Nothing
+        Dim ReferenceRootObject As VeltaNoObject = Nothing
 
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceIO As SkyCadPLCIO = TryCast(Item.SourceSkyCadObject, SkyCadPLCIO)
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceIO As VeltaNoPLCIO = TryCast(Item.SourceVeltaNoObject, VeltaNoPLCIO)
             If ReferenceIO IsNot Nothing Then
                 ReferenceRootObject = ReferenceIO.RootObject
 
@@ -828,11 +828,11 @@ Partial Public MustInherit Class SkyCadForm
     ''' it here.
     ''' </summary>
     Private Sub AssignIOsToDevice()
-        Dim SelectedIOs As SkyCadDictionary = GetSelectedUnassignedIOs()
+        Dim SelectedIOs As VeltaNoDictionary = GetSelectedUnassignedIOs()
 
         If SelectedIOs.Count = 0 Then Exit Sub
 
-        Dim ReferenceIO As SkyCadPLCIO = TryCast(SelectedIOs.List(0), SkyCadPLCIO)
+        Dim ReferenceIO As VeltaNoPLCIO = TryCast(SelectedIOs.List(0), VeltaNoPLCIO)
 
         If ReferenceIO IsNot Nothing Then
             ReferenceIO.AssignIOsToDevice()
@@ -843,12 +843,12 @@ Partial Public MustInherit Class SkyCadForm
     ''' object's root can renumber the whole set.
     ''' </summary>
     Private Sub RenumberSelectedWorkObjects()
-        Dim SelectedWorkObjects As SkyCadDictionary = GetSelectedWorkObjectsToRenumber()
+        Dim SelectedWorkObjects As VeltaNoDictionary = GetSelectedWorkObjectsToRenumber()
 
 
         If SelectedWorkObjects Is Nothing OrElse SelectedWorkObjects.Count = 0 Then Exit Sub
 
-        Dim ReferenceWorkObject As SkyCadWorkObject = TryCast(SelectedWorkObjects.List(0), SkyCadWorkObject)
+        Dim ReferenceWorkObject As VeltaNoWorkObject = TryCast(SelectedWorkObjects.List(0), VeltaNoWorkObject)
 
         If ReferenceWorkObject IsNot Nothing Then
             ReferenceWorkObject.RootWorkObject.RenumberSelectedWorkObjects(SelectedWorkObjects)
@@ -862,31 +862,31 @@ Partial Public MustInherit Class SkyCadForm
     ''' Process.Start.
     ''' </summary>
     Private Sub OpenFileFromFileProperty()
-        If SelectedSkyCadUIItems.Count < 1 Then Exit Sub
-        Dim ReferenceGridCell As SkyCadGridCell = TryCast(SelectedSkyCadUIItems.InnerList(0), SkyCadGridCell)
+        If SelectedVeltaNoUIItems.Count < 1 Then Exit Sub
+        Dim ReferenceGridCell As VeltaNoGridCell = TryCast(SelectedVeltaNoUIItems.InnerList(0), VeltaNoGridCell)
 
         If ReferenceGridCell Is Nothing Then Exit Sub
 
         With ReferenceGridCell
             Select Case True
-                Case .SourceSkyCadValueHolder Is Nothing
+                Case .SourceVeltaNoValueHolder Is Nothing
                     Exit Sub
-                Case .SourceSkyCadValueHolder.ValueType <> SkyCadSetting.Types.FileNameSelect
+                Case .SourceVeltaNoValueHolder.ValueType <> VeltaNoSetting.Types.FileNameSelect
                     Exit Sub
-                Case IO.File.Exists(.SourceSkyCadValueHolder.GetValue(.ParentRow.SourceSkyCadWorkObject)) = False
+                Case IO.File.Exists(.SourceVeltaNoValueHolder.GetValue(.ParentRow.SourceVeltaNoWorkObject)) = False
                     Exit Sub
-                Case SkyCadGlobalStuff.Session.Environment.IsFileExtensionAllowed(IO.Path.GetExtension(.SourceSkyCadValueHolder.GetValue(.ParentRow.SourceSkyCadWorkObject))) = False
+                Case VeltaNoGlobalStuff.Session.Environment.IsFileExtensionAllowed(IO.Path.GetExtension(.SourceVeltaNoValueHolder.GetValue(.ParentRow.SourceVeltaNoWorkObject))) = False
                     Exit Sub
                 Case Else
 
                     Try
                         ' The value is read again for each check and here, always against the
                         ' row's own work object.
-                        Process.Start(.SourceSkyCadValueHolder.GetValue(.ParentRow.SourceSkyCadWorkObject))
+                        Process.Start(.SourceVeltaNoValueHolder.GetValue(.ParentRow.SourceVeltaNoWorkObject))
                     Catch ex As Exception
                         ' A failure to start is reported with the path and the exception text
                         ' instead of being thrown.
-                        Session.ShowMessage("There was an issue trying to open the file:" & vbNewLine & vbNewLine & .SourceSkyCadValueHolder.GetValue(.ParentRow.SourceSkyCadWorkObject) & vbNewLine & vbNewLine & "Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        Session.ShowMessage("There was an issue trying to open the file:" & vbNewLine & vbNewLine & .SourceVeltaNoValueHolder.GetValue(.ParentRow.SourceVeltaNoWorkObject) & vbNewLine & vbNewLine & "Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
 
             End Select
@@ -898,13 +898,13 @@ Partial Public MustInherit Class SkyCadForm
     ''' Only branches with no sleeving yet get one.
     ''' </summary>
     Private Sub AddSleevingToSelectedHarnessBranches()
-        For Each ReferencehbBranch As SkyCadHarnessBranch In GetSelectedHarnessBranchesFromConnection(True).List
+        For Each ReferencehbBranch As VeltaNoHarnessBranch In GetSelectedHarnessBranchesFromConnection(True).List
             ReferencehbBranch.AddWorkObject("Sleeving")
         Next
-        If SkyCadGlobalStuff.Session.ActiveUI IsNot Nothing Then
+        If VeltaNoGlobalStuff.Session.ActiveUI IsNot Nothing Then
             ' The session's active UI, which need not be this form, rebuilds its ribbon
             ' afterwards.
-            SkyCadGlobalStuff.Session.ActiveUI.SetRibbon()
+            VeltaNoGlobalStuff.Session.ActiveUI.SetRibbon()
         End If
     End Sub
 
@@ -916,13 +916,13 @@ Partial Public MustInherit Class SkyCadForm
     Private Sub TransferSelectedCableWiresInTwistedGroup()
         If AreSelectedObjectsWiresOfTheSameCable() = False Then Exit Sub
 
-        Dim SelectedWires As New SkyCadDictionary
-        Dim WiresToTwist As New SkyCadDictionary
+        Dim SelectedWires As New VeltaNoDictionary
+        Dim WiresToTwist As New VeltaNoDictionary
 
-        Dim ReferenceCable As SkyCadCable = Nothing
+        Dim ReferenceCable As VeltaNoCable = Nothing
 
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceWire As SkyCadWire = TryCast(Item.SourceSkyCadObject, SkyCadWire)
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceWire As VeltaNoWire = TryCast(Item.SourceVeltaNoObject, VeltaNoWire)
 
             If ReferenceWire IsNot Nothing AndAlso ReferenceWire.ParentCable IsNot Nothing Then
                 Select Case True
@@ -937,11 +937,11 @@ Partial Public MustInherit Class SkyCadForm
             End If
         Next
 
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceConnection As SkyCadConnection = TryCast(Item.SourceSkyCadObject, SkyCadConnection)
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceConnection As VeltaNoConnection = TryCast(Item.SourceVeltaNoObject, VeltaNoConnection)
             If ReferenceConnection IsNot Nothing Then
 
-                For Each ReferenceWire As SkyCadWire In ReferenceConnection.AssociatedWires(Nothing).List
+                For Each ReferenceWire As VeltaNoWire In ReferenceConnection.AssociatedWires(Nothing).List
                     Select Case True
                         Case ReferenceCable Is Nothing
                             ReferenceCable = ReferenceWire.ParentCable
@@ -967,31 +967,31 @@ Partial Public MustInherit Class SkyCadForm
     ''' selected terminal row. Graphical items are not read here.
     ''' </summary>
     Private Sub ResolveTerminalsConnectedTo()
-        Dim SelectedJunctions As SkyCadDictionary = GetSelectedTerminalJunctions()
+        Dim SelectedJunctions As VeltaNoDictionary = GetSelectedTerminalJunctions()
 
         If SelectedJunctions.Count = 0 Then
-            Dim TerminalsToConsider As SkyCadDictionary = GetSelectedTerminals()
+            Dim TerminalsToConsider As VeltaNoDictionary = GetSelectedTerminals()
 
-            For Each ReferenceTerminal As SkyCadTerminal In TerminalsToConsider.List
-                For Each ReferenceJunction As SkyCadTerminalJunction In ReferenceTerminal.Junctions.List
+            For Each ReferenceTerminal As VeltaNoTerminal In TerminalsToConsider.List
+                For Each ReferenceJunction As VeltaNoTerminalJunction In ReferenceTerminal.Junctions.List
                     SelectedJunctions.Add(ReferenceJunction)
                 Next
             Next
         End If
 
-        Dim ReferenceThreadingProcess As New SkyCadTStripResolveThreadingProcess(SelectedJunctions)
+        Dim ReferenceThreadingProcess As New VeltaNoTStripResolveThreadingProcess(SelectedJunctions)
     End Sub
 
     ''' <summary>
     ''' Needs two or more terminal rows. The first terminal's strip sorts the whole set, and the
     ''' other terminals' strips are not compared.
     ''' </summary>
-    Private Sub SortTerminalsByConnectedItems(Side As SkyCadTerminalStrip.Sides)
-        Dim SelectedTerminals As SkyCadDictionary = GetSelectedTerminals()
+    Private Sub SortTerminalsByConnectedItems(Side As VeltaNoTerminalStrip.Sides)
+        Dim SelectedTerminals As VeltaNoDictionary = GetSelectedTerminals()
 
         If SelectedTerminals.Count < 2 Then Exit Sub
 
-        Dim ReferenceTerminal As SkyCadTerminal = TryCast(SelectedTerminals.List(0), SkyCadTerminal)
+        Dim ReferenceTerminal As VeltaNoTerminal = TryCast(SelectedTerminals.List(0), VeltaNoTerminal)
 
         If ReferenceTerminal Is Nothing Then Exit Sub
 
@@ -1005,11 +1005,11 @@ Partial Public MustInherit Class SkyCadForm
     ''' handling all of them.
     ''' </summary>
     Private Sub BridgeTerminalWithSameNetOnTerminalStrip()
-        Dim SelectedTerminals As SkyCadDictionary = GetSelectedTerminals()
+        Dim SelectedTerminals As VeltaNoDictionary = GetSelectedTerminals()
 
         If SelectedTerminals.Count < 2 Then Exit Sub
 
-        Dim ReferenceTerminal As SkyCadTerminal = TryCast(SelectedTerminals.List(0), SkyCadTerminal)
+        Dim ReferenceTerminal As VeltaNoTerminal = TryCast(SelectedTerminals.List(0), VeltaNoTerminal)
 
         If ReferenceTerminal Is Nothing Then Exit Sub
 
@@ -1023,11 +1023,11 @@ Partial Public MustInherit Class SkyCadForm
     ''' Two or more terminal rows, sorted by net through the first terminal's strip.
     ''' </summary>
     Private Sub SortTerminalsByWireNumber()
-        Dim SelectedTerminals As SkyCadDictionary = GetSelectedTerminals()
+        Dim SelectedTerminals As VeltaNoDictionary = GetSelectedTerminals()
 
         If SelectedTerminals.Count < 2 Then Exit Sub
 
-        Dim ReferenceTerminal As SkyCadTerminal = TryCast(SelectedTerminals.List(0), SkyCadTerminal)
+        Dim ReferenceTerminal As VeltaNoTerminal = TryCast(SelectedTerminals.List(0), VeltaNoTerminal)
 
         If ReferenceTerminal Is Nothing Then Exit Sub
 
@@ -1042,21 +1042,21 @@ Partial Public MustInherit Class SkyCadForm
     ''' first terminal that is not itself a root; with no such terminal nothing happens.
     ''' </summary>
     Private Sub AssignToTerminalStrip()
-        Dim SelectedTerminals As New SkyCadDictionary
-        Dim AlternativeStartObject As SkyCadWorkObject = Nothing
+        Dim SelectedTerminals As New VeltaNoDictionary
+        Dim AlternativeStartObject As VeltaNoWorkObject = Nothing
 
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
 
-            Dim ReferenceRow As SkyCadGridRow = TryCast(Item, SkyCadGridRow)
-            Dim ReferenceItem As SkyCadGraphicalEditorItem = TryCast(Item, SkyCadGraphicalEditorItem)
-            Dim ReferenceSingleTerminal As SkyCadTerminal = Nothing
+            Dim ReferenceRow As VeltaNoGridRow = TryCast(Item, VeltaNoGridRow)
+            Dim ReferenceItem As VeltaNoGraphicalEditorItem = TryCast(Item, VeltaNoGraphicalEditorItem)
+            Dim ReferenceSingleTerminal As VeltaNoTerminal = Nothing
 
             Select Case True
                 Case ReferenceRow IsNot Nothing
-                    ReferenceSingleTerminal = TryCast(ReferenceRow.SourceSkyCadObject, SkyCadTerminal)
+                    ReferenceSingleTerminal = TryCast(ReferenceRow.SourceVeltaNoObject, VeltaNoTerminal)
 
                 Case ReferenceItem IsNot Nothing
-                    Dim ReferenceGItem As SkyCadGraphicalTerminalJunction = TryCast(Item.SourceSkyCadObject, SkyCadGraphicalTerminalJunction)
+                    Dim ReferenceGItem As VeltaNoGraphicalTerminalJunction = TryCast(Item.SourceVeltaNoObject, VeltaNoGraphicalTerminalJunction)
                     If ReferenceGItem IsNot Nothing AndAlso ReferenceGItem.RepresentedJunction IsNot Nothing Then
 
                         ReferenceSingleTerminal = ReferenceGItem.RepresentedJunction.ParentTerminal
@@ -1078,10 +1078,10 @@ Partial Public MustInherit Class SkyCadForm
 
         If AlternativeStartObject Is Nothing Then Exit Sub
 
-        Dim SelectedExplorerQueries As Dictionary(Of String, SkyCadExplorerQuery)
+        Dim SelectedExplorerQueries As Dictionary(Of String, VeltaNoExplorerQuery)
         SelectedExplorerQueries = AlternativeStartObject.Class.AllClassQueries
 
-        Dim FilterQuery As SkyCadExplorerQuery = Nothing
+        Dim FilterQuery As VeltaNoExplorerQuery = Nothing
 
         ' When the root's class has no "Terminal Strips" query the picker opens unfiltered,
         ' which is why the pick is type-checked below.
@@ -1092,22 +1092,22 @@ Partial Public MustInherit Class SkyCadForm
 
 
         ' Opened modal, so the user's pick is known when this returns.
-        Dim SelectedObjects As List(Of SkyCadObject) = ShowExplorer(AlternativeStartObject, SkyCadInterfaces.SkyCadViewSetups.FlatView, SkyCadInterfaces.TreeViewSetups.NoTree, "", FilterQuery, True, "", False, False, Nothing)
+        Dim SelectedObjects As List(Of VeltaNoObject) = ShowExplorer(AlternativeStartObject, VeltaNoInterfaces.VeltaNoViewSetups.FlatView, VeltaNoInterfaces.TreeViewSetups.NoTree, "", FilterQuery, True, "", False, False, Nothing)
 
         If SelectedObjects Is Nothing OrElse SelectedObjects.Count = 0 Then Exit Sub
 
         ' Only the first picked object is used, and it must be a terminal strip.
-        Dim ReferenceTerminalStrip As SkyCadTerminalStrip = TryCast(SelectedObjects(0), SkyCadTerminalStrip)
+        Dim ReferenceTerminalStrip As VeltaNoTerminalStrip = TryCast(SelectedObjects(0), VeltaNoTerminalStrip)
 
         If ReferenceTerminalStrip Is Nothing Then Exit Sub
 
-        Dim AssignedTerminals As List(Of SkyCadObject)
+        Dim AssignedTerminals As List(Of VeltaNoObject)
 
 
         ' The clipboard is emptied first, so the paste below carries only the terminals just
         ' cut.
-        SkyCadGlobalStuff.Session.ClipBoard.Clear()
-        For Each ReferenceTerminal As SkyCadTerminal In SelectedTerminals.List
+        VeltaNoGlobalStuff.Session.ClipBoard.Clear()
+        For Each ReferenceTerminal As VeltaNoTerminal In SelectedTerminals.List
             ReferenceTerminal.Cut()
         Next
 
@@ -1115,28 +1115,28 @@ Partial Public MustInherit Class SkyCadForm
         AssignedTerminals = ReferenceTerminalStrip.Paste(False, False, True)
 
 
-        Dim ReferenceDictionary As New SkyCadDictionary
+        Dim ReferenceDictionary As New VeltaNoDictionary
 
-        For Each ReferenceObject As SkyCadObject In AssignedTerminals
-            Dim ReferenceTerminal As SkyCadTerminal = TryCast(ReferenceObject, SkyCadTerminal)
+        For Each ReferenceObject As VeltaNoObject In AssignedTerminals
+            Dim ReferenceTerminal As VeltaNoTerminal = TryCast(ReferenceObject, VeltaNoTerminal)
 
             If ReferenceTerminal IsNot Nothing Then
                 ' The strip of each pasted terminal is collected so that its cached values can
                 ' be reset once the bridges are pruned.
                 ReferenceDictionary.Add(ReferenceTerminal.ParentTerminalStrip)
 
-                For Each ReferenceJunction As SkyCadTerminalJunction In ReferenceTerminal.Junctions.List
-                    Dim SelectedConnectionPorts As New SkyCadDictionary(ReferenceJunction.BridgeConnectionPort.GetLinkedObjects(SkyCadRelationalLink.LinkDirections.Both))
+                For Each ReferenceJunction As VeltaNoTerminalJunction In ReferenceTerminal.Junctions.List
+                    Dim SelectedConnectionPorts As New VeltaNoDictionary(ReferenceJunction.BridgeConnectionPort.GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.Both))
 
-                    For Each ConnectedObject As SkyCadObject In SelectedConnectionPorts.List
+                    For Each ConnectedObject As VeltaNoObject In SelectedConnectionPorts.List
 
-                        Dim ReferenceConnectionPort As SkyCadConnectionPort = TryCast(ConnectedObject, SkyCadConnectionPort)
+                        Dim ReferenceConnectionPort As VeltaNoConnectionPort = TryCast(ConnectedObject, VeltaNoConnectionPort)
 
                         ' VB reads this as (same strip) = False, so a bridge link is dropped
                         ' only when the linked junction sits on another strip. Bridges that
                         ' stay inside the target strip are kept.
                         If ReferenceConnectionPort IsNot Nothing AndAlso ReferenceConnectionPort.ParentTerminalJunction IsNot Nothing AndAlso ReferenceConnectionPort.ParentTerminalJunction.ParentTerminalStrip Is ReferenceJunction.ParentTerminalStrip = False Then
-                            ReferenceJunction.BridgeConnectionPort.UnlinkFrom(ReferenceConnectionPort, SkyCadRelationalLink.LinkDirections.Both)
+                            ReferenceJunction.BridgeConnectionPort.UnlinkFrom(ReferenceConnectionPort, VeltaNoRelationalLink.LinkDirections.Both)
                         End If
 
                     Next
@@ -1145,9 +1145,9 @@ Partial Public MustInherit Class SkyCadForm
             End If
         Next
 
-        For Each ReferenceObject As SkyCadBaseObject In ReferenceDictionary.List
+        For Each ReferenceObject As VeltaNoBaseObject In ReferenceDictionary.List
 
-            Dim ReferenceTerminalStrip1 As SkyCadTerminalStrip = TryCast(ReferenceObject, SkyCadTerminalStrip)
+            Dim ReferenceTerminalStrip1 As VeltaNoTerminalStrip = TryCast(ReferenceObject, VeltaNoTerminalStrip)
 
             If ReferenceTerminalStrip1 IsNot Nothing Then
                 ReferenceTerminalStrip1.ResetCashedValues(True)
@@ -1163,20 +1163,20 @@ Partial Public MustInherit Class SkyCadForm
     ''' then assigned one at a time.
     ''' </summary>
     Private Sub AssignToConnector()
-        Dim SelectedConnectorPins As New SkyCadDictionary
-        Dim AlternativeStartObject As SkyCadWorkObject = Nothing
+        Dim SelectedConnectorPins As New VeltaNoDictionary
+        Dim AlternativeStartObject As VeltaNoWorkObject = Nothing
 
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceRow As SkyCadGridRow = TryCast(Item, SkyCadGridRow)
-            Dim ReferenceItem As SkyCadGraphicalEditorItem = TryCast(Item, SkyCadGraphicalEditorItem)
-            Dim ReferencePin As SkyCadConnectorPin = Nothing
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceRow As VeltaNoGridRow = TryCast(Item, VeltaNoGridRow)
+            Dim ReferenceItem As VeltaNoGraphicalEditorItem = TryCast(Item, VeltaNoGraphicalEditorItem)
+            Dim ReferencePin As VeltaNoConnectorPin = Nothing
 
             Select Case True
                 Case ReferenceRow IsNot Nothing
-                    ReferencePin = TryCast(ReferenceRow.SourceSkyCadObject, SkyCadConnectorPin)
+                    ReferencePin = TryCast(ReferenceRow.SourceVeltaNoObject, VeltaNoConnectorPin)
 
                 Case ReferenceItem IsNot Nothing
-                    Dim ReferenceGItem As SkyCadGraphicalConnectorPin = TryCast(Item.SourceSkyCadObject, SkyCadGraphicalConnectorPin)
+                    Dim ReferenceGItem As VeltaNoGraphicalConnectorPin = TryCast(Item.SourceVeltaNoObject, VeltaNoGraphicalConnectorPin)
 
                     If ReferenceGItem IsNot Nothing AndAlso ReferenceGItem.RepresentedPin IsNot Nothing Then
 
@@ -1198,10 +1198,10 @@ Partial Public MustInherit Class SkyCadForm
 
         If AlternativeStartObject Is Nothing Then Exit Sub
 
-        Dim SelectedExplorerQueries As Dictionary(Of String, SkyCadExplorerQuery)
+        Dim SelectedExplorerQueries As Dictionary(Of String, VeltaNoExplorerQuery)
         SelectedExplorerQueries = AlternativeStartObject.Class.AllClassQueries
 
-        Dim FilterQuery As SkyCadExplorerQuery = Nothing
+        Dim FilterQuery As VeltaNoExplorerQuery = Nothing
 
         If SelectedExplorerQueries.ContainsKey("All Connectors") Then
 
@@ -1209,15 +1209,15 @@ Partial Public MustInherit Class SkyCadForm
         End If
 
 
-        Dim SelectedObjects As List(Of SkyCadObject) = ShowExplorer(AlternativeStartObject, SkyCadInterfaces.SkyCadViewSetups.TreeView, SkyCadInterfaces.TreeViewSetups.NoTree, "", FilterQuery, True, "", False, False, Nothing)
+        Dim SelectedObjects As List(Of VeltaNoObject) = ShowExplorer(AlternativeStartObject, VeltaNoInterfaces.VeltaNoViewSetups.TreeView, VeltaNoInterfaces.TreeViewSetups.NoTree, "", FilterQuery, True, "", False, False, Nothing)
 
         If SelectedObjects Is Nothing OrElse SelectedObjects.Count = 0 Then Exit Sub
 
-        Dim ReferenceConnector As SkyCadConnector = TryCast(SelectedObjects(0), SkyCadConnector)
+        Dim ReferenceConnector As VeltaNoConnector = TryCast(SelectedObjects(0), VeltaNoConnector)
 
         If ReferenceConnector Is Nothing Then Exit Sub
 
-        For Each ReferenceConnectorPin As SkyCadConnectorPin In SelectedConnectorPins.List
+        For Each ReferenceConnectorPin As VeltaNoConnectorPin In SelectedConnectorPins.List
             ReferenceConnector.AssignConnectorPin(ReferenceConnectorPin)
         Next
 
@@ -1228,17 +1228,17 @@ Partial Public MustInherit Class SkyCadForm
     ''' share one strip. The first breach shows a message and stops with nothing changed.
     ''' </summary>
     Private Sub GroupStackTerminals()
-        Dim ReferenceTerminalStrip As SkyCadTerminalStrip = Nothing
-        Dim SelectedTerminals As New SkyCadDictionary
+        Dim ReferenceTerminalStrip As VeltaNoTerminalStrip = Nothing
+        Dim SelectedTerminals As New VeltaNoDictionary
 
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceTerminal As SkyCadTerminal = Nothing
-            Dim ReferenceRow As SkyCadGridRow = TryCast(Item, SkyCadGridRow)
-            Dim ReferenceItem As SkyCadGraphicalEditorItem = TryCast(Item, SkyCadGraphicalEditorItem)
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceTerminal As VeltaNoTerminal = Nothing
+            Dim ReferenceRow As VeltaNoGridRow = TryCast(Item, VeltaNoGridRow)
+            Dim ReferenceItem As VeltaNoGraphicalEditorItem = TryCast(Item, VeltaNoGraphicalEditorItem)
 
             Select Case True
                 Case ReferenceRow IsNot Nothing
-                    ReferenceTerminal = TryCast(ReferenceRow.SourceSkyCadObject, SkyCadTerminal)
+                    ReferenceTerminal = TryCast(ReferenceRow.SourceVeltaNoObject, VeltaNoTerminal)
 
             End Select
 
@@ -1263,22 +1263,22 @@ Partial Public MustInherit Class SkyCadForm
 
         If SelectedTerminals.Count = 0 Then Exit Sub
 
-        Dim ReferenceInputWindow As SkyCadTerminalStripStackForm
+        Dim ReferenceInputWindow As VeltaNoTerminalStripStackForm
 
-        ReferenceInputWindow = New SkyCadTerminalStripStackForm(Session.Messages.GetMessage("SkyCadGridRow_StackTerminalStrip"))
+        ReferenceInputWindow = New VeltaNoTerminalStripStackForm(Session.Messages.GetMessage("VeltaNoGridRow_StackTerminalStrip"))
         ReferenceInputWindow.ShowDialog()
         ' An empty response or "Cancel" from the stacking form aborts the command.
         If ReferenceInputWindow.Response = "" Or ReferenceInputWindow.Response = "Cancel" Then Exit Sub
 
-        Dim ReferenceProcess As SkyCadGroupStackThreadingProcess
+        Dim ReferenceProcess As VeltaNoGroupStackThreadingProcess
         Dim NumberOfLevels As Integer
-        Dim Order As SkyCadTerminalStrip.TerminalStackingMethods
+        Dim Order As VeltaNoTerminalStrip.TerminalStackingMethods
 
         ' Any level choice other than Two or Three becomes four levels.
         Select Case ReferenceInputWindow.IndicatedLavels
-            Case SkyCadTerminalStripStackForm.Levels.Two
+            Case VeltaNoTerminalStripStackForm.Levels.Two
                 NumberOfLevels = 2
-            Case SkyCadTerminalStripStackForm.Levels.Three
+            Case VeltaNoTerminalStripStackForm.Levels.Three
                 NumberOfLevels = 3
             Case Else
                 NumberOfLevels = 4
@@ -1287,13 +1287,13 @@ Partial Public MustInherit Class SkyCadForm
 
         ' When the form reports neither order, Order keeps its enum's default value.
         Select Case ReferenceInputWindow.IndicatedOrder
-            Case SkyCadTerminalStripStackForm.Orders.Sequential
-                Order = SkyCadTerminalStrip.TerminalStackingMethods.Sequential
-            Case SkyCadTerminalStripStackForm.Orders.Split
-                Order = SkyCadTerminalStrip.TerminalStackingMethods.Split
+            Case VeltaNoTerminalStripStackForm.Orders.Sequential
+                Order = VeltaNoTerminalStrip.TerminalStackingMethods.Sequential
+            Case VeltaNoTerminalStripStackForm.Orders.Split
+                Order = VeltaNoTerminalStrip.TerminalStackingMethods.Split
         End Select
 
-        ReferenceProcess = New SkyCadGroupStackThreadingProcess(ReferenceTerminalStrip, SelectedTerminals, NumberOfLevels, Order)
+        ReferenceProcess = New VeltaNoGroupStackThreadingProcess(ReferenceTerminalStrip, SelectedTerminals, NumberOfLevels, Order)
         ReferenceProcess.Close()
 
 
@@ -1307,8 +1307,8 @@ Partial Public MustInherit Class SkyCadForm
 
         If AreSelectedObjectsTagFreezable() = False Then Exit Sub
 
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceWorkObject As SkyCadWorkObject = TryCast(Item.SourceSkyCadObject, SkyCadWorkObject)
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceWorkObject As VeltaNoWorkObject = TryCast(Item.SourceVeltaNoObject, VeltaNoWorkObject)
 
             If ReferenceWorkObject IsNot Nothing Then
                 ReferenceWorkObject.ProcessFreezeOnRelatedObject(Freeze)
@@ -1330,20 +1330,20 @@ Partial Public MustInherit Class SkyCadForm
     ''' </summary>
     Private Sub MergeSelectedTerminals()
 
-        Dim AllTerminals As New SkyCadDictionary
-        Dim TerminalStrip As SkyCadTerminalStrip = Nothing
+        Dim AllTerminals As New VeltaNoDictionary
+        Dim TerminalStrip As VeltaNoTerminalStrip = Nothing
 
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceRow As SkyCadGridRow = TryCast(Item, SkyCadGridRow)
-            Dim ReferenceGraphicalItem As SkyCadGraphicalEditorItem = TryCast(Item, SkyCadGraphicalEditorItem)
-            Dim ReferenceTerminal As SkyCadTerminal = Nothing
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceRow As VeltaNoGridRow = TryCast(Item, VeltaNoGridRow)
+            Dim ReferenceGraphicalItem As VeltaNoGraphicalEditorItem = TryCast(Item, VeltaNoGraphicalEditorItem)
+            Dim ReferenceTerminal As VeltaNoTerminal = Nothing
 
             Select Case True
                 Case ReferenceRow IsNot Nothing
-                    ReferenceTerminal = TryCast(ReferenceRow.SourceSkyCadObject, SkyCadTerminal)
+                    ReferenceTerminal = TryCast(ReferenceRow.SourceVeltaNoObject, VeltaNoTerminal)
 
                 Case ReferenceGraphicalItem IsNot Nothing
-                    Dim ReferenceItem As SkyCadGraphicalTerminalJunction = TryCast(Item.SourceSkyCadObject, SkyCadGraphicalTerminalJunction)
+                    Dim ReferenceItem As VeltaNoGraphicalTerminalJunction = TryCast(Item.SourceVeltaNoObject, VeltaNoGraphicalTerminalJunction)
                     If ReferenceItem IsNot Nothing AndAlso ReferenceItem.RepresentedJunction IsNot Nothing Then
                         ReferenceTerminal = ReferenceItem.RepresentedJunction.ParentTerminal
                     End If
@@ -1371,19 +1371,19 @@ Partial Public MustInherit Class SkyCadForm
     ''' the whole command. The process is still created and closed when the list is empty.
     ''' </summary>
     Private Sub UnstackSelectedTerminals()
-        Dim AllTerminals As New SkyCadDictionary
+        Dim AllTerminals As New VeltaNoDictionary
 
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceRow As SkyCadGridRow = TryCast(Item, SkyCadGridRow)
-            Dim ReferenceGraphicalItem As SkyCadGraphicalEditorItem = TryCast(Item, SkyCadGraphicalEditorItem)
-            Dim ReferenceTerminal As SkyCadTerminal = Nothing
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceRow As VeltaNoGridRow = TryCast(Item, VeltaNoGridRow)
+            Dim ReferenceGraphicalItem As VeltaNoGraphicalEditorItem = TryCast(Item, VeltaNoGraphicalEditorItem)
+            Dim ReferenceTerminal As VeltaNoTerminal = Nothing
 
             Select Case True
                 Case ReferenceRow IsNot Nothing
-                    ReferenceTerminal = TryCast(ReferenceRow.SourceSkyCadObject, SkyCadTerminal)
+                    ReferenceTerminal = TryCast(ReferenceRow.SourceVeltaNoObject, VeltaNoTerminal)
 
                 Case ReferenceGraphicalItem IsNot Nothing
-                    Dim ReferenceItem As SkyCadGraphicalTerminalJunction = TryCast(Item.SourceSkyCadObject, SkyCadGraphicalTerminalJunction)
+                    Dim ReferenceItem As VeltaNoGraphicalTerminalJunction = TryCast(Item.SourceVeltaNoObject, VeltaNoGraphicalTerminalJunction)
                     If ReferenceItem IsNot Nothing AndAlso ReferenceItem.RepresentedJunction IsNot Nothing Then
                         ReferenceTerminal = ReferenceItem.RepresentedJunction.ParentTerminal
                     End If
@@ -1398,7 +1398,7 @@ Partial Public MustInherit Class SkyCadForm
             End If
         Next
 
-        Dim ReferenceProcess As New SkyCadUnstackThreadingProcess(AllTerminals)
+        Dim ReferenceProcess As New VeltaNoUnstackThreadingProcess(AllTerminals)
         ReferenceProcess.Close()
 
         SetRibbon()
@@ -1410,17 +1410,17 @@ Partial Public MustInherit Class SkyCadForm
     ''' classes".
     ''' </summary>
     Protected Overridable Sub CreateComponentClass()
-        Dim Component As SkyCadClass = Nothing
+        Dim Component As VeltaNoClass = Nothing
         If My.Computer.Keyboard.ShiftKeyDown = True Then
-            Dim ExplorerQueries As Dictionary(Of String, SkyCadExplorerQuery) = SkyCadGlobalStuff.Session.Environment.ExplorerQueries
-            Dim SelectionQuery As SkyCadExplorerQuery = ExplorerQueries("Work field class list")
+            Dim ExplorerQueries As Dictionary(Of String, VeltaNoExplorerQuery) = VeltaNoGlobalStuff.Session.Environment.ExplorerQueries
+            Dim SelectionQuery As VeltaNoExplorerQuery = ExplorerQueries("Work field class list")
 
-            Dim SelectedObjects As List(Of SkyCadObject) = ShowExplorer(SkyCadGlobalStuff.Session.Environment, SkyCadInterfaces.SkyCadViewSetups.FlatView, SkyCadInterfaces.TreeViewSetups.NoTree, "", SelectionQuery, True, "", False, False, Nothing)
+            Dim SelectedObjects As List(Of VeltaNoObject) = ShowExplorer(VeltaNoGlobalStuff.Session.Environment, VeltaNoInterfaces.VeltaNoViewSetups.FlatView, VeltaNoInterfaces.TreeViewSetups.NoTree, "", SelectionQuery, True, "", False, False, Nothing)
             If SelectedObjects Is Nothing OrElse SelectedObjects.Count = 0 Then Exit Sub
-            Component = TryCast(SelectedObjects(0), SkyCadClass)
+            Component = TryCast(SelectedObjects(0), VeltaNoClass)
 
         Else
-            Component = SkyCadGlobalStuff.Session.Environment.GetClassByName("Component")
+            Component = VeltaNoGlobalStuff.Session.Environment.GetClassByName("Component")
         End If
 
         'In case we are not working with a valid Component class, we exit the sub right away
@@ -1444,12 +1444,12 @@ Partial Public MustInherit Class SkyCadForm
         Loop
 
         'If we reach that point, we can create the new component class.
-        Dim NewComponentClass As New SkyCadClass(Component, NewClassName, False, False, False)
+        Dim NewComponentClass As New VeltaNoClass(Component, NewClassName, False, False, False)
         ' Each new class gets the Root and IEC Root object settings before its explorer opens.
-        NewComponentClass.AddSetting("Root", SkyCadSetting.Types.SkyCadObject, "", False, False, True)
-        NewComponentClass.AddSetting("IEC Root", SkyCadSetting.Types.SkyCadObject, "", False, False, True)
+        NewComponentClass.AddSetting("Root", VeltaNoSetting.Types.VeltaNoObject, "", False, False, True)
+        NewComponentClass.AddSetting("IEC Root", VeltaNoSetting.Types.VeltaNoObject, "", False, False, True)
 
-        ShowExplorer(NewComponentClass, SkyCadInterfaces.SkyCadViewSetups.FlatView, SkyCadInterfaces.TreeViewSetups.ThreeView)
+        ShowExplorer(NewComponentClass, VeltaNoInterfaces.VeltaNoViewSetups.FlatView, VeltaNoInterfaces.TreeViewSetups.ThreeView)
     End Sub
 
 
@@ -1460,32 +1460,32 @@ Partial Public MustInherit Class SkyCadForm
     ''' default.
     ''' </summary>
     Private Sub GroupConnectionPoints(Optional ClassName As String = Nothing)
-        Dim SelectedConnectionPoints As SkyCadDictionary = GetSelectedConnectionPoints()
+        Dim SelectedConnectionPoints As VeltaNoDictionary = GetSelectedConnectionPoints()
 
         If SelectedConnectionPoints.Count < 2 Then Exit Sub
 
-        Dim ReferenceClass As SkyCadClass = Nothing
+        Dim ReferenceClass As VeltaNoClass = Nothing
 
         If ClassName Is Nothing Then
-            ReferenceClass = SkyCadGlobalStuff.Session.Environment.GetClassByName("Connection point group")
+            ReferenceClass = VeltaNoGlobalStuff.Session.Environment.GetClassByName("Connection point group")
 
             If My.Computer.Keyboard.ShiftKeyDown = True Then
-                Dim SelectionQuery As SkyCadExplorerQuery = ReferenceClass.ExplorerQueries(Nothing)("SubClassList")
+                Dim SelectionQuery As VeltaNoExplorerQuery = ReferenceClass.ExplorerQueries(Nothing)("SubClassList")
 
-                Dim SelectedObjects As List(Of SkyCadObject) = ShowExplorer(ReferenceClass, SkyCadInterfaces.SkyCadViewSetups.FlatView, SkyCadInterfaces.TreeViewSetups.NoTree, "", SelectionQuery, True, "", False, False, Nothing)
+                Dim SelectedObjects As List(Of VeltaNoObject) = ShowExplorer(ReferenceClass, VeltaNoInterfaces.VeltaNoViewSetups.FlatView, VeltaNoInterfaces.TreeViewSetups.NoTree, "", SelectionQuery, True, "", False, False, Nothing)
                 If SelectedObjects Is Nothing OrElse SelectedObjects.Count = 0 Then Exit Sub
-                ReferenceClass = TryCast(SelectedObjects(0), SkyCadClass)
+                ReferenceClass = TryCast(SelectedObjects(0), VeltaNoClass)
                 If ReferenceClass Is Nothing OrElse ReferenceClass.IsSubClassOf("Connection point group") = False Then Exit Sub
             End If
         Else
-            ReferenceClass = SkyCadGlobalStuff.Session.Environment.GetClassByName(ClassName)
-            If ReferenceClass Is Nothing Then ReferenceClass = SkyCadGlobalStuff.Session.Environment.GetClassByName("Connection point group")
+            ReferenceClass = VeltaNoGlobalStuff.Session.Environment.GetClassByName(ClassName)
+            If ReferenceClass Is Nothing Then ReferenceClass = VeltaNoGlobalStuff.Session.Environment.GetClassByName("Connection point group")
         End If
 
-        Dim ReferenceConnectionCarrier As SkyCadInterfaces.ISkyCadConnectionPointCarrier = Nothing
+        Dim ReferenceConnectionCarrier As VeltaNoInterfaces.IVeltaNoConnectionPointCarrier = Nothing
         ' All points must sit under one topmost carrier, because the group is created under
         ' that carrier.
-        For Each ReferenceConnectionPoint As SkyCadConnectionPoint In SelectedConnectionPoints.List
+        For Each ReferenceConnectionPoint As VeltaNoConnectionPoint In SelectedConnectionPoints.List
             If ReferenceConnectionCarrier Is Nothing Then
                 ReferenceConnectionCarrier = ReferenceConnectionPoint.TopMostConnectionPointCarrier
             Else
@@ -1497,25 +1497,25 @@ Partial Public MustInherit Class SkyCadForm
         Next
 
         If ReferenceConnectionCarrier Is Nothing Then Exit Sub
-        Dim NewConnectionGroup As SkyCadConnectionPointGroup = TryCast(SkyCadWorkObject.CreateNewWorkObject(TryCast(ReferenceConnectionCarrier, SkyCadObject), ReferenceClass.Name), SkyCadConnectionPointGroup)
+        Dim NewConnectionGroup As VeltaNoConnectionPointGroup = TryCast(VeltaNoWorkObject.CreateNewWorkObject(TryCast(ReferenceConnectionCarrier, VeltaNoObject), ReferenceClass.Name), VeltaNoConnectionPointGroup)
 
         If NewConnectionGroup Is Nothing Then Exit Sub
 
-        For Each ReferenceConnectionPoint As SkyCadConnectionPoint In SelectedConnectionPoints.List
+        For Each ReferenceConnectionPoint As VeltaNoConnectionPoint In SelectedConnectionPoints.List
             ReferenceConnectionPoint.LinkWith(NewConnectionGroup, "GroupedIn")
         Next
 
         Dim Cancelled As Boolean = False
         ' Modal explorer on the new group. Cancelled is passed by reference and comes back
         ' True when the user cancels.
-        ShowExplorer(NewConnectionGroup, SkyCadInterfaces.SkyCadViewSetups.FlatView, SkyCadInterfaces.TreeViewSetups.ThreeView, "", Nothing, True, "", False, False, Cancelled)
+        ShowExplorer(NewConnectionGroup, VeltaNoInterfaces.VeltaNoViewSetups.FlatView, VeltaNoInterfaces.TreeViewSetups.ThreeView, "", Nothing, True, "", False, False, Cancelled)
 
         If Cancelled Then
             ' A cancel is answered with the session's Undo. Otherwise a workblock carrier is
             ' remapped to its represented work object.
-            SkyCadGlobalStuff.Session.Undo(True)
+            VeltaNoGlobalStuff.Session.Undo(True)
         Else
-            Dim ConnectionCarrierAsWorkBlock As SkyCadWorkBlock = TryCast(ReferenceConnectionCarrier, SkyCadWorkBlock)
+            Dim ConnectionCarrierAsWorkBlock As VeltaNoWorkBlock = TryCast(ReferenceConnectionCarrier, VeltaNoWorkBlock)
 
             If ConnectionCarrierAsWorkBlock IsNot Nothing AndAlso ConnectionCarrierAsWorkBlock.RepresentedWorkObject IsNot Nothing Then
                 ConnectionCarrierAsWorkBlock.RepresentedWorkObject.MapWithWorkBlock(ConnectionCarrierAsWorkBlock, True)
@@ -1528,30 +1528,30 @@ Partial Public MustInherit Class SkyCadForm
     ''' work object when the view's root is the session itself, otherwise on the root only.
     ''' </summary>
     Protected Overridable Sub FormRefresh()
-        SkyCadGlobalStuff.Session.RefreshCollaborativeInfo()
+        VeltaNoGlobalStuff.Session.RefreshCollaborativeInfo()
 
-        For Each ReferenceWorkObject As SkyCadWorkObject In SkyCadGlobalStuff.Session.OpenedWorkObjects(Nothing).List
+        For Each ReferenceWorkObject As VeltaNoWorkObject In VeltaNoGlobalStuff.Session.OpenedWorkObjects(Nothing).List
             ReferenceWorkObject.ResetCashedValues(True)
         Next
 
-        SkyCadQueryResult.CashedQueryResults.Clear()
+        VeltaNoQueryResult.CashedQueryResults.Clear()
 
-        Dim ReferenceSkyCadMDIWorkView As SkyCadView = TryCast(ActiveView, SkyCadView)
-        Dim ReferenceLibraryEditor As SkyCadLibraryEditor = TryCast(ActiveView, SkyCadLibraryEditor)
+        Dim ReferenceVeltaNoMDIWorkView As VeltaNoView = TryCast(ActiveView, VeltaNoView)
+        Dim ReferenceLibraryEditor As VeltaNoLibraryEditor = TryCast(ActiveView, VeltaNoLibraryEditor)
 
         Select Case True
-            Case ReferenceSkyCadMDIWorkView IsNot Nothing
+            Case ReferenceVeltaNoMDIWorkView IsNot Nothing
                 If My.Computer.Keyboard.ShiftKeyDown = True Then
-                    If ReferenceSkyCadMDIWorkView.RootObject Is ReferenceSkyCadMDIWorkView.RootObject.Session Then
+                    If ReferenceVeltaNoMDIWorkView.RootObject Is ReferenceVeltaNoMDIWorkView.RootObject.Session Then
 
-                        For Each ReferenceWorkobject As SkyCadWorkObject In ReferenceSkyCadMDIWorkView.RootObject.Session.ChildrenWorkObjects.List
+                        For Each ReferenceWorkobject As VeltaNoWorkObject In ReferenceVeltaNoMDIWorkView.RootObject.Session.ChildrenWorkObjects.List
                             ReferenceWorkobject.ResetValidationStatus()
                         Next
                     Else
-                        ReferenceSkyCadMDIWorkView.RootObject.ResetValidationStatus()
+                        ReferenceVeltaNoMDIWorkView.RootObject.ResetValidationStatus()
                     End If
                 End If
-                ReferenceSkyCadMDIWorkView.Refresh()
+                ReferenceVeltaNoMDIWorkView.Refresh()
             Case ReferenceLibraryEditor IsNot Nothing
                 ReferenceLibraryEditor.Refresh()
             Case Else
@@ -1564,9 +1564,9 @@ Partial Public MustInherit Class SkyCadForm
     ''' objects valid because of it, and each revision to the objects born with it. A viewer
     ''' status of 0 or more for "HighlightPerOption" returns before the map is touched.
     ''' </summary>
-    Private Sub SetHighlightPerOption() Implements ISkyCadUI.SetHighlightPerOption
+    Private Sub SetHighlightPerOption() Implements IVeltaNoUI.SetHighlightPerOption
         Try
-            If SkyCadGlobalStuff.Session.GetViewerStatusForFunctionCall("HighlightPerOption") > -1 Then
+            If VeltaNoGlobalStuff.Session.GetViewerStatusForFunctionCall("HighlightPerOption") > -1 Then
                 Exit Sub
             End If
             ' The map is cleared before the toggle checks, so switching highlighting off also
@@ -1574,34 +1574,34 @@ Partial Public MustInherit Class SkyCadForm
             ObjectsPerOptionOrRevision.Clear()
             If OptionHighlightRibbonItem Is Nothing Then Exit Sub
 
-            If OptionHighlightRibbonItem.Status = SkyCadRibbonItem.Statuses.Unselected Then Exit Sub
+            If OptionHighlightRibbonItem.Status = VeltaNoRibbonItem.Statuses.Unselected Then Exit Sub
 
-            If SelectedSkyCadUIItems.Count > 0 Then
+            If SelectedVeltaNoUIItems.Count > 0 Then
 
-                Dim ReferenceRootObject As SkyCadWorkObject = SelectedSkyCadUIItems(0).SourceSkyCadObject.RootWorkObject
-                Dim ReferenceLibrary As SkyCadLibrary = TryCast(ReferenceRootObject, SkyCadLibrary)
+                Dim ReferenceRootObject As VeltaNoWorkObject = SelectedVeltaNoUIItems(0).SourceVeltaNoObject.RootWorkObject
+                Dim ReferenceLibrary As VeltaNoLibrary = TryCast(ReferenceRootObject, VeltaNoLibrary)
 
                 ' Libraries are left out, and the root comes from the first selected item
                 ' only.
                 If ReferenceRootObject IsNot Nothing AndAlso ReferenceLibrary Is Nothing Then
-                    Dim SubSkyCadObjectDictionary As SkyCadDictionary = ReferenceRootObject.GetSubSkyCadObjectsCollection
+                    Dim SubVeltaNoObjectDictionary As VeltaNoDictionary = ReferenceRootObject.GetSubVeltaNoObjectsCollection
 
-                    For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-                        Dim ReferenceOption As SkyCadOption = TryCast(Item.SourceSkyCadObject, SkyCadOption)
-                        Dim ReferenceRevision As SkyCadRevision = TryCast(Item.SourceSkyCadObject, SkyCadRevision)
+                    For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+                        Dim ReferenceOption As VeltaNoOption = TryCast(Item.SourceVeltaNoObject, VeltaNoOption)
+                        Dim ReferenceRevision As VeltaNoRevision = TryCast(Item.SourceVeltaNoObject, VeltaNoRevision)
 
                         If ReferenceOption Is Nothing AndAlso ReferenceRevision Is Nothing Then
                             ' An item that is neither an option nor a revision stands for its
                             ' baseline option, when it has configuration tools.
-                            If Item.SourceSkyCadObject.ChildConfigurationTools IsNot Nothing Then ReferenceOption = Item.SourceSkyCadObject.ChildConfigurationTools.BaseLineOption
+                            If Item.SourceVeltaNoObject.ChildConfigurationTools IsNot Nothing Then ReferenceOption = Item.SourceVeltaNoObject.ChildConfigurationTools.BaseLineOption
                         End If
 
                         Select Case True
                             Case ReferenceOption IsNot Nothing
                                 If ReferenceOption.IsActive = True Then
-                                    Dim ReferenceDictionary As New SkyCadDictionary
+                                    Dim ReferenceDictionary As New VeltaNoDictionary
 
-                                    For Each ReferenceObject As SkyCadObject In SubSkyCadObjectDictionary.List
+                                    For Each ReferenceObject As VeltaNoObject In SubVeltaNoObjectDictionary.List
                                         If ReferenceObject.IsValidBecauseOfOption(ReferenceOption) = True Then
                                             ReferenceDictionary.Add(ReferenceObject)
                                         End If
@@ -1614,9 +1614,9 @@ Partial Public MustInherit Class SkyCadForm
                                     ObjectsPerOptionOrRevision.Add(ReferenceOption, ReferenceDictionary)
                                 End If
                             Case ReferenceRevision IsNot Nothing
-                                Dim ReferenceDictionary As New SkyCadDictionary
+                                Dim ReferenceDictionary As New VeltaNoDictionary
 
-                                For Each ReferenceObject As SkyCadObject In SubSkyCadObjectDictionary.List
+                                For Each ReferenceObject As VeltaNoObject In SubVeltaNoObjectDictionary.List
                                     If ReferenceObject.WasBornWithSpecifiedRevision(ReferenceRevision) = True Then
                                         ReferenceDictionary.Add(ReferenceObject)
                                     End If
@@ -1643,27 +1643,27 @@ Partial Public MustInherit Class SkyCadForm
     ''' active view adds its items first, then the common items follow, many of them only for a
     ''' matching selection.
     ''' </summary>
-    Public Overridable Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+    Public Overridable Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
         If UIMenuAndRibbonTemplate Is Nothing Then
             'We then create a new template.
-            UIMenuAndRibbonTemplate = New SkyCadMenuAndRibbonTemplate
+            UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
             FormRibbon.RibbonTemplate = UIMenuAndRibbonTemplate
         End If
 
 
         '--> Creates a new tab for Home related functions
-        Dim HomeTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Home")
+        Dim HomeTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Home")
 
         If ActiveView IsNot Nothing Then
             UIMenuAndRibbonTemplate = ActiveView.GetRibbonTemplate(UIMenuAndRibbonTemplate)
         End If
 
         '--> Creates a new section related to Undo/Redo
-        Dim HomeRibbonTabUndoRedoSection As SkyCadRibbonTabSection = HomeTab.GetOrCreateSection("Undo/Redo")
+        Dim HomeRibbonTabUndoRedoSection As VeltaNoRibbonTabSection = HomeTab.GetOrCreateSection("Undo/Redo")
 
-        Dim UndoRibbonItem As SkyCadRibbonItem = HomeRibbonTabUndoRedoSection.GetorCreateRibbonItem(, True, "Undo", SkyCadRibbonItem.Sizes.Small, "Undo", SkyCadGlobalStuff.Session, "Undo")
+        Dim UndoRibbonItem As VeltaNoRibbonItem = HomeRibbonTabUndoRedoSection.GetorCreateRibbonItem(, True, "Undo", VeltaNoRibbonItem.Sizes.Small, "Undo", VeltaNoGlobalStuff.Session, "Undo")
 
-        Dim RedoRibbonItem As SkyCadRibbonItem = HomeRibbonTabUndoRedoSection.GetorCreateRibbonItem(, True, "Redo", SkyCadRibbonItem.Sizes.Small, "Redo", SkyCadGlobalStuff.Session, "Redo")
+        Dim RedoRibbonItem As VeltaNoRibbonItem = HomeRibbonTabUndoRedoSection.GetorCreateRibbonItem(, True, "Redo", VeltaNoRibbonItem.Sizes.Small, "Redo", VeltaNoGlobalStuff.Session, "Redo")
 
         'We set the undo/redo statuses
         SetUndoRedoStatuses(UIMenuAndRibbonTemplate)
@@ -1672,76 +1672,76 @@ Partial Public MustInherit Class SkyCadForm
         ' The connection-point section goes on the Drawing tab of an editor form and on Home
         ' in an explorer form.
         If GetSelectedConnectionPoints.Count > 1 Then
-            Dim ReferenceTab As SkyCadRibbonTab = Nothing
-            Dim ReferenceSection As SkyCadRibbonTabSection
+            Dim ReferenceTab As VeltaNoRibbonTab = Nothing
+            Dim ReferenceSection As VeltaNoRibbonTabSection
 
             Select Case True
-                Case TypeOf (Me) Is SkyCadEditorForm
+                Case TypeOf (Me) Is VeltaNoEditorForm
                     ReferenceTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Drawing")
-                Case TypeOf (Me) Is SkyCadExplorerForm
+                Case TypeOf (Me) Is VeltaNoExplorerForm
                     ReferenceTab = HomeTab
             End Select
 
             ReferenceSection = ReferenceTab.GetOrCreateSection("Connection points Tools")
-            ReferenceSection.GetorCreateRibbonItem(, True, cstGroupConnectionPoints, SkyCadRibbonItem.Sizes.Large, "Group connection points together", Me, cstGroupConnectionPoints)
+            ReferenceSection.GetorCreateRibbonItem(, True, cstGroupConnectionPoints, VeltaNoRibbonItem.Sizes.Large, "Group connection points together", Me, cstGroupConnectionPoints)
         End If
 
 
 
 
-        Dim CatalogueTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Catalogue tools")
+        Dim CatalogueTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Catalogue tools")
 
-        Dim ClasstSection As SkyCadRibbonTabSection = CatalogueTab.GetOrCreateSection("Class tools")
+        Dim ClasstSection As VeltaNoRibbonTabSection = CatalogueTab.GetOrCreateSection("Class tools")
 
-        ClasstSection.GetorCreateRibbonItem(, True, "CreateComponentClass", SkyCadRibbonItem.Sizes.Large, "Create class", Me, "CreateComponentClass")
+        ClasstSection.GetorCreateRibbonItem(, True, "CreateComponentClass", VeltaNoRibbonItem.Sizes.Large, "Create class", Me, "CreateComponentClass")
 
 
         '--> Process functions
         If AreSelectedItemsConnectorPins() Then
-            Dim ProcessSection As SkyCadRibbonTabSection = HomeTab.GetOrCreateSection("Process functions")
+            Dim ProcessSection As VeltaNoRibbonTabSection = HomeTab.GetOrCreateSection("Process functions")
 
-            ProcessSection.GetorCreateRibbonItem(, True, "AssignToConnector", SkyCadRibbonItem.Sizes.Large, "Assign to Connector", Me, "AssignToConnector")
+            ProcessSection.GetorCreateRibbonItem(, True, "AssignToConnector", VeltaNoRibbonItem.Sizes.Large, "Assign to Connector", Me, "AssignToConnector")
 
         End If
 
         ' AreSelectedItemsTerminals is also True for an empty selection.
         If AreSelectedItemsTerminals() Then
-            Dim ConnectivityTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Terminal strip tools")
+            Dim ConnectivityTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Terminal strip tools")
 
 
-            Dim ConnectivitySection As SkyCadRibbonTabSection = ConnectivityTab.GetOrCreateSection("Assign")
-            ConnectivitySection.GetorCreateRibbonItem(, True, "AssignToTerminalStrip", SkyCadRibbonItem.Sizes.Large, "Assign to terminal strip", Me, "AssignToTerminalStrip")
+            Dim ConnectivitySection As VeltaNoRibbonTabSection = ConnectivityTab.GetOrCreateSection("Assign")
+            ConnectivitySection.GetorCreateRibbonItem(, True, "AssignToTerminalStrip", VeltaNoRibbonItem.Sizes.Large, "Assign to terminal strip", Me, "AssignToTerminalStrip")
         End If
 
         ' Stack commands need two or more terminals on one strip, none of them already
         ' stacked.
         If GetCommonParentTerminalStripFromSelectedTerminals() IsNot Nothing AndAlso AreSelectedTerminalsStacked() = False Then
-            Dim ConnectivityTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Terminal strip tools")
+            Dim ConnectivityTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Terminal strip tools")
 
-            Dim ConnectivitySection As SkyCadRibbonTabSection = ConnectivityTab.GetOrCreateSection("Stack")
-            ConnectivitySection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "MergeTerminals", SkyCadRibbonItem.Sizes.Large, "Stack selected terminals", Me, "MergeTerminals")
+            Dim ConnectivitySection As VeltaNoRibbonTabSection = ConnectivityTab.GetOrCreateSection("Stack")
+            ConnectivitySection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "MergeTerminals", VeltaNoRibbonItem.Sizes.Large, "Stack selected terminals", Me, "MergeTerminals")
             ' Group stacking reads only grid rows, so it is offered only when the selection is
             ' not made entirely of graphical items.
-            If AreSelectedObjectsGraphicalEditorItems() = False Then ConnectivitySection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "StackTerminals", SkyCadRibbonItem.Sizes.Large, "Group stack terminals", Me, "GroupStackTerminals")
+            If AreSelectedObjectsGraphicalEditorItems() = False Then ConnectivitySection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "StackTerminals", VeltaNoRibbonItem.Sizes.Large, "Group stack terminals", Me, "GroupStackTerminals")
 
         End If
 
         If AreSelectedTerminalsStacked() Then
-            Dim ConnectivityTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Terminal strip tools")
-            Dim ConnectivitySection As SkyCadRibbonTabSection = ConnectivityTab.GetOrCreateSection("General")
-            ConnectivitySection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "UnStackTerminals", SkyCadRibbonItem.Sizes.Large, "Unstack terminals", Me, "UnstackTerminals")
+            Dim ConnectivityTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Terminal strip tools")
+            Dim ConnectivitySection As VeltaNoRibbonTabSection = ConnectivityTab.GetOrCreateSection("General")
+            ConnectivitySection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "UnStackTerminals", VeltaNoRibbonItem.Sizes.Large, "Unstack terminals", Me, "UnstackTerminals")
         End If
 
-        Dim ReferenceDictionary As SkyCadDictionary = GetSelectedTerminals()
+        Dim ReferenceDictionary As VeltaNoDictionary = GetSelectedTerminals()
         If ReferenceDictionary.Count > 1 Then
-            Dim ConnectivityTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Terminal strip tools")
-            Dim ConnectivitySection As SkyCadRibbonTabSection = ConnectivityTab.GetOrCreateSection("General")
+            Dim ConnectivityTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Terminal strip tools")
+            Dim ConnectivitySection As VeltaNoRibbonTabSection = ConnectivityTab.GetOrCreateSection("General")
 
-            ConnectivitySection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.MultipleMenuCallers, True, "BridgeJunctions", SkyCadRibbonItem.Sizes.Large, "Bridge junctions with same wire number.", Me, "BridgeJunctionsWithSameNet", False)
-            ConnectivitySection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.MultipleMenuCallers, True, "SortByWireNumber", SkyCadRibbonItem.Sizes.Large, "Sort based on wire number.", Me, "cstSortTerminalsByWireNumber", False)
+            ConnectivitySection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.MultipleMenuCallers, True, "BridgeJunctions", VeltaNoRibbonItem.Sizes.Large, "Bridge junctions with same wire number.", Me, "BridgeJunctionsWithSameNet", False)
+            ConnectivitySection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.MultipleMenuCallers, True, "SortByWireNumber", VeltaNoRibbonItem.Sizes.Large, "Sort based on wire number.", Me, "cstSortTerminalsByWireNumber", False)
 
 
-            Dim ReferenceTerminal As SkyCadTerminal = TryCast(ReferenceDictionary.List(0), SkyCadTerminal)
+            Dim ReferenceTerminal As VeltaNoTerminal = TryCast(ReferenceDictionary.List(0), VeltaNoTerminal)
 
             ' Side sort items need the first terminal to be single level and on a strip. That
             ' strip's side labels name the items.
@@ -1749,95 +1749,95 @@ Partial Public MustInherit Class SkyCadForm
                 Dim SideAName As String = ReferenceTerminal.ParentTerminalStrip.GetSideALabel
                 Dim SideBName As String = ReferenceTerminal.ParentTerminalStrip.GetSideBLabel
 
-                Dim SideAItem As SkyCadRibbonItem = ConnectivitySection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "SortExteriorElement", SkyCadRibbonItem.Sizes.Large, "Sort based on " & SideAName & " elements", Me, "SortAccordingToSideAItems", False)
-                Dim SideBItem As SkyCadRibbonItem = ConnectivitySection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "SortInteriorElement", SkyCadRibbonItem.Sizes.Large, "Sort based on " & SideBName & " elements", Me, "SortAccordingToSideBItems", False)
+                Dim SideAItem As VeltaNoRibbonItem = ConnectivitySection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "SortExteriorElement", VeltaNoRibbonItem.Sizes.Large, "Sort based on " & SideAName & " elements", Me, "SortAccordingToSideAItems", False)
+                Dim SideBItem As VeltaNoRibbonItem = ConnectivitySection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "SortInteriorElement", VeltaNoRibbonItem.Sizes.Large, "Sort based on " & SideBName & " elements", Me, "SortAccordingToSideBItems", False)
             End If
 
-            ConnectivitySection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "ResolveConnectedTo", SkyCadRibbonItem.Sizes.Large, "Resolve connectivity", Me, "ResolveConnectedToOnTerminals")
+            ConnectivitySection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "ResolveConnectedTo", VeltaNoRibbonItem.Sizes.Large, "Resolve connectivity", Me, "ResolveConnectedToOnTerminals")
 
 
 
         ElseIf ReferenceDictionary.Count = 1 Then
 
 
-            Dim ConnectivityTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Terminal strip tools")
-            Dim ConnectivitySection As SkyCadRibbonTabSection = ConnectivityTab.GetOrCreateSection("General")
-            ConnectivitySection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "ResolveConnectedTo", SkyCadRibbonItem.Sizes.Large, "Resolve connectivity", Me, "ResolveConnectedToOnTerminals")
+            Dim ConnectivityTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Terminal strip tools")
+            Dim ConnectivitySection As VeltaNoRibbonTabSection = ConnectivityTab.GetOrCreateSection("General")
+            ConnectivitySection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "ResolveConnectedTo", VeltaNoRibbonItem.Sizes.Large, "Resolve connectivity", Me, "ResolveConnectedToOnTerminals")
         End If
 
         ReferenceDictionary = GetSelectedTerminalJunctions()
         If ReferenceDictionary.Count > 0 Then
 
-            Dim ConnectivityTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Terminal strip tools")
-            Dim ConnectivitySection As SkyCadRibbonTabSection = ConnectivityTab.GetOrCreateSection("General")
+            Dim ConnectivityTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Terminal strip tools")
+            Dim ConnectivitySection As VeltaNoRibbonTabSection = ConnectivityTab.GetOrCreateSection("General")
 
-            ConnectivitySection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "ResolveConnectedTo", SkyCadRibbonItem.Sizes.Large, "Resolve connectivity", Me, "ResolveConnectedToOnTerminals")
+            ConnectivitySection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "ResolveConnectedTo", VeltaNoRibbonItem.Sizes.Large, "Resolve connectivity", Me, "ResolveConnectedToOnTerminals")
         End If
 
 
         ' AreSelectedObjectsTagFreezable is True for an empty selection, so the freeze and
         ' thaw items also appear with nothing selected.
         If AreSelectedObjectsTagFreezable() = True Then
-            Dim RenumberingTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Renumbering process")
-            Dim RenumberingSection As SkyCadRibbonTabSection = RenumberingTab.GetOrCreateSection("Freeze/Thaw tags")
+            Dim RenumberingTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Renumbering process")
+            Dim RenumberingSection As VeltaNoRibbonTabSection = RenumberingTab.GetOrCreateSection("Freeze/Thaw tags")
 
-            RenumberingSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "FreezeID", SkyCadRibbonItem.Sizes.Large, "Freeze ID for selected elements", Me, "FreezeTasg", , , , , "Freeze ID")
+            RenumberingSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "FreezeID", VeltaNoRibbonItem.Sizes.Large, "Freeze ID for selected elements", Me, "FreezeTasg", , , , , "Freeze ID")
 
-            RenumberingSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "ThawID", SkyCadRibbonItem.Sizes.Large, "Thaw ID for selected elements", Me, "ThawTags", , , , , "Thaw ID")
+            RenumberingSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "ThawID", VeltaNoRibbonItem.Sizes.Large, "Thaw ID for selected elements", Me, "ThawTags", , , , , "Thaw ID")
 
         End If
 
         If AreSelectedObjectsWiresOfTheSameCable() Then
-            Dim ProcessSection As SkyCadRibbonTabSection = HomeTab.GetOrCreateSection("Process functions")
+            Dim ProcessSection As VeltaNoRibbonTabSection = HomeTab.GetOrCreateSection("Process functions")
 
-            ProcessSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "DefineAsTwistedGroup", SkyCadRibbonItem.Sizes.Large, "Define as twisted wire group.", Me, "TransferInTwistedGroup")
+            ProcessSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "DefineAsTwistedGroup", VeltaNoRibbonItem.Sizes.Large, "Define as twisted wire group.", Me, "TransferInTwistedGroup")
 
         End If
 
 
         If IsSelectedItemValueHolder() Then
-            Dim ProcessSection As SkyCadRibbonTabSection = HomeTab.GetOrCreateSection("File functions")
+            Dim ProcessSection As VeltaNoRibbonTabSection = HomeTab.GetOrCreateSection("File functions")
 
-            ProcessSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.MultipleMenuCallers, True, cstOpenFile, SkyCadRibbonItem.Sizes.Large, "Open file", Me, cstOpenFile)
+            ProcessSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.MultipleMenuCallers, True, cstOpenFile, VeltaNoRibbonItem.Sizes.Large, "Open file", Me, cstOpenFile)
 
         End If
 
-        Dim KeyBoardTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Keyboard shortcuts")
-        Dim KeyBoardSection As SkyCadRibbonTabSection = KeyBoardTab.GetOrCreateSection("Keyboard shortcuts")
+        Dim KeyBoardTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Keyboard shortcuts")
+        Dim KeyBoardSection As VeltaNoRibbonTabSection = KeyBoardTab.GetOrCreateSection("Keyboard shortcuts")
 
-        Dim DefineKeyBoardShortCut As SkyCadRibbonItem = KeyBoardSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "KeyBoardShortcut", SkyCadRibbonItem.Sizes.Large, "Define keyboard shortcut", Me, "DefineKeyBoardShortCut", False, True, , True, "Keyboard shortcut")
+        Dim DefineKeyBoardShortCut As VeltaNoRibbonItem = KeyBoardSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "KeyBoardShortcut", VeltaNoRibbonItem.Sizes.Large, "Define keyboard shortcut", Me, "DefineKeyBoardShortCut", False, True, , True, "Keyboard shortcut")
 
 
-        Dim ReferenceConnector As SkyCadConnector = GetSingleConnectorSelected()
+        Dim ReferenceConnector As VeltaNoConnector = GetSingleConnectorSelected()
 
         If ReferenceConnector IsNot Nothing Then
-            Dim ProcessSection As SkyCadRibbonTabSection = HomeTab.GetOrCreateSection("Process functions")
+            Dim ProcessSection As VeltaNoRibbonTabSection = HomeTab.GetOrCreateSection("Process functions")
 
             ' The caller here is the connector, not the form, so the connector handles
             ' SwitchConnectorGender.
-            ProcessSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.MultipleMenuCallers, True, "ConnectorGenderLarge", SkyCadRibbonItem.Sizes.Large, "Switch connector gender (Plug <-> Jack)", ReferenceConnector, "SwitchConnectorGender", , , , , "Switch connector gender")
+            ProcessSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.MultipleMenuCallers, True, "ConnectorGenderLarge", VeltaNoRibbonItem.Sizes.Large, "Switch connector gender (Plug <-> Jack)", ReferenceConnector, "SwitchConnectorGender", , , , , "Switch connector gender")
         End If
 
-        Dim ReferenceDictionaryWorkObjects As SkyCadDictionary = GetSelectedWorkObjectsToRenumber()
+        Dim ReferenceDictionaryWorkObjects As VeltaNoDictionary = GetSelectedWorkObjectsToRenumber()
         If ReferenceDictionaryWorkObjects.Count > 0 Then
-            Dim RenumberingTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Renumbering process")
-            Dim RenumberingSection As SkyCadRibbonTabSection = RenumberingTab.GetOrCreateSection("Selected Items renumbering process")
+            Dim RenumberingTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Renumbering process")
+            Dim RenumberingSection As VeltaNoRibbonTabSection = RenumberingTab.GetOrCreateSection("Selected Items renumbering process")
 
-            Dim RenumberingItem As SkyCadRibbonItem = RenumberingSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "SelectedComponentRenumbering", SkyCadRibbonItem.Sizes.Large, "Renumber selected components", Me, "SelectedWorkObjectsRenumbering")
+            Dim RenumberingItem As VeltaNoRibbonItem = RenumberingSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "SelectedComponentRenumbering", VeltaNoRibbonItem.Sizes.Large, "Renumber selected components", Me, "SelectedWorkObjectsRenumbering")
 
         End If
 
         ' AreAssignedIOsSelected is True for an empty selection as well.
         If AreAssignedIOsSelected() = True Then
-            Dim IoTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("I/O management")
+            Dim IoTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("I/O management")
             ' The I/O tab holds one large item per column.
             IoTab.MaxLargeItemsPerColumn = 1
 
 
 
-            Dim UnassignedIOsFromDeviceSection As SkyCadRibbonTabSection = IoTab.GetOrCreateSection("I/O management")
+            Dim UnassignedIOsFromDeviceSection As VeltaNoRibbonTabSection = IoTab.GetOrCreateSection("I/O management")
 
-            UnassignedIOsFromDeviceSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "UnassignFromDevice", SkyCadRibbonItem.Sizes.Large, "Unassign I/Os from device", Me, "UnassignIOsFromDevice")
+            UnassignedIOsFromDeviceSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "UnassignFromDevice", VeltaNoRibbonItem.Sizes.Large, "Unassign I/Os from device", Me, "UnassignIOsFromDevice")
 
 
         End If
@@ -1850,14 +1850,14 @@ Partial Public MustInherit Class SkyCadForm
     ''' workblock's represented object in place of the block. The root of the first work object
     ''' found sets the scope; objects under another root are skipped without notice.
     ''' </summary>
-    Private Function GetSelectedWorkObjectsToRenumber() As SkyCadDictionary
-        Dim ReturnDictionary As New SkyCadDictionary
-        Dim RootWorkObject As SkyCadWorkObject = Nothing
+    Private Function GetSelectedWorkObjectsToRenumber() As VeltaNoDictionary
+        Dim ReturnDictionary As New VeltaNoDictionary
+        Dim RootWorkObject As VeltaNoWorkObject = Nothing
 
 
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim TargetWorkObject As SkyCadWorkObject = TryCast(Item.SourceSkyCadObject, SkyCadWorkObject)
-            Dim ReferenceBLock As SkyCadWorkBlock = TryCast(Item.SourceSkyCadObject, SkyCadWorkBlock)
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim TargetWorkObject As VeltaNoWorkObject = TryCast(Item.SourceVeltaNoObject, VeltaNoWorkObject)
+            Dim ReferenceBLock As VeltaNoWorkBlock = TryCast(Item.SourceVeltaNoObject, VeltaNoWorkBlock)
             If ReferenceBLock IsNot Nothing Then
                 TargetWorkObject = ReferenceBLock.RepresentedWorkObject
             End If
@@ -1877,13 +1877,13 @@ Partial Public MustInherit Class SkyCadForm
     ''' it only when all agree. Items that resolve to nothing are skipped, and two different
     ''' connectors give Nothing.
     ''' </summary>
-    Protected Function GetSingleConnectorSelected() As SkyCadConnector
-        Dim Connector As SkyCadConnector = Nothing
-        For Each ReferenceItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceConnectorPin As SkyCadConnectorPin = TryCast(ReferenceItem.SourceSkyCadObject, SkyCadConnectorPin)
-            Dim ReferenceGraphicalConnectorPin As SkyCadGraphicalConnectorPin = TryCast(ReferenceItem.SourceSkyCadObject, SkyCadGraphicalConnectorPin)
-            Dim ReferenceConnector As SkyCadConnector = TryCast(ReferenceItem.SourceSkyCadObject, SkyCadConnector)
-            Dim ReferenceBlock As SkyCadWorkBlock = TryCast(ReferenceItem.SourceSkyCadObject, SkyCadWorkBlock)
+    Protected Function GetSingleConnectorSelected() As VeltaNoConnector
+        Dim Connector As VeltaNoConnector = Nothing
+        For Each ReferenceItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceConnectorPin As VeltaNoConnectorPin = TryCast(ReferenceItem.SourceVeltaNoObject, VeltaNoConnectorPin)
+            Dim ReferenceGraphicalConnectorPin As VeltaNoGraphicalConnectorPin = TryCast(ReferenceItem.SourceVeltaNoObject, VeltaNoGraphicalConnectorPin)
+            Dim ReferenceConnector As VeltaNoConnector = TryCast(ReferenceItem.SourceVeltaNoObject, VeltaNoConnector)
+            Dim ReferenceBlock As VeltaNoWorkBlock = TryCast(ReferenceItem.SourceVeltaNoObject, VeltaNoWorkBlock)
 
             Select Case True
                 Case ReferenceConnectorPin IsNot Nothing
@@ -1897,7 +1897,7 @@ Partial Public MustInherit Class SkyCadForm
                         End If
                     End If
                 Case ReferenceBlock IsNot Nothing
-                    ReferenceConnector = TryCast(ReferenceBlock.RepresentedWorkObject, SkyCadConnector)
+                    ReferenceConnector = TryCast(ReferenceBlock.RepresentedWorkObject, VeltaNoConnector)
                 Case Else
                     ReferenceConnector = Nothing
             End Select
@@ -1920,13 +1920,13 @@ Partial Public MustInherit Class SkyCadForm
     ''' can be offered for a file the command then declines.
     ''' </summary>
     Private Function IsSelectedItemValueHolder() As Boolean
-        If SelectedSkyCadUIItems.Count <> 1 Then Return False
+        If SelectedVeltaNoUIItems.Count <> 1 Then Return False
 
-        Dim ReferenceGridCell As SkyCadGridCell = TryCast(SelectedSkyCadUIItems.InnerList(0), SkyCadGridCell)
+        Dim ReferenceGridCell As VeltaNoGridCell = TryCast(SelectedVeltaNoUIItems.InnerList(0), VeltaNoGridCell)
 
-        If ReferenceGridCell Is Nothing OrElse ReferenceGridCell.SourceSkyCadValueHolder Is Nothing Then Return False
+        If ReferenceGridCell Is Nothing OrElse ReferenceGridCell.SourceVeltaNoValueHolder Is Nothing Then Return False
 
-        If ReferenceGridCell.SourceSkyCadValueHolder.ValueType = SkyCadSetting.Types.FileNameSelect AndAlso IO.File.Exists(ReferenceGridCell.SourceSkyCadValueHolder.GetValue(ReferenceGridCell.ParentRow.SourceSkyCadWorkObject)) Then
+        If ReferenceGridCell.SourceVeltaNoValueHolder.ValueType = VeltaNoSetting.Types.FileNameSelect AndAlso IO.File.Exists(ReferenceGridCell.SourceVeltaNoValueHolder.GetValue(ReferenceGridCell.ParentRow.SourceVeltaNoWorkObject)) Then
             Return True
         End If
 
@@ -1936,16 +1936,16 @@ Partial Public MustInherit Class SkyCadForm
     ''' Collects the harness branches of selected connections. With OnlyWithoutSleeving set,
     ''' branches that already have sleeving are left out.
     ''' </summary>
-    Private Function GetSelectedHarnessBranchesFromConnection(Optional OnlyWithoutSleeving As Boolean = False) As SkyCadDictionary
-        Dim ReturnDictionary As New SkyCadDictionary
+    Private Function GetSelectedHarnessBranchesFromConnection(Optional OnlyWithoutSleeving As Boolean = False) As VeltaNoDictionary
+        Dim ReturnDictionary As New VeltaNoDictionary
 
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceConnection As SkyCadConnection = TryCast(Item.SourceSkyCadObject, SkyCadConnection)
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceConnection As VeltaNoConnection = TryCast(Item.SourceVeltaNoObject, VeltaNoConnection)
 
             Select Case True
                 Case ReferenceConnection IsNot Nothing
-                    For Each NetBranch As SkyCadNetBranch In ReferenceConnection.AssociatedNetBranches.List
-                        Dim ReferencehBranch As SkyCadHarnessBranch = TryCast(NetBranch, SkyCadHarnessBranch)
+                    For Each NetBranch As VeltaNoNetBranch In ReferenceConnection.AssociatedNetBranches.List
+                        Dim ReferencehBranch As VeltaNoHarnessBranch = TryCast(NetBranch, VeltaNoHarnessBranch)
                         Select Case True
                             Case ReferencehBranch Is Nothing
                                 'Do nothing
@@ -1967,12 +1967,12 @@ Partial Public MustInherit Class SkyCadForm
     ''' carrying three wires of one cable gives False.
     ''' </summary>
     Private Function AreSelectedObjectsWiresOfTheSameCable() As Boolean
-        Dim SelectedWires As New SkyCadDictionary
-        Dim ReferenceCable As SkyCadCable = Nothing
+        Dim SelectedWires As New VeltaNoDictionary
+        Dim ReferenceCable As VeltaNoCable = Nothing
 
-        If SelectedSkyCadUIItems.Count < 2 Then Return False
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceWire As SkyCadWire = TryCast(Item.SourceSkyCadObject, SkyCadWire)
+        If SelectedVeltaNoUIItems.Count < 2 Then Return False
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceWire As VeltaNoWire = TryCast(Item.SourceVeltaNoObject, VeltaNoWire)
 
             If ReferenceWire IsNot Nothing AndAlso ReferenceWire.ParentCable IsNot Nothing Then
                 Select Case True
@@ -1987,11 +1987,11 @@ Partial Public MustInherit Class SkyCadForm
             End If
         Next
 
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceConnection As SkyCadConnection = TryCast(Item.SourceSkyCadObject, SkyCadConnection)
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceConnection As VeltaNoConnection = TryCast(Item.SourceVeltaNoObject, VeltaNoConnection)
 
             If ReferenceConnection IsNot Nothing Then
-                For Each ReferenceWire As SkyCadWire In ReferenceConnection.AssociatedWires(Nothing).List
+                For Each ReferenceWire As VeltaNoWire In ReferenceConnection.AssociatedWires(Nothing).List
                     Select Case True
                         Case ReferenceCable Is Nothing
                             ReferenceCable = ReferenceWire.ParentCable
@@ -2018,17 +2018,17 @@ Partial Public MustInherit Class SkyCadForm
     ''' Only grid rows are read and graphical items are ignored. Any error returns an empty
     ''' dictionary, never a partial one.
     ''' </summary>
-    Protected Function GetSelectedTerminalJunctions() As SkyCadDictionary
-        Dim ReturnDictionary As New SkyCadDictionary
+    Protected Function GetSelectedTerminalJunctions() As VeltaNoDictionary
+        Dim ReturnDictionary As New VeltaNoDictionary
 
         Try
 
-            For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
+            For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
 
-                Dim ReferenceRow As SkyCadGridRow = TryCast(Item, SkyCadGridRow)
+                Dim ReferenceRow As VeltaNoGridRow = TryCast(Item, VeltaNoGridRow)
 
                 If ReferenceRow IsNot Nothing Then
-                    Dim ReferenceJunction As SkyCadTerminalJunction = TryCast(ReferenceRow.SourceSkyCadObject, SkyCadTerminalJunction)
+                    Dim ReferenceJunction As VeltaNoTerminalJunction = TryCast(ReferenceRow.SourceVeltaNoObject, VeltaNoTerminalJunction)
 
                     If ReferenceJunction IsNot Nothing Then
                         ReturnDictionary.Add(ReferenceJunction)
@@ -2037,7 +2037,7 @@ Partial Public MustInherit Class SkyCadForm
             Next
 
         Catch ex As Exception
-            ReturnDictionary = New SkyCadDictionary
+            ReturnDictionary = New VeltaNoDictionary
         End Try
 
         Return ReturnDictionary
@@ -2046,18 +2046,18 @@ Partial Public MustInherit Class SkyCadForm
     ''' Only grid rows are read and graphical items are ignored. Any error returns an empty
     ''' dictionary, never a partial one.
     ''' </summary>
-    Protected Function GetSelectedTerminals() As SkyCadDictionary
+    Protected Function GetSelectedTerminals() As VeltaNoDictionary
 
-        Dim ReturnDictionary As New SkyCadDictionary
+        Dim ReturnDictionary As New VeltaNoDictionary
 
         Try
 
-            For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
+            For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
 
-                Dim ReferenceRow As SkyCadGridRow = TryCast(Item, SkyCadGridRow)
+                Dim ReferenceRow As VeltaNoGridRow = TryCast(Item, VeltaNoGridRow)
 
                 If ReferenceRow IsNot Nothing Then
-                    Dim ReferenceTerminal As SkyCadTerminal = TryCast(ReferenceRow.SourceSkyCadObject, SkyCadTerminal)
+                    Dim ReferenceTerminal As VeltaNoTerminal = TryCast(ReferenceRow.SourceVeltaNoObject, VeltaNoTerminal)
 
                     If ReferenceTerminal IsNot Nothing Then
                         ReturnDictionary.Add(ReferenceTerminal)
@@ -2066,7 +2066,7 @@ Partial Public MustInherit Class SkyCadForm
             Next
 
         Catch ex As Exception
-            ReturnDictionary = New SkyCadDictionary
+            ReturnDictionary = New VeltaNoDictionary
         End Try
 
         Return ReturnDictionary
@@ -2075,17 +2075,17 @@ Partial Public MustInherit Class SkyCadForm
     ''' A terminal strip only when exactly one item is selected and it is a strip; otherwise
     ''' Nothing.
     ''' </summary>
-    Protected Function GetSelectedTerminalStrip() As SkyCadTerminalStrip
+    Protected Function GetSelectedTerminalStrip() As VeltaNoTerminalStrip
 
 
-        Dim ReturnDictionary As SkyCadTerminalStrip = Nothing
+        Dim ReturnDictionary As VeltaNoTerminalStrip = Nothing
 
         Try
 
-            If SelectedSkyCadUIItems.Count <> 1 Then Return Nothing
+            If SelectedVeltaNoUIItems.Count <> 1 Then Return Nothing
 
-            Dim ReferenceItem As ISkyCadUIItem = SelectedSkyCadUIItems.InnerList(0)
-            ReturnDictionary = TryCast(ReferenceItem.SourceSkyCadObject, SkyCadTerminalStrip)
+            Dim ReferenceItem As IVeltaNoUIItem = SelectedVeltaNoUIItems.InnerList(0)
+            ReturnDictionary = TryCast(ReferenceItem.SourceVeltaNoObject, VeltaNoTerminalStrip)
 
         Catch ex As Exception
             ReturnDictionary = Nothing
@@ -2099,8 +2099,8 @@ Partial Public MustInherit Class SkyCadForm
     ''' With nothing selected the loop does not run, and the result is True.
     ''' </summary>
     Private Function AreSelectedObjectsTagFreezable() As Boolean
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceWorkObject As SkyCadWorkObject = TryCast(Item.SourceSkyCadObject, SkyCadWorkObject)
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceWorkObject As VeltaNoWorkObject = TryCast(Item.SourceVeltaNoObject, VeltaNoWorkObject)
 
             If ReferenceWorkObject Is Nothing OrElse ReferenceWorkObject.IsTagFrozenPropertyDisplayed = False Then
                 Return False
@@ -2116,22 +2116,22 @@ Partial Public MustInherit Class SkyCadForm
     ''' Nothing. For example, two terminal rows on one strip plus a cable row give that strip,
     ''' and a single terminal row gives Nothing.
     ''' </summary>
-    Protected Function GetCommonParentTerminalStripFromSelectedTerminals() As SkyCadTerminalStrip
-        Dim CommonTerminalStrip As SkyCadTerminalStrip = Nothing
+    Protected Function GetCommonParentTerminalStripFromSelectedTerminals() As VeltaNoTerminalStrip
+        Dim CommonTerminalStrip As VeltaNoTerminalStrip = Nothing
         Dim TerminalCount As Integer = 0
 
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
 
-            Dim ReferenceRow As SkyCadGridRow = TryCast(Item, SkyCadGridRow)
-            Dim ReferenceGraphicalItem As SkyCadGraphicalEditorItem = TryCast(Item, SkyCadGraphicalEditorItem)
-            Dim ReferenceTerminal As SkyCadTerminal = Nothing
+            Dim ReferenceRow As VeltaNoGridRow = TryCast(Item, VeltaNoGridRow)
+            Dim ReferenceGraphicalItem As VeltaNoGraphicalEditorItem = TryCast(Item, VeltaNoGraphicalEditorItem)
+            Dim ReferenceTerminal As VeltaNoTerminal = Nothing
 
             Select Case True
                 Case ReferenceRow IsNot Nothing
-                    ReferenceTerminal = TryCast(ReferenceRow.SourceSkyCadObject, SkyCadTerminal)
+                    ReferenceTerminal = TryCast(ReferenceRow.SourceVeltaNoObject, VeltaNoTerminal)
 
                 Case ReferenceGraphicalItem IsNot Nothing
-                    Dim ReferenceItem As SkyCadGraphicalTerminalJunction = TryCast(Item.SourceSkyCadObject, SkyCadGraphicalTerminalJunction)
+                    Dim ReferenceItem As VeltaNoGraphicalTerminalJunction = TryCast(Item.SourceVeltaNoObject, VeltaNoGraphicalTerminalJunction)
                     If ReferenceItem IsNot Nothing AndAlso ReferenceItem.RepresentedJunction IsNot Nothing Then
                         ReferenceTerminal = ReferenceItem.RepresentedJunction.ParentTerminal
                     End If
@@ -2158,19 +2158,19 @@ Partial Public MustInherit Class SkyCadForm
     ''' Every selected item must resolve to a connector pin, and an empty selection gives False.
     ''' </summary>
     Private Function AreSelectedItemsConnectorPins() As Boolean
-        If SelectedSkyCadUIItems.Count = 0 Then Return False
+        If SelectedVeltaNoUIItems.Count = 0 Then Return False
 
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceRow As SkyCadGridRow = TryCast(Item, SkyCadGridRow)
-            Dim ReferenceGraphicalItem As SkyCadGraphicalEditorItem = TryCast(Item, SkyCadGraphicalEditorItem)
-            Dim ReferenceConnectorPin As SkyCadConnectorPin = Nothing
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceRow As VeltaNoGridRow = TryCast(Item, VeltaNoGridRow)
+            Dim ReferenceGraphicalItem As VeltaNoGraphicalEditorItem = TryCast(Item, VeltaNoGraphicalEditorItem)
+            Dim ReferenceConnectorPin As VeltaNoConnectorPin = Nothing
 
             Select Case True
                 Case ReferenceRow IsNot Nothing
-                    ReferenceConnectorPin = TryCast(ReferenceRow.SourceSkyCadObject, SkyCadConnectorPin)
+                    ReferenceConnectorPin = TryCast(ReferenceRow.SourceVeltaNoObject, VeltaNoConnectorPin)
 
                 Case ReferenceGraphicalItem IsNot Nothing
-                    Dim ReferenceItem As SkyCadGraphicalConnectorPin = TryCast(Item.SourceSkyCadObject, SkyCadGraphicalConnectorPin)
+                    Dim ReferenceItem As VeltaNoGraphicalConnectorPin = TryCast(Item.SourceVeltaNoObject, VeltaNoGraphicalConnectorPin)
 
                     If ReferenceItem IsNot Nothing AndAlso ReferenceItem.RepresentedPin IsNot Nothing Then
 
@@ -2193,17 +2193,17 @@ Partial Public MustInherit Class SkyCadForm
     ''' selection gives True.
     ''' </summary>
     Private Function AreSelectedItemsTerminals() As Boolean
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceRow As SkyCadGridRow = TryCast(Item, SkyCadGridRow)
-            Dim ReferenceGraphicalItem As SkyCadGraphicalEditorItem = TryCast(Item, SkyCadGraphicalEditorItem)
-            Dim ReferenceTerminal As SkyCadTerminal = Nothing
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceRow As VeltaNoGridRow = TryCast(Item, VeltaNoGridRow)
+            Dim ReferenceGraphicalItem As VeltaNoGraphicalEditorItem = TryCast(Item, VeltaNoGraphicalEditorItem)
+            Dim ReferenceTerminal As VeltaNoTerminal = Nothing
 
             Select Case True
                 Case ReferenceRow IsNot Nothing
-                    ReferenceTerminal = TryCast(ReferenceRow.SourceSkyCadObject, SkyCadTerminal)
+                    ReferenceTerminal = TryCast(ReferenceRow.SourceVeltaNoObject, VeltaNoTerminal)
 
                 Case ReferenceGraphicalItem IsNot Nothing
-                    Dim ReferenceItem As SkyCadGraphicalTerminalJunction = TryCast(Item.SourceSkyCadObject, SkyCadGraphicalTerminalJunction)
+                    Dim ReferenceItem As VeltaNoGraphicalTerminalJunction = TryCast(Item.SourceVeltaNoObject, VeltaNoGraphicalTerminalJunction)
                     If ReferenceItem IsNot Nothing AndAlso ReferenceItem.RepresentedJunction IsNot Nothing Then
                         ReferenceTerminal = ReferenceItem.RepresentedJunction.ParentTerminal
                     End If
@@ -2222,17 +2222,17 @@ Partial Public MustInherit Class SkyCadForm
     ''' unsupported item, so list order decides which comes first.
     ''' </summary>
     Private Function AreSelectedTerminalsStacked() As Boolean
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceRow As SkyCadGridRow = TryCast(Item, SkyCadGridRow)
-            Dim ReferenceGraphicalItem As SkyCadGraphicalEditorItem = TryCast(Item, SkyCadGraphicalEditorItem)
-            Dim ReferenceTerminal As SkyCadTerminal = Nothing
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceRow As VeltaNoGridRow = TryCast(Item, VeltaNoGridRow)
+            Dim ReferenceGraphicalItem As VeltaNoGraphicalEditorItem = TryCast(Item, VeltaNoGraphicalEditorItem)
+            Dim ReferenceTerminal As VeltaNoTerminal = Nothing
 
             Select Case True
                 Case ReferenceRow IsNot Nothing
-                    ReferenceTerminal = TryCast(ReferenceRow.SourceSkyCadObject, SkyCadTerminal)
+                    ReferenceTerminal = TryCast(ReferenceRow.SourceVeltaNoObject, VeltaNoTerminal)
 
                 Case ReferenceGraphicalItem IsNot Nothing
-                    Dim ReferenceItem As SkyCadGraphicalTerminalJunction = TryCast(Item.SourceSkyCadObject, SkyCadGraphicalTerminalJunction)
+                    Dim ReferenceItem As VeltaNoGraphicalTerminalJunction = TryCast(Item.SourceVeltaNoObject, VeltaNoGraphicalTerminalJunction)
                     If ReferenceItem IsNot Nothing AndAlso ReferenceItem.RepresentedJunction IsNot Nothing Then
                         ReferenceTerminal = ReferenceItem.RepresentedJunction.ParentTerminal
                     End If
@@ -2252,13 +2252,13 @@ Partial Public MustInherit Class SkyCadForm
     ''' Takes any selected object that is a connection point, whether it came from a row or a
     ''' graphical item.
     ''' </summary>
-    Protected Function GetSelectedConnectionPoints() As SkyCadDictionary
+    Protected Function GetSelectedConnectionPoints() As VeltaNoDictionary
 
-        Dim ReturnDictionary As New SkyCadDictionary
+        Dim ReturnDictionary As New VeltaNoDictionary
 
 
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceConnectionPoint As SkyCadConnectionPoint = TryCast(Item.SourceSkyCadObject, SkyCadConnectionPoint)
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceConnectionPoint As VeltaNoConnectionPoint = TryCast(Item.SourceVeltaNoObject, VeltaNoConnectionPoint)
 
             If ReferenceConnectionPoint IsNot Nothing Then
                 ReturnDictionary.Add(ReferenceConnectionPoint)
@@ -2271,13 +2271,13 @@ Partial Public MustInherit Class SkyCadForm
     ''' When a graphical object is selected, the Paste item's callers are reduced to the active
     ''' view alone.
     ''' </summary>
-    Protected Sub RemovePasteIfNeeded(ByRef UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate)
-        For IndexNumber As Integer = 0 To SelectedSkyCadUIItems.Count - 1
-            Dim ReferenceGraphicalObject As SkyCadGraphicalObject = TryCast(SelectedSkyCadUIItems(IndexNumber).SourceSkyCadObject, SkyCadGraphicalObject)
+    Protected Sub RemovePasteIfNeeded(ByRef UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate)
+        For IndexNumber As Integer = 0 To SelectedVeltaNoUIItems.Count - 1
+            Dim ReferenceGraphicalObject As VeltaNoGraphicalObject = TryCast(SelectedVeltaNoUIItems(IndexNumber).SourceVeltaNoObject, VeltaNoGraphicalObject)
             If ReferenceGraphicalObject IsNot Nothing Then
-                Dim ReferenceCell As SkyCadGraphicalEditorItem = TryCast(SelectedSkyCadUIItems(IndexNumber), SkyCadGraphicalEditorItem)
+                Dim ReferenceCell As VeltaNoGraphicalEditorItem = TryCast(SelectedVeltaNoUIItems(IndexNumber), VeltaNoGraphicalEditorItem)
                 'We remove the paste command when a graphical object is selected in a view.
-                Dim ReferenceRibbonItem As SkyCadRibbonItem = UIMenuAndRibbonTemplate.GetRibbonItemByFunctionCall("Paste")
+                Dim ReferenceRibbonItem As VeltaNoRibbonItem = UIMenuAndRibbonTemplate.GetRibbonItemByFunctionCall("Paste")
                 If ReferenceRibbonItem IsNot Nothing Then
                     ReferenceRibbonItem.CallerObjects.Clear()
                     ReferenceRibbonItem.AddCallerObject(ActiveView)
@@ -2292,10 +2292,10 @@ Partial Public MustInherit Class SkyCadForm
     ''' end switch to Redo and the redo stack for the second pass. An item missing from the
     ''' template is skipped.
     ''' </summary>
-    Protected Sub SetUndoRedoStatuses(RibbonTemplate As SkyCadMenuAndRibbonTemplate)
-        Dim UndoRibbonItem As SkyCadRibbonItem = RibbonTemplate.GetRibbonItemByFunctionCall("Undo")
+    Protected Sub SetUndoRedoStatuses(RibbonTemplate As VeltaNoMenuAndRibbonTemplate)
+        Dim UndoRibbonItem As VeltaNoRibbonItem = RibbonTemplate.GetRibbonItemByFunctionCall("Undo")
 
-        Dim UndoStackCount As Integer = SkyCadGlobalStuff.Session.UndoStackCount
+        Dim UndoStackCount As Integer = VeltaNoGlobalStuff.Session.UndoStackCount
 
         For iValue = 0 To 1
             If UndoRibbonItem IsNot Nothing Then
@@ -2307,7 +2307,7 @@ Partial Public MustInherit Class SkyCadForm
             End If
 
             UndoRibbonItem = RibbonTemplate.GetRibbonItemByFunctionCall("Redo")
-            UndoStackCount = SkyCadGlobalStuff.Session.RedoStackCount
+            UndoStackCount = VeltaNoGlobalStuff.Session.RedoStackCount
         Next
     End Sub
 #End Region
@@ -2316,19 +2316,19 @@ Partial Public MustInherit Class SkyCadForm
     ''' Clears the view-activation and row-updating flags before the session decides whether the
     ''' call may start, and returns the session's answer unchanged.
     ''' </summary>
-    Public Overridable Function InitialiseUserFunctionCall(FunctionCall As String, Optional SuspendRefresh As Boolean = False) As Boolean Implements ISkyCadUI.InitialiseUserFunctionCall
+    Public Overridable Function InitialiseUserFunctionCall(FunctionCall As String, Optional SuspendRefresh As Boolean = False) As Boolean Implements IVeltaNoUI.InitialiseUserFunctionCall
         ViewBeingActivated = False
-        SkyCadGridRowExecutedQuery.UpdatingRows = False
-        Return SkyCadSession.SharedInitialiseFunctionCall(FunctionCall, SuspendRefresh)
+        VeltaNoGridRowExecutedQuery.UpdatingRows = False
+        Return VeltaNoSession.SharedInitialiseFunctionCall(FunctionCall, SuspendRefresh)
     End Function
 
     ''' <summary>
     ''' Ends the user action on this form before the session closes the call.
     ''' </summary>
-    Public Overridable Sub CloseUserFunctionCall(FunctionCall As String, Optional ForceRefresh As Boolean = False) Implements ISkyCadMenuCaller.CloseUserFunctionCall, ISkyCadUI.CloseUserFunctionCall
+    Public Overridable Sub CloseUserFunctionCall(FunctionCall As String, Optional ForceRefresh As Boolean = False) Implements IVeltaNoMenuCaller.CloseUserFunctionCall, IVeltaNoUI.CloseUserFunctionCall
         UserActionInProcess = False
         ViewBeingActivated = False
-        SkyCadSession.SharedCloseFunctionCall(FunctionCall, ForceRefresh)
+        VeltaNoSession.SharedCloseFunctionCall(FunctionCall, ForceRefresh)
     End Sub
 
 #Region "User selection related calls (Doesn't apply)"
@@ -2340,20 +2340,20 @@ Partial Public MustInherit Class SkyCadForm
     ''' then are the views, fallback item, option highlights and ribbon updated from the final
     ''' selection.
     ''' </summary>
-    Public Overridable Sub AddToSelectedItems(Item As ISkyCadUIItem, Optional SkipSetRibbon As Boolean = False, Optional DontClearSelection As Boolean = False, Optional FromMultiSelection As Boolean = False) Implements ISkyCadUI.AddToSelectedItems
+    Public Overridable Sub AddToSelectedItems(Item As IVeltaNoUIItem, Optional SkipSetRibbon As Boolean = False, Optional DontClearSelection As Boolean = False, Optional FromMultiSelection As Boolean = False) Implements IVeltaNoUI.AddToSelectedItems
 
         'We reset item clicked related variables.
-        SkyCadGlobalStuff.Session.ResetUndoAndRedoClickedFlags()
+        VeltaNoGlobalStuff.Session.ResetUndoAndRedoClickedFlags()
 
 
         If Item Is Nothing Then Exit Sub
 
 
         'We display current view before adding the item to the colleciton
-        Dim CurrentView As ISkyCadView = Nothing
-        If SelectedSkyCadUIItems.Count > 0 Then
+        Dim CurrentView As IVeltaNoView = Nothing
+        If SelectedVeltaNoUIItems.Count > 0 Then
             Try
-                CurrentView = SelectedSkyCadUIItems(0).GetView
+                CurrentView = SelectedVeltaNoUIItems(0).GetView
             Catch ex2 As Exception
                 CurrentView = ActiveView
             End Try
@@ -2369,7 +2369,7 @@ Partial Public MustInherit Class SkyCadForm
             If (ShiftKeyDown Or CtrlKeyDown) AndAlso ViewBeingActivated = False Then DontClearSelection = True
         End If
 
-        SelectedSkyCadUIItems.Add(Item, DontClearSelection Or FromMultiSelection)
+        SelectedVeltaNoUIItems.Add(Item, DontClearSelection Or FromMultiSelection)
 
         ' Shift filling reads the list after the add, so the new item takes part in the range.
         MultiSelectBasedOnShiftKeyPressed(ShiftKeyDown)
@@ -2380,7 +2380,7 @@ Partial Public MustInherit Class SkyCadForm
         Try
             ' The view is read from the first item after any fill and sort. ActiveView is the
             ' fallback when that item cannot give one.
-            CurrentView = SelectedSkyCadUIItems(0).GetView
+            CurrentView = SelectedVeltaNoUIItems(0).GetView
 
         Catch ex2 As Exception
             CurrentView = ActiveView
@@ -2388,7 +2388,7 @@ Partial Public MustInherit Class SkyCadForm
 
         ' With SkipSetRibbon set, the opened views are not invalidated here, and the status
         ' bar, active view and ribbon are not updated below.
-        If SkipSetRibbon = False Then SkyCadGlobalStuff.Session.InvalidateAllOpenedUIViews()
+        If SkipSetRibbon = False Then VeltaNoGlobalStuff.Session.InvalidateAllOpenedUIViews()
 
         SetAlternativeSelectedItem(Item)
         ' Highlight maps depend on the selection, so they are rebuilt after each change while
@@ -2407,12 +2407,12 @@ Partial Public MustInherit Class SkyCadForm
 
 
         ' A range needs two ends, so with fewer than two items the selection is left as it is.
-        If SelectedSkyCadUIItems.Count < 2 Then Exit Sub
+        If SelectedVeltaNoUIItems.Count < 2 Then Exit Sub
 
-        If SelectedSkyCadUIItems.Count = 0 Then Exit Sub
+        If SelectedVeltaNoUIItems.Count = 0 Then Exit Sub
 
-        Dim ReferenceCell As SkyCadGridCell = TryCast(SelectedSkyCadUIItems.InnerList(0), SkyCadGridCell)
-        Dim ReferenceRow As SkyCadGridRow = TryCast(SelectedSkyCadUIItems.InnerList(0), SkyCadGridRow)
+        Dim ReferenceCell As VeltaNoGridCell = TryCast(SelectedVeltaNoUIItems.InnerList(0), VeltaNoGridCell)
+        Dim ReferenceRow As VeltaNoGridRow = TryCast(SelectedVeltaNoUIItems.InnerList(0), VeltaNoGridRow)
 
         Select Case True
             Case ReferenceCell IsNot Nothing
@@ -2431,10 +2431,10 @@ Partial Public MustInherit Class SkyCadForm
     ''' </summary>
     Private Sub MultiSelectRowsUsingSHIFT()
         Try
-            Dim ReferenceParentQuery As SkyCadGridRowExecutedQuery = Nothing
+            Dim ReferenceParentQuery As VeltaNoGridRowExecutedQuery = Nothing
 
-            For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-                Dim ReferenceRow As SkyCadGridRow = TryCast(Item, SkyCadGridRow)
+            For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+                Dim ReferenceRow As VeltaNoGridRow = TryCast(Item, VeltaNoGridRow)
 
                 If ReferenceRow Is Nothing Then Exit Sub
 
@@ -2448,8 +2448,8 @@ Partial Public MustInherit Class SkyCadForm
             Dim FirstTopY = -1
             Dim LastTopY As Integer = -1
 
-            For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-                Dim ReferenceGridrow As SkyCadGridRow = TryCast(Item, SkyCadGridRow)
+            For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+                Dim ReferenceGridrow As VeltaNoGridRow = TryCast(Item, VeltaNoGridRow)
 
                 If FirstTopY = -1 Then
                     FirstTopY = ReferenceGridrow.Top
@@ -2464,12 +2464,12 @@ Partial Public MustInherit Class SkyCadForm
                 End If
             Next
 
-            For Each ReferenceInwardRow As SkyCadGridRow In ReferenceParentQuery.Rows
+            For Each ReferenceInwardRow As VeltaNoGridRow In ReferenceParentQuery.Rows
                 If ReferenceInwardRow.Selected = False Then
                     ' Both bounds are strict, so only rows lying between the outermost
                     ' selected rows are added.
                     If ReferenceInwardRow.Top > FirstTopY And ReferenceInwardRow.Top < LastTopY Then
-                        SelectedSkyCadUIItems.Add(ReferenceInwardRow, True)
+                        SelectedVeltaNoUIItems.Add(ReferenceInwardRow, True)
                     End If
                 End If
             Next
@@ -2478,7 +2478,7 @@ Partial Public MustInherit Class SkyCadForm
         End Try
     End Sub
 
-    Private Sub MultiSelectCellsUsingSHIFT(SelectedCell As SkyCadGridCell)
+    Private Sub MultiSelectCellsUsingSHIFT(SelectedCell As VeltaNoGridCell)
         Try
             If SelectedCell Is Nothing OrElse SelectedCell.ParentRow Is Nothing OrElse SelectedCell.ParentRow.ParentQuery Is Nothing Then Exit Sub
             If SelectedCell.Column Is Nothing Then Exit Sub
@@ -2488,7 +2488,7 @@ Partial Public MustInherit Class SkyCadForm
             Select Case True
                 ' Grid layouts fill along a column; every other row display type goes to the
                 ' tree-view handler.
-                Case SelectedCell.ParentRow.ParentQuery.RowDisplayType = SkyCadGridRowExecutedQuery.RowDisplayTypes.GridRow
+                Case SelectedCell.ParentRow.ParentQuery.RowDisplayType = VeltaNoGridRowExecutedQuery.RowDisplayTypes.GridRow
                     MultiSelectCellsUsingShiftForGridRowMode(SelectedCell)
                 Case Else
                     MultiSelectCellsUsingShiftForTreeViewMode(SelectedCell)
@@ -2508,13 +2508,13 @@ Partial Public MustInherit Class SkyCadForm
     ''' listed first, cells 3, 4 and 5 are added. When SelectedCell is the lower end, no
     ''' selected cell follows it, and the walk runs to the last cell of the column.
     ''' </summary>
-    Private Sub MultiSelectCellsUsingShiftForGridRowMode(SelectedCell As SkyCadGridCell)
+    Private Sub MultiSelectCellsUsingShiftForGridRowMode(SelectedCell As VeltaNoGridCell)
         Try
 
             If SelectedCell.Column Is Nothing Then Exit Sub
             'First we compare cells to validate the ability to iterate through cells right away.
-            For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-                Dim ReferenceCell As SkyCadGridCell = TryCast(Item, SkyCadGridCell)
+            For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+                Dim ReferenceCell As VeltaNoGridCell = TryCast(Item, VeltaNoGridCell)
 
                 If ReferenceCell Is Nothing Then
                     Exit Sub
@@ -2528,9 +2528,9 @@ Partial Public MustInherit Class SkyCadForm
             Dim StartingCellIndex As Integer = SelectedCell.Column.Cells.IndexOf(SelectedCell)
 
             For Counter = StartingCellIndex + 1 To SelectedCell.Column.Cells.Count - 1 Step 1
-                Dim ReferenceCell As SkyCadGridCell = SelectedCell.Column.Cells.Item(Counter)
+                Dim ReferenceCell As VeltaNoGridCell = SelectedCell.Column.Cells.Item(Counter)
                 If ReferenceCell.Selected = True Then Exit Sub
-                SelectedSkyCadUIItems.Add(ReferenceCell, True)
+                SelectedVeltaNoUIItems.Add(ReferenceCell, True)
             Next
 
 
@@ -2539,7 +2539,7 @@ Partial Public MustInherit Class SkyCadForm
         End Try
     End Sub
 
-    Private Sub MultiSelectCellsUsingShiftForTreeViewMode(SelectedCell As SkyCadGridCell)
+    Private Sub MultiSelectCellsUsingShiftForTreeViewMode(SelectedCell As VeltaNoGridCell)
 
     End Sub
 
@@ -2550,13 +2550,13 @@ Partial Public MustInherit Class SkyCadForm
     ''' query is left unsorted.
     ''' </summary>
     Private Sub SortSelectedItemsBasedOnRowPositions(ShiftKeyDown As Boolean)
-        If SelectedSkyCadUIItems.Count < 2 Then Exit Sub
+        If SelectedVeltaNoUIItems.Count < 2 Then Exit Sub
 
-        Dim ReferenceRow As SkyCadGridRow = Nothing
+        Dim ReferenceRow As VeltaNoGridRow = Nothing
 
-        For Each ReferenceItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
+        For Each ReferenceItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
 
-            ReferenceRow = TryCast(ReferenceItem, SkyCadGridRow)
+            ReferenceRow = TryCast(ReferenceItem, VeltaNoGridRow)
 
             If ReferenceRow Is Nothing Then Exit Sub
         Next
@@ -2568,8 +2568,8 @@ Partial Public MustInherit Class SkyCadForm
         Dim HighestRowtop As Integer = -1
         Dim LowestRowTop As Integer = -1
 
-        For Each ReferenceItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            ReferenceRow = TryCast(ReferenceItem, SkyCadGridRow)
+        For Each ReferenceItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            ReferenceRow = TryCast(ReferenceItem, VeltaNoGridRow)
 
             If HighestRowtop = -1 Then
                 HighestRowtop = ReferenceRow.Top
@@ -2587,10 +2587,10 @@ Partial Public MustInherit Class SkyCadForm
         Next
 
 
-        Dim ReferenceSortedList As New SortedList(Of Integer, ISkyCadUIItem)
+        Dim ReferenceSortedList As New SortedList(Of Integer, IVeltaNoUIItem)
 
-        For Each ReferenceItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            ReferenceRow = TryCast(ReferenceItem, SkyCadGridRow)
+        For Each ReferenceItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            ReferenceRow = TryCast(ReferenceItem, VeltaNoGridRow)
 
             ' Keys are Top values, so among rows sharing a Top only the first one met is kept.
             ' The others are not re-added and leave the selection.
@@ -2599,22 +2599,22 @@ Partial Public MustInherit Class SkyCadForm
 
         ' The list is cleared and rebuilt from the sorted rows, so the selection order becomes
         ' ascending Top order.
-        SelectedSkyCadUIItems.Clear()
+        SelectedVeltaNoUIItems.Clear()
         For Each ReferenceSortedItem In ReferenceSortedList
-            SelectedSkyCadUIItems.Add(ReferenceSortedItem.Value, True)
+            SelectedVeltaNoUIItems.Add(ReferenceSortedItem.Value, True)
         Next
     End Sub
     ''' <summary>
     ''' False when either object's ID appears on the other's hierarchical path, that is, when
     ''' one lies above the other in the hierarchy.
     ''' </summary>
-    Private Function IsObjectSelectionCompatibleWithSelectedObjects(Item As ISkyCadUIItem) As Boolean
-        Dim SourceDictionary As SkyCadDictionary = Item.SourceSkyCadObject.HierarchicalPathByObjects()
+    Private Function IsObjectSelectionCompatibleWithSelectedObjects(Item As IVeltaNoUIItem) As Boolean
+        Dim SourceDictionary As VeltaNoDictionary = Item.SourceVeltaNoObject.HierarchicalPathByObjects()
 
-        For Each Selecteditem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim TargetDictionary As SkyCadDictionary = Selecteditem.SourceSkyCadObject.HierarchicalPathByObjects()
+        For Each Selecteditem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim TargetDictionary As VeltaNoDictionary = Selecteditem.SourceVeltaNoObject.HierarchicalPathByObjects()
 
-            If TargetDictionary.ContainsKey(Item.SourceSkyCadObject.ID) Or SourceDictionary.ContainsKey(Selecteditem.SourceSkyCadObject.ID) Then
+            If TargetDictionary.ContainsKey(Item.SourceVeltaNoObject.ID) Or SourceDictionary.ContainsKey(Selecteditem.SourceVeltaNoObject.ID) Then
                 Return False
             End If
         Next
@@ -2626,7 +2626,7 @@ Partial Public MustInherit Class SkyCadForm
     ''' The active view is set before the ribbon is rebuilt, because GetRibbonTemplate asks
     ''' ActiveView for its own items.
     ''' </summary>
-    Public Sub SetUIAfterMultiSelect(Item As ISkyCadUIItem, CurrentView As ISkyCadView) Implements ISkyCadUI.SetUIAfterMultiSelect
+    Public Sub SetUIAfterMultiSelect(Item As IVeltaNoUIItem, CurrentView As IVeltaNoView) Implements IVeltaNoUI.SetUIAfterMultiSelect
 
         Statusbar.LastSelectedItem = Item
         SetActiveView(CurrentView)
@@ -2638,10 +2638,10 @@ Partial Public MustInherit Class SkyCadForm
     ''' The fallback is always the main tree's root row while its object is valid, otherwise
     ''' Nothing. Any error, such as a missing tree, also gives Nothing.
     ''' </summary>
-    Protected Overridable Sub SetAlternativeSelectedItem(CurrentlySelectedItem As ISkyCadUIItem)
+    Protected Overridable Sub SetAlternativeSelectedItem(CurrentlySelectedItem As IVeltaNoUIItem)
         Try
             If MainView IsNot Nothing Then
-                If MainView.TreeView.RootRow.SourceSkyCadObject.IsValid = True Then
+                If MainView.TreeView.RootRow.SourceVeltaNoObject.IsValid = True Then
                     AlternativeSelectedItem = MainView.TreeView.RootRow
                 Else
                     AlternativeSelectedItem = Nothing
@@ -2657,15 +2657,15 @@ Partial Public MustInherit Class SkyCadForm
     ''' its object. Walking backwards keeps the indexes still to be visited valid while items
     ''' are removed. Graphical editor items also get their own Remove call.
     ''' </summary>
-    Public Sub RemoveFromSelectedItems(SourceObject As SkyCadObject, Optional FromMultiSelect As Boolean = False)
+    Public Sub RemoveFromSelectedItems(SourceObject As VeltaNoObject, Optional FromMultiSelect As Boolean = False)
         Try
 
-            For i = _SelectedSkyCadIUItems.Count - 1 To 0 Step -1
-                Dim ReferenceItem As ISkyCadUIItem = _SelectedSkyCadIUItems(i)
-                If ReferenceItem.SourceSkyCadObject Is SourceObject OrElse ReferenceItem.SourceSkyCadObject Is Nothing Then
-                    _SelectedSkyCadIUItems.Remove(ReferenceItem)
+            For i = _SelectedVeltaNoIUItems.Count - 1 To 0 Step -1
+                Dim ReferenceItem As IVeltaNoUIItem = _SelectedVeltaNoIUItems(i)
+                If ReferenceItem.SourceVeltaNoObject Is SourceObject OrElse ReferenceItem.SourceVeltaNoObject Is Nothing Then
+                    _SelectedVeltaNoIUItems.Remove(ReferenceItem)
 
-                    Dim ReferenceGraphicalEditorItem As SkyCadGraphicalEditorItem = TryCast(ReferenceItem, SkyCadGraphicalEditorItem)
+                    Dim ReferenceGraphicalEditorItem As VeltaNoGraphicalEditorItem = TryCast(ReferenceItem, VeltaNoGraphicalEditorItem)
 
                     If ReferenceGraphicalEditorItem IsNot Nothing Then
                         ReferenceGraphicalEditorItem.Remove()
@@ -2676,7 +2676,7 @@ Partial Public MustInherit Class SkyCadForm
 
             ' An emptied selection falls back to the alternative item, so the form is not left
             ' with nothing selected.
-            If _SelectedSkyCadIUItems.Count = 0 Then AddToSelectedItems(AlternativeSelectedItem)
+            If _SelectedVeltaNoIUItems.Count = 0 Then AddToSelectedItems(AlternativeSelectedItem)
 
         Catch ex As Exception
 
@@ -2684,7 +2684,7 @@ Partial Public MustInherit Class SkyCadForm
 
         ' Multi-select callers and a suspended refresh skip the ribbon rebuild. It still runs
         ' when the removal above failed.
-        If FromMultiSelect = False AndAlso SkyCadGlobalStuff.Session.SuspendRefresh = False Then
+        If FromMultiSelect = False AndAlso VeltaNoGlobalStuff.Session.SuspendRefresh = False Then
             SetRibbon()
         End If
     End Sub
@@ -2694,10 +2694,10 @@ Partial Public MustInherit Class SkyCadForm
 #Region "Session call"
 
 
-    Public Sub SetRibbon() Implements ISkyCadUI.SetRibbon
+    Public Sub SetRibbon() Implements IVeltaNoUI.SetRibbon
 
 
-        Dim ReferenceRibbonTemplet As SkyCadMenuAndRibbonTemplate = Nothing
+        Dim ReferenceRibbonTemplet As VeltaNoMenuAndRibbonTemplate = Nothing
         Try
             ReferenceRibbonTemplet = GetRibbonTemplate()
             ReferenceRibbonTemplet.InitialiseRibbonDisplay()
@@ -2721,7 +2721,7 @@ Partial Public MustInherit Class SkyCadForm
     ''' </summary>
     Public Overrides Sub Refresh()
 
-        If SkyCadThreadingProcess.ThreadingInProcess Then Exit Sub
+        If VeltaNoThreadingProcess.ThreadingInProcess Then Exit Sub
 
         RefreshSelectedObjects()
 
@@ -2729,9 +2729,9 @@ Partial Public MustInherit Class SkyCadForm
         MyBase.Refresh()
 
         If DarkScreen IsNot Nothing AndAlso FormRibbon IsNot Nothing AndAlso FormRibbon.RibbonTemplate IsNot Nothing Then
-            Dim ReferenceRibbonItem As SkyCadRibbonItem = FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("DefineKeyBoardShortCut")
+            Dim ReferenceRibbonItem As VeltaNoRibbonItem = FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("DefineKeyBoardShortCut")
 
-            If ReferenceRibbonItem IsNot Nothing AndAlso ReferenceRibbonItem.Status = SkyCadRibbonItem.Statuses.Selected Then
+            If ReferenceRibbonItem IsNot Nothing AndAlso ReferenceRibbonItem.Status = VeltaNoRibbonItem.Statuses.Selected Then
                 DarkScreen.Visible = True
                 ' The overlay starts under the ribbon, so the ribbon stays visible for
                 ' choosing the button to bind, as the overlay text asks.
@@ -2752,8 +2752,8 @@ Partial Public MustInherit Class SkyCadForm
     ''' The response text is compared trimmed and in upper case. CANCEL, YES and NO map to their
     ''' results; anything else, an empty response included, gives OK.
     ''' </summary>
-    Public Function ShowMessage(MessageText As String, Buttons As MessageBoxButtons, Icon As MessageBoxIcon) As DialogResult Implements ISkyCadUI.ShowMessage
-        Dim ReferenceMessageBox As New SkyCadMessageBox(MessageText, Buttons, Icon)
+    Public Function ShowMessage(MessageText As String, Buttons As MessageBoxButtons, Icon As MessageBoxIcon) As DialogResult Implements IVeltaNoUI.ShowMessage
+        Dim ReferenceMessageBox As New VeltaNoMessageBox(MessageText, Buttons, Icon)
         ReferenceMessageBox.ShowDialog()
 
         Dim ResponseString As String = ReferenceMessageBox.Response
@@ -2772,12 +2772,12 @@ Partial Public MustInherit Class SkyCadForm
         Return DialogResult.OK
     End Function
 
-    Public Function ShowMessage(Message As SkyCadMessage) As String Implements ISkyCadUI.ShowMessage
+    Public Function ShowMessage(Message As VeltaNoMessage) As String Implements IVeltaNoUI.ShowMessage
         Dim ReturnString As String = ""
         ' A message whose "Got it!" was clicked once is not shown again and returns an empty
         ' string. The response must equal that text exactly.
         If Message.GotItClicked = False Then
-            Dim ReferenceMessageBox As New SkyCadMessageBox(Message)
+            Dim ReferenceMessageBox As New VeltaNoMessageBox(Message)
             ReferenceMessageBox.ShowDialog()
 
             ReturnString = ReferenceMessageBox.Response
@@ -2788,11 +2788,11 @@ Partial Public MustInherit Class SkyCadForm
         Return ReturnString
     End Function
 
-    Public Function ShowMessage(MessageText As String, TutorialID As String) As String Implements ISkyCadUI.ShowMessage
+    Public Function ShowMessage(MessageText As String, TutorialID As String) As String Implements IVeltaNoUI.ShowMessage
         Dim ReturnString As String = ""
 
 
-        Dim ReferenceMessageBox As New SkyCadMessageBox(MessageText, TutorialID)
+        Dim ReferenceMessageBox As New VeltaNoMessageBox(MessageText, TutorialID)
         ReferenceMessageBox.ShowDialog()
 
         ReturnString = ReferenceMessageBox.Response
@@ -2802,10 +2802,10 @@ Partial Public MustInherit Class SkyCadForm
         Return ReturnString
     End Function
 
-    Public Function ShowMessage(MessageText As String, Buttons As List(Of String), Icon As MessageBoxIcon) As String Implements ISkyCadUI.ShowMessage
+    Public Function ShowMessage(MessageText As String, Buttons As List(Of String), Icon As MessageBoxIcon) As String Implements IVeltaNoUI.ShowMessage
         Dim ReturnString As String = ""
 
-        Dim ReferenceMessageBox As New SkyCadMessageBox(MessageText, Buttons, Icon)
+        Dim ReferenceMessageBox As New VeltaNoMessageBox(MessageText, Buttons, Icon)
         ReferenceMessageBox.ShowDialog()
 
         ReturnString = ReferenceMessageBox.Response
@@ -2815,8 +2815,8 @@ Partial Public MustInherit Class SkyCadForm
         Return ReturnString
     End Function
 
-    Public Function ShowMessage(RibbonItem As SkyCadRibbonItem) As DialogResult Implements ISkyCadUI.ShowMessage
-        Dim ReferenceMessageBox As New SkyCadMessageBox(RibbonItem)
+    Public Function ShowMessage(RibbonItem As VeltaNoRibbonItem) As DialogResult Implements IVeltaNoUI.ShowMessage
+        Dim ReferenceMessageBox As New VeltaNoMessageBox(RibbonItem)
         ReferenceMessageBox.ShowDialog()
 
         Dim ResponseString As String = ReferenceMessageBox.Response
@@ -2844,7 +2844,7 @@ Partial Public MustInherit Class SkyCadForm
         Return DialogResult.OK
     End Function
 
-    Public Function ShowMessage(GraphicalObject As SkyCadGraphicalObject, ReferencedUI As ISkyCadUI) As DialogResult Implements ISkyCadUI.ShowMessage
+    Public Function ShowMessage(GraphicalObject As VeltaNoGraphicalObject, ReferencedUI As IVeltaNoUI) As DialogResult Implements IVeltaNoUI.ShowMessage
         ' Shortcuts for graphical objects are keyed by catalogue ID, so an object without one
         ' gets Cancel and no dialog.
         If GraphicalObject Is Nothing OrElse GraphicalObject.CatalogueIDProperty Is Nothing Then Return DialogResult.Cancel
@@ -2852,7 +2852,7 @@ Partial Public MustInherit Class SkyCadForm
 
         If CatalogueID = "" Then Return DialogResult.Cancel
 
-        Dim ReferenceMessageBox As New SkyCadMessageBox(GraphicalObject, ReferencedUI)
+        Dim ReferenceMessageBox As New VeltaNoMessageBox(GraphicalObject, ReferencedUI)
         ReferenceMessageBox.ShowDialog()
 
         Dim ResponseString As String = ReferenceMessageBox.Response
@@ -2889,7 +2889,7 @@ Partial Public MustInherit Class SkyCadForm
 
 
         FrmUserInput.lblQuestion.Text = MessageText
-        FrmUserInput.Text = "SkyCAD Electrical"
+        FrmUserInput.Text = "VeltaNo Electrical"
         FrmUserInput.AllowEmptyString = False
         FrmUserInput.txtStringInput.Text = DefaultResponse
 
@@ -2900,7 +2900,7 @@ Partial Public MustInherit Class SkyCadForm
 
         Return UserInputReturnValue
     End Function
-    Private Function GetUserInput(MessageText As String, DefaultResponse As String, Buttons As MessageBoxButtons, Icon As MessageBoxIcon) As String Implements ISkyCadUI.GetUserInput
+    Private Function GetUserInput(MessageText As String, DefaultResponse As String, Buttons As MessageBoxButtons, Icon As MessageBoxIcon) As String Implements IVeltaNoUI.GetUserInput
         Return GetUserInput_OLD(MessageText, DefaultResponse, Buttons, Icon)
     End Function
 
@@ -2908,7 +2908,7 @@ Partial Public MustInherit Class SkyCadForm
     ''' Returns an empty string on cancel. The starting path is used only when it names an
     ''' existing folder.
     ''' </summary>
-    Public Function BrowseForFolder(Optional SelectedPath As String = "", Optional Prompt As String = "", Optional AllowCreate As Boolean = True) As String Implements ISkyCadUI.BrowseForFolder
+    Public Function BrowseForFolder(Optional SelectedPath As String = "", Optional Prompt As String = "", Optional AllowCreate As Boolean = True) As String Implements IVeltaNoUI.BrowseForFolder
         Dim ReturnValue As String = ""
         If Prompt.Trim = "" Then Prompt = "Please select the proper folder..."
         Dim ReferenceDialog As New System.Windows.Forms.FolderBrowserDialog
@@ -2938,22 +2938,22 @@ Partial Public MustInherit Class SkyCadForm
     ''' swapped for their parent objects unless AllowPropertySelection is set. Non-modal: the
     ''' form is shown and an empty list returns at once, with CancelClicked untouched.
     ''' </summary>
-    Public Function ShowExplorer(RootObject As SkyCadObject, ViewSetup As SkyCadInterfaces.SkyCadViewSetups, Optional TreeViewSetup As SkyCadInterfaces.TreeViewSetups = SkyCadInterfaces.TreeViewSetups.SelectedItemAndChildren, Optional EditProperty As String = "", Optional DefaultQuery As SkyCadExplorerQuery = Nothing, Optional ModalView As Boolean = False, Optional ActiveTab As String = "", Optional DefaultSelectAll As Boolean = False, Optional AllowPropertySelection As Boolean = False, Optional ByRef CancelClicked As Boolean = False, Optional CancelSelectOnDoubleClick As Boolean = False) As List(Of SkyCadObject) Implements ISkyCadUI.ShowExplorer
-        Dim ReferenceForm As SkyCadExplorerForm
-        Dim ReturnList As New List(Of SkyCadObject)
+    Public Function ShowExplorer(RootObject As VeltaNoObject, ViewSetup As VeltaNoInterfaces.VeltaNoViewSetups, Optional TreeViewSetup As VeltaNoInterfaces.TreeViewSetups = VeltaNoInterfaces.TreeViewSetups.SelectedItemAndChildren, Optional EditProperty As String = "", Optional DefaultQuery As VeltaNoExplorerQuery = Nothing, Optional ModalView As Boolean = False, Optional ActiveTab As String = "", Optional DefaultSelectAll As Boolean = False, Optional AllowPropertySelection As Boolean = False, Optional ByRef CancelClicked As Boolean = False, Optional CancelSelectOnDoubleClick As Boolean = False) As List(Of VeltaNoObject) Implements IVeltaNoUI.ShowExplorer
+        Dim ReferenceForm As VeltaNoExplorerForm
+        Dim ReturnList As New List(Of VeltaNoObject)
 
-        Dim ReferenceSuspendRefresh As Boolean = SkyCadGlobalStuff.Session.SuspendRefresh
+        Dim ReferenceSuspendRefresh As Boolean = VeltaNoGlobalStuff.Session.SuspendRefresh
 
 
-        ReferenceForm = New SkyCadExplorerForm(RootObject, ViewSetup, TreeViewSetup, EditProperty, DefaultQuery, ActiveTab, DefaultSelectAll, ModalView)
+        ReferenceForm = New VeltaNoExplorerForm(RootObject, ViewSetup, TreeViewSetup, EditProperty, DefaultQuery, ActiveTab, DefaultSelectAll, ModalView)
 
 
         If ModalView = True Then
-            SkyCadGlobalStuff.Session.SuspendRefresh = False
+            VeltaNoGlobalStuff.Session.SuspendRefresh = False
             ReferenceForm.CancelSelectOnDoubleClick = CancelSelectOnDoubleClick
             ReferenceForm.ShowDialog()
             If ReferenceForm.SelectionCancelled = False Then
-                ReturnList = ReferenceForm.GetSelectedSkyCadObjects()
+                ReturnList = ReferenceForm.GetSelectedVeltaNoObjects()
             Else
                 ReturnList = Nothing
                 CancelClicked = True
@@ -2966,7 +2966,7 @@ Partial Public MustInherit Class SkyCadForm
                 Else
                     ' Only the first selected object's kind is tested to decide the swap for
                     ' the whole list.
-                    If TypeOf (ReturnList(0)) Is ISkyCadValueHolder Then
+                    If TypeOf (ReturnList(0)) Is IVeltaNoValueHolder Then
                         ReturnList = ReferenceForm.GetParentOfSelectedValueHolders
                     End If
                 End If
@@ -2974,7 +2974,7 @@ Partial Public MustInherit Class SkyCadForm
 
             ReferenceForm.Close()
 
-            SkyCadGlobalStuff.Session.SuspendRefresh = ReferenceSuspendRefresh
+            VeltaNoGlobalStuff.Session.SuspendRefresh = ReferenceSuspendRefresh
         Else
             ReferenceForm.Show()
         End If
@@ -2985,9 +2985,9 @@ Partial Public MustInherit Class SkyCadForm
     ''' <summary>
     ''' Returns None when the selector is cancelled.
     ''' </summary>
-    Public Function ShowPLCBlockPerModulesSelector() As SkyCadPLCModule.BlocksPerModule Implements ISkyCadUI.ShowPLCBlockPerModulesSelector
-        Dim ReturnValue As SkyCadPLCModule.BlocksPerModule = SkyCadPLCModule.BlocksPerModule.None
-        Dim ReferenceSelector As New SkyCadPLCBlocksPerModuleSelector
+    Public Function ShowPLCBlockPerModulesSelector() As VeltaNoPLCModule.BlocksPerModule Implements IVeltaNoUI.ShowPLCBlockPerModulesSelector
+        Dim ReturnValue As VeltaNoPLCModule.BlocksPerModule = VeltaNoPLCModule.BlocksPerModule.None
+        Dim ReferenceSelector As New VeltaNoPLCBlocksPerModuleSelector
 
         ReferenceSelector.ShowDialog()
 
@@ -3011,19 +3011,19 @@ Partial Public MustInherit Class SkyCadForm
 
         ' Walks backwards so that removals do not skip items. An item with no object is
         ' dropped as well as one whose object no longer refreshes.
-        For IndexNumber As Integer = _SelectedSkyCadIUItems.Count - 1 To 0 Step -1
-            Dim ReferenceUIItem As ISkyCadUIItem = _SelectedSkyCadIUItems.Item(IndexNumber)
+        For IndexNumber As Integer = _SelectedVeltaNoIUItems.Count - 1 To 0 Step -1
+            Dim ReferenceUIItem As IVeltaNoUIItem = _SelectedVeltaNoIUItems.Item(IndexNumber)
 
-            If ReferenceUIItem.SourceSkyCadObject IsNot Nothing Then
-                Dim RefreshedSkyCadObject As SkyCadObject = ReferenceUIItem.SourceSkyCadObject.RefreshObject
+            If ReferenceUIItem.SourceVeltaNoObject IsNot Nothing Then
+                Dim RefreshedVeltaNoObject As VeltaNoObject = ReferenceUIItem.SourceVeltaNoObject.RefreshObject
 
-                If RefreshedSkyCadObject Is Nothing Then
+                If RefreshedVeltaNoObject Is Nothing Then
                     'If refresh returns nothing, it means that the selected object is no longer valid
-                    SelectedSkyCadUIItems.Remove(ReferenceUIItem)
+                    SelectedVeltaNoUIItems.Remove(ReferenceUIItem)
 
                 End If
             Else
-                SelectedSkyCadUIItems.Remove(ReferenceUIItem)
+                SelectedVeltaNoUIItems.Remove(ReferenceUIItem)
             End If
         Next
     End Sub
@@ -3032,8 +3032,8 @@ Partial Public MustInherit Class SkyCadForm
     ''' Function used to ensure an object is selected in UI through process and interventions
     ''' </summary>
     ''' <remarks></remarks>
-    Public Sub EnsureAnObjectIsSelected() Implements ISkyCadUI.EnsureAnObjectIsSelected
-        If SelectedSkyCadUIItems.Count = 0 Then
+    Public Sub EnsureAnObjectIsSelected() Implements IVeltaNoUI.EnsureAnObjectIsSelected
+        If SelectedVeltaNoUIItems.Count = 0 Then
             AddToSelectedItems(AlternativeSelectedItem)
         End If
     End Sub
@@ -3041,19 +3041,19 @@ Partial Public MustInherit Class SkyCadForm
     ''' Both grid ribbon items must be set before this runs; unlike ShowGrid, there is no
     ''' Nothing check here. When initialising, both take the session's default grid display.
     ''' </summary>
-    Public Sub SetShowGridRibbonItemStatus(ShouldInitialseGridDisplay As Boolean) Implements ISkyCadUI.SetShowGridRibbonItemStatus
+    Public Sub SetShowGridRibbonItemStatus(ShouldInitialseGridDisplay As Boolean) Implements IVeltaNoUI.SetShowGridRibbonItemStatus
         If ShouldInitialseGridDisplay = True Then
 
-            Select Case SkyCadGlobalStuff.Session.DefaultGridDisplay
-                Case SkyCadSession.GridDisplayStatuses.MainGridOnly
-                    GraphicalDisplayShowOrHideGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Selected
-                    GraphicalDisplayShowOrHideSubGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Unselected
-                Case SkyCadSession.GridDisplayStatuses.SubGridOlny
-                    GraphicalDisplayShowOrHideGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Unselected
-                    GraphicalDisplayShowOrHideSubGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Selected
-                Case SkyCadSession.GridDisplayStatuses.None
-                    GraphicalDisplayShowOrHideGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Unselected
-                    GraphicalDisplayShowOrHideSubGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Unselected
+            Select Case VeltaNoGlobalStuff.Session.DefaultGridDisplay
+                Case VeltaNoSession.GridDisplayStatuses.MainGridOnly
+                    GraphicalDisplayShowOrHideGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Selected
+                    GraphicalDisplayShowOrHideSubGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Unselected
+                Case VeltaNoSession.GridDisplayStatuses.SubGridOlny
+                    GraphicalDisplayShowOrHideGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Unselected
+                    GraphicalDisplayShowOrHideSubGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Selected
+                Case VeltaNoSession.GridDisplayStatuses.None
+                    GraphicalDisplayShowOrHideGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Unselected
+                    GraphicalDisplayShowOrHideSubGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Unselected
             End Select
         End If
 
@@ -3062,17 +3062,17 @@ Partial Public MustInherit Class SkyCadForm
         Select Case ShowGrid
             Case True
 
-                GraphicalDisplayShowOrHideGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Selected
+                GraphicalDisplayShowOrHideGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Selected
             Case Else
-                GraphicalDisplayShowOrHideGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Unselected
+                GraphicalDisplayShowOrHideGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Unselected
         End Select
     End Sub
-    Public Overridable Sub SetActiveView(CurrentView As ISkyCadView) Implements ISkyCadUI.SetActiveView
+    Public Overridable Sub SetActiveView(CurrentView As IVeltaNoView) Implements IVeltaNoUI.SetActiveView
         _ActiveView = CurrentView
     End Sub
-    Public Function IsObjectSelected(CurrentObject As SkyCadObject) As Boolean
-        For Each ReferenceItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            If ReferenceItem.SourceSkyCadObject Is CurrentObject Then
+    Public Function IsObjectSelected(CurrentObject As VeltaNoObject) As Boolean
+        For Each ReferenceItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            If ReferenceItem.SourceVeltaNoObject Is CurrentObject Then
                 Return True
             End If
         Next
@@ -3125,40 +3125,40 @@ Partial Public MustInherit Class SkyCadForm
     ''' navigation source, then resumes refresh. The navigation source is cleared on the
     ''' session's active UI, which need not be this form.
     ''' </summary>
-    Public Overridable Sub SetToIdle(Optional SelectActiveTab As Boolean = True, Optional CloseGraphicalEditorUserFunctionCallRequired As Boolean = True) Implements ISkyCadUI.SetToIdle
+    Public Overridable Sub SetToIdle(Optional SelectActiveTab As Boolean = True, Optional CloseGraphicalEditorUserFunctionCallRequired As Boolean = True) Implements IVeltaNoUI.SetToIdle
         Statusbar.LastIdleFunction = ""
         PressedKeys.Clear()
 
-        For Each ReferenceWorkObject As SkyCadWorkObject In SkyCadGlobalStuff.Session.OpenedWorkObjects(Nothing).List
+        For Each ReferenceWorkObject As VeltaNoWorkObject In VeltaNoGlobalStuff.Session.OpenedWorkObjects(Nothing).List
             ReferenceWorkObject.TerminalStripBeingLayedOut = Nothing
         Next
 
-        SkyCadGlobalStuff.Session.ActiveUI.SourceNavigationObject = Nothing
+        VeltaNoGlobalStuff.Session.ActiveUI.SourceNavigationObject = Nothing
 
 
-        SkyCadGlobalStuff.Session.SuspendRefresh = False
+        VeltaNoGlobalStuff.Session.SuspendRefresh = False
     End Sub
-    Public Overridable Sub SelectLastCreatedObject() Implements ISkyCadUI.SelectLastCreatedObject
+    Public Overridable Sub SelectLastCreatedObject() Implements IVeltaNoUI.SelectLastCreatedObject
 
     End Sub
-    Public Overridable Sub ResetIdleFunctions() Implements ISkyCadUI.ResetIdleFunctions
+    Public Overridable Sub ResetIdleFunctions() Implements IVeltaNoUI.ResetIdleFunctions
         FormRibbon.ResetIdleFunctions()
     End Sub
 
 #End Region
 
 
-    Public Sub InvalidateStatusBar() Implements ISkyCadUI.InvalidateStatusBar
+    Public Sub InvalidateStatusBar() Implements IVeltaNoUI.InvalidateStatusBar
         Statusbar.Invalidate()
     End Sub
 
-    Public Sub SetLastMouseCoordinate(CurrentMouseCoordinates As Point) Implements ISkyCadUI.SetLastMouseCoordinate
+    Public Sub SetLastMouseCoordinate(CurrentMouseCoordinates As Point) Implements IVeltaNoUI.SetLastMouseCoordinate
         Statusbar.LastAdjustedMousePosition = CurrentMouseCoordinates
     End Sub
-    Public Sub SetLastZoomRatio(ZoomRatio As Single) Implements ISkyCadUI.SetLastZoomRatio
+    Public Sub SetLastZoomRatio(ZoomRatio As Single) Implements IVeltaNoUI.SetLastZoomRatio
         Statusbar.LastZoomRatio = ZoomRatio
     End Sub
-    Public Sub SetLastIdleFunction(FunctionCall As String) Implements ISkyCadUI.SetLastIdleFunction
+    Public Sub SetLastIdleFunction(FunctionCall As String) Implements IVeltaNoUI.SetLastIdleFunction
         Statusbar.LastIdleFunction = FunctionCall
     End Sub
 
@@ -3169,9 +3169,9 @@ Partial Public MustInherit Class SkyCadForm
 
 #Region "Get UserInput/Browse File folder"
 
-    Public Function GetUserInput(RootObject As SkyCadObject, DefaultQuery As SkyCadExplorerQuery, Optional Prompt As String = "Enter value:", Optional DefaultValue As String = "") As String Implements ISkyCadUI.GetUserInput
+    Public Function GetUserInput(RootObject As VeltaNoObject, DefaultQuery As VeltaNoExplorerQuery, Optional Prompt As String = "Enter value:", Optional DefaultValue As String = "") As String Implements IVeltaNoUI.GetUserInput
         Dim UserInputReturnValue As String = Nothing
-        Dim ReferenceForm As New SkyCadExplorerForm(RootObject, DefaultQuery, Prompt, DefaultValue)
+        Dim ReferenceForm As New VeltaNoExplorerForm(RootObject, DefaultQuery, Prompt, DefaultValue)
         ReferenceForm.ShowDialog()
 
         If ReferenceForm.SelectionCancelled = False Then
@@ -3183,7 +3183,7 @@ Partial Public MustInherit Class SkyCadForm
         Return UserInputReturnValue
     End Function
 
-    Public Function ShowOpenFileDialog(DefaultDirectory As String, Optional DefaultFileName As String = "", Optional ExtensionFilter As String = "") As String Implements ISkyCadUI.ShowOpenFileDialog
+    Public Function ShowOpenFileDialog(DefaultDirectory As String, Optional DefaultFileName As String = "", Optional ExtensionFilter As String = "") As String Implements IVeltaNoUI.ShowOpenFileDialog
         Dim ReferenceDialog As New OpenFileDialog
         Dim ReturnValue As String = Nothing
 
@@ -3202,12 +3202,12 @@ Partial Public MustInherit Class SkyCadForm
         Return ReturnValue
     End Function
 
-    Public Function ShowSaveAsFileDialog(DefaultDirectory As String, Optional DefaultFileName As String = "", Optional ExtensionFilter As String = "") As String Implements ISkyCadUI.ShowSaveAsFileDialog
+    Public Function ShowSaveAsFileDialog(DefaultDirectory As String, Optional DefaultFileName As String = "", Optional ExtensionFilter As String = "") As String Implements IVeltaNoUI.ShowSaveAsFileDialog
         Dim ReferenceDialog As New SaveFileDialog
         If ExtensionFilter <> "" Then
             ReferenceDialog.Filter = ExtensionFilter
         Else
-            ReferenceDialog.Filter = "SkyCAD Files (*.SkyCadFile)|*.SkyCadFile"
+            ReferenceDialog.Filter = "VeltaNo Files (*.VeltaNoFile)|*.VeltaNoFile"
         End If
 
         Dim ReturnValue As String = Nothing
@@ -3231,12 +3231,12 @@ Partial Public MustInherit Class SkyCadForm
     ''' Delegates to the first editor form among the opened UIs, and returns an empty string
     ''' when there is none.
     ''' </summary>
-    Public Overridable Function GetUIStatsForWorkObject(WorkObject As SkyCadWorkObject) As String Implements ISkyCadUI.GetUIStatsForWorkObject
-        For Each ReferenceObject As ISkyCadUI In SkyCadGlobalStuff.Session.OpenedUIs
-            Dim ReferenceSkyCadMDIChildEditor As SkyCadEditorForm = TryCast(ReferenceObject, SkyCadEditorForm)
+    Public Overridable Function GetUIStatsForWorkObject(WorkObject As VeltaNoWorkObject) As String Implements IVeltaNoUI.GetUIStatsForWorkObject
+        For Each ReferenceObject As IVeltaNoUI In VeltaNoGlobalStuff.Session.OpenedUIs
+            Dim ReferenceVeltaNoMDIChildEditor As VeltaNoEditorForm = TryCast(ReferenceObject, VeltaNoEditorForm)
 
-            If ReferenceSkyCadMDIChildEditor IsNot Nothing Then
-                Return ReferenceSkyCadMDIChildEditor.GetUIStatsForWorkObject(WorkObject)
+            If ReferenceVeltaNoMDIChildEditor IsNot Nothing Then
+                Return ReferenceVeltaNoMDIChildEditor.GetUIStatsForWorkObject(WorkObject)
             End If
 
         Next
@@ -3247,12 +3247,12 @@ Partial Public MustInherit Class SkyCadForm
     ''' <summary>
     ''' Only the first editor form among the opened UIs receives the stats.
     ''' </summary>
-    Public Overridable Sub SetUIStatsForWorkObject(WorkObject As SkyCadWorkObject) Implements ISkyCadUI.SetUIStatsForWorkObject
-        For Each ReferenceObject As ISkyCadUI In SkyCadGlobalStuff.Session.OpenedUIs
-            Dim ReferenceSkyCadMDIChildEditor As SkyCadEditorForm = TryCast(ReferenceObject, SkyCadEditorForm)
+    Public Overridable Sub SetUIStatsForWorkObject(WorkObject As VeltaNoWorkObject) Implements IVeltaNoUI.SetUIStatsForWorkObject
+        For Each ReferenceObject As IVeltaNoUI In VeltaNoGlobalStuff.Session.OpenedUIs
+            Dim ReferenceVeltaNoMDIChildEditor As VeltaNoEditorForm = TryCast(ReferenceObject, VeltaNoEditorForm)
 
-            If ReferenceSkyCadMDIChildEditor IsNot Nothing Then
-                ReferenceSkyCadMDIChildEditor.SetUIStatsForWorkObject(WorkObject)
+            If ReferenceVeltaNoMDIChildEditor IsNot Nothing Then
+                ReferenceVeltaNoMDIChildEditor.SetUIStatsForWorkObject(WorkObject)
                 Exit Sub
             End If
 
@@ -3261,12 +3261,12 @@ Partial Public MustInherit Class SkyCadForm
     End Sub
 
 
-    Public Function GetOpenedEditor() As ISkyCadUI Implements ISkyCadUI.GetOpenedEditor
-        For Each ReferenceObject As ISkyCadUI In SkyCadGlobalStuff.Session.OpenedUIs
-            Dim ReferenceSkyCadMDIChildEditor As SkyCadEditorForm = TryCast(ReferenceObject, SkyCadEditorForm)
+    Public Function GetOpenedEditor() As IVeltaNoUI Implements IVeltaNoUI.GetOpenedEditor
+        For Each ReferenceObject As IVeltaNoUI In VeltaNoGlobalStuff.Session.OpenedUIs
+            Dim ReferenceVeltaNoMDIChildEditor As VeltaNoEditorForm = TryCast(ReferenceObject, VeltaNoEditorForm)
 
-            If ReferenceSkyCadMDIChildEditor IsNot Nothing Then
-                Return ReferenceSkyCadMDIChildEditor
+            If ReferenceVeltaNoMDIChildEditor IsNot Nothing Then
+                Return ReferenceVeltaNoMDIChildEditor
             End If
 
         Next
@@ -3274,9 +3274,9 @@ Partial Public MustInherit Class SkyCadForm
         Return Nothing
     End Function
 
-    Public Function GetOpenedLibrarySelector() As ISkyCadUI Implements ISkyCadUI.GetOpenedLibrarySelector
-        For Each ReferenceObject As ISkyCadUI In SkyCadGlobalStuff.Session.OpenedUIs
-            Dim ReferenceLibrarySelector As SkyCadLibrarySelector = TryCast(ReferenceObject, SkyCadLibrarySelector)
+    Public Function GetOpenedLibrarySelector() As IVeltaNoUI Implements IVeltaNoUI.GetOpenedLibrarySelector
+        For Each ReferenceObject As IVeltaNoUI In VeltaNoGlobalStuff.Session.OpenedUIs
+            Dim ReferenceLibrarySelector As VeltaNoLibrarySelector = TryCast(ReferenceObject, VeltaNoLibrarySelector)
 
             If ReferenceLibrarySelector IsNot Nothing Then
                 Return ReferenceLibrarySelector
@@ -3287,12 +3287,12 @@ Partial Public MustInherit Class SkyCadForm
         Return Nothing
     End Function
 
-    Public Shared Function GetOpenedEditorForm() As SkyCadEditorForm
-        For Each ReferenceObject As ISkyCadUI In SkyCadGlobalStuff.Session.OpenedUIs
-            Dim ReferenceSkyCadMDIChildEditor As SkyCadEditorForm = TryCast(ReferenceObject, SkyCadEditorForm)
+    Public Shared Function GetOpenedEditorForm() As VeltaNoEditorForm
+        For Each ReferenceObject As IVeltaNoUI In VeltaNoGlobalStuff.Session.OpenedUIs
+            Dim ReferenceVeltaNoMDIChildEditor As VeltaNoEditorForm = TryCast(ReferenceObject, VeltaNoEditorForm)
 
-            If ReferenceSkyCadMDIChildEditor IsNot Nothing Then
-                Return ReferenceSkyCadMDIChildEditor
+            If ReferenceVeltaNoMDIChildEditor IsNot Nothing Then
+                Return ReferenceVeltaNoMDIChildEditor
             End If
 
         Next
@@ -3305,11 +3305,11 @@ Partial Public MustInherit Class SkyCadForm
     ''' One invalid item is enough to drop the whole selection and select the fallback, or the
     ''' main tree's root when there is no fallback.
     ''' </summary>
-    Public Sub SelectAlternativeSelectedObjectIfRequired() Implements ISkyCadUI.SelectAlternativeSelectedObjectIfRequired
+    Public Sub SelectAlternativeSelectedObjectIfRequired() Implements IVeltaNoUI.SelectAlternativeSelectedObjectIfRequired
         Try
-            For Each ReferenceItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-                If ReferenceItem.SourceSkyCadObject.IsValid = False Then
-                    SelectedSkyCadUIItems.Clear()
+            For Each ReferenceItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+                If ReferenceItem.SourceVeltaNoObject.IsValid = False Then
+                    SelectedVeltaNoUIItems.Clear()
 
                     If AlternativeSelectedItem IsNot Nothing Then
                         AlternativeSelectedItem.Selected = True
@@ -3333,10 +3333,10 @@ Partial Public MustInherit Class SkyCadForm
     ''' The first selected item holding this object decides, so a non-graphical one gives False
     ''' even if a graphical one follows.
     ''' </summary>
-    Public Function IsObjectGraphicallySelected(SourceObject As SkyCadObject) As Boolean Implements ISkyCadUI.IsObjectGraphicallySelected
-        For Each ReferenceItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            If ReferenceItem.SourceSkyCadObject Is SourceObject Then
-                Dim ReferenceGraphicalItem As SkyCadGraphicalEditorItem = TryCast(ReferenceItem, SkyCadGraphicalEditorItem)
+    Public Function IsObjectGraphicallySelected(SourceObject As VeltaNoObject) As Boolean Implements IVeltaNoUI.IsObjectGraphicallySelected
+        For Each ReferenceItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            If ReferenceItem.SourceVeltaNoObject Is SourceObject Then
+                Dim ReferenceGraphicalItem As VeltaNoGraphicalEditorItem = TryCast(ReferenceItem, VeltaNoGraphicalEditorItem)
                 If ReferenceGraphicalItem IsNot Nothing Then
                     Return True
                 Else
@@ -3349,7 +3349,7 @@ Partial Public MustInherit Class SkyCadForm
     End Function
 
 
-    Public Sub ClearPressedKeys() Implements ISkyCadUI.ClearPressedKeys
+    Public Sub ClearPressedKeys() Implements IVeltaNoUI.ClearPressedKeys
         PressedKeys.Clear()
     End Sub
 
@@ -3357,10 +3357,10 @@ Partial Public MustInherit Class SkyCadForm
     ''' <summary>
     ''' An empty selection gives True, and any error gives False.
     ''' </summary>
-    Public Function AreSelectedObjectsGraphicalElements() As Boolean Implements ISkyCadUI.AreSelectedObjectsGraphicalElements
+    Public Function AreSelectedObjectsGraphicalElements() As Boolean Implements IVeltaNoUI.AreSelectedObjectsGraphicalElements
         Try
-            For Each ReferenceUIItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-                Dim ReferenceGraphicalElement As SkyCadGraphicalElement = TryCast(ReferenceUIItem.SourceSkyCadObject, SkyCadGraphicalElement)
+            For Each ReferenceUIItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+                Dim ReferenceGraphicalElement As VeltaNoGraphicalElement = TryCast(ReferenceUIItem.SourceVeltaNoObject, VeltaNoGraphicalElement)
 
                 If ReferenceGraphicalElement Is Nothing Then Return False
             Next
@@ -3376,8 +3376,8 @@ Partial Public MustInherit Class SkyCadForm
     Public Function AreSelectedObjectsConnectionPorts() As Boolean
 
         Try
-            For Each ReferenceUIItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-                Dim ReferenceConnectionPort As SkyCadConnectionPort = TryCast(ReferenceUIItem.SourceSkyCadObject, SkyCadConnectionPort)
+            For Each ReferenceUIItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+                Dim ReferenceConnectionPort As VeltaNoConnectionPort = TryCast(ReferenceUIItem.SourceVeltaNoObject, VeltaNoConnectionPort)
 
                 If ReferenceConnectionPort Is Nothing Then Return False
             Next
@@ -3395,10 +3395,10 @@ Partial Public MustInherit Class SkyCadForm
 
         Try
 
-            If SelectedSkyCadUIItems.Count = 0 Then Return False
+            If SelectedVeltaNoUIItems.Count = 0 Then Return False
 
-            For Each ReferenceUIItem As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-                Dim ReferenceGraphicalEditorItem As SkyCadGraphicalEditorItem = TryCast(ReferenceUIItem, SkyCadGraphicalEditorItem)
+            For Each ReferenceUIItem As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+                Dim ReferenceGraphicalEditorItem As VeltaNoGraphicalEditorItem = TryCast(ReferenceUIItem, VeltaNoGraphicalEditorItem)
 
                 If ReferenceGraphicalEditorItem Is Nothing Then Return False
             Next
@@ -3414,11 +3414,11 @@ Partial Public MustInherit Class SkyCadForm
     Protected Sub SendPressedKey(KeyChar As Char)
 
 
-        If SelectedSkyCadUIItems.Count <> 1 Then
+        If SelectedVeltaNoUIItems.Count <> 1 Then
             Exit Sub
         End If
 
-        Dim ReferenceCell As SkyCadGridCell = TryCast(SelectedSkyCadUIItems.InnerList(0), SkyCadGridCell)
+        Dim ReferenceCell As VeltaNoGridCell = TryCast(SelectedVeltaNoUIItems.InnerList(0), VeltaNoGridCell)
 
         If ReferenceCell IsNot Nothing Then
             ReferenceCell.GetPressedKey(KeyChar)
@@ -3428,8 +3428,8 @@ Partial Public MustInherit Class SkyCadForm
     ''' <summary>
     ''' The form repaints after the selector closes, whether or not the selection was cancelled.
     ''' </summary>
-    Public Function AskForLibraryFolder() As SkyCadLibraryFolder Implements ISkyCadUI.AskForLibraryFolder
-        Dim ReferenceSelector As New SkyCadLibrarySelector(SkyCadGlobalStuff.Session.CurrentLibrary)
+    Public Function AskForLibraryFolder() As VeltaNoLibraryFolder Implements IVeltaNoUI.AskForLibraryFolder
+        Dim ReferenceSelector As New VeltaNoLibrarySelector(VeltaNoGlobalStuff.Session.CurrentLibrary)
 
 
         ReferenceSelector.ShowDialog()
@@ -3439,7 +3439,7 @@ Partial Public MustInherit Class SkyCadForm
 
             Return Nothing
         Else
-            Dim ReturnFolder As SkyCadLibraryFolder = ReferenceSelector.SelectedLibraryFolder
+            Dim ReturnFolder As VeltaNoLibraryFolder = ReferenceSelector.SelectedLibraryFolder
 
             ReferenceSelector.Close()
             Return ReturnFolder
@@ -3450,9 +3450,9 @@ Partial Public MustInherit Class SkyCadForm
     ''' Returns Nothing on cancel, on an empty selection, or when the first selected item is not
     ''' a graphical object.
     ''' </summary>
-    Public Function AskForThumbnail() As SkyCadGraphicalObject Implements ISkyCadUI.AskForThumbnail
+    Public Function AskForThumbnail() As VeltaNoGraphicalObject Implements IVeltaNoUI.AskForThumbnail
 
-        Dim ReferenceSelector As New SkyCadLibrarySelector(SkyCadGlobalStuff.Session.CurrentLibrary)
+        Dim ReferenceSelector As New VeltaNoLibrarySelector(VeltaNoGlobalStuff.Session.CurrentLibrary)
 
         ReferenceSelector.ShowDialog()
         Refresh()
@@ -3461,11 +3461,11 @@ Partial Public MustInherit Class SkyCadForm
             ReferenceSelector.Close()
             Return Nothing
         Else
-            If ReferenceSelector.SelectedSkyCadUIItems.Count = 0 Then
+            If ReferenceSelector.SelectedVeltaNoUIItems.Count = 0 Then
                 ReferenceSelector.Close()
                 Return Nothing
             Else
-                Dim ReturnGrahicalObject = TryCast(ReferenceSelector.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject, SkyCadGraphicalObject)
+                Dim ReturnGrahicalObject = TryCast(ReferenceSelector.SelectedVeltaNoUIItems.InnerList(0).SourceVeltaNoObject, VeltaNoGraphicalObject)
 
                 ReferenceSelector.Close()
                 Return ReturnGrahicalObject
@@ -3474,10 +3474,10 @@ Partial Public MustInherit Class SkyCadForm
 
     End Function
 
-    Public Overridable Sub UpdateAllWorkObjectPropertyDisplay(ModifiedClass As SkyCadClass) Implements ISkyCadUI.UpdateAllWorkObjectPropertyDisplay
+    Public Overridable Sub UpdateAllWorkObjectPropertyDisplay(ModifiedClass As VeltaNoClass) Implements IVeltaNoUI.UpdateAllWorkObjectPropertyDisplay
     End Sub
 
-    Public Overridable Sub UpdateLicenceIndication() Implements ISkyCadUI.UpdateLicenceIndication
+    Public Overridable Sub UpdateLicenceIndication() Implements IVeltaNoUI.UpdateLicenceIndication
 
     End Sub
 
@@ -3485,58 +3485,58 @@ Partial Public MustInherit Class SkyCadForm
     ''' A missing or disposed tooltip window is recreated. Only one tooltip shows at a time, so
     ''' False is returned while one is already visible.
     ''' </summary>
-    Public Function ShowToolTip(ToolTipID As SkyCadTooTipsManager.ToolTipsIDs) As Boolean Implements ISkyCadUI.ShowToolTip
-        If SkyCadGlobalStuff.Session.ToolTipForm Is Nothing OrElse SkyCadGlobalStuff.Session.ToolTipForm.FormDisposed Then
-            SkyCadGlobalStuff.Session.ToolTipForm = New SkyCadToolTipViewer()
+    Public Function ShowToolTip(ToolTipID As VeltaNoTooTipsManager.ToolTipsIDs) As Boolean Implements IVeltaNoUI.ShowToolTip
+        If VeltaNoGlobalStuff.Session.ToolTipForm Is Nothing OrElse VeltaNoGlobalStuff.Session.ToolTipForm.FormDisposed Then
+            VeltaNoGlobalStuff.Session.ToolTipForm = New VeltaNoToolTipViewer()
         End If
 
 
-        If SkyCadGlobalStuff.Session.ToolTipForm.FormVisible Then
+        If VeltaNoGlobalStuff.Session.ToolTipForm.FormVisible Then
             Return False
         End If
 
-        SkyCadGlobalStuff.Session.ToolTipForm.SetToolTip(ToolTipID)
-        SkyCadGlobalStuff.Session.ToolTipForm.ShowForm()
+        VeltaNoGlobalStuff.Session.ToolTipForm.SetToolTip(ToolTipID)
+        VeltaNoGlobalStuff.Session.ToolTipForm.ShowForm()
 
         Return True
     End Function
 
 
-    Public Overridable Sub ApplyQuickSetupResults(QuickSetupResultsToProcess As SkyCadQuickSetupResults, Optional ShowFinalMessage As Boolean = True) Implements ISkyCadUI.ApplyQuickSetupResults
+    Public Overridable Sub ApplyQuickSetupResults(QuickSetupResultsToProcess As VeltaNoQuickSetupResults, Optional ShowFinalMessage As Boolean = True) Implements IVeltaNoUI.ApplyQuickSetupResults
 
     End Sub
 
 
-    Public Overridable Sub ReloadCurrentLibrary() Implements ISkyCadUI.ReloadCurrentLibrary
+    Public Overridable Sub ReloadCurrentLibrary() Implements IVeltaNoUI.ReloadCurrentLibrary
 
     End Sub
 
 
-    Public Overridable Function GetDisplayedView() As ISkyCadView Implements ISkyCadUI.GetDisplayedView
+    Public Overridable Function GetDisplayedView() As IVeltaNoView Implements IVeltaNoUI.GetDisplayedView
         Return ActiveView
     End Function
-    Public Overridable Sub ShowOptionsView() Implements ISkyCadUI.ShowOptionsView
+    Public Overridable Sub ShowOptionsView() Implements IVeltaNoUI.ShowOptionsView
 
     End Sub
 
-    Public Overridable Sub HideOptionsView() Implements ISkyCadUI.HideOptionsView
+    Public Overridable Sub HideOptionsView() Implements IVeltaNoUI.HideOptionsView
 
     End Sub
-    Public Overridable Sub ShowOptionsViewIfNeeded() Implements ISkyCadUI.ShowOptionsViewIfNeeded
+    Public Overridable Sub ShowOptionsViewIfNeeded() Implements IVeltaNoUI.ShowOptionsViewIfNeeded
 
     End Sub
-    Public Overridable Sub FreezeGalveLixDisplay() Implements ISkyCadUI.FreezeGalveLixDisplay
+    Public Overridable Sub FreezeGalveLixDisplay() Implements IVeltaNoUI.FreezeGalveLixDisplay
         If FormRibbon IsNot Nothing Then
             FormRibbon.FreezeControlDrawing()
         End If
     End Sub
-    Public Overridable Sub ThawGalveLixDisplay() Implements ISkyCadUI.ThawGalveLixDisplay
+    Public Overridable Sub ThawGalveLixDisplay() Implements IVeltaNoUI.ThawGalveLixDisplay
         If FormRibbon IsNot Nothing Then
             FormRibbon.ThawControlDrawing()
         End If
     End Sub
 
-    Public Sub ResetRibbonSettings() Implements ISkyCadUI.ResetRibbonSettings
+    Public Sub ResetRibbonSettings() Implements IVeltaNoUI.ResetRibbonSettings
         FormRibbon.ResetCashedValues()
         FormRibbon.InitialiseRibbon()
         SetRibbon()
@@ -3555,7 +3555,7 @@ Partial Public MustInherit Class SkyCadForm
 
             If ReferenceBitmap IsNot Nothing Then
 
-                FinalImage = SkyCadCommonControlTools.GetDarkModeIcon(ReferenceBitmap)
+                FinalImage = VeltaNoCommonControlTools.GetDarkModeIcon(ReferenceBitmap)
             Else
                 FinalImage = ReferenceImage
             End If
@@ -3572,7 +3572,7 @@ Partial Public MustInherit Class SkyCadForm
     Public Function GetKeyBoardShortCutForFunctionCall(FunctionCall As String) As HashSet(Of Keys)
         Dim ReturnHashSet As New HashSet(Of Keys)
 
-        Dim CurrentKeyBoardShortcuts As String = SkyCadGlobalStuff.Session.KeyboardShortcuts
+        Dim CurrentKeyBoardShortcuts As String = VeltaNoGlobalStuff.Session.KeyboardShortcuts
         Dim Shortcuts As String() = CurrentKeyBoardShortcuts.Split(New String() {vbNewLine}, StringSplitOptions.None)
 
         For Each Entry As String In Shortcuts
@@ -3599,7 +3599,7 @@ Partial Public MustInherit Class SkyCadForm
 
     Public Overridable Function GetFunctionCallForKeyBoardShortCut(ShortcutKeys As HashSet(Of Integer)) As String
         Dim ReturnValue As String = ""
-        Dim CurrentKeyBoardShortcuts As String = SkyCadGlobalStuff.Session.KeyboardShortcuts
+        Dim CurrentKeyBoardShortcuts As String = VeltaNoGlobalStuff.Session.KeyboardShortcuts
 
         Try
 
@@ -3653,10 +3653,10 @@ Partial Public MustInherit Class SkyCadForm
     ''' An empty key set leaves the name alone on its line, so that shortcut has no keys while
     ''' the entry remains.
     ''' </summary>
-    Public Sub SetKeyBoardShortCutForFunctionCall(FunctionCall As String, KeyboardShortcuts As HashSet(Of Keys)) Implements ISkyCadUI.SetKeyBoardShortCutForFunctionCall
+    Public Sub SetKeyBoardShortCutForFunctionCall(FunctionCall As String, KeyboardShortcuts As HashSet(Of Keys)) Implements IVeltaNoUI.SetKeyBoardShortCutForFunctionCall
         Dim ReturnHashSet As New HashSet(Of Keys)
 
-        Dim CurrentKeyBoardShortcuts As String = SkyCadGlobalStuff.Session.KeyboardShortcuts
+        Dim CurrentKeyBoardShortcuts As String = VeltaNoGlobalStuff.Session.KeyboardShortcuts
         Dim Existing As Boolean = False
         Dim ShortCuts As New List(Of String)
         Dim Shortcut As String
@@ -3685,7 +3685,7 @@ Partial Public MustInherit Class SkyCadForm
             FinalsettingValue &= Shortcut
         Next
 
-        SkyCadGlobalStuff.Session.KeyboardShortcuts = FinalsettingValue
+        VeltaNoGlobalStuff.Session.KeyboardShortcuts = FinalsettingValue
     End Sub
 
 
@@ -3715,8 +3715,8 @@ Partial Public MustInherit Class SkyCadForm
     ''' and both AssignFromCatalogue entries. GetFunctionCallForKeyBoardShortCut settles each
     ''' clash by line order.
     ''' </summary>
-    Private Function InitialiseKeyboardShortcutSetting() As SkyCadSetting Implements ISkyCadUI.InitialiseKeyboardShortcutSetting
-        Dim ReferenceSetting As SkyCadSetting = SkyCadGlobalStuff.Session.AddSetting("KeyBoardShortcutsSetting", SkyCadSetting.Types.String, "", False, True, False, False)
+    Private Function InitialiseKeyboardShortcutSetting() As VeltaNoSetting Implements IVeltaNoUI.InitialiseKeyboardShortcutSetting
+        Dim ReferenceSetting As VeltaNoSetting = VeltaNoGlobalStuff.Session.AddSetting("KeyBoardShortcutsSetting", VeltaNoSetting.Types.String, "", False, True, False, False)
 
         Dim DefaultString As String = ""
 
@@ -3764,7 +3764,7 @@ Partial Public MustInherit Class SkyCadForm
     ''' V)". Keys appear in the set's order. An empty result means either no shortcut or no
     ''' catalogue ID.
     ''' </summary>
-    Public Function GetShortCutLabelForGraphicalObject(GraphicalObject As SkyCadGraphicalObject, Optional WithoutParenthesis As Boolean = False) As String
+    Public Function GetShortCutLabelForGraphicalObject(GraphicalObject As VeltaNoGraphicalObject, Optional WithoutParenthesis As Boolean = False) As String
         If GraphicalObject Is Nothing Then Return ""
         Dim CatalogueID As String = ""
         If GraphicalObject.CatalogueIDProperty IsNot Nothing Then CatalogueID = GraphicalObject.CatalogueIDProperty.GetValue(GraphicalObject).Trim
@@ -3810,20 +3810,20 @@ Partial Public MustInherit Class SkyCadForm
     ''' Collects unassigned I/Os, whether selected directly or through the workblock that
     ''' represents them; other items are skipped.
     ''' </summary>
-    Public Function GetSelectedUnassignedIOs() As SkyCadDictionary
+    Public Function GetSelectedUnassignedIOs() As VeltaNoDictionary
 
-        Dim ReturnDictionary As New SkyCadDictionary
+        Dim ReturnDictionary As New VeltaNoDictionary
 
 
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceIO As SkyCadPLCIO = TryCast(Item.SourceSkyCadObject, SkyCadPLCIO)
-            Dim ReferenceBlock As SkyCadWorkBlock = TryCast(Item.SourceSkyCadObject, SkyCadWorkBlock)
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceIO As VeltaNoPLCIO = TryCast(Item.SourceVeltaNoObject, VeltaNoPLCIO)
+            Dim ReferenceBlock As VeltaNoWorkBlock = TryCast(Item.SourceVeltaNoObject, VeltaNoWorkBlock)
 
             Select Case True
                 Case ReferenceIO IsNot Nothing
                     If ReferenceIO.IsUnassignedIO Then ReturnDictionary.Add(ReferenceIO)
                 Case ReferenceBlock IsNot Nothing
-                    ReferenceIO = TryCast(ReferenceBlock.RepresentedWorkObject, SkyCadPLCIO)
+                    ReferenceIO = TryCast(ReferenceBlock.RepresentedWorkObject, VeltaNoPLCIO)
 
                     If ReferenceIO IsNot Nothing Then
                         If ReferenceIO.IsUnassignedIO Then ReturnDictionary.Add(ReferenceIO)
@@ -3838,8 +3838,8 @@ Partial Public MustInherit Class SkyCadForm
     ''' gives True.
     ''' </summary>
     Protected Function AreAssignedIOsSelected() As Boolean
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceIO As SkyCadPLCIO = TryCast(Item.SourceSkyCadObject, SkyCadPLCIO)
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceIO As VeltaNoPLCIO = TryCast(Item.SourceVeltaNoObject, VeltaNoPLCIO)
             Select Case True
                 Case ReferenceIO Is Nothing
                     Return False
@@ -3858,8 +3858,8 @@ Partial Public MustInherit Class SkyCadForm
     ''' item that is not an I/O, so list order decides.
     ''' </summary>
     Protected Function AreUnusedDeviceIOsSelected() As Boolean
-        For Each Item As ISkyCadUIItem In SelectedSkyCadUIItems.InnerList
-            Dim ReferenceIO As SkyCadPLCIO = TryCast(Item.SourceSkyCadObject, SkyCadPLCIO)
+        For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+            Dim ReferenceIO As VeltaNoPLCIO = TryCast(Item.SourceVeltaNoObject, VeltaNoPLCIO)
             Select Case True
                 Case ReferenceIO Is Nothing
                     Return False
@@ -3874,7 +3874,7 @@ Partial Public MustInherit Class SkyCadForm
     ''' <summary>
     ''' Measures with this form's graphics, which are disposed once the size is taken.
     ''' </summary>
-    Public Shadows Function MeasureText(InputText As String, ReferenceFont As Font) As Size Implements ISkyCadUI.MeasureText
+    Public Shadows Function MeasureText(InputText As String, ReferenceFont As Font) As Size Implements IVeltaNoUI.MeasureText
 
         Using CG As Graphics = Me.CreateGraphics
             Return CG.MeasureString(InputText, ReferenceFont).ToSize
@@ -3883,10 +3883,10 @@ Partial Public MustInherit Class SkyCadForm
     End Function
 
 
-    Private Sub SkyCadForm_KeyDown(sender As Object, e As KeyEventArgs) Handles MyBase.KeyDown
+    Private Sub VeltaNoForm_KeyDown(sender As Object, e As KeyEventArgs) Handles MyBase.KeyDown
         ' Keys pressed while a threaded process runs are not recorded. KeyUp has no such check
         ' and still removes codes.
-        If SkyCadThreadingProcess.ThreadingInProcess = True Then Exit Sub
+        If VeltaNoThreadingProcess.ThreadingInProcess = True Then Exit Sub
 
         ' The Windows key's own KeyDown sets the flag, and the branch below clears it at once.
         ' That key therefore never enters PressedKeys or reaches the ribbon.
@@ -3914,12 +3914,12 @@ Partial Public MustInherit Class SkyCadForm
         End If
     End Sub
 
-    Private Sub SkyCadForm_KeyPress(sender As Object, e As KeyPressEventArgs) Handles MyBase.KeyPress
+    Private Sub VeltaNoForm_KeyPress(sender As Object, e As KeyPressEventArgs) Handles MyBase.KeyPress
 
         SendPressedKey(e.KeyChar)
     End Sub
 
-    Private Sub SkyCadForm_KeyUp(sender As Object, e As KeyEventArgs) Handles MyBase.KeyUp
+    Private Sub VeltaNoForm_KeyUp(sender As Object, e As KeyEventArgs) Handles MyBase.KeyUp
 
 
         If e.KeyCode = Keys.LWin OrElse e.KeyCode = Keys.RWin Then
@@ -3937,20 +3937,20 @@ Partial Public MustInherit Class SkyCadForm
             ActiveView.ReactToKeyPress(e.KeyCode)
         End If
     End Sub
-    Private Sub SkyCadForm_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub VeltaNoForm_Load(sender As Object, e As EventArgs) Handles Me.Load
         SetRibbon()
     End Sub
 
     ''' <summary>
     ''' Wheel input goes to ControlUnderMouse rather than to the focused control.
     ''' </summary>
-    Private Sub SkyCadForm_MouseWheel(sender As Object, e As MouseEventArgs) Handles Me.MouseWheel
+    Private Sub VeltaNoForm_MouseWheel(sender As Object, e As MouseEventArgs) Handles Me.MouseWheel
         If ControlUnderMouse IsNot Nothing Then
             ControlUnderMouse.ReactToMouseScroll(e)
         End If
 
     End Sub
-    Private Sub SkyCadForm_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
+    Private Sub VeltaNoForm_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
         ' Keeps a visible overlay covering the form below the ribbon after a resize, with the
         ' same placement Refresh uses.
         If DarkScreen IsNot Nothing AndAlso DarkScreen.Visible = True Then

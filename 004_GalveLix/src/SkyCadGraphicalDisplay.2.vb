@@ -4,13 +4,13 @@ Imports System.Drawing.Drawing2D
 Imports WW
 Imports System.Windows.Forms
 Imports ElviNo
-Imports ElviNo.SkyCadInterfaces
+Imports ElviNo.VeltaNoInterfaces
 #End Region
 
-Partial Public Class SkyCadGraphicalDisplay
+Partial Public Class VeltaNoGraphicalDisplay
     Inherits PictureBox
-    Implements ISkyCadScrollableControl
-    Implements ISkyCadGraphicalDisplay
+    Implements IVeltaNoScrollableControl
+    Implements IVeltaNoGraphicalDisplay
 
 
 #Region " Properties "
@@ -22,11 +22,11 @@ Partial Public Class SkyCadGraphicalDisplay
                     (LastScaledMousePosition.Y - MousePositionOnSelectedTextFromMaxWidthCorner.Y) ^ 2)
         ' The reference point 2000 units to the right gives a horizontal line through the anchor,
         ' so the angle is measured from the X axis.
-        Dim NewAngle As Single = SkyCadGraphicalObject.GetAngleBetweenLines(New Point(MousePositionOnSelectedTextFromMaxWidthCorner.X + 2000, MousePositionOnSelectedTextFromMaxWidthCorner.Y), _
+        Dim NewAngle As Single = VeltaNoGraphicalObject.GetAngleBetweenLines(New Point(MousePositionOnSelectedTextFromMaxWidthCorner.X + 2000, MousePositionOnSelectedTextFromMaxWidthCorner.Y), _
                                                                         MousePositionOnSelectedTextFromMaxWidthCorner, LastScaledMousePosition, True)
         ' Subtracting the text's own angle in this context makes the angle relative to the text's
         ' baseline.
-        Dim RelativeAngle As Single = NewAngle - DirectCast(SelectedTextFromMaxWidthCorner.SourceTextObject, SkyCadGraphicalElement).GetContextAngle(SelectedTextFromMaxWidthCorner.GraphicalContext, False, False)
+        Dim RelativeAngle As Single = NewAngle - DirectCast(SelectedTextFromMaxWidthCorner.SourceTextObject, VeltaNoGraphicalElement).GetContextAngle(SelectedTextFromMaxWidthCorner.GraphicalContext, False, False)
         ' Projects the distance onto the text's X axis. For example, a distance of 100 at a
         ' relative angle of 60 degrees gives 50. The Double result is rounded to an Integer on
         ' assignment.
@@ -49,24 +49,24 @@ Partial Public Class SkyCadGraphicalDisplay
         ' A zero delta never reaches the container. With no parent container, panning does
         ' nothing.
         If MouseDelta.X = 0 And MouseDelta.Y = 0 Then Exit Sub
-        If ParentSkyCadContainer IsNot Nothing Then
-            ParentSkyCadContainer.ManualMoveDisplay(MouseDelta.X, MouseDelta.Y)
+        If ParentVeltaNoContainer IsNot Nothing Then
+            ParentVeltaNoContainer.ManualMoveDisplay(MouseDelta.X, MouseDelta.Y)
         End If
     End Sub
 
     Private Sub ProcessRotateObject(AdjustedMouseLocation As Point)
         If GetView Is Nothing Then Exit Sub
-        If GetView.ParentSkyCadEditorForm Is Nothing Then Exit Sub
-        If Not GetView.ParentSkyCadEditorForm.CheckForRotateEnable Then
+        If GetView.ParentVeltaNoEditorForm Is Nothing Then Exit Sub
+        If Not GetView.ParentVeltaNoEditorForm.CheckForRotateEnable Then
             Exit Sub
         End If
         ' Refresh stays suspended after this method. Nothing here sets it back.
-        SkyCadGlobalStuff.Session.SuspendRefresh = True
+        VeltaNoGlobalStuff.Session.SuspendRefresh = True
         RotateCurrentMousePosition = AdjustedMouseLocation
         AngleDeltaValue = GetAngleBetweenLines()
-        Dim SelectedItem As SkyCadGraphicalEditorItem = TryCast(GetView.ParentSkyCadUI.SelectedSkyCadUIItems(0), SkyCadGraphicalEditorItem)
+        Dim SelectedItem As VeltaNoGraphicalEditorItem = TryCast(GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems(0), VeltaNoGraphicalEditorItem)
         ' VB Mod keeps the sign of the dividend: 370 becomes 10, while -30 stays -30.
-        SelectedItem.SourceSkyCadGraphicalElement.Angle() = (InitialAngleValue + AngleDeltaValue) Mod 360
+        SelectedItem.SourceVeltaNoGraphicalElement.Angle() = (InitialAngleValue + AngleDeltaValue) Mod 360
     End Sub
 
     ''' <summary>
@@ -81,16 +81,16 @@ Partial Public Class SkyCadGraphicalDisplay
 
     ''' <summary>
     ''' Walks up the parent chain and returns the first parent whose type is exactly
-    ''' SkyCadContainer. A subclass does not match. Returns Nothing when no ancestor matches.
+    ''' VeltaNoContainer. A subclass does not match. Returns Nothing when no ancestor matches.
     ''' </summary>
-    Private Function GetSkyCadContainer(ByVal ChildObject As Control) As SkyCadContainer
-        Dim FinalResult As SkyCadContainer = Nothing
+    Private Function GetVeltaNoContainer(ByVal ChildObject As Control) As VeltaNoContainer
+        Dim FinalResult As VeltaNoContainer = Nothing
 
         If ChildObject.Parent IsNot Nothing Then
-            If ChildObject.Parent.GetType Is GetType(SkyCadContainer) Then
+            If ChildObject.Parent.GetType Is GetType(VeltaNoContainer) Then
                 FinalResult = ChildObject.Parent
             Else
-                FinalResult = GetSkyCadContainer(ChildObject.Parent)
+                FinalResult = GetVeltaNoContainer(ChildObject.Parent)
             End If
 
         End If
@@ -124,49 +124,49 @@ Partial Public Class SkyCadGraphicalDisplay
     Private Function GetZoomRectangle(FirstPoint As Point, SecondPoint As Point) As Rectangle
         Dim FinalResult As Rectangle = GetRectangleFromTwoPoints(FirstPoint, SecondPoint, False)
         Dim ScaledLocation As Point = FinalResult.Location
-        ScaledLocation.Offset(MainSkyCadGraphicalElement.GetCurrentOffset)
+        ScaledLocation.Offset(MainVeltaNoGraphicalElement.GetCurrentOffset)
         Return FinalResult
     End Function
 
     Private Sub ShowDisabled()
         ' Nothing is hidden or changed while a threading process is running.
-        If ParentSkyCadContainer IsNot Nothing And Not SkyCadThreadingProcess.ThreadingInProcess Then
-            ParentSkyCadContainer.RealArea.Visible = False
-            ParentSkyCadContainer.VerticalScrollBar.Visible = False
-            ParentSkyCadContainer.HorizontalScrollBar.Visible = False
-            Dim DefaultSkyCadWorkObject As SkyCadWorkObject = Nothing
-            If SourceSkyCadObject IsNot Nothing Then
-                DefaultSkyCadWorkObject = TryCast(SourceSkyCadObject.RefreshObject, SkyCadWorkObject)
+        If ParentVeltaNoContainer IsNot Nothing And Not VeltaNoThreadingProcess.ThreadingInProcess Then
+            ParentVeltaNoContainer.RealArea.Visible = False
+            ParentVeltaNoContainer.VerticalScrollBar.Visible = False
+            ParentVeltaNoContainer.HorizontalScrollBar.Visible = False
+            Dim DefaultVeltaNoWorkObject As VeltaNoWorkObject = Nothing
+            If SourceVeltaNoObject IsNot Nothing Then
+                DefaultVeltaNoWorkObject = TryCast(SourceVeltaNoObject.RefreshObject, VeltaNoWorkObject)
             End If
 
-            Dim DefaultSkyCadLayoutInstance As SkyCadLayoutInstance = TryCast(SourceSkyCadObject, SkyCadLayoutInstance)
+            Dim DefaultVeltaNoLayoutInstance As VeltaNoLayoutInstance = TryCast(SourceVeltaNoObject, VeltaNoLayoutInstance)
             ' Background image priority: the work object behind the source's RefreshObject, then
             ' the parent work object of a layout instance, otherwise no image.
             Select Case True
-                Case DefaultSkyCadWorkObject IsNot Nothing
-                    ParentSkyCadContainer.SetBackGroundImage(DefaultSkyCadWorkObject.WorkObjectImage)
-                Case DefaultSkyCadLayoutInstance IsNot Nothing AndAlso DefaultSkyCadLayoutInstance.InstanceOf IsNot Nothing AndAlso _
-                DirectCast(DefaultSkyCadLayoutInstance.InstanceOf, SkyCadWorkObject).ParentWorkObject IsNot Nothing
-                    ParentSkyCadContainer.SetBackGroundImage(DirectCast(DefaultSkyCadLayoutInstance.InstanceOf, SkyCadWorkObject).ParentWorkObject.WorkObjectImage)
+                Case DefaultVeltaNoWorkObject IsNot Nothing
+                    ParentVeltaNoContainer.SetBackGroundImage(DefaultVeltaNoWorkObject.WorkObjectImage)
+                Case DefaultVeltaNoLayoutInstance IsNot Nothing AndAlso DefaultVeltaNoLayoutInstance.InstanceOf IsNot Nothing AndAlso _
+                DirectCast(DefaultVeltaNoLayoutInstance.InstanceOf, VeltaNoWorkObject).ParentWorkObject IsNot Nothing
+                    ParentVeltaNoContainer.SetBackGroundImage(DirectCast(DefaultVeltaNoLayoutInstance.InstanceOf, VeltaNoWorkObject).ParentWorkObject.WorkObjectImage)
                 Case Else
-                    ParentSkyCadContainer.SetBackGroundImage(Nothing)
+                    ParentVeltaNoContainer.SetBackGroundImage(Nothing)
             End Select
         End If
     End Sub
 
     Private Sub ShowEnabled()
         Try
-            If MainSkyCadGraphicalElement IsNot Nothing Then
-                BackColor = DirectCast(MainSkyCadGraphicalElement, SkyCadWorkObject).Environment.BackColor
+            If MainVeltaNoGraphicalElement IsNot Nothing Then
+                BackColor = DirectCast(MainVeltaNoGraphicalElement, VeltaNoWorkObject).Environment.BackColor
             End If
             ' The container is only reset when the real area is currently hidden, so repeated
             ' calls don't re-zoom the view.
-            If ParentSkyCadContainer IsNot Nothing And Not ParentSkyCadContainer.RealArea.Visible Then
-                ParentSkyCadContainer.RealArea.Visible = True
-                ParentSkyCadContainer.VerticalScrollBar.Visible = False
-                ParentSkyCadContainer.HorizontalScrollBar.Visible = False
-                ParentSkyCadContainer.ZoomAll(False)
-                If SourceSkyCadDrawingImport IsNot Nothing Then
+            If ParentVeltaNoContainer IsNot Nothing And Not ParentVeltaNoContainer.RealArea.Visible Then
+                ParentVeltaNoContainer.RealArea.Visible = True
+                ParentVeltaNoContainer.VerticalScrollBar.Visible = False
+                ParentVeltaNoContainer.HorizontalScrollBar.Visible = False
+                ParentVeltaNoContainer.ZoomAll(False)
+                If SourceVeltaNoDrawingImport IsNot Nothing Then
                     ' A drawing import renders itself and returns, so Invalidate is skipped on
                     ' this path.
                     RenderDrawingImport()
@@ -182,16 +182,16 @@ Partial Public Class SkyCadGraphicalDisplay
     End Sub
 
     Private Sub SizeRealArea(Optional ApplyZoomAll As Boolean = False)
-        If MainSkyCadGraphicalElement Is Nothing Then Exit Sub
-        If ParentSkyCadContainer IsNot Nothing Then
+        If MainVeltaNoGraphicalElement Is Nothing Then Exit Sub
+        If ParentVeltaNoContainer IsNot Nothing Then
             ' The flag brackets the resize and optional zoom. It is cleared only when both
             ' complete.
-            ParentSkyCadContainer.InitialisationOccuring = True
-            Width = MainSkyCadGraphicalElement.ExtendedDisplayedArea.Width
-            Height = MainSkyCadGraphicalElement.ExtendedDisplayedArea.Height
-            ParentSkyCadContainer.RealArea.Visible = True
-            If ApplyZoomAll Then ParentSkyCadContainer.ZoomAll(False)
-            ParentSkyCadContainer.InitialisationOccuring = False
+            ParentVeltaNoContainer.InitialisationOccuring = True
+            Width = MainVeltaNoGraphicalElement.ExtendedDisplayedArea.Width
+            Height = MainVeltaNoGraphicalElement.ExtendedDisplayedArea.Height
+            ParentVeltaNoContainer.RealArea.Visible = True
+            If ApplyZoomAll Then ParentVeltaNoContainer.ZoomAll(False)
+            ParentVeltaNoContainer.InitialisationOccuring = False
         End If
 
     End Sub
@@ -200,17 +200,17 @@ Partial Public Class SkyCadGraphicalDisplay
     ''' capture, unless an object is being created. A miss leaves the capture unchanged.
     ''' </summary>
     Public Function HitTest(MousePosition As Point, MouseAction As MouseActions, _
-    Optional ByVal SurfaceTest As Boolean = False) As SkyCadGraphicalEditorItem
-        Dim CurrentResult As SkyCadGraphicalEditorItem = TryCast(RootGraphicalEditorItem.HitTest(MousePosition, SurfaceTest), SkyCadGraphicalEditorItem)
+    Optional ByVal SurfaceTest As Boolean = False) As VeltaNoGraphicalEditorItem
+        Dim CurrentResult As VeltaNoGraphicalEditorItem = TryCast(RootGraphicalEditorItem.HitTest(MousePosition, SurfaceTest), VeltaNoGraphicalEditorItem)
         If CurrentResult IsNot Nothing Then
-            Dim ConstructionPointatCurrentLocation As SkyCadConstructionPoint = TryCast(CurrentResult.SourceSkyCadObject, SkyCadConstructionPoint)
+            Dim ConstructionPointatCurrentLocation As VeltaNoConstructionPoint = TryCast(CurrentResult.SourceVeltaNoObject, VeltaNoConstructionPoint)
             If ConstructionPointatCurrentLocation IsNot Nothing Then
                 If MouseAction = MouseActions.LeftMouseButtonClick Then
-                    SkyCadConstructionPoint.MouseCapturedConstructionPoint = ConstructionPointatCurrentLocation
+                    VeltaNoConstructionPoint.MouseCapturedConstructionPoint = ConstructionPointatCurrentLocation
                 End If
             Else
                 If ObjectInCreation Is Nothing Then
-                    SkyCadConstructionPoint.MouseCapturedConstructionPoint = Nothing
+                    VeltaNoConstructionPoint.MouseCapturedConstructionPoint = Nothing
                 End If
             End If
         End If
@@ -220,42 +220,42 @@ Partial Public Class SkyCadGraphicalDisplay
 
 
     Private Sub DrawSelectedObjects(GraphicaldisplayGraphics As Graphics)
-        For Each CurrentItem As ISkyCadUIItem In SkyCadGlobalStuff.Session.AllUISelectedItems
-            Dim CurrentLibraryEditor As SkyCadLibraryEditor = TryCast(CurrentItem.GetView, SkyCadLibraryEditor)
+        For Each CurrentItem As IVeltaNoUIItem In VeltaNoGlobalStuff.Session.AllUISelectedItems
+            Dim CurrentLibraryEditor As VeltaNoLibraryEditor = TryCast(CurrentItem.GetView, VeltaNoLibraryEditor)
             ' Items that belong to a library editor view are not drawn on this surface.
             If CurrentLibraryEditor IsNot Nothing Then Continue For
-            Dim CurrentGraphicalItem As SkyCadGraphicalEditorItem = TryCast(CurrentItem, SkyCadGraphicalEditorItem)
-            If CurrentGraphicalItem IsNot Nothing AndAlso CurrentGraphicalItem.SourceSkyCadGraphicalElement IsNot Nothing Then
+            Dim CurrentGraphicalItem As VeltaNoGraphicalEditorItem = TryCast(CurrentItem, VeltaNoGraphicalEditorItem)
+            If CurrentGraphicalItem IsNot Nothing AndAlso CurrentGraphicalItem.SourceVeltaNoGraphicalElement IsNot Nothing Then
                 ' Top-level elements are skipped, and so are items that belong to another display.
-                If CurrentGraphicalItem.SourceSkyCadGraphicalElement Is CurrentGraphicalItem.SourceSkyCadGraphicalElement.TopLevelParentGraphicalElement Then Continue For
+                If CurrentGraphicalItem.SourceVeltaNoGraphicalElement Is CurrentGraphicalItem.SourceVeltaNoGraphicalElement.TopLevelParentGraphicalElement Then Continue For
                 If CurrentGraphicalItem.ParentGraphicalDisplay IsNot Me Then Continue For
                 ' The item is refreshed before its source object is checked, so the check sees the
                 ' refreshed state.
                 CurrentGraphicalItem.Refresh()
-                If CurrentGraphicalItem.SourceSkyCadObject Is Nothing Then Continue For
+                If CurrentGraphicalItem.SourceVeltaNoObject Is Nothing Then Continue For
                 CurrentGraphicalItem.DrawSelected(Me, GraphicaldisplayGraphics)
                 Continue For
             End If
-            Dim CurrentElement As SkyCadGraphicalElement = TryCast(CurrentItem.SourceSkyCadObject, SkyCadGraphicalElement)
+            Dim CurrentElement As VeltaNoGraphicalElement = TryCast(CurrentItem.SourceVeltaNoObject, VeltaNoGraphicalElement)
             Select Case True
                 Case CurrentElement IsNot Nothing
                     If CurrentElement.TopLevelParentGraphicalElement Is CurrentElement Then Continue For
-                    For Each CurrentGraphicalContext In MainSkyCadGraphicalElement.GetGraphicalContextForObject(CurrentElement)
+                    For Each CurrentGraphicalContext In MainVeltaNoGraphicalElement.GetGraphicalContextForObject(CurrentElement)
                         ' Selected elements without an editor item of their own are drawn once per
                         ' graphical context they appear in.
-                        Dim CurrentIndirectSelection As New SkyCadIndirectlySelectedGraphicalEditorItem(CurrentElement, Me, CurrentGraphicalContext)
+                        Dim CurrentIndirectSelection As New VeltaNoIndirectlySelectedGraphicalEditorItem(CurrentElement, Me, CurrentGraphicalContext)
                         CurrentIndirectSelection.DrawIndirectSelection(GraphicaldisplayGraphics, CurrentMousePosition)
                     Next
                 Case Else
-                    Dim CurrentSkyCadWorkObject As SkyCadWorkObject = TryCast(CurrentItem.SourceSkyCadObject, SkyCadWorkObject)
-                    If CurrentSkyCadWorkObject IsNot Nothing Then
-                        For Each CurrentBaseObject In CurrentSkyCadWorkObject.NavigationObjects.List
-                            ' Every navigation object must be a SkyCadGraphicalElement, or
+                    Dim CurrentVeltaNoWorkObject As VeltaNoWorkObject = TryCast(CurrentItem.SourceVeltaNoObject, VeltaNoWorkObject)
+                    If CurrentVeltaNoWorkObject IsNot Nothing Then
+                        For Each CurrentBaseObject In CurrentVeltaNoWorkObject.NavigationObjects.List
+                            ' Every navigation object must be a VeltaNoGraphicalElement, or
                             ' DirectCast throws.
-                            Dim CurrentGraphicalElementInNavigationObjects As SkyCadGraphicalElement = DirectCast(CurrentBaseObject, SkyCadGraphicalElement)
-                            Dim HeaderSource As SkyCadListHeader = TryCast(CurrentGraphicalElementInNavigationObjects, SkyCadListHeader)
-                            Dim HeaderTerminalStripSource As SkyCadTerminalStripListHeader = TryCast(CurrentGraphicalElementInNavigationObjects, SkyCadTerminalStripListHeader)
-                            Dim BlockSource As SkyCadListBlock = TryCast(CurrentGraphicalElementInNavigationObjects, SkyCadListBlock)
+                            Dim CurrentGraphicalElementInNavigationObjects As VeltaNoGraphicalElement = DirectCast(CurrentBaseObject, VeltaNoGraphicalElement)
+                            Dim HeaderSource As VeltaNoListHeader = TryCast(CurrentGraphicalElementInNavigationObjects, VeltaNoListHeader)
+                            Dim HeaderTerminalStripSource As VeltaNoTerminalStripListHeader = TryCast(CurrentGraphicalElementInNavigationObjects, VeltaNoTerminalStripListHeader)
+                            Dim BlockSource As VeltaNoListBlock = TryCast(CurrentGraphicalElementInNavigationObjects, VeltaNoListBlock)
                             Dim DrawIndirectlySelected As Boolean = False
                             ' Case order matters. A list block is never drawn. A terminal strip
                             ' header is tested before the plain header case, so it is drawn. Other
@@ -271,8 +271,8 @@ Partial Public Class SkyCadGraphicalDisplay
                                     DrawIndirectlySelected = True
                             End Select
                             If Not DrawIndirectlySelected Then Continue For
-                            For Each CurrentGraphicalContext In MainSkyCadGraphicalElement.GraphicalContextsForSubGraphicalElement(CurrentGraphicalElementInNavigationObjects)
-                                Dim CurrentIndirectSelection As New SkyCadIndirectlySelectedGraphicalEditorItem(CurrentGraphicalElementInNavigationObjects, Me, CurrentGraphicalContext)
+                            For Each CurrentGraphicalContext In MainVeltaNoGraphicalElement.GraphicalContextsForSubGraphicalElement(CurrentGraphicalElementInNavigationObjects)
+                                Dim CurrentIndirectSelection As New VeltaNoIndirectlySelectedGraphicalEditorItem(CurrentGraphicalElementInNavigationObjects, Me, CurrentGraphicalContext)
                                 CurrentIndirectSelection.DrawIndirectSelection(GraphicaldisplayGraphics, CurrentMousePosition)
                             Next
                         Next
@@ -284,13 +284,13 @@ Partial Public Class SkyCadGraphicalDisplay
     End Sub
 
     Private Sub DrawNavigationObject(GraphicaldisplayGraphics As Graphics)
-        If SkyCadGlobalStuff.Session.ActiveUI.SourceNavigationObject Is Nothing Then Exit Sub
-        For Each CurrentBaseObject In SkyCadGlobalStuff.Session.ActiveUI.SourceNavigationObject.NavigationObjects.List
-            Dim CurrentGraphicalElementInNavigationObjects As SkyCadGraphicalElement = DirectCast(CurrentBaseObject, SkyCadGraphicalElement)
+        If VeltaNoGlobalStuff.Session.ActiveUI.SourceNavigationObject Is Nothing Then Exit Sub
+        For Each CurrentBaseObject In VeltaNoGlobalStuff.Session.ActiveUI.SourceNavigationObject.NavigationObjects.List
+            Dim CurrentGraphicalElementInNavigationObjects As VeltaNoGraphicalElement = DirectCast(CurrentBaseObject, VeltaNoGraphicalElement)
             ' Only navigation objects under this display's root element are drawn here.
-            If Not CurrentGraphicalElementInNavigationObjects.TopLevelParentGraphicalElement Is RootGraphicalEditorItem.SourceSkyCadGraphicalElement Then Continue For
-            For Each CurrentGraphicalContext In MainSkyCadGraphicalElement.GetGraphicalContextForObject(CurrentGraphicalElementInNavigationObjects)
-                Dim CurrentIndirectSelection As New SkyCadIndirectlySelectedGraphicalEditorItem(CurrentGraphicalElementInNavigationObjects, Me, CurrentGraphicalContext)
+            If Not CurrentGraphicalElementInNavigationObjects.TopLevelParentGraphicalElement Is RootGraphicalEditorItem.SourceVeltaNoGraphicalElement Then Continue For
+            For Each CurrentGraphicalContext In MainVeltaNoGraphicalElement.GetGraphicalContextForObject(CurrentGraphicalElementInNavigationObjects)
+                Dim CurrentIndirectSelection As New VeltaNoIndirectlySelectedGraphicalEditorItem(CurrentGraphicalElementInNavigationObjects, Me, CurrentGraphicalContext)
                 CurrentIndirectSelection.DrawIndirectSelection(GraphicaldisplayGraphics, CurrentMousePosition)
             Next
         Next
@@ -298,7 +298,7 @@ Partial Public Class SkyCadGraphicalDisplay
     End Sub
 
     Public Sub InvertGraphicsCoordinates(GraphicalDisplayGraphics As Graphics)
-        SkyCadGlobalStuff.Session.InvertGraphicsCoordinates(GraphicalDisplayGraphics, SourceSkyCadGraphicalElement)
+        VeltaNoGlobalStuff.Session.InvertGraphicsCoordinates(GraphicalDisplayGraphics, SourceVeltaNoGraphicalElement)
         ' Records that this Graphics has been flipped, so later drawing can tell which coordinate
         ' system is active.
         CoordinatesInverted = True
@@ -306,24 +306,24 @@ Partial Public Class SkyCadGraphicalDisplay
 
     Private Sub DrawMouseOverObject(GraphicaldisplayGraphics As Graphics)
         If MouseOverItem Is Nothing Then Exit Sub
-        If MouseOverItem.SourceSkyCadObject Is Nothing Then Exit Sub
+        If MouseOverItem.SourceVeltaNoObject Is Nothing Then Exit Sub
         ' Construction points are left to DrawMouseOverConstructionPoint, so each kind can be
         ' drawn at its own point in the paint order.
-        If TypeOf MouseOverItem.SourceSkyCadObject Is SkyCadConstructionPoint Then Exit Sub
+        If TypeOf MouseOverItem.SourceVeltaNoObject Is VeltaNoConstructionPoint Then Exit Sub
         ' The hover highlight is suppressed while a stretchable layout item is being inserted.
         If StretchableLayoutItemBeingInserted IsNot Nothing Then Exit Sub
-        If MouseOverItem.SourceSkyCadObject.RefreshObject Is Nothing Then Exit Sub
+        If MouseOverItem.SourceVeltaNoObject.RefreshObject Is Nothing Then Exit Sub
         MouseOverItem.DrawMouseOver(GraphicaldisplayGraphics)
     End Sub
 
     Private Sub DrawMouseOverConstructionPoint(GraphicaldisplayGraphics As Graphics)
         If MouseOverItem Is Nothing Then Exit Sub
-        If MouseOverItem.SourceSkyCadObject Is Nothing Then Exit Sub
-        If Not TypeOf MouseOverItem.SourceSkyCadObject Is SkyCadConstructionPoint Then
+        If MouseOverItem.SourceVeltaNoObject Is Nothing Then Exit Sub
+        If Not TypeOf MouseOverItem.SourceVeltaNoObject Is VeltaNoConstructionPoint Then
             Exit Sub
         End If
         If StretchableLayoutItemBeingInserted IsNot Nothing Then Exit Sub
-        If MouseOverItem.SourceSkyCadObject.RefreshObject Is Nothing Then Exit Sub
+        If MouseOverItem.SourceVeltaNoObject.RefreshObject Is Nothing Then Exit Sub
         MouseOverItem.DrawMouseOver(GraphicaldisplayGraphics)
     End Sub
 
@@ -343,41 +343,41 @@ Partial Public Class SkyCadGraphicalDisplay
             ' previous mouse position.
             Dim MouseDeltaValue As New Point(RelativeMousePosition.X - AdjustedlMouseClickPositionBeforeMove.X, _
                          RelativeMousePosition.Y - AdjustedlMouseClickPositionBeforeMove.Y)
-            SkyCadGlobalStuff.MouseDelta = MouseDeltaValue
+            VeltaNoGlobalStuff.MouseDelta = MouseDeltaValue
             ' Early exits from here on leave the global delta set. Only the full path and the
             ' exception path clear it.
             If MouseOverItem Is Nothing And ObjectInCreation Is Nothing And StretchableLayoutItemBeingInserted Is Nothing Then Exit Sub
             ' While nothing is being created or inserted, the capture follows the hovered item. It
             ' becomes Nothing if that item is not a construction point.
-            If ObjectInCreation Is Nothing And StretchableLayoutItemBeingInserted Is Nothing Then SkyCadConstructionPoint.MouseCapturedConstructionPoint = TryCast(MouseOverItem.SourceSkyCadObject, SkyCadConstructionPoint)
-            If SkyCadConstructionPoint.MouseCapturedConstructionPoint Is Nothing Then Exit Sub
-            If Not SkyCadConstructionPoint.MouseCapturedConstructionPoint.ParentStretchableLayoutInstance Is Nothing Then
-                Dim MouseOverGraphicalEditorItem As SkyCadGraphicalEditorItem = TryCast(MouseOverItem, SkyCadGraphicalEditorItem)
+            If ObjectInCreation Is Nothing And StretchableLayoutItemBeingInserted Is Nothing Then VeltaNoConstructionPoint.MouseCapturedConstructionPoint = TryCast(MouseOverItem.SourceVeltaNoObject, VeltaNoConstructionPoint)
+            If VeltaNoConstructionPoint.MouseCapturedConstructionPoint Is Nothing Then Exit Sub
+            If Not VeltaNoConstructionPoint.MouseCapturedConstructionPoint.ParentStretchableLayoutInstance Is Nothing Then
+                Dim MouseOverGraphicalEditorItem As VeltaNoGraphicalEditorItem = TryCast(MouseOverItem, VeltaNoGraphicalEditorItem)
                 If MouseOverGraphicalEditorItem IsNot Nothing Then
-                    Dim CurrentDictionary As New SkyCadDictionary(MouseOverGraphicalEditorItem.GraphicalContext)
+                    Dim CurrentDictionary As New VeltaNoDictionary(MouseOverGraphicalEditorItem.GraphicalContext)
                     ' Points of a stretchable layout instance only move along the directions its
                     ' orientation allows in this context.
-                    SkyCadConstructionPoint.ConstructionPointMouseDelta = SkyCadConstructionPoint.MouseCapturedConstructionPoint.ParentStretchableLayoutInstance.FilterDeltaAcordingToOrientation(SkyCadGlobalStuff.MouseDelta, CurrentDictionary)
+                    VeltaNoConstructionPoint.ConstructionPointMouseDelta = VeltaNoConstructionPoint.MouseCapturedConstructionPoint.ParentStretchableLayoutInstance.FilterDeltaAcordingToOrientation(VeltaNoGlobalStuff.MouseDelta, CurrentDictionary)
                 End If
             Else
-                SkyCadConstructionPoint.ConstructionPointMouseDelta = SkyCadGlobalStuff.MouseDelta
+                VeltaNoConstructionPoint.ConstructionPointMouseDelta = VeltaNoGlobalStuff.MouseDelta
             End If
             ' These cases override the delta computed above.
             Select Case True
                 Case ObjectInCreation IsNot Nothing
-                    SkyCadConstructionPoint.ConstructionPointMouseDelta = RootGraphicalEditorItem.ResetDeltaAccordingToRatio(DirectCast(SkyCadConstructionPoint.MouseCapturedConstructionPoint, SkyCadGraphicalElement).ParentGraphicalElement.Ratio, Me.MouseDelta)
+                    VeltaNoConstructionPoint.ConstructionPointMouseDelta = RootGraphicalEditorItem.ResetDeltaAccordingToRatio(DirectCast(VeltaNoConstructionPoint.MouseCapturedConstructionPoint, VeltaNoGraphicalElement).ParentGraphicalElement.Ratio, Me.MouseDelta)
                 Case StretchableLayoutItemBeingInserted IsNot Nothing
                     ' Holding Shift keeps the free delta. Otherwise the movement is snapped
                     ' orthogonally from the origin.
                     If Not My.Computer.Keyboard.ShiftKeyDown Then
-                        SkyCadConstructionPoint.ConstructionPointMouseDelta = GetOrthogonalPoint(New Point(0, 0), SkyCadGlobalStuff.MouseDelta)
+                        VeltaNoConstructionPoint.ConstructionPointMouseDelta = GetOrthogonalPoint(New Point(0, 0), VeltaNoGlobalStuff.MouseDelta)
                     End If
             End Select
             ' The global delta is only meant to be valid during this call, so it is cleared on
             ' both the normal path and the exception path.
-            SkyCadGlobalStuff.MouseDelta = Nothing
+            VeltaNoGlobalStuff.MouseDelta = Nothing
         Catch ex As Exception
-            SkyCadGlobalStuff.MouseDelta = Nothing
+            VeltaNoGlobalStuff.MouseDelta = Nothing
         End Try
     End Sub
 

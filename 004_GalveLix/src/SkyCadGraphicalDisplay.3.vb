@@ -1,15 +1,15 @@
 Imports ElviNo
-Imports SkyCadTables
+Imports VeltaNoTables
 Imports System.Drawing.Drawing2D
 Imports WW.Cad.Model.Entities
 Imports System.Runtime.InteropServices
 Imports WW.Cad.Drawing
 Imports WW.Actions
 
-Partial Public Class SkyCadGraphicalDisplay
+Partial Public Class VeltaNoGraphicalDisplay
     Inherits System.Windows.Forms.PictureBox
-    Implements SkyCadInterfaces.ISkyCadScrollableControl
-    Implements SkyCadInterfaces.ISkyCadGraphicalDisplay
+    Implements VeltaNoInterfaces.IVeltaNoScrollableControl
+    Implements VeltaNoInterfaces.IVeltaNoGraphicalDisplay
 
 #Region " Constructors"
 #End Region
@@ -27,14 +27,14 @@ Partial Public Class SkyCadGraphicalDisplay
 
 #Region "private Methods"
 
-    Private Function IsGraphicalObjectSelected(ByVal GraphicalObject As ElviNo.SkyCadGraphicalElement) As Boolean
+    Private Function IsGraphicalObjectSelected(ByVal GraphicalObject As ElviNo.VeltaNoGraphicalElement) As Boolean
 
         ' A selected item owned by this display matches only its own source object. Any selected
         ' item owned by the view's tree view makes every object count as selected.
-        For Each element As SkyCadInterfaces.ISkyCadUIItem In Me.GetView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList
+        For Each element As VeltaNoInterfaces.IVeltaNoUIItem In Me.GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList
 
             If element.GraphicsOwnerControl Is Me Then
-                If GraphicalObject Is element.SourceSkyCadObject Then
+                If GraphicalObject Is element.SourceVeltaNoObject Then
                     Return True
                 End If
             Else
@@ -50,7 +50,7 @@ Partial Public Class SkyCadGraphicalDisplay
     Private Sub DrawCrossCursor(ByVal GraphicalDisplayGraphics As Graphics, ByVal MousePosition As Point)
 
         Dim MousePositionInVirtualCoordinates As Point
-        Dim TemporaryGraphicalObject As SkyCadDictionary = Nothing
+        Dim TemporaryGraphicalObject As VeltaNoDictionary = Nothing
 
         ' Y is flipped against the control height. Example: with Height 400, a mouse Y of 100
         ' gives 300.
@@ -60,7 +60,7 @@ Partial Public Class SkyCadGraphicalDisplay
         GraphicalDisplayGraphics.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.AntiAlias
         MyLibraryPath = New GraphicsPath()
 
-        Select Case Me.GetView.ParentSkyCadForm.DisplayLargeCursorCross
+        Select Case Me.GetView.ParentVeltaNoForm.DisplayLargeCursorCross
 
             Case True
 
@@ -99,18 +99,18 @@ Partial Public Class SkyCadGraphicalDisplay
     End Sub
     Private Sub DrawLayoutReferenceCrossIfRequired(ByVal GraphicalDisplayGraphics As Graphics)
 
-        Dim blk As SkyCadGraphicalBlock = TryCast(Me.MainSkyCadGraphicalElement, SkyCadGraphicalBlock)
-        Dim GraphicalObjectStructure As SkyCadGraphicalObject = TryCast(MainSkyCadGraphicalElement, SkyCadGraphicalObject)
+        Dim blk As VeltaNoGraphicalBlock = TryCast(Me.MainVeltaNoGraphicalElement, VeltaNoGraphicalBlock)
+        Dim GraphicalObjectStructure As VeltaNoGraphicalObject = TryCast(MainVeltaNoGraphicalElement, VeltaNoGraphicalObject)
 
         ' The reference cross is drawn only for a graphical object that is also a block or a
         ' grouping.
         If GraphicalObjectStructure Is Nothing = False Then
 
-            Dim grouping As SkyCadGraphicalGrouping = TryCast(MainSkyCadGraphicalElement, SkyCadGraphicalGrouping)
+            Dim grouping As VeltaNoGraphicalGrouping = TryCast(MainVeltaNoGraphicalElement, VeltaNoGraphicalGrouping)
 
             If blk Is Nothing = False OrElse grouping Is Nothing = False Then
 
-                GraphicalObjectStructure.DrawReferenceCross(Me.MainSkyCadGraphicalElement, GraphicalDisplayGraphics, Me.ZoomRatio, False, Me.BackColor, Me.OffSet, True, False, 0, 1.0F, Me.RootGraphicalEditorItem.SourceSkyCadGraphicalElement.GetCurrentOffset(ZoomRatio, Nothing))
+                GraphicalObjectStructure.DrawReferenceCross(Me.MainVeltaNoGraphicalElement, GraphicalDisplayGraphics, Me.ZoomRatio, False, Me.BackColor, Me.OffSet, True, False, 0, 1.0F, Me.RootGraphicalEditorItem.SourceVeltaNoGraphicalElement.GetCurrentOffset(ZoomRatio, Nothing))
 
             End If
 
@@ -155,7 +155,7 @@ Partial Public Class SkyCadGraphicalDisplay
 
                 Case Else
 
-                    Dim TemporaryGraphicalObject As SkyCadDictionary = Me.GetRelevantGraphicalContextForAdjustedMousePosition
+                    Dim TemporaryGraphicalObject As VeltaNoDictionary = Me.GetRelevantGraphicalContextForAdjustedMousePosition
 
                     Select Case Me.GetView.ShowGrid
 
@@ -174,7 +174,7 @@ Partial Public Class SkyCadGraphicalDisplay
                             ' Without the grid, the scaled point is snapped to the nearest axis of
                             ' the relevant context, and the result is written back into
                             ' ScaledMousePosition.
-                            Me.RootGraphicalEditorItem.SourceSkyCadGraphicalElement.SnapAxisCollector.GetPointToAxis(ScaledMousePosition, TemporaryGraphicalObject, Me.ScaledAndUnadjustedMouseDelta, ScaledMousePosition)
+                            Me.RootGraphicalEditorItem.SourceVeltaNoGraphicalElement.SnapAxisCollector.GetPointToAxis(ScaledMousePosition, TemporaryGraphicalObject, Me.ScaledAndUnadjustedMouseDelta, ScaledMousePosition)
 
                             ScaledMousePosition = RootGraphicalEditorItem.GetPositionRelativeToGraphicalDisplay(ScaledMousePosition, True)
 
@@ -201,40 +201,40 @@ Partial Public Class SkyCadGraphicalDisplay
             Return Nothing
         End Try
     End Function
-    Public Function GetRelevantGraphicalContextForAdjustedMousePosition() As SkyCadDictionary
+    Public Function GetRelevantGraphicalContextForAdjustedMousePosition() As VeltaNoDictionary
 
         Try
 
-            Dim UI As SkyCadView = Me.GetView
+            Dim UI As VeltaNoView = Me.GetView
 
             If UI Is Nothing Then Return Nothing
 
-            Dim MyForm As SkyCadEditorForm = UI.ParentSkyCadEditorForm
+            Dim MyForm As VeltaNoEditorForm = UI.ParentVeltaNoEditorForm
 
             If MyForm Is Nothing Then Return Nothing
 
-            Dim FirstGraphicalEditorItem As SkyCadGraphicalEditorItem = Nothing
+            Dim FirstGraphicalEditorItem As VeltaNoGraphicalEditorItem = Nothing
 
             If MyForm.AreSelectedObjectsGraphicalEditorItems = True Then
-                FirstGraphicalEditorItem = TryCast(MyForm.SelectedSkyCadUIItems.InnerList(0), SkyCadGraphicalEditorItem)
+                FirstGraphicalEditorItem = TryCast(MyForm.SelectedVeltaNoUIItems.InnerList(0), VeltaNoGraphicalEditorItem)
 
-                If FirstGraphicalEditorItem Is Nothing OrElse FirstGraphicalEditorItem.SourceSkyCadGraphicalElement Is Nothing Then Return Nothing
+                If FirstGraphicalEditorItem Is Nothing OrElse FirstGraphicalEditorItem.SourceVeltaNoGraphicalElement Is Nothing Then Return Nothing
 
             End If
 
-            Dim ActiveSnapAxis As List(Of SkyCadSnapAxis) = Nothing
+            Dim ActiveSnapAxis As List(Of VeltaNoSnapAxis) = Nothing
 
-            If FirstGraphicalEditorItem Is Nothing = False Then ActiveSnapAxis = FirstGraphicalEditorItem.SourceSkyCadGraphicalElement.OwnedSnapAxis(FirstGraphicalEditorItem.GraphicalContext)
+            If FirstGraphicalEditorItem Is Nothing = False Then ActiveSnapAxis = FirstGraphicalEditorItem.SourceVeltaNoGraphicalElement.OwnedSnapAxis(FirstGraphicalEditorItem.GraphicalContext)
 
             ' The first true case wins. While a paste is initialised, a clipboard holding
             ' non-graphical objects still skips the later cases and returns Nothing.
             Select Case True
 
                 Case Me.PasteInitialised
-                    If SkyCadGlobalStuff.Session.ClipBoard.AreCopiedObjectsGraphicalObjects Then
+                    If VeltaNoGlobalStuff.Session.ClipBoard.AreCopiedObjectsGraphicalObjects Then
 
-                        Dim NewContext As New SkyCadDictionary
-                        NewContext.Add(SkyCadGlobalStuff.Session.ClipBoard.CopiedObjets.CopiedSourceObjects(0), "")
+                        Dim NewContext As New VeltaNoDictionary
+                        NewContext.Add(VeltaNoGlobalStuff.Session.ClipBoard.CopiedObjets.CopiedSourceObjects(0), "")
 
                         Return NewContext
 
@@ -249,7 +249,7 @@ Partial Public Class SkyCadGraphicalDisplay
                 ' the first selected item owns at least one axis.
                 Case FirstGraphicalEditorItem Is Nothing = False AndAlso ActiveSnapAxis Is Nothing = False AndAlso ActiveSnapAxis.Count > 0 AndAlso Me.ScaledAndUnadjustedMouseDelta.IsEmpty = False
 
-                    Dim NewContext As New SkyCadDictionary
+                    Dim NewContext As New VeltaNoDictionary
 
                     NewContext.Add(FirstGraphicalEditorItem.SourceLayoutInstance, "")
 
@@ -258,7 +258,7 @@ Partial Public Class SkyCadGraphicalDisplay
                 ' While a layout is pending, it alone forms the context.
                 Case Me.LayoutPending = True
 
-                    Dim NewDictionary As New SkyCadDictionary
+                    Dim NewDictionary As New VeltaNoDictionary
                     NewDictionary.Add(Me.PendingLayout, "")
 
                     Return NewDictionary
@@ -274,10 +274,10 @@ Partial Public Class SkyCadGraphicalDisplay
         Return Nothing
 
     End Function
-    Private Function GetMousePositionOffSet(ByVal SelectedGraphicalItem As SkyCadGraphicalEditorItem, ByVal ScaledMousePosition As Point) As Point
+    Private Function GetMousePositionOffSet(ByVal SelectedGraphicalItem As VeltaNoGraphicalEditorItem, ByVal ScaledMousePosition As Point) As Point
         ' The result is the vector from the mouse to the item's context position. Example: item
         ' (100,50) and mouse (90,60) give (10,-10).
-        Dim ScaledItemLocation As Point = SelectedGraphicalItem.SourceSkyCadGraphicalElement.GetContextPosition(SelectedGraphicalItem.GraphicalContext, False, 0)
+        Dim ScaledItemLocation As Point = SelectedGraphicalItem.SourceVeltaNoGraphicalElement.GetContextPosition(SelectedGraphicalItem.GraphicalContext, False, 0)
         Return New Point(ScaledItemLocation.X - ScaledMousePosition.X, ScaledItemLocation.Y - ScaledMousePosition.Y)
     End Function
 
@@ -287,18 +287,18 @@ Partial Public Class SkyCadGraphicalDisplay
         ' is no multiphase item, no selection, or no thumbnail connection.
         If Me.ConnectionInsertionPoints.Count = 0 Then Return SnappedOnGridMouseLocation
 
-        Dim MultiPhaseItem As SkyCadRibbonItem = Me.GetView.ParentSkyCadEditorForm.MainEditorContainer.LibraryEditor.MultiPhaseItem
+        Dim MultiPhaseItem As VeltaNoRibbonItem = Me.GetView.ParentVeltaNoEditorForm.MainEditorContainer.LibraryEditor.MultiPhaseItem
 
         If MultiPhaseItem Is Nothing Then Return SnappedOnGridMouseLocation
 
-        If Me.GetView.ParentSkyCadUI.SelectedSkyCadUIItems.Count = 0 Then Return SnappedOnGridMouseLocation
+        If Me.GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Count = 0 Then Return SnappedOnGridMouseLocation
 
 
-        Dim ThumbnailViewerItem As SkyCadThumbnailViewerItem = TryCast(Me.GetView.ParentSkyCadUI.SelectedSkyCadUIItems(0), SkyCadThumbnailViewerItem)
+        Dim ThumbnailViewerItem As VeltaNoThumbnailViewerItem = TryCast(Me.GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems(0), VeltaNoThumbnailViewerItem)
 
         If ThumbnailViewerItem Is Nothing Then Return SnappedOnGridMouseLocation
 
-        Dim ThumbnailConnection As SkyCadConnection = ThumbnailViewerItem.ThumbnailConnectionObject
+        Dim ThumbnailConnection As VeltaNoConnection = ThumbnailViewerItem.ThumbnailConnectionObject
 
         If ThumbnailConnection Is Nothing Then Return SnappedOnGridMouseLocation
 
@@ -313,15 +313,15 @@ Partial Public Class SkyCadGraphicalDisplay
                 Select Case My.Computer.Keyboard.ShiftKeyDown
                     Case True
                         Select Case ThumbnailConnection.Orthogonal
-                            Case SkyCadGraphicalObject.OrthogonalModes.Off
+                            Case VeltaNoGraphicalObject.OrthogonalModes.Off
                                 AdjustedMousePosition = GetOrthogonalPointV2(Me.ConnectionInsertionPoints(0), SnappedOnGridMouseLocation, ThumbnailConnection.Orthogonal)
                             Case Else
-                                AdjustedMousePosition = GetOrthogonalPointV2(Me.ConnectionInsertionPoints(0), SnappedOnGridMouseLocation, SkyCadGraphicalObject.OrthogonalModes.Off)
+                                AdjustedMousePosition = GetOrthogonalPointV2(Me.ConnectionInsertionPoints(0), SnappedOnGridMouseLocation, VeltaNoGraphicalObject.OrthogonalModes.Off)
                         End Select
                     Case Else
                         Select Case ThumbnailConnection.Orthogonal
-                            Case SkyCadGraphicalObject.OrthogonalModes.Off
-                                AdjustedMousePosition = GetOrthogonalPointV2(Me.ConnectionInsertionPoints(0), SnappedOnGridMouseLocation, SkyCadGraphicalObject.OrthogonalModes.Off)
+                            Case VeltaNoGraphicalObject.OrthogonalModes.Off
+                                AdjustedMousePosition = GetOrthogonalPointV2(Me.ConnectionInsertionPoints(0), SnappedOnGridMouseLocation, VeltaNoGraphicalObject.OrthogonalModes.Off)
                             Case Else
                                 AdjustedMousePosition = GetOrthogonalPointV2(Me.ConnectionInsertionPoints(0), SnappedOnGridMouseLocation, ThumbnailConnection.Orthogonal)
                         End Select
@@ -360,7 +360,7 @@ Partial Public Class SkyCadGraphicalDisplay
     End Function
     Private Function GetMultiPhaseSemiOrthogonalPoint(ByVal SnappedOnGridMouseLocation As Point) As Point
 
-        Dim GridStep As Integer = Me.MainSkyCadGraphicalElement.Environment(True).GridStep
+        Dim GridStep As Integer = Me.MainVeltaNoGraphicalElement.Environment(True).GridStep
 
         Dim RefPoint As Point
 
@@ -376,7 +376,7 @@ Partial Public Class SkyCadGraphicalDisplay
         ' the horizontal.
         SemiOrthogonalPoint.X += GridStep
 
-        Dim Angle As Single = SkyCadGraphicalObject.GetAngleBetweenLines(SemiOrthogonalPoint, RefPoint, SnappedOnGridMouseLocation, False)
+        Dim Angle As Single = VeltaNoGraphicalObject.GetAngleBetweenLines(SemiOrthogonalPoint, RefPoint, SnappedOnGridMouseLocation, False)
 
         Dim AdjustedSemiOrthogonalPoint As Point = Nothing
 
@@ -482,14 +482,14 @@ Partial Public Class SkyCadGraphicalDisplay
     ''' <param name="BasePosition">The base position.</param>
     ''' <param name="AdjustedMousePosition">The adjusted mouse position.</param>
     ''' <param name="OrthogonalMode">The current orthogonal mode.</param>
-    Private Function GetOrthogonalPointV2(ByVal BasePosition As Point, ByVal AdjustedMousePosition As Point, ByVal OrthogonalMode As SkyCadGraphicalObject.OrthogonalModes) As Point
+    Private Function GetOrthogonalPointV2(ByVal BasePosition As Point, ByVal AdjustedMousePosition As Point, ByVal OrthogonalMode As VeltaNoGraphicalObject.OrthogonalModes) As Point
         Dim AdjustedLocation As Point = Nothing
 
-        If OrthogonalMode = SkyCadGraphicalObject.OrthogonalModes.Off Then Return AdjustedMousePosition
+        If OrthogonalMode = VeltaNoGraphicalObject.OrthogonalModes.Off Then Return AdjustedMousePosition
 
         Dim RoundModes As Boolean = False
 
-        If OrthogonalMode = SkyCadGraphicalObject.OrthogonalModes.RoundedOrthogonal Then RoundModes = True
+        If OrthogonalMode = VeltaNoGraphicalObject.OrthogonalModes.RoundedOrthogonal Then RoundModes = True
 
         Dim XDelta As Integer = AdjustedMousePosition.X - BasePosition.X
         Dim yDelta As Integer = AdjustedMousePosition.Y - BasePosition.Y
@@ -532,20 +532,20 @@ Partial Public Class SkyCadGraphicalDisplay
 #End Region
 
 #Region "Object Creation Management"
-    Public Sub AddDrawingObject(ByVal RibbonItem As SkyCadRibbonItem)
+    Public Sub AddDrawingObject(ByVal RibbonItem As VeltaNoRibbonItem)
 
         ' Creation state is cleared before the status check, so a disabled item still cancels any
         ' object in creation.
         ResetObjectInCreation(Nothing)
 
-        If RibbonItem.Status = SkyCadRibbonItem.Statuses.NotEnabled Then Exit Sub
+        If RibbonItem.Status = VeltaNoRibbonItem.Statuses.NotEnabled Then Exit Sub
 
         ResetObjectInCreation(RibbonItem)
 
         Select Case RibbonItem.FunctionCall
             Case "CreateImage"
 
-                Dim FilePath As String = SkyCadGlobalStuff.Session.ActiveUI.ShowOpenFileDialog(Me.RootGraphicalEditorItem.SourceSkyCadObject.Environment(True).ImagesPath, "", "")
+                Dim FilePath As String = VeltaNoGlobalStuff.Session.ActiveUI.ShowOpenFileDialog(Me.RootGraphicalEditorItem.SourceVeltaNoObject.Environment(True).ImagesPath, "", "")
 
                 ' A Nothing path from the dialog closes the function call and disables the ribbon
                 ' item, so no image insertion stays pending.
@@ -555,7 +555,7 @@ Partial Public Class SkyCadGraphicalDisplay
 
                     Me.Invalidate()
 
-                    RibbonItem.Status = SkyCadRibbonItem.Statuses.NotEnabled
+                    RibbonItem.Status = VeltaNoRibbonItem.Statuses.NotEnabled
 
                     Exit Sub
 
@@ -563,45 +563,45 @@ Partial Public Class SkyCadGraphicalDisplay
 
                 ' The chosen path is kept on the shared static so a later image creation can read
                 ' it.
-                SkyCadImageObject.LastSelectedImageFilePath = FilePath
+                VeltaNoImageObject.LastSelectedImageFilePath = FilePath
 
         End Select
 
     End Sub
-    Private Sub SetObjectCreationMode(ByVal ObjectInCreation As SkyCadGraphicalObject, ByVal NumberOfConstructionPointsNeeded As Integer)
+    Private Sub SetObjectCreationMode(ByVal ObjectInCreation As VeltaNoGraphicalObject, ByVal NumberOfConstructionPointsNeeded As Integer)
         Me.ObjectInCreation = ObjectInCreation
-        Me.SourceSkyCadObject = Me.ObjectInCreation
+        Me.SourceVeltaNoObject = Me.ObjectInCreation
         Me.NumberOfConstructionPointForCreation = NumberOfConstructionPointsNeeded
         ' The new object starts with its construction points flagged as not yet created.
         Me.InitialObjectInCreationConstructionPointsCreated = False
-        Dim NewGraphicalEditorItem As New SkyCadGraphicalEditorItem(Me.ObjectInCreation, Me, Nothing)
+        Dim NewGraphicalEditorItem As New VeltaNoGraphicalEditorItem(Me.ObjectInCreation, Me, Nothing)
         NewGraphicalEditorItem.Selected = True
     End Sub
 
 
 #End Region
 
-    Public Sub InitialiseRotateObject(ByVal RibbonItem As SkyCadRibbonItem)
+    Public Sub InitialiseRotateObject(ByVal RibbonItem As VeltaNoRibbonItem)
 
         If Me.GetView Is Nothing Then Exit Sub
 
-        If Me.GetView.ParentSkyCadEditorForm Is Nothing Then Exit Sub
+        If Me.GetView.ParentVeltaNoEditorForm Is Nothing Then Exit Sub
 
         ' Rotation starts only when the form reports rotation as enabled.
-        If Me.GetView.ParentSkyCadEditorForm.CheckForRotateEnable = False Then Exit Sub
+        If Me.GetView.ParentVeltaNoEditorForm.CheckForRotateEnable = False Then Exit Sub
 
-        If RibbonItem.Status = SkyCadRibbonItem.Statuses.NotEnabled Then
+        If RibbonItem.Status = VeltaNoRibbonItem.Statuses.NotEnabled Then
 
             Me.CloseGraphicalEditorUserFunctionCall("CancelRotateObject")
 
         Else
 
             ' The current angle is recorded before the rotate function is initialised.
-            Dim ItemToRotate As SkyCadGraphicalEditorItem = TryCast(Me.GetView.ParentSkyCadUI.SelectedSkyCadUIItems(0), SkyCadGraphicalEditorItem)
+            Dim ItemToRotate As VeltaNoGraphicalEditorItem = TryCast(Me.GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems(0), VeltaNoGraphicalEditorItem)
 
-            Me.InitialAngleValue = ItemToRotate.SourceSkyCadGraphicalElement.Angle(Nothing)
+            Me.InitialAngleValue = ItemToRotate.SourceVeltaNoGraphicalElement.Angle(Nothing)
 
-            SkyCadGlobalStuff.Session.InitialiseUserFunctionCall("InitialiseRotateObject", False)
+            VeltaNoGlobalStuff.Session.InitialiseUserFunctionCall("InitialiseRotateObject", False)
 
             Me.Invalidate()
 
@@ -614,20 +614,20 @@ Partial Public Class SkyCadGraphicalDisplay
 
         If Me.GetView Is Nothing Then Exit Sub
 
-        If Me.GetView.ParentSkyCadUI Is Nothing Then Exit Sub
+        If Me.GetView.ParentVeltaNoUI Is Nothing Then Exit Sub
 
-        If Me.GetView.ParentSkyCadUI.SelectedSkyCadUIItems.Count = 0 Then Exit Sub
+        If Me.GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Count = 0 Then Exit Sub
 
-        Dim GraphicalItem As SkyCadGraphicalEditorItem = TryCast(Me.GetView.ParentSkyCadUI.SelectedSkyCadUIItems(0), SkyCadGraphicalEditorItem)
+        Dim GraphicalItem As VeltaNoGraphicalEditorItem = TryCast(Me.GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems(0), VeltaNoGraphicalEditorItem)
 
-        If GraphicalItem Is Nothing = False AndAlso GraphicalItem.SourceSkyCadGraphicalElement Is Nothing = False Then InitialAngleValue = GraphicalItem.SourceSkyCadGraphicalElement.Angle(Nothing)
+        If GraphicalItem Is Nothing = False AndAlso GraphicalItem.SourceVeltaNoGraphicalElement Is Nothing = False Then InitialAngleValue = GraphicalItem.SourceVeltaNoGraphicalElement.Angle(Nothing)
 
     End Sub
 
     Public Sub RotateObject()
 
         ' Refresh suspension is lifted before the call is closed.
-        SkyCadGlobalStuff.Session.SuspendRefresh = False
+        VeltaNoGlobalStuff.Session.SuspendRefresh = False
 
         Me.CloseGraphicalEditorUserFunctionCall("RotateObject")
 
@@ -636,11 +636,11 @@ Partial Public Class SkyCadGraphicalDisplay
 
         If Me.GetView Is Nothing Then Exit Sub
 
-        If Me.GetView.ParentSkyCadEditorForm Is Nothing Then Exit Sub
+        If Me.GetView.ParentVeltaNoEditorForm Is Nothing Then Exit Sub
 
-        If Me.GetView.ParentSkyCadEditorForm.CheckForCreateGroupingEnable = False Then Exit Sub
+        If Me.GetView.ParentVeltaNoEditorForm.CheckForCreateGroupingEnable = False Then Exit Sub
 
-        Dim NewBlockClass As SkyCadClass = Nothing
+        Dim NewBlockClass As VeltaNoClass = Nothing
 
         ' With Shift held, the user picks the block class in an explorer; otherwise the "Work
         ' block" class is used.
@@ -648,37 +648,37 @@ Partial Public Class SkyCadGraphicalDisplay
 
             Case True
 
-                Dim TestGraphicalBlock As SkyCadClass = Me.SourceSkyCadObject.Environment(True).GetClassByName("Graphical block")
+                Dim TestGraphicalBlock As VeltaNoClass = Me.SourceVeltaNoObject.Environment(True).GetClassByName("Graphical block")
 
                 If TestGraphicalBlock Is Nothing Then
-                    SkyCadGlobalStuff.Session.ShowMessage("Can't locate Graphical Block class." & vbCrLf & vbCrLf & "Block creation cancelled.", Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Error)
+                    VeltaNoGlobalStuff.Session.ShowMessage("Can't locate Graphical Block class." & vbCrLf & vbCrLf & "Block creation cancelled.", Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Error)
                     Exit Sub
                 End If
 
-                Dim LayoutQuery As Dictionary(Of String, SkyCadExplorerQuery) = TestGraphicalBlock.Environment(True).GetNativeQueryForObjet(TestGraphicalBlock, Nothing)
+                Dim LayoutQuery As Dictionary(Of String, VeltaNoExplorerQuery) = TestGraphicalBlock.Environment(True).GetNativeQueryForObjet(TestGraphicalBlock, Nothing)
 
-                Dim Query As SkyCadExplorerQuery = Nothing
+                Dim Query As VeltaNoExplorerQuery = Nothing
 
                 If LayoutQuery.ContainsKey("Classes") Then Query = LayoutQuery("Classes")
 
-                Dim ObjectList As List(Of SkyCadObject) = Me.GetView.ParentSkyCadForm.ShowExplorer(TestGraphicalBlock,
-                                                                               SkyCadInterfaces.SkyCadViewSetups.NormalView,
-                                                                               SkyCadInterfaces.TreeViewSetups.MultiSelect,
+                Dim ObjectList As List(Of VeltaNoObject) = Me.GetView.ParentVeltaNoForm.ShowExplorer(TestGraphicalBlock,
+                                                                               VeltaNoInterfaces.VeltaNoViewSetups.NormalView,
+                                                                               VeltaNoInterfaces.TreeViewSetups.MultiSelect,
                                                                                "", Query, True, "", False, False, False, False)
 
                 ' Cancelling the explorer or selecting nothing resets the idle functions and
                 ' creates no block.
                 If ObjectList Is Nothing OrElse ObjectList.Count = 0 Then
 
-                    Me.GetView.ParentSkyCadForm.ResetIdleFunctions()
+                    Me.GetView.ParentVeltaNoForm.ResetIdleFunctions()
                     Exit Sub
 
                 End If
 
-                NewBlockClass = TryCast(ObjectList(0), SkyCadClass)
+                NewBlockClass = TryCast(ObjectList(0), VeltaNoClass)
 
                 If NewBlockClass Is Nothing Then
-                    SkyCadGlobalStuff.Session.ShowMessage("You must select a Graphical Object class." & vbCrLf & vbCrLf & "Block creation cancelled.", Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Error)
+                    VeltaNoGlobalStuff.Session.ShowMessage("You must select a Graphical Object class." & vbCrLf & vbCrLf & "Block creation cancelled.", Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Error)
 
                     Exit Sub
 
@@ -686,13 +686,13 @@ Partial Public Class SkyCadGraphicalDisplay
 
             Case Else
 
-                NewBlockClass = Me.SourceSkyCadObject.Environment(True).GetClassByName("Work block")
+                NewBlockClass = Me.SourceVeltaNoObject.Environment(True).GetClassByName("Work block")
 
         End Select
 
         Me.BlockCreatingClass = NewBlockClass
 
-        SkyCadGlobalStuff.Session.InitialiseUserFunctionCall("CreateGraphicalBlock", False)
+        VeltaNoGlobalStuff.Session.InitialiseUserFunctionCall("CreateGraphicalBlock", False)
 
         ' The class setting decides the flow. A value of 0 creates the block at once with no
         ' points; 1 waits for one click with the cross drawn. Any other value initialises the
@@ -708,27 +708,27 @@ Partial Public Class SkyCadGraphicalDisplay
 
                 Me.DrawCross = True
 
-                SkyCadGlobalStuff.Session.ShowMessage(SkyCadGlobalStuff.Session.Messages.GetMessage("SkyCadGraphicalBlock_SetInsertionPoint"))
+                VeltaNoGlobalStuff.Session.ShowMessage(VeltaNoGlobalStuff.Session.Messages.GetMessage("VeltaNoGraphicalBlock_SetInsertionPoint"))
 
         End Select
 
     End Sub
 
-    Public Function CreateTitleBlock() As SkyCadTitleBlock
+    Public Function CreateTitleBlock() As VeltaNoTitleBlock
 
         If Me.GetView Is Nothing Then Return Nothing
 
-        If Me.GetView.ParentSkyCadEditorForm Is Nothing Then Return Nothing
+        If Me.GetView.ParentVeltaNoEditorForm Is Nothing Then Return Nothing
 
-        If Me.GetView.ParentSkyCadEditorForm.CheckForCreateGroupingEnable = False Then Return Nothing
+        If Me.GetView.ParentVeltaNoEditorForm.CheckForCreateGroupingEnable = False Then Return Nothing
 
-        Me.BlockCreatingClass = SkyCadGlobalStuff.Session.Environment(True).GetClassByName("Title Block")
+        Me.BlockCreatingClass = VeltaNoGlobalStuff.Session.Environment(True).GetClassByName("Title Block")
 
-        SkyCadGlobalStuff.Session.InitialiseUserFunctionCall("CreateTitleBlock", False)
+        VeltaNoGlobalStuff.Session.InitialiseUserFunctionCall("CreateTitleBlock", False)
 
         ' A title block is created at once with no clicks, and the call is closed before
-        ' returning. The result is Nothing when the created block is not a SkyCadTitleBlock.
-        Dim TitleBlock As SkyCadTitleBlock = TryCast(CreateBlockAfterClicks(New List(Of Point)), SkyCadTitleBlock)
+        ' returning. The result is Nothing when the created block is not a VeltaNoTitleBlock.
+        Dim TitleBlock As VeltaNoTitleBlock = TryCast(CreateBlockAfterClicks(New List(Of Point)), VeltaNoTitleBlock)
 
         If TitleBlock Is Nothing = False Then TitleBlock.DrawContour = True
 
@@ -743,22 +743,22 @@ Partial Public Class SkyCadGraphicalDisplay
 
         If Me.GetView Is Nothing Then Exit Sub
 
-        If Me.GetView.ParentSkyCadEditorForm Is Nothing Then Exit Sub
+        If Me.GetView.ParentVeltaNoEditorForm Is Nothing Then Exit Sub
 
-        If Me.GetView.ParentSkyCadEditorForm.CheckForCreateGroupingEnable = False Then Exit Sub
+        If Me.GetView.ParentVeltaNoEditorForm.CheckForCreateGroupingEnable = False Then Exit Sub
 
-        Dim TestGraphicalGrouping As SkyCadClass = Me.SourceSkyCadObject.Environment(True).GetClassByName("Graphical grouping")
+        Dim TestGraphicalGrouping As VeltaNoClass = Me.SourceVeltaNoObject.Environment(True).GetClassByName("Graphical grouping")
 
         If TestGraphicalGrouping Is Nothing Then
 
-            SkyCadGlobalStuff.Session.ShowMessage("Can't locate Graphical grouping class." & vbCrLf & vbCrLf & "Block creation cancelled.", Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Error)
+            VeltaNoGlobalStuff.Session.ShowMessage("Can't locate Graphical grouping class." & vbCrLf & vbCrLf & "Block creation cancelled.", Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Error)
 
             Exit Sub
 
         End If
 
 
-        SkyCadGlobalStuff.Session.InitialiseUserFunctionCall("CreateSubSchematic", False)
+        VeltaNoGlobalStuff.Session.InitialiseUserFunctionCall("CreateSubSchematic", False)
 
         ' This follows the same 0-or-1 rule as block creation, read from the grouping class
         ' setting.
@@ -773,7 +773,7 @@ Partial Public Class SkyCadGraphicalDisplay
 
                 Me.DrawCross = True
 
-                SkyCadGlobalStuff.Session.ShowMessage(SkyCadGlobalStuff.Session.Messages.GetMessage("SkyCadGraphicalGrouping_SetInsertionPoint"))
+                VeltaNoGlobalStuff.Session.ShowMessage(VeltaNoGlobalStuff.Session.Messages.GetMessage("VeltaNoGraphicalGrouping_SetInsertionPoint"))
 
         End Select
 
@@ -791,20 +791,20 @@ Partial Public Class SkyCadGraphicalDisplay
                     ' the next click starts fresh.
                     Me.CreateBlockAfterClicks(Me.UserClicks)
 
-                    Me.GetView.ParentSkyCadEditorForm.ResetIdleFunctions()
+                    Me.GetView.ParentVeltaNoEditorForm.ResetIdleFunctions()
 
                 Case "CreateGraphicalGrouping"
 
                     Me.CreateSubSchematicAfterClicks(Me.UserClicks)
 
-                    Me.GetView.ParentSkyCadEditorForm.ResetIdleFunctions()
+                    Me.GetView.ParentVeltaNoEditorForm.ResetIdleFunctions()
 
             End Select
 
         Catch ex As Exception
 
             ' Any failure puts the form back to idle rather than leaving a function half-run.
-            If Me.GetView Is Nothing = False AndAlso Me.GetView.ParentSkyCadForm Is Nothing = False Then Me.GetView.ParentSkyCadForm.SetToIdle(True, True)
+            If Me.GetView Is Nothing = False AndAlso Me.GetView.ParentVeltaNoForm Is Nothing = False Then Me.GetView.ParentVeltaNoForm.SetToIdle(True, True)
 
         End Try
 

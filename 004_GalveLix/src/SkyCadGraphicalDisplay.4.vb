@@ -1,46 +1,46 @@
 Imports InputDialogLibrary
 Imports ElviNo
-Imports ElviNo.SkyCadTooTipsManager
+Imports ElviNo.VeltaNoTooTipsManager
 Imports ElviNo.GraphicalObjects
 Imports ElviNo.WorkObjects
-Imports ElviNo.SkyCadInterfaces
-Imports ElviNo.SkyCadEnumerations
+Imports ElviNo.VeltaNoInterfaces
+Imports ElviNo.VeltaNoEnumerations
 Imports RalraRia
 Imports WW.Cad.Model.Entities
 Imports WW.Cad.Base
 Imports WW.Math
 Imports System.Runtime.InteropServices
 
-Partial Public Class SkyCadGraphicalDisplay
+Partial Public Class VeltaNoGraphicalDisplay
     Inherits PictureBox
-    Implements ISkyCadScrollableControl
-    Implements ISkyCadGraphicalDisplay
+    Implements IVeltaNoScrollableControl
+    Implements IVeltaNoGraphicalDisplay
 
     ''' <summary>
     ''' Draws a preview of the clipboard objects at the mouse while a paste is pending. It draws
     ''' nothing when the clipboard is empty or holds non-graphical objects.
     ''' </summary>
     Private Sub DrawObjectsToPasteIfNeeded(ByVal GraphicalDisplayGraphics As Graphics)
-        If Not SkyCadGlobalStuff.Session.ClipBoard.AreCopiedObjectsGraphicalObjects Then Exit Sub
+        If Not VeltaNoGlobalStuff.Session.ClipBoard.AreCopiedObjectsGraphicalObjects Then Exit Sub
         If Not PasteInitialised Then Exit Sub
-        If SkyCadGlobalStuff.Session.ClipBoard.CopiedObjets.CopiedSourceObjects.Count = 0 Then Exit Sub
-        Dim MovingDictionary As New SkyCadDictionary
-        MovingDictionary.Add(Me.RootGraphicalEditorItem.SourceSkyCadGraphicalElement)
+        If VeltaNoGlobalStuff.Session.ClipBoard.CopiedObjets.CopiedSourceObjects.Count = 0 Then Exit Sub
+        Dim MovingDictionary As New VeltaNoDictionary
+        MovingDictionary.Add(Me.RootGraphicalEditorItem.SourceVeltaNoGraphicalElement)
         Dim ScaledRelatizeOffSet As Point = Me.RootGraphicalEditorItem.GetPositionRelativeToGraphicalDisplay(PasteOffSet)
         Dim UnInvertedMousePosition As Point = New Point(CurrentMousePosition.X, Height - CurrentMousePosition.Y)
         ' The paste offset is subtracted so the grabbed point of the copied objects stays under
         ' the cursor. The actual paste applies the same offset.
         Dim ScaledRelativePosition As Point = New Point(UnInvertedMousePosition.X - ScaledRelatizeOffSet.X, UnInvertedMousePosition.Y - ScaledRelatizeOffSet.Y)
         ScaledRelativePosition.Offset(OffSet)
-        For Each SkyCadWorkObject As SkyCadWorkObject In SkyCadGlobalStuff.Session.ClipBoard.CopiedObjets.CopiedSourceObjects
-            If SkyCadWorkObject.IsValid Then
-                Dim SkyCadGraphicalObject As SkyCadGraphicalObject = TryCast(SkyCadWorkObject, SkyCadGraphicalObject)
-                If SkyCadGraphicalObject IsNot Nothing Then
+        For Each VeltaNoWorkObject As VeltaNoWorkObject In VeltaNoGlobalStuff.Session.ClipBoard.CopiedObjets.CopiedSourceObjects
+            If VeltaNoWorkObject.IsValid Then
+                Dim VeltaNoGraphicalObject As VeltaNoGraphicalObject = TryCast(VeltaNoWorkObject, VeltaNoGraphicalObject)
+                If VeltaNoGraphicalObject IsNot Nothing Then
                     ' Each object is added to a new dictionary built from MovingDictionary, so
                     ' MovingDictionary itself keeps only the root element across iterations.
-                    Dim NewMovingDictionary As New SkyCadDictionary(MovingDictionary)
-                    NewMovingDictionary.Add(SkyCadGraphicalObject)
-                    SkyCadGraphicalObject.DrawSelected(NewMovingDictionary, GraphicalDisplayGraphics, ZoomRatio, BackColor, GetView.IsActiveView, ScaledRelativePosition, True, True, True, 0, 1.0, New Point, MainSkyCadGraphicalElement.GetCurrentOffset(ZoomRatio))
+                    Dim NewMovingDictionary As New VeltaNoDictionary(MovingDictionary)
+                    NewMovingDictionary.Add(VeltaNoGraphicalObject)
+                    VeltaNoGraphicalObject.DrawSelected(NewMovingDictionary, GraphicalDisplayGraphics, ZoomRatio, BackColor, GetView.IsActiveView, ScaledRelativePosition, True, True, True, 0, 1.0, New Point, MainVeltaNoGraphicalElement.GetCurrentOffset(ZoomRatio))
                 End If
             End If
         Next
@@ -49,9 +49,9 @@ Partial Public Class SkyCadGraphicalDisplay
     Private Sub DrawListBlockBeingSplit(ByVal GraphicalDisplayGraphics As Graphics)
         If Not ListBlockBeingSplit Then Exit Sub
         Dim InvertedMousePosition As Point = New Point(CurrentMousePosition.X, Height - CurrentMousePosition.Y)
-        Dim MovingDictionary As New SkyCadDictionary
-        MovingDictionary.Add(GetView.ParentSkyCadEditorForm.ListBlockToSplit)
-        GetView.ParentSkyCadEditorForm.ListBlockToSplit.DrawSelected(MovingDictionary, GraphicalDisplayGraphics, ZoomRatio, BackColor, False, InvertedMousePosition, True, False, True, 0, 1.0, Me.RootGraphicalEditorItem.SourceSkyCadGraphicalElement.GetCurrentOffset(ZoomRatio), Nothing)
+        Dim MovingDictionary As New VeltaNoDictionary
+        MovingDictionary.Add(GetView.ParentVeltaNoEditorForm.ListBlockToSplit)
+        GetView.ParentVeltaNoEditorForm.ListBlockToSplit.DrawSelected(MovingDictionary, GraphicalDisplayGraphics, ZoomRatio, BackColor, False, InvertedMousePosition, True, False, True, 0, 1.0, Me.RootGraphicalEditorItem.SourceVeltaNoGraphicalElement.GetCurrentOffset(ZoomRatio), Nothing)
     End Sub
 
     ''' <summary>
@@ -66,43 +66,43 @@ Partial Public Class SkyCadGraphicalDisplay
         If Not ThumbnailInsertPending Then Exit Sub
         If Not MouseOverDisplay Then Exit Sub
         If GetView.IsMainView Then Exit Sub
-        Dim UserForm As SkyCadEditorForm = TryCast(GetView.ParentSkyCadForm, SkyCadEditorForm)
+        Dim UserForm As VeltaNoEditorForm = TryCast(GetView.ParentVeltaNoForm, VeltaNoEditorForm)
         ' The first selected UI item is taken as the thumbnail being inserted.
-        Dim SkyCadThumbnailViewerItem As SkyCadThumbnailViewerItem = TryCast(UserForm.SelectedSkyCadUIItems(0), SkyCadThumbnailViewerItem)
+        Dim VeltaNoThumbnailViewerItem As VeltaNoThumbnailViewerItem = TryCast(UserForm.SelectedVeltaNoUIItems(0), VeltaNoThumbnailViewerItem)
         ' The preview angle comes from the mouse position, just as the angle of the real insert
         ' does.
-        Dim Angle As Integer = RootGraphicalEditorItem.SourceSkyCadGraphicalObject.GetImpliedAngle(SkyCadThumbnailViewerItem.SourceGraphicalObject, LastScaledMousePosition)
+        Dim Angle As Integer = RootGraphicalEditorItem.SourceVeltaNoGraphicalObject.GetImpliedAngle(VeltaNoThumbnailViewerItem.SourceGraphicalObject, LastScaledMousePosition)
         Dim UnInvertedMousePosition As Point = New Point(CurrentMousePosition.X, Height - CurrentMousePosition.Y)
-        SkyCadThumbnailViewerItem.DrawSelected(Me, GraphicalDisplayGraphics, BackColor, UnInvertedMousePosition, Angle)
+        VeltaNoThumbnailViewerItem.DrawSelected(Me, GraphicalDisplayGraphics, BackColor, UnInvertedMousePosition, Angle)
     End Sub
 
     Public Sub PasteGraphicalObjects()
-        CType(SkyCadGlobalStuff.Session, SkyCadSession).InitialiseUserFunctionCall("PasteGraphicalObjects")
+        CType(VeltaNoGlobalStuff.Session, VeltaNoSession).InitialiseUserFunctionCall("PasteGraphicalObjects")
         Try
             Dim ScaledMousePosition As Point = RootGraphicalEditorItem.GetScaledMousePosition(CurrentMousePosition)
             ' The mouse position is converted to scaled coordinates before the paste offset is
             ' removed, matching the preview.
             Dim ScaledPosition As Point = New Point(ScaledMousePosition.X - PasteOffSet.X, ScaledMousePosition.Y - PasteOffSet.Y)
-            Dim AssociationDictionary As New SkyCadDictionary(CType(RootGraphicalEditorItem.SourceSkyCadGraphicalElement, SkyCadObject).Paste)
+            Dim AssociationDictionary As New VeltaNoDictionary(CType(RootGraphicalEditorItem.SourceVeltaNoGraphicalElement, VeltaNoObject).Paste)
             If AssociationDictionary Is Nothing OrElse AssociationDictionary.Count = 0 Then
-                GetView.ParentSkyCadForm.SetToIdle()
+                GetView.ParentVeltaNoForm.SetToIdle()
                 Exit Sub
             End If
             ' CopyInProcess is held True only while the pasted objects are moved.
-            SkyCadGraphicalObject.CopyInProcess = True
+            VeltaNoGraphicalObject.CopyInProcess = True
 
-            GetView.ParentSkyCadForm.SelectedSkyCadUIItems.Clear()
-            For Each SkyCadObject As SkyCadObject In AssociationDictionary.List
-                Dim SkyCadGraphicalObject As SkyCadGraphicalObject = TryCast(SkyCadObject, SkyCadGraphicalObject)
-                If SkyCadGraphicalObject IsNot Nothing AndAlso SkyCadGraphicalObject.IsValid Then
+            GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.Clear()
+            For Each VeltaNoObject As VeltaNoObject In AssociationDictionary.List
+                Dim VeltaNoGraphicalObject As VeltaNoGraphicalObject = TryCast(VeltaNoObject, VeltaNoGraphicalObject)
+                If VeltaNoGraphicalObject IsNot Nothing AndAlso VeltaNoGraphicalObject.IsValid Then
                     ' Snapping is decided per object with the whole pasted set in view.
-                    SkyCadGraphicalObject.Move(RootGraphicalEditorItem.GraphicalContext, ScaledPosition, ZoomRatio, SkyCadGraphicalObject.GetPertinentSnapStatus(GetView.GridStatus, AssociationDictionary))
+                    VeltaNoGraphicalObject.Move(RootGraphicalEditorItem.GraphicalContext, ScaledPosition, ZoomRatio, VeltaNoGraphicalObject.GetPertinentSnapStatus(GetView.GridStatus, AssociationDictionary))
                 End If
             Next
-            RootGraphicalEditorItem.SourceSkyCadGraphicalElement.ResetCashedValues(True)
+            RootGraphicalEditorItem.SourceVeltaNoGraphicalElement.ResetCashedValues(True)
             ' Clearing the offset makes the next paste start without a grab offset.
             PasteOffSet = New Point
-            SkyCadGraphicalObject.CopyInProcess = False
+            VeltaNoGraphicalObject.CopyInProcess = False
             RootGraphicalEditorItem.Selected = True
         Catch ex As Exception
 
@@ -138,44 +138,44 @@ Partial Public Class SkyCadGraphicalDisplay
         If _RemainingExpectedUserClicks = 0 Then ProcessFunctionAfterRequiredClicks()
     End Sub
 
-    Private Function InsertPendingthumbnail(ByVal RelativePosition As Point, Optional ByVal ForConnection As Boolean = False, Optional ByVal FromMultiPhase As Boolean = False, Optional ByVal ForInsertionOnAxis As Boolean = False, Optional ByVal ForCableIndicatorInsertion As Boolean = False) As SkyCadGraphicalObject
+    Private Function InsertPendingthumbnail(ByVal RelativePosition As Point, Optional ByVal ForConnection As Boolean = False, Optional ByVal FromMultiPhase As Boolean = False, Optional ByVal ForInsertionOnAxis As Boolean = False, Optional ByVal ForCableIndicatorInsertion As Boolean = False) As VeltaNoGraphicalObject
         If Not ThumbnailInsertPending Then Return Nothing
         Try
             InsertingThumbnail = True
             SelectionRectangleFirstCornerPosition = Nothing
-            If GetView.ParentSkyCadForm.SelectedSkyCadUIItems.Count = 0 Then Return Nothing
-            Dim CurrentSkyCadThumbnailViewerItem As SkyCadThumbnailViewerItem = CType(GetView.ParentSkyCadForm.SelectedSkyCadUIItems(0), SkyCadThumbnailViewerItem)
+            If GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.Count = 0 Then Return Nothing
+            Dim CurrentVeltaNoThumbnailViewerItem As VeltaNoThumbnailViewerItem = CType(GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems(0), VeltaNoThumbnailViewerItem)
             ' A connector pin is not inserted while a "CreateObject:Connector pin" call is active.
             ' That call is closed instead, and Nothing is returned.
-            If TypeOf (CurrentSkyCadThumbnailViewerItem.SourceGraphicalObject) Is SkyCadGraphicalConnectorPin Then
-                If SkyCadGlobalStuff.Session.GetViewerStatusForFunctionCall("CreateObject:Connector pin") > -1 Then
+            If TypeOf (CurrentVeltaNoThumbnailViewerItem.SourceGraphicalObject) Is VeltaNoGraphicalConnectorPin Then
+                If VeltaNoGlobalStuff.Session.GetViewerStatusForFunctionCall("CreateObject:Connector pin") > -1 Then
                     CloseGraphicalEditorUserFunctionCall("CreateObject:Connector pin")
                     Return Nothing
                 End If
             End If
             ' Multi-phase, cable-indicator and axis insertions run inside a call their caller
             ' already opened, so only a plain insert opens its own.
-            If Not (FromMultiPhase Or ForCableIndicatorInsertion Or ForInsertionOnAxis) Then CType(SkyCadGlobalStuff.Session, SkyCadSession).InitialiseUserFunctionCall("InsertPendingthumbnail")
-            SkyCadGlobalStuff.Session.SuspendRefresh = True
+            If Not (FromMultiPhase Or ForCableIndicatorInsertion Or ForInsertionOnAxis) Then CType(VeltaNoGlobalStuff.Session, VeltaNoSession).InitialiseUserFunctionCall("InsertPendingthumbnail")
+            VeltaNoGlobalStuff.Session.SuspendRefresh = True
             ' Insertion goes through the same copy-then-paste path as the clipboard. The pasted
             ' list starts with the main object.
-            CurrentSkyCadThumbnailViewerItem.SourceSkyCadObject.InternalCopy()
-            Dim NewObject As SkyCadGraphicalObject
-            Dim AssociationDictionary As List(Of SkyCadObject) = CType(RootGraphicalEditorItem.SourceSkyCadGraphicalObject, SkyCadObject).Paste(False, True, False)
+            CurrentVeltaNoThumbnailViewerItem.SourceVeltaNoObject.InternalCopy()
+            Dim NewObject As VeltaNoGraphicalObject
+            Dim AssociationDictionary As List(Of VeltaNoObject) = CType(RootGraphicalEditorItem.SourceVeltaNoGraphicalObject, VeltaNoObject).Paste(False, True, False)
             If AssociationDictionary Is Nothing OrElse AssociationDictionary.Count = 0 Then
                 InsertingThumbnail = False
                 CloseGraphicalEditorUserFunctionCall("InsertPendingthumbnail")
                 Return Nothing
             End If
-            'The very first skycad object pasted is the main skycad object
-            NewObject = TryCast(AssociationDictionary(0), SkyCadGraphicalObject)
+            'The very first VeltaNo object pasted is the main VeltaNo object
+            NewObject = TryCast(AssociationDictionary(0), VeltaNoGraphicalObject)
             If NewObject.IsValid() Then
                 ' The flag is set only around the move and the angle change, then cleared.
                 NewObject.TopLevelParentGraphicalObject.MoveAfterThumbnailInsert = True
                 NewObject.Move(RootGraphicalEditorItem.GraphicalContext, RelativePosition, 1)
                 ' The angle is computed after the move, from the same call the preview uses, so
                 ' the inserted object faces the way the preview showed.
-                Dim Angle As Integer = RootGraphicalEditorItem.SourceSkyCadGraphicalObject.GetImpliedAngle(NewObject, RelativePosition)
+                Dim Angle As Integer = RootGraphicalEditorItem.SourceVeltaNoGraphicalObject.GetImpliedAngle(NewObject, RelativePosition)
                 NewObject.Angle = Angle
                 NewObject.TopLevelParentGraphicalObject.MoveAfterThumbnailInsert = False
                 NewObject.JustGotInserted()
@@ -183,18 +183,18 @@ Partial Public Class SkyCadGraphicalDisplay
 
             ' Shift on a plain insert of a work block creates its link at once, the same way a
             ' Shift link does in StartLinkObjects.
-            If Not (ForConnection Or ForInsertionOnAxis Or ForCableIndicatorInsertion) AndAlso TypeOf (NewObject) Is SkyCadWorkBlock AndAlso My.Computer.Keyboard.ShiftKeyDown Then
-                CType(NewObject, SkyCadWorkBlock).LinkWithWorkObject(Nothing, True)
+            If Not (ForConnection Or ForInsertionOnAxis Or ForCableIndicatorInsertion) AndAlso TypeOf (NewObject) Is VeltaNoWorkBlock AndAlso My.Computer.Keyboard.ShiftKeyDown Then
+                CType(NewObject, VeltaNoWorkBlock).LinkWithWorkObject(Nothing, True)
             End If
             ' For connection, axis and cable-indicator insertions, closing the call and selecting
             ' the result are left to the caller.
             If Not (ForConnection Or ForInsertionOnAxis Or ForCableIndicatorInsertion) Then
                 CloseGraphicalEditorUserFunctionCall("InsertPendingthumbnail")
-                Dim NewSkyCadGraphicalEditorItem As New GalveLix.SkyCadGraphicalEditorItem(NewObject, Me, Nothing)
+                Dim NewVeltaNoGraphicalEditorItem As New GalveLix.VeltaNoGraphicalEditorItem(NewObject, Me, Nothing)
                 ' While the thumbnail is locked, the selection is left unchanged.
                 If Not ThumbnailLocked Then
-                    If NewSkyCadGraphicalEditorItem.SourceSkyCadObject IsNot Nothing AndAlso NewSkyCadGraphicalEditorItem.SourceSkyCadObject.IsValid Then
-                        NewSkyCadGraphicalEditorItem.Selected = True
+                    If NewVeltaNoGraphicalEditorItem.SourceVeltaNoObject IsNot Nothing AndAlso NewVeltaNoGraphicalEditorItem.SourceVeltaNoObject.IsValid Then
+                        NewVeltaNoGraphicalEditorItem.Selected = True
                     Else
                         If RootGraphicalEditorItem IsNot Nothing Then
                             RootGraphicalEditorItem.Selected = True
@@ -204,13 +204,13 @@ Partial Public Class SkyCadGraphicalDisplay
             End If
 
             InsertingThumbnail = False
-            SkyCadGlobalStuff.Session.ToolTipsManager.DisplayToolTipIfRequired(ToolTipsIDs.BlockEditorNoteID, NewObject)
-            SkyCadGlobalStuff.Session.ToolTipsManager.DisplayToolTipIfRequired(ToolTipsIDs.ResponsabilityID, NewObject)
-            SkyCadGlobalStuff.Session.ToolTipsManager.DisplayToolTipIfRequired(ToolTipsIDs.DrawingID, NewObject)
-            SkyCadGlobalStuff.Session.ToolTipsManager.DisplayToolTipIfRequired(ToolTipsIDs.LevelID, NewObject)
-            SkyCadGlobalStuff.Session.ToolTipsManager.DisplayToolTipIfRequired(ToolTipsIDs.LocationID, NewObject)
-            SkyCadGlobalStuff.Session.ToolTipsManager.DisplayToolTipIfRequired(ToolTipsIDs.LinkID, NewObject)
-            GetView.ParentSkyCadForm.RefreshSelectedObjects()
+            VeltaNoGlobalStuff.Session.ToolTipsManager.DisplayToolTipIfRequired(ToolTipsIDs.BlockEditorNoteID, NewObject)
+            VeltaNoGlobalStuff.Session.ToolTipsManager.DisplayToolTipIfRequired(ToolTipsIDs.ResponsabilityID, NewObject)
+            VeltaNoGlobalStuff.Session.ToolTipsManager.DisplayToolTipIfRequired(ToolTipsIDs.DrawingID, NewObject)
+            VeltaNoGlobalStuff.Session.ToolTipsManager.DisplayToolTipIfRequired(ToolTipsIDs.LevelID, NewObject)
+            VeltaNoGlobalStuff.Session.ToolTipsManager.DisplayToolTipIfRequired(ToolTipsIDs.LocationID, NewObject)
+            VeltaNoGlobalStuff.Session.ToolTipsManager.DisplayToolTipIfRequired(ToolTipsIDs.LinkID, NewObject)
+            GetView.ParentVeltaNoForm.RefreshSelectedObjects()
             Return NewObject
         Catch ex As Exception
             InsertingThumbnail = False
@@ -219,71 +219,71 @@ Partial Public Class SkyCadGraphicalDisplay
     End Function
 
     Public Sub StartLinkObjects()
-        Dim UserForm As SkyCadEditorForm = GetView.ParentSkyCadEditorForm()
+        Dim UserForm As VeltaNoEditorForm = GetView.ParentVeltaNoEditorForm()
         If UserForm Is Nothing Then Exit Sub
-        If UserForm.SelectedSkyCadUIItems.Count = 0 Then Exit Sub
-        Dim ConnectionToLinkTo As SkyCadWorkObject = Nothing
+        If UserForm.SelectedVeltaNoUIItems.Count = 0 Then Exit Sub
+        Dim ConnectionToLinkTo As VeltaNoWorkObject = Nothing
         ' Holding Shift links at once with no rubber band. Without Shift the items are only
         ' collected, and a second click on the target finishes the link.
         Dim LinkIsSimple As Boolean = My.Computer.Keyboard.ShiftKeyDown
-        For Each SkyCadUIItem As ISkyCadUIItem In UserForm.SelectedSkyCadUIItems.InnerList
-            Dim SkyCadGraphicalEditorItem As SkyCadGraphicalEditorItem = TryCast(SkyCadUIItem, SkyCadGraphicalEditorItem)
-            If SkyCadGraphicalEditorItem Is Nothing Then Continue For
-            Dim SourceSkyCadConnection As SkyCadConnection = TryCast(SkyCadUIItem.SourceSkyCadObject, SkyCadConnection)
-            Dim SourceSkyCadWorkBlock As SkyCadWorkBlock = TryCast(SkyCadUIItem.SourceSkyCadObject, SkyCadWorkBlock)
-            Dim SourceSkyCadGraphicalBlock As SkyCadGraphicalBlock = TryCast(SkyCadUIItem.SourceSkyCadObject, SkyCadGraphicalBlock)
-            Dim SourceSkyCadTextObject As SkyCadTextObject = TryCast(SkyCadUIItem.SourceSkyCadObject, SkyCadTextObject)
-            Dim SourceSkyCadLayoutInstance As SkyCadLayoutInstance = TryCast(SkyCadUIItem.SourceSkyCadObject, SkyCadLayoutInstance)
+        For Each VeltaNoUIItem As IVeltaNoUIItem In UserForm.SelectedVeltaNoUIItems.InnerList
+            Dim VeltaNoGraphicalEditorItem As VeltaNoGraphicalEditorItem = TryCast(VeltaNoUIItem, VeltaNoGraphicalEditorItem)
+            If VeltaNoGraphicalEditorItem Is Nothing Then Continue For
+            Dim SourceVeltaNoConnection As VeltaNoConnection = TryCast(VeltaNoUIItem.SourceVeltaNoObject, VeltaNoConnection)
+            Dim SourceVeltaNoWorkBlock As VeltaNoWorkBlock = TryCast(VeltaNoUIItem.SourceVeltaNoObject, VeltaNoWorkBlock)
+            Dim SourceVeltaNoGraphicalBlock As VeltaNoGraphicalBlock = TryCast(VeltaNoUIItem.SourceVeltaNoObject, VeltaNoGraphicalBlock)
+            Dim SourceVeltaNoTextObject As VeltaNoTextObject = TryCast(VeltaNoUIItem.SourceVeltaNoObject, VeltaNoTextObject)
+            Dim SourceVeltaNoLayoutInstance As VeltaNoLayoutInstance = TryCast(VeltaNoUIItem.SourceVeltaNoObject, VeltaNoLayoutInstance)
             ' Each TypeOf test is on a TryCast result, and TypeOf Nothing is False, so a case
             ' matches only when its cast succeeded. The first matching case wins, so connections
             ' are caught before the graphical-block case.
             Select Case True
-                Case TypeOf (SourceSkyCadLayoutInstance) Is SkyCadLayoutInstance
-                    If UserForm.LayoutInstancesToLink Is Nothing Then UserForm.LayoutInstancesToLink = New SkyCadDictionary
+                Case TypeOf (SourceVeltaNoLayoutInstance) Is VeltaNoLayoutInstance
+                    If UserForm.LayoutInstancesToLink Is Nothing Then UserForm.LayoutInstancesToLink = New VeltaNoDictionary
                     ' ElasticStartPoint is replaced for each item, so the rubber band starts from
                     ' the last collected item.
-                    ParentSkyCadContainer.ParentSkyCadForm.ElasticStartPoint = New SkyCadElasticStartPoint(GetView, CType(SourceSkyCadLayoutInstance, SkyCadGraphicalObject).GetBlockMiddlePoint(SkyCadGraphicalEditorItem.GraphicalContext))
-                    UserForm.LayoutInstancesToLink.Add(SourceSkyCadLayoutInstance)
-                Case TypeOf (SourceSkyCadConnection) Is SkyCadConnection
-                    If UserForm.GraphicalBlockToLink Is Nothing Then UserForm.GraphicalBlockToLink = New SkyCadDictionary
-                    If SourceSkyCadConnection IsNot Nothing Then
+                    ParentVeltaNoContainer.ParentVeltaNoForm.ElasticStartPoint = New VeltaNoElasticStartPoint(GetView, CType(SourceVeltaNoLayoutInstance, VeltaNoGraphicalObject).GetBlockMiddlePoint(VeltaNoGraphicalEditorItem.GraphicalContext))
+                    UserForm.LayoutInstancesToLink.Add(SourceVeltaNoLayoutInstance)
+                Case TypeOf (SourceVeltaNoConnection) Is VeltaNoConnection
+                    If UserForm.GraphicalBlockToLink Is Nothing Then UserForm.GraphicalBlockToLink = New VeltaNoDictionary
+                    If SourceVeltaNoConnection IsNot Nothing Then
                         If LinkIsSimple Then
-                            CType(SkyCadGlobalStuff.Session, SkyCadSession).InitialiseUserFunctionCall("StartLinkObjects", False)
-                            SourceSkyCadConnection.LinkWithCable(Nothing, True)
+                            CType(VeltaNoGlobalStuff.Session, VeltaNoSession).InitialiseUserFunctionCall("StartLinkObjects", False)
+                            SourceVeltaNoConnection.LinkWithCable(Nothing, True)
                             ' The first connection's equipotential becomes the shared target, and
                             ' later selected blocks link to it in the block case below.
-                            ConnectionToLinkTo = SourceSkyCadConnection.AssociatedEquipotential
+                            ConnectionToLinkTo = SourceVeltaNoConnection.AssociatedEquipotential
                         End If
                     End If
                     If Not LinkIsSimple Then
-                        UserForm.GraphicalBlockToLink.Add(SourceSkyCadGraphicalBlock)
-                        ParentSkyCadContainer.ParentSkyCadForm.ElasticStartPoint = New SkyCadElasticStartPoint(GetView, CType(SourceSkyCadGraphicalBlock, SkyCadGraphicalObject).GetBlockMiddlePoint(SkyCadGraphicalEditorItem.GraphicalContext))
+                        UserForm.GraphicalBlockToLink.Add(SourceVeltaNoGraphicalBlock)
+                        ParentVeltaNoContainer.ParentVeltaNoForm.ElasticStartPoint = New VeltaNoElasticStartPoint(GetView, CType(SourceVeltaNoGraphicalBlock, VeltaNoGraphicalObject).GetBlockMiddlePoint(VeltaNoGraphicalEditorItem.GraphicalContext))
                     End If
-                Case TypeOf (SourceSkyCadGraphicalBlock) Is SkyCadGraphicalBlock
-                    If UserForm.GraphicalBlockToLink Is Nothing Then UserForm.GraphicalBlockToLink = New SkyCadDictionary
-                    If SourceSkyCadWorkBlock IsNot Nothing Then
+                Case TypeOf (SourceVeltaNoGraphicalBlock) Is VeltaNoGraphicalBlock
+                    If UserForm.GraphicalBlockToLink Is Nothing Then UserForm.GraphicalBlockToLink = New VeltaNoDictionary
+                    If SourceVeltaNoWorkBlock IsNot Nothing Then
                         If LinkIsSimple Then
                             ' In Shift mode the first block creates a new link, and the object on
                             ' its far side becomes the target for every later selected block.
                             If ConnectionToLinkTo Is Nothing Then
-                                CType(SkyCadGlobalStuff.Session, SkyCadSession).InitialiseUserFunctionCall("StartLinkObjects", False)
-                                Dim NewCable As SkyCadRelationalLink = SourceSkyCadWorkBlock.LinkWithWorkObject(Nothing, True)
+                                CType(VeltaNoGlobalStuff.Session, VeltaNoSession).InitialiseUserFunctionCall("StartLinkObjects", False)
+                                Dim NewCable As VeltaNoRelationalLink = SourceVeltaNoWorkBlock.LinkWithWorkObject(Nothing, True)
                                 If NewCable IsNot Nothing Then
-                                    ConnectionToLinkTo = NewCable.GetLinkedObject(SourceSkyCadWorkBlock)
+                                    ConnectionToLinkTo = NewCable.GetLinkedObject(SourceVeltaNoWorkBlock)
                                 End If
                             Else
-                                SourceSkyCadWorkBlock.LinkWithWorkObject(ConnectionToLinkTo, True)
+                                SourceVeltaNoWorkBlock.LinkWithWorkObject(ConnectionToLinkTo, True)
                             End If
                         End If
                     End If
                     If Not LinkIsSimple Then
-                        UserForm.GraphicalBlockToLink.Add(SourceSkyCadGraphicalBlock)
-                        ParentSkyCadContainer.ParentSkyCadForm.ElasticStartPoint = New SkyCadElasticStartPoint(GetView, CType(SourceSkyCadGraphicalBlock, SkyCadGraphicalObject).GetBlockMiddlePoint(SkyCadGraphicalEditorItem.GraphicalContext))
+                        UserForm.GraphicalBlockToLink.Add(SourceVeltaNoGraphicalBlock)
+                        ParentVeltaNoContainer.ParentVeltaNoForm.ElasticStartPoint = New VeltaNoElasticStartPoint(GetView, CType(SourceVeltaNoGraphicalBlock, VeltaNoGraphicalObject).GetBlockMiddlePoint(VeltaNoGraphicalEditorItem.GraphicalContext))
                     End If
-                Case TypeOf (SourceSkyCadTextObject) Is SkyCadTextObject
-                    If UserForm.TextObjectToLink Is Nothing Then UserForm.TextObjectToLink = New SkyCadDictionary
-                    UserForm.TextObjectToLink.Add(SourceSkyCadTextObject)
-                    ParentSkyCadContainer.ParentSkyCadForm.ElasticStartPoint = New SkyCadElasticStartPoint(GetView, CType(SourceSkyCadTextObject, SkyCadGraphicalObject).DisplayedPosition(Me.RootGraphicalEditorItem.SourceSkyCadGraphicalElement))
+                Case TypeOf (SourceVeltaNoTextObject) Is VeltaNoTextObject
+                    If UserForm.TextObjectToLink Is Nothing Then UserForm.TextObjectToLink = New VeltaNoDictionary
+                    UserForm.TextObjectToLink.Add(SourceVeltaNoTextObject)
+                    ParentVeltaNoContainer.ParentVeltaNoForm.ElasticStartPoint = New VeltaNoElasticStartPoint(GetView, CType(SourceVeltaNoTextObject, VeltaNoGraphicalObject).DisplayedPosition(Me.RootGraphicalEditorItem.SourceVeltaNoGraphicalElement))
                 ' An unsupported selected item ends the method here, before DrawElastic is set.
                 Case Else
                     Exit Sub
@@ -293,14 +293,14 @@ Partial Public Class SkyCadGraphicalDisplay
         ' editor returns to idle.
         If ConnectionToLinkTo IsNot Nothing Then
             CloseGraphicalEditorUserFunctionCall("StartLinkObjects")
-            GetView.ParentSkyCadForm.SetToIdle(False)
+            GetView.ParentVeltaNoForm.SetToIdle(False)
             Exit Sub
         End If
         If Not LinkIsSimple Then
             DrawElastic = True
         Else
             CloseGraphicalEditorUserFunctionCall("StartLinkObjects")
-            GetView.ParentSkyCadForm.SetToIdle(False, False)
+            GetView.ParentVeltaNoForm.SetToIdle(False, False)
             DrawElastic = False
         End If
     End Sub
@@ -311,27 +311,27 @@ Partial Public Class SkyCadGraphicalDisplay
     ''' class, and an empty selection returns False.
     ''' </summary>
     Private Function AreSelectedObjectsLinkWithCompatible() As Boolean
-        Dim UserForm As SkyCadEditorForm = GetView.ParentSkyCadEditorForm
+        Dim UserForm As VeltaNoEditorForm = GetView.ParentVeltaNoEditorForm
         If UserForm Is Nothing Then Return False
-        If UserForm.SelectedSkyCadUIItems.Count = 0 Then Return False
-        Dim FirstCommonClass As SkyCadGraphicalObject = Nothing
-        For Each SkyCadUIItem As ISkyCadUIItem In UserForm.SelectedSkyCadUIItems.InnerList
-            Dim SkyCadGraphicalEditorItem As SkyCadGraphicalEditorItem = TryCast(SkyCadUIItem, SkyCadGraphicalEditorItem)
-            If SkyCadGraphicalEditorItem Is Nothing Then Return False
-            Dim SkyCadGraphicalObject As SkyCadGraphicalObject = TryCast(SkyCadUIItem.SourceSkyCadObject, SkyCadGraphicalObject)
+        If UserForm.SelectedVeltaNoUIItems.Count = 0 Then Return False
+        Dim FirstCommonClass As VeltaNoGraphicalObject = Nothing
+        For Each VeltaNoUIItem As IVeltaNoUIItem In UserForm.SelectedVeltaNoUIItems.InnerList
+            Dim VeltaNoGraphicalEditorItem As VeltaNoGraphicalEditorItem = TryCast(VeltaNoUIItem, VeltaNoGraphicalEditorItem)
+            If VeltaNoGraphicalEditorItem Is Nothing Then Return False
+            Dim VeltaNoGraphicalObject As VeltaNoGraphicalObject = TryCast(VeltaNoUIItem.SourceVeltaNoObject, VeltaNoGraphicalObject)
             If FirstCommonClass Is Nothing Then
-                FirstCommonClass = SkyCadGraphicalObject
+                FirstCommonClass = VeltaNoGraphicalObject
             Else
-                If Not SkyCadGraphicalObject.Class.IsSubClassOf(FirstCommonClass.Class.Name) Then Return False
+                If Not VeltaNoGraphicalObject.Class.IsSubClassOf(FirstCommonClass.Class.Name) Then Return False
             End If
         Next
         Return True
     End Function
 
     Public Sub StartFormatPainter()
-        If GetView.ParentSkyCadEditorForm Is Nothing Then Exit Sub
-        If Not GetView.ParentSkyCadEditorForm.IsSelectedObjectGraphicalObject() Then Exit Sub
-        ParentSkyCadContainer.ParentSkyCadForm.ElasticStartPoint = New SkyCadElasticStartPoint(GetView, GetView.ParentSkyCadEditorForm.SourceFormatPainterGraphicalObject.DisplayedPosition(Me.RootGraphicalEditorItem.SourceSkyCadGraphicalElement))
+        If GetView.ParentVeltaNoEditorForm Is Nothing Then Exit Sub
+        If Not GetView.ParentVeltaNoEditorForm.IsSelectedObjectGraphicalObject() Then Exit Sub
+        ParentVeltaNoContainer.ParentVeltaNoForm.ElasticStartPoint = New VeltaNoElasticStartPoint(GetView, GetView.ParentVeltaNoEditorForm.SourceFormatPainterGraphicalObject.DisplayedPosition(Me.RootGraphicalEditorItem.SourceVeltaNoGraphicalElement))
     End Sub
 
     Private Sub DrawElasticIfNeeded(ByVal GraphicalDisplayGraphics As Graphics, ByVal MousePosition As Point)
@@ -342,7 +342,7 @@ Partial Public Class SkyCadGraphicalDisplay
         Dim ScaledMousePosition As Point = RootGraphicalEditorItem.GetScaledMousePosition(MousePosition)
         Select Case True
             Case DrawElastic
-                RootGraphicalEditorItem.DrawElastic(GraphicalDisplayGraphics, ParentSkyCadContainer.ParentSkyCadForm.ElasticStartPoint, ScaledMousePosition)
+                RootGraphicalEditorItem.DrawElastic(GraphicalDisplayGraphics, ParentVeltaNoContainer.ParentVeltaNoForm.ElasticStartPoint, ScaledMousePosition)
             Case ConnectionInsertionPending
                 RootGraphicalEditorItem.DrawConnectionInsertionElastic(GraphicalDisplayGraphics, ScaledMousePosition)
         End Select
@@ -370,7 +370,7 @@ Partial Public Class SkyCadGraphicalDisplay
             Coordinate4 = InvertedMousePosition
         End If
         Dim BusNumberLessOne As Integer = ConnectionMultiPhaseNumber - 1
-        Dim DeltaValue As Integer = MainSkyCadGraphicalElement.Environment(True).MultiPhaseSpacing + TempDeltaMultiPhaseSpacing
+        Dim DeltaValue As Integer = MainVeltaNoGraphicalElement.Environment(True).MultiPhaseSpacing + TempDeltaMultiPhaseSpacing
         ' Coordinate 1  ----<>-----> Coordinate 2
         Dim Vec1 As Point = New Point(Coordinate2.X - Coordinate1.X, Coordinate2.Y - Coordinate1.Y)
         Dim TempPoint1 As Point = New Point(Coordinate1.X, Coordinate1.Y)
@@ -398,39 +398,39 @@ Partial Public Class SkyCadGraphicalDisplay
     ''' only repaints. The collected instances become sub-instances of the clicked one under the
     ''' root layout block.
     ''' </summary>
-    Private Sub LinkLayoutInstancesTogether(ByVal ClickedObject As ISkyCadUIItem)
-        Dim SkyCadLayoutInstance As SkyCadLayoutInstance = TryCast(ClickedObject.SourceSkyCadObject, SkyCadLayoutInstance)
-        If SkyCadLayoutInstance Is Nothing Then
+    Private Sub LinkLayoutInstancesTogether(ByVal ClickedObject As IVeltaNoUIItem)
+        Dim VeltaNoLayoutInstance As VeltaNoLayoutInstance = TryCast(ClickedObject.SourceVeltaNoObject, VeltaNoLayoutInstance)
+        If VeltaNoLayoutInstance Is Nothing Then
             Invalidate()
             Exit Sub
         End If
-        If GetView.ParentSkyCadEditorForm.LayoutInstancesToLink Is Nothing Then Exit Sub
-        Dim ParentLayoutBlock As SkyCadLayoutBlock = RootGraphicalEditorItem.SourceLayoutBlock
+        If GetView.ParentVeltaNoEditorForm.LayoutInstancesToLink Is Nothing Then Exit Sub
+        Dim ParentLayoutBlock As VeltaNoLayoutBlock = RootGraphicalEditorItem.SourceLayoutBlock
         If ParentLayoutBlock Is Nothing Then Exit Sub
         ' The same string opens and closes this call, so both must stay identical.
-        CType(SkyCadGlobalStuff.Session, SkyCadSession).InitialiseUserFunctionCall("LinkLayoutInstancedTogether")
-        SkyCadLayoutInstance.AddAsSubInstance(ParentLayoutBlock, GetView.ParentSkyCadEditorForm.LayoutInstancesToLink)
+        CType(VeltaNoGlobalStuff.Session, VeltaNoSession).InitialiseUserFunctionCall("LinkLayoutInstancedTogether")
+        VeltaNoLayoutInstance.AddAsSubInstance(ParentLayoutBlock, GetView.ParentVeltaNoEditorForm.LayoutInstancesToLink)
         CloseGraphicalEditorUserFunctionCall("LinkLayoutInstancedTogether")
     End Sub
 
     ''' <summary>
     ''' The second click of a block link. Every collected block is linked to the clicked block.
     ''' </summary>
-    Private Sub LinkWorkObjects(ByVal ClickedObject As ISkyCadUIItem)
-        Dim SkyCadGraphicalBlock As SkyCadGraphicalBlock = TryCast(ClickedObject.SourceSkyCadObject, SkyCadGraphicalBlock)
-        If SkyCadGraphicalBlock Is Nothing Then
+    Private Sub LinkWorkObjects(ByVal ClickedObject As IVeltaNoUIItem)
+        Dim VeltaNoGraphicalBlock As VeltaNoGraphicalBlock = TryCast(ClickedObject.SourceVeltaNoObject, VeltaNoGraphicalBlock)
+        If VeltaNoGraphicalBlock Is Nothing Then
             Invalidate()
             Exit Sub
         End If
-        If GetView.ParentSkyCadEditorForm.GraphicalBlockToLink Is Nothing Then Exit Sub
-        CType(SkyCadGlobalStuff.Session, SkyCadSession).InitialiseUserFunctionCall("LinkWorkObjects")
-        Dim LinkedGraphicalBlock As SkyCadGraphicalBlock = Nothing
-        For Each SkyCadGraphicalBlock2 As SkyCadGraphicalBlock In GetView.ParentSkyCadEditorForm.GraphicalBlockToLink.List
-            SkyCadGraphicalBlock2.LinkWithGraphicalBlock(SkyCadGraphicalBlock)
-            LinkedGraphicalBlock = SkyCadGraphicalBlock2
+        If GetView.ParentVeltaNoEditorForm.GraphicalBlockToLink Is Nothing Then Exit Sub
+        CType(VeltaNoGlobalStuff.Session, VeltaNoSession).InitialiseUserFunctionCall("LinkWorkObjects")
+        Dim LinkedGraphicalBlock As VeltaNoGraphicalBlock = Nothing
+        For Each VeltaNoGraphicalBlock2 As VeltaNoGraphicalBlock In GetView.ParentVeltaNoEditorForm.GraphicalBlockToLink.List
+            VeltaNoGraphicalBlock2.LinkWithGraphicalBlock(VeltaNoGraphicalBlock)
+            LinkedGraphicalBlock = VeltaNoGraphicalBlock2
         Next
         ' Navigation moves to the last collected block, or to Nothing if none were collected.
-        SkyCadGlobalStuff.Session.ActiveUI.SourceNavigationObject = LinkedGraphicalBlock
+        VeltaNoGlobalStuff.Session.ActiveUI.SourceNavigationObject = LinkedGraphicalBlock
         CloseGraphicalEditorUserFunctionCall("LinkWorkObjects")
     End Sub
 
@@ -438,39 +438,39 @@ Partial Public Class SkyCadGraphicalDisplay
     ''' The second click of a text link. Every collected text becomes a sub-object of the clicked
     ''' block.
     ''' </summary>
-    Private Sub LinkTextObjectToGraphicalBlock(ByVal ClickedObject As ISkyCadUIItem)
-        Dim SkyCadGraphicalBlock As SkyCadGraphicalBlock = TryCast(ClickedObject.SourceSkyCadObject, SkyCadGraphicalBlock)
-        If SkyCadGraphicalBlock Is Nothing Then
+    Private Sub LinkTextObjectToGraphicalBlock(ByVal ClickedObject As IVeltaNoUIItem)
+        Dim VeltaNoGraphicalBlock As VeltaNoGraphicalBlock = TryCast(ClickedObject.SourceVeltaNoObject, VeltaNoGraphicalBlock)
+        If VeltaNoGraphicalBlock Is Nothing Then
             Invalidate()
             Exit Sub
         End If
-        If GetView.ParentSkyCadEditorForm.TextObjectToLink Is Nothing Then Exit Sub
-        CType(SkyCadGlobalStuff.Session, SkyCadSession).InitialiseUserFunctionCall("StartLinkObjects")
-        For Each SkyCadTextObject As SkyCadTextObject In GetView.ParentSkyCadEditorForm.TextObjectToLink.List
-            SkyCadGraphicalBlock.AddSubObject(SkyCadTextObject, Me.RootGraphicalEditorItem.SourceSkyCadGraphicalElement)
+        If GetView.ParentVeltaNoEditorForm.TextObjectToLink Is Nothing Then Exit Sub
+        CType(VeltaNoGlobalStuff.Session, VeltaNoSession).InitialiseUserFunctionCall("StartLinkObjects")
+        For Each VeltaNoTextObject As VeltaNoTextObject In GetView.ParentVeltaNoEditorForm.TextObjectToLink.List
+            VeltaNoGraphicalBlock.AddSubObject(VeltaNoTextObject, Me.RootGraphicalEditorItem.SourceVeltaNoGraphicalElement)
         Next
         CloseGraphicalEditorUserFunctionCall("LinkTextObjects")
-        GetView.ParentSkyCadEditorForm.SetToIdle()
+        GetView.ParentVeltaNoEditorForm.SetToIdle()
     End Sub
 
     ''' <summary>
     ''' Adds one connection point to the first selected object at the mouse position.
     ''' </summary>
     Public Sub AddConnectionPointToWorkBlock()
-        Dim UserForm As SkyCadEditorForm = GetView.ParentSkyCadEditorForm
+        Dim UserForm As VeltaNoEditorForm = GetView.ParentVeltaNoEditorForm
         If UserForm Is Nothing Then Exit Sub
-        If UserForm.SelectedSkyCadUIItems.Count = 0 Then Exit Sub
+        If UserForm.SelectedVeltaNoUIItems.Count = 0 Then Exit Sub
         If Not UserForm.CanAddConnectionPointsOnSelectedGraphicalObject() Then Exit Sub
-        Dim SkyCadUIItemWithConnectionPoint As SkyCadGraphicalEditorItem
-        SkyCadUIItemWithConnectionPoint = TryCast(GetView.ParentSkyCadUI.SelectedSkyCadUIItems(0), SkyCadGraphicalEditorItem)
-        If SkyCadUIItemWithConnectionPoint Is Nothing Then Exit Sub
-        Dim SourceConnectionPointCarrier As ISkyCadConnectionPointCarrier = TryCast(SkyCadUIItemWithConnectionPoint.SourceSkyCadObject, ISkyCadConnectionPointCarrier)
+        Dim VeltaNoUIItemWithConnectionPoint As VeltaNoGraphicalEditorItem
+        VeltaNoUIItemWithConnectionPoint = TryCast(GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems(0), VeltaNoGraphicalEditorItem)
+        If VeltaNoUIItemWithConnectionPoint Is Nothing Then Exit Sub
+        Dim SourceConnectionPointCarrier As IVeltaNoConnectionPointCarrier = TryCast(VeltaNoUIItemWithConnectionPoint.SourceVeltaNoObject, IVeltaNoConnectionPointCarrier)
         If SourceConnectionPointCarrier Is Nothing Then Exit Sub
-        GetView.ParentSkyCadUI.UserActionInProcess = True
-        CType(SkyCadGlobalStuff.Session, SkyCadSession).InitialiseUserFunctionCall("AddConnectionPointToWorkBlock", False)
+        GetView.ParentVeltaNoUI.UserActionInProcess = True
+        CType(VeltaNoGlobalStuff.Session, VeltaNoSession).InitialiseUserFunctionCall("AddConnectionPointToWorkBlock", False)
         ' The mouse position is scaled against the selected item, not the root item.
-        Dim ScaledSkyCadUIItemMousePosition As Point = SkyCadUIItemWithConnectionPoint.GetScaledMousePosition(CurrentMousePosition)
-        SourceConnectionPointCarrier.AddConnectionPoint(ScaledSkyCadUIItemMousePosition)
+        Dim ScaledVeltaNoUIItemMousePosition As Point = VeltaNoUIItemWithConnectionPoint.GetScaledMousePosition(CurrentMousePosition)
+        SourceConnectionPointCarrier.AddConnectionPoint(ScaledVeltaNoUIItemMousePosition)
         CloseGraphicalEditorUserFunctionCall("AddConnectionPointToWorkBlock")
     End Sub
 

@@ -2,11 +2,11 @@ Imports System.Drawing.Drawing2D
 Imports System.Linq
 Imports System.Windows.Forms
 Imports ElviNo
-Imports ElviNo.SkyCadInterfaces
-Imports ElviNo.SkyCadObjectInterfaces
-Imports ElviNo.SkyCadUIInterfaces
+Imports ElviNo.VeltaNoInterfaces
+Imports ElviNo.VeltaNoObjectInterfaces
+Imports ElviNo.VeltaNoUIInterfaces
 
-Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements ISkyCadScrollableControl, ISkyCadGraphicalDisplay
+Partial Public Class VeltaNoGraphicalDisplay : Inherits PictureBox : Implements IVeltaNoScrollableControl, IVeltaNoGraphicalDisplay
 
 #Region "Properties"
 
@@ -18,7 +18,7 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
 #Region "Inserting Thumbnails"
     Private Sub AddConnectionInsertionPoint(RelativeAdjustedMousePosition As Point)
         Try
-            Dim MultiPhaseRibbonItem = GetView.ParentSkyCadEditorForm.MainEditorContainer.LibraryEditor.MultiPhaseItem
+            Dim MultiPhaseRibbonItem = GetView.ParentVeltaNoEditorForm.MainEditorContainer.LibraryEditor.MultiPhaseItem
             If MultiPhaseRibbonItem Is Nothing Then Exit Sub
             Select Case MultiPhaseRibbonItem.FunctionCall
                 Case "OnePhaseConnection"
@@ -50,7 +50,7 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
                         Case 4
                             ' One user function call wraps every phase, so all the connections
                             ' form a single operation.
-                            SkyCadGlobalStuff.Session.InitialiseUserFunctionCall("InsertMultiphaseConnection")
+                            VeltaNoGlobalStuff.Session.InitialiseUserFunctionCall("InsertMultiphaseConnection")
 
                             Dim AbsoluteMultiPhaseCoordinates As List(Of Point) = GetFinalMultiPhaseCoordinates()
                             For i = 0 To AbsoluteMultiPhaseCoordinates.Count - 1 Step 2
@@ -81,38 +81,38 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
     End Sub
 
 
-    Private Function GetConnectionAtPosition(CurrentPosition As Point) As SkyCadConnection
-        Dim ResultConnection As SkyCadConnection = Nothing
+    Private Function GetConnectionAtPosition(CurrentPosition As Point) As VeltaNoConnection
+        Dim ResultConnection As VeltaNoConnection = Nothing
         Try
-            Dim MainGraphicalObject = RootGraphicalEditorItem.SourceSkyCadGraphicalObject
+            Dim MainGraphicalObject = RootGraphicalEditorItem.SourceVeltaNoGraphicalObject
 
             ' Any hit that is not a connection, and any exception, yields Nothing.
-            ResultConnection = TryCast(MainGraphicalObject.HitTest(MainGraphicalObject.GetNaturalGraphicalContext, CurrentPosition, Nothing,, GetView.ParentSkyCadUI.SelectedSkyCadUIItems), SkyCadConnection)
+            ResultConnection = TryCast(MainGraphicalObject.HitTest(MainGraphicalObject.GetNaturalGraphicalContext, CurrentPosition, Nothing,, GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems), VeltaNoConnection)
         Catch ex As Exception
             ResultConnection = Nothing
         End Try
         Return ResultConnection
     End Function
 
-    Private Function InsertConnectionThumbnail(Optional Point1 As Point = Nothing, Optional Point2 As Point = Nothing, Optional RaiseRefresh As Boolean = True, Optional FromMultiPhase As Boolean = False) As SkyCadConnection
+    Private Function InsertConnectionThumbnail(Optional Point1 As Point = Nothing, Optional Point2 As Point = Nothing, Optional RaiseRefresh As Boolean = True, Optional FromMultiPhase As Boolean = False) As VeltaNoConnection
         ' Point.IsEmpty is true for (0, 0). An explicit (0, 0) argument is therefore treated as
         ' omitted and replaced by a stored click, which then must exist.
         If Point1.IsEmpty Then Point1 = ConnectionInsertionPoints(0)
         If Point2.IsEmpty Then Point2 = ConnectionInsertionPoints(1)
         ' Only the first selected UI item is considered. If it is not a thumbnail, the pending
         ' clicks are discarded.
-        Dim ThumbnailToInsert = TryCast(GetView.ParentSkyCadUI.SelectedSkyCadUIItems(0), SkyCadThumbnailViewerItem)
+        Dim ThumbnailToInsert = TryCast(GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems(0), VeltaNoThumbnailViewerItem)
         If ThumbnailToInsert Is Nothing Then
             ConnectionInsertionPoints.Clear()
             Return Nothing
         End If
-        Dim ConnectionTheBeingInserted As SkyCadConnection
+        Dim ConnectionTheBeingInserted As VeltaNoConnection
         ConnectionTheBeingInserted = InsertPendingthumbnail(, True, FromMultiPhase)
         If ConnectionTheBeingInserted Is Nothing OrElse ConnectionTheBeingInserted.IsValid = False Then Return Nothing
-        Dim NewGraphicalEditorItem As New SkyCadGraphicalEditorItem(ConnectionTheBeingInserted, Me)
-        SkyCadConnection.ConnectionThumbnailInsertionInProgress = True
+        Dim NewGraphicalEditorItem As New VeltaNoGraphicalEditorItem(ConnectionTheBeingInserted, Me)
+        VeltaNoConnection.ConnectionThumbnailInsertionInProgress = True
         ConnectionTheBeingInserted.SetPosition(Point1)
-        ConnectionTheBeingInserted.SetPoint1Position(MainSkyCadGraphicalElement, Point2)
+        ConnectionTheBeingInserted.SetPoint1Position(MainVeltaNoGraphicalElement, Point2)
         ' Harness connections reset the caches of their connected elements after both end
         ' positions have changed.
         If ConnectionTheBeingInserted.IsHarness Then ConnectionTheBeingInserted.ResetCashOnConnectedElements()
@@ -130,9 +130,9 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
                 ' The block just inserted is taken to be the last child of the main object.
                 ' TryCast yields Nothing if that child is not an association block. The block is
                 ' exposed in the session only while the function call closes.
-                SkyCadGlobalStuff.Session.AssociationBlockBeingInserted = TryCast(MainSkyCadGraphicalObject.Children.List(MainSkyCadGraphicalObject.Children.Count - 1), SkyCadAssociationBlock)
+                VeltaNoGlobalStuff.Session.AssociationBlockBeingInserted = TryCast(MainVeltaNoGraphicalObject.Children.List(MainVeltaNoGraphicalObject.Children.Count - 1), VeltaNoAssociationBlock)
                 CloseGraphicalEditorUserFunctionCall("Insert connection")
-                SkyCadGlobalStuff.Session.AssociationBlockBeingInserted = Nothing
+                VeltaNoGlobalStuff.Session.AssociationBlockBeingInserted = Nothing
 
             Else
                 DrawCross = False
@@ -142,29 +142,29 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
     End Sub
     Private Sub InsertAssociationBlockThumbnail(Optional Point1 As Point = Nothing, Optional Point2 As Point = Nothing)
         ' Only the complete path below clears this flag again.
-        MainSkyCadGraphicalObject.MoveAfterThumbnailInsert = True
+        MainVeltaNoGraphicalObject.MoveAfterThumbnailInsert = True
         If Point1.IsEmpty Then Point1 = AssociationBlockInsertionPoints(0)
         If Point2.IsEmpty Then Point2 = AssociationBlockInsertionPoints(1)
 
-        Dim ThumbnailToInsert = TryCast(GetView.ParentSkyCadUI.SelectedSkyCadUIItems(0), SkyCadThumbnailViewerItem)
+        Dim ThumbnailToInsert = TryCast(GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems(0), VeltaNoThumbnailViewerItem)
         If ThumbnailToInsert Is Nothing Then
             AssociationBlockInsertionPoints.Clear()
             Exit Sub
         End If
-        Dim AssociationBlockTheBeingInserted As SkyCadAssociationBlock
+        Dim AssociationBlockTheBeingInserted As VeltaNoAssociationBlock
         AssociationBlockTheBeingInserted = InsertPendingthumbnail(, True)
         If AssociationBlockTheBeingInserted Is Nothing Then Exit Sub
-        Dim NewGraphicalEditorItem As New SkyCadGraphicalEditorItem(AssociationBlockTheBeingInserted, Me)
+        Dim NewGraphicalEditorItem As New VeltaNoGraphicalEditorItem(AssociationBlockTheBeingInserted, Me)
         If AssociationBlockTheBeingInserted.IsValid = False Then Exit Sub
         AssociationBlockTheBeingInserted.SetPosition(Point1)
-        AssociationBlockTheBeingInserted.SetPoint1Position(MainSkyCadGraphicalElement, Point2)
-        MainSkyCadGraphicalObject.MoveAfterThumbnailInsert = False
+        AssociationBlockTheBeingInserted.SetPoint1Position(MainVeltaNoGraphicalElement, Point2)
+        MainVeltaNoGraphicalObject.MoveAfterThumbnailInsert = False
     End Sub
 #End Region
 
 #Region "Idle Behaviour and Status"
 
-    Public Sub ResetAllIdleFunctions() Implements ISkyCadGraphicalDisplay.ResetAllIdleFunctions
+    Public Sub ResetAllIdleFunctions() Implements IVeltaNoGraphicalDisplay.ResetAllIdleFunctions
         ResetObjectInCreation()
         ResetThumbnailInsertPending()
         ResetLinkWith()
@@ -173,9 +173,9 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
         PanOccured = False
         _InsertingThumbnail = False
         GetView.ViewInAction = Nothing
-        If ChamferRectangleCornersEnabled Then ChamferCornersItem.Status = SkyCadRibbonItem.Statuses.Normal
-        If ScalingEnabled Then ScalingItem.Status = SkyCadRibbonItem.Statuses.Normal
-        If GetView.ParentSkyCadForm.ActiveDrawingObjectRibbonItem IsNot Nothing Then GetView.ParentSkyCadForm.ActiveDrawingObjectRibbonItem.Status = SkyCadRibbonItem.Statuses.Normal
+        If ChamferRectangleCornersEnabled Then ChamferCornersItem.Status = VeltaNoRibbonItem.Statuses.Normal
+        If ScalingEnabled Then ScalingItem.Status = VeltaNoRibbonItem.Statuses.Normal
+        If GetView.ParentVeltaNoForm.ActiveDrawingObjectRibbonItem IsNot Nothing Then GetView.ParentVeltaNoForm.ActiveDrawingObjectRibbonItem.Status = VeltaNoRibbonItem.Statuses.Normal
         ' A list block still being placed is deleted rather than left in the drawing.
         If ListBlockBeingInserted IsNot Nothing Then ListBlockBeingInserted.DeleteObject(False, True)
         ListBlockBeingInserted = Nothing
@@ -186,35 +186,35 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
         ThumbnailGotInserted = False
     End Sub
 
-    Public Sub CloseGraphicalEditorUserFunctionCall(FunctionCall As String) Implements ISkyCadGraphicalDisplay.CloseGraphicalEditorUserFunctionCall
+    Public Sub CloseGraphicalEditorUserFunctionCall(FunctionCall As String) Implements IVeltaNoGraphicalDisplay.CloseGraphicalEditorUserFunctionCall
         Try
             Try
                 If GetView IsNot Nothing Then
                     GetView.ViewInAction = Nothing
-                    If GetView.ParentSkyCadForm IsNot Nothing Then
-                        GetView.ParentSkyCadForm.CloseUserFunctionCall(FunctionCall, True)
+                    If GetView.ParentVeltaNoForm IsNot Nothing Then
+                        GetView.ParentVeltaNoForm.CloseUserFunctionCall(FunctionCall, True)
                         ' With the thumbnail locked, the form is not set to idle and the pending
                         ' flag stays set.
                         If SymbolsOnAxisPending AndAlso ThumbnailLocked = False Then
-                            GetView.ParentSkyCadForm.SetToIdle()
+                            GetView.ParentVeltaNoForm.SetToIdle()
                             SymbolsOnAxisPending = False
                         End If
                     End If
 
-                    If GetView.ParentSkyCadEditorForm IsNot Nothing Then
-                        GetView.ParentSkyCadEditorForm.SetRibbon()
+                    If GetView.ParentVeltaNoEditorForm IsNot Nothing Then
+                        GetView.ParentVeltaNoEditorForm.SetRibbon()
                         If ListBlockBeingSplit Then
-                            GetView.ParentSkyCadEditorForm.SetToIdle()
-                            GetView.ParentSkyCadEditorForm.ListBlockToSplit = Nothing
+                            GetView.ParentVeltaNoEditorForm.SetToIdle()
+                            GetView.ParentVeltaNoEditorForm.ListBlockToSplit = Nothing
                         End If
                     End If
                 End If
 
                 If UserClicks IsNot Nothing Then UserClicks.Clear()
                 ' An unfinished stretchable layout item is deleted here rather than kept.
-                If StretchableLayoutItemBeingInserted IsNot Nothing AndAlso StretchableLayoutItemBeingInserted.SourceSkyCadObject IsNot Nothing Then StretchableLayoutItemBeingInserted.SourceSkyCadObject.DeleteObject()
+                If StretchableLayoutItemBeingInserted IsNot Nothing AndAlso StretchableLayoutItemBeingInserted.SourceVeltaNoObject IsNot Nothing Then StretchableLayoutItemBeingInserted.SourceVeltaNoObject.DeleteObject()
                 StretchableLayoutItemBeingInserted = Nothing
-                SkyCadGraphicalObject.CopyInProcess = False
+                VeltaNoGraphicalObject.CopyInProcess = False
                 MouseOffSetWithMovedObjectPosition = Nothing
                 SelectedTextFromMaxWidthCorner = Nothing
                 AssociationBlockInsertionPoints.Clear()
@@ -225,14 +225,14 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
             CancelClickAndDrag()
             PasteInitialised = False
             OrientableConnectionPointsWindow = Nothing
-            SkyCadGlobalStuff.ListBlockColumnMouseDelta = Nothing
+            VeltaNoGlobalStuff.ListBlockColumnMouseDelta = Nothing
         End Try
     End Sub
 #Region "Symbols on Axis"
-    Public Sub InitialiseConnectionNumberOnAxis(RibbonItem As SkyCadRibbonItem) Implements ISkyCadGraphicalDisplay.InitialiseConnectionNumberOnAxis
+    Public Sub InitialiseConnectionNumberOnAxis(RibbonItem As VeltaNoRibbonItem) Implements IVeltaNoGraphicalDisplay.InitialiseConnectionNumberOnAxis
         DrawElastic = False
         Select Case RibbonItem.Status
-            Case SkyCadRibbonItem.Statuses.DownState
+            Case VeltaNoRibbonItem.Statuses.DownState
                 GetView.SetAsActiveView()
                 ' Down state waits for two clicks, the start and the end of the axis. Any other
                 ' state cancels the pending clicks.
@@ -242,10 +242,10 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
                 ResetExpectedUserClicks(0)
         End Select
     End Sub
-    Public Sub InitialiseAlignObjects(RibbonItem As SkyCadRibbonItem) Implements ISkyCadGraphicalDisplay.InitialiseAlignObjects
+    Public Sub InitialiseAlignObjects(RibbonItem As VeltaNoRibbonItem) Implements IVeltaNoGraphicalDisplay.InitialiseAlignObjects
         DrawElastic = False
         Select Case RibbonItem.Status
-            Case SkyCadRibbonItem.Statuses.DownState
+            Case VeltaNoRibbonItem.Statuses.DownState
                 GetView.SetAsActiveView()
                 ResetExpectedUserClicks(2)
             Case Else
@@ -258,25 +258,25 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
         Try
             ' If the session refuses to open the call, the pending elastic line and clicks are
             ' dropped.
-            If SkyCadGlobalStuff.Session.InitialiseUserFunctionCall("InsertCableIndicator") = False Then
-                ParentSkyCadContainer.ParentSkyCadForm.ElasticStartPoint = Nothing
+            If VeltaNoGlobalStuff.Session.InitialiseUserFunctionCall("InsertCableIndicator") = False Then
+                ParentVeltaNoContainer.ParentVeltaNoForm.ElasticStartPoint = Nothing
                 UserClicks.Clear()
                 CloseGraphicalEditorUserFunctionCall("InsertCableIndicator")
                 Exit Sub
             End If
             If UserClicks.Count = 0 Then
-                ParentSkyCadContainer.ParentSkyCadForm.ElasticStartPoint = New SkyCadElasticStartPoint(GetView, RelativePosition)
+                ParentVeltaNoContainer.ParentVeltaNoForm.ElasticStartPoint = New VeltaNoElasticStartPoint(GetView, RelativePosition)
                 AddUserClick(RelativePosition)
                 DrawElastic = True
                 Exit Sub
             Else
                 DrawElastic = False
-                Dim MainGraphicalEditorItem As New SkyCadGraphicalEditorItem(MainSkyCadGraphicalElement, Me)
+                Dim MainGraphicalEditorItem As New VeltaNoGraphicalEditorItem(MainVeltaNoGraphicalElement, Me)
                 Dim StartPoint = UserClicks(0)
                 Dim EndPoint = RelativePosition
 
 
-                Dim CableIndicator = TryCast(InsertPendingthumbnail(UserClicks(0), False,,, True), SkyCadCableIndicator)
+                Dim CableIndicator = TryCast(InsertPendingthumbnail(UserClicks(0), False,,, True), VeltaNoCableIndicator)
                 ' Point1 is stored relative to the first click. Clicks at (100, 50) and (160, 50)
                 ' give (60, 0).
                 If CableIndicator IsNot Nothing Then CableIndicator.Point1.StoredPosition = New Point(RelativePosition.X - UserClicks(0).X, RelativePosition.Y - UserClicks(0).Y)
@@ -284,51 +284,51 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
                 CableIndicator.ResetGraphicalCashes(,)
                 CableIndicator.RepresentedCable?.UpdateCablingV2()
                 CableIndicator.ResetCashedValues(True)
-                Dim ParentSkyCadEditorForm As SkyCadEditorForm = GetView.ParentSkyCadEditorForm
-                If ParentSkyCadEditorForm IsNot Nothing AndAlso ParentSkyCadEditorForm.MainEditorContainer.LibraryEditor.ThumbnailLocked = False Then
-                    Dim NewGraphicalEditorItem As New SkyCadGraphicalEditorItem(CableIndicator, Me)
+                Dim ParentVeltaNoEditorForm As VeltaNoEditorForm = GetView.ParentVeltaNoEditorForm
+                If ParentVeltaNoEditorForm IsNot Nothing AndAlso ParentVeltaNoEditorForm.MainEditorContainer.LibraryEditor.ThumbnailLocked = False Then
+                    Dim NewGraphicalEditorItem As New VeltaNoGraphicalEditorItem(CableIndicator, Me)
 
                     NewGraphicalEditorItem.Selected = True
                 End If
 
                 ResetExpectedUserClicks()
 
-                SkyCadGlobalStuff.Session.CloseUserFunctionCall("InsertCableIndicator")
+                VeltaNoGlobalStuff.Session.CloseUserFunctionCall("InsertCableIndicator")
             End If
         Catch ex As Exception
-            ParentSkyCadContainer.ParentSkyCadForm.ElasticStartPoint = Nothing
+            ParentVeltaNoContainer.ParentVeltaNoForm.ElasticStartPoint = Nothing
             UserClicks.Clear()
         End Try
         ResetExpectedUserClicks()
 
-        SkyCadGlobalStuff.Session.CloseUserFunctionCall("InsertCableIndicator")
+        VeltaNoGlobalStuff.Session.CloseUserFunctionCall("InsertCableIndicator")
 
     End Sub
 
     Private Sub SetConnectionNumberOnAxis(RelativePosition As Point)
-        SkyCadGlobalStuff.Session.InitialiseUserFunctionCall("SetConnectionNumberOnAxis")
+        VeltaNoGlobalStuff.Session.InitialiseUserFunctionCall("SetConnectionNumberOnAxis")
         If UserClicks.Count = 0 Then
-            ParentSkyCadContainer.ParentSkyCadForm.ElasticStartPoint = New SkyCadElasticStartPoint(GetView, RelativePosition)
+            ParentVeltaNoContainer.ParentVeltaNoForm.ElasticStartPoint = New VeltaNoElasticStartPoint(GetView, RelativePosition)
             AddUserClick(RelativePosition)
             DrawElastic = True
         Else
             DrawElastic = False
-            Dim MainGraphicalEditorItem As New SkyCadGraphicalEditorItem(MainSkyCadGraphicalElement, Me)
+            Dim MainGraphicalEditorItem As New VeltaNoGraphicalEditorItem(MainVeltaNoGraphicalElement, Me)
             Dim StartPoint = UserClicks(0)
             Dim EndPoint = RelativePosition
 
             Dim IntersectionPoint = New Point
-            For Each ItemConnection In MainSkyCadGraphicalObject.ConnectionList
+            For Each ItemConnection In MainVeltaNoGraphicalObject.ConnectionList
                 ' Every connection whose segment crosses the drawn axis gets its number moved to
                 ' the crossing point.
-                If SkyCadGraphicalElement.FindLinesIntersection(StartPoint, EndPoint, ItemConnection.DisplayedPosition(MainSkyCadGraphicalElement, False, True), ItemConnection.Point1.DisplayedPosition(MainSkyCadGraphicalElement, False, True), IntersectionPoint) Then
-                    ItemConnection.MoveConnectionTextToPoint(MainSkyCadGraphicalElement, IntersectionPoint)
+                If VeltaNoGraphicalElement.FindLinesIntersection(StartPoint, EndPoint, ItemConnection.DisplayedPosition(MainVeltaNoGraphicalElement, False, True), ItemConnection.Point1.DisplayedPosition(MainVeltaNoGraphicalElement, False, True), IntersectionPoint) Then
+                    ItemConnection.MoveConnectionTextToPoint(MainVeltaNoGraphicalElement, IntersectionPoint)
                 End If
             Next
 
             ResetExpectedUserClicks()
 
-            SkyCadGlobalStuff.Session.CloseUserFunctionCall("MoveConnectionNumbers on Axis")
+            VeltaNoGlobalStuff.Session.CloseUserFunctionCall("MoveConnectionNumbers on Axis")
         End If
     End Sub
 #End Region
@@ -336,15 +336,15 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
     Private Sub SetAlignObjects(RelativePosition As Point)
         Try
             ' Alignment works only inside an editor form, because it reads that form's selection.
-            If GetView.ParentSkyCadEditorForm Is Nothing Then Exit Sub
-            SkyCadGlobalStuff.Session.InitialiseUserFunctionCall("SetAlignObjects")
+            If GetView.ParentVeltaNoEditorForm Is Nothing Then Exit Sub
+            VeltaNoGlobalStuff.Session.InitialiseUserFunctionCall("SetAlignObjects")
             If UserClicks.Count = 0 Then
-                ParentSkyCadContainer.ParentSkyCadForm.ElasticStartPoint = New SkyCadElasticStartPoint(GetView, RelativePosition)
+                ParentVeltaNoContainer.ParentVeltaNoForm.ElasticStartPoint = New VeltaNoElasticStartPoint(GetView, RelativePosition)
                 AddUserClick(RelativePosition)
                 DrawElastic = True
             Else
                 DrawElastic = False
-                Dim MainGraphicalEditorItem = New SkyCadGraphicalEditorItem(MainSkyCadGraphicalElement, Me)
+                Dim MainGraphicalEditorItem = New VeltaNoGraphicalEditorItem(MainVeltaNoGraphicalElement, Me)
                 Dim StartPoint As Point = UserClicks(0)
                 Dim EndPoint As Point = RelativePosition
 
@@ -353,22 +353,22 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
                 ' but the clicks are still reset.
                 Select Case True
                     Case StartPoint.X = EndPoint.X
-                        For Each ItemToAlign In GetView.ParentSkyCadEditorForm.SelectedSkyCadUIItems.InnerList
-                            Dim CurrentGraphicalEditorItem = TryCast(ItemToAlign, SkyCadGraphicalEditorItem)
+                        For Each ItemToAlign In GetView.ParentVeltaNoEditorForm.SelectedVeltaNoUIItems.InnerList
+                            Dim CurrentGraphicalEditorItem = TryCast(ItemToAlign, VeltaNoGraphicalEditorItem)
                             If CurrentGraphicalEditorItem IsNot Nothing Then
                                 ' The item is moved by minus its distance from the axis. At X 130
                                 ' with the axis at X 100, the delta is 30 and the move is (-30,
                                 ' 0).
-                                Dim MovingDelta = CurrentGraphicalEditorItem.SourceSkyCadGraphicalElement.DisplayedPosition(RootGraphicalEditorItem.SourceSkyCadGraphicalElement).X - StartPoint.X
-                                CurrentGraphicalEditorItem.SourceSkyCadGraphicalObject.Move(CurrentGraphicalEditorItem.GraphicalContext, New Point(0 - MovingDelta, 0), , GetView(False))
+                                Dim MovingDelta = CurrentGraphicalEditorItem.SourceVeltaNoGraphicalElement.DisplayedPosition(RootGraphicalEditorItem.SourceVeltaNoGraphicalElement).X - StartPoint.X
+                                CurrentGraphicalEditorItem.SourceVeltaNoGraphicalObject.Move(CurrentGraphicalEditorItem.GraphicalContext, New Point(0 - MovingDelta, 0), , GetView(False))
                             End If
                         Next
                     Case StartPoint.Y = EndPoint.Y
-                        For Each ItemToAlign In GetView.ParentSkyCadEditorForm.SelectedSkyCadUIItems.InnerList
-                            Dim CurrentGraphicalEditorItem = TryCast(ItemToAlign, SkyCadGraphicalEditorItem)
+                        For Each ItemToAlign In GetView.ParentVeltaNoEditorForm.SelectedVeltaNoUIItems.InnerList
+                            Dim CurrentGraphicalEditorItem = TryCast(ItemToAlign, VeltaNoGraphicalEditorItem)
                             If CurrentGraphicalEditorItem IsNot Nothing Then
-                                Dim MovingDelta = CurrentGraphicalEditorItem.SourceSkyCadGraphicalElement.DisplayedPosition(RootGraphicalEditorItem.SourceSkyCadGraphicalElement).Y - StartPoint.Y
-                                CurrentGraphicalEditorItem.SourceSkyCadGraphicalObject.Move(CurrentGraphicalEditorItem.GraphicalContext, New Point(0, 0 - MovingDelta), , GetView(False))
+                                Dim MovingDelta = CurrentGraphicalEditorItem.SourceVeltaNoGraphicalElement.DisplayedPosition(RootGraphicalEditorItem.SourceVeltaNoGraphicalElement).Y - StartPoint.Y
+                                CurrentGraphicalEditorItem.SourceVeltaNoGraphicalObject.Move(CurrentGraphicalEditorItem.GraphicalContext, New Point(0, 0 - MovingDelta), , GetView(False))
                             End If
                         Next
                     Case Else
@@ -376,40 +376,40 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
 
                 ResetExpectedUserClicks()
 
-                SkyCadGlobalStuff.Session.CloseUserFunctionCall("AlignObjects")
-                GetView.ParentSkyCadForm.SetToIdle(False)
+                VeltaNoGlobalStuff.Session.CloseUserFunctionCall("AlignObjects")
+                GetView.ParentVeltaNoForm.SetToIdle(False)
                 Invalidate()
             End If
         Catch ex As Exception
         End Try
     End Sub
     Private Sub SetInsertSymbolsOnAxis(RelativePosition As Point)
-        SkyCadGlobalStuff.Session.InitialiseUserFunctionCall("SetInsertSymbolsOnAxis", True)
+        VeltaNoGlobalStuff.Session.InitialiseUserFunctionCall("SetInsertSymbolsOnAxis", True)
         Try
             If UserClicks.Count = 0 Then
-                ParentSkyCadContainer.ParentSkyCadForm.ElasticStartPoint = New SkyCadElasticStartPoint(GetView, RelativePosition)
+                ParentVeltaNoContainer.ParentVeltaNoForm.ElasticStartPoint = New VeltaNoElasticStartPoint(GetView, RelativePosition)
                 AddUserClick(RelativePosition)
                 DrawElastic = True
             Else
                 DrawElastic = False
-                Dim MainGraphicalEditorItem As New SkyCadGraphicalEditorItem(MainSkyCadGraphicalElement, Me)
+                Dim MainGraphicalEditorItem As New VeltaNoGraphicalEditorItem(MainVeltaNoGraphicalElement, Me)
                 Dim StartPoint = UserClicks(0)
                 Dim EndPoint = RelativePosition
 
                 Dim IntersectionPoint As New Point
                 ' Connections are handled in graphical order, so consecutive symbols come out in
                 ' sequence along the axis.
-                Dim SortedConnectionList = SkyCadConnection.SortConnectionsBasedOnGraphicalPosition(MainSkyCadGraphicalObject.ConnectionList)
-                Dim LastInsertedThumbnail As SkyCadGraphicalObject = Nothing
-                For Each ItemConnection As SkyCadConnection In SortedConnectionList.List
-                    If SkyCadGraphicalElement.FindLinesIntersection(StartPoint, EndPoint, ItemConnection.DisplayedPosition(MainSkyCadGraphicalElement, False, True), ItemConnection.Point1.DisplayedPosition(MainSkyCadGraphicalElement, False, True), IntersectionPoint) Then
+                Dim SortedConnectionList = VeltaNoConnection.SortConnectionsBasedOnGraphicalPosition(MainVeltaNoGraphicalObject.ConnectionList)
+                Dim LastInsertedThumbnail As VeltaNoGraphicalObject = Nothing
+                For Each ItemConnection As VeltaNoConnection In SortedConnectionList.List
+                    If VeltaNoGraphicalElement.FindLinesIntersection(StartPoint, EndPoint, ItemConnection.DisplayedPosition(MainVeltaNoGraphicalElement, False, True), ItemConnection.Point1.DisplayedPosition(MainVeltaNoGraphicalElement, False, True), IntersectionPoint) Then
                         ' A symbol is skipped when the previously inserted one already has a
                         ' connection point exactly on this crossing. Only the last inserted symbol
                         ' is checked.
                         Dim ConnectionPointAtIntersection = False
                         If LastInsertedThumbnail IsNot Nothing Then
                             For Each ExistingConnectionPoint In LastInsertedThumbnail.ListAllConnectionPoints()
-                                If ExistingConnectionPoint.DisplayedPosition(MainGraphicalEditorItem.SourceSkyCadGraphicalObject, , True).Equals(IntersectionPoint) Then
+                                If ExistingConnectionPoint.DisplayedPosition(MainGraphicalEditorItem.SourceVeltaNoGraphicalObject, , True).Equals(IntersectionPoint) Then
 
                                     ConnectionPointAtIntersection = True
                                     Exit For
@@ -426,7 +426,7 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
 
         Catch ex As Exception
             ' On failure the form returns to idle, so insertion mode does not stay active.
-            If GetView IsNot Nothing AndAlso GetView.ParentSkyCadForm IsNot Nothing Then GetView.ParentSkyCadForm.SetToIdle()
+            If GetView IsNot Nothing AndAlso GetView.ParentVeltaNoForm IsNot Nothing Then GetView.ParentVeltaNoForm.SetToIdle()
         End Try
     End Sub
 #End Region
@@ -435,7 +435,7 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
         _ZoomRatio = 1
         ' Ratio of control width to displayed area width. A 1000 pixel control showing a 500 unit
         ' area gives 2. Without a main element it stays 1.
-        If MainSkyCadGraphicalElement IsNot Nothing Then _ZoomRatio = Width / MainSkyCadGraphicalElement.ExtendedDisplayedArea.Width
+        If MainVeltaNoGraphicalElement IsNot Nothing Then _ZoomRatio = Width / MainVeltaNoGraphicalElement.ExtendedDisplayedArea.Width
     End Sub
 
     Public Function GetOffSetPosition(CurrentPosition As Drawing.Point) As Drawing.Point
@@ -471,7 +471,7 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
             NewOffSet = New Point(DisplayRectangle.X * ZoomRatio, DisplayRectangle.Y * ZoomRatio)
         End If
 
-        Dim OriginalOffset = MainSkyCadGraphicalElement.GetCurrentOffset
+        Dim OriginalOffset = MainVeltaNoGraphicalElement.GetCurrentOffset
         Dim GraphicalDisplayOffSetX As Integer = OriginalOffset.X * ZoomRatio
         Dim GraphicalDisplayOffSetY As Integer = OriginalOffset.Y * ZoomRatio
 
@@ -485,22 +485,22 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
     End Sub
     Private Sub DrawGridIfRequired(GraphicalDisplayGraphics As Graphics)
         Select Case True
-            Case GetView.ParentSkyCadForm.ShowSubGrid
+            Case GetView.ParentVeltaNoForm.ShowSubGrid
                 DrawSubGrid(GraphicalDisplayGraphics)
                 DrawGrid(True, GraphicalDisplayGraphics)
-            Case GetView.ParentSkyCadForm.ShowGrid
+            Case GetView.ParentVeltaNoForm.ShowGrid
                 DrawGrid(False, GraphicalDisplayGraphics)
         End Select
     End Sub
 
     Private Sub DrawGrid(SubGridOn As Boolean, GraphicalDisplayGraphics As Graphics)
-        Dim GridStep = SourceSkyCadGraphicalElement.Environment(True).GridStep
-        Dim SubGridDevider As Integer = SourceSkyCadGraphicalElement.Environment(True).SubGridDevider
+        Dim GridStep = SourceVeltaNoGraphicalElement.Environment(True).GridStep
+        Dim SubGridDevider As Integer = SourceVeltaNoGraphicalElement.Environment(True).SubGridDevider
         ' Sub-grid dots become 3x3 squares only when sub-grid spacing exceeds 8 screen pixels.
         ' With GridStep 10, SubGridDevider 5 and ZoomRatio 5, the spacing is 2 * 5 = 10, so the
         ' larger dots are used.
         Dim DrawSubGridPoint = SubGridOn And ((GridStep / SubGridDevider) * ZoomRatio) > 8
-        Dim aGridStep = GridStep * RootGraphicalEditorItem.SourceSkyCadGraphicalElement.Scale * ZoomRatio
+        Dim aGridStep = GridStep * RootGraphicalEditorItem.SourceVeltaNoGraphicalElement.Scale * ZoomRatio
         ' When dots would be 6 pixels or less apart on screen, no grid is drawn at all.
         If aGridStep <= 6 Then Exit Sub
 
@@ -551,7 +551,7 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
             ' Next adds its implicit step of 1 after this assignment, so the "- 1" cancels it.
             ' Columns land exactly one scaled grid step apart. With GridStep 10, Scale 1 and
             ' ZoomRatio 2, dots fall at xStart, xStart + 20, xStart + 40 and so on.
-            x = xStart + CurrentDelta * RootGraphicalEditorItem.SourceSkyCadGraphicalElement.Scale * ZoomRatio - 1
+            x = xStart + CurrentDelta * RootGraphicalEditorItem.SourceVeltaNoGraphicalElement.Scale * ZoomRatio - 1
 
         Next
 
@@ -569,7 +569,7 @@ Partial Public Class SkyCadGraphicalDisplay : Inherits PictureBox : Implements I
             CurrentDelta += GridStep
             ' Same stepping as the column loop. The "- 1" cancels the implicit step of Next, so
             ' rows sit one scaled grid step apart.
-            y = yStart + CurrentDelta * RootGraphicalEditorItem.SourceSkyCadGraphicalElement.Scale * ZoomRatio - 1
+            y = yStart + CurrentDelta * RootGraphicalEditorItem.SourceVeltaNoGraphicalElement.Scale * ZoomRatio - 1
 
         Next
 

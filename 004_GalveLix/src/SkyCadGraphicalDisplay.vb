@@ -1,11 +1,11 @@
-Imports ElviNo.SkyCadInterfaces
+Imports ElviNo.VeltaNoInterfaces
 Imports WW.Math
 Imports WW.Cad.Drawing.GDI
 
-Partial Public Class SkyCadGraphicalDisplay
+Partial Public Class VeltaNoGraphicalDisplay
     Inherits PictureBox
-    Implements ISkyCadScrollableControl
-    Implements ISkyCadGraphicalDisplay
+    Implements IVeltaNoScrollableControl
+    Implements IVeltaNoGraphicalDisplay
 
 
     Private Property UnscaledAndUnadjustedMouseDelta As Point
@@ -34,8 +34,8 @@ Partial Public Class SkyCadGraphicalDisplay
             ' view or no editor form, so "" cannot tell those cases apart.
             Dim empty As String = ""
             If Me.GetView Is Nothing Then Return empty
-            If Me.GetView.ParentSkyCadEditorForm Is Nothing Then Return empty
-            With Me.GetView.ParentSkyCadEditorForm
+            If Me.GetView.ParentVeltaNoEditorForm Is Nothing Then Return empty
+            With Me.GetView.ParentVeltaNoEditorForm
                 Return .FormRibbon.GetCurrentIdleFunction()
             End With
         End Get
@@ -43,13 +43,13 @@ Partial Public Class SkyCadGraphicalDisplay
 
     Private ReadOnly Property ThumbnailInsertPending As Boolean
         Get
-            Dim Editor As SkyCadEditorForm = TryCast(Me.GetView.ParentSkyCadForm, SkyCadEditorForm)
+            Dim Editor As VeltaNoEditorForm = TryCast(Me.GetView.ParentVeltaNoForm, VeltaNoEditorForm)
             If Editor Is Nothing Then Return False
             ' True only when exactly one item is selected and that item is a thumbnail viewer
             ' item. Zero or several selected items give False.
-            If Editor.SelectedSkyCadUIItems.Count = 0 Then Return False
-            If Editor.SelectedSkyCadUIItems.Count > 1 Then Return False
-            Dim ThumbnailItem As SkyCadThumbnailViewerItem = TryCast(Editor.SelectedSkyCadUIItems(0), SkyCadThumbnailViewerItem)
+            If Editor.SelectedVeltaNoUIItems.Count = 0 Then Return False
+            If Editor.SelectedVeltaNoUIItems.Count > 1 Then Return False
+            Dim ThumbnailItem As VeltaNoThumbnailViewerItem = TryCast(Editor.SelectedVeltaNoUIItems(0), VeltaNoThumbnailViewerItem)
             If ThumbnailItem Is Nothing Then Return False
             Return True
         End Get
@@ -67,7 +67,7 @@ Partial Public Class SkyCadGraphicalDisplay
             ' cannot switch it off in those modes.
             Dim DoElastic = _DrawElastic
             If DoElastic = False Then
-                Dim CurrentFunction As String = ParentSkyCadContainer.ParentSkyCadForm.FormRibbon.CurrentIdleFunction
+                Dim CurrentFunction As String = ParentVeltaNoContainer.ParentVeltaNoForm.FormRibbon.CurrentIdleFunction
                 Select Case CurrentFunction
                     Case "LinkWith"
                         Return True
@@ -106,7 +106,7 @@ Partial Public Class SkyCadGraphicalDisplay
                 _DarkModeElasticPen.DashPattern = {2, 2}
                 _DarkModeElasticPen.DashCap = System.Drawing.Drawing2D.DashCap.Round
             End If
-            Select Case ElviNo.SkyCadGlobalStuff.Session.DarkMode
+            Select Case ElviNo.VeltaNoGlobalStuff.Session.DarkMode
                 Case LastDarkMode
                     Return _DarkModeElasticPen
             End Select
@@ -114,27 +114,27 @@ Partial Public Class SkyCadGraphicalDisplay
         End Get
     End Property
 
-    Public Property AddConnectionPointItem As ElviNo.SkyCadRibbonItem
+    Public Property AddConnectionPointItem As ElviNo.VeltaNoRibbonItem
     Public ReadOnly Property ConnectionPointInsertionPending As Boolean
         Get
             If Me.AddConnectionPointItem Is Nothing Then Return False
             Dim ReturnValue As Boolean = False
-            If AddConnectionPointItem.Status = ElviNo.SkyCadRibbonItem.Statuses.Clicked Then ReturnValue = True
+            If AddConnectionPointItem.Status = ElviNo.VeltaNoRibbonItem.Statuses.Clicked Then ReturnValue = True
             Return ReturnValue
         End Get
     End Property
 
-    Public ReadOnly Property SelectedConnectionThumbnail As ElviNo.SkyCadConnection
+    Public ReadOnly Property SelectedConnectionThumbnail As ElviNo.VeltaNoConnection
         Get
             Try
                 ' Looks only at the first selected item, even when several are selected. Any
                 ' exception while reading the selection is treated as no connection.
-                If Me.GetView.ParentSkyCadUI.SelectedSkyCadUIItems.Count = 0 Then
+                If Me.GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Count = 0 Then
                     Return Nothing
                 End If
-                Dim ThumbnailItem As SkyCadThumbnailViewerItem = TryCast(Me.GetView.ParentSkyCadUI.SelectedSkyCadUIItems.Item(0), SkyCadThumbnailViewerItem)
+                Dim ThumbnailItem As VeltaNoThumbnailViewerItem = TryCast(Me.GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Item(0), VeltaNoThumbnailViewerItem)
                 If ThumbnailItem Is Nothing Then Return Nothing
-                Dim SelectedConnection As ElviNo.SkyCadConnection = TryCast(ThumbnailItem.SourceSkyCadObject, ElviNo.SkyCadConnection)
+                Dim SelectedConnection As ElviNo.VeltaNoConnection = TryCast(ThumbnailItem.SourceVeltaNoObject, ElviNo.VeltaNoConnection)
                 Return SelectedConnection
             Catch ex As Exception
                 Return Nothing
@@ -145,7 +145,7 @@ Partial Public Class SkyCadGraphicalDisplay
         Get
             Try
                 ' True when the first selected item is a thumbnail whose source object is a
-                ' SkyCadConnection.
+                ' VeltaNoConnection.
                 If Me.SelectedConnectionThumbnail Is Nothing = False Then Return True
                 Return False
             Catch ex As Exception
@@ -154,12 +154,12 @@ Partial Public Class SkyCadGraphicalDisplay
         End Get
     End Property
 
-    Dim _BlockCreatingClass As ElviNo.SkyCadClass
-    Private Property BlockCreatingClass As ElviNo.SkyCadClass
+    Dim _BlockCreatingClass As ElviNo.VeltaNoClass
+    Private Property BlockCreatingClass As ElviNo.VeltaNoClass
         Get
             Return Me._BlockCreatingClass
         End Get
-        Set(value As ElviNo.SkyCadClass)
+        Set(value As ElviNo.VeltaNoClass)
             Me._BlockCreatingClass = value
         End Set
     End Property
@@ -169,7 +169,7 @@ Partial Public Class SkyCadGraphicalDisplay
         Get
             ' Defaults to 1 when there is no multi-phase item, or when its function call is
             ' not one of the three multi-phase names.
-            Dim MultiPhaseItem As ElviNo.SkyCadRibbonItem = Me.GetView.ParentSkyCadEditorForm.MainEditorContainer.LibraryEditor.MultiPhaseItem
+            Dim MultiPhaseItem As ElviNo.VeltaNoRibbonItem = Me.GetView.ParentVeltaNoEditorForm.MainEditorContainer.LibraryEditor.MultiPhaseItem
             If MultiPhaseItem Is Nothing Then Return 1
             Dim ReturnValue As Integer
             Select Case MultiPhaseItem.FunctionCall
@@ -190,8 +190,8 @@ Partial Public Class SkyCadGraphicalDisplay
     Private ReadOnly Property ConnectionNumbersOnAxisPending As Boolean
         Get
             If Me.GetView Is Nothing Then Return False
-            If Me.GetView.ParentSkyCadEditorForm Is Nothing Then Return False
-            If Me.GetView.ParentSkyCadEditorForm.FormRibbon.GetCurrentIdleFunction = "MoveConnectionTextOnAxis" Then Return True
+            If Me.GetView.ParentVeltaNoEditorForm Is Nothing Then Return False
+            If Me.GetView.ParentVeltaNoEditorForm.FormRibbon.GetCurrentIdleFunction = "MoveConnectionTextOnAxis" Then Return True
             Return False
         End Get
     End Property
@@ -200,8 +200,8 @@ Partial Public Class SkyCadGraphicalDisplay
         Get
             If Me.GetView Is Nothing Then Return False
             With Me.GetView
-                If .ParentSkyCadEditorForm Is Nothing Then Return False
-                If .ParentSkyCadEditorForm.FormRibbon.GetCurrentIdleFunction = "AlignObjects" Then Return True
+                If .ParentVeltaNoEditorForm Is Nothing Then Return False
+                If .ParentVeltaNoEditorForm.FormRibbon.GetCurrentIdleFunction = "AlignObjects" Then Return True
             End With
             Return False
         End Get
@@ -211,9 +211,9 @@ Partial Public Class SkyCadGraphicalDisplay
         Get
             If Me.GetView Is Nothing Then Return False
             With Me.GetView
-                If .ParentSkyCadEditorForm Is Nothing Then Return False
-                If .ParentSkyCadEditorForm.SymbolsOnAxisItem Is Nothing Then Return False
-                If .ParentSkyCadEditorForm.SymbolsOnAxisItem.Status = ElviNo.SkyCadRibbonItem.Statuses.Clicked Then
+                If .ParentVeltaNoEditorForm Is Nothing Then Return False
+                If .ParentVeltaNoEditorForm.SymbolsOnAxisItem Is Nothing Then Return False
+                If .ParentVeltaNoEditorForm.SymbolsOnAxisItem.Status = ElviNo.VeltaNoRibbonItem.Statuses.Clicked Then
                     Return True
                 End If
             End With
@@ -224,9 +224,9 @@ Partial Public Class SkyCadGraphicalDisplay
             ' not turn the mode on.
             If Me.GetView Is Nothing Then Exit Property
             With Me.GetView
-                If .ParentSkyCadEditorForm Is Nothing Then Exit Property
-                If .ParentSkyCadEditorForm.SymbolsOnAxisItem Is Nothing Then Exit Property
-                .ParentSkyCadEditorForm.SymbolsOnAxisItem.Status = ElviNo.SkyCadRibbonItem.Statuses.Idle
+                If .ParentVeltaNoEditorForm Is Nothing Then Exit Property
+                If .ParentVeltaNoEditorForm.SymbolsOnAxisItem Is Nothing Then Exit Property
+                .ParentVeltaNoEditorForm.SymbolsOnAxisItem.Status = ElviNo.VeltaNoRibbonItem.Statuses.Idle
             End With
         End Set
     End Property
@@ -234,10 +234,10 @@ Partial Public Class SkyCadGraphicalDisplay
 
     Public ReadOnly Property CableIndicatorInsertionPending As Boolean
         Get
-            If Me.GetView.ParentSkyCadUI.SelectedSkyCadUIItems.Count = 0 Then Return False
-            Dim ThumbnailItem As SkyCadThumbnailViewerItem = TryCast(Me.GetView.ParentSkyCadUI.SelectedSkyCadUIItems.Item(0), SkyCadThumbnailViewerItem)
+            If Me.GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Count = 0 Then Return False
+            Dim ThumbnailItem As VeltaNoThumbnailViewerItem = TryCast(Me.GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Item(0), VeltaNoThumbnailViewerItem)
             If ThumbnailItem Is Nothing Then Return False
-            Dim CableIndicator As ElviNo.SkyCadCableIndicator = TryCast(ThumbnailItem.SourceSkyCadObject, ElviNo.SkyCadCableIndicator)
+            Dim CableIndicator As ElviNo.VeltaNoCableIndicator = TryCast(ThumbnailItem.SourceVeltaNoObject, ElviNo.VeltaNoCableIndicator)
             If CableIndicator Is Nothing Then Return False
             Return True
         End Get
@@ -246,10 +246,10 @@ Partial Public Class SkyCadGraphicalDisplay
     Public ReadOnly Property AssociationBlockInsertionPending As Boolean
         Get
             Try
-                If Me.GetView.ParentSkyCadUI.SelectedSkyCadUIItems.Count = 0 Then Return False
-                Dim ThumbnailItem As SkyCadThumbnailViewerItem = TryCast(Me.GetView.ParentSkyCadUI.SelectedSkyCadUIItems.Item(0), SkyCadThumbnailViewerItem)
+                If Me.GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Count = 0 Then Return False
+                Dim ThumbnailItem As VeltaNoThumbnailViewerItem = TryCast(Me.GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Item(0), VeltaNoThumbnailViewerItem)
                 If ThumbnailItem Is Nothing Then Return False
-                Dim AssociationBlock As ElviNo.SkyCadAssociationBlock = TryCast(ThumbnailItem.SourceSkyCadObject, ElviNo.SkyCadAssociationBlock)
+                Dim AssociationBlock As ElviNo.VeltaNoAssociationBlock = TryCast(ThumbnailItem.SourceVeltaNoObject, ElviNo.VeltaNoAssociationBlock)
                 If AssociationBlock Is Nothing Then Return False
                 Return True
             Catch ex As Exception
@@ -268,7 +268,7 @@ Partial Public Class SkyCadGraphicalDisplay
             ' color at alpha 200 of 255. A later BackColor change reaches the grid only if
             ' _GridBrush is reset.
             If _GridBrush Is Nothing Then
-                Dim GridColor As Color = ElviNo.SkyCadGraphicalElement.GetInvertedColor(Me.BackColor)
+                Dim GridColor As Color = ElviNo.VeltaNoGraphicalElement.GetInvertedColor(Me.BackColor)
                 _GridBrush = New SolidBrush(Color.FromArgb(200, GridColor.R, GridColor.G, GridColor.B))
             End If
             Return _GridBrush
@@ -286,92 +286,92 @@ Partial Public Class SkyCadGraphicalDisplay
     End Property
 
 
-    Public Property ChamferCornersItem As ElviNo.SkyCadRibbonItem
+    Public Property ChamferCornersItem As ElviNo.VeltaNoRibbonItem
     Public ReadOnly Property ChamferRectangleCornersEnabled As Boolean
         Get
             If Me.ChamferCornersItem Is Nothing Then Return False
-            If Me.ChamferCornersItem.Status = ElviNo.SkyCadRibbonItem.Statuses.Clicked Then Return True
+            If Me.ChamferCornersItem.Status = ElviNo.VeltaNoRibbonItem.Statuses.Clicked Then Return True
             Return False
         End Get
     End Property
 
-    Public Property ScalingItem As ElviNo.SkyCadRibbonItem
-    Public Property SetTextMaxWidthItem As ElviNo.SkyCadRibbonItem
-    Public Property ScalingFactorItem As ElviNo.SkyCadRibbonItem
+    Public Property ScalingItem As ElviNo.VeltaNoRibbonItem
+    Public Property SetTextMaxWidthItem As ElviNo.VeltaNoRibbonItem
+    Public Property ScalingFactorItem As ElviNo.VeltaNoRibbonItem
 
-    Public Property FormatPainterItem As ElviNo.SkyCadRibbonItem
+    Public Property FormatPainterItem As ElviNo.VeltaNoRibbonItem
 
     Public ReadOnly Property SetTextMaxWidthEnabled As Boolean
         Get
             If Me.SetTextMaxWidthItem Is Nothing Then Return False
-            If Me.SetTextMaxWidthItem.Status = ElviNo.SkyCadRibbonItem.Statuses.Clicked Then Return True
+            If Me.SetTextMaxWidthItem.Status = ElviNo.VeltaNoRibbonItem.Statuses.Clicked Then Return True
             Return False
         End Get
     End Property
     Public ReadOnly Property ScalingEnabled As Boolean
         Get
             If Me.ScalingItem Is Nothing Then Return False
-            If Me.ScalingItem.Status = ElviNo.SkyCadRibbonItem.Statuses.Clicked Then Return True
+            If Me.ScalingItem.Status = ElviNo.VeltaNoRibbonItem.Statuses.Clicked Then Return True
             Return False
         End Get
     End Property
 
     Private ReadOnly Property OPRInsertionProcessEnabled As Boolean
         Get
-            Dim Editor As SkyCadEditorForm = Me.GetView.ParentSkyCadEditorForm
+            Dim Editor As VeltaNoEditorForm = Me.GetView.ParentVeltaNoEditorForm
             If Editor Is Nothing Then Return False
             ' Never enabled on the editor's main view. Any ribbon status other than Idle
             ' counts as enabled, not only Clicked.
             If Me.GetView Is Editor.MainView Then Return False
             If Editor.OPRInsertionProcessItem Is Nothing Then Return False
-            If Editor.OPRInsertionProcessItem.Status = ElviNo.SkyCadRibbonItem.Statuses.Idle Then Return False
+            If Editor.OPRInsertionProcessItem.Status = ElviNo.VeltaNoRibbonItem.Statuses.Idle Then Return False
             Return True
         End Get
     End Property
-    Private Property OPRInsertionPointClosestToCursor As ElviNo.SkyCadConnectionPoint
+    Private Property OPRInsertionPointClosestToCursor As ElviNo.VeltaNoConnectionPoint
         Get
             Return Me._NextOPRInsertionPoint
         End Get
-        Set(value As ElviNo.SkyCadConnectionPoint)
+        Set(value As ElviNo.VeltaNoConnectionPoint)
             Me._NextOPRInsertionPoint = value
         End Set
     End Property
-    Private Property SourceOPRForInsertionProcess As ElviNo.SkyCadOPR
+    Private Property SourceOPRForInsertionProcess As ElviNo.VeltaNoOPR
         Get
-            Dim View As SkyCadView = Me.GetView
+            Dim View As VeltaNoView = Me.GetView
             If View Is Nothing Then Return Nothing
-            Dim Editor As SkyCadEditorForm = View.ParentSkyCadEditorForm
+            Dim Editor As VeltaNoEditorForm = View.ParentVeltaNoEditorForm
             If Editor Is Nothing Then Return Nothing
             Return Editor.SourceOPRForInsertionProcess
         End Get
-        Set(value As ElviNo.SkyCadOPR)
-            Dim View As SkyCadView = Me.GetView
+        Set(value As ElviNo.VeltaNoOPR)
+            Dim View As VeltaNoView = Me.GetView
             If View Is Nothing Then Exit Property
-            Dim Editor As SkyCadEditorForm = View.ParentSkyCadEditorForm
+            Dim Editor As VeltaNoEditorForm = View.ParentVeltaNoEditorForm
             If Editor Is Nothing Then Exit Property
             Editor.SourceOPRForInsertionProcess = value
         End Set
     End Property
 
-    Private Property OrientableConnectionPointClosestToCursor As ElviNo.SkyCadConnectionPoint
+    Private Property OrientableConnectionPointClosestToCursor As ElviNo.VeltaNoConnectionPoint
         Get
             Return Me._NextOrientedConnectionsPosition
         End Get
-        Set(value As ElviNo.SkyCadConnectionPoint)
+        Set(value As ElviNo.VeltaNoConnectionPoint)
             Me._NextOrientedConnectionsPosition = value
         End Set
     End Property
 
-    Public ReadOnly Property OffPageElasticText As SkyCadOffPageElasticText
+    Public ReadOnly Property OffPageElasticText As VeltaNoOffPageElasticText
         Get
             If _OffPageElasticText Is Nothing Then
-                _OffPageElasticText = New SkyCadOffPageElasticText(Me)
+                _OffPageElasticText = New VeltaNoOffPageElasticText(Me)
             End If
             Return _OffPageElasticText
         End Get
     End Property
 
-    Private Property ListBlockBeingInserted As ElviNo.SkyCadListHeader
+    Private Property ListBlockBeingInserted As ElviNo.VeltaNoListHeader
 
 
     Public Property TempDeltaMultiPhaseSpacing As Integer
@@ -397,14 +397,14 @@ Partial Public Class SkyCadGraphicalDisplay
     End Property
     Public ReadOnly Property InsertingCableIndicators As Boolean
         Get
-            Dim View As SkyCadView = Me.GetView
+            Dim View As VeltaNoView = Me.GetView
             If View Is Nothing Then Return False
-            Dim Editor As SkyCadEditorForm = View.ParentSkyCadEditorForm
+            Dim Editor As VeltaNoEditorForm = View.ParentVeltaNoEditorForm
             If Editor Is Nothing Then Return False
             If Me.ThumbnailInsertPending = True Then
                 ' Item(0) is only reached after ThumbnailInsertPending has confirmed exactly
                 ' one selected item.
-                Dim CableIndicator = TryCast(Editor.SelectedSkyCadUIItems.InnerList.Item(0).SourceSkyCadObject, ElviNo.SkyCadCableIndicator)
+                Dim CableIndicator = TryCast(Editor.SelectedVeltaNoUIItems.InnerList.Item(0).SourceVeltaNoObject, ElviNo.VeltaNoCableIndicator)
                 If CableIndicator Is Nothing = False Then Return True
             End If
             Return False
@@ -413,19 +413,19 @@ Partial Public Class SkyCadGraphicalDisplay
 
     Public ReadOnly Property OrientingConnections As Boolean
         Get
-            Dim View As SkyCadView = Me.GetView
+            Dim View As VeltaNoView = Me.GetView
             If View Is Nothing Then Return False
-            Dim Editor As SkyCadEditorForm = View.ParentSkyCadEditorForm
+            Dim Editor As VeltaNoEditorForm = View.ParentVeltaNoEditorForm
             If Editor Is Nothing Then Return False
             If Editor.OrientedConnectionsProcessItem Is Nothing Then Return False
-            If Editor.OrientedConnectionsProcessItem.Status = ElviNo.SkyCadRibbonItem.Statuses.Clicked Then
+            If Editor.OrientedConnectionsProcessItem.Status = ElviNo.VeltaNoRibbonItem.Statuses.Clicked Then
                 Return True
             End If
             Return False
         End Get
     End Property
 
-    Private Property OrientableConnectionPointsWindow As SkyCadOrientedConnectionWindow
+    Private Property OrientableConnectionPointsWindow As VeltaNoOrientedConnectionWindow
     Public ReadOnly Property OrientableConnectionPointsWindowDisplayed As Boolean
         Get
             If Me.OrientableConnectionPointsWindow Is Nothing = False Then
@@ -437,7 +437,7 @@ Partial Public Class SkyCadGraphicalDisplay
 
     Private ReadOnly Property ResetGraphicalBlockInsertionPointPending As Boolean
         Get
-            Dim Editor As SkyCadEditorForm = Me.GetView.ParentSkyCadEditorForm
+            Dim Editor As VeltaNoEditorForm = Me.GetView.ParentVeltaNoEditorForm
             If Editor Is Nothing Then Return False
             Select Case Editor.ActiveIdleFunction
                 Case "SetLayoutInsertionPoint"
@@ -447,30 +447,30 @@ Partial Public Class SkyCadGraphicalDisplay
         End Get
     End Property
     Private Property DecreasePendingLayoutsOnMouseUp As Boolean
-    Private Property PendingLayouts As ElviNo.SkyCadDictionary
+    Private Property PendingLayouts As ElviNo.VeltaNoDictionary
         Get
             ' Never returns Nothing by itself. With no editor, or if anything throws, a fresh
             ' empty dictionary comes back, so entries added to that result are not kept
             ' anywhere.
             Try
-                If Me.GetView.ParentSkyCadEditorForm Is Nothing = False Then
-                    Return Me.GetView.ParentSkyCadEditorForm.ElementsToLayout
+                If Me.GetView.ParentVeltaNoEditorForm Is Nothing = False Then
+                    Return Me.GetView.ParentVeltaNoEditorForm.ElementsToLayout
                 End If
-                Return New ElviNo.SkyCadDictionary
+                Return New ElviNo.VeltaNoDictionary
             Catch ex As Exception
-                Return New ElviNo.SkyCadDictionary
+                Return New ElviNo.VeltaNoDictionary
             End Try
         End Get
-        Set(value As ElviNo.SkyCadDictionary)
-            If Me.GetView.ParentSkyCadEditorForm Is Nothing = False Then Me.GetView.ParentSkyCadEditorForm.ElementsToLayout = value
+        Set(value As ElviNo.VeltaNoDictionary)
+            If Me.GetView.ParentVeltaNoEditorForm Is Nothing = False Then Me.GetView.ParentVeltaNoEditorForm.ElementsToLayout = value
         End Set
     End Property
-    Private ReadOnly Property PendingLayout As ElviNo.SkyCadLayoutBlock
+    Private ReadOnly Property PendingLayout As ElviNo.VeltaNoLayoutBlock
         Get
             If Me.PendingLayouts Is Nothing = False AndAlso Me.PendingLayouts.Count > 0 Then
                 ' Only the first entry counts as the pending layout. Every entry must be a
-                ' SkyCadLayoutBlock, otherwise CType throws InvalidCastException here.
-                Return CType(PendingLayouts.List(0), ElviNo.SkyCadLayoutBlock)
+                ' VeltaNoLayoutBlock, otherwise CType throws InvalidCastException here.
+                Return CType(PendingLayouts.List(0), ElviNo.VeltaNoLayoutBlock)
             End If
             Return Nothing
         End Get
@@ -487,7 +487,7 @@ Partial Public Class SkyCadGraphicalDisplay
 
     Private ReadOnly Property InsertingRail As Boolean
         Get
-            Dim Editor As SkyCadEditorForm = Me.GetView.ParentSkyCadEditorForm
+            Dim Editor As VeltaNoEditorForm = Me.GetView.ParentVeltaNoEditorForm
             If Editor Is Nothing Then Return False
             Select Case Editor.ActiveIdleFunction
                 Case "AddRail"
@@ -498,7 +498,7 @@ Partial Public Class SkyCadGraphicalDisplay
     End Property
     Private ReadOnly Property InsertingWireDuct As Boolean
         Get
-            Dim Editor As SkyCadEditorForm = Me.GetView.ParentSkyCadEditorForm
+            Dim Editor As VeltaNoEditorForm = Me.GetView.ParentVeltaNoEditorForm
             If Editor Is Nothing Then Return False
             Select Case Editor.ActiveIdleFunction
                 Case "AddWireDuct"
@@ -507,15 +507,15 @@ Partial Public Class SkyCadGraphicalDisplay
             Return False
         End Get
     End Property
-    Private Property StretchableLayoutItemBeingInserted As SkyCadGraphicalEditorItem
-    Public ReadOnly Property MainLayoutBlock As ElviNo.SkyCadLayoutBlock
+    Private Property StretchableLayoutItemBeingInserted As VeltaNoGraphicalEditorItem
+    Public ReadOnly Property MainLayoutBlock As ElviNo.VeltaNoLayoutBlock
         Get
-            Return TryCast(MainSkyCadGraphicalElement, ElviNo.SkyCadLayoutBlock)
+            Return TryCast(MainVeltaNoGraphicalElement, ElviNo.VeltaNoLayoutBlock)
         End Get
     End Property
     Public ReadOnly Property ListBlockBeingSplit As Boolean
         Get
-            Dim Editor As SkyCadEditorForm = Me.GetView.ParentSkyCadEditorForm
+            Dim Editor As VeltaNoEditorForm = Me.GetView.ParentVeltaNoEditorForm
             If Editor Is Nothing Then Return False
             ' True only in SplitListBlock mode and only once the editor has a list block to
             ' split. Every other idle function returns False straight away.
@@ -532,7 +532,7 @@ Partial Public Class SkyCadGraphicalDisplay
 
     Private Property SelectedLayoutInstanceAbsolutePosition As Point
 
-    Private Property SelectedTextFromMaxWidthCorner As SkyCadGraphicalEditorItem
+    Private Property SelectedTextFromMaxWidthCorner As VeltaNoGraphicalEditorItem
     Private Property MousePositionOnSelectedTextFromMaxWidthCorner As Point
     Private Property CurrentSelectedMaxWidth As Integer
     Public Property CurrentGdiGraphics3D As GDIGraphics3D
@@ -540,9 +540,9 @@ Partial Public Class SkyCadGraphicalDisplay
     Public ReadOnly Property ModelTransform As Matrix4D
     Private ReadOnly Property ThumbnailLocked As Boolean
         Get
-            Dim View As SkyCadView = Me.GetView
+            Dim View As VeltaNoView = Me.GetView
             If View Is Nothing Then Return False
-            Dim Editor As SkyCadEditorForm = View.ParentSkyCadEditorForm
+            Dim Editor As VeltaNoEditorForm = View.ParentVeltaNoEditorForm
             If Editor Is Nothing Then Return False
             If Editor.MainEditorContainer Is Nothing Then Return False
             If Editor.MainEditorContainer.LibraryEditor Is Nothing Then Return False
@@ -573,7 +573,7 @@ Partial Public Class SkyCadGraphicalDisplay
                 _StandardCursorCrossPen = New System.Drawing.Pen(Color.FromArgb(255, 78, 78, 78), 1)
                 _DarkModeCursorCrossPen = New Pen(Color.FromArgb(255, 204, 204, 204), 1)
             End If
-            Select Case ElviNo.SkyCadGlobalStuff.Session.DarkMode
+            Select Case ElviNo.VeltaNoGlobalStuff.Session.DarkMode
                 Case LastDarkMode
                     Return _DarkModeCursorCrossPen
             End Select
@@ -582,11 +582,11 @@ Partial Public Class SkyCadGraphicalDisplay
     End Property
 
 
-    Public Sub SetZoomWindow(ByVal RibbonItem As ElviNo.SkyCadRibbonItem)
+    Public Sub SetZoomWindow(ByVal RibbonItem As ElviNo.VeltaNoRibbonItem)
         ' Only Clicked enables the zoom window. Clearing the first corner makes the next click
         ' start a new window rather than reuse an old corner.
         Select Case RibbonItem.Status
-            Case ElviNo.SkyCadRibbonItem.Statuses.Clicked
+            Case ElviNo.VeltaNoRibbonItem.Statuses.Clicked
                 Me.ZoomWindowEnabled = True
                 Me.SelectionRectangleFirstCornerPosition = Nothing
             Case Else
@@ -597,16 +597,16 @@ Partial Public Class SkyCadGraphicalDisplay
     Public Overrides Sub Refresh()
         ' While a threading process runs, the whole refresh is skipped, including the object
         ' reload and the redraw.
-        If ElviNo.SkyCadThreadingProcess.ThreadingInProcess = True Then Exit Sub
-        If Me.SourceSkyCadObject Is Nothing = False Then
+        If ElviNo.VeltaNoThreadingProcess.ThreadingInProcess = True Then Exit Sub
+        If Me.SourceVeltaNoObject Is Nothing = False Then
             ' The source object is replaced by whatever RefreshObject returns, not updated in
             ' place.
-            Me.SourceSkyCadObject = Me.SourceSkyCadObject.RefreshObject()
+            Me.SourceVeltaNoObject = Me.SourceVeltaNoObject.RefreshObject()
         End If
-        If Me.SourceSkyCadDrawingImport Is Nothing = False Then
+        If Me.SourceVeltaNoDrawingImport Is Nothing = False Then
             ' Drawables for an imported drawing are rebuilt only when a GDI graphics object
             ' already exists.
-            If Me.CurrentGdiGraphics3D Is Nothing = False Then Me.CurrentGdiGraphics3D.CreateDrawables(Me.SourceSkyCadDrawingImport.Model)
+            If Me.CurrentGdiGraphics3D Is Nothing = False Then Me.CurrentGdiGraphics3D.CreateDrawables(Me.SourceVeltaNoDrawingImport.Model)
         End If
         ' No repaint is requested while a thumbnail is being inserted.
         If Me.InsertingThumbnail = False Then Me.Invalidate()
@@ -628,9 +628,9 @@ Partial Public Class SkyCadGraphicalDisplay
                         ' CurrentSelectedMaxWidth 100 and a delta of 10: center gives 120,
                         ' left gives 110, right gives 90.
                         Select Case .Alignment
-                            Case ElviNo.SkyCadTextObject.TextAlignments.Center
+                            Case ElviNo.VeltaNoTextObject.TextAlignments.Center
                                 .MaxWidth = Me.CurrentSelectedMaxWidth + 2 * Me.GetTextMaxWidthDelta
-                            Case ElviNo.SkyCadTextObject.TextAlignments.Left
+                            Case ElviNo.VeltaNoTextObject.TextAlignments.Left
                                 .MaxWidth = Me.CurrentSelectedMaxWidth + Me.GetTextMaxWidthDelta
                             Case Else
                                 .MaxWidth = Me.CurrentSelectedMaxWidth - Me.GetTextMaxWidthDelta
@@ -638,7 +638,7 @@ Partial Public Class SkyCadGraphicalDisplay
                     End With
                     ' MouseDelta is zeroed and the method returns. A text-width drag therefore
                     ' takes priority over every other left-button handling below.
-                    ElviNo.SkyCadGlobalStuff.MouseDelta = New Point(0, 0)
+                    ElviNo.VeltaNoGlobalStuff.MouseDelta = New Point(0, 0)
                     Exit Sub
                 End If
                 ' While a thumbnail insert is pending, a left drag records no delta and does
@@ -658,9 +658,9 @@ Partial Public Class SkyCadGraphicalDisplay
                 ' A list block column resize consumes the drag. The delta is copied to
                 ' ListBlockColumnMouseDelta and MouseDelta is zeroed, so the column change is
                 ' the only thing driven by it.
-                If ElviNo.SkyCadGlobalStuff.Session.SelectedListBlockColumnResizeHandle Is Nothing = False Then
-                    ElviNo.SkyCadGlobalStuff.ListBlockColumnMouseDelta = ElviNo.SkyCadGlobalStuff.MouseDelta
-                    ElviNo.SkyCadGlobalStuff.MouseDelta = New Point(0, 0)
+                If ElviNo.VeltaNoGlobalStuff.Session.SelectedListBlockColumnResizeHandle Is Nothing = False Then
+                    ElviNo.VeltaNoGlobalStuff.ListBlockColumnMouseDelta = ElviNo.VeltaNoGlobalStuff.MouseDelta
+                    ElviNo.VeltaNoGlobalStuff.MouseDelta = New Point(0, 0)
                     Me.Invalidate()
                     Exit Sub
                 End If
@@ -669,7 +669,7 @@ Partial Public Class SkyCadGraphicalDisplay
                 If ShouldSelectionRectangleBeDrawn() Then
                     ' Set to Nothing when no rectangle should be drawn, so a rectangle from an
                     ' earlier drag is not left on screen.
-                    Me.SelectionRectangleSecondCornerPosition = New SkyCadPoint(CurrentUnadjustedMousePosition)
+                    Me.SelectionRectangleSecondCornerPosition = New VeltaNoPoint(CurrentUnadjustedMousePosition)
                 Else
                     Me.SelectionRectangleSecondCornerPosition = Nothing
                 End If
@@ -677,7 +677,7 @@ Partial Public Class SkyCadGraphicalDisplay
                 If ShouldMouseOverItemBeEvaluated(DontTestCurrentItem) Then
                     ' Hit testing uses the offset position, not the raw mouse position.
                     Dim CurrentPosition As Point = GetOffSetPosition(CurrentUnadjustedMousePosition)
-                    Dim MouseOverItem As SkyCadGraphicalEditorItem = Me.HitTest(CurrentPosition, ElviNo.SkyCadInterfaces.MouseActions.Move, DontTestCurrentItem)
+                    Dim MouseOverItem As VeltaNoGraphicalEditorItem = Me.HitTest(CurrentPosition, ElviNo.VeltaNoInterfaces.MouseActions.Move, DontTestCurrentItem)
                     SetMouseOverItem(MouseOverItem)
                 End If
                 Me.Invalidate()

@@ -13,17 +13,17 @@ Imports WW.Math
 
 Imports ElviNo
 Imports ElviNo.GlobaleModule
-Imports ElviNo.SkyCadObjectsModule
-Imports ElviNo.SkyCadCONMDF
-Imports ElviNo.SkyCadGlobalStuff
-Imports ElviNo.SkyCadUtilitiesModule
-Imports ElviNo.SkyCadAllMDF
-Imports ElviNo.SkyCadDXFStuff
-Imports ElviNo.SkyCadEnumerations
-Imports ElviNo.SkyCadCollections
-Imports ElviNo.SkyCadInterfaces
-Imports ElviNo.SkyCadCONMDF.SkyCadMainCONModule
-Partial Public Class SkyCadGraphicalDisplay
+Imports ElviNo.VeltaNoObjectsModule
+Imports ElviNo.VeltaNoCONMDF
+Imports ElviNo.VeltaNoGlobalStuff
+Imports ElviNo.VeltaNoUtilitiesModule
+Imports ElviNo.VeltaNoAllMDF
+Imports ElviNo.VeltaNoDXFStuff
+Imports ElviNo.VeltaNoEnumerations
+Imports ElviNo.VeltaNoCollections
+Imports ElviNo.VeltaNoInterfaces
+Imports ElviNo.VeltaNoCONMDF.VeltaNoMainCONModule
+Partial Public Class VeltaNoGraphicalDisplay
     Inherits System.Windows.Forms.PictureBox
 
 	''' <summary>
@@ -36,23 +36,23 @@ Partial Public Class SkyCadGraphicalDisplay
         Try
             ' It exits only when there is no mouse delta and no construction point is captured. A
             ' captured point continues even with a zero delta.
-            If MouseDelta.IsEmpty And SkyCadConstructionPoint.MouseCapturedConstructionPoint Is Nothing Then
+            If MouseDelta.IsEmpty And VeltaNoConstructionPoint.MouseCapturedConstructionPoint Is Nothing Then
                 Exit Sub
             End If
 
-            If GetView Is Nothing OrElse GetView.ParentSkyCadForm Is Nothing Then Exit Sub
+            If GetView Is Nothing OrElse GetView.ParentVeltaNoForm Is Nothing Then Exit Sub
 
-            If GetView.ParentSkyCadForm.AreSelectedObjectsGraphicalElements = False Then
+            If GetView.ParentVeltaNoForm.AreSelectedObjectsGraphicalElements = False Then
                 Exit Sub
             End If
 
-            If GetView.ParentSkyCadForm.SelectedSkyCadUIItems.Count > 0 Then
+            If GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.Count > 0 Then
                 ' Only the first selected item decides the package, revision lock and viewer
                 ' checks for the whole selection.
-                Dim SourceSkyCadObject As SkyCadObject = GetView.ParentSkyCadForm.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject
-                If SourceSkyCadObject.RootObject IsNot Nothing Then
-                    If SourceSkyCadObject.RootObject.Environment.IsPackage Then
-                        Session.ShowMessage(SourceSkyCadObject.RootObject.DisplayedLabel & " is in read-only mode because it is part of a SkyCAD package.  You must import it within your standard environment to be able to modify it.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Dim SourceVeltaNoObject As VeltaNoObject = GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.InnerList(0).SourceVeltaNoObject
+                If SourceVeltaNoObject.RootObject IsNot Nothing Then
+                    If SourceVeltaNoObject.RootObject.Environment.IsPackage Then
+                        Session.ShowMessage(SourceVeltaNoObject.RootObject.DisplayedLabel & " is in read-only mode because it is part of a VeltaNo package.  You must import it within your standard environment to be able to modify it.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                         ' Repaints so the refused drag is not left drawn at the mouse position.
                         Invalidate()
                         Exit Sub
@@ -60,20 +60,20 @@ Partial Public Class SkyCadGraphicalDisplay
                 End If
             End If
 
-            If GetView.ParentSkyCadForm.SelectedSkyCadUIItems.Count > 0 Then
-                Dim SourceSkyCadObject As SkyCadObject = GetView.ParentSkyCadForm.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject
-                If SourceSkyCadObject.RootObject IsNot Nothing Then
-                    If SourceSkyCadObject.RootObject.IsObjectRevisionLocked(SourceSkyCadObject.RootObject.ConfigurationTools) = SkyCadBaseObject.RevisionLockStatuses.LockedObjectEdited Then
-                        Session.ShowMessage(SourceSkyCadObject.RootObject.DisplayedLabel & " is revision locked.  Can't move/copy object.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            If GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.Count > 0 Then
+                Dim SourceVeltaNoObject As VeltaNoObject = GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.InnerList(0).SourceVeltaNoObject
+                If SourceVeltaNoObject.RootObject IsNot Nothing Then
+                    If SourceVeltaNoObject.RootObject.IsObjectRevisionLocked(SourceVeltaNoObject.RootObject.ConfigurationTools) = VeltaNoBaseObject.RevisionLockStatuses.LockedObjectEdited Then
+                        Session.ShowMessage(SourceVeltaNoObject.RootObject.DisplayedLabel & " is revision locked.  Can't move/copy object.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                         Invalidate()
                         Exit Sub
                     End If
                 End If
             End If
 
-            If GetView.ParentSkyCadForm.SelectedSkyCadUIItems.Count > 0 Then
-                Dim SourceSkyCadObject As SkyCadObject = GetView.ParentSkyCadForm.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject
-                Dim GS As SkyCadGraphicalObject = TryCast(SourceSkyCadObject.Parent, SkyCadGraphicalObject)
+            If GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.Count > 0 Then
+                Dim SourceVeltaNoObject As VeltaNoObject = GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.InnerList(0).SourceVeltaNoObject
+                Dim GS As VeltaNoGraphicalObject = TryCast(SourceVeltaNoObject.Parent, VeltaNoGraphicalObject)
                 ' A viewer status of 0 or more for editing the parent's class, or below for the
                 ' root work object's class, cancels the move. MoveCancelled records it for the
                 ' caller.
@@ -85,9 +85,9 @@ Partial Public Class SkyCadGraphicalDisplay
                 End If
             End If
 
-            If GetView.ParentSkyCadForm.SelectedSkyCadUIItems.Count > 0 Then
-                Dim SourceSkyCadObject As SkyCadObject = GetView.ParentSkyCadForm.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject
-                Dim GS As SkyCadGraphicalObject = TryCast(SourceSkyCadObject.Parent, SkyCadGraphicalObject)
+            If GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.Count > 0 Then
+                Dim SourceVeltaNoObject As VeltaNoObject = GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.InnerList(0).SourceVeltaNoObject
+                Dim GS As VeltaNoGraphicalObject = TryCast(SourceVeltaNoObject.Parent, VeltaNoGraphicalObject)
                 If GS IsNot Nothing AndAlso Session.GetViewerStatusForFunctionCall("EditObject:" & GS.RootWorkObject.Class.Name, True) > -1 Then
                     Session.CloseUserFunctionCall("MoveSelectedObjects")
                     Invalidate()
@@ -97,17 +97,17 @@ Partial Public Class SkyCadGraphicalDisplay
             End If
 
             ' A thumbnail viewer item anywhere in the selection stops the whole move.
-            For Each UIItem As ISkyCadUIItem In GetView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList
-                Dim TI As SkyCadThumbnailViewerItem = TryCast(UIItem, SkyCadThumbnailViewerItem)
+            For Each UIItem As IVeltaNoUIItem In GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList
+                Dim TI As VeltaNoThumbnailViewerItem = TryCast(UIItem, VeltaNoThumbnailViewerItem)
                 If TI IsNot Nothing Then Exit Sub
             Next
 
-            If SkyCadConstructionPoint.MouseCapturedConstructionPoint Is Nothing OrElse SkyCadConstructionPoint.MouseCapturedConstructionPoint.IsPosition Then
+            If VeltaNoConstructionPoint.MouseCapturedConstructionPoint Is Nothing OrElse VeltaNoConstructionPoint.MouseCapturedConstructionPoint.IsPosition Then
 
-                For Each UIItem As ISkyCadUIItem In GetView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList
-                    Dim SU As ISkyCadGraphicalEditorItem = TryCast(UIItem, ISkyCadGraphicalEditorItem)
+                For Each UIItem As IVeltaNoUIItem In GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList
+                    Dim SU As IVeltaNoGraphicalEditorItem = TryCast(UIItem, IVeltaNoGraphicalEditorItem)
                     If SU IsNot Nothing Then
-                        If SU.SourceSkyCadObject Is RootGraphicalEditorItem.SourceSkyCadGraphicalObject Then Exit Sub 'This is the item that was initially clicked!
+                        If SU.SourceVeltaNoObject Is RootGraphicalEditorItem.SourceVeltaNoGraphicalObject Then Exit Sub 'This is the item that was initially clicked!
                     End If
                 Next
             End If
@@ -119,17 +119,17 @@ Partial Public Class SkyCadGraphicalDisplay
             Dim MoveAction As Boolean = True
             ' MoveAction is fixed at True, so this branch runs exactly when a construction point
             ' is captured. The Else branch copies or moves the selection.
-            If MoveAction = (SkyCadConstructionPoint.MouseCapturedConstructionPoint IsNot Nothing) Then 'True means Moving and not Grabbing a ConstructionPoint but a CP has not been grabbed. Moving is done by the SkyCadConstructionPoint class
+            If MoveAction = (VeltaNoConstructionPoint.MouseCapturedConstructionPoint IsNot Nothing) Then 'True means Moving and not Grabbing a ConstructionPoint but a CP has not been grabbed. Moving is done by the VeltaNoConstructionPoint class
                 ' While inserting a rail or wire duct, the captured point is not moved.
                 If Not (InsertingRail Or InsertingWireDuct) Then
                     ' It uses ConstructionPointMouseDelta instead of MouseDelta, without snapping.
-                    SkyCadConstructionPoint.MouseCapturedConstructionPoint.Move(SkyCadConstructionPoint.MouseCapturedConstructionPoint.GetNaturalGraphicalContext(), SkyCadConstructionPoint.ConstructionPointMouseDelta, ZoomRatio, Me.GetView(), snapStatusResult:=False, FastMove:=True)
-                    Dim GraphicalContext As SkyCadDictionary = RootGraphicalEditorItem.SourceSkyCadGraphicalObject.GetGraphicalContextForSubElement(SkyCadConstructionPoint.MouseCapturedConstructionPoint.ParentGraphicalObject)
-                    Dim NewItem As SkyCadGraphicalEditorItem = New SkyCadGraphicalEditorItem(SkyCadConstructionPoint.MouseCapturedConstructionPoint.ParentGraphicalObject, Me, GraphicalContext)
+                    VeltaNoConstructionPoint.MouseCapturedConstructionPoint.Move(VeltaNoConstructionPoint.MouseCapturedConstructionPoint.GetNaturalGraphicalContext(), VeltaNoConstructionPoint.ConstructionPointMouseDelta, ZoomRatio, Me.GetView(), snapStatusResult:=False, FastMove:=True)
+                    Dim GraphicalContext As VeltaNoDictionary = RootGraphicalEditorItem.SourceVeltaNoGraphicalObject.GetGraphicalContextForSubElement(VeltaNoConstructionPoint.MouseCapturedConstructionPoint.ParentGraphicalObject)
+                    Dim NewItem As VeltaNoGraphicalEditorItem = New VeltaNoGraphicalEditorItem(VeltaNoConstructionPoint.MouseCapturedConstructionPoint.ParentGraphicalObject, Me, GraphicalContext)
                     NewItem.Selected = True
                 End If
             Else
-                Dim CopiedObjects As New List(Of SkyCadGraphicalObject)
+                Dim CopiedObjects As New List(Of VeltaNoGraphicalObject)
 
                 ' Flagged before any copy, so GraphicalElementsBeingMoved lists the original
                 ' selection.
@@ -141,15 +141,15 @@ Partial Public Class SkyCadGraphicalDisplay
                     CopiedObjects = CopySelectedObjects()
                     If CopiedObjects IsNot Nothing Then
                         ' The copies replace the selection, so later drag steps move the copies.
-                        GetView.ParentSkyCadForm.SelectedSkyCadUIItems.Clear()
-                        For Each GraphicalObject As SkyCadGraphicalObject In CopiedObjects
-                            Dim UIItem As SkyCadGraphicalEditorItem = New SkyCadGraphicalEditorItem(GraphicalObject, Me)
-                            GetView.ParentSkyCadForm.AddToSelectedItems(UIItem, True, True)
+                        GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.Clear()
+                        For Each GraphicalObject As VeltaNoGraphicalObject In CopiedObjects
+                            Dim UIItem As VeltaNoGraphicalEditorItem = New VeltaNoGraphicalEditorItem(GraphicalObject, Me)
+                            GetView.ParentVeltaNoForm.AddToSelectedItems(UIItem, True, True)
                         Next
-                        GetView.ParentSkyCadForm.SetRibbon()
+                        GetView.ParentVeltaNoForm.SetRibbon()
                     End If
                 Else
-                    Dim LayoutInstances As List(Of SkyCadGraphicalEditorItem) = New List(Of SkyCadGraphicalEditorItem)
+                    Dim LayoutInstances As List(Of VeltaNoGraphicalEditorItem) = New List(Of VeltaNoGraphicalEditorItem)
                     ' Key presses never reparent layout instances, so LayoutInstances stays empty
                     ' and the justify loop does nothing.
                     If Not (FromKeyPress) Then
@@ -158,20 +158,20 @@ Partial Public Class SkyCadGraphicalDisplay
                         Session.MoveFromKeyPress = True
                     End If
 
-                    Dim dicTopObjects As New SkyCadDictionary
+                    Dim dicTopObjects As New VeltaNoDictionary
 
                     'Populate the list 'dicTopObjects' with the top most objects that will be graphically moved
-                    For Each UIItem As ISkyCadUIItem In GetView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList
-                        If UIItem.SourceSkyCadObject Is Nothing Then Continue For
-                        Dim GreUIItem As SkyCadGraphicalEditorItem = TryCast(UIItem, SkyCadGraphicalEditorItem)
+                    For Each UIItem As IVeltaNoUIItem In GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList
+                        If UIItem.SourceVeltaNoObject Is Nothing Then Continue For
+                        Dim GreUIItem As VeltaNoGraphicalEditorItem = TryCast(UIItem, VeltaNoGraphicalEditorItem)
                         If GreUIItem IsNot Nothing Then
-                            If Not (MouseDelta.IsEmpty) And (GreUIItem.SourceSkyCadGraphicalElement IsNot Nothing AndAlso GreUIItem.SourceSkyCadGraphicalElement.IsValid) Then
-                                dicTopObjects.Add(GreUIItem.SourceSkyCadObject)
-                                Dim GraphicalEditorItem As SkyCadGraphicalEditorItem = TryCast(UIItem, SkyCadGraphicalEditorItem)
+                            If Not (MouseDelta.IsEmpty) And (GreUIItem.SourceVeltaNoGraphicalElement IsNot Nothing AndAlso GreUIItem.SourceVeltaNoGraphicalElement.IsValid) Then
+                                dicTopObjects.Add(GreUIItem.SourceVeltaNoObject)
+                                Dim GraphicalEditorItem As VeltaNoGraphicalEditorItem = TryCast(UIItem, VeltaNoGraphicalEditorItem)
                                 If GraphicalEditorItem IsNot Nothing Then
-                                    Dim Connection As SkyCadConnection = TryCast(UIItem.SourceSkyCadObject, SkyCadConnection)
+                                    Dim Connection As VeltaNoConnection = TryCast(UIItem.SourceVeltaNoObject, VeltaNoConnection)
                                     If Connection IsNot Nothing Then
-                                        For Each OPR As SkyCadOPR In Connection.GetConnectedOPRs(True).List
+                                        For Each OPR As VeltaNoOPR In Connection.GetConnectedOPRs(True).List
                                             dicTopObjects.Add(OPR) 'For now
                                         Next
                                     End If
@@ -184,26 +184,26 @@ Partial Public Class SkyCadGraphicalDisplay
 
                     ' Objects pulled in above, such as OPRs connected to a moved connection, are
                     ' added to the selection so the move loop below moves them too. Each entry
-                    ' must convert to SkyCadGraphicalElement, or the loop throws into the outer
+                    ' must convert to VeltaNoGraphicalElement, or the loop throws into the outer
                     ' Catch.
-                    For Each Element As SkyCadGraphicalElement In dicTopObjects.List
-                        If GetView.ParentSkyCadUI.SelectedSkyCadUIItems.ContainsSkyCadObject(Element) Then Continue For
-                        Dim NewItem As SkyCadGraphicalEditorItem = New SkyCadGraphicalEditorItem(Element, Me, Element.GetNaturalGraphicalContext())
-                        GetView.ParentSkyCadForm.AddToSelectedItems(NewItem, True, True)
+                    For Each Element As VeltaNoGraphicalElement In dicTopObjects.List
+                        If GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.ContainsVeltaNoObject(Element) Then Continue For
+                        Dim NewItem As VeltaNoGraphicalEditorItem = New VeltaNoGraphicalEditorItem(Element, Me, Element.GetNaturalGraphicalContext())
+                        GetView.ParentVeltaNoForm.AddToSelectedItems(NewItem, True, True)
                     Next
 
-                    For i As Integer = GetView.ParentSkyCadUI.SelectedSkyCadUIItems.Count - 1 To 0 Step -1
-                        Dim SU As ISkyCadUIItem = GetView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList(i)
-                        If SU.SourceSkyCadObject Is Nothing Then Continue For
+                    For i As Integer = GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Count - 1 To 0 Step -1
+                        Dim SU As IVeltaNoUIItem = GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList(i)
+                        If SU.SourceVeltaNoObject Is Nothing Then Continue For
 
-                        Dim GreUIItem As SkyCadGraphicalEditorItem = TryCast(SU, SkyCadGraphicalEditorItem)
+                        Dim GreUIItem As VeltaNoGraphicalEditorItem = TryCast(SU, VeltaNoGraphicalEditorItem)
                         If GreUIItem IsNot Nothing Then
-                            If Not (MouseDelta.IsEmpty) And (GreUIItem.SourceSkyCadGraphicalElement IsNot Nothing AndAlso GreUIItem.SourceSkyCadGraphicalElement.IsValid) Then
-                                Dim RootGraphicalElement As SkyCadGraphicalElement = RootGraphicalEditorItem.SourceSkyCadGraphicalElement
+                            If Not (MouseDelta.IsEmpty) And (GreUIItem.SourceVeltaNoGraphicalElement IsNot Nothing AndAlso GreUIItem.SourceVeltaNoGraphicalElement.IsValid) Then
+                                Dim RootGraphicalElement As VeltaNoGraphicalElement = RootGraphicalEditorItem.SourceVeltaNoGraphicalElement
                                 RootGraphicalElement.ResetGraphicalCashes()
                                 ' dicTopObjects goes both to the snap status and to Move, so each
                                 ' element is moved knowing the full moved set.
-                                GreUIItem.SourceSkyCadGraphicalElement.Move(GreUIItem.GraphicalContext, MouseDelta, ZoomRatio, GreUIItem.SourceSkyCadGraphicalElement.GetPertinentSnapStatus(GetView(False), dicTopObjects), dicTopObjects, False, True)
+                                GreUIItem.SourceVeltaNoGraphicalElement.Move(GreUIItem.GraphicalContext, MouseDelta, ZoomRatio, GreUIItem.SourceVeltaNoGraphicalElement.GetPertinentSnapStatus(GetView(False), dicTopObjects), dicTopObjects, False, True)
                             End If
                             Continue For
                         End If
@@ -211,8 +211,8 @@ Partial Public Class SkyCadGraphicalDisplay
 
                     ' Each reparented instance is justified inside its new parent block after it
                     ' has moved.
-                    For Each LayoutInstanceItem As SkyCadGraphicalEditorItem In LayoutInstances
-                        Dim LayoutInstance As SkyCadLayoutInstance = TryCast(LayoutInstanceItem.SourceSkyCadObject, SkyCadLayoutInstance)
+                    For Each LayoutInstanceItem As VeltaNoGraphicalEditorItem In LayoutInstances
+                        Dim LayoutInstance As VeltaNoLayoutInstance = TryCast(LayoutInstanceItem.SourceVeltaNoObject, VeltaNoLayoutInstance)
                         If LayoutInstance IsNot Nothing Then LayoutInstance.ParentLayoutBlock.JustifyChildInstance(LayoutInstance)
                     Next
                 End If 'MoveAction
@@ -220,8 +220,8 @@ Partial Public Class SkyCadGraphicalDisplay
 
             Dim DontInvalidate As Boolean = False
             If ShouldMouseOverItemBeEvaluated(DontInvalidate) Then 'This is to show connection points in the new position
-                Dim hitResult As ISkyCadUIItem = HitTest(GetOffSetPosition(PreviousUnadjustedMousePosition), MouseActions.MouseOver)
-                SetMouseOverItem(TryCast(hitResult, SkyCadGraphicalEditorItem))
+                Dim hitResult As IVeltaNoUIItem = HitTest(GetOffSetPosition(PreviousUnadjustedMousePosition), MouseActions.MouseOver)
+                SetMouseOverItem(TryCast(hitResult, VeltaNoGraphicalEditorItem))
                 SetMouseOverIndirectlySelectedItem()
             End If
 
@@ -229,7 +229,7 @@ Partial Public Class SkyCadGraphicalDisplay
         End Try
         ' This is reached when the Try block completes or an exception is swallowed. The Exit Sub
         ' paths inside the Try leave MouseDelta and the open function call untouched.
-        SkyCadGlobalStuff.MouseDelta = New System.Drawing.Point()
+        VeltaNoGlobalStuff.MouseDelta = New System.Drawing.Point()
 
         CloseGraphicalEditorUserFunctionCall("MoveSelectedObjects")
 
@@ -240,10 +240,10 @@ Partial Public Class SkyCadGraphicalDisplay
     ''' True when any selected editor item wraps a construction point. This blocks Ctrl copying.
     ''' </summary>
     Private Function ConstructionPointsSelected() As Boolean
-        For Each SU As ISkyCadUIItem In GetView.ParentSkyCadForm.SelectedSkyCadUIItems.InnerList
-            Dim UIItem As SkyCadGraphicalEditorItem = TryCast(SU, SkyCadGraphicalEditorItem)
+        For Each SU As IVeltaNoUIItem In GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.InnerList
+            Dim UIItem As VeltaNoGraphicalEditorItem = TryCast(SU, VeltaNoGraphicalEditorItem)
             If UIItem IsNot Nothing Then
-                Dim CP As SkyCadConstructionPoint = TryCast(UIItem.SourceSkyCadObject, SkyCadConstructionPoint)
+                Dim CP As VeltaNoConstructionPoint = TryCast(UIItem.SourceVeltaNoObject, VeltaNoConstructionPoint)
                 If CP IsNot Nothing Then Return True
             End If
         Next
@@ -255,42 +255,42 @@ Partial Public Class SkyCadGraphicalDisplay
     ''' main layout block when nothing is under it. It returns an empty list and changes nothing
     ''' unless every selected item wraps a layout instance and no construction point is captured.
     ''' </summary>
-    Private Function UpdateLayoutInstancesParentBeforeMove() As List(Of SkyCadGraphicalEditorItem)
+    Private Function UpdateLayoutInstancesParentBeforeMove() As List(Of VeltaNoGraphicalEditorItem)
 
-        Dim ResultList As List(Of SkyCadGraphicalEditorItem) = New List(Of SkyCadGraphicalEditorItem)
+        Dim ResultList As List(Of VeltaNoGraphicalEditorItem) = New List(Of VeltaNoGraphicalEditorItem)
 
         If MainLayoutBlock Is Nothing Then Return ResultList
-        If SkyCadConstructionPoint.MouseCapturedConstructionPoint IsNot Nothing Then Return ResultList
+        If VeltaNoConstructionPoint.MouseCapturedConstructionPoint IsNot Nothing Then Return ResultList
 
         If GetView Is Nothing Then Return ResultList
-        If GetView.ParentSkyCadForm Is Nothing Then Return ResultList
+        If GetView.ParentVeltaNoForm Is Nothing Then Return ResultList
 
-        Dim SelectedGraphicalEditorItems As List(Of SkyCadGraphicalEditorItem) = New List(Of SkyCadGraphicalEditorItem)
-        For Each UIItem As ISkyCadUIItem In GetView.ParentSkyCadForm.SelectedSkyCadUIItems.InnerList
-            Dim GraphicalEditorItem As SkyCadGraphicalEditorItem = TryCast(UIItem, SkyCadGraphicalEditorItem)
+        Dim SelectedGraphicalEditorItems As List(Of VeltaNoGraphicalEditorItem) = New List(Of VeltaNoGraphicalEditorItem)
+        For Each UIItem As IVeltaNoUIItem In GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.InnerList
+            Dim GraphicalEditorItem As VeltaNoGraphicalEditorItem = TryCast(UIItem, VeltaNoGraphicalEditorItem)
             If GraphicalEditorItem Is Nothing Then Return ResultList
             If GraphicalEditorItem.SourceLayoutInstance Is Nothing Then Return ResultList
             SelectedGraphicalEditorItems.Add(GraphicalEditorItem)
         Next
 
-        Dim NewItemsList As List(Of SkyCadGraphicalEditorItem) = New List(Of SkyCadGraphicalEditorItem)
+        Dim NewItemsList As List(Of VeltaNoGraphicalEditorItem) = New List(Of VeltaNoGraphicalEditorItem)
 
         For i As Integer = SelectedGraphicalEditorItems.Count - 1 To 0 Step -1
-            Dim GreItem As SkyCadGraphicalEditorItem = SelectedGraphicalEditorItems(i)
+            Dim GreItem As VeltaNoGraphicalEditorItem = SelectedGraphicalEditorItems(i)
             ' Any Return inside this loop hands back the items already reparented by earlier
             ' iterations. It skips the selection replacement below.
             If GreItem Is Nothing Then Return ResultList
             ' Stretchable instances are never reparented by dragging.
-            If TypeOf (GreItem.SourceSkyCadGraphicalObject) Is SkyCadStretchableLayoutInstance Then Return ResultList
-            Dim NewParentLayoutInstance As SkyCadGraphicalEditorItem = Nothing
-            Dim NewParentLayoutBlock As SkyCadLayoutBlock = Nothing
+            If TypeOf (GreItem.SourceVeltaNoGraphicalObject) Is VeltaNoStretchableLayoutInstance Then Return ResultList
+            Dim NewParentLayoutInstance As VeltaNoGraphicalEditorItem = Nothing
+            Dim NewParentLayoutBlock As VeltaNoLayoutBlock = Nothing
             If MouseOverItem Is Nothing Then
                 NewParentLayoutInstance = RootGraphicalEditorItem
                 NewParentLayoutBlock = MainLayoutBlock
             Else 'potential new parent
-                NewParentLayoutInstance = TryCast(MouseOverItem, SkyCadGraphicalEditorItem)
+                NewParentLayoutInstance = TryCast(MouseOverItem, VeltaNoGraphicalEditorItem)
                 If NewParentLayoutInstance Is Nothing Then Return ResultList
-                Dim NewParentInstance As SkyCadLayoutInstance = TryCast(NewParentLayoutInstance.SourceSkyCadObject, SkyCadLayoutInstance)
+                Dim NewParentInstance As VeltaNoLayoutInstance = TryCast(NewParentLayoutInstance.SourceVeltaNoObject, VeltaNoLayoutInstance)
                 If NewParentInstance Is Nothing Then Return ResultList
                 NewParentLayoutBlock = NewParentInstance.InstanceOf
                 If NewParentLayoutBlock Is Nothing Then Return ResultList
@@ -305,52 +305,52 @@ Partial Public Class SkyCadGraphicalDisplay
                 End If
             End If
 
-            Dim ObjectItemToBeMoved As SkyCadGraphicalEditorItem = Nothing
-            Dim UIItem As SkyCadGraphicalEditorItem = SelectedGraphicalEditorItems(i)
+            Dim ObjectItemToBeMoved As VeltaNoGraphicalEditorItem = Nothing
+            Dim UIItem As VeltaNoGraphicalEditorItem = SelectedGraphicalEditorItems(i)
             If UIItem Is Nothing Then Return ResultList
-            Dim LayoutInstance As SkyCadLayoutInstance = TryCast(UIItem.SourceSkyCadObject, SkyCadLayoutInstance)
+            Dim LayoutInstance As VeltaNoLayoutInstance = TryCast(UIItem.SourceVeltaNoObject, VeltaNoLayoutInstance)
             ' Instances with an enforced parent keep their parent.
             If LayoutInstance IsNot Nothing AndAlso LayoutInstance.EnforcedParent = True Then
                 Return ResultList 'Can't move layout instance whose parent is enforced.  Default row is standard, etc.
             End If
-            If UIItem IsNot Nothing AndAlso UIItem.SourceSkyCadObject IsNot Nothing Then
-                If UIItem.SourceSkyCadObject.Parent IsNot NewParentLayoutBlock Then
+            If UIItem IsNot Nothing AndAlso UIItem.SourceVeltaNoObject IsNot Nothing Then
+                If UIItem.SourceVeltaNoObject.Parent IsNot NewParentLayoutBlock Then
                     If UIItem IsNot Nothing Then
                         ' This is the item's position relative to the new parent. For example, an
                         ' item at (120, 80) and a new parent at (100, 50) give a stored position
                         ' of (20, 30).
-                        Dim X As Integer = UIItem.SourceSkyCadGraphicalElement.GetContextPosition(UIItem.GraphicalContext).X - NewParentLayoutInstance.SourceSkyCadGraphicalElement.GetContextPosition(NewParentLayoutInstance.GraphicalContext).X
-                        Dim Y As Integer = UIItem.SourceSkyCadGraphicalElement.GetContextPosition(UIItem.GraphicalContext).Y - NewParentLayoutInstance.SourceSkyCadGraphicalElement.GetContextPosition(NewParentLayoutInstance.GraphicalContext).Y
+                        Dim X As Integer = UIItem.SourceVeltaNoGraphicalElement.GetContextPosition(UIItem.GraphicalContext).X - NewParentLayoutInstance.SourceVeltaNoGraphicalElement.GetContextPosition(NewParentLayoutInstance.GraphicalContext).X
+                        Dim Y As Integer = UIItem.SourceVeltaNoGraphicalElement.GetContextPosition(UIItem.GraphicalContext).Y - NewParentLayoutInstance.SourceVeltaNoGraphicalElement.GetContextPosition(NewParentLayoutInstance.GraphicalContext).Y
                         Dim NewPosInOldParent As Point = New Point(X, Y)
-                        UIItem.SourceSkyCadGraphicalElement.StoredPosition = NewPosInOldParent
+                        UIItem.SourceVeltaNoGraphicalElement.StoredPosition = NewPosInOldParent
                         ObjectItemToBeMoved = UIItem
                         ' The old item leaves the selection before the cut. At the end the
                         ' selection is replaced by the pasted items.
-                        GetView.ParentSkyCadForm.SelectedSkyCadUIItems.Remove(UIItem)
+                        GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.Remove(UIItem)
 
                     End If
                 End If
             End If
 
             If ObjectItemToBeMoved IsNot Nothing Then
-                Dim Element As SkyCadGraphicalElement = ObjectItemToBeMoved.SourceSkyCadGraphicalElement
-                Dim dicGraphicalContext As SkyCadDictionary = New SkyCadDictionary(NewParentLayoutInstance.GraphicalContext)
+                Dim Element As VeltaNoGraphicalElement = ObjectItemToBeMoved.SourceVeltaNoGraphicalElement
+                Dim dicGraphicalContext As VeltaNoDictionary = New VeltaNoDictionary(NewParentLayoutInstance.GraphicalContext)
 
                 ' The element is cut and pasted into the new block. Only the first pasted object
                 ' is wrapped in a new editor item.
                 Element.Cut() 'The Cut operation updates the absolute positioning of Element
-                Dim PastedItems As List(Of SkyCadObject) = NewParentLayoutBlock.Paste(pasteParentFigure:=True)
+                Dim PastedItems As List(Of VeltaNoObject) = NewParentLayoutBlock.Paste(pasteParentFigure:=True)
                 If PastedItems IsNot Nothing AndAlso PastedItems.Count > 0 Then
-                    Dim NewSkyCadGraphicalElement As SkyCadGraphicalElement = TryCast(PastedItems(0), SkyCadGraphicalElement)
-                    If NewSkyCadGraphicalElement IsNot Nothing Then
+                    Dim NewVeltaNoGraphicalElement As VeltaNoGraphicalElement = TryCast(PastedItems(0), VeltaNoGraphicalElement)
+                    If NewVeltaNoGraphicalElement IsNot Nothing Then
                         ' The new item's context is the new parent's context, then its layout
                         ' block unless already last, then the pasted element. Indexing Count - 1
                         ' requires that context to be non-empty.
                         If dicGraphicalContext.List(dicGraphicalContext.Count - 1) IsNot NewParentLayoutBlock Then
                             dicGraphicalContext.Add(NewParentLayoutBlock)
                         End If
-                        dicGraphicalContext.Add(NewSkyCadGraphicalElement)
-                        Dim UINewItem As SkyCadGraphicalEditorItem = New SkyCadGraphicalEditorItem(NewSkyCadGraphicalElement, Me, dicGraphicalContext)
+                        dicGraphicalContext.Add(NewVeltaNoGraphicalElement)
+                        Dim UINewItem As VeltaNoGraphicalEditorItem = New VeltaNoGraphicalEditorItem(NewVeltaNoGraphicalElement, Me, dicGraphicalContext)
                         NewItemsList.Add(UINewItem)
                         ResultList.Add(UINewItem)
                     End If
@@ -360,12 +360,12 @@ Partial Public Class SkyCadGraphicalDisplay
         Next
 
         If NewItemsList.Count > 0 Then
-            GetView.ParentSkyCadForm.SelectedSkyCadUIItems.Clear()
-            For Each UIItem As SkyCadGraphicalEditorItem In NewItemsList
-                GetView.ParentSkyCadForm.AddToSelectedItems(UIItem, True, True, True)
+            GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.Clear()
+            For Each UIItem As VeltaNoGraphicalEditorItem In NewItemsList
+                GetView.ParentVeltaNoForm.AddToSelectedItems(UIItem, True, True, True)
             Next
 
-            GetView.ParentSkyCadForm.SetRibbon()
+            GetView.ParentVeltaNoForm.SetRibbon()
 
         End If
 
@@ -383,8 +383,8 @@ Partial Public Class SkyCadGraphicalDisplay
     ''' Returns the pasted copies, an empty list on cancelled input or an empty paste, or Nothing
     ''' when Paste returns Nothing.
     ''' </summary>
-    Private Function CopySelectedObjects() As List(Of SkyCadGraphicalObject)
-        Dim LSkyCadGraphicalObjects As List(Of SkyCadGraphicalObject) = New List(Of SkyCadGraphicalObject)
+    Private Function CopySelectedObjects() As List(Of VeltaNoGraphicalObject)
+        Dim LVeltaNoGraphicalObjects As List(Of VeltaNoGraphicalObject) = New List(Of VeltaNoGraphicalObject)
 
         Try
             Dim NumberOfCopies As Integer
@@ -393,31 +393,31 @@ Partial Public Class SkyCadGraphicalDisplay
                 ' input throws, and the method then returns an empty list before anything is
                 ' cleared. With 0 copies the loop never runs, so the sorted originals come back
                 ' after the selection was cleared, and the caller selects them again.
-                NumberOfCopies = SkyCadGlobalStuff.Session.GetUserInput_OLD("Number of copies:", "1", MessageBoxButtons.OKCancel)
+                NumberOfCopies = VeltaNoGlobalStuff.Session.GetUserInput_OLD("Number of copies:", "1", MessageBoxButtons.OKCancel)
             Catch ex As Exception
-                Return LSkyCadGraphicalObjects
+                Return LVeltaNoGraphicalObjects
             End Try
 
-            Dim dic As SkyCadDictionary = New SkyCadDictionary
-            Dim ParentGraphicalElement As SkyCadGraphicalElement = Nothing
-            For Each UIItem As ISkyCadUIItem In GetView.ParentSkyCadForm.SelectedSkyCadUIItems.InnerList
+            Dim dic As VeltaNoDictionary = New VeltaNoDictionary
+            Dim ParentGraphicalElement As VeltaNoGraphicalElement = Nothing
+            For Each UIItem As IVeltaNoUIItem In GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.InnerList
                 ' The paste target is the parent of the first selected item when it is a graphical
                 ' element, otherwise the root object.
-                If ParentGraphicalElement Is Nothing Then ParentGraphicalElement = TryCast(UIItem.SourceSkyCadObject.Parent, SkyCadGraphicalElement)
-                Dim GraphicalEditorItem As SkyCadGraphicalEditorItem = TryCast(UIItem, SkyCadGraphicalEditorItem)
+                If ParentGraphicalElement Is Nothing Then ParentGraphicalElement = TryCast(UIItem.SourceVeltaNoObject.Parent, VeltaNoGraphicalElement)
+                Dim GraphicalEditorItem As VeltaNoGraphicalEditorItem = TryCast(UIItem, VeltaNoGraphicalEditorItem)
                 If GraphicalEditorItem IsNot Nothing Then
-                    Dim SourceGraphicalObject As SkyCadGraphicalObject = GraphicalEditorItem.SourceSkyCadGraphicalObject
-                    LSkyCadGraphicalObjects.Add(SourceGraphicalObject)
+                    Dim SourceGraphicalObject As VeltaNoGraphicalObject = GraphicalEditorItem.SourceVeltaNoGraphicalObject
+                    LVeltaNoGraphicalObjects.Add(SourceGraphicalObject)
                 End If
             Next
 
             'Deselect the selected objects so that the copy/paste mechanism works off the clipboard
-            GetView.ParentSkyCadForm.SelectedSkyCadUIItems.Clear()
+            GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.Clear()
 
             ' Sorting by sheet position fixes the order objects reach the clipboard.
-            LSkyCadGraphicalObjects = SkyCadGraphicalObject.SortGraphicalElementsByPositionOnSheet(LSkyCadGraphicalObjects)
+            LVeltaNoGraphicalObjects = VeltaNoGraphicalObject.SortGraphicalElementsByPositionOnSheet(LVeltaNoGraphicalObjects)
 
-            GetView.ParentSkyCadEditorForm.UserActionInProcess = True
+            GetView.ParentVeltaNoEditorForm.UserActionInProcess = True
             ' Each pass copies the objects produced by the previous pass, because the list is
             ' rebuilt from the pasted objects. Every pass also moves its copies by MouseDelta
             ' again, so copy n is made from copy n-1 rather than from the original selection.
@@ -425,53 +425,53 @@ Partial Public Class SkyCadGraphicalDisplay
 
                 Session.ClipBoard.Clear() 'Clear the clipboard
 
-                'First, copy into clipBoard the selected LSkyCadObjects
-                For Each GraphicalObject As SkyCadGraphicalObject In LSkyCadGraphicalObjects
+                'First, copy into clipBoard the selected LVeltaNoObjects
+                For Each GraphicalObject As VeltaNoGraphicalObject In LVeltaNoGraphicalObjects
                     GraphicalObject.Copy()
                 Next
 
-                'Clear LSkyCadGraphicalObjects because they have to be recreated
-                LSkyCadGraphicalObjects.Clear()
+                'Clear LVeltaNoGraphicalObjects because they have to be recreated
+                LVeltaNoGraphicalObjects.Clear()
 
                 'Then, paste the copied objects, into current clipBoard, in the selected window
-                Dim CopiedObjects As List(Of SkyCadObject)
+                Dim CopiedObjects As List(Of VeltaNoObject)
                 If ParentGraphicalElement IsNot Nothing Then
                     CopiedObjects = ParentGraphicalElement.Paste(pasteParentFigure:=True)
                 Else
-                    CopiedObjects = RootGraphicalEditorItem.SourceSkyCadObject.Paste(pasteParentFigure:=True)
+                    CopiedObjects = RootGraphicalEditorItem.SourceVeltaNoObject.Paste(pasteParentFigure:=True)
                 End If
 
                 ' Early returns leave UserActionInProcess set to True.
                 If CopiedObjects Is Nothing Then Return Nothing
-                If CopiedObjects.Count = 0 Then Return LSkyCadGraphicalObjects 'This happens when a drag and drop was cancelled
+                If CopiedObjects.Count = 0 Then Return LVeltaNoGraphicalObjects 'This happens when a drag and drop was cancelled
 
                 ' CopyInProcess is True only while the pasted objects are being positioned.
-                SkyCadGraphicalObject.CopyInProcess = True
-                For Each CopiedSkyCadObject As SkyCadObject In CopiedObjects
-                    Dim CopiedGraphicalObject As SkyCadGraphicalObject = TryCast(CopiedSkyCadObject, SkyCadGraphicalObject)
+                VeltaNoGraphicalObject.CopyInProcess = True
+                For Each CopiedVeltaNoObject As VeltaNoObject In CopiedObjects
+                    Dim CopiedGraphicalObject As VeltaNoGraphicalObject = TryCast(CopiedVeltaNoObject, VeltaNoGraphicalObject)
                     If CopiedGraphicalObject IsNot Nothing Then
 
                         'Position the pasted object
-                        LSkyCadGraphicalObjects.Add(CopiedGraphicalObject)
-                        CopiedGraphicalObject.Move(RootGraphicalEditorItem.GraphicalContext, MouseDelta, ZoomRatio, SkyCadGraphicalElement.GridSnapStatuses.NoSnap, FastMove:=True)
+                        LVeltaNoGraphicalObjects.Add(CopiedGraphicalObject)
+                        CopiedGraphicalObject.Move(RootGraphicalEditorItem.GraphicalContext, MouseDelta, ZoomRatio, VeltaNoGraphicalElement.GridSnapStatuses.NoSnap, FastMove:=True)
                     End If
                 Next
-                SkyCadGraphicalObject.CopyInProcess = False
+                VeltaNoGraphicalObject.CopyInProcess = False
             Next
 
-            GetView.ParentSkyCadEditorForm.UserActionInProcess = False
+            GetView.ParentVeltaNoEditorForm.UserActionInProcess = False
         Catch ex As Exception
 
         End Try
-        Return LSkyCadGraphicalObjects
+        Return LVeltaNoGraphicalObjects
     End Function
 
     Private Sub FlagGraphicalObjectsBeingMoved()
         ' The list is rebuilt from the current selection on every call.
         Session.GraphicalElementsBeingMoved.Clear()
-        For Each UIItem As ISkyCadUIItem In GetView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList
-            Dim GraphicalEditorItem As SkyCadGraphicalEditorItem = TryCast(UIItem, SkyCadGraphicalEditorItem)
-            If GraphicalEditorItem IsNot Nothing Then Session.GraphicalElementsBeingMoved.Add(GraphicalEditorItem.SourceSkyCadGraphicalElement)
+        For Each UIItem As IVeltaNoUIItem In GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList
+            Dim GraphicalEditorItem As VeltaNoGraphicalEditorItem = TryCast(UIItem, VeltaNoGraphicalEditorItem)
+            If GraphicalEditorItem IsNot Nothing Then Session.GraphicalElementsBeingMoved.Add(GraphicalEditorItem.SourceVeltaNoGraphicalElement)
         Next
     End Sub
 
@@ -481,34 +481,34 @@ Partial Public Class SkyCadGraphicalDisplay
     ''' displayed; construction points qualify only when the mouse is still and their parent is
     ''' selected.
     ''' </summary>
-    Private Sub SetMouseOverItem(CurrentMouseOverUIItem As SkyCadGraphicalEditorItem)
+    Private Sub SetMouseOverItem(CurrentMouseOverUIItem As VeltaNoGraphicalEditorItem)
         If CurrentMouseOverUIItem Is Nothing Then MouseOverItem = Nothing : Exit Sub
-        Dim Form As SkyCadForm = GetView.ParentSkyCadForm
+        Dim Form As VeltaNoForm = GetView.ParentVeltaNoForm
 
         If CurrentMouseOverUIItem IsNot Nothing Then
-            If CurrentMouseOverUIItem.SourceSkyCadObject Is RootGraphicalEditorItem.SourceSkyCadObject Then
+            If CurrentMouseOverUIItem.SourceVeltaNoObject Is RootGraphicalEditorItem.SourceVeltaNoObject Then
                 CurrentMouseOverUIItem = Nothing
                 MouseOverItem = Nothing
                 Exit Sub
             End If
-            Dim CP As SkyCadConstructionPoint = TryCast(CurrentMouseOverUIItem.SourceSkyCadObject, SkyCadConstructionPoint)
+            Dim CP As VeltaNoConstructionPoint = TryCast(CurrentMouseOverUIItem.SourceVeltaNoObject, VeltaNoConstructionPoint)
             If CP IsNot Nothing AndAlso MouseDelta.IsEmpty = False Then
-                Dim SubGraphicalContext As SkyCadDictionary = New SkyCadDictionary(CurrentMouseOverUIItem.GraphicalContext)
+                Dim SubGraphicalContext As VeltaNoDictionary = New VeltaNoDictionary(CurrentMouseOverUIItem.GraphicalContext)
                 ' The last context entry is the construction point itself. Dropping it leaves the
                 ' context of the parent object, which becomes the mouse-over target during a drag.
                 SubGraphicalContext.Remove(SubGraphicalContext.Count - 1)
-                CurrentMouseOverUIItem = New SkyCadGraphicalEditorItem(CP.ParentGraphicalObject, Me, SubGraphicalContext)
+                CurrentMouseOverUIItem = New VeltaNoGraphicalEditorItem(CP.ParentGraphicalObject, Me, SubGraphicalContext)
             End If
 
-            Dim CPt As SkyCadConnectionPoint = TryCast(CurrentMouseOverUIItem.SourceSkyCadObject, SkyCadConnectionPoint)
+            Dim CPt As VeltaNoConnectionPoint = TryCast(CurrentMouseOverUIItem.SourceVeltaNoObject, VeltaNoConnectionPoint)
             ' Select Case True takes only the first matching case, so the order of cases is the
             ' priority. During a drag, a selected object is never the mouse-over item because it
             ' moves with the mouse.
             Select Case True
-                Case MouseDelta.IsEmpty = False AndAlso Form.SelectedSkyCadUIItems.ContainsSkyCadObject(CurrentMouseOverUIItem.SourceSkyCadObject)
+                Case MouseDelta.IsEmpty = False AndAlso Form.SelectedVeltaNoUIItems.ContainsVeltaNoObject(CurrentMouseOverUIItem.SourceVeltaNoObject)
                     MouseOverItem = Nothing
                 Case CPt IsNot Nothing
-                    If IsGraphicalObjectSelected(CP.ParentGraphicalElement) = True Or SkyCadGlobalStuff.Session.ConnectionPointsDisplay = True Then
+                    If IsGraphicalObjectSelected(CP.ParentGraphicalElement) = True Or VeltaNoGlobalStuff.Session.ConnectionPointsDisplay = True Then
                         MouseOverItem = CurrentMouseOverUIItem
 
                     End If
@@ -522,17 +522,17 @@ Partial Public Class SkyCadGraphicalDisplay
                 ' parent block unless that block is the root.
                 Case CurrentMouseOverUIItem.SourceLayoutInstance IsNot Nothing AndAlso (InsertingRail = True Or InsertingWireDuct = True)
                     If CurrentMouseOverUIItem.SourceLayoutInstance.Stretchable = True Then
-                        If CurrentMouseOverUIItem.SourceLayoutInstance.ParentLayoutBlock IsNot Nothing AndAlso CurrentMouseOverUIItem.SourceLayoutInstance.ParentLayoutBlock IsNot RootGraphicalEditorItem.SourceSkyCadObject Then
-                            Dim SubGraphicalContext As SkyCadDictionary = New SkyCadDictionary(CurrentMouseOverUIItem.GraphicalContext)
+                        If CurrentMouseOverUIItem.SourceLayoutInstance.ParentLayoutBlock IsNot Nothing AndAlso CurrentMouseOverUIItem.SourceLayoutInstance.ParentLayoutBlock IsNot RootGraphicalEditorItem.SourceVeltaNoObject Then
+                            Dim SubGraphicalContext As VeltaNoDictionary = New VeltaNoDictionary(CurrentMouseOverUIItem.GraphicalContext)
                             SubGraphicalContext.Remove(SubGraphicalContext.Count - 1)
-                            MouseOverItem = New SkyCadGraphicalEditorItem(CurrentMouseOverUIItem.SourceLayoutInstance.ParentLayoutBlock, Me, SubGraphicalContext)
+                            MouseOverItem = New VeltaNoGraphicalEditorItem(CurrentMouseOverUIItem.SourceLayoutInstance.ParentLayoutBlock, Me, SubGraphicalContext)
                         End If
                     End If
                 Case MouseOverItem Is Nothing
                     MouseOverItem = CurrentMouseOverUIItem
                 ' During a drag an existing mouse-over item is kept, and it is replaced only when
                 ' the mouse is still.
-                Case CurrentMouseOverUIItem.SourceSkyCadObject IsNot MouseOverItem.SourceSkyCadObject And MouseDelta.IsEmpty = True
+                Case CurrentMouseOverUIItem.SourceVeltaNoObject IsNot MouseOverItem.SourceVeltaNoObject And MouseDelta.IsEmpty = True
                     MouseOverItem = CurrentMouseOverUIItem
             End Select
         End If

@@ -1,17 +1,17 @@
 Imports ElviNo
-Imports ElviNo.SkyCadInterfaces
+Imports ElviNo.VeltaNoInterfaces
 Imports System.Drawing.Drawing2D
 
-Partial Public Class SkyCadGridRow
-    Implements ISkyCadGridRowItem
-    Implements ISkyCadMenuCaller
+Partial Public Class VeltaNoGridRow
+    Implements IVeltaNoGridRowItem
+    Implements IVeltaNoMenuCaller
 
 #Region " Private variables "
 
     Private _CalculatedTop As Integer
 
-    Private _ParentQuery As SkyCadGridRowExecutedQuery
-    Private _RowHeader As SkyCadGridRowHeader
+    Private _ParentQuery As VeltaNoGridRowExecutedQuery
+    Private _RowHeader As VeltaNoGridRowHeader
 
     Private _BeingRemoved As Boolean
 
@@ -24,20 +24,20 @@ Partial Public Class SkyCadGridRow
     ''' configuration tools have a root parent. A root object with child configuration tools is
     ''' returned before any revision check.
     ''' </summary>
-    Private Function GetSelectedPertinentRevisionItem() As SkyCadObject
-        If GetView.ParentSkyCadUI.SelectedSkyCadUIItems.Count <> 1 Then
+    Private Function GetSelectedPertinentRevisionItem() As VeltaNoObject
+        If GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Count <> 1 Then
             Return Nothing
         Else
-            Dim SelectedObject As SkyCadWorkObject = TryCast(GetView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject,  _
-                                                             SkyCadWorkObject)
+            Dim SelectedObject As VeltaNoWorkObject = TryCast(GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList(0).SourceVeltaNoObject,  _
+                                                             VeltaNoWorkObject)
             If SelectedObject Is Nothing Then
                 Return Nothing
             Else
                 If SelectedObject.ConfigurationTools(Nothing, False) Is Nothing OrElse SelectedObject.ConfigurationTools(Nothing, False).Parent(False).IsRootObject = False Then
                     Return Nothing
                 Else
-                    Dim FoundObject As SkyCadRevision = TryCast(SelectedObject, SkyCadRevision)
-                    Dim FoundRev As SkyCadRevision = TryCast(SelectedObject, SkyCadRevision)
+                    Dim FoundObject As VeltaNoRevision = TryCast(SelectedObject, VeltaNoRevision)
+                    Dim FoundRev As VeltaNoRevision = TryCast(SelectedObject, VeltaNoRevision)
                     Select Case True
                         Case SelectedObject.IsRootObject AndAlso Not SelectedObject.ChildConfigurationTools Is Nothing
                             Return SelectedObject
@@ -62,11 +62,11 @@ Partial Public Class SkyCadGridRow
     Private Function AreSelectedItemsLocations() As Boolean
         ' An empty selection returns True because the loop never runs. Otherwise every selected
         ' item must be a grid row whose source is a location.
-        If GetView Is Nothing OrElse GetView.ParentSkyCadUI Is Nothing Then Return False
-        For Each SkyCadUIItem As ISkyCadUIItem In GetView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList
-            Dim SelectedRow As SkyCadGridRow = TryCast(SkyCadUIItem, SkyCadGridRow)
+        If GetView Is Nothing OrElse GetView.ParentVeltaNoUI Is Nothing Then Return False
+        For Each VeltaNoUIItem As IVeltaNoUIItem In GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList
+            Dim SelectedRow As VeltaNoGridRow = TryCast(VeltaNoUIItem, VeltaNoGridRow)
             If SelectedRow Is Nothing Then Return False
-            Dim SelectedLocation As SkyCadLocation = TryCast(SelectedRow.SourceSkyCadObject, SkyCadLocation)
+            Dim SelectedLocation As VeltaNoLocation = TryCast(SelectedRow.SourceVeltaNoObject, VeltaNoLocation)
             If SelectedLocation Is Nothing Then Return False
         Next
         Return True
@@ -74,7 +74,7 @@ Partial Public Class SkyCadGridRow
 
     '*** System Folder PopupMenu ***!
     Private Function IsSystemFolder() As Boolean
-        Dim sourcefolder As SkyCadFolder = TryCast(SourceSkyCadObject, SkyCadFolder)
+        Dim sourcefolder As VeltaNoFolder = TryCast(SourceVeltaNoObject, VeltaNoFolder)
         If sourcefolder IsNot Nothing AndAlso sourcefolder.ParentSystem IsNot Nothing Then Return True
 
         Return False
@@ -85,7 +85,7 @@ Partial Public Class SkyCadGridRow
     Private Function IsExecuteQueryClassCatalogueQuery() As Boolean
         ' True only when the root row holds exactly one executed query and that query is named
         ' "Catalogue". The name comparison is case-sensitive.
-        Dim RootRow As SkyCadGridRow = ParentQuery.ParentTreeView.RootRow
+        Dim RootRow As VeltaNoGridRow = ParentQuery.ParentTreeView.RootRow
         If RootRow.ExecutedQueries.Count <> 1 Then Return False
 
         If RootRow.ExecutedQueries(0).SourceQuery.Name = "Catalogue" Then Return True
@@ -99,10 +99,10 @@ Partial Public Class SkyCadGridRow
         ' True when this row's parent row shows a class and the parent query is named "Catalogue".
         ' Any exception gives False.
         Try
-            Dim ScFromCatalogue As SkyCadClass = Nothing
+            Dim ScFromCatalogue As VeltaNoClass = Nothing
 
-            If ParentQuery IsNot Nothing AndAlso ParentQuery.ParentRow IsNot Nothing AndAlso Not ParentQuery.ParentRow.SourceSkyCadObject Is Nothing Then
-                ScFromCatalogue = TryCast(ParentQuery.ParentRow.SourceSkyCadObject, SkyCadClass)
+            If ParentQuery IsNot Nothing AndAlso ParentQuery.ParentRow IsNot Nothing AndAlso Not ParentQuery.ParentRow.SourceVeltaNoObject Is Nothing Then
+                ScFromCatalogue = TryCast(ParentQuery.ParentRow.SourceVeltaNoObject, VeltaNoClass)
 
                 If ScFromCatalogue IsNot Nothing AndAlso ParentQuery.SourceQuery.Name = "Catalogue" Then
                     Return True
@@ -120,13 +120,13 @@ Partial Public Class SkyCadGridRow
     '*** Is the selected object a Terminal Strip Element? ***' 
     Private Function IsSelectedObjectTerminalStripElement() As Boolean
 
-        Dim SelectedView As SkyCadView = TryCast(GetView, SkyCadView)
+        Dim SelectedView As VeltaNoView = TryCast(GetView, VeltaNoView)
         If SelectedView Is Nothing Then Return False
-        If SelectedView.ParentSkyCadUI Is Nothing Then Return False
-        If SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.Count <> 1 Then Return False
+        If SelectedView.ParentVeltaNoUI Is Nothing Then Return False
+        If SelectedView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Count <> 1 Then Return False
 
-        Dim SelectedObject As SkyCadWorkObject = TryCast(SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject,  _
-                                                         SkyCadWorkObject)
+        Dim SelectedObject As VeltaNoWorkObject = TryCast(SelectedView.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList(0).SourceVeltaNoObject,  _
+                                                         VeltaNoWorkObject)
         If SelectedObject Is Nothing Then Return False
         If Not SelectedObject.Class.IsSubClassOf("Terminal strip element", True) Then Return False
 
@@ -137,13 +137,13 @@ Partial Public Class SkyCadGridRow
     '*** Is the selected object a Project or a System? ***!
     Private Function IsSelectedObjectProjectOrSystem() As Boolean
 
-        Dim SelectedView As SkyCadView = TryCast(GetView, SkyCadView)
+        Dim SelectedView As VeltaNoView = TryCast(GetView, VeltaNoView)
         If SelectedView Is Nothing Then Return False
-        If SelectedView.ParentSkyCadUI Is Nothing Then Return False
-        If SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.Count <> 1 Then Return False
+        If SelectedView.ParentVeltaNoUI Is Nothing Then Return False
+        If SelectedView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Count <> 1 Then Return False
 
-        Dim SelectedObject As SkyCadWorkObject = TryCast(SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject,  _
-                                                         SkyCadWorkObject)
+        Dim SelectedObject As VeltaNoWorkObject = TryCast(SelectedView.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList(0).SourceVeltaNoObject,  _
+                                                         VeltaNoWorkObject)
         If SelectedObject Is Nothing Then Return False
         If Not SelectedObject.Class.IsSubClassOf("Project", True) AndAlso Not SelectedObject.Class.IsSubClassOf("System", True) Then Return False
 
@@ -152,13 +152,13 @@ Partial Public Class SkyCadGridRow
     End Function
 
     '*** Get the selected PLC ***!
-    Private Function GetSelectedPLC() As SkyCadPLC
-        Dim SelectedView As SkyCadView = TryCast(GetView, SkyCadView)
+    Private Function GetSelectedPLC() As VeltaNoPLC
+        Dim SelectedView As VeltaNoView = TryCast(GetView, VeltaNoView)
         If SelectedView Is Nothing Then Return Nothing
-        If SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.Count <> 1 Then Return Nothing
+        If SelectedView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Count <> 1 Then Return Nothing
 
-        Dim SelectedPLC As SkyCadPLC = TryCast(SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject,  _
-                                               SkyCadPLC)
+        Dim SelectedPLC As VeltaNoPLC = TryCast(SelectedView.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList(0).SourceVeltaNoObject,  _
+                                               VeltaNoPLC)
         If Not SelectedPLC Is Nothing Then
             Return SelectedPLC
         Else
@@ -166,13 +166,13 @@ Partial Public Class SkyCadGridRow
         End If
     End Function
 
-    Private Function GetSelectedRevision() As SkyCadRevision
-        Dim SelectedView As SkyCadView = TryCast(GetView, SkyCadView)
+    Private Function GetSelectedRevision() As VeltaNoRevision
+        Dim SelectedView As VeltaNoView = TryCast(GetView, VeltaNoView)
         If SelectedView Is Nothing Then Return Nothing
-        If SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.Count <> 1 Then Return Nothing
+        If SelectedView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Count <> 1 Then Return Nothing
 
-        Dim SelectedRevision As SkyCadRevision = TryCast(SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject,  _
-                                               SkyCadRevision)
+        Dim SelectedRevision As VeltaNoRevision = TryCast(SelectedView.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList(0).SourceVeltaNoObject,  _
+                                               VeltaNoRevision)
         If Not SelectedRevision Is Nothing Then
             Return SelectedRevision
         Else
@@ -199,14 +199,14 @@ Partial Public Class SkyCadGridRow
     End Function
 
     '*** Get the selected PLC Module ***!
-    Private Function GetSelectedPLCModule() As SkyCadPLCModule
+    Private Function GetSelectedPLCModule() As VeltaNoPLCModule
 
-        Dim SelectedView As SkyCadView = TryCast(GetView, SkyCadView)
+        Dim SelectedView As VeltaNoView = TryCast(GetView, VeltaNoView)
         If SelectedView Is Nothing Then Return Nothing
-        If SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.Count <> 1 Then Return Nothing
+        If SelectedView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Count <> 1 Then Return Nothing
 
-        Dim SelectedPLCModule As SkyCadPLCModule = TryCast(SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList(0).SourceSkyCadObject,  _
-                                                           SkyCadPLCModule)
+        Dim SelectedPLCModule As VeltaNoPLCModule = TryCast(SelectedView.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList(0).SourceVeltaNoObject,  _
+                                                           VeltaNoPLCModule)
         If Not SelectedPLCModule Is Nothing Then
             Return SelectedPLCModule
         Else
@@ -227,11 +227,11 @@ Partial Public Class SkyCadGridRow
     Private Function AreSelectedObjectsWires() As Boolean
         ' An empty selection returns True. Any selected item whose source is not a wire gives
         ' False.
-        Dim SelectedView As SkyCadView = TryCast(GetView, SkyCadView)
+        Dim SelectedView As VeltaNoView = TryCast(GetView, VeltaNoView)
         If SelectedView Is Nothing Then Return False
-        If SelectedView.ParentSkyCadUI Is Nothing Then Return False
-        For Each SelectedObject As ISkyCadUIItem In SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList
-            Dim SelectedWire As SkyCadWire = TryCast(SelectedObject.SourceSkyCadObject, SkyCadWire)
+        If SelectedView.ParentVeltaNoUI Is Nothing Then Return False
+        For Each SelectedObject As IVeltaNoUIItem In SelectedView.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList
+            Dim SelectedWire As VeltaNoWire = TryCast(SelectedObject.SourceVeltaNoObject, VeltaNoWire)
             If SelectedWire Is Nothing Then Return False
         Next
 
@@ -240,17 +240,17 @@ Partial Public Class SkyCadGridRow
 
     '*** To know if the 2 selected objects are linked ***!
     Private Function AreSelectedObjectsLinked() As Boolean
-        Dim SelectedView As SkyCadView = TryCast(GetView, SkyCadView)
+        Dim SelectedView As VeltaNoView = TryCast(GetView, VeltaNoView)
         If SelectedView Is Nothing Then Return False
-        If SelectedView.ParentSkyCadUI Is Nothing Then Return False
+        If SelectedView.ParentVeltaNoUI Is Nothing Then Return False
         ' Exactly two items must be selected. Only the second is looked for among the first's
         ' links, in both directions and with an empty link name.
-        If SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.Count <> 2 Then Return False
+        If SelectedView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Count <> 2 Then Return False
 
-        Dim FirstSelectedObject As SkyCadObject = SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.Item(0).SourceSkyCadObject
-        Dim SecondSelectedObject As SkyCadObject = SelectedView.ParentSkyCadUI.SelectedSkyCadUIItems.Item(1).SourceSkyCadObject
+        Dim FirstSelectedObject As VeltaNoObject = SelectedView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Item(0).SourceVeltaNoObject
+        Dim SecondSelectedObject As VeltaNoObject = SelectedView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Item(1).SourceVeltaNoObject
 
-        Dim LinkedObjects As List(Of SkyCadObject) = FirstSelectedObject.GetLinkedObjects(SkyCadRelationalLink.LinkDirections.Both, "")
+        Dim LinkedObjects As List(Of VeltaNoObject) = FirstSelectedObject.GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.Both, "")
 
         If LinkedObjects.Contains(SecondSelectedObject) Then Return True
 
@@ -263,11 +263,11 @@ Partial Public Class SkyCadGridRow
 #Region " Does SourceObject has catalogue "
 
     '*** Does the SourceObject has a Catalogue item ID property ***!
-    Private Function DoesSourceObjectHasCatalogue(ByVal SourceObject As SkyCadObject) As Boolean
+    Private Function DoesSourceObjectHasCatalogue(ByVal SourceObject As VeltaNoObject) As Boolean
         ' The session always counts as having a catalogue.
         If SourceObject Is Session Then Return True
 
-        Dim SourceWorkObject As SkyCadWorkObject = TryCast(SourceObject, SkyCadWorkObject)
+        Dim SourceWorkObject As VeltaNoWorkObject = TryCast(SourceObject, VeltaNoWorkObject)
         If SourceWorkObject Is Nothing Then Return False
 
         If SourceWorkObject.Class.AllowSelectFromCatalogue = False Then Return False
@@ -282,8 +282,8 @@ Partial Public Class SkyCadGridRow
 #Region " Can source object be located "
 
     '*** Can the SourceObject be located ***!
-    Private Function CanSourceObjectBeLocated(ByVal SourceObject As SkyCadObject) As Boolean
-        Dim SourceWorkObject As SkyCadWorkObject = TryCast(SourceObject, SkyCadWorkObject)
+    Private Function CanSourceObjectBeLocated(ByVal SourceObject As VeltaNoObject) As Boolean
+        Dim SourceWorkObject As VeltaNoWorkObject = TryCast(SourceObject, VeltaNoWorkObject)
         If SourceWorkObject Is Nothing Then Return False
 
         If SourceWorkObject.Class.CanBeLocated = False Then Return False
@@ -322,11 +322,11 @@ Partial Public Class SkyCadGridRow
         End If
 
         ' The row leaves its parent's collection while _ParentQuery is still set. Clearing
-        ' _SourceSkyCadObject afterwards also detaches the WithEvents handlers below, so a removed
+        ' _SourceVeltaNoObject afterwards also detaches the WithEvents handlers below, so a removed
         ' row gets no more object events.
         ParentQuery.Rows.Remove(Me)
         _ParentQuery = Nothing
-        _SourceSkyCadObject = Nothing
+        _SourceVeltaNoObject = Nothing
 
     End Sub
 
@@ -343,29 +343,29 @@ Partial Public Class SkyCadGridRow
     ''' Clears the executed queries for the current row alone
     ''' </summary>
     Private Sub RemoveQueriesForCurrentRow()
-        Dim SkyCadView As SkyCadView = GetView
+        Dim VeltaNoView As VeltaNoView = GetView
         For Icpt As Integer = ExecutedQueries.Count - 1 To 0 Step -1
             ExecutedQueries(Icpt).Remove()
         Next
         ' The UI and ribbon are refreshed after the queries are removed, so that menus match the
         ' emptied row.
-        GetView.ParentSkyCadUI.Refresh()
-        GetView.ParentSkyCadUI.SetRibbon()
+        GetView.ParentVeltaNoUI.Refresh()
+        GetView.ParentVeltaNoUI.SetRibbon()
     End Sub
 
 #End Region
 
 #Region " Refreshes "
 
-    Public Sub RefreshSourceObject() Implements ISkyCadGridRowItem.RefreshSourceObject
+    Public Sub RefreshSourceObject() Implements IVeltaNoGridRowItem.RefreshSourceObject
 
-        If _SourceSkyCadObject Is Nothing Then Exit Sub
+        If _SourceVeltaNoObject Is Nothing Then Exit Sub
         ' The reference is replaced by the refreshed object, which may be Nothing.
-        _SourceSkyCadObject = _SourceSkyCadObject.RefreshObject()
+        _SourceVeltaNoObject = _SourceVeltaNoObject.RefreshObject()
 
     End Sub
 
-    Public Sub Refresh(Optional ByVal Redraw As Boolean = True) Implements ISkyCadGridRowItem.Refresh
+    Public Sub Refresh(Optional ByVal Redraw As Boolean = True) Implements IVeltaNoGridRowItem.Refresh
 
         Try
 
@@ -373,7 +373,7 @@ Partial Public Class SkyCadGridRow
             ' has happened since this row last refreshed.
             If Session.SuspendRefresh Then Exit Sub
 
-            If SkyCadSession.LastFunctionCallTime < LastRefreshTime Then Exit Sub
+            If VeltaNoSession.LastFunctionCallTime < LastRefreshTime Then Exit Sub
 
             ' The time is stamped before the work starts, so a nested refresh of the same row
             ' triggered during this one exits at the check above.
@@ -381,13 +381,13 @@ Partial Public Class SkyCadGridRow
 
             ' A Nothing result means the object no longer exists, and the row removes itself
             ' instead of showing stale data.
-            Dim ObjectRefreshed As SkyCadObject = SourceSkyCadObject.RefreshObject()
+            Dim ObjectRefreshed As VeltaNoObject = SourceVeltaNoObject.RefreshObject()
             If ObjectRefreshed Is Nothing Then
                 'The SourceObject does not exist anymore so we remove the row...
                 Remove()
                 Exit Sub
             Else
-                _SourceSkyCadObject = ObjectRefreshed
+                _SourceVeltaNoObject = ObjectRefreshed
             End If
 
             'Refresh rowheader
@@ -396,18 +396,18 @@ Partial Public Class SkyCadGridRow
             ' The row counts as hidden only when its view belongs to a known tab that is not
             ' active. The row header has already been refreshed either way.
             Dim Displayed As Boolean = True
-            Dim ParentSkyCadView As SkyCadView = TryCast(GetView, SkyCadView)
+            Dim ParentVeltaNoView As VeltaNoView = TryCast(GetView, VeltaNoView)
 
-            If Not ParentSkyCadView Is Nothing AndAlso Not ParentSkyCadView.ParentViewTab Is Nothing AndAlso Not ParentSkyCadView.ParentViewTab.IsActiveTab Then
+            If Not ParentVeltaNoView Is Nothing AndAlso Not ParentVeltaNoView.ParentViewTab Is Nothing AndAlso Not ParentVeltaNoView.ParentViewTab.IsActiveTab Then
                 Displayed = False
             End If
 
             If Displayed Then
                 ' Sub rows are refreshed only for tree-node rows or when the parent query has a
                 ' secondary query.
-                If ParentQuery.RowDisplayType = SkyCadGridRowExecutedQuery.RowDisplayTypes.TreeViewNode OrElse Not ParentQuery.SecondaryQuery Is Nothing Then
+                If ParentQuery.RowDisplayType = VeltaNoGridRowExecutedQuery.RowDisplayTypes.TreeViewNode OrElse Not ParentQuery.SecondaryQuery Is Nothing Then
                     'we refresh the subrows
-                    For Each ExecutedQuery As SkyCadGridRowExecutedQuery In ExecutedQueries
+                    For Each ExecutedQuery As VeltaNoGridRowExecutedQuery In ExecutedQueries
                         ' Children are refreshed with Redraw False so that the tree view is
                         ' invalidated only once, at the end of this row's refresh.
                         ExecutedQuery.Refresh(False)
@@ -417,8 +417,8 @@ Partial Public Class SkyCadGridRow
                 'Refresh cells
                 'In reverse order in case all cells are destroyed (for option for instance)
                 For Icpt As Integer = Cells.Count - 1 To 0 Step -1
-                    Dim SkyCadGridCell As SkyCadGridCell = Cells(Icpt)
-                    SkyCadGridCell.Refresh(False)
+                    Dim VeltaNoGridCell As VeltaNoGridCell = Cells(Icpt)
+                    VeltaNoGridCell.Refresh(False)
                 Next
 
                 'Redraw the treeview if we are currently looking at it...
@@ -438,15 +438,15 @@ Partial Public Class SkyCadGridRow
 
 #Region " Initialise / Close user function "
 
-    Public Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean Implements ISkyCadGridRowItem.InitialiseUserFunctionCall
+    Public Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean Implements IVeltaNoGridRowItem.InitialiseUserFunctionCall
 
-        Return SkyCadSession.SharedInitialiseFunctionCall(FunctionCall, SuspendRefresh)
+        Return VeltaNoSession.SharedInitialiseFunctionCall(FunctionCall, SuspendRefresh)
 
     End Function
 
-    Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements ISkyCadGridRowItem.CloseUserFunctionCall
+    Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements IVeltaNoGridRowItem.CloseUserFunctionCall
 
-        SkyCadSession.SharedCloseFunctionCall(FunctionCall, False)
+        VeltaNoSession.SharedCloseFunctionCall(FunctionCall, False)
 
     End Sub
 
@@ -454,7 +454,7 @@ Partial Public Class SkyCadGridRow
 
 #Region " Can paste? "
 
-    Public Function CanPasteOn(ByVal GridItemToPasteOn As ISkyCadUIItem) As Boolean Implements ISkyCadGridRowItem.CanPasteOn
+    Public Function CanPasteOn(ByVal GridItemToPasteOn As IVeltaNoUIItem) As Boolean Implements IVeltaNoGridRowItem.CanPasteOn
         ' Pasting is allowed on any target, whatever is passed in.
         Return True
     End Function
@@ -466,9 +466,9 @@ Partial Public Class SkyCadGridRow
     ''' <summary>
     ''' Sets the alternative selected item in case the current one is going to be removed
     ''' </summary>
-    Public Function SetAlternativeSelectedItem() As ISkyCadUIItem Implements ISkyCadUIItem.SetAlternativeSelectedItem
+    Public Function SetAlternativeSelectedItem() As IVeltaNoUIItem Implements IVeltaNoUIItem.SetAlternativeSelectedItem
 
-        Dim SelectedRow As SkyCadGridRow
+        Dim SelectedRow As VeltaNoGridRow
 
         Select Case True
             ' The replacement is the next sibling if there is one, then the parent row, then the
@@ -495,13 +495,13 @@ Partial Public Class SkyCadGridRow
 
     End Function
 
-    Public Function GetRowBySourceObject(ByVal SourceObject As SkyCadObject) As SkyCadGridRow Implements ISkyCadGridRowItem.GetRowBySourceObject
+    Public Function GetRowBySourceObject(ByVal SourceObject As VeltaNoObject) As VeltaNoGridRow Implements IVeltaNoGridRowItem.GetRowBySourceObject
 
         ' Only expanded sub rows are searched. The row's own source object is never compared, so
         ' Nothing is returned for it.
         If Me.SubRowsExpanded Then
-            For Each ExecutedQuery As SkyCadGridRowExecutedQuery In ExecutedQueries
-                Dim FoundRow As SkyCadGridRow = ExecutedQuery.GetRowBySourceObject(SourceObject)
+            For Each ExecutedQuery As VeltaNoGridRowExecutedQuery In ExecutedQueries
+                Dim FoundRow As VeltaNoGridRow = ExecutedQuery.GetRowBySourceObject(SourceObject)
                 If Not FoundRow Is Nothing Then Return FoundRow
             Next
         End If
@@ -514,28 +514,28 @@ Partial Public Class SkyCadGridRow
 
 #Region " Draw indirect selection "
 
-    Public Sub DrawIndirectSelection(ByVal ControlGraphics As System.Drawing.Graphics, ByVal MousePosition As System.Drawing.Point) Implements ISkyCadGridRowItem.DrawIndirectSelection
+    Public Sub DrawIndirectSelection(ByVal ControlGraphics As System.Drawing.Graphics, ByVal MousePosition As System.Drawing.Point) Implements IVeltaNoGridRowItem.DrawIndirectSelection
 
         'Draw indirect selection if first row is selected indirectly (which means it is not the source object of the selection)
-        If SelectedIndirect And Not SourceSkyCadObject Is Session Then
+        If SelectedIndirect And Not SourceVeltaNoObject Is Session Then
             DrawContour(ControlGraphics)
         End If
 
         'Draw indirect selection if row is equivalent to selected option/revision
-        If Not TypeOf SourceSkyCadObject Is SkyCadRevision AndAlso TryCast(SourceSkyCadObject, SkyCadOption) Is Nothing Then
-            For Each SkyCadObjectHolder As KeyValuePair(Of SkyCadObject, SkyCadDictionary) In  _
-                ParentQuery.ParentTreeView.ParentSkyCadContainer.ParentSkyCadForm.ObjectsPerOptionOrRevision
+        If Not TypeOf SourceVeltaNoObject Is VeltaNoRevision AndAlso TryCast(SourceVeltaNoObject, VeltaNoOption) Is Nothing Then
+            For Each VeltaNoObjectHolder As KeyValuePair(Of VeltaNoObject, VeltaNoDictionary) In  _
+                ParentQuery.ParentTreeView.ParentVeltaNoContainer.ParentVeltaNoForm.ObjectsPerOptionOrRevision
 
-                Dim ParentObject As SkyCadObject = SkyCadObjectHolder.Key
-                Dim SkyCadObjects As SkyCadDictionary = SkyCadObjectHolder.Value
+                Dim ParentObject As VeltaNoObject = VeltaNoObjectHolder.Key
+                Dim VeltaNoObjects As VeltaNoDictionary = VeltaNoObjectHolder.Value
                 ' Each option or revision gets its own brush in its own highlight colour, disposed
                 ' after its objects have been checked.
                 Dim TempBrush As New SolidBrush(ParentObject.HighlightedColor)
 
-                For Each FoundObject As SkyCadObject In SkyCadObjects.List
+                For Each FoundObject As VeltaNoObject In VeltaNoObjects.List
 
                     'First we check if the row source object is the object for current option/revision
-                    If SourceSkyCadObject Is FoundObject Then
+                    If SourceVeltaNoObject Is FoundObject Then
                         'Fill rounded rectangle
                         ControlGraphics.SmoothingMode = SmoothingMode.AntiAlias
                         Dim RoundedRectangle As GraphicsPath = GetRowBorderPath()
@@ -558,7 +558,7 @@ Partial Public Class SkyCadGridRow
         End If
 
         If SubRowsExpanded Then
-            For Each ExecutedQuery As SkyCadGridRowExecutedQuery In ExecutedQueries
+            For Each ExecutedQuery As VeltaNoGridRowExecutedQuery In ExecutedQueries
                 ExecutedQuery.DrawIndirectSelection(ControlGraphics, MousePosition)
             Next
         End If
@@ -591,7 +591,7 @@ Partial Public Class SkyCadGridRow
 
 #Region " Draw mouse over "
 
-    Public Sub DrawMouseOver(ByVal ControlGraphics As Graphics) Implements ISkyCadGridRowItem.DrawMouseOver
+    Public Sub DrawMouseOver(ByVal ControlGraphics As Graphics) Implements IVeltaNoGridRowItem.DrawMouseOver
 
 
     End Sub
@@ -600,12 +600,12 @@ Partial Public Class SkyCadGridRow
 
 #Region " Get cell from valueholder name "
 
-    Public Function GetCellFromValueHolderName(ByVal PropertyName As String) As SkyCadGridCell Implements ISkyCadGridRowItem.GetCellFromValueHolderName
+    Public Function GetCellFromValueHolderName(ByVal PropertyName As String) As VeltaNoGridCell Implements IVeltaNoGridRowItem.GetCellFromValueHolderName
         ' Names are trimmed and compared without regard to case. Cells without a value holder are
         ' skipped and the first match wins.
-        For Each Cell As SkyCadGridCell In Cells
-            If Not Cell.SourceSkyCadValueHolder Is Nothing AndAlso  _
-                Cell.SourceSkyCadValueHolder.Name.Trim.ToUpper = PropertyName.Trim.ToUpper Then Return Cell
+        For Each Cell As VeltaNoGridCell In Cells
+            If Not Cell.SourceVeltaNoValueHolder Is Nothing AndAlso  _
+                Cell.SourceVeltaNoValueHolder.Name.Trim.ToUpper = PropertyName.Trim.ToUpper Then Return Cell
         Next
         Return Nothing
     End Function
@@ -616,10 +616,10 @@ Partial Public Class SkyCadGridRow
 
     Public Sub ExpandTree()
         ' Only tree-node rows expand. Each executed query then expands its own rows recursively.
-        If ParentQuery.RowDisplayType = SkyCadGridRowExecutedQuery.RowDisplayTypes.TreeViewNode Then
+        If ParentQuery.RowDisplayType = VeltaNoGridRowExecutedQuery.RowDisplayTypes.TreeViewNode Then
             'Expands the current node and its executed queries
             Me.SubRowsExpanded = True
-            For Each TreeNodeForm As SkyCadGridRowExecutedQuery In ExecutedQueries
+            For Each TreeNodeForm As VeltaNoGridRowExecutedQuery In ExecutedQueries
                 TreeNodeForm.ExpandTree()
             Next
         End If
@@ -630,12 +630,12 @@ Partial Public Class SkyCadGridRow
 
 #Region " Get UI state for grid row "
 
-    Public Function GetUIStateForGridRow() As String Implements ISkyCadGridRowItem.GetUIStateForGridRow
+    Public Function GetUIStateForGridRow() As String Implements IVeltaNoGridRowItem.GetUIStateForGridRow
 
         ' Gives the object path followed by each query path, joined by ";", for example
         ' "ObjPath;Query1;Query2". SetQueriesAtItemLoad reads this format back.
-        Dim QueryString As String = SourceSkyCadObject.HierarchicalPathByString
-        For Each TreeNodeForm As SkyCadGridRowExecutedQuery In ExecutedQueries
+        Dim QueryString As String = SourceVeltaNoObject.HierarchicalPathByString
+        For Each TreeNodeForm As VeltaNoGridRowExecutedQuery In ExecutedQueries
             QueryString &= ";" & TreeNodeForm.SourceQuery.HierarchicalPathByString
         Next
 
@@ -653,11 +653,11 @@ Partial Public Class SkyCadGridRow
         Dim HPathArray As String() = QuerieHPaths.Split(";")
         For icpt As Integer = HPathArray.GetUpperBound(0) To 1 Step -1
             Dim HPath As String = HPathArray(icpt)
-            Dim FoundQuery As SkyCadExplorerQuery = SourceSkyCadObject.Session.GetObjectByHierarchicalPath(HPath)
+            Dim FoundQuery As VeltaNoExplorerQuery = SourceVeltaNoObject.Session.GetObjectByHierarchicalPath(HPath)
             If Not FoundQuery Is Nothing Then
                 ' The executed query is constructed with this row as its parent. The local is not
                 ' used afterwards.
-                Dim NewExecutedQuery As New SkyCadGridRowExecutedQuery(Me, FoundQuery)
+                Dim NewExecutedQuery As New VeltaNoGridRowExecutedQuery(Me, FoundQuery)
             Else
                 ' An entry that is not a known path is ignored, except "IsActive", which sets the
                 ' return value.
@@ -675,7 +675,7 @@ Partial Public Class SkyCadGridRow
 
 #Region " Draw BridgeLinesForTerminalBridgeColumn "
 
-    Public Sub DrawPotentialBridgelinesPassingOver(ByVal ControlGraphics As Graphics) Implements ISkyCadGridRowItem.DrawPotentialBridgelinesPassingOver
+    Public Sub DrawPotentialBridgelinesPassingOver(ByVal ControlGraphics As Graphics) Implements IVeltaNoGridRowItem.DrawPotentialBridgelinesPassingOver
         If Not ParentQuery.AssociatedChildColumn Is Nothing Then
             ' Only the first included query's terminal bridge column is drawn.
             If ParentQuery.AssociatedChildColumn.IncludedQueries.Count > 0 AndAlso  _
@@ -691,32 +691,32 @@ Partial Public Class SkyCadGridRow
 
     Private Sub AssignJunctionToTerminalStrip()
 
-        Dim SelectedTerminalJunction As SkyCadTerminalJunction = TryCast(SourceSkyCadObject, SkyCadTerminalJunction)
+        Dim SelectedTerminalJunction As VeltaNoTerminalJunction = TryCast(SourceVeltaNoObject, VeltaNoTerminalJunction)
         If SelectedTerminalJunction Is Nothing Then Exit Sub
 
         If SelectedTerminalJunction.Session.ActiveUI Is Nothing Then Exit Sub
-        Dim SelectedLocation As SkyCadLocation = SelectedTerminalJunction.ParentLocation
+        Dim SelectedLocation As VeltaNoLocation = SelectedTerminalJunction.ParentLocation
         ' The explorer is opened on the junction's location with its "Terminal strips" class
         ' query, and only the first object returned is used.
-        Dim TerminalStripQuery As SkyCadExplorerQuery = SelectedLocation.Class.AllClassQueries(Nothing)("Terminal strips")
+        Dim TerminalStripQuery As VeltaNoExplorerQuery = SelectedLocation.Class.AllClassQueries(Nothing)("Terminal strips")
 
         'Send UI back to consumption view...
-        Dim AllObjects As List(Of SkyCadObject) = SelectedTerminalJunction.Session.ActiveUI.ShowExplorer(SelectedLocation, SkyCadViewSetups.None,  _
+        Dim AllObjects As List(Of VeltaNoObject) = SelectedTerminalJunction.Session.ActiveUI.ShowExplorer(SelectedLocation, VeltaNoViewSetups.None,  _
                                                                                                          TreeViewSetups.NewTreeForm, "", TerminalStripQuery, True, "",  _
                                                                                                          False, False, False, False)
         If AllObjects Is Nothing OrElse AllObjects.Count = 0 Then Exit Sub
 
-        Dim SelectedTerminalStrip As SkyCadTerminalStrip = TryCast(AllObjects(0), SkyCadTerminalStrip)
+        Dim SelectedTerminalStrip As VeltaNoTerminalStrip = TryCast(AllObjects(0), VeltaNoTerminalStrip)
         If SelectedTerminalStrip Is Nothing Then
-            SelectedTerminalJunction.Session.ShowMessage(SelectedTerminalJunction.Session.Messages.GetMessage("SkyCadGridRow_AssignJunctionToTerminalStrip"))
+            SelectedTerminalJunction.Session.ShowMessage(SelectedTerminalJunction.Session.Messages.GetMessage("VeltaNoGridRow_AssignJunctionToTerminalStrip"))
             Exit Sub
         End If
 
         ' Every selected terminal junction on the form is assigned, not just this row's junction.
         ' Other selected items are skipped.
-        For Each SkyCadUIItem As ISkyCadUIItem In ParentQuery.ParentTreeView.GetView.ParentSkyCadForm.SelectedSkyCadUIItems.InnerList
-            Dim TerminalJunction As SkyCadTerminalJunction = TryCast(SkyCadUIItem.SourceSkyCadObject,  _
-                                                                     SkyCadTerminalJunction)
+        For Each VeltaNoUIItem As IVeltaNoUIItem In ParentQuery.ParentTreeView.GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.InnerList
+            Dim TerminalJunction As VeltaNoTerminalJunction = TryCast(VeltaNoUIItem.SourceVeltaNoObject,  _
+                                                                     VeltaNoTerminalJunction)
             If Not TerminalJunction Is Nothing Then
                 TerminalJunction.AssignToTerminalStrip(SelectedTerminalStrip)
             End If
@@ -729,36 +729,36 @@ Partial Public Class SkyCadGridRow
 
 #Region " IMenu caller Cut / Copy / Paste "
 
-    Public Sub Cut() Implements ISkyCadMenuCaller.Cut
-        If Not SourceSkyCadObject Is Nothing Then
-            SourceSkyCadObject.Cut(False, False, True)
+    Public Sub Cut() Implements IVeltaNoMenuCaller.Cut
+        If Not SourceVeltaNoObject Is Nothing Then
+            SourceVeltaNoObject.Cut(False, False, True)
         End If
     End Sub
 
-    Public Sub Copy() Implements ISkyCadMenuCaller.Copy
-        If Not SourceSkyCadObject Is Nothing Then
-            SourceSkyCadObject.Copy(False, False)
+    Public Sub Copy() Implements IVeltaNoMenuCaller.Copy
+        If Not SourceVeltaNoObject Is Nothing Then
+            SourceVeltaNoObject.Copy(False, False)
         End If
     End Sub
 
-    Public Sub Paste() Implements ISkyCadMenuCaller.Paste
+    Public Sub Paste() Implements IVeltaNoMenuCaller.Paste
         ' The package check runs first, so a read-only package reports that reason even when the
         ' object is also revision locked.
-        If Not SourceSkyCadObject Is Nothing AndAlso SourceSkyCadObject.RootObject.Environment(True).IsPackage Then
-            Session.ShowMessage(SourceSkyCadObject.RootObject.DisplayedLabel(False) & " is in read-only mode because it is part of a SkyCAD package.  You must import it within your standard environment to be able to modify it.", _
+        If Not SourceVeltaNoObject Is Nothing AndAlso SourceVeltaNoObject.RootObject.Environment(True).IsPackage Then
+            Session.ShowMessage(SourceVeltaNoObject.RootObject.DisplayedLabel(False) & " is in read-only mode because it is part of a VeltaNo package.  You must import it within your standard environment to be able to modify it.", _
                                 MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Exit Sub
         End If
         ' Only the AffectedOnlyDuetoChildobjects lock status blocks the paste here. Other statuses
         ' go through to Paste.
-        If Not SourceSkyCadObject Is Nothing AndAlso SourceSkyCadObject.IsObjectRevisionLocked(Nothing, False) = SkyCadBaseObject.RevisionLockStatuses.AffectedOnlyDuetoChildobjects Then
-            Session.ShowMessage(SourceSkyCadObject.DisplayedLabel(False) & " is revision locked.  Can't paste object.", _
+        If Not SourceVeltaNoObject Is Nothing AndAlso SourceVeltaNoObject.IsObjectRevisionLocked(Nothing, False) = VeltaNoBaseObject.RevisionLockStatuses.AffectedOnlyDuetoChildobjects Then
+            Session.ShowMessage(SourceVeltaNoObject.DisplayedLabel(False) & " is revision locked.  Can't paste object.", _
                                 MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Exit Sub
         End If
 
-        If Not SourceSkyCadObject Is Nothing Then
-            SourceSkyCadObject.Paste(False, False, True, Nothing)
+        If Not SourceVeltaNoObject Is Nothing Then
+            SourceVeltaNoObject.Paste(False, False, True, Nothing)
         End If
 
     End Sub
@@ -767,17 +767,17 @@ Partial Public Class SkyCadGridRow
 
 #Region " Get all cells "
 
-    Public Function GetAllCells(Optional ByVal ExitingCells As List(Of SkyCadGridCell) = Nothing) As List(Of SkyCadGridCell) Implements ISkyCadGridRowItem.GetAllCells
+    Public Function GetAllCells(Optional ByVal ExitingCells As List(Of VeltaNoGridCell) = Nothing) As List(Of VeltaNoGridCell) Implements IVeltaNoGridRowItem.GetAllCells
         If ExitingCells Is Nothing Then
             ' The first call copies Cells into a new list, so the caller never gets the row's own
             ' collection. Deeper calls append this row's cells and then each query's cells,
             ' depth-first.
-            ExitingCells = New List(Of SkyCadGridCell)(Cells)
+            ExitingCells = New List(Of VeltaNoGridCell)(Cells)
         Else
             ExitingCells.AddRange(Cells)
         End If
 
-        For Each SubRow As SkyCadGridRowExecutedQuery In ExecutedQueries
+        For Each SubRow As VeltaNoGridRowExecutedQuery In ExecutedQueries
             ExitingCells = SubRow.GetAllCells(ExitingCells)
         Next
 
@@ -786,17 +786,17 @@ Partial Public Class SkyCadGridRow
 
 #End Region
 
-#Region " Does row's SkyCadWorkObject use modified class "
+#Region " Does row's VeltaNoWorkObject use modified class "
 
-    Public Sub UpdateCellsAccordingToClass(ByVal ModifiedClass As SkyCadClass) Implements ISkyCadGridRowItem.UpdateCellsAccordingToClass
+    Public Sub UpdateCellsAccordingToClass(ByVal ModifiedClass As VeltaNoClass) Implements IVeltaNoGridRowItem.UpdateCellsAccordingToClass
 
-        If Me.SourceSkyCadWorkObject Is Nothing Then Exit Sub
+        If Me.SourceVeltaNoWorkObject Is Nothing Then Exit Sub
         ' Only rows whose class is the very same instance as the modified class are rebuilt.
-        If Not SourceSkyCadWorkObject.Class Is ModifiedClass Then Exit Sub
+        If Not SourceVeltaNoWorkObject.Class Is ModifiedClass Then Exit Sub
 
         'Remove the cells and re create them!
         For icpt As Integer = Cells.Count - 1 To 0 Step -1
-            Dim Cell As SkyCadGridCell = Cells(icpt)
+            Dim Cell As VeltaNoGridCell = Cells(icpt)
             Cell.Remove()
         Next
 
@@ -820,9 +820,9 @@ Partial Public Class SkyCadGridRow
 
 #Region " Add QueryForm "
 
-    Public Function AddExecutedQuery(ByVal SourceQuery As SkyCadExplorerQuery) Implements ISkyCadGridRowItem.AddExecutedQuery
+    Public Function AddExecutedQuery(ByVal SourceQuery As VeltaNoExplorerQuery) Implements IVeltaNoGridRowItem.AddExecutedQuery
 
-        Dim ExecutedQuery As New SkyCadGridRowExecutedQuery(Me, SourceQuery)
+        Dim ExecutedQuery As New VeltaNoGridRowExecutedQuery(Me, SourceQuery)
         ' A new executed query is marked as displayed and the tree view's updater is cleared. The
         ' row is then expanded so that the new results are shown.
         ExecutedQuery.ParentTreeView.BeingUpdatedBy = Nothing
@@ -837,7 +837,7 @@ Partial Public Class SkyCadGridRow
 
 #Region " Is row shown in the context of the given treeview query "
 
-    Public Function IsShownInContextOf(ByVal TreeViewQueryName As String) As Boolean Implements ISkyCadGridRowItem.IsShownInContextOf
+    Public Function IsShownInContextOf(ByVal TreeViewQueryName As String) As Boolean Implements IVeltaNoGridRowItem.IsShownInContextOf
 
         If ParentQuery Is Nothing Then Return False
         If ParentQuery.SourceQuery Is Nothing Then Return False
@@ -854,27 +854,27 @@ Partial Public Class SkyCadGridRow
 
 #Region " Events "
 
-    Private Sub _SourceSkyCadObject_ObjectChildAdded(ByVal SourceObject As SkyCadObject) Handles _SourceSkyCadObject.ObjectChildAdded
+    Private Sub _SourceVeltaNoObject_ObjectChildAdded(ByVal SourceObject As VeltaNoObject) Handles _SourceVeltaNoObject.ObjectChildAdded
 
-        Dim ChildSetting As SkyCadSetting = TryCast(SourceObject, SkyCadSetting)
+        Dim ChildSetting As VeltaNoSetting = TryCast(SourceObject, VeltaNoSetting)
         If ChildSetting Is Nothing Then Exit Sub
 
         ' No cell is made for settings that are not displayed, or when DoNotAddToUI is set.
-        If Not ChildSetting.Displayed OrElse SkyCadSetting.DoNotAddToUI Then Exit Sub
+        If Not ChildSetting.Displayed OrElse VeltaNoSetting.DoNotAddToUI Then Exit Sub
 
-        Dim NewCell As New SkyCadGridCell(Me, ChildSetting, "", False)
+        Dim NewCell As New VeltaNoGridCell(Me, ChildSetting, "", False)
         'New Cell is created and put in the cells collection by itself
         ParentQuery.ParentTreeView.ResetDisplay(False)
 
     End Sub
 
-    Private Sub _SourceSkyCadObject_ObjectValueChanged(ByVal SourceObject As SkyCadObject, ByVal ValueHolder As ISkyCadValueHolder) Handles _SourceSkyCadObject.ObjectValueChanged
+    Private Sub _SourceVeltaNoObject_ObjectValueChanged(ByVal SourceObject As VeltaNoObject, ByVal ValueHolder As IVeltaNoValueHolder) Handles _SourceVeltaNoObject.ObjectValueChanged
         Try
-            If SourceSkyCadObject Is Nothing Then Exit Sub
+            If SourceVeltaNoObject Is Nothing Then Exit Sub
             ' The reference is refreshed before use, and handling stops if the object is gone or
             ' the tree view is hidden.
-            _SourceSkyCadObject = SourceSkyCadObject.RefreshObject
-            If SourceSkyCadObject Is Nothing Then Exit Sub
+            _SourceVeltaNoObject = SourceVeltaNoObject.RefreshObject
+            If SourceVeltaNoObject Is Nothing Then Exit Sub
             If Not ParentQuery.ParentTreeView.Visible Then Exit Sub
             If Session.SuspendRefresh Then Exit Sub
 
@@ -882,22 +882,22 @@ Partial Public Class SkyCadGridRow
                 RowHeader.ResetRowHeaderWidth(Me.IsRootRow)
 
                 ' The tree view is not invalidated while a threading process is running.
-                If Not SkyCadThreadingProcess.ThreadingInProcess Then
+                If Not VeltaNoThreadingProcess.ThreadingInProcess Then
                     ParentQuery.ParentTreeView.Invalidate()
                 End If
 
-                Dim SelectedProperty As SkyCadProperty = TryCast(ValueHolder, SkyCadProperty)
+                Dim SelectedProperty As VeltaNoProperty = TryCast(ValueHolder, VeltaNoProperty)
                 ' The ribbon is rebuilt only when a valid "Assembly" property changed.
                 If SelectedProperty IsNot Nothing AndAlso SelectedProperty.IsValid(False, False) AndAlso SelectedProperty.Name = "Assembly" Then
                     'Reset ribbon to get PLC ribbon size for instance...
-                    ParentQuery.ParentTreeView.ParentSkyCadContainer.ParentSkyCadForm.SetRibbon()
+                    ParentQuery.ParentTreeView.ParentVeltaNoContainer.ParentVeltaNoForm.SetRibbon()
                 End If
             End If
 
             ' The view tab tray is refreshed even when the row has no header.
             If ParentQuery IsNot Nothing AndAlso ParentQuery.ParentTreeView IsNot Nothing Then
                 'if parentform is shown we update the VIEWTABTAB
-                Dim ParentSCForm As SkyCadEditorForm = TryCast(SkyCadControlDisplayTools.GetParentSkyCadForm(ParentQuery.ParentTreeView), SkyCadEditorForm)
+                Dim ParentSCForm As VeltaNoEditorForm = TryCast(VeltaNoControlDisplayTools.GetParentVeltaNoForm(ParentQuery.ParentTreeView), VeltaNoEditorForm)
                 If Not ParentSCForm Is Nothing Then
                     ParentSCForm.MainEditorContainer.ViewTray.ViewTabTray.Refresh()
                 End If

@@ -1,15 +1,15 @@
-Imports ElviNo.SkyCadInterfaces
+Imports ElviNo.VeltaNoInterfaces
 Imports ElviNo
 
-Partial Public Class SkyCadGridRow
-    Implements ISkyCadGridRowItem, ISkyCadMenuCaller
+Partial Public Class VeltaNoGridRow
+    Implements IVeltaNoGridRowItem, IVeltaNoMenuCaller
 
-    Private Sub _SourceSkyCadObject_ObjectChildrenChanged(SourceObject As SkyCadObject) Handles _SourceSkyCadObject.ObjectChildrenChanged
+    Private Sub _SourceVeltaNoObject_ObjectChildrenChanged(SourceObject As VeltaNoObject) Handles _SourceVeltaNoObject.ObjectChildrenChanged
 
         ' Only option objects redraw the tree when their children change.
-        If TypeOf (SourceSkyCadObject) Is SkyCadOption Then
+        If TypeOf (SourceVeltaNoObject) Is VeltaNoOption Then
             ' Skipped while the session suspends refreshes.
-            If ElviNo.SkyCadGlobalStuff.Session.SuspendRefresh Then Exit Sub
+            If ElviNo.VeltaNoGlobalStuff.Session.SuspendRefresh Then Exit Sub
             ParentQuery.ParentTreeView.Invalidate()
         End If
     End Sub

@@ -1,12 +1,12 @@
 Imports ElviNo
-Partial Public Class SkyCadGridRow
-    Implements SkyCadInterfaces.ISkyCadGridRowItem
+Partial Public Class VeltaNoGridRow
+    Implements VeltaNoInterfaces.IVeltaNoGridRowItem
 
 #Region "Private fields"
 
 
     ''' <summary>
-    ''' This variable currently holds the SkyCadObject, that is linked to the grid row in the TreeView.
+    ''' This variable currently holds the VeltaNoObject, that is linked to the grid row in the TreeView.
     ''' It is also used to store the settings for a work object - and to store the used by information,
     ''' in case a form is displayed for that particular work object type. The reason it is doing so is
     ''' because these settings and used by information is the actual information stored in the setting
@@ -14,7 +14,7 @@ Partial Public Class SkyCadGridRow
     ''' be cashed in this way.
     ''' </summary>
     ''' <remarks></remarks>
-    Private WithEvents _SourceSkyCadObject As ElviNo.SkyCadObject
+    Private WithEvents _SourceVeltaNoObject As ElviNo.VeltaNoObject
 
     'This is used to store the width/height calculated
     'so we do not recalculate it needlessly
@@ -91,15 +91,15 @@ Partial Public Class SkyCadGridRow
             ' The cached object is replaced by the refreshed one. A Nothing result means the
             ' object cannot be recovered, so the row removes itself, and the check below then ends
             ' the draw.
-            _SourceSkyCadObject = _SourceSkyCadObject.RefreshObject()
-            If _SourceSkyCadObject Is Nothing Then
+            _SourceVeltaNoObject = _SourceVeltaNoObject.RefreshObject()
+            If _SourceVeltaNoObject Is Nothing Then
                 'we need to remove the row from the grid, we are not going to be able to recover it
                 Remove()
             End If
         End If
         ' With no valid source this returns Nothing, not the passed Graphics, so callers that
         ' chain the return value get Nothing here.
-        If SourceSkyCadObject Is Nothing OrElse Not SourceSkyCadObject.IsValid(False, False) Then Return Nothing
+        If SourceVeltaNoObject Is Nothing OrElse Not SourceVeltaNoObject.IsValid(False, False) Then Return Nothing
 
         'If the row is not visible on the current tree view, this operation is not applicable
         If IsVisible Then
@@ -121,7 +121,7 @@ Partial Public Class SkyCadGridRow
                 End If
 
                 'We are now going to draw the cell
-                For Each GridCell As SkyCadGridCell In Cells
+                For Each GridCell As VeltaNoGridCell In Cells
                     ' Each cell hands back a Graphics, and the returned one is used for the next
                     ' cell and the rest of this draw.
                     GridGraphics = GridCell.Draw(GridGraphics, SelectFields, False)
@@ -131,7 +131,7 @@ Partial Public Class SkyCadGridRow
 
 
         'Only draw columns if there is only one table and the row was not deleted
-        If RowOnly And ParentQuery.RowDisplayType = SkyCadGridRowExecutedQuery.RowDisplayTypes.GridRow Then
+        If RowOnly And ParentQuery.RowDisplayType = VeltaNoGridRowExecutedQuery.RowDisplayTypes.GridRow Then
             ' Columns are drawn here only for a row-only redraw in grid-row mode. A full draw of
             ' the table draws them separately.
             ParentQuery.DrawColumns(GridGraphics)
@@ -140,7 +140,7 @@ Partial Public Class SkyCadGridRow
         'Then we draw all its descendants if expanded
         'Like for the fields, if we are selecting, don't draw descendants
         If SubRowsExpanded And RowOnly = False And ForSelection = False Then
-            For Each SubQuery As SkyCadGridRowExecutedQuery In ExecutedQueries
+            For Each SubQuery As VeltaNoGridRowExecutedQuery In ExecutedQueries
                 SubQuery.Draw(GridGraphics, False, RefreshObject)
             Next
         End If
@@ -167,8 +167,8 @@ Partial Public Class SkyCadGridRow
         End If
 
         'If this is the last row in the list, all the columns need to be drawn
-        If DisposeOfGraphics AndAlso ParentQuery IsNot Nothing AndAlso ParentQuery.RowDisplayType = SkyCadGridRowExecutedQuery.RowDisplayTypes.GridRow Then
-            For Each currentcolumn As SkyCadGridColumn In ParentQuery.Columns.Values
+        If DisposeOfGraphics AndAlso ParentQuery IsNot Nothing AndAlso ParentQuery.RowDisplayType = VeltaNoGridRowExecutedQuery.RowDisplayTypes.GridRow Then
+            For Each currentcolumn As VeltaNoGridColumn In ParentQuery.Columns.Values
                 currentcolumn.Draw(GridGraphics, False)
             Next
         End If
@@ -180,7 +180,7 @@ Partial Public Class SkyCadGridRow
         If DisposeOfGraphics Then
             ' Only the row's extended area is invalidated, and Update paints it at once, so a
             ' single-row change does not repaint the whole tree.
-            ParentQuery.ParentTreeView.Invalidate(SkyCadControlDisplayTools.GetGridItemRegion(ExtendedArea))
+            ParentQuery.ParentTreeView.Invalidate(VeltaNoControlDisplayTools.GetGridItemRegion(ExtendedArea))
             ParentQuery.ParentTreeView.Update()
 
             GridGraphics.Dispose()
@@ -200,13 +200,13 @@ Partial Public Class SkyCadGridRow
         Dim BorderPath As Drawing2D.GraphicsPath = Nothing
 
         Select Case ParentQuery.RowDisplayType
-            Case SkyCadGridRowExecutedQuery.RowDisplayTypes.GridRow
+            Case VeltaNoGridRowExecutedQuery.RowDisplayTypes.GridRow
                 ' The corner radius is half the minimum row height, so a height of 20 gives a
                 ' radius of 10. A grid row outlines its whole area, a tree-view node only its
                 ' header, and any other display type returns Nothing.
-                BorderPath = SkyCadControlDisplayTools.GetRoundedRectangleGraphicsPath(DisplayedArea, CInt(ParentQuery.ParentTreeView.MinimumRowHeight / 2))
-            Case SkyCadGridRowExecutedQuery.RowDisplayTypes.TreeViewNode
-                BorderPath = SkyCadControlDisplayTools.GetRoundedRectangleGraphicsPath(RowHeader.DisplayedArea, CInt(ParentQuery.ParentTreeView.MinimumRowHeight / 2))
+                BorderPath = VeltaNoControlDisplayTools.GetRoundedRectangleGraphicsPath(DisplayedArea, CInt(ParentQuery.ParentTreeView.MinimumRowHeight / 2))
+            Case VeltaNoGridRowExecutedQuery.RowDisplayTypes.TreeViewNode
+                BorderPath = VeltaNoControlDisplayTools.GetRoundedRectangleGraphicsPath(RowHeader.DisplayedArea, CInt(ParentQuery.ParentTreeView.MinimumRowHeight / 2))
         End Select
 
 
@@ -217,21 +217,21 @@ Partial Public Class SkyCadGridRow
 
         'What we do here depends on what kind of object we are dealing with. Different object require different information
         Select Case True
-            Case ElviNo.SkyCadObject.SkyCadTypeTest(SourceSkyCadObject, GetType(ElviNo.SkyCadSetting))
+            Case ElviNo.VeltaNoObject.VeltaNoTypeTest(SourceVeltaNoObject, GetType(ElviNo.VeltaNoSetting))
                 InitialiseDisplayForSetting()
-            Case ElviNo.SkyCadObject.SkyCadTypeTest(SourceSkyCadObject, GetType(ElviNo.SkyCadWorkObject))
-                InitialiseDisplayForSkyCadWorkObject()
-            Case ElviNo.SkyCadObject.SkyCadTypeTest(SourceSkyCadObject, GetType(ElviNo.SkyCadObject))
-                InitialiseDisplayForSkyCadObject()
+            Case ElviNo.VeltaNoObject.VeltaNoTypeTest(SourceVeltaNoObject, GetType(ElviNo.VeltaNoWorkObject))
+                InitialiseDisplayForVeltaNoWorkObject()
+            Case ElviNo.VeltaNoObject.VeltaNoTypeTest(SourceVeltaNoObject, GetType(ElviNo.VeltaNoObject))
+                InitialiseDisplayForVeltaNoObject()
         End Select
 
 
-        'In any case, a name cell is always initialised for Settings and Skycad Objects. For the name value cells, there
+        'In any case, a name cell is always initialised for Settings and VeltaNo Objects. For the name value cells, there
         'are alots of peculiarities, because there are different ways of editing the value depending on whether you have
         'an object or a text setting
         If ParentQuery.SourceQuery IsNot Nothing Then
-            For Each ColumnCell As SkyCadExplorerQueryCell In ParentQuery.SourceQuery.QueryCells.List
-                Dim NewGridCell As New SkyCadGridCell(Me, ColumnCell.Query, 0, ColumnCell.Name, ColumnCell.ColumnHeaderText, ColumnCell, False)
+            For Each ColumnCell As VeltaNoExplorerQueryCell In ParentQuery.SourceQuery.QueryCells.List
+                Dim NewGridCell As New VeltaNoGridCell(Me, ColumnCell.Query, 0, ColumnCell.Name, ColumnCell.ColumnHeaderText, ColumnCell, False)
             Next
         End If
     End Sub
@@ -240,56 +240,56 @@ Partial Public Class SkyCadGridRow
     Public Sub InitialiseDisplayForSetting()
 
         'Cast the source as a setting
-        Dim SourceSkyCadSetting As ElviNo.SkyCadSetting = DirectCast(SourceSkyCadObject, ElviNo.SkyCadSetting)
+        Dim SourceVeltaNoSetting As ElviNo.VeltaNoSetting = DirectCast(SourceVeltaNoObject, ElviNo.VeltaNoSetting)
 
         'Add the name value cell
-        Dim LastCurrentCell As New SkyCadGridCell(Me, SourceSkyCadSetting.Name, 0, "Name", "", Nothing, False)
+        Dim LastCurrentCell As New VeltaNoGridCell(Me, SourceVeltaNoSetting.Name, 0, "Name", "", Nothing, False)
 
         'Add a cell that gives its interpreted value
-        Dim NewGridCell As New SkyCadGridCell(Me, CType(SourceSkyCadSetting, ElviNo.SkyCadInterfaces.ISkyCadValueHolder), "Interpreted Value", False)
+        Dim NewGridCell As New VeltaNoGridCell(Me, CType(SourceVeltaNoSetting, ElviNo.VeltaNoInterfaces.IVeltaNoValueHolder), "Interpreted Value", False)
 
         'Add a cell that gives its uninterpreted value
-        NewGridCell = New SkyCadGridCell(Me, CType(SourceSkyCadSetting, ElviNo.SkyCadInterfaces.ISkyCadValueHolder), "Uninterpreted Value", False)
+        NewGridCell = New VeltaNoGridCell(Me, CType(SourceVeltaNoSetting, ElviNo.VeltaNoInterfaces.IVeltaNoValueHolder), "Uninterpreted Value", False)
 
         'Add a cell that gives its type
-        NewGridCell = New SkyCadGridCell(Me, SourceSkyCadSetting.ValueType.ToString, 0, "Type", "", Nothing, False)
+        NewGridCell = New VeltaNoGridCell(Me, SourceVeltaNoSetting.ValueType.ToString, 0, "Type", "", Nothing, False)
 
     End Sub
 
-    Public Sub InitialiseDisplayForSkyCadObject()
+    Public Sub InitialiseDisplayForVeltaNoObject()
 
         'For a setting, what has to be displayed us the values of all the displayed settings that are part of it.
-        'NOTE: these values are stored in the CachedSkyCadObjects
-        For Each sourceobject As ElviNo.SkyCadBaseObject In SourceSkyCadObject.Settings.List
+        'NOTE: these values are stored in the CachedVeltaNoObjects
+        For Each sourceobject As ElviNo.VeltaNoBaseObject In SourceVeltaNoObject.Settings.List
             ' DirectCast throws InvalidCastException if any item in Settings is not a
-            ' SkyCadSetting.
-            Dim SourceSkyCadSetting As ElviNo.SkyCadSetting = DirectCast(sourceobject, ElviNo.SkyCadSetting)
-            If SourceSkyCadSetting.Displayed Then
-                Dim NewGridCell As New SkyCadGridCell(Me, CType(SourceSkyCadSetting, ElviNo.SkyCadInterfaces.ISkyCadValueHolder), "", Not SourceSkyCadSetting.ProcessQueries)
+            ' VeltaNoSetting.
+            Dim SourceVeltaNoSetting As ElviNo.VeltaNoSetting = DirectCast(sourceobject, ElviNo.VeltaNoSetting)
+            If SourceVeltaNoSetting.Displayed Then
+                Dim NewGridCell As New VeltaNoGridCell(Me, CType(SourceVeltaNoSetting, ElviNo.VeltaNoInterfaces.IVeltaNoValueHolder), "", Not SourceVeltaNoSetting.ProcessQueries)
             End If
         Next
 
     End Sub
 
-    Public Sub InitialiseDisplayForSkyCadWorkObject()
+    Public Sub InitialiseDisplayForVeltaNoWorkObject()
 
         'If there is a table query, then the bridge cell needs to be added if the parent object is on terminal level
         SetTerminalStripColumnsIfNeeded()
 
 
-        Dim SourceWorkObject As ElviNo.SkyCadWorkObject = DirectCast(SourceSkyCadObject, ElviNo.SkyCadWorkObject)
+        Dim SourceWorkObject As ElviNo.VeltaNoWorkObject = DirectCast(SourceVeltaNoObject, ElviNo.VeltaNoWorkObject)
 
         'Each field should display a field name cell and a field value cell
 
-        For Each PropertyDefinition As ElviNo.SkyCadPropertyDefinition In SourceWorkObject.Class.AllPropertyDefinitions.List
-            If PropertyDefinition.ShouldPropertyBeShownInTreeView(SourceSkyCadWorkObject) Then
-                Dim SkyCadWorkObjectVH As ElviNo.SkyCadInterfaces.ISkyCadValueHolder = SourceWorkObject.Class.AllPropertyDefinitions.Item(PropertyDefinition.CleanName, -1)
+        For Each PropertyDefinition As ElviNo.VeltaNoPropertyDefinition In SourceWorkObject.Class.AllPropertyDefinitions.List
+            If PropertyDefinition.ShouldPropertyBeShownInTreeView(SourceVeltaNoWorkObject) Then
+                Dim VeltaNoWorkObjectVH As ElviNo.VeltaNoInterfaces.IVeltaNoValueHolder = SourceWorkObject.Class.AllPropertyDefinitions.Item(PropertyDefinition.CleanName, -1)
 
-                If SkyCadWorkObjectVH IsNot Nothing Then
-                    Dim CurrentCell As SkyCadGridCell = SkyCadGridCell.CreateGridCell(Me, SkyCadWorkObjectVH)
+                If VeltaNoWorkObjectVH IsNot Nothing Then
+                    Dim CurrentCell As VeltaNoGridCell = VeltaNoGridCell.CreateGridCell(Me, VeltaNoWorkObjectVH)
 
                     'Make the workID bold
-                    If SkyCadWorkObjectVH Is SourceWorkObject.WorkIDProperty Then
+                    If VeltaNoWorkObjectVH Is SourceWorkObject.WorkIDProperty Then
                         CurrentCell.CellFont = New Font(CurrentCell.CellFont, FontStyle.Bold)
                     End If
                 End If
@@ -304,7 +304,7 @@ Partial Public Class SkyCadGridRow
         ' The bridge cell is added only when there is a source query that asks for the terminal
         ' level bridge, and it is always read-only.
         If ParentQuery.SourceQuery IsNot Nothing AndAlso ParentQuery.SourceQuery.ShowTerminalLevelBridge Then
-            Dim BridgeCell As New SkyCadGridCell(Me, "", 0, "Bridge", "Bdg", Nothing, True)
+            Dim BridgeCell As New VeltaNoGridCell(Me, "", 0, "Bridge", "Bdg", Nothing, True)
             BridgeCell.ReadOnly = True
         End If
     End Sub
@@ -313,13 +313,13 @@ Partial Public Class SkyCadGridRow
 
 
 #Region "Hit test"
-    Public Function HitTest(ByVal MousePosition As System.Drawing.Point, Optional ByVal SurfaceTest As Boolean = False) As SkyCadInterfaces.ISkyCadUIItem Implements SkyCadInterfaces.ISkyCadUIItem.HitTest
+    Public Function HitTest(ByVal MousePosition As System.Drawing.Point, Optional ByVal SurfaceTest As Boolean = False) As VeltaNoInterfaces.IVeltaNoUIItem Implements VeltaNoInterfaces.IVeltaNoUIItem.HitTest
         Try
 
             'Only return true if the cell is actually hit
             'There are several other possibilities that may be tried before if, for instance, a subrow
             'has been expanded. The subrow is then first tested
-            Dim ReturnObject As SkyCadInterfaces.ISkyCadUIItem = Nothing
+            Dim ReturnObject As VeltaNoInterfaces.IVeltaNoUIItem = Nothing
 
 
             ' Hit testing goes from the header, to the expanded subrows, to this row's cells, and
@@ -329,7 +329,7 @@ Partial Public Class SkyCadGridRow
 
             'If expanded, then we should test all the subrows
             If SubRowsExpanded Then
-                For Each CurrentExecutedQuery As SkyCadGridRowExecutedQuery In ExecutedQueries
+                For Each CurrentExecutedQuery As VeltaNoGridRowExecutedQuery In ExecutedQueries
                     ReturnObject = CurrentExecutedQuery.HitTest(MousePosition, False)
                     If ReturnObject IsNot Nothing Then Return ReturnObject
                 Next
@@ -339,7 +339,7 @@ Partial Public Class SkyCadGridRow
             'Check if the mouse is in its bounds - if it is, get the type of mouse activity. and Return me
             'If there are several objects in the same area then they are returned as a list
             If CellsDisplayed Then
-                For Each GridCell As SkyCadGridCell In Cells
+                For Each GridCell As VeltaNoGridCell In Cells
                     If GridCell.Displayed Then
                         ReturnObject = GridCell.HitTest(MousePosition, False)
                         ' This returns the grid cell itself, not the item that the cell's HitTest
@@ -356,14 +356,14 @@ Partial Public Class SkyCadGridRow
         Return Nothing
     End Function
 
-    Public Sub SubHitTest(ByVal MousePosition As Point, ByVal MouseAction As SkyCadInterfaces.MouseActions, ByVal MouseButton As MouseButtons) Implements SkyCadInterfaces.ISkyCadUIItem.SubHitTest
+    Public Sub SubHitTest(ByVal MousePosition As Point, ByVal MouseAction As VeltaNoInterfaces.MouseActions, ByVal MouseButton As MouseButtons) Implements VeltaNoInterfaces.IVeltaNoUIItem.SubHitTest
         Select Case MouseAction
             ' A double-click anywhere on the row runs the ribbon template's double-click action.
             ' Every other mouse action only resets the tooltip for this row.
-            Case SkyCadInterfaces.MouseActions.MouseDoubleClick
+            Case VeltaNoInterfaces.MouseActions.MouseDoubleClick
                 'NOT NECESSARY: check if we are in the object frame or row - this is not linked to specific actions
 
-                ParentQuery.ParentTreeView.GetView.ParentSkyCadForm.FormRibbon.RibbonTemplate.ExecuteDoubleClick()
+                ParentQuery.ParentTreeView.GetView.ParentVeltaNoForm.FormRibbon.RibbonTemplate.ExecuteDoubleClick()
 
             Case Else
                 'This should only happen if the tool tip cell of the grid row (pertaining to the work object itself) is
@@ -379,30 +379,30 @@ Partial Public Class SkyCadGridRow
     'linking them
     Public Function AttemptLinkWithSelectedGraphicalBlocks() As Boolean
 
-        'Ensure that the source is a work field class and there is an actual Skycad form to get the selected
+        'Ensure that the source is a work field class and there is an actual VeltaNo form to get the selected
         'graphical blocks from
-        If SourceSkyCadWorkObject Is Nothing OrElse SourceSkyCadWorkObject.Class Is Nothing OrElse
-            Not SourceSkyCadWorkObject.Class.IsSubClassOf("Work field classes", True) Then Return False
+        If SourceVeltaNoWorkObject Is Nothing OrElse SourceVeltaNoWorkObject.Class Is Nothing OrElse
+            Not SourceVeltaNoWorkObject.Class.IsSubClassOf("Work field classes", True) Then Return False
         ' Linking goes ahead only for work objects whose class is a subclass of "Work field
         ' classes", on a tree view inside an editor form.
         If ParentQuery Is Nothing OrElse ParentQuery.ParentTreeView Is Nothing Then Return False
 
-        Dim ParentEditor As GalveLix.SkyCadEditorForm = TryCast(SkyCadControlDisplayTools.GetParentSkyCadForm(ParentQuery.ParentTreeView), GalveLix.SkyCadEditorForm)
+        Dim ParentEditor As GalveLix.VeltaNoEditorForm = TryCast(VeltaNoControlDisplayTools.GetParentVeltaNoForm(ParentQuery.ParentTreeView), GalveLix.VeltaNoEditorForm)
 
-        'If there is a valid source grid row, it is firstable a Skycad editor, secondly it should have selected blocks to link to
+        'If there is a valid source grid row, it is firstable a VeltaNo editor, secondly it should have selected blocks to link to
         If ParentEditor Is Nothing Then Return False
         If ParentEditor.GraphicalBlockToLink IsNot Nothing AndAlso ParentEditor.GraphicalBlockToLink.Count > 0 Then
             ' The user function call opened here is closed after linking under the same name. Keep
             ' the two names matched.
-            SkyCadGlobalStuff.Session.InitialiseUserFunctionCall("LinkWorkObjects", True)
+            VeltaNoGlobalStuff.Session.InitialiseUserFunctionCall("LinkWorkObjects", True)
 
-            Dim ListedBlock As ElviNo.SkyCadGraphicalBlock = Nothing
-            For Each SingleBlock As ElviNo.SkyCadGraphicalBlock In ParentEditor.GraphicalBlockToLink.List
-                ' Blocks that are not SkyCadWorkBlock are not linked, but they are still cleared
+            Dim ListedBlock As ElviNo.VeltaNoGraphicalBlock = Nothing
+            For Each SingleBlock As ElviNo.VeltaNoGraphicalBlock In ParentEditor.GraphicalBlockToLink.List
+                ' Blocks that are not VeltaNoWorkBlock are not linked, but they are still cleared
                 ' from the selection below.
-                Dim TestBlock As ElviNo.SkyCadWorkBlock = TryCast(SingleBlock, ElviNo.SkyCadWorkBlock)
+                Dim TestBlock As ElviNo.VeltaNoWorkBlock = TryCast(SingleBlock, ElviNo.VeltaNoWorkBlock)
                 If TestBlock IsNot Nothing Then
-                    TestBlock.LinkWithWorkObject(SourceSkyCadWorkObject, True, False, False)
+                    TestBlock.LinkWithWorkObject(SourceVeltaNoWorkObject, True, False, False)
                 End If
             Next
             'Now that something has been selected, let's clear down the selection
@@ -416,15 +416,15 @@ Partial Public Class SkyCadGridRow
         End If
     End Function
 
-    Public Sub SetSelection() Implements SkyCadInterfaces.ISkyCadUIItem.SetSelection
+    Public Sub SetSelection() Implements VeltaNoInterfaces.IVeltaNoUIItem.SetSelection
         'Nothing happens when the cell is selected, as it is the whole object that's selected.
         'When the whole object is selected. Everything that is shown, gets activated.
         'The exception the collapsed cells.
 
         'if the row is already displayed and control is down, then the row should be de-selected
         If Selected AndAlso My.Computer.Keyboard.CtrlKeyDown AndAlso
-            ParentQuery.ParentTreeView.ParentSkyCadContainer.ParentSkyCadForm.SelectedSkyCadUIItems.Count > 1 Then
-            ParentQuery.ParentTreeView.ParentSkyCadContainer.ParentSkyCadForm.RemoveFromSelectedItems(SourceSkyCadObject, False)
+            ParentQuery.ParentTreeView.ParentVeltaNoContainer.ParentVeltaNoForm.SelectedVeltaNoUIItems.Count > 1 Then
+            ParentQuery.ParentTreeView.ParentVeltaNoContainer.ParentVeltaNoForm.RemoveFromSelectedItems(SourceVeltaNoObject, False)
         Else
             Selected = True
         End If
@@ -433,15 +433,15 @@ Partial Public Class SkyCadGridRow
 
 #Region "Dimensions"
 
-    Public Sub SetWidestTextCell(ByVal CurrentCell As SkyCadGridCell)
+    Public Sub SetWidestTextCell(ByVal CurrentCell As VeltaNoGridCell)
         Dim NewWidth As Integer
         ' The cell gets 20 pixels of padding, so text 80 wide gives 100. For list value holders
         ' the widest list item is used when it is wider.
         Dim CalculatedWidth As Integer = CurrentCell.CellTextSize.Width + 20
 
-        If CurrentCell.SourceSkyCadValueHolder IsNot Nothing Then
-            If (CurrentCell.SourceSkyCadValueHolder.ListType <> Colloquial.ListTypes.None) Then
-                NewWidth = CurrentCell.GetWidestListItem(CurrentCell.SourceSkyCadValueHolder, CurrentCell.CellFont, Me.SourceSkyCadObject)
+        If CurrentCell.SourceVeltaNoValueHolder IsNot Nothing Then
+            If (CurrentCell.SourceVeltaNoValueHolder.ListType <> Colloquial.ListTypes.None) Then
+                NewWidth = CurrentCell.GetWidestListItem(CurrentCell.SourceVeltaNoValueHolder, CurrentCell.CellFont, Me.SourceVeltaNoObject)
                 If CalculatedWidth < NewWidth Then CalculatedWidth = NewWidth
             End If
         End If
@@ -453,7 +453,7 @@ Partial Public Class SkyCadGridRow
 
     End Sub
 
-    Public Sub SetHighestTextCell(ByVal CurrentCell As SkyCadGridCell)
+    Public Sub SetHighestTextCell(ByVal CurrentCell As VeltaNoGridCell)
         ' The cell gets 5 pixels of padding, so text 15 high gives a cell height of 20.
         ' _HighestTextCell only ever grows.
         Dim CalculatedHeight As Integer = CurrentCell.CellTextSize.Height + 5
@@ -474,7 +474,7 @@ Partial Public Class SkyCadGridRow
         If CellsDisplayed Then
             ' The row's own right edge counts only when its cells are displayed.
             If FarthestX < Right Then FarthestX = Right
-            For Each GridCell As SkyCadGridCell In Cells
+            For Each GridCell As VeltaNoGridCell In Cells
                 If FarthestX < GridCell.Right Then FarthestX = GridCell.Right
                 If FarthestY < GridCell.Bottom Then FarthestY = GridCell.Bottom
             Next
@@ -482,7 +482,7 @@ Partial Public Class SkyCadGridRow
 
         'Then the subrows, if expanded
         If SubRowsExpanded Then
-            For Each SubQuery As SkyCadGridRowExecutedQuery In ExecutedQueries
+            For Each SubQuery As VeltaNoGridRowExecutedQuery In ExecutedQueries
                 Dim SubDimensions As Point = SubQuery.GetFartherestDimensions()
                 If FarthestX < SubDimensions.X Then FarthestX = SubDimensions.X
                 If FarthestY < SubDimensions.Y Then FarthestY = SubDimensions.Y
@@ -498,8 +498,8 @@ Partial Public Class SkyCadGridRow
 
     End Sub
 
-    Private Function GetCorrespondingExecutedQuery(ByVal ExplorerQuery As SkyCadExplorerQuery) As SkyCadGridRowExecutedQuery
-        For Each CurrentExecutedQuery As SkyCadGridRowExecutedQuery In ExecutedQueries
+    Private Function GetCorrespondingExecutedQuery(ByVal ExplorerQuery As VeltaNoExplorerQuery) As VeltaNoGridRowExecutedQuery
+        For Each CurrentExecutedQuery As VeltaNoGridRowExecutedQuery In ExecutedQueries
             If CurrentExecutedQuery.SourceQuery.IsValid(False, False) Then
                 ' Names are compared trimmed and case-insensitively. Invalid source queries are
                 ' skipped, and the first match wins.
@@ -511,15 +511,15 @@ Partial Public Class SkyCadGridRow
         Return Nothing
     End Function
 
-    Private Function GetRowAbove() As SkyCadGridRow
-        Dim RowAbove As SkyCadGridRow = Nothing
+    Private Function GetRowAbove() As VeltaNoGridRow
+        Dim RowAbove As VeltaNoGridRow = Nothing
         Dim RowIndex As Integer = ParentQuery.Rows.IndexOf(Me)
 
         ' For the first row, the row above is the last row of the preceding sibling query under
         ' the same parent row. It is Nothing when this query is the first one.
         If RowIndex = 0 Then
             'The row above is the last row of the previous executed query
-            Dim PreviousQuery As SkyCadGridRowExecutedQuery = GetPreviousExecutedQuery()
+            Dim PreviousQuery As VeltaNoGridRowExecutedQuery = GetPreviousExecutedQuery()
             If PreviousQuery Is Nothing Then
                 RowAbove = Nothing
             Else
@@ -532,8 +532,8 @@ Partial Public Class SkyCadGridRow
         Return RowAbove
     End Function
 
-    Private Function GetPreviousExecutedQuery() As SkyCadGridRowExecutedQuery
-        Dim PreviousQuery As SkyCadGridRowExecutedQuery = Nothing
+    Private Function GetPreviousExecutedQuery() As VeltaNoGridRowExecutedQuery
+        Dim PreviousQuery As VeltaNoGridRowExecutedQuery = Nothing
         Dim QueryIndex As Integer = ParentQuery.ParentRow.ExecutedQueries.IndexOf(ParentQuery)
         If QueryIndex = 0 Then
             ' A query at index 0 has no predecessor among its parent row's executed queries.
@@ -553,11 +553,11 @@ Partial Public Class SkyCadGridRow
 
         If RowHeader IsNot Nothing Then RowHeader.ResetPositions()
 
-        For Each SubQuery As SkyCadGridRowExecutedQuery In ExecutedQueries
+        For Each SubQuery As VeltaNoGridRowExecutedQuery In ExecutedQueries
             SubQuery.ResetPositions()
         Next
 
-        For Each GridCell As SkyCadGridCell In Cells
+        For Each GridCell As VeltaNoGridCell In Cells
             GridCell.ResetPositions()
         Next
 

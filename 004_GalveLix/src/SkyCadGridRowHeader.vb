@@ -1,19 +1,19 @@
 Imports ElviNo
-Imports ElviNo.SkyCadInterfaces
+Imports ElviNo.VeltaNoInterfaces
 
-Public Class SkyCadGridRowHeader
-    Implements ISkyCadTreeViewItem
+Public Class VeltaNoGridRowHeader
+    Implements IVeltaNoTreeViewItem
 
     ''' <summary>
-    ''' The constructor runs in a fixed order. ParentRow is stored first because GetSkyCadIcon and
+    ''' The constructor runs in a fixed order. ParentRow is stored first because GetVeltaNoIcon and
     ''' ResetRowHeaderWidth read it. _InCreation stays True through ResetRowHeaderWidth, so the
     ''' width pass does not call ResetDisplay on the tree view while the row is still being built.
     ''' </summary>
-    Public Sub New(ParentRow As SkyCadGridRow, ByVal ForRootRow As Boolean)
+    Public Sub New(ParentRow As VeltaNoGridRow, ByVal ForRootRow As Boolean)
         _ParentRow = ParentRow
-        _SkyCadIcon = GetSkyCadIcon()
-        _SkyCadObjectIconArea.Width = 16
-        _SkyCadObjectIconArea.Height = 16
+        _VeltaNoIcon = GetVeltaNoIcon()
+        _VeltaNoObjectIconArea.Width = 16
+        _VeltaNoObjectIconArea.Height = 16
         ResetRowHeaderWidth(ForRootRow)
         _InCreation = False
     End Sub
@@ -25,45 +25,45 @@ Public Class SkyCadGridRowHeader
         End Get
     End Property
 
-    Private _ParentRow As SkyCadGridRow
-    Public ReadOnly Property ParentRow As SkyCadGridRow
+    Private _ParentRow As VeltaNoGridRow
+    Public ReadOnly Property ParentRow As VeltaNoGridRow
         Get
             Return _ParentRow
         End Get
     End Property
 
-    Public ReadOnly Property SourceSkyCadObject As SkyCadObject Implements ISkyCadUIItem.SourceSkyCadObject
+    Public ReadOnly Property SourceVeltaNoObject As VeltaNoObject Implements IVeltaNoUIItem.SourceVeltaNoObject
         Get
             If _ParentRow IsNot Nothing Then
-                Return _ParentRow.SourceSkyCadObject
+                Return _ParentRow.SourceVeltaNoObject
             Else
                 Return Nothing
             End If
         End Get
     End Property
 
-    Private _DeltaSkyCadIcon As Integer = -1
-    Public ReadOnly Property DeltaSkyCadIcon As Integer
+    Private _DeltaVeltaNoIcon As Integer = -1
+    Public ReadOnly Property DeltaVeltaNoIcon As Integer
         Get
             Select Case True
                 Case ParentRow.ParentQuery.AssociatedParentColumn IsNot Nothing
                     Return 5
                 Case Else
-                    If _DeltaSkyCadIcon < 0 Then
+                    If _DeltaVeltaNoIcon < 0 Then
                         ' Cached on first use as 1.25 times the row height. For example, a height
                         ' of 20 gives 20 + 5 = 25. CInt rounds halves to even, so a height of 18
                         ' adds 4 and a height of 22 adds 6. ResetPositions does not clear this
                         ' cache.
-                        _DeltaSkyCadIcon = ParentRow.Height + CInt(0.25 * ParentRow.Height)
+                        _DeltaVeltaNoIcon = ParentRow.Height + CInt(0.25 * ParentRow.Height)
                     End If
-                    Return _DeltaSkyCadIcon
+                    Return _DeltaVeltaNoIcon
             End Select
         End Get
     End Property
 
     Public ReadOnly Property DeltaCheckBox As Integer
         Get
-            Return DeltaSkyCadIcon + CInt(18 * SkyCadCommonControlTools.GetWindowsTextScalingRatio)
+            Return DeltaVeltaNoIcon + CInt(18 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio)
         End Get
     End Property
 
@@ -80,11 +80,11 @@ Public Class SkyCadGridRowHeader
             If _DeltaExpandFieldsIcon < 0 Then
                 Select Case True
                     Case ParentRow.ParentQuery.AssociatedParentColumn IsNot Nothing
-                        _DeltaExpandFieldsIcon = SkyCadObjectIconArea.Width
-                    Case ParentRow.SourceSkyCadObject.CheckBoxValue = SkyCadObject.CheckBoxValues.NoCheckBox
+                        _DeltaExpandFieldsIcon = VeltaNoObjectIconArea.Width
+                    Case ParentRow.SourceVeltaNoObject.CheckBoxValue = VeltaNoObject.CheckBoxValues.NoCheckBox
                         _DeltaExpandFieldsIcon = DeltaCheckBox
                     Case Else
-                        _DeltaExpandFieldsIcon = DeltaCheckBox + CInt(18 * SkyCadCommonControlTools.GetWindowsTextScalingRatio)
+                        _DeltaExpandFieldsIcon = DeltaCheckBox + CInt(18 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio)
                 End Select
             End If
             Return _DeltaExpandFieldsIcon
@@ -94,13 +94,13 @@ Public Class SkyCadGridRowHeader
     Private _DeltaDisplayedLabel As Integer
     Public ReadOnly Property DeltaDisplayedLabel As Integer
         Get
-            Return DeltaExpandFieldsIcon + CInt(8 * SkyCadCommonControlTools.GetWindowsTextScalingRatio)
+            Return DeltaExpandFieldsIcon + CInt(8 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio)
         End Get
     End Property
 
     Private _LeftCalculated As Boolean = False
     Private _CalculatedLeft As Integer
-    Public ReadOnly Property Left As Integer Implements ISkyCadTreeViewItem.Left
+    Public ReadOnly Property Left As Integer Implements IVeltaNoTreeViewItem.Left
         Get
             If _LeftCalculated Then
                 Return _CalculatedLeft
@@ -114,7 +114,7 @@ Public Class SkyCadGridRowHeader
     End Property
     Private _TopCalculated As Boolean = False
     Private _CalculatedTop As Integer
-    Public ReadOnly Property Top As Integer Implements ISkyCadTreeViewItem.Top
+    Public ReadOnly Property Top As Integer Implements IVeltaNoTreeViewItem.Top
         Get
             If _TopCalculated Then
                 Return _CalculatedTop
@@ -125,7 +125,7 @@ Public Class SkyCadGridRowHeader
             Return Value
         End Get
     End Property
-    Public ReadOnly Property Bottom As Integer Implements ISkyCadTreeViewItem.Bottom
+    Public ReadOnly Property Bottom As Integer Implements IVeltaNoTreeViewItem.Bottom
         Get
             Return ParentRow.Top + ParentRow.Height
         End Get
@@ -140,19 +140,19 @@ Public Class SkyCadGridRowHeader
 
     Private _WidthCalculated As Boolean = False
     Private _CalculatedWidth As Integer
-    Public Property Width As Integer Implements ISkyCadTreeViewItem.Width
+    Public Property Width As Integer Implements IVeltaNoTreeViewItem.Width
         Get
             ' The root row of an option tree view always spans the container width less 2 pixels.
             ' This branch skips the cache, so the value follows container resizes.
             If ParentRow IsNot Nothing AndAlso ParentRow.IsRootRow AndAlso ParentRow.ParentQuery IsNot Nothing AndAlso ParentRow.ParentQuery.ParentTreeView.IsOptionTreeView Then
-                Return ParentRow.ParentQuery.ParentTreeView.ParentSkyCadContainer.DisplayedWidth - 2
+                Return ParentRow.ParentQuery.ParentTreeView.ParentVeltaNoContainer.DisplayedWidth - 2
             End If
             If _WidthCalculated Then
                 Return _CalculatedWidth
             End If
             Dim Value As Integer
             Select Case ParentRow.ParentQuery.RowDisplayType
-                Case SkyCadGridRowExecutedQuery.RowDisplayTypes.TreeViewNode
+                Case VeltaNoGridRowExecutedQuery.RowDisplayTypes.TreeViewNode
                     If DisplayShortLabel Then
                         Value = ParentRow.ExecutedQueries(0).Rows(0).RowHeader.Right - Left
                     Else
@@ -180,7 +180,7 @@ Public Class SkyCadGridRowHeader
 
     Private _HeightCalculated As Boolean = False
     Private _CalculatedHeight As Integer
-    Private Property Height As Integer Implements ISkyCadTreeViewItem.Height
+    Private Property Height As Integer Implements IVeltaNoTreeViewItem.Height
         Get
             If _HeightCalculated Then
                 Return _CalculatedHeight
@@ -194,7 +194,7 @@ Public Class SkyCadGridRowHeader
         End Set
     End Property
 
-    Public ReadOnly Property Right As Integer Implements ISkyCadTreeViewItem.Right
+    Public ReadOnly Property Right As Integer Implements IVeltaNoTreeViewItem.Right
         Get
             Return Left + Width
         End Get
@@ -217,14 +217,14 @@ Public Class SkyCadGridRowHeader
         End Get
     End Property
 
-    Private _SkyCadObjectIconArea As New Rectangle
-    Private ReadOnly Property SkyCadObjectIconArea As Rectangle
+    Private _VeltaNoObjectIconArea As New Rectangle
+    Private ReadOnly Property VeltaNoObjectIconArea As Rectangle
         Get
-            _SkyCadObjectIconArea.X = Left + DeltaSkyCadIcon
-            _SkyCadObjectIconArea.Y = Top + 2
-            _SkyCadObjectIconArea.Width = 16
-            _SkyCadObjectIconArea.Height = 16
-            Return _SkyCadObjectIconArea
+            _VeltaNoObjectIconArea.X = Left + DeltaVeltaNoIcon
+            _VeltaNoObjectIconArea.Y = Top + 2
+            _VeltaNoObjectIconArea.Width = 16
+            _VeltaNoObjectIconArea.Height = 16
+            Return _VeltaNoObjectIconArea
         End Get
     End Property
 
@@ -242,11 +242,11 @@ Public Class SkyCadGridRowHeader
         End Get
     End Property
 
-    Public ReadOnly Property DisplayType As SkyCadGridRowExecutedQuery.RowDisplayTypes
+    Public ReadOnly Property DisplayType As VeltaNoGridRowExecutedQuery.RowDisplayTypes
         Get
             ' Without a query, the header behaves as a tree-view node.
             If ParentRow.ParentQuery Is Nothing Then
-                Return SkyCadGridRowExecutedQuery.RowDisplayTypes.TreeViewNode
+                Return VeltaNoGridRowExecutedQuery.RowDisplayTypes.TreeViewNode
             Else
                 Return ParentRow.ParentQuery.RowDisplayType
             End If
@@ -259,12 +259,12 @@ Public Class SkyCadGridRowHeader
             _CheckBoxIconArea.X = Left + DeltaCheckBox
             _CheckBoxIconArea.Y = Top + 4
             _CheckBoxIconArea.Width = 16
-            Select Case ParentRow.SourceSkyCadObject.CheckBoxValue
-                Case SkyCadObject.CheckBoxValues.NoCheckBox
+            Select Case ParentRow.SourceVeltaNoObject.CheckBoxValue
+                Case VeltaNoObject.CheckBoxValues.NoCheckBox
                     ' Square and zero-sized when the object has no checkbox.
                     _CheckBoxIconArea.Width = 0
                 Case Else
-                    _CheckBoxIconArea.Width = SkyCadForm.UIIcons("CheckBox").Width
+                    _CheckBoxIconArea.Width = VeltaNoForm.UIIcons("CheckBox").Width
             End Select
             _CheckBoxIconArea.Height = _CheckBoxIconArea.Width
             Return _CheckBoxIconArea
@@ -279,7 +279,7 @@ Public Class SkyCadGridRowHeader
             ' Only tree-view-node rows have a 10×10 fields arrow area. All other rows get a zero
             ' size.
             Select Case DisplayType
-                Case SkyCadGridRowExecutedQuery.RowDisplayTypes.TreeViewNode
+                Case VeltaNoGridRowExecutedQuery.RowDisplayTypes.TreeViewNode
                     _ExpandFieldsIconArea.Width = 10
                 Case Else
                     _ExpandFieldsIconArea.Width = 0
@@ -289,7 +289,7 @@ Public Class SkyCadGridRowHeader
         End Get
     End Property
 
-    Public Property Selected As Boolean Implements ISkyCadUIItem.Selected
+    Public Property Selected As Boolean Implements IVeltaNoUIItem.Selected
         Get
             Return ParentRow.Selected
         End Get
@@ -300,11 +300,11 @@ Public Class SkyCadGridRowHeader
     ''' <summary>
     ''' True when some other selected UI item shows the same source object.
     ''' </summary>
-    Public ReadOnly Property SelectedIndirect As Boolean Implements ISkyCadUIItem.SelectedIndirect
+    Public ReadOnly Property SelectedIndirect As Boolean Implements IVeltaNoUIItem.SelectedIndirect
         Get
             If GetView Is Nothing Then Return False
-            For Each Item In GetView.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList
-                If Item IsNot Me And Item.SourceSkyCadObject Is SourceSkyCadObject Then
+            For Each Item In GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList
+                If Item IsNot Me And Item.SourceVeltaNoObject Is SourceVeltaNoObject Then
                     Return True
                 End If
             Next
@@ -313,7 +313,7 @@ Public Class SkyCadGridRowHeader
     End Property
 
     Private _SelectedBackColor As Color = Color.DarkGray
-    Public Property SelectedBackColor As Color Implements ISkyCadUIItem.SelectedBackColor
+    Public Property SelectedBackColor As Color Implements IVeltaNoUIItem.SelectedBackColor
         Get
             Return _SelectedBackColor
         End Get
@@ -323,7 +323,7 @@ Public Class SkyCadGridRowHeader
     End Property
 
     Private _MouseOver As Boolean
-    Public Property MouseOver As Boolean Implements ISkyCadUIItem.MouseOver
+    Public Property MouseOver As Boolean Implements IVeltaNoUIItem.MouseOver
         Get
             Return _MouseOver
         End Get
@@ -334,7 +334,7 @@ Public Class SkyCadGridRowHeader
     End Property
 
     Private _IndirectMouseOver As Boolean
-    Public Property IndirectMouseOver As Boolean Implements ISkyCadUIItem.IndirectMouseOver
+    Public Property IndirectMouseOver As Boolean Implements IVeltaNoUIItem.IndirectMouseOver
         Get
             Return _IndirectMouseOver
         End Get
@@ -348,7 +348,7 @@ Public Class SkyCadGridRowHeader
     End Property
 
     Private _MouseOverBackColor As Color = Color.LightGray
-    Public Property MouseOverBackColor As Color Implements ISkyCadUIItem.MouseOverBackColor
+    Public Property MouseOverBackColor As Color Implements IVeltaNoUIItem.MouseOverBackColor
         Get
             Return _MouseOverBackColor
         End Get
@@ -380,33 +380,33 @@ Public Class SkyCadGridRowHeader
         End Set
     End Property
 
-    Public ReadOnly Property ItemRegion As Region Implements ISkyCadUIItem.ItemRegion
+    Public ReadOnly Property ItemRegion As Region Implements IVeltaNoUIItem.ItemRegion
         Get
-            If Not ParentRow.SourceSkyCadObject.IsValid(False, False) Then Return New Region()
-            Return SkyCadControlDisplayTools.GetGridItemRegion(Me)
+            If Not ParentRow.SourceVeltaNoObject.IsValid(False, False) Then Return New Region()
+            Return VeltaNoControlDisplayTools.GetGridItemRegion(Me)
         End Get
     End Property
 
-    Public ReadOnly Property SelectableArea As Rectangle Implements ISkyCadUIItem.SelectableArea
-        Get
-            Return DisplayedArea
-        End Get
-    End Property
-
-    Public ReadOnly Property HighlightedArea As Rectangle Implements ISkyCadTreeViewItem.HighlightedArea
+    Public ReadOnly Property SelectableArea As Rectangle Implements IVeltaNoUIItem.SelectableArea
         Get
             Return DisplayedArea
         End Get
     End Property
 
-    Private _SkyCadIcon As Image
-    Private ReadOnly Property SkyCadIcon As Image
+    Public ReadOnly Property HighlightedArea As Rectangle Implements IVeltaNoTreeViewItem.HighlightedArea
+        Get
+            Return DisplayedArea
+        End Get
+    End Property
+
+    Private _VeltaNoIcon As Image
+    Private ReadOnly Property VeltaNoIcon As Image
         Get
             ' Rebuilt on demand after Refresh clears it.
-            If _SkyCadIcon Is Nothing Then
-                _SkyCadIcon = GetSkyCadIcon()
+            If _VeltaNoIcon Is Nothing Then
+                _VeltaNoIcon = GetVeltaNoIcon()
             End If
-            Return _SkyCadIcon
+            Return _VeltaNoIcon
         End Get
     End Property
 
@@ -434,7 +434,7 @@ Public Class SkyCadGridRowHeader
 
     Private ReadOnly Property CanExpandFields As Boolean
         Get
-            If ParentRow.ParentQuery.RowDisplayType = SkyCadGridRowExecutedQuery.RowDisplayTypes.TreeViewNode Then
+            If ParentRow.ParentQuery.RowDisplayType = VeltaNoGridRowExecutedQuery.RowDisplayTypes.TreeViewNode Then
                 Return True
             End If
             Return False
@@ -468,34 +468,34 @@ Public Class SkyCadGridRowHeader
     Private ReadOnly Property ConfigurationOrSystemIconArea As Rectangle
         Get
             Dim Area As Rectangle
-            Dim MarginDelta As Integer = (Height - SkyCadIcon.Height) / 2
-            Area.X = Left + DeltaSkyCadIcon
-            Area.Y = Top + SkyCadIcon.Height - 2 + MarginDelta
+            Dim MarginDelta As Integer = (Height - VeltaNoIcon.Height) / 2
+            Area.X = Left + DeltaVeltaNoIcon
+            Area.Y = Top + VeltaNoIcon.Height - 2 + MarginDelta
             Area.Width = 4
             Area.Height = 4
             Return Area
         End Get
     End Property
 
-    Public ReadOnly Property GetView As ISkyCadView Implements ISkyCadUIItem.GetView
+    Public ReadOnly Property GetView As IVeltaNoView Implements IVeltaNoUIItem.GetView
         Get
             Return ParentRow.ParentQuery.ParentTreeView.GetView
         End Get
     End Property
 
-    Public ReadOnly Property GraphicsOwnerControl As Control Implements ISkyCadUIItem.GraphicsOwnerControl
+    Public ReadOnly Property GraphicsOwnerControl As Control Implements IVeltaNoUIItem.GraphicsOwnerControl
         Get
             Return Me.ParentRow.ParentQuery.ParentTreeView
         End Get
     End Property
 
-    Public ReadOnly Property InducedParenthoodLevel As Integer Implements ISkyCadUIItem.InducedParenthoodLevel
+    Public ReadOnly Property InducedParenthoodLevel As Integer Implements IVeltaNoUIItem.InducedParenthoodLevel
         Get
             Return 1
         End Get
     End Property
 
-    Public ReadOnly Property DisplayedLabel(Optional ByVal UseExtendedLabel As Boolean = False) As String Implements ISkyCadTreeViewItem.DisplayedLabel
+    Public ReadOnly Property DisplayedLabel(Optional ByVal UseExtendedLabel As Boolean = False) As String Implements IVeltaNoTreeViewItem.DisplayedLabel
         Get
 
 
@@ -513,11 +513,11 @@ Public Class SkyCadGridRowHeader
                 Case DisplayShortLabel
                     _DisplayedLabel = GetShortenedLabel()
                 Case Else
-                    Dim ParentObject As SkyCadObject = Nothing
+                    Dim ParentObject As VeltaNoObject = Nothing
                     If ParentRow.ParentQuery.ParentRow IsNot Nothing Then
-                        ParentObject = ParentRow.ParentQuery.ParentRow.SourceSkyCadObject
+                        ParentObject = ParentRow.ParentQuery.ParentRow.SourceVeltaNoObject
                     End If
-                    _DisplayedLabel = ParentRow.SourceSkyCadObject.DisplayedLabelV2(ParentObject, True, "-")
+                    _DisplayedLabel = ParentRow.SourceVeltaNoObject.DisplayedLabelV2(ParentObject, True, "-")
             End Select
             ' Only CR LF pairs become " | ", so a two-line label "A", "B" reads "A | B" on one
             ' row. A lone LF is left unchanged.
@@ -589,7 +589,7 @@ Public Class SkyCadGridRowHeader
         End Set
     End Property
 
-    Public Sub DrawSelected(GridGraphics As Graphics, BackColor As Color, Optional ByVal Delta As Point = Nothing) Implements ISkyCadUIItem.DrawSelected
+    Public Sub DrawSelected(GridGraphics As Graphics, BackColor As Color, Optional ByVal Delta As Point = Nothing) Implements IVeltaNoUIItem.DrawSelected
 
     End Sub
 
@@ -599,7 +599,7 @@ Public Class SkyCadGridRowHeader
     ''' Graphics and returns Nothing. A Graphics that the caller passes in is returned undisposed
     ''' and stays the caller's.
     ''' </summary>
-    Public Function Draw(GridGraphics As Graphics, Optional ByVal ForSelection As Boolean = False, Optional ByVal RefreshObject As Boolean = False) As Graphics Implements ISkyCadUIItem.Draw
+    Public Function Draw(GridGraphics As Graphics, Optional ByVal ForSelection As Boolean = False, Optional ByVal RefreshObject As Boolean = False) As Graphics Implements IVeltaNoUIItem.Draw
         ' When the tree view reports no display reset, nothing is drawn and the argument is
         ' returned as is, which may be Nothing.
         If Not ParentRow.ParentQuery.ParentTreeView.ShouldResetDisplay(True) Then Return GridGraphics
@@ -614,7 +614,7 @@ Public Class SkyCadGridRowHeader
         ' system and multi-user marks share one spot, so later marks land on earlier ones. The cut
         ' veil goes last so it fades everything below it.
         DrawBackGround(GridGraphics, ForSelection)
-        DrawSkyCadIcon(GridGraphics)
+        DrawVeltaNoIcon(GridGraphics)
         DrawCheckBox(GridGraphics)
         DrawDisplayedLabel(GridGraphics)
         DrawConfigurationIcon(GridGraphics)
@@ -622,7 +622,7 @@ Public Class SkyCadGridRowHeader
         DrawMultiUserIcon(GridGraphics)
         DrawCloseButton(GridGraphics)
 
-        If ParentRow.ParentQuery.RowDisplayType = SkyCadGridRowExecutedQuery.RowDisplayTypes.TreeViewNode And ParentRow.ParentQuery.AssociatedParentColumn Is Nothing Then
+        If ParentRow.ParentQuery.RowDisplayType = VeltaNoGridRowExecutedQuery.RowDisplayTypes.TreeViewNode And ParentRow.ParentQuery.AssociatedParentColumn Is Nothing Then
             DrawExpandIcon(GridGraphics, ForSelection)
             If CanExpandFields Then
                 DrawExpandFieldsIcon(GridGraphics, ForSelection)
@@ -630,12 +630,12 @@ Public Class SkyCadGridRowHeader
         End If
         ' A row is veiled only while its object is in the clipboard and the clipboard holds a cut,
         ' not a copy.
-        If SkyCadGlobalStuff.Session.ClipBoard.CopiedObjets.CopiedSourceObjects.Contains(SourceSkyCadObject) And SkyCadGlobalStuff.Session.ClipBoard.ForCut Then
+        If VeltaNoGlobalStuff.Session.ClipBoard.CopiedObjets.CopiedSourceObjects.Contains(SourceVeltaNoObject) And VeltaNoGlobalStuff.Session.ClipBoard.ForCut Then
             DrawCut(GridGraphics)
         End If
 
         If ForceDispose Then
-            ParentRow.ParentQuery.ParentTreeView.Invalidate(SkyCadControlDisplayTools.GetGridItemRegion(Me))
+            ParentRow.ParentQuery.ParentTreeView.Invalidate(VeltaNoControlDisplayTools.GetGridItemRegion(Me))
             ParentRow.ParentQuery.ParentTreeView.Update()
             GridGraphics.Dispose()
             Return Nothing
@@ -652,7 +652,7 @@ Public Class SkyCadGridRowHeader
             ' Rows tied to a column get a fixed grey background, darker in dark mode, unless they
             ' are being drawn for selection.
             Case ParentRow.ParentQuery.AssociatedParentColumn IsNot Nothing OrElse ParentRow.ParentQuery.AssociatedChildColumn IsNot Nothing
-                Select Case SkyCadGlobalStuff.Session.DarkMode
+                Select Case VeltaNoGlobalStuff.Session.DarkMode
                     Case True
                         BackGroundBrush = New SolidBrush(Color.FromArgb(255, 100, 100, 100))
                     Case False
@@ -714,74 +714,74 @@ Public Class SkyCadGridRowHeader
         Select Case ParentRow.SubRowsExpanded
             Case False
                 If Highlighted Then
-                    IconImage = SkyCadForm.UIIcons("HighlightedCollapsedRowArrow")
+                    IconImage = VeltaNoForm.UIIcons("HighlightedCollapsedRowArrow")
                 Else
-                    IconImage = SkyCadForm.UIIcons("CollapsedRowArrow")
+                    IconImage = VeltaNoForm.UIIcons("CollapsedRowArrow")
                 End If
             Case True
                 If Highlighted Then
-                    IconImage = SkyCadForm.UIIcons("HighlightedExpandedRowArrow")
+                    IconImage = VeltaNoForm.UIIcons("HighlightedExpandedRowArrow")
                 Else
-                    IconImage = SkyCadForm.UIIcons("ExpandedRowArrow")
+                    IconImage = VeltaNoForm.UIIcons("ExpandedRowArrow")
                 End If
         End Select
         GridGraphics.DrawImage(IconImage, ExpandIconArea.Left, ExpandIconArea.Top - ParentRow.ParentQuery.ParentTreeView.VerticalOffSet)
     End Sub
 
-    Private Sub DrawSkyCadIcon(GridGraphics As Graphics)
+    Private Sub DrawVeltaNoIcon(GridGraphics As Graphics)
         ' Centres the icon vertically. For example, a height of 24 and an icon height of 16 give
         ' 4. Areas are held in content coordinates, and each draw subtracts VerticalOffSet to
         ' reach the scrolled surface.
-        Dim MarginDelta As Integer = (Height - SkyCadIcon.Height) / 2
+        Dim MarginDelta As Integer = (Height - VeltaNoIcon.Height) / 2
         MarginDelta += (0 - ParentRow.ParentQuery.ParentTreeView.VerticalOffSet)
-        GridGraphics.DrawImage(SkyCadIcon, Left + DeltaSkyCadIcon, Top + MarginDelta)
+        GridGraphics.DrawImage(VeltaNoIcon, Left + DeltaVeltaNoIcon, Top + MarginDelta)
     End Sub
     ''' <summary>
     ''' Configuration marks are skipped for root objects, and multi-user marks appear only on root
     ''' objects. The two therefore never share the corner at the same time.
     ''' </summary>
     Private Sub DrawConfigurationIcon(GridGraphics As Graphics)
-        If Me.SourceSkyCadObject.IsRootObject Then
+        If Me.SourceVeltaNoObject.IsRootObject Then
             Exit Sub
         End If
-        If SourceSkyCadObject.CarriesConfigurationTools Then
+        If SourceVeltaNoObject.CarriesConfigurationTools Then
             Dim IconArea As Rectangle = ConfigurationOrSystemIconArea
             Dim MaskBrush As New SolidBrush(ParentRow.ParentQuery.ParentTreeView.BackColor)
-            GridGraphics.DrawImage(SkyCadForm.UIIcons("ItemHasConfigurationIcon"), IconArea.X + 1, IconArea.Y + 1 - ParentRow.ParentQuery.ParentTreeView.VerticalOffSet)
+            GridGraphics.DrawImage(VeltaNoForm.UIIcons("ItemHasConfigurationIcon"), IconArea.X + 1, IconArea.Y + 1 - ParentRow.ParentQuery.ParentTreeView.VerticalOffSet)
             MaskBrush.Dispose()
         End If
     End Sub
     Private Sub DrawSystemIcon(GridGraphics As Graphics)
-        If Not SourceSkyCadObject.IsSystem Then
+        If Not SourceVeltaNoObject.IsSystem Then
             Exit Sub
         End If
         Dim IconArea As Rectangle = ConfigurationOrSystemIconArea
         Dim MaskBrush As New SolidBrush(ParentRow.ParentQuery.ParentTreeView.BackColor)
-        GridGraphics.DrawImage(SkyCadForm.UIIcons("ItemIsSystem"), IconArea.X + 1, IconArea.Y + 1 - ParentRow.ParentQuery.ParentTreeView.VerticalOffSet)
+        GridGraphics.DrawImage(VeltaNoForm.UIIcons("ItemIsSystem"), IconArea.X + 1, IconArea.Y + 1 - ParentRow.ParentQuery.ParentTreeView.VerticalOffSet)
         MaskBrush.Dispose()
     End Sub
     Private Sub DrawMultiUserIcon(GridGraphics As Graphics)
         ' The guards run in order, so CollaborativeWorkManager is checked for Nothing before it is
         ' queried.
         Select Case True
-            Case SourceSkyCadObject Is Nothing
+            Case SourceVeltaNoObject Is Nothing
                 Exit Sub
-            Case Not SourceSkyCadObject.IsRootObject
+            Case Not SourceVeltaNoObject.IsRootObject
                 Exit Sub
-            Case Not SourceSkyCadObject.Environment(True).EnhancedMultiUser
+            Case Not SourceVeltaNoObject.Environment(True).EnhancedMultiUser
                 Exit Sub
-            Case SkyCadGlobalStuff.Session.CollaborativeWorkManager Is Nothing
+            Case VeltaNoGlobalStuff.Session.CollaborativeWorkManager Is Nothing
                 Exit Sub
-            Case Not SkyCadGlobalStuff.Session.CollaborativeWorkManager.IsObjectOpenBySeveralUsers(SourceSkyCadObject)
+            Case Not VeltaNoGlobalStuff.Session.CollaborativeWorkManager.IsObjectOpenBySeveralUsers(SourceVeltaNoObject)
                 Exit Sub
         End Select
         Dim IconArea As Rectangle = ConfigurationOrSystemIconArea
         Dim MaskBrush As New SolidBrush(ParentRow.ParentQuery.ParentTreeView.BackColor)
         ' The multi-user mark sits 1 pixel higher than the other corner marks and has no +1 inset.
-        If SkyCadGlobalStuff.Session.CollaborativeWorkManager.WasObjectSavedSinceOpeningIt(SourceSkyCadObject) Then
-            GridGraphics.DrawImage(SkyCadGlobalStuff.Session.SystemIcons("ChangedMultiUserItem"), IconArea.X, IconArea.Y - 1 - ParentRow.ParentQuery.ParentTreeView.VerticalOffSet)
+        If VeltaNoGlobalStuff.Session.CollaborativeWorkManager.WasObjectSavedSinceOpeningIt(SourceVeltaNoObject) Then
+            GridGraphics.DrawImage(VeltaNoGlobalStuff.Session.SystemIcons("ChangedMultiUserItem"), IconArea.X, IconArea.Y - 1 - ParentRow.ParentQuery.ParentTreeView.VerticalOffSet)
         Else
-            GridGraphics.DrawImage(SkyCadGlobalStuff.Session.SystemIcons("MultiUserItem"), IconArea.X, IconArea.Y - 1 - ParentRow.ParentQuery.ParentTreeView.VerticalOffSet)
+            GridGraphics.DrawImage(VeltaNoGlobalStuff.Session.SystemIcons("MultiUserItem"), IconArea.X, IconArea.Y - 1 - ParentRow.ParentQuery.ParentTreeView.VerticalOffSet)
         End If
         MaskBrush.Dispose()
     End Sub
@@ -790,35 +790,35 @@ Public Class SkyCadGridRowHeader
         Dim CheckBoxIconImage As Image = Nothing
         ' Each CheckBoxValues member other than NoCheckBox needs its own case here. Otherwise no
         ' image is picked for DrawImage.
-        Select Case ParentRow.SourceSkyCadObject.CheckBoxValue
-            Case SkyCadObject.CheckBoxValues.NoCheckBox
+        Select Case ParentRow.SourceVeltaNoObject.CheckBoxValue
+            Case VeltaNoObject.CheckBoxValues.NoCheckBox
                 Exit Sub
-            Case SkyCadObject.CheckBoxValues.CheckedClicked
-                CheckBoxIconImage = SkyCadForm.UIIcons("Checked")
-            Case SkyCadObject.CheckBoxValues.CheckBox
-                CheckBoxIconImage = SkyCadForm.UIIcons("CheckBox")
-            Case SkyCadObject.CheckBoxValues.DirectCheckBoxValue_SkyBlue
-                CheckBoxIconImage = SkyCadForm.UIIcons("CheckBoxBlue")
-            Case SkyCadObject.CheckBoxValues.DirectCheckBoxValue_SunSet
-                CheckBoxIconImage = SkyCadForm.UIIcons("CheckBoxOrange")
-            Case SkyCadObject.CheckBoxValues.DirectCheckBoxValue_Exclude
-                CheckBoxIconImage = SkyCadForm.UIIcons("CheckBoxExclude")
-            Case SkyCadObject.CheckBoxValues.IndirectCheckBoxValue_Exclude
-                CheckBoxIconImage = SkyCadForm.UIIcons("CheckBoxExcludeIndirect")
+            Case VeltaNoObject.CheckBoxValues.CheckedClicked
+                CheckBoxIconImage = VeltaNoForm.UIIcons("Checked")
+            Case VeltaNoObject.CheckBoxValues.CheckBox
+                CheckBoxIconImage = VeltaNoForm.UIIcons("CheckBox")
+            Case VeltaNoObject.CheckBoxValues.DirectCheckBoxValue_SkyBlue
+                CheckBoxIconImage = VeltaNoForm.UIIcons("CheckBoxBlue")
+            Case VeltaNoObject.CheckBoxValues.DirectCheckBoxValue_SunSet
+                CheckBoxIconImage = VeltaNoForm.UIIcons("CheckBoxOrange")
+            Case VeltaNoObject.CheckBoxValues.DirectCheckBoxValue_Exclude
+                CheckBoxIconImage = VeltaNoForm.UIIcons("CheckBoxExclude")
+            Case VeltaNoObject.CheckBoxValues.IndirectCheckBoxValue_Exclude
+                CheckBoxIconImage = VeltaNoForm.UIIcons("CheckBoxExcludeIndirect")
 
-            Case SkyCadObject.CheckBoxValues.RadioButtonUnchecked
-                CheckBoxIconImage = SkyCadForm.UIIcons("RadioButtonUnchecked")
-            Case SkyCadObject.CheckBoxValues.RadioButtonChecked_Green
-                CheckBoxIconImage = SkyCadForm.UIIcons("RadioButtoncheckedGreen")
-            Case SkyCadObject.CheckBoxValues.RadioButtonChecked_SunSet
-                CheckBoxIconImage = SkyCadForm.UIIcons("RadioButtoncheckedOrange")
-            Case SkyCadObject.CheckBoxValues.RadioButtonChecked_Blue
-                CheckBoxIconImage = SkyCadForm.UIIcons("RadioButtoncheckedBlue")
+            Case VeltaNoObject.CheckBoxValues.RadioButtonUnchecked
+                CheckBoxIconImage = VeltaNoForm.UIIcons("RadioButtonUnchecked")
+            Case VeltaNoObject.CheckBoxValues.RadioButtonChecked_Green
+                CheckBoxIconImage = VeltaNoForm.UIIcons("RadioButtoncheckedGreen")
+            Case VeltaNoObject.CheckBoxValues.RadioButtonChecked_SunSet
+                CheckBoxIconImage = VeltaNoForm.UIIcons("RadioButtoncheckedOrange")
+            Case VeltaNoObject.CheckBoxValues.RadioButtonChecked_Blue
+                CheckBoxIconImage = VeltaNoForm.UIIcons("RadioButtoncheckedBlue")
 
-            Case SkyCadObject.CheckBoxValues.DirectRadioButtonValue_Exclude
-                CheckBoxIconImage = SkyCadForm.UIIcons("RadioButtonExcludeRed")
-            Case SkyCadObject.CheckBoxValues.DirectRadioButtonValue_Exclude_Blue
-                CheckBoxIconImage = SkyCadForm.UIIcons("RadioButtonExcludeBlue")
+            Case VeltaNoObject.CheckBoxValues.DirectRadioButtonValue_Exclude
+                CheckBoxIconImage = VeltaNoForm.UIIcons("RadioButtonExcludeRed")
+            Case VeltaNoObject.CheckBoxValues.DirectRadioButtonValue_Exclude_Blue
+                CheckBoxIconImage = VeltaNoForm.UIIcons("RadioButtonExcludeBlue")
 
         End Select
         GridGraphics.SmoothingMode = Drawing2D.SmoothingMode.HighSpeed
@@ -837,15 +837,15 @@ Public Class SkyCadGridRowHeader
         Select Case ParentRow.FieldsExpanded
             Case False
                 If Highlighted Then
-                    IconImage = SkyCadForm.UIIcons("HighlightedCollapsedArrow")
+                    IconImage = VeltaNoForm.UIIcons("HighlightedCollapsedArrow")
                 Else
-                    IconImage = SkyCadForm.UIIcons("CollapsedArrow")
+                    IconImage = VeltaNoForm.UIIcons("CollapsedArrow")
                 End If
             Case True
                 If Highlighted Then
-                    IconImage = SkyCadForm.UIIcons("HighlightedExpandedArrow")
+                    IconImage = VeltaNoForm.UIIcons("HighlightedExpandedArrow")
                 Else
-                    IconImage = SkyCadForm.UIIcons("ExpandedArrow")
+                    IconImage = VeltaNoForm.UIIcons("ExpandedArrow")
                 End If
         End Select
         GridGraphics.DrawImage(IconImage, Left + DeltaExpandFieldsIcon, Top + 6 - ParentRow.ParentQuery.ParentTreeView.VerticalOffSet)
@@ -856,7 +856,7 @@ Public Class SkyCadGridRowHeader
             Dim DisplayedLabel As String = Me.DisplayedLabel(ParentRow.UseExtendedLabel)
             ' The label's vertical margin is taken from the icon height, not the font height, so
             ' the text top lines up with the icon top.
-            Dim MarginDelta As Integer = (Height - SkyCadIcon.Height) / 2
+            Dim MarginDelta As Integer = (Height - VeltaNoIcon.Height) / 2
             MarginDelta -= ParentRow.ParentQuery.ParentTreeView.VerticalOffSet
             GridGraphics.DrawString(DisplayedLabel, Font, TextBrush, Left + DeltaDisplayedLabel, Top + MarginDelta)
             GridGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
@@ -886,14 +886,14 @@ Public Class SkyCadGridRowHeader
     End Sub
 
     Private Function GetShortenedLabel() As String
-        Dim Label As String = String.Copy(ParentRow.SourceSkyCadObject.DisplayedLabel(ParentRow.UseExtendedLabel))
+        Dim Label As String = String.Copy(ParentRow.SourceVeltaNoObject.DisplayedLabel(ParentRow.UseExtendedLabel))
         Dim MaxWidth As Integer = Right - DisplayedLabelArea.Left - 5
         TextRenderer.MeasureText(Label, Font, New Size(MaxWidth, 0), TextFormatFlags.ModifyString Or TextFormatFlags.WordEllipsis)
         Return Label
     End Function
 
-    Public Function HitTest(MousePosition As Point, Optional ByVal SurfaceTest As Boolean = False) As ISkyCadUIItem Implements ISkyCadUIItem.HitTest
-        If SkyCadCommonControlTools.HitTest(MousePosition, Me) Then
+    Public Function HitTest(MousePosition As Point, Optional ByVal SurfaceTest As Boolean = False) As IVeltaNoUIItem Implements IVeltaNoUIItem.HitTest
+        If VeltaNoCommonControlTools.HitTest(MousePosition, Me) Then
             Return Me
         Else
             Return Nothing
@@ -901,7 +901,7 @@ Public Class SkyCadGridRowHeader
 
     End Function
 
-    Private Sub SubHitTest(MousePosition As Point, MouseAction As MouseActions, MouseButton As MouseButtons) Implements ISkyCadUIItem.SubHitTest
+    Private Sub SubHitTest(MousePosition As Point, MouseAction As MouseActions, MouseButton As MouseButtons) Implements IVeltaNoUIItem.SubHitTest
         Dim BlockDoubleClick As Boolean = False
         Dim DoNotRebuildBridgeLinks As Boolean = False
         Try
@@ -909,7 +909,7 @@ Public Class SkyCadGridRowHeader
                 Case MouseActions.MouseUp
 
                     ' Cleared on every mouse-up over a row header, before any branch runs.
-                    SourceSkyCadObject.Session.ActiveUI.SourceNavigationObject = Nothing
+                    SourceVeltaNoObject.Session.ActiveUI.SourceNavigationObject = Nothing
                     ' Select Case True takes the first matching branch. The close-button check
                     ' comes first, so a release over it does nothing here; the Click branch
                     ' handles closing. A right button release selects the row before the context
@@ -921,19 +921,19 @@ Public Class SkyCadGridRowHeader
 
                         Case MouseButton = Windows.Forms.MouseButtons.Right
                             ParentRow.SetSelection()
-                            ParentRow.ParentQuery.ParentTreeView.ParentSkyCadContainer.ParentSkyCadForm.FormRibbon.RibbonTemplate.GetContextualMenu.Show(Cursor.Position)
+                            ParentRow.ParentQuery.ParentTreeView.ParentVeltaNoContainer.ParentVeltaNoForm.FormRibbon.RibbonTemplate.GetContextualMenu.Show(Cursor.Position)
 
-                        Case SkyCadCommonControlTools.HitTest(MousePosition, ExpandIconArea)
-                            If ParentRow.HasChildren And ParentRow.ParentQuery.RowDisplayType = SkyCadGridRowExecutedQuery.RowDisplayTypes.TreeViewNode Then
+                        Case VeltaNoCommonControlTools.HitTest(MousePosition, ExpandIconArea)
+                            If ParentRow.HasChildren And ParentRow.ParentQuery.RowDisplayType = VeltaNoGridRowExecutedQuery.RowDisplayTypes.TreeViewNode Then
                                 ParentRow.SubRowsExpanded = Not ParentRow.SubRowsExpanded
                             End If
 
-                        Case SkyCadCommonControlTools.HitTest(MousePosition, CheckBoxIconArea.Left, CheckBoxIconArea.Top, CheckBoxIconArea.Right, CheckBoxIconArea.Bottom)
-                            ParentRow.SourceSkyCadObject.CheckBoxClicked()
+                        Case VeltaNoCommonControlTools.HitTest(MousePosition, CheckBoxIconArea.Left, CheckBoxIconArea.Top, CheckBoxIconArea.Right, CheckBoxIconArea.Bottom)
+                            ParentRow.SourceVeltaNoObject.CheckBoxClicked()
                             BlockDoubleClick = True
 
-                        Case SkyCadCommonControlTools.HitTest(MousePosition, ExpandFieldsIconArea.Left, ExpandFieldsIconArea.Top, ExpandFieldsIconArea.Right, ExpandFieldsIconArea.Bottom)
-                            If ParentRow.ParentQuery.RowDisplayType = SkyCadGridRowExecutedQuery.RowDisplayTypes.TreeViewNode Then
+                        Case VeltaNoCommonControlTools.HitTest(MousePosition, ExpandFieldsIconArea.Left, ExpandFieldsIconArea.Top, ExpandFieldsIconArea.Right, ExpandFieldsIconArea.Bottom)
+                            If ParentRow.ParentQuery.RowDisplayType = VeltaNoGridRowExecutedQuery.RowDisplayTypes.TreeViewNode Then
                                 If CanExpandFields Then
                                     ParentRow.FieldsExpanded = Not ParentRow.FieldsExpanded
                                     DoNotRebuildBridgeLinks = True
@@ -953,15 +953,15 @@ Public Class SkyCadGridRowHeader
                 Case MouseActions.MouseDoubleClick
                     ' A double-click on the checkbox is ignored here. Each of its two releases has
                     ' already toggled the checkbox through the MouseUp branch.
-                    If Not SkyCadCommonControlTools.HitTest(MousePosition, CheckBoxIconArea.Left, CheckBoxIconArea.Top, CheckBoxIconArea.Right, CheckBoxIconArea.Bottom) Then
+                    If Not VeltaNoCommonControlTools.HitTest(MousePosition, CheckBoxIconArea.Left, CheckBoxIconArea.Top, CheckBoxIconArea.Right, CheckBoxIconArea.Bottom) Then
 
                         ' Expanding fields or opening a strip is limited to non-modal forms whose
                         ' selection holds no graphical elements. In every other case the ribbon's
                         ' double-click action runs instead.
-                        If Not ParentRow.ParentQuery.ParentTreeView.GetView.ParentSkyCadForm.Modal AndAlso CanExpandFields AndAlso Not ParentRow.ParentQuery.ParentTreeView.GetView.ParentSkyCadForm.AreSelectedObjectsGraphicalElements Then
+                        If Not ParentRow.ParentQuery.ParentTreeView.GetView.ParentVeltaNoForm.Modal AndAlso CanExpandFields AndAlso Not ParentRow.ParentQuery.ParentTreeView.GetView.ParentVeltaNoForm.AreSelectedObjectsGraphicalElements Then
 
-                            Dim ParentEditor As SkyCadEditorForm = TryCast(SkyCadControlDisplayTools.GetParentSkyCadForm(ParentRow.ParentQuery.ParentTreeView), SkyCadEditorForm)
-                            Dim Strip As SkyCadTerminalStrip = TryCast(ParentRow.SourceSkyCadWorkObject, SkyCadTerminalStrip)
+                            Dim ParentEditor As VeltaNoEditorForm = TryCast(VeltaNoControlDisplayTools.GetParentVeltaNoForm(ParentRow.ParentQuery.ParentTreeView), VeltaNoEditorForm)
+                            Dim Strip As VeltaNoTerminalStrip = TryCast(ParentRow.SourceVeltaNoWorkObject, VeltaNoTerminalStrip)
                             ' A terminal strip opens its own view only from the editor's main
                             ' view. Everywhere else a double-click toggles the fields.
                             If Strip IsNot Nothing AndAlso ParentEditor IsNot Nothing AndAlso GetView Is ParentEditor.MainView Then
@@ -972,13 +972,13 @@ Public Class SkyCadGridRowHeader
                             End If
                         Else
 
-                            ParentRow.ParentQuery.ParentTreeView.GetView.ParentSkyCadForm.FormRibbon.RibbonTemplate.ExecuteDoubleClick()
+                            ParentRow.ParentQuery.ParentTreeView.GetView.ParentVeltaNoForm.FormRibbon.RibbonTemplate.ExecuteDoubleClick()
                         End If
                     End If
 
                 Case MouseActions.Click
                     If MouseOverCloseButton Then
-                        ParentRow.GetView.ParentSkyCadUI.HideOptionsView()
+                        ParentRow.GetView.ParentVeltaNoUI.HideOptionsView()
                     End If
 
             End Select
@@ -1021,10 +1021,10 @@ Public Class SkyCadGridRowHeader
         End Select
         ' Measures through the parent form when there is one, and otherwise through the shared
         ' tool.
-        If ParentRow.ParentQuery.ParentTreeView.ParentSkyCadContainer.ParentSkyCadForm Is Nothing Then
-            _DisplayedLabelTextSize = SkyCadCommonControlTools.MeasureText(DisplayedLabel(ExtendedLabel), Font)
+        If ParentRow.ParentQuery.ParentTreeView.ParentVeltaNoContainer.ParentVeltaNoForm Is Nothing Then
+            _DisplayedLabelTextSize = VeltaNoCommonControlTools.MeasureText(DisplayedLabel(ExtendedLabel), Font)
         Else
-            _DisplayedLabelTextSize = ParentRow.ParentQuery.ParentTreeView.ParentSkyCadContainer.ParentSkyCadForm.MeasureText(DisplayedLabel(ExtendedLabel), Font)
+            _DisplayedLabelTextSize = ParentRow.ParentQuery.ParentTreeView.ParentVeltaNoContainer.ParentVeltaNoForm.MeasureText(DisplayedLabel(ExtendedLabel), Font)
         End If
     End Sub
 
@@ -1070,13 +1070,13 @@ Public Class SkyCadGridRowHeader
         If ParentRow.ParentQuery.ParentTreeView.GridToolTipOwnerGridItem IsNot Me Then
             ParentRow.ParentQuery.ParentTreeView.ResetToolTip(Me)
             If DisplayShortLabel Then
-                ParentRow.ParentQuery.ParentTreeView.GridToolTip.SetToolTip(ParentRow.ParentQuery.ParentTreeView, SourceSkyCadObject.DisplayedLabel(False))
+                ParentRow.ParentQuery.ParentTreeView.GridToolTip.SetToolTip(ParentRow.ParentQuery.ParentTreeView, SourceVeltaNoObject.DisplayedLabel(False))
             End If
         End If
     End Sub
 
     ''' <summary>
-    ''' Clears the position caches so the next read asks the row again. _DeltaSkyCadIcon is kept.
+    ''' Clears the position caches so the next read asks the row again. _DeltaVeltaNoIcon is kept.
     ''' </summary>
     Public Sub ResetPositions()
         _LeftCalculated = False
@@ -1113,8 +1113,8 @@ Public Class SkyCadGridRowHeader
     ''' later member that goes through ParentRow cannot run afterwards.
     ''' </summary>
     Public Sub Remove()
-        If _SkyCadIcon IsNot Nothing Then
-            _SkyCadIcon.Dispose()
+        If _VeltaNoIcon IsNot Nothing Then
+            _VeltaNoIcon.Dispose()
         End If
         _Font.Dispose()
         _ParentRow.RowHeader = Nothing
@@ -1123,39 +1123,39 @@ Public Class SkyCadGridRowHeader
 
     ''' <summary>
     ''' Does nothing while the session suspends refresh, or when there is no source object. Dropping
-    ''' the icon makes the next SkyCadIcon read rebuild it at the current row size.
+    ''' the icon makes the next VeltaNoIcon read rebuild it at the current row size.
     ''' </summary>
     Public Sub Refresh(Optional ByVal Redraw As Boolean = True)
-        If SkyCadGlobalStuff.Session.SuspendRefresh Then
+        If VeltaNoGlobalStuff.Session.SuspendRefresh Then
             Exit Sub
         End If
 
-        If SourceSkyCadObject Is Nothing Then Exit Sub
-        If _SkyCadIcon IsNot Nothing Then
-            _SkyCadIcon.Dispose()
+        If SourceVeltaNoObject Is Nothing Then Exit Sub
+        If _VeltaNoIcon IsNot Nothing Then
+            _VeltaNoIcon.Dispose()
         End If
-        _SkyCadIcon = Nothing
+        _VeltaNoIcon = Nothing
         ResetPositions()
         ResetDisplayedLabelSize(ParentRow.IsRootRow)
     End Sub
 
-    Private Function GetDisplayedParent() As SkyCadObject
-        Dim ParentObject As SkyCadObject = Nothing
+    Private Function GetDisplayedParent() As VeltaNoObject
+        Dim ParentObject As VeltaNoObject = Nothing
         If ParentRow.ParentQuery.ParentRow IsNot Nothing Then
-            ParentObject = ParentRow.ParentQuery.ParentRow.SourceSkyCadObject
+            ParentObject = ParentRow.ParentQuery.ParentRow.SourceVeltaNoObject
         End If
         Return ParentObject
     End Function
 
-    Public Function CanPasteOn(GridItemToPasteOn As ISkyCadUIItem) As Boolean
+    Public Function CanPasteOn(GridItemToPasteOn As IVeltaNoUIItem) As Boolean
         ' Pasting onto the object's own parent is refused before the object's own rules are asked.
-        If GridItemToPasteOn.SourceSkyCadObject Is SourceSkyCadObject.Parent(False) Then
+        If GridItemToPasteOn.SourceVeltaNoObject Is SourceVeltaNoObject.Parent(False) Then
             Return False
         End If
-        Return SourceSkyCadObject.CanPasteOn(GridItemToPasteOn.SourceSkyCadObject) = SkyCadObject.AllowAsChildStatuses.Allowed
+        Return SourceVeltaNoObject.CanPasteOn(GridItemToPasteOn.SourceVeltaNoObject) = VeltaNoObject.AllowAsChildStatuses.Allowed
     End Function
 
-    Public Function SetAlternativeSelectedItem() As ISkyCadUIItem
+    Public Function SetAlternativeSelectedItem() As IVeltaNoUIItem
         Return Nothing
     End Function
 
@@ -1174,32 +1174,32 @@ Public Class SkyCadGridRowHeader
         End Try
     End Sub
 
-    Private Function GetSkyCadIcon() As Image
+    Private Function GetVeltaNoIcon() As Image
         ' The icon fits a square 20% smaller than the minimum row height. For example, 20 gives
         ' 16, and 22 gives 22 - CInt(4.4) = 18.
         Dim MaxHeight As Integer = ParentRow.ParentQuery.ParentTreeView.MinimumRowHeight - CInt(0.2 * ParentRow.ParentQuery.ParentTreeView.MinimumRowHeight)
 
-        Dim _SkyCadIconResized As Image = SkyCadControlDisplayTools.ResizeImage(ParentRow.SourceSkyCadObject.IconImage, _
+        Dim _VeltaNoIconResized As Image = VeltaNoControlDisplayTools.ResizeImage(ParentRow.SourceVeltaNoObject.IconImage, _
                                                                                 New Size(MaxHeight, MaxHeight), True)
-        Return _SkyCadIconResized
+        Return _VeltaNoIconResized
     End Function
 
     ''' <summary>
     ''' Cut, Copy and Paste do nothing when the row has no source object.
     ''' </summary>
     Public Sub Cut()
-        If SourceSkyCadObject Is Nothing Then Exit Sub
-        SourceSkyCadObject.Cut(False, False, True)
+        If SourceVeltaNoObject Is Nothing Then Exit Sub
+        SourceVeltaNoObject.Cut(False, False, True)
     End Sub
 
     Public Sub Copy()
-        If SourceSkyCadObject Is Nothing Then Exit Sub
-        SourceSkyCadObject.Copy(False, False)
+        If SourceVeltaNoObject Is Nothing Then Exit Sub
+        SourceVeltaNoObject.Copy(False, False)
     End Sub
 
     Public Sub Paste()
-        If SourceSkyCadObject Is Nothing Then Exit Sub
-        SourceSkyCadObject.Paste(False, False, True, Nothing)
+        If SourceVeltaNoObject Is Nothing Then Exit Sub
+        SourceVeltaNoObject.Paste(False, False, True, Nothing)
     End Sub
 
     ''' <summary>

@@ -1,4 +1,4 @@
-Partial Class SkyCadLayoutInsertionPointSelector
+Partial Class VeltaNoLayoutInsertionPointSelector
     Inherits System.Windows.Forms.Form
 
     Private Sub InitializeComponent()
@@ -47,7 +47,7 @@ Partial Class SkyCadLayoutInsertionPointSelector
         Me.PositionSelectorPictureBox.TabIndex = 1
         Me.PositionSelectorPictureBox.TabStop = False
         '
-        'SkyCadLayoutInsertionPointSelector
+        'VeltaNoLayoutInsertionPointSelector
         '
         Me.ClientSize = New System.Drawing.Size(384, 513)
         Me.Controls.Add(Me.PositionSelectorPictureBox)
@@ -55,7 +55,7 @@ Partial Class SkyCadLayoutInsertionPointSelector
         Me.Controls.Add(Me.SetManuelLabel)
         Me.Controls.Add(Me.Label1)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedSingle
-        Me.Name = "SkyCadLayoutInsertionPointSelector"
+        Me.Name = "VeltaNoLayoutInsertionPointSelector"
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
         CType(Me.PositionSelectorPictureBox, System.ComponentModel.ISupportInitialize).EndInit()
         Me.ResumeLayout(False)

@@ -5,7 +5,7 @@ Imports System.Drawing.Drawing2D
 ''' Response and closes the form. The drawn Cancel button only hides it and leaves Response as
 ''' Cancelled.
 ''' </summary>
-Public Class SkyCadLayoutInsertionPointSelector
+Public Class VeltaNoLayoutInsertionPointSelector
 
     Sub New()
 
@@ -13,7 +13,7 @@ Public Class SkyCadLayoutInsertionPointSelector
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
-        Icon = My.Resources.SkyCadLogoIcon
+        Icon = My.Resources.VeltaNoLogoIcon
         Text = "Layout insertion point selector"
         PositionSelectorPictureBox.BackgroundImageLayout = ImageLayout.Center
         PositionSelectorPictureBox.BackgroundImage = My.Resources.LayoutSelectorBkground
@@ -21,7 +21,7 @@ Public Class SkyCadLayoutInsertionPointSelector
         ButtonsPrompts_IDs.Add("Cancel")
         ' One Cancel button, with GotIt False. The tray is painted on the form surface and
         ' hit-tested in the form's own MouseMove and MouseDown, not as a control.
-        _ButtonsTray = New SkyCadButtonsTray(Me, ButtonsPrompts_IDs, False)
+        _ButtonsTray = New VeltaNoButtonsTray(Me, ButtonsPrompts_IDs, False)
 
     End Sub
 
@@ -50,7 +50,7 @@ Public Class SkyCadLayoutInsertionPointSelector
     ''' </summary>
     Private _Response As Responses = Responses.Cancelled
 
-    Private ReadOnly Property ButtonsTray() As SkyCadButtonsTray
+    Private ReadOnly Property ButtonsTray() As VeltaNoButtonsTray
         Get
             Return _ButtonsTray
         End Get
@@ -100,7 +100,7 @@ Public Class SkyCadLayoutInsertionPointSelector
         End With
     End Sub
 
-    Private _ButtonsTray As SkyCadButtonsTray
+    Private _ButtonsTray As VeltaNoButtonsTray
     Private Shared _SelectionCircleGraphicsPath As GraphicsPath
     Private _CurrentMouseLocation As Point
 
@@ -216,7 +216,7 @@ Public Class SkyCadLayoutInsertionPointSelector
         End Get
     End Property
 
-    Private Sub SkyCadLayoutInsertionPointSelector_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+    Private Sub VeltaNoLayoutInsertionPointSelector_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
 
         ' Each getter rebuilds its object when the field is Nothing, so the shared circle is
         ' recreated for the next instance after this disposal.
@@ -260,15 +260,15 @@ Public Class SkyCadLayoutInsertionPointSelector
     ''' <summary>
     ''' Any tray button hides the form without touching _Response, so the caller reads Cancelled.
     ''' </summary>
-    Private Sub SkyCadMessageBox_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
+    Private Sub VeltaNoMessageBox_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
         If ButtonsTray.MouseOverButton IsNot Nothing Then Me.Hide()
     End Sub
 
-    Private Sub SkyCadLayoutInsertionPointSelector_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseMove
+    Private Sub VeltaNoLayoutInsertionPointSelector_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseMove
         ButtonsTray.SetMouseOverButton(e.Location)
     End Sub
 
-    Private Sub SkyCadLayoutInsertionPointSelector_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
+    Private Sub VeltaNoLayoutInsertionPointSelector_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
         ' Set before drawing so the rounded button outlines are smoothed.
         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
         Draw(e.Graphics)
@@ -343,16 +343,16 @@ End Class
 ''' A button drawn by its tray onto a form's Graphics. Its position is derived from the tray and its
 ''' place in the tray's Buttons list.
 ''' </summary>
-Public Class SkyCadButton
-    Public Sub New(ByVal ParentTray As SkyCadButtonsTray, ByVal PromptID As String, Optional ByVal WebButton As Boolean = False)
+Public Class VeltaNoButton
+    Public Sub New(ByVal ParentTray As VeltaNoButtonsTray, ByVal PromptID As String, Optional ByVal WebButton As Boolean = False)
         _ParentTray = ParentTray
         _PromptID = PromptID
         ' With no session, the prompt ID itself is shown as the label.
         Select Case True
-            Case ElviNo.SkyCadGlobalStuff.Session Is Nothing
+            Case ElviNo.VeltaNoGlobalStuff.Session Is Nothing
                 _Prompt = PromptID
             Case Else
-                _Prompt = ElviNo.SkyCadGlobalStuff.Session.Prompts.GetPrompt(Me.PromptID)
+                _Prompt = ElviNo.VeltaNoGlobalStuff.Session.Prompts.GetPrompt(Me.PromptID)
         End Select
         ' Must come before SetSize because the bold font is wider and changes the measured width.
         Me.WebButton = WebButton
@@ -385,7 +385,7 @@ Public Class SkyCadButton
                 Case Else
                     ' The button must already be in its tray's Buttons list. Otherwise Index is -1
                     ' and this reads index -2.
-                    Dim PreviousButton As SkyCadButton = ParentTray.Buttons(Index - 1)
+                    Dim PreviousButton As VeltaNoButton = ParentTray.Buttons(Index - 1)
                     Return PreviousButton.Left - Width - 5
             End Select
         End Get
@@ -453,8 +453,8 @@ Public Class SkyCadButton
         End Set
     End Property
 
-    Private _ParentTray As SkyCadButtonsTray
-    Public ReadOnly Property ParentTray() As SkyCadButtonsTray
+    Private _ParentTray As VeltaNoButtonsTray
+    Public ReadOnly Property ParentTray() As VeltaNoButtonsTray
         Get
             Return _ParentTray
         End Get
@@ -475,7 +475,7 @@ Public Class SkyCadButton
         Get
             ' The size goes through the rescaling helper rather than staying a fixed 15.
             If _Font Is Nothing Then _
-                            _Font = New Font("Calibri", ElviNo.SkyCadCommonControlTools.GetRescaledFontSize(15))
+                            _Font = New Font("Calibri", ElviNo.VeltaNoCommonControlTools.GetRescaledFontSize(15))
             Return _Font
         End Get
         Set(ByVal value As Font)
@@ -510,7 +510,7 @@ Public Class SkyCadButton
     ''' <summary>
     ''' Returns Me or Nothing so the tray can take the first non-Nothing hit.
     ''' </summary>
-    Public Function HitTest(ByVal MousePosition As Point) As SkyCadButton
+    Public Function HitTest(ByVal MousePosition As Point) As VeltaNoButton
         Select Case True
             Case DisplayedArea.Contains(MousePosition)
                 Return Me
@@ -530,7 +530,7 @@ Public Class SkyCadButton
                 DrawShadow(MessageBoxGraphics)
                 Using FilledButtonBrush As New SolidBrush(Color.FromArgb(255, 33, 144, 7))
                     Using FilledGraphicspath As GraphicsPath = _
-                                SkyCadControlDisplayTools.GetRoundedRectangleGraphicsPath(DisplayedArea, 5)
+                                VeltaNoControlDisplayTools.GetRoundedRectangleGraphicsPath(DisplayedArea, 5)
 
 
                         Select Case ParentTray.MouseOverButton Is Me
@@ -561,7 +561,7 @@ Public Class SkyCadButton
             Case Else
                 Using Contourpen As New Pen(ContourColor, 2)
                     Using Graphicspath As GraphicsPath = _
-                                SkyCadControlDisplayTools.GetRoundedRectangleGraphicsPath(DisplayedArea, 5)
+                                VeltaNoControlDisplayTools.GetRoundedRectangleGraphicsPath(DisplayedArea, 5)
                         ' Fill before outline so the outline stays on top of the hover colour.
                         Select Case ParentTray.MouseOverButton Is Me
                             Case True
@@ -585,7 +585,7 @@ Public Class SkyCadButton
             ShadowArea.X += 1
             ShadowArea.Y += 2
             Using Graphicspath As GraphicsPath = _
-                            SkyCadControlDisplayTools.GetRoundedRectangleGraphicsPath(ShadowArea, 5)
+                            VeltaNoControlDisplayTools.GetRoundedRectangleGraphicsPath(ShadowArea, 5)
                 ' When hovered, the shadow gets MouseOverColor beneath the gray, which darkens it.
                 Select Case ParentTray.MouseOverButton Is Me
                     Case True
@@ -611,7 +611,7 @@ End Class
 ''' <summary>
 ''' Holds the row of drawn buttons along the bottom right of a form. Button index 0 is rightmost.
 ''' </summary>
-Public Class SkyCadButtonsTray
+Public Class VeltaNoButtonsTray
     Sub New(ByVal ParentForm As Form, ByVal ButtonPromptIDs As List(Of String), _
                 ByVal GotIt As Boolean, Optional ByVal UseWebButtons As Boolean = False)
         _ParentMessageBox = ParentForm
@@ -627,8 +627,8 @@ Public Class SkyCadButtonsTray
         End Get
     End Property
 
-    Private _Buttons As New List(Of SkyCadButton)
-    Public ReadOnly Property Buttons() As List(Of SkyCadButton)
+    Private _Buttons As New List(Of VeltaNoButton)
+    Public ReadOnly Property Buttons() As List(Of VeltaNoButton)
         Get
             Return _Buttons
         End Get
@@ -660,12 +660,12 @@ Public Class SkyCadButtonsTray
         End Set
     End Property
 
-    Private _MouseOverButton As SkyCadButton
-    Public Property MouseOverButton() As SkyCadButton
+    Private _MouseOverButton As VeltaNoButton
+    Public Property MouseOverButton() As VeltaNoButton
         Get
             Return _MouseOverButton
         End Get
-        Set(ByVal value As SkyCadButton)
+        Set(ByVal value As VeltaNoButton)
             ' Repaints only on change, so moving within one button or over empty space does not
             ' repaint each time.
             If value IsNot _MouseOverButton Then
@@ -688,18 +688,18 @@ Public Class SkyCadButtonsTray
         ' ends up leftmost. Got it!, added after the loop, is leftmost of all.
         For ButtonIndex As Integer = ButtonPromptIDs.Count - 1 To 0 Step -1
             Dim ButtonPromptID As String = ButtonPromptIDs(ButtonIndex)
-            Buttons.Add(New SkyCadButton(Me, ButtonPromptID, UseWebButtons))
+            Buttons.Add(New VeltaNoButton(Me, ButtonPromptID, UseWebButtons))
         Next
 
         If GotIt Then
-            Buttons.Add(New SkyCadButton(Me, "Got it!", False))
+            Buttons.Add(New VeltaNoButton(Me, "Got it!", False))
         End If
     End Sub
 
 
     Sub Draw(ByVal MessageBoxGraphics As Graphics)
 
-        For Each Button As SkyCadButton In Buttons
+        For Each Button As VeltaNoButton In Buttons
             Button.Draw(MessageBoxGraphics)
         Next
     End Sub
@@ -709,8 +709,8 @@ Public Class SkyCadButtonsTray
     ''' Nothing when no button is hit.
     ''' </summary>
     Sub SetMouseOverButton(ByVal MousePosition As Point)
-        For Each Button As SkyCadButton In Buttons
-            Dim TestedButton As SkyCadButton = Button.HitTest(MousePosition)
+        For Each Button As VeltaNoButton In Buttons
+            Dim TestedButton As VeltaNoButton = Button.HitTest(MousePosition)
             If TestedButton IsNot Nothing Then
                 MouseOverButton = TestedButton
                 Exit Sub

@@ -5,19 +5,19 @@ Imports System.Drawing.Drawing2D
 ''' A button drawn on the library editor. Each click moves the current library's folder sort one
 ''' step through None, AtoZ, ZtoA and back to None, and stores the result in the session.
 ''' </summary>
-Public Class SkyCadLibraryAlphabeticalOrderButton
+Public Class VeltaNoLibraryAlphabeticalOrderButton
     Private _MouseOver As Boolean
 
-    Sub New(ParentLibraryEditor As SkyCadLibraryEditor)
+    Sub New(ParentLibraryEditor As VeltaNoLibraryEditor)
         ' With Nothing, ParentLibraryEditor stays unset; every drawing, hit-test and click member
         ' reads it.
         If ParentLibraryEditor Is Nothing Then Exit Sub
         _ParentLibraryEditor = ParentLibraryEditor
     End Sub
 
-    Private _ParentLibraryEditor As SkyCadLibraryEditor
+    Private _ParentLibraryEditor As VeltaNoLibraryEditor
 
-    ReadOnly Property ParentLibraryEditor As SkyCadLibraryEditor
+    ReadOnly Property ParentLibraryEditor As VeltaNoLibraryEditor
         Get
             Return _ParentLibraryEditor
         End Get
@@ -58,7 +58,7 @@ Public Class SkyCadLibraryAlphabeticalOrderButton
                 _StandardMouseOverBrush = New SolidBrush(Color.FromArgb(50, 78, 78, 78))
                 _DarkModeMouseOverBrush = New SolidBrush(Color.FromArgb(50, 230, 230, 230))
             End If
-            Select Case ElviNo.SkyCadGlobalStuff.Session.DarkMode
+            Select Case ElviNo.VeltaNoGlobalStuff.Session.DarkMode
                 Case True : Return _DarkModeMouseOverBrush
                 Case Else : Return _StandardMouseOverBrush
             End Select
@@ -78,7 +78,7 @@ Public Class SkyCadLibraryAlphabeticalOrderButton
                     _DarkModeContourPen = New Pen(MyBrush, 1)
                 End Using
             End If
-            Select Case ElviNo.SkyCadGlobalStuff.Session.DarkMode
+            Select Case ElviNo.VeltaNoGlobalStuff.Session.DarkMode
                 Case True : Return _DarkModeContourPen
                 Case Else : Return _StandardContourPen
             End Select
@@ -98,7 +98,7 @@ Public Class SkyCadLibraryAlphabeticalOrderButton
                     _DarkModeActiveContourPen = New Pen(MyBrush, 2)
                 End Using
             End If
-            Select Case ElviNo.SkyCadGlobalStuff.Session.DarkMode
+            Select Case ElviNo.VeltaNoGlobalStuff.Session.DarkMode
                 Case True : Return _DarkModeActiveContourPen
                 Case Else : Return _StandardActiveContourPen
             End Select
@@ -129,7 +129,7 @@ Public Class SkyCadLibraryAlphabeticalOrderButton
                 _StandardLetterBrush = New SolidBrush(Color.FromArgb(255, 78, 78, 78))
                 _DarkModeLetterBrush = New SolidBrush(Color.FromArgb(255, 230, 230, 230))
             End If
-            Select Case ElviNo.SkyCadGlobalStuff.Session.DarkMode
+            Select Case ElviNo.VeltaNoGlobalStuff.Session.DarkMode
                 Case True : Return _DarkModeLetterBrush
                 Case Else : Return _StandardLetterBrush
             End Select
@@ -142,7 +142,7 @@ Public Class SkyCadLibraryAlphabeticalOrderButton
                 _StandardDisabledArrowBrush = New SolidBrush(Color.FromArgb(255, 130, 130, 130))
                 _DarkModeDisabledArrowBrush = New SolidBrush(Color.FromArgb(255, 170, 170, 170))
             End If
-            Select Case ElviNo.SkyCadGlobalStuff.Session.DarkMode
+            Select Case ElviNo.VeltaNoGlobalStuff.Session.DarkMode
                 Case True : Return _DarkModeDisabledArrowBrush
                 Case Else : Return _StandardDisabledArrowBrush
             End Select
@@ -155,7 +155,7 @@ Public Class SkyCadLibraryAlphabeticalOrderButton
                 _StandardEnabledArrowBrush = New SolidBrush(Color.FromArgb(255, 50, 50, 50))
                 _DarkModeEnabledArrowBrush = New SolidBrush(Color.FromArgb(255, 200, 200, 200))
             End If
-            Select Case ElviNo.SkyCadGlobalStuff.Session.DarkMode
+            Select Case ElviNo.VeltaNoGlobalStuff.Session.DarkMode
                 Case True : Return _DarkModeEnabledArrowBrush
                 Case Else : Return _StandardEnabledArrowBrush
             End Select
@@ -177,11 +177,11 @@ Public Class SkyCadLibraryAlphabeticalOrderButton
         If ParentLibraryEditor.CurrentLibrary Is Nothing Then Exit Sub
         ' The hover fill is drawn first so the contour, letter and arrow stay on top of it.
         DrawMouseOverBackground(LibraryEditorGraphics)
-        Using ButtonsGraphicsPath As GraphicsPath = ElviNo.SkyCadCommonControlTools.GetRoundedRectangleGraphicsPath(DisplayedArea, 3)
+        Using ButtonsGraphicsPath As GraphicsPath = ElviNo.VeltaNoCommonControlTools.GetRoundedRectangleGraphicsPath(DisplayedArea, 3)
             ' A 1-pixel grey contour means no sort. Either active sort gets the 2-pixel green
             ' contour.
             Select Case ParentLibraryEditor.CurrentLibrary.FolderAlphabeticalOrderDisplay
-                Case ElviNo.SkyCadLibrary.AlphabeticalSortValues.None
+                Case ElviNo.VeltaNoLibrary.AlphabeticalSortValues.None
                     LibraryEditorGraphics.DrawPath(ContourPen, ButtonsGraphicsPath)
                 Case Else
                     LibraryEditorGraphics.DrawPath(ActiveContourPen, ButtonsGraphicsPath)
@@ -193,7 +193,7 @@ Public Class SkyCadLibraryAlphabeticalOrderButton
 
     Private Sub DrawMouseOverBackground(LibraryEditorGraphics As Graphics)
         If MouseOver Then
-            Using ButtonsGraphicsPath As GraphicsPath = ElviNo.SkyCadCommonControlTools.GetRoundedRectangleGraphicsPath(DisplayedArea, 3)
+            Using ButtonsGraphicsPath As GraphicsPath = ElviNo.VeltaNoCommonControlTools.GetRoundedRectangleGraphicsPath(DisplayedArea, 3)
                 LibraryEditorGraphics.FillPath(MouseOverBrush, ButtonsGraphicsPath)
             End Using
         End If
@@ -211,14 +211,14 @@ Public Class SkyCadLibraryAlphabeticalOrderButton
         Dim Pbrush As SolidBrush = Nothing
         Dim Start, Middle, Last As Point
         Select Case ParentLibraryEditor.CurrentLibrary.FolderAlphabeticalOrderDisplay
-            Case ElviNo.SkyCadLibrary.AlphabeticalSortValues.None, ElviNo.SkyCadLibrary.AlphabeticalSortValues.AtoZ
+            Case ElviNo.VeltaNoLibrary.AlphabeticalSortValues.None, ElviNo.VeltaNoLibrary.AlphabeticalSortValues.AtoZ
                 ' The arrow fills the right half. None and AtoZ point down, ZtoA points up. For X
                 ' = 100, Y = 3, 40 by 20: Start (120, 8), Middle (137, 8), Last (128, 18), since
                 ' CInt rounds 8.5 to even.
                 Start = New Point(DisplayedArea.Right - CInt(DisplayedArea.Width / 2), DisplayedArea.Y + 5)
                 Middle = New Point(DisplayedArea.Right - 3, Start.Y)
                 Last = New Point(Start.X + CInt((Middle.X - Start.X) / 2), DisplayedArea.Bottom - 5)
-                If ParentLibraryEditor.CurrentLibrary.FolderAlphabeticalOrderDisplay = ElviNo.SkyCadLibrary.AlphabeticalSortValues.None Then
+                If ParentLibraryEditor.CurrentLibrary.FolderAlphabeticalOrderDisplay = ElviNo.VeltaNoLibrary.AlphabeticalSortValues.None Then
                     ' None shows the same downward arrow, only in the disabled colour.
                     Pbrush = DisabledArrowBrush
                 Else
@@ -250,15 +250,15 @@ Public Class SkyCadLibraryAlphabeticalOrderButton
         ParentLibraryEditor.HideThumbnailViewersIfNeeded()
         'Just run one iteration...
         Select Case ParentLibraryEditor.CurrentLibrary.FolderAlphabeticalOrderDisplay
-            Case ElviNo.SkyCadLibrary.AlphabeticalSortValues.None
-                ParentLibraryEditor.CurrentLibrary.FolderAlphabeticalOrderDisplay = ElviNo.SkyCadLibrary.AlphabeticalSortValues.AtoZ
-            Case ElviNo.SkyCadLibrary.AlphabeticalSortValues.AtoZ
-                ParentLibraryEditor.CurrentLibrary.FolderAlphabeticalOrderDisplay = ElviNo.SkyCadLibrary.AlphabeticalSortValues.ZtoA
-            Case ElviNo.SkyCadLibrary.AlphabeticalSortValues.ZtoA
-                ParentLibraryEditor.CurrentLibrary.FolderAlphabeticalOrderDisplay = ElviNo.SkyCadLibrary.AlphabeticalSortValues.None
+            Case ElviNo.VeltaNoLibrary.AlphabeticalSortValues.None
+                ParentLibraryEditor.CurrentLibrary.FolderAlphabeticalOrderDisplay = ElviNo.VeltaNoLibrary.AlphabeticalSortValues.AtoZ
+            Case ElviNo.VeltaNoLibrary.AlphabeticalSortValues.AtoZ
+                ParentLibraryEditor.CurrentLibrary.FolderAlphabeticalOrderDisplay = ElviNo.VeltaNoLibrary.AlphabeticalSortValues.ZtoA
+            Case ElviNo.VeltaNoLibrary.AlphabeticalSortValues.ZtoA
+                ParentLibraryEditor.CurrentLibrary.FolderAlphabeticalOrderDisplay = ElviNo.VeltaNoLibrary.AlphabeticalSortValues.None
         End Select
         'Saves the new settings...
-        ElviNo.SkyCadGlobalStuff.Session.LibraryFolderOrder = ParentLibraryEditor.CurrentLibrary.FolderAlphabeticalOrderDisplay
+        ElviNo.VeltaNoGlobalStuff.Session.LibraryFolderOrder = ParentLibraryEditor.CurrentLibrary.FolderAlphabeticalOrderDisplay
     End Sub
 
 End Class

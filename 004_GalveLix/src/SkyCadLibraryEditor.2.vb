@@ -1,20 +1,20 @@
 Imports ElviNo
-Imports ElviNo.SkyCadInterfaces
-Imports ElviNo.SkyCadGlobalStuff
+Imports ElviNo.VeltaNoInterfaces
+Imports ElviNo.VeltaNoGlobalStuff
 Imports System.Drawing.Drawing2D
-Partial Public Class SkyCadLibraryEditor
+Partial Public Class VeltaNoLibraryEditor
 
     ''' <summary>
     ''' When the library is selected, the Home/Edit section is reduced to its Paste item only. The
     ''' loop runs backwards because items are removed while it indexes into the list.
     ''' </summary>
-    Public Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate Implements SkyCadInterfaces.ISkyCadMenuCaller.GetRibbonTemplate
-        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New SkyCadMenuAndRibbonTemplate
+    Public Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate Implements VeltaNoInterfaces.IVeltaNoMenuCaller.GetRibbonTemplate
+        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
         If CurrentLibrary.Selected Then
-            Dim SelectedRibbonTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Home")
-            Dim SelectedRibbonTabSection As SkyCadRibbonTabSection = SelectedRibbonTab.GetOrCreateSection("Edit", "")
+            Dim SelectedRibbonTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Home")
+            Dim SelectedRibbonTabSection As VeltaNoRibbonTabSection = SelectedRibbonTab.GetOrCreateSection("Edit", "")
             For Index As Integer = SelectedRibbonTabSection.RibbonItems.Count - 1 To 0 Step -1
-                Dim CurrentRibbonItem As SkyCadRibbonItem = SelectedRibbonTabSection.RibbonItems(Index)
+                Dim CurrentRibbonItem As VeltaNoRibbonItem = SelectedRibbonTabSection.RibbonItems(Index)
                 If CurrentRibbonItem.FunctionCall <> "Paste" Then SelectedRibbonTabSection.RemoveRibbonItemByFunctionCall(CurrentRibbonItem.FunctionCall)
             Next
         End If
@@ -24,7 +24,7 @@ Partial Public Class SkyCadLibraryEditor
     ''' <summary>
     ''' Only the one- to four-phase connection calls are handled here; every other call is ignored.
     ''' </summary>
-    Public Sub ExecuteFunctionCall(ByVal RibbonItem As SkyCadRibbonItem, Optional ByVal MultiItems As Boolean = False) Implements ISkyCadMenuCaller.ExecuteFunctionCall
+    Public Sub ExecuteFunctionCall(ByVal RibbonItem As VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False) Implements IVeltaNoMenuCaller.ExecuteFunctionCall
         Select Case RibbonItem.FunctionCall
             Case cstOnePhaseConnection, cstTwoPhaseConnection, cstThreePhaseConnection, cstFourPhaseConnection
                 SetMultiPhase(RibbonItem)
@@ -36,11 +36,11 @@ Partial Public Class SkyCadLibraryEditor
     ''' <summary>
     ''' ForceRefresh is not used; False is always passed on.
     ''' </summary>
-    Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements ISkyCadMenuCaller.CloseUserFunctionCall
+    Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements IVeltaNoMenuCaller.CloseUserFunctionCall
         Session.CloseUserFunctionCall(FunctionCall, False)
     End Sub
 
-    Public Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean Implements ISkyCadMenuCaller.InitialiseUserFunctionCall
+    Public Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean Implements IVeltaNoMenuCaller.InitialiseUserFunctionCall
         Return Session.InitialiseUserFunctionCall(FunctionCall, SuspendRefresh)
     End Function
 
@@ -49,7 +49,7 @@ Partial Public Class SkyCadLibraryEditor
     ''' object or an unchanged library exits before the refresh at the end. Exceptions are
     ''' swallowed, and the refresh still runs.
     ''' </summary>
-    Public Sub SetLibrary(ByVal SelectedObject As SkyCadObject)
+    Public Sub SetLibrary(ByVal SelectedObject As VeltaNoObject)
         Try
             Select Case True
                 Case SelectedObject Is Nothing
@@ -67,7 +67,7 @@ Partial Public Class SkyCadLibraryEditor
                     Libraries.Add(SelectedObject.RootObject, CurrentLibrary)
                 Case Else
                     Dim CurrentLibraryName As String = Session.GetSettingByName("Current symbol library").Value(True)
-                    Dim NewLibrary As SkyCadLibrary = SelectedObject.Environment(True).GetLibraryByName(CurrentLibraryName)
+                    Dim NewLibrary As VeltaNoLibrary = SelectedObject.Environment(True).GetLibraryByName(CurrentLibraryName)
                     Libraries.Add(SelectedObject.Environment(True), NewLibrary)
                     CurrentLibrary = NewLibrary
             End Select
@@ -110,9 +110,9 @@ Partial Public Class SkyCadLibraryEditor
     ''' A plain Invalidate does not repaint child controls, so each thumbnail viewer is invalidated
     ''' explicitly.
     ''' </summary>
-    Public Overloads Sub Invalidate() Implements ISkyCadControl.Invalidate
+    Public Overloads Sub Invalidate() Implements IVeltaNoControl.Invalidate
         MyBase.Invalidate()
-        For Each ThumbnailViewer As SkyCadThumbnailViewer In ThumbnailViewers.Values
+        For Each ThumbnailViewer As VeltaNoThumbnailViewer In ThumbnailViewers.Values
             ThumbnailViewer.Invalidate()
         Next
     End Sub
@@ -123,20 +123,20 @@ Partial Public Class SkyCadLibraryEditor
     ''' Nothing, every expanded folder without a viewer gets one. Afterwards all viewers are
     ''' repositioned.
     ''' </summary>
-    Public Sub SetThumbnailViewer(ByVal CurrentLibrary As SkyCadLibraryFolder)
+    Public Sub SetThumbnailViewer(ByVal CurrentLibrary As VeltaNoLibraryFolder)
         Me.SuspendLayout()
         Try
-            Dim ParentLibrarySelector As SkyCadLibrarySelector = TryCast(Session.ActiveUI, SkyCadLibrarySelector)
+            Dim ParentLibrarySelector As VeltaNoLibrarySelector = TryCast(Session.ActiveUI, VeltaNoLibrarySelector)
             ' Layout goes ahead only when exactly one holds: the active UI is a library selector,
             ' or this editor sits on an editor form.
-            If Not ParentLibrarySelector Is Nothing AndAlso Not ParentSkyCadEditorForm Is Nothing Then Exit Sub
-            If ParentLibrarySelector Is Nothing AndAlso ParentSkyCadEditorForm Is Nothing Then Exit Sub
-            Dim NewThumbnailViewer As SkyCadThumbnailViewer = Nothing
-            Dim NewThumbnailViewerContainer As SkyCadContainer = Nothing
+            If Not ParentLibrarySelector Is Nothing AndAlso Not ParentVeltaNoEditorForm Is Nothing Then Exit Sub
+            If ParentLibrarySelector Is Nothing AndAlso ParentVeltaNoEditorForm Is Nothing Then Exit Sub
+            Dim NewThumbnailViewer As VeltaNoThumbnailViewer = Nothing
+            Dim NewThumbnailViewerContainer As VeltaNoContainer = Nothing
             If Not CurrentLibrary Is Nothing Then
                 If Not ThumbnailViewers.ContainsKey(CurrentLibrary) Then
-                    NewThumbnailViewer = New SkyCadThumbnailViewer
-                    NewThumbnailViewerContainer = New SkyCadContainer
+                    NewThumbnailViewer = New VeltaNoThumbnailViewer
+                    NewThumbnailViewerContainer = New VeltaNoContainer
                     ' Kept hidden until the loop below has positioned and sized it.
                     NewThumbnailViewerContainer.Visible = False
                     NewThumbnailViewerContainer.Controls.Add(NewThumbnailViewer)
@@ -144,20 +144,20 @@ Partial Public Class SkyCadLibraryEditor
                     ThumbnailViewers.Add(CurrentLibrary, NewThumbnailViewer)
                 End If
             Else
-                For Each CurrentLibraryFolder As SkyCadLibraryFolder In Me.CurrentLibrary.AllLibraryFolders.List
+                For Each CurrentLibraryFolder As VeltaNoLibraryFolder In Me.CurrentLibrary.AllLibraryFolders.List
                     If Not CurrentLibraryFolder.Expanded OrElse ThumbnailViewers.ContainsKey(CurrentLibraryFolder) Then Continue For
-                    NewThumbnailViewer = New SkyCadThumbnailViewer
-                    NewThumbnailViewerContainer = New SkyCadContainer
+                    NewThumbnailViewer = New VeltaNoThumbnailViewer
+                    NewThumbnailViewerContainer = New VeltaNoContainer
                     NewThumbnailViewerContainer.Visible = False
                     NewThumbnailViewerContainer.Controls.Add(NewThumbnailViewer)
                     LibraryFolderTray.Controls.Add(NewThumbnailViewerContainer)
                     ThumbnailViewers.Add(CurrentLibraryFolder, NewThumbnailViewer)
                 Next
             End If
-            For Each KeyValuePair As KeyValuePair(Of SkyCadLibraryFolder, SkyCadThumbnailViewer) In ThumbnailViewers
+            For Each KeyValuePair As KeyValuePair(Of VeltaNoLibraryFolder, VeltaNoThumbnailViewer) In ThumbnailViewers
                 CurrentLibrary = KeyValuePair.Key
                 NewThumbnailViewer = KeyValuePair.Value
-                NewThumbnailViewerContainer = NewThumbnailViewer.ParentSkyCadContainer
+                NewThumbnailViewerContainer = NewThumbnailViewer.ParentVeltaNoContainer
                 If CurrentLibrary.Expanded Then
                     ' A folder without subfolders shows its thumbnails 2 px below its header.
                     ' Otherwise they go below its lowest descendant.
@@ -176,7 +176,7 @@ Partial Public Class SkyCadLibraryEditor
                     ' Collapsed folders keep their viewer, only hidden, so expanding them again
                     ' reuses it.
                     If Not NewThumbnailViewerContainer Is Nothing Then
-                        NewThumbnailViewerContainer = KeyValuePair.Value.ParentSkyCadContainer
+                        NewThumbnailViewerContainer = KeyValuePair.Value.ParentVeltaNoContainer
                         NewThumbnailViewerContainer.Hide()
                     End If
                 End If
@@ -194,9 +194,9 @@ Partial Public Class SkyCadLibraryEditor
     End Sub
 
     Public Sub HideThumbnailViewersIfNeeded()
-        For Each KeyValuePair As KeyValuePair(Of SkyCadLibraryFolder, SkyCadThumbnailViewer) In ThumbnailViewers
-            Dim CurrentLibraryFolder As SkyCadLibraryFolder = KeyValuePair.Key
-            If Not CurrentLibraryFolder.IsValid(False, False) OrElse Not KeyValuePair.Key.Expanded Then KeyValuePair.Value.ParentSkyCadContainer.Hide()
+        For Each KeyValuePair As KeyValuePair(Of VeltaNoLibraryFolder, VeltaNoThumbnailViewer) In ThumbnailViewers
+            Dim CurrentLibraryFolder As VeltaNoLibraryFolder = KeyValuePair.Key
+            If Not CurrentLibraryFolder.IsValid(False, False) OrElse Not KeyValuePair.Key.Expanded Then KeyValuePair.Value.ParentVeltaNoContainer.Hide()
         Next
     End Sub
 
@@ -205,9 +205,9 @@ Partial Public Class SkyCadLibraryEditor
     ''' libraries.
     ''' </summary>
     Private Sub RemoveThumbnailViewers()
-        For Each KeyValuePair As KeyValuePair(Of SkyCadLibraryFolder, SkyCadThumbnailViewer) In ThumbnailViewers
-            KeyValuePair.Value.ParentSkyCadContainer.Parent.Controls.Remove(KeyValuePair.Value.ParentSkyCadContainer)
-            KeyValuePair.Value.ParentSkyCadContainer.Dispose()
+        For Each KeyValuePair As KeyValuePair(Of VeltaNoLibraryFolder, VeltaNoThumbnailViewer) In ThumbnailViewers
+            KeyValuePair.Value.ParentVeltaNoContainer.Parent.Controls.Remove(KeyValuePair.Value.ParentVeltaNoContainer)
+            KeyValuePair.Value.ParentVeltaNoContainer.Dispose()
         Next
         ThumbnailViewers.Clear()
     End Sub
@@ -217,14 +217,14 @@ Partial Public Class SkyCadLibraryEditor
     ''' throws.
     ''' </summary>
     Private Sub RemoveUnusedThumbnailViewers()
-        Dim ObjectsToRemove As New SkyCadDictionary
-        For Each KeyValuePair As KeyValuePair(Of SkyCadLibraryFolder, SkyCadThumbnailViewer) In ThumbnailViewers
+        Dim ObjectsToRemove As New VeltaNoDictionary
+        For Each KeyValuePair As KeyValuePair(Of VeltaNoLibraryFolder, VeltaNoThumbnailViewer) In ThumbnailViewers
             If Not KeyValuePair.Key.IsValid(False, False) Then
                 ObjectsToRemove.Add(KeyValuePair.Key, "")
-                KeyValuePair.Value.ParentSkyCadContainer.Parent.Controls.Remove(KeyValuePair.Value.ParentSkyCadContainer)
+                KeyValuePair.Value.ParentVeltaNoContainer.Parent.Controls.Remove(KeyValuePair.Value.ParentVeltaNoContainer)
             End If
         Next
-        For Each CurrentLibraryFolder As SkyCadLibraryFolder In ObjectsToRemove.List
+        For Each CurrentLibraryFolder As VeltaNoLibraryFolder In ObjectsToRemove.List
             ThumbnailViewers.Remove(CurrentLibraryFolder)
         Next
     End Sub
@@ -238,9 +238,9 @@ Partial Public Class SkyCadLibraryEditor
         Try
             If Session.SuspendRefresh Then Exit Sub
             If SuspendRefresh Then Exit Sub
-            Dim ParentLibrarySelector As SkyCadLibrarySelector = TryCast(Session.ActiveUI, SkyCadLibrarySelector)
+            Dim ParentLibrarySelector As VeltaNoLibrarySelector = TryCast(Session.ActiveUI, VeltaNoLibrarySelector)
             ' Same host check as in SetThumbnailViewer.
-            If Not ParentLibrarySelector Is Nothing AndAlso Not ParentSkyCadEditorForm Is Nothing Then Exit Sub
+            If Not ParentLibrarySelector Is Nothing AndAlso Not ParentVeltaNoEditorForm Is Nothing Then Exit Sub
             If Not CurrentLibrary Is Nothing Then
                 CurrentLibrary.ResetPositions()
                 SetThumbnailViewer(Nothing)
@@ -253,7 +253,7 @@ Partial Public Class SkyCadLibraryEditor
     End Sub
 
     Public Sub InvalidateThumbnailViewers()
-        For Each KeyValuePair As KeyValuePair(Of SkyCadLibraryFolder, SkyCadThumbnailViewer) In ThumbnailViewers
+        For Each KeyValuePair As KeyValuePair(Of VeltaNoLibraryFolder, VeltaNoThumbnailViewer) In ThumbnailViewers
             KeyValuePair.Value.Invalidate()
         Next
     End Sub
@@ -267,16 +267,16 @@ Partial Public Class SkyCadLibraryEditor
     ''' around each build.
     ''' </summary>
     Public Sub RefreshThumbnailViewers()
-        For Each KeyValuePair As KeyValuePair(Of SkyCadLibraryFolder, SkyCadThumbnailViewer) In ThumbnailViewers
+        For Each KeyValuePair As KeyValuePair(Of VeltaNoLibraryFolder, VeltaNoThumbnailViewer) In ThumbnailViewers
             KeyValuePair.Value.Hide()
-            If Not KeyValuePair.Value.ParentSkyCadContainer Is Nothing Then
-                If Controls.Contains(KeyValuePair.Value.ParentSkyCadContainer) Then Controls.Remove(KeyValuePair.Value.ParentSkyCadContainer)
-                KeyValuePair.Value.ParentSkyCadContainer.Dispose()
+            If Not KeyValuePair.Value.ParentVeltaNoContainer Is Nothing Then
+                If Controls.Contains(KeyValuePair.Value.ParentVeltaNoContainer) Then Controls.Remove(KeyValuePair.Value.ParentVeltaNoContainer)
+                KeyValuePair.Value.ParentVeltaNoContainer.Dispose()
             End If
             KeyValuePair.Value.Dispose()
         Next
         ThumbnailViewers.Clear()
-        For Each CurrentLibraryFolder As SkyCadLibraryFolder In CurrentLibrary.AllLibraryFolders.List
+        For Each CurrentLibraryFolder As VeltaNoLibraryFolder In CurrentLibrary.AllLibraryFolders.List
             If CurrentLibraryFolder.Expanded Then
                 CurrentLibrary.ResetCashedValues(True, Nothing)
                 SetThumbnailViewer(CurrentLibraryFolder)
@@ -291,9 +291,9 @@ Partial Public Class SkyCadLibraryEditor
     ''' <summary>
     ''' Returns the first selected UI item whose source is a library folder, or Nothing.
     ''' </summary>
-    Private Function GetSelectedFolder() As SkyCadLibraryFolder
-        For Each CurrentUIItem As ISkyCadUIItem In ParentSkyCadForm.SelectedSkyCadUIItems.InnerList
-            Dim CoresspondingLibrary As SkyCadLibraryFolder = TryCast(CurrentUIItem.SourceSkyCadObject, SkyCadLibraryFolder)
+    Private Function GetSelectedFolder() As VeltaNoLibraryFolder
+        For Each CurrentUIItem As IVeltaNoUIItem In ParentVeltaNoForm.SelectedVeltaNoUIItems.InnerList
+            Dim CoresspondingLibrary As VeltaNoLibraryFolder = TryCast(CurrentUIItem.SourceVeltaNoObject, VeltaNoLibraryFolder)
             If Not CoresspondingLibrary Is Nothing Then Return CoresspondingLibrary
         Next
         Return Nothing
@@ -303,11 +303,11 @@ Partial Public Class SkyCadLibraryEditor
     ''' Copies the catalogue item matching the object's catalogue ID and pastes it into the selected
     ''' folder. Does nothing without an object, a selected folder or a matching catalogue item.
     ''' </summary>
-    Public Sub AddToExpandedFolder(ByVal CurrentGraphicalObject As SkyCadGraphicalObject)
+    Public Sub AddToExpandedFolder(ByVal CurrentGraphicalObject As VeltaNoGraphicalObject)
         If CurrentGraphicalObject Is Nothing Then Exit Sub
-        Dim CurrentFolder As SkyCadLibraryFolder = GetSelectedFolder()
+        Dim CurrentFolder As VeltaNoLibraryFolder = GetSelectedFolder()
         If CurrentFolder Is Nothing Then Exit Sub
-        Dim NewObject As SkyCadGraphicalObject = TryCast(CurrentGraphicalObject.Class.Catalogue.CatalogueItem(CurrentGraphicalObject.CatalogueIDProperty.GetValue(CurrentGraphicalObject, True)), SkyCadGraphicalObject)
+        Dim NewObject As VeltaNoGraphicalObject = TryCast(CurrentGraphicalObject.Class.Catalogue.CatalogueItem(CurrentGraphicalObject.CatalogueIDProperty.GetValue(CurrentGraphicalObject, True)), VeltaNoGraphicalObject)
         If Not NewObject Is Nothing Then
             NewObject.InternalCopy()
             CurrentFolder.Paste(False, True, True, Nothing)
@@ -318,29 +318,29 @@ Partial Public Class SkyCadLibraryEditor
     ''' Activates the chosen item and clears the status of its siblings, so only one phase choice in
     ''' the section stays active. Requires the editor to sit on an editor form with an active view.
     ''' </summary>
-    Private Sub SetMultiPhase(ByVal RibbonItem As SkyCadRibbonItem)
+    Private Sub SetMultiPhase(ByVal RibbonItem As VeltaNoRibbonItem)
         MultiPhaseItem = RibbonItem
-        If MultiPhaseItem.Status = SkyCadRibbonItem.Statuses.None Then MultiPhaseItem.Status = SkyCadRibbonItem.Statuses.Active
-        Dim ParentRibbonTabSection As SkyCadRibbonTabSection = RibbonItem.ParentRibbonTabSection
-        For Each CurrentRibbonItem As SkyCadRibbonItem In ParentRibbonTabSection.RibbonItems
-            If Not CurrentRibbonItem Is RibbonItem Then CurrentRibbonItem.Status = SkyCadRibbonItem.Statuses.None
+        If MultiPhaseItem.Status = VeltaNoRibbonItem.Statuses.None Then MultiPhaseItem.Status = VeltaNoRibbonItem.Statuses.Active
+        Dim ParentRibbonTabSection As VeltaNoRibbonTabSection = RibbonItem.ParentRibbonTabSection
+        For Each CurrentRibbonItem As VeltaNoRibbonItem In ParentRibbonTabSection.RibbonItems
+            If Not CurrentRibbonItem Is RibbonItem Then CurrentRibbonItem.Status = VeltaNoRibbonItem.Statuses.None
         Next
-        ParentSkyCadEditorForm.MainEditorContainer.ViewTray.ActiveView.GraphicalDisplay.ConnectionInsertionPoints.Clear()
+        ParentVeltaNoEditorForm.MainEditorContainer.ViewTray.ActiveView.GraphicalDisplay.ConnectionInsertionPoints.Clear()
     End Sub
 
     Public Sub Initialise()
 
     End Sub
 
-    Public Function IsActiveView() As Boolean Implements SkyCadInterfaces.ISkyCadScrollableControl.IsActiveView
+    Public Function IsActiveView() As Boolean Implements VeltaNoInterfaces.IVeltaNoScrollableControl.IsActiveView
         Return False
     End Function
 
-    Public Sub ReactToKeyPress(ByVal KeyCode As System.Windows.Forms.Keys) Implements SkyCadInterfaces.ISkyCadScrollableControl.ReactToKeyPress
+    Public Sub ReactToKeyPress(ByVal KeyCode As System.Windows.Forms.Keys) Implements VeltaNoInterfaces.IVeltaNoScrollableControl.ReactToKeyPress
         'do nothing
     End Sub
 
-    Public Sub ReactToMouseScroll(ByVal e As System.Windows.Forms.MouseEventArgs) Implements SkyCadInterfaces.ISkyCadScrollableControl.ReactToMouseScroll
+    Public Sub ReactToMouseScroll(ByVal e As System.Windows.Forms.MouseEventArgs) Implements VeltaNoInterfaces.IVeltaNoScrollableControl.ReactToMouseScroll
         LibraryFolderTrayContainer.ReactToMouseScroll(e)
     End Sub
 
@@ -359,13 +359,13 @@ Partial Public Class SkyCadLibraryEditor
     ''' Places each viewer's container 1 px below its folder header.
     ''' </summary>
     Public Sub SetThumbnailsPositions()
-        For Each KeyValuePair As KeyValuePair(Of SkyCadLibraryFolder, SkyCadThumbnailViewer) In ThumbnailViewers
-            Dim ThumbnailContainer As SkyCadContainer = KeyValuePair.Value.ParentSkyCadContainer
+        For Each KeyValuePair As KeyValuePair(Of VeltaNoLibraryFolder, VeltaNoThumbnailViewer) In ThumbnailViewers
+            Dim ThumbnailContainer As VeltaNoContainer = KeyValuePair.Value.ParentVeltaNoContainer
             If Not ThumbnailContainer Is Nothing Then ThumbnailContainer.Top = KeyValuePair.Key.HeaderDisplayedArea.Bottom + 1
         Next
     End Sub
 
-    Public Function HitTest(ByVal MousePosition As Point, Optional ByVal SurfaceTest As Boolean = False) As ISkyCadUIItem
+    Public Function HitTest(ByVal MousePosition As Point, Optional ByVal SurfaceTest As Boolean = False) As IVeltaNoUIItem
         If CurrentLibrary Is Nothing Then Return Nothing
         Return CurrentLibrary.HitTest(MousePosition, SurfaceTest)
     End Function
@@ -381,16 +381,16 @@ Partial Public Class SkyCadLibraryEditor
         CurrentAbsoluteMousePosition = New Point(MousePosition.X, MousePosition.Y + LibraryFolderTrayContainer.RealArea.Location.Y)
         SetAutoScrollDelta()
         If FolderMovingPosition.Reset(MouseOverPosition) Then Exit Sub
-        DraggedOverFolder = CType(HitTest(MouseOverPosition, False), SkyCadLibraryFolder)
+        DraggedOverFolder = CType(HitTest(MouseOverPosition, False), VeltaNoLibraryFolder)
         LibraryFolderTray.Invalidate()
     End Sub
 
 #Region "IGalveLix"
-    Public Sub FreezeControlDrawing() Implements ISkyCadControl.FreezeControlDrawing
+    Public Sub FreezeControlDrawing() Implements IVeltaNoControl.FreezeControlDrawing
 
     End Sub
 
-    Public Sub ThawControlDrawing() Implements ISkyCadControl.ThawControlDrawing
+    Public Sub ThawControlDrawing() Implements IVeltaNoControl.ThawControlDrawing
         'do nothing
     End Sub
 #End Region
@@ -443,22 +443,22 @@ Partial Public Class SkyCadLibraryEditor
     ''' False. Example: "Insert: Lamp" yields "Lamp". A symbol is selected only when its folder
     ''' already has a thumbnail viewer.
     ''' </summary>
-    Public Function ExecuteShortcutKeys(PressedKeys As HashSet(Of Integer)) As Boolean Implements ISkyCadScrollableControl.ExecuteShortcutKeys
-        If ParentSkyCadEditorForm Is Nothing Then Return False
-        Dim FunctionCall As String = ParentSkyCadEditorForm.GetFunctionCallForKeyBoardShortCut(PressedKeys)
+    Public Function ExecuteShortcutKeys(PressedKeys As HashSet(Of Integer)) As Boolean Implements IVeltaNoScrollableControl.ExecuteShortcutKeys
+        If ParentVeltaNoEditorForm Is Nothing Then Return False
+        Dim FunctionCall As String = ParentVeltaNoEditorForm.GetFunctionCallForKeyBoardShortCut(PressedKeys)
         Dim FunctionCallSegments() As String = FunctionCall.Split(":"c)
         If FunctionCallSegments.GetUpperBound(0) = 0 Then Return False
         Dim ObjectName As String = FunctionCallSegments(1).Trim
-        Dim CoresspondingLibraryFolder As SkyCadLibraryFolder = CurrentLibrary.GetFolderContainingGraphicalObject(ObjectName)
+        Dim CoresspondingLibraryFolder As VeltaNoLibraryFolder = CurrentLibrary.GetFolderContainingGraphicalObject(ObjectName)
         If CoresspondingLibraryFolder Is Nothing Then Return False
         CoresspondingLibraryFolder.Expanded = True
-        Dim CoresspondingGraphicalObject As SkyCadGraphicalObject = CoresspondingLibraryFolder.GetThumbnailByName(ObjectName)
+        Dim CoresspondingGraphicalObject As VeltaNoGraphicalObject = CoresspondingLibraryFolder.GetThumbnailByName(ObjectName)
         If Not CoresspondingGraphicalObject Is Nothing Then
             If ThumbnailViewers.ContainsKey(CoresspondingLibraryFolder) Then
-                Dim CoresspondingThumbnailViewer As SkyCadThumbnailViewer = ThumbnailViewers.Item(CoresspondingLibraryFolder)
-                Dim CoresspondingThumbnailItem As New SkyCadThumbnailViewerItem(CoresspondingGraphicalObject, CoresspondingThumbnailViewer)
-                ParentSkyCadForm.SetToIdle(False, True)
-                ParentSkyCadForm.SelectedSkyCadUIItems.Clear()
+                Dim CoresspondingThumbnailViewer As VeltaNoThumbnailViewer = ThumbnailViewers.Item(CoresspondingLibraryFolder)
+                Dim CoresspondingThumbnailItem As New VeltaNoThumbnailViewerItem(CoresspondingGraphicalObject, CoresspondingThumbnailViewer)
+                ParentVeltaNoForm.SetToIdle(False, True)
+                ParentVeltaNoForm.SelectedVeltaNoUIItems.Clear()
                 CoresspondingThumbnailItem.Selected = True
                 Invalidate()
                 Return True
@@ -470,31 +470,31 @@ Partial Public Class SkyCadLibraryEditor
     ''' <summary>
     ''' Disposes the lazily created contour pens and font brushes.
     ''' </summary>
-    Private Sub SkyCadLibraryEditor_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+    Private Sub VeltaNoLibraryEditor_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
         If Not _StandardContourPen Is Nothing Then _StandardContourPen.Dispose()
         If Not _DarkModeContourPen Is Nothing Then _DarkModeContourPen.Dispose()
         If Not _StandardFontBrush Is Nothing Then _StandardFontBrush.Dispose()
         If Not _DarkModeFontBrush Is Nothing Then _DarkModeFontBrush.Dispose()
     End Sub
 
-    Private Sub SkyCadLibraryEditor_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDoubleClick
+    Private Sub VeltaNoLibraryEditor_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDoubleClick
         ' Mouse input is ignored while a background threading process runs.
-        If SkyCadThreadingProcess.ThreadingInProcess Then Exit Sub
+        If VeltaNoThreadingProcess.ThreadingInProcess Then Exit Sub
         If MouseOverObject Is Nothing Then Exit Sub
-        ParentSkyCadForm.FormRibbon.RibbonTemplate.ExecuteDoubleClick()
+        ParentVeltaNoForm.FormRibbon.RibbonTemplate.ExecuteDoubleClick()
     End Sub
 
-    Private Sub SkyCadLibraryEditor_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.MouseLeave
-        If SkyCadThreadingProcess.ThreadingInProcess Then Exit Sub
+    Private Sub VeltaNoLibraryEditor_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.MouseLeave
+        If VeltaNoThreadingProcess.ThreadingInProcess Then Exit Sub
         MouseOverObject = Nothing
         Invalidate()
         FolderMovingPosition.Reset()
     End Sub
 
-    Private Sub SkyCadLibraryEditor_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
+    Private Sub VeltaNoLibraryEditor_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
         Try
-            If SkyCadThreadingProcess.ThreadingInProcess Then Exit Sub
-            If Not ParentSkyCadForm Is Nothing Then ParentSkyCadForm.ControlUnderMouse = Me
+            If VeltaNoThreadingProcess.ThreadingInProcess Then Exit Sub
+            If Not ParentVeltaNoForm Is Nothing Then ParentVeltaNoForm.ControlUnderMouse = Me
             If CurrentLibrary Is Nothing Then Exit Sub
             If AlphabeticalOrderButton.HitTest(e.Location) Then
                 SetMouseOverObject(Nothing)
@@ -502,18 +502,18 @@ Partial Public Class SkyCadLibraryEditor
             Else
                 AlphabeticalOrderButton.MouseOver = False
             End If
-            Dim HitTestResult As ISkyCadUIItem = CurrentLibrary.HeaderHitTest(e.Location)
+            Dim HitTestResult As IVeltaNoUIItem = CurrentLibrary.HeaderHitTest(e.Location)
             SetMouseOverObject(HitTestResult)
         Catch ex As Exception
             'do nothing
         End Try
     End Sub
 
-    Private Sub SkyCadLibraryEditor_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
+    Private Sub VeltaNoLibraryEditor_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
         Try
-            If SkyCadThreadingProcess.ThreadingInProcess Then Exit Sub
+            If VeltaNoThreadingProcess.ThreadingInProcess Then Exit Sub
             If e.Button = MouseButtons.Right Then
-                ParentSkyCadForm.FormRibbon.RibbonTemplate.GetContextualMenu.Show(Cursor.Position)
+                ParentVeltaNoForm.FormRibbon.RibbonTemplate.GetContextualMenu.Show(Cursor.Position)
             Else
                 ' A click on the sort button is consumed and selects nothing.
                 If AlphabeticalOrderButton.MouseOver Then
@@ -526,36 +526,36 @@ Partial Public Class SkyCadLibraryEditor
         End Try
     End Sub
 
-    Private Sub SkyCadLibraryEditor_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseWheel
-        If SkyCadThreadingProcess.ThreadingInProcess Then Exit Sub
+    Private Sub VeltaNoLibraryEditor_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseWheel
+        If VeltaNoThreadingProcess.ThreadingInProcess Then Exit Sub
 
     End Sub
 
-    Private Sub SkyCadLibraryEditor_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+    Private Sub VeltaNoLibraryEditor_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         Draw(e.Graphics)
         LibraryFolderTray.Invalidate()
     End Sub
 
-    Private Sub _CurrentLibrary_ExpandedFolderChanged(ByVal CurrentFolder As SkyCadLibraryFolder) Handles _CurrentLibrary.ExpandedFolderChanged
+    Private Sub _CurrentLibrary_ExpandedFolderChanged(ByVal CurrentFolder As VeltaNoLibraryFolder) Handles _CurrentLibrary.ExpandedFolderChanged
         SetThumbnailViewer(CurrentFolder)
     End Sub
 
-    Private Sub _CurrentLibrary_ObjectChildrenChanged(ByVal SourceObject As SkyCadObject) Handles _CurrentLibrary.ObjectChildrenChanged
+    Private Sub _CurrentLibrary_ObjectChildrenChanged(ByVal SourceObject As VeltaNoObject) Handles _CurrentLibrary.ObjectChildrenChanged
         Invalidate()
     End Sub
 
-    Private Sub _CurrentLibrary_ObjectValueChanged(ByVal SourceObject As SkyCadObject, ByVal ValueHolder As ISkyCadValueHolder) Handles _CurrentLibrary.ObjectValueChanged
+    Private Sub _CurrentLibrary_ObjectValueChanged(ByVal SourceObject As VeltaNoObject, ByVal ValueHolder As IVeltaNoValueHolder) Handles _CurrentLibrary.ObjectValueChanged
         Invalidate()
     End Sub
 
     Private Sub _FileSystemWatcher_Changed(sender As Object, e As System.IO.FileSystemEventArgs) Handles _LibraryFileWatcher.Changed
         ' Changes written while this library is being saved are ignored. Only Changed events set
         ' the reload flag.
-        If SkyCadLibrary.LibraryBeingSaved Is _CurrentLibrary Then Exit Sub
+        If VeltaNoLibrary.LibraryBeingSaved Is _CurrentLibrary Then Exit Sub
         If e.ChangeType = IO.WatcherChangeTypes.Changed Then SetLibraryReloadFlag()
     End Sub
 
-    Private Sub SkyCadLibraryEditor_SizeChanged(sender As Object, e As System.EventArgs) Handles Me.SizeChanged
+    Private Sub VeltaNoLibraryEditor_SizeChanged(sender As Object, e As System.EventArgs) Handles Me.SizeChanged
         Try
             ' The tray container sits 1 px below the header and fills the rest of the height.
             ' Failures, such as no library being available, leave the layout as it was.
@@ -570,9 +570,9 @@ Partial Public Class SkyCadLibraryEditor
 
 
     Private Sub _LibraryFolderTray_MouseDoubleClick(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles _LibraryFolderTray.MouseDoubleClick
-        If SkyCadThreadingProcess.ThreadingInProcess Then Exit Sub
+        If VeltaNoThreadingProcess.ThreadingInProcess Then Exit Sub
         If MouseOverObject Is Nothing Then Exit Sub
-        ParentSkyCadForm.FormRibbon.RibbonTemplate.ExecuteDoubleClick()
+        ParentVeltaNoForm.FormRibbon.RibbonTemplate.ExecuteDoubleClick()
     End Sub
 
     Private Sub _LibraryFolderTray_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles _LibraryFolderTray.MouseDown
@@ -584,19 +584,19 @@ Partial Public Class SkyCadLibraryEditor
     End Sub
 
     Private Sub _LibraryFolderTray_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles _LibraryFolderTray.MouseEnter
-        ParentSkyCadForm.ControlUnderMouse = Me
+        ParentVeltaNoForm.ControlUnderMouse = Me
     End Sub
 
     Private Sub _LibraryFolderTray_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles _LibraryFolderTray.MouseLeave
-        ParentSkyCadForm.ControlUnderMouse = Nothing
+        ParentVeltaNoForm.ControlUnderMouse = Nothing
         MouseOverObject = Nothing
         FolderMovingPosition.Reset()
         Invalidate()
     End Sub
 
     Private Sub _LibraryFolderTray_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles _LibraryFolderTray.MouseMove
-        If SkyCadThreadingProcess.ThreadingInProcess Then Exit Sub
-        If Not ParentSkyCadForm Is Nothing Then ParentSkyCadForm.ControlUnderMouse = Me
+        If VeltaNoThreadingProcess.ThreadingInProcess Then Exit Sub
+        If Not ParentVeltaNoForm Is Nothing Then ParentVeltaNoForm.ControlUnderMouse = Me
         ' Windows Forms captures the mouse on button down, so moves with a button held go down the
         ' drag path.
         If LibraryFolderTray.Capture Then
@@ -607,23 +607,23 @@ Partial Public Class SkyCadLibraryEditor
     End Sub
 
     Private Sub _LibraryFolderTray_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles _LibraryFolderTray.MouseUp
-        If SkyCadThreadingProcess.ThreadingInProcess Then Exit Sub
+        If VeltaNoThreadingProcess.ThreadingInProcess Then Exit Sub
         DragOccuring = False
         If e.Button = MouseButtons.Right Then
             If MouseOverFolder IsNot Nothing Then
                 MouseOverFolder.Selected = True
                 Invalidate()
             End If
-            ParentSkyCadForm.FormRibbon.RibbonTemplate.GetContextualMenu.Show(Cursor.Position)
+            ParentVeltaNoForm.FormRibbon.RibbonTemplate.GetContextualMenu.Show(Cursor.Position)
             Exit Sub
         End If
         ' A completed folder move replaces the click selection.
         If LibraryCaptured AndAlso FolderMovingPosition.ExecuteMoveFolder() Then
             'Do nothing
         Else
-            Dim CurrentUIItem As ISkyCadUIItem = CurrentLibrary.HitTest(e.Location, False)
+            Dim CurrentUIItem As IVeltaNoUIItem = CurrentLibrary.HitTest(e.Location, False)
             If CurrentUIItem IsNot Nothing Then
-                ParentSkyCadForm.SelectedSkyCadUIItems.Clear()
+                ParentVeltaNoForm.SelectedVeltaNoUIItems.Clear()
                 CurrentUIItem.Selected = True
                 CurrentUIItem.SubHitTest(e.Location, MouseActions.MouseButtonClick, e.Button)
             End If
@@ -637,7 +637,7 @@ Partial Public Class SkyCadLibraryEditor
         FolderMovingPosition.DrawPositionLine(e.Graphics)
     End Sub
 
-    Private Sub SkyCadLibraryEditor_Leave(sender As Object, e As System.EventArgs) Handles Me.Leave
+    Private Sub VeltaNoLibraryEditor_Leave(sender As Object, e As System.EventArgs) Handles Me.Leave
         AlphabeticalOrderButton.MouseOver = False
     End Sub
 

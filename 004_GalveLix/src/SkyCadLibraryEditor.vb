@@ -1,10 +1,10 @@
 Imports ElviNo
-Imports ElviNo.SkyCadInterfaces
-Imports ElviNo.SkyCadGlobalStuff
+Imports ElviNo.VeltaNoInterfaces
+Imports ElviNo.VeltaNoGlobalStuff
 Imports System.Drawing.Drawing2D
-Partial Public Class SkyCadLibraryEditor
+Partial Public Class VeltaNoLibraryEditor
     Inherits PictureBox
-    Implements ISkyCadLibraryEditor, ISkyCadMenuCaller, ISkyCadScrollableControl
+    Implements IVeltaNoLibraryEditor, IVeltaNoMenuCaller, IVeltaNoScrollableControl
 
     ''' <summary>
     ''' The tray is hosted inside its own container, and that container is the only direct child
@@ -20,7 +20,7 @@ Partial Public Class SkyCadLibraryEditor
         LibraryFolderTray.AllowDrop = True
     End Sub
 
-    Private ReadOnly Property LibraryFolderTrayContainer As New SkyCadContainer
+    Private ReadOnly Property LibraryFolderTrayContainer As New VeltaNoContainer
     Private WithEvents _LibraryFolderTray As New PictureBox
     Private ReadOnly Property LibraryFolderTray As PictureBox
         Get
@@ -28,7 +28,7 @@ Partial Public Class SkyCadLibraryEditor
         End Get
     End Property
 
-    Private Sub SetMouseOverObject(ByVal UIItem As ISkyCadUIItem)
+    Private Sub SetMouseOverObject(ByVal UIItem As IVeltaNoUIItem)
         MouseOverObject = UIItem
     End Sub
 
@@ -37,14 +37,14 @@ Partial Public Class SkyCadLibraryEditor
     ''' through the setter. That way the file watcher and thumbnail viewers get set up exactly as
     ''' for an explicit assignment.
     ''' </summary>
-    Public Property CurrentLibrary As SkyCadLibrary
+    Public Property CurrentLibrary As VeltaNoLibrary
         Get
             If _CurrentLibrary Is Nothing Then
                 CurrentLibrary = Session.Environment(True).GetDefaultLibrary
             End If
             Return _CurrentLibrary
         End Get
-        Set(ByVal value As SkyCadLibrary)
+        Set(ByVal value As VeltaNoLibrary)
             ' Assigning the same instance keeps the existing thumbnail viewers and the watcher
             ' untouched.
             If value Is _CurrentLibrary Then Exit Property
@@ -75,14 +75,14 @@ Partial Public Class SkyCadLibraryEditor
     ''' WithEvents ties the ExpandedFolderChanged, ObjectChildrenChanged and ObjectValueChanged
     ''' handlers to whichever library is currently assigned.
     ''' </summary>
-    Private WithEvents _CurrentLibrary As SkyCadLibrary = Nothing
+    Private WithEvents _CurrentLibrary As VeltaNoLibrary = Nothing
 
     ''' <summary>
     ''' Cache of libraries already resolved by SetLibrary, keyed by the object used for the lookup.
     ''' </summary>
-    Private ReadOnly Property Libraries As New Dictionary(Of SkyCadObject, SkyCadLibrary)
+    Private ReadOnly Property Libraries As New Dictionary(Of VeltaNoObject, VeltaNoLibrary)
 
-    Public Overloads Property Width As Integer Implements ISkyCadLibraryEditor.Width
+    Public Overloads Property Width As Integer Implements IVeltaNoLibraryEditor.Width
         Get
             Return MyBase.Width
         End Get
@@ -100,35 +100,35 @@ Partial Public Class SkyCadLibraryEditor
         End Set
     End Property
 
-    Public ReadOnly Property ParentSkyCadForm As SkyCadForm
+    Public ReadOnly Property ParentVeltaNoForm As VeltaNoForm
         Get
-            Return SkyCadControlDisplayTools.GetParentSkyCadForm(Me)
+            Return VeltaNoControlDisplayTools.GetParentVeltaNoForm(Me)
         End Get
     End Property
 
-    Public ReadOnly Property ParentSkyCadContainer As SkyCadContainer
+    Public ReadOnly Property ParentVeltaNoContainer As VeltaNoContainer
         Get
-            Return SkyCadControlDisplayTools.GetSkyCadContainer(Me)
+            Return VeltaNoControlDisplayTools.GetVeltaNoContainer(Me)
         End Get
     End Property
 
-    Public ReadOnly Property ParentSkyCadEditorForm As SkyCadEditorForm
+    Public ReadOnly Property ParentVeltaNoEditorForm As VeltaNoEditorForm
         Get
-            Return TryCast(ParentSkyCadForm, SkyCadEditorForm)
+            Return TryCast(ParentVeltaNoForm, VeltaNoEditorForm)
         End Get
     End Property
 
-    Public ReadOnly Property ParentSkyCadLibrarySelector As SkyCadLibrarySelector
+    Public ReadOnly Property ParentVeltaNoLibrarySelector As VeltaNoLibrarySelector
         Get
-            Return TryCast(ParentSkyCadForm, SkyCadLibrarySelector)
+            Return TryCast(ParentVeltaNoForm, VeltaNoLibrarySelector)
         End Get
     End Property
 
-    Private Property MouseOverObject As ISkyCadUIItem Implements ISkyCadLibraryEditor.MouseOverObject
+    Private Property MouseOverObject As IVeltaNoUIItem Implements IVeltaNoLibraryEditor.MouseOverObject
         Get
             Return _MouseOverObject
         End Get
-        Set(ByVal value As ISkyCadUIItem)
+        Set(ByVal value As IVeltaNoUIItem)
             ' Hover changes that land on the same item cause no repaint. Otherwise both the header
             ' surface and the tray are invalidated, because the hovered item may sit in either
             ' one.
@@ -138,11 +138,11 @@ Partial Public Class SkyCadLibraryEditor
             LibraryFolderTray.Invalidate()
         End Set
     End Property
-    Private _MouseOverObject As ISkyCadUIItem
+    Private _MouseOverObject As IVeltaNoUIItem
 
-    Public ReadOnly Property MouseOverFolder As SkyCadLibraryFolder
+    Public ReadOnly Property MouseOverFolder As VeltaNoLibraryFolder
         Get
-            Return TryCast(MouseOverObject, SkyCadLibraryFolder)
+            Return TryCast(MouseOverObject, VeltaNoLibraryFolder)
         End Get
     End Property
 
@@ -204,16 +204,16 @@ Partial Public Class SkyCadLibraryEditor
     Private _StandardFontBrush As SolidBrush
     Private _DarkModeFontBrush As SolidBrush
 
-    Public ReadOnly Property ParentSkyCadUI As ISkyCadUI Implements ISkyCadControl.ParentSkyCadUI
+    Public ReadOnly Property ParentVeltaNoUI As IVeltaNoUI Implements IVeltaNoControl.ParentVeltaNoUI
         Get
-            Return ParentSkyCadForm
+            Return ParentVeltaNoForm
         End Get
     End Property
 
     ''' <summary>
     ''' Writes are ignored. The colour always comes from BackGroundColor, so it follows dark mode.
     ''' </summary>
-    Public Overrides Property BackColor As Color Implements ISkyCadLibraryEditor.BackColor
+    Public Overrides Property BackColor As Color Implements IVeltaNoLibraryEditor.BackColor
         Get
             Return BackGroundColor
         End Get
@@ -224,13 +224,13 @@ Partial Public Class SkyCadLibraryEditor
 
     Public ReadOnly Property CollapsedIcon As Image
         Get
-            Return SkyCadForm.UIIcons.Item("CollapsedRowArrow")
+            Return VeltaNoForm.UIIcons.Item("CollapsedRowArrow")
         End Get
     End Property
 
     Public ReadOnly Property ExpendedIcon As Image
         Get
-            Return SkyCadForm.UIIcons.Item("ExpandedRowArrow")
+            Return VeltaNoForm.UIIcons.Item("ExpandedRowArrow")
         End Get
     End Property
 
@@ -239,17 +239,17 @@ Partial Public Class SkyCadLibraryEditor
     ''' One viewer per folder of CurrentLibrary. The dictionary is emptied whenever the library
     ''' changes.
     ''' </summary>
-    Public ReadOnly Property ThumbnailViewers As New Dictionary(Of SkyCadLibraryFolder, SkyCadThumbnailViewer)
+    Public ReadOnly Property ThumbnailViewers As New Dictionary(Of VeltaNoLibraryFolder, VeltaNoThumbnailViewer)
 
 #Region "Multi-Phase Input Control"
 
-    Public Property MultiPhaseItem As SkyCadRibbonItem Implements ISkyCadMenuCaller.MultiPhaseItem
+    Public Property MultiPhaseItem As VeltaNoRibbonItem Implements IVeltaNoMenuCaller.MultiPhaseItem
 
     ''' <summary>
     ''' As a scrollable control this editor reports no graphical display and no tree view, and
     ''' setting either has no effect.
     ''' </summary>
-    Public Property GraphicalDisplayShown As Boolean Implements ISkyCadScrollableControl.GraphicalDisplayShown
+    Public Property GraphicalDisplayShown As Boolean Implements IVeltaNoScrollableControl.GraphicalDisplayShown
         Get
             Return False
         End Get
@@ -257,7 +257,7 @@ Partial Public Class SkyCadLibraryEditor
         End Set
     End Property
 
-    Public Property TreeViewShown As Boolean Implements ISkyCadScrollableControl.TreeViewShown
+    Public Property TreeViewShown As Boolean Implements IVeltaNoScrollableControl.TreeViewShown
         Get
             Return False
         End Get
@@ -285,7 +285,7 @@ Partial Public Class SkyCadLibraryEditor
     Private _MinimumWidth As Integer = -1
     Public ReadOnly Property MinimumWidth As Integer
         Get
-            If _MinimumWidth < 0 Then _MinimumWidth = CInt(215 * SkyCadCommonControlTools.GetWindowsTextScalingRatio)
+            If _MinimumWidth < 0 Then _MinimumWidth = CInt(215 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio)
             If Not CurrentLibrary Is Nothing Then
                 Return _MinimumWidth + CurrentLibrary.CurrentMaxIndentValue
             Else
@@ -304,20 +304,20 @@ Partial Public Class SkyCadLibraryEditor
     ''' Last mouse position seen during a captured drag, in tray coordinates.
     ''' </summary>
     Private Property MouseOverPosition As Point
-    Public ReadOnly Property FolderMovingPosition As New SkyCadLibraryFolderMovingPosition(Me)
+    Public ReadOnly Property FolderMovingPosition As New VeltaNoLibraryFolderMovingPosition(Me)
 
-    Public Property DraggedOverFolder As SkyCadLibraryFolder
+    Public Property DraggedOverFolder As VeltaNoLibraryFolder
         Get
             Return _DraggedOverFolder
         End Get
-        Set(ByVal value As SkyCadLibraryFolder)
+        Set(ByVal value As VeltaNoLibraryFolder)
             ' The tray is repainted only when the drop target actually changes.
             If value Is _DraggedOverFolder Then Exit Property
             _DraggedOverFolder = value
             LibraryFolderTray.Invalidate()
         End Set
     End Property
-    Private _DraggedOverFolder As SkyCadLibraryFolder
+    Private _DraggedOverFolder As VeltaNoLibraryFolder
 
     Public ReadOnly Property MovingFolderPen As Pen
         Get
@@ -355,7 +355,7 @@ Partial Public Class SkyCadLibraryEditor
     ''' one Refresh.
     ''' </summary>
     Private _SuspendRefresh As Boolean = False
-    Public Property SuspendRefresh As Boolean Implements ISkyCadLibraryEditor.SuspendRefresh
+    Public Property SuspendRefresh As Boolean Implements IVeltaNoLibraryEditor.SuspendRefresh
         Get
             Return _SuspendRefresh
         End Get
@@ -366,9 +366,9 @@ Partial Public Class SkyCadLibraryEditor
         End Set
     End Property
 
-    Private ReadOnly Property AlphabeticalOrderButton As New SkyCadLibraryAlphabeticalOrderButton(Me)
+    Private ReadOnly Property AlphabeticalOrderButton As New VeltaNoLibraryAlphabeticalOrderButton(Me)
 
-    Private ReadOnly Property BackGroundColor As Color Implements ISkyCadLibraryEditor.BackGroundColor
+    Private ReadOnly Property BackGroundColor As Color Implements IVeltaNoLibraryEditor.BackGroundColor
         Get
             ' Color.Empty marks "not yet built". Colours from FromArgb are never IsEmpty, so this
             ' initialisation runs only once.
@@ -387,7 +387,7 @@ Partial Public Class SkyCadLibraryEditor
     Private Property _StandardBackGroundColor As Color
     Private Property _DarkModeBackGroundColor As Color
 
-    Private ReadOnly Property SelectedBackGroundColor As Color Implements ISkyCadLibraryEditor.SelectedBackGroundColor
+    Private ReadOnly Property SelectedBackGroundColor As Color Implements IVeltaNoLibraryEditor.SelectedBackGroundColor
         Get
             If _StandardSelectedBackGroundColor.IsEmpty OrElse _DarkModeSelectedBackGroundColor.IsEmpty Then
                 ' Alpha 150 keeps the selection and hover tints partly transparent over the
@@ -407,7 +407,7 @@ Partial Public Class SkyCadLibraryEditor
     Private Property _StandardSelectedBackGroundColor As Color
     Private Property _DarkModeSelectedBackGroundColor As Color
 
-    Private ReadOnly Property MouseOverBackGroundColor As Color Implements ISkyCadLibraryEditor.MouseOverBackGroundColor
+    Private ReadOnly Property MouseOverBackGroundColor As Color Implements IVeltaNoLibraryEditor.MouseOverBackGroundColor
         Get
             If _StandardMouseOverBackGroundColor.IsEmpty OrElse _DarkModeMouseOverBackGroundColor.IsEmpty Then
                 _StandardMouseOverBackGroundColor = Color.FromArgb(150, 200, 200, 200)

@@ -4,10 +4,10 @@ Option Infer Off
 
 Imports ElviNo
 
-Public Class SkyCadLibraryObjectGridCell
-  Inherits SkyCadGridCell
+Public Class VeltaNoLibraryObjectGridCell
+  Inherits VeltaNoGridCell
 
-  Public Sub New(ByVal Row As SkyCadGridRow, ByVal ValueHolder As SkyCadInterfaces.ISkyCadValueHolder, _
+  Public Sub New(ByVal Row As VeltaNoGridRow, ByVal ValueHolder As VeltaNoInterfaces.IVeltaNoValueHolder, _
                  Optional ByVal ColumnName As String = "", Optional ByVal RawValue As Boolean = False)
     MyBase.New(Row, ValueHolder, ColumnName, RawValue)
   End Sub
@@ -17,15 +17,15 @@ Public Class SkyCadLibraryObjectGridCell
   ''' object is a graphical grouping that shares the row object's parent and has a parent system.
   ''' Otherwise the value holder is left unchanged.
   ''' </summary>
-  Public Sub FillValueHolderValueIfRequired(ByVal SelectedUIItem As SkyCadInterfaces.ISkyCadUIItem)
-    Dim ThumbNailFamiliarViewerItem As SkyCadThumbnailViewerItem = TryCast(SelectedUIItem, SkyCadThumbnailViewerItem)
+  Public Sub FillValueHolderValueIfRequired(ByVal SelectedUIItem As VeltaNoInterfaces.IVeltaNoUIItem)
+    Dim ThumbNailFamiliarViewerItem As VeltaNoThumbnailViewerItem = TryCast(SelectedUIItem, VeltaNoThumbnailViewerItem)
     Select Case ThumbNailFamiliarViewerItem IsNot Nothing
       Case True
-        Me.SourceSkyCadValueHolder.SetValue(Me.ParentRow.SourceSkyCadObject, ThumbNailFamiliarViewerItem.SourceSkyCadObject.HierarchicalPathByString, True, False)
+        Me.SourceVeltaNoValueHolder.SetValue(Me.ParentRow.SourceVeltaNoObject, ThumbNailFamiliarViewerItem.SourceVeltaNoObject.HierarchicalPathByString, True, False)
       Case Else
-        Dim Graphical As SkyCadGraphicalGrouping = TryCast(SelectedUIItem.SourceSkyCadObject, SkyCadGraphicalGrouping)
-        If Graphical IsNot Nothing AndAlso Graphical.ShareParentWith(Me.ParentRow.SourceSkyCadObject) AndAlso Graphical.ParentSystem IsNot Nothing Then _
-         Me.SourceSkyCadValueHolder.SetValue(Me.ParentRow.SourceSkyCadObject, Graphical.HierarchicalPathByString, True, False)
+        Dim Graphical As VeltaNoGraphicalGrouping = TryCast(SelectedUIItem.SourceVeltaNoObject, VeltaNoGraphicalGrouping)
+        If Graphical IsNot Nothing AndAlso Graphical.ShareParentWith(Me.ParentRow.SourceVeltaNoObject) AndAlso Graphical.ParentSystem IsNot Nothing Then _
+         Me.SourceVeltaNoValueHolder.SetValue(Me.ParentRow.SourceVeltaNoObject, Graphical.HierarchicalPathByString, True, False)
     End Select
 
   End Sub

@@ -1,8 +1,8 @@
 Imports ElviNo
 Imports RalraRia
-Imports ElviNo.SkyCadInterfaces
+Imports ElviNo.VeltaNoInterfaces
 
-Public Class SkyCadMainEditorContainer
+Public Class VeltaNoMainEditorContainer
     Inherits Panel
 
     ''' <summary>
@@ -11,7 +11,7 @@ Public Class SkyCadMainEditorContainer
     ''' built. Both buttons are added after the Fill-docked container so that WinForms docks them
     ''' first, at the edges.
     ''' </summary>
-    Public Sub New(ByVal CurrentSession As ElviNo.SkyCadSession, ByVal ContainerControl As Control)
+    Public Sub New(ByVal CurrentSession As ElviNo.VeltaNoSession, ByVal ContainerControl As Control)
 
         TopSplitContainer.SplitterWidth = 3
         TopSplitContainer.SplitterDistance = 300
@@ -23,10 +23,10 @@ Public Class SkyCadMainEditorContainer
         LowerSplitContainer.Panel1.Controls.Add(TopSplitContainer)
         TopSplitContainer.Dock = DockStyle.Fill
 
-        _LeftPanelCollapseButton = New SkyCadPanelExpandButton(SkyCadPanelExpandButton.Positions.Left, TopSplitContainer.Panel1)
+        _LeftPanelCollapseButton = New VeltaNoPanelExpandButton(VeltaNoPanelExpandButton.Positions.Left, TopSplitContainer.Panel1)
         Me.Controls.Add(LeftPanelCollapseButton)
 
-        _RightPanelCollapseButton = New SkyCadPanelExpandButton(SkyCadPanelExpandButton.Positions.Right, LowerSplitContainer.Panel2)
+        _RightPanelCollapseButton = New VeltaNoPanelExpandButton(VeltaNoPanelExpandButton.Positions.Right, LowerSplitContainer.Panel2)
         Me.Controls.Add(RightPanelCollapseButton)
 
         LowerSplitContainer.FixedPanel = FixedPanel.Panel2
@@ -37,7 +37,7 @@ Public Class SkyCadMainEditorContainer
 
         ' Splitter events can fire from this point on, before every panel exists. The handlers
         ' below check for Nothing for this reason.
-        _MainView = New SkyCadView(CurrentSession, SkyCadViewSetups.FullControls, Nothing, Orientation.Horizontal, Nothing, Nothing, False)
+        _MainView = New VeltaNoView(CurrentSession, VeltaNoViewSetups.FullControls, Nothing, Orientation.Horizontal, Nothing, Nothing, False)
         TopSplitContainer.Panel1.Controls.Add(MainView)
 
         TopSplitContainer.Panel2.Controls.Add(ViewTray)
@@ -46,7 +46,7 @@ Public Class SkyCadMainEditorContainer
         ' current display mode.
         Me.BackColor = Color.FromArgb(255, 78, 78, 78)
 
-        _LibraryEditor = New GalveLix.SkyCadLibraryEditor
+        _LibraryEditor = New GalveLix.VeltaNoLibraryEditor
         _LibraryEditor.Dock = DockStyle.Fill
 
         LibraryAndOptionsTreeViewSplitContainer.Orientation = Orientation.Horizontal
@@ -57,8 +57,8 @@ Public Class SkyCadMainEditorContainer
 
         ' The options view opens on the "Configurations" query of the session's options root
         ' object.
-        Dim ConfigsQuery = SkyCadGlobalStuff.Session.OptionsViewRootObject.ExplorerQueries(Nothing)("Configurations")
-        _OptionsView = New SkyCadView(SkyCadGlobalStuff.Session.OptionsViewRootObject, SkyCadViewSetups.NoControls, Nothing, Orientation.Vertical, ConfigsQuery, Nothing, False)
+        Dim ConfigsQuery = VeltaNoGlobalStuff.Session.OptionsViewRootObject.ExplorerQueries(Nothing)("Configurations")
+        _OptionsView = New VeltaNoView(VeltaNoGlobalStuff.Session.OptionsViewRootObject, VeltaNoViewSetups.NoControls, Nothing, Orientation.Vertical, ConfigsQuery, Nothing, False)
         LibraryAndOptionsTreeViewSplitContainer.Panel2.Controls.Add(OptionsView)
 
         ' This needs MainView and OptionsView to exist, because hiding the options tree selects
@@ -93,29 +93,29 @@ Public Class SkyCadMainEditorContainer
     End Property
 
 
-    Private ReadOnly Property LeftPanelCollapseButton() As SkyCadPanelExpandButton
+    Private ReadOnly Property LeftPanelCollapseButton() As VeltaNoPanelExpandButton
 
-    Private ReadOnly Property RightPanelCollapseButton() As SkyCadPanelExpandButton
+    Private ReadOnly Property RightPanelCollapseButton() As VeltaNoPanelExpandButton
 
 
-    Private WithEvents _ViewTray As New SkyCadViewTray
+    Private WithEvents _ViewTray As New VeltaNoViewTray
 
-    Public ReadOnly Property ViewTray() As SkyCadViewTray
+    Public ReadOnly Property ViewTray() As VeltaNoViewTray
         Get
             Return _ViewTray
         End Get
     End Property
 
-    Private _MainView As SkyCadView
+    Private _MainView As VeltaNoView
 
-    Public Overloads ReadOnly Property MainView() As SkyCadView
+    Public Overloads ReadOnly Property MainView() As VeltaNoView
         Get
             Return _MainView
         End Get
     End Property
 
-    Private _LibraryEditor As SkyCadLibraryEditor
-    Public Overloads ReadOnly Property LibraryEditor() As SkyCadLibraryEditor
+    Private _LibraryEditor As VeltaNoLibraryEditor
+    Public Overloads ReadOnly Property LibraryEditor() As VeltaNoLibraryEditor
         Get
             Return _LibraryEditor
         End Get
@@ -126,8 +126,8 @@ Public Class SkyCadMainEditorContainer
             Return _LibraryAndOptionsTreeViewSplitContainer
         End Get
     End Property
-    Private _OptionsView As SkyCadView
-    Public ReadOnly Property OptionsView() As SkyCadView
+    Private _OptionsView As VeltaNoView
+    Public ReadOnly Property OptionsView() As VeltaNoView
         Get
             Return _OptionsView
         End Get
@@ -147,7 +147,7 @@ Public Class SkyCadMainEditorContainer
                 _StandardBackGroundColor = Color.FromArgb(255, 78, 78, 78)
                 _DarkModeBackGroundColor = Color.FromArgb(255, 220, 220, 220)
             End If
-            Select Case SkyCadGlobalStuff.Session.DarkMode
+            Select Case VeltaNoGlobalStuff.Session.DarkMode
                 Case DarkMode
                     Return _DarkModeBackGroundColor
                 Case Else
@@ -168,7 +168,7 @@ Public Class SkyCadMainEditorContainer
     ''' </summary>
     Public Overrides Sub Refresh()
         MainView.Refresh()
-        If SkyCadGlobalStuff.Session.SuspendRefresh = True Then Exit Sub
+        If VeltaNoGlobalStuff.Session.SuspendRefresh = True Then Exit Sub
         ViewTray.Refresh()
         LibraryEditor.Refresh()
         OptionsView.Refresh()
@@ -221,7 +221,7 @@ Public Class SkyCadMainEditorContainer
     End Function
 
     Public Sub SetOptionViewDisplay()
-        If SkyCadGlobalStuff.Session.OptionTreeViewDisplayed = True Then
+        If VeltaNoGlobalStuff.Session.OptionTreeViewDisplayed = True Then
             LibraryAndOptionsTreeViewSplitContainer.Panel2Collapsed = False
         Else
             LibraryAndOptionsTreeViewSplitContainer.Panel2Collapsed = True
@@ -276,7 +276,7 @@ Public Class SkyCadMainEditorContainer
         If LibraryEditor IsNot Nothing AndAlso LibraryEditor.CurrentLibrary IsNot Nothing Then LibraryEditor.Refresh()
         ' The options view is refreshed only while its panel is shown.
         If LibraryAndOptionsTreeViewSplitContainer.Panel2Collapsed = False AndAlso OptionsView IsNot Nothing Then OptionsView.Refresh()
-        Dim ThisForm = TryCast(SkyCadControlDisplayTools.GetParentSkyCadForm(Me), SkyCadEditorForm)
+        Dim ThisForm = TryCast(VeltaNoControlDisplayTools.GetParentVeltaNoForm(Me), VeltaNoEditorForm)
         If ThisForm IsNot Nothing Then ThisForm.SetDarkScreenSizeAndTextIfNeeded()
     End Sub
 
@@ -285,7 +285,7 @@ Public Class SkyCadMainEditorContainer
     ''' Panel2MinSize and then gives the library its minimum width. If any step fails, the splitter
     ''' falls back to 1.
     ''' </summary>
-    Private Sub SkyCadMainEditorContainer_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
+    Private Sub VeltaNoMainEditorContainer_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
         Try
             If Initialising = True Then
                 Dim Width = LowerSplitContainer.Width - 350
@@ -302,7 +302,7 @@ Public Class SkyCadMainEditorContainer
     ''' The colour is re-applied on every paint so that a change of display mode shows up. The
     ''' comparison avoids setting BackColor when it is already right.
     ''' </summary>
-    Private Sub SkyCadMainEditorContainer_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
+    Private Sub VeltaNoMainEditorContainer_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
         If Me.BackColor <> BackGroundColor Then Me.BackColor = BackGroundColor
     End Sub
     Private Sub _LowerSplitContainer_Paint(sender As Object, e As PaintEventArgs) Handles _LowerSplitContainer.Paint

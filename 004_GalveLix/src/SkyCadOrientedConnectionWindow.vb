@@ -4,20 +4,20 @@ Imports System.Drawing
 ''' Not a control: a pop-up painted by the parent graphical display, with one button per possible
 ''' orientation of the connection point.
 ''' </summary>
-Public Class SkyCadOrientedConnectionWindow
+Public Class VeltaNoOrientedConnectionWindow
     Dim _Position As Point 'Position of the window within the graphical display...
 
-    Private _ParentGraphicalDisplay As SkyCadGraphicalDisplay
+    Private _ParentGraphicalDisplay As VeltaNoGraphicalDisplay
 
-    ReadOnly Property ParentGraphicalDisplay As SkyCadGraphicalDisplay
+    ReadOnly Property ParentGraphicalDisplay As VeltaNoGraphicalDisplay
         Get
             Return _ParentGraphicalDisplay
         End Get
     End Property
 
-    Dim _OrientableConnectionPoint As ElviNo.SkyCadOrientableConnectionPoints
+    Dim _OrientableConnectionPoint As ElviNo.VeltaNoOrientableConnectionPoints
 
-    ReadOnly Property OrientableConnectionPoint As ElviNo.SkyCadOrientableConnectionPoints
+    ReadOnly Property OrientableConnectionPoint As ElviNo.VeltaNoOrientableConnectionPoints
         Get
             Return _OrientableConnectionPoint
         End Get
@@ -26,7 +26,7 @@ Public Class SkyCadOrientedConnectionWindow
     Dim _Height As Integer
     Dim _Width As Integer
 
-    Sub New(ByVal OrientableConnectionPoint As ElviNo.SkyCadOrientableConnectionPoints, ByVal ParentGraphicalDisplay As SkyCadGraphicalDisplay)
+    Sub New(ByVal OrientableConnectionPoint As ElviNo.VeltaNoOrientableConnectionPoints, ByVal ParentGraphicalDisplay As VeltaNoGraphicalDisplay)
         _OrientableConnectionPoint = OrientableConnectionPoint
         _ParentGraphicalDisplay = ParentGraphicalDisplay
 
@@ -64,9 +64,9 @@ Public Class SkyCadOrientedConnectionWindow
         End Set
     End Property
 
-    Private _ButtonsTray As List(Of SkyCadOrientedConnectionButton) 'List of connection buttons...
+    Private _ButtonsTray As List(Of VeltaNoOrientedConnectionButton) 'List of connection buttons...
 
-    Private ReadOnly Property ButtonsTray As List(Of SkyCadOrientedConnectionButton)
+    Private ReadOnly Property ButtonsTray As List(Of VeltaNoOrientedConnectionButton)
         Get
             Return _ButtonsTray
         End Get
@@ -86,9 +86,9 @@ Public Class SkyCadOrientedConnectionWindow
         End Get
     End Property
 
-    Private _MouseOverButton As SkyCadOrientedConnectionButton
+    Private _MouseOverButton As VeltaNoOrientedConnectionButton
 
-    ReadOnly Property MouseOverButton As SkyCadOrientedConnectionButton
+    ReadOnly Property MouseOverButton As VeltaNoOrientedConnectionButton
         Get
             Return _MouseOverButton
         End Get
@@ -98,7 +98,7 @@ Public Class SkyCadOrientedConnectionWindow
         ' 200 by 200 fits the 4 by 4 grid of 50-pixel cells. Any other configuration gets one 200
         ' by 50 row.
         Select Case OrientableConnectionPoint.ConnectionPointsConfiguration
-            Case ElviNo.SkyCadOrientableConnectionPoints.ConnectionPointsConfigurations.CrossPoint
+            Case ElviNo.VeltaNoOrientableConnectionPoints.ConnectionPointsConfigurations.CrossPoint
                 Width = 200
                 Height = 200
             Case Else
@@ -115,12 +115,12 @@ Public Class SkyCadOrientedConnectionWindow
     End Sub
 
     Private Sub SetButtonsTray()
-        _ButtonsTray = New List(Of SkyCadOrientedConnectionButton)
+        _ButtonsTray = New List(Of VeltaNoOrientedConnectionButton)
         Select Case OrientableConnectionPoint.ConnectionPointsConfiguration
-            Case ElviNo.SkyCadOrientableConnectionPoints.ConnectionPointsConfigurations.Intersection
+            Case ElviNo.VeltaNoOrientableConnectionPoints.ConnectionPointsConfigurations.Intersection
                 ' An intersection gets no buttons: the tray stays an empty list.
                 Exit Select
-            Case ElviNo.SkyCadOrientableConnectionPoints.ConnectionPointsConfigurations.CrossPoint 'Cross point... 4 * 4 buttons matrix max...
+            Case ElviNo.VeltaNoOrientableConnectionPoints.ConnectionPointsConfigurations.CrossPoint 'Cross point... 4 * 4 buttons matrix max...
                 Dim x As Integer = 0
                 ' The grid fills from the bottom row (y = 3) upward, four per row. The sixth
                 ' orientation lands at x = 1, y = 2, that is 55 px right and 105 px down from
@@ -129,10 +129,10 @@ Public Class SkyCadOrientedConnectionWindow
                 For Each Direction As Integer In OrientableConnectionPoint.PossibleOrientations()
                     Dim Position As Point = New Point(Me.Position.X + x * 50 + OffSet.X, Me.Position.Y + y * 50 + OffSet.Y)
                     ' Needs at least one overlapping point, and the first must be a
-                    ' SkyCadConstructionPoint or the cast throws; all buttons share its connection
+                    ' VeltaNoConstructionPoint or the cast throws; all buttons share its connection
                     ' pen.
-                    Dim Pen As Pen = CType(OrientableConnectionPoint.OverlappingConnectionPoints(0), ElviNo.SkyCadConstructionPoint).ParentConnectionObject.ConnectionPen(1)
-                    _ButtonsTray.Add(New SkyCadOrientedConnectionButton(Position, Pen, OrientableConnectionPoint, Direction, Me))
+                    Dim Pen As Pen = CType(OrientableConnectionPoint.OverlappingConnectionPoints(0), ElviNo.VeltaNoConstructionPoint).ParentConnectionObject.ConnectionPen(1)
+                    _ButtonsTray.Add(New VeltaNoOrientedConnectionButton(Position, Pen, OrientableConnectionPoint, Direction, Me))
                     x += 1
                     If x = 4 Then
                         x = 0
@@ -144,8 +144,8 @@ Public Class SkyCadOrientedConnectionWindow
                 For Each Direction As Integer In OrientableConnectionPoint.PossibleOrientations()
                     ' Buttons are 50 px apart starting 5 px in, so the 200-pixel row holds four.
                     Dim Position As Point = New Point(Me.Position.X + x * 50 + OffSet.X, Me.Position.Y + OffSet.Y)
-                    Dim Pen As Pen = CType(OrientableConnectionPoint.OverlappingConnectionPoints(0), ElviNo.SkyCadConstructionPoint).ParentConnectionObject.ConnectionPen(1)
-                    _ButtonsTray.Add(New SkyCadOrientedConnectionButton(Position, Pen, OrientableConnectionPoint, Direction, Me))
+                    Dim Pen As Pen = CType(OrientableConnectionPoint.OverlappingConnectionPoints(0), ElviNo.VeltaNoConstructionPoint).ParentConnectionObject.ConnectionPen(1)
+                    _ButtonsTray.Add(New VeltaNoOrientedConnectionButton(Position, Pen, OrientableConnectionPoint, Direction, Me))
                     x += 1
                 Next
         End Select
@@ -176,10 +176,10 @@ Public Class SkyCadOrientedConnectionWindow
     Private Sub DrawWindow(ByVal GraphicaDisplayGraphics As Graphics)
         GraphicaDisplayGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
         Dim ButtonsGraphicsPath As Drawing2D.GraphicsPath = GetRoundedRectangleGraphicsPath(New Rectangle With {.Width = Width, .Height = Height, .X = Position.X, .Y = Position.Y}, 5)
-        Using MyBrush As SolidBrush = New SolidBrush(ElviNo.SkyCadGlobalStuff.Session.Environment(True).BackColor)
+        Using MyBrush As SolidBrush = New SolidBrush(ElviNo.VeltaNoGlobalStuff.Session.Environment(True).BackColor)
             GraphicaDisplayGraphics.FillPath(MyBrush, ButtonsGraphicsPath)
         End Using
-        Select Case ElviNo.SkyCadGlobalStuff.Session.DarkMode
+        Select Case ElviNo.VeltaNoGlobalStuff.Session.DarkMode
             Case True
                 Using ActiveContourPen As Pen = New Pen(Color.FromArgb(255, 230, 230, 230), 1)
                     GraphicaDisplayGraphics.DrawPath(ActiveContourPen, ButtonsGraphicsPath)
@@ -226,7 +226,7 @@ Public Class SkyCadOrientedConnectionWindow
             If CurrentButton.IsMouseOver(InvertedMousePosition) Then
                 ' The orientation change is bracketed by an opening and a closing user function
                 ' call that use the same name, "Orient Connections".
-                ParentGraphicalDisplay.GetView.ParentSkyCadForm.InitialiseUserFunctionCall("Orient Connections", False)
+                ParentGraphicalDisplay.GetView.ParentVeltaNoForm.InitialiseUserFunctionCall("Orient Connections", False)
                 CurrentButton.SetOrientedConnection()
                 ParentGraphicalDisplay.CloseGraphicalEditorUserFunctionCall("Orient Connections")
                 Exit For

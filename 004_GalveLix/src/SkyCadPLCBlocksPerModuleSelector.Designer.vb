@@ -1,5 +1,5 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
-Partial Class SkyCadPLCBlocksPerModuleSelector
+Partial Class VeltaNoPLCBlocksPerModuleSelector
     Inherits System.Windows.Forms.Form
 
     'Form overrides dispose to clean up the component list.
@@ -134,7 +134,7 @@ Partial Class SkyCadPLCBlocksPerModuleSelector
         Me.OKButton.Text = "OK"
         Me.OKButton.UseVisualStyleBackColor = True
         '
-        'SkyCadPLCBlocksPerModuleSelector
+        'VeltaNoPLCBlocksPerModuleSelector
         '
         Me.AcceptButton = Me.OKButton
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
@@ -151,9 +151,9 @@ Partial Class SkyCadPLCBlocksPerModuleSelector
         Me.Controls.Add(Me.OneBlockSelection)
         Me.Controls.Add(Me.Label1)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedSingle
-        Me.Name = "SkyCadPLCBlocksPerModuleSelector"
+        Me.Name = "VeltaNoPLCBlocksPerModuleSelector"
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
-        Me.Text = "SkyCadPLCBlocksPerModuleSelector"
+        Me.Text = "VeltaNoPLCBlocksPerModuleSelector"
         CType(Me.OneBlockPictureBox, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.TwoBlocksPictureBox, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.FourBlocksPictureBox, System.ComponentModel.ISupportInitialize).EndInit()

@@ -1,10 +1,10 @@
 Imports System.Drawing.Drawing2D
-Public Class SkyCadPLCBlocksPerModuleSelector
+Public Class VeltaNoPLCBlocksPerModuleSelector
     Public Sub New()
         InitializeComponent()
         ' Replaces the designer's placeholder caption.
-        Me.Text = "SkyCAD PLC module creation wizard"
-        Me.Icon = My.Resources.SkyCadLogoIcon
+        Me.Text = "VeltaNo PLC module creation wizard"
+        Me.Icon = My.Resources.VeltaNoLogoIcon
     End Sub
     ''' <summary>
     ''' Starts True and only OK clears it, so Cancel, Escape and the title-bar close button all
@@ -16,17 +16,17 @@ Public Class SkyCadPLCBlocksPerModuleSelector
             Return _CancelClicked
         End Get
     End Property
-    Public ReadOnly Property SelectedBlocksPerModule() As ElviNo.SkyCadPLCModule.BlocksPerModule
+    Public ReadOnly Property SelectedBlocksPerModule() As ElviNo.VeltaNoPLCModule.BlocksPerModule
         Get
             ' The three radio buttons share one container, so only one can be checked. One starts
             ' checked, and Four is the fallback when neither One nor Two is.
             Select Case True
                 Case OneBlockSelection.Checked
-                    Return ElviNo.SkyCadPLCModule.BlocksPerModule.One
+                    Return ElviNo.VeltaNoPLCModule.BlocksPerModule.One
                 Case TwoBlocksSelection.Checked
-                    Return ElviNo.SkyCadPLCModule.BlocksPerModule.Two
+                    Return ElviNo.VeltaNoPLCModule.BlocksPerModule.Two
                 Case Else
-                    Return ElviNo.SkyCadPLCModule.BlocksPerModule.Four
+                    Return ElviNo.VeltaNoPLCModule.BlocksPerModule.Four
             End Select
         End Get
     End Property

@@ -5,7 +5,7 @@ Imports ElviNo
 ''' A 15 px strip docked beside a split panel. Clicking it collapses the panel or restores it, and
 ''' it draws a vertical line with a double chevron.
 ''' </summary>
-Public Class SkyCadPanelExpandButton
+Public Class VeltaNoPanelExpandButton
     Inherits PictureBox
 
     ''' <summary>
@@ -159,13 +159,13 @@ Public Class SkyCadPanelExpandButton
 
     ''' <summary>
     ''' Walks up the parent chain. Returns Nothing when the button is not hosted inside a
-    ''' SkyCadMainEditorContainer.
+    ''' VeltaNoMainEditorContainer.
     ''' </summary>
-    Public ReadOnly Property ParentMainEditorContainer() As SkyCadMainEditorContainer
+    Public ReadOnly Property ParentMainEditorContainer() As VeltaNoMainEditorContainer
         Get
             Dim TestParent As Control = Me.Parent
             Do Until TestParent Is Nothing
-                Dim TestContainer = TryCast(TestParent, SkyCadMainEditorContainer)
+                Dim TestContainer = TryCast(TestParent, VeltaNoMainEditorContainer)
                 If TestContainer IsNot Nothing Then
                     Return TestContainer
                 End If
@@ -182,7 +182,7 @@ Public Class SkyCadPanelExpandButton
     Private ReadOnly Property ArrowBrush() As SolidBrush
         Get
             Const DarkMode As Boolean = True
-            Select Case SkyCadGlobalStuff.Session.DarkMode
+            Select Case VeltaNoGlobalStuff.Session.DarkMode
                 Case DarkMode
                     Return _DarkModeArrowBrush
                 Case Else
@@ -201,7 +201,7 @@ Public Class SkyCadPanelExpandButton
                 _StandardBackGroundColor = Color.FromArgb(255, 220, 220, 220)
                 _DarkModeBackGroundColor = Color.FromArgb(255, 78, 78, 78)
             End If
-            Select Case SkyCadGlobalStuff.Session.DarkMode
+            Select Case VeltaNoGlobalStuff.Session.DarkMode
                 Case DarkMode
                     Return _DarkModeBackGroundColor
                 Case Else
@@ -220,7 +220,7 @@ Public Class SkyCadPanelExpandButton
                 _StandardMouseOverColor = Color.FromArgb(255, 195, 195, 195)
                 _DarkModeMouseOverColor = Color.FromArgb(255, 135, 135, 135)
             End If
-            Select Case SkyCadGlobalStuff.Session.DarkMode
+            Select Case VeltaNoGlobalStuff.Session.DarkMode
                 Case DarkMode
                     Return _DarkModeMouseOverColor
                 Case Else
@@ -243,7 +243,7 @@ Public Class SkyCadPanelExpandButton
                 _StandardContourPen = New Pen(Color.FromArgb(255, 78, 78, 78), 1)
                 _DarkModeContourPen = New Pen(Color.FromArgb(255, 220, 220, 220), 1)
             End If
-            Select Case SkyCadGlobalStuff.Session.DarkMode
+            Select Case VeltaNoGlobalStuff.Session.DarkMode
                 Case DarkMode
                     Return _DarkModeContourPen
                 Case Else
@@ -314,7 +314,7 @@ Public Class SkyCadPanelExpandButton
     ''' A panel width of 0 means the panel is collapsed. Expanding it also puts the splitter back at
     ''' the stored distance. Collapsing leaves that stored distance untouched.
     ''' </summary>
-    Private Sub SkyCadPanelExpandButton_Click(sender As Object, e As EventArgs) Handles MyBase.Click
+    Private Sub VeltaNoPanelExpandButton_Click(sender As Object, e As EventArgs) Handles MyBase.Click
         Dim MatchingCase = True
         Select Case MatchingCase
             Case (AssociatedPanel.Width = 0 And Position = Positions.Left)
@@ -331,32 +331,32 @@ Public Class SkyCadPanelExpandButton
         ' The tab tray is repainted because collapsing or expanding a panel changes the space
         ' available to it.
         If ParentMainEditorContainer IsNot Nothing Then ParentMainEditorContainer.ViewTray.ViewTabTray.Invalidate()
-        Dim ThisForm = TryCast(SkyCadControlDisplayTools.GetParentSkyCadForm(Me), SkyCadEditorForm)
+        Dim ThisForm = TryCast(VeltaNoControlDisplayTools.GetParentVeltaNoForm(Me), VeltaNoEditorForm)
         If ThisForm IsNot Nothing Then ThisForm.SetDarkScreenSizeAndTextIfNeeded()
         Me.Invalidate()
     End Sub
 
-    Private Sub SkyCadPanelExpandButton_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+    Private Sub VeltaNoPanelExpandButton_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
         _LinePen.Dispose()
         _LineBrush.Dispose()
     End Sub
 
-    Private Sub SkyCadPanelExpandButton_MouseEnter(sender As Object, e As EventArgs) Handles Me.MouseEnter
+    Private Sub VeltaNoPanelExpandButton_MouseEnter(sender As Object, e As EventArgs) Handles Me.MouseEnter
         MouseOver = True
         Me.Invalidate()
     End Sub
 
-    Private Sub SkyCadPanelExpandButton_MouseLeave(sender As Object, e As EventArgs) Handles Me.MouseLeave
+    Private Sub VeltaNoPanelExpandButton_MouseLeave(sender As Object, e As EventArgs) Handles Me.MouseLeave
         MouseOver = False
         Me.Invalidate()
     End Sub
 
 
-    Private Sub SkyCadPanelExpandButton_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
+    Private Sub VeltaNoPanelExpandButton_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
         Draw(e.Graphics)
     End Sub
 
-    Private Sub SkyCadPanelExpandButton_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
+    Private Sub VeltaNoPanelExpandButton_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
         Me.Invalidate()
     End Sub
 End Class

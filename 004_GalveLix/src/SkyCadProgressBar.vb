@@ -8,7 +8,7 @@ Imports System.Windows.Forms
 ''' Shows progress as a row of dots. Dots are drawn full up to the current one, which grows as Value
 ''' rises.
 ''' </summary>
-Public Class SkyCadProgressBar
+Public Class VeltaNoProgressBar
   Inherits PictureBox
 
   Public Sub New()
@@ -162,7 +162,7 @@ Public Class SkyCadProgressBar
 #End Region
 
 #Region "Drawings"
-  Private Sub SkyCadProgressBar_Paint(ByVal sender As Object, ByVal e As PaintEventArgs) Handles MyBase.Paint
+  Private Sub VeltaNoProgressBar_Paint(ByVal sender As Object, ByVal e As PaintEventArgs) Handles MyBase.Paint
     Draw(e.Graphics)
   End Sub
 #End Region

@@ -1,3 +1,3 @@
-Partial Class SkyCadRibbon
+Partial Class VeltaNoRibbon
 
 End Class

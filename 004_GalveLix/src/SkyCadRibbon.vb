@@ -2,13 +2,13 @@ Imports System.ComponentModel
 Imports System.Drawing.Drawing2D
 Imports ElviNo
 Imports System.Windows.Forms
-Imports ElviNo.SkyCadInterfaces
+Imports ElviNo.VeltaNoInterfaces
 
 
-Public Class SkyCadRibbon
+Public Class VeltaNoRibbon
     Inherits PictureBox
-    Implements SkyCadInterfaces.ISkyCadRibbon
-    Implements SkyCadInterfaces.ISkyCadScrollableControl
+    Implements VeltaNoInterfaces.IVeltaNoRibbon
+    Implements VeltaNoInterfaces.IVeltaNoScrollableControl
 
 #Region "Constants area"
 
@@ -28,7 +28,7 @@ Public Class SkyCadRibbon
     ''' The template is set before initialising, and its setter links ParentRibbon back to this
     ''' ribbon. The parameterless constructor leaves RibbonTemplate as Nothing until it is assigned.
     ''' </summary>
-    Public Sub New(ByVal RibbonTemplate As SkyCadMenuAndRibbonTemplate)
+    Public Sub New(ByVal RibbonTemplate As VeltaNoMenuAndRibbonTemplate)
 
         Me.RibbonTemplate = RibbonTemplate
         InitialiseRibbon()
@@ -52,7 +52,7 @@ Public Class SkyCadRibbon
 
 #Region "Properties"
 
-    Public ReadOnly Property RibbonHeight() As Integer Implements ISkyCadRibbon.RibbonHeight
+    Public ReadOnly Property RibbonHeight() As Integer Implements IVeltaNoRibbon.RibbonHeight
         Get
             Return Me.Height
         End Get
@@ -61,7 +61,7 @@ Public Class SkyCadRibbon
     Private ReadOnly Property ContourBrush() As SolidBrush
         Get
             Select Case True
-                Case SkyCadGlobalStuff.Session.DarkMode = True
+                Case VeltaNoGlobalStuff.Session.DarkMode = True
                     Return _DarkModeContourBrush
             End Select
 
@@ -76,7 +76,7 @@ Public Class SkyCadRibbon
     Private ReadOnly Property ContourPen() As Pen
         Get
             Select Case True
-                Case SkyCadGlobalStuff.Session.DarkMode = True
+                Case VeltaNoGlobalStuff.Session.DarkMode = True
                     Return _DarkModeContourPen
             End Select
 
@@ -102,11 +102,11 @@ Public Class SkyCadRibbon
         End Get
     End Property
 
-    Public Property RibbonTemplate() As SkyCadMenuAndRibbonTemplate
+    Public Property RibbonTemplate() As VeltaNoMenuAndRibbonTemplate
         Get
             Return _RibbonTemplate
         End Get
-        Set(ByVal value As SkyCadMenuAndRibbonTemplate)
+        Set(ByVal value As VeltaNoMenuAndRibbonTemplate)
 
             _RibbonTemplate = value
             _RibbonTemplate.ParentRibbon = Me
@@ -115,7 +115,7 @@ Public Class SkyCadRibbon
 
         End Set
     End Property
-    Private _RibbonTemplate As SkyCadMenuAndRibbonTemplate
+    Private _RibbonTemplate As VeltaNoMenuAndRibbonTemplate
 
     Private ReadOnly Property PreviousMouseDownPosition() As Point
         Get
@@ -141,24 +141,24 @@ Public Class SkyCadRibbon
     End Property
     Private _HitTestPerforming As Boolean
 
-    Public ReadOnly Property RibbonWidth() As Integer Implements ISkyCadRibbon.RibbonWidth
+    Public ReadOnly Property RibbonWidth() As Integer Implements IVeltaNoRibbon.RibbonWidth
         Get
             Return Me.Width
         End Get
     End Property
 
-    Public ReadOnly Property ToolTipHelp() As ToolTip Implements ISkyCadRibbon.ToolTipHelp
+    Public ReadOnly Property ToolTipHelp() As ToolTip Implements IVeltaNoRibbon.ToolTipHelp
         Get
             Return _ToolTipHelp
         End Get
     End Property
     Private _ToolTipHelp As ToolTip
 
-    Public Property PreviousItemHit() As SkyCadRibbonItem Implements ISkyCadRibbon.PreviousItemHit
+    Public Property PreviousItemHit() As VeltaNoRibbonItem Implements IVeltaNoRibbon.PreviousItemHit
         Get
             Return _PreviousItemHit
         End Get
-        Set(ByVal value As SkyCadRibbonItem)
+        Set(ByVal value As VeltaNoRibbonItem)
 
             ' Assigning the same instance again is ignored.
             If value Is _PreviousItemHit Then
@@ -169,9 +169,9 @@ Public Class SkyCadRibbon
 
         End Set
     End Property
-    Private _PreviousItemHit As SkyCadRibbonItem
+    Private _PreviousItemHit As VeltaNoRibbonItem
 
-    Public Property PreviousActiveTabName() As String Implements ISkyCadRibbon.PreviousActiveTabName
+    Public Property PreviousActiveTabName() As String Implements IVeltaNoRibbon.PreviousActiveTabName
         Get
             Return _PreviousActiveTabName
         End Get
@@ -191,24 +191,24 @@ Public Class SkyCadRibbon
         End Get
     End Property
 
-    Public ReadOnly Property ParentSkyCadForm() As ISkyCadUI Implements ISkyCadScrollableControl.ParentSkyCadForm
+    Public ReadOnly Property ParentVeltaNoForm() As IVeltaNoUI Implements IVeltaNoScrollableControl.ParentVeltaNoForm
         Get
-            Return SkyCadControlDisplayTools.GetParentSkyCadForm(Me)
+            Return VeltaNoControlDisplayTools.GetParentVeltaNoForm(Me)
         End Get
     End Property
 
-    Public ReadOnly Property ParentFormIsModal() As Boolean Implements ISkyCadScrollableControl.ParentFormIsModal
+    Public ReadOnly Property ParentFormIsModal() As Boolean Implements IVeltaNoScrollableControl.ParentFormIsModal
         Get
-            Return ParentSkyCadForm.Modal
+            Return ParentVeltaNoForm.Modal
         End Get
     End Property
 
-    Private ReadOnly Property IdleItems() As Dictionary(Of String, SkyCadRibbonItem)
+    Private ReadOnly Property IdleItems() As Dictionary(Of String, VeltaNoRibbonItem)
         Get
             Return _IdleItems
         End Get
     End Property
-    Private _IdleItems As New Dictionary(Of String, SkyCadRibbonItem)
+    Private _IdleItems As New Dictionary(Of String, VeltaNoRibbonItem)
 
     ''' <summary>
     ''' Returns the FunctionCall of the first Active idle item in dictionary order, or "" when none
@@ -217,8 +217,8 @@ Public Class SkyCadRibbon
     Public ReadOnly Property CurrentIdleFunction() As String
         Get
 
-            For Each CurrentIdleItemKeyPair As KeyValuePair(Of String, SkyCadRibbonItem) In IdleItems
-                If CurrentIdleItemKeyPair.Value.Status = SkyCadRibbonItem.Statuses.Active Then
+            For Each CurrentIdleItemKeyPair As KeyValuePair(Of String, VeltaNoRibbonItem) In IdleItems
+                If CurrentIdleItemKeyPair.Value.Status = VeltaNoRibbonItem.Statuses.Active Then
                     Return CurrentIdleItemKeyPair.Value.FunctionCall
                 End If
             Next
@@ -244,7 +244,7 @@ Public Class SkyCadRibbon
     Public ReadOnly Property BottomBackGroundColor() As Color
         Get
             Select Case True
-                Case SkyCadGlobalStuff.Session.DarkMode = True
+                Case VeltaNoGlobalStuff.Session.DarkMode = True
                     Return _DarkModeBottomBackGroundColor
             End Select
 
@@ -258,7 +258,7 @@ Public Class SkyCadRibbon
     Public ReadOnly Property TopBackGroundColor() As Color
         Get
             Select Case True
-                Case SkyCadGlobalStuff.Session.DarkMode = True
+                Case VeltaNoGlobalStuff.Session.DarkMode = True
                     Return _DarkModeTopBackGroundColor
             End Select
 
@@ -267,19 +267,19 @@ Public Class SkyCadRibbon
         End Get
     End Property
 
-    Private ReadOnly Property LeftScrollButton() As SkyCadRibbonScrollButton
+    Private ReadOnly Property LeftScrollButton() As VeltaNoRibbonScrollButton
         Get
             Return _LeftScrollButton
         End Get
     End Property
-    Private _LeftScrollButton As New SkyCadRibbonScrollButton(Me, SkyCadRibbonScrollButton.Orientations.Left)
+    Private _LeftScrollButton As New VeltaNoRibbonScrollButton(Me, VeltaNoRibbonScrollButton.Orientations.Left)
 
-    Private ReadOnly Property RightScrollButton() As SkyCadRibbonScrollButton
+    Private ReadOnly Property RightScrollButton() As VeltaNoRibbonScrollButton
         Get
             Return _RightScrollButton
         End Get
     End Property
-    Private _RightScrollButton As New SkyCadRibbonScrollButton(Me, SkyCadRibbonScrollButton.Orientations.Right)
+    Private _RightScrollButton As New VeltaNoRibbonScrollButton(Me, VeltaNoRibbonScrollButton.Orientations.Right)
 
 #End Region
 
@@ -294,7 +294,7 @@ Public Class SkyCadRibbon
 
         Try
 
-            If SkyCadThreadingProcess.ThreadingInProcess Then
+            If VeltaNoThreadingProcess.ThreadingInProcess Then
                 Exit Sub
             End If
 
@@ -302,10 +302,10 @@ Public Class SkyCadRibbon
 
             'Create the gradient brush to be used to draw the background gradient
             DrawBackGround(RibbonGraphics)
-            RibbonGraphics.DrawPath(ContourPen, SkyCadControlDisplayTools.GetRoundedRectangleGraphicsPath(DisplayedArea, 5))
+            RibbonGraphics.DrawPath(ContourPen, VeltaNoControlDisplayTools.GetRoundedRectangleGraphicsPath(DisplayedArea, 5))
 
             'Draw the tab headers
-            For Each CurrentTab As SkyCadRibbonTab In RibbonTemplate.Tabs
+            For Each CurrentTab As VeltaNoRibbonTab In RibbonTemplate.Tabs
                 CurrentTab.DrawText(RibbonGraphics)
             Next
 
@@ -335,7 +335,7 @@ Public Class SkyCadRibbon
 #End Region
 
 #Region "Working methods area"
-    Public Sub RibbonInvalidate() Implements ISkyCadRibbon.RibbonInvalidate
+    Public Sub RibbonInvalidate() Implements IVeltaNoRibbon.RibbonInvalidate
         Me.Invalidate()
     End Sub
     Public Sub RibbonInvalidate(ByVal InvalidatedArea As Rectangle)
@@ -346,7 +346,7 @@ Public Class SkyCadRibbon
     ''' Called from the ShowTooltip hit test, and its branch follows ToolTipDisplayed. A description
     ''' that is empty or only spaces leaves the short tooltip in place on the second stage.
     ''' </summary>
-    Public Sub SetToolTipText(ByVal ToolTipText As String, ByVal ToolTipDescription As String, ByVal MousePosition As System.Drawing.Point) Implements ISkyCadRibbon.SetToolTipText
+    Public Sub SetToolTipText(ByVal ToolTipText As String, ByVal ToolTipDescription As String, ByVal MousePosition As System.Drawing.Point) Implements IVeltaNoRibbon.SetToolTipText
 
         Try
 
@@ -423,7 +423,7 @@ Public Class SkyCadRibbon
     ''' </summary>
     Public Sub ExecuteShortCutKeys(ByVal PressedKeys As HashSet(Of Integer))
 
-        Dim NewSignaledItem As SkyCadRibbonItem
+        Dim NewSignaledItem As VeltaNoRibbonItem
 
         NewSignaledItem = RibbonTemplate.GetRibbonItemByKeysPressed(PressedKeys)
 
@@ -435,7 +435,7 @@ Public Class SkyCadRibbon
 
     End Sub
 
-    Public Function IsIdleItem(ByVal RibbonItem As SkyCadRibbonItem) As Boolean
+    Public Function IsIdleItem(ByVal RibbonItem As VeltaNoRibbonItem) As Boolean
 
         If IdleItems.ContainsKey(RibbonItem.FunctionCall) Then
             Return True
@@ -446,8 +446,8 @@ Public Class SkyCadRibbon
     End Function
     Public Sub ResetIdleFunctions()
 
-        For Each CurrentIdleItemKeyPair As KeyValuePair(Of String, SkyCadRibbonItem) In IdleItems
-            CurrentIdleItemKeyPair.Value.Status = SkyCadRibbonItem.Statuses.Inactive
+        For Each CurrentIdleItemKeyPair As KeyValuePair(Of String, VeltaNoRibbonItem) In IdleItems
+            CurrentIdleItemKeyPair.Value.Status = VeltaNoRibbonItem.Statuses.Inactive
         Next
 
     End Sub
@@ -455,14 +455,14 @@ Public Class SkyCadRibbon
     ''' Idle items are keyed by FunctionCall. A later item with the same FunctionCall is ignored,
     ''' and the first one stays.
     ''' </summary>
-    Public Sub AddToIdleItems(ByVal RibbonItem As SkyCadRibbonItem)
+    Public Sub AddToIdleItems(ByVal RibbonItem As VeltaNoRibbonItem)
 
         If Not IdleItems.ContainsKey(RibbonItem.FunctionCall) Then
             IdleItems.Add(RibbonItem.FunctionCall, RibbonItem)
         End If
 
     End Sub
-    Public Function GetIdleItemByFunctionCall(ByVal FunctionCall As String) As SkyCadRibbonItem
+    Public Function GetIdleItemByFunctionCall(ByVal FunctionCall As String) As VeltaNoRibbonItem
 
         If IdleItems.ContainsKey(FunctionCall) Then
             Return IdleItems(FunctionCall)
@@ -473,8 +473,8 @@ Public Class SkyCadRibbon
     End Function
     Public Function GetCurrentIdleFunction() As String
 
-        For Each CurrentIdleItemKeyPair As KeyValuePair(Of String, SkyCadRibbonItem) In IdleItems
-            If CurrentIdleItemKeyPair.Value.Status = SkyCadRibbonItem.Statuses.Active Then
+        For Each CurrentIdleItemKeyPair As KeyValuePair(Of String, VeltaNoRibbonItem) In IdleItems
+            If CurrentIdleItemKeyPair.Value.Status = VeltaNoRibbonItem.Statuses.Active Then
                 Return CurrentIdleItemKeyPair.Value.FunctionCall
             End If
         Next
@@ -507,7 +507,7 @@ Public Class SkyCadRibbon
 
             Select Case True
 
-                Case SkyCadGlobalStuff.Session.ShowRibbonItemTexts = True
+                Case VeltaNoGlobalStuff.Session.ShowRibbonItemTexts = True
                     FontSize = 75
 
                 Case Else
@@ -515,7 +515,7 @@ Public Class SkyCadRibbon
 
             End Select
 
-            Using ReferenceRibbonItemTextFont As New Font(SkyCadGlobalStuff.Session.PrivateFonts.Families(0), FontSize)
+            Using ReferenceRibbonItemTextFont As New Font(VeltaNoGlobalStuff.Session.PrivateFonts.Families(0), FontSize)
                 Dim ReferenceTextMeasure As Size = TextRenderer.MeasureText("TEST", ReferenceRibbonItemTextFont)
                 _ReferenceTextHeight = ReferenceTextMeasure.Height
             End Using
@@ -582,7 +582,7 @@ Public Class SkyCadRibbon
     ''' The scroll buttons own their own timers, and those are released here together with the pens,
     ''' brushes, hover timer and tooltip.
     ''' </summary>
-    Private Sub SkyCadRibbon_V2_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+    Private Sub VeltaNoRibbon_V2_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
 
         'Dispose the tooltiphelp
         If _ToolTipHelp IsNot Nothing Then
@@ -609,9 +609,9 @@ Public Class SkyCadRibbon
 
     End Sub
 
-    Private Sub SkyCadRibbon_V2_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
+    Private Sub VeltaNoRibbon_V2_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
 
-        If SkyCadThreadingProcess.ThreadingInProcess Then
+        If VeltaNoThreadingProcess.ThreadingInProcess Then
             Exit Sub
         End If
 
@@ -619,12 +619,12 @@ Public Class SkyCadRibbon
 
         ' Preform hit test
         If Not RibbonTemplate Is Nothing Then
-            RibbonTemplate.HitTest(e.Location, SkyCadMenuAndRibbonTemplate.SkyCadRibbonMouseActions.Click)
+            RibbonTemplate.HitTest(e.Location, VeltaNoMenuAndRibbonTemplate.VeltaNoRibbonMouseActions.Click)
         End If
 
     End Sub
 
-    Private Sub SkyCadRibbon_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.MouseLeave
+    Private Sub VeltaNoRibbon_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.MouseLeave
 
         If RibbonTemplate IsNot Nothing Then
 
@@ -644,16 +644,16 @@ Public Class SkyCadRibbon
 
     End Sub
 
-    Private Sub SkyCadRibbon_V2_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
+    Private Sub VeltaNoRibbon_V2_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
 
         Try
 
-            If SkyCadThreadingProcess.ThreadingInProcess Then
+            If VeltaNoThreadingProcess.ThreadingInProcess Then
                 Exit Sub
             End If
 
-            If Not ParentSkyCadForm Is Nothing Then
-                ParentSkyCadForm.ControlUnderMouse = Me
+            If Not ParentVeltaNoForm Is Nothing Then
+                ParentVeltaNoForm.ControlUnderMouse = Me
             End If
 
             ' A MouseMove without a position change must not reach ResetHover, or it would hide
@@ -680,7 +680,7 @@ Public Class SkyCadRibbon
                 ' While the mouse is captured, for example with a button held, items get no
                 ' mouse-over state.
                 If Me.Capture = False Then
-                    RibbonTemplate.HitTest(e.Location, SkyCadMenuAndRibbonTemplate.SkyCadRibbonMouseActions.MouseOver)
+                    RibbonTemplate.HitTest(e.Location, VeltaNoMenuAndRibbonTemplate.VeltaNoRibbonMouseActions.MouseOver)
                 End If
 
             End If
@@ -690,9 +690,9 @@ Public Class SkyCadRibbon
 
     End Sub
 
-    Private Sub SkyCadRibbon_V2_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
+    Private Sub VeltaNoRibbon_V2_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
 
-        If SkyCadThreadingProcess.ThreadingInProcess Then
+        If VeltaNoThreadingProcess.ThreadingInProcess Then
             Exit Sub
         End If
 
@@ -702,20 +702,20 @@ Public Class SkyCadRibbon
         End If
 
         'HitTest
-        RibbonTemplate.HitTest(e.Location, SkyCadMenuAndRibbonTemplate.SkyCadRibbonMouseActions.MouseUp)
+        RibbonTemplate.HitTest(e.Location, VeltaNoMenuAndRibbonTemplate.VeltaNoRibbonMouseActions.MouseUp)
 
     End Sub
 
-    Private Sub SkyCadRibbon_V2_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+    Private Sub VeltaNoRibbon_V2_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
 
         Draw(e.Graphics)
 
     End Sub
 
-    Private Sub SkyCadRibbon_V2_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.SizeChanged
+    Private Sub VeltaNoRibbon_V2_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.SizeChanged
         ' Clips the control to the rounded outline with radius 5. Pixels in the corners are
         ' neither painted nor hit-tested. The region is rebuilt on every resize.
-        Me.Region = New Region(SkyCadControlDisplayTools.GetRoundedRectangleGraphicsPath(Me.DisplayRectangle, 5))
+        Me.Region = New Region(VeltaNoControlDisplayTools.GetRoundedRectangleGraphicsPath(Me.DisplayRectangle, 5))
     End Sub
 
     ''' <summary>
@@ -739,7 +739,7 @@ Public Class SkyCadRibbon
 
             'Preform hit test
             If Not RibbonTemplate Is Nothing Then
-                RibbonTemplate.HitTest(PreviousMouseMovePosition, SkyCadMenuAndRibbonTemplate.SkyCadRibbonMouseActions.ShowTooltip)
+                RibbonTemplate.HitTest(PreviousMouseMovePosition, VeltaNoMenuAndRibbonTemplate.VeltaNoRibbonMouseActions.ShowTooltip)
             End If
 
             If Me.ToolTipDisplayed = False Then
@@ -754,7 +754,7 @@ Public Class SkyCadRibbon
         End If
     End Sub
 
-    Public Sub ReactToMouseScroll(ByVal e As MouseEventArgs) Implements ISkyCadScrollableControl.ReactToMouseScroll
+    Public Sub ReactToMouseScroll(ByVal e As MouseEventArgs) Implements IVeltaNoScrollableControl.ReactToMouseScroll
 
         If RibbonTemplate Is Nothing Then
             Exit Sub

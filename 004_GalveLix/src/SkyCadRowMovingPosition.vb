@@ -9,10 +9,10 @@ Imports ElviNo
 ''' Tracks the rows just above and below the cursor while a row header is dragged, and draws the
 ''' drop line between them.
 ''' </summary>
-Public Class SkyCadRowMovingPosition
+Public Class VeltaNoRowMovingPosition
 
 #Region "Contructor"
-  Public Sub New(ByVal ParentTreeView As SkyCadTreeView)
+  Public Sub New(ByVal ParentTreeView As VeltaNoTreeView)
     MyBase.New()
     _ParentTreeView = ParentTreeView
   End Sub
@@ -20,24 +20,24 @@ Public Class SkyCadRowMovingPosition
 
 #Region "Variables"
   Private Const cstPositionLineOffSet As Integer = 4
-  Private _RowOver As SkyCadGridRowHeader
-  Private _RowUnder As SkyCadGridRowHeader
-  Private _ParentTreeView As SkyCadTreeView
+  Private _RowOver As VeltaNoGridRowHeader
+  Private _RowUnder As VeltaNoGridRowHeader
+  Private _ParentTreeView As VeltaNoTreeView
   Private _PositionLine As List(Of Point)
 #End Region
 
 #Region "Properties"
-  Public ReadOnly Property RowOver() As SkyCadGridRowHeader
+  Public ReadOnly Property RowOver() As VeltaNoGridRowHeader
     Get
       Return _RowOver
     End Get
   End Property
-  Public ReadOnly Property RowUnder() As SkyCadGridRowHeader
+  Public ReadOnly Property RowUnder() As VeltaNoGridRowHeader
     Get
       Return _RowUnder
     End Get
   End Property
-  Public ReadOnly Property ParentTreeView() As SkyCadTreeView
+  Public ReadOnly Property ParentTreeView() As VeltaNoTreeView
     Get
       Return _ParentTreeView
     End Get
@@ -72,7 +72,7 @@ Public Class SkyCadRowMovingPosition
   ''' rows cleared.
   ''' </summary>
   Public Function Reset(ByVal CursorPosition As Point) As Boolean
-    Dim DraggedHeader As SkyCadGridRowHeader = TryCast(SkyCadGlobalStuff.Session.DraggedGridItem, SkyCadGridRowHeader)
+    Dim DraggedHeader As VeltaNoGridRowHeader = TryCast(VeltaNoGlobalStuff.Session.DraggedGridItem, VeltaNoGridRowHeader)
     If DraggedHeader Is Nothing Then
       Me._RowOver = Nothing
       Me._RowUnder = Nothing
@@ -86,12 +86,12 @@ Public Class SkyCadRowMovingPosition
     ' Probing 5 pixels above and below the cursor finds the rows on each side of the gap it points
     ' at.
     Dim OverPosition As New Point(CursorPosition.X, CursorPosition.Y - 5)
-    Me._RowOver = TryCast(Me.ParentTreeView.HitTest(OverPosition), SkyCadGridRowHeader)
+    Me._RowOver = TryCast(Me.ParentTreeView.HitTest(OverPosition), VeltaNoGridRowHeader)
     ' Rows without a source object, and rows from another query, are not drop targets.
-    If Me.RowOver IsNot Nothing AndAlso Me.RowOver.SourceSkyCadObject Is Nothing Then Me._RowOver = Nothing
+    If Me.RowOver IsNot Nothing AndAlso Me.RowOver.SourceVeltaNoObject Is Nothing Then Me._RowOver = Nothing
     Dim UnderPosition As New Point(CursorPosition.X, CursorPosition.Y + 5)
-    Me._RowUnder = TryCast(Me.ParentTreeView.HitTest(UnderPosition), SkyCadGridRowHeader)
-    If Me.RowUnder IsNot Nothing AndAlso Me.RowUnder.SourceSkyCadObject Is Nothing Then Me._RowUnder = Nothing
+    Me._RowUnder = TryCast(Me.ParentTreeView.HitTest(UnderPosition), VeltaNoGridRowHeader)
+    If Me.RowUnder IsNot Nothing AndAlso Me.RowUnder.SourceVeltaNoObject Is Nothing Then Me._RowUnder = Nothing
     If Me.RowOver IsNot Nothing Then
       If Not DraggedHeader.ParentRow.ParentQuery Is Me.RowOver.ParentRow.ParentQuery Then Me._RowOver = Nothing
     End If
@@ -105,7 +105,7 @@ Public Class SkyCadRowMovingPosition
       Me._RowUnder = Nothing
       Return False
     End If
-    Dim LastHitItem As SkyCadGridRowHeader = Nothing
+    Dim LastHitItem As VeltaNoGridRowHeader = Nothing
     Select Case Me.RowOver IsNot Nothing
       Case True
         LastHitItem = Me.RowOver
@@ -156,11 +156,11 @@ Public Class SkyCadRowMovingPosition
   ''' The object the dragged row goes before. It is Nothing when only a row above is known, or when
   ''' there is no position.
   ''' </summary>
-  Public Function GetPositionBefore() As SkyCadObject
-    Dim PositionBefore As SkyCadObject = Nothing
+  Public Function GetPositionBefore() As VeltaNoObject
+    Dim PositionBefore As VeltaNoObject = Nothing
     Select Case Me.RowUnder IsNot Nothing
       Case True
-        PositionBefore = Me.RowUnder.SourceSkyCadObject
+        PositionBefore = Me.RowUnder.SourceVeltaNoObject
       Case Me.RowOver IsNot Nothing
         PositionBefore = Nothing
     End Select

@@ -3,15 +3,15 @@ Option Infer Off
 
 Imports System.Windows.Forms
 Imports System.Drawing.Drawing2D
-Imports ElviNo.SkyCadGlobalStuff
+Imports ElviNo.VeltaNoGlobalStuff
 Imports System.Threading.Thread
-Public Class SkyCadScrollBar
+Public Class VeltaNoScrollBar
     Inherits PictureBox
 
-    Private WithEvents _ParentSkyCadContainer As SkyCadContainer
-    Private ReadOnly Property ParentSkyCadContainer As SkyCadContainer
+    Private WithEvents _ParentVeltaNoContainer As VeltaNoContainer
+    Private ReadOnly Property ParentVeltaNoContainer As VeltaNoContainer
         Get
-            Return _ParentSkyCadContainer
+            Return _ParentVeltaNoContainer
         End Get
     End Property
 
@@ -26,16 +26,16 @@ Public Class SkyCadScrollBar
             Return _Ratio
         End Get
         Set(value As Double)
-            If ParentSkyCadContainer Is Nothing Then Exit Property
-            If ParentSkyCadContainer.ParentForm Is Nothing Then Exit Property
-            If ParentSkyCadContainer.ParentForm.WindowState = FormWindowState.Minimized Then Exit Property
+            If ParentVeltaNoContainer Is Nothing Then Exit Property
+            If ParentVeltaNoContainer.ParentForm Is Nothing Then Exit Property
+            If ParentVeltaNoContainer.ParentForm.WindowState = FormWindowState.Minimized Then Exit Property
             If value = _Ratio Then Exit Property
             Dim OldRatio As Double = _Ratio
             _Ratio = value
 
             If _Ratio >= 1 Then
                 Me.Hide()
-                ParentSkyCadContainer.ParentForm.ResumeLayout(True)
+                ParentVeltaNoContainer.ParentForm.ResumeLayout(True)
             Else
                 Me.Show()
                 If _Ratio <= 0 Then _Ratio = OldRatio
@@ -118,7 +118,7 @@ Public Class SkyCadScrollBar
         ' skips its work while Slider is Nothing.
         Me.ScrollBarWidth = ScrollBarwidth
 
-        Me._Slider = New SkyCadSlider()
+        Me._Slider = New VeltaNoSlider()
         Me.Controls.Add(Me._Slider)
 
         Me.BorderStyle = Windows.Forms.BorderStyle.None
@@ -173,8 +173,8 @@ Public Class SkyCadScrollBar
 
 
 
-    Private WithEvents _Slider As SkyCadScrollBar.SkyCadSlider
-    Private ReadOnly Property Slider() As SkyCadSlider
+    Private WithEvents _Slider As VeltaNoScrollBar.VeltaNoSlider
+    Private ReadOnly Property Slider() As VeltaNoSlider
         Get
             Return Me._Slider
         End Get
@@ -213,7 +213,7 @@ Public Class SkyCadScrollBar
                 _StandardBackgroundColor = Drawing.Color.FromArgb(&HFFF5F5F5)
                 _DarkModeBackgroundColor = Drawing.Color.FromArgb(&HFF787878)
             End If
-            Select Case ElviNo.SkyCadGlobalStuff.Session.DarkMode
+            Select Case ElviNo.VeltaNoGlobalStuff.Session.DarkMode
                 Case True
                     Return _DarkModeBackgroundColor
             End Select
@@ -304,12 +304,12 @@ Public Class SkyCadScrollBar
 #Region "Events"
     'Mouse
 
-    Private Sub SkyCadScrollBar_MouseDown(sender As Object, e As MouseEventArgs) Handles MyBase.MouseDown
+    Private Sub VeltaNoScrollBar_MouseDown(sender As Object, e As MouseEventArgs) Handles MyBase.MouseDown
         Me.LargeMovingClicked(e)
     End Sub
 
     'Paint
-    Private Sub SkyCadScrollBar_Paint(sender As Object, e As PaintEventArgs) Handles MyBase.Paint
+    Private Sub VeltaNoScrollBar_Paint(sender As Object, e As PaintEventArgs) Handles MyBase.Paint
         ' BackColor is assigned only when it differs, because setting it repaints the control and
         ' would otherwise queue a paint from every paint.
         If Me.BackColor <> Me.BackGroundColor Then Me.BackColor = Me.BackGroundColor
@@ -326,7 +326,7 @@ Public Class SkyCadScrollBar
     End Sub
 
     'Size
-    Private Sub SkyCadScrollBar_SizeChanged(sender As Object, e As EventArgs) Handles MyBase.SizeChanged
+    Private Sub VeltaNoScrollBar_SizeChanged(sender As Object, e As EventArgs) Handles MyBase.SizeChanged
         Select Case Me.Orientation
             Case Orientations.Horizontal
                 Me.ScrollBarWidth = Me.Height
@@ -344,16 +344,16 @@ Public Class SkyCadScrollBar
     End Sub
 
     'Visibility
-    Private Sub SkyCadScrollBar_ParentChanged(sender As Object, e As EventArgs) Handles MyBase.ParentChanged
+    Private Sub VeltaNoScrollBar_ParentChanged(sender As Object, e As EventArgs) Handles MyBase.ParentChanged
         If Me.Parent Is Nothing Then Exit Sub
-        ' Only a SkyCadContainer or a subclass is kept. Another parent leaves the previous
+        ' Only a VeltaNoContainer or a subclass is kept. Another parent leaves the previous
         ' container reference in place, and Ratio depends on it.
-        If Me.Parent.GetType Is GetType(GalveLix.SkyCadContainer) _
-                Or Me.Parent.GetType.IsSubclassOf(GetType(GalveLix.SkyCadContainer)) Then _
-            Me._ParentSkyCadContainer = Me.Parent
+        If Me.Parent.GetType Is GetType(GalveLix.VeltaNoContainer) _
+                Or Me.Parent.GetType.IsSubclassOf(GetType(GalveLix.VeltaNoContainer)) Then _
+            Me._ParentVeltaNoContainer = Me.Parent
     End Sub
 
-    Private Sub SkyCadScrollBar_VisibleChanged(sender As Object, e As EventArgs) Handles MyBase.VisibleChanged
+    Private Sub VeltaNoScrollBar_VisibleChanged(sender As Object, e As EventArgs) Handles MyBase.VisibleChanged
         If Me.Visible = False Then
             ' Position clamps -1 to 0, so hiding and showing both reset the slider to the start.
             ' Unless ExternalMove is set, both report the change.
@@ -367,17 +367,17 @@ Public Class SkyCadScrollBar
 
 #Region "Slider"
 
-    Private Class SkyCadSlider
+    Private Class VeltaNoSlider
         Inherits PictureBox
 
         Private Const cstSliderPadding As Integer = 3
 
 #Region "Properties"
 
-        Public ReadOnly Property ParentScrollBar() As SkyCadScrollBar
+        Public ReadOnly Property ParentScrollBar() As VeltaNoScrollBar
             Get
 
-                Dim TMPScrollBar As SkyCadScrollBar = Nothing
+                Dim TMPScrollBar As VeltaNoScrollBar = Nothing
                 If Me.Parent IsNot Nothing Then TMPScrollBar = Me.Parent
                 Return TMPScrollBar
             End Get
@@ -509,13 +509,13 @@ Public Class SkyCadScrollBar
                 Case Orientations.Horizontal
                     Me.Width = SliderLenght
                     Me.Height = SliderWidth
-                    SliderLineBrush = New TextureBrush(SkyCadForm.UIIcons("HorizontalScrollBarSliderBackGround"))
+                    SliderLineBrush = New TextureBrush(VeltaNoForm.UIIcons("HorizontalScrollBarSliderBackGround"))
                     Start = New Point(HalfSliderWidth, HalfSliderWidth)
                     [End] = New Point(Me.SliderLenght - HalfSliderWidth, HalfSliderWidth)
                 Case Orientations.Vertical
                     Me.Width = SliderWidth
                     Me.Height = SliderLenght
-                    SliderLineBrush = New TextureBrush(SkyCadForm.UIIcons("VerticalScrollBarSliderBackGround"))
+                    SliderLineBrush = New TextureBrush(VeltaNoForm.UIIcons("VerticalScrollBarSliderBackGround"))
                     Start = New Point(HalfSliderWidth, HalfSliderWidth)
                     [End] = New Point(HalfSliderWidth, Me.SliderLenght - HalfSliderWidth)
             End Select
@@ -623,10 +623,10 @@ Public Class SkyCadScrollBar
             ' 150 = 0.04.
             Me.Position += movement / (Me.ParentScrollBar.ScrollBarLength - Me.SliderLenght)
         End Sub
-        Private Sub SkyCadSlider_MouseDown(sender As Object, e As MouseEventArgs) Handles Me.MouseDown
+        Private Sub VeltaNoSlider_MouseDown(sender As Object, e As MouseEventArgs) Handles Me.MouseDown
             Me.OldMousePosition = e.Location
         End Sub
-        Private Sub SkyCadSlider_MouseMove(sender As Object, e As MouseEventArgs) Handles Me.MouseMove
+        Private Sub VeltaNoSlider_MouseMove(sender As Object, e As MouseEventArgs) Handles Me.MouseMove
             ' Capture is only held while a mouse button pressed on the slider is down, so plain
             ' hovering does not drag.
             If Me.Capture = False Then Exit Sub
@@ -638,7 +638,7 @@ Public Class SkyCadScrollBar
 
         End Sub
         'Dock
-        Private Sub SkyCadSlider_ParentChanged(sender As Object, e As EventArgs) Handles Me.ParentChanged
+        Private Sub VeltaNoSlider_ParentChanged(sender As Object, e As EventArgs) Handles Me.ParentChanged
             ' The slider starts out filling the parent, offset by 1 px. Draw sets its real size on
             ' the first paint.
             Me.Width = Me.ParentScrollBar.Width

@@ -1,7 +1,7 @@
 Imports ElviNo
-Imports ElviNo.SkyCadInterfaces
+Imports ElviNo.VeltaNoInterfaces
 
-Public Class SkyCadStatusBar
+Public Class VeltaNoStatusBar
     Inherits PictureBox
 
     Private _TopPadding As New PictureBox
@@ -16,9 +16,9 @@ Public Class SkyCadStatusBar
             Return _SubContainer
         End Get
     End Property
-    Private ReadOnly Property ParentSkyCadForm As SkyCadForm
+    Private ReadOnly Property ParentVeltaNoForm As VeltaNoForm
         Get
-            Return SkyCadControlDisplayTools.GetParentSkyCadForm(Me)
+            Return VeltaNoControlDisplayTools.GetParentVeltaNoForm(Me)
         End Get
     End Property
 
@@ -71,12 +71,12 @@ Public Class SkyCadStatusBar
         End Set
     End Property
     Private Property IdleFunctionPath As New Drawing2D.GraphicsPath
-    Private _LastSelectedItem As ISkyCadUIItem
-    Public Property LastSelectedItem As ISkyCadUIItem
+    Private _LastSelectedItem As IVeltaNoUIItem
+    Public Property LastSelectedItem As IVeltaNoUIItem
         Get
             Return _LastSelectedItem
         End Get
-        Set(value As ISkyCadUIItem)
+        Set(value As IVeltaNoUIItem)
             _LastSelectedItem = value
             ResetSelectedItemPath()
         End Set
@@ -104,17 +104,17 @@ Public Class SkyCadStatusBar
     Private Property YCoordinatesXPosition As Integer
     Private Property YCoordinatesValuePath As New Drawing2D.GraphicsPath
     Private Property CurrentDPmm As Double
-    Private _ParentForm As SkyCadForm
-    Private _ParentExplorer As SkyCadExplorerForm
-    Private ReadOnly Property ParentExplorer As SkyCadExplorerForm
+    Private _ParentForm As VeltaNoForm
+    Private _ParentExplorer As VeltaNoExplorerForm
+    Private ReadOnly Property ParentExplorer As VeltaNoExplorerForm
         Get
             ' The lookup runs only while _ParentForm is Nothing. After that the cached explorer,
             ' or Nothing, is reused. A failed lookup returns Nothing, which lets the coordinates
             ' and zoom be drawn.
             Try
                 If _ParentForm Is Nothing Then
-                    _ParentForm = ParentSkyCadForm
-                    _ParentExplorer = TryCast(_ParentForm, SkyCadExplorerForm)
+                    _ParentForm = ParentVeltaNoForm
+                    _ParentExplorer = TryCast(_ParentForm, VeltaNoExplorerForm)
                 End If
                 Return _ParentExplorer
             Catch ex As Exception
@@ -151,7 +151,7 @@ Public Class SkyCadStatusBar
         Try
             DrawIdleFunctionName(StatusBarGraphics)
             DrawSelectedItemLabel(StatusBarGraphics)
-            Dim CurrentView = TryCast(ParentSkyCadForm.GetDisplayedView, RalraRia.SkyCadView)
+            Dim CurrentView = TryCast(ParentVeltaNoForm.GetDisplayedView, RalraRia.VeltaNoView)
             If CurrentView Is Nothing Then Exit Sub
             ' The idle function and selected item are already drawn. Coordinates and zoom follow
             ' only when a view with a shown, enabled graphical display exists.
@@ -174,7 +174,7 @@ Public Class SkyCadStatusBar
         StatusBarGraphics.FillPath(FontBrush, XCoordinatesValuePath)
         StatusBarGraphics.FillPath(FontBrush, YCoordinatesValuePath)
     End Sub
-    Private Sub DrawZoomValue(StatusBarGraphics As Graphics, CurrentView As RalraRia.SkyCadView)
+    Private Sub DrawZoomValue(StatusBarGraphics As Graphics, CurrentView As RalraRia.VeltaNoView)
         If ParentExplorer IsNot Nothing Then Exit Sub
         StatusBarGraphics.FillPath(FontBrush, ZoomValuePath)
     End Sub
@@ -190,7 +190,7 @@ Public Class SkyCadStatusBar
             Case Else
                 ' A non-empty value needs a parent form with a ribbon. The result of the lookup is
                 ' used without a Nothing check.
-                Dim Item = ParentSkyCadForm.FormRibbon.GetIdleItemByFunctionCall(LastIdleFunction)
+                Dim Item = ParentVeltaNoForm.FormRibbon.GetIdleItemByFunctionCall(LastIdleFunction)
                 ItemName = Item.ItemText(True)
         End Select
         Dim CombinedString = ItemLabel + ItemName
@@ -206,9 +206,9 @@ Public Class SkyCadStatusBar
         ' The label is shown only when the item, its source object and that object's RefreshObject
         ' are all set. Otherwise "None" is shown.
         If LastSelectedItem IsNot Nothing AndAlso
-            LastSelectedItem.SourceSkyCadObject IsNot Nothing AndAlso
-            LastSelectedItem.SourceSkyCadObject.RefreshObject IsNot Nothing Then
-            ItemName = LastSelectedItem.SourceSkyCadObject.DisplayedLabel(False)
+            LastSelectedItem.SourceVeltaNoObject IsNot Nothing AndAlso
+            LastSelectedItem.SourceVeltaNoObject.RefreshObject IsNot Nothing Then
+            ItemName = LastSelectedItem.SourceVeltaNoObject.DisplayedLabel(False)
         Else
             ItemName = "None"
         End If
@@ -237,7 +237,7 @@ Public Class SkyCadStatusBar
     End Sub
     Private Sub ResetXCoordinatesPath()
         Dim ItemLabel As String = "X: "
-        Dim ItemValue As String = SkyCadSetting.ConvertMeasurementAccordingToProjectUnit(LastAdjustedXMousePosition.ToString, True)
+        Dim ItemValue As String = VeltaNoSetting.ConvertMeasurementAccordingToProjectUnit(LastAdjustedXMousePosition.ToString, True)
         Dim CombinedString = ItemLabel + ItemValue
         XCoordinatesValuePath.Reset()
         XCoordinatesValuePath.AddString(CombinedString, SubContainer.Font.FontFamily, FontStyle, SubContainer.Font.Size, New Point(XCoordinatesXPosition, 2), StringFormat)
@@ -245,7 +245,7 @@ Public Class SkyCadStatusBar
     End Sub
     Private Sub ResetYCoordinatesPath()
         Dim ItemLabel As String = "Y: "
-        Dim ItemValue As String = SkyCadSetting.ConvertMeasurementAccordingToProjectUnit(LastAdjustedYMousePosition.ToString, True)
+        Dim ItemValue As String = VeltaNoSetting.ConvertMeasurementAccordingToProjectUnit(LastAdjustedYMousePosition.ToString, True)
         Dim CombinedString = ItemLabel + ItemValue
         YCoordinatesValuePath.Reset()
         YCoordinatesValuePath.AddString(CombinedString, SubContainer.Font.FontFamily, FontStyle, SubContainer.Font.Size, New Point(YCoordinatesXPosition, 2), StringFormat)
@@ -259,7 +259,7 @@ Public Class SkyCadStatusBar
         Draw(e.Graphics)
     End Sub
 
-    Private Sub SkyCadStatusBar_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+    Private Sub VeltaNoStatusBar_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
         If FontBrush IsNot Nothing Then FontBrush.Dispose()
         If IdleFunctionPath IsNot Nothing Then IdleFunctionPath.Dispose()
         If SelectedItemPath IsNot Nothing Then SelectedItemPath.Dispose()
@@ -268,7 +268,7 @@ Public Class SkyCadStatusBar
         If YCoordinatesValuePath IsNot Nothing Then YCoordinatesValuePath.Dispose()
     End Sub
 
-    Private Sub SkyCadStatusBar_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
+    Private Sub VeltaNoStatusBar_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
         ' These offsets are read only when a path is next rebuilt, and paths already built keep
         ' their old position. Zoom sits 400 px, X 200 px and Y 100 px from the right edge.
         ZoomValueXPosition = Me.Width - 400

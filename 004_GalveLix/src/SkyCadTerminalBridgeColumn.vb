@@ -5,10 +5,10 @@ Option Infer Off
 Imports System.Drawing
 Imports System.Drawing.Drawing2D
 
-Public Class SkyCadTerminalBridgeColumn
-  Inherits SkyCadGridColumn
+Public Class VeltaNoTerminalBridgeColumn
+  Inherits VeltaNoGridColumn
 
-  Public Sub New(ByVal ParentQuery As SkyCadGridRowExecutedQuery, ByVal Name As String, ByVal ColumnIndex As Integer, Optional ByVal HeaderText As String = "")
+  Public Sub New(ByVal ParentQuery As VeltaNoGridRowExecutedQuery, ByVal Name As String, ByVal ColumnIndex As Integer, Optional ByVal HeaderText As String = "")
     MyBase.New(ParentQuery, Name, ColumnIndex, HeaderText)
   End Sub
 
@@ -50,8 +50,8 @@ Public Class SkyCadTerminalBridgeColumn
     End Get
   End Property
 
-  Private _BridgeIndexer As New SkyCadBridgeLineIndexer(Me)
-  Private ReadOnly Property BridgeIndexer() As SkyCadBridgeLineIndexer
+  Private _BridgeIndexer As New VeltaNoBridgeLineIndexer(Me)
+  Private ReadOnly Property BridgeIndexer() As VeltaNoBridgeLineIndexer
     Get
       Return _BridgeIndexer
     End Get
@@ -67,26 +67,26 @@ Public Class SkyCadTerminalBridgeColumn
   ''' shares a Top takes the next free key. The cache is rebuilt only when the cell count changes,
   ''' so rows moved without changing the count keep the old order.
   ''' </summary>
-  Public Overrides ReadOnly Property Cells() As System.Collections.Generic.List(Of SkyCadGridCell)
+  Public Overrides ReadOnly Property Cells() As System.Collections.Generic.List(Of VeltaNoGridCell)
     Get
       If Me._OrderedCells Is Nothing OrElse Not Me._Cells.Count = Me._OrderedCells.Count Then
-        Me._OrderedCells = New List(Of SkyCadGridCell)
-        Dim OrderCells As New SortedList(Of Integer, SkyCadGridCell)
-        For Each Cell As SkyCadGridCell In Me._Cells
+        Me._OrderedCells = New List(Of VeltaNoGridCell)
+        Dim OrderCells As New SortedList(Of Integer, VeltaNoGridCell)
+        For Each Cell As VeltaNoGridCell In Me._Cells
           Dim Index As Integer = Cell.ParentRow.Top
           While OrderCells.ContainsKey(Index)
             Index += 1
           End While
           OrderCells.Add(Index, Cell)
         Next
-        For Each Node As KeyValuePair(Of Integer, SkyCadGridCell) In OrderCells
+        For Each Node As KeyValuePair(Of Integer, VeltaNoGridCell) In OrderCells
           Me._OrderedCells.Add(Node.Value)
         Next
       End If
       Return Me._OrderedCells
     End Get
   End Property
-  Public Sub DefineBridgeLines(ByVal TerminalLevelGridCell As SkyCadGridCell, ByVal ThroughRefresh As Boolean)
+  Public Sub DefineBridgeLines(ByVal TerminalLevelGridCell As VeltaNoGridCell, ByVal ThroughRefresh As Boolean)
     Me.BridgeIndexer.SetBridgeLinesForCell(TerminalLevelGridCell, ThroughRefresh)
   End Sub
   ''' <summary>
@@ -95,14 +95,14 @@ Public Class SkyCadTerminalBridgeColumn
   ''' </summary>
   Public Sub SetBridgeLinesForCells()
     If Me.BridgeIndexer IsNot Nothing Then BridgeIndexer.Clear()
-    For Each GridCell As SkyCadGridCell In Me.Cells
+    For Each GridCell As VeltaNoGridCell In Me.Cells
       If GridCell.ParentRow Is Nothing Then Continue For
       GridCell.BridgeLines.Clear()
       Me.DefineBridgeLines(GridCell, False)
     Next
   End Sub
   Public Sub DrawBridgeLinesForCells(ByVal GridGraphics As System.Drawing.Graphics)
-    For Each GridCell As SkyCadGridCell In Me.Cells
+    For Each GridCell As VeltaNoGridCell In Me.Cells
       GridCell.DrawBridgeLines(GridGraphics, True)
     Next
   End Sub

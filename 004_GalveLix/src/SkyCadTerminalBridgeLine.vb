@@ -8,14 +8,14 @@ Imports System.Drawing.Drawing2D
 ''' <summary>
 ''' One vertical bridge segment in one cell, drawn in lane Index, with an optional dot.
 ''' </summary>
-Public Class SkyCadTerminalBridgeLine
+Public Class VeltaNoTerminalBridgeLine
 
 #Region "Constructor"
   ''' <summary>
   ''' The line adds itself to the cell's list here, so creating it is enough to register it with the
   ''' cell.
   ''' </summary>
-  Public Sub New(ByVal ParentCell As SkyCadGridCell, ByVal Index As Integer)
+  Public Sub New(ByVal ParentCell As VeltaNoGridCell, ByVal Index As Integer)
     MyBase.New()
     _ParentCell = ParentCell
     Me.ParentCell.BridgeLines.Add(Me)
@@ -24,7 +24,7 @@ Public Class SkyCadTerminalBridgeLine
 #End Region
 
 #Region "Variables"
-  Private _ParentCell As SkyCadGridCell
+  Private _ParentCell As VeltaNoGridCell
   Private _Index As Integer
   Private _ShowDot As Boolean
   Private _Style As Styles = Styles.Full
@@ -41,7 +41,7 @@ Public Class SkyCadTerminalBridgeLine
 #End Region
 
 #Region "Properties"
-  Public ReadOnly Property ParentCell() As SkyCadGridCell
+  Public ReadOnly Property ParentCell() As VeltaNoGridCell
     Get
       Return _ParentCell
     End Get

@@ -8,27 +8,27 @@ Imports ElviNo
 ''' <summary>
 ''' Column tied to one side of a terminal strip.
 ''' </summary>
-Public Class SkyCadTerminalStripSideColumn
-  Inherits SkyCadGridColumn
+Public Class VeltaNoTerminalStripSideColumn
+  Inherits VeltaNoGridColumn
 
 #Region "Constructor"
-  Public Sub New(ByVal ParentQuery As SkyCadGridRowExecutedQuery, ByVal Name As String, _
-                 ByVal ColumnIndex As Integer, ByVal Side As SkyCadTerminalStrip.Sides)
+  Public Sub New(ByVal ParentQuery As VeltaNoGridRowExecutedQuery, ByVal Name As String, _
+                 ByVal ColumnIndex As Integer, ByVal Side As VeltaNoTerminalStrip.Sides)
     MyBase.New(ParentQuery, Name, ColumnIndex, "")
     _Side = Side
   End Sub
 #End Region
 
 #Region "Variables"
-  Private _Side As SkyCadTerminalStrip.Sides
+  Private _Side As VeltaNoTerminalStrip.Sides
 #End Region
 
 #Region "Properties"
-  Public Property Side() As SkyCadTerminalStrip.Sides
+  Public Property Side() As VeltaNoTerminalStrip.Sides
     Get
       Return _Side
     End Get
-    Set(ByVal value As SkyCadTerminalStrip.Sides)
+    Set(ByVal value As VeltaNoTerminalStrip.Sides)
       _Side = value
     End Set
   End Property

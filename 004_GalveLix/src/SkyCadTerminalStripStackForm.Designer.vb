@@ -2,8 +2,8 @@ Imports System.Windows.Forms
 Imports System.Drawing
 Imports System.Drawing.Drawing2D
 
-Partial Public Class SkyCadTerminalStripStackForm
-    Inherits SkyCadMessageBox
+Partial Public Class VeltaNoTerminalStripStackForm
+    Inherits VeltaNoMessageBox
 
     ''' <summary>
     ''' 2 levels image holder

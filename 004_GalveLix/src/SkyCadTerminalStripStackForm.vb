@@ -3,15 +3,15 @@ Imports System.Drawing
 Imports System.Drawing.Drawing2D
 
 ''' <summary>
-''' A form used to set up stripped terminal connection properties of SkyCad contacts
+''' A form used to set up stripped terminal connection properties of VeltaNo contacts
 ''' </summary>
 ''' <remarks></remarks>
-Partial Public Class SkyCadTerminalStripStackForm
+Partial Public Class VeltaNoTerminalStripStackForm
     ''' <summary>
-    ''' The SkyCad message that triggered this dialog
+    ''' The VeltaNo message that triggered this dialog
     ''' </summary>
     ''' <remarks></remarks>
-    Public Sub New(Message As ElviNo.SkyCadMessage)
+    Public Sub New(Message As ElviNo.VeltaNoMessage)
         MyBase.New(Message)
     End Sub
 
@@ -23,12 +23,12 @@ Partial Public Class SkyCadTerminalStripStackForm
     ''' <param name="Session"></param>
     ''' <param name="UseWebButtons"></param>
     ''' <remarks></remarks>
-    Protected Overrides Sub InitialiseWindow(Session As ElviNo.SkyCadSession, Optional UseWebButtons As Boolean = False)
+    Protected Overrides Sub InitialiseWindow(Session As ElviNo.VeltaNoSession, Optional UseWebButtons As Boolean = False)
         ' The base window is always set up without web buttons, whatever UseWebButtons is passed.
         MyBase.InitialiseWindow(Session, False)
 
         ' The label font needs at least one loaded private font family, or Families(0) throws.
-        _LevelFont = New Font(ElviNo.SkyCadGlobalStuff.Session.PrivateFonts.Families(0), 20)
+        _LevelFont = New Font(ElviNo.VeltaNoGlobalStuff.Session.PrivateFonts.Families(0), 20)
 
         '-----------------------------------------------------------------------------
         'Initialise "Levels" selection
@@ -40,7 +40,7 @@ Partial Public Class SkyCadTerminalStripStackForm
         ' hover handlers are live from here on.
         Me.Controls.Add(TwoLevelPictureBox)
         TwoLevelPictureBox.BackgroundImageLayout = ImageLayout.Center
-        TwoLevelPictureBox.BackgroundImage = ElviNo.SkyCadGlobalStuff.Session.StandardModeSystemIcons("Level2StackIndicator")
+        TwoLevelPictureBox.BackgroundImage = ElviNo.VeltaNoGlobalStuff.Session.StandardModeSystemIcons("Level2StackIndicator")
         TwoLevelPictureBox.Location = New Point(200, 150)
         ' The box is sized to its icon, so each icon key must exist or BackgroundImage is Nothing
         ' and this line throws. The boxes start 125 pixels apart, so an icon wider than 125 pixels
@@ -53,7 +53,7 @@ Partial Public Class SkyCadTerminalStripStackForm
 
         Me.Controls.Add(ThreeLevelPictureBox)
         ThreeLevelPictureBox.BackgroundImageLayout = ImageLayout.Center
-        ThreeLevelPictureBox.BackgroundImage = ElviNo.SkyCadGlobalStuff.Session.StandardModeSystemIcons("Level3StackIndicator")
+        ThreeLevelPictureBox.BackgroundImage = ElviNo.VeltaNoGlobalStuff.Session.StandardModeSystemIcons("Level3StackIndicator")
         ThreeLevelPictureBox.Location = New Point(325, 150)
         ThreeLevelPictureBox.Width = ThreeLevelPictureBox.BackgroundImage.Width
         ThreeLevelPictureBox.Height = ThreeLevelPictureBox.BackgroundImage.Height
@@ -63,7 +63,7 @@ Partial Public Class SkyCadTerminalStripStackForm
 
         Me.Controls.Add(FourLevelPictureBox)
         FourLevelPictureBox.BackgroundImageLayout = ImageLayout.Center
-        FourLevelPictureBox.BackgroundImage = ElviNo.SkyCadGlobalStuff.Session.StandardModeSystemIcons("Level4StackIndicator")
+        FourLevelPictureBox.BackgroundImage = ElviNo.VeltaNoGlobalStuff.Session.StandardModeSystemIcons("Level4StackIndicator")
         FourLevelPictureBox.Location = New Point(450, 150)
         FourLevelPictureBox.Width = FourLevelPictureBox.BackgroundImage.Width
         FourLevelPictureBox.Height = FourLevelPictureBox.BackgroundImage.Height
@@ -76,7 +76,7 @@ Partial Public Class SkyCadTerminalStripStackForm
 
         Me.Controls.Add(SequentialPictureBox)
         SequentialPictureBox.BackgroundImageLayout = ImageLayout.Center
-        SequentialPictureBox.BackgroundImage = ElviNo.SkyCadGlobalStuff.Session.StandardModeSystemIcons("SequencialStack")
+        SequentialPictureBox.BackgroundImage = ElviNo.VeltaNoGlobalStuff.Session.StandardModeSystemIcons("SequencialStack")
         SequentialPictureBox.Location = New Point(200, 265)
         SequentialPictureBox.Width = SequentialPictureBox.BackgroundImage.Width
         SequentialPictureBox.Height = SequentialPictureBox.BackgroundImage.Height
@@ -85,7 +85,7 @@ Partial Public Class SkyCadTerminalStripStackForm
 
         Me.Controls.Add(SplitPictureBox)
         SplitPictureBox.BackgroundImageLayout = ImageLayout.Center
-        SplitPictureBox.BackgroundImage = ElviNo.SkyCadGlobalStuff.Session.StandardModeSystemIcons("SplitStack")
+        SplitPictureBox.BackgroundImage = ElviNo.VeltaNoGlobalStuff.Session.StandardModeSystemIcons("SplitStack")
         SplitPictureBox.Location = New Point(400, 265)
         SplitPictureBox.Width = SplitPictureBox.BackgroundImage.Width
         SplitPictureBox.Height = SplitPictureBox.BackgroundImage.Height
@@ -392,7 +392,7 @@ Partial Public Class SkyCadTerminalStripStackForm
         FirstSliceRectangle.Height -= 2
         FirstSliceRectangle.X = 1
         FirstSliceRectangle.Y = 1
-        Return SkyCadControlDisplayTools.GetRoundedRectangleGraphicsPath(FirstSliceRectangle, 10)
+        Return VeltaNoControlDisplayTools.GetRoundedRectangleGraphicsPath(FirstSliceRectangle, 10)
     End Function
 
     ''' <summary>
@@ -531,7 +531,7 @@ Partial Public Class SkyCadTerminalStripStackForm
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub SkyCadTerminalStripStackForm_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
+    Private Sub VeltaNoTerminalStripStackForm_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
         e.Graphics.SmoothingMode = SmoothingMode.AntiAlias
         Dim DefaultColourBrush As New SolidBrush(Color.FromArgb(255, 78, 78, 78))
         ' The labels are drawn directly on the form, left of the boxes that start at x = 200. The

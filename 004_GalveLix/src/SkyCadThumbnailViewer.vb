@@ -1,30 +1,30 @@
 Imports ElviNo
 Imports System.Drawing.Drawing2D
 
-Public Class SkyCadThumbnailViewer
+Public Class VeltaNoThumbnailViewer
     Inherits PictureBox
 
     Public Sub New()
         ' At least 100 px at a scaling ratio of 1, scaled with the ratio. An empty folder gets
         ' this height.
-        Me.MinimumSize = New Size(0, CInt(100 * SkyCadCommonControlTools.GetWindowsTextScalingRatio))
+        Me.MinimumSize = New Size(0, CInt(100 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio))
     End Sub
 
-    Private WithEvents _ParentContainer As SkyCadContainer
-    Private ReadOnly Property ParentContainer As SkyCadContainer
+    Private WithEvents _ParentContainer As VeltaNoContainer
+    Private ReadOnly Property ParentContainer As VeltaNoContainer
         Get
             Return _ParentContainer
         End Get
     End Property
-    Public ReadOnly Property ParentLibraryEditor As SkyCadLibraryEditor
+    Public ReadOnly Property ParentLibraryEditor As VeltaNoLibraryEditor
         Get
             Dim TestControl As System.Windows.Forms.Control = Nothing
-            Dim FoundLibraryEditor As SkyCadLibraryEditor
+            Dim FoundLibraryEditor As VeltaNoLibraryEditor
             TestControl = Me
             Do
                 ' Walks up from the direct parent; Nothing when no ancestor is a
-                ' SkyCadLibraryEditor.
-                FoundLibraryEditor = TryCast(TestControl.Parent, SkyCadLibraryEditor)
+                ' VeltaNoLibraryEditor.
+                FoundLibraryEditor = TryCast(TestControl.Parent, VeltaNoLibraryEditor)
                 If FoundLibraryEditor IsNot Nothing Then
                     Return FoundLibraryEditor
                 ElseIf TestControl.Parent Is Nothing Then
@@ -35,12 +35,12 @@ Public Class SkyCadThumbnailViewer
             Loop
         End Get
     End Property
-    Private WithEvents _CurrentLibraryFolder As SkyCadLibraryFolder
-    Public Property CurrentLibraryFolder As SkyCadLibraryFolder
+    Private WithEvents _CurrentLibraryFolder As VeltaNoLibraryFolder
+    Public Property CurrentLibraryFolder As VeltaNoLibraryFolder
         Get
             Return _CurrentLibraryFolder
         End Get
-        Set(Value As SkyCadLibraryFolder)
+        Set(Value As VeltaNoLibraryFolder)
             ' Setting the same folder again does not resize; call SetDimensions directly when the
             ' folder's content changes.
             If Value Is _CurrentLibraryFolder Then
@@ -67,19 +67,19 @@ Public Class SkyCadThumbnailViewer
     End Property
     Private Property MediumThumbnailRegionTop As Integer
     Private Property LargeThumbnailRegionTop As Integer
-    Private _MouseOverThumbnail As SkyCadGraphicalObject
-    Public Property MouseOverThumbnail As SkyCadGraphicalObject
+    Private _MouseOverThumbnail As VeltaNoGraphicalObject
+    Public Property MouseOverThumbnail As VeltaNoGraphicalObject
         Get
             ' First recalculate MouseOverThumbnail stamp which may have been changed
             If _MouseOverThumbnail IsNot Nothing Then
                 ' RefreshObject may replace the stored object, so each read can return a different
-                ' reference. If the refreshed object is not a SkyCadGraphicalObject, the hover is
+                ' reference. If the refreshed object is not a VeltaNoGraphicalObject, the hover is
                 ' cleared.
-                _MouseOverThumbnail = TryCast(_MouseOverThumbnail.RefreshObject(), SkyCadGraphicalObject)
+                _MouseOverThumbnail = TryCast(_MouseOverThumbnail.RefreshObject(), VeltaNoGraphicalObject)
             End If
             Return _MouseOverThumbnail
         End Get
-        Set(Value As SkyCadGraphicalObject)
+        Set(Value As VeltaNoGraphicalObject)
             If _MouseOverThumbnail Is Value Then
             Else
                 _MouseOverThumbnail = Value
@@ -108,12 +108,12 @@ Public Class SkyCadThumbnailViewer
     End Property
     Private Property ToolTipDisplayed As Boolean = False
     Private _ToolTipHelp As ToolTip
-    Public ReadOnly Property ParentSkyCadContainer As SkyCadContainer '- control embedding the RalraRiaControl
+    Public ReadOnly Property ParentVeltaNoContainer As VeltaNoContainer '- control embedding the RalraRiaControl
         Get
             If Me.Parent Is Nothing Then Return Nothing
             Dim ThisParent As Control = Me.Parent
             Do
-                Dim TestContainer As SkyCadContainer = TryCast(ThisParent, SkyCadContainer)
+                Dim TestContainer As VeltaNoContainer = TryCast(ThisParent, VeltaNoContainer)
                 If TestContainer IsNot Nothing Then
                     Return TestContainer
                 Else
@@ -137,13 +137,13 @@ Public Class SkyCadThumbnailViewer
             Return _ThumbnailStringFormat
         End Get
     End Property
-    Public ReadOnly Property ThumbnailMovingPosition As New SkyCadThumbnailMovingPosition(Me)
-    Private _DraggedOverThumbnail As SkyCadGraphicalObject
-    Public Property DraggedOverThumbnail As SkyCadGraphicalObject
+    Public ReadOnly Property ThumbnailMovingPosition As New VeltaNoThumbnailMovingPosition(Me)
+    Private _DraggedOverThumbnail As VeltaNoGraphicalObject
+    Public Property DraggedOverThumbnail As VeltaNoGraphicalObject
         Get
             Return _DraggedOverThumbnail
         End Get
-        Set(Value As SkyCadGraphicalObject)
+        Set(Value As VeltaNoGraphicalObject)
             If Value Is _DraggedOverThumbnail Then
             Else
                 _DraggedOverThumbnail = Value
@@ -171,17 +171,17 @@ Public Class SkyCadThumbnailViewer
             ' ratio is not picked up. At ratio 1 the sizes are 180, 90 and 60. At 1.25 they are
             ' 225, 112 and 75, because the Double results of "/" are rounded to even when stored
             ' as Integer.
-            If _ScaledLargeThumnailSizeValue = -1 Then _ScaledLargeThumnailSizeValue = 180 * SkyCadCommonControlTools.GetWindowsTextScalingRatio
+            If _ScaledLargeThumnailSizeValue = -1 Then _ScaledLargeThumnailSizeValue = 180 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio
             Return _ScaledLargeThumnailSizeValue
         End Get
     End Property
-    Public Sub Initialise(CurrentLibraryFolder As SkyCadLibraryFolder)
+    Public Sub Initialise(CurrentLibraryFolder As VeltaNoLibraryFolder)
         Me.CurrentLibraryFolder = CurrentLibraryFolder
         ' At height 0 the whole container is hidden instead of being shown empty.
         If Me.Height = 0 Then
             ParentContainer.Hide()
         Else
-            If Me.BackColor <> SkyCadGlobalStuff.Session.Environment(True).BackColor Then Me.BackColor = SkyCadGlobalStuff.Session.Environment(True).BackColor
+            If Me.BackColor <> VeltaNoGlobalStuff.Session.Environment(True).BackColor Then Me.BackColor = VeltaNoGlobalStuff.Session.Environment(True).BackColor
         End If
     End Sub
     Public Sub SetDimensions()
@@ -194,7 +194,7 @@ Public Class SkyCadThumbnailViewer
             If ParentLibraryEditor Is Nothing Then Exit Sub
 
             If Not CurrentLibraryFolder.Expanded Then Me.Hide()
-            Dim thumbnailsGroupAllThumbnails As SkyCadDictionary
+            Dim thumbnailsGroupAllThumbnails As VeltaNoDictionary
 
             thumbnailsGroupAllThumbnails = CurrentLibraryFolder.GetAllThumbnails
             Me.Width = ParentLibraryEditor.Width - 25
@@ -202,7 +202,7 @@ Public Class SkyCadThumbnailViewer
             If thumbnailsGroupAllThumbnails.Count = 0 Then
                 Me.Height = MinimumSize.Height
             Else
-                Dim LastGraphicalObject As SkyCadGraphicalObject = thumbnailsGroupAllThumbnails.List(thumbnailsGroupAllThumbnails.Count - 1)
+                Dim LastGraphicalObject As VeltaNoGraphicalObject = thumbnailsGroupAllThumbnails.List(thumbnailsGroupAllThumbnails.Count - 1)
                 Dim LastGraphicalObjectLocation As Rectangle = GetThumnailArea(LastGraphicalObject)
                 ' The height is taken from the last item of GetAllThumbnails, so that list must
                 ' end with the lowest item. The region tops used for it come from earlier area
@@ -211,18 +211,18 @@ Public Class SkyCadThumbnailViewer
                 Me.Height = CurrentLibraryFolder.CurrentThumnailViewerHeight
             End If
 
-            If ParentSkyCadContainer IsNot Nothing Then
-                ParentSkyCadContainer.Width = Me.Width + 5
-                ParentSkyCadContainer.Left = CurrentLibraryFolder.IndentValue
+            If ParentVeltaNoContainer IsNot Nothing Then
+                ParentVeltaNoContainer.Width = Me.Width + 5
+                ParentVeltaNoContainer.Left = CurrentLibraryFolder.IndentValue
                 ' The container is 30 px taller than the viewer but never exceeds
                 ' MaxThumbnailViewerHeight. CurrentThumnailViewerHeight ends up holding the
                 ' container height, not the viewer height.
                 If Me.Height + 30 <= ParentLibraryEditor.MaxThumbnailViewerHeight Then
-                    ParentSkyCadContainer.Height = Me.Height + 30
+                    ParentVeltaNoContainer.Height = Me.Height + 30
                 Else
-                    ParentSkyCadContainer.Height = ParentLibraryEditor.MaxThumbnailViewerHeight
+                    ParentVeltaNoContainer.Height = ParentLibraryEditor.MaxThumbnailViewerHeight
                 End If
-                CurrentLibraryFolder.CurrentThumnailViewerHeight = ParentSkyCadContainer.Height
+                CurrentLibraryFolder.CurrentThumnailViewerHeight = ParentVeltaNoContainer.Height
             End If
 
             If Me.Height = 0 Then
@@ -234,34 +234,34 @@ Public Class SkyCadThumbnailViewer
 
         End Try
     End Sub
-    Public Function GetThumnailArea(CurrentThumbnail As SkyCadGraphicalObject) As Rectangle
+    Public Function GetThumnailArea(CurrentThumbnail As VeltaNoGraphicalObject) As Rectangle
         Dim ThumbnailArea As New Rectangle
         Dim ThumbnailSize = CurrentLibraryFolder.GetThumbnailSize(CurrentThumbnail)
         Dim ThumbnailStartY, ThumbnailHeight, ThumbnailWidth, ThumbnailIndex As Integer
         ' A None size gives an empty rectangle, which DrawThumbNail skips and HitTest never
         ' matches.
-        If ThumbnailSize = SkyCadLibraryFolder.ThumbnailSizes.None Then
+        If ThumbnailSize = VeltaNoLibraryFolder.ThumbnailSizes.None Then
             Return ThumbnailArea
         Else
             Select Case ThumbnailSize
-                Case SkyCadLibraryFolder.ThumbnailSizes.List
+                Case VeltaNoLibraryFolder.ThumbnailSizes.List
                     ThumbnailStartY = 0
                     ThumbnailHeight = SmallThumbailSize
                     ThumbnailWidth = Me.Width - 10
                     ThumbnailIndex = CurrentLibraryFolder.GetAllThumbnails.List.IndexOf(CurrentThumbnail)
-                Case SkyCadLibraryFolder.ThumbnailSizes.Small
+                Case VeltaNoLibraryFolder.ThumbnailSizes.Small
                     ThumbnailStartY = 0
                     ThumbnailHeight = SmallThumbailSize
                     ThumbnailWidth = ThumbnailHeight
                     ' The index counts within this size group only, so each group starts again at
                     ' the first column of its own region.
                     ThumbnailIndex = CurrentLibraryFolder.SmallThumbnails.List.IndexOf(CurrentThumbnail)
-                Case SkyCadLibraryFolder.ThumbnailSizes.Medium
+                Case VeltaNoLibraryFolder.ThumbnailSizes.Medium
                     ThumbnailStartY = MediumThumbnailRegionTop
                     ThumbnailHeight = MediumThumbailSize
                     ThumbnailWidth = ThumbnailHeight
                     ThumbnailIndex = CurrentLibraryFolder.MediumThumbnails.List.IndexOf(CurrentThumbnail)
-                Case SkyCadLibraryFolder.ThumbnailSizes.Large
+                Case VeltaNoLibraryFolder.ThumbnailSizes.Large
                     ThumbnailStartY = LargeThumbnailRegionTop
                     ThumbnailHeight = LargeThumbailSize
                     ThumbnailWidth = ThumbnailHeight
@@ -288,13 +288,13 @@ Public Class SkyCadThumbnailViewer
             ThumbnailArea.Width = ThumbnailWidth
             ThumbnailArea.Height = ThumbnailHeight
             Select Case ThumbnailSize
-                Case SkyCadLibraryFolder.ThumbnailSizes.Small
+                Case VeltaNoLibraryFolder.ThumbnailSizes.Small
                     ' Other calls rely on this side effect: the bottom of this small item becomes
                     ' the top of the medium region, and also of the large region in case there are
                     ' no medium items.
                     MediumThumbnailRegionTop = ThumbnailArea.Y + ThumbnailArea.Height
                     LargeThumbnailRegionTop = MediumThumbnailRegionTop
-                Case SkyCadLibraryFolder.ThumbnailSizes.Medium
+                Case VeltaNoLibraryFolder.ThumbnailSizes.Medium
                     LargeThumbnailRegionTop = ThumbnailArea.Y + ThumbnailArea.Height
                 Case Else
             End Select
@@ -304,11 +304,11 @@ Public Class SkyCadThumbnailViewer
 
     Private Sub Draw(ThumbnailViewerGraphics As Graphics)
         If ParentLibraryEditor.SuspendRefresh Then Exit Sub
-        If Me.BackColor <> SkyCadGlobalStuff.Session.Environment(True).BackColor Then Me.BackColor = SkyCadGlobalStuff.Session.Environment(True).BackColor
+        If Me.BackColor <> VeltaNoGlobalStuff.Session.Environment(True).BackColor Then Me.BackColor = VeltaNoGlobalStuff.Session.Environment(True).BackColor
         ThumbnailViewerGraphics.SmoothingMode = SmoothingMode.AntiAlias
         If Not CurrentLibraryFolder.IsValid(False, False) Then Exit Sub
 
-        For Each Thumbnail As SkyCadGraphicalObject In CurrentLibraryFolder.GetAllThumbnails.List
+        For Each Thumbnail As VeltaNoGraphicalObject In CurrentLibraryFolder.GetAllThumbnails.List
             DrawThumbNail(ThumbnailViewerGraphics, Thumbnail)
         Next
 
@@ -323,14 +323,14 @@ Public Class SkyCadThumbnailViewer
             ThumbnailViewerGraphics.DrawRectangle(TempPen, FrameRectangle)
         End Using
     End Sub
-    Private Sub DrawThumbNail(ThumbnailViewerGraphics As Graphics, Thumbnail As SkyCadGraphicalObject)
+    Private Sub DrawThumbNail(ThumbnailViewerGraphics As Graphics, Thumbnail As VeltaNoGraphicalObject)
         Try
             Dim ThumbnailArea As Rectangle = GetThumnailArea(Thumbnail)
             If ThumbnailArea.IsEmpty Then Exit Sub
-            Dim ItemThumnailViewer As New SkyCadThumbnailViewerItem(Thumbnail, Me)
+            Dim ItemThumnailViewer As New VeltaNoThumbnailViewerItem(Thumbnail, Me)
             ' Selected items skip the hover shading because they get their own fill below.
             If Thumbnail Is MouseOverThumbnail And Not ItemThumnailViewer.Selected Then
-                Using TempBrush As New SolidBrush(If(SkyCadGlobalStuff.Session.DarkMode, Color.FromArgb(255, 135, 135, 135), Color.FromArgb(64, Color.Black)))
+                Using TempBrush As New SolidBrush(If(VeltaNoGlobalStuff.Session.DarkMode, Color.FromArgb(255, 135, 135, 135), Color.FromArgb(64, Color.Black)))
                     ThumbnailViewerGraphics.FillRectangle(TempBrush, ThumbnailArea)
                 End Using
             End If
@@ -342,11 +342,11 @@ Public Class SkyCadThumbnailViewer
                 MatrixShift.Translate(2, 2)
                 ThumbnailBackgroundPath.Transform(MatrixShift)
                 MatrixShift.Dispose()
-                Using TempBrush As New SolidBrush(If(SkyCadGlobalStuff.Session.DarkMode, Color.FromArgb(255, 135, 135, 135), Color.FromArgb(64, Color.Black)))
+                Using TempBrush As New SolidBrush(If(VeltaNoGlobalStuff.Session.DarkMode, Color.FromArgb(255, 135, 135, 135), Color.FromArgb(64, Color.Black)))
                     ThumbnailViewerGraphics.FillRectangle(TempBrush, ThumbnailArea)
                 End Using
             Else
-                If Not SkyCadGlobalStuff.Session.DarkMode Then
+                If Not VeltaNoGlobalStuff.Session.DarkMode Then
                     Dim GradiantShadowPath As GraphicsPath = DirectCast(ThumbnailBackgroundPath.Clone, GraphicsPath)
                     Dim GradiantMatrixShift As New Matrix
                     GradiantMatrixShift.Translate(5, 5)
@@ -366,10 +366,10 @@ Public Class SkyCadThumbnailViewer
             End If
             ' The outline and background fill are drawn after the highlight and shadow so they sit
             ' on top.
-            Using TempPen As New Pen(If(SkyCadGlobalStuff.Session.DarkMode, Color.FromArgb(255, 230, 230, 230), Color.FromArgb(255, 78, 78, 78)), 1)
+            Using TempPen As New Pen(If(VeltaNoGlobalStuff.Session.DarkMode, Color.FromArgb(255, 230, 230, 230), Color.FromArgb(255, 78, 78, 78)), 1)
                 ThumbnailViewerGraphics.DrawPath(TempPen, ThumbnailBackgroundPath)
             End Using
-            Dim TempBrush2 As New SolidBrush(SkyCadGlobalStuff.Session.Environment(True).BackColor)
+            Dim TempBrush2 As New SolidBrush(VeltaNoGlobalStuff.Session.Environment(True).BackColor)
             ThumbnailViewerGraphics.FillPath(TempBrush2, ThumbnailBackgroundPath)
             Dim BackGroundPathArea As RectangleF = ThumbnailBackgroundPath.GetBounds
             ThumbnailBackgroundPath.Dispose()
@@ -392,7 +392,7 @@ Public Class SkyCadThumbnailViewer
         End Try
 
     End Sub
-    Private Sub DrawThumbnailText(ThumbnailViewerGraphics As Graphics, Thumbnail As SkyCadGraphicalObject, ThumbnailArea As Rectangle)
+    Private Sub DrawThumbnailText(ThumbnailViewerGraphics As Graphics, Thumbnail As VeltaNoGraphicalObject, ThumbnailArea As Rectangle)
 
         If CurrentLibraryFolder.DisplayAsList Then
             Dim ThumbnailName As String = Thumbnail.DisplayedLabel(False)
@@ -401,8 +401,8 @@ Public Class SkyCadThumbnailViewer
             ' get Me.Width minus the image width minus 60 px.
             Dim AvailableLength As Integer = Me.Width - ThumbnailArea.Width - 60
             If ThumbnailNameLength > AvailableLength Then ThumbnailName = Me.GetReducedThumbnailtext(ThumbnailViewerGraphics, ThumbnailName, AvailableLength)
-            Dim NamePositioin As New Point(ThumbnailArea.X + 50 * SkyCadCommonControlTools.GetWindowsTextScalingRatio, ThumbnailArea.Height / 2 + ThumbnailArea.Y - 10)
-            Using TempBrush As New SolidBrush(If(SkyCadGlobalStuff.Session.DarkMode, Color.FromArgb(255, 230, 230, 230), Color.FromArgb(255, 78, 78, 78)))
+            Dim NamePositioin As New Point(ThumbnailArea.X + 50 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio, ThumbnailArea.Height / 2 + ThumbnailArea.Y - 10)
+            Using TempBrush As New SolidBrush(If(VeltaNoGlobalStuff.Session.DarkMode, Color.FromArgb(255, 230, 230, 230), Color.FromArgb(255, 78, 78, 78)))
                 ThumbnailViewerGraphics.DrawString(ThumbnailName, ThumbnailFont, TempBrush, NamePositioin, ThumbnailStringFormat)
             End Using
         End If
@@ -428,9 +428,9 @@ Public Class SkyCadThumbnailViewer
     Private Sub SetMouseOverThumbnail(MousePosition As Point)
         MouseOverThumbnail = HitTest(MousePosition)
     End Sub
-    Public Function HitTest(MousePosition As Point) As SkyCadGraphicalObject
-        Dim HitThumbnail As SkyCadGraphicalObject = Nothing
-        For Each CurrentSmallThumbnail As SkyCadGraphicalObject In CurrentLibraryFolder.GetAllThumbnails.List
+    Public Function HitTest(MousePosition As Point) As VeltaNoGraphicalObject
+        Dim HitThumbnail As VeltaNoGraphicalObject = Nothing
+        For Each CurrentSmallThumbnail As VeltaNoGraphicalObject In CurrentLibraryFolder.GetAllThumbnails.List
             If GetThumnailArea(CurrentSmallThumbnail).Contains(MousePosition) Then
                 HitThumbnail = CurrentSmallThumbnail
                 Exit For
@@ -448,7 +448,7 @@ Public Class SkyCadThumbnailViewer
         ' the name.
         ThumbnailBackgroundArea.Height -= 3 * ThumbnailOffSet
         ThumbnailBackgroundArea.Width = ThumbnailBackgroundArea.Height
-        Return SkyCadControlDisplayTools.GetRoundedRectangleGraphicsPath(ThumbnailBackgroundArea, 5)
+        Return VeltaNoControlDisplayTools.GetRoundedRectangleGraphicsPath(ThumbnailBackgroundArea, 5)
     End Function
     ''' <summary>
     ''' Called on every real mouse move. It drops any tooltip and, unless ExtendedDisplay is set,
@@ -511,33 +511,33 @@ Public Class SkyCadThumbnailViewer
             Invalidate()
         End If
     End Sub
-    Private Sub SkyCadThumbnailViewer_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+    Private Sub VeltaNoThumbnailViewer_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
         If _ToolTipHelp IsNot Nothing Then
             _ToolTipHelp.Dispose()
         End If
         _HoverTimer.Dispose()
     End Sub
-    Private Sub SkyCadThumbnailViewer_MouseClick(sender As Object, e As MouseEventArgs) Handles Me.MouseClick
+    Private Sub VeltaNoThumbnailViewer_MouseClick(sender As Object, e As MouseEventArgs) Handles Me.MouseClick
         ' Mouse input is ignored while a threaded process runs; the other mouse handlers use the
         ' same guard.
-        If SkyCadThreadingProcess.ThreadingInProcess Then Exit Sub
+        If VeltaNoThreadingProcess.ThreadingInProcess Then Exit Sub
         ParentLibraryEditor.ThumbnailLocked = False
     End Sub
-    Private Sub SkyCadThumbnailViewer_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles Me.MouseDoubleClick
-        If SkyCadThreadingProcess.ThreadingInProcess Then Exit Sub
+    Private Sub VeltaNoThumbnailViewer_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles Me.MouseDoubleClick
+        If VeltaNoThreadingProcess.ThreadingInProcess Then Exit Sub
         ParentLibraryEditor.ThumbnailLocked = True
     End Sub
-    Private Sub SkyCadThumbnailViewer_MouseDown(sender As Object, e As MouseEventArgs) Handles Me.MouseDown
-        If SkyCadThreadingProcess.ThreadingInProcess Then Exit Sub
+    Private Sub VeltaNoThumbnailViewer_MouseDown(sender As Object, e As MouseEventArgs) Handles Me.MouseDown
+        If VeltaNoThreadingProcess.ThreadingInProcess Then Exit Sub
     End Sub
-    Private Sub SkyCadThumbnailViewer_MouseEnter(sender As Object, e As EventArgs) Handles Me.MouseEnter
+    Private Sub VeltaNoThumbnailViewer_MouseEnter(sender As Object, e As EventArgs) Handles Me.MouseEnter
         If ParentContainer IsNot Nothing Then
-            If ParentContainer.ParentSkyCadForm IsNot Nothing Then
-                ParentContainer.ParentSkyCadForm.ControlUnderMouse = ParentContainer
+            If ParentContainer.ParentVeltaNoForm IsNot Nothing Then
+                ParentContainer.ParentVeltaNoForm.ControlUnderMouse = ParentContainer
             End If
         End If
     End Sub
-    Private Sub SkyCadThumbnailViewer_MouseLeave(sender As Object, e As EventArgs) Handles Me.MouseLeave
+    Private Sub VeltaNoThumbnailViewer_MouseLeave(sender As Object, e As EventArgs) Handles Me.MouseLeave
         ' Leaving clears the hover highlight and stops the timer, so no tooltip appears once the
         ' pointer is gone.
         MouseOverThumbnail = Nothing
@@ -548,8 +548,8 @@ Public Class SkyCadThumbnailViewer
         HoverTimer.Stop()
         Invalidate()
     End Sub
-    Private Sub SkyCadThumbnailViewer_MouseMove(sender As Object, e As MouseEventArgs) Handles Me.MouseMove
-        If SkyCadThreadingProcess.ThreadingInProcess Then Exit Sub
+    Private Sub VeltaNoThumbnailViewer_MouseMove(sender As Object, e As MouseEventArgs) Handles Me.MouseMove
+        If VeltaNoThreadingProcess.ThreadingInProcess Then Exit Sub
         ' Windows Forms can raise MouseMove without the pointer moving. Without this check each
         ' such event would dispose the tooltip and restart the hover delay.
         If e.Location = _PreviousMouseMovePosition Then Exit Sub
@@ -566,19 +566,19 @@ Public Class SkyCadThumbnailViewer
             ProcessMouseMoveWithCapture(e.Location)
         End If
     End Sub
-    Private Sub SkyCadThumbnailViewer_MouseUp(sender As Object, e As MouseEventArgs) Handles Me.MouseUp
-        If SkyCadThreadingProcess.ThreadingInProcess Then Exit Sub
+    Private Sub VeltaNoThumbnailViewer_MouseUp(sender As Object, e As MouseEventArgs) Handles Me.MouseUp
+        If VeltaNoThreadingProcess.ThreadingInProcess Then Exit Sub
         Try
             ' The right button selects the item under the pointer and opens the ribbon's
             ' contextual menu at the screen cursor position. It returns before the drag state is
             ' reset below.
             If e.Button = MouseButtons.Right Then
                 If MouseOverThumbnail IsNot Nothing Then
-                    Dim ClickedThumbnailItem As New SkyCadThumbnailViewerItem(MouseOverThumbnail, Me)
+                    Dim ClickedThumbnailItem As New VeltaNoThumbnailViewerItem(MouseOverThumbnail, Me)
                     ClickedThumbnailItem.Selected = True
                     Invalidate()
                 End If
-                ParentLibraryEditor.ParentSkyCadForm.FormRibbon.RibbonTemplate.GetContextualMenu.Show(Cursor.Position)
+                ParentLibraryEditor.ParentVeltaNoForm.FormRibbon.RibbonTemplate.GetContextualMenu.Show(Cursor.Position)
                 Exit Sub
             End If
             ' Windows Forms raises MouseClick and MouseDoubleClick before MouseUp, so
@@ -588,40 +588,40 @@ Public Class SkyCadThumbnailViewer
                 If MouseOverThumbnail IsNot Nothing Then
                     ' This code below prepares the current thumbnail to be used to create a new item 
                     ' or to define a keyboard shortcut (for managing commands)
-                    Dim DefineKeyBoardShortCut As SkyCadRibbonItem = ParentLibraryEditor.ParentSkyCadForm.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("DefineKeyBoardShortCut")
+                    Dim DefineKeyBoardShortCut As VeltaNoRibbonItem = ParentLibraryEditor.ParentVeltaNoForm.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("DefineKeyBoardShortCut")
                     ' While the DefineKeyBoardShortCut ribbon item is selected, a click hands the
                     ' object to that command through ShowMessage instead of selecting it.
                     If DefineKeyBoardShortCut IsNot Nothing Then
-                        If DefineKeyBoardShortCut.Status = SkyCadRibbonItem.Statuses.Selected Then
+                        If DefineKeyBoardShortCut.Status = VeltaNoRibbonItem.Statuses.Selected Then
                             If DefineKeyBoardShortCut Is Me Then
                             Else
                                 ' use of message to send object
-                                Dim CurrentThumbnailToAdd As New SkyCadThumbnailViewerItem(MouseOverThumbnail, Me)
-                                ParentLibraryEditor.ParentSkyCadForm.ShowMessage(CurrentThumbnailToAdd.SourceGraphicalObject, ParentLibraryEditor.ParentSkyCadUI)
+                                Dim CurrentThumbnailToAdd As New VeltaNoThumbnailViewerItem(MouseOverThumbnail, Me)
+                                ParentLibraryEditor.ParentVeltaNoForm.ShowMessage(CurrentThumbnailToAdd.SourceGraphicalObject, ParentLibraryEditor.ParentVeltaNoUI)
                                 DefineKeyBoardShortCut.IconOrMenuClicked()
                                 Exit Sub
                             End If
                         End If
                     End If
 
-                    Dim CurrentThumbnailItem As New SkyCadThumbnailViewerItem(MouseOverThumbnail, Me)
-                    If Not ParentLibraryEditor.ThumbnailLocked Then ParentLibraryEditor.ParentSkyCadForm.SetToIdle(False, True)
-                    ParentLibraryEditor.ParentSkyCadForm.SelectedSkyCadUIItems.Clear()
+                    Dim CurrentThumbnailItem As New VeltaNoThumbnailViewerItem(MouseOverThumbnail, Me)
+                    If Not ParentLibraryEditor.ThumbnailLocked Then ParentLibraryEditor.ParentVeltaNoForm.SetToIdle(False, True)
+                    ParentLibraryEditor.ParentVeltaNoForm.SelectedVeltaNoUIItems.Clear()
                     CurrentThumbnailItem.Selected = True
                 Else
                     ' A click on empty space selects the folder itself.
-                    ParentLibraryEditor.ParentSkyCadForm.SetToIdle(False, True)
-                    ParentLibraryEditor.ParentSkyCadForm.SelectedSkyCadUIItems.Clear()
+                    ParentLibraryEditor.ParentVeltaNoForm.SetToIdle(False, True)
+                    ParentLibraryEditor.ParentVeltaNoForm.SelectedVeltaNoUIItems.Clear()
                     CurrentLibraryFolder.Selected = True
                 End If
             Else
                 ' The move runs inside an InitialiseUserFunctionCall / CloseUserFunctionCall pair
                 ' named "ExecuteMoveThumbnail"; keep both calls together.
-                SkyCadGlobalStuff.Session.InitialiseUserFunctionCall("ExecuteMoveThumbnail", True)
+                VeltaNoGlobalStuff.Session.InitialiseUserFunctionCall("ExecuteMoveThumbnail", True)
                 ThumbnailMovingPosition.ExecuteMoveThumbnail()
-                SkyCadGlobalStuff.Session.CloseUserFunctionCall("ExecuteMoveThumbnail", False)
+                VeltaNoGlobalStuff.Session.CloseUserFunctionCall("ExecuteMoveThumbnail", False)
                 If MouseOverThumbnail IsNot Nothing Then
-                    Dim CurrentItemSelection As New SkyCadThumbnailViewerItem(MouseOverThumbnail, Me)
+                    Dim CurrentItemSelection As New VeltaNoThumbnailViewerItem(MouseOverThumbnail, Me)
                     CurrentItemSelection.Selected = True
                 End If
             End If
@@ -635,15 +635,15 @@ Public Class SkyCadThumbnailViewer
         End Try
     End Sub
 
-    Private Sub SkyCadThumbnailViewer_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
+    Private Sub VeltaNoThumbnailViewer_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
         If ParentLibraryEditor.SuspendRefresh Then Exit Sub
         Draw(e.Graphics)
         ' The moving-position line is drawn after the thumbnails so it stays on top.
         ThumbnailMovingPosition.DrawPositionLine(e.Graphics)
     End Sub
-    Private Sub SkyCadThumbnailViewer_ParentChanged(sender As Object, e As EventArgs) Handles Me.ParentChanged
+    Private Sub VeltaNoThumbnailViewer_ParentChanged(sender As Object, e As EventArgs) Handles Me.ParentChanged
         ' Assigning the WithEvents field moves the SizeChanged handler to the new container.
-        _ParentContainer = SkyCadControlDisplayTools.GetSkyCadContainer(Me)
+        _ParentContainer = VeltaNoControlDisplayTools.GetVeltaNoContainer(Me)
 
     End Sub
     Private Sub _ParentContainer_SizeChanged(sender As Object, e As EventArgs) Handles _ParentContainer.SizeChanged
@@ -663,7 +663,7 @@ Public Class SkyCadThumbnailViewer
             ' Any exception while reading the label, shortcut or description is swallowed and no
             ' tooltip is shown. ToolTipDisplayed is still set below.
             Dim TooltipString As String = MouseOverThumbnail.DisplayedLabel(False)
-            Dim KeyBoardShortCut As String = ParentLibraryEditor.ParentSkyCadForm.GetShortCutLabelForGraphicalObject(MouseOverThumbnail, False)
+            Dim KeyBoardShortCut As String = ParentLibraryEditor.ParentVeltaNoForm.GetShortCutLabelForGraphicalObject(MouseOverThumbnail, False)
             If KeyBoardShortCut IsNot Nothing Then
                 If KeyBoardShortCut.Trim <> "" Then TooltipString = TooltipString & " " & KeyBoardShortCut
             End If

@@ -4,9 +4,9 @@ Imports ElviNo
 ''' A split view with the tree or grid in Panel1 and the graphical preview in Panel2. Pane
 ''' visibility is kept in step with ribbon item lock states.
 ''' </summary>
-Public Class SkyCadView
+Public Class VeltaNoView
     Inherits SplitContainer
-    Implements SkyCadInterfaces.ISkyCadView, SkyCadInterfaces.ISkyCadMenuCaller
+    Implements VeltaNoInterfaces.IVeltaNoView, VeltaNoInterfaces.IVeltaNoMenuCaller
 
 #Region "Attributes"
     ''' <summary>
@@ -16,9 +16,9 @@ Public Class SkyCadView
     Public Const cstSendToExplorer = "SendToExplorer"
     Public Const cstShowAttributeNames As String = "ShowAttributeNames"
 
-    Private _RootObject As SkyCadObject
-    Private _ParentViewTray As SkyCadViewTray
-    Private _ParentViewTab As SkyCadViewTab
+    Private _RootObject As VeltaNoObject
+    Private _ParentViewTray As VeltaNoViewTray
+    Private _ParentViewTab As VeltaNoViewTab
     ''' <summary>
     ''' Field initialisers run after the SplitContainer base constructor, so Panel1 and Panel2
     ''' already exist. These aliases are here only so their SizeChanged and Paint events can be
@@ -27,13 +27,13 @@ Public Class SkyCadView
     Private WithEvents _TreeViewPanel As SplitterPanel = Me.Panel1
     Private WithEvents _GraphicalDisplayPanel As SplitterPanel = Me.Panel2
 
-    Private _TreeView As SkyCadTreeView
-    Private _TreeViewContainer As New SkyCadContainer
-    Private _GraphicalDisplay As SkyCadGraphicalDisplay
-    Private _GraphicalDisplayContainer As New SkyCadContainer
-    Private _ShowOrHideGraphicalDisplayRibbonItem As SkyCadRibbonItem
-    Private _ShowOrHideTreeViewRibbonItem As SkyCadRibbonItem
-    Private _ShowEmptyTextNamesRibbonItem As SkyCadRibbonItem
+    Private _TreeView As VeltaNoTreeView
+    Private _TreeViewContainer As New VeltaNoContainer
+    Private _GraphicalDisplay As VeltaNoGraphicalDisplay
+    Private _GraphicalDisplayContainer As New VeltaNoContainer
+    Private _ShowOrHideGraphicalDisplayRibbonItem As VeltaNoRibbonItem
+    Private _ShowOrHideTreeViewRibbonItem As VeltaNoRibbonItem
+    Private _ShowEmptyTextNamesRibbonItem As VeltaNoRibbonItem
     ''' <summary>
     ''' True until the constructor ends, and again while SizeGraphicalDisplayUponShown moves the
     ''' splitter. The tree panel's SizeChanged handler skips resizing and zooming while it is
@@ -44,7 +44,7 @@ Public Class SkyCadView
     ''' Shared by all instances. Setting ViewInAction on any view changes the active view for
     ''' every view.
     ''' </summary>
-    Private Shared _ViewInAction As SkyCadView
+    Private Shared _ViewInAction As VeltaNoView
     Private _LastKeyCodePressed As Windows.Forms.Keys
     ''' <summary>
     ''' Shared by every view, so the last show or hide made in any view decides how the next
@@ -56,17 +56,17 @@ Public Class SkyCadView
 #End Region 'Attributes
 
 #Region "Constructors"
-    Public Sub New(ByVal RootObject As SkyCadObject, _
-                Optional ByVal Type As SkyCadInterfaces.SkyCadViewSetups = SkyCadInterfaces.SkyCadViewSetups.Equipment, _
-                Optional ByVal ParentViewTray As SkyCadViewTray = Nothing, _
+    Public Sub New(ByVal RootObject As VeltaNoObject, _
+                Optional ByVal Type As VeltaNoInterfaces.VeltaNoViewSetups = VeltaNoInterfaces.VeltaNoViewSetups.Equipment, _
+                Optional ByVal ParentViewTray As VeltaNoViewTray = Nothing, _
                 Optional ByVal PanelOrientation As Orientation = Orientation.Vertical, _
-                Optional ByVal InitialQuery As SkyCadExplorerQuery = Nothing, _
-                Optional ByVal ParentTab As SkyCadViewTab = Nothing, _
+                Optional ByVal InitialQuery As VeltaNoExplorerQuery = Nothing, _
+                Optional ByVal ParentTab As VeltaNoViewTab = Nothing, _
                 Optional ByVal NoThreadingOnQuery As Boolean = False)
         _RootObject = RootObject
-        Dim GraphicalBlock As SkyCadLayoutBlock = TryCast(Me.RootObject, SkyCadLayoutBlock)
+        Dim GraphicalBlock As VeltaNoLayoutBlock = TryCast(Me.RootObject, VeltaNoLayoutBlock)
 
-        If GraphicalBlock IsNot Nothing Then GraphicalBlock.ActiveLayer = SkyCadLayoutBlock.Layers.Top
+        If GraphicalBlock IsNot Nothing Then GraphicalBlock.ActiveLayer = VeltaNoLayoutBlock.Layers.Top
 
 
         _ParentViewTab = ParentTab
@@ -79,7 +79,7 @@ Public Class SkyCadView
         '
         '_GraphicalDisplay
         '
-        Me._GraphicalDisplay = New GalveLix.SkyCadGraphicalDisplay()
+        Me._GraphicalDisplay = New GalveLix.VeltaNoGraphicalDisplay()
         Me.GraphicalDisplayContainer.Controls.Add(Me.GraphicalDisplay)
         Me.GraphicalDisplayContainer.RealArea.Width = 200
         Me.GraphicalDisplayContainer.RealArea.Height = 150
@@ -88,27 +88,27 @@ Public Class SkyCadView
         '
         '_TreeView
         '
-        Dim TreeViewSetup As SkyCadInterfaces.TreeViewSetups = SkyCadInterfaces.TreeViewSetups.TreeView
-        If InitialQuery IsNot Nothing Then TreeViewSetup = SkyCadInterfaces.TreeViewSetups.Grid
-        Me._TreeView = New GalveLix.SkyCadTreeView(Me.RootObject, Me.TreeViewContainer, TreeViewSetup, _
-                                            InitialQuery, Type = SkyCadInterfaces.SkyCadViewSetups.MultipleItems, _
+        Dim TreeViewSetup As VeltaNoInterfaces.TreeViewSetups = VeltaNoInterfaces.TreeViewSetups.TreeView
+        If InitialQuery IsNot Nothing Then TreeViewSetup = VeltaNoInterfaces.TreeViewSetups.Grid
+        Me._TreeView = New GalveLix.VeltaNoTreeView(Me.RootObject, Me.TreeViewContainer, TreeViewSetup, _
+                                            InitialQuery, Type = VeltaNoInterfaces.VeltaNoViewSetups.MultipleItems, _
                                             NoThreadingOnQuery)
         Me.TreeViewContainer.RoundedCorners = False
         Me.TreeViewContainer.Dock = System.Windows.Forms.DockStyle.Fill
         Me.Panel1.Controls.Add(Me.TreeViewContainer)
         Select Case Type
-            Case SkyCadInterfaces.SkyCadViewSetups.Equipment, SkyCadInterfaces.SkyCadViewSetups.MultipleItems
+            Case VeltaNoInterfaces.VeltaNoViewSetups.Equipment, VeltaNoInterfaces.VeltaNoViewSetups.MultipleItems
                 Me.Panel2Collapsed = True
                 Me.Panel1Collapsed = False
-            Case SkyCadInterfaces.SkyCadViewSetups.GraphicalObject
-                Me.GraphicalDisplay.SourceSkyCadObject = RootObject
+            Case VeltaNoInterfaces.VeltaNoViewSetups.GraphicalObject
+                Me.GraphicalDisplay.SourceVeltaNoObject = RootObject
                 Me.Panel2Collapsed = False
                 Me.Panel1Collapsed = True
-            Case SkyCadInterfaces.SkyCadViewSetups.GraphicalImport
-                Me.GraphicalDisplay.SourceSkyCadObject = Me.RootObject
+            Case VeltaNoInterfaces.VeltaNoViewSetups.GraphicalImport
+                Me.GraphicalDisplay.SourceVeltaNoObject = Me.RootObject
                 ' A GraphicalImport view opens with its preview shown when the last toggle in
                 ' any view showed it, or when a drawing import is present.
-                If (Me.PreviousGraphicalDisplayStatus = PreviousGraphicalDisplayStatuses.Shown) OrElse (Me.GraphicalDisplay.SourceSkyCadDrawingImport IsNot Nothing) Then
+                If (Me.PreviousGraphicalDisplayStatus = PreviousGraphicalDisplayStatuses.Shown) OrElse (Me.GraphicalDisplay.SourceVeltaNoDrawingImport IsNot Nothing) Then
                     Me.Panel2Collapsed = False
                 Else
                     Me.Panel2Collapsed = True
@@ -132,7 +132,7 @@ Public Class SkyCadView
         ' A graphical block that is its own top-level parent opens with empty attribute names
         ' shown.
         If Me.IsRootObjectGraphicalBlock Then Me.ShowEmptyAttributeNames = True
-        Dim RootObjectAsGraphicalObject = TryCast(Me.RootObject, SkyCadGraphicalObject)
+        Dim RootObjectAsGraphicalObject = TryCast(Me.RootObject, VeltaNoGraphicalObject)
         If RootObjectAsGraphicalObject IsNot Nothing Then
             RootObjectAsGraphicalObject.UpdateConnections()
         End If
@@ -144,34 +144,34 @@ Public Class SkyCadView
 
 #Region "Properties"
 
-    Public ReadOnly Property RootObject() As ElviNo.SkyCadObject
+    Public ReadOnly Property RootObject() As ElviNo.VeltaNoObject
         Get
             Return _RootObject
         End Get
     End Property
 
-    Public ReadOnly Property ParentViewTray() As SkyCadViewTray
+    Public ReadOnly Property ParentViewTray() As VeltaNoViewTray
         Get
             Return _ParentViewTray
         End Get
     End Property
 
-    Public ReadOnly Property ParentViewTab As SkyCadViewTab
+    Public ReadOnly Property ParentViewTab As VeltaNoViewTab
         Get
             Return _ParentViewTab
         End Get
     End Property
 
-    Public ReadOnly Property ParentSkyCadUI() As SkyCadInterfaces.ISkyCadUI Implements SkyCadInterfaces.ISkyCadView.ParentSkyCadUI
+    Public ReadOnly Property ParentVeltaNoUI() As VeltaNoInterfaces.IVeltaNoUI Implements VeltaNoInterfaces.IVeltaNoView.ParentVeltaNoUI
         Get
-            Dim SkyCadFormAsISkyCadUI = SkyCadControlDisplayTools.GetParentSkyCadForm(Me)
-            If SkyCadFormAsISkyCadUI IsNot Nothing Then Return SkyCadFormAsISkyCadUI
+            Dim VeltaNoFormAsIVeltaNoUI = VeltaNoControlDisplayTools.GetParentVeltaNoForm(Me)
+            If VeltaNoFormAsIVeltaNoUI IsNot Nothing Then Return VeltaNoFormAsIVeltaNoUI
             Return Nothing
         End Get
     End Property
-    Public ReadOnly Property ParentSkyCadEditorForm As SkyCadEditorForm
+    Public ReadOnly Property ParentVeltaNoEditorForm As VeltaNoEditorForm
         Get
-            Return TryCast(Me.ParentSkyCadForm, SkyCadEditorForm)
+            Return TryCast(Me.ParentVeltaNoForm, VeltaNoEditorForm)
         End Get
     End Property
 
@@ -195,46 +195,46 @@ Public Class SkyCadView
         End Set
     End Property
 
-    Public ReadOnly Property TreeView() As SkyCadTreeView
+    Public ReadOnly Property TreeView() As VeltaNoTreeView
         Get
             Return _TreeView
         End Get
     End Property
-    Private ReadOnly Property TreeViewContainer As SkyCadContainer
+    Private ReadOnly Property TreeViewContainer As VeltaNoContainer
         Get
             Return _TreeViewContainer
         End Get
     End Property
 
-    Public ReadOnly Property GraphicalDisplay() As SkyCadGraphicalDisplay
+    Public ReadOnly Property GraphicalDisplay() As VeltaNoGraphicalDisplay
         Get
             Return _GraphicalDisplay
         End Get
     End Property
 
-    Public ReadOnly Property GraphicalDisplayContainer() As SkyCadContainer
+    Public ReadOnly Property GraphicalDisplayContainer() As VeltaNoContainer
         Get
             Return _GraphicalDisplayContainer
         End Get
     End Property
 
-    Public ReadOnly Property ShowOrHideGraphicalDisplayRibbonItem() As SkyCadRibbonItem
+    Public ReadOnly Property ShowOrHideGraphicalDisplayRibbonItem() As VeltaNoRibbonItem
         Get
             Return _ShowOrHideGraphicalDisplayRibbonItem
         End Get
     End Property
 
-    Public ReadOnly Property ShowOrHideTreeViewRibbonItem() As SkyCadRibbonItem
+    Public ReadOnly Property ShowOrHideTreeViewRibbonItem() As VeltaNoRibbonItem
         Get
             Return _ShowOrHideTreeViewRibbonItem
         End Get
     End Property
 
-    Public Property ShowEmptyTextNamesRibbonItem() As SkyCadRibbonItem
+    Public Property ShowEmptyTextNamesRibbonItem() As VeltaNoRibbonItem
         Get
             Return _ShowEmptyTextNamesRibbonItem
         End Get
-        Set(ByVal value As SkyCadRibbonItem)
+        Set(ByVal value As VeltaNoRibbonItem)
             _ShowEmptyTextNamesRibbonItem = value
         End Set
     End Property
@@ -246,7 +246,7 @@ Public Class SkyCadView
             Select Case True
                 Case Me.ShowEmptyTextNamesRibbonItem Is Nothing
                     Return False
-                Case Me.ShowEmptyTextNamesRibbonItem.Status = SkyCadRibbonItem.Statuses.Locked
+                Case Me.ShowEmptyTextNamesRibbonItem.Status = VeltaNoRibbonItem.Statuses.Locked
                     Return True
                 Case Else
                     Return False
@@ -263,9 +263,9 @@ Public Class SkyCadView
                     If Me.ShowEmptyTextNamesRibbonItem Is Nothing Then
                         Me.InitialiseShowAttributeNamesItem()
                     End If
-                    Me.ShowEmptyTextNamesRibbonItem.Status = ElviNo.SkyCadRibbonItem.Statuses.Locked
+                    Me.ShowEmptyTextNamesRibbonItem.Status = ElviNo.VeltaNoRibbonItem.Statuses.Locked
                 Case False
-                    If Me.ShowEmptyTextNamesRibbonItem IsNot Nothing Then Me.ShowEmptyTextNamesRibbonItem.Status = ElviNo.SkyCadRibbonItem.Statuses.Unlocked
+                    If Me.ShowEmptyTextNamesRibbonItem IsNot Nothing Then Me.ShowEmptyTextNamesRibbonItem.Status = ElviNo.VeltaNoRibbonItem.Statuses.Unlocked
             End Select
         End Set
     End Property
@@ -285,11 +285,11 @@ Public Class SkyCadView
         End Get
     End Property
 
-    Public ReadOnly Property ParentSkyCadForm() As SkyCadForm
+    Public ReadOnly Property ParentVeltaNoForm() As VeltaNoForm
         Get
-            If Me.ParentSkyCadUI Is Nothing Then Return Nothing
-            ' DirectCast throws if the parent UI is not a SkyCadForm.
-            Return DirectCast(Me.ParentSkyCadUI, SkyCadForm)
+            If Me.ParentVeltaNoUI Is Nothing Then Return Nothing
+            ' DirectCast throws if the parent UI is not a VeltaNoForm.
+            Return DirectCast(Me.ParentVeltaNoUI, VeltaNoForm)
         End Get
     End Property
 
@@ -299,35 +299,35 @@ Public Class SkyCadView
     ''' <param name="RibbonItemsOnly">If set to true, the current drawing sequence will be not be taken into account.</param>
     ''' <returns>SnapToGrid</returns>
     ''' <remarks>If RibbonItemsOnly is set to false, items currently drawn with snap to grid forced will be enabled</remarks>
-    Default Public ReadOnly Property SnapToGrid(ByVal RibbonItemsOnly As Boolean) As ElviNo.SkyCadGraphicalElement.GridSnapStatuses
+    Default Public ReadOnly Property SnapToGrid(ByVal RibbonItemsOnly As Boolean) As ElviNo.VeltaNoGraphicalElement.GridSnapStatuses
         Get
-            Dim Result As SkyCadGraphicalElement.GridSnapStatuses = SkyCadGraphicalElement.GridSnapStatuses.FreeDraw
-            Dim EditorForm = Me.ParentSkyCadEditorForm
+            Dim Result As VeltaNoGraphicalElement.GridSnapStatuses = VeltaNoGraphicalElement.GridSnapStatuses.FreeDraw
+            Dim EditorForm = Me.ParentVeltaNoEditorForm
             ' Without an editor form or its snap ribbon item, the result is always FreeDraw.
             If EditorForm Is Nothing Then Return Result
-            If Me.ParentSkyCadEditorForm.GraphicalDisplaySnapOrUnsnapToGridRibbonItem Is Nothing Then Return Result
+            If Me.ParentVeltaNoEditorForm.GraphicalDisplaySnapOrUnsnapToGridRibbonItem Is Nothing Then Return Result
             ' The grid item wins over the sub-grid item when both are locked. If neither is
             ' locked, FreeDraw stays.
             Select Case True
-                Case Me.ParentSkyCadEditorForm.GraphicalDisplaySnapOrUnsnapToGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Locked
-                    Result = SkyCadGraphicalElement.GridSnapStatuses.Standard
-                Case Me.ParentSkyCadEditorForm.GraphicalDisplaySnapOrUnSnapToSubGridRibbonItem.Status = SkyCadRibbonItem.Statuses.Locked
-                    Result = SkyCadGraphicalElement.GridSnapStatuses.SubGrid
+                Case Me.ParentVeltaNoEditorForm.GraphicalDisplaySnapOrUnsnapToGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Locked
+                    Result = VeltaNoGraphicalElement.GridSnapStatuses.Standard
+                Case Me.ParentVeltaNoEditorForm.GraphicalDisplaySnapOrUnSnapToSubGridRibbonItem.Status = VeltaNoRibbonItem.Statuses.Locked
+                    Result = VeltaNoGraphicalElement.GridSnapStatuses.SubGrid
             End Select
 
             If RibbonItemsOnly Then Return Result
             Select Case True
                 Case Me.GraphicalDisplay.CurrentIdleFunction = "CreateGraphicalGrouping"
-                    Return SkyCadGraphicalElement.GridSnapStatuses.Standard
+                    Return VeltaNoGraphicalElement.GridSnapStatuses.Standard
                 Case Me.GraphicalDisplay.CurrentIdleFunction = "CreateGraphicalBlock"
-                    Return SkyCadGraphicalElement.GridSnapStatuses.Standard
+                    Return VeltaNoGraphicalElement.GridSnapStatuses.Standard
                 Case Me.GraphicalDisplay.ConnectionPointInsertionPending
-                    Return SkyCadGraphicalElement.GridSnapStatuses.Standard
+                    Return VeltaNoGraphicalElement.GridSnapStatuses.Standard
                 Case Me.GraphicalDisplay.CurrentIdleFunction = "InsertSystemSubSchematic"
-                    If EditorForm.GraphicalObjectsToImplement.Count > 0 Then Return SkyCadGraphicalElement.GridSnapStatuses.Standard
+                    If EditorForm.GraphicalObjectsToImplement.Count > 0 Then Return VeltaNoGraphicalElement.GridSnapStatuses.Standard
                     Return Result
                 Case Me.GraphicalDisplay.CurrentIdleFunction = "SetLayoutInsertionPoint"
-                    If Me.GraphicalDisplay.MainSkyCadGraphicalObject IsNot Nothing AndAlso Me.GraphicalDisplay.MainSkyCadGraphicalObject.ForcedToGrid Then Return SkyCadGraphicalElement.GridSnapStatuses.Standard
+                    If Me.GraphicalDisplay.MainVeltaNoGraphicalObject IsNot Nothing AndAlso Me.GraphicalDisplay.MainVeltaNoGraphicalObject.ForcedToGrid Then Return VeltaNoGraphicalElement.GridSnapStatuses.Standard
                     Return Result
                 ' Any other running idle function keeps the ribbon result. The paste and
                 ' selection cases below are reached only when no idle function is set.
@@ -337,19 +337,19 @@ Public Class SkyCadView
                 ' selection check is skipped even when the copied objects are not forced to
                 ' grid.
                 Case Me.GraphicalDisplay.PasteInitialised
-                    If ElviNo.SkyCadGlobalStuff.Session.ClipBoard.AreCopiedGraphicalObjectsForcedToGrid() Then Return SkyCadGraphicalElement.GridSnapStatuses.Standard
+                    If ElviNo.VeltaNoGlobalStuff.Session.ClipBoard.AreCopiedGraphicalObjectsForcedToGrid() Then Return VeltaNoGraphicalElement.GridSnapStatuses.Standard
                 Case Me.IsAnySelectedObjectForcedToGrid
-                    Return SkyCadGraphicalElement.GridSnapStatuses.Standard
+                    Return VeltaNoGraphicalElement.GridSnapStatuses.Standard
             End Select
             Return Result
         End Get
     End Property
 
-    Public Property ViewInAction() As SkyCadView
+    Public Property ViewInAction() As VeltaNoView
         Get
             Return _ViewInAction
         End Get
-        Set(ByVal value As SkyCadView)
+        Set(ByVal value As VeltaNoView)
             _ViewInAction = value
         End Set
     End Property
@@ -363,7 +363,7 @@ Public Class SkyCadView
         End Set
     End Property
 
-    Public Property GraphicalDisplayShown() As Boolean Implements SkyCadInterfaces.ISkyCadView.GraphicalDisplayShown
+    Public Property GraphicalDisplayShown() As Boolean Implements VeltaNoInterfaces.IVeltaNoView.GraphicalDisplayShown
         Get
             Return Not Me.Panel2Collapsed
         End Get
@@ -382,7 +382,7 @@ Public Class SkyCadView
         End Set
     End Property
 
-    Public Property TreeViewShown() As Boolean Implements SkyCadInterfaces.ISkyCadView.TreeViewShown
+    Public Property TreeViewShown() As Boolean Implements VeltaNoInterfaces.IVeltaNoView.TreeViewShown
         Get
             Return Not Me.Panel1Collapsed
         End Get
@@ -407,16 +407,16 @@ Public Class SkyCadView
                 _DarkModeBackGroundColor = Color.FromArgb(255, 220, 220, 220)
             End If
             Select Case True
-                Case SkyCadGlobalStuff.Session.DarkMode = True
+                Case VeltaNoGlobalStuff.Session.DarkMode = True
                     Return _DarkModeBackGroundColor
                 Case Else
                     Return _StandardBackGroundColor
             End Select
         End Get
     End Property
-    Public Property HighlightUnrepresentedterminalJunctionPorts() As Boolean Implements SkyCadInterfaces.ISkyCadView.HighlightUnrepresentedterminalJunctionPorts
+    Public Property HighlightUnrepresentedterminalJunctionPorts() As Boolean Implements VeltaNoInterfaces.IVeltaNoView.HighlightUnrepresentedterminalJunctionPorts
         Get
-            Return SkyCadTerminalStrip.HighlightUnrepresentedTerminalConnectionPorts
+            Return VeltaNoTerminalStrip.HighlightUnrepresentedTerminalConnectionPorts
         End Get
         Set(value As Boolean)
         End Set
@@ -428,14 +428,14 @@ Public Class SkyCadView
 #Region "Methods"
 
 #Region "Public"
-    Public Sub HideOrShowGraphicalDisplay(ByVal ShowPreviewRibbonItem As SkyCadRibbonItem, Optional ByVal FormInitialising As Boolean = False) Implements SkyCadInterfaces.ISkyCadView.HideOrShowGraphicalDisplay
+    Public Sub HideOrShowGraphicalDisplay(ByVal ShowPreviewRibbonItem As VeltaNoRibbonItem, Optional ByVal FormInitialising As Boolean = False) Implements VeltaNoInterfaces.IVeltaNoView.HideOrShowGraphicalDisplay
         ' This toggles Panel2Collapsed directly and bypasses the GraphicalDisplayShown guard.
         ' It also records the choice in the shared status used by later GraphicalImport views.
         Select Case Me.Panel2Collapsed
             Case True
                 Me.Panel2Collapsed = False
                 Me.PreviousGraphicalDisplayStatus = PreviousGraphicalDisplayStatuses.Shown
-                Me.GraphicalDisplay.ParentSkyCadContainer.ZoomAll()
+                Me.GraphicalDisplay.ParentVeltaNoContainer.ZoomAll()
             Case False
                 Me.Panel2Collapsed = True
                 Me.PreviousGraphicalDisplayStatus = PreviousGraphicalDisplayStatuses.Hidden
@@ -445,7 +445,7 @@ Public Class SkyCadView
         Me.CloseUserFunctionCall(ShowPreviewRibbonItem.FunctionCall)
     End Sub
 
-    Public Sub HideOrShowTreeView(ByVal ShowTreeViewRibbonItem As SkyCadRibbonItem, Optional ByVal FormInitialising As Boolean = False) Implements SkyCadInterfaces.ISkyCadView.HideOrShowTreeView
+    Public Sub HideOrShowTreeView(ByVal ShowTreeViewRibbonItem As VeltaNoRibbonItem, Optional ByVal FormInitialising As Boolean = False) Implements VeltaNoInterfaces.IVeltaNoView.HideOrShowTreeView
         Select Case Me.Panel1Collapsed
             Case True
                 Me.Panel1Collapsed = False
@@ -455,21 +455,21 @@ Public Class SkyCadView
         CloseUserFunctionCall(ShowTreeViewRibbonItem.FunctionCall)
     End Sub
 
-    Public Sub GraphicalDisplayZoomAll(Optional ByVal Gradual As Boolean = False) Implements SkyCadInterfaces.ISkyCadView.GraphicalDisplayZoomAll
+    Public Sub GraphicalDisplayZoomAll(Optional ByVal Gradual As Boolean = False) Implements VeltaNoInterfaces.IVeltaNoView.GraphicalDisplayZoomAll
         ' Zooming is skipped while the preview container is hidden.
         If Me.GraphicalDisplayContainer.Visible = True Then Me.GraphicalDisplayContainer.ZoomAll(Gradual)
     End Sub
 
-    Public Overloads Sub Invalidate() Implements SkyCadInterfaces.ISkyCadView.Invalidate
+    Public Overloads Sub Invalidate() Implements VeltaNoInterfaces.IVeltaNoView.Invalidate
         Me.TreeView.Invalidate()
         Me.GraphicalDisplay.Invalidate()
     End Sub
 
-    Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements SkyCadInterfaces.ISkyCadMenuCaller.CloseFunctionCall
-        SkyCadSession.SharedCloseFunctionCall(FunctionCall)
+    Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements VeltaNoInterfaces.IVeltaNoMenuCaller.CloseFunctionCall
+        VeltaNoSession.SharedCloseFunctionCall(FunctionCall)
     End Sub
 
-    Public Sub ExecuteFunctionCall(ByVal RibbonItem As SkyCadRibbonItem, Optional ByVal MultiItems As Boolean = False)
+    Public Sub ExecuteFunctionCall(ByVal RibbonItem As VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False)
         If RibbonItem Is Nothing Then Exit Sub
         Select Case RibbonItem.FunctionCall
             Case "ShowOrHideGraphicalDisplay"
@@ -487,24 +487,24 @@ Public Class SkyCadView
     End Sub
 
     Private Sub ShowOrHideEmpryAttributeNames()
-        If Me.GraphicalDisplay.RootGraphicalEditorItem IsNot Nothing AndAlso Me.GraphicalDisplay.RootGraphicalEditorItem.SourceSkyCadObject IsNot Nothing Then Me.GraphicalDisplay.RootGraphicalEditorItem.SourceSkyCadObject.ResetCashedValues(True)
+        If Me.GraphicalDisplay.RootGraphicalEditorItem IsNot Nothing AndAlso Me.GraphicalDisplay.RootGraphicalEditorItem.SourceVeltaNoObject IsNot Nothing Then Me.GraphicalDisplay.RootGraphicalEditorItem.SourceVeltaNoObject.ResetCashedValues(True)
         Me.GraphicalDisplay.Refresh()
     End Sub
 
-    Public Sub SendToExplorer() Implements SkyCadInterfaces.ISkyCadView.SendToExplorer
+    Public Sub SendToExplorer() Implements VeltaNoInterfaces.IVeltaNoView.SendToExplorer
         ' Only a view that sits in a tab of an editor form can move out. Any other view stays
         ' where it is.
-        If Me.ParentSkyCadEditorForm Is Nothing Then Exit Sub
+        If Me.ParentVeltaNoEditorForm Is Nothing Then Exit Sub
         If Me.ParentViewTab Is Nothing Then Exit Sub
         Me.RemoveFromParentTray()
-        Dim ViewExplorerForm As New GalveLix.SkyCadExplorerForm(Me)
+        Dim ViewExplorerForm As New GalveLix.VeltaNoExplorerForm(Me)
         ViewExplorerForm.Show()
     End Sub
 
     Private Sub RemoveFromParentTray()
         ' MainView is read before the tray is changed, so it can be made active again after
         ' this view leaves its tab.
-        Dim CurrentMainview = Me.ParentSkyCadEditorForm.MainView
+        Dim CurrentMainview = Me.ParentVeltaNoEditorForm.MainView
         Me.ParentViewTray.ViewTabTray.ActiveTab = Nothing
         Me.ParentViewTray.ViewContainer.Controls.Remove(Me)
         Me.ParentViewTray.ViewTabTray.Tabs.Remove(Me.ParentViewTab)
@@ -516,9 +516,9 @@ Public Class SkyCadView
 
     End Sub
 
-    Public Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate Implements SkyCadInterfaces.ISkyCadView.GetRibbonTemplate, SkyCadInterfaces.ISkyCadMenuCaller.GetRibbonTemplate
+    Public Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate Implements VeltaNoInterfaces.IVeltaNoView.GetRibbonTemplate, VeltaNoInterfaces.IVeltaNoMenuCaller.GetRibbonTemplate
 
-        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New SkyCadMenuAndRibbonTemplate
+        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
 
         Me.GraphicalDisplay.AddConnectionPointItem = Nothing
 
@@ -526,28 +526,28 @@ Public Class SkyCadView
         Dim DisplayOptionsSection = HomeTab.GetOrCreateSection("Display")
         SetGraphicalPreviewItem(DisplayOptionsSection)
 
-        ' ParentSkyCadForm is used without a check, so the ribbon can be built only while this
-        ' view is hosted in a SkyCadForm.
-        Me.ParentSkyCadForm.GraphicalDisplayZoomAllRibbonItem = DisplayOptionsSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.None, True, "ZoomAllIcon", SkyCadRibbonItem.Sizes.Large, "Zoom all", Me.ParentSkyCadForm, "ZoomAll")
-        Me.ParentSkyCadForm.GraphicalDisplayZoomAllRibbonItem.Enabled = True
-        DisplayOptionsSection.AddToRibbonItems(Me.ParentSkyCadForm.GraphicalDisplayZoomWindowRibbonItem)
-        Me.ParentSkyCadForm.GraphicalDisplayZoomWindowRibbonItem.Enabled = True
+        ' ParentVeltaNoForm is used without a check, so the ribbon can be built only while this
+        ' view is hosted in a VeltaNoForm.
+        Me.ParentVeltaNoForm.GraphicalDisplayZoomAllRibbonItem = DisplayOptionsSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.None, True, "ZoomAllIcon", VeltaNoRibbonItem.Sizes.Large, "Zoom all", Me.ParentVeltaNoForm, "ZoomAll")
+        Me.ParentVeltaNoForm.GraphicalDisplayZoomAllRibbonItem.Enabled = True
+        DisplayOptionsSection.AddToRibbonItems(Me.ParentVeltaNoForm.GraphicalDisplayZoomWindowRibbonItem)
+        Me.ParentVeltaNoForm.GraphicalDisplayZoomWindowRibbonItem.Enabled = True
 
-        DisplayOptionsSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.None, True, "RefreshSmall", SkyCadRibbonItem.Sizes.Large, "Refresh", Me.ParentSkyCadForm, "Refresh")
-        If Me.ParentSkyCadEditorForm IsNot Nothing Then
+        DisplayOptionsSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.None, True, "RefreshSmall", VeltaNoRibbonItem.Sizes.Large, "Refresh", Me.ParentVeltaNoForm, "Refresh")
+        If Me.ParentVeltaNoEditorForm IsNot Nothing Then
             ' Export items depend on the editor's active tray view, not on this view. They are
             ' added only for executed queries shown as grid rows with at least one row. The
             ' first row is the caller, and the Excel item needs Excel to be installed.
-            If Me.ParentSkyCadEditorForm.MainEditorContainer.ViewTray.ActiveView.TreeViewShown Then
-                For Each Row In Me.ParentSkyCadEditorForm.MainEditorContainer.ViewTray.ActiveView.TreeView.RootRow.ExecutedQueries
-                    If Row.RowDisplayType = SkyCadGridRowExecutedQuery.RowDisplayTypes.GridRow AndAlso Row.Rows.Count > 0 Then
+            If Me.ParentVeltaNoEditorForm.MainEditorContainer.ViewTray.ActiveView.TreeViewShown Then
+                For Each Row In Me.ParentVeltaNoEditorForm.MainEditorContainer.ViewTray.ActiveView.TreeView.RootRow.ExecutedQueries
+                    If Row.RowDisplayType = VeltaNoGridRowExecutedQuery.RowDisplayTypes.GridRow AndAlso Row.Rows.Count > 0 Then
                         Dim ImportExportTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Import/Export")
                         ImportExportTab.MaxLargeItemsPerColumn = 1
                         Dim ExportSet = ImportExportTab.GetOrCreateSection("Export formats")
-                        If ElviNo.SkyCadExcelApplication.IsExcelInstalled Then
-                            Dim ExcelItem = ExportSet.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Multiple, True, "CreateExportExcelIcon", SkyCadRibbonItem.Sizes.Small, "Excel Export", Row.Rows(0), "CreateExcelExport", True)
+                        If ElviNo.VeltaNoExcelApplication.IsExcelInstalled Then
+                            Dim ExcelItem = ExportSet.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Multiple, True, "CreateExportExcelIcon", VeltaNoRibbonItem.Sizes.Small, "Excel Export", Row.Rows(0), "CreateExcelExport", True)
                         End If
-                        Dim CSVItem = ExportSet.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Multiple, True, "ExportCSV", SkyCadRibbonItem.Sizes.Small, "CSV Export", Row.Rows(0), "CreateCSVExport", True)
+                        Dim CSVItem = ExportSet.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Multiple, True, "ExportCSV", VeltaNoRibbonItem.Sizes.Small, "CSV Export", Row.Rows(0), "CreateCSVExport", True)
 
                     End If
                 Next
@@ -557,28 +557,28 @@ Public Class SkyCadView
         Return UIMenuAndRibbonTemplate
     End Function
 
-    Private Sub SetGraphicalPreviewItem(ByVal DisplayOptionsSection As SkyCadRibbonTabSection)
+    Private Sub SetGraphicalPreviewItem(ByVal DisplayOptionsSection As VeltaNoRibbonTabSection)
         Select Case True
-            Case Me.ParentSkyCadEditorForm Is Nothing
+            Case Me.ParentVeltaNoEditorForm Is Nothing
                 ' The function call name must match the "ShowOrHideGraphicalDisplay" case in
                 ' ExecuteFunctionCall.
-                Me._ShowOrHideGraphicalDisplayRibbonItem = DisplayOptionsSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.None, True, "ShowPreview", SkyCadRibbonItem.Sizes.Large, "Show Preview", Me, "ShowOrHideGraphicalDisplay", False, True)
-                If Not Me.Panel2Collapsed Then Me.ShowOrHideGraphicalDisplayRibbonItem.Status = SkyCadRibbonItem.Statuses.Locked
+                Me._ShowOrHideGraphicalDisplayRibbonItem = DisplayOptionsSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.None, True, "ShowPreview", VeltaNoRibbonItem.Sizes.Large, "Show Preview", Me, "ShowOrHideGraphicalDisplay", False, True)
+                If Not Me.Panel2Collapsed Then Me.ShowOrHideGraphicalDisplayRibbonItem.Status = VeltaNoRibbonItem.Statuses.Locked
             ' With an editor form but no MainView, no item is created and the field keeps its
             ' earlier value. The SizeChanged handler skips its ribbon updates while that value
             ' is Nothing.
-            Case Me.ParentSkyCadEditorForm.MainView Is Nothing
+            Case Me.ParentVeltaNoEditorForm.MainView Is Nothing
             Case Else
                 ' Inside an editor form, the preview toggle is bound to the form's MainView,
                 ' not to the view that builds the ribbon. Its lock state follows the
                 ' MainView's panel.
-                Me._ShowOrHideGraphicalDisplayRibbonItem = DisplayOptionsSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.None, True, "ShowPreview", SkyCadRibbonItem.Sizes.Large, "Show Preview", Me.ParentSkyCadEditorForm.MainView, "ShowOrHideGraphicalDisplay", False, True)
-                If Not Me.ParentSkyCadEditorForm.MainView.Panel2Collapsed Then Me._ShowOrHideGraphicalDisplayRibbonItem.Status = SkyCadRibbonItem.Statuses.Locked
+                Me._ShowOrHideGraphicalDisplayRibbonItem = DisplayOptionsSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.None, True, "ShowPreview", VeltaNoRibbonItem.Sizes.Large, "Show Preview", Me.ParentVeltaNoEditorForm.MainView, "ShowOrHideGraphicalDisplay", False, True)
+                If Not Me.ParentVeltaNoEditorForm.MainView.Panel2Collapsed Then Me._ShowOrHideGraphicalDisplayRibbonItem.Status = VeltaNoRibbonItem.Statuses.Locked
         End Select
     End Sub
 
     Public Function IsMainView() As Boolean
-        If Me.ParentSkyCadForm.MainView Is Me Then Return True
+        If Me.ParentVeltaNoForm.MainView Is Me Then Return True
         Return False
     End Function
 
@@ -593,9 +593,9 @@ Public Class SkyCadView
     ''' </summary>
     Private Function AreSelectedObjectsGraphicalObjects() As Boolean
         Try
-            For Each UIItem In Me.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList
-                Dim SkyCadGraphicalObject = TryCast(UIItem.SourceSkyCadObject, SkyCadGraphicalObject)
-                If SkyCadGraphicalObject Is Nothing Then Return False
+            For Each UIItem In Me.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList
+                Dim VeltaNoGraphicalObject = TryCast(UIItem.SourceVeltaNoObject, VeltaNoGraphicalObject)
+                If VeltaNoGraphicalObject Is Nothing Then Return False
             Next
             Return True
         Catch ex As Exception
@@ -606,7 +606,7 @@ Public Class SkyCadView
         Try
             ' Only the first selected item is tested. An empty selection throws, and the throw
             ' is turned into False.
-            Dim TheObject = TryCast(Me.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList(0), SkyCadInterfaces.ISkyCadTreeViewItem)
+            Dim TheObject = TryCast(Me.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList(0), VeltaNoInterfaces.IVeltaNoTreeViewItem)
             If TheObject Is Nothing Then Return False
             Return True
         Catch ex As Exception
@@ -614,8 +614,8 @@ Public Class SkyCadView
         Return False
     End Function
 
-    Public Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean Implements SkyCadInterfaces.ISkyCadMenuCaller.InitialiseFunctionCall
-        Return SkyCadSession.SharedInitialiseFunctionCall(FunctionCall, SuspendRefresh)
+    Public Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean Implements VeltaNoInterfaces.IVeltaNoMenuCaller.InitialiseFunctionCall
+        Return VeltaNoSession.SharedInitialiseFunctionCall(FunctionCall, SuspendRefresh)
     End Function
 
     Private Sub SizeGraphicalDisplayUponShown()
@@ -649,13 +649,13 @@ Public Class SkyCadView
             ' source object is closed through its form. Exceptions are swallowed.
             If Not Me.IsDisplayed Then Exit Sub
             If Me.TreeView IsNot Nothing AndAlso Me.TreeView.RootRow IsNot Nothing Then Me.TreeView.RefreshTreeView()
-            If Me.TreeView.RootRow Is Nothing OrElse Me.TreeView.RootRow.SourceSkyCadObject Is Nothing Then
-                Me.ParentSkyCadForm.CloseView(Me)
+            If Me.TreeView.RootRow Is Nothing OrElse Me.TreeView.RootRow.SourceVeltaNoObject Is Nothing Then
+                Me.ParentVeltaNoForm.CloseView(Me)
                 Exit Sub
             End If
             ' An invalid source object skips the graphical refresh.
-            If Not Me.TreeView.RootRow.SourceSkyCadObject.IsValid Then Exit Sub
-            If Me.GraphicalDisplay IsNot Nothing AndAlso Me.GraphicalDisplay.ParentSkyCadContainer IsNot Nothing Then Me.GraphicalDisplay.ParentSkyCadContainer.Refresh()
+            If Not Me.TreeView.RootRow.SourceVeltaNoObject.IsValid Then Exit Sub
+            If Me.GraphicalDisplay IsNot Nothing AndAlso Me.GraphicalDisplay.ParentVeltaNoContainer IsNot Nothing Then Me.GraphicalDisplay.ParentVeltaNoContainer.Refresh()
         Catch ex As Exception
 
         End Try
@@ -663,16 +663,16 @@ Public Class SkyCadView
     End Sub
 
     Public Sub ClearFromSelectedObjects()
-        If Me.ParentSkyCadForm Is Nothing OrElse Me.ParentSkyCadForm.SelectedSkyCadUIItems Is Nothing Then Exit Sub
+        If Me.ParentVeltaNoForm Is Nothing OrElse Me.ParentVeltaNoForm.SelectedVeltaNoUIItems Is Nothing Then Exit Sub
         If Me.GraphicalDisplay Is Nothing Then Exit Sub
         If Me.TreeView Is Nothing Then Exit Sub
         ' The loop runs backwards so removing an item does not shift the indexes still to be
         ' visited.
-        For ItemIndex = Me.ParentSkyCadForm.SelectedSkyCadUIItems.Count - 1 To 0 Step -1
-            Dim CurrentItem = Me.ParentSkyCadForm.SelectedSkyCadUIItems(ItemIndex)
+        For ItemIndex = Me.ParentVeltaNoForm.SelectedVeltaNoUIItems.Count - 1 To 0 Step -1
+            Dim CurrentItem = Me.ParentVeltaNoForm.SelectedVeltaNoUIItems(ItemIndex)
             ' Only items drawn by this view's two panes are removed. Selections held by other
             ' views stay.
-            If CurrentItem.GraphicsOwnerControl Is Me.GraphicalDisplay Or CurrentItem.GraphicsOwnerControl Is Me.TreeView Then Me.ParentSkyCadForm.SelectedSkyCadUIItems.Remove(CurrentItem)
+            If CurrentItem.GraphicsOwnerControl Is Me.GraphicalDisplay Or CurrentItem.GraphicsOwnerControl Is Me.TreeView Then Me.ParentVeltaNoForm.SelectedVeltaNoUIItems.Remove(CurrentItem)
         Next
     End Sub
 
@@ -680,16 +680,16 @@ Public Class SkyCadView
         ' The first item that settles the question wins. A non-graphical item, or one without
         ' an element, returns False at once, and a forced element returns True. Later items
         ' are not looked at. An empty selection returns False.
-        For Each UIItem In Me.ParentSkyCadUI.SelectedSkyCadUIItems.InnerList
-            Dim GraphicalEditorItem = TryCast(UIItem, SkyCadGraphicalEditorItem)
-            Dim ThumbNailItem = TryCast(UIItem, SkyCadThumbnailViewerItem)
+        For Each UIItem In Me.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList
+            Dim GraphicalEditorItem = TryCast(UIItem, VeltaNoGraphicalEditorItem)
+            Dim ThumbNailItem = TryCast(UIItem, VeltaNoThumbnailViewerItem)
             If GraphicalEditorItem Is Nothing And ThumbNailItem Is Nothing Then Return False
-            Dim GraphicalElement As SkyCadGraphicalElement = Nothing
+            Dim GraphicalElement As VeltaNoGraphicalElement = Nothing
             Select Case True
                 Case GraphicalEditorItem IsNot Nothing
-                    GraphicalElement = GraphicalEditorItem.SourceSkyCadGraphicalElement
+                    GraphicalElement = GraphicalEditorItem.SourceVeltaNoGraphicalElement
                 Case ThumbNailItem IsNot Nothing
-                    GraphicalElement = TryCast(ThumbNailItem.SourceSkyCadObject, SkyCadGraphicalElement)
+                    GraphicalElement = TryCast(ThumbNailItem.SourceVeltaNoObject, VeltaNoGraphicalElement)
             End Select
             Select Case True
                 Case GraphicalElement Is Nothing
@@ -711,15 +711,15 @@ Public Class SkyCadView
         If Me.ParentViewTab IsNot Nothing Then
             If ParentViewTab.IsActiveTab Then Return True
         End If
-        If Me.ParentSkyCadEditorForm IsNot Nothing AndAlso Me.TreeView.OptionTreeView Then Return True
+        If Me.ParentVeltaNoEditorForm IsNot Nothing AndAlso Me.TreeView.OptionTreeView Then Return True
         Return False
     End Function
 
-    Public Sub SetAsActiveView() Implements SkyCadInterfaces.ISkyCadView.SetAsActiveView
+    Public Sub SetAsActiveView() Implements VeltaNoInterfaces.IVeltaNoView.SetAsActiveView
         ViewInAction = Me
     End Sub
 
-    Public Sub ReactToKeyPress(ByVal KeyCode As Keys) Implements SkyCadInterfaces.ISkyCadView.ReactToKeyPress
+    Public Sub ReactToKeyPress(ByVal KeyCode As Keys) Implements VeltaNoInterfaces.IVeltaNoView.ReactToKeyPress
         Me.GraphicalDisplay.ReactToKeyPress(KeyCode)
         ' Keys always go to the preview. The tree gets them only when the first selected item
         ' is a tree view item.
@@ -727,7 +727,7 @@ Public Class SkyCadView
     End Sub
 
     Private Function IsRootObjectGraphicalBlock() As Boolean
-        Dim RootObjectAsGraphicalBlock = TryCast(Me.RootObject, SkyCadGraphicalBlock)
+        Dim RootObjectAsGraphicalBlock = TryCast(Me.RootObject, VeltaNoGraphicalBlock)
         If RootObjectAsGraphicalBlock IsNot Nothing Then
             If RootObjectAsGraphicalBlock.TopLevelParentGraphicalObject Is RootObjectAsGraphicalBlock Then Return True
         End If
@@ -739,12 +739,12 @@ Public Class SkyCadView
     ''' item that only holds the toggle state. In both cases this view is the caller, so clicks
     ''' return through ExecuteFunctionCall.
     ''' </summary>
-    Public Sub InitialiseShowAttributeNamesItem(Optional ByVal Section As SkyCadRibbonTabSection = Nothing)
+    Public Sub InitialiseShowAttributeNamesItem(Optional ByVal Section As VeltaNoRibbonTabSection = Nothing)
         Select Case True
             Case Section IsNot Nothing
-                Me.ShowEmptyTextNamesRibbonItem = Section.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.None, True, cstShowAttributeNames, SkyCadRibbonItem.Sizes.Large, "Show empty attribute names", Me, cstShowAttributeNames, True, True, , , "Show empty attributes")
+                Me.ShowEmptyTextNamesRibbonItem = Section.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.None, True, cstShowAttributeNames, VeltaNoRibbonItem.Sizes.Large, "Show empty attribute names", Me, cstShowAttributeNames, True, True, , , "Show empty attributes")
             Case Else
-                Me.ShowEmptyTextNamesRibbonItem = New SkyCadRibbonItem(Nothing, SkyCadRibbonItem.MulipleCallersStatuses.None, True, cstShowAttributeNames, SkyCadRibbonItem.Sizes.Large, "Show empty attribute names", Me, cstShowAttributeNames, True, , True, "")
+                Me.ShowEmptyTextNamesRibbonItem = New VeltaNoRibbonItem(Nothing, VeltaNoRibbonItem.MulipleCallersStatuses.None, True, cstShowAttributeNames, VeltaNoRibbonItem.Sizes.Large, "Show empty attribute names", Me, cstShowAttributeNames, True, , True, "")
                 Me.ShowEmptyTextNamesRibbonItem.ItemShortText = "Show empty attributes"
         End Select
     End Sub
@@ -752,17 +752,17 @@ Public Class SkyCadView
     Public Sub SaveGridStatuses()
         ' Passing True saves only the ribbon snap choice, so snapping forced by an ongoing
         ' drawing step is not stored as the default.
-        SkyCadGlobalStuff.Session.DefaultSnapStatus = Me.SnapToGrid(True)
-        If Me.ParentSkyCadForm Is Nothing Then Exit Sub
+        VeltaNoGlobalStuff.Session.DefaultSnapStatus = Me.SnapToGrid(True)
+        If Me.ParentVeltaNoForm Is Nothing Then Exit Sub
         ' Stored codes are 1 for grid, 2 for sub-grid and 0 for none. The grid wins when both
         ' are on.
         Select Case True
-            Case Me.ParentSkyCadForm.ShowGrid = True
-                SkyCadGlobalStuff.Session.DefaultGridDisplay = 1
-            Case Me.ParentSkyCadForm.ShowSubGrid = True
-                SkyCadGlobalStuff.Session.DefaultGridDisplay = 2
+            Case Me.ParentVeltaNoForm.ShowGrid = True
+                VeltaNoGlobalStuff.Session.DefaultGridDisplay = 1
+            Case Me.ParentVeltaNoForm.ShowSubGrid = True
+                VeltaNoGlobalStuff.Session.DefaultGridDisplay = 2
             Case Else
-                SkyCadGlobalStuff.Session.DefaultGridDisplay = 0
+                VeltaNoGlobalStuff.Session.DefaultGridDisplay = 0
         End Select
     End Sub
 
@@ -793,8 +793,8 @@ Public Class SkyCadView
             If Me.Panel2Collapsed Then
                 ' The toggle's lock state mirrors whether the preview is open. The grid toggle
                 ' is disabled while the preview is collapsed.
-                Me.ShowOrHideGraphicalDisplayRibbonItem.Status = SkyCadRibbonItem.Statuses.Unlocked
-                If Me.ParentSkyCadForm.GraphicalDisplayShowOrHideGridRibbonItem IsNot Nothing Then Me.ParentSkyCadForm.GraphicalDisplayShowOrHideGridRibbonItem.Enabled = False
+                Me.ShowOrHideGraphicalDisplayRibbonItem.Status = VeltaNoRibbonItem.Statuses.Unlocked
+                If Me.ParentVeltaNoForm.GraphicalDisplayShowOrHideGridRibbonItem IsNot Nothing Then Me.ParentVeltaNoForm.GraphicalDisplayShowOrHideGridRibbonItem.Enabled = False
             Else
                 ' Shown is 0 and Hidden is 1, so CBool is True only while the shared status is
                 ' Hidden. Reordering the enum members would invert this test. The Initialising
@@ -802,13 +802,13 @@ Public Class SkyCadView
                 ' a resize here.
                 If CBool(Me.PreviousGraphicalDisplayStatus) And Not Me.Initialising Then
                     Me.SizeGraphicalDisplayUponShown()
-                    Me.GraphicalDisplay.ParentSkyCadContainer.ZoomAll()
+                    Me.GraphicalDisplay.ParentVeltaNoContainer.ZoomAll()
                 End If
-                Me.ShowOrHideGraphicalDisplayRibbonItem.Status = SkyCadRibbonItem.Statuses.Locked
-                Me.ParentSkyCadForm.GraphicalDisplayZoomAllRibbonItem.Enabled = True
-                Me.ParentSkyCadForm.GraphicalDisplayZoomWindowRibbonItem.Enabled = True
-                Me.ParentSkyCadForm.GraphicalDisplayZoomWindowRibbonItem.Status = SkyCadRibbonItem.Statuses.Unlocked
-                If Me.ParentSkyCadForm.GraphicalDisplayShowOrHideGridRibbonItem IsNot Nothing Then Me.ParentSkyCadForm.GraphicalDisplayShowOrHideGridRibbonItem.Enabled = True
+                Me.ShowOrHideGraphicalDisplayRibbonItem.Status = VeltaNoRibbonItem.Statuses.Locked
+                Me.ParentVeltaNoForm.GraphicalDisplayZoomAllRibbonItem.Enabled = True
+                Me.ParentVeltaNoForm.GraphicalDisplayZoomWindowRibbonItem.Enabled = True
+                Me.ParentVeltaNoForm.GraphicalDisplayZoomWindowRibbonItem.Status = VeltaNoRibbonItem.Statuses.Unlocked
+                If Me.ParentVeltaNoForm.GraphicalDisplayShowOrHideGridRibbonItem IsNot Nothing Then Me.ParentVeltaNoForm.GraphicalDisplayShowOrHideGridRibbonItem.Enabled = True
                 Select Case Me.Orientation
                     Case Orientation.Vertical
                         ' This keeps at least 250 pixels for the preview in a vertical split,
@@ -827,24 +827,24 @@ Public Class SkyCadView
         If Me.ShowOrHideTreeViewRibbonItem Is Nothing Then Exit Sub
         Select Case Me.Panel1Collapsed
             Case True
-                Me.ShowOrHideTreeViewRibbonItem.Status = SkyCadRibbonItem.Statuses.Unlocked
+                Me.ShowOrHideTreeViewRibbonItem.Status = VeltaNoRibbonItem.Statuses.Unlocked
             Case False
-                Me.ShowOrHideTreeViewRibbonItem.Status = SkyCadRibbonItem.Statuses.Locked
+                Me.ShowOrHideTreeViewRibbonItem.Status = VeltaNoRibbonItem.Statuses.Locked
         End Select
     End Sub
 
-    Private Sub SkyCadView_Disposed(sender As Object, e As System.EventArgs) Handles Me.Disposed
+    Private Sub VeltaNoView_Disposed(sender As Object, e As System.EventArgs) Handles Me.Disposed
         _RootObject = Nothing
         Me.TreeView.Dispose()
         Me.GraphicalDisplay.Dispose()
     End Sub
 
-    Private Sub SkyCadView_GotFocus(sender As Object, e As System.EventArgs) Handles Me.GotFocus
+    Private Sub VeltaNoView_GotFocus(sender As Object, e As System.EventArgs) Handles Me.GotFocus
         ' Focus is passed on to the owning form.
-        If Me.ParentSkyCadForm IsNot Nothing Then Me.ParentSkyCadForm.Focus()
+        If Me.ParentVeltaNoForm IsNot Nothing Then Me.ParentVeltaNoForm.Focus()
     End Sub
 
-    Private Sub SkyCadView_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
+    Private Sub VeltaNoView_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
         ' BackColor is set only when it differs. Setting it repaints the control, so assigning
         ' it on every Paint would keep the control repainting.
         If Me.BackColor <> Me.BackGroundColor Then Me.BackColor = Me.BackGroundColor

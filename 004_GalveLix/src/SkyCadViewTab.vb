@@ -11,19 +11,19 @@ Imports WW.Math
 Imports WW.Math.Geometry
 Imports WW.Actions
 
-Public Class SkyCadViewTabTrayMenuIcon
+Public Class VeltaNoViewTabTrayMenuIcon
 
-  Private ReadOnly _ParentViewTabTray As SkyCadViewTabTray
+  Private ReadOnly _ParentViewTabTray As VeltaNoViewTabTray
   Private _MouseOver As Boolean = False
 
   Private Const cstCloseAllMenuName As String = "Close all"
   Private Const cstCloseAllButActiveMenuName As String = "Close all except selected one"
 
-  Public Sub New(ParentViewTabTray As SkyCadViewTabTray)
+  Public Sub New(ParentViewTabTray As VeltaNoViewTabTray)
     _ParentViewTabTray = ParentViewTabTray
   End Sub
 
-  Private ReadOnly Property ParentViewTabTray As SkyCadViewTabTray
+  Private ReadOnly Property ParentViewTabTray As VeltaNoViewTabTray
     Get
       Return _ParentViewTabTray
     End Get
@@ -113,7 +113,7 @@ Public Class SkyCadViewTabTrayMenuIcon
     Using ItemContourGraphicsPath As Drawing2D.GraphicsPath = GetContourPath()
       Dim SolidBrush As SolidBrush
       ' The fill is light in dark mode and dark otherwise, so it contrasts with the tray.
-      Select Case SkyCadGlobalStuff.Session.DarkMode
+      Select Case VeltaNoGlobalStuff.Session.DarkMode
         Case True
           SolidBrush = New SolidBrush(Color.FromArgb(255, 210, 210, 210))
         Case Else
@@ -132,14 +132,14 @@ Public Class SkyCadViewTabTrayMenuIcon
     Dim CurrentYPos As Integer = DisplayedArea.Y + 6
     Dim HamburgerColor As Color
     If ForMouseOver = True Then
-      Select Case SkyCadGlobalStuff.Session.DarkMode
+      Select Case VeltaNoGlobalStuff.Session.DarkMode
         Case True
           HamburgerColor = Color.FromArgb(255, 50, 50, 50)
         Case Else
           HamburgerColor = Color.FromArgb(255, 180, 180, 180)
       End Select
     Else
-      Select Case SkyCadGlobalStuff.Session.DarkMode
+      Select Case VeltaNoGlobalStuff.Session.DarkMode
         Case True
             HamburgerColor = Color.FromArgb(255, 100, 100, 100)
         Case False
@@ -188,7 +188,7 @@ Public Class SkyCadViewTabTrayMenuIcon
     ContextMenu.Items.Add(New ToolStripSeparator)
     For Each ViewTab In ParentViewTabTray.Tabs
       Dim CurrentToolStripMenuItem As New ToolStripMenuItem(ViewTab.DisplayedLabel)
-      Dim CurrentViewTab As SkyCadViewTab = ViewTab
+      Dim CurrentViewTab As VeltaNoViewTab = ViewTab
       AddHandler CurrentToolStripMenuItem.Click, AddressOf _ContextMenu_Click
       ContextMenu.Items.Add(CurrentToolStripMenuItem)
     Next
@@ -201,17 +201,17 @@ Public Class SkyCadViewTabTrayMenuIcon
         Case cstCloseAllMenuName
           ' Refresh stays suspended while the whole batch of tabs closes and resumes only
           ' afterwards.
-          SkyCadGlobalStuff.Session.SuspendRefresh = True
+          VeltaNoGlobalStuff.Session.SuspendRefresh = True
           ParentViewTabTray.CloseAllTabs()
-          SkyCadGlobalStuff.Session.SuspendRefresh = False
+          VeltaNoGlobalStuff.Session.SuspendRefresh = False
         Case cstCloseAllButActiveMenuName
-          SkyCadGlobalStuff.Session.SuspendRefresh = True
+          VeltaNoGlobalStuff.Session.SuspendRefresh = True
           ParentViewTabTray.CloseAllTabsExceptActiveOne()
-          SkyCadGlobalStuff.Session.SuspendRefresh = False
+          VeltaNoGlobalStuff.Session.SuspendRefresh = False
         ' Tab entries get no Name, so they land here and are matched by label text. With duplicate
         ' labels, the first matching tab in Tabs is the one brought to the front.
         Case Else
-          For Each ViewTab As SkyCadViewTab In ParentViewTabTray.Tabs
+          For Each ViewTab As VeltaNoViewTab In ParentViewTabTray.Tabs
             If Not ViewTab.DisplayedLabel = SelectedMenuItem.Text Then Continue For
             ParentViewTabTray.MoveTabToFirstPosition(ViewTab)
             ViewTab.Activate()
@@ -226,18 +226,18 @@ Public Class SkyCadViewTabTrayMenuIcon
 
 End Class
 
-Public Class SkyCadViewTabTrayScrollButton
+Public Class VeltaNoViewTabTrayScrollButton
 
   Public Enum Orientations
     Left
     Right
   End Enum
 
-  Private ReadOnly _ParentViewTabTray As SkyCadViewTabTray
+  Private ReadOnly _ParentViewTabTray As VeltaNoViewTabTray
   Private ReadOnly _Orientation As Orientations
   Private _CachedDisplayedArea As Rectangle
 
-  Public Sub New(ParentViewTabTray As SkyCadViewTabTray, Orientation As Orientations)
+  Public Sub New(ParentViewTabTray As VeltaNoViewTabTray, Orientation As Orientations)
     If ParentViewTabTray Is Nothing Then
       Exit Sub
     Else
@@ -247,7 +247,7 @@ Public Class SkyCadViewTabTrayScrollButton
     End If
   End Sub
 
-  Private ReadOnly Property ParentViewTabTray As SkyCadViewTabTray
+  Private ReadOnly Property ParentViewTabTray As VeltaNoViewTabTray
     Get
       Return _ParentViewTabTray
     End Get
@@ -264,16 +264,16 @@ Public Class SkyCadViewTabTrayScrollButton
       ' Width, height and Y are computed once and then reused. X is recomputed on every read so
       ' the right arrow follows the tray width.
       If _CachedDisplayedArea.IsEmpty Then
-        _CachedDisplayedArea = New Rectangle With {.Width = 18 * SkyCadCommonControlTools.GetWindowsTextScalingRatio,
+        _CachedDisplayedArea = New Rectangle With {.Width = 18 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio,
                                                   .Height = ParentViewTabTray.TabsHeightValue,
                                                   .Y = (ParentViewTabTray.TabsTopValue + ParentViewTabTray.TabsHeightValue) / 2 - (_CachedDisplayedArea.Height / 2)}
       End If
       If Orientation = Orientations.Right Then
         ' The right arrow sits left of the menu icon with a 5-unit gap. Example at scale 1 with
         ' tray width 400: 400 - 18 - 18 - 5 = 359.
-        _CachedDisplayedArea.X = ParentViewTabTray.Width - _CachedDisplayedArea.Width - ParentViewTabTray.MenuIcon.DisplayedArea.Width - CInt(5 * SkyCadCommonControlTools.GetWindowsTextScalingRatio)
+        _CachedDisplayedArea.X = ParentViewTabTray.Width - _CachedDisplayedArea.Width - ParentViewTabTray.MenuIcon.DisplayedArea.Width - CInt(5 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio)
       Else
-        _CachedDisplayedArea.X = 5 * SkyCadCommonControlTools.GetWindowsTextScalingRatio
+        _CachedDisplayedArea.X = 5 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio
       End If
       Return _CachedDisplayedArea
     End Get
@@ -295,7 +295,7 @@ Public Class SkyCadViewTabTrayScrollButton
           _DarkModeContourPen = New Pen(SolidBrush, 2)
         End Using
       End If
-      Select Case SkyCadGlobalStuff.Session.DarkMode
+      Select Case VeltaNoGlobalStuff.Session.DarkMode
         Case True
           Return _DarkModeContourPen
         Case Else
@@ -320,7 +320,7 @@ Public Class SkyCadViewTabTrayScrollButton
           _DarkModeArrowPen.EndCap = Drawing2D.LineCap.Round
         End Using
       End If
-      Select Case SkyCadGlobalStuff.Session.DarkMode
+      Select Case VeltaNoGlobalStuff.Session.DarkMode
         Case True
           Return _DarkModeArrowPen
         Case Else
@@ -340,7 +340,7 @@ Public Class SkyCadViewTabTrayScrollButton
         _StandardMouseOverBrush = New SolidBrush(Color.FromArgb(50, 78, 78, 78))
         _DarkModeMouseOverBrush = New SolidBrush(Color.FromArgb(50, 230, 230, 230))
       End If
-      Select Case SkyCadGlobalStuff.Session.DarkMode
+      Select Case VeltaNoGlobalStuff.Session.DarkMode
         Case True
           Return _DarkModeMouseOverBrush
         Case Else
@@ -427,7 +427,7 @@ Public Class SkyCadViewTabTrayScrollButton
     If Displayed = False Then Exit Sub
     ' Filling with the tray back color first hides whatever was already painted under the arrow.
     DrawBackGround(RibbonGraphics)
-    Using ItemContourGraphicsPath As Drawing2D.GraphicsPath = SkyCadCommonControlTools.GetRoundedRectangleGraphicsPath(DisplayedArea, 3)
+    Using ItemContourGraphicsPath As Drawing2D.GraphicsPath = VeltaNoCommonControlTools.GetRoundedRectangleGraphicsPath(DisplayedArea, 3)
       If MouseOver = True Then
         RibbonGraphics.FillPath(MouseOverBrush, ItemContourGraphicsPath)
       End If
@@ -446,13 +446,13 @@ Public Class SkyCadViewTabTrayScrollButton
         ' The arrow head is 6 scaled units in from the outer edge and vertically centred. The
         ' tails are 5 units further inward, 3 units from top and bottom. Example with height 24 at
         ' Y 0: head at y 12, tails at y 3 and 21.
-        ArrowHeadPoint = New Point(DisplayedArea.X + CInt(6 * SkyCadCommonControlTools.GetWindowsTextScalingRatio), CInt(DisplayedArea.Height / 2) + DisplayedArea.Y)
-        StartingupperPoint = New Point(ArrowHeadPoint.X + CInt(5 * SkyCadCommonControlTools.GetWindowsTextScalingRatio), DisplayedArea.Top + CInt(3 * SkyCadCommonControlTools.GetWindowsTextScalingRatio))
-        StartingLowerPoint = New Point(StartingupperPoint.X, DisplayedArea.Bottom - CInt(3 * SkyCadCommonControlTools.GetWindowsTextScalingRatio))
+        ArrowHeadPoint = New Point(DisplayedArea.X + CInt(6 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio), CInt(DisplayedArea.Height / 2) + DisplayedArea.Y)
+        StartingupperPoint = New Point(ArrowHeadPoint.X + CInt(5 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio), DisplayedArea.Top + CInt(3 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio))
+        StartingLowerPoint = New Point(StartingupperPoint.X, DisplayedArea.Bottom - CInt(3 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio))
       Case Else
-        ArrowHeadPoint = New Point(DisplayedArea.Right - CInt(6 * SkyCadCommonControlTools.GetWindowsTextScalingRatio), CInt(DisplayedArea.Height / 2) + DisplayedArea.Y)
-        StartingupperPoint = New Point(ArrowHeadPoint.X - CInt(5 * SkyCadCommonControlTools.GetWindowsTextScalingRatio), DisplayedArea.Top + CInt(3 * SkyCadCommonControlTools.GetWindowsTextScalingRatio))
-        StartingLowerPoint = New Point(StartingupperPoint.X, DisplayedArea.Bottom - CInt(3 * SkyCadCommonControlTools.GetWindowsTextScalingRatio))
+        ArrowHeadPoint = New Point(DisplayedArea.Right - CInt(6 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio), CInt(DisplayedArea.Height / 2) + DisplayedArea.Y)
+        StartingupperPoint = New Point(ArrowHeadPoint.X - CInt(5 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio), DisplayedArea.Top + CInt(3 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio))
+        StartingLowerPoint = New Point(StartingupperPoint.X, DisplayedArea.Bottom - CInt(3 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio))
     End Select
 
     RibbonGraphics.DrawLine(ArrowPen, StartingupperPoint, ArrowHeadPoint)

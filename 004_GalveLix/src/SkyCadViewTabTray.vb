@@ -5,20 +5,20 @@ Imports ElviNo
 ''' Hover state comes from MouseMove, tab drags from mouse capture, and back/forward history from
 ''' two stacks.
 ''' </summary>
-Public Class SkyCadViewTabTray
+Public Class VeltaNoViewTabTray
     Inherits PictureBox
-    Implements ElviNo.SkyCadInterfaces.ISkyCadScrollableControl
+    Implements ElviNo.VeltaNoInterfaces.IVeltaNoScrollableControl
 
 #Region "Initialisations"
     ''' <summary>
     ''' Field initialisers that pass Me (moving position, menu icon, scroll buttons) have already
     ''' run when this body starts. The tray adds itself to ParentTray, so no caller needs to add it.
     ''' </summary>
-    Public Sub New(ByVal ParentTray As SkyCadViewTray)
+    Public Sub New(ByVal ParentTray As VeltaNoViewTray)
         'Sets tray height
         SetHeight()
         ' Needs at least one family in the session's private fonts.
-        Font = New Font(SkyCadGlobalStuff.Session.PrivateFonts.Families(0), 11)
+        Font = New Font(VeltaNoGlobalStuff.Session.PrivateFonts.Families(0), 11)
         Me.BackColor = Color.FromArgb(255, 245, 245, 245)
         Me.Dock = DockStyle.Top
         _ParentTray = ParentTray
@@ -27,15 +27,15 @@ Public Class SkyCadViewTabTray
 #End Region
 
 #Region "Properties"
-    Private _ParentTray As SkyCadViewTray
-    Public ReadOnly Property ParentTray() As SkyCadViewTray
+    Private _ParentTray As VeltaNoViewTray
+    Public ReadOnly Property ParentTray() As VeltaNoViewTray
         Get
             Return _ParentTray
         End Get
     End Property
 
-    Private _Tabs As New List(Of SkyCadViewTab)
-    Public ReadOnly Property Tabs() As List(Of SkyCadViewTab)
+    Private _Tabs As New List(Of VeltaNoViewTab)
+    Public ReadOnly Property Tabs() As List(Of VeltaNoViewTab)
         Get
             Return _Tabs
         End Get
@@ -60,7 +60,7 @@ Public Class SkyCadViewTabTray
             End If
             ' The theme is checked on every read, so a light/dark switch shows on the next paint
             ' without rebuilding anything.
-            Select Case SkyCadGlobalStuff.Session.DarkMode
+            Select Case VeltaNoGlobalStuff.Session.DarkMode
                 Case True
                     Return _DarkModeFontBrush
                 Case Else
@@ -81,7 +81,7 @@ Public Class SkyCadViewTabTray
                     _DarkModeContourPen = New Pen(StandardSolidBrush2, 1)
                 End Using
             End If
-            Select Case SkyCadGlobalStuff.Session.DarkMode
+            Select Case VeltaNoGlobalStuff.Session.DarkMode
                 Case True
                     Return _DarkModeContourPen
                 Case Else
@@ -90,8 +90,8 @@ Public Class SkyCadViewTabTray
         End Get
     End Property
 
-    Private _ActiveTab As SkyCadViewTab
-    Public Property ActiveTab() As SkyCadViewTab
+    Private _ActiveTab As VeltaNoViewTab
+    Public Property ActiveTab() As VeltaNoViewTab
         Get
             ' Falls back to the first tab. While Tabs is non-empty this getter never returns
             ' Nothing, even just after being set to Nothing.
@@ -102,7 +102,7 @@ Public Class SkyCadViewTabTray
             End If
             Return _ActiveTab
         End Get
-        Set(value As SkyCadViewTab)
+        Set(value As VeltaNoViewTab)
             ' The old view is sent back only on a real change. The view raise and root selection
             ' below still run when the same tab is assigned again, so reassigning re-raises and
             ' reselects.
@@ -124,9 +124,9 @@ Public Class SkyCadViewTabTray
             ' SkipRootSelection is one-shot: it is reset at the end of every set, so a caller sets
             ' it just before assigning. When it is False, the active tab's View must be set,
             ' because it is used below without a check.
-            If Not (_ActiveTab Is Nothing) AndAlso (SkyCadViewTab.SkipRootSelection = False) Then
+            If Not (_ActiveTab Is Nothing) AndAlso (VeltaNoViewTab.SkipRootSelection = False) Then
                 ' Raised only while the root selection below runs.
-                SkyCadForm.ViewBeingActivated = True
+                VeltaNoForm.ViewBeingActivated = True
 
                 'Selects root node (only if reactivating the same tab)
 
@@ -140,11 +140,11 @@ Public Class SkyCadViewTabTray
                     Case Else
                         _ActiveTab.View.TreeView.RootRow.Selected = True
                 End Select
-                SkyCadForm.ViewBeingActivated = False
+                VeltaNoForm.ViewBeingActivated = False
             End If
             Invalidate()
 
-            SkyCadViewTab.SkipRootSelection = False
+            VeltaNoViewTab.SkipRootSelection = False
         End Set
     End Property
 
@@ -163,7 +163,7 @@ Public Class SkyCadViewTabTray
                 FunctionReturn.Y = 0
 
                 'Scans through all views that make up the items tray
-                For Each ViewTab As SkyCadViewTab In Tabs
+                For Each ViewTab As VeltaNoViewTab In Tabs
                     FunctionReturn.Width += ViewTab.Width(False) + TabOffSet
                 Next ViewTab
                 'Sets height of item tray
@@ -215,7 +215,7 @@ Public Class SkyCadViewTabTray
     Public ReadOnly Property FontTabSelected() As Font
         Get
             If _FontTabSelected Is Nothing Then
-                _FontTabSelected = New Font(SkyCadGlobalStuff.Session.PrivateFonts.Families(0), 11, FontStyle.Bold)
+                _FontTabSelected = New Font(VeltaNoGlobalStuff.Session.PrivateFonts.Families(0), 11, FontStyle.Bold)
             End If
             Return _FontTabSelected
         End Get
@@ -225,7 +225,7 @@ Public Class SkyCadViewTabTray
     Private _DarkModeCloseButtonFillBrush As New SolidBrush(Color.FromArgb(255, 220, 220, 220))
     Public ReadOnly Property CloseButtonFillBrush() As SolidBrush
         Get
-            Select Case SkyCadGlobalStuff.Session.DarkMode
+            Select Case VeltaNoGlobalStuff.Session.DarkMode
                 Case True
                     Return _DarkModeCloseButtonFillBrush
                 Case Else
@@ -238,7 +238,7 @@ Public Class SkyCadViewTabTray
     Private _DarkModeTabMouseOverCloseXPen As New Pen(Color.FromArgb(255, 78, 78, 78))
     Public ReadOnly Property TabMouseOverCloseXPen() As Pen
         Get
-            Select Case SkyCadGlobalStuff.Session.DarkMode
+            Select Case VeltaNoGlobalStuff.Session.DarkMode
                 Case True
                     Return _DarkModeTabMouseOverCloseXPen
                 Case Else
@@ -251,7 +251,7 @@ Public Class SkyCadViewTabTray
     Private _DarkModeTabCloseXPen As New Pen(Color.FromArgb(255, 230, 230, 230))
     Public ReadOnly Property TabCloseXPen() As Pen
         Get
-            Select Case SkyCadGlobalStuff.Session.DarkMode
+            Select Case VeltaNoGlobalStuff.Session.DarkMode
                 Case True
                     Return _DarkModeTabCloseXPen
                 Case Else
@@ -294,12 +294,12 @@ Public Class SkyCadViewTabTray
         End Set
     End Property
 
-    Private _MouseOverTab As SkyCadViewTab = Nothing
-    Public Property MouseOverTab() As SkyCadViewTab
+    Private _MouseOverTab As VeltaNoViewTab = Nothing
+    Public Property MouseOverTab() As VeltaNoViewTab
         Get
             Return _MouseOverTab
         End Get
-        Set(ByVal value As SkyCadViewTab)
+        Set(ByVal value As VeltaNoViewTab)
             If (value Is _MouseOverTab) Then
                 Return
             End If
@@ -321,7 +321,7 @@ Public Class SkyCadViewTabTray
                 _DarkModeMovingViewTabPen.EndCap = Drawing2D.LineCap.Round
                 _DarkModeMovingViewTabPen.StartCap = Drawing2D.LineCap.Round
             End If
-            Select Case SkyCadGlobalStuff.Session.DarkMode
+            Select Case VeltaNoGlobalStuff.Session.DarkMode
                 Case True
                     Return _DarkModeMovingViewTabPen
                 Case Else
@@ -350,15 +350,15 @@ Public Class SkyCadViewTabTray
         End Set
     End Property
 
-    Private _ViewTabMovingPosition As New SkyCadViewTabMovingPosition(Me)
-    Public ReadOnly Property ViewTabMovingPosition() As SkyCadViewTabMovingPosition
+    Private _ViewTabMovingPosition As New VeltaNoViewTabMovingPosition(Me)
+    Public ReadOnly Property ViewTabMovingPosition() As VeltaNoViewTabMovingPosition
         Get
             Return _ViewTabMovingPosition
         End Get
     End Property
 
-    Private _MenuIcon As New SkyCadViewTabTrayMenuIcon(Me)
-    Public ReadOnly Property MenuIcon() As SkyCadViewTabTrayMenuIcon
+    Private _MenuIcon As New VeltaNoViewTabTrayMenuIcon(Me)
+    Public ReadOnly Property MenuIcon() As VeltaNoViewTabTrayMenuIcon
         Get
             Return _MenuIcon
         End Get
@@ -368,8 +368,8 @@ Public Class SkyCadViewTabTray
     ''' Activation history whose top is the currently active tab. Consecutive duplicates are never
     ''' pushed.
     ''' </summary>
-    Private _PreviousActivatedTabs As New Stack(Of SkyCadViewTab)
-    Private ReadOnly Property PreviousActivatedTabs() As Stack(Of SkyCadViewTab)
+    Private _PreviousActivatedTabs As New Stack(Of VeltaNoViewTab)
+    Private ReadOnly Property PreviousActivatedTabs() As Stack(Of VeltaNoViewTab)
         Get
             Return _PreviousActivatedTabs
         End Get
@@ -378,8 +378,8 @@ Public Class SkyCadViewTabTray
     ''' <summary>
     ''' Forward history filled by GetPreviousTab and drained by ActivateNextTab.
     ''' </summary>
-    Private _NextActivatedTabs As New Stack(Of SkyCadViewTab)
-    Private ReadOnly Property NextActivatedTabs() As Stack(Of SkyCadViewTab)
+    Private _NextActivatedTabs As New Stack(Of VeltaNoViewTab)
+    Private ReadOnly Property NextActivatedTabs() As Stack(Of VeltaNoViewTab)
         Get
             Return _NextActivatedTabs
         End Get
@@ -427,12 +427,12 @@ Public Class SkyCadViewTabTray
         End Get
     End Property
 
-    Private _PreviouslyDisplayedTab As SkyCadViewTab = Nothing
-    Public Property PreviouslyDisplayedTab() As SkyCadViewTab
+    Private _PreviouslyDisplayedTab As VeltaNoViewTab = Nothing
+    Public Property PreviouslyDisplayedTab() As VeltaNoViewTab
         Get
             Return _PreviouslyDisplayedTab
         End Get
-        Set(ByVal value As SkyCadViewTab)
+        Set(ByVal value As VeltaNoViewTab)
             _PreviouslyDisplayedTab = value
         End Set
     End Property
@@ -445,7 +445,7 @@ Public Class SkyCadViewTabTray
                 _StandardBackGroundColor = Color.FromArgb(255, 245, 245, 245)
                 _DarkModeBackGroundColor = Color.FromArgb(255, 78, 78, 78)
             End If
-            Select Case SkyCadGlobalStuff.Session.DarkMode
+            Select Case VeltaNoGlobalStuff.Session.DarkMode
                 Case True
                     Return _DarkModeBackGroundColor
                 Case Else
@@ -454,14 +454,14 @@ Public Class SkyCadViewTabTray
         End Get
     End Property
 
-    Private _LeftScrollButton As New SkyCadViewTabTrayScrollButton(Me, SkyCadViewTabTrayScrollButton.Orientations.Left)
-    Private ReadOnly Property LeftScrollButton() As SkyCadViewTabTrayScrollButton
+    Private _LeftScrollButton As New VeltaNoViewTabTrayScrollButton(Me, VeltaNoViewTabTrayScrollButton.Orientations.Left)
+    Private ReadOnly Property LeftScrollButton() As VeltaNoViewTabTrayScrollButton
         Get
             Return _LeftScrollButton
         End Get
     End Property
-    Private _RightScrollButton As New SkyCadViewTabTrayScrollButton(Me, SkyCadViewTabTrayScrollButton.Orientations.Right)
-    Private ReadOnly Property RightScrollButton() As SkyCadViewTabTrayScrollButton
+    Private _RightScrollButton As New VeltaNoViewTabTrayScrollButton(Me, VeltaNoViewTabTrayScrollButton.Orientations.Right)
+    Private ReadOnly Property RightScrollButton() As VeltaNoViewTabTrayScrollButton
         Get
             Return _RightScrollButton
         End Get
@@ -472,7 +472,7 @@ Public Class SkyCadViewTabTray
         Get
             If _ReferenceTextHeight < 0 Then
                 Dim ReferenceFont As New Font("Arial", 9)
-                Dim MeasuredSize As Size = ElviNo.SkyCadCommonControlTools.MeasureText("TEST", ReferenceFont)
+                Dim MeasuredSize As Size = ElviNo.VeltaNoCommonControlTools.MeasureText("TEST", ReferenceFont)
                 _ReferenceTextHeight = MeasuredSize.Height
             End If
             Return _ReferenceTextHeight
@@ -499,13 +499,13 @@ Public Class SkyCadViewTabTray
         Do
             HasDeletedViews = False
             For IndexLoop As Integer = Tabs.Count - 1 To 0 Step -1
-                Dim TabToTest As SkyCadViewTab = Tabs.Item(IndexLoop)
-                Dim ObjectToTest As ElviNo.SkyCadObject = Nothing
+                Dim TabToTest As VeltaNoViewTab = Tabs.Item(IndexLoop)
+                Dim ObjectToTest As ElviNo.VeltaNoObject = Nothing
                 Dim ViewCondition As Boolean = True
                 Select Case (ViewCondition)
                     Case TabToTest.View Is Nothing
                     Case Else
-                        ObjectToTest = TabToTest.View.TreeView.RootRow.SourceSkyCadObject.RefreshObject
+                        ObjectToTest = TabToTest.View.TreeView.RootRow.SourceVeltaNoObject.RefreshObject
                 End Select
                 If ObjectToTest Is Nothing AndAlso (Not TabToTest.View Is Nothing) Then
                     TabToTest.Remove(True)
@@ -519,7 +519,7 @@ Public Class SkyCadViewTabTray
         'Draws all tabs
         ViewTrayGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
         ' Inactive tabs are drawn first and the active tab last, so it paints over any overlap.
-        For Each Tab As SkyCadViewTab In Tabs
+        For Each Tab As VeltaNoViewTab In Tabs
             If Tab.IsActiveTab = False Then
                 Tab.Draw(ViewTrayGraphics)
             End If
@@ -527,17 +527,17 @@ Public Class SkyCadViewTabTray
 
         'Refreshes active tab
 
-        'Makes sure the active tab's root row source skycadobject 
+        'Makes sure the active tab's root row source VeltaNoobject 
         'still exists in the source object 
         If Not (ActiveTab Is Nothing) AndAlso Not (ActiveTab.View Is Nothing) Then
             Dim ViewCondition As Boolean = True
             Select Case (ViewCondition)
                 Case (ActiveTab.View.TreeView.RootRow Is Nothing)
                     ActiveTab = Nothing
-                Case (ActiveTab.View.TreeView.RootRow.SourceSkyCadObject Is Nothing)
+                Case (ActiveTab.View.TreeView.RootRow.SourceVeltaNoObject Is Nothing)
                     ActiveTab = Nothing
                 Case Else
-                    Dim VerifySourceObject As ElviNo.SkyCadObject = ActiveTab.View.TreeView.RootRow.SourceSkyCadObject.RefreshObject
+                    Dim VerifySourceObject As ElviNo.VeltaNoObject = ActiveTab.View.TreeView.RootRow.SourceVeltaNoObject.RefreshObject
                     If VerifySourceObject Is Nothing Then
                         ActiveTab = Nothing
                     End If
@@ -545,10 +545,10 @@ Public Class SkyCadViewTabTray
         End If
         If Not (ActiveTab Is Nothing) AndAlso Not (ActiveTab.View Is Nothing) Then
             'Refreshes root row if needed
-            If ActiveTab.View.TreeView.RootRow.SourceSkyCadObject.IsValid(False, False) = False Then
+            If ActiveTab.View.TreeView.RootRow.SourceVeltaNoObject.IsValid(False, False) = False Then
                 ActiveTab.View.TreeView.RootRow.Refresh(False)
             End If
-            If ActiveTab.View.TreeView.RootRow.SourceSkyCadObject.IsValid(False, False) = True Then
+            If ActiveTab.View.TreeView.RootRow.SourceVeltaNoObject.IsValid(False, False) = True Then
                 ActiveTab.Draw(ViewTrayGraphics)
             End If
 
@@ -571,7 +571,7 @@ Public Class SkyCadViewTabTray
     ''' <summary>
     ''' The scroll buttons win over tabs and yield Nothing.
     ''' </summary>
-    Public Function HitTest(ByVal MousePosition As Point) As SkyCadViewTab
+    Public Function HitTest(ByVal MousePosition As Point) As VeltaNoViewTab
         'Returns view tab at given position
         If LeftScrollButton.HitTest(MousePosition) Then
             Return Nothing
@@ -588,7 +588,7 @@ Public Class SkyCadViewTabTray
 
         'Scans through all views that make up the items tray
         For IndexL As Integer = Tabs.Count - 1 To 0 Step -1
-            Dim Tab As SkyCadViewTab = Tabs.Item(IndexL)
+            Dim Tab As VeltaNoViewTab = Tabs.Item(IndexL)
             If Tab.HitTest(MousePosition) = True Then
                 'The mouse IS over the view
                 Return (Tab)
@@ -602,7 +602,7 @@ Public Class SkyCadViewTabTray
 
     Private Sub ClearMouseOvers()
         'Clears all mouse overs
-        For Each Tab As SkyCadViewTab In Tabs
+        For Each Tab As VeltaNoViewTab In Tabs
             Tab.MouseOverCloseButton = False
         Next Tab
         MenuIcon.MouseOver = False
@@ -614,10 +614,10 @@ Public Class SkyCadViewTabTray
     Public Sub MoveItemsTray(ByRef PreviousMousePosition As Point, ByVal NewMousePosition As Point)
     End Sub
 
-    Public Function GetTabFromView(ByVal SourceView As SkyCadView) As SkyCadViewTab
+    Public Function GetTabFromView(ByVal SourceView As VeltaNoView) As VeltaNoViewTab
         'Retrieves the tab that contains the view
 
-        For Each Tab As SkyCadViewTab In Tabs
+        For Each Tab As VeltaNoViewTab In Tabs
             If Tab.View Is SourceView Then
                 Return Tab
             End If
@@ -627,9 +627,9 @@ Public Class SkyCadViewTabTray
         Return Nothing
     End Function
 
-    Private Function GetMouseOverTab() As SkyCadViewTab
+    Private Function GetMouseOverTab() As VeltaNoViewTab
         'Returns the tab over which the mouse is currently over
-        For Each Tab As SkyCadViewTab In Tabs
+        For Each Tab As VeltaNoViewTab In Tabs
             If Tab.MouseOverTab = True Then
                 Return (Tab)
             End If
@@ -654,7 +654,7 @@ Public Class SkyCadViewTabTray
     Public Sub CloseAllTabs()
         'Proceeds with the deletion
         For IndexL As Integer = Tabs.Count - 1 To 0 Step -1
-            Dim Tab As SkyCadViewTab = Tabs.Item(IndexL)
+            Dim Tab As VeltaNoViewTab = Tabs.Item(IndexL)
             Tab.Remove(False)
         Next IndexL
     End Sub
@@ -662,7 +662,7 @@ Public Class SkyCadViewTabTray
     Public Sub CloseAllTabsExceptActiveOne()
         'Proceeds with the deletion
         For IndexL As Integer = Tabs.Count - 1 To 0 Step -1
-            Dim Tab As SkyCadViewTab = Tabs.Item(IndexL)
+            Dim Tab As VeltaNoViewTab = Tabs.Item(IndexL)
             If Tab.IsActiveTab = False Then
                 Tab.Remove(False)
             End If
@@ -678,7 +678,7 @@ Public Class SkyCadViewTabTray
             End If
 
             'Pops the tab to activate and activates it
-            Dim TabToActivate As SkyCadViewTab = NextActivatedTabs.Pop
+            Dim TabToActivate As VeltaNoViewTab = NextActivatedTabs.Pop
             TabActivatedFromShowPreviousTabFunction = True
             TabToActivate.Activate(False)
             TabActivatedFromShowPreviousTabFunction = False
@@ -692,7 +692,7 @@ Public Class SkyCadViewTabTray
     ''' example, with history A, B, C and C active, C goes to the forward stack and B is returned if
     ''' it is still open.
     ''' </summary>
-    Public Function GetPreviousTab(Optional ByVal Activate As Boolean = True) As SkyCadViewTab
+    Public Function GetPreviousTab(Optional ByVal Activate As Boolean = True) As VeltaNoViewTab
         Try
             'function returns previous tab in the previous activated tabs stack
 
@@ -703,7 +703,7 @@ Public Class SkyCadViewTabTray
             End If
 
             'Pops out of stack the active tab and pushes it to the next activated tabs stack (only if the tab to get was not activated)
-            Dim ActiveTabToPush As SkyCadViewTab = PreviousActivatedTabs.Pop
+            Dim ActiveTabToPush As VeltaNoViewTab = PreviousActivatedTabs.Pop
             If Not TabActivatedFromShowPreviousTabFunction Then
                 NextActivatedTabs.Push(ActiveTabToPush)
             Else
@@ -713,7 +713,7 @@ Public Class SkyCadViewTabTray
 
             'Then the previous tab within th elist of tabs
             Do While PreviousActivatedTabs.Count > 0
-                Dim TabToPotentiallyReturn As SkyCadViewTab = PreviousActivatedTabs.Pop
+                Dim TabToPotentiallyReturn As VeltaNoViewTab = PreviousActivatedTabs.Pop
                 If Tabs.Contains(TabToPotentiallyReturn) Then
                     If Activate Then
                         TabToPotentiallyReturn.Activate(False)
@@ -727,7 +727,7 @@ Public Class SkyCadViewTabTray
         End Try
     End Function
 
-    Public Sub AddToActivatedTabStack(ByVal ViewTab As SkyCadViewTab)
+    Public Sub AddToActivatedTabStack(ByVal ViewTab As VeltaNoViewTab)
         Try
             'adds the viewtab to the previous activated tabs stack
             If PreviousActivatedTabs.Count > 0 Then
@@ -741,7 +741,7 @@ Public Class SkyCadViewTabTray
         End Try
     End Sub
 
-    Public Sub RemoveTabFromNextAndPreviousStacks(ByVal CurrentTab As SkyCadViewTab)
+    Public Sub RemoveTabFromNextAndPreviousStacks(ByVal CurrentTab As VeltaNoViewTab)
         'removes the tab from the nextactivated tabs and previous activated tabs stacks
         RemoveTabFromStack(CurrentTab, PreviousActivatedTabs)
         RemoveTabFromStack(CurrentTab, NextActivatedTabs)
@@ -751,12 +751,12 @@ Public Class SkyCadViewTabTray
     ''' Removes every occurrence while keeping order. Popping into TempStack reverses the entries,
     ''' and pushing them back restores the order. For example, A, B, A, C without A gives B, C.
     ''' </summary>
-    Private Sub RemoveTabFromStack(ByVal CurrentTab As SkyCadViewTab, ByRef CurrentStack As Stack(Of SkyCadViewTab))
+    Private Sub RemoveTabFromStack(ByVal CurrentTab As VeltaNoViewTab, ByRef CurrentStack As Stack(Of VeltaNoViewTab))
         'Removes the current tab from the current stack
         If CurrentStack.Contains(CurrentTab) Then
-            Dim TempStack As New Stack(Of SkyCadViewTab)
+            Dim TempStack As New Stack(Of VeltaNoViewTab)
             Do While CurrentStack.Count > 0
-                Dim TabToStore As SkyCadViewTab = CurrentStack.Pop
+                Dim TabToStore As VeltaNoViewTab = CurrentStack.Pop
                 If TabToStore Is CurrentTab Then
                     Continue Do
                 End If
@@ -780,7 +780,7 @@ Public Class SkyCadViewTabTray
         End Try
     End Sub
 
-    Public Sub MoveTabToFirstPosition(ByVal ViewTab As SkyCadViewTab)
+    Public Sub MoveTabToFirstPosition(ByVal ViewTab As VeltaNoViewTab)
         'Moves the view tab to first position (when ever hit)
         Tabs.Remove(ViewTab)
         Tabs.Insert(0, ViewTab)
@@ -800,12 +800,12 @@ Public Class SkyCadViewTabTray
 
 #End Region
 
-#Region "ISkyCadScrollableControl interface"
+#Region "IVeltaNoScrollableControl interface"
     ''' <summary>
     ''' Shows a snapshot as the background until ThawControlDrawing, which must follow to release
     ''' the bitmap.
     ''' </summary>
-    Public Sub FreezeControlDrawing() Implements ElviNo.SkyCadInterfaces.ISkyCadScrollableControl.FreezeControlDrawing
+    Public Sub FreezeControlDrawing() Implements ElviNo.VeltaNoInterfaces.IVeltaNoScrollableControl.FreezeControlDrawing
         'Creates a bitmap of the screen
 
         Dim BitMap As New Bitmap(Me.Width, Me.Height)
@@ -817,7 +817,7 @@ Public Class SkyCadViewTabTray
         Me.BackgroundImage = BitMap
     End Sub
 
-    Public Sub ThawControlDrawing() Implements ElviNo.SkyCadInterfaces.ISkyCadScrollableControl.ThawControlDrawing
+    Public Sub ThawControlDrawing() Implements ElviNo.VeltaNoInterfaces.IVeltaNoScrollableControl.ThawControlDrawing
         'Disposes bitmap used to store screen while scrolling and removes it as well
         Dim ReferenceImage As Image = Me.BackgroundImage
         ' Detached before disposal so the control never holds a disposed image.
@@ -831,8 +831,8 @@ Public Class SkyCadViewTabTray
 #End Region
     Public Overrides Sub Refresh()
         'Forces a refresh of all tabs
-        For Each SkyCadViewTab As SkyCadViewTab In Tabs
-            SkyCadViewTab.RefreshTab()
+        For Each VeltaNoViewTab As VeltaNoViewTab In Tabs
+            VeltaNoViewTab.RefreshTab()
         Next
         MyBase.Refresh()
     End Sub
@@ -841,7 +841,7 @@ Public Class SkyCadViewTabTray
     ''' <summary>
     ''' Only instance resources are released. The Shared font brushes outlive this tray.
     ''' </summary>
-    Private Sub SkyCadViewTray_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
+    Private Sub VeltaNoViewTray_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
         'Disposes class specific variables
         If Not _FontTabSelected Is Nothing Then
             _FontTabSelected.Dispose()
@@ -856,9 +856,9 @@ Public Class SkyCadViewTabTray
 
     Private _PreviousMouseDownPosition As Point
 
-    Private Sub SkyCadViewTray_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
+    Private Sub VeltaNoViewTray_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
         ' All mouse and paint handlers do nothing while a threaded process runs.
-        If ElviNo.SkyCadThreadingProcess.ThreadingInProcess = True Then
+        If ElviNo.VeltaNoThreadingProcess.ThreadingInProcess = True Then
             'Abort
             Exit Sub
         End If
@@ -879,14 +879,14 @@ Public Class SkyCadViewTabTray
         ViewTabMovingPosition.Reset()
     End Sub
 
-    Private Sub SkyCadViewTabTray_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.MouseLeave
+    Private Sub VeltaNoViewTabTray_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.MouseLeave
         ClearMouseOvers()
         ViewTabMovingPosition.Reset()
         Refresh()
     End Sub
 
-    Private Sub SkyCadViewTray_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseMove
-        If ElviNo.SkyCadThreadingProcess.ThreadingInProcess = True Then
+    Private Sub VeltaNoViewTray_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseMove
+        If ElviNo.VeltaNoThreadingProcess.ThreadingInProcess = True Then
             'Abort
             Exit Sub
         End If
@@ -914,7 +914,7 @@ Public Class SkyCadViewTabTray
                 MenuIcon.MouseOver = True
             Else
                 MenuIcon.MouseOver = False
-                Dim NewMouseOverView As SkyCadViewTab = HitTest(e.Location)
+                Dim NewMouseOverView As VeltaNoViewTab = HitTest(e.Location)
                 If NewMouseOverView IsNot Nothing Then
                     MouseOverTab = NewMouseOverView
                     MouseOverTab.SubHitTest(e.Location, MouseActions.MouseMove)
@@ -935,8 +935,8 @@ Public Class SkyCadViewTabTray
 
     End Sub
 
-    Private Sub SkyCadViewTray_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseUp
-        If ElviNo.SkyCadThreadingProcess.ThreadingInProcess = True Then
+    Private Sub VeltaNoViewTray_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseUp
+        If ElviNo.VeltaNoThreadingProcess.ThreadingInProcess = True Then
             'Abort
             Exit Sub
         End If
@@ -956,15 +956,15 @@ Public Class SkyCadViewTabTray
         End If
     End Sub
 
-    Private Sub SkyCadViewTray_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseWheel
-        If ElviNo.SkyCadThreadingProcess.ThreadingInProcess = True Then
+    Private Sub VeltaNoViewTray_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseWheel
+        If ElviNo.VeltaNoThreadingProcess.ThreadingInProcess = True Then
             'Abort
             Exit Sub
         End If
     End Sub
 
-    Private Sub SkyCadViewTray_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
-        If ElviNo.SkyCadThreadingProcess.ThreadingInProcess = True Then
+    Private Sub VeltaNoViewTray_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
+        If ElviNo.VeltaNoThreadingProcess.ThreadingInProcess = True Then
             'Abort
             Exit Sub
         End If

@@ -120,7 +120,7 @@ Partial Public Class VeltaNoEditorForm
                 VeltaNoGlobalStuff.Session.ShowMessage("The file selected is not a VeltaNo Package file.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 Exit Sub
             End If
-            oLoadedObjectStructure = VeltaNoKernel.VeltaNoIO.LoadObjectStructure(VeltaNoKernel.VeltaNoIO.VeltaNoIOTypes.Digest, VeltaNoGlobalStuff.Session, FilePath, False, "", False, False, False)
+            oLoadedObjectStructure = ElviNo.VeltaNoIO.LoadObjectStructure(ElviNo.VeltaNoIO.VeltaNoIOTypes.Digest, VeltaNoGlobalStuff.Session, FilePath, False, "", False, False, False)
             If oLoadedObjectStructure IsNot Nothing Then
                 If WasLastLoadFileBrowsed = False Then
                     VeltaNoGlobalStuff.Session.LastOpenedFileFolder = System.IO.Path.GetDirectoryName(FilePath)
@@ -149,7 +149,7 @@ Partial Public Class VeltaNoEditorForm
         Dim oRootWObj As VeltaNoWorkObject = Nothing
         ' The loop does not stop at the first match. The root work object comes from the last
         ' selected item that has a source object.
-        For Each oUIItm As VeltaNoKernel.VeltaNoInterfaces.IVeltaNoUIItem In Me.SelectedVeltaNoUIItems.InnerList
+        For Each oUIItm As ElviNo.VeltaNoInterfaces.IVeltaNoUIItem In Me.SelectedVeltaNoUIItems.InnerList
             If oUIItm.SourceVeltaNoObject IsNot Nothing Then
                 oRootWObj = oUIItm.SourceVeltaNoObject.RootWorkObject
             End If
@@ -534,7 +534,7 @@ Partial Public Class VeltaNoEditorForm
         If Me.SelectedVeltaNoUIItems.Count > 2 Then
             Return oConnectedPorts
         End If
-        For Each oItm As VeltaNoKernel.VeltaNoInterfaces.IVeltaNoUIItem In Me.SelectedVeltaNoUIItems.InnerList
+        For Each oItm As ElviNo.VeltaNoInterfaces.IVeltaNoUIItem In Me.SelectedVeltaNoUIItems.InnerList
             Dim oConnectorPin As VeltaNoGraphicalConnectorPin = TryCast(oItm.SourceVeltaNoObject, VeltaNoGraphicalConnectorPin)
             Dim oPhysicalPort As VeltaNoConnectorPin = TryCast(oItm.SourceVeltaNoObject, VeltaNoConnectorPin)
             Select Case True

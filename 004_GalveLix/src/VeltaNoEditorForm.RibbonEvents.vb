@@ -183,7 +183,7 @@ Partial Public Class VeltaNoEditorForm
         Dim AllSelection As ElviNo.VeltaNoDictionary = Me.SelectedOPRs()
         If AllSelection Is Nothing Then Exit Sub
         Dim LayoutBlock As ElviNo.VeltaNoGraphicalObject = Nothing
-        For Each CurrentOPR As VeltaNoKernel.VeltaNoOPR In AllSelection.List
+        For Each CurrentOPR As ElviNo.VeltaNoOPR In AllSelection.List
             If LayoutBlock Is Nothing Then LayoutBlock = CurrentOPR.ParentGraphicalObject
             CurrentOPR.UnlinkFromOPRs(CurrentOPR.LinkedOPRs)
         Next
@@ -376,7 +376,7 @@ Partial Public Class VeltaNoEditorForm
         Dim SelectedBlock = Me.GetSelectedGraphicalBlock()
         If SelectedBlock Is Nothing Then Exit Sub
         Dim SelectedWorkBlock = TryCast(SelectedBlock, ElviNo.VeltaNoWorkBlock)
-        Dim SelectedOPR = TryCast(SelectedBlock, VeltaNoKernel.VeltaNoOPR)
+        Dim SelectedOPR = TryCast(SelectedBlock, ElviNo.VeltaNoOPR)
         If SelectedWorkBlock Is Nothing AndAlso SelectedOPR Is Nothing Then Exit Sub
         Dim CrossRef As New ElviNo.VeltaNoCrossReference(SelectedBlock)
         CrossRef.AddConstructionPoint(New Point(300, -300))

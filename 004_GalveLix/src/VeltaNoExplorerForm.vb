@@ -509,7 +509,7 @@ Public Class VeltaNoExplorerForm
     End Sub
 
 
-    Public Overrides Sub AddToSelectedItems(ByVal Item As VeltaNoKernel.VeltaNoInterfaces.IVeltaNoUIItem, Optional SkipSetRibbon As Boolean = False, Optional DontClearSelection As Boolean = False, Optional FromMultiSelection As Boolean = False)
+    Public Overrides Sub AddToSelectedItems(ByVal Item As ElviNo.VeltaNoInterfaces.IVeltaNoUIItem, Optional SkipSetRibbon As Boolean = False, Optional DontClearSelection As Boolean = False, Optional FromMultiSelection As Boolean = False)
         'Suspends layout while browsing through different fields
         Me.SuspendLayout()
         MyBase.AddToSelectedItems(Item, SkipSetRibbon, DontClearSelection, FromMultiSelection)

@@ -11,11 +11,11 @@ Imports ElviNo.VeltaNoCablingGlobalStuff
 Imports System.Drawing
 Imports RalraRia.GraphicDisplayFilter
 Imports ElviNo.VeltaNoGlobalStuff
-Imports VeltaNoKernel.VeltaNoHVACGlobalStuff
+Imports ElviNo.VeltaNoHVACGlobalStuff
 Imports InputDialogLibrary.InputDialog
 Imports ElviNo.VeltaNoStringClass
 Imports ElviNo.VeltaNoPowerGlobalStuff
-Imports VeltaNoKernel.VeltaNoPNIDGlobalStuff
+Imports ElviNo.VeltaNoPNIDGlobalStuff
 Imports RalraRia.VeltaNoActionResult
 Imports RalraRia.FreeSelection
 Imports GalveLix.VeltaNoControlDisplayTools

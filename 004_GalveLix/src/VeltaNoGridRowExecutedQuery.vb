@@ -861,7 +861,7 @@ Public Class VeltaNoGridRowExecutedQuery
             Select Case True
                 Case _ParentVeltaNoObject Is Nothing : Return False
                 Case Else
-                    For Each Row As VeltaNoKernel.VeltaNoInterfaces.IVeltaNoUIItem In ParentTreeView.ParentVeltaNoContainer.ParentVeltaNoForm.SelectedVeltaNoUIItems.InnerList
+                    For Each Row As ElviNo.VeltaNoInterfaces.IVeltaNoUIItem In ParentTreeView.ParentVeltaNoContainer.ParentVeltaNoForm.SelectedVeltaNoUIItems.InnerList
                         Select Case True
                             Case Row.SourceVeltaNoObject.Parent(False) Is _ParentVeltaNoObject
                             Case Else : Return False
@@ -1863,7 +1863,7 @@ Public Class VeltaNoGridRowExecutedQuery
 
     End Function
 
-    Public Function CanPasteOn(ByVal GridItemToPasteOn As VeltaNoKernel.VeltaNoInterfaces.IVeltaNoUIItem) As Boolean Implements VeltaNoKernel.VeltaNoInterfaces.IVeltaNoUIItem.CanPasteOn
+    Public Function CanPasteOn(ByVal GridItemToPasteOn As ElviNo.VeltaNoInterfaces.IVeltaNoUIItem) As Boolean Implements ElviNo.VeltaNoInterfaces.IVeltaNoUIItem.CanPasteOn
 
         Return False
 

@@ -910,7 +910,7 @@ Public Class VeltaNoTreeView
   ''' Nothing means empty space.
   ''' </summary>
   Public Function HitTest(ByVal HitPoint As Point) As IVeltaNoUIItem Implements IVeltaNoTreeView.HitTest
-    Dim Output As VeltaNoKernel.VeltaNoInterfaces.IVeltaNoUIItem = Nothing
+    Dim Output As ElviNo.VeltaNoInterfaces.IVeltaNoUIItem = Nothing
     For Each Row As VeltaNoGridRow In RootQuery.Rows
       Output = Row.HitTest(HitPoint, False)
       If Output IsNot Nothing Then
@@ -1076,7 +1076,7 @@ Public Class VeltaNoTreeView
     If ItemsList.Count = 0 Then
       Exit Sub
     End If
-    For Each Item As VeltaNoKernel.VeltaNoInterfaces.IVeltaNoUIItem In ItemsList.InnerList
+    For Each Item As ElviNo.VeltaNoInterfaces.IVeltaNoUIItem In ItemsList.InnerList
       If Item.GraphicsOwnerControl Is Me Then
         Item.DrawSelected(TreeViewGraphics, Nothing, Nothing)
       End If

@@ -4,28 +4,28 @@ Imports System.Xml
 ''' </summary>
 ''' <remarks>For efficieny reason this object is not supported by an actual xml file. Instead, it is constructed during the initialisation of the kernel, 
 ''' when all setting files are loaded. They are then discarded from memory when the object are created.</remarks>
-Public Class SkyCadQueryParameterDocumentation
-    Inherits SkyCadObject
+Public Class VeltaNoQueryParameterDocumentation
+    Inherits VeltaNoObject
 
     ''' <summary>
     ''' Initialises a blank instance to be created by the FromXml method.
     ''' </summary>
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
     ''' <summary>
     ''' Initialises a new instance of the object.
     ''' </summary>
-    ''' <param name="Parent">Parent containing object in the skyCad hierarchy.</param>
+    ''' <param name="Parent">Parent containing object in the VeltaNo hierarchy.</param>
     ''' <param name="Name">Name of the parameter</param>
     ''' <param name="Description">Description of the parameter.</param>
     ''' <param name="Syntax">Syntax of the parameter.</param>
     ''' <param name="Examples">Examples of the parameter.</param>
     ''' <param name="Generic">Indicates whether the parameter accepts a generic value.</param>
     ''' <param name="FromDerivedClass">"FromDerivedClass" is used by the class factory to create an instance of the proper type when this class is inherited. If the instance of the class is being
-    ''' created by a class deriving from this one (Eg: SkyCadShape) then "FromDerivedClass" must be set to true. If the instance of an object is being created directly from this class
+    ''' created by a class deriving from this one (Eg: VeltaNoShape) then "FromDerivedClass" must be set to true. If the instance of an object is being created directly from this class
     ''' then "FromDerivedClass" must be set to false (default value).</param>
-    Public Sub New(ByVal Parent As SkyCadObject, ByVal Name As String, ByVal Description As String, ByVal Syntax As String, ByVal Examples As String, ByVal Generic As Boolean, _
+    Public Sub New(ByVal Parent As VeltaNoObject, ByVal Name As String, ByVal Description As String, ByVal Syntax As String, ByVal Examples As String, ByVal Generic As Boolean, _
                    Optional ByVal FromDerivedClass As Boolean = False)
         MyBase.New(Parent, True, True, True, Nothing, False, "")
 
@@ -48,12 +48,12 @@ Public Class SkyCadQueryParameterDocumentation
     ''' </summary>
     Protected Overrides Sub DefineSystemSettings()
         MyBase.DefineSystemSettings()
-        AddSetting("Name", SkyCadSetting.Types.Text, "", True, False, True, False)
-        AddSetting("Description", SkyCadSetting.Types.Text, "", True, False, True, False)
-        AddSetting("Syntax", SkyCadSetting.Types.Text, "", True, False, True, False)
-        AddSetting("Example", SkyCadSetting.Types.Text, "", True, False, True, False)
-        ' The default "" reads back as False, because the getter only accepts cstSkyCadTRUE.
-        AddSetting("Generic", SkyCadSetting.Types.Boolean, "", True, False, True, False)
+        AddSetting("Name", VeltaNoSetting.Types.Text, "", True, False, True, False)
+        AddSetting("Description", VeltaNoSetting.Types.Text, "", True, False, True, False)
+        AddSetting("Syntax", VeltaNoSetting.Types.Text, "", True, False, True, False)
+        AddSetting("Example", VeltaNoSetting.Types.Text, "", True, False, True, False)
+        ' The default "" reads back as False, because the getter only accepts cstVeltaNoTRUE.
+        AddSetting("Generic", VeltaNoSetting.Types.Boolean, "", True, False, True, False)
 
     End Sub
     ''' <summary>
@@ -126,10 +126,10 @@ Public Class SkyCadQueryParameterDocumentation
     Public Property Generic() As Boolean
         Get
             Try
-                ' Only the exact cstSkyCadTRUE string means True. Empty, cstSkyCadFALSE, or any
+                ' Only the exact cstVeltaNoTRUE string means True. Empty, cstVeltaNoFALSE, or any
                 ' other text reads as False.
                 Select Case Me.GetSettingByName("Generic").Value
-                    Case cstSkyCadTRUE
+                    Case cstVeltaNoTRUE
                         Return True
                     Case Else
                         Return False
@@ -146,9 +146,9 @@ Public Class SkyCadQueryParameterDocumentation
                 Case Generic
                     Exit Property
                 Case True
-                    Me.GetSettingByName("Generic").Value = cstSkyCadTRUE
+                    Me.GetSettingByName("Generic").Value = cstVeltaNoTRUE
                 Case Else
-                    Me.GetSettingByName("Generic").Value = cstSkyCadFALSE
+                    Me.GetSettingByName("Generic").Value = cstVeltaNoFALSE
             End Select
         End Set
     End Property
@@ -159,23 +159,23 @@ End Class
 ''' <summary>
 ''' Documentation of one possible query with multiple parameters.
 ''' </summary>
-Partial Public Class SkyCadQueryDocumentation
-    Inherits SkyCadObject
+Partial Public Class VeltaNoQueryDocumentation
+    Inherits VeltaNoObject
 
     ''' <summary>
     ''' Initialises a blank instance to be created by the FromXml method.
     ''' </summary>
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
     ''' <summary>
     ''' Initialises a new instance of the object.
     ''' </summary>
-    ''' <param name="Parent">Parent containing object in the skyCad hierarchy.</param>
+    ''' <param name="Parent">Parent containing object in the VeltaNo hierarchy.</param>
     ''' <param name="FromDerivedClass">"FromDerivedClass" is used by the class factory to create an instance of the proper type when this class is inherited. If the instance of the class is being
-    ''' created by a class deriving from this one (Eg: SkyCadShape) then "FromDerivedClass" must be set to true. If the instance of an object is being created directly from this class
+    ''' created by a class deriving from this one (Eg: VeltaNoShape) then "FromDerivedClass" must be set to true. If the instance of an object is being created directly from this class
     ''' then "FromDerivedClass" must be set to false (default value).</param>
-    Public Sub New(ByVal Parent As SkyCadObject, ByVal Query As String, ByVal ResultType As ResultTypes, ByVal Description As String, _
+    Public Sub New(ByVal Parent As VeltaNoObject, ByVal Query As String, ByVal ResultType As ResultTypes, ByVal Description As String, _
                    Optional ByVal FromDerivedClass As Boolean = False)
         MyBase.New(Parent, True, True, True, Nothing, False, "")
 
@@ -197,11 +197,11 @@ Partial Public Class SkyCadQueryDocumentation
     ''' </summary>
     Protected Overrides Sub DefineSystemSettings()
         MyBase.DefineSystemSettings()
-        AddSetting("Query", SkyCadSetting.Types.Text, "", True, False, True, False)
-        AddSetting("Result type", SkyCadSetting.Types.Text, "", True, False, True, False)
-        AddSetting("Description", SkyCadSetting.Types.Text, "", True, False, True, False)
+        AddSetting("Query", VeltaNoSetting.Types.Text, "", True, False, True, False)
+        AddSetting("Result type", VeltaNoSetting.Types.Text, "", True, False, True, False)
+        AddSetting("Description", VeltaNoSetting.Types.Text, "", True, False, True, False)
         ' The constructor never assigns this setting, so it keeps this default text.
-        AddSetting("Owner class", SkyCadSetting.Types.Text, "<r:GetParent.GetParent.Name>", True, False, True, False)
+        AddSetting("Owner class", VeltaNoSetting.Types.Text, "<r:GetParent.GetParent.Name>", True, False, True, False)
 
 
     End Sub

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Holds the objects of one undo step, which are read back in insertion order through ReadItem.
 ''' </summary>
-<Serializable()> Public Class SkyCADSnapShot
+<Serializable()> Public Class VeltaNoSnapShot
     Inherits System.Collections.Generic.List(Of Object)
 
     Private _InitialObjectCreation As Boolean = False   'Means this undo is done just to delete object created with the undo process

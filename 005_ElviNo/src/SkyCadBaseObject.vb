@@ -1,7 +1,7 @@
-Imports RalraRia.SkyCadIO
+Imports RalraRia.VeltaNoIO
 
 <Serializable()>
-Partial Public MustInherit Class SkyCadBaseObject
+Partial Public MustInherit Class VeltaNoBaseObject
 
 #Region "Private property"
     <NonSerialized()>
@@ -23,13 +23,13 @@ Partial Public MustInherit Class SkyCadBaseObject
     Protected _StandardValidationCalculated As Boolean = False
     Protected _FullConfIsValid As Boolean = False
     Protected _FullConfValidationCalculated As Boolean = False
-    Private _ClonedSiblings As New SkyCadDictionary
+    Private _ClonedSiblings As New VeltaNoDictionary
     Protected _FilePath As String = ""
     <NonSerialized()>
     Protected _ObjectHasChanged As Boolean
     Protected _LoadResolved As Boolean = False
     <NonSerialized()>
-    Private Shared _MissingSiblings As Dictionary(Of String, SkyCadDictionary)
+    Private Shared _MissingSiblings As Dictionary(Of String, VeltaNoDictionary)
     ''' <summary>
     ''' A new GUID is made for each instance, and SaveToFile does not write it. It keys undo
     ''' snapshots and the reset sets.
@@ -42,10 +42,10 @@ Partial Public MustInherit Class SkyCadBaseObject
     Private _LoadedValidUntilRevisionIDList As List(Of String)
     Private _LoadedClonedSibblingsIDList As List(Of String)
     Private _ContextObjectID As String
-    Protected _ValidFromRevision As New SkyCadDictionary
-    Protected _ValidUntilRevisions As New SkyCadDictionary
-    Protected _ValidForOptions As New SkyCadConfigurationCarrier(Me, SkyCadConfigurationCarrier.Types.ForValidOptions)
-    Protected _InvalidForOptions As New SkyCadConfigurationCarrier(Me, SkyCadConfigurationCarrier.Types.ForInvalidOptions)
+    Protected _ValidFromRevision As New VeltaNoDictionary
+    Protected _ValidUntilRevisions As New VeltaNoDictionary
+    Protected _ValidForOptions As New VeltaNoConfigurationCarrier(Me, VeltaNoConfigurationCarrier.Types.ForValidOptions)
+    Protected _InvalidForOptions As New VeltaNoConfigurationCarrier(Me, VeltaNoConfigurationCarrier.Types.ForInvalidOptions)
 #End Region
 
 #Region "Read only MustOverride Property"
@@ -55,15 +55,15 @@ Partial Public MustInherit Class SkyCadBaseObject
 
 #Region "MustOverride Method"
     Public MustOverride Sub ResetValidationStatus(Optional ByRef ObjectsWithCashedResetSoFar As HashSet(Of String) = Nothing, Optional ByRef ObjectsWithValidationStatusResetSoFar As HashSet(Of String) = Nothing)
-    Public MustOverride Function Supersedes(ClonedObject As SkyCadBaseObject) As Boolean
-    Public MustOverride Function WillObjectShareSameParentSystemAfterCopy(NewParentObject As SkyCadBaseObject) As Boolean
+    Public MustOverride Function Supersedes(ClonedObject As VeltaNoBaseObject) As Boolean
+    Public MustOverride Function WillObjectShareSameParentSystemAfterCopy(NewParentObject As VeltaNoBaseObject) As Boolean
 #End Region
 
 #Region "New"
     ''' <summary>
     ''' Used by reflection when loading or cloning. It sets no IDs and records no undo snapshot.
     ''' </summary>
-    Public Sub New(BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
     End Sub
 
     ''' <summary>
@@ -85,9 +85,9 @@ Partial Public MustInherit Class SkyCadBaseObject
 #End Region
 
 #Region "Read Only Properties"
-    Public ReadOnly Property Session As SkyCadSession
+    Public ReadOnly Property Session As VeltaNoSession
         Get
-            Return SkyCadGlobalStuff.Session
+            Return VeltaNoGlobalStuff.Session
         End Get
     End Property
 
@@ -203,7 +203,7 @@ Partial Public MustInherit Class SkyCadBaseObject
             ' When several cloned siblings are all valid, only one of them may stay valid. This
             ' block picks that winner, and every other member of the family becomes invalid.
             If _StandardIsValid And WithoutOverload = False Then
-                Dim CurrentValidObject As SkyCadBaseObject = Me
+                Dim CurrentValidObject As VeltaNoBaseObject = Me
                 Dim ClonedFamily = GetClonedFamily()
                 If ClonedFamily.Count > 1 Then
                     If ContextObject IsNot Nothing Then
@@ -247,7 +247,7 @@ Partial Public MustInherit Class SkyCadBaseObject
         End Get
     End Property
 
-    Public ReadOnly Property ClonedSiblings As SkyCadDictionary
+    Public ReadOnly Property ClonedSiblings As VeltaNoDictionary
         Get
             Return _ClonedSiblings
         End Get
@@ -280,8 +280,8 @@ Partial Public MustInherit Class SkyCadBaseObject
         End Set
     End Property
 
-    Private _ContextObject As SkyCadObject
-    Public ReadOnly Property ContextObject As SkyCadObject
+    Private _ContextObject As VeltaNoObject
+    Public ReadOnly Property ContextObject As VeltaNoObject
         Get
             Return _ContextObject
         End Get
@@ -352,7 +352,7 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' True only for an object that has siblings, sits in the root context, and has a context
     ''' different from the other object's.
     ''' </summary>
-    Public ReadOnly Property IsClonedBecauseExtRefObject(PotentiallyClonedObject As SkyCadBaseObject) As Boolean
+    Public ReadOnly Property IsClonedBecauseExtRefObject(PotentiallyClonedObject As VeltaNoBaseObject) As Boolean
         Get
             Select Case True
                 Case ClonedSiblings.Count = 0
@@ -373,11 +373,11 @@ Partial Public MustInherit Class SkyCadBaseObject
             _LoadResolved = value
         End Set
     End Property
-    Public Shared Property MissingSiblings As Dictionary(Of String, SkyCadDictionary)
+    Public Shared Property MissingSiblings As Dictionary(Of String, VeltaNoDictionary)
         Get
             Return _MissingSiblings
         End Get
-        Set(value As Dictionary(Of String, SkyCadDictionary))
+        Set(value As Dictionary(Of String, VeltaNoDictionary))
             _MissingSiblings = value
         End Set
     End Property
@@ -426,8 +426,8 @@ Partial Public MustInherit Class SkyCadBaseObject
             Else
                 Writer.Write("")
             End If
-            SaveSkyCadDictionaryToFile(_ValidFromRevision, Writer)
-            SaveSkyCadDictionaryToFile(_ValidUntilRevisions, Writer)
+            SaveVeltaNoDictionaryToFile(_ValidFromRevision, Writer)
+            SaveVeltaNoDictionaryToFile(_ValidUntilRevisions, Writer)
             ' Saving through the resolved branch marks the object resolved as a side effect.
             _LoadResolved = True
         Else
@@ -438,7 +438,7 @@ Partial Public MustInherit Class SkyCadBaseObject
         _ValidForOptions.SaveToFile(Writer)
         _InvalidForOptions.SaveToFile(Writer)
         If _LoadResolved Or _ContextObject IsNot Nothing Then
-            SaveSkyCadDictionaryToFile(_ClonedSiblings, Writer)
+            SaveVeltaNoDictionaryToFile(_ClonedSiblings, Writer)
         Else
             SaveObjectIDListToFile(_LoadedClonedSibblingsIDList, Writer)
         End If
@@ -448,7 +448,7 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' Each entry is written as "ID|key", where key is what GetCloneDictionary maps to that object.
     ''' Finding the key is a linear search per item, so the cost grows with the square of the count.
     ''' </summary>
-    Protected Sub SaveSkyCadDictionaryToFile(ByVal SourceDictionary As SkyCadDictionary, ByRef Writer As System.IO.BinaryWriter)
+    Protected Sub SaveVeltaNoDictionaryToFile(ByVal SourceDictionary As VeltaNoDictionary, ByRef Writer As System.IO.BinaryWriter)
         Writer.Write(SourceDictionary.Count)
         Dim ObjectList = SourceDictionary.GetCloneDictionary()
         For Each SkyObject In SourceDictionary.List
@@ -470,8 +470,8 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' "b/|k" gives "a/b/|k", which splits into the ID "a/b/" and the key "k".
     ''' </summary>
     Public Overridable Function LoadFromStream(ByVal FileVersion As Integer, ByRef Reader As System.IO.BinaryReader _
-                                                   , ByVal CurrentInstanceID As String) As SkyCadLoadedObjectStatuses
-        Dim Status As SkyCadLoadedObjectStatuses = RalraRia.SkyCadIO.SkyCadLoadedObjectStatuses.IsStandardSubObject
+                                                   , ByVal CurrentInstanceID As String) As VeltaNoLoadedObjectStatuses
+        Dim Status As VeltaNoLoadedObjectStatuses = RalraRia.VeltaNoIO.VeltaNoLoadedObjectStatuses.IsStandardSubObject
         _ObjectID = Reader.ReadString
         Dim LocalInstanceID = Reader.ReadString
         _InstanceID = AppendIDs(CurrentInstanceID, LocalInstanceID)
@@ -512,20 +512,20 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' IDs that are not among the loaded objects are dropped without notice. Each entry must
     ''' contain "|", or IDAndDate(1) throws.
     ''' </summary>
-    Protected Function LoadSkyCadDictionaryFromListOfIDs(ByRef ListOfIDs As List(Of String),
-                                                                      ByVal LoadedSkyCadBaseObjects As SkyCadDictionary) As SkyCadDictionary
-        Dim CurrentSkyCadDictionary As New SkyCadDictionary
+    Protected Function LoadVeltaNoDictionaryFromListOfIDs(ByRef ListOfIDs As List(Of String),
+                                                                      ByVal LoadedVeltaNoBaseObjects As VeltaNoDictionary) As VeltaNoDictionary
+        Dim CurrentVeltaNoDictionary As New VeltaNoDictionary
         For i As Integer = 0 To ListOfIDs.Count - 1
             Dim CurrentObjectIDAndDate = ListOfIDs(i)
             Dim IDAndDate = CurrentObjectIDAndDate.Split("|")
             Dim CurrentObjectID = IDAndDate(0)
             Dim CurrentObjectDate = IDAndDate(1)
-            If LoadedSkyCadBaseObjects.ContainsKey(CurrentObjectID) Then
-                Dim CurrentLoadedObject = LoadedSkyCadBaseObjects.Item(CurrentObjectID, -1)
-                CurrentSkyCadDictionary.Add(CurrentLoadedObject, CurrentObjectDate)
+            If LoadedVeltaNoBaseObjects.ContainsKey(CurrentObjectID) Then
+                Dim CurrentLoadedObject = LoadedVeltaNoBaseObjects.Item(CurrentObjectID, -1)
+                CurrentVeltaNoDictionary.Add(CurrentLoadedObject, CurrentObjectDate)
             End If
         Next
-        Return CurrentSkyCadDictionary
+        Return CurrentVeltaNoDictionary
     End Function
     ''' <summary>
     ''' Links each found sibling back to this object, so membership is symmetric. IDs not yet loaded
@@ -533,61 +533,61 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' Each entry must contain "|", or IDAndDate(1) throws.
     ''' </summary>
     Protected Function LoadSibblingsFromListOfIDs(ByRef ListOfIDs As List(Of String),
-                                                                      ByVal LoadedSkyCadBaseObjects As SkyCadDictionary) As SkyCadDictionary
-        Dim CurrentSkyCadDictionary As New SkyCadDictionary
+                                                                      ByVal LoadedVeltaNoBaseObjects As VeltaNoDictionary) As VeltaNoDictionary
+        Dim CurrentVeltaNoDictionary As New VeltaNoDictionary
         For i As Integer = 0 To ListOfIDs.Count - 1
             Dim CurrentObjectIDAndDate = ListOfIDs(i)
             Dim IDAndDate = CurrentObjectIDAndDate.Split("|")
             Dim CurrentObjectID = IDAndDate(0)
             Dim CurrentObjectDate = IDAndDate(1)
-            If LoadedSkyCadBaseObjects.ContainsKey(CurrentObjectID) Then
-                Dim CurrentLoadedObject = LoadedSkyCadBaseObjects.Item(CurrentObjectID, -1)
-                CurrentSkyCadDictionary.Add(CurrentLoadedObject, CurrentObjectDate)
+            If LoadedVeltaNoBaseObjects.ContainsKey(CurrentObjectID) Then
+                Dim CurrentLoadedObject = LoadedVeltaNoBaseObjects.Item(CurrentObjectID, -1)
+                CurrentVeltaNoDictionary.Add(CurrentLoadedObject, CurrentObjectDate)
                 CurrentLoadedObject.ClonedSiblings.Add(Me, "")
             Else
                 If MissingSiblings.ContainsKey(CurrentObjectID) Then
                     Dim Sibblings = MissingSiblings.Item(CurrentObjectID)
                     Sibblings.Add(Me, "")
                 Else
-                    Dim NewSibbling As New SkyCadDictionary
+                    Dim NewSibbling As New VeltaNoDictionary
                     NewSibbling.Add(Me, "")
                     MissingSiblings.Add(CurrentObjectID, NewSibbling)
                 End If
             End If
         Next
-        Return CurrentSkyCadDictionary
+        Return CurrentVeltaNoDictionary
     End Function
 
-    Protected Function LoadSkyCadDictionaryFromCopiedObjects(ByVal SourceDictionary As SkyCadDictionary, _
-                                                             ByVal CopiedObjectsCollection As SkyCadCloningDictionary, _
-                                                             Optional ByVal ExtendedObjectsList As SkyCadDictionary = Nothing) As SkyCadDictionary
-        Dim CorrespondingSkyCadDictionary As New SkyCadDictionary
-        For Each LinkedObject As SkyCadBaseObject In SourceDictionary.List
+    Protected Function LoadVeltaNoDictionaryFromCopiedObjects(ByVal SourceDictionary As VeltaNoDictionary, _
+                                                             ByVal CopiedObjectsCollection As VeltaNoCloningDictionary, _
+                                                             Optional ByVal ExtendedObjectsList As VeltaNoDictionary = Nothing) As VeltaNoDictionary
+        Dim CorrespondingVeltaNoDictionary As New VeltaNoDictionary
+        For Each LinkedObject As VeltaNoBaseObject In SourceDictionary.List
             If CopiedObjectsCollection.ContainsKeyAsObject(LinkedObject) Then
-                Dim CorrespondingObject As SkyCadBaseObject = CopiedObjectsCollection.ItemByObject(LinkedObject)
+                Dim CorrespondingObject As VeltaNoBaseObject = CopiedObjectsCollection.ItemByObject(LinkedObject)
                 If CorrespondingObject IsNot Nothing Then
-                    CorrespondingSkyCadDictionary.Add(CorrespondingObject, "")
+                    CorrespondingVeltaNoDictionary.Add(CorrespondingObject, "")
                 End If
             Else
                 If ExtendedObjectsList IsNot Nothing Then
                     If ExtendedObjectsList.ContainsKey(LinkedObject.ID) = True Then
-                        Dim CorrespondingObject As SkyCadBaseObject = ExtendedObjectsList.Item(LinkedObject.ID, -1)
+                        Dim CorrespondingObject As VeltaNoBaseObject = ExtendedObjectsList.Item(LinkedObject.ID, -1)
                         If CorrespondingObject IsNot Nothing Then
-                            CorrespondingSkyCadDictionary.Add(CorrespondingObject, "")
+                            CorrespondingVeltaNoDictionary.Add(CorrespondingObject, "")
                         End If
                     End If
                 End If
             End If
         Next
-        Return CorrespondingSkyCadDictionary
+        Return CorrespondingVeltaNoDictionary
     End Function
-    Public Shared Function GetBlankSkyCadObject(ByVal TypeName As String) As SkyCadBaseObject
-        Dim BlankCreationFlag As New SkyCadBlankObjectCreationFlag
+    Public Shared Function GetBlankVeltaNoObject(ByVal TypeName As String) As VeltaNoBaseObject
+        Dim BlankCreationFlag As New VeltaNoBlankObjectCreationFlag
         Dim args() As Object = {BlankCreationFlag}
-        Dim obj As SkyCadBaseObject = System.Reflection.Assembly.GetExecutingAssembly.CreateInstance(TypeName, True, _
+        Dim obj As VeltaNoBaseObject = System.Reflection.Assembly.GetExecutingAssembly.CreateInstance(TypeName, True, _
                                                                                                       System.Reflection.BindingFlags.CreateInstance, Nothing, args, Nothing, Nothing)
         Return obj
-    End Function 'GetSkyCadObject
+    End Function 'GetVeltaNoObject
     ''' <summary>
     ''' The type name is read first so that the right class can be created. The blank constructor is
     ''' used so that no IDs are generated and no undo snapshot is recorded. A name not found in this
@@ -595,40 +595,40 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' </summary>
     Public Shared Function GetPresetObjectFromStream(ByVal FileVersion As Integer, _
                                                      ByVal Reader As System.IO.BinaryReader, _
-                                                     ByVal InitialInstanceID As String) As SkyCadBaseObject
-        Dim BlankCreationFlag As New SkyCadBlankObjectCreationFlag
+                                                     ByVal InitialInstanceID As String) As VeltaNoBaseObject
+        Dim BlankCreationFlag As New VeltaNoBlankObjectCreationFlag
         Dim args() As Object = {BlankCreationFlag}
         Dim ObjectType As String = Reader.ReadString
-        ' Streams naming SkyCadNetBranch are loaded as SkyCadSingleWire. The comparison ignores
+        ' Streams naming VeltaNoNetBranch are loaded as VeltaNoSingleWire. The comparison ignores
         ' case.
-        If ObjectType.ToUpper = "ElviNo.SkyCadNetBranch".ToUpper Then
-            ObjectType = "ElviNo.SkyCadSingleWire"
+        If ObjectType.ToUpper = "ElviNo.VeltaNoNetBranch".ToUpper Then
+            ObjectType = "ElviNo.VeltaNoSingleWire"
         End If
-        Dim NewObject As SkyCadBaseObject = System.Reflection.Assembly.GetExecutingAssembly.CreateInstance(ObjectType, True, _
+        Dim NewObject As VeltaNoBaseObject = System.Reflection.Assembly.GetExecutingAssembly.CreateInstance(ObjectType, True, _
                                                                                                System.Reflection.BindingFlags.CreateInstance, Nothing, args, Nothing, Nothing)
         NewObject.LoadFromStream(FileVersion, Reader, InitialInstanceID)
         Return NewObject
     End Function
 
     ' Hide view to base objects and references things back together
-    Public Overridable Function ProcessReferencesAfterLoad(ByVal LoadedSkyCadBaseObjects As SkyCadDictionary, _
-                                                           ByVal ParentObject As SkyCadObject, _
-                                                           Optional ByRef CurrentEnvironment As SkyCadEnvironment = Nothing) As Boolean
+    Public Overridable Function ProcessReferencesAfterLoad(ByVal LoadedVeltaNoBaseObjects As VeltaNoDictionary, _
+                                                           ByVal ParentObject As VeltaNoObject, _
+                                                           Optional ByRef CurrentEnvironment As VeltaNoEnvironment = Nothing) As Boolean
         ' Runs only once per object. It returns False when the object is already resolved or
         ' already has a context.
         If _LoadResolved = True Or _ContextObject IsNot Nothing Then Return False
-        If LoadedSkyCadBaseObjects.ContainsKey(_ContextObjectID) = True Then
-            _ContextObject = LoadedSkyCadBaseObjects.Item(_ContextObjectID, -1)
+        If LoadedVeltaNoBaseObjects.ContainsKey(_ContextObjectID) = True Then
+            _ContextObject = LoadedVeltaNoBaseObjects.Item(_ContextObjectID, -1)
         Else
             ' If the stored context was not loaded, the object falls back to the parent's root
             ' object as its context.
             _ContextObject = ParentObject.RootObject
         End If
-        _ValidFromRevision = LoadSkyCadDictionaryFromListOfIDs(_LoadedValidFromRevisionIDList, LoadedSkyCadBaseObjects)
-        _ValidUntilRevisions = LoadSkyCadDictionaryFromListOfIDs(_LoadedValidUntilRevisionIDList, LoadedSkyCadBaseObjects)
+        _ValidFromRevision = LoadVeltaNoDictionaryFromListOfIDs(_LoadedValidFromRevisionIDList, LoadedVeltaNoBaseObjects)
+        _ValidUntilRevisions = LoadVeltaNoDictionaryFromListOfIDs(_LoadedValidUntilRevisionIDList, LoadedVeltaNoBaseObjects)
         ' This must run after every object of the load has been created. Siblings not found are
         ' parked in the shared MissingSiblings, which must have been assigned beforehand.
-        _ClonedSiblings = LoadSibblingsFromListOfIDs(_LoadedClonedSibblingsIDList, LoadedSkyCadBaseObjects)
+        _ClonedSiblings = LoadSibblingsFromListOfIDs(_LoadedClonedSibblingsIDList, LoadedVeltaNoBaseObjects)
         _LoadResolved = True
         ' The raw lists are dropped after resolution. Later saves then take the resolved branch of
         ' SaveToFile.
@@ -641,7 +641,7 @@ Partial Public MustInherit Class SkyCadBaseObject
 
     ' Compare With functions
     'Test against online object
-    Public Overridable Function CompareWith(ByVal SourceObject As SkyCadBaseObject) As Boolean
+    Public Overridable Function CompareWith(ByVal SourceObject As VeltaNoBaseObject) As Boolean
         ' Entries are compared by position, and only over this object's count. The source must
         ' have at least as many entries.
         If Not _ObjectID = SourceObject._ObjectID Then Return False
@@ -668,11 +668,11 @@ Partial Public MustInherit Class SkyCadBaseObject
     End Sub
 
     ' Undo the view
-    Public Overridable Function MakeObjectSnapShot(Optional ByVal ObjectSnapShot As SkyCADSnapShot = Nothing _
-                                                   , Optional ForSaveOrCopy As Boolean = False, Optional SkyCadMagic As Boolean = False) As SkyCADSnapShot
+    Public Overridable Function MakeObjectSnapShot(Optional ByVal ObjectSnapShot As VeltaNoSnapShot = Nothing _
+                                                   , Optional ForSaveOrCopy As Boolean = False, Optional VeltaNoMagic As Boolean = False) As VeltaNoSnapShot
         ' Whatever snapshot is passed in is replaced; every call starts a new snapshot keyed by
         ' ObjectUndoID.
-        ObjectSnapShot = New SkyCADSnapShot(ObjectUndoID)
+        ObjectSnapShot = New VeltaNoSnapShot(ObjectUndoID)
         If ForSaveOrCopy Then
             ObjectSnapShot.Add(Me.GetType.FullName)
         Else
@@ -687,9 +687,9 @@ Partial Public MustInherit Class SkyCadBaseObject
         ObjectSnapShot.Add(_IsDeleted)
         ObjectSnapShot.Add(_IsRemoved)
         If ForSaveOrCopy Then
-            ObjectSnapShot.Add(ConvertSkyCadDictionaryToListOfIDs(_ValidFromRevision))
-            ObjectSnapShot.Add(ConvertSkyCadDictionaryToListOfIDs(_ValidUntilRevisions))
-            ObjectSnapShot.Add(ConvertSkyCadDictionaryToListOfIDs(_ClonedSiblings))
+            ObjectSnapShot.Add(ConvertVeltaNoDictionaryToListOfIDs(_ValidFromRevision))
+            ObjectSnapShot.Add(ConvertVeltaNoDictionaryToListOfIDs(_ValidUntilRevisions))
+            ObjectSnapShot.Add(ConvertVeltaNoDictionaryToListOfIDs(_ClonedSiblings))
             ObjectSnapShot.Add(_FilePath)
             ObjectSnapShot.FilePath = _FilePath
             If _ContextObject IsNot Nothing Then
@@ -699,19 +699,19 @@ Partial Public MustInherit Class SkyCadBaseObject
             End If
         Else
             If _ValidFromRevision IsNot Nothing Then
-                ObjectSnapShot.Add(New SkyCadDictionary(_ValidFromRevision))
+                ObjectSnapShot.Add(New VeltaNoDictionary(_ValidFromRevision))
             Else
-                ObjectSnapShot.Add(New SkyCadDictionary)
+                ObjectSnapShot.Add(New VeltaNoDictionary)
             End If
             If _ValidUntilRevisions IsNot Nothing Then
-                ObjectSnapShot.Add(New SkyCadDictionary(_ValidUntilRevisions))
+                ObjectSnapShot.Add(New VeltaNoDictionary(_ValidUntilRevisions))
             Else
-                ObjectSnapShot.Add(New SkyCadDictionary)
+                ObjectSnapShot.Add(New VeltaNoDictionary)
             End If
             If _ClonedSiblings IsNot Nothing Then
-                ObjectSnapShot.Add(New SkyCadDictionary(_ClonedSiblings))
+                ObjectSnapShot.Add(New VeltaNoDictionary(_ClonedSiblings))
             Else
-                ObjectSnapShot.Add(New SkyCadDictionary)
+                ObjectSnapShot.Add(New VeltaNoDictionary)
             End If
             ObjectSnapShot.Add(_ContextObject)
         End If
@@ -721,7 +721,7 @@ Partial Public MustInherit Class SkyCadBaseObject
         ObjectSnapShot.Add(New List(Of List(Of String))(_InvalidForOptions.Configurations))
         Return ObjectSnapShot
     End Function
-    Protected Function ConvertSkyCadDictionaryToListOfIDs(ByVal SourceDictionary As SkyCadDictionary) As List(Of String)
+    Protected Function ConvertVeltaNoDictionaryToListOfIDs(ByVal SourceDictionary As VeltaNoDictionary) As List(Of String)
         Dim ListOfIDs As New List(Of String)
         Dim ObjectList = SourceDictionary.GetCloneDictionary()
         For Each SkyObject In SourceDictionary.List
@@ -735,24 +735,24 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' must be mirrored in the other. Returns a snapshot of the state before reading, for redo, but
     ''' only when ForLoadOrCopy is False; otherwise it returns Nothing.
     ''' </summary>
-    Public Overridable Function ReadObjectSnapShot(ByVal ObjectSnapShot As SkyCADSnapShot, _
-                                                   ByVal SkyCadMagic As Boolean, _
+    Public Overridable Function ReadObjectSnapShot(ByVal ObjectSnapShot As VeltaNoSnapShot, _
+                                                   ByVal VeltaNoMagic As Boolean, _
                                                    Optional ByVal ForLoadOrCopy As Boolean = False, _
-                                                   Optional ByVal LoadedSkyCadBaseObjects As SkyCadDictionary = Nothing, _
-                                                   Optional ByRef CurrentEnvironment As SkyCadEnvironment = Nothing, _
+                                                   Optional ByVal LoadedVeltaNoBaseObjects As VeltaNoDictionary = Nothing, _
+                                                   Optional ByRef CurrentEnvironment As VeltaNoEnvironment = Nothing, _
                                                    Optional ByVal ReferencedInstanceID As String = "",
-                                                   Optional ByRef ExtendedObjectsCollection As SkyCadDictionary = Nothing) As SkyCADSnapShot
-        Dim CurrentSnapShot As SkyCADSnapShot = Nothing
+                                                   Optional ByRef ExtendedObjectsCollection As VeltaNoDictionary = Nothing) As VeltaNoSnapShot
+        Dim CurrentSnapShot As VeltaNoSnapShot = Nothing
         If ForLoadOrCopy = False Then CurrentSnapShot = MakeObjectSnapShot()
-        If ExtendedObjectsCollection Is Nothing Then ExtendedObjectsCollection = New SkyCadDictionary
+        If ExtendedObjectsCollection Is Nothing Then ExtendedObjectsCollection = New VeltaNoDictionary
         ' The first item is either the type name or the object reference, depending on how the
         ' snapshot was made. Reading it here keeps the position aligned.
         Dim trashObj = ObjectSnapShot.ReadItem 'TypeName 'Used to exclude this
-        If SkyCadMagic Then 'The ID will be regenerated when invoqing "Magic" clone processes
+        If VeltaNoMagic Then 'The ID will be regenerated when invoqing "Magic" clone processes
             ' The stored ID is still read so that the following items stay aligned, and then it is
             ' replaced with a fresh one.
             _ObjectID = ObjectSnapShot.ReadItem()
-            _ObjectID = SkyCadBaseObject.GenerateSubID()
+            _ObjectID = VeltaNoBaseObject.GenerateSubID()
         Else
             _ObjectID = ObjectSnapShot.ReadItem()
         End If
@@ -770,25 +770,25 @@ Partial Public MustInherit Class SkyCadBaseObject
         _IsRemoved = ObjectSnapShot.ReadItem()
 
         ' In the save/copy form, references are stored as "ID|key" strings and are resolved here.
-        ' LoadedSkyCadBaseObjects must not be Nothing in this branch. In the undo form the file
+        ' LoadedVeltaNoBaseObjects must not be Nothing in this branch. In the undo form the file
         ' path is not in the snapshot, so _FilePath keeps its current value.
         If ForLoadOrCopy = True Then
-            _ValidFromRevision = ConvertListOfGuidsInSkyCadDictionary(ObjectSnapShot.ReadItem, LoadedSkyCadBaseObjects, ExtendedObjectsCollection)
-            _ValidUntilRevisions = ConvertListOfGuidsInSkyCadDictionary(ObjectSnapShot.ReadItem, LoadedSkyCadBaseObjects, ExtendedObjectsCollection)
+            _ValidFromRevision = ConvertListOfGuidsInVeltaNoDictionary(ObjectSnapShot.ReadItem, LoadedVeltaNoBaseObjects, ExtendedObjectsCollection)
+            _ValidUntilRevisions = ConvertListOfGuidsInVeltaNoDictionary(ObjectSnapShot.ReadItem, LoadedVeltaNoBaseObjects, ExtendedObjectsCollection)
             Dim SourceList As List(Of String) = ObjectSnapShot.ReadItem()
-            _ClonedSiblings = ConvertListOfGuidsInSkyCadDictionary(SourceList, LoadedSkyCadBaseObjects, ExtendedObjectsCollection)
+            _ClonedSiblings = ConvertListOfGuidsInVeltaNoDictionary(SourceList, LoadedVeltaNoBaseObjects, ExtendedObjectsCollection)
             _FilePath = ObjectSnapShot.ReadItem()
             Dim ParentObjectID As String = ObjectSnapShot.ReadItem()
-            _ContextObject = SetReference(ParentObjectID, LoadedSkyCadBaseObjects, ExtendedObjectsCollection)
+            _ContextObject = SetReference(ParentObjectID, LoadedVeltaNoBaseObjects, ExtendedObjectsCollection)
         Else
             _ValidFromRevision = ObjectSnapShot.ReadItem()
             _ValidUntilRevisions = ObjectSnapShot.ReadItem()
             _ClonedSiblings = ObjectSnapShot.ReadItem()
             _ContextObject = ObjectSnapShot.ReadItem
         End If
-        _ValidForOptions = New SkyCadConfigurationCarrier(Me, SkyCadConfigurationCarrier.Types.ForValidOptions)
+        _ValidForOptions = New VeltaNoConfigurationCarrier(Me, VeltaNoConfigurationCarrier.Types.ForValidOptions)
         _ValidForOptions.ReadConfigurationFromSnapShot(ObjectSnapShot)
-        _InvalidForOptions = New SkyCadConfigurationCarrier(Me, SkyCadConfigurationCarrier.Types.ForInvalidOptions)
+        _InvalidForOptions = New VeltaNoConfigurationCarrier(Me, VeltaNoConfigurationCarrier.Types.ForInvalidOptions)
         _InvalidForOptions.ReadConfigurationFromSnapShot(ObjectSnapShot)
 
         ' A snapshot taken at creation (see the constructor) describes the state before the object
@@ -801,17 +801,17 @@ Partial Public MustInherit Class SkyCadBaseObject
         Return CurrentSnapShot
     End Function
     'When undoing/loading such a snapshot will use guids list and turn it into references.
-    Protected Function ConvertListOfGuidsInSkyCadDictionary(ByVal SourceList As List(Of String), _
-                                                            ByVal LoadedSkyCadBaseObjects As SkyCadDictionary, _
-                                                            Optional ByVal ExtendedObjectsCollection As SkyCadDictionary = Nothing) As SkyCadDictionary
-        Dim CurrentSkyCadDictionnary As New SkyCadDictionary
+    Protected Function ConvertListOfGuidsInVeltaNoDictionary(ByVal SourceList As List(Of String), _
+                                                            ByVal LoadedVeltaNoBaseObjects As VeltaNoDictionary, _
+                                                            Optional ByVal ExtendedObjectsCollection As VeltaNoDictionary = Nothing) As VeltaNoDictionary
+        Dim CurrentVeltaNoDictionnary As New VeltaNoDictionary
         For Each currentObjectID As String In SourceList
-            Dim CurrentObject As SkyCadBaseObject = Nothing
+            Dim CurrentObject As VeltaNoBaseObject = Nothing
             Dim IDAndDate = currentObjectID.Split("|")
             Dim UndoID = IDAndDate(0)
             Dim UndoDate = IDAndDate(1)
-            If LoadedSkyCadBaseObjects.ContainsKey(UndoID) = True Then
-                CurrentObject = LoadedSkyCadBaseObjects.Item(UndoID, -1)
+            If LoadedVeltaNoBaseObjects.ContainsKey(UndoID) = True Then
+                CurrentObject = LoadedVeltaNoBaseObjects.Item(UndoID, -1)
             End If
             If CurrentObject Is Nothing Then
                 If ExtendedObjectsCollection IsNot Nothing Then
@@ -821,22 +821,22 @@ Partial Public MustInherit Class SkyCadBaseObject
                 End If
             End If
             If CurrentObject IsNot Nothing Then
-                CurrentSkyCadDictionnary.Add(CurrentObject, UndoDate)
+                CurrentVeltaNoDictionnary.Add(CurrentObject, UndoDate)
             End If
         Next
-        Return CurrentSkyCadDictionnary
+        Return CurrentVeltaNoDictionnary
     End Function
     ''' <summary>
     ''' Loaded objects are searched before the extended collection; if neither holds the ID, the
     ''' result is Nothing. Both collections must be non-null.
     ''' </summary>
     Protected Function SetReference(ByVal ObjectGUID As String, _
-                                    ByVal LoadedSkyCadBaseObjects As SkyCadDictionary, _
-                                    ByVal ExtendedObjectsCollection As SkyCadDictionary) As SkyCadBaseObject
-        Dim CurrentObject As SkyCadBaseObject = Nothing
+                                    ByVal LoadedVeltaNoBaseObjects As VeltaNoDictionary, _
+                                    ByVal ExtendedObjectsCollection As VeltaNoDictionary) As VeltaNoBaseObject
+        Dim CurrentObject As VeltaNoBaseObject = Nothing
         Select Case True
-            Case LoadedSkyCadBaseObjects.ContainsKey(ObjectGUID)
-                CurrentObject = LoadedSkyCadBaseObjects.Item(ObjectGUID, -1)
+            Case LoadedVeltaNoBaseObjects.ContainsKey(ObjectGUID)
+                CurrentObject = LoadedVeltaNoBaseObjects.Item(ObjectGUID, -1)
             Case ExtendedObjectsCollection.ContainsKey(ObjectGUID)
                 CurrentObject = ExtendedObjectsCollection.Item(ObjectGUID, -1)
         End Select
@@ -851,16 +851,16 @@ Partial Public MustInherit Class SkyCadBaseObject
         ' Records only while the undo stack answers False for this ObjectUndoID. Callers take the
         ' snapshot before changing anything, so undo restores the earlier state.
         If Session.CurrentUndoDataStack(ObjectUndoID) = False Then
-            Dim ObjectSnapShot As SkyCADSnapShot = MakeObjectSnapShot()
+            Dim ObjectSnapShot As VeltaNoSnapShot = MakeObjectSnapShot()
             ObjectSnapShot.InitialObjectCreation = InitialCreation
-            SkyCadGlobalStuff.Session.AddToUndoDataStack(ObjectSnapShot)
+            VeltaNoGlobalStuff.Session.AddToUndoDataStack(ObjectSnapShot)
             SetObjectHasChanged()
         End If
     End Sub
-    Public Overridable Sub SetContext(ByVal ContextObject As SkyCadObject)
+    Public Overridable Sub SetContext(ByVal ContextObject As VeltaNoObject)
         If ContextObject IsNot Nothing Then _ContextObject = ContextObject
     End Sub
-    Public Sub ForceContext(ByVal ContextObject As SkyCadObject)
+    Public Sub ForceContext(ByVal ContextObject As VeltaNoObject)
         If ContextObject Is Nothing Then Return
         _ContextObject = ContextObject
     End Sub
@@ -895,8 +895,8 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' Family members are keyed by ID, and the visited check ends cycles. Distinct objects that
     ''' share an ID are counted once. The result always includes Me.
     ''' </summary>
-    Public Function GetClonedFamily(Optional ClonedFamilySoFar As Dictionary(Of String, SkyCadBaseObject) = Nothing) As Dictionary(Of String, SkyCadBaseObject)
-        If ClonedFamilySoFar Is Nothing Then ClonedFamilySoFar = New Dictionary(Of String, SkyCadBaseObject)
+    Public Function GetClonedFamily(Optional ClonedFamilySoFar As Dictionary(Of String, VeltaNoBaseObject) = Nothing) As Dictionary(Of String, VeltaNoBaseObject)
+        If ClonedFamilySoFar Is Nothing Then ClonedFamilySoFar = New Dictionary(Of String, VeltaNoBaseObject)
         ClonedFamilySoFar.Add(ID, Me)
         For Each SkyObject In ClonedSiblings.List
             If Not ClonedFamilySoFar.ContainsKey(SkyObject.ID) Then
@@ -905,22 +905,22 @@ Partial Public MustInherit Class SkyCadBaseObject
         Next
         Return ClonedFamilySoFar
     End Function
-    Public Sub UpdateOptionsFlags(ByVal CorrespondenciesObjectList As SkyCadDictionary)
+    Public Sub UpdateOptionsFlags(ByVal CorrespondenciesObjectList As VeltaNoDictionary)
         _ValidForOptions.UpdateOptionsID(CorrespondenciesObjectList)
         _InvalidForOptions.UpdateOptionsID(CorrespondenciesObjectList)
     End Sub
 
     ' Connection to configuration tools item
-    Public Overridable Function GetHigherLevelConfigurationTools(Optional ConfigurationToolsFoundSoFar As SkyCadDictionary = Nothing, _
-                                                                 Optional TopMostClonedObject As SkyCadObject = Nothing) As SkyCadDictionary
-        If ConfigurationToolsFoundSoFar Is Nothing Then ConfigurationToolsFoundSoFar = New SkyCadDictionary
+    Public Overridable Function GetHigherLevelConfigurationTools(Optional ConfigurationToolsFoundSoFar As VeltaNoDictionary = Nothing, _
+                                                                 Optional TopMostClonedObject As VeltaNoObject = Nothing) As VeltaNoDictionary
+        If ConfigurationToolsFoundSoFar Is Nothing Then ConfigurationToolsFoundSoFar = New VeltaNoDictionary
         If Me.Parent(False) Is Nothing Then
             Return ConfigurationToolsFoundSoFar
         End If
         If Parent(False).ChildConfigurationTools IsNot Nothing Then
             ConfigurationToolsFoundSoFar.Add(Parent(False).ChildConfigurationTools, "")
         End If
-        Dim CurrentGraphicalGrouping As SkyCadGraphicalGrouping = TryCast(Parent(False), SkyCadGraphicalGrouping)
+        Dim CurrentGraphicalGrouping As VeltaNoGraphicalGrouping = TryCast(Parent(False), VeltaNoGraphicalGrouping)
         If CurrentGraphicalGrouping IsNot Nothing Then
             If CurrentGraphicalGrouping.SystemOwner IsNot Nothing Then
                 If CurrentGraphicalGrouping.SystemOwner.ConfigurationTools(Nothing, False) IsNot Nothing Then
@@ -941,7 +941,7 @@ Partial Public MustInherit Class SkyCadBaseObject
     Public Function IsOverloadedCloneObject() As Boolean
         If ContextObject Is Nothing = True Or RootObject Is Nothing = True Then Return False
         If ContextObject Is RootObject = False Then Return False
-        Dim CloneGroup As Dictionary(Of String, SkyCadBaseObject) = GetClonedFamily()
+        Dim CloneGroup As Dictionary(Of String, VeltaNoBaseObject) = GetClonedFamily()
         For Each SkyObject In CloneGroup
             If SkyObject.Value Is Me = False Then
                 If SkyObject.Value.ContextObject Is RootObject = False Then Return True
@@ -955,7 +955,7 @@ Partial Public MustInherit Class SkyCadBaseObject
         _InvalidForOptions.CleanOptionInfo(OptionID)
     End Sub
 
-    Public Function IsAssignedToOption(ByVal CurrentOption As SkyCadOption) As Boolean
+    Public Function IsAssignedToOption(ByVal CurrentOption As VeltaNoOption) As Boolean
         If _ValidForOptions.IsOptionUsed(CurrentOption) = True Then Return True
         If _InvalidForOptions.IsOptionUsed(CurrentOption) = True Then Return True
         Return False
@@ -985,7 +985,7 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' <param name="SourceObject"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Overridable Function ReadBasicValuesFromObject(ByVal SourceObject As SkyCadBaseObject) As Boolean
+    Public Overridable Function ReadBasicValuesFromObject(ByVal SourceObject As VeltaNoBaseObject) As Boolean
         Dim AllOK As Boolean = False
         _CreationError = SourceObject._CreationError
         _ReadOnly = SourceObject._ReadOnly
@@ -1004,19 +1004,19 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' <param name="ExternalObjectsCollection"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Overridable Function ProcessReferencesAfterReadBasicValues(ByVal ParentLogicalPath As SkyCadDictionary, _
-                                                                 ByVal SourceObject As SkyCadBaseObject, _
-                                                                 ByVal CopiedSourceObject As SkyCadObject, _
-                                                                 ByVal CopiedObjectsCollection As SkyCadCloningDictionary, _
-                                                                 ByVal ExternalObjectsCollection As SkyCadDictionary, _
+    Public Overridable Function ProcessReferencesAfterReadBasicValues(ByVal ParentLogicalPath As VeltaNoDictionary, _
+                                                                 ByVal SourceObject As VeltaNoBaseObject, _
+                                                                 ByVal CopiedSourceObject As VeltaNoObject, _
+                                                                 ByVal CopiedObjectsCollection As VeltaNoCloningDictionary, _
+                                                                 ByVal ExternalObjectsCollection As VeltaNoDictionary, _
                                                                  ByVal WithOptions As Boolean) As Boolean
 
         'The ParentLogicalPath is gathered right after the object is logged.
 
         'The highest parent will be the most recent object child of parent in the current process.
-        'In some cases, externally reffered objects, clones from object with context can be skipped and skyCadBaseObjects 
+        'In some cases, externally reffered objects, clones from object with context can be skipped and VeltaNoBaseObjects 
         'Such as clon from objects where ther whole context is duplicated, this object will be the ParentObject.
-        Dim ParentObject As SkyCadBaseObject = ParentLogicalPath.List(ParentLogicalPath.Count - 1)
+        Dim ParentObject As VeltaNoBaseObject = ParentLogicalPath.List(ParentLogicalPath.Count - 1)
         Dim RootObject = ParentObject.RootObject
         'If the object to be copied or saved are Context objects, then they will be replace by the source object
         If RootObject.IsRootObjectParent Then RootObject = CopiedSourceObject
@@ -1046,9 +1046,9 @@ Partial Public MustInherit Class SkyCadBaseObject
                 _ContextObject = CopiedObjectsCollection.ItemByObject(SourceObject.ContextObject)
                 _ValidForOptions.LoadFromConfigurationCarrier(SourceObject._ValidForOptions, CopiedObjectsCollection)
                 _InvalidForOptions.LoadFromConfigurationCarrier(SourceObject._InvalidForOptions, CopiedObjectsCollection)
-                _ValidFromRevision = LoadSkyCadDictionaryFromCopiedObjects(SourceObject._ValidFromRevision, CopiedObjectsCollection, ExternalObjectsCollection)
-                _ValidUntilRevisions = LoadSkyCadDictionaryFromCopiedObjects(SourceObject._ValidUntilRevisions, CopiedObjectsCollection, ExternalObjectsCollection)
-                _ClonedSiblings = LoadSkyCadDictionaryFromCopiedObjects(SourceObject._ClonedSiblings, CopiedObjectsCollection, ExternalObjectsCollection)
+                _ValidFromRevision = LoadVeltaNoDictionaryFromCopiedObjects(SourceObject._ValidFromRevision, CopiedObjectsCollection, ExternalObjectsCollection)
+                _ValidUntilRevisions = LoadVeltaNoDictionaryFromCopiedObjects(SourceObject._ValidUntilRevisions, CopiedObjectsCollection, ExternalObjectsCollection)
+                _ClonedSiblings = LoadVeltaNoDictionaryFromCopiedObjects(SourceObject._ClonedSiblings, CopiedObjectsCollection, ExternalObjectsCollection)
 
             ' Case 1 ruled out a Nothing context, so .ID is safe here. The copy keeps the same
             ' context and is re-born in the current revision of the parent's root.
@@ -1058,7 +1058,7 @@ Partial Public MustInherit Class SkyCadBaseObject
                 _InvalidForOptions.LoadFromConfigurationCarrier(SourceObject._InvalidForOptions, Nothing)
                 Dim CurrentConfigurationTools = ParentObject.RootObject.ConfigurationTools(Nothing, False)
                 AssignToCurrentRev(CurrentConfigurationTools)
-                _ClonedSiblings = LoadSkyCadDictionaryFromCopiedObjects(SourceObject._ClonedSiblings, CopiedObjectsCollection)
+                _ClonedSiblings = LoadVeltaNoDictionaryFromCopiedObjects(SourceObject._ClonedSiblings, CopiedObjectsCollection)
 
             'The last clause to decide is design objects cloned from object where context is later in the process. However can be cloned object without context
             Case SourceObject.WillObjectShareSameParentSystemAfterCopy(ParentObject) AndAlso Not ParentLogicalPath.ContainsKey(SourceObject.SystemOwner.ID)
@@ -1067,14 +1067,14 @@ Partial Public MustInherit Class SkyCadBaseObject
                 _ValidForOptions.LoadFromConfigurationCarrier(SourceObject._ValidForOptions, Nothing)
                 _InvalidForOptions.LoadFromConfigurationCarrier(SourceObject._InvalidForOptions, Nothing)
                 Dim CurrentConfigurationTools = ParentObject.RootObject.ConfigurationTools(Nothing, False)
-                _ValidFromRevision = New SkyCadDictionary(SourceObject._ValidFromRevision)
-                _ValidUntilRevisions = New SkyCadDictionary(SourceObject._ValidUntilRevisions)
+                _ValidFromRevision = New VeltaNoDictionary(SourceObject._ValidFromRevision)
+                _ValidUntilRevisions = New VeltaNoDictionary(SourceObject._ValidUntilRevisions)
                 ' Only the object the copy started from is re-born in the current revision. Its
                 ' sub-objects keep the source's revision range.
                 If Me Is CopiedSourceObject Then
                     AssignToCurrentRev(CurrentConfigurationTools)
                 End If
-                _ClonedSiblings = LoadSkyCadDictionaryFromCopiedObjects(SourceObject._ClonedSiblings, CopiedObjectsCollection)
+                _ClonedSiblings = LoadVeltaNoDictionaryFromCopiedObjects(SourceObject._ClonedSiblings, CopiedObjectsCollection)
 
             ' A clipboard copy is attached to the root and restricted to the current revision and
             ' the active leaf options.
@@ -1085,7 +1085,7 @@ Partial Public MustInherit Class SkyCadBaseObject
                 Dim CurrentConfigurationTools = RootObject.ConfigurationTools(Nothing, False)
                 AssignToCurrentRev(CurrentConfigurationTools)
                 AssignToActiveLeafOptions(CurrentConfigurationTools)
-                _ClonedSiblings = LoadSkyCadDictionaryFromCopiedObjects(SourceObject._ClonedSiblings, CopiedObjectsCollection)
+                _ClonedSiblings = LoadVeltaNoDictionaryFromCopiedObjects(SourceObject._ClonedSiblings, CopiedObjectsCollection)
 
             Case Else
                 IsDeleted = True
@@ -1093,17 +1093,17 @@ Partial Public MustInherit Class SkyCadBaseObject
 
         Return True
     End Function
-    Protected Overridable Sub SetIDsAfterClone(ByVal SourceObject As SkyCadBaseObject, _
-                                               ByVal ParentObject As SkyCadBaseObject, _
-                                               ByVal ClonedObjectCollection As SkyCadCloningDictionary, _
-                                               ByVal CommonIDManager As SkyCadCommonIDManager, _
-                                               ByVal Purpose As SkyCadClipBoard.CloningPurpose, _
+    Protected Overridable Sub SetIDsAfterClone(ByVal SourceObject As VeltaNoBaseObject, _
+                                               ByVal ParentObject As VeltaNoBaseObject, _
+                                               ByVal ClonedObjectCollection As VeltaNoCloningDictionary, _
+                                               ByVal CommonIDManager As VeltaNoCommonIDManager, _
+                                               ByVal Purpose As VeltaNoClipBoard.CloningPurpose, _
                                                ByVal CurrentInstanceID As String, _
                                                ByVal TopInstanceDeclared As Boolean)
         ' When Purpose matches none of these cases, no ID is set and the IDs stay Nothing as left
         ' by the blank constructor.
         Select Case True
-            Case Purpose = SkyCadClipBoard.CloningPurpose.ForSave
+            Case Purpose = VeltaNoClipBoard.CloningPurpose.ForSave
                 Select Case True
                     ' Only the root keeps its own instance ID on save; every other object takes
                     ' CurrentInstanceID.
@@ -1116,7 +1116,7 @@ Partial Public MustInherit Class SkyCadBaseObject
                         _CommonID = SourceObject._CommonID
                         _InstanceID = CurrentInstanceID 'The instance Id was changed in the light of a new file name.
                 End Select
-            Case Purpose = SkyCadClipBoard.CloningPurpose.ForSaveAs
+            Case Purpose = VeltaNoClipBoard.CloningPurpose.ForSaveAs
                 If CurrentInstanceID.Trim = "" Then
                     GenerateNewObjectIDsForCloning(SourceObject, CommonIDManager)
                 Else
@@ -1124,7 +1124,7 @@ Partial Public MustInherit Class SkyCadBaseObject
                     _CommonID = SourceObject._CommonID
                     _InstanceID = CurrentInstanceID
                 End If
-            Case Purpose = SkyCadClipBoard.CloningPurpose.ForCopy Or Purpose = SkyCadClipBoard.CloningPurpose.ForInstanciating
+            Case Purpose = VeltaNoClipBoard.CloningPurpose.ForCopy Or Purpose = VeltaNoClipBoard.CloningPurpose.ForInstanciating
                 ' Assigned before the inner Select because that Select tests _InstanceID.
                 _InstanceID = CurrentInstanceID 'Will not change in this case. but the path in the file name needs to change
                 Select Case True
@@ -1140,19 +1140,19 @@ Partial Public MustInherit Class SkyCadBaseObject
                 End Select
         End Select
     End Sub
-    Private Sub GenerateNewObjectIDsForCloning(ByVal SourceObject As SkyCadBaseObject, ByRef CommonIDManager As SkyCadCommonIDManager)
-        _ObjectID = SkyCadBaseObject.GenerateSubID
+    Private Sub GenerateNewObjectIDsForCloning(ByVal SourceObject As VeltaNoBaseObject, ByRef CommonIDManager As VeltaNoCommonIDManager)
+        _ObjectID = VeltaNoBaseObject.GenerateSubID
         _CommonID = CommonIDManager.GetCorrespondingCommonID(SourceObject._CommonID)
     End Sub
-    Private Function GetPreClonedObject(ByVal ClonedParentObject As SkyCadBaseObject, _
-                                        ByVal ClonedObjectCollection As SkyCadCloningDictionary, _
-                                        ByVal CommonIDManager As SkyCadCommonIDManager, _
-                                        ByVal Purpose As SkyCadClipBoard.CloningPurpose, _
+    Private Function GetPreClonedObject(ByVal ClonedParentObject As VeltaNoBaseObject, _
+                                        ByVal ClonedObjectCollection As VeltaNoCloningDictionary, _
+                                        ByVal CommonIDManager As VeltaNoCommonIDManager, _
+                                        ByVal Purpose As VeltaNoClipBoard.CloningPurpose, _
                                         ByVal CurrentInstanceID As String, _
-                                        ByVal TopInstanceDeclared As Boolean) As SkyCadBaseObject
+                                        ByVal TopInstanceDeclared As Boolean) As VeltaNoBaseObject
         ' IDs are set before basic values are copied. The copy is registered only when
         ' ReadBasicValuesFromObject returns True, which the base version always does.
-        Dim ClonedObject As SkyCadBaseObject = GetBlankSkyCadObject(Me.GetType.FullName)
+        Dim ClonedObject As VeltaNoBaseObject = GetBlankVeltaNoObject(Me.GetType.FullName)
         ClonedObject.SetIDsAfterClone(Me, ClonedParentObject, ClonedObjectCollection, CommonIDManager, Purpose, CurrentInstanceID, TopInstanceDeclared)
         If ClonedObject.ReadBasicValuesFromObject(Me) = True Then
             ClonedObjectCollection.Add(Me, ClonedObject)
@@ -1160,19 +1160,19 @@ Partial Public MustInherit Class SkyCadBaseObject
         Return ClonedObject
     End Function
 
-    Public Overridable Function CreateClonedObjects(ByVal ClonedParentObject As SkyCadBaseObject, _
-                                                    ByVal CommonIDManager As SkyCadCommonIDManager, _
-                                                    ByRef ClonedObjectCollection As SkyCadCloningDictionary, _
-                                                    ByVal Purpose As SkyCadClipBoard.CloningPurpose, _
+    Public Overridable Function CreateClonedObjects(ByVal ClonedParentObject As VeltaNoBaseObject, _
+                                                    ByVal CommonIDManager As VeltaNoCommonIDManager, _
+                                                    ByRef ClonedObjectCollection As VeltaNoCloningDictionary, _
+                                                    ByVal Purpose As VeltaNoClipBoard.CloningPurpose, _
                                                     ByVal CurrentInstanceID As String, _
                                                     ByVal TopinstanceDeclared As Boolean, _
-                                                    ByVal RootObjectSaved As SkyCadObject, _
+                                                    ByVal RootObjectSaved As VeltaNoObject, _
                                                     ByVal ForCut As Boolean, ByVal WithOptions As Boolean, _
-                                                    ByRef ExternalObjectsCollection As SkyCadDictionary) As SkyCadBaseObject
+                                                    ByRef ExternalObjectsCollection As VeltaNoDictionary) As VeltaNoBaseObject
         ' Returns Nothing for an object already cloned in this pass, so each source is copied at
         ' most once and reference cycles stop. Callers must accept Nothing.
         If ClonedObjectCollection.ContainsKeyAsObject(Me) = True Then Return Nothing
-        Dim ClonedObject As SkyCadBaseObject = GetPreClonedObject(ClonedParentObject, ClonedObjectCollection, CommonIDManager, _
+        Dim ClonedObject As VeltaNoBaseObject = GetPreClonedObject(ClonedParentObject, ClonedObjectCollection, CommonIDManager, _
                                                                   Purpose, CurrentInstanceID, TopinstanceDeclared)
         Return ClonedObject
     End Function
@@ -1181,7 +1181,7 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' </summary>
     Public Sub SetObjectHasChanged()
         _ObjectHasChanged = True
-        SkyCadSession.DataStructureChanged = True
+        VeltaNoSession.DataStructureChanged = True
     End Sub
     ''' <summary>
     ''' Returns False when this object was already reset in the same pass. Callers pass the same set
@@ -1201,13 +1201,13 @@ Partial Public MustInherit Class SkyCadBaseObject
     End Function
 
     'Root object only validation process
-    Public Overridable Function IsValidBecauseOfOption(ByVal SourceOption As SkyCadOption) As Boolean
+    Public Overridable Function IsValidBecauseOfOption(ByVal SourceOption As VeltaNoOption) As Boolean
         ' An invalid object is never valid because of an option.
         If IsValid(False, False) = False Then Return False
         Return _ValidForOptions.IsOptionUsed(SourceOption)
     End Function
-    Public Overridable Function WasBornWithSpecifiedRevision(ByVal SpecifiedRevision As SkyCadRevision) As Boolean
-        Dim CurrentConfigurationTools As SkyCadConfigurationTools = RootObject.ConfigurationTools(Nothing, False)
+    Public Overridable Function WasBornWithSpecifiedRevision(ByVal SpecifiedRevision As VeltaNoRevision) As Boolean
+        Dim CurrentConfigurationTools As VeltaNoConfigurationTools = RootObject.ConfigurationTools(Nothing, False)
         If CurrentConfigurationTools Is Nothing Then Return False
         If SpecifiedRevision Is _ValidFromRevision(CurrentConfigurationTools.ID, -1) Then
             Return True
@@ -1228,17 +1228,17 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' <summary>
     ''' Depth-first search through the siblings, ending cycles by ID. Me is returned if valid even
     ''' when it is removed. A sibling is returned only when it is not removed; a valid removed
-    ''' sibling ends the search with Nothing. Every sibling must be a SkyCadObject, or the For Each
+    ''' sibling ends the search with Nothing. Every sibling must be a VeltaNoObject, or the For Each
     ''' conversion throws.
     ''' </summary>
-    Public Overridable Function GetFirstValidClonedSibbling(Optional ByVal FoundSibblingsSoFar As SkyCadDictionary = Nothing) As SkyCadBaseObject
+    Public Overridable Function GetFirstValidClonedSibbling(Optional ByVal FoundSibblingsSoFar As VeltaNoDictionary = Nothing) As VeltaNoBaseObject
         If Me.IsValid = True Then Return Me
         If FoundSibblingsSoFar Is Nothing Then
-            FoundSibblingsSoFar = New SkyCadDictionary
+            FoundSibblingsSoFar = New VeltaNoDictionary
             FoundSibblingsSoFar.Add(Me, "")
         End If
-        Dim FirstValidClonedSibbling As SkyCadBaseObject = Nothing
-        For Each SkyObject As SkyCadObject In ClonedSiblings.List
+        Dim FirstValidClonedSibbling As VeltaNoBaseObject = Nothing
+        For Each SkyObject As VeltaNoObject In ClonedSiblings.List
             If Not FoundSibblingsSoFar.ContainsKey(SkyObject.ID) Then
                 If SkyObject.IsValid = True Then
                     FirstValidClonedSibbling = SkyObject
@@ -1265,7 +1265,7 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' Resolve now unless the object is an instance with a file path and the root allows lazy
     ''' loading.
     ''' </summary>
-    Public Function ShouldResolveDuringLoad(ByVal RootObject As SkyCadObject) As Boolean
+    Public Function ShouldResolveDuringLoad(ByVal RootObject As VeltaNoObject) As Boolean
         Select Case True
             Case _InstanceID = ""
                 Return True
@@ -1286,7 +1286,7 @@ Partial Public MustInherit Class SkyCadBaseObject
     Public Overridable Function ShouldBeSaved() As Boolean
         If _IsDeleted Then Return False Else Return True
     End Function
-    Public Overridable Sub ResetObjectID(Optional ByVal ParentObject As SkyCadObject = Nothing)
+    Public Overridable Sub ResetObjectID(Optional ByVal ParentObject As VeltaNoObject = Nothing)
         _ObjectID = GenerateSubID()
     End Sub
 
@@ -1296,8 +1296,8 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' </summary>
     Public Sub RemoveFromCloneFamily()
         If ClonedSiblings.Count < 2 Then Return
-        Dim CurrentSibbling As SkyCadBaseObject = ClonedSiblings.List(0)
-        Dim SiblingToRemove As SkyCadBaseObject = ClonedSiblings.List(1)
+        Dim CurrentSibbling As VeltaNoBaseObject = ClonedSiblings.List(0)
+        Dim SiblingToRemove As VeltaNoBaseObject = ClonedSiblings.List(1)
         CurrentSibbling.ClonedSiblings.Add(SiblingToRemove, "")
         SiblingToRemove.ClonedSiblings.Add(CurrentSibbling, "")
         ClonedSiblings.Clear()
@@ -1305,8 +1305,8 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' <summary>
     ''' Visits each member of the cloned family once, keyed by ObjectUndoID.
     ''' </summary>
-    Public Overridable Sub ResetAfterUndo(ByRef ResetObjectsSoFar As HashSet(Of String), Optional ByRef ProcessedObjects As SkyCadDictionary = Nothing)
-        If ProcessedObjects Is Nothing Then ProcessedObjects = New SkyCadDictionary
+    Public Overridable Sub ResetAfterUndo(ByRef ResetObjectsSoFar As HashSet(Of String), Optional ByRef ProcessedObjects As VeltaNoDictionary = Nothing)
+        If ProcessedObjects Is Nothing Then ProcessedObjects = New VeltaNoDictionary
         If Not ProcessedObjects.ContainsKey(ObjectUndoID) Then
             ProcessedObjects.Add(Me, ObjectUndoID)
         Else
@@ -1317,8 +1317,8 @@ Partial Public MustInherit Class SkyCadBaseObject
             SkyObject.ResetAfterUndo(ResetObjectsSoFar, ProcessedObjects)
         Next
     End Sub
-    Public Overridable Sub SetDependenciesForPackage(ByVal PackagedObjects As SkyCadDictionary, ByVal SourceBaseObject As SkyCadBaseObject, _
-                                                     Optional ByVal SourceObjectToPackage As SkyCadWorkObject = Nothing)
+    Public Overridable Sub SetDependenciesForPackage(ByVal PackagedObjects As VeltaNoDictionary, ByVal SourceBaseObject As VeltaNoBaseObject, _
+                                                     Optional ByVal SourceObjectToPackage As VeltaNoWorkObject = Nothing)
     End Sub
 
     ''' <summary>
@@ -1343,12 +1343,12 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' object is recorded before the sibling link is added, so undoing restores the family as it
     ''' was before.
     ''' </summary>
-    Public Overridable Function SkyCadMagicClone() As SkyCadBaseObject
-        Dim ObjectSnapShot As SkyCADSnapShot = MakeObjectSnapShot()
+    Public Overridable Function VeltaNoMagicClone() As VeltaNoBaseObject
+        Dim ObjectSnapShot As VeltaNoSnapShot = MakeObjectSnapShot()
         Dim objectType As String = Me.GetType.FullName
-        Dim args() As Object = {New SkyCadBlankObjectCreationFlag}
+        Dim args() As Object = {New VeltaNoBlankObjectCreationFlag}
 
-        Dim newObject As SkyCadBaseObject = System.Reflection.Assembly.GetExecutingAssembly.CreateInstance(objectType, True, System.Reflection.BindingFlags.CreateInstance, Nothing, args, Nothing, Nothing)
+        Dim newObject As VeltaNoBaseObject = System.Reflection.Assembly.GetExecutingAssembly.CreateInstance(objectType, True, System.Reflection.BindingFlags.CreateInstance, Nothing, args, Nothing, Nothing)
         newObject.ReadObjectSnapShot(ObjectSnapShot, True)
         newObject.SaveObjectForUndo(True)
         Me.SaveObjectForUndo()
@@ -1359,7 +1359,7 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' <summary>
     ''' Links are added in both directions so that membership is symmetric.
     ''' </summary>
-    Public Sub AddToSibblingFamily(ByVal SibblingBaseObject As SkyCadBaseObject)
+    Public Sub AddToSibblingFamily(ByVal SibblingBaseObject As VeltaNoBaseObject)
         If SibblingBaseObject Is Nothing Then Return
         ClonedSiblings.Add(SibblingBaseObject, "")
         SibblingBaseObject.ClonedSiblings.Add(Me, "")
@@ -1369,7 +1369,7 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' Revision validity is checked first. Options are checked only for configurable objects and
     ''' not for full-configuration queries.
     ''' </summary>
-    Protected Overridable Function SkyCadValidationTest(Optional ByVal FullConf As Boolean = False) As Boolean
+    Protected Overridable Function VeltaNoValidationTest(Optional ByVal FullConf As Boolean = False) As Boolean
         Dim AllOK As Boolean = False
         Dim ContextualConfigurationTools = ConfigurationTools(Me, FullConf)
         If IsValidForCurrentRevision(ContextualConfigurationTools) = True Then
@@ -1384,7 +1384,7 @@ Partial Public MustInherit Class SkyCadBaseObject
     End Function
 
     ' Revision based validation system
-    Public Function IsValidForCurrentRevision(ByVal ContextualConfigurationTools As SkyCadConfigurationTools) As Boolean
+    Public Function IsValidForCurrentRevision(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools) As Boolean
         Dim AllOK As Boolean = False
         If WasBornEarlierThanCurrentRevision(ContextualConfigurationTools) = False Then Return AllOK
         If IsStillAliveForCurrentRevision(ContextualConfigurationTools) = False Then Return AllOK
@@ -1396,12 +1396,12 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' after that tool's current revision. Example: revisions [R1,R2,R3] with current R2: born at
     ''' R1 or R2 gives True, born at R3 gives False.
     ''' </summary>
-    Protected Overridable Function WasBornEarlierThanCurrentRevision(ByVal ContextualConfigurationTools As SkyCadConfigurationTools) As Boolean
+    Protected Overridable Function WasBornEarlierThanCurrentRevision(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools) As Boolean
         If _ValidFromRevision.Count = 0 Then Return True
         If ContextualConfigurationTools Is Nothing Then Return False
-        Dim ParentRevisions As SkyCadDictionary = Nothing
-        For Each SkyRev As SkyCadRevision In _ValidFromRevision.List
-            Dim CurrentConfigurationTools As SkyCadConfigurationTools = ContextualConfigurationTools
+        Dim ParentRevisions As VeltaNoDictionary = Nothing
+        For Each SkyRev As VeltaNoRevision In _ValidFromRevision.List
+            Dim CurrentConfigurationTools As VeltaNoConfigurationTools = ContextualConfigurationTools
             Dim TimeShared As Boolean = False
             Do While CurrentConfigurationTools IsNot Nothing
                 ParentRevisions = CurrentConfigurationTools.Revisions
@@ -1420,7 +1420,7 @@ Partial Public MustInherit Class SkyCadBaseObject
         Next
         Return False
     End Function 'WasBornEarlierThanCurrentRevision
-    Protected Overridable Function IsStillAliveForCurrentRevision(ByVal ContextualConfigurationTools As SkyCadConfigurationTools) As Boolean
+    Protected Overridable Function IsStillAliveForCurrentRevision(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools) As Boolean
         If _ValidUntilRevisions.Count = 0 Then Return True
         If ContextualConfigurationTools Is Nothing Then Return False
         If HasDiedBeforeCurrentRev(ContextualConfigurationTools) = True Then Return False
@@ -1431,13 +1431,13 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' R2, the object is invalid at R2 and R3 and valid at R1. Revisions not in this tool's list
     ''' are checked against the parent tools.
     ''' </summary>
-    Protected Overridable Function HasDiedBeforeCurrentRev(ByVal ContextualConfigurationTools As SkyCadConfigurationTools) As Boolean
-        Dim ParentRevisions As SkyCadDictionary = ContextualConfigurationTools.Revisions
-        For Each SkyRev As SkyCadRevision In _ValidUntilRevisions.List
+    Protected Overridable Function HasDiedBeforeCurrentRev(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools) As Boolean
+        Dim ParentRevisions As VeltaNoDictionary = ContextualConfigurationTools.Revisions
+        For Each SkyRev As VeltaNoRevision In _ValidUntilRevisions.List
             If ParentRevisions.List.IndexOf(SkyRev) <> -1 Then
                 If Not ParentRevisions.List.IndexOf(SkyRev) > ParentRevisions.List.IndexOf(ContextualConfigurationTools.CurrentRevision) Then Return True
             Else
-                Dim ParentConfigurationTools As SkyCadConfigurationTools = ContextualConfigurationTools.ConfigurationTools(ContextualConfigurationTools, False)
+                Dim ParentConfigurationTools As VeltaNoConfigurationTools = ContextualConfigurationTools.ConfigurationTools(ContextualConfigurationTools, False)
                 If ParentConfigurationTools IsNot Nothing Then
                     If HasDiedBeforeCurrentRev(ParentConfigurationTools) Then Return True
                 End If
@@ -1450,15 +1450,15 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' ObjectID. Nothing tools clear them, which makes the object valid for every revision.
     ''' Valid-until revisions are left untouched.
     ''' </summary>
-    Public Overridable Sub AssignToCurrentRev(ByVal ContextualConfigurationTools As SkyCadConfigurationTools)
+    Public Overridable Sub AssignToCurrentRev(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools)
         If IsObjectRevisable(ContextualConfigurationTools) = False Then
-            _ValidFromRevision = New SkyCadDictionary
+            _ValidFromRevision = New VeltaNoDictionary
         End If
         If ContextualConfigurationTools Is Nothing Then Return
-        Dim ParentDictionnary As SkyCadDictionary = ContextualConfigurationTools.Revisions
+        Dim ParentDictionnary As VeltaNoDictionary = ContextualConfigurationTools.Revisions
         If ParentDictionnary Is Nothing Then Return
         If ContextualConfigurationTools.CurrentRevision IsNot Nothing Then
-            _ValidFromRevision = New SkyCadDictionary
+            _ValidFromRevision = New VeltaNoDictionary
             _ValidFromRevision.Add(ContextualConfigurationTools.CurrentRevision, ContextualConfigurationTools.ObjectID)
         End If
     End Sub
@@ -1469,7 +1469,7 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' valid-until revision, which by HasDiedBeforeCurrentRev makes the object invalid from that
     ''' revision on. The current revision must be in the tool's list, or List(-1) throws.
     ''' </summary>
-    Public Sub RemoveFromCurrentRev(ByVal ContextualConfigurationTools As SkyCadConfigurationTools)
+    Public Sub RemoveFromCurrentRev(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools)
         ResetValidationStatus()
         SaveObjectForUndo()
         If Not IsObjectRevisable(ContextualConfigurationTools) Then
@@ -1478,14 +1478,14 @@ Partial Public MustInherit Class SkyCadBaseObject
             If _ValidFromRevision Is ContextualConfigurationTools.CurrentRevision Then
                 IsDeleted = True
             Else
-                Dim ParentDictionnary As SkyCadDictionary = ContextualConfigurationTools.Revisions
+                Dim ParentDictionnary As VeltaNoDictionary = ContextualConfigurationTools.Revisions
                 Dim PreviousIndex As Integer = ParentDictionnary.List.IndexOf(ContextualConfigurationTools.CurrentRevision)
                 Dim NewIndex As Integer = PreviousIndex
-                Me._ValidUntilRevisions.Add(DirectCast(ParentDictionnary.List(NewIndex), SkyCadRevision), "")
+                Me._ValidUntilRevisions.Add(DirectCast(ParentDictionnary.List(NewIndex), VeltaNoRevision), "")
             End If
         End If
     End Sub
-    Protected Function IsObjectRevisable(ByVal ContextualConfigurationTools As SkyCadConfigurationTools) As Boolean
+    Protected Function IsObjectRevisable(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools) As Boolean
         Dim AllOK As Boolean = False
         If ContextualConfigurationTools Is Nothing Then
             AllOK = False
@@ -1500,7 +1500,7 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' comes from an external reference and is not the topmost instance. Anything else must be
     ''' cloned into the current revision before editing.
     ''' </summary>
-    Public Overridable Function IsObjectRevisionLocked(Optional ByVal CurrentConfigurationTools As SkyCadConfigurationTools = Nothing, _
+    Public Overridable Function IsObjectRevisionLocked(Optional ByVal CurrentConfigurationTools As VeltaNoConfigurationTools = Nothing, _
                                                        Optional ByVal ForInstance As Boolean = False) As RevisionLockStatuses
         Select Case True
             Case CurrentConfigurationTools Is Nothing
@@ -1520,7 +1520,7 @@ Partial Public MustInherit Class SkyCadBaseObject
                 Return RevisionLockStatuses.Locked
             Case CurrentConfigurationTools.RootObject.ConfigurationTools(Nothing, False) Is Nothing
                 Return RevisionLockStatuses.Editable
-            Case CurrentConfigurationTools.RootObject.ConfigurationTools(Nothing, False).CurrentRevision.Status <> SkyCadRevision.RevisionStatus.Open
+            Case CurrentConfigurationTools.RootObject.ConfigurationTools(Nothing, False).CurrentRevision.Status <> VeltaNoRevision.RevisionStatus.Open
                 Return RevisionLockStatuses.Locked
             Case IsAsYoungAsCurrentRevision(CurrentConfigurationTools) = True
                 If FromExtRef And Not IsTopMostInstance Then
@@ -1537,12 +1537,12 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' revision. An object with no born-in revision counts only when the tool has exactly one
     ''' revision and that revision is Open.
     ''' </summary>
-    Private Function IsAsYoungAsCurrentRevision(ByVal CurrentConfigurationTools As SkyCadConfigurationTools) As Boolean
+    Private Function IsAsYoungAsCurrentRevision(ByVal CurrentConfigurationTools As VeltaNoConfigurationTools) As Boolean
         Do While CurrentConfigurationTools IsNot Nothing
-            Dim CurrentRevision As SkyCadRevision = CurrentConfigurationTools.CurrentRevision
+            Dim CurrentRevision As VeltaNoRevision = CurrentConfigurationTools.CurrentRevision
             If _ValidFromRevision.Count = 0 AndAlso CurrentConfigurationTools.Revisions.Count = 1 AndAlso
-                CurrentConfigurationTools.CurrentRevision.Status = SkyCadRevision.RevisionStatus.Open Then Return True
-            For Each SkyRev As SkyCadRevision In _ValidFromRevision.List
+                CurrentConfigurationTools.CurrentRevision.Status = VeltaNoRevision.RevisionStatus.Open Then Return True
+            For Each SkyRev As VeltaNoRevision In _ValidFromRevision.List
                 If SkyRev Is CurrentRevision Then Return True
             Next
             If CurrentConfigurationTools.Parent(False) Is Nothing Then Return False
@@ -1562,7 +1562,7 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' clone born in the current revision. The passed tools are replaced by the root's tools for
     ''' this object.
     ''' </summary>
-    Protected Function GetOrCreateObjectBornedForCurrentRev(ByVal ContextualConfigurationTools As SkyCadConfigurationTools, Optional ByVal ForceCloning As Boolean = False) As SkyCadBaseObject
+    Protected Function GetOrCreateObjectBornedForCurrentRev(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools, Optional ByVal ForceCloning As Boolean = False) As VeltaNoBaseObject
         If ForceCloning = False Then
             Select Case IsObjectRevisionLocked(ContextualConfigurationTools, False)
                 Case RevisionLockStatuses.Editable
@@ -1577,8 +1577,8 @@ Partial Public MustInherit Class SkyCadBaseObject
         Dim CurrentFromExtRef As Boolean = FromExtRef
         ContextualConfigurationTools = Nothing
         If RootObject IsNot Nothing Then ContextualConfigurationTools = RootObject.ConfigurationTools(Me, False)
-        Dim OldParentObject As SkyCadObject = Parent(False)
-        Dim NewObject As SkyCadBaseObject = SkyCadMagicClone()
+        Dim OldParentObject As VeltaNoObject = Parent(False)
+        Dim NewObject As VeltaNoBaseObject = VeltaNoMagicClone()
         NewObject.AssignToCurrentRev(ContextualConfigurationTools)
         If CurrentFromExtRef = False Then
             RemoveFromCurrentRev(ContextualConfigurationTools)
@@ -1588,11 +1588,11 @@ Partial Public MustInherit Class SkyCadBaseObject
         ResetValidationStatus()
         Return NewObject
     End Function
-    Public Sub ResetForCurrentRevision(ByVal CurrentRevision As SkyCadRevision)
+    Public Sub ResetForCurrentRevision(ByVal CurrentRevision As VeltaNoRevision)
         If CurrentRevision Is Nothing Then Return
         ' Iterates backwards so that removing by index does not skip entries.
         For i As Integer = _ValidFromRevision.Count - 1 To 0 Step -1
-            Dim SkyRev = TryCast(_ValidFromRevision.List(i), SkyCadRevision)
+            Dim SkyRev = TryCast(_ValidFromRevision.List(i), VeltaNoRevision)
             If SkyRev IsNot CurrentRevision Then _ValidFromRevision.Remove(i)
         Next
         _ValidUntilRevisions.Clear()
@@ -1605,15 +1605,15 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' no active leaf options leave everything unchanged. Reset = False adds the active options to
     ''' the existing ones instead of replacing them.
     ''' </summary>
-    Public Overridable Sub AssignToActiveLeafOptions(ByVal ContextualConfigurationTools As SkyCadConfigurationTools, Optional ByVal Reset As Boolean = True)
+    Public Overridable Sub AssignToActiveLeafOptions(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools, Optional ByVal Reset As Boolean = True)
         If ContextualConfigurationTools Is Nothing Then
-            _ValidForOptions = New SkyCadConfigurationCarrier(Me, SkyCadConfigurationCarrier.Types.ForValidOptions)
+            _ValidForOptions = New VeltaNoConfigurationCarrier(Me, VeltaNoConfigurationCarrier.Types.ForValidOptions)
         Else
             If ContextualConfigurationTools.Parent(False) Is Nothing Then Return
             If ContextualConfigurationTools.ActiveLeafOptions.Count = 0 Then Return
             SaveObjectForUndo()
             If Reset = True Then
-                _ValidForOptions = New SkyCadConfigurationCarrier(Me, SkyCadConfigurationCarrier.Types.ForValidOptions)
+                _ValidForOptions = New VeltaNoConfigurationCarrier(Me, VeltaNoConfigurationCarrier.Types.ForValidOptions)
             End If
             _ValidForOptions.SetConfiguration(ContextualConfigurationTools)
             RemoveFromExcludedOptions(ContextualConfigurationTools)
@@ -1625,7 +1625,7 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' marked removed, so its sibling logic still sees it. Removing the baseline with no excluded
     ''' roots deletes the object.
     ''' </summary>
-    Public Sub RemoveFromCurrentOptions(ByVal ContextualConfigurationTools As SkyCadConfigurationTools, ByVal PotentiallyClonedObject As SkyCadBaseObject)
+    Public Sub RemoveFromCurrentOptions(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools, ByVal PotentiallyClonedObject As VeltaNoBaseObject)
         SaveObjectForUndo()
         Select Case True
             Case Not IsObjectConfigurable(ContextualConfigurationTools)
@@ -1637,17 +1637,17 @@ Partial Public MustInherit Class SkyCadBaseObject
                 IsDeleted = True
             Case Else
                 _InvalidForOptions.SetConfiguration(ContextualConfigurationTools)
-                _InvalidForOptions.SetExcludedOptions(ContextualConfigurationTools.ExcludedRootOptions, SkyCadConfigurationCarrier.ExclusionPurposes.ForRemove)
+                _InvalidForOptions.SetExcludedOptions(ContextualConfigurationTools.ExcludedRootOptions, VeltaNoConfigurationCarrier.ExclusionPurposes.ForRemove)
                 DeleteIfContradictingOptions(PotentiallyClonedObject)
         End Select
         ResetValidationStatus()
     End Sub
-    Protected Sub RemoveFromExcludedOptions(ByVal ContextualConfigurationTools As SkyCadConfigurationTools)
+    Protected Sub RemoveFromExcludedOptions(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools)
         SaveObjectForUndo()
         If ContextualConfigurationTools.ExcludedRootOptions.Count = 0 Then Return
-        _InvalidForOptions.SetExcludedOptions(ContextualConfigurationTools.ExcludedRootOptions, SkyCadConfigurationCarrier.ExclusionPurposes.ForAssign)
+        _InvalidForOptions.SetExcludedOptions(ContextualConfigurationTools.ExcludedRootOptions, VeltaNoConfigurationCarrier.ExclusionPurposes.ForAssign)
     End Sub
-    Public Function IsObjectConfigurable(ByVal ContextualConfigurationTools As SkyCadConfigurationTools) As Boolean
+    Public Function IsObjectConfigurable(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools) As Boolean
         Select Case True
             Case ContextualConfigurationTools Is Nothing
                 Return False
@@ -1668,8 +1668,8 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' the object is deleted or removed. An option inclusion object with no valid sets always ends
     ''' here, because 0 equals 0.
     ''' </summary>
-    Private Sub DeleteIfContradictingOptions(ByVal PotentiallyClonedObject As SkyCadBaseObject)
-        If _ValidForOptions.Configurations.Count = 0 AndAlso TryCast(Me, SkyCadOptionInclusionObject) Is Nothing Then Return
+    Private Sub DeleteIfContradictingOptions(ByVal PotentiallyClonedObject As VeltaNoBaseObject)
+        If _ValidForOptions.Configurations.Count = 0 AndAlso TryCast(Me, VeltaNoOptionInclusionObject) Is Nothing Then Return
         Dim ConfigurationCount As Integer = 0
         For Each CurrentValidOptionSet In _ValidForOptions.Configurations
             If _InvalidForOptions.MatchesForConfigurationSet(CurrentValidOptionSet) Then
@@ -1694,7 +1694,7 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' and active options, and the original drops out of the current options only when it does not
     ''' come from an external reference.
     ''' </summary>
-    Protected Overridable Function GetorCreateObjectBornedForActiveOptions(ByVal ContextualConfigurationTools As SkyCadConfigurationTools, Optional ByVal ForceCloning As Boolean = False) As SkyCadBaseObject
+    Protected Overridable Function GetorCreateObjectBornedForActiveOptions(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools, Optional ByVal ForceCloning As Boolean = False) As VeltaNoBaseObject
         If ContextualConfigurationTools Is Nothing Then Return Me
         If ForceCloning = False Then
             If Not (FromExtRef And Not IsTopMostInstance) Then
@@ -1707,7 +1707,7 @@ Partial Public MustInherit Class SkyCadBaseObject
         End If
         ContextualConfigurationTools = Nothing
         If RootObject IsNot Nothing Then ContextualConfigurationTools = RootObject.ConfigurationTools(Me, False)
-        Dim NewObject As SkyCadBaseObject = SkyCadMagicClone()
+        Dim NewObject As VeltaNoBaseObject = VeltaNoMagicClone()
         NewObject.AssignToCurrentRev(ContextualConfigurationTools)
         NewObject.AssignToActiveLeafOptions(ContextualConfigurationTools)
         NewObject.ResetValidationStatus()
@@ -1720,7 +1720,7 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' <summary>
     ''' With no tools, the object is valid only when it has no option constraints at all.
     ''' </summary>
-    Protected Overridable Function IsValidForCurrentConfiguration(ByVal ContextualConfigurationTools As SkyCadConfigurationTools) As Boolean
+    Protected Overridable Function IsValidForCurrentConfiguration(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools) As Boolean
         If ContextualConfigurationTools Is Nothing Then
             If _ValidForOptions.Configurations.Count > 0 Or _InvalidForOptions.Configurations.Count > 0 Then Return False
             Return True
@@ -1735,13 +1735,13 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' A valid-options match at any level up the tools chain is enough. At the top,
     ''' IsValidForCurrentConfiguration accepts the object only when it has no constraints.
     ''' </summary>
-    Private Function CheckForValidOptions(ByVal ContextualConfigurationTools As SkyCadConfigurationTools) As Boolean
+    Private Function CheckForValidOptions(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools) As Boolean
         If ContextualConfigurationTools Is Nothing Then Return True
         Dim AllOK As Boolean
         Dim ConfigSet As HashSet(Of String) = ContextualConfigurationTools.CurrentConfiguration
         AllOK = _ValidForOptions.MatchesForConfigurationSet(ConfigSet)
         If Not AllOK Then
-            Dim ParentConfigurationTools As SkyCadConfigurationTools = ContextualConfigurationTools.ConfigurationTools(ContextualConfigurationTools, False)
+            Dim ParentConfigurationTools As VeltaNoConfigurationTools = ContextualConfigurationTools.ConfigurationTools(ContextualConfigurationTools, False)
             AllOK = IsValidForCurrentConfiguration(ParentConfigurationTools)
         End If
         Return AllOK
@@ -1749,16 +1749,16 @@ Partial Public MustInherit Class SkyCadBaseObject
     ''' <summary>
     ''' A match at any level up the chain makes the object invalid.
     ''' </summary>
-    Private Function CheckForInvalidOptions(ByVal ContextualConfigurationTools As SkyCadConfigurationTools) As Boolean
+    Private Function CheckForInvalidOptions(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools) As Boolean
         If ContextualConfigurationTools Is Nothing Then Return False
         Dim ConfigSet As HashSet(Of String) = ContextualConfigurationTools.CurrentConfiguration
         If _InvalidForOptions.Configurations.Count > 0 Then
             If _InvalidForOptions.MatchesForConfigurationSet(ConfigSet) Then Return True
         End If
-        Dim ParentConfigurationTools As SkyCadConfigurationTools = ContextualConfigurationTools.ConfigurationTools(ContextualConfigurationTools, False)
+        Dim ParentConfigurationTools As VeltaNoConfigurationTools = ContextualConfigurationTools.ConfigurationTools(ContextualConfigurationTools, False)
         Return CheckForInvalidOptions(ParentConfigurationTools)
     End Function
 
 #End Region
 
-End Class 'SkyCadBaseObject
+End Class 'VeltaNoBaseObject

@@ -1,8 +1,8 @@
-Imports ElviNo.SkyCadGraphicalIO.ChannelSides
+Imports ElviNo.VeltaNoGraphicalIO.ChannelSides
 
-Public Class SkyCadBlockgeneratorSpacingCalculator
+Public Class VeltaNoBlockgeneratorSpacingCalculator
 
-    Sub New(HeaderBlock As SkyCadWorkBlock, SymbolStandard As SkyCadLibrary.SymbolStandards)
+    Sub New(HeaderBlock As VeltaNoWorkBlock, SymbolStandard As VeltaNoLibrary.SymbolStandards)
         ' ChannelAutoCreationSpacing counts grid steps, so 5 steps of 10 give 50 drawing units.
         _Spacing = HeaderBlock.ChannelAutoCreationSpacing * HeaderBlock.Environment(True).GridStep
         _SymbolStandard = SymbolStandard
@@ -16,7 +16,7 @@ Public Class SkyCadBlockgeneratorSpacingCalculator
         ' Legacy and ANSI16_5_0 stack channels along Y beside the header; other standards line
         ' them up along X. Both sides start at the same offset and advance independently.
         Select Case SymbolStandard
-            Case SkyCadLibrary.SymbolStandards.Legacy, SkyCadLibrary.SymbolStandards.ANSI16_5_0
+            Case VeltaNoLibrary.SymbolStandards.Legacy, VeltaNoLibrary.SymbolStandards.ANSI16_5_0
                 _CurrentSideAPosition = MostBottomRight.Y - SpacingAddin
                 _CurrentSideBPosition = _CurrentSideAPosition
             Case Else
@@ -27,7 +27,7 @@ Public Class SkyCadBlockgeneratorSpacingCalculator
 
     Private ReadOnly Property Spacing As Integer
 
-    Private ReadOnly Property SymbolStandard As SkyCadLibrary.SymbolStandards
+    Private ReadOnly Property SymbolStandard As VeltaNoLibrary.SymbolStandards
 
     Private Property CurrentSideAPosition As Integer
 
@@ -37,13 +37,13 @@ Public Class SkyCadBlockgeneratorSpacingCalculator
 
     Private ReadOnly Property MostBottomRight As Point
 
-    Public Function GetNextPositionForChannel(SourceChannelBlock As SkyCadGraphicalIO,
-                                              ConnectionPortGroupTypeClass As SkyCadClass) As Point
+    Public Function GetNextPositionForChannel(SourceChannelBlock As VeltaNoGraphicalIO,
+                                              ConnectionPortGroupTypeClass As VeltaNoClass) As Point
         Dim returnValue As Point
         Select Case SymbolStandard
-            Case SkyCadLibrary.SymbolStandards.Legacy, SkyCadLibrary.SymbolStandards.ANSI16_5_0
+            Case VeltaNoLibrary.SymbolStandards.Legacy, VeltaNoLibrary.SymbolStandards.ANSI16_5_0
                 Select Case ConnectionPortGroupTypeClass.ChannelSide
-                    Case SkyCadGraphicalIO.ChannelSides.Side_A
+                    Case VeltaNoGraphicalIO.ChannelSides.Side_A
                         ' The current position is handed out first. The counter then moves on for
                         ' the next channel on the same side.
                         returnValue.X = MostTopLeft.X
@@ -58,7 +58,7 @@ Public Class SkyCadBlockgeneratorSpacingCalculator
                 End Select
             Case Else
                 Select Case ConnectionPortGroupTypeClass.ChannelSide
-                    Case SkyCadGraphicalIO.ChannelSides.Side_A
+                    Case VeltaNoGraphicalIO.ChannelSides.Side_A
                         returnValue.X = CurrentSideAPosition
                         returnValue.Y = MostTopLeft.Y
                         ' With Spacing 50, header right 400 and offset 20, the first channel goes

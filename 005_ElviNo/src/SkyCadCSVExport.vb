@@ -3,10 +3,10 @@ Imports System.Windows.Forms
 ''' <summary>
 ''' Exports a query's grid to a .csv file chosen by the user, then opens that file.
 ''' </summary>
-Public Class SkyCadCSVExport
-    Inherits SkyCadDocumentExport
+Public Class VeltaNoCSVExport
+    Inherits VeltaNoDocumentExport
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
@@ -14,7 +14,7 @@ Public Class SkyCadCSVExport
     ''' This constructor creates a new CSV export for the given explorer query.
     ''' </summary>
     ''' <param name="FromDerivedClass">This variable states if the item creation is being requested from a derived class or not.</param>
-    Public Sub New(ByVal AssociatedExplorerQuery As SkyCadExplorerQuery,
+    Public Sub New(ByVal AssociatedExplorerQuery As VeltaNoExplorerQuery,
                     Optional ByVal IsSystem As Boolean = False,
                     Optional ByVal [ReadOnly] As Boolean = False,
                     Optional ByVal FromDerivedClass As Boolean = False)
@@ -30,7 +30,7 @@ Public Class SkyCadCSVExport
 
     End Sub
 
-    Public Overrides Sub GenerateExportDocument(ByVal SourceObject As SkyCadObject)
+    Public Overrides Sub GenerateExportDocument(ByVal SourceObject As VeltaNoObject)
 
         'Get the path.
         If Session.ActiveUI Is Nothing Then
@@ -125,7 +125,7 @@ Public Class SkyCadCSVExport
 
             Catch ex As Exception
 
-                SkyCadGlobalStuff.Session.ShowMessage("There was an issue starting Excel." & vbCrLf & vbCrLf & "Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                VeltaNoGlobalStuff.Session.ShowMessage("There was an issue starting Excel." & vbCrLf & vbCrLf & "Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
 
             End Try
 

@@ -1,24 +1,24 @@
-Imports ElviNo.SkyCadGlobalStuff
-Imports ElviNo.SkyCadIO
+Imports ElviNo.VeltaNoGlobalStuff
+Imports ElviNo.VeltaNoIO
 ''' <summary>
 ''' Re-saves every catalogue file under the root class catalogue on a worker thread, except the
 ''' files of the Project, System and Library catalogues.
 ''' </summary>
-Public Class SkyCadCatalogueUpdgradeThreadingProcess
-    Inherits SkyCadThreadingProcess
+Public Class VeltaNoCatalogueUpdgradeThreadingProcess
+    Inherits VeltaNoThreadingProcess
     '******************* own properties ******************
     Private OccuredException As Exception
     '******************* Public properties ******************
-    Public ReadOnly Property Environement As SkyCadEnvironment
+    Public ReadOnly Property Environement As VeltaNoEnvironment
         Get
             Return _Environement
         End Get
     End Property
     '******************* Fields ******************
-    Private _Environement As SkyCadEnvironment
+    Private _Environement As VeltaNoEnvironment
 
     '**************************** Constructor **********************************
-    Public Sub New(ByVal EnvironmentToUpdgrade As SkyCadEnvironment)
+    Public Sub New(ByVal EnvironmentToUpdgrade As VeltaNoEnvironment)
         MyBase.New("Upgrading files...")
         _Environement = EnvironmentToUpdgrade
         _LocalThread = New Threading.Thread(AddressOf UpgradeCatalogueFiles)
@@ -39,12 +39,12 @@ Public Class SkyCadCatalogueUpdgradeThreadingProcess
     End Sub
     '***************************** Sub routines ************************
     Public Sub UpgradeCatalogueFiles()
-        Dim RootClass As SkyCadClass = Environement.GetClassByName("Root class")
-        ' Collects every .SkyCadFile below the root catalogue path, including all subfolders.
+        Dim RootClass As VeltaNoClass = Environement.GetClassByName("Root class")
+        ' Collects every .VeltaNoFile below the root catalogue path, including all subfolders.
         Dim AllFiles As List(Of String) = GetAllFiles(RootClass.Catalogue.Path, Nothing)
-        Dim ProjectClass As SkyCadClass = Environement.GetClassByName("Project")
-        Dim SystemClass As SkyCadClass = Environement.GetClassByName("System")
-        Dim LibraryClass As SkyCadClass = Environement.GetClassByName("Library")
+        Dim ProjectClass As VeltaNoClass = Environement.GetClassByName("Project")
+        Dim SystemClass As VeltaNoClass = Environement.GetClassByName("System")
+        Dim LibraryClass As VeltaNoClass = Environement.GetClassByName("Library")
         MaxProgressValue = AllFiles.Count
         CurrentProgressValue = 1
         Dim ExportedFiles As New List(Of String)
@@ -57,7 +57,7 @@ Public Class SkyCadCatalogueUpdgradeThreadingProcess
             Else
                 ' Each file is loaded, saved back to its own path, and then deleted as a loaded
                 ' object. Saving comes before deletion so the loaded content is written out first.
-                Dim ObjectToLoad As SkyCadObject = LoadObjectStructure(SkyCadIOTypes.File, Environement.Session.SavingFolder, x, False, "", True, False, False)
+                Dim ObjectToLoad As VeltaNoObject = LoadObjectStructure(VeltaNoIOTypes.File, Environement.Session.SavingFolder, x, False, "", True, False, False)
                 ObjectToLoad.Save(ObjectToLoad.FilePath, True, False, False, False, True)
                 ObjectToLoad.DeleteObject(True, False, True, False)
                 CurrentProgressValue += 1
@@ -71,7 +71,7 @@ Public Class SkyCadCatalogueUpdgradeThreadingProcess
     Private Function GetAllFiles(ByVal DirectoryPath As String, Optional ExistingFiles As List(Of String) = Nothing) As List(Of String)
         If ExistingFiles Is Nothing Then ExistingFiles = New List(Of String)
         For Each x As String In IO.Directory.GetFiles(DirectoryPath)
-            If IO.Path.GetExtension(x) = ".SkyCadFile" Then
+            If IO.Path.GetExtension(x) = ".VeltaNoFile" Then
                 ExistingFiles.Add(x)
             End If
         Next

@@ -1,15 +1,15 @@
 ''' <summary>
 ''' Circle whose diameter runs from Position to one construction point. It is always closed.
 ''' </summary>
-Public Class SkyCadCircleDiameterObject
-    Inherits SkyCadClosedDrawingObject
+Public Class VeltaNoCircleDiameterObject
+    Inherits VeltaNoClosedDrawingObject
 
 #Region "Constructors"
-    Public Sub New(BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
-    Public Sub New(Parent As SkyCadObject,
+    Public Sub New(Parent As VeltaNoObject,
                    Position As Point,
                    Point1 As Point,
                    Optional SegmentColor As Color = Nothing,
@@ -22,7 +22,7 @@ Public Class SkyCadCircleDiameterObject
 
         SetPosition(Position, False)
 
-        Dim StartConstructionPoint = New SkyCadConstructionPoint(Me, "Construction Point", Point1.X, Point1.Y, False, False, False)
+        Dim StartConstructionPoint = New VeltaNoConstructionPoint(Me, "Construction Point", Point1.X, Point1.Y, False, False, False)
 
         If Not SegmentColor.IsEmpty Then
             DrawingLineColor = SegmentColor
@@ -33,7 +33,7 @@ Public Class SkyCadCircleDiameterObject
         If Not FromDerivedClass Then Parent.RaiseEvent_ObjectChildAdded(Me)
     End Sub
 
-    Public Sub New(Parent As SkyCadObject)
+    Public Sub New(Parent As VeltaNoObject)
         MyBase.New(Parent, "Circle (diameter)", False, False, True)
         _InCreation = True
     End Sub
@@ -41,12 +41,12 @@ Public Class SkyCadCircleDiameterObject
 #End Region
 
 #Region "Properties"
-    Public ReadOnly Property Point1 As SkyCadConstructionPoint
+    Public ReadOnly Property Point1 As VeltaNoConstructionPoint
         Get
             If _CashedPoint1 Is Nothing Then
                 ' Point1 is the second construction point, and it is Nothing until at least two
                 ' exist.
-                If ConstructionPoints.Count > 1 Then _CashedPoint1 = CType(ConstructionPoints.List(1), SkyCadConstructionPoint)
+                If ConstructionPoints.Count > 1 Then _CashedPoint1 = CType(ConstructionPoints.List(1), VeltaNoConstructionPoint)
             End If
 
             Return _CashedPoint1
@@ -89,18 +89,18 @@ Public Class SkyCadCircleDiameterObject
         Return True
     End Function
 
-    Public Overrides Sub AddObjectToChildrenCashes(AddedObject As SkyCadObject)
+    Public Overrides Sub AddObjectToChildrenCashes(AddedObject As VeltaNoObject)
         MyBase.AddObjectToChildrenCashes(AddedObject)
 
-        Dim AddedPoint = TryCast(AddedObject, SkyCadConstructionPoint)
+        Dim AddedPoint = TryCast(AddedObject, VeltaNoConstructionPoint)
 
         If AddedPoint Is Nothing Then _CashedPoint1 = Nothing
     End Sub
 
-    Public Overrides Sub RemoveObjectFromChildrenCashes(RemovedObject As SkyCadObject)
+    Public Overrides Sub RemoveObjectFromChildrenCashes(RemovedObject As VeltaNoObject)
         MyBase.RemoveObjectFromChildrenCashes(RemovedObject)
 
-        Dim RemovedPoint = TryCast(RemovedObject, SkyCadConstructionPoint)
+        Dim RemovedPoint = TryCast(RemovedObject, VeltaNoConstructionPoint)
 
         If RemovedPoint Is Nothing Then _CashedPoint1 = Nothing
     End Sub
@@ -152,10 +152,10 @@ Public Class SkyCadCircleDiameterObject
     ''' Complete needs all four corners of the displayed area inside. With a negative width, one
     ''' corner inside is enough for Partial.
     ''' </summary>
-    Public Overrides Function SelectionAreaHitTest(GraphicalContext As SkyCadDictionary, SelectionArea As Rectangle, ShowEmptyAttributeNames As Boolean, Optional ByRef AlreadySelectedGraphicalContexts As SkyCadDictionaryList = Nothing) As SkyCadGraphicalObject.SelectionAreaResults
-        Dim MyContextElement = CType(GraphicalContext.List(0), SkyCadGraphicalElement)
+    Public Overrides Function SelectionAreaHitTest(GraphicalContext As VeltaNoDictionary, SelectionArea As Rectangle, ShowEmptyAttributeNames As Boolean, Optional ByRef AlreadySelectedGraphicalContexts As VeltaNoDictionaryList = Nothing) As VeltaNoGraphicalObject.SelectionAreaResults
+        Dim MyContextElement = CType(GraphicalContext.List(0), VeltaNoGraphicalElement)
 
-        If AlreadySelectedGraphicalContexts Is Nothing Then AlreadySelectedGraphicalContexts = New SkyCadDictionaryList
+        If AlreadySelectedGraphicalContexts Is Nothing Then AlreadySelectedGraphicalContexts = New VeltaNoDictionaryList
 
         Dim nSelectedPoint As Integer
 
@@ -166,7 +166,7 @@ Public Class SkyCadCircleDiameterObject
                 If SelectionArea.Width < 0 Then
                     AlreadySelectedGraphicalContexts.Add(GraphicalContext)
 
-                    Return SkyCadGraphicalObject.SelectionAreaResults.Partial
+                    Return VeltaNoGraphicalObject.SelectionAreaResults.Partial
                 End If
             End If
         Next
@@ -174,13 +174,13 @@ Public Class SkyCadCircleDiameterObject
         If nSelectedPoint = 4 Then
             AlreadySelectedGraphicalContexts.Add(GraphicalContext)
 
-            Return SkyCadGraphicalObject.SelectionAreaResults.Complete
+            Return VeltaNoGraphicalObject.SelectionAreaResults.Complete
         End If
 
-        Return SkyCadGraphicalObject.SelectionAreaResults.None
+        Return VeltaNoGraphicalObject.SelectionAreaResults.None
     End Function
 
-    Public Overrides Function GetExportedObjects(GraphicalContext As SkyCadDictionary, Optional AlreadyExportedObjects As List(Of SkyCadExportedObject) = Nothing) As List(Of SkyCadExportedObject)
+    Public Overrides Function GetExportedObjects(GraphicalContext As VeltaNoDictionary, Optional AlreadyExportedObjects As List(Of VeltaNoExportedObject) = Nothing) As List(Of VeltaNoExportedObject)
         AlreadyExportedObjects = MyBase.GetExportedObjects(GraphicalContext, AlreadyExportedObjects)
 
         If Not Printable Then Return AlreadyExportedObjects
@@ -200,7 +200,7 @@ Public Class SkyCadCircleDiameterObject
         myPoints.Add(myContextCenterPoint)
 
         ' The exported radius is the displayed half width times the context scale.
-        Dim circleExportedObject As New SkyCadExportedCircleObject(myPoints, ScaledRadius * myContextScale, Me(1, Nothing).Color, Me(1, Nothing).Width, LineStyle, Fill, FillColor)
+        Dim circleExportedObject As New VeltaNoExportedCircleObject(myPoints, ScaledRadius * myContextScale, Me(1, Nothing).Color, Me(1, Nothing).Width, LineStyle, Fill, FillColor)
 
         AlreadyExportedObjects.Add(circleExportedObject)
 
@@ -212,7 +212,7 @@ Public Class SkyCadCircleDiameterObject
 #End Region
 
 #Region "Variables"
-    Private _CashedPoint1 As SkyCadConstructionPoint
+    Private _CashedPoint1 As VeltaNoConstructionPoint
 #End Region
 
 End Class

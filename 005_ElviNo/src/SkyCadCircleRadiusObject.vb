@@ -1,15 +1,15 @@
 ''' <summary>
 ''' Circle centred on Position whose radius reaches one construction point. It is always closed.
 ''' </summary>
-Public Class SkyCadCircleRadiusObject
-    Inherits SkyCadClosedDrawingObject
+Public Class VeltaNoCircleRadiusObject
+    Inherits VeltaNoClosedDrawingObject
 
 #Region "Constructors"
-    Public Sub New(BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
-    Public Sub New(Parent As SkyCadObject,
+    Public Sub New(Parent As VeltaNoObject,
                    Position As Point,
                    Point1 As Point,
                    Optional SegmentColor As Color = Nothing,
@@ -22,7 +22,7 @@ Public Class SkyCadCircleRadiusObject
 
         SetPosition(Position, False)
 
-        Dim StartConstructionPoint = New SkyCadConstructionPoint(Me, "Construction Point", Point1.X, Point1.Y, False, False, False)
+        Dim StartConstructionPoint = New VeltaNoConstructionPoint(Me, "Construction Point", Point1.X, Point1.Y, False, False, False)
 
         If Not SegmentColor.IsEmpty Then
             DrawingLineColor = SegmentColor
@@ -33,7 +33,7 @@ Public Class SkyCadCircleRadiusObject
         If Not FromDerivedClass Then Parent.RaiseEvent_ObjectChildAdded(Me)
     End Sub
 
-    Public Sub New(Parent As SkyCadObject)
+    Public Sub New(Parent As VeltaNoObject)
         MyBase.New(Parent, "Circle (radius)", False, False, True)
         _InCreation = True
     End Sub
@@ -41,12 +41,12 @@ Public Class SkyCadCircleRadiusObject
 #End Region
 
 #Region "Properties"
-    Public ReadOnly Property Point1 As SkyCadConstructionPoint
+    Public ReadOnly Property Point1 As VeltaNoConstructionPoint
         Get
             If _CashedPoint1 Is Nothing Then
                 ' Point1 is the second construction point, and it is Nothing until at least two
                 ' exist.
-                If ConstructionPoints.Count > 1 Then _CashedPoint1 = CType(ConstructionPoints.List(1), SkyCadConstructionPoint)
+                If ConstructionPoints.Count > 1 Then _CashedPoint1 = CType(ConstructionPoints.List(1), VeltaNoConstructionPoint)
             End If
 
             Return _CashedPoint1
@@ -88,18 +88,18 @@ Public Class SkyCadCircleRadiusObject
         Return True
     End Function
 
-    Public Overrides Sub AddObjectToChildrenCashes(AddedObject As SkyCadObject)
+    Public Overrides Sub AddObjectToChildrenCashes(AddedObject As VeltaNoObject)
         MyBase.AddObjectToChildrenCashes(AddedObject)
 
-        Dim AddedPoint = TryCast(AddedObject, SkyCadConstructionPoint)
+        Dim AddedPoint = TryCast(AddedObject, VeltaNoConstructionPoint)
 
         If AddedPoint Is Nothing Then _CashedPoint1 = Nothing
     End Sub
 
-    Public Overrides Sub RemoveObjectFromChildrenCashes(RemovedObject As SkyCadObject)
+    Public Overrides Sub RemoveObjectFromChildrenCashes(RemovedObject As VeltaNoObject)
         MyBase.RemoveObjectFromChildrenCashes(RemovedObject)
 
-        Dim RemovedPoint = TryCast(RemovedObject, SkyCadConstructionPoint)
+        Dim RemovedPoint = TryCast(RemovedObject, VeltaNoConstructionPoint)
 
         If RemovedPoint Is Nothing Then _CashedPoint1 = Nothing
     End Sub
@@ -143,10 +143,10 @@ Public Class SkyCadCircleRadiusObject
         MyBase.Dispose(disposing)
     End Sub
 
-    Public Overrides Function SelectionAreaHitTest(GraphicalContext As SkyCadDictionary, SelectionArea As Rectangle, ShowEmptyAttributeNames As Boolean, Optional ByRef AlreadySelectedGraphicalContexts As SkyCadDictionaryList = Nothing) As SkyCadGraphicalObject.SelectionAreaResults
-        Dim MyContextElement = CType(GraphicalContext.List(0), SkyCadGraphicalElement)
+    Public Overrides Function SelectionAreaHitTest(GraphicalContext As VeltaNoDictionary, SelectionArea As Rectangle, ShowEmptyAttributeNames As Boolean, Optional ByRef AlreadySelectedGraphicalContexts As VeltaNoDictionaryList = Nothing) As VeltaNoGraphicalObject.SelectionAreaResults
+        Dim MyContextElement = CType(GraphicalContext.List(0), VeltaNoGraphicalElement)
 
-        If AlreadySelectedGraphicalContexts Is Nothing Then AlreadySelectedGraphicalContexts = New SkyCadDictionaryList
+        If AlreadySelectedGraphicalContexts Is Nothing Then AlreadySelectedGraphicalContexts = New VeltaNoDictionaryList
 
         Dim nSelectedPoint As Integer
 
@@ -159,7 +159,7 @@ Public Class SkyCadCircleRadiusObject
                 If SelectionArea.Width < 0 Then
                     AlreadySelectedGraphicalContexts.Add(GraphicalContext)
 
-                    Return SkyCadGraphicalObject.SelectionAreaResults.Partial
+                    Return VeltaNoGraphicalObject.SelectionAreaResults.Partial
                 End If
             End If
         Next
@@ -167,13 +167,13 @@ Public Class SkyCadCircleRadiusObject
         If nSelectedPoint = 4 Then
             AlreadySelectedGraphicalContexts.Add(GraphicalContext)
 
-            Return SkyCadGraphicalObject.SelectionAreaResults.Complete
+            Return VeltaNoGraphicalObject.SelectionAreaResults.Complete
         End If
 
-        Return SkyCadGraphicalObject.SelectionAreaResults.None
+        Return VeltaNoGraphicalObject.SelectionAreaResults.None
     End Function
 
-    Public Overrides Function GetExportedObjects(GraphicalContext As SkyCadDictionary, Optional AlreadyExportedObjects As List(Of SkyCadExportedObject) = Nothing) As List(Of SkyCadExportedObject)
+    Public Overrides Function GetExportedObjects(GraphicalContext As VeltaNoDictionary, Optional AlreadyExportedObjects As List(Of VeltaNoExportedObject) = Nothing) As List(Of VeltaNoExportedObject)
         AlreadyExportedObjects = MyBase.GetExportedObjects(GraphicalContext, AlreadyExportedObjects)
 
         If Not Printable Then Return AlreadyExportedObjects
@@ -188,7 +188,7 @@ Public Class SkyCadCircleRadiusObject
 
         ' The exported radius is the displayed half width times the context scale, so 25 at scale
         ' 2 gives 50.
-        Dim circleExportedObject As New SkyCadExportedCircleObject(myPoints, ScaledRadius * ContextScale, Me(1, Nothing).Color, Me(1, Nothing).Width, LineStyle, Fill, FillColor)
+        Dim circleExportedObject As New VeltaNoExportedCircleObject(myPoints, ScaledRadius * ContextScale, Me(1, Nothing).Color, Me(1, Nothing).Width, LineStyle, Fill, FillColor)
 
         AlreadyExportedObjects.Add(circleExportedObject)
 
@@ -200,7 +200,7 @@ Public Class SkyCadCircleRadiusObject
 #End Region
 
 #Region "Variables"
-    Private _CashedPoint1 As SkyCadConstructionPoint
+    Private _CashedPoint1 As VeltaNoConstructionPoint
 #End Region
 
 End Class

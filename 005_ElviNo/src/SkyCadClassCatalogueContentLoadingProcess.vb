@@ -1,12 +1,12 @@
 Imports System.IO
 ''' <summary>
-''' Loads every ".SkyCadFile" file in the catalogue folder. A file that fails to load is listed and
+''' Loads every ".VeltaNoFile" file in the catalogue folder. A file that fails to load is listed and
 ''' reported without stopping the rest.
 ''' </summary>
-Public Class SkyCadClassCatalogueContentLoadingProcess
-    Inherits SkyCadThreadingProcess
+Public Class VeltaNoClassCatalogueContentLoadingProcess
+    Inherits VeltaNoThreadingProcess
 
-    Public Sub New(ByVal ClassCatalogue As SkyCadClassCatalogue)
+    Public Sub New(ByVal ClassCatalogue As VeltaNoClassCatalogue)
 
         MyBase.New("Loading...")
 
@@ -16,15 +16,15 @@ Public Class SkyCadClassCatalogueContentLoadingProcess
 
 
         Select Case True
-            Case SkyCadThreadingProcess.ThreadingInProcess
+            Case VeltaNoThreadingProcess.ThreadingInProcess
                 Me.LoadClassCatalogueContent()
 
             ' NoneAsynchronusPaste forces the load to run on the calling thread.
-            Case SkyCadGlobalStuff.Session.ClipBoard.NoneAsynchronusPaste
+            Case VeltaNoGlobalStuff.Session.ClipBoard.NoneAsynchronusPaste
                 Me.LoadClassCatalogueContent()
 
             Case Else
-                SkyCadThreadingProcess.ThreadingInProcess = True
+                VeltaNoThreadingProcess.ThreadingInProcess = True
                 LocalThread.Start()
 
                 Try
@@ -36,7 +36,7 @@ Public Class SkyCadClassCatalogueContentLoadingProcess
                 Catch ex As Exception
 
                 Finally
-                    SkyCadThreadingProcess.ThreadingInProcess = False
+                    VeltaNoThreadingProcess.ThreadingInProcess = False
                     Me.ProgressBar.Dispose()
                 End Try
 
@@ -65,7 +65,7 @@ Public Class SkyCadClassCatalogueContentLoadingProcess
 
     End Sub
 
-    Private ReadOnly Property ClassCatalogue() As SkyCadClassCatalogue
+    Private ReadOnly Property ClassCatalogue() As VeltaNoClassCatalogue
         Get
             Return _ClassCatalogue
         End Get
@@ -88,16 +88,16 @@ Public Class SkyCadClassCatalogueContentLoadingProcess
 
             For Each FilePath As String In FilePaths
                 ' The extension comparison ignores case and surrounding spaces.
-                If Not Path.GetExtension(FilePath).Trim.ToUpper = ".SkyCadFile".ToUpper Then Continue For
+                If Not Path.GetExtension(FilePath).Trim.ToUpper = ".VeltaNoFile".ToUpper Then Continue For
                 Try
-                    SkyCadWorkObject.LoadWorkObject(SkyCadIO.SkyCadIOTypes.File, Me.ClassCatalogue, FilePath, False, "")
+                    VeltaNoWorkObject.LoadWorkObject(VeltaNoIO.VeltaNoIOTypes.File, Me.ClassCatalogue, FilePath, False, "")
                 Catch ex As Exception
                     Me.FilesWithLoadError.Add(FilePath)
                 End Try
             Next
         Catch ex As Exception
             Me.OccuredException = ex
-            If SkyCadGlobalStuff.Session.LastStackTrace.Trim = "" Then SkyCadGlobalStuff.Session.LastStackTrace = ex.StackTrace
+            If VeltaNoGlobalStuff.Session.LastStackTrace.Trim = "" Then VeltaNoGlobalStuff.Session.LastStackTrace = ex.StackTrace
         End Try
     End Sub
 

@@ -1,4 +1,4 @@
-Public Class SkyCadClipBoard
+Public Class VeltaNoClipBoard
 
 
     Public Enum CloningPurpose
@@ -8,11 +8,11 @@ Public Class SkyCadClipBoard
         ForInstanciating
     End Enum
 
-    Private _ObjectsToPasteCollection As New SkyCadDictionary
+    Private _ObjectsToPasteCollection As New VeltaNoDictionary
 
-    Private _ClonedObjects As New List(Of SkyCadObject)
-    Private _ClonedObjectsStack As New Stack(Of List(Of SkyCadObject))
-    Private ReadOnly Property ClonedObjectsStack() As Stack(Of List(Of SkyCadObject))
+    Private _ClonedObjects As New List(Of VeltaNoObject)
+    Private _ClonedObjectsStack As New Stack(Of List(Of VeltaNoObject))
+    Private ReadOnly Property ClonedObjectsStack() As Stack(Of List(Of VeltaNoObject))
         Get
             Return _ClonedObjectsStack
         End Get
@@ -26,39 +26,39 @@ Public Class SkyCadClipBoard
     End Property
 
     Private _ForCut As Boolean = False
-    Private _ObjectsCorrespondency As Dictionary(Of SkyCadBaseObject, SkyCadBaseObject)
+    Private _ObjectsCorrespondency As Dictionary(Of VeltaNoBaseObject, VeltaNoBaseObject)
 
-    Private ReadOnly Property ObjectsCorrespondency() As Dictionary(Of SkyCadBaseObject, SkyCadBaseObject)
+    Private ReadOnly Property ObjectsCorrespondency() As Dictionary(Of VeltaNoBaseObject, VeltaNoBaseObject)
         Get
             Return _ObjectsCorrespondency
         End Get
     End Property
 
 
-    Private _CopiedObjets As New SkyCadCopiedObjects
-    Public ReadOnly Property CopiedObjets() As SkyCadCopiedObjects
+    Private _CopiedObjets As New VeltaNoCopiedObjects
+    Public ReadOnly Property CopiedObjets() As VeltaNoCopiedObjects
         Get
             Return _CopiedObjets
         End Get
     End Property
 
 
-    Private _InternallyCopiedObjets As New SkyCadCopiedObjects
-    Public ReadOnly Property InternallyCopiedObjets() As SkyCadCopiedObjects
+    Private _InternallyCopiedObjets As New VeltaNoCopiedObjects
+    Public ReadOnly Property InternallyCopiedObjets() As VeltaNoCopiedObjects
         Get
             Return _InternallyCopiedObjets
         End Get
     End Property
 
-    Private _Session As SkyCadSession
-    Private ReadOnly Property Session() As SkyCadSession
+    Private _Session As VeltaNoSession
+    Private ReadOnly Property Session() As VeltaNoSession
         Get
             Return _Session
         End Get
     End Property
 
-    Private _SecondaryObjects As New HashSet(Of SkyCadObject)
-    Public ReadOnly Property SecondaryObjects() As HashSet(Of SkyCadObject)
+    Private _SecondaryObjects As New HashSet(Of VeltaNoObject)
+    Public ReadOnly Property SecondaryObjects() As HashSet(Of VeltaNoObject)
         Get
             Return _SecondaryObjects
         End Get
@@ -74,7 +74,7 @@ Public Class SkyCadClipBoard
         End Set
     End Property
 
-    Public Sub New(ByVal ParentSession As SkyCadSession)
+    Public Sub New(ByVal ParentSession As VeltaNoSession)
         _Session = ParentSession
     End Sub
 
@@ -84,10 +84,10 @@ Public Class SkyCadClipBoard
             Return _DeleteFromCut
         End Get
     End Property
-    Public Sub Cut(ByVal SourceObject As SkyCadObject, Optional ByVal ClearCopiedObjectList As Boolean = False, Optional ByVal ForceCTRLPressed As Boolean = False, Optional ByVal ResetFunctionCall As Boolean = True)
+    Public Sub Cut(ByVal SourceObject As VeltaNoObject, Optional ByVal ClearCopiedObjectList As Boolean = False, Optional ByVal ForceCTRLPressed As Boolean = False, Optional ByVal ResetFunctionCall As Boolean = True)
         SourceObject = SourceObject.RefreshObject
         If SourceObject Is Nothing Then Exit Sub
-        Dim SourceValueHolder As ISkyCadValueHolder = TryCast(SourceObject, ISkyCadValueHolder)
+        Dim SourceValueHolder As IVeltaNoValueHolder = TryCast(SourceObject, IVeltaNoValueHolder)
 
         ' A value holder is cut as text only. Nothing is marked for deletion, and an empty value
         ' clears the system clipboard.
@@ -104,14 +104,14 @@ Public Class SkyCadClipBoard
             Copy(SourceObject, True, ClearCopiedObjectList, ForceCTRLPressed)
             If ResetFunctionCall Then
                 'FUNCTIONCALL CHECK
-                SkyCadSession.SharedInitialiseFunctionCall("Cut", False)
-                SkyCadSession.SharedCloseFunctionCall("Cut", False)
+                VeltaNoSession.SharedInitialiseFunctionCall("Cut", False)
+                VeltaNoSession.SharedCloseFunctionCall("Cut", False)
             End If
 
         End If
     End Sub
 
-    Public Sub Copy(ByVal SourceObject As SkyCadObject, Optional ByVal FromCut As Boolean = False, Optional ByVal ClearCopiedObjectList As Boolean = False, Optional ByVal ForceCTRLPressed As Boolean = False)
+    Public Sub Copy(ByVal SourceObject As VeltaNoObject, Optional ByVal FromCut As Boolean = False, Optional ByVal ClearCopiedObjectList As Boolean = False, Optional ByVal ForceCTRLPressed As Boolean = False)
         ' A plain copy cancels any pending cut, so pasting after it never deletes the previously
         ' cut objects.
         If Not FromCut Then _ForCut = False
@@ -122,28 +122,28 @@ Public Class SkyCadClipBoard
 
         AddObjectToListOfCopiedObjects(SourceObject, ClearCopiedObjectList, ForceCTRLPressed)
 
-        Dim SourceValueHolder As ISkyCadValueHolder = TryCast(SourceObject, ISkyCadValueHolder)
+        Dim SourceValueHolder As IVeltaNoValueHolder = TryCast(SourceObject, IVeltaNoValueHolder)
 
 
         Select Case True
             Case SourceValueHolder Is Nothing, SourceValueHolder(SourceObject.Parent) = ""
-                If Not SkyCadThreadingProcess.ThreadingInProcess Then
+                If Not VeltaNoThreadingProcess.ThreadingInProcess Then
                 End If
 
             Case Else
                 ' The raw value is kept only for values of object type. For any other type it is
                 ' blanked, so a stale value from an earlier copy is not reused.
-                If SourceValueHolder.ValueType = SkyCadSetting.Types.SkyCadObject Then CopiedSkyCadObjectTypeValueHolderValue = SourceValueHolder.GetValue(SourceObject.Parent) Else CopiedSkyCadObjectTypeValueHolderValue = ""
+                If SourceValueHolder.ValueType = VeltaNoSetting.Types.VeltaNoObject Then CopiedVeltaNoObjectTypeValueHolderValue = SourceValueHolder.GetValue(SourceObject.Parent) Else CopiedVeltaNoObjectTypeValueHolderValue = ""
                 My.Computer.Clipboard.SetText(SourceValueHolder(SourceObject.Parent))
         End Select
     End Sub
-    Public Sub InternalCopy(ByVal SourceObject As SkyCadObject)
+    Public Sub InternalCopy(ByVal SourceObject As VeltaNoObject)
         InternallyCopiedObjets.Clear()
         InternallyCopiedObjets.Add(SourceObject)
     End Sub
 
-    Private Sub AddObjectToListOfCopiedObjects(ByVal SourceObject As SkyCadObject, ByVal ClearCopiedObjectList As Boolean, ByVal ForceCTRLPressed As Boolean)
-        Dim ValueHolder As ISkyCadValueHolder = TryCast(SourceObject, ISkyCadValueHolder)
+    Private Sub AddObjectToListOfCopiedObjects(ByVal SourceObject As VeltaNoObject, ByVal ClearCopiedObjectList As Boolean, ByVal ForceCTRLPressed As Boolean)
+        Dim ValueHolder As IVeltaNoValueHolder = TryCast(SourceObject, IVeltaNoValueHolder)
         ' A value holder is always copied alone and replaces any previous selection.
         If ValueHolder IsNot Nothing Then
             CopiedObjets.Clear()
@@ -152,7 +152,7 @@ Public Class SkyCadClipBoard
         End If
         ' The copied list only keeps objects that share one root. An object from a different root
         ' replaces the whole list, whatever the Ctrl state.
-        For Each sObject As SkyCadObject In CopiedObjets.CopiedSourceObjects
+        For Each sObject As VeltaNoObject In CopiedObjets.CopiedSourceObjects
             If sObject.RootObject IsNot SourceObject.RootObject Then
                 CopiedObjets.Clear()
                 CopiedObjets.Add(SourceObject)
@@ -161,23 +161,23 @@ Public Class SkyCadClipBoard
         Next
         ' Holding Ctrl (real, test or forced) adds to the selection, unless ClearCopiedObjectList
         ' asks for a fresh list. Duplicates are ignored.
-        If (Not ((My.Computer.Keyboard.CtrlKeyDown) Or SkyCadGlobalStuff.TestControlKeyDown Or ForceCTRLPressed)) Or ClearCopiedObjectList Then CopiedObjets.Clear()
+        If (Not ((My.Computer.Keyboard.CtrlKeyDown) Or VeltaNoGlobalStuff.TestControlKeyDown Or ForceCTRLPressed)) Or ClearCopiedObjectList Then CopiedObjets.Clear()
         If CopiedObjets.IsObjectCopied(SourceObject) Then Exit Sub
         CopiedObjets.Add(SourceObject)
     End Sub
 
 
-    Public Property CopiedSkyCadObjectTypeValueHolderValue As String = ""
+    Public Property CopiedVeltaNoObjectTypeValueHolderValue As String = ""
 
 #Region "Paste"
     Public Function Paste( _
-                            ByVal ParentObject As SkyCadObject, _
+                            ByVal ParentObject As VeltaNoObject, _
                             Optional ByVal WithOptions As Boolean = False, _
                             Optional ByVal InternalCopy As Boolean = False, _
                             Optional ByVal RaiseRefresh As Boolean = True, _
-                            Optional ByVal GraphicalContext As SkyCadDictionary = Nothing, _
+                            Optional ByVal GraphicalContext As VeltaNoDictionary = Nothing, _
                             Optional ByVal CloseUserFunctionCall As Boolean = True _
-                            ) As List(Of SkyCadObject)
+                            ) As List(Of VeltaNoObject)
         Try
 
             _DeleteFromCut = False
@@ -187,17 +187,17 @@ Public Class SkyCadClipBoard
             ' level, compatibility, system objects under cut, self-paste. Each refusal returns
             ' Nothing before anything is cloned.
             If ParentObject.RootObject(True).IsPackage Then
-                SkyCadGlobalStuff.Session.ShowMessage(ParentObject.RootObject.RootObject.DisplayedLabel & " is in read-only mode because it is part of a SkyCAD package.  You must import it within your standard environment to be able to modify it.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                VeltaNoGlobalStuff.Session.ShowMessage(ParentObject.RootObject.RootObject.DisplayedLabel & " is in read-only mode because it is part of a VeltaNo package.  You must import it within your standard environment to be able to modify it.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return Nothing
             End If
 
-            If ParentObject.RootObject.IsObjectRevisionLocked(ParentObject.ConfigurationTools) = SkyCadBaseObject.RevisionLockStatuses.Locked Then
+            If ParentObject.RootObject.IsObjectRevisionLocked(ParentObject.ConfigurationTools) = VeltaNoBaseObject.RevisionLockStatuses.Locked Then
                 Session.ShowMessage(ParentObject.RootObject.DisplayedLabel & " is revision locked.  Can't create/paste object.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return Nothing
             End If
 
             If ParentObject Is Nothing Then Return Nothing
-            Dim ParentValueHolder As ISkyCadValueHolder = TryCast(ParentObject, ISkyCadValueHolder)
+            Dim ParentValueHolder As IVeltaNoValueHolder = TryCast(ParentObject, IVeltaNoValueHolder)
             ' A value holder parent never receives pasted objects.
             If ParentValueHolder IsNot Nothing Then
                 Dim CopiedValue As String = My.Computer.Clipboard.GetText
@@ -205,7 +205,7 @@ Public Class SkyCadClipBoard
             End If
 
 
-            Dim ObjectsList As List(Of SkyCadObject)
+            Dim ObjectsList As List(Of VeltaNoObject)
             Select Case InternalCopy
                 Case True
                     ' An internal copy always pastes with options. It skips the view level check
@@ -226,9 +226,9 @@ Public Class SkyCadClipBoard
             ' A system object anywhere in a cut cancels the whole operation. It also empties both
             ' copied lists and drops the cut mode.
             If (_ForCut) And Not InternalCopy Then
-                For Each objToPAste As SkyCadObject In ObjectsList
+                For Each objToPAste As VeltaNoObject In ObjectsList
                     If objToPAste.IsSystem Then
-                        SkyCadGlobalStuff.Session.ShowMessage("You cannot cut and paste a system object.  Operation is cancelled.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                        VeltaNoGlobalStuff.Session.ShowMessage("You cannot cut and paste a system object.  Operation is cancelled.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                         InternallyCopiedObjets.Clear()
                         CopiedObjets.Clear()
                         _ForCut = False
@@ -238,18 +238,18 @@ Public Class SkyCadClipBoard
             End If
             ' Pasting into a parent whose hierarchical path already holds the copied object's ID
             ' would put the object inside itself.
-            For Each objToPAste As SkyCadObject In ObjectsList
+            For Each objToPAste As VeltaNoObject In ObjectsList
                 If Me.IsInterHierachicalPaste(objToPAste, ParentObject) Then
-                    SkyCadGlobalStuff.Session.ShowMessage("You can't paste an object within itself!", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                    VeltaNoGlobalStuff.Session.ShowMessage("You can't paste an object within itself!", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     Return Nothing
 
                 End If
             Next
-            Dim ClonedObjectsCollection As New SkyCadCloningDictionary
+            Dim ClonedObjectsCollection As New VeltaNoCloningDictionary
             If InternalCopy Then
                 _ClonedObjects = CloneObjectsStructure(ParentObject, ObjectsList, CloningPurpose.ForInstanciating, ClonedObjectsCollection)
             Else
-                Dim CopyTrd As New SkyCadCopyThreadingProcess(ParentObject, ObjectsList, ClonedObjectsCollection, WithOptions, _ForCut)
+                Dim CopyTrd As New VeltaNoCopyThreadingProcess(ParentObject, ObjectsList, ClonedObjectsCollection, WithOptions, _ForCut)
                 _ClonedObjects = CopyTrd.ClonedObjects
             End If
 
@@ -257,14 +257,14 @@ Public Class SkyCadClipBoard
             Dim IsLayoutObject As Boolean = False
             For i As Integer = 0 To ObjectsList.Count - 1
 
-                Dim CurrentObject As SkyCadObject = ObjectsList.Item(i)
+                Dim CurrentObject As VeltaNoObject = ObjectsList.Item(i)
                 ' Once a layout instance is seen, the flag stays set. Every later object in the
                 ' list also resets its parent's validation.
-                If TypeOf CurrentObject Is SkyCadLayoutInstance Then IsLayoutObject = True
-                Dim newSkyCadObject As SkyCadObject = ClonedObjectsCollection.ItemByObject(CurrentObject)
+                If TypeOf CurrentObject Is VeltaNoLayoutInstance Then IsLayoutObject = True
+                Dim newVeltaNoObject As VeltaNoObject = ClonedObjectsCollection.ItemByObject(CurrentObject)
 
-                If newSkyCadObject IsNot Nothing Then
-                    Dim RealParent As SkyCadObject = Nothing
+                If newVeltaNoObject IsNot Nothing Then
+                    Dim RealParent As VeltaNoObject = Nothing
                     ' Secondary objects are attached to their own paste parent. If that parent was
                     ' also copied in this paste, the new clone of it is used instead of the
                     ' original.
@@ -275,10 +275,10 @@ Public Class SkyCadClipBoard
                         RealParent = ParentObject
                     End If
                     If Not RealParent Is Nothing Then
-                        RealParent.AddClonedObjectAsChild(newSkyCadObject, , GraphicalContext)
+                        RealParent.AddClonedObjectAsChild(newVeltaNoObject, , GraphicalContext)
                         If IsLayoutObject Then RealParent.ResetValidationStatus(Nothing, Nothing)
-                        If TypeOf ParentObject Is SkyCadGraphicalGrouping Then
-                            If TypeOf newSkyCadObject Is SkyCadTerminalJunction Then RealParent.ResetValidationStatus(Nothing, Nothing)
+                        If TypeOf ParentObject Is VeltaNoGraphicalGrouping Then
+                            If TypeOf newVeltaNoObject Is VeltaNoTerminalJunction Then RealParent.ResetValidationStatus(Nothing, Nothing)
                         End If
                     End If
                 End If
@@ -290,7 +290,7 @@ Public Class SkyCadClipBoard
                 _DeleteFromCut = True
                 ' Iterates over a snapshot, so the loop does not depend on the copied list while
                 ' objects are deleted. DeleteFromCut reads True only during these deletions.
-                For Each CopiedObject As SkyCadObject In New List(Of SkyCadObject)(CopiedObjets.CopiedSourceObjects)
+                For Each CopiedObject As VeltaNoObject In New List(Of VeltaNoObject)(CopiedObjets.CopiedSourceObjects)
                     CopiedObject.DeleteObject(True, False)
                 Next
                 _DeleteFromCut = False
@@ -299,7 +299,7 @@ Public Class SkyCadClipBoard
                 CopiedObjets.CopiedSourceObjects.Clear()
             End If
 
-            For Each ClonedObj As SkyCadObject In _ClonedObjects
+            For Each ClonedObj As VeltaNoObject In _ClonedObjects
                 ClonedObj.ResetValidationStatus(Nothing, Nothing)
                 ClonedObj.JustGotPasted(_ClonedObjects, InternalCopy, _ForCut)
                 If RaiseRefresh Then ClonedObj.Parent.RaiseEvent_ObjectChildAdded(ClonedObj)
@@ -317,32 +317,32 @@ Public Class SkyCadClipBoard
     End Function
 
     Public Shared Function CloneObjectsStructure( _
-                                                    ByVal NewParentObject As SkyCadObject, _
-                                                    ByVal SourceObjects As List(Of SkyCadObject), _
+                                                    ByVal NewParentObject As VeltaNoObject, _
+                                                    ByVal SourceObjects As List(Of VeltaNoObject), _
                                                     ByVal Purpose As CloningPurpose, _
-                                                    Optional ByRef ClonedObjectsCollection As SkyCadCloningDictionary = Nothing, _
+                                                    Optional ByRef ClonedObjectsCollection As VeltaNoCloningDictionary = Nothing, _
                                                     Optional ByVal WithOptions As Boolean = True, _
                                                     Optional ByVal ForCut As Boolean = False _
-                                                    ) As List(Of SkyCadObject)
-        Dim clonedsSkyCadObjecs As New List(Of SkyCadObject)
+                                                    ) As List(Of VeltaNoObject)
+        Dim clonedsVeltaNoObjecs As New List(Of VeltaNoObject)
         ' ByRef: when no mapping is passed in, a new one is created, and the caller can read it
         ' back from the argument.
-        If ClonedObjectsCollection Is Nothing Then ClonedObjectsCollection = New SkyCadCloningDictionary
+        If ClonedObjectsCollection Is Nothing Then ClonedObjectsCollection = New VeltaNoCloningDictionary
 
-        Dim CommonIDManager As New SkyCadCommonIDManager
-        Dim SecondaryObjectsParent As New SkyCadDictionary
+        Dim CommonIDManager As New VeltaNoCommonIDManager
+        Dim SecondaryObjectsParent As New VeltaNoDictionary
         Dim InstanceID As String = NewParentObject.InstanceID
         Dim SecondarySession As Boolean = False
 
-        For Each SourceObject As SkyCadObject In SourceObjects
+        For Each SourceObject As VeltaNoObject In SourceObjects
             ' First pass: every source object gets its clone, and each pair is recorded in
             ' ClonedObjectsCollection. References are only resolved in the second pass, once every
             ' clone exists, so a link between two copied objects can point at the matching clone.
-            Dim newSkyCadObject As SkyCadBaseObject = SourceObject.CreateClonedObjects(NewParentObject, CommonIDManager, ClonedObjectsCollection, Purpose, InstanceID, SecondarySession, SourceObject, ForCut, WithOptions, SecondaryObjectsParent)
-            If newSkyCadObject IsNot Nothing Then clonedsSkyCadObjecs.Add(newSkyCadObject)
+            Dim newVeltaNoObject As VeltaNoBaseObject = SourceObject.CreateClonedObjects(NewParentObject, CommonIDManager, ClonedObjectsCollection, Purpose, InstanceID, SecondarySession, SourceObject, ForCut, WithOptions, SecondaryObjectsParent)
+            If newVeltaNoObject IsNot Nothing Then clonedsVeltaNoObjecs.Add(newVeltaNoObject)
         Next
 
-        Dim LogicalPathByObject As SkyCadDictionary = NewParentObject.HierarchicalPathByObjects
+        Dim LogicalPathByObject As VeltaNoDictionary = NewParentObject.HierarchicalPathByObjects
         Select Case Purpose
             Case CloningPurpose.ForInstanciating
                 ' Instantiation replaces the secondary parents gathered while cloning with the
@@ -352,29 +352,29 @@ Public Class SkyCadClipBoard
         End Select
         ' SourceObjects must hold at least one object, or Item(0) fails. The clone of the first
         ' source object is the base for resolving references.
-        Dim baseObject As SkyCadObject = ClonedObjectsCollection.ItemByObject(SourceObjects.Item(0))
+        Dim baseObject As VeltaNoObject = ClonedObjectsCollection.ItemByObject(SourceObjects.Item(0))
 
-        For Each ClonedObject As KeyValuePair(Of SkyCadBaseObject, SkyCadBaseObject) In ClonedObjectsCollection.DictionaryByObject
-            Dim SourceBasicObject As SkyCadBaseObject = ClonedObject.Key
-            Dim ClonedBasicObject As SkyCadBaseObject = ClonedObject.Value
+        For Each ClonedObject As KeyValuePair(Of VeltaNoBaseObject, VeltaNoBaseObject) In ClonedObjectsCollection.DictionaryByObject
+            Dim SourceBasicObject As VeltaNoBaseObject = ClonedObject.Key
+            Dim ClonedBasicObject As VeltaNoBaseObject = ClonedObject.Value
             ClonedBasicObject.ProcessReferencesAfterReadBasicValues(LogicalPathByObject, SourceBasicObject, baseObject, ClonedObjectsCollection, SecondaryObjectsParent, WithOptions)
         Next
         ' This is shared across all clipboards and is overwritten by every call, so it only
         ' describes the most recent cloning.
         _LastMappedObjectsList = ClonedObjectsCollection
-        Return clonedsSkyCadObjecs
+        Return clonedsVeltaNoObjecs
     End Function
 
-    Private Shared _LastMappedObjectsList As New SkyCadCloningDictionary
-    Public Shared ReadOnly Property LastMappedObjectsList() As SkyCadCloningDictionary
+    Private Shared _LastMappedObjectsList As New VeltaNoCloningDictionary
+    Public Shared ReadOnly Property LastMappedObjectsList() As VeltaNoCloningDictionary
         Get
             Return _LastMappedObjectsList
         End Get
     End Property
 
-    Public Shared Function GetConfigurationContextObjectsFromParentLogicalPath(ByVal LogicalPathByObject As SkyCadDictionary) As SkyCadDictionary
-        Dim ConfigurationContextObject As New SkyCadDictionary
-        For Each LoopBasicObject As SkyCadObject In LogicalPathByObject.List
+    Public Shared Function GetConfigurationContextObjectsFromParentLogicalPath(ByVal LogicalPathByObject As VeltaNoDictionary) As VeltaNoDictionary
+        Dim ConfigurationContextObject As New VeltaNoDictionary
+        For Each LoopBasicObject As VeltaNoObject In LogicalPathByObject.List
             If LoopBasicObject.CarriesConfigurationTools Then
                 ConfigurationContextObject.Add(LoopBasicObject, "")
                 ' The dictionary is replaced by the one GetSubObjectsCollection returns. That
@@ -385,29 +385,29 @@ Public Class SkyCadClipBoard
         Return ConfigurationContextObject
     End Function
 
-    Public Function GetTopLeftMostCopiedGraphicalObjectPosition(ByVal SnapStatus As SkyCadGraphicalElement.GridSnapStatuses) As SkyCadGraphicalObject
+    Public Function GetTopLeftMostCopiedGraphicalObjectPosition(ByVal SnapStatus As VeltaNoGraphicalElement.GridSnapStatuses) As VeltaNoGraphicalObject
         If CopiedObjets.CopiedSourceObjects.Count = 0 Then Return Nothing
-        Dim TestObject As SkyCadGraphicalObject = Nothing
-        For Each LoopObject As SkyCadObject In CopiedObjets.CopiedSourceObjects
-            TestObject = TryCast(LoopObject, SkyCadGraphicalObject)
+        Dim TestObject As VeltaNoGraphicalObject = Nothing
+        For Each LoopObject As VeltaNoObject In CopiedObjets.CopiedSourceObjects
+            TestObject = TryCast(LoopObject, VeltaNoGraphicalObject)
             If TestObject IsNot Nothing Then Exit For 'WE FIND THE FIRST
         Next
         ' Without any graphical object in the copied list there is no position to return.
         If TestObject Is Nothing Then Return Nothing
         'FIND THE FIRST VALID
-        Dim USedObject As SkyCadGraphicalObject = Nothing
-        For Each LoopObject As SkyCadObject In CopiedObjets.CopiedSourceObjects
-            TestObject = TryCast(LoopObject, SkyCadGraphicalObject)
+        Dim USedObject As VeltaNoGraphicalObject = Nothing
+        For Each LoopObject As VeltaNoObject In CopiedObjets.CopiedSourceObjects
+            TestObject = TryCast(LoopObject, VeltaNoGraphicalObject)
             If TestObject IsNot Nothing AndAlso TestObject.IsValid Then
                 USedObject = TestObject
                 Exit For
             End If
         Next
-        Dim NoneSnappedTopLeftmostObject As SkyCadGraphicalObject = Nothing
-        Dim SnappedTopLeftmostObject As SkyCadGraphicalObject = Nothing
-        For Each LoopObject As SkyCadObject In CopiedObjets.CopiedSourceObjects
+        Dim NoneSnappedTopLeftmostObject As VeltaNoGraphicalObject = Nothing
+        Dim SnappedTopLeftmostObject As VeltaNoGraphicalObject = Nothing
+        For Each LoopObject As VeltaNoObject In CopiedObjets.CopiedSourceObjects
             If LoopObject.IsValid Then
-                Dim LoopGraphicalObject As SkyCadGraphicalObject = TryCast(LoopObject, SkyCadGraphicalObject)
+                Dim LoopGraphicalObject As VeltaNoGraphicalObject = TryCast(LoopObject, VeltaNoGraphicalObject)
                 If LoopGraphicalObject IsNot Nothing Then
                     If NoneSnappedTopLeftmostObject Is Nothing Then NoneSnappedTopLeftmostObject = LoopGraphicalObject
                     ' An object replaces the current pick only when its Y is not lower and its X
@@ -421,39 +421,39 @@ Public Class SkyCadClipBoard
                 End If
             End If
         Next
-        Dim RetainedObject As SkyCadGraphicalObject = Nothing
+        Dim RetainedObject As VeltaNoGraphicalObject = Nothing
         ' A snapped object is preferred. The unsnapped pick is used only when no valid copied
         ' object is snapped.
         If SnappedTopLeftmostObject Is Nothing Then RetainedObject = NoneSnappedTopLeftmostObject Else RetainedObject = SnappedTopLeftmostObject
         Return RetainedObject
     End Function
 
-    Private Function IsInterHierachicalPaste(ByVal CopiedObject As SkyCadObject, ByVal ParentObject As SkyCadObject) As Boolean
+    Private Function IsInterHierachicalPaste(ByVal CopiedObject As VeltaNoObject, ByVal ParentObject As VeltaNoObject) As Boolean
         If ParentObject.HierarchicalPathByObjects.ContainsKey(CopiedObject.ID) Then Return True
         Return False
     End Function
-    Public Function CheckPasteCompatibility(ByVal ParentObject As SkyCadObject, ByVal CopiedObjects As List(Of SkyCadObject)) As Boolean
-        For Each CopiedObject As SkyCadObject In CopiedObjects
-            Dim RealParent As SkyCadObject = Nothing
+    Public Function CheckPasteCompatibility(ByVal ParentObject As VeltaNoObject, ByVal CopiedObjects As List(Of VeltaNoObject)) As Boolean
+        For Each CopiedObject As VeltaNoObject In CopiedObjects
+            Dim RealParent As VeltaNoObject = Nothing
             If SecondaryObjects.Contains(CopiedObject) Then RealParent = CopiedObject.GetSecondaryPasteParent(ParentObject) Else RealParent = ParentObject
 
-            Dim pWorkObject As SkyCadWorkObject = TryCast(ParentObject, SkyCadWorkObject)
+            Dim pWorkObject As VeltaNoWorkObject = TryCast(ParentObject, VeltaNoWorkObject)
             ' Pasting a Project or System work object under a Project or System work object is
             ' refused when the DesignBySystem viewer status is above zero.
             If pWorkObject IsNot Nothing AndAlso (pWorkObject.Class.IsSubClassOf("Project") Or pWorkObject.Class.IsSubClassOf("System")) Then
-                Dim WorkObject As SkyCadWorkObject = TryCast(CopiedObject, SkyCadWorkObject)
+                Dim WorkObject As VeltaNoWorkObject = TryCast(CopiedObject, VeltaNoWorkObject)
                 If WorkObject IsNot Nothing AndAlso (WorkObject.Class.IsSubClassOf("Project") Or WorkObject.Class.IsSubClassOf("System")) Then
-                    If SkyCadGlobalStuff.Session.GetViewerStatusForFunctionCall("DesignBySystem") > 0 Then Return False
+                    If VeltaNoGlobalStuff.Session.GetViewerStatusForFunctionCall("DesignBySystem") > 0 Then Return False
                 End If
             End If
             Select Case CopiedObject.CanPasteOn(RealParent)
-                Case Is <> SkyCadSetting.PasteCompatibility.Yes
+                Case Is <> VeltaNoSetting.PasteCompatibility.Yes
                     ' The prompt variables are reset before each message, so the class labels of
                     ' this pair fill the message placeholders.
                     Session.Prompts.Variables.Clear()
                     Session.Prompts.Variables.Add("CopiedObjectClassName", CopiedObject.ClassLabel)
                     Session.Prompts.Variables.Add("ParentObjectClassName", RealParent.ClassLabel)
-                    Session.ShowMessage(Session.Messages.GetMessage("SkyCadClipBoard_CheckPasteCompatibility"))
+                    Session.ShowMessage(Session.Messages.GetMessage("VeltaNoClipBoard_CheckPasteCompatibility"))
                     Return False
             End Select
         Next
@@ -477,9 +477,9 @@ Public Class SkyCadClipBoard
 
     Public Function AreCopiedObjectsGraphicalObjects() As Boolean
         If CopiedObjets.CopiedSourceObjects.Count = 0 Then Return False
-        Dim TestObject As SkyCadGraphicalObject = Nothing
-        For Each LoopObject As SkyCadObject In CopiedObjets.CopiedSourceObjects
-            TestObject = TryCast(LoopObject, SkyCadGraphicalObject)
+        Dim TestObject As VeltaNoGraphicalObject = Nothing
+        For Each LoopObject As VeltaNoObject In CopiedObjets.CopiedSourceObjects
+            TestObject = TryCast(LoopObject, VeltaNoGraphicalObject)
             If TestObject IsNot Nothing Then Exit For
         Next
         If TestObject IsNot Nothing Then Return True
@@ -490,8 +490,8 @@ Public Class SkyCadClipBoard
         Dim RetainedValue As Boolean = True
 
         If CopiedObjets.CopiedSourceObjects.Count > 0 Then
-            For Each LoopObject As SkyCadObject In CopiedObjets.CopiedSourceObjects
-                Dim TestObject As SkyCadWorkObject = TryCast(LoopObject, SkyCadWorkObject)
+            For Each LoopObject As VeltaNoObject In CopiedObjets.CopiedSourceObjects
+                Dim TestObject As VeltaNoWorkObject = TryCast(LoopObject, VeltaNoWorkObject)
                 ' Any copied work object whose CreateObject status for its class is -1 or higher
                 ' blocks the paste. An empty list passes.
                 If ((TestObject IsNot Nothing) AndAlso (Session.GetViewerStatusForFunctionCall("CreateObject:" + TestObject.Class.Name) > -1)) Then RetainedValue = False
@@ -501,35 +501,35 @@ Public Class SkyCadClipBoard
     End Function
     Public Function AreCopiedGraphicalObjectsForcedToGrid() As Boolean
         If CopiedObjets.CopiedSourceObjects.Count = 0 Then Return False
-        Dim TestObject As SkyCadGraphicalObject = Nothing
-        For Each LoopObject As SkyCadObject In CopiedObjets.CopiedSourceObjects
-            TestObject = TryCast(LoopObject, SkyCadGraphicalObject)
+        Dim TestObject As VeltaNoGraphicalObject = Nothing
+        For Each LoopObject As VeltaNoObject In CopiedObjets.CopiedSourceObjects
+            TestObject = TryCast(LoopObject, VeltaNoGraphicalObject)
             If TestObject IsNot Nothing AndAlso TestObject.ForcedToGrid Then Return True
         Next
         Return False
     End Function
 
     'SORTING ROUTINES
-    Public Function SortObjectsToCopy(ByVal CurrentListOfObjectsToCopy As List(Of SkyCadObject)) As List(Of SkyCadObject)
+    Public Function SortObjectsToCopy(ByVal CurrentListOfObjectsToCopy As List(Of VeltaNoObject)) As List(Of VeltaNoObject)
         Try
             ' With no list, an empty list is returned. If sorting fails, the input list is
             ' returned unchanged.
-            If CurrentListOfObjectsToCopy Is Nothing Then Return New List(Of SkyCadObject)
+            If CurrentListOfObjectsToCopy Is Nothing Then Return New List(Of VeltaNoObject)
             'FIRST WE SORT THE SOURCE OBJECT BY THEIR GROUP INDEX
-            Dim SourceObjectsByGroupIndex As New SortedDictionary(Of Integer, List(Of SkyCadObject))
-            For Each LoopSourceObject As SkyCadObject In CurrentListOfObjectsToCopy
+            Dim SourceObjectsByGroupIndex As New SortedDictionary(Of Integer, List(Of VeltaNoObject))
+            For Each LoopSourceObject As VeltaNoObject In CurrentListOfObjectsToCopy
                 Dim GroupIndex As Integer = LoopSourceObject.GroupPasteIndex
 
-                If Not SourceObjectsByGroupIndex.ContainsKey(GroupIndex) Then SourceObjectsByGroupIndex.Add(GroupIndex, New List(Of SkyCadObject))
+                If Not SourceObjectsByGroupIndex.ContainsKey(GroupIndex) Then SourceObjectsByGroupIndex.Add(GroupIndex, New List(Of VeltaNoObject))
                 SourceObjectsByGroupIndex.Item(GroupIndex).Add(LoopSourceObject)
 
             Next
 
-            Dim RetainedList As New List(Of SkyCadObject)
+            Dim RetainedList As New List(Of VeltaNoObject)
             ' Groups come out in ascending GroupPasteIndex order, and each group keeps its
             ' original order. Example: indices 2,0,2,1 give 0,1,2,2, with the two 2s as they were.
-            For Each GroupIndex As KeyValuePair(Of Integer, List(Of SkyCadObject)) In SourceObjectsByGroupIndex
-                For Each LoopObject As SkyCadObject In GroupIndex.Value
+            For Each GroupIndex As KeyValuePair(Of Integer, List(Of VeltaNoObject)) In SourceObjectsByGroupIndex
+                For Each LoopObject As VeltaNoObject In GroupIndex.Value
                     RetainedList.Add(LoopObject)
                 Next
             Next

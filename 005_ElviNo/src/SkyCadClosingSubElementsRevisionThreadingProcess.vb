@@ -2,11 +2,11 @@
 ''' Closes, for each file path key, the open revision whose ID is the dictionary value for that
 ''' path.
 ''' </summary>
-Public Class SkyCadClosingSubElementsRevisionThreadingProcess
-    Inherits SkyCadThreadingProcess
+Public Class VeltaNoClosingSubElementsRevisionThreadingProcess
+    Inherits VeltaNoThreadingProcess
 
     Public Sub New(ByVal FilePaths As Dictionary(Of String, String), _
-                   ByVal CallingObject As SkyCadWorkObject, _
+                   ByVal CallingObject As VeltaNoWorkObject, _
                    ByVal RevisionApprovedBy As String, _
                    ByVal RevDescription As String)
 
@@ -21,7 +21,7 @@ Public Class SkyCadClosingSubElementsRevisionThreadingProcess
 
         _FilePaths = FilePaths
         ' Only the outermost process sets the progress range, so nested runs leave it alone.
-        If SkyCadThreadingProcess.ThreadingInProcess = False Then Me.MaxProgressValue = FilePaths.Count
+        If VeltaNoThreadingProcess.ThreadingInProcess = False Then Me.MaxProgressValue = FilePaths.Count
         _CallingObject = CallingObject
         _RevApprovedBy = RevisionApprovedBy
         _RevDescription = RevDescription
@@ -32,12 +32,12 @@ Public Class SkyCadClosingSubElementsRevisionThreadingProcess
         ' Otherwise it runs on a worker while the UI thread pumps messages every 10 ms until the
         ' worker ends.
         Select Case True
-            Case SkyCadThreadingProcess.ThreadingInProcess
+            Case VeltaNoThreadingProcess.ThreadingInProcess
                 Me.CloseSubElementsRevision()
 
             Case Else
-                SkyCadThreadingProcess.ThreadingInProcess = True
-                SkyCadThreadingProcess._CurrentFirstThread = Me
+                VeltaNoThreadingProcess.ThreadingInProcess = True
+                VeltaNoThreadingProcess._CurrentFirstThread = Me
                 LocalThread.Start()
 
                 Try
@@ -51,7 +51,7 @@ Public Class SkyCadClosingSubElementsRevisionThreadingProcess
                 Finally
                     ' Cleared in Finally so a failure in the wait loop does not leave later
                     ' processes running inline.
-                    SkyCadThreadingProcess.ThreadingInProcess = False
+                    VeltaNoThreadingProcess.ThreadingInProcess = False
                     Me.ProgressBar.Dispose()
                 End Try
 
@@ -72,7 +72,7 @@ Public Class SkyCadClosingSubElementsRevisionThreadingProcess
             Return _FilePaths
         End Get
     End Property
-    Private ReadOnly Property CallingObject() As SkyCadWorkObject
+    Private ReadOnly Property CallingObject() As VeltaNoWorkObject
         Get
             Return _CallingObject
         End Get
@@ -89,7 +89,7 @@ Public Class SkyCadClosingSubElementsRevisionThreadingProcess
         End Get
     End Property
 
-    Private ReadOnly Property CurrentFirstThread() As SkyCadThreadingProcess
+    Private ReadOnly Property CurrentFirstThread() As VeltaNoThreadingProcess
         Get
             Return _CurrentFirstThread
         End Get
@@ -104,21 +104,21 @@ Public Class SkyCadClosingSubElementsRevisionThreadingProcess
                 If CurrentFirstThread Is Me Then Me.CurrentProgressValue += 1
                 Dim FilePath As String = de.Key
                 Dim RevisionID As String = de.Value
-                Dim LoadedObjects As List(Of SkyCadObject) = SkyCadGlobalStuff.Session.LoadWorkObject(FilePath, True, Nothing)
-                Dim TargetWorkObject As SkyCadWorkObject = Nothing
+                Dim LoadedObjects As List(Of VeltaNoObject) = VeltaNoGlobalStuff.Session.LoadWorkObject(FilePath, True, Nothing)
+                Dim TargetWorkObject As VeltaNoWorkObject = Nothing
 
                 If LoadedObjects IsNot Nothing AndAlso LoadedObjects.Count > 0 Then
-                    TargetWorkObject = TryCast(LoadedObjects(0), SkyCadWorkObject)
+                    TargetWorkObject = TryCast(LoadedObjects(0), VeltaNoWorkObject)
 
                     If TargetWorkObject IsNot Nothing AndAlso TargetWorkObject.ChildConfigurationTools IsNot Nothing Then
-                        Dim Rev As SkyCadRevision = TargetWorkObject.ChildConfigurationTools.GetRevisionByObjectID(RevisionID)
+                        Dim Rev As VeltaNoRevision = TargetWorkObject.ChildConfigurationTools.GetRevisionByObjectID(RevisionID)
 
                         ' Only revisions still Open are changed and saved.
-                        If Rev IsNot Nothing AndAlso Rev.Status = SkyCadRevision.RevisionStatus.Open Then
+                        If Rev IsNot Nothing AndAlso Rev.Status = VeltaNoRevision.RevisionStatus.Open Then
                             Rev.ClosedDate = Now
                             Rev.ApprovedBy = RevApprovedBy
                             Rev.Description = RevDescription
-                            Rev.Status = SkyCadRevision.RevisionStatus.Closed
+                            Rev.Status = VeltaNoRevision.RevisionStatus.Closed
 
 
                             TargetWorkObject.Save(True, True, False, False, False)
@@ -132,7 +132,7 @@ Public Class SkyCadClosingSubElementsRevisionThreadingProcess
             ' A failure stops the remaining files. The first stack trace recorded in the session
             ' is kept.
             Me.OccuredException = ex
-            If SkyCadGlobalStuff.Session.LastStackTrace.Trim = "" Then SkyCadGlobalStuff.Session.LastStackTrace = ex.StackTrace
+            If VeltaNoGlobalStuff.Session.LastStackTrace.Trim = "" Then VeltaNoGlobalStuff.Session.LastStackTrace = ex.StackTrace
         End Try
 
     End Sub

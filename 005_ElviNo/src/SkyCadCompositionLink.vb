@@ -6,28 +6,28 @@ Imports RalraRia
 ''' options. It can be cloned, snapshotted for undo, and saved with its ends as IDs plus dictionary
 ''' indices.
 ''' </summary>
-Public Class SkyCadCompositionLink
-    Inherits SkyCadBaseObject
-    Public Sub New(BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+Public Class VeltaNoCompositionLink
+    Inherits VeltaNoBaseObject
+    Public Sub New(BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.new(BlankCreationFlag)
     End Sub
     ''' <summary>
     ''' Child must be given here because it is dereferenced when options are assigned. The link
     ''' takes the parent's InstanceID and context, so it lives in the same instance as its parent.
     ''' </summary>
-    Public Sub New(Parent As SkyCadObject, Child As SkyCadObject)
+    Public Sub New(Parent As VeltaNoObject, Child As VeltaNoObject)
         MyBase.New(False, False)
         If CreationError Then Exit Sub
         _Parent = Parent
         _Child = Child
         If _Parent IsNot Nothing Then
             _InstanceID = _Parent.InstanceID
-            Dim RootObject As SkyCadObject = Parent.RootObject
+            Dim RootObject As VeltaNoObject = Parent.RootObject
             SetContext(RootObject)
         End If
         ' When the link can reach configuration tools through its parent, it uses the root
         ' object's tools instead. The link is then stamped with the root's current revision.
-        Dim ConfTools As SkyCadConfigurationTools = Me.ConfigurationTools(Me)
+        Dim ConfTools As VeltaNoConfigurationTools = Me.ConfigurationTools(Me)
         If ConfTools IsNot Nothing Then
             ConfTools = Me.ConfigurationTools.RootObject.ConfigurationTools
         End If
@@ -38,9 +38,9 @@ Public Class SkyCadCompositionLink
             Me.AssignToActiveLeafOptions(ConfTools)
         End If
     End Sub
-    Public Overrides ReadOnly Property Project() As SkyCadProject
+    Public Overrides ReadOnly Property Project() As VeltaNoProject
         Get
-            Dim CurrentProject As SkyCadProject = Nothing
+            Dim CurrentProject As VeltaNoProject = Nothing
             If _Parent IsNot Nothing Then
                 If _Parent.Project IsNot Nothing Then
                     CurrentProject = _Parent.Project
@@ -49,21 +49,21 @@ Public Class SkyCadCompositionLink
             Return CurrentProject
         End Get
     End Property
-    Public Property Child As SkyCadObject
+    Public Property Child As VeltaNoObject
         Get
             Return _Child
         End Get
-        Set(value As SkyCadObject)
+        Set(value As VeltaNoObject)
             If _Child Is value Then Exit Property
             SaveObjectForUndo()
             _Child = value
         End Set
     End Property
-    Public Overloads Overrides Property Parent(Optional ByVal FullConf As Boolean = False) As SkyCadObject
+    Public Overloads Overrides Property Parent(Optional ByVal FullConf As Boolean = False) As VeltaNoObject
         Get
             Return _Parent
         End Get
-        Set(value As SkyCadObject)
+        Set(value As VeltaNoObject)
             If _Parent Is value Then Exit Property
             SaveObjectForUndo()
             _Parent = value
@@ -78,16 +78,16 @@ Public Class SkyCadCompositionLink
             Select Case True
                 ' Select Case True takes the first matching case, so order matters. Deleted or
                 ' broken links are rejected before the revision shortcuts. Those shortcuts also
-                ' guard SkyCadValidationTest, which dereferences _Parent.
+                ' guard VeltaNoValidationTest, which dereferences _Parent.
                 Case _IsDeleted <> False, _Parent Is Nothing <> False, _Child Is Nothing <> False, CreationError = True
                     ResultValue = False
-                Case SkyCadObject.SkyCadTypeTest(_Child, GetType(SkyCadRevision)) = True
+                Case VeltaNoObject.VeltaNoTypeTest(_Child, GetType(VeltaNoRevision)) = True
                     ResultValue = True
-                Case SkyCadObject.SkyCadTypeTest(_Parent, GetType(SkyCadRevision)) = True
+                Case VeltaNoObject.VeltaNoTypeTest(_Parent, GetType(VeltaNoRevision)) = True
                     ResultValue = True
-                Case SkyCadObject.SkyCadTypeTest(_Child, GetType(SkyCadConfigurationTools)) = True
+                Case VeltaNoObject.VeltaNoTypeTest(_Child, GetType(VeltaNoConfigurationTools)) = True
                     ResultValue = True
-                Case SkyCadValidationTest(FullConf) = False
+                Case VeltaNoValidationTest(FullConf) = False
                     ResultValue = False
                 Case Else
                     ResultValue = True
@@ -102,13 +102,13 @@ Public Class SkyCadCompositionLink
             End If
         End Get
     End Property
-    Public Overrides ReadOnly Property ConfigurationTools(Optional ByVal InitialCallerObject As SkyCadBaseObject = Nothing, Optional ByVal FullConf As Boolean = False) As SkyCadConfigurationTools
+    Public Overrides ReadOnly Property ConfigurationTools(Optional ByVal InitialCallerObject As VeltaNoBaseObject = Nothing, Optional ByVal FullConf As Boolean = False) As VeltaNoConfigurationTools
         Get
             Select Case True
                 Case _Parent Is Nothing = False
                     ' When the parent is a revision or configuration tools, the parent itself
                     ' becomes the initial caller. Otherwise the caller passed in is forwarded.
-                    If (SkyCadObject.SkyCadTypeTest(_Parent, GetType(SkyCadRevision)) = True Or SkyCadObject.SkyCadTypeTest(_Parent, GetType(SkyCadConfigurationTools)) = True) = True Then
+                    If (VeltaNoObject.VeltaNoTypeTest(_Parent, GetType(VeltaNoRevision)) = True Or VeltaNoObject.VeltaNoTypeTest(_Parent, GetType(VeltaNoConfigurationTools)) = True) = True Then
                         Return _Parent.ConfigurationTools(_Parent)
                     Else
                         Return _Parent.ConfigurationTools(InitialCallerObject)
@@ -144,7 +144,7 @@ Public Class SkyCadCompositionLink
             Return _ChildDictionaryIndex
         End Get
     End Property
-    Public Overrides ReadOnly Property Environment(Optional ByVal LoadIfEmpty As Boolean = True) As SkyCadEnvironment
+    Public Overrides ReadOnly Property Environment(Optional ByVal LoadIfEmpty As Boolean = True) As VeltaNoEnvironment
         Get
             If Me(False) IsNot Nothing Then
                 Return Me(False).Environment(True)
@@ -153,7 +153,7 @@ Public Class SkyCadCompositionLink
             End If
         End Get
     End Property
-    Public Overrides ReadOnly Property RootObject As SkyCadObject
+    Public Overrides ReadOnly Property RootObject As VeltaNoObject
         Get
             If _Parent Is Nothing Then
                 Return Nothing
@@ -172,7 +172,7 @@ Public Class SkyCadCompositionLink
             End If
         End Get
     End Property
-    Public Overrides ReadOnly Property SystemOwner() As SkyCadSystem
+    Public Overrides ReadOnly Property SystemOwner() As VeltaNoSystem
         Get
             If Me(False) IsNot Nothing Then
                 Return Me(False).SystemOwner
@@ -187,9 +187,9 @@ Public Class SkyCadCompositionLink
     ''' </summary>
     Public Overridable Sub DeleteObject(Optional ByVal MustRaiserefresh As Boolean = True)
         If IsSystem = True Then Exit Sub
-        Dim CurrentParent As SkyCadObject = Me(False)
+        Dim CurrentParent As VeltaNoObject = Me(False)
         Me.SaveObjectForUndo()
-        Dim LinkToEdit As SkyCadBaseObject = Me.GetEditableObject
+        Dim LinkToEdit As VeltaNoBaseObject = Me.GetEditableObject
         LinkToEdit.RemoveFromCurrentOptions(Me.ConfigurationTools(Me), Me)
         ' The parent's cached validity must be dropped, or it would still see the removed link.
         CurrentParent.ResetValidationStatus()
@@ -202,9 +202,9 @@ Public Class SkyCadCompositionLink
     ''' recursing, so it precedes its child's subtree. The ContainsKey(ID) guard stops a shared link
     ''' from being walked twice.
     ''' </summary>
-    Public Overrides Function GetSubObjectsCollection(ByVal RootObject As SkyCadObject, Optional ByVal SubObjectsCollection As SkyCadDictionary = Nothing, Optional ByVal ValidObjectsOnly As Boolean = False, Optional ByVal ForSave As Boolean = False, Optional ByVal FullConf As Boolean = False) As SkyCadDictionary
+    Public Overrides Function GetSubObjectsCollection(ByVal RootObject As VeltaNoObject, Optional ByVal SubObjectsCollection As VeltaNoDictionary = Nothing, Optional ByVal ValidObjectsOnly As Boolean = False, Optional ByVal ForSave As Boolean = False, Optional ByVal FullConf As Boolean = False) As VeltaNoDictionary
         If SubObjectsCollection Is Nothing Then
-            SubObjectsCollection = New SkyCadDictionary
+            SubObjectsCollection = New VeltaNoDictionary
         End If
         If ValidObjectsOnly = True Then
             If IsValid = False Then Return SubObjectsCollection
@@ -219,7 +219,7 @@ Public Class SkyCadCompositionLink
         End If
         Return SubObjectsCollection
     End Function
-    Public Function AreLinkedObjectsInCollection(ByVal ObjectList As SkyCadDictionary) As Boolean
+    Public Function AreLinkedObjectsInCollection(ByVal ObjectList As VeltaNoDictionary) As Boolean
         If ObjectList Is Nothing Then Return False
         ' True only when both ends are present. The link must have both ends set.
         If ObjectList.ContainsKey(_Child.ID) = True And ObjectList.ContainsKey(_Parent.ID) = True Then
@@ -232,12 +232,12 @@ Public Class SkyCadCompositionLink
     ''' An invalid parent invalidates the link. For a non-configurable child, the standard pass
     ''' checks only the current revision, and the FullConf pass accepts the link.
     ''' </summary>
-    Protected Overrides Function SkyCadValidationTest(Optional ByVal FullConf As Boolean = False) As Boolean
+    Protected Overrides Function VeltaNoValidationTest(Optional ByVal FullConf As Boolean = False) As Boolean
         Select Case True
             Case _Parent.IsValid = False
                 Return False
             Case Else
-                Dim ConfToTest As SkyCadConfigurationTools = Me.ConfigurationTools(Me)
+                Dim ConfToTest As VeltaNoConfigurationTools = Me.ConfigurationTools(Me)
                 If _Child.IsObjectConfigurable(ConfToTest) = False Then
                     If FullConf = False Then
                         Return IsValidForCurrentRevision(ConfToTest)
@@ -245,14 +245,14 @@ Public Class SkyCadCompositionLink
                         Return True
                     End If
                 Else
-                    Return MyBase.SkyCadValidationTest(FullConf)
+                    Return MyBase.VeltaNoValidationTest(FullConf)
                 End If
         End Select
     End Function
-    Protected Overrides Function IsValidForCurrentConfiguration(ByVal ContextualConfigurationTools As SkyCadConfigurationTools) As Boolean
+    Protected Overrides Function IsValidForCurrentConfiguration(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools) As Boolean
         ' Links hanging under an option or a revision skip the configuration check, because they
         ' define that configuration themselves.
-        If SkyCadObject.SkyCadTypeTest(_Parent, GetType(SkyCadOption)) = True Or SkyCadObject.SkyCadTypeTest(_Parent, GetType(SkyCadRevision)) = True Then
+        If VeltaNoObject.VeltaNoTypeTest(_Parent, GetType(VeltaNoOption)) = True Or VeltaNoObject.VeltaNoTypeTest(_Parent, GetType(VeltaNoRevision)) = True Then
             Return True
         Else
             Return MyBase.IsValidForCurrentConfiguration(ContextualConfigurationTools)
@@ -290,8 +290,8 @@ Public Class SkyCadCompositionLink
     ''' example, this link at 2 and the clone at 5 gives True; the clone at 1 gives False. A clone
     ''' not in the list (-1) never supersedes.
     ''' </summary>
-    Public Overrides Function Supersedes(ByVal ClonedObject As SkyCadBaseObject) As Boolean
-        Dim ClonedLinkTobeTested As SkyCadCompositionLink = TryCast(ClonedObject, SkyCadCompositionLink)
+    Public Overrides Function Supersedes(ByVal ClonedObject As VeltaNoBaseObject) As Boolean
+        Dim ClonedLinkTobeTested As VeltaNoCompositionLink = TryCast(ClonedObject, VeltaNoCompositionLink)
         If ClonedLinkTobeTested Is Nothing Then Return False
         Dim IndexInParent As Integer = _Parent.ChildLinkIndex(Me)
         Dim IndexClonedInParent As Integer = _Parent.ChildLinkIndex(ClonedLinkTobeTested)
@@ -307,9 +307,9 @@ Public Class SkyCadCompositionLink
     ''' means both ends were found. Otherwise the raw IDs and indices are carried over for later
     ''' resolution, and the result is False.
     ''' </summary>
-    Public Overrides Function ProcessReferencesAfterReadBasicValues(ParentLogicalPath As SkyCadDictionary, SourceObject As SkyCadBaseObject, CopiedSourceObject As SkyCadObject, CopiedObjectsCollection As SkyCadCloningDictionary, ExternalObjectsCollection As SkyCadDictionary, WithOptions As Boolean) As Boolean
+    Public Overrides Function ProcessReferencesAfterReadBasicValues(ParentLogicalPath As VeltaNoDictionary, SourceObject As VeltaNoBaseObject, CopiedSourceObject As VeltaNoObject, CopiedObjectsCollection As VeltaNoCloningDictionary, ExternalObjectsCollection As VeltaNoDictionary, WithOptions As Boolean) As Boolean
         If MyBase.ProcessReferencesAfterReadBasicValues(ParentLogicalPath, SourceObject, CopiedSourceObject, CopiedObjectsCollection, ExternalObjectsCollection, WithOptions) = False Then Return False
-        Dim SourceBAseObject As SkyCadCompositionLink = DirectCast(SourceObject, SkyCadCompositionLink)
+        Dim SourceBAseObject As VeltaNoCompositionLink = DirectCast(SourceObject, VeltaNoCompositionLink)
         If _LoadResolved = True Or SourceObject.ContextObject IsNot Nothing Then
             If CopiedObjectsCollection.ContainsKeyAsObject(SourceBAseObject._Child) = True Then
                 _Child = CopiedObjectsCollection.ItemByObject(SourceBAseObject._Child)
@@ -328,12 +328,12 @@ Public Class SkyCadCompositionLink
         End If
         Return False
     End Function
-    Public Overrides Function CreateClonedObjects(ClonedParentObject As SkyCadBaseObject, CommonIdManager As SkyCadCommonIDManager, ByRef ClonedObjectCollection As SkyCadCloningDictionary, Purpose As SkyCadClipBoard.CloningPurpose, CurrentInstanceID As String, TopinstanceDeclared As Boolean, RootObjectSaved As SkyCadObject, ForCut As Boolean, WithOptions As Boolean, ByRef ExternalObjectsCollection As SkyCadDictionary) As SkyCadBaseObject
+    Public Overrides Function CreateClonedObjects(ClonedParentObject As VeltaNoBaseObject, CommonIdManager As VeltaNoCommonIDManager, ByRef ClonedObjectCollection As VeltaNoCloningDictionary, Purpose As VeltaNoClipBoard.CloningPurpose, CurrentInstanceID As String, TopinstanceDeclared As Boolean, RootObjectSaved As VeltaNoObject, ForCut As Boolean, WithOptions As Boolean, ByRef ExternalObjectsCollection As VeltaNoDictionary) As VeltaNoBaseObject
         If _Child Is Nothing Then Return Nothing
-        Dim ClonedObject As SkyCadBaseObject
+        Dim ClonedObject As VeltaNoBaseObject
         ClonedObject = MyBase.CreateClonedObjects(ClonedParentObject, CommonIdManager, ClonedObjectCollection, Purpose, CurrentInstanceID, TopinstanceDeclared, RootObjectSaved, ForCut, WithOptions, ExternalObjectsCollection)
         If ClonedObject Is Nothing Then Return Nothing
-        Dim ClonedChild As SkyCadBaseObject
+        Dim ClonedChild As VeltaNoBaseObject
         ' The child is cloned after the link, with this link as its cloned parent. The link clone
         ' is what is returned.
         ClonedChild = Child.CreateClonedObjects(Me, CommonIdManager, ClonedObjectCollection, Purpose, CurrentInstanceID, TopinstanceDeclared, RootObjectSaved, ForCut, WithOptions, ExternalObjectsCollection)
@@ -342,11 +342,11 @@ Public Class SkyCadCompositionLink
     ''' <summary>
     ''' Links keep no cache entries, so these hooks do nothing.
     ''' </summary>
-    Public Overrides Sub AddToCashes(ByVal ParentObject As SkyCadObject)
+    Public Overrides Sub AddToCashes(ByVal ParentObject As VeltaNoObject)
     End Sub
-    Public Overrides Sub RemoveFromCashes(ByVal ParentObject As SkyCadObject)
+    Public Overrides Sub RemoveFromCashes(ByVal ParentObject As VeltaNoObject)
     End Sub
-    Public Overrides Function UpdateInCashes(ByVal ParentObject As SkyCadObject) As SkyCadBaseObject
+    Public Overrides Function UpdateInCashes(ByVal ParentObject As VeltaNoObject) As VeltaNoBaseObject
         Return Nothing
     End Function
     Public Overrides Sub Upgrade()
@@ -359,7 +359,7 @@ Public Class SkyCadCompositionLink
     End Sub
     Public Overrides Function ShouldBeSaved() As Boolean
         ' A property child that should not be saved keeps its link out of the file too.
-        Dim ChildToTest As SkyCadProperty = TryCast(Child, SkyCadProperty)
+        Dim ChildToTest As VeltaNoProperty = TryCast(Child, VeltaNoProperty)
         If ChildToTest Is Nothing Then
             Return MyBase.ShouldBeSaved()
         Else
@@ -370,9 +370,9 @@ Public Class SkyCadCompositionLink
             End If
         End If
     End Function
-    Public Overrides Sub ResetAfterUndo(ByRef ResetObjectsSoFar As HashSet(Of String), Optional ByRef ProcessedObjects As SkyCadDictionary = Nothing)
+    Public Overrides Sub ResetAfterUndo(ByRef ResetObjectsSoFar As HashSet(Of String), Optional ByRef ProcessedObjects As VeltaNoDictionary = Nothing)
         If ProcessedObjects Is Nothing Then
-            ProcessedObjects = New SkyCadDictionary
+            ProcessedObjects = New VeltaNoDictionary
         End If
         ' ProcessedObjects prevents handling a link twice. Only the caches of this link and its
         ' two ends are reset, with no further recursion.
@@ -390,7 +390,7 @@ Public Class SkyCadCompositionLink
         End If
     End Sub
     Public Sub RemoveFromDataStructureScope()
-        Dim CurrentParent As SkyCadObject = _Parent
+        Dim CurrentParent As VeltaNoObject = _Parent
         ' The child leaves the data structure before both references are cleared. Afterwards the
         ' link is corrupted.
         If _Child IsNot Nothing Then
@@ -402,10 +402,10 @@ Public Class SkyCadCompositionLink
     ''' <summary>
     ''' Unlike the Parent setter, this takes no undo snapshot and does not skip an unchanged value.
     ''' </summary>
-    Public Sub SetParent(ByVal NewParent As SkyCadObject)
+    Public Sub SetParent(ByVal NewParent As VeltaNoObject)
         _Parent = NewParent
     End Sub
-    Public Overrides Function WillObjectShareSameParentSystemAfterCopy(ByVal NewParentObject As SkyCadBaseObject) As Boolean
+    Public Overrides Function WillObjectShareSameParentSystemAfterCopy(ByVal NewParentObject As VeltaNoBaseObject) As Boolean
         Select Case True
             Case NewParentObject Is Nothing
                 Return False
@@ -413,7 +413,7 @@ Public Class SkyCadCompositionLink
                 Return False
             ' A graphical grouping in progress counts as sharing the system before the owners are
             ' compared.
-            Case SkyCadGraphicalGrouping.IsImplementing = True
+            Case VeltaNoGraphicalGrouping.IsImplementing = True
                 Return True
             Case NewParentObject.SystemOwner Is Nothing
                 Return False
@@ -462,27 +462,27 @@ Public Class SkyCadCompositionLink
             Writer.Write(_ParentDictionaryindex)
         End If
     End Function
-    Public Overrides Function LoadFromStream(FileVersion As Integer, ByRef Reader As BinaryReader, CurrentInstanceID As String) As SkyCadIO.SkyCadLoadedObjectStatuses
-        Dim ReadingResult As SkyCadIO.SkyCadLoadedObjectStatuses = MyBase.LoadFromStream(FileVersion, Reader, CurrentInstanceID)
+    Public Overrides Function LoadFromStream(FileVersion As Integer, ByRef Reader As BinaryReader, CurrentInstanceID As String) As VeltaNoIO.VeltaNoLoadedObjectStatuses
+        Dim ReadingResult As VeltaNoIO.VeltaNoLoadedObjectStatuses = MyBase.LoadFromStream(FileVersion, Reader, CurrentInstanceID)
         ' IDs are read in the saved order and combined with CurrentInstanceID through AppendIDs,
         ' so links in a loaded instance resolve within it.
-        _ChildID = SkyCadBaseObject.AppendIDs(CurrentInstanceID, Reader.ReadString)
+        _ChildID = VeltaNoBaseObject.AppendIDs(CurrentInstanceID, Reader.ReadString)
         _ChildDictionaryIndex = Reader.ReadInt32
-        _ParentID = SkyCadBaseObject.AppendIDs(CurrentInstanceID, Reader.ReadString)
+        _ParentID = VeltaNoBaseObject.AppendIDs(CurrentInstanceID, Reader.ReadString)
         _ParentDictionaryindex = Reader.ReadInt32
         Return ReadingResult
     End Function
-    Public Overrides Function ProcessReferencesAfterLoad(ByVal LoadedSkyCadBaseObjects As SkyCadDictionary, ParentObject As SkyCadObject, Optional ByRef CurrentEnvironment As SkyCadEnvironment = Nothing) As Boolean
-        If MyBase.ProcessReferencesAfterLoad(LoadedSkyCadBaseObjects, ParentObject, CurrentEnvironment) = False Then Return False
+    Public Overrides Function ProcessReferencesAfterLoad(ByVal LoadedVeltaNoBaseObjects As VeltaNoDictionary, ParentObject As VeltaNoObject, Optional ByRef CurrentEnvironment As VeltaNoEnvironment = Nothing) As Boolean
+        If MyBase.ProcessReferencesAfterLoad(LoadedVeltaNoBaseObjects, ParentObject, CurrentEnvironment) = False Then Return False
         ' Each end found is registered in the other's link list at its saved index. The temporary
         ' IDs are cleared either way, so an end that was not found stays Nothing and the result is
         ' still True.
-        If LoadedSkyCadBaseObjects.ContainsKey(_ChildID) = True Then
-            _Child = LoadedSkyCadBaseObjects.Item(_ChildID)
+        If LoadedVeltaNoBaseObjects.ContainsKey(_ChildID) = True Then
+            _Child = LoadedVeltaNoBaseObjects.Item(_ChildID)
             _Child.AddToParentsLinks(Me, _ChildDictionaryIndex)
         End If
-        If LoadedSkyCadBaseObjects.ContainsKey(_ParentID) = True Then
-            _Parent = LoadedSkyCadBaseObjects.Item(_ParentID)
+        If LoadedVeltaNoBaseObjects.ContainsKey(_ParentID) = True Then
+            _Parent = LoadedVeltaNoBaseObjects.Item(_ParentID)
             _Parent.AddToChildrenLinks(Me, _ParentDictionaryindex)
         End If
         _ChildID = Nothing
@@ -491,8 +491,8 @@ Public Class SkyCadCompositionLink
         _ParentDictionaryindex = 0
         Return True
     End Function
-    Public Overloads Overrides Function MakeObjectSnapShot(Optional ByVal ObjectSnapShot As SkyCADSnapShot = Nothing, Optional ByVal ForSaveOrCopy As Boolean = False, Optional ByVal SkyCadMagic As Boolean = False) As SkyCADSnapShot
-        ObjectSnapShot = MyBase.MakeObjectSnapShot(ObjectSnapShot, ForSaveOrCopy, SkyCadMagic)
+    Public Overloads Overrides Function MakeObjectSnapShot(Optional ByVal ObjectSnapShot As VeltaNoSnapShot = Nothing, Optional ByVal ForSaveOrCopy As Boolean = False, Optional ByVal VeltaNoMagic As Boolean = False) As VeltaNoSnapShot
+        ObjectSnapShot = MyBase.MakeObjectSnapShot(ObjectSnapShot, ForSaveOrCopy, VeltaNoMagic)
         ' The save/copy layout adds four string items: child ID, child index, parent ID, parent
         ' index. The undo layout adds two object references. ReadObjectSnapShot must read the same
         ' layout in the same order.
@@ -517,38 +517,38 @@ Public Class SkyCadCompositionLink
         End If
         Return ObjectSnapShot
     End Function
-    Public Overloads Overrides Function ReadObjectSnapShot(ByVal ObjectSnapShot As SkyCADSnapShot, ByVal SkyCadMagic As Boolean, Optional ByVal ForLoadOrCopy As Boolean = False, Optional LoadedSkyCadBaseObjects As SkyCadDictionary = Nothing, Optional ByRef CurrentEnvironment As SkyCadEnvironment = Nothing, Optional ReferencedInstanceID As String = "", Optional ByRef ExtendedObjectsCollection As SkyCadDictionary = Nothing) As SkyCADSnapShot
-        Dim ReadSnapShot As SkyCADSnapShot = MyBase.ReadObjectSnapShot(ObjectSnapShot, SkyCadMagic, ForLoadOrCopy, LoadedSkyCadBaseObjects, CurrentEnvironment, ReferencedInstanceID, ExtendedObjectsCollection)
+    Public Overloads Overrides Function ReadObjectSnapShot(ByVal ObjectSnapShot As VeltaNoSnapShot, ByVal VeltaNoMagic As Boolean, Optional ByVal ForLoadOrCopy As Boolean = False, Optional LoadedVeltaNoBaseObjects As VeltaNoDictionary = Nothing, Optional ByRef CurrentEnvironment As VeltaNoEnvironment = Nothing, Optional ReferencedInstanceID As String = "", Optional ByRef ExtendedObjectsCollection As VeltaNoDictionary = Nothing) As VeltaNoSnapShot
+        Dim ReadSnapShot As VeltaNoSnapShot = MyBase.ReadObjectSnapShot(ObjectSnapShot, VeltaNoMagic, ForLoadOrCopy, LoadedVeltaNoBaseObjects, CurrentEnvironment, ReferencedInstanceID, ExtendedObjectsCollection)
         If ForLoadOrCopy = True Then
             Dim IDToSet As String = CStr(ObjectSnapShot.ReadItem)
-            _Child = SetReference(IDToSet, LoadedSkyCadBaseObjects, ExtendedObjectsCollection)
+            _Child = SetReference(IDToSet, LoadedVeltaNoBaseObjects, ExtendedObjectsCollection)
             _ChildDictionaryIndex = CInt(ObjectSnapShot.ReadItem)
             IDToSet = CStr(ObjectSnapShot.ReadItem)
-            _Parent = SetReference(IDToSet, LoadedSkyCadBaseObjects, ExtendedObjectsCollection)
+            _Parent = SetReference(IDToSet, LoadedVeltaNoBaseObjects, ExtendedObjectsCollection)
             _ParentDictionaryindex = CInt(ObjectSnapShot.ReadItem)
         Else
-            _Child = CType(ObjectSnapShot.ReadItem, SkyCadObject)
-            _Parent = CType(ObjectSnapShot.ReadItem, SkyCadObject)
+            _Child = CType(ObjectSnapShot.ReadItem, VeltaNoObject)
+            _Parent = CType(ObjectSnapShot.ReadItem, VeltaNoObject)
         End If
         Return ReadSnapShot
     End Function
-    Public Function GetEditableObject() As SkyCadCompositionLink
+    Public Function GetEditableObject() As VeltaNoCompositionLink
         ' First the copy born for the current revision is found or created, then from that copy
         ' the one for the active options. The parent's tools give the context.
-        Dim ContextualTool As SkyCadConfigurationTools = _Parent.ConfigurationTools(_Parent)
-        Return DirectCast(DirectCast(GetOrCreateCompositionLinkBornedForCurrentRev(ContextualTool, _Parent, _Child, False), SkyCadCompositionLink).GetorCreateCompositionLinkBornedForActiveOptions(ContextualTool, _Parent, _Child, False), SkyCadCompositionLink)
+        Dim ContextualTool As VeltaNoConfigurationTools = _Parent.ConfigurationTools(_Parent)
+        Return DirectCast(DirectCast(GetOrCreateCompositionLinkBornedForCurrentRev(ContextualTool, _Parent, _Child, False), VeltaNoCompositionLink).GetorCreateCompositionLinkBornedForActiveOptions(ContextualTool, _Parent, _Child, False), VeltaNoCompositionLink)
     End Function
-    Public Function GetOrCreateCompositionLinkBornedForCurrentRev(ByVal ContextualConfigurationTools As SkyCadConfigurationTools, ByVal ParentObject As SkyCadObject, ByVal ChildObject As SkyCadObject, Optional ByVal ForceCloning As Boolean = False) As SkyCadBaseObject
-        Dim ClonedLink As SkyCadCompositionLink = DirectCast(GetOrCreateObjectBornedForCurrentRev(ContextualConfigurationTools, ForceCloning), SkyCadCompositionLink)
+    Public Function GetOrCreateCompositionLinkBornedForCurrentRev(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools, ByVal ParentObject As VeltaNoObject, ByVal ChildObject As VeltaNoObject, Optional ByVal ForceCloning As Boolean = False) As VeltaNoBaseObject
+        Dim ClonedLink As VeltaNoCompositionLink = DirectCast(GetOrCreateObjectBornedForCurrentRev(ContextualConfigurationTools, ForceCloning), VeltaNoCompositionLink)
         AssignToClonedParentAndOrChild(ClonedLink, ParentObject, ChildObject)
         Return ClonedLink
     End Function
-    Public Overloads Function GetorCreateCompositionLinkBornedForActiveOptions(ByVal ContextualConfigurationTools As SkyCadConfigurationTools, ByVal ParentObject As SkyCadObject, ByVal ChildObject As SkyCadObject, Optional ByVal ForceCloning As Boolean = False) As SkyCadBaseObject
-        Dim ClonedLink As SkyCadCompositionLink = DirectCast(MyBase.GetorCreateObjectBornedForActiveOptions(ContextualConfigurationTools, ForceCloning), SkyCadCompositionLink)
+    Public Overloads Function GetorCreateCompositionLinkBornedForActiveOptions(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools, ByVal ParentObject As VeltaNoObject, ByVal ChildObject As VeltaNoObject, Optional ByVal ForceCloning As Boolean = False) As VeltaNoBaseObject
+        Dim ClonedLink As VeltaNoCompositionLink = DirectCast(MyBase.GetorCreateObjectBornedForActiveOptions(ContextualConfigurationTools, ForceCloning), VeltaNoCompositionLink)
         AssignToClonedParentAndOrChild(ClonedLink, ParentObject, ChildObject)
         Return ClonedLink
     End Function
-    Private Sub AssignToClonedParentAndOrChild(ByVal ClonedLink As SkyCadCompositionLink, ByVal ParentObject As SkyCadObject, ByVal ChildObject As SkyCadObject)
+    Private Sub AssignToClonedParentAndOrChild(ByVal ClonedLink As VeltaNoCompositionLink, ByVal ParentObject As VeltaNoObject, ByVal ChildObject As VeltaNoObject)
         ' A Nothing argument means this link's own end is reused. The clone is registered in both
         ' ends' link lists, and the setters take an undo snapshot of the clone when an end
         ' changes.

@@ -1,10 +1,10 @@
-Public Class SkyCadConfigurationCarrier
+Public Class VeltaNoConfigurationCarrier
 
     Public ReadOnly Property Type As Types
     Public ReadOnly Property Configurations As New List(Of List(Of String))
     Public ReadOnly Property ExcludedConfigurations As New List(Of List(Of String))
-    Private ReadOnly Property Parent As SkyCadBaseObject
-    Public Sub New(Parent As SkyCadBaseObject, ConfigurationType As Types)
+    Private ReadOnly Property Parent As VeltaNoBaseObject
+    Public Sub New(Parent As VeltaNoBaseObject, ConfigurationType As Types)
         Me.Parent = Parent
         Me.Type = ConfigurationType
     End Sub
@@ -18,8 +18,8 @@ Public Class SkyCadConfigurationCarrier
                 Dim ConfigurationToolsCollection = Parent.GetHigherLevelConfigurationTools(Nothing, Nothing)
                 If ConfigurationToolsCollection.Count > 0 Then
                     _ExistingOptionIDs = New HashSet(Of String)
-                    For Each ConfigurationTools As SkyCadConfigurationTools In ConfigurationToolsCollection.List
-                        For Each Option1 As SkyCadOption In ConfigurationTools.GetOptionsList
+                    For Each ConfigurationTools As VeltaNoConfigurationTools In ConfigurationToolsCollection.List
+                        For Each Option1 As VeltaNoOption In ConfigurationTools.GetOptionsList
                             If Not _ExistingOptionIDs.Contains(Option1.ObjectID) Then
                                 _ExistingOptionIDs.Add(Option1.ObjectID)
                             End If
@@ -87,7 +87,7 @@ Public Class SkyCadConfigurationCarrier
     End Function
 
 
-    Public Sub SetConfiguration(CurrentConfigurationTools As SkyCadConfigurationTools)
+    Public Sub SetConfiguration(CurrentConfigurationTools As VeltaNoConfigurationTools)
         ' ForValidOptions replaces the existing lists, while ForInvalidOptions adds to them. AND
         ' stores the active leaf options as one list; OR stores one single-option list per option,
         ' so any one of them matches.
@@ -96,15 +96,15 @@ Public Class SkyCadConfigurationCarrier
         End If
         Dim CurrentOptionList = CurrentConfigurationTools.ActiveLeafOptions
         Select Case CurrentConfigurationTools.BooleanOperator
-            Case SkyCadConfigurationTools.BooleanOperators.SkyCadConfigurationTools_AND
+            Case VeltaNoConfigurationTools.BooleanOperators.VeltaNoConfigurationTools_AND
                 Me.Configurations.Add(New List(Of String)(CurrentOptionList))
-            Case SkyCadConfigurationTools.BooleanOperators.SkyCadConfigurationTools_OR
+            Case VeltaNoConfigurationTools.BooleanOperators.VeltaNoConfigurationTools_OR
                 For Each ConfigOptionID In CurrentOptionList
                     Dim myList As New List(Of String)
                     myList.Add(ConfigOptionID)
                     Me.Configurations.Add(myList)
                 Next
-            Case SkyCadConfigurationTools.BooleanOperators.SkyCadConfigurationTools_NotDefined
+            Case VeltaNoConfigurationTools.BooleanOperators.VeltaNoConfigurationTools_NotDefined
         End Select
     End Sub
 
@@ -131,7 +131,7 @@ Public Class SkyCadConfigurationCarrier
         Next
     End Sub
 
-    Public Function IsCompatibleWithCurrentOptions(ContextualConfigurationTools As SkyCadConfigurationTools) As Boolean
+    Public Function IsCompatibleWithCurrentOptions(ContextualConfigurationTools As VeltaNoConfigurationTools) As Boolean
         Try
             ' Walks from the given tools up through each parent's tools, and the first level whose
             ' AND or OR check passes returns True. NotDefined levels are skipped, and any
@@ -139,11 +139,11 @@ Public Class SkyCadConfigurationCarrier
             Do Until ContextualConfigurationTools Is Nothing
                 Dim OptionIDsContextualConfiguration = ContextualConfigurationTools.ActiveLeafOptions
                 Select Case ContextualConfigurationTools.BooleanOperator
-                    Case SkyCadConfigurationTools.BooleanOperators.SkyCadConfigurationTools_AND
+                    Case VeltaNoConfigurationTools.BooleanOperators.VeltaNoConfigurationTools_AND
                         If Me.IsCompatibleWithCurrentOptionsForANDOperator(OptionIDsContextualConfiguration) Then
                             Return True
                         End If
-                    Case SkyCadConfigurationTools.BooleanOperators.SkyCadConfigurationTools_OR
+                    Case VeltaNoConfigurationTools.BooleanOperators.VeltaNoConfigurationTools_OR
                         If Me.IsCompatibleWithCurrentOptionsForOROperator(OptionIDsContextualConfiguration) Then
                             Return True
                         End If
@@ -205,7 +205,7 @@ Public Class SkyCadConfigurationCarrier
         End If
     End Function
 
-    Public Function IsCompatibleWithExcludedOptions(ContextualConfigurationTools As SkyCadConfigurationTools) As Boolean
+    Public Function IsCompatibleWithExcludedOptions(ContextualConfigurationTools As VeltaNoConfigurationTools) As Boolean
         If ContextualConfigurationTools Is Nothing Then
             Return True
         End If
@@ -227,7 +227,7 @@ Public Class SkyCadConfigurationCarrier
         End If
     End Function
 
-    Public Sub ReadConfigurationFromSnapShot(ByRef CurrentSnapShot As SkyCADSnapShot)
+    Public Sub ReadConfigurationFromSnapShot(ByRef CurrentSnapShot As VeltaNoSnapShot)
         ' Only Configurations is replaced, and ExcludedConfigurations is left as it is. The outer
         ' list is new, but the inner lists are the ones read from the snapshot.
         _Configurations = New List(Of List(Of String))(CType(CurrentSnapShot.ReadItem, List(Of List(Of String))))
@@ -237,7 +237,7 @@ Public Class SkyCadConfigurationCarrier
     ''' IDs without a correspondence are kept. Each inner list is rewritten in place, so the list
     ''' objects stay the same.
     ''' </summary>
-    Public Sub UpdateOptionsID(ObjectsCorrespondenciesCollection As SkyCadDictionary)
+    Public Sub UpdateOptionsID(ObjectsCorrespondenciesCollection As VeltaNoDictionary)
         For Each configuration In Me.Configurations
             ' Built separately because the inner list cannot change while it is being enumerated.
             Dim NewConfiguration As New List(Of String)
@@ -279,7 +279,7 @@ Public Class SkyCadConfigurationCarrier
         End If
     End Sub
 
-    Public Function IsOptionUsed(CurrentOption As SkyCadOption) As Boolean
+    Public Function IsOptionUsed(CurrentOption As VeltaNoOption) As Boolean
         For Each configuration In Configurations
             If configuration.Contains(CurrentOption.ObjectID) Then
                 Return True
@@ -341,12 +341,12 @@ Public Class SkyCadConfigurationCarrier
     ''' option only when the session targets option references at content level and the dictionary
     ''' contains that ID.
     ''' </summary>
-    Public Sub LoadFromConfigurationCarrier(SourceCarrier As SkyCadConfigurationCarrier, Optional CopiedObjectsCollection As SkyCadCloningDictionary = Nothing)
+    Public Sub LoadFromConfigurationCarrier(SourceCarrier As VeltaNoConfigurationCarrier, Optional CopiedObjectsCollection As VeltaNoCloningDictionary = Nothing)
         For Each Configuration In SourceCarrier._Configurations
             Dim NewConfigurationList As New List(Of String)
             Me.Configurations.Add(NewConfigurationList)
             For Each SourceOptionID In Configuration
-                If SkyCadSession.TargetsOptionReferenceAtContentLevel AndAlso CopiedObjectsCollection IsNot Nothing AndAlso CopiedObjectsCollection.ContainsKeyAsID(SourceOptionID) Then
+                If VeltaNoSession.TargetsOptionReferenceAtContentLevel AndAlso CopiedObjectsCollection IsNot Nothing AndAlso CopiedObjectsCollection.ContainsKeyAsID(SourceOptionID) Then
                     NewConfigurationList.Add(CopiedObjectsCollection(SourceOptionID).ObjectID)
                 Else
                     NewConfigurationList.Add(SourceOptionID)

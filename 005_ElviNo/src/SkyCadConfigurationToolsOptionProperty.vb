@@ -1,5 +1,5 @@
 Imports System.IO
-Imports SkyCadInterfaces
+Imports VeltaNoInterfaces
 Imports WW.Cad.IO
 Imports WW.Cad.Model
 Imports RalraRia
@@ -8,18 +8,18 @@ Imports RalraRia
 ''' Option property whose name is held in a local field and is stored after the base data in files
 ''' and snapshots.
 ''' </summary>
-Public Class SkyCadConfigurationToolsOptionProperty
-    Inherits SkyCadProperty
+Public Class VeltaNoConfigurationToolsOptionProperty
+    Inherits VeltaNoProperty
 
 #Region "Constructors"
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
-    Public Sub New(ByVal Parent As SkyCadConfigurationTools, ByVal Name As String, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
+    Public Sub New(ByVal Parent As VeltaNoConfigurationTools, ByVal Name As String, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
         ' Built through the blank constructor, then the IDs, flags and name are set by hand before
         ' the object is attached to its parent.
-        MyBase.New(New SkyCadBlankObjectCreationFlag)
+        MyBase.New(New VeltaNoBlankObjectCreationFlag)
 
         Me._ObjectID = GenerateSubID()
         Me._CommonID = GenerateSubID()
@@ -29,7 +29,7 @@ Public Class SkyCadConfigurationToolsOptionProperty
         Parent.AddAsChild(Me)
         DefineSystemSettings()
 
-        Dim ParentConfTools As SkyCadConfigurationTools = Parent.RootObject.ConfigurationTools()
+        Dim ParentConfTools As VeltaNoConfigurationTools = Parent.RootObject.ConfigurationTools()
         AssignToCurrentRev(ParentConfTools)
         AssignToActiveLeafOptions(ParentConfTools)
         ' The initial undo record is taken last, so it holds the object after its revision and
@@ -40,7 +40,7 @@ Public Class SkyCadConfigurationToolsOptionProperty
 
 #End Region
 
-    Public Overloads Overrides ReadOnly Property ConfigurationTools(Optional ByVal InitialCallerObject As SkyCadBaseObject = Nothing, Optional ByVal FullConf As Boolean = False) As SkyCadConfigurationTools
+    Public Overloads Overrides ReadOnly Property ConfigurationTools(Optional ByVal InitialCallerObject As VeltaNoBaseObject = Nothing, Optional ByVal FullConf As Boolean = False) As VeltaNoConfigurationTools
         Get
             ' A detached property has no configuration tools.
             If Parent Is Nothing Then
@@ -82,25 +82,25 @@ Public Class SkyCadConfigurationToolsOptionProperty
 #Region "Property Value Set/Get"
 
 
-    Public Overrides Function ReadBasicValuesFromObject(SourceObject As SkyCadBaseObject) As Boolean
+    Public Overrides Function ReadBasicValuesFromObject(SourceObject As VeltaNoBaseObject) As Boolean
         Dim ReturnValue As Boolean = MyBase.ReadBasicValuesFromObject(SourceObject)
         If ReturnValue = False Then
             Return False
         End If
 
         ' SourceObject must be of this type, otherwise the implicit conversion throws.
-        Dim Prop As SkyCadConfigurationToolsOptionProperty = SourceObject
+        Dim Prop As VeltaNoConfigurationToolsOptionProperty = SourceObject
         _Name = Prop._Name
         Return ReturnValue
 
     End Function
-    Public Overrides Function GetValue(ByVal Parent As SkyCadObject, Optional ProcessQuery As Boolean = True) As String
+    Public Overrides Function GetValue(ByVal Parent As VeltaNoObject, Optional ProcessQuery As Boolean = True) As String
         ' Returns the stored value as is. Parent and ProcessQuery are ignored and no query is
         ' evaluated.
         Return _Value
     End Function
 
-    Public Overrides Function SetValue(ByVal ParentObject As SkyCadObject, ByVal Value As String, Optional ByVal DisplayUniquenessControlMessage As Boolean = True, Optional ByVal SkipUniquenessControl As Boolean = False) As ISkyCadValueHolder
+    Public Overrides Function SetValue(ByVal ParentObject As VeltaNoObject, ByVal Value As String, Optional ByVal DisplayUniquenessControlMessage As Boolean = True, Optional ByVal SkipUniquenessControl As Boolean = False) As IVeltaNoValueHolder
 
         ' An unchanged value returns early, with no undo record and no events.
         If _Value = Value Then Return Me
@@ -110,14 +110,14 @@ Public Class SkyCadConfigurationToolsOptionProperty
             If Me.RootObject(True).IsPackage = True Then Return Me
         End If
 
-        If Me.IsObjectRevisionLocked = SkyCadBaseObject.RevisionLockStatuses.Locked Then Return Me
+        If Me.IsObjectRevisionLocked = VeltaNoBaseObject.RevisionLockStatuses.Locked Then Return Me
 
         ' The undo record is saved before any value changes.
         SaveObjectForUndo()
 
         Dim ValueChanged As Boolean = True
-        Dim ConfTools As SkyCadConfigurationTools = ContextObject.ConfigurationTools(ContextObject)
-        Dim EditableObject As SkyCadProperty = GetEditableObject(ConfTools)
+        Dim ConfTools As VeltaNoConfigurationTools = ContextObject.ConfigurationTools(ContextObject)
+        Dim EditableObject As VeltaNoProperty = GetEditableObject(ConfTools)
 
         ' The write goes to the editable object for the current configuration. When that is
         ' another object, it is delegated. When it is Nothing, nothing is stored but the change
@@ -152,8 +152,8 @@ Public Class SkyCadConfigurationToolsOptionProperty
         Return ReturnValue
     End Function
 
-    Public Overrides Function LoadFromStream(FileVersion As Integer, ByRef Reader As System.IO.BinaryReader, CurrentInstanceID As String) As SkyCadIO.SkyCadLoadedObjectStatuses
-        Dim RetValue As SkyCadIO.SkyCadLoadedObjectStatuses
+    Public Overrides Function LoadFromStream(FileVersion As Integer, ByRef Reader As System.IO.BinaryReader, CurrentInstanceID As String) As VeltaNoIO.VeltaNoLoadedObjectStatuses
+        Dim RetValue As VeltaNoIO.VeltaNoLoadedObjectStatuses
         RetValue = MyBase.LoadFromStream(FileVersion, Reader, CurrentInstanceID)
 
 
@@ -166,8 +166,8 @@ Public Class SkyCadConfigurationToolsOptionProperty
 
 #Region "Snapshots"
 
-    Public Overrides Function MakeObjectSnapShot(Optional ByVal ObjectSnapShot As SkyCADSnapShot = Nothing, Optional ByVal ForSaveOrCopy As Boolean = False, Optional ByVal SkyCadMagic As Boolean = False) As SkyCADSnapShot
-        ObjectSnapShot = MyBase.MakeObjectSnapShot(ObjectSnapShot, ForSaveOrCopy, SkyCadMagic)
+    Public Overrides Function MakeObjectSnapShot(Optional ByVal ObjectSnapShot As VeltaNoSnapShot = Nothing, Optional ByVal ForSaveOrCopy As Boolean = False, Optional ByVal VeltaNoMagic As Boolean = False) As VeltaNoSnapShot
+        ObjectSnapShot = MyBase.MakeObjectSnapShot(ObjectSnapShot, ForSaveOrCopy, VeltaNoMagic)
 
         ' The name is appended after the base snapshot items, and ReadObjectSnapShot reads it
         ' last.
@@ -176,9 +176,9 @@ Public Class SkyCadConfigurationToolsOptionProperty
         Return ObjectSnapShot
     End Function
 
-    Public Overrides Function ReadObjectSnapShot(ObjectSnapShot As SkyCADSnapShot, ByVal SkyCadMagic As Boolean, Optional ByVal ForLoadOrCopy As Boolean = False, Optional ByVal LoadedSkyCadBaseObjects As SkyCadDictionary = Nothing,
-                                                 Optional ByRef CurrentEnvironment As SkyCadEnvironment = Nothing, Optional ByVal ReferencedInstanceID As String = "", Optional ByRef ExtendedObjectsCollection As SkyCadDictionary = Nothing) As SkyCADSnapShot
-        Dim ReturnedSnapShot As SkyCADSnapShot = MyBase.ReadObjectSnapShot(ObjectSnapShot, SkyCadMagic, ForLoadOrCopy, LoadedSkyCadBaseObjects,
+    Public Overrides Function ReadObjectSnapShot(ObjectSnapShot As VeltaNoSnapShot, ByVal VeltaNoMagic As Boolean, Optional ByVal ForLoadOrCopy As Boolean = False, Optional ByVal LoadedVeltaNoBaseObjects As VeltaNoDictionary = Nothing,
+                                                 Optional ByRef CurrentEnvironment As VeltaNoEnvironment = Nothing, Optional ByVal ReferencedInstanceID As String = "", Optional ByRef ExtendedObjectsCollection As VeltaNoDictionary = Nothing) As VeltaNoSnapShot
+        Dim ReturnedSnapShot As VeltaNoSnapShot = MyBase.ReadObjectSnapShot(ObjectSnapShot, VeltaNoMagic, ForLoadOrCopy, LoadedVeltaNoBaseObjects,
                                                    CurrentEnvironment,
                                                    ReferencedInstanceID, ExtendedObjectsCollection)
         _Name = ObjectSnapShot.ReadItem

@@ -11,7 +11,7 @@ Imports WW.Cad.Model.Objects
 Imports WW.Cad.Model.Tables
 Imports WW.Drawing
 Imports WW.Math
-Imports SkyCadInterfaces
+Imports VeltaNoInterfaces
 Imports System.Drawing.Drawing2D
 Imports System.Drawing.Brush
 Imports System.Drawing.Imaging
@@ -19,8 +19,8 @@ Imports WW.Drawing.Animation
 Imports WW.Drawing.Colors
 Imports WW.Cad.Export.Svg
 
-Partial Public Class SkyCadConnection
-    Inherits SkyCadGraphicalBlock
+Partial Public Class VeltaNoConnection
+    Inherits VeltaNoGraphicalBlock
 
 
 End Class

@@ -2,11 +2,11 @@ Imports System.Drawing
 Imports System.Drawing.Drawing2D
 Imports System.Math
 Imports System.Runtime.InteropServices
-Imports SkyCadInterfaces
+Imports VeltaNoInterfaces
 
-Partial Public Class SkyCadConnection
-    Inherits SkyCadGraphicalBlock
-    Implements SkyCadInterfaces.ISkyCadConnectionPointCarrier
+Partial Public Class VeltaNoConnection
+    Inherits VeltaNoGraphicalBlock
+    Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier
 
     ''' <summary>
     ''' Builds two separate strokes offset 300 units to either side of the line, relative to
@@ -44,14 +44,14 @@ Partial Public Class SkyCadConnection
         ' With no construction points yet, the first one is created at NewPosition. Otherwise only
         ' the existing Position point moves.
         If Me.ConstructionPoints.Count = 0 Then
-            Dim NewConstructionPoint = New SkyCadConnectionPoint(Me, NewPosition.X, NewPosition.Y, True, False, Not MustRefresh, True)
+            Dim NewConstructionPoint = New VeltaNoConnectionPoint(Me, NewPosition.X, NewPosition.Y, True, False, Not MustRefresh, True)
         Else
             Me.Position.RelativeX(1, False) = NewPosition.X
             Me.Position.RelativeY(1, False) = NewPosition.Y
         End If
     End Sub
 
-    Public Sub SetPoint1Position(ByVal RootGraphicalElement As SkyCadGraphicalElement, ByVal NewPosition As System.Drawing.Point)
+    Public Sub SetPoint1Position(ByVal RootGraphicalElement As VeltaNoGraphicalElement, ByVal NewPosition As System.Drawing.Point)
         ' Point1 is stored relative to this connection. Example: with the connection at
         ' (1000,500), a new position of (1600,500) stores (600,0).
         Point1.RelativeX(1, False) = NewPosition.X - Me(RootGraphicalElement, False, False, 0).X
@@ -60,10 +60,10 @@ Partial Public Class SkyCadConnection
     End Sub
 
 #Region "SelectionArea"
-    Public Overrides Function SelectionAreaHitTest(ByVal GraphicalContext As SkyCadDictionary, ByVal SelectionArea As System.Drawing.Rectangle, ByVal ShowEmptyAttributeNames As Boolean, Optional ByRef AlreadySelectedGraphicalContexts As SkyCadDictionaryList = Nothing) As SkyCadGraphicalObject.SelectionAreaResults
-        Dim RootGraphicalElement As SkyCadGraphicalElement = GraphicalContext.List(0)
+    Public Overrides Function SelectionAreaHitTest(ByVal GraphicalContext As VeltaNoDictionary, ByVal SelectionArea As System.Drawing.Rectangle, ByVal ShowEmptyAttributeNames As Boolean, Optional ByRef AlreadySelectedGraphicalContexts As VeltaNoDictionaryList = Nothing) As VeltaNoGraphicalObject.SelectionAreaResults
+        Dim RootGraphicalElement As VeltaNoGraphicalElement = GraphicalContext.List(0)
         ' ByRef, so a list created here reaches the caller.
-        If AlreadySelectedGraphicalContexts Is Nothing Then AlreadySelectedGraphicalContexts = New SkyCadDictionaryList
+        If AlreadySelectedGraphicalContexts Is Nothing Then AlreadySelectedGraphicalContexts = New VeltaNoDictionaryList
 
         ' A negative width marks a right-to-left drag, which is a crossing selection. Any
         ' intersection with the bounding box of the selection area counts as Partial, so a
@@ -79,7 +79,7 @@ Partial Public Class SkyCadConnection
                 ' In a left-to-right drag both construction points must lie inside to give
                 ' Complete. A connection whose point count is not 2 never reaches Complete.
                 Dim PointsInSelection As Integer
-                For Each ConstructionPoint As SkyCadConstructionPoint In Me.ConstructionPoints.List
+                For Each ConstructionPoint As VeltaNoConstructionPoint In Me.ConstructionPoints.List
                     If Me.IsPointWithinSelectionArea(ConstructionPoint(RootGraphicalElement, False, True, 0), SelectionArea) Then
                         PointsInSelection += 1
                     End If
@@ -93,23 +93,23 @@ Partial Public Class SkyCadConnection
     End Function
 #End Region
 
-    Public Overrides Function ListAllConnections(Optional ByVal CurrentList As List(Of SkyCadConnection) = Nothing) As List(Of SkyCadConnection)
+    Public Overrides Function ListAllConnections(Optional ByVal CurrentList As List(Of VeltaNoConnection) = Nothing) As List(Of VeltaNoConnection)
         ' Passing a list in lets callers collect connections across several elements.
-        If CurrentList Is Nothing Then CurrentList = New List(Of SkyCadConnection)
+        If CurrentList Is Nothing Then CurrentList = New List(Of VeltaNoConnection)
         CurrentList.Add(Me)
         Return CurrentList
     End Function
 
-    Public Overrides Function ListAllConnectionPoints(Optional ByVal CurrentList As List(Of SkyCadConnectionPoint) = Nothing) As List(Of SkyCadConnectionPoint)
-        If CurrentList Is Nothing Then CurrentList = New List(Of SkyCadConnectionPoint)
-        For Each ConnectionPoint As SkyCadConnectionPoint In ConnectionPoints.List
+    Public Overrides Function ListAllConnectionPoints(Optional ByVal CurrentList As List(Of VeltaNoConnectionPoint) = Nothing) As List(Of VeltaNoConnectionPoint)
+        If CurrentList Is Nothing Then CurrentList = New List(Of VeltaNoConnectionPoint)
+        For Each ConnectionPoint As VeltaNoConnectionPoint In ConnectionPoints.List
             CurrentList.Add(ConnectionPoint)
         Next
         Return CurrentList
     End Function
 
-    Public Function Split(ByVal RootGraphicalObject As SkyCadGraphicalObject, ByVal SplitPoint As SkyCadConnectionPoint, ByRef ConnectionList As List(Of SkyCadConnection), ByRef ConnectionPointList As List(Of SkyCadConnectionPoint), ByRef ConnectionPointPositions As SkyCadConnectionPointsByPositions) As SkyCadConnectionSplitResult
-        Dim Results As New SkyCadConnectionSplitResult
+    Public Function Split(ByVal RootGraphicalObject As VeltaNoGraphicalObject, ByVal SplitPoint As VeltaNoConnectionPoint, ByRef ConnectionList As List(Of VeltaNoConnection), ByRef ConnectionPointList As List(Of VeltaNoConnectionPoint), ByRef ConnectionPointPositions As VeltaNoConnectionPointsByPositions) As VeltaNoConnectionSplitResult
+        Dim Results As New VeltaNoConnectionSplitResult
         Dim AbsolutePoint = SplitPoint(RootGraphicalObject, False, True, 0)
         Dim AbsolutePosition1 = Me(RootGraphicalObject, False, True, 0)
         Dim AbsolutePoint1 = Me.Point1(RootGraphicalObject, False, True, 0)
@@ -130,14 +130,14 @@ Partial Public Class SkyCadConnection
         Dim SecondConnectionVirtualRelativePoint2 = New Point(AbsolutePoint1.X - AbsolutePoint.X, AbsolutePoint1.Y - AbsolutePoint.Y)
 
         If Me.Overlaps(AbsolutePoint, RootGraphicalObject) Then
-            Dim MostFirstConnection As SkyCadConnection = Nothing
-            Dim SecondConnection As SkyCadConnection = Nothing
+            Dim MostFirstConnection As VeltaNoConnection = Nothing
+            Dim SecondConnection As VeltaNoConnection = Nothing
 
             MostFirstConnection = Me
             ' Oriented connections are recorded with their point index before the geometry
             ' changes, so the clone's points can be linked to the same net branches afterwards.
-            Dim FirstConnectionTargetedNetBranches = New SkyCadDictionary
-            For Each ConnectionPoint As SkyCadConnectionPoint In Me.ConnectionPoints.List
+            Dim FirstConnectionTargetedNetBranches = New VeltaNoDictionary
+            For Each ConnectionPoint As VeltaNoConnectionPoint In Me.ConnectionPoints.List
                 If ConnectionPoint.OrientedConnection IsNot Nothing Then
                     FirstConnectionTargetedNetBranches.Add(ConnectionPoint.OrientedConnection, ConnectionPoint.Index(ConnectionPoint.TopLevelParentGraphicalObject))
                 End If
@@ -160,10 +160,10 @@ Partial Public Class SkyCadConnection
             ' Both halves are appended to the caller's lists. When the split point is not on the
             ' line, the lists are left untouched.
             ConnectionList.AddRange(Results.ResultList)
-            Dim MostFirstConnectionPoint As SkyCadConnectionPoint = MostFirstConnection.Position
-            Dim MostFirstConnectionVirtualPoint2 As SkyCadConnectionPoint = MostFirstConnection.Point1
-            Dim CloneConnectionRelativePoint1 As SkyCadConnectionPoint = SecondConnection.Position
-            Dim SecondConnectionVirtualPoint2 As SkyCadConnectionPoint = SecondConnection.Point1
+            Dim MostFirstConnectionPoint As VeltaNoConnectionPoint = MostFirstConnection.Position
+            Dim MostFirstConnectionVirtualPoint2 As VeltaNoConnectionPoint = MostFirstConnection.Point1
+            Dim CloneConnectionRelativePoint1 As VeltaNoConnectionPoint = SecondConnection.Position
+            Dim SecondConnectionVirtualPoint2 As VeltaNoConnectionPoint = SecondConnection.Point1
             ConnectionPointList.Add(MostFirstConnectionPoint)
             ConnectionPointList.Add(MostFirstConnectionVirtualPoint2)
             ConnectionPointList.Add(CloneConnectionRelativePoint1)
@@ -171,8 +171,8 @@ Partial Public Class SkyCadConnection
             ConnectionPointPositions.AddFromConnection(MostFirstConnection, RootGraphicalObject)
             ConnectionPointPositions.AddFromConnection(SecondConnection, RootGraphicalObject)
             'Associate net branches
-            For Each NewConnectionPoint As SkyCadConnectionPoint In SecondConnection.ConnectionPoints.List
-                Dim NewOrientedConnection = TryCast(FirstConnectionTargetedNetBranches(NewConnectionPoint.Index(NewConnectionPoint.TopLevelParentGraphicalObject), -1), SkyCadOrientedConnection)
+            For Each NewConnectionPoint As VeltaNoConnectionPoint In SecondConnection.ConnectionPoints.List
+                Dim NewOrientedConnection = TryCast(FirstConnectionTargetedNetBranches(NewConnectionPoint.Index(NewConnectionPoint.TopLevelParentGraphicalObject), -1), VeltaNoOrientedConnection)
                 If NewOrientedConnection IsNot Nothing Then NewOrientedConnection.LinkWith(NewConnectionPoint, "", Nothing, True)
             Next
         End If
@@ -182,13 +182,13 @@ Partial Public Class SkyCadConnection
     ''' <summary>
     ''' Endpoints are compared by rounded displayed position and may match in either direction.
     ''' </summary>
-    Public Function Equals(ByVal RootGraphicalElement As SkyCadGraphicalElement, ByVal InputConnection As SkyCadConnection) As Boolean
+    Public Function Equals(ByVal RootGraphicalElement As VeltaNoGraphicalElement, ByVal InputConnection As VeltaNoConnection) As Boolean
         If InputConnection.Position.RoundDisplayedPosition(RootGraphicalElement, True).Equals(Me.Position.RoundDisplayedPosition(RootGraphicalElement, True)) And InputConnection.Point1.RoundDisplayedPosition(RootGraphicalElement, True).Equals(Me.Point1.RoundDisplayedPosition(RootGraphicalElement, True)) Then Return True
         If InputConnection.Position.RoundDisplayedPosition(RootGraphicalElement, True).Equals(Me.Point1.RoundDisplayedPosition(RootGraphicalElement, True)) And InputConnection.Point1.RoundDisplayedPosition(RootGraphicalElement, True).Equals(Me.Position.RoundDisplayedPosition(RootGraphicalElement, True)) Then Return True
         Return False
     End Function
 
-    Public Function TryMergeWith(ByVal RootGraphicalElement As SkyCadGraphicalElement, ByVal InputConnection As SkyCadConnection) As Boolean
+    Public Function TryMergeWith(ByVal RootGraphicalElement As VeltaNoGraphicalElement, ByVal InputConnection As VeltaNoConnection) As Boolean
         Try
             Dim FirstMatch As Boolean = False
             Dim AbsolutePosition1 = InputConnection(RootGraphicalElement, False, True, 0)
@@ -228,8 +228,8 @@ Partial Public Class SkyCadConnection
             End Select
             If FirstMatch Then
                 Dim RemainingGraphicalObject = Me.ParentGraphicalObject
-                Dim MostFirstConnection As SkyCadConnection = Nothing
-                Dim MostSecondConnection As SkyCadConnection = Nothing
+                Dim MostFirstConnection As VeltaNoConnection = Nothing
+                Dim MostSecondConnection As VeltaNoConnection = Nothing
                 ' The connection nested at least as deep survives and the other is deleted. Ties
                 ' keep this connection.
                 If Me.GraphicalObjectsPath(Nothing).Count >= InputConnection.GraphicalObjectsPath(Nothing).Count Then
@@ -241,8 +241,8 @@ Partial Public Class SkyCadConnection
                 End If
                 ' Oriented connections on the connection about to be deleted are collected first,
                 ' because its points are gone after DeleteObject.
-                Dim CorrespondingConnectionPoints As New SkyCadDictionary
-                For Each ConnectionPoint As SkyCadConnectionPoint In MostSecondConnection.ConnectionPoints.List
+                Dim CorrespondingConnectionPoints As New VeltaNoDictionary
+                For Each ConnectionPoint As VeltaNoConnectionPoint In MostSecondConnection.ConnectionPoints.List
                     If ConnectionPoint.OrientedConnection IsNot Nothing Then
                         CorrespondingConnectionPoints.Add(ConnectionPoint.OrientedConnection, "")
                     End If
@@ -258,8 +258,8 @@ Partial Public Class SkyCadConnection
                 MostFirstConnection.SetPoint1Position(RootGraphicalElement, OppositeAbsolutePoint)
                 ' Each collected oriented connection is relinked to the survivor's point with the
                 ' same index under the top-level object.
-                For Each CorrespondingConnectionPoint As SkyCadOrientedConnection In CorrespondingConnectionPoints.List
-                    For Each Connectionpoint As SkyCadConnectionPoint In MostFirstConnection.ConnectionPoints.List
+                For Each CorrespondingConnectionPoint As VeltaNoOrientedConnection In CorrespondingConnectionPoints.List
+                    For Each Connectionpoint As VeltaNoConnectionPoint In MostFirstConnection.ConnectionPoints.List
                         If CorrespondingConnectionPoint.Index(Me.TopLevelParentGraphicalObject) = Connectionpoint.Index(Me.TopLevelParentGraphicalObject) Then CorrespondingConnectionPoint.LinkWith(Connectionpoint, "", Nothing, True)
                     Next
                 Next
@@ -270,8 +270,8 @@ Partial Public Class SkyCadConnection
         Return False
     End Function
 
-    Public Function GetOtherConnectionPoint(ByVal SourceConnectionPoint As SkyCadConnectionPoint) As SkyCadConnectionPoint
-        Dim OtherConnectionPoint As SkyCadConnectionPoint = Nothing
+    Public Function GetOtherConnectionPoint(ByVal SourceConnectionPoint As VeltaNoConnectionPoint) As VeltaNoConnectionPoint
+        Dim OtherConnectionPoint As VeltaNoConnectionPoint = Nothing
         ' Matches by reference. Returns Nothing when the source is neither end.
         Select Case True
             Case SourceConnectionPoint Is Me.Position
@@ -282,7 +282,7 @@ Partial Public Class SkyCadConnection
         Return OtherConnectionPoint
     End Function
 
-    Public Function ShareOrientationWith(ByVal RootGraphicalElement As SkyCadGraphicalElement, ByVal Connection As SkyCadConnection) As Boolean
+    Public Function ShareOrientationWith(ByVal RootGraphicalElement As VeltaNoGraphicalElement, ByVal Connection As VeltaNoConnection) As Boolean
         ' Orientations that differ by exactly 180 count as shared. No wrap-around is applied, so
         ' both values must be on the same scale.
         Select Case True
@@ -299,7 +299,7 @@ Partial Public Class SkyCadConnection
 
 #Region "points interation"
 
-    Public Function ConnectionPointOverlaps(ByVal RootGraphicalElement As SkyCadGraphicalElement, ByVal ConnectionPoint As SkyCadConnectionPoint, ByVal IncludeExtremities As Boolean) As Boolean
+    Public Function ConnectionPointOverlaps(ByVal RootGraphicalElement As VeltaNoGraphicalElement, ByVal ConnectionPoint As VeltaNoConnectionPoint, ByVal IncludeExtremities As Boolean) As Boolean
         If ConnectionPoint Is Nothing Then Return False
         ' A point owned by this connection never counts as overlapping it.
         If ConnectionPoint.IsValid(False, False) = False Or ConnectionPoint.Parent(False) Is Me Then Return False
@@ -320,7 +320,7 @@ Partial Public Class SkyCadConnection
     ''' The rectangle test is a cheap rejection before the outline test with a 1-unit pen.
     ''' RelativeSourcePoint must be relative to Position.
     ''' </summary>
-    Private Function PointOverlaps(ByVal RootGraphicalElement As SkyCadGraphicalElement, ByVal RelativeSourcePoint As Point) As Boolean
+    Private Function PointOverlaps(ByVal RootGraphicalElement As VeltaNoGraphicalElement, ByVal RelativeSourcePoint As Point) As Boolean
         Dim AbsolutePosition = Me(RootGraphicalElement, False, True, 0)
         If Not DisplayedArea.Contains(RelativeSourcePoint) Then Return False
         Using ConnectionPen As New Pen(Color.Black, 1)
@@ -329,7 +329,7 @@ Partial Public Class SkyCadConnection
         Return True
     End Function
 
-    Public Function GetOverlappingConnectionPoint(ByVal RootGraphicalElement As SkyCadGraphicalElement, ByVal Connection As SkyCadConnection) As SkyCadConnectionPoint
+    Public Function GetOverlappingConnectionPoint(ByVal RootGraphicalElement As VeltaNoGraphicalElement, ByVal Connection As VeltaNoConnection) As VeltaNoConnectionPoint
         ' Position is tested before Point1, so when both ends lie on Connection, Position is
         ' returned.
         Select Case True
@@ -344,7 +344,7 @@ Partial Public Class SkyCadConnection
     ''' <summary>
     ''' The area is in local coordinates, so the root element does not affect it.
     ''' </summary>
-    Protected Overrides Function GetDisplayedArea(ByVal RootGraphicalElement As SkyCadGraphicalElement) As Rectangle
+    Protected Overrides Function GetDisplayedArea(ByVal RootGraphicalElement As VeltaNoGraphicalElement) As Rectangle
         Return GetDisplayedArea()
     End Function
 
@@ -387,7 +387,7 @@ Partial Public Class SkyCadConnection
 #End Region
 
 #Region "Connection text"
-    Public Sub MoveConnectionTextToPoint(ByVal RootGraphicalElement As SkyCadGraphicalElement, ByVal NewPosition As Point)
+    Public Sub MoveConnectionTextToPoint(ByVal RootGraphicalElement As VeltaNoGraphicalElement, ByVal NewPosition As Point)
         Dim AbsolutePoint = Me(RootGraphicalElement, False, True, 0)
         Dim NewRelativePoint As New Point(NewPosition.X - AbsolutePoint.X, NewPosition.Y - AbsolutePoint.Y)
         ' Clicks that are not on the line leave the text where it is.
@@ -399,11 +399,11 @@ Partial Public Class SkyCadConnection
         Me.Class("Text position", True).SetValue(Me, (Distance / Me.Length * 100).ToString, True, False)
     End Sub
 
-    Public Sub MoveWireTextToPoint(ByVal RootGraphicalElement As SkyCadGraphicalElement, ByVal NewPosition As Point, Optional ByVal ReferencedCableIndicator As SkyCadCableIndicator = Nothing)
+    Public Sub MoveWireTextToPoint(ByVal RootGraphicalElement As VeltaNoGraphicalElement, ByVal NewPosition As Point, Optional ByVal ReferencedCableIndicator As VeltaNoCableIndicator = Nothing)
         Dim AbsolutePoint = Me(RootGraphicalElement, False, True, 0)
         Dim NewRelativePoint As New Point(NewPosition.X - AbsolutePoint.X, NewPosition.Y - AbsolutePoint.Y)
         If Not Me.PointOverlaps(RootGraphicalElement, NewRelativePoint) Then Exit Sub
-        Dim WireTextObject As SkyCadTextObject = WireText
+        Dim WireTextObject As VeltaNoTextObject = WireText
         Dim Distance As Double
         Distance = Sqrt(NewRelativePoint.X ^ 2 + NewRelativePoint.Y ^ 2)
         If ReferencedCableIndicator IsNot Nothing Then
@@ -434,8 +434,8 @@ Partial Public Class SkyCadConnection
     Public Overrides Sub UpdateConnections()
     End Sub
 
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
-        Dim Results As New List(Of SkyCadObject)
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
+        Dim Results As New List(Of VeltaNoObject)
         ' Names are matched case-sensitively against upper-case strings, so callers must pass them
         ' in upper case. Unknown names go to the base class.
         Select Case BaseQuery
@@ -459,55 +459,55 @@ Partial Public Class SkyCadConnection
         Return QueryResult
     End Function
 
-    Private Function GetCableIndicatorWire() As List(Of SkyCadObject)
-        Dim Results As New List(Of SkyCadObject)
+    Private Function GetCableIndicatorWire() As List(Of VeltaNoObject)
+        Dim Results As New List(Of VeltaNoObject)
         ' Returns an empty list unless the connection sits under a cable block that represents a
         ' cable.
         If Me.UnderCableRepresentationBlock IsNot Nothing AndAlso Me.UnderCableRepresentationBlock.RepresentedCable IsNot Nothing Then
-            For Each AssociatedWire As SkyCadWire In Me.AssociatedWires(Me.UnderCableRepresentationBlock.RepresentedCable).List
+            For Each AssociatedWire As VeltaNoWire In Me.AssociatedWires(Me.UnderCableRepresentationBlock.RepresentedCable).List
                 Results.Add(AssociatedWire)
             Next
         End If
         Return Results
     End Function
 
-    Public Overrides Function GetAllWires() As List(Of SkyCadObject)
-        Dim Results As New List(Of SkyCadObject)
-        For Each AssociatedNetBranch As SkyCadNetBranch In Me.AssociatedNetBranches.List
+    Public Overrides Function GetAllWires() As List(Of VeltaNoObject)
+        Dim Results As New List(Of VeltaNoObject)
+        For Each AssociatedNetBranch As VeltaNoNetBranch In Me.AssociatedNetBranches.List
             ' Net branches count as wires only when their class derives from "Single wire".
             If AssociatedNetBranch.Class IsNot Nothing AndAlso AssociatedNetBranch.Class.IsSubClassOf("Single wire", True) Then
                 Results.Add(AssociatedNetBranch)
             End If
         Next
-        For Each AssociatedWire As SkyCadWire In Me.AssociatedWires(Nothing).List
+        For Each AssociatedWire As VeltaNoWire In Me.AssociatedWires(Nothing).List
             Results.Add(AssociatedWire)
         Next
         Return Results
     End Function
 
-    Private Function GetNetBranch() As List(Of SkyCadObject)
-        Dim Results As New List(Of SkyCadObject)
+    Private Function GetNetBranch() As List(Of VeltaNoObject)
+        Dim Results As New List(Of VeltaNoObject)
         ' Any failure while enumerating returns an empty list and never a partial one.
         Try
-            For Each AssociatedNetBranch As SkyCadNetBranch In Me.AssociatedNetBranches.List
+            For Each AssociatedNetBranch As VeltaNoNetBranch In Me.AssociatedNetBranches.List
                 Results.Add(AssociatedNetBranch)
             Next
             Return Results
         Catch ex As Exception
-            Return New List(Of SkyCadObject)
+            Return New List(Of VeltaNoObject)
         End Try
     End Function
 
-    Private Function GetAssociatedWires() As List(Of SkyCadObject)
-        Dim Results As New List(Of SkyCadObject)
+    Private Function GetAssociatedWires() As List(Of VeltaNoObject)
+        Dim Results As New List(Of VeltaNoObject)
         ' Under a cable block, only wires whose top-most cable is the represented cable are kept.
         Select Case True
             Case Me.UnderCableRepresentationBlock Is Nothing
-                For Each AssociatedWire As SkyCadWire In Me.AssociatedWires(Nothing).List
+                For Each AssociatedWire As VeltaNoWire In Me.AssociatedWires(Nothing).List
                     Results.Add(AssociatedWire)
                 Next
             Case Else
-                For Each AssociatedWire As SkyCadWire In Me.AssociatedWires(Nothing).List
+                For Each AssociatedWire As VeltaNoWire In Me.AssociatedWires(Nothing).List
                     If AssociatedWire.ParentCable.TopMostCable Is Me.UnderCableRepresentationBlock.RepresentedCable Then Results.Add(AssociatedWire)
                 Next
         End Select
@@ -523,10 +523,10 @@ Partial Public Class SkyCadConnection
         Return Results
     End Function
 
-    Public Function GetConnectedElements(ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    Public Function GetConnectedElements(ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
         ' Each port is added only once. Its internal number is appended with " / " to any text
         ' already in the result, giving for example "A / B".
-        For Each ConnectionPort As SkyCadConnectionPort In Me.GetConnectedWorkObjectPorts(Nothing, False).List
+        For Each ConnectionPort As VeltaNoConnectionPort In Me.GetConnectedWorkObjectPorts(Nothing, False).List
             If QueryResult.ResultList.Contains(ConnectionPort) = False Then
                 QueryResult.ResultList.Add(ConnectionPort)
                 Dim ConnectionPortInternalNumber As String = ConnectionPort(True)

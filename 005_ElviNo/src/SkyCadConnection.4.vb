@@ -5,9 +5,9 @@ Imports System.Windows.Forms
 ''' <summary>
 ''' Represents an electrical connection line on a drawing
 ''' </summary>
-Partial Public Class SkyCadConnection
-    Inherits SkyCadGraphicalBlock
-    Implements SkyCadInterfaces.ISkyCadConnectionPointCarrier
+Partial Public Class VeltaNoConnection
+    Inherits VeltaNoGraphicalBlock
+    Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier
 
     ''' <summary>
     ''' Verifies whether the current object is an external connection or not
@@ -17,9 +17,9 @@ Partial Public Class SkyCadConnection
         'If the connection is in a graphical grouping, then it won't be considered as an external wire
         If ParentGraphicalGrouping IsNot Nothing Then Return False
 
-        Dim ConnPoint1 = CType(Position, SkyCadConnectionPoint)
-        Dim Connected As List(Of SkyCadConnectionPoint) = ConnPoint1.GetConnectedConnectionPoints(Nothing, Nothing, False, False)
-        Dim Connected2 As New SkyCadDictionary
+        Dim ConnPoint1 = CType(Position, VeltaNoConnectionPoint)
+        Dim Connected As List(Of VeltaNoConnectionPoint) = ConnPoint1.GetConnectedConnectionPoints(Nothing, Nothing, False, False)
+        Dim Connected2 As New VeltaNoDictionary
         For Each CP In Connected
             ' Only connection points that represent a port take part in the test.
             If CP.RepresentedConnectionPort IsNot Nothing Then
@@ -34,20 +34,20 @@ Partial Public Class SkyCadConnection
         ' including one not yet visited, belongs to a ground.
         Dim HasGND As Boolean = False
         For Each ConnPort In Connected2.List
-            If TypeOf CType(ConnPort, SkyCadConnectionPort).Parent(False) Is SkyCadGround Then
+            If TypeOf CType(ConnPort, VeltaNoConnectionPort).Parent(False) Is VeltaNoGround Then
                 HasGND = True
                 Exit For
             End If
         Next
 
-        Dim Location As SkyCadLocation = Nothing
-        For Each ConnPort As SkyCadConnectionPort In Connected2.List
+        Dim Location As VeltaNoLocation = Nothing
+        For Each ConnPort As VeltaNoConnectionPort In Connected2.List
             Select Case True
                 ' A port with no location that is not on a ground makes the wire external at once.
                 ' Ports without a location that are on a ground fall through and never set the
                 ' reference location.
                 Case ConnPort.LocatedIn(False) Is Nothing AndAlso
-                            TryCast(CType(ConnPort, SkyCadConnectionPort).Parent(False), SkyCadGround) Is Nothing
+                            TryCast(CType(ConnPort, VeltaNoConnectionPort).Parent(False), VeltaNoGround) Is Nothing
                     Return True
                 Case Else
                     If Location Is Nothing Then
@@ -68,21 +68,21 @@ Partial Public Class SkyCadConnection
         ' All located ports share one top-most location, or a ground is present.
         Return False
     End Function
-    Public Sub StretchIfRequired(GraphicalContext As SkyCadDictionary, MovedObjects As SkyCadDictionary,
-                                 SourceConnectionPoint As SkyCadConnectionPoint, Delta As Point)
+    Public Sub StretchIfRequired(GraphicalContext As VeltaNoDictionary, MovedObjects As VeltaNoDictionary,
+                                 SourceConnectionPoint As VeltaNoConnectionPoint, Delta As Point)
         If Session.StretchConnection = False Then Exit Sub
 
         ' An object already in MovedObjects has been moved during this operation. Skipping it
         ' stops connected connections from stretching each other back and forth.
         If MovedObjects IsNot Nothing AndAlso MovedObjects.ContainsKey(ID) Then Exit Sub
 
-        Dim TargetCP As SkyCadConnectionPoint = Nothing
+        Dim TargetCP As VeltaNoConnectionPoint = Nothing
 
         ' Only the end that touches the moving point is moved and the other end stays put, so the
         ' line is stretched rather than shifted.
         Select Case True
-            Case SourceConnectionPoint Is Position : TargetCP = CType(Position, SkyCadConnectionPoint)
-            Case SourceConnectionPoint Is Point1 : TargetCP = CType(Point1, SkyCadConnectionPoint)
+            Case SourceConnectionPoint Is Position : TargetCP = CType(Position, VeltaNoConnectionPoint)
+            Case SourceConnectionPoint Is Point1 : TargetCP = CType(Point1, VeltaNoConnectionPoint)
         End Select
 
         If TargetCP Is Nothing Then Exit Sub
@@ -93,15 +93,15 @@ Partial Public Class SkyCadConnection
 
         ' Zoom 1 and no grid snapping let the end move by exactly the same Delta as the source
         ' connection.
-        TargetCP.Move(GraphicalContext, Delta, 1, SkyCadGraphicalElement.GridSnapStatuses.None, MovedObjects, False, True)
+        TargetCP.Move(GraphicalContext, Delta, 1, VeltaNoGraphicalElement.GridSnapStatuses.None, MovedObjects, False, True)
 
         ResetCrossConnectionsOnOtherConnections()
     End Sub
-    Public Function IsLinedUpWithRequiredDelta(ReferenceConnectionPoint As SkyCadConnectionPoint, Delta As Point) As Boolean
+    Public Function IsLinedUpWithRequiredDelta(ReferenceConnectionPoint As VeltaNoConnectionPoint, Delta As Point) As Boolean
         ' The angle of Delta is measured against a horizontal reference line. It matches when it
         ' equals the orientation or differs by 180 degrees. For example, with orientation 90, a
         ' Delta angle of 270 matches through the third case.
-        Dim AngleBetweenLines = SkyCadGraphicalObject.GetAngleBetweenLines(New Point(2000, 0), New Point(0, 0), Delta, False)
+        Dim AngleBetweenLines = VeltaNoGraphicalObject.GetAngleBetweenLines(New Point(2000, 0), New Point(0, 0), Delta, False)
         Select Case True
             Case AngleBetweenLines = Orientation(TopLevelParentGraphicalElement, Nothing) : Return True
             Case AngleBetweenLines + 180 = Orientation(TopLevelParentGraphicalElement, Nothing) : Return True
@@ -109,28 +109,28 @@ Partial Public Class SkyCadConnection
             Case Else : Return False
         End Select
     End Function
-    Public Overrides Sub Move(Context As SkyCadDictionary, InputRelativeDelta As Point, ZoomRatio As Single,
-                              SnapStatus As SkyCadGraphicalElement.GridSnapStatuses,
-                               Optional MovedObjects As SkyCadDictionary = Nothing,
+    Public Overrides Sub Move(Context As VeltaNoDictionary, InputRelativeDelta As Point, ZoomRatio As Single,
+                              SnapStatus As VeltaNoGraphicalElement.GridSnapStatuses,
+                               Optional MovedObjects As VeltaNoDictionary = Nothing,
                               Optional ParentMove As Boolean = False, Optional MustRaiserefresh As Boolean = True)
 
         ' First obtain all connected hanress accessories
-        Dim HarnessAccessories As SkyCadDictionary = GetOverlappingHarnessAccessories()
+        Dim HarnessAccessories As VeltaNoDictionary = GetOverlappingHarnessAccessories()
 
         'Obtain a dictionary of connected work blocks/connections etc...
         'Needed in case we're deleting a harness, in which case the connected work blocks would be reset
-        Dim ConnectedWorkObjects As SkyCadDictionary
+        Dim ConnectedWorkObjects As VeltaNoDictionary
         ' Neighbours are not stretched while copying or while connections are being updated in
         ' bulk.
         If Not CopyInProcess AndAlso Not Session.UpdateConnectionsInProgress Then
 
             'Also stretch the connected connections only if they are lined up, with the same delta
-            For Each ConCP As SkyCadConnectionPoint In ConnectionPoints.List
+            For Each ConCP As VeltaNoConnectionPoint In ConnectionPoints.List
                 ' Each key is the touching point on the other connection and each value is that
                 ' connection, so the key names the end to stretch.
                 For Each KeyValue In ConCP.GetConnectedConnections(True)
-                    Dim ConnectedCon As SkyCadConnection = KeyValue.Value
-                    Dim MovedCP As SkyCadConnectionPoint = KeyValue.Key
+                    Dim ConnectedCon As VeltaNoConnection = KeyValue.Value
+                    Dim MovedCP As VeltaNoConnectionPoint = KeyValue.Key
                     ' The connection itself is skipped, since it is already being moved by this
                     ' call.
                     If Not ConnectedCon Is Me Then ConnectedCon.StretchIfRequired(Context, MovedObjects, MovedCP, InputRelativeDelta)
@@ -139,7 +139,7 @@ Partial Public Class SkyCadConnection
         End If
 
         ' Collect connected elements if existing
-        ConnectedWorkObjects = New SkyCadDictionary
+        ConnectedWorkObjects = New VeltaNoDictionary
         ' Connected work blocks are collected only for harness connections; for anything else the
         ' list stays empty.
         If IsHarness Then
@@ -156,7 +156,7 @@ Partial Public Class SkyCadConnection
 
         If Session.UpdateConnectionsInProgress = False AndAlso ReplacingConnectionType = False Then
             ' This is required only once, to prevent the connected accessories to be moved more than once
-            For Each Accessory As SkyCadHarnessAccessoryBlock In HarnessAccessories.List
+            For Each Accessory As VeltaNoHarnessAccessoryBlock In HarnessAccessories.List
                 ' Accessories move only when a MovedObjects dictionary is supplied. When it is
                 ' Nothing, no accessory is moved at all.
                 If MovedObjects IsNot Nothing AndAlso Not MovedObjects.ContainsKey(Accessory.ID) Then           'Exclude accessories were already moved
@@ -167,7 +167,7 @@ Partial Public Class SkyCadConnection
         End If
 
         ' Reset the associated wires on connected work blocks
-        For Each ConnP As SkyCadConnectionPoint In ConnectedWorkObjects.List
+        For Each ConnP As VeltaNoConnectionPoint In ConnectedWorkObjects.List
             If ConnP.ParentWorkBlock IsNot Nothing Then
                 ConnP.ParentWorkBlock.ResetCashedValues(True)
             End If
@@ -194,12 +194,12 @@ Partial Public Class SkyCadConnection
     ''' <param name="Connections">Group of connections to sort</param>
     ''' <returns>A list of sorted connections</returns>
     Public Shared Function SortConnectionsBasedOnGraphicalPosition(
-            Connections As SkyCadDictionary) As SkyCadDictionary
+            Connections As VeltaNoDictionary) As VeltaNoDictionary
         Try
 
-            Dim ConList As New List(Of SkyCadConnection)
+            Dim ConList As New List(Of VeltaNoConnection)
             For Each Con In Connections.List
-                ConList.Add(CType(Con, SkyCadConnection))
+                ConList.Add(CType(Con, VeltaNoConnection))
             Next
             Return SortConnectionsBasedOnGraphicalPosition(ConList)
         Catch ex As Exception
@@ -211,8 +211,8 @@ Partial Public Class SkyCadConnection
     ''' <summary>
     ''' Sort a group of connection objects based on their graphical position within the schematic
     ''' </summary>
-    Public Shared Function SortConnectionsBasedOnGraphicalPosition(ConnectionList As List(Of SkyCadConnection)) As SkyCadDictionary
-        Dim Composites As New List(Of SkyCadObject)
+    Public Shared Function SortConnectionsBasedOnGraphicalPosition(ConnectionList As List(Of VeltaNoConnection)) As VeltaNoDictionary
+        Dim Composites As New List(Of VeltaNoObject)
         For Each Con In ConnectionList
             Composites.Add(Con)
         Next
@@ -224,22 +224,22 @@ Partial Public Class SkyCadConnection
     ''' <param name="InsertedItems">Group of connections to sort</param>
     ''' <returns>A list of sorted connections</returns>
     Public Shared Function SortConnectionsBasedOnGraphicalPosition(
-        InsertedItems As List(Of SkyCadObject)) As SkyCadDictionary
+        InsertedItems As List(Of VeltaNoObject)) As VeltaNoDictionary
 
-        Dim Result As New SkyCadDictionary
+        Dim Result As New VeltaNoDictionary
         If InsertedItems Is Nothing OrElse InsertedItems.Count = 0 Then Return Result
 
         ' The sheet list comes from the first item's root work object, so all items are expected
         ' to share it.
-        Dim WO As SkyCadWorkObject = InsertedItems(0).RootWorkObject
+        Dim WO As VeltaNoWorkObject = InsertedItems(0).RootWorkObject
         Dim Sheets = WO.GetAllSheets(False)
-        Dim SortedlIST As New SortedList(Of String, SkyCadConnection)
+        Dim SortedlIST As New SortedList(Of String, VeltaNoConnection)
         For Each Con In InsertedItems
-            Dim ConObj As SkyCadConnection = TryCast(Con, SkyCadConnection)
+            Dim ConObj As VeltaNoConnection = TryCast(Con, VeltaNoConnection)
             If ConObj IsNot Nothing Then
                 ' The key is the index of the top-left end followed by the index of the other end,
                 ' compared as strings.
-                Dim NewKey As String = ConObj.MostTopLeftPoint.Index(ConObj.TopLevelParentGraphicalElement) & ConObj.GetOtherConnectionPoint(CType(ConObj.MostTopLeftPoint, SkyCadConnectionPoint)).Index(ConObj.TopLevelParentGraphicalElement)
+                Dim NewKey As String = ConObj.MostTopLeftPoint.Index(ConObj.TopLevelParentGraphicalElement) & ConObj.GetOtherConnectionPoint(CType(ConObj.MostTopLeftPoint, VeltaNoConnectionPoint)).Index(ConObj.TopLevelParentGraphicalElement)
 
                 ' The sheet index is placed in front so the ordering groups by sheet first, then
                 ' by the top-left end, then by the other end.
@@ -259,7 +259,7 @@ Partial Public Class SkyCadConnection
     ''' <summary>
     ''' Gets the Sheet index, to fit a certain formatting: Sting of 8 characters: Example ;00000003
     ''' </summary>
-    Private Shared Function GetSheetIndex(CurrentSheet As SkyCadGraphicalObject, AllSheets As List(Of SkyCadObject)) As String
+    Private Shared Function GetSheetIndex(CurrentSheet As VeltaNoGraphicalObject, AllSheets As List(Of VeltaNoObject)) As String
         ' The padding width is the digit count of the sheet total. For example, with 12 sheets the
         ' index 3 becomes "03", so "03" sorts before "10" as a string.
         Dim SheetsCount = AllSheets.Count.ToString.Length
@@ -283,17 +283,17 @@ Partial Public Class SkyCadConnection
             Case Else : Session.ActiveUI.ShowExplorer(EquipotentialClass)
         End Select
     End Sub
-    Public Overrides Function CanDeleteConstructionPoint(ChildConstructionPoint As SkyCadConstructionPoint) As Boolean
+    Public Overrides Function CanDeleteConstructionPoint(ChildConstructionPoint As VeltaNoConstructionPoint) As Boolean
         ' A connection point of a segment can never be deleted; the user is always told so and
         ' False is returned.
         Session.ActiveUI.ShowMessage("You can't delete a connection point which belongs to a connection segment!", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         Return False
     End Function
 
-    Public Overrides Function GetExportedObjects(GraphicalContext As SkyCadDictionary,
-            Optional AlreadyExportedObjects As List(Of SkyCadExportedObject) = Nothing) As List(Of SkyCadExportedObject)
+    Public Overrides Function GetExportedObjects(GraphicalContext As VeltaNoDictionary,
+            Optional AlreadyExportedObjects As List(Of VeltaNoExportedObject) = Nothing) As List(Of VeltaNoExportedObject)
 
-        If AlreadyExportedObjects Is Nothing Then AlreadyExportedObjects = New List(Of SkyCadExportedObject)
+        If AlreadyExportedObjects Is Nothing Then AlreadyExportedObjects = New List(Of VeltaNoExportedObject)
 
         ' A non-printable connection adds nothing, but the list passed in is still returned.
         If Printable = False Then Return AlreadyExportedObjects
@@ -305,13 +305,13 @@ Partial Public Class SkyCadConnection
         Points.Add(Point1(TopLevelParentGraphicalElement, False, True, 0))
 
         Dim MyPen As Pen = ConnectionPen(1)
-        Dim ExportedLineStyleType As SkyCadDrawingObject.LineStyles = SkyCadDrawingObject.LineStyles.Plain
+        Dim ExportedLineStyleType As VeltaNoDrawingObject.LineStyles = VeltaNoDrawingObject.LineStyles.Plain
         ' The line is dotted only when it is external, set to show dotted and external wires are
         ' shown in the session.
         If IsExtrenalWire = True AndAlso ShowDottedWhenExternal AndAlso Session.ShowExternalWires Then
-            ExportedLineStyleType = SkyCadDrawingObject.LineStyles.Dotted
+            ExportedLineStyleType = VeltaNoDrawingObject.LineStyles.Dotted
         End If
-        Dim ExportedObject = New SkyCadExportedPolyLineObject(Points, MyPen.Color, MyPen.Width, ExportedLineStyleType, False, False, Color.Transparent)
+        Dim ExportedObject = New VeltaNoExportedPolyLineObject(Points, MyPen.Color, MyPen.Width, ExportedLineStyleType, False, False, Color.Transparent)
         AlreadyExportedObjects.Add(ExportedObject)
 
         ' The line is added before the texts, so the wipeout follows the line in the output and
@@ -322,15 +322,15 @@ Partial Public Class SkyCadConnection
         Return AlreadyExportedObjects
     End Function
 
-    Private Function GetExportedConnectionText(GraphicalContext As SkyCadDictionary,
-            Optional AlreadyExportedObjects As List(Of SkyCadExportedObject) = Nothing) As List(Of SkyCadExportedObject)
-        If AlreadyExportedObjects Is Nothing Then AlreadyExportedObjects = New List(Of SkyCadExportedObject)
+    Private Function GetExportedConnectionText(GraphicalContext As VeltaNoDictionary,
+            Optional AlreadyExportedObjects As List(Of VeltaNoExportedObject) = Nothing) As List(Of VeltaNoExportedObject)
+        If AlreadyExportedObjects Is Nothing Then AlreadyExportedObjects = New List(Of VeltaNoExportedObject)
         If ConnectionText Is Nothing Then Return AlreadyExportedObjects
         If ConnectionText.Value(True).Trim = "" Then Return AlreadyExportedObjects
         If HideConnectionNumber Then Return AlreadyExportedObjects
 
         ' The first context entry is taken as the page.
-        Dim ContextPage As SkyCadGraphicalElement = GraphicalContext.List(0)
+        Dim ContextPage As VeltaNoGraphicalElement = GraphicalContext.List(0)
         'Draw a wipout object above the text to be drawn so that the wire is no more visible
         Dim MyPath As New Drawing2D.GraphicsPath
         Dim SourceRect = ConnectionText.DisplayedArea
@@ -355,7 +355,7 @@ Partial Public Class SkyCadConnection
         OutputPath.Dispose()
         ' A wipeout is added only when the text sits within 50 of the line. Text placed farther
         ' away gets no mask.
-        If TextOffSet <= 50 Then AlreadyExportedObjects.Add(New SkyCadExportedWipeOutObject(MyPoints))
+        If TextOffSet <= 50 Then AlreadyExportedObjects.Add(New VeltaNoExportedWipeOutObject(MyPoints))
 
         Dim ConnectionTextLocation As New Point
         ConnectionTextLocation.Offset(ConnectionTextPosition)
@@ -364,7 +364,7 @@ Partial Public Class SkyCadConnection
 
         ' The offset runs perpendicular to the text and turns with it. For example, a TextOffSet
         ' of 100 at angle 0 gives (0, 100).
-        Dim OffSet As Point = SkyCadGraphicalElement.RotatePoint(New Point(0, TextOffSet), TextRotationAngle)
+        Dim OffSet As Point = VeltaNoGraphicalElement.RotatePoint(New Point(0, TextOffSet), TextRotationAngle)
         Dim TextPosition As Point = Me(ContextPage, False, True, 0)
         TextPosition.Offset(OffSet)
         TextPosition.Offset(New Point(ConnectionTextPosition.X, ConnectionTextPosition.Y))
@@ -373,7 +373,7 @@ Partial Public Class SkyCadConnection
         PointList.Add(TextPosition)
 
         ' The font size is passed in tenths, so 2.5 becomes 25.
-        AlreadyExportedObjects.Add(New SkyCadExportedTextObject(PointList, ConnectionText.Value(True), ConnectionText.Font.Name,
+        AlreadyExportedObjects.Add(New VeltaNoExportedTextObject(PointList, ConnectionText.Value(True), ConnectionText.Font.Name,
                                              CInt(ConnectionText.FontSize * 10), TextRotationAngle, ConnectionText.Alignment,
                                              ConnectionText.Color, ConnectionText.Bold, ConnectionText.Italic,
                                              ConnectionText.Underlined, ConnectionText.Strikeout))
@@ -382,8 +382,8 @@ Partial Public Class SkyCadConnection
 
 
     End Function
-    Private Function GetExportedWireText(GraphicalContext As SkyCadDictionary,
-           Optional AlreadyExportedObjects As List(Of SkyCadExportedObject) = Nothing) As List(Of SkyCadExportedObject)
+    Private Function GetExportedWireText(GraphicalContext As VeltaNoDictionary,
+           Optional AlreadyExportedObjects As List(Of VeltaNoExportedObject) = Nothing) As List(Of VeltaNoExportedObject)
         ' Wire text is exported only when there are associated wires, the text is not blank, a
         ' cable representation block exists and cabling info is not hidden.
         If AssociatedWires(Nothing).Count = 0 Then Return AlreadyExportedObjects
@@ -392,7 +392,7 @@ Partial Public Class SkyCadConnection
         If UnderCableRepresentationBlock Is Nothing Then Return AlreadyExportedObjects
         If HideCablingInfo Then Return AlreadyExportedObjects
 
-        Dim ContextPage As SkyCadGraphicalElement = GraphicalContext.List(0)
+        Dim ContextPage As VeltaNoGraphicalElement = GraphicalContext.List(0)
 
         Dim ContextConnectionTextLocation As New Point
         ContextConnectionTextLocation.Offset(WireTextPosition)
@@ -401,7 +401,7 @@ Partial Public Class SkyCadConnection
         Dim TextRotationAngle As Integer = ContextAngle + CInt(TextAngle)
 
         ' The wire text always sits 140 from the line, rotated with the text.
-        Dim OffSet As Point = SkyCadGraphicalElement.RotatePoint(New Point(0, 140), TextRotationAngle)
+        Dim OffSet As Point = VeltaNoGraphicalElement.RotatePoint(New Point(0, 140), TextRotationAngle)
         Dim ModdedPosition As Point = Me(ContextPage, False, True, 0)
         ModdedPosition = Me(ContextPage, False, True, 0)
         ModdedPosition.Offset(OffSet)
@@ -410,7 +410,7 @@ Partial Public Class SkyCadConnection
         Dim PointList As New List(Of Point)
         PointList.Add(ModdedPosition)
 
-        AlreadyExportedObjects.Add(New SkyCadExportedTextObject(PointList, WireText.Value(True), WireText.Font.Name,
+        AlreadyExportedObjects.Add(New VeltaNoExportedTextObject(PointList, WireText.Value(True), WireText.Font.Name,
                                              CInt(WireText.FontSize * 10), TextRotationAngle, WireText.Alignment,
                                              WireText.Color, WireText.Bold, WireText.Italic,
                                              WireText.Underlined, WireText.Strikeout))
@@ -429,7 +429,7 @@ Partial Public Class SkyCadConnection
     ''' <summary>
     ''' Two connections are compatible when both are cable connections or neither is.
     ''' </summary>
-    Public Function IsCompatibleWith(SourceConnection As SkyCadConnection) As Boolean
+    Public Function IsCompatibleWith(SourceConnection As VeltaNoConnection) As Boolean
         Select Case True
             Case IsCableConnection
                 If SourceConnection.IsCableConnection Then Return True
@@ -441,26 +441,26 @@ Partial Public Class SkyCadConnection
     End Function
 
 
-    Public Overrides Function HitTest(ByRef Context As SkyCadDictionary, AbsoluteMousePosition As Point,
-                    GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, SelectedObjects As SkyCadSelectedUIItemList,
+    Public Overrides Function HitTest(ByRef Context As VeltaNoDictionary, AbsoluteMousePosition As Point,
+                    GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, SelectedObjects As VeltaNoSelectedUIItemList,
                     Optional ConsiderScale As Boolean = True, Optional SurfaceTest As Boolean = False,
                     Optional SourceScale As Single = 1, Optional ShowEmptyAttributeNames As Boolean = False,
-                    Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing) As SkyCadGraphicalElement
+                    Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing) As VeltaNoGraphicalElement
 
 
-        Dim Context1 As SkyCadGraphicalElement = CType(Context.List(0), SkyCadGraphicalElement)
+        Dim Context1 As VeltaNoGraphicalElement = CType(Context.List(0), VeltaNoGraphicalElement)
         ' Without construction points there is no geometry to hit.
         If ConstructionPoints.Count = 0 Then Return Nothing
         ' A surface hit applies only to connections that represent a cable.
         If SurfaceTest AndAlso RepresentedCable Is Nothing Then Return Nothing
 
-        Dim Result As SkyCadGraphicalElement = Nothing
+        Dim Result As VeltaNoGraphicalElement = Nothing
 
         ' The end points are tested first only when this connection is the single selection, so
         ' grabbing an end of the selected line wins over hitting the line itself.
-        If Not SurfaceTest AndAlso SelectedObjects IsNot Nothing AndAlso SelectedObjects.Count = 1 AndAlso SelectedObjects.ContainsSkyCadObject(Me) Then
-            For Each ConnP As SkyCadConnectionPoint In ConnectionPoints.List
-                Dim TempContext As New SkyCadDictionary(Context)
+        If Not SurfaceTest AndAlso SelectedObjects IsNot Nothing AndAlso SelectedObjects.Count = 1 AndAlso SelectedObjects.ContainsVeltaNoObject(Me) Then
+            For Each ConnP As VeltaNoConnectionPoint In ConnectionPoints.List
+                Dim TempContext As New VeltaNoDictionary(Context)
                 TempContext.Add(ConnP, "")
                 Result = ConnP.HitTest(TempContext, AbsoluteMousePosition, GraphicalDisplayGraphics, ZoomRatio, SelectedObjects,
                       ConsiderScale, SurfaceTest, SourceScale, ShowEmptyAttributeNames, SourcePosition, MarginOffSet)
@@ -474,8 +474,8 @@ Partial Public Class SkyCadConnection
         End If
 
         'Check the workblocks first
-        For Each WB As SkyCadWorkBlock In ChildrenWorkBlocks.List
-            Dim TempContext As New SkyCadDictionary(Context)
+        For Each WB As VeltaNoWorkBlock In ChildrenWorkBlocks.List
+            Dim TempContext As New VeltaNoDictionary(Context)
             TempContext.Add(WB, "")
 
             ' Child work blocks are always tested as surfaces, whatever SurfaceTest was passed in.
@@ -518,12 +518,12 @@ Partial Public Class SkyCadConnection
     End Function
 
     Private Sub SetDefaultCoordinates()
-        For Each Coord As SkyCadProperty In Position.ExistingProperties.List
+        For Each Coord As VeltaNoProperty In Position.ExistingProperties.List
             If Coord.Name.Trim = "X" Then Coord.ForceValue("0")
             If Coord.Name.Trim = "Y" Then Coord.ForceValue("0")
         Next
 
-        For Each Coord As SkyCadProperty In Point1.ExistingProperties.List
+        For Each Coord As VeltaNoProperty In Point1.ExistingProperties.List
             ' The default connection runs horizontally from (0,0) to (3000,0).
             If Coord.Name.Trim = "X" Then Coord.ForceValue("3000")
             If Coord.Name.Trim = "Y" Then Coord.ForceValue("0")
@@ -535,7 +535,7 @@ Partial Public Class SkyCadConnection
         ' deletes the segment.
         If ShouldUpgrade("1.2.21") AndAlso LoadResolved Then
             If PrimaryLineSegment IsNot Nothing Then
-                Dim Color As SkyCadPropertyDefinition = [Class]("Drawing color", True)
+                Dim Color As VeltaNoPropertyDefinition = [Class]("Drawing color", True)
                 If Color IsNot Nothing Then Color.SetValue(Me, PrimaryLineSegment.Class("Line color", True).GetValue(PrimaryLineSegment, True), True, False)
                 Width = PrimaryLineSegment.LineWidth
                 PrimaryLineSegment.DeleteFromLoad()
@@ -547,14 +547,14 @@ Partial Public Class SkyCadConnection
         ' This step is gated on the root object's version, not on this object's own version.
         If LoadResolved AndAlso RootObject IsNot Nothing AndAlso RootObject.ShouldUpgrade("1.2.167") Then
             If ExistingProperties.ContainsKey("Orthogonal") Then
-                Dim OrthogonalProperty = TryCast(ExistingProperties("Orthogonal", -1), SkyCadProperty)
+                Dim OrthogonalProperty = TryCast(ExistingProperties("Orthogonal", -1), VeltaNoProperty)
                 If OrthogonalProperty IsNot Nothing Then
                     Dim VAlue As String = OrthogonalProperty.GetValue(Me, False)
                     ' The boolean values are mapped to full or none; any other value is left as it
                     ' is.
                     Select Case True
-                        Case VAlue = cstSkyCadTRUE : OrthogonalProperty.SetValue(Me, cstOrthogonalFull, True, False)
-                        Case VAlue = cstSkyCadFALSE : OrthogonalProperty.SetValue(Me, cstOrthogonalNone, True, False)
+                        Case VAlue = cstVeltaNoTRUE : OrthogonalProperty.SetValue(Me, cstOrthogonalFull, True, False)
+                        Case VAlue = cstVeltaNoFALSE : OrthogonalProperty.SetValue(Me, cstOrthogonalNone, True, False)
                     End Select
                 End If
             End If

@@ -5,18 +5,18 @@ Imports WW.Cad.Model
 Imports WW.Cad.Model.Tables
 Imports WW.Cad.Model.Entities
 Imports WW.Math
-Imports SkyCadInterfaces
+Imports VeltaNoInterfaces
 Imports System
 Imports System.Drawing
 Imports System.Drawing.Drawing2D
 Imports System.Drawing.Brush
 Imports System.Drawing.Imaging
 
-Partial Public Class SkyCadConnection
-    Inherits SkyCadGraphicalBlock
-    Implements ISkyCadConnectionPointCarrier
+Partial Public Class VeltaNoConnection
+    Inherits VeltaNoGraphicalBlock
+    Implements IVeltaNoConnectionPointCarrier
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.new(BlankCreationFlag)
     End Sub
 
@@ -24,18 +24,18 @@ Partial Public Class SkyCadConnection
     ''' Creation needs at least one line segment among SubObjects. Otherwise _CreationError is set
     ''' and nothing else happens.
     ''' </summary>
-    Public Sub New(ByVal ParentGraphicalElement As SkyCadGraphicalElement, ByVal SubObjects As System.Collections.Generic.List(Of SkyCadGraphicalObject), _
-                    ByVal ContextGraphicalElement As SkyCadGraphicalElement, Optional ByVal GraphicalBlockClassName As String = "Connection", _
+    Public Sub New(ByVal ParentGraphicalElement As VeltaNoGraphicalElement, ByVal SubObjects As System.Collections.Generic.List(Of VeltaNoGraphicalObject), _
+                    ByVal ContextGraphicalElement As VeltaNoGraphicalElement, Optional ByVal GraphicalBlockClassName As String = "Connection", _
                     Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, _
                     Optional ByVal FromDerivedClass As Boolean = False)
         MyBase.New(ParentGraphicalElement, SubObjects, ContextGraphicalElement, GraphicalBlockClassName, IsSystem, [ReadOnly], True, Nothing)
         If Not AreCreationSubObjectsCompatibleWithConnection(SubObjects) Then
             _CreationError = True
         Else
-            Dim LineSegment As SkyCadLineSegmentObject = PrimaryLineSegment
+            Dim LineSegment As VeltaNoLineSegmentObject = PrimaryLineSegment
             ' The end point is taken from the line segment's Point1 before the segment is deleted
             ' two lines below, so this step must stay ahead of DeleteObject.
-            _CashedPoint1 = New SkyCadConnectionPoint(Me, LineSegment.Point1.RelativeX(1, False), LineSegment.Point1.RelativeY(1, False), True, False, False, True)
+            _CashedPoint1 = New VeltaNoConnectionPoint(Me, LineSegment.Point1.RelativeX(1, False), LineSegment.Point1.RelativeY(1, False), True, False, False, True)
             SetEquipotentialClassAfterCreation("")
             LineSegment.DeleteObject(True, False, True, False)
             ' With FromDerivedClass True, the value-changed event is not raised from here.
@@ -49,15 +49,15 @@ Partial Public Class SkyCadConnection
     ''' Only the first line segment found matters. When none is found, the user is told and creation
     ''' is refused.
     ''' </summary>
-    Private Function AreCreationSubObjectsCompatibleWithConnection(ByVal SubObjects As System.Collections.Generic.List(Of SkyCadGraphicalObject) _
+    Private Function AreCreationSubObjectsCompatibleWithConnection(ByVal SubObjects As System.Collections.Generic.List(Of VeltaNoGraphicalObject) _
                                                                    ) As Boolean
-        Dim LineSegment As SkyCadLineSegmentObject = Nothing
-        For Each SubObject As SkyCadGraphicalObject In SubObjects
-            LineSegment = TryCast(SubObject, SkyCadLineSegmentObject)
+        Dim LineSegment As VeltaNoLineSegmentObject = Nothing
+        For Each SubObject As VeltaNoGraphicalObject In SubObjects
+            LineSegment = TryCast(SubObject, VeltaNoLineSegmentObject)
             If Not LineSegment Is Nothing Then Exit For
         Next
         If LineSegment Is Nothing Then
-            SkyCadGlobalStuff.Session.ShowMessage("One line segment must be used to create a connecton." & vbCrLf & vbCrLf & "Connection creation cancelled.", Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Error)
+            VeltaNoGlobalStuff.Session.ShowMessage("One line segment must be used to create a connecton." & vbCrLf & vbCrLf & "Connection creation cancelled.", Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Error)
             Return False
         End If
         Return True
@@ -66,26 +66,26 @@ Partial Public Class SkyCadConnection
     ''' <summary>
     ''' A default wire is 40 wide, starts at the origin and runs 3000 units to the right.
     ''' </summary>
-    Public Sub New(ByVal Parent As SkyCadObject)
+    Public Sub New(ByVal Parent As VeltaNoObject)
         MyBase.New(Parent, Nothing, Nothing, "Connection", False, False, False, Nothing)
         Me.Width = 40
         Me.SetPosition(New System.Drawing.Point(0, 0), False)
-        _CashedPoint1 = New SkyCadConnectionPoint(Me, 3000, 0, True, False, False, True)
+        _CashedPoint1 = New VeltaNoConnectionPoint(Me, 3000, 0, True, False, False, True)
         DrawingColor = System.Drawing.Color.FromArgb(255, 78, 78, 78)
     End Sub
 
-    Private _CashedPrimaryLineSegment As SkyCadLineSegmentObject
+    Private _CashedPrimaryLineSegment As VeltaNoLineSegmentObject
     ''' <summary>
     ''' Caches the first line-segment child. If there is none, the cache stays Nothing and the
     ''' children are scanned again on every read.
     ''' </summary>
-    Public ReadOnly Property PrimaryLineSegment() As SkyCadLineSegmentObject
+    Public ReadOnly Property PrimaryLineSegment() As VeltaNoLineSegmentObject
         Get
-            Dim ChildGraphicalObject As SkyCadGraphicalObject
+            Dim ChildGraphicalObject As VeltaNoGraphicalObject
             If _CashedPrimaryLineSegment Is Nothing Then
-                For Each ChildGraphicalBaseObject As SkyCadBaseObject In ChildrenGraphicalObjects.List
-                    ChildGraphicalObject = CType(ChildGraphicalBaseObject, SkyCadGraphicalObject)
-                    _CashedPrimaryLineSegment = TryCast(ChildGraphicalObject, SkyCadLineSegmentObject)
+                For Each ChildGraphicalBaseObject As VeltaNoBaseObject In ChildrenGraphicalObjects.List
+                    ChildGraphicalObject = CType(ChildGraphicalBaseObject, VeltaNoGraphicalObject)
+                    _CashedPrimaryLineSegment = TryCast(ChildGraphicalObject, VeltaNoLineSegmentObject)
                     If Not _CashedPrimaryLineSegment Is Nothing Then Exit For
                 Next
             End If
@@ -123,14 +123,14 @@ Partial Public Class SkyCadConnection
     ''' A separate flag is used so that a missing polyline is cached as Nothing as well.
     ''' </summary>
     Private _ArrowPolylineCashed As Boolean = False
-    Private _CashedArrowPolyline As SkyCadPolylineObject
-    Public ReadOnly Property ArrowPolyline() As SkyCadPolylineObject
+    Private _CashedArrowPolyline As VeltaNoPolylineObject
+    Public ReadOnly Property ArrowPolyline() As VeltaNoPolylineObject
         Get
-            Dim ChildGraphicalObject As SkyCadGraphicalObject
+            Dim ChildGraphicalObject As VeltaNoGraphicalObject
             If Not _ArrowPolylineCashed Then
-                For Each ChildGraphicalBaseObject As SkyCadBaseObject In ChildrenGraphicalObjects.List
-                    ChildGraphicalObject = CType(ChildGraphicalBaseObject, SkyCadGraphicalObject)
-                    Dim tempArrowPolyline As SkyCadPolylineObject = TryCast(ChildGraphicalObject, SkyCadPolylineObject)
+                For Each ChildGraphicalBaseObject As VeltaNoBaseObject In ChildrenGraphicalObjects.List
+                    ChildGraphicalObject = CType(ChildGraphicalBaseObject, VeltaNoGraphicalObject)
+                    Dim tempArrowPolyline As VeltaNoPolylineObject = TryCast(ChildGraphicalObject, VeltaNoPolylineObject)
                     If Not tempArrowPolyline Is Nothing Then
                         _CashedArrowPolyline = tempArrowPolyline
                         Exit For
@@ -146,12 +146,12 @@ Partial Public Class SkyCadConnection
     ''' Falls back to the second construction point. With fewer than two points, the result is
     ''' Nothing.
     ''' </summary>
-    Private _CashedPoint1 As SkyCadConstructionPoint
-    Public ReadOnly Property Point1() As SkyCadConstructionPoint
+    Private _CashedPoint1 As VeltaNoConstructionPoint
+    Public ReadOnly Property Point1() As VeltaNoConstructionPoint
         Get
             If _CashedPoint1 Is Nothing Then
                 If ConstructionPoints.Count > 1 Then
-                    _CashedPoint1 = CType(ConstructionPoints.List(1), SkyCadConstructionPoint)
+                    _CashedPoint1 = CType(ConstructionPoints.List(1), VeltaNoConstructionPoint)
                 End If
             End If
             Return _CashedPoint1
@@ -182,7 +182,7 @@ Partial Public Class SkyCadConnection
         End Get
     End Property
 
-    Private _CashedOrthogonalPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CashedOrthogonalPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Private _CashedOrthogonal As OrthogonalModes
     ''' <summary>
     ''' Reads the class "Orthogonal" value. The TRUE and FALSE constants map to Full and None, and
@@ -200,9 +200,9 @@ Partial Public Class SkyCadConnection
                     Return OrthogonalModes.None
                 End If
                 Dim result As String = _CashedOrthogonalPropertyDefinition.GetValue(Me, True)
-                If result = cstSkyCadTRUE Then
+                If result = cstVeltaNoTRUE Then
                     _CashedOrthogonal = OrthogonalModes.Full
-                ElseIf result = cstSkyCadFALSE Then
+                ElseIf result = cstVeltaNoFALSE Then
                     _CashedOrthogonal = OrthogonalModes.None
                 ElseIf result = cstOrthogonalFull Then
                     _CashedOrthogonal = OrthogonalModes.Full
@@ -232,15 +232,15 @@ Partial Public Class SkyCadConnection
         End Set
     End Property
 
-    Private _CashedConnectionPoints As SkyCadDictionary
+    Private _CashedConnectionPoints As VeltaNoDictionary
     ''' <summary>
     ''' The dictionary is keyed by the end points and its values are empty. Position is always
     ''' added; Point1 is added only when it exists. It is built once.
     ''' </summary>
-    Public ReadOnly Property ConnectionPoints() As SkyCadDictionary
+    Public ReadOnly Property ConnectionPoints() As VeltaNoDictionary
         Get
             If _CashedConnectionPoints Is Nothing Then
-                _CashedConnectionPoints = New SkyCadDictionary
+                _CashedConnectionPoints = New VeltaNoDictionary
                 _CashedConnectionPoints.Add(Me.Position, "")
                 If Me.Point1 IsNot Nothing Then
                     _CashedConnectionPoints.Add(Me.Point1, "")
@@ -261,12 +261,12 @@ Partial Public Class SkyCadConnection
     ''' RootGraphicalElement is passed later. After an exception the value is 0, the flag stays
     ''' False, and the next call tries again.
     ''' </summary>
-    Public Overloads ReadOnly Property Orientation(ByVal RootGraphicalElement As SkyCadGraphicalElement, Optional ByVal ReferenceConnectionPoint As SkyCadConnectionPoint = Nothing) As Single
+    Public Overloads ReadOnly Property Orientation(ByVal RootGraphicalElement As VeltaNoGraphicalElement, Optional ByVal ReferenceConnectionPoint As VeltaNoConnectionPoint = Nothing) As Single
         Get
             Try
                 If Not _OrientationCashed Then
                     Dim sourcepoint As New System.Drawing.Point(Me.Position.RoundDisplayedPosition(RootGraphicalElement, True).X + 1000, Me.Position.RoundDisplayedPosition(RootGraphicalElement, True).Y)
-                    _CashedOrientation = SkyCadGraphicalObject.GetAngleBetweenLines(sourcepoint, Me.Position.RoundDisplayedPosition(RootGraphicalElement, True), Me.Point1.RoundDisplayedPosition(RootGraphicalElement, True), False)
+                    _CashedOrientation = VeltaNoGraphicalObject.GetAngleBetweenLines(sourcepoint, Me.Position.RoundDisplayedPosition(RootGraphicalElement, True), Me.Point1.RoundDisplayedPosition(RootGraphicalElement, True), False)
                     _OrientationCashed = True
                 End If
             Catch ex As Exception
@@ -286,19 +286,19 @@ Partial Public Class SkyCadConnection
     End Property
 
     Private _ConnectionTextCashed As Boolean = False
-    Private _CashedConnectionText As SkyCadTextObject
+    Private _CashedConnectionText As VeltaNoTextObject
     ''' <summary>
     ''' The first text child not named "Wire text". That name is what separates this text from
     ''' WireText.
     ''' </summary>
-    Public ReadOnly Property ConnectionText() As SkyCadTextObject
+    Public ReadOnly Property ConnectionText() As VeltaNoTextObject
         Get
-            Dim ChildGraphicalElement As SkyCadGraphicalElement
+            Dim ChildGraphicalElement As VeltaNoGraphicalElement
             If Not _ConnectionTextCashed Then
                 _CashedConnectionText = Nothing
-                For Each ChildGraphicalBaseElement As SkyCadBaseObject In ChildrenGraphicalElements.List
-                    ChildGraphicalElement = CType(ChildGraphicalBaseElement, SkyCadGraphicalElement)
-                    Dim tempConnectionText As SkyCadTextObject = TryCast(ChildGraphicalElement, SkyCadTextObject)
+                For Each ChildGraphicalBaseElement As VeltaNoBaseObject In ChildrenGraphicalElements.List
+                    ChildGraphicalElement = CType(ChildGraphicalBaseElement, VeltaNoGraphicalElement)
+                    Dim tempConnectionText As VeltaNoTextObject = TryCast(ChildGraphicalElement, VeltaNoTextObject)
                     If Not tempConnectionText Is Nothing Then
                         If tempConnectionText.Name(True) <> "Wire text" Then
                             _CashedConnectionText = tempConnectionText
@@ -312,7 +312,7 @@ Partial Public Class SkyCadConnection
         End Get
     End Property
 
-    Private _CashedConnectionTextPositionPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CashedConnectionTextPositionPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Private _CashedConnectionTextPosition As System.Drawing.Point
     ''' <summary>
     ''' Places the connection text at a percentage of the way from Position to Point1, then shifts
@@ -347,19 +347,19 @@ Partial Public Class SkyCadConnection
     End Property
 
     Private _WireTextCashed As Boolean = False
-    Private _CashedWireText As SkyCadTextObject
+    Private _CashedWireText As VeltaNoTextObject
     ''' <summary>
     ''' Returns the child text named "Wire text". When there is none but a connection text exists, a
     ''' wire text is created from the connection text.
     ''' </summary>
-    Public ReadOnly Property WireText() As SkyCadTextObject
+    Public ReadOnly Property WireText() As VeltaNoTextObject
         Get
-            Dim ChildGraphicalElement As SkyCadGraphicalElement
+            Dim ChildGraphicalElement As VeltaNoGraphicalElement
             If Not _WireTextCashed Then
                 _CashedWireText = Nothing
-                For Each ChildGraphicalBaseElement As SkyCadBaseObject In ChildrenGraphicalElements.List
-                    ChildGraphicalElement = CType(ChildGraphicalBaseElement, SkyCadGraphicalElement)
-                    Dim tempWireText As SkyCadTextObject = TryCast(ChildGraphicalElement, SkyCadTextObject)
+                For Each ChildGraphicalBaseElement As VeltaNoBaseObject In ChildrenGraphicalElements.List
+                    ChildGraphicalElement = CType(ChildGraphicalBaseElement, VeltaNoGraphicalElement)
+                    Dim tempWireText As VeltaNoTextObject = TryCast(ChildGraphicalElement, VeltaNoTextObject)
                     If Not tempWireText Is Nothing Then
                         If tempWireText.Name(True) = "Wire text" Then
                             _CashedWireText = tempWireText
@@ -368,10 +368,10 @@ Partial Public Class SkyCadConnection
                     End If
                 Next
                 If _CashedWireText Is Nothing AndAlso Not Me.ConnectionText Is Nothing Then
-                    _CashedWireText = New SkyCadTextObject(Me, Me.ConnectionText)
+                    _CashedWireText = New VeltaNoTextObject(Me, Me.ConnectionText)
                     _CashedWireText.Name(True) = "Wire text"
                     _CashedWireText.Value(True) = "<r:Parent.GetCableIndicatorWire.Number/Color>"
-                    _CashedWireText.Alignment = SkyCadTextObject.TextAlignments.Left
+                    _CashedWireText.Alignment = VeltaNoTextObject.TextAlignments.Left
                     Me.ResetCashedValues(False, Nothing)
                 End If
                 ' This flag is set only after ResetCashedValues has run, so the lookup ends up
@@ -382,7 +382,7 @@ Partial Public Class SkyCadConnection
         End Get
     End Property
 
-    Private _CashedireTextPositionPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CashedireTextPositionPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Private _CashedWireTextPosition As System.Drawing.Point
     ''' <summary>
     ''' Uses the same percentage rule as the connection text, with no offset across the wire.
@@ -457,7 +457,7 @@ Partial Public Class SkyCadConnection
         Get
             If Not _ConnectionAngleCashed Then
                 Dim RefPoint = New System.Drawing.Point(1000, 0)
-                _CashedConnectionAngle = SkyCadGraphicalObject.GetAngleBetweenLines(RefPoint, New System.Drawing.Point(0, 0), Me.Point1.StoredPosition, False)
+                _CashedConnectionAngle = VeltaNoGraphicalObject.GetAngleBetweenLines(RefPoint, New System.Drawing.Point(0, 0), Me.Point1.StoredPosition, False)
                 If Not AbsoluteAngle Then
                     If _CashedConnectionAngle >= 180 Then
                         _CashedConnectionAngle -= 180
@@ -488,7 +488,7 @@ Partial Public Class SkyCadConnection
         End Get
     End Property
 
-    Private _CashedConnectionDotSizePropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CashedConnectionDotSizePropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Private _CashedConnectionDotSize As Integer
     ''' <summary>
     ''' The setter clears the cached definition so the next read picks up the new value.
@@ -502,27 +502,27 @@ Partial Public Class SkyCadConnection
             Return _CashedConnectionDotSize
         End Get
         Set(ByVal Value As Integer)
-            Dim propertyDefinition As SkyCadPropertyDefinition = Me.Class("Connection dot size", True)
+            Dim propertyDefinition As VeltaNoPropertyDefinition = Me.Class("Connection dot size", True)
             propertyDefinition.SetValue(Me, Value.ToString, True, False)
             _CashedConnectionDotSizePropertyDefinition = Nothing
         End Set
     End Property
 
     Private _AssociatedEquipotentialCashed As Boolean = False
-    Private _CashedAssociatedEquipotential As SkyCadEquipotential
+    Private _CashedAssociatedEquipotential As VeltaNoEquipotential
     ''' <summary>
     ''' The first equipotential linked FROM this connection through "ImplementedBy". Nothing is
     ''' cached as well.
     ''' </summary>
-    Public Property AssociatedEquipotential() As SkyCadEquipotential
+    Public Property AssociatedEquipotential() As VeltaNoEquipotential
         Get
-            Dim AssociatedEquipotentialLinks As System.Collections.Generic.List(Of SkyCadObject)
+            Dim AssociatedEquipotentialLinks As System.Collections.Generic.List(Of VeltaNoObject)
             If Not _AssociatedEquipotentialCashed Then
                 _CashedAssociatedEquipotential = Nothing
-                AssociatedEquipotentialLinks = Me.GetLinkedObjects(SkyCadRelationalLink.LinkDirections.FROM, "ImplementedBy")
+                AssociatedEquipotentialLinks = Me.GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.FROM, "ImplementedBy")
                 If AssociatedEquipotentialLinks.Count > 0 Then
-                    For Each ImplementedByLinkedObject As SkyCadObject In AssociatedEquipotentialLinks
-                        Dim tempEquipotential As SkyCadEquipotential = TryCast(ImplementedByLinkedObject, SkyCadEquipotential)
+                    For Each ImplementedByLinkedObject As VeltaNoObject In AssociatedEquipotentialLinks
+                        Dim tempEquipotential As VeltaNoEquipotential = TryCast(ImplementedByLinkedObject, VeltaNoEquipotential)
                         If Not tempEquipotential Is Nothing Then
                             _CashedAssociatedEquipotential = tempEquipotential
                             Exit For
@@ -533,35 +533,35 @@ Partial Public Class SkyCadConnection
             End If
             Return _CashedAssociatedEquipotential
         End Get
-        Set(ByVal Value As SkyCadEquipotential)
+        Set(ByVal Value As VeltaNoEquipotential)
             ' Setting Nothing removes the current link. Setting a value unlinks the current
             ' equipotential and then links the new one.
             If Not Value Is AssociatedEquipotential Then
                 Select Case Value Is Nothing
                     Case True
                         If Not Me.AssociatedEquipotential Is Nothing Then
-                            Me.UnlinkFrom(Me.AssociatedEquipotential, SkyCadRelationalLink.LinkDirections.NONE, "", True)
+                            Me.UnlinkFrom(Me.AssociatedEquipotential, VeltaNoRelationalLink.LinkDirections.NONE, "", True)
                         End If
                     Case False
-                        Me.UnlinkFrom(Me.AssociatedEquipotential, SkyCadRelationalLink.LinkDirections.NONE, "", True)
+                        Me.UnlinkFrom(Me.AssociatedEquipotential, VeltaNoRelationalLink.LinkDirections.NONE, "", True)
                         Me.LinkWith(Value, "ImplementedBy", Nothing, True)
                 End Select
             End If
         End Set
     End Property
 
-    Private _CashedAssociatedNetBranches As SkyCadDictionary = Nothing
+    Private _CashedAssociatedNetBranches As VeltaNoDictionary = Nothing
     ''' <summary>
     ''' Every net branch reached through the same "ImplementedBy" links. Non-branch objects are
     ''' skipped.
     ''' </summary>
-    Public ReadOnly Property AssociatedNetBranches() As SkyCadDictionary
+    Public ReadOnly Property AssociatedNetBranches() As VeltaNoDictionary
         Get
             If _CashedAssociatedNetBranches Is Nothing Then
-                _CashedAssociatedNetBranches = New SkyCadDictionary
-                Dim ConnectionLinks As System.Collections.Generic.List(Of SkyCadObject) = Me.GetLinkedObjects(SkyCadRelationalLink.LinkDirections.FROM, "ImplementedBy")
-                For Each ConnectionLink As SkyCadObject In ConnectionLinks
-                    Dim NetBranch As SkyCadNetBranch = TryCast(ConnectionLink, SkyCadNetBranch)
+                _CashedAssociatedNetBranches = New VeltaNoDictionary
+                Dim ConnectionLinks As System.Collections.Generic.List(Of VeltaNoObject) = Me.GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.FROM, "ImplementedBy")
+                For Each ConnectionLink As VeltaNoObject In ConnectionLinks
+                    Dim NetBranch As VeltaNoNetBranch = TryCast(ConnectionLink, VeltaNoNetBranch)
                     If Not NetBranch Is Nothing Then
                         _CashedAssociatedNetBranches.Add(NetBranch, "")
                     End If
@@ -571,20 +571,20 @@ Partial Public Class SkyCadConnection
         End Get
     End Property
 
-    Private WithEvents _CashedEquipotentialClassPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private WithEvents _CashedEquipotentialClassPropertyDefinition As VeltaNoPropertyDefinition = Nothing
 
-    Private _CashedEquipotentialClass As SkyCadClass
-    Public Property EquipotentialClass() As SkyCadClass
+    Private _CashedEquipotentialClass As VeltaNoClass
+    Public Property EquipotentialClass() As VeltaNoClass
         Get
             ' Resolution is repeated on every read while the class path does not resolve to a
-            ' SkyCadClass.
+            ' VeltaNoClass.
             If _CashedEquipotentialClassPropertyDefinition Is Nothing Or _CashedEquipotentialClass Is Nothing Then
                 _CashedEquipotentialClassPropertyDefinition = Me.Class("Net class", True)
-                _CashedEquipotentialClass = TryCast(Session.GetObjectByHierarchicalPath(_CashedEquipotentialClassPropertyDefinition.GetValue(Me, True)), SkyCadClass)
+                _CashedEquipotentialClass = TryCast(Session.GetObjectByHierarchicalPath(_CashedEquipotentialClassPropertyDefinition.GetValue(Me, True)), VeltaNoClass)
             End If
             Return _CashedEquipotentialClass
         End Get
-        Set(ByVal Value As SkyCadClass)
+        Set(ByVal Value As VeltaNoClass)
             ' Nothing is stored as an empty path. The cache is cleared so the next read resolves
             ' again.
             If Value Is _CashedEquipotentialClass Then Exit Property
@@ -599,18 +599,18 @@ Partial Public Class SkyCadConnection
         End Set
     End Property
 
-    Private WithEvents _CashedNetBranchClassPropertyDefinition As SkyCadPropertyDefinition = Nothing
-    Private _CashedNetBranchClass As SkyCadClass
+    Private WithEvents _CashedNetBranchClassPropertyDefinition As VeltaNoPropertyDefinition = Nothing
+    Private _CashedNetBranchClass As VeltaNoClass
 
-    Public Property NetBranchClass() As SkyCadClass
+    Public Property NetBranchClass() As VeltaNoClass
         Get
             If _CashedNetBranchClassPropertyDefinition Is Nothing Or _CashedNetBranchClass Is Nothing Then
                 _CashedNetBranchClassPropertyDefinition = Me.Class("Net branch class", True)
-                _CashedNetBranchClass = TryCast(Session.GetObjectByHierarchicalPath(_CashedNetBranchClassPropertyDefinition.GetValue(Me, True)), SkyCadClass)
+                _CashedNetBranchClass = TryCast(Session.GetObjectByHierarchicalPath(_CashedNetBranchClassPropertyDefinition.GetValue(Me, True)), VeltaNoClass)
             End If
             Return _CashedNetBranchClass
         End Get
-        Set(ByVal Value As SkyCadClass)
+        Set(ByVal Value As VeltaNoClass)
             If Value Is _CashedNetBranchClass Then Exit Property
             Select Case Value Is Nothing
                 Case True
@@ -626,13 +626,13 @@ Partial Public Class SkyCadConnection
     ''' <summary>
     ''' Not cached; the path is resolved on each read.
     ''' </summary>
-    Public ReadOnly Property WorkObjectClass() As SkyCadClass
+    Public ReadOnly Property WorkObjectClass() As VeltaNoClass
         Get
-            Return TryCast(Session.GetObjectByHierarchicalPath(Me.Class("Work object class", True).GetValue(Me, True)), SkyCadClass)
+            Return TryCast(Session.GetObjectByHierarchicalPath(Me.Class("Work object class", True).GetValue(Me, True)), VeltaNoClass)
         End Get
     End Property
 
-    Public ReadOnly Property MostTopLeftPoint() As SkyCadConstructionPoint
+    Public ReadOnly Property MostTopLeftPoint() As VeltaNoConstructionPoint
         Get
             If Me.Position.Index(Me.TopLevelParentGraphicalElement) < Me.Point1.Index(Me.TopLevelParentGraphicalElement) Then
                 Return Me.Position
@@ -646,7 +646,7 @@ Partial Public Class SkyCadConnection
     ''' For a vertical wire, the sign of Y decides; otherwise the sign of X decides. Point1 is
     ''' returned only on the positive side, so a Point1 at the origin yields Position.
     ''' </summary>
-    Public ReadOnly Property MostTopRightPoint() As SkyCadConstructionPoint
+    Public ReadOnly Property MostTopRightPoint() As VeltaNoConstructionPoint
         Get
             Select Case True
                 Case Me.Point1.StoredPosition.X = 0
@@ -674,7 +674,7 @@ Partial Public Class SkyCadConnection
     ''' <summary>
     ''' The region comes from the RootGraphicalElement of the first call.
     ''' </summary>
-    Public ReadOnly Property SelectionArea(ByVal RootGraphicalElement As SkyCadGraphicalElement) As System.Drawing.Drawing2D.GraphicsPath
+    Public ReadOnly Property SelectionArea(ByVal RootGraphicalElement As VeltaNoGraphicalElement) As System.Drawing.Drawing2D.GraphicsPath
         Get
             If _CashedSelectionArea Is Nothing Then
                 _CashedSelectionArea = GetConnectionRegion(RootGraphicalElement)
@@ -683,7 +683,7 @@ Partial Public Class SkyCadConnection
         End Get
     End Property
 
-    Public ReadOnly Property Overlaps(ByVal SourcePoint As System.Drawing.Point, ByVal RootGraphicalElement As SkyCadGraphicalElement) As Boolean
+    Public ReadOnly Property Overlaps(ByVal SourcePoint As System.Drawing.Point, ByVal RootGraphicalElement As VeltaNoGraphicalElement) As Boolean
         Get
             If Me.SelectionArea(RootGraphicalElement).IsVisible(SourcePoint) Then
                 Return True
@@ -722,7 +722,7 @@ Partial Public Class SkyCadConnection
         End Get
     End Property
 
-    Private _CashedHideConnectionNumberPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CashedHideConnectionNumberPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Private _CashedHideConnectionNumber As Boolean
 
     ''' <summary>
@@ -738,7 +738,7 @@ Partial Public Class SkyCadConnection
                     _CashedHideConnectionNumber = True
                 Else
                     Select Case CType(_CashedHideConnectionNumberPropertyDefinition.GetValue(Me, True), String)
-                        Case Is = cstSkyCadTRUE
+                        Case Is = cstVeltaNoTRUE
                             _CashedHideConnectionNumber = True
                         Case Else
                             _CashedHideConnectionNumber = False
@@ -756,7 +756,7 @@ Partial Public Class SkyCadConnection
             If Not _CashedHideConnectionNumber Then
                 If Not Me.ConnectionText Is Nothing Then
                     If Me.ConnectionText.Displayed Then
-                        If SkyCadGlobalStuff.DrawForPrint Then
+                        If VeltaNoGlobalStuff.DrawForPrint Then
                             Return Not Me.ConnectionText.Printable
                         End If
                     End If
@@ -768,9 +768,9 @@ Partial Public Class SkyCadConnection
         Set(ByVal Value As Boolean)
             Select Case Value
                 Case True
-                    Me.Class("Hide number", True).SetValue(Me, cstSkyCadTRUE, True, False)
+                    Me.Class("Hide number", True).SetValue(Me, cstVeltaNoTRUE, True, False)
                 Case False
-                    Me.Class("Hide number", True).SetValue(Me, cstSkyCadFALSE, True, False)
+                    Me.Class("Hide number", True).SetValue(Me, cstVeltaNoFALSE, True, False)
             End Select
             ' Clearing the definition forces the next read to evaluate the rules again.
             _CashedHideConnectionNumberPropertyDefinition = Nothing

@@ -2,7 +2,7 @@ Imports System.Drawing
 Imports System.Drawing.Drawing2D
 Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
-Imports SkyCadInterfaces
+Imports VeltaNoInterfaces
 
 ''' <summary>
 ''' A connection point on a wire, a component block, an OPR, a cable indicator or a harness block.
@@ -10,18 +10,18 @@ Imports SkyCadInterfaces
 ''' points sharing one position under a common Index key, and points under the same key are
 ''' treated as joined.
 ''' </summary>
-Public Class SkyCadConnectionPoint
-  Inherits SkyCadConstructionPoint
+Public Class VeltaNoConnectionPoint
+  Inherits VeltaNoConstructionPoint
 
 #Region "VSTOOLS"
-  Public Sub New(ByVal BlankCreationFlag As SkyCadObject.SkyCadBlankObjectCreationFlag)
+  Public Sub New(ByVal BlankCreationFlag As VeltaNoObject.VeltaNoBlankObjectCreationFlag)
     MyBase.New(BlankCreationFlag)
   End Sub
 #End Region
 
 #Region "CreationStuff"
   Public Sub New(
-                 ByVal Parent As SkyCadObject,
+                 ByVal Parent As VeltaNoObject,
                  Optional ByVal X As Integer = 0,
                  Optional ByVal Y As Integer = 0,
                  Optional ByVal IsSystem As Boolean = False,
@@ -159,14 +159,14 @@ Public Class SkyCadConnectionPoint
   Private _CashedConnectionDot As GraphicsPath
   Private _CashedConnectionDotBrush As SolidBrush
   ''' <summary>
-  ''' The dot is built only when the parent is a SkyCadConnection. For any other parent the flag
+  ''' The dot is built only when the parent is a VeltaNoConnection. For any other parent the flag
   ''' stays False, the lookup repeats on each call, and Nothing is returned unless a dot was built
   ''' earlier.
   ''' </summary>
   Private ReadOnly Property ConnectionDot As GraphicsPath
     Get
       If _ConnectionDotCashed = False Then
-        Dim _Connection As SkyCadConnection = (TryCast(Parent, SkyCadConnection))
+        Dim _Connection As VeltaNoConnection = (TryCast(Parent, VeltaNoConnection))
         If _Connection IsNot Nothing Then
           If _CashedConnectionDot IsNot Nothing Then _CashedConnectionDot.Dispose()
           If _CashedConnectionDotBrush IsNot Nothing Then _CashedConnectionDotBrush.Dispose()
@@ -222,25 +222,25 @@ Public Class SkyCadConnectionPoint
 
 #Region "PropertiesToMap"
   Private _PropertiesToMapCashed As Boolean = False
-  Private _CashedPropertiesToMap As List(Of ISkyCadValueHolder)
+  Private _CashedPropertiesToMap As List(Of IVeltaNoValueHolder)
   ''' <summary>
   ''' Property names come from the class setting and are separated by semicolons. Names are used
   ''' as split, without trimming, so "A;B" looks up "A" and "B". Names with no matching definition
   ''' are skipped. An empty or missing setting yields an empty list, never Nothing.
   ''' </summary>
-  Public ReadOnly Property PropertiesToMap As List(Of ISkyCadValueHolder)
+  Public ReadOnly Property PropertiesToMap As List(Of IVeltaNoValueHolder)
     Get
       If _PropertiesToMapCashed = False Then
-        _CashedPropertiesToMap = New List(Of ISkyCadValueHolder)
-        Dim PropertiesToMapSetting As SkyCadSetting = [Class].GetSettingByName("Properties to map")
+        _CashedPropertiesToMap = New List(Of IVeltaNoValueHolder)
+        Dim PropertiesToMapSetting As VeltaNoSetting = [Class].GetSettingByName("Properties to map")
         If PropertiesToMapSetting IsNot Nothing Then
           Dim PropertiesToMapSettingValue As String = PropertiesToMapSetting(True)
           If PropertiesToMapSettingValue.Trim <> "" Then
             Dim _Properties As String() = PropertiesToMapSettingValue.Split(";"c)
             For Each Prop As String In _Properties
-              Dim PropertyDef As SkyCadPropertyDefinition = [Class](Prop)
+              Dim PropertyDef As VeltaNoPropertyDefinition = [Class](Prop)
               If PropertyDef IsNot Nothing Then
-                _CashedPropertiesToMap.Add(DirectCast(PropertyDef, ISkyCadValueHolder))
+                _CashedPropertiesToMap.Add(DirectCast(PropertyDef, IVeltaNoValueHolder))
               End If
             Next
           End If
@@ -253,29 +253,29 @@ Public Class SkyCadConnectionPoint
 #End Region
 
 #Region "Represented Work Object"
-  Private _RepresentedConnectionPort As SkyCadConnectionPort
+  Private _RepresentedConnectionPort As VeltaNoConnectionPort
   ''' <summary>
   ''' The port comes from the first FROM link named "Represents". If that link is missing or does
   ''' not point to a port, the field stays Nothing and the lookup repeats on each read.
   ''' </summary>
-  Public Property RepresentedConnectionPort As SkyCadConnectionPort
+  Public Property RepresentedConnectionPort As VeltaNoConnectionPort
     Get
       If _RepresentedConnectionPort Is Nothing Then
-        Dim _LinkedObjects As List(Of SkyCadObject) = GetLinkedObjects(SkyCadRelationalLink.LinkDirections.FROM, "Represents")
+        Dim _LinkedObjects As List(Of VeltaNoObject) = GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.FROM, "Represents")
         If _LinkedObjects.Count > 0 Then
-          _RepresentedConnectionPort = TryCast(_LinkedObjects(0), SkyCadConnectionPort)
+          _RepresentedConnectionPort = TryCast(_LinkedObjects(0), VeltaNoConnectionPort)
         End If
       End If
       Return _RepresentedConnectionPort
     End Get
-    Set(value As SkyCadConnectionPort)
+    Set(value As VeltaNoConnectionPort)
       Select Case True
         ' Comparing against the getter may resolve the link first.
         Case value Is RepresentedConnectionPort
           'Nothing to do
         Case value Is Nothing
-          Dim Links As SkyCadDictionary = GetLinksWithObject(RepresentedConnectionPort)
-          For Each Link As SkyCadRelationalLink In Links.List
+          Dim Links As VeltaNoDictionary = GetLinksWithObject(RepresentedConnectionPort)
+          For Each Link As VeltaNoRelationalLink In Links.List
             Link.DeleteObject()
           Next
         ' The setter never updates the cached field. It is refreshed by ResetCashedValues or
@@ -289,17 +289,17 @@ Public Class SkyCadConnectionPoint
 
 #Region "Associated ConnectionPointGroup"
   Private _AssociatedConnectionPointGroupCashed As Boolean = False
-  Private _CashedAssociatedConnectionPointGroup As SkyCadConnectionPointGroup
+  Private _CashedAssociatedConnectionPointGroup As VeltaNoConnectionPointGroup
   ''' <summary>
   ''' Unlike the represented port, the group is cached even when none is found. The link-cache
   ''' overrides re-arm it.
   ''' </summary>
-  Public ReadOnly Property AssociatedConnectionPointGroup As SkyCadConnectionPointGroup
+  Public ReadOnly Property AssociatedConnectionPointGroup As VeltaNoConnectionPointGroup
     Get
       If _AssociatedConnectionPointGroupCashed = False Then
-        Dim _LinkedObjects As List(Of SkyCadObject) = GetLinkedObjects(SkyCadRelationalLink.LinkDirections.FROM, "GroupedIn")
+        Dim _LinkedObjects As List(Of VeltaNoObject) = GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.FROM, "GroupedIn")
         If _LinkedObjects.Count > 0 Then
-          _CashedAssociatedConnectionPointGroup = TryCast(_LinkedObjects(0), SkyCadConnectionPointGroup)
+          _CashedAssociatedConnectionPointGroup = TryCast(_LinkedObjects(0), VeltaNoConnectionPointGroup)
         End If
         _AssociatedConnectionPointGroupCashed = True
       End If
@@ -309,19 +309,19 @@ Public Class SkyCadConnectionPoint
 #End Region
 
 #Region "Parent stuff"
-  Private _CashedParentWorkBlock As SkyCadWorkBlock
+  Private _CashedParentWorkBlock As VeltaNoWorkBlock
   ''' <summary>
   ''' Climbs the ParentWorkObject chain until a parent is a work block. It stops at the root
   ''' object or at the end of the chain. A Nothing result is not cached, so the walk repeats on
   ''' each call.
   ''' </summary>
-  Public Overridable ReadOnly Property ParentWorkBlock As SkyCadWorkBlock
+  Public Overridable ReadOnly Property ParentWorkBlock As VeltaNoWorkBlock
     Get
       If _CashedParentWorkBlock Is Nothing Then
-        Dim CurrentParent As SkyCadWorkObject = Me
-        Dim _ParentWorkBlock As SkyCadWorkBlock
+        Dim CurrentParent As VeltaNoWorkObject = Me
+        Dim _ParentWorkBlock As VeltaNoWorkBlock
         Do While CurrentParent IsNot Nothing
-          _ParentWorkBlock = TryCast(CurrentParent.Parent(False), SkyCadWorkBlock)
+          _ParentWorkBlock = TryCast(CurrentParent.Parent(False), VeltaNoWorkBlock)
           Select Case True
             Case _ParentWorkBlock IsNot Nothing
               _CashedParentWorkBlock = _ParentWorkBlock
@@ -340,21 +340,21 @@ Public Class SkyCadConnectionPoint
     End Get
   End Property
   '~~~
-  Public ReadOnly Property ParentGraphicalLug As SkyCadGraphicalLug
+  Public ReadOnly Property ParentGraphicalLug As VeltaNoGraphicalLug
     Get
-      Return TryCast(CType(Me, SkyCadObject).Parent, SkyCadGraphicalLug)
+      Return TryCast(CType(Me, VeltaNoObject).Parent, VeltaNoGraphicalLug)
     End Get
   End Property
   '~~~
-  Public ReadOnly Property ParentConnectionPointCarrier As ISkyCadConnectionPointCarrier
+  Public ReadOnly Property ParentConnectionPointCarrier As IVeltaNoConnectionPointCarrier
     Get
-      Return TryCast(CType(Me, SkyCadObject).Parent, ISkyCadConnectionPointCarrier)
+      Return TryCast(CType(Me, VeltaNoObject).Parent, IVeltaNoConnectionPointCarrier)
     End Get
   End Property
   '~~~
-  Public ReadOnly Property ParentConnectionPointBlock As SkyCadConnectionPointBlock
+  Public ReadOnly Property ParentConnectionPointBlock As VeltaNoConnectionPointBlock
     Get
-      Return TryCast(CType(Me, SkyCadObject).Parent, SkyCadConnectionPointBlock)
+      Return TryCast(CType(Me, VeltaNoObject).Parent, VeltaNoConnectionPointBlock)
     End Get
   End Property
 #End Region
@@ -371,32 +371,32 @@ Public Class SkyCadConnectionPoint
     End Set
   End Property
   'Distinct parent OPR
-  Public ReadOnly Property ParentOPR As SkyCadOPR
+  Public ReadOnly Property ParentOPR As VeltaNoOPR
     Get
-      Return TryCast(DirectCast(Me, SkyCadObject).Parent, SkyCadOPR)
+      Return TryCast(DirectCast(Me, VeltaNoObject).Parent, VeltaNoOPR)
     End Get
   End Property
   '~~~
-  Public ReadOnly Property ParentHarnessBlock As SkyCadHarnessBlock
+  Public ReadOnly Property ParentHarnessBlock As VeltaNoHarnessBlock
     Get
-      Return TryCast(CType(Me, SkyCadObject).Parent, SkyCadHarnessBlock)
+      Return TryCast(CType(Me, VeltaNoObject).Parent, VeltaNoHarnessBlock)
     End Get
   End Property
 #End Region
 
 #Region "AssociatedOrientedConnection"
-  Private _CashedOrientedConnection As SkyCadOrientedConnection
+  Private _CashedOrientedConnection As VeltaNoOrientedConnection
   Private _OrientedConnectionCashed As Boolean = False
   ''' <summary>
   ''' Takes the first linked oriented connection and caches the result even when it is Nothing.
   ''' Both cache resets clear it.
   ''' </summary>
-  Public ReadOnly Property OrientedConnection As SkyCadOrientedConnection
+  Public ReadOnly Property OrientedConnection As VeltaNoOrientedConnection
     Get
       If _OrientedConnectionCashed = False Then
         _CashedOrientedConnection = Nothing
-        For Each _LinkedObject As SkyCadObject In LinkedObjects().List
-          _CashedOrientedConnection = TryCast(_LinkedObject, SkyCadOrientedConnection)
+        For Each _LinkedObject As VeltaNoObject In LinkedObjects().List
+          _CashedOrientedConnection = TryCast(_LinkedObject, VeltaNoOrientedConnection)
           If _CashedOrientedConnection IsNot Nothing Then
             Exit For
           End If
@@ -413,14 +413,14 @@ Public Class SkyCadConnectionPoint
   ''' Returns the first equipotential found among the wire points at this position, in list order.
   ''' It returns Nothing when the position has no entry in the map.
   ''' </summary>
-  Public ReadOnly Property AssociatedNet As SkyCadEquipotential
+  Public ReadOnly Property AssociatedNet As VeltaNoEquipotential
     Get
-      Dim Result As SkyCadEquipotential = Nothing
+      Dim Result As VeltaNoEquipotential = Nothing
       If TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(Index(TopLevelParentGraphicalObject)) = False Then
         Return Nothing
       End If
-      Dim CpPos As SkyCadDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalObject))
-      For Each CnPt As SkyCadConnectionPoint In CpPos.List
+      Dim CpPos As VeltaNoDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalObject))
+      For Each CnPt As VeltaNoConnectionPoint In CpPos.List
         If CnPt.ParentConnectionObject IsNot Nothing Then
           If CnPt.ParentConnectionObject.AssociatedEquipotential IsNot Nothing Then
             Result = CnPt.ParentConnectionObject.AssociatedEquipotential
@@ -435,16 +435,16 @@ Public Class SkyCadConnectionPoint
 
 #Region "AllowAutoconnect"
   Private _CashedAllowAutoconnect As Boolean
-  Private _CashedAllowAutoconnectPropertyDefinition As SkyCadPropertyDefinition = Nothing
+  Private _CashedAllowAutoconnectPropertyDefinition As VeltaNoPropertyDefinition = Nothing
   Public Property AllowAutoconnect As Boolean
     Get
-      ' The class must define "Allow autoconnect". Only a stored value equal to cstSkyCadTRUE is
+      ' The class must define "Allow autoconnect". Only a stored value equal to cstVeltaNoTRUE is
       ' True, and an empty value is False. The setter clears the definition so the next read
       ' fetches the stored value again.
       If _CashedAllowAutoconnectPropertyDefinition Is Nothing Then
         _CashedAllowAutoconnectPropertyDefinition = [Class]("Allow autoconnect")
         Dim AllowAutoconnectValue As String = _CashedAllowAutoconnectPropertyDefinition.GetValue(Me)
-        If AllowAutoconnectValue = cstSkyCadTRUE Then
+        If AllowAutoconnectValue = cstVeltaNoTRUE Then
           _CashedAllowAutoconnect = True
         Else
           _CashedAllowAutoconnect = False
@@ -455,9 +455,9 @@ Public Class SkyCadConnectionPoint
     Set(value As Boolean)
       Select Case value
         Case True
-          [Class]("Allow autoconnect").SetValue(Me, cstSkyCadTRUE, True)
+          [Class]("Allow autoconnect").SetValue(Me, cstVeltaNoTRUE, True)
         Case Else
-          [Class]("Allow autoconnect").SetValue(Me, cstSkyCadFALSE, True)
+          [Class]("Allow autoconnect").SetValue(Me, cstVeltaNoFALSE, True)
       End Select
       _CashedAllowAutoconnectPropertyDefinition = Nothing
     End Set
@@ -466,7 +466,7 @@ Public Class SkyCadConnectionPoint
 
 #Region "DefaultLabel"
   Private _CashedDefaultLabel As String = ""
-  Private _CashedDefaultLabelPropertyDefinition As SkyCadPropertyDefinition = Nothing
+  Private _CashedDefaultLabelPropertyDefinition As VeltaNoPropertyDefinition = Nothing
   Public Property DefaultLabel As String
     Get
       If _CashedDefaultLabelPropertyDefinition Is Nothing Then
@@ -495,8 +495,8 @@ Public Class SkyCadConnectionPoint
       If TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(Index(TopLevelParentGraphicalObject)) = False Then
         Return False
       End If
-      Dim CpPos As SkyCadDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalObject))
-      For Each CnPt As SkyCadConnectionPoint In CpPos.List
+      Dim CpPos As VeltaNoDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalObject))
+      For Each CnPt As VeltaNoConnectionPoint In CpPos.List
         If Not CnPt.Parent Is Me.Parent Then
           If CnPt.ParentConnectionObject IsNot Nothing Then
             Return True
@@ -509,23 +509,23 @@ Public Class SkyCadConnectionPoint
 #End Region
 
 #Region "AssociatedNumberingFormat"
-  Private _CashedAssociatedNumberingFormatPropertyDefinition As SkyCadPropertyDefinition = Nothing
-  Private _CashedAssociatedNumberingFormat As SkyCadNumberingFormat
-  Public Property AssociatedNumberingFormat As SkyCadNumberingFormat
+  Private _CashedAssociatedNumberingFormatPropertyDefinition As VeltaNoPropertyDefinition = Nothing
+  Private _CashedAssociatedNumberingFormat As VeltaNoNumberingFormat
+  Public Property AssociatedNumberingFormat As VeltaNoNumberingFormat
     Get
       ' The format is resolved from a hierarchical path string. Any exception during the lookup
       ' caches Nothing until the definition is reset.
       If _CashedAssociatedNumberingFormatPropertyDefinition Is Nothing Then
         _CashedAssociatedNumberingFormatPropertyDefinition = [Class]("Connected wire numbering format")
         Try
-          _CashedAssociatedNumberingFormat = TryCast(Session.GetObjectByHierarchicalPath(_CashedAssociatedNumberingFormatPropertyDefinition.GetValue(Me)), SkyCadNumberingFormat)
+          _CashedAssociatedNumberingFormat = TryCast(Session.GetObjectByHierarchicalPath(_CashedAssociatedNumberingFormatPropertyDefinition.GetValue(Me)), VeltaNoNumberingFormat)
         Catch ex As Exception
           _CashedAssociatedNumberingFormat = Nothing
         End Try
       End If
       Return _CashedAssociatedNumberingFormat
     End Get
-    Set(value As SkyCadNumberingFormat)
+    Set(value As VeltaNoNumberingFormat)
       ' value must not be Nothing, because its path is read directly.
       [Class]("Connected wire numbering format").SetValue(Me, value.HierarchicalPathByString, True)
       _CashedAssociatedNumberingFormat = Nothing
@@ -539,10 +539,10 @@ Public Class SkyCadConnectionPoint
   ''' Climbs to the outermost carrier. The carrier chain must end, as there is no cycle guard. The
   ''' result is Nothing when the direct parent is not a carrier.
   ''' </summary>
-  Public Overridable ReadOnly Property TopMostConnectionPointCarrier As ISkyCadConnectionPointCarrier
+  Public Overridable ReadOnly Property TopMostConnectionPointCarrier As IVeltaNoConnectionPointCarrier
     Get
-      Dim Result As ISkyCadConnectionPointCarrier
-      Dim CurrentConnectionPointCarrier As ISkyCadConnectionPointCarrier = ParentConnectionPointCarrier
+      Dim Result As IVeltaNoConnectionPointCarrier
+      Dim CurrentConnectionPointCarrier As IVeltaNoConnectionPointCarrier = ParentConnectionPointCarrier
       If CurrentConnectionPointCarrier Is Nothing Then
         Result = Nothing
       Else
@@ -565,18 +565,18 @@ Public Class SkyCadConnectionPoint
   ''' Includes this point itself when it qualifies. Any exception, including a missing position
   ''' key, yields an empty dictionary.
   ''' </summary>
-  Public ReadOnly Property ConnectedWorkBlocksConnectionPoints As SkyCadDictionary
+  Public ReadOnly Property ConnectedWorkBlocksConnectionPoints As VeltaNoDictionary
     Get
-      Dim ConnectionPoints As SkyCadDictionary = New SkyCadDictionary
+      Dim ConnectionPoints As VeltaNoDictionary = New VeltaNoDictionary
       Try
-        Dim CpPos As SkyCadDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalObject))
-        For Each CnPnt As SkyCadConnectionPoint In CpPos.List
+        Dim CpPos As VeltaNoDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalObject))
+        For Each CnPnt As VeltaNoConnectionPoint In CpPos.List
           If CnPnt.ParentWorkBlock IsNot Nothing OrElse CnPnt.ParentConnectionPointBlock IsNot Nothing Then
             ConnectionPoints.Add(CnPnt)
           End If
         Next
       Catch ex As Exception
-        ConnectionPoints = New SkyCadDictionary
+        ConnectionPoints = New VeltaNoDictionary
       End Try
       Return ConnectionPoints
     End Get
@@ -584,16 +584,16 @@ Public Class SkyCadConnectionPoint
 #End Region
 
 #Region "GraphicalTerminalJunction"
-  Public ReadOnly Property ParentGraphicalTerminalJunction As SkyCadGraphicalTerminalJunction
+  Public ReadOnly Property ParentGraphicalTerminalJunction As VeltaNoGraphicalTerminalJunction
     Get
-      Return TryCast(CType(Me, SkyCadObject).Parent, SkyCadGraphicalTerminalJunction)
+      Return TryCast(CType(Me, VeltaNoObject).Parent, VeltaNoGraphicalTerminalJunction)
     End Get
   End Property
 #End Region
 
 #Region "ImplementsConnectionPort"
   Private _CashedImplementsConnectionPort As Boolean
-  Private _CashedImplementsConnectionPortPropertyDefinition As SkyCadPropertyDefinition = Nothing
+  Private _CashedImplementsConnectionPortPropertyDefinition As VeltaNoPropertyDefinition = Nothing
   ''' <summary>
   ''' Defaults to True when the class has no "Implements connection port" property. The setter
   ''' silently does nothing in that case.
@@ -605,7 +605,7 @@ Public Class SkyCadConnectionPoint
         Select Case True
           Case _CashedImplementsConnectionPortPropertyDefinition Is Nothing
             _CashedImplementsConnectionPort = True
-          Case _CashedImplementsConnectionPortPropertyDefinition.GetValue(Me) = cstSkyCadTRUE
+          Case _CashedImplementsConnectionPortPropertyDefinition.GetValue(Me) = cstVeltaNoTRUE
             _CashedImplementsConnectionPort = True
           Case Else
             _CashedImplementsConnectionPort = False
@@ -618,9 +618,9 @@ Public Class SkyCadConnectionPoint
       If _CashedImplementsConnectionPortPropertyDefinition IsNot Nothing Then
         Select Case value
           Case True
-            _CashedImplementsConnectionPortPropertyDefinition.SetValue(Me, cstSkyCadTRUE, True)
+            _CashedImplementsConnectionPortPropertyDefinition.SetValue(Me, cstVeltaNoTRUE, True)
           Case Else
-            _CashedImplementsConnectionPortPropertyDefinition.SetValue(Me, cstSkyCadFALSE, True)
+            _CashedImplementsConnectionPortPropertyDefinition.SetValue(Me, cstVeltaNoFALSE, True)
         End Select
       End If
       _CashedImplementsConnectionPortPropertyDefinition = Nothing
@@ -630,7 +630,7 @@ Public Class SkyCadConnectionPoint
 
 #Region "LinkedPortObjectID"
   Private _CashedLinkedPortObjectID As String = ""
-  Private _CashedLinkedPortObjectIDPropertyDefinition As SkyCadPropertyDefinition = Nothing
+  Private _CashedLinkedPortObjectIDPropertyDefinition As VeltaNoPropertyDefinition = Nothing
   ''' <summary>
   ''' When the property is missing, "" is returned without caching and the lookup repeats. The
   ''' setter skips equal values, and "" always counts as equal when the property is missing.
@@ -671,15 +671,15 @@ Public Class SkyCadConnectionPoint
   ''' text becomes the result and replaces Context through ByRef. A hit on any other text still
   ''' ends the loop, and the point's radius test then applies.
   ''' </summary>
-  Public Overrides Function HitTest(ByRef Context As SkyCadDictionary, AbsoluteMousePosition As Point, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, SelectedObjects As SkyCadSelectedUIItemList, Optional ConsiderScale As Boolean = True, Optional SurfaceTest As Boolean = False, Optional SourceScale As Single = 1, Optional ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing) As SkyCadGraphicalElement
+  Public Overrides Function HitTest(ByRef Context As VeltaNoDictionary, AbsoluteMousePosition As Point, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, SelectedObjects As VeltaNoSelectedUIItemList, Optional ConsiderScale As Boolean = True, Optional SurfaceTest As Boolean = False, Optional SourceScale As Single = 1, Optional ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing) As VeltaNoGraphicalElement
     'interception via text: requires context
-    Dim InterceptedGraphicalElement As SkyCadGraphicalElement = Nothing
-    For Each GraphicalChildObject As SkyCadGraphicalObject In ChildrenGraphicalObjects.List
-      Dim _GraphicalChildObject As SkyCadTextObject = TryCast(GraphicalChildObject, SkyCadTextObject)
+    Dim InterceptedGraphicalElement As VeltaNoGraphicalElement = Nothing
+    For Each GraphicalChildObject As VeltaNoGraphicalObject In ChildrenGraphicalObjects.List
+      Dim _GraphicalChildObject As VeltaNoTextObject = TryCast(GraphicalChildObject, VeltaNoTextObject)
       If _GraphicalChildObject IsNot Nothing Then
         ' Each child gets its own copy of the context, so the caller's context changes only when
         ' a sub-selectable text is hit.
-        Dim NewCtx As New SkyCadDictionary(Context)
+        Dim NewCtx As New VeltaNoDictionary(Context)
         NewCtx.Add(_GraphicalChildObject)
         Dim Intercepted = _GraphicalChildObject.HitTest(NewCtx, AbsoluteMousePosition, GraphicalDisplayGraphics, ZoomRatio, SelectedObjects, ConsiderScale, SurfaceTest, SourceScale, ShowEmptyAttributeNames, SourcePosition, MarginOffSet)
         If Intercepted IsNot Nothing Then
@@ -698,7 +698,7 @@ Public Class SkyCadConnectionPoint
       ' selected.
       Case ParentConnectionObject IsNot Nothing
         If InterceptedGraphicalElement Is Nothing Then
-          If Session.ConnectionPointsDisplay = True OrElse (SelectedObjects IsNot Nothing AndAlso SelectedObjects.ContainsSkyCadObject(Parent)) Then
+          If Session.ConnectionPointsDisplay = True OrElse (SelectedObjects IsNot Nothing AndAlso SelectedObjects.ContainsVeltaNoObject(Parent)) Then
             InterceptedGraphicalElement = MyBase.HitTest(Context, AbsoluteMousePosition, GraphicalDisplayGraphics, ZoomRatio, SelectedObjects, ConsiderScale, SurfaceTest, SourceScale, ShowEmptyAttributeNames, SourcePosition, MarginOffSet)
           End If
         End If
@@ -708,7 +708,7 @@ Public Class SkyCadConnectionPoint
           'Wire end: does not accept display connection point on (because there is no cable routing usually)
         Else
           If InterceptedGraphicalElement Is Nothing Then
-            If Session.ConnectionPointsDisplay = True OrElse (SelectedObjects IsNot Nothing AndAlso SelectedObjects.ContainsSkyCadObject(Parent)) Then
+            If Session.ConnectionPointsDisplay = True OrElse (SelectedObjects IsNot Nothing AndAlso SelectedObjects.ContainsVeltaNoObject(Parent)) Then
               InterceptedGraphicalElement = MyBase.HitTest(Context, AbsoluteMousePosition, GraphicalDisplayGraphics, ZoomRatio, SelectedObjects, ConsiderScale, SurfaceTest, SourceScale, ShowEmptyAttributeNames, SourcePosition, MarginOffSet)
             End If
           End If
@@ -851,12 +851,12 @@ Public Class SkyCadConnectionPoint
   ''' A changed link can change the "GroupedIn" target, so the group lookup is re-armed. The
   ''' represented port and oriented connection caches are not cleared here.
   ''' </summary>
-  Public Overrides Sub AddToLinkCash(LinkToAdd As SkyCadRelationalLink)
+  Public Overrides Sub AddToLinkCash(LinkToAdd As VeltaNoRelationalLink)
     MyBase.AddToLinkCash(LinkToAdd)
     _AssociatedConnectionPointGroupCashed = False
   End Sub
   '~~~
-  Public Overrides Sub RemoveFromLinkCash(LinkToRemove As SkyCadRelationalLink)
+  Public Overrides Sub RemoveFromLinkCash(LinkToRemove As VeltaNoRelationalLink)
     MyBase.RemoveFromLinkCash(LinkToRemove)
     _AssociatedConnectionPointGroupCashed = False
   End Sub
@@ -867,16 +867,16 @@ Public Class SkyCadConnectionPoint
   ''' Context.List(0) must be the root graphical element, because its scale feeds the offsets.
   ''' Children are drawn even when the point markers are hidden.
   ''' </summary>
-  Public Overrides Sub Draw(Context As SkyCadDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, ShowGrid As Boolean, BackColor As Color, Optional DrawingAreaOffSet As Point = Nothing, Optional ConsiderScale As Boolean = True, Optional ForThumbnail As Boolean = False, Optional ShowEmptyAttributeNames As Boolean = False, Optional SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
-    Dim CurrentGraphicalElement As SkyCadGraphicalElement = CType(Context.List(0), SkyCadGraphicalElement)
+  Public Overrides Sub Draw(Context As VeltaNoDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, ShowGrid As Boolean, BackColor As Color, Optional DrawingAreaOffSet As Point = Nothing, Optional ConsiderScale As Boolean = True, Optional ForThumbnail As Boolean = False, Optional ShowEmptyAttributeNames As Boolean = False, Optional SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+    Dim CurrentGraphicalElement As VeltaNoGraphicalElement = CType(Context.List(0), VeltaNoGraphicalElement)
     'Draw attributes
-    For Each GraphicalChildObject As SkyCadGraphicalObject In ChildrenGraphicalObjects.List
-      Dim NewCtx As New SkyCadDictionary(Context)
+    For Each GraphicalChildObject As VeltaNoGraphicalObject In ChildrenGraphicalObjects.List
+      Dim NewCtx As New VeltaNoDictionary(Context)
       NewCtx.Add(GraphicalChildObject)
       GraphicalChildObject.Draw(NewCtx, GraphicalDisplayGraphics, ZoomRatio, ShowGrid, BackColor, DrawingAreaOffSet, ConsiderScale, ForThumbnail, ShowEmptyAttributeNames, SourceScale, SourcePosition, MarginOffSet)
     Next
 
-    If SkyCadGlobalStuff.Session.ConnectionPointsDisplay = False Then
+    If VeltaNoGlobalStuff.Session.ConnectionPointsDisplay = False Then
       Return
     End If
     'Draw circles
@@ -914,17 +914,17 @@ Public Class SkyCadConnectionPoint
     CirclePath.Dispose()
   End Sub
   '~~~~~~~
-  Private Function GetConnections() As List(Of SkyCadObject)
-    Dim Result As New List(Of SkyCadObject)
-    For Each ConnectedConnection As KeyValuePair(Of SkyCadConnectionPoint, SkyCadConnection) In GetConnectedConnections()
+  Private Function GetConnections() As List(Of VeltaNoObject)
+    Dim Result As New List(Of VeltaNoObject)
+    For Each ConnectedConnection As KeyValuePair(Of VeltaNoConnectionPoint, VeltaNoConnection) In GetConnectedConnections()
       Result.Add(ConnectedConnection.Value)
     Next
     Return Result
   End Function
   '~~~~~~~
-  Public Function GetConnectedConnections(Optional ByVal ResetConnectionList As Boolean = False) As Dictionary(Of SkyCadConnectionPoint, SkyCadConnection)
+  Public Function GetConnectedConnections(Optional ByVal ResetConnectionList As Boolean = False) As Dictionary(Of VeltaNoConnectionPoint, VeltaNoConnection)
     Try
-      Dim Result As New Dictionary(Of SkyCadConnectionPoint, SkyCadConnection)
+      Dim Result As New Dictionary(Of VeltaNoConnectionPoint, VeltaNoConnection)
       If ResetConnectionList = True Then
         ' Only the top-level object's own caches are reset, not its children's, before the
         ' position map is read.
@@ -933,10 +933,10 @@ Public Class SkyCadConnectionPoint
       If TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(Index(TopLevelParentGraphicalElement)) = False Then
         Return Result
       End If
-      Dim CpPos As SkyCadDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalElement))
-      For Each CnPnt As SkyCadConnectionPoint In CpPos.List
+      Dim CpPos As VeltaNoDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalElement))
+      For Each CnPnt As VeltaNoConnectionPoint In CpPos.List
         If Not CnPnt Is Me Then
-          Dim _Connection As SkyCadConnection = TryCast(CnPnt.Parent, SkyCadConnection)
+          Dim _Connection As VeltaNoConnection = TryCast(CnPnt.Parent, VeltaNoConnection)
           If _Connection IsNot Nothing Then
             Result.Add(CnPnt, _Connection)
           End If
@@ -944,19 +944,19 @@ Public Class SkyCadConnectionPoint
       Next
       Return Result
     Catch ex As Exception
-      Return New Dictionary(Of SkyCadConnectionPoint, SkyCadConnection)
+      Return New Dictionary(Of VeltaNoConnectionPoint, VeltaNoConnection)
     End Try
   End Function
 #End Region
 
 #Region "Move"
   'see post moved in post move
-  Public Overrides Sub Move(Context As SkyCadDictionary, InputRelativeDelta As Point, ZoomRatio As Single, SnapStatus As GridSnapStatuses, Optional MovedObjects As SkyCadDictionary = Nothing, Optional ParentMove As Boolean = False, Optional MustRaiserefresh As Boolean = True)
+  Public Overrides Sub Move(Context As VeltaNoDictionary, InputRelativeDelta As Point, ZoomRatio As Single, SnapStatus As GridSnapStatuses, Optional MovedObjects As VeltaNoDictionary = Nothing, Optional ParentMove As Boolean = False, Optional MustRaiserefresh As Boolean = True)
     ' For harness wires, the same-position list is captured before the base move. After the
     ' move, this point's Index refers to its new position, and the work blocks that sat at the
     ' old position would no longer be found for the cache reset below. If the position map lacks
     ' the key, it is rebuilt first.
-    Dim ConnectionPointsAtSamePosition As New SkyCadDictionary
+    Dim ConnectionPointsAtSamePosition As New VeltaNoDictionary
     If ParentConnectionObject IsNot Nothing Then
       If ParentConnectionObject.IsHarness Then
         If TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(Index(TopLevelParentGraphicalObject)) = False Then
@@ -969,7 +969,7 @@ Public Class SkyCadConnectionPoint
     If ParentConnectionObject IsNot Nothing Then
       ParentConnectionObject.RaiseEvent_ObjectChildrenChanged()
     End If
-    For Each ConnectionPointAtSamePosition As SkyCadConnectionPoint In ConnectionPointsAtSamePosition.List
+    For Each ConnectionPointAtSamePosition As VeltaNoConnectionPoint In ConnectionPointsAtSamePosition.List
       If ConnectionPointAtSamePosition.ParentWorkBlock IsNot Nothing Then
         ConnectionPointAtSamePosition.ParentWorkBlock.ResetCashedValues(True)
       End If
@@ -979,7 +979,7 @@ Public Class SkyCadConnectionPoint
     End If
   End Sub
   '~~~
-  Public Sub MoveToPosition(RootGraphicalElement As SkyCadGraphicalElement, NewPosition As Point)
+  Public Sub MoveToPosition(RootGraphicalElement As VeltaNoGraphicalElement, NewPosition As Point)
     ' The delta is computed in root coordinates and passed with zoom 1, so it is not rescaled.
     ' Snapping to the main grid can leave the point off NewPosition. For example, current
     ' (100,40) and target (130,40) give a delta of (30,0).
@@ -997,7 +997,7 @@ Public Class SkyCadConnectionPoint
   ''' stroked. Otherwise a filled dot is drawn. The rotation is always 0, and both offset
   ''' components are divided by the vertical scale.
   ''' </summary>
-  Public Sub DrawDot(RootGraphicalElement As SkyCadGraphicalElement, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, ShowGrid As Boolean, BackColor As Color, Optional DrawingAreaOffSet As Point = Nothing, Optional ConsiderScale As Boolean = True, Optional ByVal MarginOffSet As Point = Nothing)
+  Public Sub DrawDot(RootGraphicalElement As VeltaNoGraphicalElement, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, ShowGrid As Boolean, BackColor As Color, Optional DrawingAreaOffSet As Point = Nothing, Optional ConsiderScale As Boolean = True, Optional ByVal MarginOffSet As Point = Nothing)
     GraphicalDisplayGraphics.SmoothingMode = SmoothingMode.AntiAlias
     Dim ThisConnectionPointPosition As Point = ConnectionPointPosition(RootGraphicalElement,, ConsiderScale)
     Dim HScale As Single
@@ -1015,7 +1015,7 @@ Public Class SkyCadConnectionPoint
     Dim _DrawingAreaOffSet As Point = New Point(X_In_Pixels, Y_In_Pixels)
     If Me.OrientedConnection IsNot Nothing Then
       Const ZerOrientation As Integer = 0
-      Dim ConnectionDotClone As GraphicsPath = CType(SkyCadOrientedConnection.CenterErasePath.Clone, GraphicsPath)
+      Dim ConnectionDotClone As GraphicsPath = CType(VeltaNoOrientedConnection.CenterErasePath.Clone, GraphicsPath)
       Dim CircleDotPath As GraphicsPath = StandardGetScaledAndTranslatedPath(ConnectionDotClone, HScale, VScale, ZerOrientation, ThisConnectionPointPosition, _DrawingAreaOffSet)
       CircleDotPath = GetPathOffSetted(CircleDotPath, ZoomRatio * RootGraphicalElement.Scale(), MarginOffSet)
       ' A new brush is made on each call because BackColor can differ between calls, and it is
@@ -1032,7 +1032,7 @@ Public Class SkyCadConnectionPoint
         CircleDotClonePath.Dispose()
       Next
     Else
-      ' Without an oriented connection, the parent must be a SkyCadConnection. Otherwise
+      ' Without an oriented connection, the parent must be a VeltaNoConnection. Otherwise
       ' ConnectionDot is Nothing.
       Dim ConnectionDotClone As GraphicsPath = CType(ConnectionDot.Clone(), GraphicsPath)
       Dim CircleDotPath As GraphicsPath = StandardGetScaledAndTranslatedPath(ConnectionDotClone, HScale, VScale, 0, ThisConnectionPointPosition, _DrawingAreaOffSet)
@@ -1042,13 +1042,13 @@ Public Class SkyCadConnectionPoint
     End If
   End Sub
   '~~~~~~~~~~~~
-  Public Function DrawExportDot(RootGraphicalElement As SkyCadGraphicalElement, Optional AlreadyExportedObjects As List(Of SkyCadExportedObject) = Nothing) As List(Of SkyCadExportedObject)
+  Public Function DrawExportDot(RootGraphicalElement As VeltaNoGraphicalElement, Optional AlreadyExportedObjects As List(Of VeltaNoExportedObject) = Nothing) As List(Of VeltaNoExportedObject)
     If AlreadyExportedObjects Is Nothing Then
-      AlreadyExportedObjects = New List(Of SkyCadExportedObject)
+      AlreadyExportedObjects = New List(Of VeltaNoExportedObject)
     End If
     Dim ThisConnectionPointPosition As Point = ConnectionPointPosition(RootGraphicalElement)
     If Me.OrientedConnection IsNot Nothing Then
-      Dim _DisplayArea As Rectangle = SkyCadOrientedConnection.OrientedDisplayArea
+      Dim _DisplayArea As Rectangle = VeltaNoOrientedConnection.OrientedDisplayArea
       ' The display area is relative to the point. For example, area (-100,-100) at point
       ' (500,300) starts at (400,200).
       _DisplayArea.Location = New Point(ThisConnectionPointPosition.X + _DisplayArea.X, ThisConnectionPointPosition.Y + _DisplayArea.Y)
@@ -1057,26 +1057,26 @@ Public Class SkyCadConnectionPoint
       WipeOutPoints.Add(New Point(_DisplayArea.X + _DisplayArea.Width, _DisplayArea.Y))
       WipeOutPoints.Add(New Point(_DisplayArea.X + _DisplayArea.Width, _DisplayArea.Y + _DisplayArea.Height))
       WipeOutPoints.Add(New Point(_DisplayArea.X, _DisplayArea.Y + _DisplayArea.Height))
-      AlreadyExportedObjects.Add(New SkyCadExportedWipeOutObject(WipeOutPoints))
+      AlreadyExportedObjects.Add(New VeltaNoExportedWipeOutObject(WipeOutPoints))
       For Each ConnectionDotClone As GraphicsPath In OrientedConnection.OrientedConnectionGraphicsPaths
         Dim CircleDotClone = CType(ConnectionDotClone.Clone(), GraphicsPath)
         Dim CircleDotClonePath = StandardGetScaledAndTranslatedPath(CircleDotClone, 1, 1, 0, ThisConnectionPointPosition, Nothing)
         Dim Points As New List(Of Point)
         Points.Add(New Point(CInt(CircleDotClonePath.PathPoints(0).X), CInt(CircleDotClonePath.PathPoints(0).Y)))
         Points.Add(New Point(CInt(CircleDotClonePath.PathPoints(1).X), CInt(CircleDotClonePath.PathPoints(1).Y)))
-        AlreadyExportedObjects.Add(New SkyCadExportedPolyLineObject(Points, OrientedConnection(1).Color, OrientedConnection(1).Width, SkyCadDrawingObject.LineStyles.Plain, False, False, Color.Transparent))
+        AlreadyExportedObjects.Add(New VeltaNoExportedPolyLineObject(Points, OrientedConnection(1).Color, OrientedConnection(1).Width, VeltaNoDrawingObject.LineStyles.Plain, False, False, Color.Transparent))
       Next
     Else
       Dim _Points As New List(Of Point)
       _Points.Add(ThisConnectionPointPosition)
       ' The radius is half the dot's bound width: a width of 7 gives 3.5, which CInt rounds to
       ' 4.
-      AlreadyExportedObjects.Add(New SkyCadExportedCircleObject(_Points, CInt(ConnectionDot.GetBounds.Width / 2), ConnectionDotBrush.Color, 1, SkyCadDrawingObject.LineStyles.Plain, True, Color.White))
+      AlreadyExportedObjects.Add(New VeltaNoExportedCircleObject(_Points, CInt(ConnectionDot.GetBounds.Width / 2), ConnectionDotBrush.Color, 1, VeltaNoDrawingObject.LineStyles.Plain, True, Color.White))
     End If
     Return AlreadyExportedObjects
   End Function
   '~~~~~~~~~~~~
-  Public Sub DrawConnectionPointHighlight(RootGraphicalElement As SkyCadGraphicalElement, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, ShowGrid As Boolean, BackColor As Color, Optional DrawingAreaOffSet As Point = Nothing, Optional ConsiderScale As Boolean = True, Optional ByVal MarginOffSet As Point = Nothing)
+  Public Sub DrawConnectionPointHighlight(RootGraphicalElement As VeltaNoGraphicalElement, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, ShowGrid As Boolean, BackColor As Color, Optional DrawingAreaOffSet As Point = Nothing, Optional ConsiderScale As Boolean = True, Optional ByVal MarginOffSet As Point = Nothing)
     GraphicalDisplayGraphics.SmoothingMode = SmoothingMode.AntiAlias
     Dim ConnectionPointDotPath As GraphicsPath = CType(OPRInsertionCircle.Clone(), GraphicsPath)
     Dim ThisConnectionPointPosition As Point = ConnectionPointPosition(RootGraphicalElement,, ConsiderScale)
@@ -1108,7 +1108,7 @@ Public Class SkyCadConnectionPoint
   ''' is True. Cable indicator points, points that do not implement a port, and points in
   ''' single-line diagram blocks return True at once and also skip the group sync below.
   ''' </summary>
-  Public Function MapWithConnectionPort(ParentWorkObject As SkyCadWorkObject, ParentContextualLink As SkyCadRelationalLink, Optional RaiseRefresh As Boolean = True, Optional ByVal SkipConnectionPortGroups As Boolean = False, Optional ByRef OverrideItemStructure As SkyCadWorkBlock.OverrideItemStructureStatuses = SkyCadWorkBlock.OverrideItemStructureStatuses.Undefined) As Boolean
+  Public Function MapWithConnectionPort(ParentWorkObject As VeltaNoWorkObject, ParentContextualLink As VeltaNoRelationalLink, Optional RaiseRefresh As Boolean = True, Optional ByVal SkipConnectionPortGroups As Boolean = False, Optional ByRef OverrideItemStructure As VeltaNoWorkBlock.OverrideItemStructureStatuses = VeltaNoWorkBlock.OverrideItemStructureStatuses.Undefined) As Boolean
     Select Case True
       Case ParentCableIndicator IsNot Nothing
         Return True
@@ -1119,7 +1119,7 @@ Public Class SkyCadConnectionPoint
       Case RepresentedConnectionPort Is Nothing
         ' An existing compatible port is tried first. A new port is only considered when none is
         ' found.
-        Dim AutoAssociatedConnectionPort As SkyCadConnectionPort = ParentWorkObject.LinkWithCompatibleConnectionPort(Me)
+        Dim AutoAssociatedConnectionPort As VeltaNoConnectionPort = ParentWorkObject.LinkWithCompatibleConnectionPort(Me)
         If AutoAssociatedConnectionPort Is Nothing Then
           Dim ReadyForAutoConnectionPort As Boolean = False
           Select Case True
@@ -1127,14 +1127,14 @@ Public Class SkyCadConnectionPoint
               ReadyForAutoConnectionPort = True
             Case ParentWorkObject.CatalogueIDProperty.GetValue(ParentWorkObject).Trim = ""
               ReadyForAutoConnectionPort = True
-            Case OverrideItemStructure = SkyCadWorkBlock.OverrideItemStructureStatuses.Override
+            Case OverrideItemStructure = VeltaNoWorkBlock.OverrideItemStructureStatuses.Override
               ReadyForAutoConnectionPort = True
-            Case OverrideItemStructure = SkyCadWorkBlock.OverrideItemStructureStatuses.Undefined
-              OverrideItemStructure = SkyCadWorkBlock.OverrideItemStructureStatuses.Expand
+            Case OverrideItemStructure = VeltaNoWorkBlock.OverrideItemStructureStatuses.Undefined
+              OverrideItemStructure = VeltaNoWorkBlock.OverrideItemStructureStatuses.Expand
               Return False
           End Select
           If ReadyForAutoConnectionPort = True Then
-            Dim NewCnPrt As New SkyCadConnectionPort(ParentWorkObject, "Connection port", Me, False, False, False)
+            Dim NewCnPrt As New VeltaNoConnectionPort(ParentWorkObject, "Connection port", Me, False, False, False)
             LinkWithConnectionPort(ParentContextualLink, NewCnPrt, RaiseRefresh)
             If DefaultLabel.Trim <> "" AndAlso NewCnPrt.WorkIDProperty IsNot Nothing Then
               NewCnPrt.WorkIDProperty.SetValue(NewCnPrt, DefaultLabel, True)
@@ -1153,16 +1153,16 @@ Public Class SkyCadConnectionPoint
     Return True
   End Function
   '~~~~~~~~~~~
-  Public Sub LinkWithConnectionPort(ParentContextualLink As SkyCadRelationalLink, Optional ConnectionPortToLinkTo As SkyCadConnectionPort = Nothing, Optional RaiseRefresh As Boolean = True)
+  Public Sub LinkWithConnectionPort(ParentContextualLink As VeltaNoRelationalLink, Optional ConnectionPortToLinkTo As VeltaNoConnectionPort = Nothing, Optional RaiseRefresh As Boolean = True)
     If ConnectionPortToLinkTo Is Nothing Then
       Dim ShowSubComponents As Boolean = False
-      Dim LinkedObjects As List(Of SkyCadObject) = Session.ActiveUI.ShowExplorer(TopLevelParentGraphicalElement.Parent(False), SkyCadInterfaces.SkyCadViewSetups.[Structure], SkyCadInterfaces.TreeViewSetups.FlatView,,,, "",,, ShowSubComponents)
+      Dim LinkedObjects As List(Of VeltaNoObject) = Session.ActiveUI.ShowExplorer(TopLevelParentGraphicalElement.Parent(False), VeltaNoInterfaces.VeltaNoViewSetups.[Structure], VeltaNoInterfaces.TreeViewSetups.FlatView,,,, "",,, ShowSubComponents)
       If LinkedObjects Is Nothing OrElse LinkedObjects.Count = 0 Then
         'User Canceled selection: link canceled, get rid of link to new connection port group
         DeleteObject()
         Return
       End If
-      ConnectionPortToLinkTo = TryCast(LinkedObjects(0), SkyCadConnectionPort)
+      ConnectionPortToLinkTo = TryCast(LinkedObjects(0), VeltaNoConnectionPort)
       If ConnectionPortToLinkTo Is Nothing Then
         Session.ActiveUI.ShowMessage("You must select a valid work object.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         Return
@@ -1180,24 +1180,24 @@ Public Class SkyCadConnectionPoint
   ''' recursion. One list instance is passed down, filled and returned. ForHarness is reset at
   ''' each wire hop from CurConn.IsHarness.
   ''' </summary>
-  Public Function GetGroupedConnections(ConnectionPointsOnPosition As SkyCadDictionary, Optional ByRef GroupedConnexionNetList As SkyCadGroupedConnectionsNetList = Nothing, Optional ProcessedConnectionPoints As HashSet(Of String) = Nothing, Optional ProcessedConnections As List(Of SkyCadConnection) = Nothing, Optional FlowThrough As Boolean = True, Optional ByRef ConnectedConnectionPorts As SkyCadDictionary = Nothing, Optional ByVal FlowThroughOPRs As Boolean = True, Optional ByVal ForHarness As Boolean = False) As List(Of SkyCadConnection)
+  Public Function GetGroupedConnections(ConnectionPointsOnPosition As VeltaNoDictionary, Optional ByRef GroupedConnexionNetList As VeltaNoGroupedConnectionsNetList = Nothing, Optional ProcessedConnectionPoints As HashSet(Of String) = Nothing, Optional ProcessedConnections As List(Of VeltaNoConnection) = Nothing, Optional FlowThrough As Boolean = True, Optional ByRef ConnectedConnectionPorts As VeltaNoDictionary = Nothing, Optional ByVal FlowThroughOPRs As Boolean = True, Optional ByVal ForHarness As Boolean = False) As List(Of VeltaNoConnection)
     If ProcessedConnections Is Nothing Then
-      ProcessedConnections = New List(Of SkyCadConnection)
+      ProcessedConnections = New List(Of VeltaNoConnection)
     End If
     If ProcessedConnectionPoints Is Nothing Then
       ProcessedConnectionPoints = New HashSet(Of String)
     End If
     If ConnectedConnectionPorts Is Nothing Then
-      ConnectedConnectionPorts = New SkyCadDictionary
+      ConnectedConnectionPorts = New VeltaNoDictionary
     End If
     If ProcessedConnectionPoints.Contains(ID) = True Then
       Return ProcessedConnections
     End If
     ProcessedConnectionPoints.Add(ID)
-    Dim CurConn As SkyCadConnection = TryCast(Parent(False), SkyCadConnection)
-    Dim CurOPR As SkyCadOPR = TryCast(Parent(False), SkyCadOPR)
-    Dim CurCbI As SkyCadCableIndicator = TryCast(Parent(False), SkyCadCableIndicator)
-    Dim CurCnPtCar As ISkyCadConnectionPointCarrier = TryCast(Parent(False), ISkyCadConnectionPointCarrier)
+    Dim CurConn As VeltaNoConnection = TryCast(Parent(False), VeltaNoConnection)
+    Dim CurOPR As VeltaNoOPR = TryCast(Parent(False), VeltaNoOPR)
+    Dim CurCbI As VeltaNoCableIndicator = TryCast(Parent(False), VeltaNoCableIndicator)
+    Dim CurCnPtCar As IVeltaNoConnectionPointCarrier = TryCast(Parent(False), IVeltaNoConnectionPointCarrier)
     Select Case True
       Case CurConn IsNot Nothing
         If CurConn.AssociatedEquipotential IsNot Nothing AndAlso GroupedConnexionNetList IsNot Nothing Then
@@ -1205,7 +1205,7 @@ Public Class SkyCadConnectionPoint
             GroupedConnexionNetList.InnerList.Add(CurConn.AssociatedEquipotential)
           End If
         End If
-        Dim CurCnPtOther As SkyCadConnectionPoint = CurConn.GetOtherConnectionPoint(Me)
+        Dim CurCnPtOther As VeltaNoConnectionPoint = CurConn.GetOtherConnectionPoint(Me)
         ' Each connection is added once, by whichever end is reached first. When the second end
         ' is reached, its opposite end is already processed.
         If Not ProcessedConnectionPoints.Contains(CurCnPtOther.ID) Then
@@ -1213,7 +1213,7 @@ Public Class SkyCadConnectionPoint
           ' If the far end has no entry in the position map, the connection still counts, but
           ' the walk stops there.
           If TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(CurCnPtOther.Index(TopLevelParentGraphicalElement)) Then
-            Dim NewCnPtPos As SkyCadDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(CurCnPtOther.Index(TopLevelParentGraphicalElement))
+            Dim NewCnPtPos As VeltaNoDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(CurCnPtOther.Index(TopLevelParentGraphicalElement))
             ProcessedConnections = CurCnPtOther.GetGroupedConnections(NewCnPtPos, GroupedConnexionNetList, ProcessedConnectionPoints, ProcessedConnections, FlowThrough, ConnectedConnectionPorts, FlowThroughOPRs, CurConn.IsHarness)
           End If
         End If
@@ -1224,7 +1224,7 @@ Public Class SkyCadConnectionPoint
         End If
       Case CurCbI IsNot Nothing _
         AndAlso FlowThroughOPRs = True
-        For Each ConPt As SkyCadConnectionPoint In CurCbI.ConnectionPoints.List
+        For Each ConPt As VeltaNoConnectionPoint In CurCbI.ConnectionPoints.List
           If Not ConPt Is Me Then
             ProcessedConnections = CurCbI.GetGroupedConnections(ProcessedConnectionPoints, GroupedConnexionNetList, ProcessedConnections, FlowThrough, ConnectedConnectionPorts)
           End If
@@ -1247,9 +1247,9 @@ Public Class SkyCadConnectionPoint
             RepresentedConnectionPort.AddToConnectionPortCollectionIfNeeded(ConnectedConnectionPorts)
           End If
         Else
-          For Each CnPntCrr As SkyCadConnectionPoint In CurCnPtCar.ConnectionPoints.List
+          For Each CnPntCrr As VeltaNoConnectionPoint In CurCnPtCar.ConnectionPoints.List
             'Retrieve his positional list
-            Dim ConnectionPointsOnSamePosition As SkyCadDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(CnPntCrr.Index(TopLevelParentGraphicalElement))
+            Dim ConnectionPointsOnSamePosition As VeltaNoDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(CnPntCrr.Index(TopLevelParentGraphicalElement))
             If TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(CnPntCrr.Index(TopLevelParentGraphicalElement)) Then
               ProcessedConnections = CnPntCrr.GetGroupedConnections(ConnectionPointsOnSamePosition, GroupedConnexionNetList, ProcessedConnectionPoints, ProcessedConnections, FlowThrough, ConnectedConnectionPorts, FlowThroughOPRs, False)
             End If
@@ -1259,7 +1259,7 @@ Public Class SkyCadConnectionPoint
     ' Every point at the same position is recursed into with the same list. The processed check
     ' at entry ends the recursion for this point and for points already seen.
     If ConnectionPointsOnPosition IsNot Nothing Then
-      For Each CurCnPtOfSamePos As SkyCadConnectionPoint In ConnectionPointsOnPosition.List
+      For Each CurCnPtOfSamePos As VeltaNoConnectionPoint In ConnectionPointsOnPosition.List
         ProcessedConnections = CurCnPtOfSamePos.GetGroupedConnections(ConnectionPointsOnPosition, GroupedConnexionNetList, ProcessedConnectionPoints, ProcessedConnections, FlowThrough, ConnectedConnectionPorts, FlowThroughOPRs, ForHarness)
       Next
     End If
@@ -1272,16 +1272,16 @@ Public Class SkyCadConnectionPoint
   ''' OverrideNetBranchClass is set. The processed sets are ByRef so the caller can see what was
   ''' covered.
   ''' </summary>
-  Public Function GetGroupedConnectionsForHarnessBranch(ByVal ConnectionPointsOnPosition As SkyCadDictionary,
-                                                        Optional ByVal NetBranchConnections As SkyCadDictionary = Nothing,
+  Public Function GetGroupedConnectionsForHarnessBranch(ByVal ConnectionPointsOnPosition As VeltaNoDictionary,
+                                                        Optional ByVal NetBranchConnections As VeltaNoDictionary = Nothing,
                                                         Optional ByRef ProcessedConnectionPoints As HashSet(Of String) = Nothing,
-                                                        Optional ByRef ProcessedConnections As SkyCadDictionary = Nothing,
-                                                        Optional ByVal OverrideNetBranchClass As Boolean = False) As SkyCadDictionary
+                                                        Optional ByRef ProcessedConnections As VeltaNoDictionary = Nothing,
+                                                        Optional ByVal OverrideNetBranchClass As Boolean = False) As VeltaNoDictionary
     If NetBranchConnections Is Nothing Then
-      NetBranchConnections = New SkyCadDictionary
+      NetBranchConnections = New VeltaNoDictionary
     End If
     If ProcessedConnections Is Nothing Then
-      ProcessedConnections = New SkyCadDictionary
+      ProcessedConnections = New VeltaNoDictionary
     End If
     If ProcessedConnectionPoints Is Nothing Then
       ProcessedConnectionPoints = New HashSet(Of String)
@@ -1290,18 +1290,18 @@ Public Class SkyCadConnectionPoint
       Return NetBranchConnections
     End If
     ProcessedConnectionPoints.Add(ID)
-    Dim CurConn As SkyCadConnection = TryCast(Parent(False), SkyCadConnection)
-    Dim CurOPR As SkyCadOPR = TryCast(Parent(False), SkyCadOPR)
+    Dim CurConn As VeltaNoConnection = TryCast(Parent(False), VeltaNoConnection)
+    Dim CurOPR As VeltaNoOPR = TryCast(Parent(False), VeltaNoOPR)
     Select Case True
       Case CurConn IsNot Nothing
         If ProcessedConnections.ContainsKey(CurConn.ID) = False Then
-          Dim CnPtOther As SkyCadConnectionPoint = CurConn.GetOtherConnectionPoint(Me)
+          Dim CnPtOther As VeltaNoConnectionPoint = CurConn.GetOtherConnectionPoint(Me)
           ProcessedConnections.Add(CurConn)
           If CurConn.NetBranchClass IsNot Nothing Or OverrideNetBranchClass = True Then
             NetBranchConnections.Add(CurConn)
             If ProcessedConnectionPoints.Contains(CnPtOther.ID) = False Then
               If TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(CnPtOther.Index(TopLevelParentGraphicalElement)) Then
-                Dim nCnPntsOnPos As SkyCadDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(CnPtOther.Index(TopLevelParentGraphicalElement))
+                Dim nCnPntsOnPos As VeltaNoDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(CnPtOther.Index(TopLevelParentGraphicalElement))
                 If CnPtOther.IsEndOfHarnessBranch(nCnPntsOnPos) = False Then
                   NetBranchConnections = CnPtOther.GetGroupedConnectionsForHarnessBranch(nCnPntsOnPos, NetBranchConnections, ProcessedConnectionPoints, ProcessedConnections, OverrideNetBranchClass)
                 End If
@@ -1321,7 +1321,7 @@ Public Class SkyCadConnectionPoint
         NetBranchConnections = ParentCableIndicator.GetGroupedConnectionsForHarnessBranch(ProcessedConnectionPoints, NetBranchConnections, ProcessedConnections, OverrideNetBranchClass)
     End Select
     If ConnectionPointsOnPosition IsNot Nothing Then
-      For Each nCnPnt As SkyCadConnectionPoint In ConnectionPointsOnPosition.List
+      For Each nCnPnt As VeltaNoConnectionPoint In ConnectionPointsOnPosition.List
         If Not ProcessedConnectionPoints.Contains(nCnPnt.ID) Then
           If nCnPnt.IsEndOfHarnessBranch(ConnectionPointsOnPosition) = False Then
             NetBranchConnections = nCnPnt.GetGroupedConnectionsForHarnessBranch(ConnectionPointsOnPosition, NetBranchConnections, ProcessedConnectionPoints, ProcessedConnections, OverrideNetBranchClass)
@@ -1337,27 +1337,27 @@ Public Class SkyCadConnectionPoint
   ''' SingleWireConnectionGroup while the recursion unwinds, so they come in order from the found
   ''' port back to the start. The work-block check runs before this point is marked as processed.
   ''' </summary>
-  Public Function GetGroupedConnectionsForSingleWire(SingleWireCalculator As SkyCadSingleWireGroupCalculator, _
-                                                     StartingPort As SkyCadConnectionPort, _
-                                                     ConnectionSubGroup As SkyCadConnectionSubGroup,
-                                                     Optional ByRef ProcessedConnectionPoints As SkyCadDictionary = Nothing,
-                                                     Optional ByRef ProcessedConnections As SkyCadDictionary = Nothing,
-                                                     Optional ByRef SingleWireConnectionGroup As SkyCadDictionary = Nothing,
-                                                     Optional ByVal FromOPR As Boolean = False) As SkyCadConnectionPort
+  Public Function GetGroupedConnectionsForSingleWire(SingleWireCalculator As VeltaNoSingleWireGroupCalculator, _
+                                                     StartingPort As VeltaNoConnectionPort, _
+                                                     ConnectionSubGroup As VeltaNoConnectionSubGroup,
+                                                     Optional ByRef ProcessedConnectionPoints As VeltaNoDictionary = Nothing,
+                                                     Optional ByRef ProcessedConnections As VeltaNoDictionary = Nothing,
+                                                     Optional ByRef SingleWireConnectionGroup As VeltaNoDictionary = Nothing,
+                                                     Optional ByVal FromOPR As Boolean = False) As VeltaNoConnectionPort
     If ProcessedConnectionPoints Is Nothing Then
-      ProcessedConnectionPoints = New SkyCadDictionary
+      ProcessedConnectionPoints = New VeltaNoDictionary
     End If
     If ProcessedConnections Is Nothing Then
-      ProcessedConnections = New SkyCadDictionary
+      ProcessedConnections = New VeltaNoDictionary
     End If
     If SingleWireConnectionGroup Is Nothing Then
-      SingleWireConnectionGroup = New SkyCadDictionary
+      SingleWireConnectionGroup = New VeltaNoDictionary
     End If
     If ProcessedConnectionPoints.ContainsKey(ID) = True Then
       Return Nothing
     End If
     'Check if the starting port is just connected to a component carried by the current connection point
-    For Each ConnectedPort As SkyCadConnectionPoint In ConnectedWorkBlocksConnectionPoints.List
+    For Each ConnectedPort As VeltaNoConnectionPoint In ConnectedWorkBlocksConnectionPoints.List
       If SingleWireCalculator.IsPortValid(ConnectedPort.RepresentedConnectionPort) Then
         If ConnectedPort.RepresentedConnectionPort IsNot Nothing AndAlso Not ConnectedPort.RepresentedConnectionPort Is StartingPort Then
           ' A port that is already connected to StartingPort ends this search with Nothing. The
@@ -1371,16 +1371,16 @@ Public Class SkyCadConnectionPoint
       End If
     Next
     ProcessedConnectionPoints.Add(Me)
-    Dim CurConn As SkyCadConnection = TryCast(Parent(False), SkyCadConnection)
-    Dim CurOPR As SkyCadOPR = TryCast(Parent(False), SkyCadOPR)
+    Dim CurConn As VeltaNoConnection = TryCast(Parent(False), VeltaNoConnection)
+    Dim CurOPR As VeltaNoOPR = TryCast(Parent(False), VeltaNoOPR)
     Select Case True
       Case CurConn IsNot Nothing
         If ProcessedConnections.ContainsKey(CurConn.ID) = False AndAlso ConnectionSubGroup.Connections.Contains(CurConn) Then
-          Dim CnPtOther As SkyCadConnectionPoint = CurConn.GetOtherConnectionPoint(Me)
+          Dim CnPtOther As VeltaNoConnectionPoint = CurConn.GetOtherConnectionPoint(Me)
           ProcessedConnections.Add(CurConn)
           If TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(CnPtOther.Index(TopLevelParentGraphicalElement)) Then
-            Dim nCnPntsOnPos As SkyCadDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(CnPtOther.Index(TopLevelParentGraphicalElement))
-            Dim DownSeachResult As SkyCadConnectionPort = CnPtOther.GetGroupedConnectionsForSingleWire(SingleWireCalculator, StartingPort, ConnectionSubGroup, ProcessedConnectionPoints, ProcessedConnections, SingleWireConnectionGroup, False)
+            Dim nCnPntsOnPos As VeltaNoDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(CnPtOther.Index(TopLevelParentGraphicalElement))
+            Dim DownSeachResult As VeltaNoConnectionPort = CnPtOther.GetGroupedConnectionsForSingleWire(SingleWireCalculator, StartingPort, ConnectionSubGroup, ProcessedConnectionPoints, ProcessedConnections, SingleWireConnectionGroup, False)
             If DownSeachResult IsNot Nothing Then
               SingleWireConnectionGroup.Add(CurConn)
               Return DownSeachResult
@@ -1394,7 +1394,7 @@ Public Class SkyCadConnectionPoint
       ' FromOPR True stops the walk from going back into the OPR that called it.
       Case CurOPR IsNot Nothing AndAlso FromOPR = False
         If CurOPR.ConnectionPoint Is Me Then
-          Dim _SearchResult As SkyCadConnectionPort = CurOPR.GetGroupedConnectionsForSingleWire(SingleWireCalculator, StartingPort, ConnectionSubGroup, ProcessedConnectionPoints, ProcessedConnections, SingleWireConnectionGroup)
+          Dim _SearchResult As VeltaNoConnectionPort = CurOPR.GetGroupedConnectionsForSingleWire(SingleWireCalculator, StartingPort, ConnectionSubGroup, ProcessedConnectionPoints, ProcessedConnections, SingleWireConnectionGroup)
           If _SearchResult IsNot Nothing Then
             Return _SearchResult
           End If
@@ -1405,18 +1405,18 @@ Public Class SkyCadConnectionPoint
       'Very odd... should be fixed at load time
       TopLevelParentGraphicalObject.ListConnectionPointsByPosition(TopLevelParentGraphicalObject.ListAllConnectionPoints())
     End If
-    Dim ConPtPos As SkyCadDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalElement))
+    Dim ConPtPos As VeltaNoDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalElement))
     If ConPtPos Is Nothing Then
       Return Nothing
     End If
-    For Each ConPt As SkyCadConnectionPoint In ConPtPos.List
+    For Each ConPt As VeltaNoConnectionPoint In ConPtPos.List
       If ProcessedConnectionPoints.ContainsKey(ConPt.ID) Then Continue For
       Dim IsPathAllowed As Boolean = True
       If OrientedConnection IsNot Nothing Then
         IsPathAllowed = OrientedConnection.IsConnectionPathAllowed(Me, ConPt)
       End If
       If IsPathAllowed = True Then
-        Dim SearchResult As SkyCadConnectionPort = ConPt.GetGroupedConnectionsForSingleWire(SingleWireCalculator, StartingPort, ConnectionSubGroup, ProcessedConnectionPoints, ProcessedConnections, SingleWireConnectionGroup)
+        Dim SearchResult As VeltaNoConnectionPort = ConPt.GetGroupedConnectionsForSingleWire(SingleWireCalculator, StartingPort, ConnectionSubGroup, ProcessedConnectionPoints, ProcessedConnections, SingleWireConnectionGroup)
         If SearchResult IsNot Nothing Then
           Return SearchResult
         End If
@@ -1430,21 +1430,21 @@ Public Class SkyCadConnectionPoint
   ''' ports in the bridge family of the starting port's terminal junction. That family is computed
   ''' on the first call only and is handed down ByRef.
   ''' </summary>
-  Public Function GetDirectlyConnectedWorkObjectPorts(StartingPort As SkyCadConnectionPort, Optional ByRef DirectlyConnectedPorts As SkyCadDictionary = Nothing, Optional ByRef ProcessedConnectionPoints As SkyCadDictionary = Nothing, Optional ByRef ProcessedConnections As SkyCadDictionary = Nothing, Optional ByRef CurrentBridgeFamily As SkyCadBridgeFamily = Nothing) As SkyCadDictionary
+  Public Function GetDirectlyConnectedWorkObjectPorts(StartingPort As VeltaNoConnectionPort, Optional ByRef DirectlyConnectedPorts As VeltaNoDictionary = Nothing, Optional ByRef ProcessedConnectionPoints As VeltaNoDictionary = Nothing, Optional ByRef ProcessedConnections As VeltaNoDictionary = Nothing, Optional ByRef CurrentBridgeFamily As VeltaNoBridgeFamily = Nothing) As VeltaNoDictionary
     If DirectlyConnectedPorts Is Nothing Then
-      DirectlyConnectedPorts = New SkyCadDictionary
+      DirectlyConnectedPorts = New VeltaNoDictionary
     End If
     If ProcessedConnectionPoints Is Nothing Then
-      ProcessedConnectionPoints = New SkyCadDictionary
+      ProcessedConnectionPoints = New VeltaNoDictionary
     End If
     If ProcessedConnections Is Nothing Then
-      ProcessedConnections = New SkyCadDictionary
+      ProcessedConnections = New VeltaNoDictionary
     End If
     If CurrentBridgeFamily Is Nothing Then
       If StartingPort.ParentTerminalJunction IsNot Nothing Then
         CurrentBridgeFamily = StartingPort.ParentTerminalJunction.GetBridgeFamily(Nothing)
       Else
-        CurrentBridgeFamily = New SkyCadBridgeFamily
+        CurrentBridgeFamily = New VeltaNoBridgeFamily
       End If
     End If
     If ProcessedConnectionPoints.ContainsKey(ID) = True Then
@@ -1452,7 +1452,7 @@ Public Class SkyCadConnectionPoint
     End If
     ProcessedConnectionPoints.Add(Me)
     'Check if the starting port is just connected to a component carried by the current connection point
-    For Each ConnectedPort As SkyCadConnectionPoint In ConnectedWorkBlocksConnectionPoints.List
+    For Each ConnectedPort As VeltaNoConnectionPoint In ConnectedWorkBlocksConnectionPoints.List
       If ConnectedPort.RepresentedConnectionPort IsNot Nothing AndAlso Not ConnectedPort.RepresentedConnectionPort Is StartingPort Then
         If ConnectedPort.RepresentedConnectionPort IsNot Nothing AndAlso Not ConnectedPort.RepresentedConnectionPort Is StartingPort Then
           If Not CurrentBridgeFamily.BridgedConnectionPorts.ContainsKey(ConnectedPort.RepresentedConnectionPort.ID) Then
@@ -1461,14 +1461,14 @@ Public Class SkyCadConnectionPoint
         End If
       End If
     Next
-    Dim CurConn As SkyCadConnection = TryCast(Parent(False), SkyCadConnection)
-    Dim CurOPR As SkyCadOPR = TryCast(Parent(False), SkyCadOPR)
+    Dim CurConn As VeltaNoConnection = TryCast(Parent(False), VeltaNoConnection)
+    Dim CurOPR As VeltaNoOPR = TryCast(Parent(False), VeltaNoOPR)
     Select Case True
       Case CurConn IsNot Nothing
         If ProcessedConnections.ContainsKey(CurConn.ID) = False Then
-          Dim CnPtOther As SkyCadConnectionPoint = CurConn.GetOtherConnectionPoint(Me)
+          Dim CnPtOther As VeltaNoConnectionPoint = CurConn.GetOtherConnectionPoint(Me)
           If TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(CnPtOther.Index(TopLevelParentGraphicalElement)) Then
-            Dim ConnectionPointsOnPosition As SkyCadDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(CnPtOther.Index(TopLevelParentGraphicalElement))
+            Dim ConnectionPointsOnPosition As VeltaNoDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(CnPtOther.Index(TopLevelParentGraphicalElement))
             DirectlyConnectedPorts = CnPtOther.GetDirectlyConnectedWorkObjectPorts(StartingPort, DirectlyConnectedPorts, ProcessedConnectionPoints, ProcessedConnections, CurrentBridgeFamily)
           End If
           ' The connection is marked only after its far end has been walked; the processed point
@@ -1485,11 +1485,11 @@ Public Class SkyCadConnectionPoint
       'Very odd... should be fixed at load time
       TopLevelParentGraphicalObject.ListConnectionPointsByPosition(TopLevelParentGraphicalObject.ListAllConnectionPoints())
     End If
-    Dim ConPtPos As SkyCadDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalElement))
+    Dim ConPtPos As VeltaNoDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalElement))
     If ConPtPos Is Nothing Then
       Return DirectlyConnectedPorts
     End If
-    For Each ConPt As SkyCadConnectionPoint In ConPtPos.List
+    For Each ConPt As VeltaNoConnectionPoint In ConPtPos.List
       If ProcessedConnectionPoints.ContainsKey(ConPt.ID) Then Continue For
       Dim IsPathAllowed As Boolean = True
       If OrientedConnection IsNot Nothing Then
@@ -1503,28 +1503,28 @@ Public Class SkyCadConnectionPoint
   End Function
 
   'Cable wire specific
-  Public Function GetGroupedConnectionsForCableWire(Optional ByRef ProcessedConnectionPoints As SkyCadDictionary = Nothing, _
-                                             Optional ByRef CurrentConnectionPath As SkyCadDictionary = Nothing, _
-                                             Optional ByRef PossiblePaths As List(Of SkyCadDictionary) = Nothing) As Boolean
+  Public Function GetGroupedConnectionsForCableWire(Optional ByRef ProcessedConnectionPoints As VeltaNoDictionary = Nothing, _
+                                             Optional ByRef CurrentConnectionPath As VeltaNoDictionary = Nothing, _
+                                             Optional ByRef PossiblePaths As List(Of VeltaNoDictionary) = Nothing) As Boolean
     If ProcessedConnectionPoints Is Nothing Then
-      ProcessedConnectionPoints = New SkyCadDictionary
+      ProcessedConnectionPoints = New VeltaNoDictionary
     End If
     If CurrentConnectionPath Is Nothing Then
-      CurrentConnectionPath = New SkyCadDictionary
+      CurrentConnectionPath = New VeltaNoDictionary
     End If
     If PossiblePaths Is Nothing = True Then
-      PossiblePaths = New List(Of SkyCadDictionary)
+      PossiblePaths = New List(Of VeltaNoDictionary)
     End If
     If ProcessedConnectionPoints.ContainsKey(ID) = True Then
       Return False
     End If
     ProcessedConnectionPoints.Add(Me)
-    Dim CurConn As SkyCadConnection = TryCast(Parent(False), SkyCadConnection)
-    Dim CurOPR As SkyCadOPR = TryCast(Parent(False), SkyCadOPR)
+    Dim CurConn As VeltaNoConnection = TryCast(Parent(False), VeltaNoConnection)
+    Dim CurOPR As VeltaNoOPR = TryCast(Parent(False), VeltaNoOPR)
     Select Case True
       Case CurConn IsNot Nothing
         If CurrentConnectionPath.ContainsKey(CurConn.ID) = False Then
-          Dim CnPtOther As SkyCadConnectionPoint = CurConn.GetOtherConnectionPoint(Me)
+          Dim CnPtOther As VeltaNoConnectionPoint = CurConn.GetOtherConnectionPoint(Me)
           CurrentConnectionPath.Add(CurConn)
           CnPtOther.GetGroupedConnectionsForCableWire(ProcessedConnectionPoints, CurrentConnectionPath, PossiblePaths)
           CurrentConnectionPath.Remove(CurConn)
@@ -1536,16 +1536,16 @@ Public Class SkyCadConnectionPoint
     End Select
     If IsEndOfCableWire() = True Then
       ' A copy is stored because CurrentConnectionPath keeps changing as the recursion unwinds.
-      PossiblePaths.Add(New SkyCadDictionary(CurrentConnectionPath))
+      PossiblePaths.Add(New VeltaNoDictionary(CurrentConnectionPath))
       Return True
     End If
     If TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(Index(TopLevelParentGraphicalObject)) = False Then
       'Very odd... should be fixed at load time
       TopLevelParentGraphicalObject.ListConnectionPointsByPosition(TopLevelParentGraphicalObject.ListAllConnectionPoints())
     End If
-    Dim ConPtPos As SkyCadDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalElement))
+    Dim ConPtPos As VeltaNoDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalElement))
     If ConPtPos IsNot Nothing Then
-      For Each ConPt As SkyCadConnectionPoint In ConPtPos.List
+      For Each ConPt As VeltaNoConnectionPoint In ConPtPos.List
         If ProcessedConnectionPoints.ContainsKey(ConPt.ID) Then Continue For
         Dim IsPathAllowed As Boolean = True
         If OrientedConnection IsNot Nothing Then
@@ -1562,11 +1562,11 @@ Public Class SkyCadConnectionPoint
   ''' True when there is nothing to check. Otherwise every already-linked connection ID must be in
   ''' the group.
   ''' </summary>
-  Private Function AreAllAlreadyLinkedConnectionsTakenIntoAccount(CableWireConnectionGroup As SkyCadDictionary, AlreadyLinkedConnectionsTakeIntoAccount As SkyCadDictionary) As Boolean
+  Private Function AreAllAlreadyLinkedConnectionsTakenIntoAccount(CableWireConnectionGroup As VeltaNoDictionary, AlreadyLinkedConnectionsTakeIntoAccount As VeltaNoDictionary) As Boolean
     If AlreadyLinkedConnectionsTakeIntoAccount Is Nothing OrElse AlreadyLinkedConnectionsTakeIntoAccount.Count = 0 Then
       Return True
     End If
-    For Each ConnectionAlreadyLinked As SkyCadConnection In AlreadyLinkedConnectionsTakeIntoAccount.List
+    For Each ConnectionAlreadyLinked As VeltaNoConnection In AlreadyLinkedConnectionsTakeIntoAccount.List
       If Not CableWireConnectionGroup.ContainsKey(ConnectionAlreadyLinked.ID) Then
         Return False
       End If
@@ -1576,14 +1576,14 @@ Public Class SkyCadConnectionPoint
   '~~~~~~~~~~~~~~~~~~~ 
   Public Function IsEndOfCableWire() As Boolean
     'Determine if the connection point is a wire endpoint
-    Dim ValidConnectionPoints As SkyCadDictionary = New SkyCadDictionary
+    Dim ValidConnectionPoints As VeltaNoDictionary = New VeltaNoDictionary
     'Get all valid connection points at this position
     If TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(Index(TopLevelParentGraphicalElement)) = False Then
       'Very odd... should be fixed at load time
       TopLevelParentGraphicalObject.ListConnectionPointsByPosition(TopLevelParentGraphicalObject.ListAllConnectionPoints())
     End If
-    Dim ConPtPos As SkyCadDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalElement))
-    For Each ConPt As SkyCadConnectionPoint In ConPtPos.List
+    Dim ConPtPos As VeltaNoDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalElement))
+    For Each ConPt As VeltaNoConnectionPoint In ConPtPos.List
       If ConPt.IsValid = True Then
         ValidConnectionPoints.Add(ConPt)
       End If
@@ -1605,7 +1605,7 @@ Public Class SkyCadConnectionPoint
               Dim NbOPR As Integer = 0
               Dim NbConObjs As Integer = 0
               Dim NbCbLeads As Integer = 0
-              For Each ConPt As SkyCadConnectionPoint In ValidConnectionPoints.List
+              For Each ConPt As VeltaNoConnectionPoint In ValidConnectionPoints.List
                 Select Case True
                   Case ConPt.ParentOPR IsNot Nothing AndAlso ConPt.ParentOPR.LinkedOPRs.Count = 0
                     NbOPR = NbOPR + 1
@@ -1625,7 +1625,7 @@ Public Class SkyCadConnectionPoint
               'Sure bransh point
               Return True
             Case Else
-              For Each ConPt As SkyCadConnectionPoint In ValidConnectionPoints.List
+              For Each ConPt As VeltaNoConnectionPoint In ValidConnectionPoints.List
                 If ConPt.ParentConnectionObject Is Nothing AndAlso ConPt.ParentOPR Is Nothing AndAlso ConPt.ParentCableIndicator Is Nothing Then
                   'Sure bransh point
                   Return True
@@ -1640,15 +1640,15 @@ Public Class SkyCadConnectionPoint
   '~~~
 
   'Harness Route Specific
-  Public Function GetGroupedConnectionsHarnessRoute(SearchedPoint As SkyCadConnectionPoint, Optional ByRef ProcessedConnectionPoints As SkyCadDictionary = Nothing, Optional ByRef ProcessedConnections As SkyCadDictionary = Nothing, Optional ByRef HarnessRouteBranchGroup As SkyCadDictionary = Nothing, Optional ByRef TrueConnectionList As SkyCadDictionary = Nothing) As Boolean
+  Public Function GetGroupedConnectionsHarnessRoute(SearchedPoint As VeltaNoConnectionPoint, Optional ByRef ProcessedConnectionPoints As VeltaNoDictionary = Nothing, Optional ByRef ProcessedConnections As VeltaNoDictionary = Nothing, Optional ByRef HarnessRouteBranchGroup As VeltaNoDictionary = Nothing, Optional ByRef TrueConnectionList As VeltaNoDictionary = Nothing) As Boolean
     If ProcessedConnectionPoints Is Nothing Then
-      ProcessedConnectionPoints = New SkyCadDictionary
+      ProcessedConnectionPoints = New VeltaNoDictionary
     End If
     If ProcessedConnections Is Nothing Then
-      ProcessedConnections = New SkyCadDictionary
+      ProcessedConnections = New VeltaNoDictionary
     End If
     If HarnessRouteBranchGroup Is Nothing Then
-      HarnessRouteBranchGroup = New SkyCadDictionary
+      HarnessRouteBranchGroup = New VeltaNoDictionary
     End If
     If ProcessedConnectionPoints.ContainsKey(ID) = True Then
       Return False
@@ -1659,16 +1659,16 @@ Public Class SkyCadConnectionPoint
     End If
     ProcessedConnectionPoints.Add(Me)
 
-    Dim CurConn As SkyCadConnection = TryCast(Parent(False), SkyCadConnection)
-    Dim CurOPR As SkyCadOPR = TryCast(Parent(False), SkyCadOPR)
+    Dim CurConn As VeltaNoConnection = TryCast(Parent(False), VeltaNoConnection)
+    Dim CurOPR As VeltaNoOPR = TryCast(Parent(False), VeltaNoOPR)
     Select Case True
       Case CurConn IsNot Nothing
         If ProcessedConnections.ContainsKey(CurConn.ID) = False Then
-          Dim NextCnPt As SkyCadConnectionPoint = CurConn.GetOtherConnectionPoint(Me)
+          Dim NextCnPt As VeltaNoConnectionPoint = CurConn.GetOtherConnectionPoint(Me)
           ProcessedConnections.Add(CurConn)
           ProcessedConnections.Add(CurConn)
           If TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(NextCnPt.Index(TopLevelParentGraphicalElement)) Then
-            Dim ConnectionPointsOnPosition As SkyCadDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(NextCnPt.Index(TopLevelParentGraphicalElement))
+            Dim ConnectionPointsOnPosition As VeltaNoDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(NextCnPt.Index(TopLevelParentGraphicalElement))
             ' If the far end does not lead to SearchedPoint, the search falls through to the
             ' points overlapping this one.
             If NextCnPt.GetGroupedConnectionsHarnessRoute(SearchedPoint, ProcessedConnectionPoints, ProcessedConnections, HarnessRouteBranchGroup, TrueConnectionList) = True Then
@@ -1688,7 +1688,7 @@ Public Class SkyCadConnectionPoint
         End If
     End Select
     'We check the other connection points on the same location
-    For Each nCnPnt As SkyCadConnectionPoint In GetOverlappingConnectionPoints.List
+    For Each nCnPnt As VeltaNoConnectionPoint In GetOverlappingConnectionPoints.List
       If Not ProcessedConnectionPoints.ContainsKey(nCnPnt.ID) Then
         If nCnPnt.GetGroupedConnectionsHarnessRoute(SearchedPoint, ProcessedConnectionPoints, ProcessedConnections, HarnessRouteBranchGroup, TrueConnectionList) = True Then
           Return True
@@ -1699,10 +1699,10 @@ Public Class SkyCadConnectionPoint
     Return False
   End Function
   '~~~~~~~~~~~~~~~~~~~
-  Public Function IsEndOfHarnessBranch(ByVal ConnectionPointsOnPosition As SkyCadDictionary) As Boolean
+  Public Function IsEndOfHarnessBranch(ByVal ConnectionPointsOnPosition As VeltaNoDictionary) As Boolean
     'Determine if the connection point is a wire endpoint
-    Dim ValidConnectionPoints As SkyCadDictionary = New SkyCadDictionary
-    For Each ConPt As SkyCadConnectionPoint In ConnectionPointsOnPosition.List
+    Dim ValidConnectionPoints As VeltaNoDictionary = New VeltaNoDictionary
+    For Each ConPt As VeltaNoConnectionPoint In ConnectionPointsOnPosition.List
       If ConPt.IsValid = True Then
         ValidConnectionPoints.Add(ConPt)
       End If
@@ -1716,7 +1716,7 @@ Public Class SkyCadConnectionPoint
         Return True
       Case ValidConnectionPoints.Count = 3
         Dim NbVirtuals As Integer = 0, NbNormalCables As Integer = 0, NbConObjs As Integer = 0, NbCbLeads As Integer = 0
-        For Each ConPt As SkyCadConnectionPoint In ValidConnectionPoints.List
+        For Each ConPt As VeltaNoConnectionPoint In ValidConnectionPoints.List
           Select Case True
             Case ConPt.ParentOPR IsNot Nothing AndAlso ConPt.ParentOPR.LinkedOPRs.Count = 0
               NbVirtuals = NbVirtuals + 1
@@ -1737,7 +1737,7 @@ Public Class SkyCadConnectionPoint
         'Sure bransh point
         Return True
       Case Else
-        For Each ConPt As SkyCadConnectionPoint In ValidConnectionPoints.List
+        For Each ConPt As VeltaNoConnectionPoint In ValidConnectionPoints.List
           If ConPt.ParentConnectionObject Is Nothing AndAlso ConPt.ParentOPR Is Nothing AndAlso ConPt.ParentCableIndicator Is Nothing Then
             'Sure bransh point
             Return True
@@ -1748,7 +1748,7 @@ Public Class SkyCadConnectionPoint
     End Select
   End Function
   '~~~
-  Public Function GetOverlappingConnectionPoints() As SkyCadDictionary
+  Public Function GetOverlappingConnectionPoints() As VeltaNoDictionary
     ' Returns the map's own dictionary, which includes this point. Callers must not modify it.
     ' Any exception yields a new empty dictionary.
     Try
@@ -1756,19 +1756,19 @@ Public Class SkyCadConnectionPoint
         'Very odd... should be fixed at load time
         TopLevelParentGraphicalObject.ListConnectionPointsByPosition(TopLevelParentGraphicalObject.ListAllConnectionPoints())
       End If
-      Dim ConPtPos As SkyCadDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalObject))
+      Dim ConPtPos As VeltaNoDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalObject))
       Return ConPtPos
     Catch ex As Exception
-      Return New SkyCadDictionary
+      Return New VeltaNoDictionary
     End Try
   End Function
   '~~~
-  Public Function GetConnectedConnectionPoints(Optional ProcessedConnectionPoints As HashSet(Of String) = Nothing, Optional WorkBlockConnectionPoints As List(Of SkyCadConnectionPoint) = Nothing, Optional FlowThrough As Boolean = True, Optional ThrougConnectionsOnly As Boolean = False) As List(Of SkyCadConnectionPoint)
-    Dim ConPtPos As SkyCadDictionary
+  Public Function GetConnectedConnectionPoints(Optional ProcessedConnectionPoints As HashSet(Of String) = Nothing, Optional WorkBlockConnectionPoints As List(Of VeltaNoConnectionPoint) = Nothing, Optional FlowThrough As Boolean = True, Optional ThrougConnectionsOnly As Boolean = False) As List(Of VeltaNoConnectionPoint)
+    Dim ConPtPos As VeltaNoDictionary
     If TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(Index(TopLevelParentGraphicalElement)) Then
       ConPtPos = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalElement))
     Else
-      Return New List(Of SkyCadConnectionPoint)
+      Return New List(Of VeltaNoConnectionPoint)
     End If
     If ProcessedConnectionPoints Is Nothing Then
       ProcessedConnectionPoints = New HashSet(Of String)
@@ -1778,27 +1778,27 @@ Public Class SkyCadConnectionPoint
     End If
     ProcessedConnectionPoints.Add(ID)
     If WorkBlockConnectionPoints Is Nothing Then
-      WorkBlockConnectionPoints = New List(Of SkyCadConnectionPoint)
+      WorkBlockConnectionPoints = New List(Of VeltaNoConnectionPoint)
     End If
-    Dim CurConn As SkyCadConnection = TryCast(Parent(False), SkyCadConnection)
-    Dim CurOPR As SkyCadOPR = TryCast(Parent(False), SkyCadOPR)
-    Dim CurWorkBlock As SkyCadWorkBlock = TryCast(Parent(False), SkyCadWorkBlock)
-    Dim CurCnPtBlock As SkyCadConnectionPointBlock = TryCast(Parent(False), SkyCadConnectionPointBlock)
-    Dim CurCnPrtGroup As SkyCadConnectionPortGroup = Nothing
+    Dim CurConn As VeltaNoConnection = TryCast(Parent(False), VeltaNoConnection)
+    Dim CurOPR As VeltaNoOPR = TryCast(Parent(False), VeltaNoOPR)
+    Dim CurWorkBlock As VeltaNoWorkBlock = TryCast(Parent(False), VeltaNoWorkBlock)
+    Dim CurCnPtBlock As VeltaNoConnectionPointBlock = TryCast(Parent(False), VeltaNoConnectionPointBlock)
+    Dim CurCnPrtGroup As VeltaNoConnectionPortGroup = Nothing
     If RepresentedConnectionPort IsNot Nothing Then
       CurCnPrtGroup = RepresentedConnectionPort.AssociatedConnectionPortGroup
     End If
     Select Case True
       Case CurConn IsNot Nothing
-        Dim CnPtOther As SkyCadConnectionPoint = CurConn.GetOtherConnectionPoint(Me)
+        Dim CnPtOther As VeltaNoConnectionPoint = CurConn.GetOtherConnectionPoint(Me)
         If Not ProcessedConnectionPoints.Contains(CnPtOther.ID) Then
           WorkBlockConnectionPoints = CnPtOther.GetConnectedConnectionPoints(ProcessedConnectionPoints, WorkBlockConnectionPoints, FlowThrough, False)
         End If
       Case CurOPR IsNot Nothing
-        For Each LinkedOPR As SkyCadOPR In CurOPR.LinkedOPRs.List
+        For Each LinkedOPR As VeltaNoOPR In CurOPR.LinkedOPRs.List
           If Not LinkedOPR Is Me Then
             If LinkedOPR.ConnectionPoints.Count > 0 Then
-              Dim LinkedCnPt As SkyCadConnectionPoint = CType(LinkedOPR.ConnectionPoints.List(0), SkyCadConnectionPoint)
+              Dim LinkedCnPt As VeltaNoConnectionPoint = CType(LinkedOPR.ConnectionPoints.List(0), VeltaNoConnectionPoint)
               WorkBlockConnectionPoints = LinkedCnPt.GetConnectedConnectionPoints(ProcessedConnectionPoints, WorkBlockConnectionPoints, FlowThrough, ThrougConnectionsOnly)
             End If
           End If
@@ -1808,7 +1808,7 @@ Public Class SkyCadConnectionPoint
         ' Me is added only when that port's group holds exactly one port. Without flow-through,
         ' Me is added directly.
         If CurCnPrtGroup IsNot Nothing AndAlso CurCnPrtGroup.FlowThrough AndAlso FlowThrough Then
-          For Each GroupedPort As SkyCadConnectionPort In CurCnPrtGroup.GroupedConnectionPorts.List
+          For Each GroupedPort As VeltaNoConnectionPort In CurCnPrtGroup.GroupedConnectionPorts.List
             If GroupedPort.LinkedConnectionPoint IsNot Nothing Then
               If GroupedPort.AssociatedConnectionPortGroup.GroupedConnectionPorts.Count = 1 Then
                 WorkBlockConnectionPoints.Add(Me)
@@ -1820,7 +1820,7 @@ Public Class SkyCadConnectionPoint
           WorkBlockConnectionPoints.Add(Me)
         End If
     End Select
-    For Each CnPnt As SkyCadConnectionPoint In ConPtPos.List
+    For Each CnPnt As VeltaNoConnectionPoint In ConPtPos.List
       If Not ProcessedConnectionPoints.Contains(CnPnt.ID) Then
         ' ThrougConnectionsOnly only filters this same-position scan. The recursive calls reset
         ' it to False, except the calls through linked OPRs.
@@ -1832,9 +1832,9 @@ Public Class SkyCadConnectionPoint
     Return WorkBlockConnectionPoints
   End Function
   '~~~
-  Private Function IsEndOfHarnessContent(ByRef EndOfHarnessContentConnectionPoint As SkyCadConnectionPoint) As Boolean
+  Private Function IsEndOfHarnessContent(ByRef EndOfHarnessContentConnectionPoint As VeltaNoConnectionPoint) As Boolean
     Try
-      Dim ConPtPos As SkyCadDictionary
+      Dim ConPtPos As VeltaNoDictionary
       If TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(Index(TopLevelParentGraphicalElement)) = True Then
         ConPtPos = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalElement))
       Else
@@ -1843,7 +1843,7 @@ Public Class SkyCadConnectionPoint
       If ConPtPos Is Nothing OrElse ConPtPos.Count = 0 Then
         Return True
       Else
-        For Each ConPt As SkyCadConnectionPoint In ConPtPos.List
+        For Each ConPt As VeltaNoConnectionPoint In ConPtPos.List
           If ConPt.ParentWorkBlock IsNot Nothing Then
             If ConPt.ParentWorkBlock.RepresentedWorkObject IsNot Nothing Then
               EndOfHarnessContentConnectionPoint = ConPt
@@ -1860,7 +1860,7 @@ Public Class SkyCadConnectionPoint
 #End Region
 
 #Region "Selected drawing"
-  Public Overrides Sub DrawSelected(Context As SkyCadDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As Color, ForActiveView As Boolean, Optional MouseDelta As Point = Nothing, Optional DrawParentGrouping As Boolean = True, Optional DrawConstructionPoints As Boolean = True, Optional ConsiderScale As Boolean = True, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+  Public Overrides Sub DrawSelected(Context As VeltaNoDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As Color, ForActiveView As Boolean, Optional MouseDelta As Point = Nothing, Optional DrawParentGrouping As Boolean = True, Optional DrawConstructionPoints As Boolean = True, Optional ConsiderScale As Boolean = True, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
     MyBase.DrawSelected(Context, GraphicalDisplayGraphics, ZoomRatio, BackColor, ForActiveView, MouseDelta, DrawParentGrouping, DrawConstructionPoints, ConsiderScale, SourceAngle, SourceScale, SourcePosition, MarginOffSet)
   End Sub
 #End Region
@@ -1870,8 +1870,8 @@ Public Class SkyCadConnectionPoint
   ''' BaseQuery is matched case-sensitively against upper-case names; for example,
   ''' "GetConnections".ToUpper gives "GETCONNECTIONS". Unknown queries go to the base class.
   ''' </summary>
-  Public Overrides Function EvaluateQuery(BaseQuery As String, QueryParameters As SkyCadQueryParameters, QueryResult As SkyCadQueryResult) As SkyCadQueryResult
-    Dim Result As New List(Of SkyCadObject)
+  Public Overrides Function EvaluateQuery(BaseQuery As String, QueryParameters As VeltaNoQueryParameters, QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
+    Dim Result As New List(Of VeltaNoObject)
     Select Case BaseQuery
       Case "CONNECTIONS", "GetConnections".ToUpper
         QueryResult.ResultList = GetConnections()
@@ -1894,57 +1894,57 @@ Public Class SkyCadConnectionPoint
   ''' Applies only to a point inside a work block that has exactly one wire at its position. In
   ''' all other cases the result is an empty list.
   ''' </summary>
-  Private Function GetOpposedConnectionPoint() As List(Of SkyCadObject)
-    Dim Result As New List(Of SkyCadObject)
-    Dim ParentWorkBock As SkyCadWorkBlock = ParentWorkBlock
+  Private Function GetOpposedConnectionPoint() As List(Of VeltaNoObject)
+    Dim Result As New List(Of VeltaNoObject)
+    Dim ParentWorkBock As VeltaNoWorkBlock = ParentWorkBlock
     If ParentWorkBock Is Nothing Then
       Return Result
     End If
-    Dim Dic_Connections As Dictionary(Of SkyCadConnectionPoint, SkyCadConnection) = GetConnectedConnections()
+    Dim Dic_Connections As Dictionary(Of VeltaNoConnectionPoint, VeltaNoConnection) = GetConnectedConnections()
     If Dic_Connections.Count <> 1 Then
       Return Result
     End If
-    Dim Connection As SkyCadConnection = Dic_Connections.Values(0)
-    Dim ConnecionPoint As SkyCadConnectionPoint = ParentWorkBock.GetOpposedConnectionPoint(Connection, Me, Connection.Orientation(TopLevelParentGraphicalElement))
+    Dim Connection As VeltaNoConnection = Dic_Connections.Values(0)
+    Dim ConnecionPoint As VeltaNoConnectionPoint = ParentWorkBock.GetOpposedConnectionPoint(Connection, Me, Connection.Orientation(TopLevelParentGraphicalElement))
     If ConnecionPoint IsNot Nothing Then
       Result.Add(ConnecionPoint)
     End If
     Return Result
   End Function
 
-  Private Function GetWorkBlocksConnectedOnPoint() As List(Of SkyCadObject)
-    Dim Result As New List(Of SkyCadObject)
+  Private Function GetWorkBlocksConnectedOnPoint() As List(Of VeltaNoObject)
+    Dim Result As New List(Of VeltaNoObject)
     Try
-      For Each CnPnt As SkyCadConnectionPoint In ConnectedWorkBlocksConnectionPoints.List
+      For Each CnPnt As VeltaNoConnectionPoint In ConnectedWorkBlocksConnectionPoints.List
         Result.Add(CnPnt)
       Next
     Catch ex As Exception
-      Result = New List(Of SkyCadObject)
+      Result = New List(Of VeltaNoObject)
     End Try
     Return Result
   End Function
   '~~~
-  Private Function GetNetBranches() As List(Of SkyCadObject)
-    Dim Result As New List(Of SkyCadObject)
+  Private Function GetNetBranches() As List(Of VeltaNoObject)
+    Dim Result As New List(Of VeltaNoObject)
     Try
-      For Each CnPntAndCn As KeyValuePair(Of SkyCadConnectionPoint, SkyCadConnection) In GetConnectedConnections()
-        Dim Cn As SkyCadConnection = CnPntAndCn.Value
-        For Each NetBranch As SkyCadNetBranch In Cn.AssociatedNetBranches.List
+      For Each CnPntAndCn As KeyValuePair(Of VeltaNoConnectionPoint, VeltaNoConnection) In GetConnectedConnections()
+        Dim Cn As VeltaNoConnection = CnPntAndCn.Value
+        For Each NetBranch As VeltaNoNetBranch In Cn.AssociatedNetBranches.List
           If Result.Contains(NetBranch) = False Then
             Result.Add(NetBranch)
           End If
         Next
       Next
     Catch ex As Exception
-      Result = New List(Of SkyCadObject)
+      Result = New List(Of VeltaNoObject)
     End Try
     Return Result
   End Function
   '~~~
-  Public Function GetTexts() As List(Of SkyCadObject)
-    Dim Result As New List(Of SkyCadObject)
-    For Each WorkObject As SkyCadWorkObject In ChildrenWorkObjects.List
-      Dim Text As SkyCadTextObject = TryCast(WorkObject, SkyCadTextObject)
+  Public Function GetTexts() As List(Of VeltaNoObject)
+    Dim Result As New List(Of VeltaNoObject)
+    For Each WorkObject As VeltaNoWorkObject In ChildrenWorkObjects.List
+      Dim Text As VeltaNoTextObject = TryCast(WorkObject, VeltaNoTextObject)
       If Text IsNot Nothing Then
         Result.Add(Text)
       End If
@@ -1952,8 +1952,8 @@ Public Class SkyCadConnectionPoint
     Return Result
   End Function
   '~~~
-  Private Function GetConnectionPort() As List(Of SkyCadObject)
-    Dim Result As New List(Of SkyCadObject)
+  Private Function GetConnectionPort() As List(Of VeltaNoObject)
+    Dim Result As New List(Of VeltaNoObject)
     If RepresentedConnectionPort IsNot Nothing Then
       Result.Add(RepresentedConnectionPort)
     End If
@@ -1983,7 +1983,7 @@ Public Class SkyCadConnectionPoint
   ''' that filled it. A change to a property other than position also resets the parent wire's
   ''' caches, including its children.
   ''' </summary>
-  Public Overrides Sub UpdateCashedProperty(ReferencePropertyDefinition As SkyCadPropertyDefinition)
+  Public Overrides Sub UpdateCashedProperty(ReferencePropertyDefinition As VeltaNoPropertyDefinition)
     MyBase.UpdateCashedProperty(ReferencePropertyDefinition)
     'This code belongs to update cash property and is not changing object property content
     If ParentConnectionObject IsNot Nothing AndAlso IsPosition = False Then
@@ -2012,12 +2012,12 @@ Public Class SkyCadConnectionPoint
   End Sub
 #End Region
 
-#Region "SkyCadSpecificProcedure"
+#Region "VeltaNoSpecificProcedure"
   ''' <summary>
   ''' Euclidean distance in root units. For example, a point at (0,0) and a source at (30,40) give
   ''' 50.
   ''' </summary>
-  Public Function GetDistanceFrom(RootGraphicalElement As SkyCadGraphicalElement, SourcePoint As Point) As Double
+  Public Function GetDistanceFrom(RootGraphicalElement As VeltaNoGraphicalElement, SourcePoint As Point) As Double
     Dim DeltaX As Integer = SourcePoint.X - ConnectionPointPosition(RootGraphicalElement).X
     Dim DeltaY As Integer = SourcePoint.Y - ConnectionPointPosition(RootGraphicalElement).Y
     Return Math.Sqrt(Math.Pow(DeltaY, 2) + Math.Pow(DeltaX, 2))
@@ -2028,20 +2028,20 @@ Public Class SkyCadConnectionPoint
   ''' With equal X the result is "Horizontal-Right OPR", and with equal Y it is "Vertical-Top
   ''' OPR".
   ''' </summary>
-  Public Function GetOPRTypeToInsert() As SkyCadClass
+  Public Function GetOPRTypeToInsert() As VeltaNoClass
     If ParentConnectionObject IsNot Nothing Then
-      Dim OPRType As SkyCadClass = Nothing
+      Dim OPRType As VeltaNoClass = Nothing
       Dim ConOrientation As Single = ParentConnectionObject.Orientation(TopLevelParentGraphicalElement)
       Select Case True
         Case ConOrientation = 0 OrElse ConOrientation = 180
-          Dim OtherConnectionPoint As SkyCadConnectionPoint = ParentConnectionObject.GetOtherConnectionPoint(Me)
+          Dim OtherConnectionPoint As VeltaNoConnectionPoint = ParentConnectionObject.GetOtherConnectionPoint(Me)
           If ConnectionPointPosition(TopLevelParentGraphicalElement).X < OtherConnectionPoint.ConnectionPointPosition(TopLevelParentGraphicalElement).X Then
             OPRType = Environment(True).GetClassByName("Horizontal-Left OPR")
           Else
             OPRType = Environment(True).GetClassByName("Horizontal-Right OPR")
           End If
         Case ConOrientation = 90 OrElse ConOrientation = 270
-          Dim OtherConnectionPoint As SkyCadConnectionPoint = ParentConnectionObject.GetOtherConnectionPoint(Me)
+          Dim OtherConnectionPoint As VeltaNoConnectionPoint = ParentConnectionObject.GetOtherConnectionPoint(Me)
           If ConnectionPointPosition(TopLevelParentGraphicalElement).Y < OtherConnectionPoint.ConnectionPointPosition(TopLevelParentGraphicalElement).Y Then
             OPRType = Environment(True).GetClassByName("Vertical-Bottom OPR")
           Else
@@ -2065,7 +2065,7 @@ Public Class SkyCadConnectionPoint
   ''' <summary>
   ''' Does nothing when the port or its work ID property is Nothing.
   ''' </summary>
-  Public Sub SyncDefaultLabelWithConnectionPortID(SourceConnectionPort As SkyCadConnectionPort)
+  Public Sub SyncDefaultLabelWithConnectionPortID(SourceConnectionPort As VeltaNoConnectionPort)
     If SourceConnectionPort Is Nothing Then
       Return
     End If
@@ -2080,12 +2080,12 @@ Public Class SkyCadConnectionPoint
   ''' Any exception silently stops the scan. Children matched before it stay in
   ''' AlreadySelectedGraphicalContexts.
   ''' </summary>
-  Public Sub SelectionAreaHitTestForChildrenText(GraphicalContext As SkyCadDictionary, SelectionArea As Rectangle, ShowEmptyAttributeNames As Boolean, ByRef AlreadySelectedGraphicalContexts As SkyCadDictionaryList)
+  Public Sub SelectionAreaHitTestForChildrenText(GraphicalContext As VeltaNoDictionary, SelectionArea As Rectangle, ShowEmptyAttributeNames As Boolean, ByRef AlreadySelectedGraphicalContexts As VeltaNoDictionaryList)
     Try
-      For Each GraphicalChildObject As SkyCadGraphicalObject In ChildrenGraphicalObjects.List
-        Dim _GraphicalChildObject As SkyCadTextObject = TryCast(GraphicalChildObject, SkyCadTextObject)
+      For Each GraphicalChildObject As VeltaNoGraphicalObject In ChildrenGraphicalObjects.List
+        Dim _GraphicalChildObject As VeltaNoTextObject = TryCast(GraphicalChildObject, VeltaNoTextObject)
         If _GraphicalChildObject IsNot Nothing Then
-          Dim NewCtx As New SkyCadDictionary(GraphicalContext)
+          Dim NewCtx As New VeltaNoDictionary(GraphicalContext)
           NewCtx.Add(_GraphicalChildObject)
           _GraphicalChildObject.SelectionAreaHitTest(NewCtx, SelectionArea, ShowEmptyAttributeNames, AlreadySelectedGraphicalContexts)
         End If

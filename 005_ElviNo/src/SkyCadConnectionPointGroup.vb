@@ -1,13 +1,13 @@
-Public Class SkyCadConnectionPointGroup
-    Inherits SkyCadWorkObject
+Public Class VeltaNoConnectionPointGroup
+    Inherits VeltaNoWorkObject
 
 
 #Region "Constructors"
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
 
     End Sub
-    Public Sub New(ByVal Parent As SkyCadObject, Optional ByVal ClassName As String = "Connection point group", Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
+    Public Sub New(ByVal Parent As VeltaNoObject, Optional ByVal ClassName As String = "Connection point group", Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
         MyBase.New(Parent, ClassName, Nothing, IsSystem, [ReadOnly], True, Nothing, False, Nothing)
         ' A failed base construction returns before the parent is told a child was added.
         If Me.CreationError = True Then Return
@@ -19,24 +19,24 @@ Public Class SkyCadConnectionPointGroup
 #End Region
 
 #Region "Properties"
-    Private _RepresentedConnectionPortGroup As SkyCadConnectionPortGroup
-    Public Property RepresentedConnectionPortGroup() As SkyCadConnectionPortGroup
+    Private _RepresentedConnectionPortGroup As VeltaNoConnectionPortGroup
+    Public Property RepresentedConnectionPortGroup() As VeltaNoConnectionPortGroup
         Get
             ' A Nothing cache is resolved again on every read, so a group that was never found
             ' is searched for each time.
             If _RepresentedConnectionPortGroup Is Nothing Then
                 ' An existing "Represents" link wins over inferring the group from the grouped
                 ' points.
-                Dim LinkedObjects As List(Of SkyCadObject) = GetLinkedObjects(SkyCadRelationalLink.LinkDirections.FROM, "Represents")
+                Dim LinkedObjects As List(Of VeltaNoObject) = GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.FROM, "Represents")
                 If LinkedObjects.Count > 0 Then
                     ' TryCast leaves the cache Nothing when the linked object is not a port
                     ' group.
-                    _RepresentedConnectionPortGroup = TryCast(LinkedObjects(0), SkyCadConnectionPortGroup)
+                    _RepresentedConnectionPortGroup = TryCast(LinkedObjects(0), VeltaNoConnectionPortGroup)
                 Else
                     If Me.GroupedConnectionPoints.Count > 0 Then
                         'On demande à chaque connection point si il represente une connection port 
                         'Si c'est le cas on crée automatiquement le lien entre le connection point group et le connection port group
-                        For Each ConnectionPoint As SkyCadConnectionPoint In Me.GroupedConnectionPoints.List
+                        For Each ConnectionPoint As VeltaNoConnectionPoint In Me.GroupedConnectionPoints.List
                             ' Each grouped point whose port has an AssociatedIO adds a
                             ' "Represents" link, and the last such point sets the cache.
                             If ConnectionPoint.RepresentedConnectionPort IsNot Nothing Then
@@ -52,7 +52,7 @@ Public Class SkyCadConnectionPointGroup
             End If
             Return _RepresentedConnectionPortGroup
         End Get
-        Set(ByVal value As SkyCadConnectionPortGroup)
+        Set(ByVal value As VeltaNoConnectionPortGroup)
             Select Case True
                 ' Reading the property here can create the link as a side effect before the
                 ' comparison.
@@ -61,8 +61,8 @@ Public Class SkyCadConnectionPointGroup
                 ' Clearing removes the links returned for the currently represented group.
                 Case value Is Nothing
                     'On efface tous les liens de type "represents" en provenance de ce node
-                    Dim LinksToDelete As SkyCadDictionary = Me.GetLinksWithObject(RepresentedConnectionPortGroup, SkyCadRelationalLink.LinkDirections.NONE, "")
-                    For Each LinkToDelete As SkyCadRelationalLink In LinksToDelete.List
+                    Dim LinksToDelete As VeltaNoDictionary = Me.GetLinksWithObject(RepresentedConnectionPortGroup, VeltaNoRelationalLink.LinkDirections.NONE, "")
+                    For Each LinkToDelete As VeltaNoRelationalLink In LinksToDelete.List
                         LinkToDelete.DeleteObject(True)
                     Next
                 Case Else
@@ -77,11 +77,11 @@ Public Class SkyCadConnectionPointGroup
 
     Public Property FlowThrough() As Boolean
         Get
-            ' The setting is read once and cached; only cstSkyCadTRUE counts as True, and any
+            ' The setting is read once and cached; only cstVeltaNoTRUE counts as True, and any
             ' other stored text reads as False.
             If Me._FlowThroughCashed = False Then
                 Dim Temp As String = Me.Class.GetSettingByName("Flow Through", True).GetValue(Me, True)
-                If Temp = SkyCadObject.cstSkyCadTRUE Then
+                If Temp = VeltaNoObject.cstVeltaNoTRUE Then
                     Me._CashedFlowThrough = True
                 Else
                     Me._CashedFlowThrough = False
@@ -98,9 +98,9 @@ Public Class SkyCadConnectionPointGroup
             End If
             Select Case value
                 Case True
-                    Me.Class.GetSettingByName("Flow Through", True).SetValue(Me, SkyCadObject.cstSkyCadTRUE, True, False)
+                    Me.Class.GetSettingByName("Flow Through", True).SetValue(Me, VeltaNoObject.cstVeltaNoTRUE, True, False)
                 Case False
-                    Me.Class.GetSettingByName("Flow Through", True).SetValue(Me, SkyCadObject.cstSkyCadFALSE, True, False)
+                    Me.Class.GetSettingByName("Flow Through", True).SetValue(Me, VeltaNoObject.cstVeltaNoFALSE, True, False)
             End Select
             ' The cache is cleared rather than set, so the next read returns what the setting
             ' actually stored.
@@ -111,17 +111,17 @@ Public Class SkyCadConnectionPointGroup
 
 #Region "Grouped connection point"
     Private _GroupedConnectionPointsCashed As Boolean = False
-    Private _CashedGroupedConnectionPoints As SkyCadDictionary
-    Public ReadOnly Property GroupedConnectionPoints() As SkyCadDictionary
+    Private _CashedGroupedConnectionPoints As VeltaNoDictionary
+    Public ReadOnly Property GroupedConnectionPoints() As VeltaNoDictionary
         Get
             ' Built once from the "GroupedIn" links; linked objects that are not connection
             ' points are ignored.
             If Me._GroupedConnectionPointsCashed = False Then
-                Me._CashedGroupedConnectionPoints = New SkyCadDictionary
+                Me._CashedGroupedConnectionPoints = New VeltaNoDictionary
                 'Connection point liés par ce lien
-                Dim LinkedObjects As List(Of SkyCadObject) = Me.GetLinkedObjects(SkyCadRelationalLink.LinkDirections.TO, "GroupedIn")
-                For Each ObjectToAdd As SkyCadObject In LinkedObjects
-                    Dim COP As SkyCadConnectionPoint = TryCast(ObjectToAdd, SkyCadConnectionPoint)
+                Dim LinkedObjects As List(Of VeltaNoObject) = Me.GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.TO, "GroupedIn")
+                For Each ObjectToAdd As VeltaNoObject In LinkedObjects
+                    Dim COP As VeltaNoConnectionPoint = TryCast(ObjectToAdd, VeltaNoConnectionPoint)
                     If COP IsNot Nothing Then
                         Me._CashedGroupedConnectionPoints.Add(COP, "")
                     End If
@@ -145,9 +145,9 @@ Public Class SkyCadConnectionPointGroup
             End If
         End Get
     End Property
-    Public ReadOnly Property ParentWorkBlock() As SkyCadWorkBlock
+    Public ReadOnly Property ParentWorkBlock() As VeltaNoWorkBlock
         Get
-            Return TryCast(Me.Parent(False), SkyCadWorkBlock)
+            Return TryCast(Me.Parent(False), VeltaNoWorkBlock)
         End Get
     End Property
 
@@ -170,7 +170,7 @@ Public Class SkyCadConnectionPointGroup
 
 #End Region
 
-    Public Function MapWithConnectionPortGroup(ByVal ParentWorkObject As SkyCadWorkObject, ByVal ParentContextualLink As SkyCadRelationalLink, Optional ByVal RaiseRefresh As Boolean = True, Optional ByRef OverrideItemStructure As SkyCadWorkBlock.OverrideItemStructureStatuses = SkyCadWorkBlock.OverrideItemStructureStatuses.Undefined) As Boolean
+    Public Function MapWithConnectionPortGroup(ByVal ParentWorkObject As VeltaNoWorkObject, ByVal ParentContextualLink As VeltaNoRelationalLink, Optional ByVal RaiseRefresh As Boolean = True, Optional ByRef OverrideItemStructure As VeltaNoWorkBlock.OverrideItemStructureStatuses = VeltaNoWorkBlock.OverrideItemStructureStatuses.Undefined) As Boolean
         'Apres avoir créé le lien entre deux block dans un schéma électrique
         'le connection point group doit être lié au connection port group correspondant
         'Cette méthode évite de créer une incohérence entre le schéma PLC et le schéma électrique
@@ -181,7 +181,7 @@ Public Class SkyCadConnectionPointGroup
             Return _MapWithConnectionPortGroup
         Else
             'On cherche un connection port group dans le parent workobject compatible avec ce connection point group
-            Dim CompatibleConnectionPortGroup As SkyCadConnectionPortGroup = ParentWorkObject.LinkWithCompatibleConnectionPortGroup(Me)
+            Dim CompatibleConnectionPortGroup As VeltaNoConnectionPortGroup = ParentWorkObject.LinkWithCompatibleConnectionPortGroup(Me)
             If CompatibleConnectionPortGroup Is Nothing Then
                 'On cherche si c'est possible de créer un connection port group dans ce work object, sans créer d'incohérence
                 Dim CreateConnectionPortGroup As Boolean = False
@@ -192,16 +192,16 @@ Public Class SkyCadConnectionPointGroup
                         CreateConnectionPortGroup = True
                     Case ParentWorkObject.CatalogueIDProperty.GetValue(ParentWorkObject, True).Trim = ""
                         CreateConnectionPortGroup = True
-                    Case OverrideItemStructure = SkyCadWorkBlock.OverrideItemStructureStatuses.Override
+                    Case OverrideItemStructure = VeltaNoWorkBlock.OverrideItemStructureStatuses.Override
                         CreateConnectionPortGroup = True
-                    Case OverrideItemStructure = SkyCadWorkBlock.OverrideItemStructureStatuses.Undefined
+                    Case OverrideItemStructure = VeltaNoWorkBlock.OverrideItemStructureStatuses.Undefined
                         ' The decision is written back through the ByRef argument so the
                         ' caller sees it; no group is created on this call.
                         Select Case Me.Class.Name = "Connection point group"
                             Case True
-                                OverrideItemStructure = SkyCadWorkBlock.OverrideItemStructureStatuses.Override
+                                OverrideItemStructure = VeltaNoWorkBlock.OverrideItemStructureStatuses.Override
                             Case Else
-                                OverrideItemStructure = SkyCadWorkBlock.OverrideItemStructureStatuses.Expand
+                                OverrideItemStructure = VeltaNoWorkBlock.OverrideItemStructureStatuses.Expand
                                 ' Expanding the item structure is the only path that returns
                                 ' False.
                                 _MapWithConnectionPortGroup = False
@@ -209,7 +209,7 @@ Public Class SkyCadConnectionPointGroup
                 End Select
                 If CreateConnectionPortGroup = True Then
                     'Il est possible de créer un connection port group
-                    Dim NewConnectionPortGroup As SkyCadConnectionPortGroup = Me.CreateConnectionPortGroup(ParentWorkObject, RaiseRefresh)
+                    Dim NewConnectionPortGroup As VeltaNoConnectionPortGroup = Me.CreateConnectionPortGroup(ParentWorkObject, RaiseRefresh)
                     Me.LinkWith(NewConnectionPortGroup, "Represents", ParentContextualLink, True)
                     ' The parent and its children drop their caches so values that depend on
                     ' the new link are recomputed.
@@ -220,17 +220,17 @@ Public Class SkyCadConnectionPointGroup
         End If
     End Function
 
-    Private Function CreateConnectionPortGroup(ByVal ParentWorkObject As SkyCadWorkObject, Optional ByVal RaiseRefresh As Boolean = True) As SkyCadConnectionPortGroup
-        Dim NewConnectionPortGroup As SkyCadConnectionPortGroup = Nothing
+    Private Function CreateConnectionPortGroup(ByVal ParentWorkObject As VeltaNoWorkObject, Optional ByVal RaiseRefresh As Boolean = True) As VeltaNoConnectionPortGroup
+        Dim NewConnectionPortGroup As VeltaNoConnectionPortGroup = Nothing
         ' PLC IO subclasses get an "I-O" work object typed with this class name; CType throws
         ' if that object is not a port group.
         If Me.Class.IsSubClassOf("PLC IO", True) Then
-            NewConnectionPortGroup = CType(SkyCadWorkObject.CreateNewWorkObject(ParentWorkObject, "I-O", Nothing, False), SkyCadConnectionPortGroup)
+            NewConnectionPortGroup = CType(VeltaNoWorkObject.CreateNewWorkObject(ParentWorkObject, "I-O", Nothing, False), VeltaNoConnectionPortGroup)
             NewConnectionPortGroup.Type = Me.Class.Name
         Else
             ' Other classes get a plain port group carrying this class name and flow-through
             ' value.
-            NewConnectionPortGroup = New SkyCadConnectionPortGroup(ParentWorkObject, "Connection port group", Me.Class.Name, Me.FlowThrough, False, False, Not RaiseRefresh, Nothing)
+            NewConnectionPortGroup = New VeltaNoConnectionPortGroup(ParentWorkObject, "Connection port group", Me.Class.Name, Me.FlowThrough, False, False, Not RaiseRefresh, Nothing)
         End If
         Return NewConnectionPortGroup
     End Function
@@ -242,19 +242,19 @@ Public Class SkyCadConnectionPointGroup
         Me._RepresentedConnectionPortGroup = Nothing
         Return True
     End Function
-    Public Overrides Sub AddToLinkCash(ByVal LinkToAdd As SkyCadRelationalLink)
+    Public Overrides Sub AddToLinkCash(ByVal LinkToAdd As VeltaNoRelationalLink)
         MyBase.AddToLinkCash(LinkToAdd)
         ' Any link change can alter the "Represents" target, so the cached group is dropped.
         Me._RepresentedConnectionPortGroup = Nothing
     End Sub
-    Public Overrides Sub RemoveFromLinkCash(ByVal LinkToRemove As SkyCadRelationalLink)
+    Public Overrides Sub RemoveFromLinkCash(ByVal LinkToRemove As VeltaNoRelationalLink)
         MyBase.RemoveFromLinkCash(LinkToRemove)
         ' Same as on add: removing a link can remove the "Represents" target.
         Me._RepresentedConnectionPortGroup = Nothing
     End Sub
 
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
-        Dim ResultList As New List(Of SkyCadObject)
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
+        Dim ResultList As New List(Of VeltaNoObject)
         Select Case BaseQuery
             Case "GETCONNECTIONPORTGROUP"
                 ' The result holds zero or one port group.
@@ -265,8 +265,8 @@ Public Class SkyCadConnectionPointGroup
         Return QueryResult
     End Function
 
-    Private Function GetConnectionPortGroup() As List(Of SkyCadObject)
-        Dim ResultList As New List(Of SkyCadObject)
+    Private Function GetConnectionPortGroup() As List(Of VeltaNoObject)
+        Dim ResultList As New List(Of VeltaNoObject)
         If Me.RepresentedConnectionPortGroup IsNot Nothing Then
             ResultList.Add(Me.RepresentedConnectionPortGroup)
         End If
@@ -278,12 +278,12 @@ Public Class SkyCadConnectionPointGroup
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function GetHighestConnectionPoint() As SkyCadConnectionPoint
-        Dim ConnectionPoint As SkyCadConnectionPoint = Nothing
+    Public Function GetHighestConnectionPoint() As VeltaNoConnectionPoint
+        Dim ConnectionPoint As VeltaNoConnectionPoint = Nothing
         ' Starting at 0 means points at Y 0 or below are never chosen; an empty group or one
         ' with no positive Y returns Nothing.
         Dim LocalMaxY As Integer = 0
-        For Each CurrentConnectionPoint As SkyCadConnectionPoint In Me.GroupedConnectionPoints.List
+        For Each CurrentConnectionPoint As VeltaNoConnectionPoint In Me.GroupedConnectionPoints.List
             ' Strict comparison keeps the first point when two share the largest Y, e.g. Y 40,
             ' 90, 90 gives the second point.
             If CurrentConnectionPoint.Location(Me.ParentWorkBlock.TopLevelParentGraphicalElement, False, True, 0).Y > LocalMaxY Then
@@ -313,9 +313,9 @@ Public Class SkyCadConnectionPointGroup
     Public Overrides Sub DeleteObject(Optional ByVal RaiseRefresh As Boolean = True, Optional ByVal ConfirmationMessage As Boolean = True, Optional ByVal OverrideSystemObject As Boolean = False, Optional ByVal DeleteFromCutOperation As Boolean = False)
         ' Grouped points are deleted only on a "YES" answer; the group itself is deleted
         ' either way.
-        If Me.Session.ShowMessage(Me.Session.Messages.GetMessage("SkyCadConnectionPointGroup_DeleteObject")) = "YES" Then
+        If Me.Session.ShowMessage(Me.Session.Messages.GetMessage("VeltaNoConnectionPointGroup_DeleteObject")) = "YES" Then
             'Delete grouped connection points
-            For Each ConnectionPoint As SkyCadConnectionPoint In Me.GroupedConnectionPoints.List
+            For Each ConnectionPoint As VeltaNoConnectionPoint In Me.GroupedConnectionPoints.List
                 ConnectionPoint.DeleteObject(True, False, False, False)
             Next
         End If

@@ -1,20 +1,20 @@
-Public Class SkyCadConnectionPortGroup
-  Inherits SkyCadWorkObject
+Public Class VeltaNoConnectionPortGroup
+  Inherits VeltaNoWorkObject
 
 #Region " Constructors "
 
-  Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+  Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
     MyBase.New(BlankCreationFlag)
   End Sub
 
-  Public Sub New(ByVal Parent As SkyCadObject, _
+  Public Sub New(ByVal Parent As VeltaNoObject, _
                  Optional ByVal ClassName As String = "Connection port group", _
                  Optional ByVal Type As String = "", _
                  Optional ByVal FlowThrough As Boolean = False, _
                  Optional ByVal IsSystem As Boolean = False, _
                  Optional ByVal [ReadOnly] As Boolean = False, _
                  Optional ByVal FromDerivedClass As Boolean = False, _
-                 Optional ByVal ReferenceworkBlock As SkyCadWorkBlock = Nothing)
+                 Optional ByVal ReferenceworkBlock As VeltaNoWorkBlock = Nothing)
 
     MyBase.New(Parent, ClassName, ReferenceworkBlock, IsSystem, [ReadOnly], True, Nothing, False, Nothing)
 
@@ -30,9 +30,9 @@ Public Class SkyCadConnectionPortGroup
     If Not FromDerivedClass Then Parent.RaiseEvent_ObjectChildAdded(Me)
   End Sub
 
-  Public Sub New(ByVal Parent As SkyCadObject, _
+  Public Sub New(ByVal Parent As VeltaNoObject, _
                  ByVal ClassName As String, _
-                 ByVal AssociatedConnectionPointGroupClass As SkyCadClass, _
+                 ByVal AssociatedConnectionPointGroupClass As VeltaNoClass, _
                  Optional ByVal FromDerivedClass As Boolean = False)
 
     MyBase.New(Parent, ClassName, Nothing, False, False, True, Nothing, False, Nothing)
@@ -46,9 +46,9 @@ Public Class SkyCadConnectionPortGroup
     If Not FromDerivedClass Then Parent.RaiseEvent_ObjectChildAdded(Me)
   End Sub
 
-  Private Sub CreateDefaultConnectionPorts(ByVal ConnectionPointGroupClass As SkyCadClass)
+  Private Sub CreateDefaultConnectionPorts(ByVal ConnectionPointGroupClass As VeltaNoClass)
     ' Without this setting on the class, no default ports are created.
-    Dim DefaultConnectionPortNumberSetting As SkyCadSetting = ConnectionPointGroupClass.GetOverloadedSettingByName("Default connection point number")
+    Dim DefaultConnectionPortNumberSetting As VeltaNoSetting = ConnectionPointGroupClass.GetOverloadedSettingByName("Default connection point number")
     If DefaultConnectionPortNumberSetting Is Nothing Then Exit Sub
 
     Dim DefaultConnectionPortNumber As Integer = 0
@@ -70,21 +70,21 @@ Public Class SkyCadConnectionPortGroup
 
 #Region " Properties "
 
-  Public ReadOnly Property LinkedConnectionPointGroups() As SkyCadDictionary
+  Public ReadOnly Property LinkedConnectionPointGroups() As VeltaNoDictionary
     Get
       ' The cache stays valid until ResetCashedValues, AddToLinkCash or RemoveFromLinkCash clears
       ' the flag.
       If Not _LinkedConnectionPointGroupsCashed Then
-        _CashedLinkedConnectionPointGroups = New SkyCadDictionary
-        For Each LinkedObject As SkyCadBaseObject In LinkedObjects(SkyCadRelationalLink.LinkDirections.TO, "Represents").List
-          Dim LinkedConnectionPointGroup As SkyCadConnectionPointGroup = TryCast(LinkedObject, SkyCadConnectionPointGroup)
+        _CashedLinkedConnectionPointGroups = New VeltaNoDictionary
+        For Each LinkedObject As VeltaNoBaseObject In LinkedObjects(VeltaNoRelationalLink.LinkDirections.TO, "Represents").List
+          Dim LinkedConnectionPointGroup As VeltaNoConnectionPointGroup = TryCast(LinkedObject, VeltaNoConnectionPointGroup)
           If Not LinkedConnectionPointGroup Is Nothing Then _CashedLinkedConnectionPointGroups.Add(LinkedConnectionPointGroup, "")
         Next
 
         ' When no "Represents" link exists yet, the groups are taken from the points linked to the
         ' ports, and the links are created here. Reading this property can therefore add links.
         If (_CashedLinkedConnectionPointGroups.Count = 0) Then
-          For Each ConnectionPort As SkyCadConnectionPort In GroupedConnectionPorts.List
+          For Each ConnectionPort As VeltaNoConnectionPort In GroupedConnectionPorts.List
             If Not ConnectionPort.LinkedConnectionPoint Is Nothing AndAlso
                Not ConnectionPort.LinkedConnectionPoint.AssociatedConnectionPointGroup Is Nothing Then
               ConnectionPort.LinkedConnectionPoint.AssociatedConnectionPointGroup.LinkWith(Me, "Represents", Nothing, True)
@@ -100,14 +100,14 @@ Public Class SkyCadConnectionPortGroup
   End Property
 
   Private _LinkedConnectionPointGroupsCashed As Boolean = False
-  Private _CashedLinkedConnectionPointGroups As SkyCadDictionary
+  Private _CashedLinkedConnectionPointGroups As VeltaNoDictionary
 
-  Public Overridable ReadOnly Property GroupedConnectionPorts() As SkyCadDictionary
+  Public Overridable ReadOnly Property GroupedConnectionPorts() As VeltaNoDictionary
     Get
       If Not _GroupedConnectionPortsCashed Then
-        _CashedGroupedConnectionPorts = New SkyCadDictionary
-        For Each LinkedObject As SkyCadBaseObject In LinkedObjects(SkyCadRelationalLink.LinkDirections.TO, "GroupedIn").List
-          Dim LinkedConnectionPort As SkyCadConnectionPort = TryCast(LinkedObject, SkyCadConnectionPort)
+        _CashedGroupedConnectionPorts = New VeltaNoDictionary
+        For Each LinkedObject As VeltaNoBaseObject In LinkedObjects(VeltaNoRelationalLink.LinkDirections.TO, "GroupedIn").List
+          Dim LinkedConnectionPort As VeltaNoConnectionPort = TryCast(LinkedObject, VeltaNoConnectionPort)
           If Not LinkedConnectionPort Is Nothing Then _CashedGroupedConnectionPorts.Add(LinkedConnectionPort, "")
         Next
         _GroupedConnectionPortsCashed = True
@@ -116,7 +116,7 @@ Public Class SkyCadConnectionPortGroup
     End Get
   End Property
   Private _GroupedConnectionPortsCashed As Boolean = False
-  Private _CashedGroupedConnectionPorts As SkyCadDictionary
+  Private _CashedGroupedConnectionPorts As VeltaNoDictionary
 
   Public Property FlowThrough() As Boolean
     Get
@@ -125,8 +125,8 @@ Public Class SkyCadConnectionPortGroup
       If _CashedFlowThroughPropertyDefinition Is Nothing Then
         _CashedFlowThroughPropertyDefinition = [Class]("Flow Through", True)
         Dim FlowThroughValue As String = _CashedFlowThroughPropertyDefinition.GetValue(Me, True)
-        ' Any stored value other than cstSkyCadTRUE, including an empty one, reads as False.
-        If FlowThroughValue = cstSkyCadTRUE Then
+        ' Any stored value other than cstVeltaNoTRUE, including an empty one, reads as False.
+        If FlowThroughValue = cstVeltaNoTRUE Then
           _CashedFlowThrough = True
         Else : _CashedFlowThrough = False
         End If
@@ -136,13 +136,13 @@ Public Class SkyCadConnectionPortGroup
     Set(ByVal Value As Boolean)
       If Value <> FlowThrough Then
         Select Case Value
-          Case True : [Class]("Flow Through", True).SetValue(Me, cstSkyCadTRUE, True, False)
-          Case False : [Class]("Flow Through", True).SetValue(Me, cstSkyCadFALSE, True, False)
+          Case True : [Class]("Flow Through", True).SetValue(Me, cstVeltaNoTRUE, True, False)
+          Case False : [Class]("Flow Through", True).SetValue(Me, cstVeltaNoFALSE, True, False)
         End Select
       End If
     End Set
   End Property
-  Private _CashedFlowThroughPropertyDefinition As SkyCadPropertyDefinition = Nothing
+  Private _CashedFlowThroughPropertyDefinition As VeltaNoPropertyDefinition = Nothing
   Private _CashedFlowThrough As Boolean
 
   Public Property Type() As String
@@ -156,12 +156,12 @@ Public Class SkyCadConnectionPortGroup
       [Class]("Type", True).SetValue(Me, Value, True, False)
     End Set
   End Property
-  Private _CashedTypePropertyDefinition As SkyCadPropertyDefinition = Nothing
+  Private _CashedTypePropertyDefinition As VeltaNoPropertyDefinition = Nothing
 
   Public Overrides ReadOnly Property DisplayedLabel(Optional ByVal UseExtendedLabel As Boolean = False) As String
     Get
       Dim Result As String = ""
-      For Each ConnectionPort As SkyCadConnectionPort In GroupedConnectionPorts.List
+      For Each ConnectionPort As VeltaNoConnectionPort In GroupedConnectionPorts.List
         ' Port labels are joined with " - " and followed by the displayed type, as in "1 - 2
         ' (type)".
         If Result <> "" Then Result &= " - "
@@ -175,7 +175,7 @@ Public Class SkyCadConnectionPortGroup
     Get
       If _CashedIconName Is Nothing Then
         If Type <> "" Then
-          Dim TypeClass As SkyCadClass = Environment(True).GetClassByName(Type)
+          Dim TypeClass As VeltaNoClass = Environment(True).GetClassByName(Type)
           If Not TypeClass Is Nothing Then
             _CashedIconName = TypeClass.IconName
           End If
@@ -193,7 +193,7 @@ Public Class SkyCadConnectionPortGroup
   End Property
   Private _CashedIconName As String = Nothing
 
-  Public ReadOnly Property TypeClass() As SkyCadClass
+  Public ReadOnly Property TypeClass() As VeltaNoClass
     Get
       ' A Nothing result is not cached, so the lookup runs again on every read while no class
       ' matches.
@@ -203,7 +203,7 @@ Public Class SkyCadConnectionPortGroup
       Return _CashedTypeClass
     End Get
   End Property
-  Private _CashedTypeClass As SkyCadClass = Nothing
+  Private _CashedTypeClass As VeltaNoClass = Nothing
 
   Public ReadOnly Property IsRequiredByPLCWizard() As Boolean
     Get
@@ -291,19 +291,19 @@ Public Class SkyCadConnectionPortGroup
   ''' A link change can alter both the grouped ports and the represented groups, so both caches are
   ''' invalidated.
   ''' </summary>
-  Public Overrides Sub AddToLinkCash(ByVal LinkToAdd As SkyCadRelationalLink)
+  Public Overrides Sub AddToLinkCash(ByVal LinkToAdd As VeltaNoRelationalLink)
     MyBase.AddToLinkCash(LinkToAdd)
     _LinkedConnectionPointGroupsCashed = False
     _GroupedConnectionPortsCashed = False
   End Sub
 
-  Public Overrides Sub RemoveFromLinkCash(ByVal LinkToRemove As SkyCadRelationalLink)
+  Public Overrides Sub RemoveFromLinkCash(ByVal LinkToRemove As VeltaNoRelationalLink)
     MyBase.RemoveFromLinkCash(LinkToRemove)
     _LinkedConnectionPointGroupsCashed = False
     _GroupedConnectionPortsCashed = False
   End Sub
 
-  Public Overrides Sub UpdateCashedProperty(ByVal ReferencePropertyDefinition As SkyCadPropertyDefinition)
+  Public Overrides Sub UpdateCashedProperty(ByVal ReferencePropertyDefinition As VeltaNoPropertyDefinition)
     MyBase.UpdateCashedProperty(ReferencePropertyDefinition)
     If ReferencePropertyDefinition Is _CashedFlowThroughPropertyDefinition Then _CashedFlowThroughPropertyDefinition = Nothing
     If ReferencePropertyDefinition Is _CashedTypePropertyDefinition Then
@@ -317,30 +317,30 @@ Public Class SkyCadConnectionPortGroup
   ''' Get the group of connections that are linked to this group of ports
   ''' </summary>
   Public Overridable Function GetGroupedConnections(ByVal ProcessedConnectionPoints As HashSet(Of String), _
-                                                    ByRef AssociatedEquipotentials As SkyCadGroupedConnectionsNetList, _
-                                                    Optional ByVal ProcessedConnections As List(Of SkyCadConnection) = Nothing, _
-                                                    Optional ByRef ConnectedConnectionPorts As SkyCadDictionary = Nothing) As List(Of SkyCadConnection)
+                                                    ByRef AssociatedEquipotentials As VeltaNoGroupedConnectionsNetList, _
+                                                    Optional ByVal ProcessedConnections As List(Of VeltaNoConnection) = Nothing, _
+                                                    Optional ByRef ConnectedConnectionPorts As VeltaNoDictionary = Nothing) As List(Of VeltaNoConnection)
     ' Only a flow-through group passes current between its ports. Otherwise the incoming list,
     ' which may be Nothing, is returned unchanged.
     If Not FlowThrough Then Return ProcessedConnections
-    If ProcessedConnections Is Nothing Then ProcessedConnections = New List(Of SkyCadConnection)
-    If ConnectedConnectionPorts Is Nothing Then ConnectedConnectionPorts = New SkyCadDictionary
+    If ProcessedConnections Is Nothing Then ProcessedConnections = New List(Of VeltaNoConnection)
+    If ConnectedConnectionPorts Is Nothing Then ConnectedConnectionPorts = New VeltaNoDictionary
 
-    Dim ExtendedGroupedConnectionPorts As SkyCadDictionary = GetExtendedGroupedConnectionPorts()
+    Dim ExtendedGroupedConnectionPorts As VeltaNoDictionary = GetExtendedGroupedConnectionPorts()
 
     ' If any port of this group is already in ConnectedConnectionPorts, this group was already
     ' traced on the current walk. Returning here stops the recursion from looping back through it.
-    For Each ConnectionPort As SkyCadConnectionPort In ExtendedGroupedConnectionPorts.List
+    For Each ConnectionPort As VeltaNoConnectionPort In ExtendedGroupedConnectionPorts.List
       If ConnectedConnectionPorts.ContainsKey(ConnectionPort.ID) Then Return ProcessedConnections
     Next
 
     ' Every port is registered before any linked point is followed. A recursive call that comes
     ' back to this group then hits the check above and stops.
-    For Each ConnectionPort As SkyCadConnectionPort In ExtendedGroupedConnectionPorts.List
+    For Each ConnectionPort As VeltaNoConnectionPort In ExtendedGroupedConnectionPorts.List
       ConnectionPort.AddToConnectionPortCollectionIfNeeded(ConnectedConnectionPorts)
     Next
 
-    For Each ConnectionPort As SkyCadConnectionPort In ExtendedGroupedConnectionPorts.List
+    For Each ConnectionPort As VeltaNoConnectionPort In ExtendedGroupedConnectionPorts.List
       ' Points already in ProcessedConnectionPoints are skipped so that each point is traced only
       ' once.
       If Not ConnectionPort.LinkedConnectionPoint Is Nothing AndAlso
@@ -349,8 +349,8 @@ Public Class SkyCadConnectionPortGroup
         ' position list. The lookup therefore returns every connection point at the same position
         ' as the linked one.
         Dim LinkedConnectionPointIndex As String = ConnectionPort.LinkedConnectionPoint.Index(ConnectionPort.LinkedConnectionPoint.TopLevelParentGraphicalElement)
-        Dim ConnectionPointsByPositions As SkyCadConnectionPointsByPositions = ConnectionPort.LinkedConnectionPoint.TopLevelParentGraphicalObject.ConnectionPointPositionList
-        Dim ConnectionPoints As SkyCadDictionary = ConnectionPointsByPositions.Item(LinkedConnectionPointIndex)
+        Dim ConnectionPointsByPositions As VeltaNoConnectionPointsByPositions = ConnectionPort.LinkedConnectionPoint.TopLevelParentGraphicalObject.ConnectionPointPositionList
+        Dim ConnectionPoints As VeltaNoDictionary = ConnectionPointsByPositions.Item(LinkedConnectionPointIndex)
         ' The call returns the accumulated list, so its result replaces ProcessedConnections.
         ProcessedConnections = ConnectionPort.LinkedConnectionPoint.GetGroupedConnections(ConnectionPoints, AssociatedEquipotentials, _
                                                                                           ProcessedConnectionPoints, ProcessedConnections, _
@@ -365,7 +365,7 @@ Public Class SkyCadConnectionPortGroup
   ''' Return the collection of grouped connection ports that are linked together by being part of flow-though
   ''' connection port group
   ''' </summary>
-  Public Overridable Function GetExtendedGroupedConnectionPorts() As SkyCadDictionary
+  Public Overridable Function GetExtendedGroupedConnectionPorts() As VeltaNoDictionary
     Return GroupedConnectionPorts
   End Function
 
@@ -373,7 +373,7 @@ Public Class SkyCadConnectionPortGroup
 
 #Region " Compatibility management "
 
-  Public Overridable Function IsCompatibleWith(ByVal ConnectionPointGroup As SkyCadConnectionPointGroup) As Boolean
+  Public Overridable Function IsCompatibleWith(ByVal ConnectionPointGroup As VeltaNoConnectionPointGroup) As Boolean
     ' The group is compatible when the point group's class is a subclass of the class named by
     ' this group's Type, trimmed and upper-cased.
     If ConnectionPointGroup.Class.IsSubClassOf(Type.Trim.ToUpper, True) Then Return True
@@ -385,8 +385,8 @@ Public Class SkyCadConnectionPortGroup
 #Region " Query management "
 
   Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, _
-                                          ByVal QueryParameters As SkyCadQueryParameters, _
-                                          ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+                                          ByVal QueryParameters As VeltaNoQueryParameters, _
+                                          ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
 
     Select Case BaseQuery
       ' Query names are compared in upper case, so BaseQuery must arrive upper-cased to match.
@@ -417,7 +417,7 @@ Public Class SkyCadConnectionPortGroup
     Return ReturnValue
   End Function
 
-  Protected Overridable Function GetDisplayedType(Optional ByVal QueryResult As SkyCadQueryResult = Nothing) As String
+  Protected Overridable Function GetDisplayedType(Optional ByVal QueryResult As VeltaNoQueryResult = Nothing) As String
     Dim ReturnValue As String = ""
     Try
       ReturnValue = Type
@@ -434,7 +434,7 @@ Public Class SkyCadConnectionPortGroup
     ' example, "Generic terminal (Left)" displays as "Generic terminal (Top)". Only the displayed
     ' text changes, not Type.
     If RootObject.CurrentLibrary IsNot Nothing _
-      AndAlso RootObject.CurrentLibrary.SymbolStandard = SkyCadLibrary.SymbolStandards.IEC Then
+      AndAlso RootObject.CurrentLibrary.SymbolStandard = VeltaNoLibrary.SymbolStandards.IEC Then
       ReturnValue = ReturnValue.Replace("Left", "Top")
       ReturnValue = ReturnValue.Replace("Right", "Bottom")
     End If
@@ -442,15 +442,15 @@ Public Class SkyCadConnectionPortGroup
     Return ReturnValue
   End Function
 
-  Public Function GetTypeClass() As List(Of SkyCadObject)
-    Dim Result As New List(Of SkyCadObject)
+  Public Function GetTypeClass() As List(Of VeltaNoObject)
+    Dim Result As New List(Of VeltaNoObject)
     If Not TypeClass Is Nothing Then Result.Add(TypeClass)
     Return Result
   End Function
 
-  Private Function GetGroupedPorts() As List(Of SkyCadObject)
-    Dim Result As New List(Of SkyCadObject)
-    For Each ConnectionPort As SkyCadConnectionPort In GroupedConnectionPorts.List
+  Private Function GetGroupedPorts() As List(Of VeltaNoObject)
+    Dim Result As New List(Of VeltaNoObject)
+    For Each ConnectionPort As VeltaNoConnectionPort In GroupedConnectionPorts.List
       Result.Add(ConnectionPort)
     Next
     Return Result
@@ -460,19 +460,19 @@ Public Class SkyCadConnectionPortGroup
 
 #Region " Navigation management "
 
-  Public Overrides ReadOnly Property NavigationObjects() As SkyCadDictionary
+  Public Overrides ReadOnly Property NavigationObjects() As VeltaNoDictionary
     Get
       ' An empty dictionary is cached when there are no linked groups. Point groups without a
       ' parent work block are left out.
       If _CashedNavigationObjects Is Nothing Then
-        _CashedNavigationObjects = New SkyCadDictionary
+        _CashedNavigationObjects = New VeltaNoDictionary
         If LinkedConnectionPointGroups.Count = 0 Then
-          _CashedNavigationObjects = New SkyCadDictionary
+          _CashedNavigationObjects = New VeltaNoDictionary
           Return _CashedNavigationObjects
         End If
 
-        _CashedNavigationObjects = New SkyCadDictionary
-        For Each ConnectionPointGroup As SkyCadConnectionPointGroup In LinkedConnectionPointGroups.List
+        _CashedNavigationObjects = New VeltaNoDictionary
+        For Each ConnectionPointGroup As VeltaNoConnectionPointGroup In LinkedConnectionPointGroups.List
           If Not ConnectionPointGroup.ParentWorkBlock Is Nothing Then
             _CashedNavigationObjects.Add(ConnectionPointGroup.ParentWorkBlock, "")
           End If
@@ -489,7 +489,7 @@ Public Class SkyCadConnectionPortGroup
   Public Overrides Sub DeleteObject(Optional ByVal RaiseRefresh As Boolean = True, Optional ByVal ConfirmationMessage As Boolean = True, Optional ByVal OverrideSystemObject As Boolean = False, Optional ByVal DeleteFromCutOperation As Boolean = False)
     ' The ports are deleted first, without confirmation. The group itself is deleted only if it is
     ' still valid after that.
-    For Each ConnectionPort As SkyCadConnectionPort In GroupedConnectionPorts.List
+    For Each ConnectionPort As VeltaNoConnectionPort In GroupedConnectionPorts.List
       ConnectionPort.DeleteObject(True, False, False, DeleteFromCutOperation)
     Next
     If IsValid(False, False) Then
@@ -497,10 +497,10 @@ Public Class SkyCadConnectionPortGroup
     End If
   End Sub
 
-  Public Function AddConnectionPort() As SkyCadConnectionPort
+  Public Function AddConnectionPort() As VeltaNoConnectionPort
     ' The new port is created under this group's parent, not under the group. Membership comes
     ' from the AssociatedConnectionPortGroup assignment.
-    Dim NewConnectionPort As New SkyCadConnectionPort(Parent(False), "Connection port", Nothing, False, False, False)
+    Dim NewConnectionPort As New VeltaNoConnectionPort(Parent(False), "Connection port", Nothing, False, False, False)
     NewConnectionPort.AssociatedConnectionPortGroup = Me
     Return NewConnectionPort
   End Function
@@ -511,7 +511,7 @@ Public Class SkyCadConnectionPortGroup
     MyBase.Cut(ClearCopiedObjectList, ForceCTRLPressed, ResetFunctionCall)
     ' The ports are cut after the group, with ClearCopiedObjectList False, so they join the list
     ' the group was added to instead of clearing it.
-    For Each ConnectionPort As SkyCadConnectionPort In GroupedConnectionPorts.List
+    For Each ConnectionPort As VeltaNoConnectionPort In GroupedConnectionPorts.List
       ConnectionPort.Cut(False, True, ResetFunctionCall)
     Next
   End Sub
@@ -519,7 +519,7 @@ Public Class SkyCadConnectionPortGroup
   Public Overrides Sub Copy(Optional ByVal ClearCopiedObjectList As Boolean = False, _
                             Optional ByVal ForceCTRLPressed As Boolean = False)
     MyBase.Copy(ClearCopiedObjectList, ForceCTRLPressed)
-    For Each ConnectionPort As SkyCadConnectionPort In GroupedConnectionPorts.List
+    For Each ConnectionPort As VeltaNoConnectionPort In GroupedConnectionPorts.List
       ConnectionPort.Copy(False, True)
     Next
   End Sub
@@ -528,12 +528,12 @@ Public Class SkyCadConnectionPortGroup
   ''' Try to link the target ConnectionPointGroup if needed and check for ports compatibility
   ''' </summary>
   ''' <returns>True if linking (and compatibility check) was successful. False if not needed or failed</returns>
-  Public Overrides Function LinkWithCompatibleConnectionPortGroup(ByVal ConnectionPointGroupToLinkWith As SkyCadConnectionPointGroup) As SkyCadConnectionPortGroup
+  Public Overrides Function LinkWithCompatibleConnectionPortGroup(ByVal ConnectionPointGroupToLinkWith As VeltaNoConnectionPointGroup) As VeltaNoConnectionPortGroup
     ' Only this group is a candidate. The result is Me when compatible, Nothing otherwise.
-    Dim CompatiblePortGroups As New List(Of SkyCadConnectionPortGroup)
+    Dim CompatiblePortGroups As New List(Of VeltaNoConnectionPortGroup)
     If IsCompatibleWith(ConnectionPointGroupToLinkWith) Then CompatiblePortGroups.Add(Me)
 
-    Dim SelectedPortGroup As SkyCadConnectionPortGroup = Nothing
+    Dim SelectedPortGroup As VeltaNoConnectionPortGroup = Nothing
     If CompatiblePortGroups.Count > 0 Then
       SelectedPortGroup = CompatiblePortGroups(0)
       ' The link goes from the point group to this group as "Represents", the direction that
@@ -544,21 +544,21 @@ Public Class SkyCadConnectionPortGroup
     Return SelectedPortGroup
   End Function
 
-  Protected Overrides Function FilterObjectsToMap(ByVal SourceObject As SkyCadWorkObject, ByVal PotentialObjectsToMapTo As SkyCadDictionary, ByVal SinkingOperation As SkyCadPropertyDefinition.MappingOperations, ByVal MappedObjects As Dictionary(Of SkyCadWorkObject, SkyCadWorkObject)) As SkyCadDictionary
-    Dim Result As SkyCadDictionary = MyBase.FilterObjectsToMap(SourceObject, PotentialObjectsToMapTo, SinkingOperation, MappedObjects)
-    Dim TerminalJunction As SkyCadTerminalJunction = TryCast(Me, SkyCadTerminalJunction)
+  Protected Overrides Function FilterObjectsToMap(ByVal SourceObject As VeltaNoWorkObject, ByVal PotentialObjectsToMapTo As VeltaNoDictionary, ByVal SinkingOperation As VeltaNoPropertyDefinition.MappingOperations, ByVal MappedObjects As Dictionary(Of VeltaNoWorkObject, VeltaNoWorkObject)) As VeltaNoDictionary
+    Dim Result As VeltaNoDictionary = MyBase.FilterObjectsToMap(SourceObject, PotentialObjectsToMapTo, SinkingOperation, MappedObjects)
+    Dim TerminalJunction As VeltaNoTerminalJunction = TryCast(Me, VeltaNoTerminalJunction)
 
     ' Terminal junctions keep the base result unfiltered.
     If TerminalJunction Is Nothing Then
-      For Each PotentialWorkObject As SkyCadWorkObject In Result.List
-        Dim PortGroup As SkyCadConnectionPortGroup = TryCast(PotentialWorkObject, SkyCadConnectionPortGroup)
+      For Each PotentialWorkObject As VeltaNoWorkObject In Result.List
+        Dim PortGroup As VeltaNoConnectionPortGroup = TryCast(PotentialWorkObject, VeltaNoConnectionPortGroup)
         ' A candidate must have the same number of grouped ports as this group.
         If Not PortGroup Is Nothing AndAlso PortGroup.GroupedConnectionPorts.Count = Me.GroupedConnectionPorts.Count Then
           Dim CompatibleWorkIDCounter As Integer = 0
 
           'We must narrow the search : the work ID of the connection port should match
-          For Each ConnectionPort As SkyCadConnectionPort In Me.GroupedConnectionPorts.List
-            For Each PotentialPort As SkyCadConnectionPort In PortGroup.GroupedConnectionPorts.List
+          For Each ConnectionPort As VeltaNoConnectionPort In Me.GroupedConnectionPorts.List
+            For Each PotentialPort As VeltaNoConnectionPort In PortGroup.GroupedConnectionPorts.List
               ' Work IDs are compared trimmed and case-insensitively. The counter counts matching
               ' pairs, not distinct ports. For example, ports A,A against a candidate A,B give 2
               ' matches, which equals the port count.
@@ -572,7 +572,7 @@ Public Class SkyCadConnectionPortGroup
           ' on its own. If none qualifies, the unfiltered base result is returned.
           If CompatibleWorkIDCounter = Me.GroupedConnectionPorts.Count AndAlso
              Not MappedObjects.ContainsValue(PortGroup) Then
-            Dim FilteredPortGroups As New SkyCadDictionary
+            Dim FilteredPortGroups As New VeltaNoDictionary
             FilteredPortGroups.Add(PortGroup, "")
             Return FilteredPortGroups
           End If

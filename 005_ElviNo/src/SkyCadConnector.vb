@@ -1,11 +1,11 @@
 Imports WW.Cad.Drawing
 
 ''' <summary>
-''' Pins are the SkyCadConnectorPin children of this object. Gender and the pin-numbering list
+''' Pins are the VeltaNoConnectorPin children of this object. Gender and the pin-numbering list
 ''' name are read from class properties and cached until reset.
 ''' </summary>
-Public Class SkyCadConnector
-    Inherits SkyCadWorkObject
+Public Class VeltaNoConnector
+    Inherits VeltaNoWorkObject
     '--------------------------
     'class to manage connectorr
     '--------------------------
@@ -15,11 +15,11 @@ Public Class SkyCadConnector
 
 
     'dictionary to keep association connectors handled by each work object
-    Private Shared ReadOnly _ConnectorAssociations As Dictionary(Of SkyCadWorkObject, Dictionary(Of SkyCadConnector, SkyCadConnector)) = New Dictionary(Of SkyCadWorkObject, Dictionary(Of SkyCadConnector, SkyCadConnector))
+    Private Shared ReadOnly _ConnectorAssociations As Dictionary(Of VeltaNoWorkObject, Dictionary(Of VeltaNoConnector, VeltaNoConnector)) = New Dictionary(Of VeltaNoWorkObject, Dictionary(Of VeltaNoConnector, VeltaNoConnector))
     ''' <summary>
     ''' Shared by every connector instance. The shown code takes no lock around it.
     ''' </summary>
-    Private Shared ReadOnly Property ConnectorAssociations() As Dictionary(Of SkyCadWorkObject, Dictionary(Of SkyCadConnector, SkyCadConnector))
+    Private Shared ReadOnly Property ConnectorAssociations() As Dictionary(Of VeltaNoWorkObject, Dictionary(Of VeltaNoConnector, VeltaNoConnector))
         Get
             Return _ConnectorAssociations
         End Get
@@ -34,7 +34,7 @@ Public Class SkyCadConnector
     'which will check couple of thing before passing to the regular constructor
     '(IMPORTANT : MAKE SURE TO SET THE "CallAfterObjectCreation" property of the Blank object to TRUE
     'to launch the PostCreationProcessing Method AFTER the createNewWorkObject is finished
-    Public Sub New(BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         ' Builds a blank object only; the regular constructor's child-added event is not
         ' raised here.
         MyBase.New(BlankCreationFlag)
@@ -42,7 +42,7 @@ Public Class SkyCadConnector
 
 
     'normal constructor
-    Public Sub New(Parent As SkyCadObject, Optional ClassName As String = "Connector", Optional ReferenceWorkBlock As SkyCadWorkBlock = Nothing, Optional IsSystem As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional FromDerivedClass As Boolean = False)
+    Public Sub New(Parent As VeltaNoObject, Optional ClassName As String = "Connector", Optional ReferenceWorkBlock As VeltaNoWorkBlock = Nothing, Optional IsSystem As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional FromDerivedClass As Boolean = False)
         'calling the parent construtor
         MyBase.New(Parent, ClassName, ReferenceWorkBlock, IsSystem, [ReadOnly], True)
 
@@ -57,17 +57,17 @@ Public Class SkyCadConnector
 
 #Region "sub objects"
 
-    Private _CachedChildrenPins As SkyCadDictionary
-    Public ReadOnly Property ChildrenPins As SkyCadDictionary
+    Private _CachedChildrenPins As VeltaNoDictionary
+    Public ReadOnly Property ChildrenPins As VeltaNoDictionary
         Get
             'creating liste if null
             If _CachedChildrenPins Is Nothing Then
                 ' Built lazily from Children, skipping non-pin children. Afterwards it is kept
                 ' in step by AddObjectToChildrenCashes and RemoveObjectFromChildrenCashes, and
                 ' dropped by ResetCashedValues.
-                _CachedChildrenPins = New SkyCadDictionary
-                For Each Child As SkyCadObject In Children.List
-                    Dim _Pin As SkyCadConnectorPin = TryCast(Child, SkyCadConnectorPin)
+                _CachedChildrenPins = New VeltaNoDictionary
+                For Each Child As VeltaNoObject In Children.List
+                    Dim _Pin As VeltaNoConnectorPin = TryCast(Child, VeltaNoConnectorPin)
                     If _Pin IsNot Nothing Then _CachedChildrenPins.Add(_Pin)
                 Next
             End If
@@ -81,7 +81,7 @@ Public Class SkyCadConnector
 
 #Region "Graphic representation"
 
-    Public Overrides ReadOnly Property NavigationObjects() As SkyCadDictionary
+    Public Overrides ReadOnly Property NavigationObjects() As VeltaNoDictionary
         Get
 
             ' Filled once from the base list plus every workblock linked to any pin. It is
@@ -90,10 +90,10 @@ Public Class SkyCadConnector
                 _CashedNavigationObjects = MyBase.NavigationObjects
                 'adding children class to list of navigation object in working class
                 Try
-                    For Each _Pin As SkyCadConnectorPin In ChildrenPins.List
+                    For Each _Pin As VeltaNoConnectorPin In ChildrenPins.List
 
                         'parsing linked workblocks
-                        For Each _WorkBlock As SkyCadWorkBlock In _Pin.LinkedWorkBlocks.List
+                        For Each _WorkBlock As VeltaNoWorkBlock In _Pin.LinkedWorkBlocks.List
                             _CashedNavigationObjects.Add(_WorkBlock)
                         Next
 
@@ -122,7 +122,7 @@ Public Class SkyCadConnector
     ''' Plug is the default whenever no "Jack" value has been read.
     ''' </summary>
     Private _ConnectorGender As ConnectorGenders = ConnectorGenders.Plug
-    Private _ConnectorGenderPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _ConnectorGenderPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Private Const cstJackGender As String = "Jack"
     Private Const cstPlugGender As String = "Plug"
 
@@ -146,7 +146,7 @@ Public Class SkyCadConnector
         End Get
     End Property
     Private _ConnectorPinNumberingListOfValuesName As String = ""
-    Private _ConnectorPinNumberingListOfValuesNamePropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _ConnectorPinNumberingListOfValuesNamePropertyDefinition As VeltaNoPropertyDefinition = Nothing
 
 
     Public Property Gender As ConnectorGenders
@@ -195,10 +195,10 @@ Public Class SkyCadConnector
     ''' <summary>
     ''' Base class menus are added first, then the connector tab and its renumber button.
     ''' </summary>
-    Public Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+    Public Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
         'In case the caller launch the command with a NULL ribbon template
         'we instanciate it
-        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New SkyCadMenuAndRibbonTemplate
+        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
 
         'calling the parent menu : in the import procress, beofre adding our specific menu,
         'all menus from the parent classes in the main application will be added (including those from the kernel)
@@ -207,20 +207,20 @@ Public Class SkyCadConnector
         UIMenuAndRibbonTemplate = MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
 
         'CREATING THE "SKETCH EDITION" TAB
-        Dim _Tab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Renumbering process")
+        Dim _Tab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Renumbering process")
         ' One large item per column, so each large button gets its own column.
         _Tab.MaxLargeItemsPerColumn = 1
 
         'Finding a new scetion "Sketch edition"
-        Dim _Section As SkyCadRibbonTabSection = _Tab.GetOrCreateSection("Connectors pin renumbering")
+        Dim _Section As VeltaNoRibbonTabSection = _Tab.GetOrCreateSection("Connectors pin renumbering")
 
         'ADDING A BUTTON TO LOAD A PART OF THE DRAWING FOR EDITION : PART zOOM FOR EDITION COMMAND 
         '----------------------------------------------------------------------------
-        Dim RibbonItem As SkyCadRibbonItem
+        Dim RibbonItem As VeltaNoRibbonItem
 
         'RENUMBER PINS
         '-------------
-        RibbonItem = _Section.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed, False, cstRenumberConnectorPins, SkyCadRibbonItem.Sizes.Large, "Renumber connector pins", Me, cstRenumberConnectorPins)
+        RibbonItem = _Section.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, False, cstRenumberConnectorPins, VeltaNoRibbonItem.Sizes.Large, "Renumber connector pins", Me, cstRenumberConnectorPins)
 
 
         'returning the list of menus
@@ -237,7 +237,7 @@ Public Class SkyCadConnector
     Private Const cstSwitchConnectorGender As String = "cstSwitchConnectorGender"
 
 
-    Public Overrides Sub ExecuteFunctionCall(RibbonItem As SkyCadRibbonItem, Optional MultiItems As Boolean = False)
+    Public Overrides Sub ExecuteFunctionCall(RibbonItem As VeltaNoRibbonItem, Optional MultiItems As Boolean = False)
 
         Select Case RibbonItem.FunctionCall
 
@@ -281,18 +281,18 @@ Public Class SkyCadConnector
         '--------------------------------------------
 
         'creating sorted list
-        Dim _SortedList As New SkyCadSortedDictionary
+        Dim _SortedList As New VeltaNoSortedDictionary
 
         'storing all pins in the sorted list, the key of the list being the sorting
         'also storing the old pin index to reorder them at the end
-        For Each _Pin As SkyCadConnectorPin In ChildrenPins.List
+        For Each _Pin As VeltaNoConnectorPin In ChildrenPins.List
             ' _Pin(False) is the sort key. SetChildrenOrder then receives the pins in key
             ' order.
             _SortedList.Add(_Pin(False), _Pin)
         Next
 
         'now rearraing the pin order
-        Dim _NewList As New SkyCadDictionary(_SortedList.List)
+        Dim _NewList As New VeltaNoDictionary(_SortedList.List)
         SetChildrenOrder(_NewList)
 
 
@@ -304,7 +304,7 @@ Public Class SkyCadConnector
     ''' connector, or both are the same pin. Exceptions are swallowed, so a failure partway
     ''' leaves whatever unlinks and links had already run.
     ''' </summary>
-    Public Sub SwapPins(Pin1 As SkyCadConnectorPin, Pin2 As SkyCadConnectorPin)
+    Public Sub SwapPins(Pin1 As VeltaNoConnectorPin, Pin2 As VeltaNoConnectorPin)
         '---------------------------------------------
         'this sub swap the pin1 with pin2 the links
         '----------------------------------------------
@@ -329,35 +329,35 @@ Public Class SkyCadConnector
             '--------------------------------------------
             'getting pin1 linked workblock en pin2
             '--------------------------------------------
-            Dim _Pin1Linkedworkblock As New SkyCadDictionary
+            Dim _Pin1Linkedworkblock As New VeltaNoDictionary
             ' Both pins are snapshotted before anything is unlinked, so the loops below cannot
             ' change the lists they walk. Each snapshot also records which pin a workblock
             ' came from, so it can be relinked to the other pin. All unlinking for both pins
             ' runs before any linking.
-            For Each _Workblock As SkyCadWorkBlock In Pin1.LinkedWorkBlocks.List
+            For Each _Workblock As VeltaNoWorkBlock In Pin1.LinkedWorkBlocks.List
                 _Pin1Linkedworkblock.Add(_Workblock)
             Next
 
-            Dim _Pin2Linkedworkblock As New SkyCadDictionary
-            For Each _Workblock As SkyCadWorkBlock In Pin2.LinkedWorkBlocks.List
+            Dim _Pin2Linkedworkblock As New VeltaNoDictionary
+            For Each _Workblock As VeltaNoWorkBlock In Pin2.LinkedWorkBlocks.List
                 _Pin2Linkedworkblock.Add(_Workblock)
             Next
 
             '------------------------------------------------------------------------
             'Unlinking each workblock from pin1 and pin2 and connection points within
             '------------------------------------------------------------------------
-            For Each _workblock As SkyCadWorkBlock In _Pin1Linkedworkblock.List
+            For Each _workblock As VeltaNoWorkBlock In _Pin1Linkedworkblock.List
 
                 'unlinking pin1
                 _workblock.UnlinkFrom(Pin1)
 
                 'removing any connectionpointgroup linked to pin1
-                For Each _group As SkyCadConnectionPointGroup In _workblock.ConnectionPointGroups.List
+                For Each _group As VeltaNoConnectionPointGroup In _workblock.ConnectionPointGroups.List
                     _group.UnlinkFrom(Pin1)
                 Next
 
                 'removing any connectionpoint linked to connectionpointgroup representing pin1
-                For Each _point As SkyCadConnectionPoint In _workblock.ConnectionPoints.List
+                For Each _point As VeltaNoConnectionPoint In _workblock.ConnectionPoints.List
                     ' Every connection point of the workblock is unlinked from its represented
                     ' port, not only those tied to Pin1. The same happens for Pin2 and in
                     ' AssignConnectorPin.
@@ -365,18 +365,18 @@ Public Class SkyCadConnector
                 Next
             Next
             '------------
-            For Each _workblock As SkyCadWorkBlock In _Pin2Linkedworkblock.List
+            For Each _workblock As VeltaNoWorkBlock In _Pin2Linkedworkblock.List
 
                 'unlinking pin2 from workblock
                 _workblock.UnlinkFrom(Pin2)
 
                 'removing any connectionpointgroup linked to pin2
-                For Each _group As SkyCadConnectionPointGroup In _workblock.ConnectionPointGroups.List
+                For Each _group As VeltaNoConnectionPointGroup In _workblock.ConnectionPointGroups.List
                     _group.UnlinkFrom(Pin2)
                 Next
 
                 'removing any connectionpoint linked to connectionpointgroup representing pin
-                For Each _point As SkyCadConnectionPoint In _workblock.ConnectionPoints.List
+                For Each _point As VeltaNoConnectionPoint In _workblock.ConnectionPoints.List
                     _point.UnlinkFrom(_point.RepresentedConnectionPort)
                 Next
             Next
@@ -384,12 +384,12 @@ Public Class SkyCadConnector
             '--------------------------------------
             'Linking workblocks to pin1 and pin2
             '--------------------------------------
-            For Each _workblock As SkyCadWorkBlock In _Pin1Linkedworkblock.List
+            For Each _workblock As VeltaNoWorkBlock In _Pin1Linkedworkblock.List
                 'linking pin2 from workblock
                 _workblock.LinkWithWorkObject(Pin2)
             Next
             '-----------------
-            For Each _workblock As SkyCadWorkBlock In _Pin2Linkedworkblock.List
+            For Each _workblock As VeltaNoWorkBlock In _Pin2Linkedworkblock.List
                 'linking pin1 from workblock
                 _workblock.LinkWithWorkObject(Pin1)
             Next
@@ -404,7 +404,7 @@ Public Class SkyCadConnector
     ''' stored for SourceConnector. If creation fails or the result is not a connector, Nothing
     ''' is returned and the map is left as it was.
     ''' </summary>
-    Public Shared Function GetAssociatedConnector(ParentRootWorkObject As SkyCadWorkObject, SourceConnector As SkyCadConnector) As SkyCadConnector
+    Public Shared Function GetAssociatedConnector(ParentRootWorkObject As VeltaNoWorkObject, SourceConnector As VeltaNoConnector) As VeltaNoConnector
 
         '-------------------------------------------------------------------------
         'Function to return the connector associated to the source connector
@@ -424,18 +424,18 @@ Public Class SkyCadConnector
         If ParentRootWorkObject Is Nothing Then Return Nothing
 
         'declaring result
-        Dim _Connector As SkyCadConnector = Nothing
+        Dim _Connector As VeltaNoConnector = Nothing
 
         'parsing dictionary
         If Not ConnectorAssociations.ContainsKey(ParentRootWorkObject) Then
-            Dim _NewAssociationList As New Dictionary(Of SkyCadConnector, SkyCadConnector)
+            Dim _NewAssociationList As New Dictionary(Of VeltaNoConnector, VeltaNoConnector)
             ' The empty map for the root is added even if creation below fails, so later calls
             ' find it present.
             ConnectorAssociations.Add(ParentRootWorkObject, _NewAssociationList)
         End If
 
         'getting list
-        Dim _List As Dictionary(Of SkyCadConnector, SkyCadConnector) = ConnectorAssociations(ParentRootWorkObject)
+        Dim _List As Dictionary(Of VeltaNoConnector, VeltaNoConnector) = ConnectorAssociations(ParentRootWorkObject)
 
         'testing if list already contains the original connector "Rooticular edition"
         If _List.ContainsKey(SourceConnector) AndAlso _List(SourceConnector).IsValid Then
@@ -444,10 +444,10 @@ Public Class SkyCadConnector
             _Connector = _List(SourceConnector)
         Else
             'creating a new class instance with class of source work connector
-            Dim _WorkObject As SkyCadWorkObject = SkyCadWorkObject.CreateNewWorkObject(ParentRootWorkObject, "Connector")
+            Dim _WorkObject As VeltaNoWorkObject = VeltaNoWorkObject.CreateNewWorkObject(ParentRootWorkObject, "Connector")
 
             'in case of success : checking if the value is cast necessary
-            Dim _AssociatedConnector As SkyCadConnector = TryCast(_WorkObject, SkyCadConnector)
+            Dim _AssociatedConnector As VeltaNoConnector = TryCast(_WorkObject, VeltaNoConnector)
             If _AssociatedConnector IsNot Nothing Then
 
                 'if yes : checking if the corresponding connector has been freed
@@ -480,11 +480,11 @@ Public Class SkyCadConnector
         Try
 
             'creating a dictionary wit all children workobjects
-            Dim _InitComponentList As New SkyCadDictionary
+            Dim _InitComponentList As New VeltaNoDictionary
             ' Only pins with a WorkID property, a numbering format and an unfrozen ID are
             ' cleared and collected. Frozen pins keep their IDs, are not renumbered and are
             ' not passed to SetChildrenOrder.
-            For Each _Child As SkyCadWorkObject In ChildrenPins.List
+            For Each _Child As VeltaNoWorkObject In ChildrenPins.List
                 'storing the work id property value in the worid cashing varaible
                 'and deleting the value of the workid property
                 'in case the workobject handles its own numbering
@@ -510,7 +510,7 @@ Public Class SkyCadConnector
                 'THIS IS USEFULL TO ENSURE THAT NO DUPLICATION OF HTE ID EXISTS
                 'THIS ALSO ENSURE THAT WHEN WE START NUMBERING ONLY THE COMPONENTS
                 'ARE FROZEN
-                For Each _Component As SkyCadWorkObject In _InitComponentList.List
+                For Each _Component As VeltaNoWorkObject In _InitComponentList.List
                     _Component.WorkIDProperty.SetValue(Me, "")
                 Next
 
@@ -518,7 +518,7 @@ Public Class SkyCadConnector
                 'GENERATING THE SUB COMPONENTS COMPONENTS IDS
                 'ACCORDING TO THE NEW COMPONENT ORDER
                 '-------------------------------------------------
-                For Each _Component As SkyCadWorkObject In _InitComponentList.List
+                For Each _Component As VeltaNoWorkObject In _InitComponentList.List
                     ' Pins are renumbered in graphical order. For example, the leftmost or
                     ' first-placed of four pins takes the first ID from its class numbering
                     ' format.
@@ -528,11 +528,11 @@ Public Class SkyCadConnector
                 '---------------------------------------------
                 'ensuring that the childrem are in the right ordder
                 '--------------------------------------------
-                Dim _CompositionSequence As SkyCadSequence = Me.GetSequencingObjectIfItExists(SkyCadSequence.Types.CompositionLink)
+                Dim _CompositionSequence As VeltaNoSequence = Me.GetSequencingObjectIfItExists(VeltaNoSequence.Types.CompositionLink)
                 ' A composition-link sequence over Children is created when none exists. If
                 ' that creation fails, the new order is not applied and the caches are not
                 ' reset.
-                If _CompositionSequence Is Nothing Then _CompositionSequence = New SkyCadSequence(Me, SkyCadSequence.Types.CompositionLink, Children)
+                If _CompositionSequence Is Nothing Then _CompositionSequence = New VeltaNoSequence(Me, VeltaNoSequence.Types.CompositionLink, Children)
                 If _CompositionSequence IsNot Nothing AndAlso Not _CompositionSequence.CreationError Then
 
                     'renumbering the composition sequence order according to the children order
@@ -573,14 +573,14 @@ Public Class SkyCadConnector
 
     End Function
 
-    Public Overrides Sub AddObjectToChildrenCashes(AddedObject As SkyCadObject)
+    Public Overrides Sub AddObjectToChildrenCashes(AddedObject As VeltaNoObject)
 
         'transmiting item to base class
         MyBase.AddObjectToChildrenCashes(AddedObject)
 
         'adding the object to the children list for pin objects
         If _CachedChildrenPins IsNot Nothing Then
-            Dim _LinkedPin As SkyCadConnectorPin = TryCast(AddedObject, SkyCadConnectorPin)
+            Dim _LinkedPin As VeltaNoConnectorPin = TryCast(AddedObject, VeltaNoConnectorPin)
             If _LinkedPin IsNot Nothing Then
                 ' Checked by ID, so adding a pin already in the cache does nothing.
                 If Not _CachedChildrenPins.ContainsKey(_LinkedPin.ID) Then _CachedChildrenPins.Add(_LinkedPin)
@@ -589,13 +589,13 @@ Public Class SkyCadConnector
 
     End Sub
 
-    Public Overrides Sub RemoveObjectFromChildrenCashes(RemovedObject As SkyCadObject)
+    Public Overrides Sub RemoveObjectFromChildrenCashes(RemovedObject As VeltaNoObject)
         'transmiting item to base class
         MyBase.RemoveObjectFromChildrenCashes(RemovedObject)
 
         'removing the object from the children list for pin objects
         If _CachedChildrenPins IsNot Nothing Then
-            Dim _LinkedPin As SkyCadConnectorPin = TryCast(RemovedObject, SkyCadConnectorPin)
+            Dim _LinkedPin As VeltaNoConnectorPin = TryCast(RemovedObject, VeltaNoConnectorPin)
             If _LinkedPin IsNot Nothing Then
                 ' Removing a pin that is not cached does nothing.
                 If _CachedChildrenPins.ContainsKey(_LinkedPin.ID) Then _CachedChildrenPins.Remove(_LinkedPin)
@@ -605,14 +605,14 @@ Public Class SkyCadConnector
     End Sub
 
 
-    Public Function GetNextAvailablePin() As SkyCadConnectorPin
+    Public Function GetNextAvailablePin() As VeltaNoConnectorPin
         '----------------------------------------------
         'returning the first pin in the list which is not
         'associated witj any workblock
         '----------------------------------------------
 
         'parsing list of pins
-        For Each _Pin As SkyCadConnectorPin In ChildrenPins.List
+        For Each _Pin As VeltaNoConnectorPin In ChildrenPins.List
             ' Pins are tested in ChildrenPins order, which follows child order. Returns
             ' Nothing when every pin is linked or there are no pins.
             If _Pin.LinkedWorkBlocks.Count = 0 Then Return _Pin
@@ -621,20 +621,20 @@ Public Class SkyCadConnector
 
     End Function
 
-    Public Function GetPinByIndex(PinIndex As Integer) As SkyCadConnectorPin
+    Public Function GetPinByIndex(PinIndex As Integer) As VeltaNoConnectorPin
         '--------------------------------------------------------------
         'Returning the pin with the corresponding index from the index of the pin ID
         '--------------------------------------------------------------
 
         'declaring result
-        Dim _ConnectorPin As SkyCadConnectorPin = Nothing
+        Dim _ConnectorPin As VeltaNoConnectorPin = Nothing
 
         Try
 
 
             'in case the pin index in not bigger that the index of the last pin
             If ChildrenPins.Count > PinIndex Then
-                _ConnectorPin = TryCast(ChildrenPins.List(PinIndex), SkyCadConnectorPin)
+                _ConnectorPin = TryCast(ChildrenPins.List(PinIndex), VeltaNoConnectorPin)
             End If
         Catch ex As Exception
 
@@ -646,15 +646,15 @@ Public Class SkyCadConnector
     End Function
 
 
-    Public Overrides Function GetGraphicalRepresentations() As List(Of SkyCadObject)
+    Public Overrides Function GetGraphicalRepresentations() As List(Of VeltaNoObject)
 
         'retrieving the graphical representation of the unlerlying workobject
-        Dim Result As List(Of SkyCadObject) = MyBase.GetGraphicalRepresentations
+        Dim Result As List(Of VeltaNoObject) = MyBase.GetGraphicalRepresentations
 
         'retrieving the graphical representation of each child
-        For Each _Pin As SkyCadConnectorPin In ChildrenPins.List
+        For Each _Pin As VeltaNoConnectorPin In ChildrenPins.List
             'addding graphiacl representation to list
-            For Each Child As SkyCadGraphicalElement In _Pin.NavigationObjects.List
+            For Each Child As VeltaNoGraphicalElement In _Pin.NavigationObjects.List
                 Result.Add(Child)
             Next
         Next
@@ -669,7 +669,7 @@ Public Class SkyCadConnector
     ''' when SourcePin is Nothing. Returns Nothing on any exception, even if links were already
     ''' moved.
     ''' </summary>
-    Public Function AssignConnectorPin(SourcePin As SkyCadConnectorPin, Optional ReferencePinIndex As Integer = -1) As SkyCadConnectorPin
+    Public Function AssignConnectorPin(SourcePin As VeltaNoConnectorPin, Optional ReferencePinIndex As Integer = -1) As VeltaNoConnectorPin
         '----------------------------------------
         'THIS FUNCTI§ON ASSIGNS AN AVAILABLE PIN FROM THE CONNECTOR OF THE 
         'COMPONENT TO THE PORT POINTED TO BY THE PORT TREE PATH
@@ -685,7 +685,7 @@ Public Class SkyCadConnector
 
 
             'checking if there is already an unused pin with the corresponding index
-            Dim ConnectorPin As SkyCadConnectorPin = Nothing
+            Dim ConnectorPin As VeltaNoConnectorPin = Nothing
             If ReferencePinIndex > -1 Then
 
                 'getting existing pin if exists
@@ -707,7 +707,7 @@ Public Class SkyCadConnector
             If ConnectorPin Is Nothing Then
 
                 'if there is no connector in the pin list : we create a new one
-                ConnectorPin = TryCast(CreateNewWorkObject(Me, SourcePinName), SkyCadConnectorPin)
+                ConnectorPin = TryCast(CreateNewWorkObject(Me, SourcePinName), VeltaNoConnectorPin)
 
             End If
 
@@ -726,18 +726,18 @@ Public Class SkyCadConnector
                     End If
 
                     'unlinking workblocks
-                    Dim _ListOfWorkBlocks As SkyCadDictionary = New SkyCadDictionary(SourcePin.LinkedWorkBlocks)
-                    For Each _WorkBlock As SkyCadWorkBlock In _ListOfWorkBlocks.List
+                    Dim _ListOfWorkBlocks As VeltaNoDictionary = New VeltaNoDictionary(SourcePin.LinkedWorkBlocks)
+                    For Each _WorkBlock As VeltaNoWorkBlock In _ListOfWorkBlocks.List
 
                         'unlinking workblock from pin
                         _WorkBlock.UnlinkFrom(SourcePin)
 
                         'removing any link to a connection point group (as those are generated between work block NOT LINKED straight to pin
-                        For Each _ConnectionPointGroup As SkyCadConnectionPointGroup In _WorkBlock.ConnectionPointGroups.List
+                        For Each _ConnectionPointGroup As VeltaNoConnectionPointGroup In _WorkBlock.ConnectionPointGroups.List
                             _ConnectionPointGroup.UnlinkFrom(SourcePin)
                         Next
                         'removing any link to connection point
-                        For Each _ConnectionPoint As SkyCadConnectionPoint In _WorkBlock.ConnectionPoints.List
+                        For Each _ConnectionPoint As VeltaNoConnectionPoint In _WorkBlock.ConnectionPoints.List
                             _ConnectionPoint.UnlinkFrom(_ConnectionPoint.RepresentedConnectionPort)
                         Next
 
@@ -762,7 +762,7 @@ Public Class SkyCadConnector
     ''' The query name must arrive in upper case, "GETCONNECTEDCONNECTOR", to match.
     ''' QueryParameters is not used for that query.
     ''' </summary>
-    Public Overrides Function EvaluateQuery(BaseQuery As String, QueryParameters As SkyCadQueryParameters, QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    Public Overrides Function EvaluateQuery(BaseQuery As String, QueryParameters As VeltaNoQueryParameters, QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
 
         'retrieving the query
         Select Case BaseQuery
@@ -783,14 +783,14 @@ Public Class SkyCadConnector
     ''' Each connector appears once, in the order its first connected pin is met. This connector
     ''' itself is not excluded when one of its pins is connected to another of its own pins.
     ''' </summary>
-    Private Function GetConnectedConnector() As List(Of SkyCadObject)
-        Dim _List As List(Of SkyCadObject) = New List(Of SkyCadObject)
+    Private Function GetConnectedConnector() As List(Of VeltaNoObject)
+        Dim _List As List(Of VeltaNoObject) = New List(Of VeltaNoObject)
 
         'parsing children pin
-        For Each _Pin As SkyCadConnectorPin In ChildrenPins.List
+        For Each _Pin As VeltaNoConnectorPin In ChildrenPins.List
 
             'getting linked pin
-            Dim _ConnectedPin As SkyCadConnectorPin = _Pin.ConnectedConnectorPin
+            Dim _ConnectedPin As VeltaNoConnectorPin = _Pin.ConnectedConnectorPin
 
             'testing if result is valid and non null
             If _ConnectedPin IsNot Nothing AndAlso _ConnectedPin.ParentConnector IsNot Nothing Then
@@ -806,7 +806,7 @@ Public Class SkyCadConnector
 
     End Function
 
-    Public Overrides Sub UpdateCashedProperty(ReferencePropertyDefinition As SkyCadPropertyDefinition)
+    Public Overrides Sub UpdateCashedProperty(ReferencePropertyDefinition As VeltaNoPropertyDefinition)
         'transmitting informaiton
         MyBase.UpdateCashedProperty(ReferencePropertyDefinition)
 

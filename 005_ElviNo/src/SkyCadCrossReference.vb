@@ -1,14 +1,14 @@
-Public Class SkyCadCrossReference
-    Inherits SkyCadTextObject
+Public Class VeltaNoCrossReference
+    Inherits VeltaNoTextObject
 #Region " Constructor(s) & Destructor and related function(s)."
 
     ''' <summary>
-    ''' This sub creates a SkyCadCrossReference object.
+    ''' This sub creates a VeltaNoCrossReference object.
     ''' </summary>
     ''' <remarks>
     ''' Must ONLY be called as part of an object load (i. e. from a stream).
     ''' </remarks>
-    Public Sub New(BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
@@ -16,7 +16,7 @@ Public Class SkyCadCrossReference
     ''' The base receives True so it does not raise the child-added event itself. This constructor
     ''' raises it once, unless a derived class will.
     ''' </summary>
-    Public Sub New(Parent As SkyCadObject, TextValue As String, Position As Point, Optional Fontsize As Integer = 10, Optional IsSystem As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional FromDerivedClass As Boolean = False)
+    Public Sub New(Parent As VeltaNoObject, TextValue As String, Position As Point, Optional Fontsize As Integer = 10, Optional IsSystem As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional FromDerivedClass As Boolean = False)
         MyBase.New(Parent, "Cross Reference", Position, Fontsize, IsSystem, [ReadOnly], True)
         If Not FromDerivedClass Then Parent.RaiseEvent_ObjectChildAdded(Me)
     End Sub
@@ -24,10 +24,10 @@ Public Class SkyCadCrossReference
     ''' This constructor is for interactive creation. The value holds a placeholder until the user
     ''' configures it, and InCreation suppresses drawing.
     ''' </summary>
-    Public Sub New(Parent As SkyCadObject, Optional InCreation As Boolean = True)
+    Public Sub New(Parent As VeltaNoObject, Optional InCreation As Boolean = True)
         MyBase.New(Parent, "Cross Reference")
 
-        'The content is filled when the SkyCadCrossReference is created and configured by the user.
+        'The content is filled when the VeltaNoCrossReference is created and configured by the user.
         _Value = "[" & [Class].Name & "]"
 
         _InCreation = InCreation
@@ -40,21 +40,21 @@ Public Class SkyCadCrossReference
     ''' Nothing means either not computed or a parent that is not an OPR. In the latter case the
     ''' TryCast repeats on each access.
     ''' </summary>
-    Private _CashedParentOPR As SkyCadOPR
-    Public ReadOnly Property ParentOPR As SkyCadOPR
+    Private _CashedParentOPR As VeltaNoOPR
+    Public ReadOnly Property ParentOPR As VeltaNoOPR
         Get
             If _CashedParentOPR Is Nothing Then
-                _CashedParentOPR = TryCast(Parent, SkyCadOPR)
+                _CashedParentOPR = TryCast(Parent, VeltaNoOPR)
             End If
             Return _CashedParentOPR
         End Get
     End Property
 
-    Private _CashedParentWorkBlock As SkyCadWorkBlock
-    Public ReadOnly Property ParentWorkBlock As SkyCadWorkBlock
+    Private _CashedParentWorkBlock As VeltaNoWorkBlock
+    Public ReadOnly Property ParentWorkBlock As VeltaNoWorkBlock
         Get
             If _CashedParentWorkBlock Is Nothing Then
-                _CashedParentWorkBlock = TryCast(Parent, SkyCadWorkBlock)
+                _CashedParentWorkBlock = TryCast(Parent, VeltaNoWorkBlock)
             End If
             Return _CashedParentWorkBlock
         End Get
@@ -76,20 +76,20 @@ Public Class SkyCadCrossReference
         End Set
     End Property
 
-    Private _CashedType As SkyCadClass
+    Private _CashedType As VeltaNoClass
     Private _TypeCashed As Boolean = False
 
     ''' <summary>
     ''' A separate flag is needed because Nothing is a valid cached result, meaning no Type is set.
     ''' </summary>
-    Private ReadOnly Property Type As SkyCadClass
+    Private ReadOnly Property Type As VeltaNoClass
         Get
             If Not _TypeCashed Then
                 ' Cleared first so that a failing lookup leaves Nothing rather than the previous
                 ' Type.
                 _CashedType = Nothing
 
-                _CashedType = TryCast(Session.GetObjectByHierarchicalPath([Class]("Type").GetValue(Me)), SkyCadClass)
+                _CashedType = TryCast(Session.GetObjectByHierarchicalPath([Class]("Type").GetValue(Me)), VeltaNoClass)
                 _TypeCashed = True
             End If
 
@@ -97,28 +97,28 @@ Public Class SkyCadCrossReference
         End Get
     End Property
 
-    Private Property _CashedConnectionPointGroupsByClass As Dictionary(Of SkyCadClass, List(Of SkyCadBaseObject))
-    Private ReadOnly Property ConnectionPointGroupsByClass As Dictionary(Of SkyCadClass, List(Of SkyCadBaseObject))
+    Private Property _CashedConnectionPointGroupsByClass As Dictionary(Of VeltaNoClass, List(Of VeltaNoBaseObject))
+    Private ReadOnly Property ConnectionPointGroupsByClass As Dictionary(Of VeltaNoClass, List(Of VeltaNoBaseObject))
         Get
             If _CashedConnectionPointGroupsByClass Is Nothing Then
-                _CashedConnectionPointGroupsByClass = New Dictionary(Of SkyCadClass, List(Of SkyCadBaseObject))
+                _CashedConnectionPointGroupsByClass = New Dictionary(Of VeltaNoClass, List(Of VeltaNoBaseObject))
 
                 ' Keys are the OPR class with its direct subclasses and the connection point group
                 ' class with all its subclasses. The two hierarchies must not share a class, since
                 ' Dictionary.Add throws on a duplicate key.
-                Dim CrooOPRClass As SkyCadClass = Environment.GetClassByName("OPR")
+                Dim CrooOPRClass As VeltaNoClass = Environment.GetClassByName("OPR")
                 If CrooOPRClass IsNot Nothing Then
-                    _CashedConnectionPointGroupsByClass.Add(CrooOPRClass, New List(Of ElviNo.SkyCadBaseObject))
-                    For Each CrooOPRSubclass As SkyCadClass In CrooOPRClass.SubClasses.List
-                        _CashedConnectionPointGroupsByClass.Add(CrooOPRSubclass, New List(Of ElviNo.SkyCadBaseObject))
+                    _CashedConnectionPointGroupsByClass.Add(CrooOPRClass, New List(Of ElviNo.VeltaNoBaseObject))
+                    For Each CrooOPRSubclass As VeltaNoClass In CrooOPRClass.SubClasses.List
+                        _CashedConnectionPointGroupsByClass.Add(CrooOPRSubclass, New List(Of ElviNo.VeltaNoBaseObject))
                     Next
                 End If
 
                 Dim CCPGParentClass = Environment.GetClassByName("Connection point group")
                 If CCPGParentClass IsNot Nothing Then
-                    _CashedConnectionPointGroupsByClass.Add(CCPGParentClass, New List(Of SkyCadBaseObject))
-                    For Each CCPGChildClass As SkyCadClass In CCPGParentClass.AllSubClasses.List
-                        _CashedConnectionPointGroupsByClass.Add(CCPGChildClass, New List(Of SkyCadBaseObject))
+                    _CashedConnectionPointGroupsByClass.Add(CCPGParentClass, New List(Of VeltaNoBaseObject))
+                    For Each CCPGChildClass As VeltaNoClass In CCPGParentClass.AllSubClasses.List
+                        _CashedConnectionPointGroupsByClass.Add(CCPGChildClass, New List(Of VeltaNoBaseObject))
                     Next
                 End If
             End If
@@ -161,15 +161,15 @@ Public Class SkyCadCrossReference
         End Set
     End Property
 
-    Public Overrides Function HitTest(ByRef Context As SkyCadDictionary, AbsoluteMousePosition As Point, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, SelectedObjects As SkyCadSelectedUIItemList, Optional ConsiderScale As Boolean = True, Optional SurfaceTest As Boolean = False, Optional SourceScale As Single = 1, Optional ShowEmptyAttributeNames As Boolean = False, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing) As SkyCadGraphicalElement
-        Dim CurrentBlock As SkyCadGraphicalElement = DirectCast(Context.List(0), SkyCadGraphicalElement)
+    Public Overrides Function HitTest(ByRef Context As VeltaNoDictionary, AbsoluteMousePosition As Point, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, SelectedObjects As VeltaNoSelectedUIItemList, Optional ConsiderScale As Boolean = True, Optional SurfaceTest As Boolean = False, Optional SourceScale As Single = 1, Optional ShowEmptyAttributeNames As Boolean = False, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing) As VeltaNoGraphicalElement
+        Dim CurrentBlock As VeltaNoGraphicalElement = DirectCast(Context.List(0), VeltaNoGraphicalElement)
 
-        If Not Displayed Then Return Nothing 'If this SkyCadTextObject is not visible 
-        If Me.ConstructionPoints.Count = 0 Then Return Nothing 'If this SkyCadTextObject has no associated Construction Points.
+        If Not Displayed Then Return Nothing 'If this VeltaNoTextObject is not visible 
+        If Me.ConstructionPoints.Count = 0 Then Return Nothing 'If this VeltaNoTextObject has no associated Construction Points.
         ' An unreferenced cross reference is not hittable unless empty attribute names are shown.
         If CrossRefConnectionPointGroups.Count = 0 And (Not ShowEmptyAttributeNames) Then Return Nothing
 
-        Dim HitTestResult As SkyCadGraphicalElement = Nothing
+        Dim HitTestResult As VeltaNoGraphicalElement = Nothing
         Dim CurrentOffset As Point = GetCurrentOffset(1)
         Dim CurrentContextAngle As Integer = GetContextAngle(Context)
         Dim InternalZoomRatio As Single
@@ -200,9 +200,9 @@ Public Class SkyCadCrossReference
     ''' Navigation is delegated entirely to the parent graphical block. Without one the list is
     ''' empty.
     ''' </summary>
-    Public Overrides ReadOnly Property NavigationObjects As SkyCadDictionary
+    Public Overrides ReadOnly Property NavigationObjects As VeltaNoDictionary
         Get
-            Dim ReturnedList As New SkyCadDictionary
+            Dim ReturnedList As New VeltaNoDictionary
 
             If ParentGraphicalBlock Is Nothing Then Return ReturnedList
 
@@ -214,8 +214,8 @@ Public Class SkyCadCrossReference
         End Get
     End Property
 
-    Private _CashedCrossRefConnectionPointGroups As List(Of SkyCadBaseObject) = Nothing
-    Private ReadOnly Property CrossRefConnectionPointGroups As List(Of SkyCadBaseObject)
+    Private _CashedCrossRefConnectionPointGroups As List(Of VeltaNoBaseObject) = Nothing
+    Private ReadOnly Property CrossRefConnectionPointGroups As List(Of VeltaNoBaseObject)
         Get
             If _CashedCrossRefConnectionPointGroups Is Nothing Then
                 _CashedCrossRefConnectionPointGroups = GetCrossrefConnectionPointGroups()
@@ -230,32 +230,32 @@ Public Class SkyCadCrossReference
     ''' flattened into one list grouped by class key. The per-class dictionary is reused across
     ''' calls.
     ''' </summary>
-    Private Function GetCrossrefConnectionPointGroups() As List(Of SkyCadBaseObject)
-        Dim ReturnedList As New List(Of SkyCadBaseObject)
+    Private Function GetCrossrefConnectionPointGroups() As List(Of VeltaNoBaseObject)
+        Dim ReturnedList As New List(Of VeltaNoBaseObject)
 
         For Each AKeyValuePair In ConnectionPointGroupsByClass
             ConnectionPointGroupsByClass(AKeyValuePair.Key).Clear()
         Next
 
         If ParentOPR IsNot Nothing Then
-            Dim ParentOPRSelfConnectionPointGroups As List(Of SkyCadObject) = ParentOPR.GetLinkedObjects
+            Dim ParentOPRSelfConnectionPointGroups As List(Of VeltaNoObject) = ParentOPR.GetLinkedObjects
             If ParentOPRSelfConnectionPointGroups.Count > 0 Then
                 ' The parent OPR's class must already be a key, either OPR or one of its direct
                 ' subclasses. Otherwise the indexer throws KeyNotFoundException.
                 ConnectionPointGroupsByClass(ParentOPR.Class).AddRange(ParentOPRSelfConnectionPointGroups)
             End If
         Else
-            Dim CurrentWorkObject As SkyCadWorkObject = Nothing
+            Dim CurrentWorkObject As VeltaNoWorkObject = Nothing
 
-            Dim ParentWorkBlock As SkyCadWorkBlock = Me.ParentWorkBlock
+            Dim ParentWorkBlock As VeltaNoWorkBlock = Me.ParentWorkBlock
             If ParentWorkBlock Is Nothing Then Return ReturnedList
 
             CurrentWorkObject = ParentWorkBlock.RepresentedWorkObject
 
             If CurrentWorkObject Is Nothing Then Return ReturnedList
 
-            Dim CurrentCrossReferenceWorkBlocks As SkyCadDictionary = CurrentWorkObject.CrossReferenceWorkBlocks
-            For Each CurrentCrossReferenceWorkBlock As SkyCadWorkBlock In CurrentCrossReferenceWorkBlocks.List
+            Dim CurrentCrossReferenceWorkBlocks As VeltaNoDictionary = CurrentWorkObject.CrossReferenceWorkBlocks
+            For Each CurrentCrossReferenceWorkBlock As VeltaNoWorkBlock In CurrentCrossReferenceWorkBlocks.List
                 ' The block that hosts this cross reference is skipped, so it does not list itself
                 ' when included several times.
                 If CurrentCrossReferenceWorkBlock IsNot ParentWorkBlock Then 'If the cross reference WorkBlock is the same one as the parent WorkBlock, we are not interested in its control points (mutiple include cases).
@@ -263,11 +263,11 @@ Public Class SkyCadCrossReference
                     ' class.
                     If CurrentCrossReferenceWorkBlock.ConnectionPointGroups.Count = 0 Then
                         If Not ConnectionPointGroupsByClass.ContainsKey(CurrentCrossReferenceWorkBlock.Class) Then
-                            ConnectionPointGroupsByClass.Add(CurrentCrossReferenceWorkBlock.Class, New List(Of SkyCadBaseObject))
+                            ConnectionPointGroupsByClass.Add(CurrentCrossReferenceWorkBlock.Class, New List(Of VeltaNoBaseObject))
                         End If
                         ConnectionPointGroupsByClass(CurrentCrossReferenceWorkBlock.Class).Add(CurrentCrossReferenceWorkBlock)
                     Else
-                        For Each CurrentControlPoint As SkyCadWorkObject In CurrentCrossReferenceWorkBlock.ConnectionPointGroups.List
+                        For Each CurrentControlPoint As VeltaNoWorkObject In CurrentCrossReferenceWorkBlock.ConnectionPointGroups.List
                             ' With no Type, only the first control point's class is checked. If
                             ' that class is a known key, either all groups of the block or only
                             ' the first are added under it, and the loop exits either way.
@@ -288,7 +288,7 @@ Public Class SkyCadCrossReference
                             ' classes are added on demand.
                             If CurrentControlPoint.Class.Name = Type.Name Then
                                 If Not ConnectionPointGroupsByClass.ContainsKey(CurrentControlPoint.Class) Then
-                                    ConnectionPointGroupsByClass.Add(CurrentControlPoint.Class, New List(Of SkyCadBaseObject))
+                                    ConnectionPointGroupsByClass.Add(CurrentControlPoint.Class, New List(Of VeltaNoBaseObject))
                                 End If
                                 ConnectionPointGroupsByClass(CurrentControlPoint.Class).Add(CurrentControlPoint)
                             End If
@@ -305,9 +305,9 @@ Public Class SkyCadCrossReference
         End If
 
         For Each AKeyValuePair In ConnectionPointGroupsByClass
-            Dim CurrentControlPointList As List(Of SkyCadBaseObject) = AKeyValuePair.Value
+            Dim CurrentControlPointList As List(Of VeltaNoBaseObject) = AKeyValuePair.Value
 
-            For Each CurrentControlPoint As SkyCadBaseObject In CurrentControlPointList
+            For Each CurrentControlPoint As VeltaNoBaseObject In CurrentControlPointList
                 ReturnedList.Add(CurrentControlPoint)
             Next
         Next
@@ -315,20 +315,20 @@ Public Class SkyCadCrossReference
         Return ReturnedList
     End Function
 
-    Public Overrides Sub Draw(Context As SkyCadDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, ShowGrid As Boolean, BackColor As Color, Optional DrawingAreaOffSet As Point = Nothing, Optional ConsiderScale As Boolean = True, Optional ForThumbnail As Boolean = False, Optional ShowEmptyAttributeNames As Boolean = False, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
-        If Not Displayed Then Return 'If this SkyCadTextObject is not visible 
+    Public Overrides Sub Draw(Context As VeltaNoDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, ShowGrid As Boolean, BackColor As Color, Optional DrawingAreaOffSet As Point = Nothing, Optional ConsiderScale As Boolean = True, Optional ForThumbnail As Boolean = False, Optional ShowEmptyAttributeNames As Boolean = False, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
+        If Not Displayed Then Return 'If this VeltaNoTextObject is not visible 
 
-        'As this SkyCadCrossReference is in creation, nothing to draw, except the CP associated to the parent object. 
+        'As this VeltaNoCrossReference is in creation, nothing to draw, except the CP associated to the parent object. 
         If InCreation Then Return
 
         If Not Printable Then
-            If SkyCadGlobalStuff.DrawForPrint Then Return
+            If VeltaNoGlobalStuff.DrawForPrint Then Return
         End If
 
         ' The placeholder "[ClassName]" is drawn when there is no OPR or work block parent, or
         ' when there are no references and empty names are requested. With no references and
         ' ShowEmptyAttributeNames False, the loop below draws nothing.
-        If (ParentWorkBlock Is Nothing And ParentOPR Is Nothing) Or (CrossRefConnectionPointGroups.Count = 0 And ShowEmptyAttributeNames = True) Then   'This crossreference is not referenced on any SkyCadWorkBlock.
+        If (ParentWorkBlock Is Nothing And ParentOPR Is Nothing) Or (CrossRefConnectionPointGroups.Count = 0 And ShowEmptyAttributeNames = True) Then   'This crossreference is not referenced on any VeltaNoWorkBlock.
             Value = "[" & [Class].Name & "]"
             MyBase.Draw(Context, GraphicalDisplayGraphics, ZoomRatio, ShowGrid, BackColor, DrawingAreaOffSet, ConsiderScale, ForThumbnail, ShowEmptyAttributeNames, SourceScale, SourcePosition, MarginOffSet)
         Else
@@ -342,12 +342,12 @@ Public Class SkyCadCrossReference
                 ' Lines are deduplicated by their final text, so groups on the same sheet position
                 ' with the same prefix show once.
                 Dim AlreadyDisplayedHook As New HashSet(Of String)
-                For Each ControlPointGroup As SkyCadWorkObject In CrossRefConnectionPointGroups
-                    Dim CrooWorkObject As SkyCadWorkObject = ControlPointGroup
+                For Each ControlPointGroup As VeltaNoWorkObject In CrossRefConnectionPointGroups
+                    Dim CrooWorkObject As VeltaNoWorkObject = ControlPointGroup
                     If CrooWorkObject Is Nothing Then Continue For
-                    Dim CurrentWorkBlock As SkyCadWorkBlock = TryCast(CrooWorkObject.Parent, SkyCadWorkBlock)
-                    Dim CurrentOPR As SkyCadOPR = TryCast(CrooWorkObject, SkyCadOPR)
-                    Dim CurrentSheet As SkyCadWorkBlock = TryCast(CrooWorkObject, SkyCadWorkBlock)
+                    Dim CurrentWorkBlock As VeltaNoWorkBlock = TryCast(CrooWorkObject.Parent, VeltaNoWorkBlock)
+                    Dim CurrentOPR As VeltaNoOPR = TryCast(CrooWorkObject, VeltaNoOPR)
+                    Dim CurrentSheet As VeltaNoWorkBlock = TryCast(CrooWorkObject, VeltaNoWorkBlock)
                     Dim TextToDisplay As String = vbNullString
 
                     ' The first true case wins, so a group whose parent is a work block is always
@@ -355,8 +355,8 @@ Public Class SkyCadCrossReference
                     Select Case True
                         Case CurrentWorkBlock IsNot Nothing
                             Dim DisplayedText As String = ""
-                            If Session.CrossReferenceDisplayMode = SkyCadSession.CrossReferenceDisplayModes.Text Then
-                                Dim TextPrefixSetting As SkyCadSetting = CrooWorkObject.Class.GetSettingByName("Text prefix")
+                            If Session.CrossReferenceDisplayMode = VeltaNoSession.CrossReferenceDisplayModes.Text Then
+                                Dim TextPrefixSetting As VeltaNoSetting = CrooWorkObject.Class.GetSettingByName("Text prefix")
                                 If TextPrefixSetting IsNot Nothing Then
                                     DisplayedText = TextPrefixSetting.Value
                                 End If
@@ -396,10 +396,10 @@ Public Class SkyCadCrossReference
 
                     ' In icon mode the library block for the group's class is drawn at the same
                     ' offset. The context is copied so the caller's context is not extended.
-                    If Session.CrossReferenceDisplayMode = SkyCadSession.CrossReferenceDisplayModes.Icon Then
-                        Dim CurrentCrossreferenceBlock As SkyCadCrossReferenceBlock = TryCast(CurrentLibrary.CrossReferenceBlocksPerClass(ControlPointGroup.Class.ID), SkyCadCrossReferenceBlock)
+                    If Session.CrossReferenceDisplayMode = VeltaNoSession.CrossReferenceDisplayModes.Icon Then
+                        Dim CurrentCrossreferenceBlock As VeltaNoCrossReferenceBlock = TryCast(CurrentLibrary.CrossReferenceBlocksPerClass(ControlPointGroup.Class.ID), VeltaNoCrossReferenceBlock)
                         If CurrentCrossreferenceBlock IsNot Nothing Then
-                            Dim TempContext As New SkyCadDictionary(Context)
+                            Dim TempContext As New VeltaNoDictionary(Context)
                             TempContext.Add(CurrentCrossreferenceBlock, "")
                             CurrentCrossreferenceBlock.Draw(TempContext, GraphicalDisplayGraphics, ZoomRatio, ShowGrid, BackColor, OffSetedPosition, ConsiderScale, , , 1, , MarginOffSet)
                         End If
@@ -432,19 +432,19 @@ Public Class SkyCadCrossReference
 #End Region
 #Region " Selection "
 
-    Public Overrides Sub DrawSelected(Context As SkyCadDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As Color, ForActiveView As Boolean, Optional DrawingAreaOffSet As Point = Nothing, Optional DrawParentGrouping As Boolean = True, Optional DrawConstructionPoints As Boolean = True, Optional ConsiderScale As Boolean = True, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
+    Public Overrides Sub DrawSelected(Context As VeltaNoDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As Color, ForActiveView As Boolean, Optional DrawingAreaOffSet As Point = Nothing, Optional DrawParentGrouping As Boolean = True, Optional DrawConstructionPoints As Boolean = True, Optional ConsiderScale As Boolean = True, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
         ' The highlight is drawn first, then the Position child's own selection marks on a context
         ' extended with it.
         DrawMouseOver(Context, GraphicalDisplayGraphics, ZoomRatio, BackColor, ConsiderScale, DrawingAreaOffSet, Nothing, SourceAngle, SourceScale, SourcePosition, MarginOffSet)
 
         'We want the text to be displayed as well.
-        Dim TempContext As New SkyCadDictionary(Context)
+        Dim TempContext As New VeltaNoDictionary(Context)
         TempContext.Add(Position, "")
         Position.DrawSelected(TempContext, GraphicalDisplayGraphics, ZoomRatio, BackColor, ForActiveView, DrawingAreaOffSet, DrawParentGrouping, DrawConstructionPoints, ConsiderScale, SourceAngle, SourceScale, SourcePosition, MarginOffSet)
     End Sub
 
-    Public Overrides Sub DrawMouseOver(Context As SkyCadDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As Color, Optional ConsiderScale As Boolean = True, Optional DrawingAreaOffSet As Point = Nothing, Optional ByVal BrushForHighlight As SolidBrush = Nothing, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
-        Dim CurrentBlock As SkyCadGraphicalElement = DirectCast(Context.List(0), SkyCadGraphicalElement)
+    Public Overrides Sub DrawMouseOver(Context As VeltaNoDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As Color, Optional ConsiderScale As Boolean = True, Optional DrawingAreaOffSet As Point = Nothing, Optional ByVal BrushForHighlight As SolidBrush = Nothing, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
+        Dim CurrentBlock As VeltaNoGraphicalElement = DirectCast(Context.List(0), VeltaNoGraphicalElement)
 
         GraphicalDisplayGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
 
@@ -457,7 +457,7 @@ Public Class SkyCadCrossReference
         'Compute the scaled DrawingAreaOffSet
         Dim OffSetX As Integer = (DrawingAreaOffSet.X / ZoomRatio)
         Dim OffSetY As Integer = (DrawingAreaOffSet.Y / ZoomRatio)
-        'Similar to SkyCadTextObject.Draw near the end
+        'Similar to VeltaNoTextObject.Draw near the end
         GraphicalDisplayGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
 
         Dim Offset As New Point(OffSetX, OffSetY)
@@ -516,7 +516,7 @@ Public Class SkyCadCrossReference
         _ProcessedDisplayedArea.Height = Math.Abs(HeightOffSet)
     End Sub
 
-    Public Overrides Sub Navigate(Optional SourceBlock As SkyCadGraphicalElement = Nothing)
+    Public Overrides Sub Navigate(Optional SourceBlock As VeltaNoGraphicalElement = Nothing)
         If ParentGraphicalBlock Is Nothing Then Exit Sub
 
         ParentGraphicalBlock.Navigate(SourceBlock)
@@ -529,11 +529,11 @@ Public Class SkyCadCrossReference
     ''' Offsets here are in drawing units without zoom. Nothing is exported for an unprinted or
     ''' unreferenced cross reference, so the placeholder is never exported.
     ''' </summary>
-    Public Overrides Function GetExportedObjects(GraphicalContext As ElviNo.SkyCadDictionary, Optional AlreadyExportedObjects As System.Collections.Generic.List(Of SkyCadExportedObject) = Nothing) As System.Collections.Generic.List(Of SkyCadExportedObject)
-        If AlreadyExportedObjects Is Nothing Then AlreadyExportedObjects = New List(Of SkyCadExportedObject)
+    Public Overrides Function GetExportedObjects(GraphicalContext As ElviNo.VeltaNoDictionary, Optional AlreadyExportedObjects As System.Collections.Generic.List(Of VeltaNoExportedObject) = Nothing) As System.Collections.Generic.List(Of VeltaNoExportedObject)
+        If AlreadyExportedObjects Is Nothing Then AlreadyExportedObjects = New List(Of VeltaNoExportedObject)
         If Not Printable Then Return AlreadyExportedObjects
 
-        'This crossreference is not referenced on any SkyCadWorkBlock.
+        'This crossreference is not referenced on any VeltaNoWorkBlock.
         If (ParentWorkBlock Is Nothing And ParentOPR Is Nothing) Or CrossRefConnectionPointGroups.Count = 0 Then Return AlreadyExportedObjects
 
         Try
@@ -544,19 +544,19 @@ Public Class SkyCadCrossReference
 
             ProcessedDisplayedArea = Nothing
 
-            For Each ControlPointGroup As SkyCadWorkObject In CrossRefConnectionPointGroups
-                Dim CrooWorkObject As SkyCadWorkObject = ControlPointGroup
+            For Each ControlPointGroup As VeltaNoWorkObject In CrossRefConnectionPointGroups
+                Dim CrooWorkObject As VeltaNoWorkObject = ControlPointGroup
                 If CrooWorkObject Is Nothing Then Continue For
-                Dim CurrentWorkBlock As SkyCadWorkBlock = TryCast(CrooWorkObject.Parent, SkyCadWorkBlock)
-                Dim CurrentOPR As SkyCadOPR = TryCast(CrooWorkObject, SkyCadOPR)
-                Dim CurrentSheet As SkyCadWorkBlock = TryCast(CrooWorkObject, SkyCadWorkBlock)
+                Dim CurrentWorkBlock As VeltaNoWorkBlock = TryCast(CrooWorkObject.Parent, VeltaNoWorkBlock)
+                Dim CurrentOPR As VeltaNoOPR = TryCast(CrooWorkObject, VeltaNoOPR)
+                Dim CurrentSheet As VeltaNoWorkBlock = TryCast(CrooWorkObject, VeltaNoWorkBlock)
                 Dim TextToDisplay As String = vbNullString
 
                 Select Case True
                     Case CurrentWorkBlock IsNot Nothing
                         Dim DisplayedText As String = ""
-                        If Session.CrossReferenceDisplayMode = SkyCadSession.CrossReferenceDisplayModes.Text Then
-                            Dim TextPrefixSetting As SkyCadSetting = CrooWorkObject.Class.GetSettingByName("Text prefix")
+                        If Session.CrossReferenceDisplayMode = VeltaNoSession.CrossReferenceDisplayModes.Text Then
+                            Dim TextPrefixSetting As VeltaNoSetting = CrooWorkObject.Class.GetSettingByName("Text prefix")
                             If TextPrefixSetting IsNot Nothing Then
                                 DisplayedText = TextPrefixSetting.Value
                             End If
@@ -584,14 +584,14 @@ Public Class SkyCadCrossReference
                 Dim CurrentList As New List(Of Point)
                 CurrentList.Add(ConnectionPointPosition)
 
-                AlreadyExportedObjects.Add(New SkyCadExportedTextObject(CurrentList, TextToDisplay, Font.Name, FontSize * 10, Angle, Alignment, Color, Bold, Italic, Underlined, Strikeout))
+                AlreadyExportedObjects.Add(New VeltaNoExportedTextObject(CurrentList, TextToDisplay, Font.Name, FontSize * 10, Angle, Alignment, Color, Bold, Italic, Underlined, Strikeout))
 
-                If Session.CrossReferenceDisplayMode = SkyCadSession.CrossReferenceDisplayModes.Icon Then
-                    Dim CurrentCrossreferenceBlock As SkyCadCrossReferenceBlock = TryCast(CurrentLibrary.CrossReferenceBlocksPerClass(ControlPointGroup.Class.ID), SkyCadCrossReferenceBlock)
+                If Session.CrossReferenceDisplayMode = VeltaNoSession.CrossReferenceDisplayModes.Icon Then
+                    Dim CurrentCrossreferenceBlock As VeltaNoCrossReferenceBlock = TryCast(CurrentLibrary.CrossReferenceBlocksPerClass(ControlPointGroup.Class.ID), VeltaNoCrossReferenceBlock)
                     If CurrentCrossreferenceBlock IsNot Nothing Then
                         ' This is a fresh context, not a copy, because the block's position comes
                         ' from ConnectionPointPosition.
-                        Dim TempContext As New SkyCadDictionary
+                        Dim TempContext As New VeltaNoDictionary
                         TempContext.Add(CurrentCrossreferenceBlock, "")
                         AlreadyExportedObjects = CurrentCrossreferenceBlock.GetExportedObjects(TempContext, AlreadyExportedObjects, ConnectionPointPosition)
                     End If
@@ -625,7 +625,7 @@ Public Class SkyCadCrossReference
 
         Try
             If Type.Name = "Connection point group" Then
-                Dim CrooSetting As SkyCadInterfaces.ISkyCadValueHolder = [Class]("Type")
+                Dim CrooSetting As VeltaNoInterfaces.IVeltaNoValueHolder = [Class]("Type")
                 If CrooSetting IsNot Nothing Then
                     CrooSetting.SetValue(Me, "")
                 End If
@@ -638,10 +638,10 @@ Public Class SkyCadCrossReference
 #End Region
 #Region " Ribbon Related "
 
-    Public Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+    Public Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
         UIMenuAndRibbonTemplate = MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
 
-        Dim TempRibbonItem As SkyCadRibbonItem = UIMenuAndRibbonTemplate.GetRibbonItemByFunctionCall(cstNavigate)
+        Dim TempRibbonItem As VeltaNoRibbonItem = UIMenuAndRibbonTemplate.GetRibbonItemByFunctionCall(cstNavigate)
         ' A double-click runs the Navigate ribbon item when the template contains one.
         If TempRibbonItem IsNot Nothing Then UIMenuAndRibbonTemplate.RibbonItemToCallForDoubleClick = TempRibbonItem
 

@@ -1,14 +1,14 @@
 ''' <summary>
 ''' This class is used to store custom ribbon items (see user manual).
 ''' </summary>
-Public Class SkyCadCustomRibbonItem
-    Inherits SkyCadObject
+Public Class VeltaNoCustomRibbonItem
+    Inherits VeltaNoObject
 
     ''' <summary>
     ''' Blank-creation path: only the flag reaches the base, so no parent is set and no child-added
     ''' event is raised here.
     ''' </summary>
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
@@ -16,7 +16,7 @@ Public Class SkyCadCustomRibbonItem
     ''' Parent must not be Nothing when FromDerivedClass is False, because the child-added event is
     ''' raised on it at the end.
     ''' </summary>
-    Public Sub New(ByVal Parent As SkyCadObject,
+    Public Sub New(ByVal Parent As VeltaNoObject,
                    Optional ByVal Name As String = "",
                    Optional ByVal IsSystem As Boolean = False,
                    Optional ByVal [ReadOnly] As Boolean = False,
@@ -49,17 +49,17 @@ Public Class SkyCadCustomRibbonItem
         MyBase.DefineSystemSettings()
 
         'Add the settings specific to custom ribbon items here.
-        AddSetting("Name", SkyCadSetting.Types.Text, "", False, False, True, False)
-        AddSetting("Function call", SkyCadSetting.Types.Text, "", False, False, True, False)
-        AddSetting("Icon", SkyCadSetting.Types.Text, SkyCadSetting.ListTypes.Forced, "<r:GetEnvironment.GetIconList>", "TerminalStripSmall", False, False, True, False)
-        AddSetting("Displayed text", SkyCadSetting.Types.[Text], "", False, False, True, False)
-        AddSetting("Description", SkyCadSetting.Types.Text, "", False, False, True, False)
-        AddSetting("Ribbon tab", SkyCadSetting.Types.Text, "", False, False, True, False)
-        AddSetting("Ribbon tab section", SkyCadSetting.Types.[Text], "", False, False, True, False)
+        AddSetting("Name", VeltaNoSetting.Types.Text, "", False, False, True, False)
+        AddSetting("Function call", VeltaNoSetting.Types.Text, "", False, False, True, False)
+        AddSetting("Icon", VeltaNoSetting.Types.Text, VeltaNoSetting.ListTypes.Forced, "<r:GetEnvironment.GetIconList>", "TerminalStripSmall", False, False, True, False)
+        AddSetting("Displayed text", VeltaNoSetting.Types.[Text], "", False, False, True, False)
+        AddSetting("Description", VeltaNoSetting.Types.Text, "", False, False, True, False)
+        AddSetting("Ribbon tab", VeltaNoSetting.Types.Text, "", False, False, True, False)
+        AddSetting("Ribbon tab section", VeltaNoSetting.Types.[Text], "", False, False, True, False)
         ' Size is stored only as cstSmall or cstLarge, chosen from cstSizeList.
-        AddSetting("Size", SkyCadSetting.Types.[Text], SkyCadSetting.ListTypes.Forced, cstSizeList, cstLarge, False, False, True, False)
-        AddSetting("AllowMultiSelect", SkyCadSetting.Types.Boolean, cstSkyCadFALSE, False, True, True, False)
-        AddSetting("Item short text", SkyCadSetting.Types.Text, "", False, True, True, False)
+        AddSetting("Size", VeltaNoSetting.Types.[Text], VeltaNoSetting.ListTypes.Forced, cstSizeList, cstLarge, False, False, True, False)
+        AddSetting("AllowMultiSelect", VeltaNoSetting.Types.Boolean, cstVeltaNoFALSE, False, True, True, False)
+        AddSetting("Item short text", VeltaNoSetting.Types.Text, "", False, True, True, False)
 
     End Sub
 
@@ -133,21 +133,21 @@ Public Class SkyCadCustomRibbonItem
         End Set
     End Property
 
-    Public Property Size As SkyCadRibbonItem.Sizes
+    Public Property Size As VeltaNoRibbonItem.Sizes
         Get
             ' Only two stored values exist: cstSmall reads back as Medium, and anything else,
             ' including unrecognised text, reads back as Large.
             Select Case GetSettingByName("Size").RawList
                 Case cstSmall
-                    Return SkyCadRibbonItem.Sizes.Medium
+                    Return VeltaNoRibbonItem.Sizes.Medium
                 Case Else
-                    Return SkyCadRibbonItem.Sizes.Large
+                    Return VeltaNoRibbonItem.Sizes.Large
             End Select
         End Get
-        Set(ByVal value As SkyCadRibbonItem.Sizes)
+        Set(ByVal value As VeltaNoRibbonItem.Sizes)
             Select Case value
                 ' Small and Medium both store cstSmall, so setting Small reads back as Medium.
-                Case SkyCadRibbonItem.Sizes.Small, SkyCadRibbonItem.Sizes.Medium
+                Case VeltaNoRibbonItem.Sizes.Small, VeltaNoRibbonItem.Sizes.Medium
                     GetSettingByName("Size").RawList = cstSmall
                 Case Else
                     GetSettingByName("Size").RawList = cstLarge
@@ -161,13 +161,13 @@ Public Class SkyCadCustomRibbonItem
     Public Property AllowMultiSelect() As Boolean
         Get
             ' A missing setting reads as False, and so does any stored value other than
-            ' cstSkyCadTRUE.
+            ' cstVeltaNoTRUE.
             Dim Setting = GetSettingByName("AllowMultiSelect")
             If Setting Is Nothing Then
                 Return False
             Else
                 Select Case Setting.RawList
-                    Case cstSkyCadTRUE
+                    Case cstVeltaNoTRUE
                         Return True
                     Case Else
                         Return False
@@ -179,13 +179,13 @@ Public Class SkyCadCustomRibbonItem
             ' The setting is recreated on demand, so the write below finds it as long as
             ' AddSetting succeeds.
             If Setting Is Nothing Then
-                AddSetting("AllowMultiSelect", SkyCadSetting.Types.Boolean, cstSkyCadFALSE, False, True, True, False)
+                AddSetting("AllowMultiSelect", VeltaNoSetting.Types.Boolean, cstVeltaNoFALSE, False, True, True, False)
             End If
             Select Case value
                 Case True
-                    GetSettingByName("AllowMultiSelect").RawList = cstSkyCadTRUE
+                    GetSettingByName("AllowMultiSelect").RawList = cstVeltaNoTRUE
                 Case Else
-                    GetSettingByName("AllowMultiSelect").RawList = cstSkyCadFALSE
+                    GetSettingByName("AllowMultiSelect").RawList = cstVeltaNoFALSE
             End Select
         End Set
     End Property
@@ -207,7 +207,7 @@ Public Class SkyCadCustomRibbonItem
         Set(ByVal value As String)
             Dim Setting = GetSettingByName("Item short text")
             If Setting Is Nothing Then
-                Setting = AddSetting("Item short text", SkyCadSetting.Types.Text, "", False, True, True, False)
+                Setting = AddSetting("Item short text", VeltaNoSetting.Types.Text, "", False, True, True, False)
             End If
             ' If the setting still cannot be created, the new value is dropped without notice.
             If Setting Is Nothing Then
@@ -223,19 +223,19 @@ Public Class SkyCadCustomRibbonItem
     ''' and returns the template so several items can be added to it in turn. Tab and section are
     ''' fetched or created by name, so items naming the same tab and section share them.
     ''' </summary>
-    Public Function AddToMenuAndRibbonTemplate(ByVal CallerObject As SkyCadInterfaces.ISkyCadMenuCaller, Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+    Public Function AddToMenuAndRibbonTemplate(ByVal CallerObject As VeltaNoInterfaces.IVeltaNoMenuCaller, Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
 
         If UIMenuAndRibbonTemplate Is Nothing Then
-            UIMenuAndRibbonTemplate = New SkyCadMenuAndRibbonTemplate
+            UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
         End If
 
         'First check if we have already a tab/section/item with this ribbon tab, etc.
-        Dim RibbonTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab(Me.RibbonTab)
-        Dim RibbonTabSection As SkyCadRibbonTabSection = RibbonTab.GetOrCreateSection(Me.RibbonTabSection, "")
+        Dim RibbonTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab(Me.RibbonTab)
+        Dim RibbonTabSection As VeltaNoRibbonTabSection = RibbonTab.GetOrCreateSection(Me.RibbonTabSection, "")
         ' Multiple callers stay disallowed unless AllowMultiSelect is True.
-        Dim MultipleCallersStatus As SkyCadRibbonItem.MulipleCallersStatuses = SkyCadRibbonItem.MulipleCallersStatuses.Disallowed
+        Dim MultipleCallersStatus As VeltaNoRibbonItem.MulipleCallersStatuses = VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed
         If Me.AllowMultiSelect Then
-            MultipleCallersStatus = SkyCadRibbonItem.MulipleCallersStatuses.Allowed
+            MultipleCallersStatus = VeltaNoRibbonItem.MulipleCallersStatuses.Allowed
         End If
         ' CallerObject and FunctionCall are handed to the ribbon item together with the resolved
         ' icon, size, text and short text.

@@ -1,6 +1,6 @@
 Imports System.Drawing
 
-Public Class SkyCadDWGTools
+Public Class VeltaNoDWGTools
 
 #Region "Constants"
     Private Const cstImageRelativeFolderPath As String = "Referenced images"
@@ -13,7 +13,7 @@ Public Class SkyCadDWGTools
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Property CurrentBlockBeingImported As SkyCadGraphicalBlock = Nothing
+    Public Property CurrentBlockBeingImported As VeltaNoGraphicalBlock = Nothing
     Private ReadOnly Property ImageRelativeFolderPath As String
         Get
             ' Having separators on both sides lets callers append this straight to a folder's
@@ -29,7 +29,7 @@ Public Class SkyCadDWGTools
     End Property
     Private _ImportedEntities As New HashSet(Of WW.Cad.Model.Entities.DxfEntity)
     ''' <summary>
-    ''' Gets the collection of all entities that were imported from the DWG file to make the SkyCadGraphicalBlock
+    ''' Gets the collection of all entities that were imported from the DWG file to make the VeltaNoGraphicalBlock
     ''' </summary>
     ''' <value></value>
     ''' <returns></returns>
@@ -41,7 +41,7 @@ Public Class SkyCadDWGTools
     End Property
 
 
-    Private ReadOnly Property DrawingImportObject As SkyCadDrawingImport
+    Private ReadOnly Property DrawingImportObject As VeltaNoDrawingImport
 #End Region
 
 
@@ -57,7 +57,7 @@ Public Class SkyCadDWGTools
     ''' there are no objects. With ExportTypes.Undefined the model is built and disposed without
     ''' writing a file. Write errors reach the caller.
     ''' </summary>
-    Public Sub ExportToDWG(ExportedFilePath As String, ExportedObjects As List(Of SkyCadExportedObject), ExportType As ExportTypes)
+    Public Sub ExportToDWG(ExportedFilePath As String, ExportedObjects As List(Of VeltaNoExportedObject), ExportType As ExportTypes)
         If String.IsNullOrEmpty(ExportedFilePath) = True Then Exit Sub
         If ExportedObjects Is Nothing = True OrElse ExportedObjects.Count = 0 Then Exit Sub
 
@@ -83,7 +83,7 @@ Public Class SkyCadDWGTools
     ''' below are skipped. An object whose writer throws is dropped while the others are still
     ''' written.
     ''' </summary>
-    Private Function GenerateDWGSheet(FilePath As String, ExportedObjects As List(Of SkyCadExportedObject)) As WW.Cad.Model.DxfModel
+    Private Function GenerateDWGSheet(FilePath As String, ExportedObjects As List(Of VeltaNoExportedObject)) As WW.Cad.Model.DxfModel
         ' The same model version is used for both DWG and DXF output.
         Dim NewDWGFile As New WW.Cad.Model.DxfModel(WW.Cad.Model.DxfVersion.Dxf24)
 
@@ -108,8 +108,8 @@ Public Class SkyCadDWGTools
         NewRasterVariable.ImageDisplayFrameFlag = WW.Cad.Model.Objects.ImageDisplayFrameFlag.None
 
         'Add custom line styles
-        NewDWGFile.LineTypes.Add(New WW.Cad.Model.Tables.DxfLineType(SkyCadDrawingObject.LineStyles.Dotted.ToString, SkyCadDrawingObject.LineStyles.Dotted.ToString, New Double() {1.5, -1.5}))
-        NewDWGFile.LineTypes.Add(New WW.Cad.Model.Tables.DxfLineType(SkyCadDrawingObject.LineStyles.Axis.ToString, SkyCadDrawingObject.LineStyles.Axis.ToString, New Double() {5, -1.5, 1, -1.5}))
+        NewDWGFile.LineTypes.Add(New WW.Cad.Model.Tables.DxfLineType(VeltaNoDrawingObject.LineStyles.Dotted.ToString, VeltaNoDrawingObject.LineStyles.Dotted.ToString, New Double() {1.5, -1.5}))
+        NewDWGFile.LineTypes.Add(New WW.Cad.Model.Tables.DxfLineType(VeltaNoDrawingObject.LineStyles.Axis.ToString, VeltaNoDrawingObject.LineStyles.Axis.ToString, New Double() {5, -1.5, 1, -1.5}))
 
 
         'Write all the object of the document in the DWG file
@@ -118,23 +118,23 @@ Public Class SkyCadDWGTools
                 ' Exact type comparison, so a subclass of one of these types matches no case and
                 ' is not written.
                 Select Case True
-                    Case ExportedObject.GetType = GetType(SkyCadExportedPolyLineObject)
+                    Case ExportedObject.GetType = GetType(VeltaNoExportedPolyLineObject)
                         NewDWGFile = WritePolyline(NewDWGFile, ExportedObject)
-                    Case ExportedObject.GetType = GetType(SkyCadExportedSplineObject)
+                    Case ExportedObject.GetType = GetType(VeltaNoExportedSplineObject)
                         NewDWGFile = WriteSpline(NewDWGFile, ExportedObject)
-                    Case ExportedObject.GetType = GetType(SkyCadExportedCircleObject)
+                    Case ExportedObject.GetType = GetType(VeltaNoExportedCircleObject)
                         NewDWGFile = WriteCircle(NewDWGFile, ExportedObject)
-                    Case ExportedObject.GetType = GetType(SkyCadExportedEllipsisObject)
+                    Case ExportedObject.GetType = GetType(VeltaNoExportedEllipsisObject)
                         NewDWGFile = WriteEllipse(NewDWGFile, ExportedObject)
-                    Case ExportedObject.GetType = GetType(SkyCadExportedArcObject)
+                    Case ExportedObject.GetType = GetType(VeltaNoExportedArcObject)
                         NewDWGFile = WriteArc(NewDWGFile, ExportedObject)
-                    Case ExportedObject.GetType = GetType(SkyCadExportedTextObject)
+                    Case ExportedObject.GetType = GetType(VeltaNoExportedTextObject)
                         NewDWGFile = WriteText_V2(NewDWGFile, ExportedObject)
-                    Case ExportedObject.GetType = GetType(SkyCadExportedWipeOutObject)
+                    Case ExportedObject.GetType = GetType(VeltaNoExportedWipeOutObject)
                         NewDWGFile = WriteWipeOut(NewDWGFile, ExportedObject)
-                    Case ExportedObject.GetType = GetType(SkyCadExportedImageObject)
+                    Case ExportedObject.GetType = GetType(VeltaNoExportedImageObject)
                         NewDWGFile = WriteImage(NewDWGFile, ExportedObject, FilePath)
-                    Case ExportedObject.GetType = GetType(SkyCadExportedRevisionCloudObject)
+                    Case ExportedObject.GetType = GetType(VeltaNoExportedRevisionCloudObject)
                         NewDWGFile = WriteRevisionCloud(NewDWGFile, ExportedObject)
                 End Select
 
@@ -151,8 +151,8 @@ Public Class SkyCadDWGTools
         NewDWGFile.Header.InsUnits = WW.Cad.Model.DrawingUnits.Microns
         Return NewDWGFile
     End Function
-    Private Function WritePolyline(model As WW.Cad.Model.DxfModel, ExportedObject As SkyCadExportedObject) As WW.Cad.Model.DxfModel
-        Dim NewPolyline As SkyCadExportedPolyLineObject = TryCast(ExportedObject, SkyCadExportedPolyLineObject)
+    Private Function WritePolyline(model As WW.Cad.Model.DxfModel, ExportedObject As VeltaNoExportedObject) As WW.Cad.Model.DxfModel
+        Dim NewPolyline As VeltaNoExportedPolyLineObject = TryCast(ExportedObject, VeltaNoExportedPolyLineObject)
         If NewPolyline Is Nothing = True Then Return model
 
         Dim dicPolyline As New WW.Cad.Model.Entities.DxfPolyline2D
@@ -198,8 +198,8 @@ Public Class SkyCadDWGTools
         model.Entities.Add(dicPolyline)
         Return model
     End Function
-    Private Function WriteSpline(model As WW.Cad.Model.DxfModel, ExportedObject As SkyCadExportedObject) As WW.Cad.Model.DxfModel
-        Dim NewSpline As SkyCadExportedSplineObject = TryCast(ExportedObject, SkyCadExportedSplineObject)
+    Private Function WriteSpline(model As WW.Cad.Model.DxfModel, ExportedObject As VeltaNoExportedObject) As WW.Cad.Model.DxfModel
+        Dim NewSpline As VeltaNoExportedSplineObject = TryCast(ExportedObject, VeltaNoExportedSplineObject)
         If NewSpline Is Nothing = True Then Return model
 
         ' The points become control points of a cubic B-spline, so in general the curve does not
@@ -215,8 +215,8 @@ Public Class SkyCadDWGTools
         model.Entities.Add(dicSpline)
         Return model
     End Function
-    Private Function WriteCircle(model As WW.Cad.Model.DxfModel, ExportedObject As SkyCadExportedObject) As WW.Cad.Model.DxfModel
-        Dim NewCircle As SkyCadExportedCircleObject = TryCast(ExportedObject, SkyCadExportedCircleObject)
+    Private Function WriteCircle(model As WW.Cad.Model.DxfModel, ExportedObject As VeltaNoExportedObject) As WW.Cad.Model.DxfModel
+        Dim NewCircle As VeltaNoExportedCircleObject = TryCast(ExportedObject, VeltaNoExportedCircleObject)
         If NewCircle Is Nothing = True Then Return model
 
         Dim PointF As PointF = GetScaledPointFromPoint3D(NewCircle.Center, Purposes.Export)
@@ -250,8 +250,8 @@ Public Class SkyCadDWGTools
         model.Entities.Add(sdCircle)
         Return model
     End Function
-    Private Function WriteArc(model As WW.Cad.Model.DxfModel, ExportedObject As SkyCadExportedObject) As WW.Cad.Model.DxfModel
-        Dim NewArc As SkyCadExportedArcObject = TryCast(ExportedObject, SkyCadExportedArcObject)
+    Private Function WriteArc(model As WW.Cad.Model.DxfModel, ExportedObject As VeltaNoExportedObject) As WW.Cad.Model.DxfModel
+        Dim NewArc As VeltaNoExportedArcObject = TryCast(ExportedObject, VeltaNoExportedArcObject)
         If NewArc Is Nothing = True Then Return model
 
         Dim PointF As PointF = GetScaledPointFromPoint3D(NewArc.Center, Purposes.Export)
@@ -267,20 +267,20 @@ Public Class SkyCadDWGTools
         model.Entities.Add(sdArc)
         Return model
     End Function
-    Private Function WriteText(model As WW.Cad.Model.DxfModel, ExportedObject As SkyCadExportedObject) As WW.Cad.Model.DxfModel
-        Dim NewText As SkyCadExportedTextObject = TryCast(ExportedObject, SkyCadExportedTextObject)
+    Private Function WriteText(model As WW.Cad.Model.DxfModel, ExportedObject As VeltaNoExportedObject) As WW.Cad.Model.DxfModel
+        Dim NewText As VeltaNoExportedTextObject = TryCast(ExportedObject, VeltaNoExportedTextObject)
         If NewText Is Nothing = True Then Return model
 
         Dim TextOffset As Point
         Select Case NewText.HorizontalAlignment
-            Case SkyCadTextObject.TextAlignments.Center
+            Case VeltaNoTextObject.TextAlignments.Center
                 TextOffset = New Point(0, -25)
-            Case SkyCadTextObject.TextAlignments.Left
+            Case VeltaNoTextObject.TextAlignments.Left
                 TextOffset = New Point(50, -25)
-            Case SkyCadTextObject.TextAlignments.Right
+            Case VeltaNoTextObject.TextAlignments.Right
                 TextOffset = New Point(-50, -25)
         End Select
-        TextOffset = SkyCadGraphicalElement.RotatePoint(TextOffset, NewText.Angle)
+        TextOffset = VeltaNoGraphicalElement.RotatePoint(TextOffset, NewText.Angle)
 
         Dim TextPoint As Point = NewText.Points(0)
         TextPoint.Offset(TextPoint)
@@ -305,24 +305,24 @@ Public Class SkyCadDWGTools
         model.Entities.Add(NewTextObject)
         Return model
     End Function
-    Private Function WriteText_V2(model As WW.Cad.Model.DxfModel, ExportedObject As SkyCadExportedObject) As WW.Cad.Model.DxfModel
-        Dim NewText As SkyCadExportedTextObject = TryCast(ExportedObject, SkyCadExportedTextObject)
+    Private Function WriteText_V2(model As WW.Cad.Model.DxfModel, ExportedObject As VeltaNoExportedObject) As WW.Cad.Model.DxfModel
+        Dim NewText As VeltaNoExportedTextObject = TryCast(ExportedObject, VeltaNoExportedTextObject)
         If NewText Is Nothing = True Then Return model
 
         'Define offset to add from the {x, y} reference point of the text entity
         Dim TextOffset As Point
         Select Case NewText.HorizontalAlignment
-            Case SkyCadTextObject.TextAlignments.Center
+            Case VeltaNoTextObject.TextAlignments.Center
                 ' The vertical offset grows with the text size, so Size 300 gives 15. An alignment
                 ' not listed here leaves the offset at (0,0).
                 TextOffset = New Point(0, CInt(NewText.Size / 20))
-            Case SkyCadTextObject.TextAlignments.Left
+            Case VeltaNoTextObject.TextAlignments.Left
                 TextOffset = New Point(50, CInt(NewText.Size / 20))
-            Case SkyCadTextObject.TextAlignments.Right
+            Case VeltaNoTextObject.TextAlignments.Right
                 TextOffset = New Point(-50, CInt(NewText.Size / 20))
         End Select
-        'Offset is rotated according to the angle of the objet in SkyCad
-        TextOffset = SkyCadGraphicalElement.RotatePoint(TextOffset, NewText.Angle)
+        'Offset is rotated according to the angle of the objet in VeltaNo
+        TextOffset = VeltaNoGraphicalElement.RotatePoint(TextOffset, NewText.Angle)
 
         'The text point, offsetted with TextOffset and scaled in the DWG scale
         Dim TextPoint As Point = NewText.Points(0)
@@ -335,11 +335,11 @@ Public Class SkyCadDWGTools
         'Creates the graphical DWG object
         Dim NewMText As New WW.Cad.Model.Entities.DxfMText(NewText.Value, sdPoint)
 
-        'Set the attachment point of the DWG object to match with its SkyCad equivalent
+        'Set the attachment point of the DWG object to match with its VeltaNo equivalent
         Select Case NewText.HorizontalAlignment
-            Case SkyCadTextObject.TextAlignments.Left
+            Case VeltaNoTextObject.TextAlignments.Left
                 NewMText.AttachmentPoint = WW.Cad.Model.Entities.AttachmentPoint.TopLeft
-            Case SkyCadTextObject.TextAlignments.Center
+            Case VeltaNoTextObject.TextAlignments.Center
                 NewMText.AttachmentPoint = WW.Cad.Model.Entities.AttachmentPoint.TopCenter
             Case Else
                 NewMText.AttachmentPoint = WW.Cad.Model.Entities.AttachmentPoint.TopRight
@@ -362,15 +362,15 @@ Public Class SkyCadDWGTools
         Dim XaxisPoint As New PointF(1.0F, 0.0F)
         ' The direction is set through the rotated unit X axis rather than through a rotation
         ' angle.
-        Dim TransformedXaxis As PointF = SkyCadGraphicalElement.RotatePointF(XaxisPoint, NewText.Angle)
+        Dim TransformedXaxis As PointF = VeltaNoGraphicalElement.RotatePointF(XaxisPoint, NewText.Angle)
         NewMText.XAxis = New WW.Math.Vector3D(CDbl(TransformedXaxis.X), CDbl(TransformedXaxis.Y), CDbl(0))
 
 
         model.Entities.Add(NewMText)
         Return model
     End Function
-    Private Function WriteWipeOut(model As WW.Cad.Model.DxfModel, ExportedObject As SkyCadExportedObject) As WW.Cad.Model.DxfModel
-        Dim NewExportedWipeOut As SkyCadExportedWipeOutObject = TryCast(ExportedObject, SkyCadExportedWipeOutObject)
+    Private Function WriteWipeOut(model As WW.Cad.Model.DxfModel, ExportedObject As VeltaNoExportedObject) As WW.Cad.Model.DxfModel
+        Dim NewExportedWipeOut As VeltaNoExportedWipeOutObject = TryCast(ExportedObject, VeltaNoExportedWipeOutObject)
         If NewExportedWipeOut Is Nothing = True Then Return model
 
 
@@ -387,8 +387,8 @@ Public Class SkyCadDWGTools
         model.Entities.Add(NewDWGWipeOut)
         Return model
     End Function
-    Private Function WriteEllipse(model As WW.Cad.Model.DxfModel, ExportedObject As SkyCadExportedObject) As WW.Cad.Model.DxfModel
-        Dim NewEllipse As SkyCadExportedEllipsisObject = TryCast(ExportedObject, SkyCadExportedEllipsisObject)
+    Private Function WriteEllipse(model As WW.Cad.Model.DxfModel, ExportedObject As VeltaNoExportedObject) As WW.Cad.Model.DxfModel
+        Dim NewEllipse As VeltaNoExportedEllipsisObject = TryCast(ExportedObject, VeltaNoExportedEllipsisObject)
         If NewEllipse Is Nothing = True Then Return model
 
         Dim RatioWidth As Single
@@ -436,8 +436,8 @@ Public Class SkyCadDWGTools
         model.Entities.Add(NewDWGEllipsis)
         Return model
     End Function
-    Private Function WriteImage(model As WW.Cad.Model.DxfModel, ExportedObject As SkyCadExportedObject, ExportedDWGFilePath As String) As WW.Cad.Model.DxfModel
-        Dim NewImage As SkyCadExportedImageObject = TryCast(ExportedObject, SkyCadExportedImageObject)
+    Private Function WriteImage(model As WW.Cad.Model.DxfModel, ExportedObject As VeltaNoExportedObject, ExportedDWGFilePath As String) As WW.Cad.Model.DxfModel
+        Dim NewImage As VeltaNoExportedImageObject = TryCast(ExportedObject, VeltaNoExportedImageObject)
         If NewImage Is Nothing = True Then Return model
 
         'Creates the path of the image file from which the DWG image object is created
@@ -538,8 +538,8 @@ Public Class SkyCadDWGTools
     ''' gets the same bulge magnitude, and its sign, taken from the point order, decides which side
     ''' the arcs bulge to.
     ''' </summary>
-    Private Function WriteRevisionCloud(model As WW.Cad.Model.DxfModel, ExportedObject As SkyCadExportedObject) As WW.Cad.Model.DxfModel
-        Dim NewCloud As SkyCadExportedRevisionCloudObject = TryCast(ExportedObject, SkyCadExportedRevisionCloudObject)
+    Private Function WriteRevisionCloud(model As WW.Cad.Model.DxfModel, ExportedObject As VeltaNoExportedObject) As WW.Cad.Model.DxfModel
+        Dim NewCloud As VeltaNoExportedRevisionCloudObject = TryCast(ExportedObject, VeltaNoExportedRevisionCloudObject)
         If NewCloud Is Nothing = True Then Return model
 
         Dim PointF2DList As New List(Of WW.Math.Point2D)
@@ -559,7 +559,7 @@ Public Class SkyCadDWGTools
             CurrentVertex.Bulge = Direction * 0.52056705
         Next
 
-        'Closes the PolyLine and draws it in the SkyCadblock
+        'Closes the PolyLine and draws it in the VeltaNoblock
         NewPolyline.Closed = True
         SetLineType(model, NewPolyline, NewCloud.LineStyle)
         model.Entities.Add(NewPolyline)
@@ -577,7 +577,7 @@ Public Class SkyCadDWGTools
         Dim Angle As Double = 0
         For i As Integer = 2 To Points.Count - 1
             Dim CurrentPoint As Point = Points(i)
-            Angle += SkyCadGraphicalObject.GetAngleBetweenLines(CurrentPoint, StartingPoint, ReferencePoint, True)
+            Angle += VeltaNoGraphicalObject.GetAngleBetweenLines(CurrentPoint, StartingPoint, ReferencePoint, True)
             ReferencePoint = CurrentPoint
         Next
 
@@ -587,7 +587,7 @@ Public Class SkyCadDWGTools
     ''' Looks the style up by its enum name among the model's line types. Without a match the entity
     ''' keeps its line type.
     ''' </summary>
-    Private Sub SetLineType(Model As WW.Cad.Model.DxfModel, SourceDxfEntity As WW.Cad.Model.Entities.DxfEntity, SourceLineStyle As SkyCadDrawingObject.LineStyles)
+    Private Sub SetLineType(Model As WW.Cad.Model.DxfModel, SourceDxfEntity As WW.Cad.Model.Entities.DxfEntity, SourceLineStyle As VeltaNoDrawingObject.LineStyles)
         Dim LineStyle As WW.Cad.Model.Tables.DxfLineType = Nothing
         For Each Line As WW.Cad.Model.Tables.DxfLineType In Model.LineTypes
             If Line.Name = SourceLineStyle.ToString Then
@@ -614,7 +614,7 @@ Public Class SkyCadDWGTools
     ''' on enabled layers; other entity types are ignored. Returns Nothing when DrawingImport is
     ''' Nothing. Each imported entity is recorded in ImportedEntities.
     ''' </summary>
-    Public Function ImportDWGFile(DrawingImport As SkyCadDrawingImport, CurrentSession As SkyCadSession, ImportType As ExportTypes, Optional ImportThreadingProcess As SkyCadDWGImportThreadingProcess = Nothing) As SkyCadGraphicalBlock
+    Public Function ImportDWGFile(DrawingImport As VeltaNoDrawingImport, CurrentSession As VeltaNoSession, ImportType As ExportTypes, Optional ImportThreadingProcess As VeltaNoDWGImportThreadingProcess = Nothing) As VeltaNoGraphicalBlock
         ' Must be set first, because import scaling and GetColor read DrawingImportObject.
         _DrawingImportObject = DrawingImport
         If Me.DrawingImportObject Is Nothing Then Return Nothing
@@ -627,7 +627,7 @@ Public Class SkyCadDWGTools
         Catch ex As Exception
             BlockName = "Imported block"
         End Try
-        Dim CurrentGraphicalBlock As SkyCadGraphicalBlock = SkyCadGraphicalBlock.CreateBlock(CurrentSession, Nothing, Nothing, Nothing, Nothing)
+        Dim CurrentGraphicalBlock As VeltaNoGraphicalBlock = VeltaNoGraphicalBlock.CreateBlock(CurrentSession, Nothing, Nothing, Nothing, Nothing)
         CurrentGraphicalBlock.Name = BlockName
 
 
@@ -638,7 +638,7 @@ Public Class SkyCadDWGTools
             'Checks if the layer of the current object is activated before importing the object
             If CurrentEntity.Layer.Enabled = False Then Continue For
 
-            'Creates a SkyCadDrawingObject corresponding to the selected type of object
+            'Creates a VeltaNoDrawingObject corresponding to the selected type of object
             Select Case True
                 ' Exact type match with Is, so derived entity types are not imported.
                 Case CurrentEntity.GetType() Is GetType(WW.Cad.Model.Entities.DxfText)
@@ -674,7 +674,7 @@ Public Class SkyCadDWGTools
         Return CurrentGraphicalBlock
     End Function
 
-    Public Sub ImportDxfLine(CurrentGraphicalBlock As SkyCadGraphicalBlock, CurrentEntity As WW.Cad.Model.Entities.DxfEntity)
+    Public Sub ImportDxfLine(CurrentGraphicalBlock As VeltaNoGraphicalBlock, CurrentEntity As WW.Cad.Model.Entities.DxfEntity)
         If CurrentEntity.Layer.Enabled = False Then Exit Sub
         Dim CurrentLine As WW.Cad.Model.Entities.DxfLine = TryCast(CurrentEntity, WW.Cad.Model.Entities.DxfLine)
         If CurrentLine Is Nothing = True Then Exit Sub
@@ -687,16 +687,16 @@ Public Class SkyCadDWGTools
         ' to (30,50) becomes the start (1000,2000) and the relative end (2000,3000).
         PointList.Add(GetPointRelativeCoordinates(StartingPoint, New Point(CurrentLine.End.X * ScalingFactor(Purposes.Import), CurrentLine.End.Y * ScalingFactor(Purposes.Import))))
 
-        Dim CurrentSkyCadLine As New SkyCadLineSegmentObject(CurrentGraphicalBlock, PointList.Item(0), PointList.Item(1), Nothing, GetLineStyleFromDxfEntity(CurrentLine), -1, False, False, False)
-        CurrentSkyCadLine.DrawingLineColor = GetColor(CurrentLine)
+        Dim CurrentVeltaNoLine As New VeltaNoLineSegmentObject(CurrentGraphicalBlock, PointList.Item(0), PointList.Item(1), Nothing, GetLineStyleFromDxfEntity(CurrentLine), -1, False, False, False)
+        CurrentVeltaNoLine.DrawingLineColor = GetColor(CurrentLine)
     End Sub
     ''' <summary>
-    ''' Transforms a Polyline object specified in DWG into a SkyCadPolyline object
+    ''' Transforms a Polyline object specified in DWG into a VeltaNoPolyline object
     ''' </summary>
     ''' <param name="CurrentGraphicalBlock"></param>
     ''' <param name="CurrentEntity"></param>
     ''' <remarks></remarks>
-    Public Sub ImportDxfPolyline2D(CurrentGraphicalBlock As SkyCadGraphicalBlock, CurrentEntity As WW.Cad.Model.Entities.DxfEntity)
+    Public Sub ImportDxfPolyline2D(CurrentGraphicalBlock As VeltaNoGraphicalBlock, CurrentEntity As WW.Cad.Model.Entities.DxfEntity)
         If CurrentEntity.Layer.Enabled = False Then Exit Sub
         Dim PointList As List(Of PointF) = New List(Of PointF)
         Dim CurrentPolyline As WW.Cad.Model.Entities.DxfPolyline2D = TryCast(CurrentEntity, WW.Cad.Model.Entities.DxfPolyline2D)
@@ -716,24 +716,24 @@ Public Class SkyCadDWGTools
 
         Dim NewPointList As List(Of Point) = GetScaledPointCollection(PointList, Purposes.Import)
 
-        Dim PolyLineObject As New SkyCadPolylineObject(CurrentGraphicalBlock, "Polyline", NewPointList, Color.Black, GetLineStyleFromDxfEntity(CurrentPolyline), 1, False, False, False)
+        Dim PolyLineObject As New VeltaNoPolylineObject(CurrentGraphicalBlock, "Polyline", NewPointList, Color.Black, GetLineStyleFromDxfEntity(CurrentPolyline), 1, False, False, False)
         If CurrentPolyline.Closed = True Then PolyLineObject.Closed = True
         PolyLineObject.DrawingLineColor = GetColor(CurrentEntity)
     End Sub
-    Public Sub ImportDxfCircle(CurrentGraphicalBlock As SkyCadGraphicalBlock, CurrentEntity As WW.Cad.Model.Entities.DxfEntity)
+    Public Sub ImportDxfCircle(CurrentGraphicalBlock As VeltaNoGraphicalBlock, CurrentEntity As WW.Cad.Model.Entities.DxfEntity)
         If CurrentEntity.Layer.Enabled = False Then Exit Sub
         Dim CurrentCircle As WW.Cad.Model.Entities.DxfCircle = TryCast(CurrentEntity, WW.Cad.Model.Entities.DxfCircle)
         If CurrentCircle Is Nothing = True Then Exit Sub
 
         ' The radius is passed as the point (radius, 0) in session units.
-        Dim SkyCadCircle As New SkyCadCircleRadiusObject(CurrentGraphicalBlock, New Point(CurrentCircle.Center.X * ScalingFactor(Purposes.Import), CurrentCircle.Center.Y * ScalingFactor(Purposes.Import)), New Point(CInt(CurrentCircle.Radius * ScalingFactor(Purposes.Import)), 0), Nothing, GetLineStyleFromDxfEntity(CurrentCircle), 1, False, False, False)
-        SkyCadCircle.DrawingLineColor = GetColor(CurrentEntity)
+        Dim VeltaNoCircle As New VeltaNoCircleRadiusObject(CurrentGraphicalBlock, New Point(CurrentCircle.Center.X * ScalingFactor(Purposes.Import), CurrentCircle.Center.Y * ScalingFactor(Purposes.Import)), New Point(CInt(CurrentCircle.Radius * ScalingFactor(Purposes.Import)), 0), Nothing, GetLineStyleFromDxfEntity(CurrentCircle), 1, False, False, False)
+        VeltaNoCircle.DrawingLineColor = GetColor(CurrentEntity)
     End Sub
     ''' <summary>
     ''' Unlike the other importers, this one does not check the layer itself, so only the check in
     ''' ImportDWGFile applies. Line style and colour are not read from the entity.
     ''' </summary>
-    Public Sub ImportDxfEllipse(CurrentGraphicalBlock As SkyCadGraphicalBlock, CurrentEntity As WW.Cad.Model.Entities.DxfEntity)
+    Public Sub ImportDxfEllipse(CurrentGraphicalBlock As VeltaNoGraphicalBlock, CurrentEntity As WW.Cad.Model.Entities.DxfEntity)
         Dim DxfEllipse As WW.Cad.Model.Entities.DxfEllipse = TryCast(CurrentEntity, WW.Cad.Model.Entities.DxfEllipse)
         If DxfEllipse Is Nothing Then Exit Sub
         Dim MajorAxisRatio As Double = DxfEllipse.MajorAxis.Length
@@ -750,9 +750,9 @@ Public Class SkyCadDWGTools
         Dim Filled As Boolean = False
         Dim ShowCenter As Boolean = False
         Dim LineWidth As Integer = 1
-        Dim EllipseObject As New SkyCadEllipseObject(CurrentGraphicalBlock, PointF, MinorAxisRadius, Angle, LineColor, LineWidth, Filled, ShowCenter)
+        Dim EllipseObject As New VeltaNoEllipseObject(CurrentGraphicalBlock, PointF, MinorAxisRadius, Angle, LineColor, LineWidth, Filled, ShowCenter)
     End Sub
-    Public Sub ImportDxfText(CurrentGraphicalBlock As SkyCadGraphicalBlock, CurrentEntity As WW.Cad.Model.Entities.DxfEntity)
+    Public Sub ImportDxfText(CurrentGraphicalBlock As VeltaNoGraphicalBlock, CurrentEntity As WW.Cad.Model.Entities.DxfEntity)
         If CurrentEntity.Layer.Enabled = False Then Exit Sub
         Dim CurrentDxfText As WW.Cad.Model.Entities.DxfText = TryCast(CurrentEntity, WW.Cad.Model.Entities.DxfText)
         If CurrentDxfText Is Nothing = True Then Exit Sub
@@ -760,21 +760,21 @@ Public Class SkyCadDWGTools
 
         'Retrieve the text alignement in the DWG text object
         Dim TextOffset As Point
-        Dim TextAlignement As SkyCadTextObject.TextAlignments
+        Dim TextAlignement As VeltaNoTextObject.TextAlignments
         Select Case CurrentDxfText.HorizontalAlignment
             Case WW.Cad.Model.Entities.TextHorizontalAlignment.Center
                 TextOffset = New Point(3200, 25)
-                TextAlignement = SkyCadTextObject.TextAlignments.Center
+                TextAlignement = VeltaNoTextObject.TextAlignments.Center
             Case WW.Cad.Model.Entities.TextHorizontalAlignment.Left
                 TextOffset = New Point(-50, 25)
-                TextAlignement = SkyCadTextObject.TextAlignments.Left
+                TextAlignement = VeltaNoTextObject.TextAlignments.Left
             Case Else
                 TextOffset = New Point(5550, 25)
-                TextAlignement = SkyCadTextObject.TextAlignments.Right
+                TextAlignement = VeltaNoTextObject.TextAlignments.Right
         End Select
 
         'Creates the offset by rotating the starting offset according to the rotation angle of the text
-        TextOffset = SkyCadGraphicalElement.RotatePoint(TextOffset, CInt(CurrentDxfText.Rotation / (Math.PI / 180)))
+        TextOffset = VeltaNoGraphicalElement.RotatePoint(TextOffset, CInt(CurrentDxfText.Rotation / (Math.PI / 180)))
 
         Dim StartingPoint As Point = New Point(CurrentDxfText.AlignmentPoint1.X * ScalingFactor(Purposes.Import), CurrentDxfText.AlignmentPoint1.Y * ScalingFactor(Purposes.Import))
         ' The offset is added after scaling, so it is in session units and does not depend on the
@@ -788,20 +788,20 @@ Public Class SkyCadDWGTools
         ' drawing gives 375.
         Dim CharacterSize As Integer = CInt(CurrentDxfText.Height * 1.5 * ScalingFactor(Purposes.Import))
 
-        Dim NewText As New SkyCadTextObject(CurrentGraphicalBlock, TextString, CurrentPoint, CharacterSize, False, False, False)
+        Dim NewText As New VeltaNoTextObject(CurrentGraphicalBlock, TextString, CurrentPoint, CharacterSize, False, False, False)
 
-        'Set the font of the new SKyCadText object
+        'Set the font of the new VeltaNoText object
         Dim NewFont As New FontFamily(CurrentDxfText.Style.FontFamily.Name)
         NewText.Font = NewFont
 
-        'Set the alignement of the new SkyCadText object
+        'Set the alignement of the new VeltaNoText object
         NewText.Alignment = TextAlignement
 
-        'Apply the angle of the DWG text to the new SkyCadText object
+        'Apply the angle of the DWG text to the new VeltaNoText object
         NewText.Angle(Nothing) = CInt(CurrentDxfText.Rotation / (Math.PI / 180))
         NewText.Color = GetColor(CurrentEntity)
     End Sub
-    Public Sub ImportDxfMText(CurrentGraphicalBlock As SkyCadGraphicalBlock, CurrentEntity As WW.Cad.Model.Entities.DxfEntity)
+    Public Sub ImportDxfMText(CurrentGraphicalBlock As VeltaNoGraphicalBlock, CurrentEntity As WW.Cad.Model.Entities.DxfEntity)
         If CurrentEntity.Layer.Enabled = False Then Exit Sub
         Dim CurrentDxfMText As WW.Cad.Model.Entities.DxfMText = TryCast(CurrentEntity, WW.Cad.Model.Entities.DxfMText)
         If CurrentDxfMText Is Nothing = True Then Exit Sub
@@ -809,21 +809,21 @@ Public Class SkyCadDWGTools
 
         'Retrieve the text alignement in the DWG Mtext object
         Dim TextOffset As Point
-        Dim TextAlignement As SkyCadTextObject.TextAlignments
+        Dim TextAlignement As VeltaNoTextObject.TextAlignments
         Select Case CurrentDxfMText.AttachmentPoint
             Case WW.Cad.Model.Entities.AttachmentPoint.TopCenter, WW.Cad.Model.Entities.AttachmentPoint.MiddleCenter, WW.Cad.Model.Entities.AttachmentPoint.BottomCenter
                 TextOffset = New Point(-320, -390)
-                TextAlignement = SkyCadTextObject.TextAlignments.Center
+                TextAlignement = VeltaNoTextObject.TextAlignments.Center
             Case WW.Cad.Model.Entities.AttachmentPoint.TopLeft, WW.Cad.Model.Entities.AttachmentPoint.MiddleLeft, WW.Cad.Model.Entities.AttachmentPoint.BottomLeft
                 TextOffset = New Point(-220, -400)
-                TextAlignement = SkyCadTextObject.TextAlignments.Left
+                TextAlignement = VeltaNoTextObject.TextAlignments.Left
             Case Else
                 TextOffset = New Point(150, -390)
-                TextAlignement = SkyCadTextObject.TextAlignments.Right
+                TextAlignement = VeltaNoTextObject.TextAlignments.Right
         End Select
 
         'Creates the offset by rotating the starting offset according to the rotation angle of the text
-        TextOffset = SkyCadGraphicalElement.RotatePoint(TextOffset, CInt(Math.Atan2(CurrentDxfMText.XAxis.Y, CurrentDxfMText.XAxis.X) / (Math.PI / 180)))
+        TextOffset = VeltaNoGraphicalElement.RotatePoint(TextOffset, CInt(Math.Atan2(CurrentDxfMText.XAxis.Y, CurrentDxfMText.XAxis.X) / (Math.PI / 180)))
 
         Dim StartingPoint As PointF = GetScaledPointFromPoint3D(CurrentDxfMText.InsertionPoint, Purposes.Import)
         ' As with single-line text, the offset is added in session units after scaling.
@@ -835,21 +835,21 @@ Public Class SkyCadDWGTools
         Dim TextString As String = Me.MultyLineConversion(CurrentDxfMText.SimplifiedText, "\P")
         Dim CharacterSize As Integer = CInt(CurrentDxfMText.Height * 1.5 * ScalingFactor(Purposes.Import))
 
-        Dim NewText As New SkyCadTextObject(CurrentGraphicalBlock, TextString, CurrentPoint, CharacterSize, False, False, False)
+        Dim NewText As New VeltaNoTextObject(CurrentGraphicalBlock, TextString, CurrentPoint, CharacterSize, False, False, False)
 
-        'Set the font of the new SKyCadText object
+        'Set the font of the new VeltaNoText object
         Dim NewFont As New FontFamily(CurrentDxfMText.Style.FontFamily.Name)
         NewText.Font = NewFont
 
-        'Set the alignement of the new SkyCadText object
+        'Set the alignement of the new VeltaNoText object
         NewText.Alignment = TextAlignement
 
-        'Apply the angle of the DWG text to the new SkyCadText object
+        'Apply the angle of the DWG text to the new VeltaNoText object
         Dim TextAngle As Integer = CInt(Math.Atan2(CurrentDxfMText.XAxis.Y, CurrentDxfMText.XAxis.X) / (Math.PI / 180))
         NewText.Angle(Nothing) = TextAngle
         NewText.Color = GetColor(CurrentEntity)
     End Sub
-    Public Sub ImportDxfArc(CurrentGraphicalBlock As SkyCadGraphicalBlock, CurrentEntity As WW.Cad.Model.Entities.DxfEntity)
+    Public Sub ImportDxfArc(CurrentGraphicalBlock As VeltaNoGraphicalBlock, CurrentEntity As WW.Cad.Model.Entities.DxfEntity)
         If CurrentEntity.Layer.Enabled = False Then Exit Sub
         Dim CurrentArc As WW.Cad.Model.Entities.DxfArc = TryCast(CurrentEntity, WW.Cad.Model.Entities.DxfArc)
         If CurrentArc Is Nothing = True Then Exit Sub
@@ -873,7 +873,7 @@ Public Class SkyCadDWGTools
         Dim ArcAngle As Double = (CurrentArc.StartAngle + CurrentArc.EndAngle) / 2
         Dim XPassage As Integer = CInt((CurrentArc.Radius * ScalingFactor(Purposes.Import)) * (Math.Cos(ArcAngle) - Math.Cos(CurrentArc.StartAngle)))
         Dim YPassage As Integer = CInt((CurrentArc.Radius * ScalingFactor(Purposes.Import)) * (Math.Sin(ArcAngle) - Math.Sin(CurrentArc.StartAngle)))
-        Dim NewArc As New SkyCadArcObject(CurrentGraphicalBlock, New Point(StartX, StartY), New Point(XPassage, YPassage), New Point(XMapper, YMapper), Nothing, GetLineStyleFromDxfEntity(CurrentArc), 1, False, False, False)
+        Dim NewArc As New VeltaNoArcObject(CurrentGraphicalBlock, New Point(StartX, StartY), New Point(XPassage, YPassage), New Point(XMapper, YMapper), Nothing, GetLineStyleFromDxfEntity(CurrentArc), 1, False, False, False)
         NewArc.DrawingLineColor = GetColor(CurrentEntity)
     End Sub
 
@@ -882,7 +882,7 @@ Public Class SkyCadDWGTools
     ''' created only once there are at least two points. Any exception ends the conversion silently,
     ''' and objects already created stay in the block.
     ''' </summary>
-    Public Sub CreateSkyCadPolylineFromDxfPolyline4D(CurrentGraphicalBlock As SkyCadGraphicalBlock, Polylines As IList(Of WW.Math.Geometry.Polyline4D), SourceEntity As WW.Cad.Model.Entities.DxfEntity)
+    Public Sub CreateVeltaNoPolylineFromDxfPolyline4D(CurrentGraphicalBlock As VeltaNoGraphicalBlock, Polylines As IList(Of WW.Math.Geometry.Polyline4D), SourceEntity As WW.Cad.Model.Entities.DxfEntity)
         Try
             If CurrentGraphicalBlock Is Nothing Then Exit Sub
             Dim CurrentPoints As New List(Of Point)
@@ -903,7 +903,7 @@ Public Class SkyCadDWGTools
                 Next
 
                 If CurrentPoints.Count > 1 Then
-                    Dim PolylineObject As New SkyCadPolylineObject(CurrentGraphicalBlock, "Polyline", CurrentPoints, Nothing, SkyCadDrawingObject.LineStyles.Plain, 1, False, False, False)
+                    Dim PolylineObject As New VeltaNoPolylineObject(CurrentGraphicalBlock, "Polyline", CurrentPoints, Nothing, VeltaNoDrawingObject.LineStyles.Plain, 1, False, False, False)
                     PolylineObject.Closed = OnePolyline.Closed
                     PolylineObject.DrawingLineColor = GetColor(SourceEntity)
                 End If
@@ -988,7 +988,7 @@ Public Class SkyCadDWGTools
             Dim Scale As Double = 1
             Select Case Purpose
                 Case Purposes.Export
-                    Select Case SkyCadGlobalStuff.Session.Units
+                    Select Case VeltaNoGlobalStuff.Session.Units
                         Case "mm"
                             Scale = 0.01
                         Case "cm"
@@ -1053,20 +1053,20 @@ Public Class SkyCadDWGTools
     ''' Maps the file's line type name to a line style: "DASHED" becomes Dotted, "CENTER" becomes
     ''' Axis, and everything else, including a missing line type, becomes Plain.
     ''' </summary>
-    Private Function GetLineStyleFromDxfEntity(SourceDxfEntity As WW.Cad.Model.Entities.DxfEntity) As SkyCadDrawingObject.LineStyles
+    Private Function GetLineStyleFromDxfEntity(SourceDxfEntity As WW.Cad.Model.Entities.DxfEntity) As VeltaNoDrawingObject.LineStyles
         Try
             Select Case SourceDxfEntity.LineType.ToString
                 Case "Continuous"
-                    Return SkyCadDrawingObject.LineStyles.Plain
+                    Return VeltaNoDrawingObject.LineStyles.Plain
                 Case "DASHED"
-                    Return SkyCadDrawingObject.LineStyles.Dotted
+                    Return VeltaNoDrawingObject.LineStyles.Dotted
                 Case "CENTER"
-                    Return SkyCadDrawingObject.LineStyles.Axis
+                    Return VeltaNoDrawingObject.LineStyles.Axis
                 Case Else
-                    Return SkyCadDrawingObject.LineStyles.Plain
+                    Return VeltaNoDrawingObject.LineStyles.Plain
             End Select
         Catch ex As Exception
-            Return SkyCadDrawingObject.LineStyles.Plain
+            Return VeltaNoDrawingObject.LineStyles.Plain
         End Try
 
 

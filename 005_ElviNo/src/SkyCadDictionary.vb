@@ -1,6 +1,6 @@
-Public Class SkyCadDictionary
-    Private _InnerDictionary As New Dictionary(Of String, SkyCadBaseObject)(System.StringComparer.OrdinalIgnoreCase)
-    Private _InnerList As New List(Of SkyCadBaseObject)
+Public Class VeltaNoDictionary
+    Private _InnerDictionary As New Dictionary(Of String, VeltaNoBaseObject)(System.StringComparer.OrdinalIgnoreCase)
+    Private _InnerList As New List(Of VeltaNoBaseObject)
     Private _Signature As String
 
 #Region " CONSTRUCTOR & DESTRUCTOR "
@@ -9,24 +9,24 @@ Public Class SkyCadDictionary
         MyBase.New()
     End Sub
 
-    Public Sub New(SourceDictionary As SkyCadDictionary)
+    Public Sub New(SourceDictionary As VeltaNoDictionary)
         If SourceDictionary Is Nothing Then Exit Sub
         ' The copy uses the same objects under the same case-insensitive keys; only the containers
         ' are new.
-        _InnerDictionary = New Dictionary(Of String, SkyCadBaseObject)(SourceDictionary._InnerDictionary, System.StringComparer.OrdinalIgnoreCase)
-        _InnerList = New List(Of SkyCadBaseObject)(SourceDictionary._InnerList)
+        _InnerDictionary = New Dictionary(Of String, VeltaNoBaseObject)(SourceDictionary._InnerDictionary, System.StringComparer.OrdinalIgnoreCase)
+        _InnerList = New List(Of VeltaNoBaseObject)(SourceDictionary._InnerList)
     End Sub
 
-    Public Sub New(SourceList As List(Of SkyCadObject))
+    Public Sub New(SourceList As List(Of VeltaNoObject))
         If SourceList Is Nothing Then Exit Sub
-        For Each CurrentBaseObject As SkyCadObject In SourceList
+        For Each CurrentBaseObject As VeltaNoObject In SourceList
             Me.Add(CurrentBaseObject)
         Next
     End Sub
 
-    Public Sub New(SourceList As List(Of SkyCadBaseObject))
+    Public Sub New(SourceList As List(Of VeltaNoBaseObject))
         If SourceList Is Nothing Then Exit Sub
-        For Each CurrentBaseObject As SkyCadBaseObject In SourceList
+        For Each CurrentBaseObject As VeltaNoBaseObject In SourceList
             Me.Add(CurrentBaseObject)
         Next
     End Sub
@@ -35,7 +35,7 @@ Public Class SkyCadDictionary
 
 #Region " ITEMS "
 
-    Default Public ReadOnly Property Item(Key As String, Optional Index As Integer = -1) As SkyCadBaseObject
+    Default Public ReadOnly Property Item(Key As String, Optional Index As Integer = -1) As VeltaNoBaseObject
         Get
             ' An index other than -1 skips the key lookup. A key that is not found falls through
             ' and returns Nothing, because -1 fails the range test.
@@ -52,7 +52,7 @@ Public Class SkyCadDictionary
         End Get
     End Property
 
-    Public ReadOnly Property List As List(Of SkyCadBaseObject)
+    Public ReadOnly Property List As List(Of VeltaNoBaseObject)
         Get
             Return _InnerList
         End Get
@@ -74,7 +74,7 @@ Public Class SkyCadDictionary
             ' this class. IDs are joined in list order, e.g. IDs a and b give "a|b".
             If _Signature Is Nothing Then
                 _Signature = ""
-                For Each CurrentBaseObject As SkyCadBaseObject In _InnerList
+                For Each CurrentBaseObject As VeltaNoBaseObject In _InnerList
                     If _Signature <> "" Then _Signature &= "|"
                     _Signature &= CurrentBaseObject.ID
                 Next
@@ -83,16 +83,16 @@ Public Class SkyCadDictionary
         End Get
     End Property
 
-    Public ReadOnly Property SortedListByDisplayedLabel(Optional UseExtended As Boolean = False) As List(Of SkyCadBaseObject)
+    Public ReadOnly Property SortedListByDisplayedLabel(Optional UseExtended As Boolean = False) As List(Of VeltaNoBaseObject)
         Get
-            Dim l As New List(Of SkyCadBaseObject)
+            Dim l As New List(Of VeltaNoBaseObject)
             Try
-                Dim InnerSortedDict As New SkyCadSortedDictionary
+                Dim InnerSortedDict As New VeltaNoSortedDictionary
 
-                ' Only SkyCadObject entries take part; other base objects are left out of the
+                ' Only VeltaNoObject entries take part; other base objects are left out of the
                 ' result.
-                For Each CurrentBaseObject As SkyCadBaseObject In _InnerList
-                    Dim CurrentObject As SkyCadObject = TryCast(CurrentBaseObject, SkyCadObject)
+                For Each CurrentBaseObject As VeltaNoBaseObject In _InnerList
+                    Dim CurrentObject As VeltaNoObject = TryCast(CurrentBaseObject, VeltaNoObject)
                     If CurrentObject IsNot Nothing Then
                         Dim Label As String = CurrentObject.DisplayedLabel(UseExtended)
                         InnerSortedDict.Add(Label, CurrentObject)
@@ -114,7 +114,7 @@ Public Class SkyCadDictionary
 
 #Region " FUNCTIONS & PROCEDURES "
 
-    Public Sub Add(ObjectToAdd As SkyCadBaseObject, Optional Key As String = "")
+    Public Sub Add(ObjectToAdd As VeltaNoBaseObject, Optional Key As String = "")
         If ObjectToAdd Is Nothing Then Exit Sub
         If Key = "" Then
             Key = ObjectToAdd.ID 'always add the id as key
@@ -135,7 +135,7 @@ Public Class SkyCadDictionary
         _InnerList.Add(ObjectToAdd)
     End Sub
 
-    Public Sub Insert(Index As Integer, ObjectToInsert As SkyCadBaseObject, Optional Key As String = "")
+    Public Sub Insert(Index As Integer, ObjectToInsert As VeltaNoBaseObject, Optional Key As String = "")
         If Key = "" Then Key = ObjectToInsert.ID 'always add the id as key
         If _InnerDictionary.ContainsKey(Key) Then Exit Sub
         _Signature = Nothing
@@ -148,7 +148,7 @@ Public Class SkyCadDictionary
         End If
     End Sub
 
-    Public Sub Remove(ObjectToRemove As SkyCadBaseObject)
+    Public Sub Remove(ObjectToRemove As VeltaNoBaseObject)
         If ObjectToRemove Is Nothing Then Exit Sub
         Dim KeyToRemove As String = KeyOf(ObjectToRemove)
         If KeyToRemove Is Nothing Then Exit Sub
@@ -160,7 +160,7 @@ Public Class SkyCadDictionary
     End Sub
 
     Public Sub Remove(Index As Integer)
-        Dim ObjectToRemove As SkyCadBaseObject = Nothing
+        Dim ObjectToRemove As VeltaNoBaseObject = Nothing
         ' An index at or past Count removes nothing.
         If Index < _InnerList.Count Then
             ObjectToRemove = _InnerList(Index)
@@ -171,7 +171,7 @@ Public Class SkyCadDictionary
     End Sub
 
     Public Sub Remove(Key As String)
-        Dim ObjectToRemove As SkyCadBaseObject = Nothing
+        Dim ObjectToRemove As VeltaNoBaseObject = Nothing
         If _InnerDictionary.ContainsKey(Key) Then
             ObjectToRemove = _InnerDictionary(Key)
         Else
@@ -196,7 +196,7 @@ Public Class SkyCadDictionary
         ' Only list order changes here; the dictionary keeps its keys and the object keeps its
         ' key.
         If InitialIndex > _InnerList.Count - 1 Or InitialIndex < 0 Then Exit Sub
-        Dim ObjectToMove As SkyCadBaseObject = _InnerList(InitialIndex)
+        Dim ObjectToMove As VeltaNoBaseObject = _InnerList(InitialIndex)
         If ObjectToMove Is Nothing Then Exit Sub
 
         If InitialIndex = FinalIndex Then Exit Sub
@@ -204,7 +204,7 @@ Public Class SkyCadDictionary
         ' Moving forward lands one slot before FinalIndex because the reference item shifts down
         ' after the removal, e.g. [A,B,C,D] with 1 to 3 gives [A,C,B,D]. Moving backward lands
         ' exactly on FinalIndex. An out-of-range FinalIndex sends the object to the end.
-        Dim _ReferenceObject As SkyCadBaseObject = If(FinalIndex >= 0 AndAlso FinalIndex < _InnerList.Count, _InnerList(FinalIndex), Nothing)
+        Dim _ReferenceObject As VeltaNoBaseObject = If(FinalIndex >= 0 AndAlso FinalIndex < _InnerList.Count, _InnerList(FinalIndex), Nothing)
         If _ReferenceObject IsNot Nothing Then
             'remove and insert
             _InnerList.Remove(ObjectToMove)
@@ -226,19 +226,19 @@ Public Class SkyCadDictionary
         Return _InnerDictionary.ContainsKey(KeyValue)
     End Function
 
-    Public Function GetCloneDictionary() As System.Collections.Generic.Dictionary(Of String, SkyCadBaseObject)
+    Public Function GetCloneDictionary() As System.Collections.Generic.Dictionary(Of String, VeltaNoBaseObject)
         ' No comparer is passed, so key lookups in the clone are case-sensitive.
-        Dim ClonedDict As New System.Collections.Generic.Dictionary(Of String, SkyCadBaseObject)(_InnerDictionary)
+        Dim ClonedDict As New System.Collections.Generic.Dictionary(Of String, VeltaNoBaseObject)(_InnerDictionary)
         Return ClonedDict
     End Function
 
-    Public Function KeyOf(Item As SkyCadBaseObject) As String
+    Public Function KeyOf(Item As VeltaNoBaseObject) As String
         ' When no entry holds Item, FirstOrDefault gives an empty pair whose Key is Nothing, so
         ' callers must check for Nothing.
         Return (From ActualItem In _InnerDictionary Where ActualItem.Value Is Item).FirstOrDefault.Key
     End Function
 
-    Public Sub Replace(InputObject As SkyCadBaseObject, Optional Key As String = "")
+    Public Sub Replace(InputObject As VeltaNoBaseObject, Optional Key As String = "")
         ' The new object takes over the old key and its list position even when its own ID
         ' differs. An unknown key appends it.
         If Key = "" Then Key = InputObject.ID
@@ -255,7 +255,7 @@ Public Class SkyCadDictionary
         _Signature = Nothing
     End Sub
 
-    Public Sub Replace(InputObject As SkyCadBaseObject, ObjectToReplace As SkyCadBaseObject)
+    Public Sub Replace(InputObject As VeltaNoBaseObject, ObjectToReplace As VeltaNoBaseObject)
         ' Finds the old object only if it was stored under its own ID.
         Dim Key As String = ObjectToReplace.ID
         Dim LinearIndex As Integer = -1
@@ -279,7 +279,7 @@ Public Class SkyCadDictionary
 
 
 #Region " HELPER FOR FIXED INDICES "
-    Public Sub Position(BaseObject As SkyCadBaseObject, Index As Integer)
+    Public Sub Position(BaseObject As VeltaNoBaseObject, Index As Integer)
         ' Index past Count pads the list with Nothing gaps so the object lands exactly at Index. A
         ' gap at Index is filled in place. An occupied slot sends the object to the end instead.
         Select Case True
@@ -316,7 +316,7 @@ Public Class SkyCadDictionary
         _InnerList.RemoveAll(AddressOf IsNull)
     End Sub
 
-    Private Function IsNull(BaseObject As SkyCadBaseObject) As Boolean
+    Private Function IsNull(BaseObject As VeltaNoBaseObject) As Boolean
         If BaseObject Is Nothing Then
             Return True
         Else
@@ -334,7 +334,7 @@ Public Class SkyCadDictionary
         Return l
     End Function
 
-    Public Function GetObjectByID(ID As String) As SkyCadBaseObject
+    Public Function GetObjectByID(ID As String) As VeltaNoBaseObject
         ' Searches by ID, so this finds objects stored under a key other than their ID.
         For Each CurrentObject In _InnerList
             If CurrentObject.ID = ID Then Return CurrentObject
@@ -343,12 +343,12 @@ Public Class SkyCadDictionary
     End Function
 
 
-    Public Function HasSameElementsListed(ReferenceDictionary As SkyCadDictionary) As Boolean
+    Public Function HasSameElementsListed(ReferenceDictionary As VeltaNoDictionary) As Boolean
         If ReferenceDictionary Is Nothing Then Return False
         Try
             ' Only dictionary values are compared, so order, keys and Nothing gaps are ignored.
-            Dim ThisSet As New HashSet(Of SkyCadBaseObject)(_InnerDictionary.Values)
-            Dim CompareSet As New HashSet(Of SkyCadBaseObject)(ReferenceDictionary._InnerDictionary.Values)
+            Dim ThisSet As New HashSet(Of VeltaNoBaseObject)(_InnerDictionary.Values)
+            Dim CompareSet As New HashSet(Of VeltaNoBaseObject)(ReferenceDictionary._InnerDictionary.Values)
             Return ThisSet.SetEquals(CompareSet)
         Catch MyException As Exception
             Return False

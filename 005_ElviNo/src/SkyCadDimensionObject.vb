@@ -6,14 +6,14 @@ Imports System.Windows.Forms
 ''' A linear dimension from the object's origin to Point1, offset by the position of its text child,
 ''' Point2. All geometry is built along the X axis and then rotated by DimensionAngle.
 ''' </summary>
-Public Class SkyCadDimensionObject
-    Inherits SkyCadDrawingObject
+Public Class VeltaNoDimensionObject
+    Inherits VeltaNoDrawingObject
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
-    Public Sub New(ByVal Parent As SkyCadObject, ByVal Position As Point,
+    Public Sub New(ByVal Parent As VeltaNoObject, ByVal Position As Point,
                    ByVal Point1 As Point, ByVal Point2 As Point,
                    Optional ByVal Font As String = "Arial", Optional ByVal FontSize As Integer = 250,
                    Optional ByVal LineColor As Color = Nothing, Optional ByVal LineStyle As LineStyles = LineStyles.Plain,
@@ -22,8 +22,8 @@ Public Class SkyCadDimensionObject
                    Optional ByVal FromDerivedClass As Boolean = False)
         MyBase.New(Parent, "Dimension", IsSystem, [ReadOnly], True)
         SetPosition(Position, False)
-        Dim FirstConstructionPoint As New SkyCadConstructionPoint(Me, "Construction Point", Point1.X, Point1.Y, False, False, False)
-        Dim SecondConstructionPoint As New SkyCadConstructionPoint(Me, "Construction Point", Point2.X, Point2.Y, False, False, False)
+        Dim FirstConstructionPoint As New VeltaNoConstructionPoint(Me, "Construction Point", Point1.X, Point1.Y, False, False, False)
+        Dim SecondConstructionPoint As New VeltaNoConstructionPoint(Me, "Construction Point", Point2.X, Point2.Y, False, False, False)
         ' An empty colour or a width of -1 keeps the default.
         If Not LineColor.IsEmpty Then Me.DrawingLineColor = LineColor
         Me.LineStyle = LineStyle
@@ -35,7 +35,7 @@ Public Class SkyCadDimensionObject
         End If
     End Sub
 
-    Public Sub New(ByVal Parent As SkyCadObject)
+    Public Sub New(ByVal Parent As VeltaNoObject)
         MyBase.New(Parent, "Dimension", False, False, True)
         ' This is the interactive path, where points are added by clicks through
         ' AddConstructionPoint.
@@ -54,7 +54,7 @@ Public Class SkyCadDimensionObject
         None
     End Enum
 
-    Private _CashedArrowLengthPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CashedArrowLengthPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Private _CashedArrowLength As Integer
     Public Property ArrowLength As Integer
         Get
@@ -74,7 +74,7 @@ Public Class SkyCadDimensionObject
         End Set
     End Property
 
-    Private _CashedArrowWidthPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CashedArrowWidthPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Private _CashedArrowWidth As Integer
     Public Property ArrowWidth As Integer
         Get
@@ -92,7 +92,7 @@ Public Class SkyCadDimensionObject
     End Property
 
     Private _CashedArrowDisplayType As ArrowDisplayTypes = ArrowDisplayTypes.Inbound
-    Private _CashedArrowDisplayTypePropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CashedArrowDisplayTypePropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Public Property ArrowDisplayType As ArrowDisplayTypes
         Get
             If IsNothing(Me._CashedArrowDisplayTypePropertyDefinition) Then
@@ -122,7 +122,7 @@ Public Class SkyCadDimensionObject
     End Property
 
     Private _CashedOrthogonality As OrthogonalityStatuses = OrthogonalityStatuses.None
-    Private _CashedOrthogonalityPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CashedOrthogonalityPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Public Property Orthogonality As OrthogonalityStatuses
         Get
             If IsNothing(Me._CashedOrthogonalityPropertyDefinition) Then
@@ -156,8 +156,8 @@ Public Class SkyCadDimensionObject
         End Set
     End Property
 
-    Private _CashedPoint1 As SkyCadConstructionPoint
-    Public ReadOnly Property Point1 As SkyCadConstructionPoint
+    Private _CashedPoint1 As VeltaNoConstructionPoint
+    Public ReadOnly Property Point1 As VeltaNoConstructionPoint
         Get
             If IsNothing(Me._CashedPoint1) Then
                 ' Geometry is measured from the object's origin (0,0) to this point's stored
@@ -169,8 +169,8 @@ Public Class SkyCadDimensionObject
             Return Me._CashedPoint1
         End Get
     End Property
-    Private _CashedPoint2 As SkyCadConstructionPoint
-    Public ReadOnly Property Point2 As SkyCadConstructionPoint
+    Private _CashedPoint2 As VeltaNoConstructionPoint
+    Public ReadOnly Property Point2 As VeltaNoConstructionPoint
         Get
             If IsNothing(Me._CashedPoint2) Then
                 If Not IsNothing(Me.DimensionText) Then
@@ -230,7 +230,7 @@ Public Class SkyCadDimensionObject
                         Me._CashedDimensionAngle = 90
                     Case Is = OrthogonalityStatuses.None
                         Dim H As New Point(X:=1000, Y:=0)
-                        Me._CashedDimensionAngle = SkyCadGraphicalObject.GetAngleBetweenLines(H, New Point(X:=0, Y:=0), Me.Point1.StoredPosition, False)
+                        Me._CashedDimensionAngle = VeltaNoGraphicalObject.GetAngleBetweenLines(H, New Point(X:=0, Y:=0), Me.Point1.StoredPosition, False)
                 End Select
             End If
             Return Me._CashedDimensionAngle
@@ -250,7 +250,7 @@ Public Class SkyCadDimensionObject
                         Me._CashedDimensiontextAngle = 270
                     Case Is = OrthogonalityStatuses.None
                         Dim H As New Point(X:=1000, Y:=0)
-                        Me._CashedDimensiontextAngle = SkyCadGraphicalObject.GetAngleBetweenLines(H, New Point(X:=0, Y:=0),
+                        Me._CashedDimensiontextAngle = VeltaNoGraphicalObject.GetAngleBetweenLines(H, New Point(X:=0, Y:=0),
                                                                                                   Me.Point1.StoredPosition, False)
                 End Select
             End If
@@ -304,8 +304,8 @@ Public Class SkyCadDimensionObject
                         ' This is the unsigned distance from the text to the measured segment. The
                         ' sign is restored below: the text is turned back by the dimension angle,
                         ' and the side of the axis it lands on decides the sign.
-                        Me._CashedLeftDimensionDistance = CInt(SkyCadGraphicalObject.DistanceToSegment(Me.Point2.StoredPosition, New Point(0, 0), Me.Point1.StoredPosition))
-                        Dim RotatedPoint As Point = SkyCadGraphicalObject.GetRotatedPoint(Me.Point2.StoredPosition, -Me.DimensionAngle)
+                        Me._CashedLeftDimensionDistance = CInt(VeltaNoGraphicalObject.DistanceToSegment(Me.Point2.StoredPosition, New Point(0, 0), Me.Point1.StoredPosition))
+                        Dim RotatedPoint As Point = VeltaNoGraphicalObject.GetRotatedPoint(Me.Point2.StoredPosition, -Me.DimensionAngle)
                         If RotatedPoint.Y < 0 Then
                             Me._CashedLeftDimensionDistance = -Me._CashedLeftDimensionDistance
                         End If
@@ -335,7 +335,7 @@ Public Class SkyCadDimensionObject
                         ' In the free-angle case both extension lines reach the same offset, so
                         ' this mirrors LeftDimensionDistance with the same sign rule.
                         Me._CashedRightDimensionDistance = Abs(Me.LeftDimensionDistance)
-                        Dim RotatedPoint As Point = SkyCadGraphicalObject.GetRotatedPoint(Me.Point2.StoredPosition, -Me.DimensionAngle)
+                        Dim RotatedPoint As Point = VeltaNoGraphicalObject.GetRotatedPoint(Me.Point2.StoredPosition, -Me.DimensionAngle)
                         If RotatedPoint.Y < 0 Then
                             Me._CashedRightDimensionDistance = -Me._CashedRightDimensionDistance
                         End If
@@ -346,14 +346,14 @@ Public Class SkyCadDimensionObject
         End Get
     End Property
 
-    Private _CashedDimensionText As SkyCadTextObject
-    Private ReadOnly Property DimensionText As SkyCadTextObject
+    Private _CashedDimensionText As VeltaNoTextObject
+    Private ReadOnly Property DimensionText As VeltaNoTextObject
         Get
             If IsNothing(Me._CashedDimensionText) Then
                 ' The first text child found is taken as the label. With no text child the field
                 ' stays Nothing and the search repeats on every read.
-                For Each ChildObject As SkyCadBaseObject In Me.ChildrenGraphicalObjects.List
-                    Me._CashedDimensionText = TryCast(ChildObject, SkyCadTextObject)
+                For Each ChildObject As VeltaNoBaseObject In Me.ChildrenGraphicalObjects.List
+                    Me._CashedDimensionText = TryCast(ChildObject, VeltaNoTextObject)
                     If Not IsNothing(Me._CashedDimensionText) Then
                         Exit For
                     End If
@@ -521,7 +521,7 @@ Public Class SkyCadDimensionObject
         End If
     End Function
 
-    Public Overrides Sub UpdateCashedProperty(ByVal ReferencePropertyDefinition As SkyCadPropertyDefinition)
+    Public Overrides Sub UpdateCashedProperty(ByVal ReferencePropertyDefinition As VeltaNoPropertyDefinition)
         MyBase.UpdateCashedProperty(ReferencePropertyDefinition)
         ' Matches the first cached definition that is the same instance as the changed one.
         ' Dropping it forces a fresh read, and the graphical reset redraws with the new value.
@@ -567,19 +567,19 @@ Public Class SkyCadDimensionObject
         End If
     End Function
 
-    Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As SkyCadObject)
+    Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As VeltaNoObject)
         MyBase.AddObjectToChildrenCashes(AddedObject)
         ' Any child other than a construction point, such as the dimension text, drops the cached
         ' Point1 and Point2 so both are looked up again.
-        If IsNothing(TryCast(AddedObject, SkyCadConstructionPoint)) Then
+        If IsNothing(TryCast(AddedObject, VeltaNoConstructionPoint)) Then
             Me._CashedPoint1 = Nothing
             Me._CashedPoint2 = Nothing
         End If
     End Sub
 
-    Public Overrides Sub RemoveObjectFromChildrenCashes(ByVal RemovedObject As SkyCadObject)
+    Public Overrides Sub RemoveObjectFromChildrenCashes(ByVal RemovedObject As VeltaNoObject)
         MyBase.RemoveObjectFromChildrenCashes(RemovedObject)
-        If IsNothing(TryCast(RemovedObject, SkyCadConstructionPoint)) Then
+        If IsNothing(TryCast(RemovedObject, VeltaNoConstructionPoint)) Then
             Me._CashedPoint1 = Nothing
             Me._CashedPoint2 = Nothing
         End If
@@ -617,16 +617,16 @@ Public Class SkyCadDimensionObject
         End If
     End Function
 
-    Public Overrides Function SelectionAreaHitTest(ByVal GraphicalContext As SkyCadDictionary, ByVal SelectionArea As Rectangle,
+    Public Overrides Function SelectionAreaHitTest(ByVal GraphicalContext As VeltaNoDictionary, ByVal SelectionArea As Rectangle,
                                                    ByVal ShowEmptyAttributeNames As Boolean,
-                                                   Optional ByRef AlreadySelectedGraphicalContexts As SkyCadDictionaryList = Nothing) As SelectionAreaResults
+                                                   Optional ByRef AlreadySelectedGraphicalContexts As VeltaNoDictionaryList = Nothing) As SelectionAreaResults
         Try
-            Dim TopElement As SkyCadGraphicalElement = GraphicalContext.List(0)
+            Dim TopElement As VeltaNoGraphicalElement = GraphicalContext.List(0)
             If IsNothing(AlreadySelectedGraphicalContexts) Then
-                AlreadySelectedGraphicalContexts = New SkyCadDictionaryList
+                AlreadySelectedGraphicalContexts = New VeltaNoDictionaryList
             End If
             Dim PointsInsideSelection As Integer
-            For Each ConstructionPoint As SkyCadConstructionPoint In Me.ConstructionPoints.List
+            For Each ConstructionPoint As VeltaNoConstructionPoint In Me.ConstructionPoints.List
                 If Me.IsPointWithinSelectionArea(ConstructionPoint.GetContextPosition(TopElement, False, True, 0),
                                                  SelectionArea) Then
                     PointsInsideSelection += 1
@@ -661,7 +661,7 @@ Public Class SkyCadDimensionObject
         End Try
     End Function
 
-    Public Overrides Function AddConstructionPoint(ByVal CurrentPoint As Point) As SkyCadConstructionPoint
+    Public Overrides Function AddConstructionPoint(ByVal CurrentPoint As Point) As VeltaNoConstructionPoint
         If Me.ConstructionPoints.Count < 2 Then
             Return MyBase.AddConstructionPoint(CurrentPoint)
         Else
@@ -671,11 +671,11 @@ Public Class SkyCadDimensionObject
         End If
     End Function
 
-    Private Function CreateDimensionText() As SkyCadTextObject
-        Dim NewDimensionText As SkyCadTextObject = Nothing
-        Dim AngleProperty As SkyCadInterfaces.ISkyCadValueHolder
-        For Each ChildObject As SkyCadWorkObject In Me.Class.ChildrenWorkObjects.List
-            Dim TextTemplate As SkyCadTextTemplate = TryCast(ChildObject, SkyCadTextTemplate)
+    Private Function CreateDimensionText() As VeltaNoTextObject
+        Dim NewDimensionText As VeltaNoTextObject = Nothing
+        Dim AngleProperty As VeltaNoInterfaces.IVeltaNoValueHolder
+        For Each ChildObject As VeltaNoWorkObject In Me.Class.ChildrenWorkObjects.List
+            Dim TextTemplate As VeltaNoTextTemplate = TryCast(ChildObject, VeltaNoTextTemplate)
             If Not IsNothing(TextTemplate) Then
                 ' The first template with exactly this name wins.
                 If TextTemplate.Name(True) = "Dimension text" Then
@@ -687,12 +687,12 @@ Public Class SkyCadDimensionObject
         Next
         If IsNothing(NewDimensionText) Then
             'No dimension text template has been found in the class
-            NewDimensionText = New SkyCadTextObject(Me)
+            NewDimensionText = New VeltaNoTextObject(Me)
             NewDimensionText.IsSystem = True
             NewDimensionText.Position.StoredPosition = New Point(X:=0, Y:=0)
             NewDimensionText.Color = Color.FromArgb(255, 78, 78, 78)
             NewDimensionText.FontSize = 200
-            NewDimensionText.Alignment = SkyCadTextObject.TextAlignments.Center
+            NewDimensionText.Alignment = VeltaNoTextObject.TextAlignments.Center
             ' This value is resolved through EvaluateQuery on the parent, so the query names here
             ' and in EvaluateQuery must stay in step.
             NewDimensionText.Value(True) = "<r:Parent.GetMeasuredLength>"
@@ -704,7 +704,7 @@ Public Class SkyCadDimensionObject
         Return NewDimensionText
     End Function
 
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
         Select Case BaseQuery
             Case Is = "GETMEASUREDLENGTH"
                 QueryResult.Value(True) = Me.GetMeasuredLength
@@ -724,29 +724,29 @@ Public Class SkyCadDimensionObject
     End Function
 
     Private Function GetMeasuredLength() As String
-        Return SkyCadSetting.GetDisplayedValue(Me.TextMeasuredLength,
-                                               SkyCadSetting.Types.Measurement,
+        Return VeltaNoSetting.GetDisplayedValue(Me.TextMeasuredLength,
+                                               VeltaNoSetting.Types.Measurement,
                                                Nothing,
                                                Me.Session.DisplayDimensionUnit)
     End Function
 
-    Public Overrides Sub Draw(ByVal Context As SkyCadDictionary, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean,
+    Public Overrides Sub Draw(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean,
                               ByVal BackColor As Color, Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal ForThumbnail As Boolean = False,
                               Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
         ' While in creation nothing is drawn here, not even through the base Draw.
         If Me.InCreation Then
             Exit Sub
         End If
-        If Not Me.Printable AndAlso SkyCadGlobalStuff.DrawForPrint Then
+        If Not Me.Printable AndAlso VeltaNoGlobalStuff.DrawForPrint Then
             Exit Sub
         End If
         MyBase.Draw(Context, GraphicalDisplayGraphics, ZoomRatio, ShowGrid, BackColor,
                     DrawingAreaOffSet,
                     ConsiderScale, ForThumbnail, ShowEmptyAttributeNames, SourceScale, SourcePosition, MarginOffSet)
-        Dim TopElement As SkyCadGraphicalElement
+        Dim TopElement As VeltaNoGraphicalElement
         TopElement = Context.List(0)
         If Not IsNothing(Me.DimensionText) Then
-            Dim TextContext As New SkyCadDictionary(Context)
+            Dim TextContext As New VeltaNoDictionary(Context)
             TextContext.Add(Me.DimensionText, "")
             Dim TextPath As New GraphicsPath
             ' The label's box is widened by 50 on each side and filled with the background colour
@@ -777,16 +777,16 @@ Public Class SkyCadDimensionObject
         End If
     End Sub
 
-    Public Overrides Function HitTest(ByRef Context As SkyCadDictionary, ByVal AbsoluteMousePosition As Point,
+    Public Overrides Function HitTest(ByRef Context As VeltaNoDictionary, ByVal AbsoluteMousePosition As Point,
                                       ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single,
-                                      ByVal SelectedObjects As SkyCadSelectedUIItemList, Optional ByVal ConsiderScale As Boolean = True,
+                                      ByVal SelectedObjects As VeltaNoSelectedUIItemList, Optional ByVal ConsiderScale As Boolean = True,
                                       Optional ByVal SurfaceTest As Boolean = False, Optional ByVal SourceScale As Single = 1,
-                                      Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing) As SkyCadGraphicalElement
+                                      Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing) As VeltaNoGraphicalElement
         ' The label is tested before the lines so a click on it selects the text. Context is
         ' replaced by reference with the text's context, so the caller receives the path to the
         ' text.
         If Not IsNothing(Me.DimensionText) Then
-            Dim TextContext As New SkyCadDictionary(Context)
+            Dim TextContext As New VeltaNoDictionary(Context)
             TextContext.Add(Me.DimensionText, "")
             If Not IsNothing(Me.DimensionText.HitTest(TextContext, AbsoluteMousePosition,
                                                       GraphicalDisplayGraphics, ZoomRatio,
@@ -800,7 +800,7 @@ Public Class SkyCadDimensionObject
                               SelectedObjects, ConsiderScale, SurfaceTest, SourceScale, ShowEmptyAttributeNames, SourcePosition, MarginOffSet)
     End Function
 
-    Public Overrides Sub ResetInCreation(Optional ByVal UI As SkyCadInterfaces.ISkyCadUI = Nothing)
+    Public Overrides Sub ResetInCreation(Optional ByVal UI As VeltaNoInterfaces.IVeltaNoUI = Nothing)
         MyBase.ResetInCreation(UI)
         ' Once creation ends, orthogonality is chosen from where the text was placed.
         Me.SetOrthogonalityAfterCreation()
@@ -867,41 +867,41 @@ Public Class SkyCadDimensionObject
         End Select
     End Sub
 
-    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
         UIMenuAndRibbonTemplate = MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
-        Dim MainTab As SkyCadRibbonTab
+        Dim MainTab As VeltaNoRibbonTab
         MainTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Home")
-        Dim HorizontalSection As SkyCadRibbonTabSection
+        Dim HorizontalSection As VeltaNoRibbonTabSection
         HorizontalSection = MainTab.GetOrCreateSection("Dimension settings", "")
-        Dim HorizontalDimensionItem, VerticalDimensionItem As SkyCadRibbonItem
-        HorizontalDimensionItem = HorizontalSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, True,
-                                                                          "HorizontalDimension", SkyCadRibbonItem.Sizes.Large, "Force horizontal dimension",
+        Dim HorizontalDimensionItem, VerticalDimensionItem As VeltaNoRibbonItem
+        HorizontalDimensionItem = HorizontalSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True,
+                                                                          "HorizontalDimension", VeltaNoRibbonItem.Sizes.Large, "Force horizontal dimension",
                                                                           Me, cstHorizontalOrthogonality,
                                                                           True, True, Nothing, False, "")
-        VerticalDimensionItem = HorizontalSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, True,
-                                                                        "VerticalDimension", SkyCadRibbonItem.Sizes.Large, "Force vertical dimension",
+        VerticalDimensionItem = HorizontalSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True,
+                                                                        "VerticalDimension", VeltaNoRibbonItem.Sizes.Large, "Force vertical dimension",
                                                                         Me, cstVerticalOrthogonality,
                                                                         True, True, Nothing, False, "")
         Me.SetOrthogonalityRibbonItemsStatuses(HorizontalDimensionItem, VerticalDimensionItem)
         Return UIMenuAndRibbonTemplate
     End Function
 
-    Private Sub SetOrthogonalityRibbonItemsStatuses(ByVal HorizontalDimensionItem As SkyCadRibbonItem, ByVal VerticalDimensionItem As SkyCadRibbonItem)
+    Private Sub SetOrthogonalityRibbonItemsStatuses(ByVal HorizontalDimensionItem As VeltaNoRibbonItem, ByVal VerticalDimensionItem As VeltaNoRibbonItem)
         ' The toggles mirror the stored value, and None leaves both inactive.
         Select Case Me.Orthogonality
             Case Is = OrthogonalityStatuses.Horizontal
-                HorizontalDimensionItem.Status = SkyCadRibbonItem.Statuses.Active
-                VerticalDimensionItem.Status = SkyCadRibbonItem.Statuses.Inactive
+                HorizontalDimensionItem.Status = VeltaNoRibbonItem.Statuses.Active
+                VerticalDimensionItem.Status = VeltaNoRibbonItem.Statuses.Inactive
             Case Is = OrthogonalityStatuses.Vertical
-                HorizontalDimensionItem.Status = SkyCadRibbonItem.Statuses.Inactive
-                VerticalDimensionItem.Status = SkyCadRibbonItem.Statuses.Active
+                HorizontalDimensionItem.Status = VeltaNoRibbonItem.Statuses.Inactive
+                VerticalDimensionItem.Status = VeltaNoRibbonItem.Statuses.Active
             Case Else
-                HorizontalDimensionItem.Status = SkyCadRibbonItem.Statuses.Inactive
-                VerticalDimensionItem.Status = SkyCadRibbonItem.Statuses.Inactive
+                HorizontalDimensionItem.Status = VeltaNoRibbonItem.Statuses.Inactive
+                VerticalDimensionItem.Status = VeltaNoRibbonItem.Statuses.Inactive
         End Select
     End Sub
 
-    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As SkyCadRibbonItem, Optional ByVal MultiItems As Boolean = False)
+    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False)
         Select Case RibbonItem.FunctionCall
             Case Is = cstHorizontalOrthogonality
                 Me.SetOrthogonality(RibbonItem)
@@ -912,18 +912,18 @@ Public Class SkyCadDimensionObject
         End Select
     End Sub
 
-    Private Sub SetOrthogonality(ByVal RibbonItem As SkyCadRibbonItem)
+    Private Sub SetOrthogonality(ByVal RibbonItem As VeltaNoRibbonItem)
         Select Case RibbonItem.FunctionCall
             Case Is = cstHorizontalOrthogonality
                 ' An Active item sets its orientation, and any other status returns to None, so
                 ' switching either toggle off clears the forcing.
-                If RibbonItem.Status = SkyCadRibbonItem.Statuses.Active Then
+                If RibbonItem.Status = VeltaNoRibbonItem.Statuses.Active Then
                     Me.Orthogonality = OrthogonalityStatuses.Horizontal
                 Else
                     Me.Orthogonality = OrthogonalityStatuses.None
                 End If
             Case Is = cstVerticalOrthogonality
-                If RibbonItem.Status = SkyCadRibbonItem.Statuses.Active Then
+                If RibbonItem.Status = VeltaNoRibbonItem.Statuses.Active Then
                     Me.Orthogonality = OrthogonalityStatuses.Vertical
                 Else
                     Me.Orthogonality = OrthogonalityStatuses.None
@@ -939,7 +939,7 @@ Public Class SkyCadDimensionObject
                                                MessageBoxButtons.OKCancel, MessageBoxIcon.None)
         ' Cancelling or entering nothing leaves the dimension unchanged.
         If String.IsNullOrEmpty(NewValue) Then Exit Sub
-        If Not SkyCadSetting.VerifyValueFormat(NewValue, SkyCadSetting.Types.Measurement) Then
+        If Not VeltaNoSetting.VerifyValueFormat(NewValue, VeltaNoSetting.Types.Measurement) Then
             Me.Session.ShowMessage("Incorrect value format!", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         Else
             ' Paired with CloseUserFunctionCall under the same name, and only reached when the
@@ -963,7 +963,7 @@ Public Class SkyCadDimensionObject
                     ' then turned by the current dimension angle, which keeps the direction.
                     Dim MeasuredLinePoint As New Point(X:=CInt(NewValue), Y:=0)
                     Dim RotatedPoint As Point
-                    RotatedPoint = SkyCadGraphicalElement.RotatePoint(MeasuredLinePoint, Me.DimensionAngle)
+                    RotatedPoint = VeltaNoGraphicalElement.RotatePoint(MeasuredLinePoint, Me.DimensionAngle)
                     Me.Point1.StoredPosition = RotatedPoint
                     ' Length, angles and paths must be recomputed after Point1 moves.
                     Me.ResetCashedValues(True)
@@ -972,7 +972,7 @@ Public Class SkyCadDimensionObject
         End If
     End Sub
 
-    Public Overrides Function GetExportedObjects(ByVal GraphicalContext As SkyCadDictionary, Optional ByVal AlreadyExportedObjects As List(Of SkyCadExportedObject) = Nothing) As System.Collections.Generic.List(Of SkyCadExportedObject)
+    Public Overrides Function GetExportedObjects(ByVal GraphicalContext As VeltaNoDictionary, Optional ByVal AlreadyExportedObjects As List(Of VeltaNoExportedObject) = Nothing) As System.Collections.Generic.List(Of VeltaNoExportedObject)
         If Not Me.Printable Then
             ' A non-printable object adds nothing and returns the list as it was given.
             Return AlreadyExportedObjects
@@ -1003,11 +1003,11 @@ Public Class SkyCadDimensionObject
                 Dim PointList As New List(Of Point)
                 PointList.Add(IPoint1)
                 PointList.Add(IPoint2)
-                AlreadyExportedObjects.Add(New SkyCadExportedPolyLineObject(PointList, Me.LineColor(1, Nothing).Color,
+                AlreadyExportedObjects.Add(New VeltaNoExportedPolyLineObject(PointList, Me.LineColor(1, Nothing).Color,
                                                                             CSng(Me.LineWidth), Me.LineStyle,
                                                                             False, False, Color.Transparent))
             Next
-            Dim TextContext As New SkyCadDictionary(GraphicalContext)
+            Dim TextContext As New VeltaNoDictionary(GraphicalContext)
             TextContext.Add(Me.DimensionText, "")
             ' The background is added before the text so the text lies over it in the export. It
             ' is skipped when the text already has an opaque background.
@@ -1020,8 +1020,8 @@ Public Class SkyCadDimensionObject
     End Function
 
 #Region "SnapAxis"
-    Public Overrides Function SetSnapAxis(ByVal GraphicalContext As SkyCadDictionary) As List(Of SkyCadSnapAxis)
-        Dim ReturnedResults As New List(Of SkyCadSnapAxis)
+    Public Overrides Function SetSnapAxis(ByVal GraphicalContext As VeltaNoDictionary) As List(Of VeltaNoSnapAxis)
+        Dim ReturnedResults As New List(Of VeltaNoSnapAxis)
         ' No snap axes are offered while the object is in creation.
         If Me.InCreation Then
             Return ReturnedResults
@@ -1030,37 +1030,37 @@ Public Class SkyCadDimensionObject
             Center = Me.GetContextPosition(GraphicalContext, False, 0)
             ' Adds X and Y axes through the object's origin and through Point1, the measured end
             ' point.
-            ReturnedResults.Add(New SkyCadSnapAxis(Me, Center,
-                                                   Center, SkyCadSnapAxis.AxisOrientations.X))
-            ReturnedResults.Add(New SkyCadSnapAxis(Me, Center,
-                                                   Center, SkyCadSnapAxis.AxisOrientations.Y))
-            Dim PointContext As New SkyCadDictionary(GraphicalContext)
+            ReturnedResults.Add(New VeltaNoSnapAxis(Me, Center,
+                                                   Center, VeltaNoSnapAxis.AxisOrientations.X))
+            ReturnedResults.Add(New VeltaNoSnapAxis(Me, Center,
+                                                   Center, VeltaNoSnapAxis.AxisOrientations.Y))
+            Dim PointContext As New VeltaNoDictionary(GraphicalContext)
             PointContext.Add(Me.Point1, "")
             Dim Point1Position As Point = Me.Point1.GetContextPosition(PointContext, False, 0)
-            ReturnedResults.Add(New SkyCadSnapAxis(Me, Point1Position,
-                                                   Point1Position, SkyCadSnapAxis.AxisOrientations.X))
-            ReturnedResults.Add(New SkyCadSnapAxis(Me, Point1Position,
-                                                   Point1Position, SkyCadSnapAxis.AxisOrientations.Y))
+            ReturnedResults.Add(New VeltaNoSnapAxis(Me, Point1Position,
+                                                   Point1Position, VeltaNoSnapAxis.AxisOrientations.X))
+            ReturnedResults.Add(New VeltaNoSnapAxis(Me, Point1Position,
+                                                   Point1Position, VeltaNoSnapAxis.AxisOrientations.Y))
             Return ReturnedResults
         End If
     End Function
 
-    Public Overrides Sub CollectSnapAxis(ByRef SnapAxisCollector As SkyCadSnapAxisCollector, ByVal GraphicalContext As SkyCadDictionary)
-        For Each AxisItem As SkyCadSnapAxis In Me.OwnedSnapAxis(GraphicalContext)
+    Public Overrides Sub CollectSnapAxis(ByRef SnapAxisCollector As VeltaNoSnapAxisCollector, ByVal GraphicalContext As VeltaNoDictionary)
+        For Each AxisItem As VeltaNoSnapAxis In Me.OwnedSnapAxis(GraphicalContext)
             SnapAxisCollector.AddAxisCoordinates(AxisItem)
         Next
     End Sub
 #End Region
 
-    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ValueHolder As SkyCadInterfaces.ISkyCadValueHolder = Nothing)
+    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ValueHolder As VeltaNoInterfaces.IVeltaNoValueHolder = Nothing)
         MyBase.RaiseEvent_ObjectValueChanged(ValueHolder)
-        Dim Prop As SkyCadProperty = TryCast(ValueHolder, SkyCadProperty)
+        Dim Prop As VeltaNoProperty = TryCast(ValueHolder, VeltaNoProperty)
         If Not IsNothing(Prop) Then
             Select Case Prop.Name
                 Case "Orthogonality"
                     ' A change of orthogonality refreshes the ribbon so the toggles match. This is
                     ' skipped without an active UI or while the environment is loading.
-                    If Not IsNothing(Me.Session.ActiveUI) AndAlso Not SkyCadEnvironment.EnvironmentLoading Then
+                    If Not IsNothing(Me.Session.ActiveUI) AndAlso Not VeltaNoEnvironment.EnvironmentLoading Then
                         Me.Session.ActiveUI.SetRibbon()
                     End If
             End Select

@@ -1,6 +1,6 @@
 Imports System.Drawing
 Imports System.IO
-Imports SkyCadInterfaces
+Imports VeltaNoInterfaces
 Imports WW.Cad.IO
 Imports WW.Cad.Model
 
@@ -8,8 +8,8 @@ Imports WW.Cad.Model
 ''' <summary>
 ''' An imported DWG or DXF file, with one child object for each layer in the loaded model.
 ''' </summary>
-Public Class SkyCadDrawingImport
-    Inherits SkyCadObject
+Public Class VeltaNoDrawingImport
+    Inherits VeltaNoObject
 #Region "Properties"
 
     Private ReadOnly Property DrawingFilePath() As String
@@ -30,11 +30,11 @@ Public Class SkyCadDrawingImport
 
 #Region "Construction"
 
-    Public Sub New(BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
-    Public Sub New(Parent As SkyCadObject, DrawingFilePath As String)
+    Public Sub New(Parent As VeltaNoObject, DrawingFilePath As String)
         ' Every failure below sets _CreationError and returns before any layers are created.
         ' Callers must check CreationError.
         MyBase.New(Parent, True, True)
@@ -47,9 +47,9 @@ Public Class SkyCadDrawingImport
         End If
 
         ' The import type is derived from the file path. Undefined ends creation.
-        Dim DrawingImportType As SkyCadDWGTools.ExportTypes = SkyCadDWGTools.GetImportType(Me.DrawingFilePath)
+        Dim DrawingImportType As VeltaNoDWGTools.ExportTypes = VeltaNoDWGTools.GetImportType(Me.DrawingFilePath)
 
-        If DrawingImportType = SkyCadDWGTools.ExportTypes.Undefined Then
+        If DrawingImportType = VeltaNoDWGTools.ExportTypes.Undefined Then
             Me._CreationError = True
             Return
         End If
@@ -58,9 +58,9 @@ Public Class SkyCadDrawingImport
         ' propagating.
         Try
             Select Case DrawingImportType
-                Case SkyCadDWGTools.ExportTypes.DWG
+                Case VeltaNoDWGTools.ExportTypes.DWG
                     Me._Model = DwgReader.Read(Me.DrawingFilePath)
-                Case SkyCadDWGTools.ExportTypes.DXF
+                Case VeltaNoDWGTools.ExportTypes.DXF
                     Me._Model = DxfReader.Read(Me.DrawingFilePath)
             End Select
         Catch ex As Exception
@@ -87,7 +87,7 @@ Public Class SkyCadDrawingImport
     Private Sub InitialiseLayers()
         Try
             For Each Layer In Me.Model.Layers
-                Dim DrawingImportlayer As New SkyCadDrawingImportLayer(Me, Layer)
+                Dim DrawingImportlayer As New VeltaNoDrawingImportLayer(Me, Layer)
             Next
         Catch ex As Exception
         End Try
@@ -99,9 +99,9 @@ Public Class SkyCadDrawingImport
         MyBase.DefineSystemSettings()
         ' The unit list is forced to mm, cm, m and in. It defaults to the units last used in the
         ' session.
-        Me.AddSetting("Drawing units", SkyCadSetting.Types.Text, SkyCadSetting.ListTypes.Forced, "mm" & vbCrLf & "cm" & vbCrLf & "m" & vbCrLf & "in", Session.LastDrawingImportUnitsUsed, False, True, True)
-        Me.AddSetting("Force drawing color", SkyCadSetting.Types.Boolean, SkyCadObject.cstSkyCadTRUE, False, True, False)
-        Me.AddSetting("Forced drawing color", SkyCadSetting.Types.Color, Session.LastDrawingImportColorUsed.ToArgb.ToString, False, True)
+        Me.AddSetting("Drawing units", VeltaNoSetting.Types.Text, VeltaNoSetting.ListTypes.Forced, "mm" & vbCrLf & "cm" & vbCrLf & "m" & vbCrLf & "in", Session.LastDrawingImportUnitsUsed, False, True, True)
+        Me.AddSetting("Force drawing color", VeltaNoSetting.Types.Boolean, VeltaNoObject.cstVeltaNoTRUE, False, True, False)
+        Me.AddSetting("Forced drawing color", VeltaNoSetting.Types.Color, Session.LastDrawingImportColorUsed.ToArgb.ToString, False, True)
     End Sub
 
     Public Overrides ReadOnly Property DisplayedLabel(Optional UseExtendedLabel As Boolean = False) As String
@@ -115,12 +115,12 @@ Public Class SkyCadDrawingImport
         End Get
     End Property
 
-    Private ReadOnly Property Childrenlayers As SkyCadDictionary
+    Private ReadOnly Property Childrenlayers As VeltaNoDictionary
         Get
             If Me._CashedChildrenLayers Is Nothing Then
-                Me._CashedChildrenLayers = New SkyCadDictionary
-                For Each Child As SkyCadObject In Me.Children.List
-                    Dim CurrentChildLayer As SkyCadDrawingImportLayer = TryCast(Child, SkyCadDrawingImportLayer)
+                Me._CashedChildrenLayers = New VeltaNoDictionary
+                For Each Child As VeltaNoObject In Me.Children.List
+                    Dim CurrentChildLayer As VeltaNoDrawingImportLayer = TryCast(Child, VeltaNoDrawingImportLayer)
                     If CurrentChildLayer Is Nothing = False Then
                         Me._CashedChildrenLayers.Add(CurrentChildLayer, "")
                     End If
@@ -129,7 +129,7 @@ Public Class SkyCadDrawingImport
             Return Me._CashedChildrenLayers
         End Get
     End Property
-    Private _CashedChildrenLayers As SkyCadDictionary
+    Private _CashedChildrenLayers As VeltaNoDictionary
 
     Public Overrides ReadOnly Property IconName As String
         Get
@@ -137,7 +137,7 @@ Public Class SkyCadDrawingImport
         End Get
     End Property
 
-    Public Overrides ReadOnly Property DefaultQuery As SkyCadExplorerQuery
+    Public Overrides ReadOnly Property DefaultQuery As VeltaNoExplorerQuery
         Get
             Try
                 Return Me.ExplorerQueries()("Layers")
@@ -171,10 +171,10 @@ Public Class SkyCadDrawingImport
     Public ReadOnly Property ForceDrawingColor As Boolean
         Get
             Try
-                ' Only the exact cstSkyCadTRUE value counts as true. An unreadable setting forces
+                ' Only the exact cstVeltaNoTRUE value counts as true. An unreadable setting forces
                 ' the colour.
                 Select Case Me.GetSettingByName("Force drawing color")(True)
-                    Case SkyCadObject.cstSkyCadTRUE
+                    Case VeltaNoObject.cstVeltaNoTRUE
                         Return True
                     Case Else
                         Return False
@@ -208,7 +208,7 @@ Public Class SkyCadDrawingImport
         End Set
     End Property
 
-    Public Overrides Function EvaluateQuery(BaseQuery As String, QueryParameters As SkyCadQueryParameters, QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    Public Overrides Function EvaluateQuery(BaseQuery As String, QueryParameters As VeltaNoQueryParameters, QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
 
         ' Query names are matched in upper case. Anything else is looked up as a setting name. An
         ' unknown name yields cstNoSuchQueryError.
@@ -216,7 +216,7 @@ Public Class SkyCadDrawingImport
             Case "GetLayers".ToUpper
                 QueryResult.ResultList = Me.GetLayers
             Case Else
-                Dim FoundSetting As SkyCadSetting = CType(Me.Settings(BaseQuery, -1), SkyCadSetting)
+                Dim FoundSetting As VeltaNoSetting = CType(Me.Settings(BaseQuery, -1), VeltaNoSetting)
 
                 If FoundSetting Is Nothing = False Then
                     QueryResult.ResultList.Add(FoundSetting)
@@ -230,10 +230,10 @@ Public Class SkyCadDrawingImport
         Return QueryResult
     End Function
 
-    Private Function GetLayers() As List(Of SkyCadObject)
-        Dim Result As New List(Of SkyCadObject)
+    Private Function GetLayers() As List(Of VeltaNoObject)
+        Dim Result As New List(Of VeltaNoObject)
         For Each Child In Me.Childrenlayers.List
-            Dim CurrentLayer As SkyCadDrawingImportLayer = CType(Child, SkyCadDrawingImportLayer)
+            Dim CurrentLayer As VeltaNoDrawingImportLayer = CType(Child, VeltaNoDrawingImportLayer)
             Result.Add(CurrentLayer)
         Next
         Return Result
@@ -243,23 +243,23 @@ Public Class SkyCadDrawingImport
     ''' Removes the catalogue tab and the Display, OpenView and Undo/Redo sections, then activates
     ''' Home.
     ''' </summary>
-    Public Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+    Public Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
 
-        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New SkyCadMenuAndRibbonTemplate
+        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
 
-        Dim CatalogueRibbonTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetRibbonTabByName("Catalogue tools")
+        Dim CatalogueRibbonTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetRibbonTabByName("Catalogue tools")
         If CatalogueRibbonTab Is Nothing = False Then UIMenuAndRibbonTemplate.Tabs.Remove(CatalogueRibbonTab)
 
-        Dim HomeRibbonTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetRibbonTabByName("Home")
+        Dim HomeRibbonTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetRibbonTabByName("Home")
         If HomeRibbonTab Is Nothing = False Then
 
-            Dim DisplaySection As SkyCadRibbonTabSection = HomeRibbonTab.GetSectionByName("Display")
+            Dim DisplaySection As VeltaNoRibbonTabSection = HomeRibbonTab.GetSectionByName("Display")
             If DisplaySection Is Nothing = False Then HomeRibbonTab.Sections.Remove(DisplaySection)
 
-            Dim OpenViewSection As SkyCadRibbonTabSection = HomeRibbonTab.GetSectionByName("OpenView")
+            Dim OpenViewSection As VeltaNoRibbonTabSection = HomeRibbonTab.GetSectionByName("OpenView")
             If OpenViewSection Is Nothing = False Then HomeRibbonTab.Sections.Remove(OpenViewSection)
 
-            Dim UndoRedoSection As SkyCadRibbonTabSection = HomeRibbonTab.GetSectionByName("Undo/Redo")
+            Dim UndoRedoSection As VeltaNoRibbonTabSection = HomeRibbonTab.GetSectionByName("Undo/Redo")
             If UndoRedoSection Is Nothing = False Then HomeRibbonTab.Sections.Remove(UndoRedoSection)
 
             UIMenuAndRibbonTemplate.ActiveTab = HomeRibbonTab

@@ -3,14 +3,14 @@ Imports WW.Cad.Model
 ''' Tree entry for one layer of an imported drawing; its checkbox shows and toggles the layer's
 ''' Enabled flag.
 ''' </summary>
-Public Class SkyCadDrawingImportLayer
-    Inherits SkyCadObject
+Public Class VeltaNoDrawingImportLayer
+    Inherits VeltaNoObject
 
-    Public Sub New(BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
-    Public Sub New(ParentDrawingImport As SkyCadDrawingImport, Layer As Tables.DxfLayer)
+    Public Sub New(ParentDrawingImport As VeltaNoDrawingImport, Layer As Tables.DxfLayer)
 
         ' Both flags are True here, in the positions where the other constructors pass IsSystem
         ' and ReadOnly; no child-added event is raised.
@@ -43,7 +43,7 @@ Public Class SkyCadDrawingImportLayer
         End Get
     End Property
 
-    Overrides Function CheckBoxValue() As ElviNo.SkyCadObject.CheckBoxValues
+    Overrides Function CheckBoxValue() As ElviNo.VeltaNoObject.CheckBoxValues
 
         Select Case Layer.Enabled
             Case True
@@ -73,10 +73,10 @@ Public Class SkyCadDrawingImportLayer
     ''' from the given or new template. Missing entries are skipped, and Home becomes the active tab
     ''' when it exists.
     ''' </summary>
-    Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+    Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
 
         If UIMenuAndRibbonTemplate Is Nothing Then
-            UIMenuAndRibbonTemplate = New SkyCadMenuAndRibbonTemplate
+            UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
         End If
 
         'Remove the catalogue tools tab and some sections of the Home tab.
@@ -106,7 +106,7 @@ Public Class SkyCadDrawingImportLayer
 
     End Function
 
-    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As ISkyCadValueHolder = Nothing)
+    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As IVeltaNoValueHolder = Nothing)
         MyBase.RaiseEvent_ObjectValueChanged(ValueHolder)
         ' The refresh runs after the base event and only when a UI is active.
         If Session.ActiveUI IsNot Nothing Then

@@ -1,39 +1,39 @@
 Imports WW.Cad.Model.Entities
 Imports System.Drawing.Drawing2D
 Imports System.Drawing
-Imports ElviNo.SkyCadPropertyDefinition
+Imports ElviNo.VeltaNoPropertyDefinition
 
 ''' <summary>
 ''' Base for shapes drawn on a design canvas. It caches the line style, width and colour property
 ''' definitions, two pens and the unit-scale drawing path. The reset methods below clear these
 ''' caches, and each pen or path is disposed before it is dropped.
 ''' </summary>
-Public MustInherit Class SkyCadDrawingObject
-    Inherits SkyCadGraphicalObject
+Public MustInherit Class VeltaNoDrawingObject
+    Inherits VeltaNoGraphicalObject
 
 
     ''' <summary>
     ''' Blank construction skips the line initialisation and the child-added event.
     ''' </summary>
-    Public Sub New(BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
     ''' <summary>
     ''' Seeds the line colour, style and width from the session's last-used settings. The parent is
     ''' told of the new child only when FromDerivedClass is False.
     ''' </summary>
-    Public Sub New(Parent As SkyCadObject, Optional GraphicalClassName As String = "", Optional IsSystem As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional FromDerivedClass As Boolean = False)
+    Public Sub New(Parent As VeltaNoObject, Optional GraphicalClassName As String = "", Optional IsSystem As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional FromDerivedClass As Boolean = False)
         MyBase.New(Parent, GraphicalClassName, IsSystem, [ReadOnly], True, Nothing)
         InitialiseLineProperties()
         If Not FromDerivedClass Then Parent.RaiseEvent_ObjectChildAdded(Me)
     End Sub
 
 
-    Public Overrides Function HitTest(ByRef Context As SkyCadDictionary, AbsoluteMousePosition As Point, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, SelectedObjects As SkyCadSelectedUIItemList, Optional ConsiderScale As Boolean = True, Optional SurfaceTest As Boolean = False, Optional SourceScale As Single = 1, Optional ShowEmptyAttributeNames As Boolean = False, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing) As SkyCadGraphicalElement
+    Public Overrides Function HitTest(ByRef Context As VeltaNoDictionary, AbsoluteMousePosition As Point, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, SelectedObjects As VeltaNoSelectedUIItemList, Optional ConsiderScale As Boolean = True, Optional SurfaceTest As Boolean = False, Optional SourceScale As Single = 1, Optional ShowEmptyAttributeNames As Boolean = False, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing) As VeltaNoGraphicalElement
 
-        ' Context must not be empty, and its first entry must be a SkyCadGraphicalElement. The
+        ' Context must not be empty, and its first entry must be a VeltaNoGraphicalElement. The
         ' cast runs before any early return, so a bad context fails even for a hidden object.
-        Dim ParentGraphicalElement As SkyCadGraphicalElement = CType(Context.List(0), SkyCadGraphicalElement)
+        Dim ParentGraphicalElement As VeltaNoGraphicalElement = CType(Context.List(0), VeltaNoGraphicalElement)
         If Not Displayed Then Return Nothing
 
         If ConstructionPoints.Count = 0 Then
@@ -46,9 +46,9 @@ Public MustInherit Class SkyCadDrawingObject
         ' Construction points are tested only when this object is the sole selection. The first
         ' point hit wins, and Context is replaced by that point's context, so the caller gets back
         ' the longer chain.
-        If SelectedObjects.Count = 1 AndAlso SelectedObjects.ContainsSkyCadObject(Me) Then
-            For Each ConstructionPoint As SkyCadConstructionPoint In ConstructionPoints.List
-                Dim PointContext As New SkyCadDictionary(Context)
+        If SelectedObjects.Count = 1 AndAlso SelectedObjects.ContainsVeltaNoObject(Me) Then
+            For Each ConstructionPoint As VeltaNoConstructionPoint In ConstructionPoints.List
+                Dim PointContext As New VeltaNoDictionary(Context)
                 PointContext.Add(ConstructionPoint, "")
                 Dim HitTestElement = ConstructionPoint.HitTest(PointContext, AbsoluteMousePosition, GraphicalDisplayGraphics, ZoomRatio, SelectedObjects, ConsiderScale, False, SourceScale, ShowEmptyAttributeNames, SourcePosition, MarginOffSet)
                 If HitTestElement IsNot Nothing Then
@@ -57,7 +57,7 @@ Public MustInherit Class SkyCadDrawingObject
                 End If
             Next
         End If
-        Dim ReturnValue As SkyCadDrawingObject = Nothing
+        Dim ReturnValue As VeltaNoDrawingObject = Nothing
         ' Works on a clone, which is disposed at the end, so the cached DrawingPath is never
         ' disposed by hit-testing.
         Dim TestPath = CType(DrawingPath.Clone, GraphicsPath)
@@ -99,11 +99,11 @@ Public MustInherit Class SkyCadDrawingObject
 
     End Enum
 
-    Private _CashedLineStylePropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CashedLineStylePropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Private _CashedLineStyle As LineStyles
 
 
-    Private _CashedLineWidthPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CashedLineWidthPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Private _CashedLineWidth As Integer
     ''' <summary>
     ''' Read once and then cached until the definition is cleared. Unknown strings and any failure
@@ -211,7 +211,7 @@ Public MustInherit Class SkyCadDrawingObject
     ''' <summary>
     ''' Color used when drawing the drawing's segments.
     ''' </summary>
-    Private _DrawingLineColorPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _DrawingLineColorPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Private _CashedDrawingLineColor As Color = Nothing
 
 
@@ -227,7 +227,7 @@ Public MustInherit Class SkyCadDrawingObject
                     ' cache reset to show.
                     Dim ReturnValue As Color = Color.FromArgb(_DrawingLineColorPropertyDefinition.GetValue(Me, True))
                     If Not (Session.IsPrinting) AndAlso (Session.DarkMode) Then
-                        ReturnValue = SkyCadCommonControlTools.GetDarkModeColor(ReturnValue, False, False)
+                        ReturnValue = VeltaNoCommonControlTools.GetDarkModeColor(ReturnValue, False, False)
                     End If
                     _CashedDrawingLineColor = ReturnValue
                 Catch ex As Exception
@@ -260,7 +260,7 @@ Public MustInherit Class SkyCadDrawingObject
     ''' caller. Only its width is recomputed on each read, so the last caller's zoom and scale stay
     ''' on it.
     ''' </summary>
-    Public ReadOnly Property LinePen(Optional ZoomRatio As Single = 1, Optional Context As SkyCadDictionary = Nothing) As Pen
+    Public ReadOnly Property LinePen(Optional ZoomRatio As Single = 1, Optional Context As VeltaNoDictionary = Nothing) As Pen
         Get
             If _CashedPen Is Nothing Then
                 _CashedPen = New Pen(DrawingLineColor, LineWidth)
@@ -334,7 +334,7 @@ Public MustInherit Class SkyCadDrawingObject
             Return True
         End Get
     End Property
-    Public Overrides ReadOnly Property ObjectPath(RootGraphicalElement As SkyCadGraphicalElement) As System.Drawing.Drawing2D.GraphicsPath
+    Public Overrides ReadOnly Property ObjectPath(RootGraphicalElement As VeltaNoGraphicalElement) As System.Drawing.Drawing2D.GraphicsPath
         Get
             Return DrawingPath
         End Get
@@ -356,7 +356,7 @@ Public MustInherit Class SkyCadDrawingObject
         End Get
     End Property
 
-    Public Overrides Sub SetPositionedGraphicsPath(Purpose As SkyCadPhantomDrawingObjects.Purposes)
+    Public Overrides Sub SetPositionedGraphicsPath(Purpose As VeltaNoPhantomDrawingObjects.Purposes)
 
         Dim TestPath = CType(DrawingPath.Clone, GraphicsPath)
 
@@ -389,13 +389,13 @@ Public MustInherit Class SkyCadDrawingObject
     End Property
 
 
-    Public Overrides Sub Draw(Context As SkyCadDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, ShowGrid As Boolean, BackColor As Drawing.Color, Optional DrawingAreaOffSet As Point = Nothing, Optional ConsiderScale As Boolean = True, Optional ForThumbnail As Boolean = False, Optional ShowEmptyAttributeNames As Boolean = False, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
+    Public Overrides Sub Draw(Context As VeltaNoDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, ShowGrid As Boolean, BackColor As Drawing.Color, Optional DrawingAreaOffSet As Point = Nothing, Optional ConsiderScale As Boolean = True, Optional ForThumbnail As Boolean = False, Optional ShowEmptyAttributeNames As Boolean = False, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
 
 
-        Dim ParentGraphicalElement As SkyCadGraphicalElement = CType(Context.List(0), SkyCadGraphicalElement)
+        Dim ParentGraphicalElement As VeltaNoGraphicalElement = CType(Context.List(0), VeltaNoGraphicalElement)
         If Not Displayed Then Exit Sub
         ' Non-printable objects are skipped only while drawing for print.
-        If Not Printable AndAlso SkyCadGlobalStuff.DrawForPrint Then Exit Sub
+        If Not Printable AndAlso VeltaNoGlobalStuff.DrawForPrint Then Exit Sub
         If [InCreation] Then Exit Sub
         GraphicalDisplayGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
 
@@ -442,8 +442,8 @@ Public MustInherit Class SkyCadDrawingObject
     ''' Draws the base selection, then the line, then a dashed overlay for a two-tone look, then the
     ''' construction points.
     ''' </summary>
-    Public Overrides Sub DrawSelected(Context As SkyCadDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As Drawing.Color, ForActiveView As Boolean, Optional DrawingAreaOffSet As Point = Nothing, Optional DrawParentGrouping As Boolean = True, Optional DrawConstructionPoints As Boolean = True, Optional ConsiderScale As Boolean = True, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
-        Dim ContextGraphicalElement As SkyCadGraphicalElement = CType(Context.List(0), SkyCadGraphicalElement)
+    Public Overrides Sub DrawSelected(Context As VeltaNoDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As Drawing.Color, ForActiveView As Boolean, Optional DrawingAreaOffSet As Point = Nothing, Optional DrawParentGrouping As Boolean = True, Optional DrawConstructionPoints As Boolean = True, Optional ConsiderScale As Boolean = True, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
+        Dim ContextGraphicalElement As VeltaNoGraphicalElement = CType(Context.List(0), VeltaNoGraphicalElement)
         If ConstructionPoints.Count = 0 Then Exit Sub
         If ([InCreation]) And (Not ForActiveView) Then Exit Sub
         If Not Displayed Then Exit Sub
@@ -482,12 +482,12 @@ Public MustInherit Class SkyCadDrawingObject
 
         ' Construction points are drawn only when no point is being dragged and the context's
         ' first element is this object's parent.
-        If Not SkyCadConstructionPoint.DrawObjectFromMovedConstructionPoint Then
+        If Not VeltaNoConstructionPoint.DrawObjectFromMovedConstructionPoint Then
             If ParentGraphicalElement Is ContextGraphicalElement Then
 
-                For Each ConstructionPoint As SkyCadConstructionPoint In Me.ConstructionPoints.List
+                For Each ConstructionPoint As VeltaNoConstructionPoint In Me.ConstructionPoints.List
 
-                    Dim PointContext As New SkyCadDictionary(Context)
+                    Dim PointContext As New VeltaNoDictionary(Context)
                     PointContext.Add(ConstructionPoint, "")
                     Try
 
@@ -503,19 +503,19 @@ Public MustInherit Class SkyCadDrawingObject
 
     End Sub
 
-    Private Function IsParentGraphicalGroupingSelected(SelectedObjects As List(Of SkyCadInterfaces.ISkyCadUIItem)) As Boolean
+    Private Function IsParentGraphicalGroupingSelected(SelectedObjects As List(Of VeltaNoInterfaces.IVeltaNoUIItem)) As Boolean
         If ParentGraphicalGrouping Is Nothing Then Return False
         For Each Item In SelectedObjects
-            Dim EditorItem = TryCast(Item, SkyCadInterfaces.ISkyCadGraphicalEditorItem)
+            Dim EditorItem = TryCast(Item, VeltaNoInterfaces.IVeltaNoGraphicalEditorItem)
             If EditorItem Is Nothing Then Return False
-            If EditorItem.SourceSkyCadObject Is ParentGraphicalGrouping Then Return True
+            If EditorItem.SourceVeltaNoObject Is ParentGraphicalGrouping Then Return True
         Next
         Return False
 
     End Function
 
-    Public Overrides Sub DrawMouseOver(Context As SkyCadDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As System.Drawing.Color, Optional ConsiderScale As Boolean = True, Optional DrawingAreaOffSet As Point = Nothing, Optional BrushForHighlight As SolidBrush = Nothing, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
-        Dim ParentGraphicalElement As SkyCadGraphicalElement = CType(Context.List(0), SkyCadGraphicalElement)
+    Public Overrides Sub DrawMouseOver(Context As VeltaNoDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As System.Drawing.Color, Optional ConsiderScale As Boolean = True, Optional DrawingAreaOffSet As Point = Nothing, Optional BrushForHighlight As SolidBrush = Nothing, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
+        Dim ParentGraphicalElement As VeltaNoGraphicalElement = CType(Context.List(0), VeltaNoGraphicalElement)
 
 
         GraphicalDisplayGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
@@ -549,7 +549,7 @@ Public MustInherit Class SkyCadDrawingObject
 
     End Sub
 
-    Public Overrides Sub DrawHighlighted(Context As SkyCadDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As System.Drawing.Color, Optional ConsiderScale As Boolean = True, Optional DrawingAreaOffSet As Point = Nothing, Optional BrushForHighlight As SolidBrush = Nothing, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
+    Public Overrides Sub DrawHighlighted(Context As VeltaNoDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As System.Drawing.Color, Optional ConsiderScale As Boolean = True, Optional DrawingAreaOffSet As Point = Nothing, Optional BrushForHighlight As SolidBrush = Nothing, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
         If Not Displayed Then Exit Sub
         ' Highlighting reuses the mouse-over drawing, and only when ShouldDrawHightlighted is
         ' true.
@@ -581,7 +581,7 @@ Public MustInherit Class SkyCadDrawingObject
         Return True
     End Function
 
-    Public Overrides Sub UpdateCashedProperty(ReferencePropertyDefinition As SkyCadPropertyDefinition)
+    Public Overrides Sub UpdateCashedProperty(ReferencePropertyDefinition As VeltaNoPropertyDefinition)
         MyBase.UpdateCashedProperty(ReferencePropertyDefinition)
         ' Matching is by reference against the cached definitions, and only the first match is
         ' handled.
@@ -636,7 +636,7 @@ Public MustInherit Class SkyCadDrawingObject
     End Sub
 
 
-    Public Overrides Function GetPointSnappedToGrid(SourcePosition As Point, SnapStatus As GridSnapStatuses, GraphicalContext As SkyCadDictionary, MouseOffSetWithMovedObjectPosition As Drawing.Point, Optional SkipExtendedAxisSnap As Boolean = False, Optional ByRef WasSnappedToExtendedAxis As Boolean = False) As Point
+    Public Overrides Function GetPointSnappedToGrid(SourcePosition As Point, SnapStatus As GridSnapStatuses, GraphicalContext As VeltaNoDictionary, MouseOffSetWithMovedObjectPosition As Drawing.Point, Optional SkipExtendedAxisSnap As Boolean = False, Optional ByRef WasSnappedToExtendedAxis As Boolean = False) As Point
         If ParentGraphicalElement Is Nothing Then Return SourcePosition
         Dim NewSourcePosition = ParentGraphicalElement.GetPointSnappedToGrid(SourcePosition, SnapStatus, GraphicalContext, MouseOffSetWithMovedObjectPosition, SkipExtendedAxisSnap, WasSnappedToExtendedAxis)
         Return MyBase.GetPointSnappedToGrid(NewSourcePosition, SnapStatus, GraphicalContext, MouseOffSetWithMovedObjectPosition, SkipExtendedAxisSnap, WasSnappedToExtendedAxis)
@@ -675,9 +675,9 @@ Public MustInherit Class SkyCadDrawingObject
     ''' Sources that are not drawing objects are ignored. If one copy fails, the copies already made
     ''' stay applied and the later ones are skipped.
     ''' </summary>
-    Public Overrides Sub FormatPainterPaste(SourceGraphicalObject As SkyCadGraphicalObject)
+    Public Overrides Sub FormatPainterPaste(SourceGraphicalObject As VeltaNoGraphicalObject)
         Try
-            Dim NewSourceGraphicalObject = TryCast(SourceGraphicalObject, SkyCadDrawingObject)
+            Dim NewSourceGraphicalObject = TryCast(SourceGraphicalObject, VeltaNoDrawingObject)
             If NewSourceGraphicalObject Is Nothing Then Exit Sub
             LineStyle = NewSourceGraphicalObject.LineStyle
             LineWidth = NewSourceGraphicalObject.LineWidth
@@ -692,7 +692,7 @@ Public MustInherit Class SkyCadDrawingObject
     ''' <summary>
     ''' Construction points can be deleted only while the shape is being created.
     ''' </summary>
-    Public Overrides Function CanDeleteConstructionPoint(ChildConstructionPoint As SkyCadConstructionPoint) As Boolean
+    Public Overrides Function CanDeleteConstructionPoint(ChildConstructionPoint As VeltaNoConstructionPoint) As Boolean
         If InCreation Then Return True
         Return False
     End Function
@@ -705,12 +705,12 @@ Public MustInherit Class SkyCadDrawingObject
     ''' Runs on every value change. It records the last-used line colour, width and style in the
     ''' session settings, and always ends by resetting this object's caches.
     ''' </summary>
-    Private Sub SkyCadDrawingObject_ObjectValueChanged(SourceObject As SkyCadObject, ValueHolder As SkyCadInterfaces.ISkyCadValueHolder) Handles MyBase.ObjectValueChanged
+    Private Sub VeltaNoDrawingObject_ObjectValueChanged(SourceObject As VeltaNoObject, ValueHolder As VeltaNoInterfaces.IVeltaNoValueHolder) Handles MyBase.ObjectValueChanged
         If LineWidth < 1 Then
             Session.ShowMessage("Line segment width can not be less than 1.", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Exclamation)
             Session.Undo(True)
         End If
-        Dim ChangedProperty = TryCast(ValueHolder, SkyCadProperty)
+        Dim ChangedProperty = TryCast(ValueHolder, VeltaNoProperty)
         If ChangedProperty IsNot Nothing Then
             Select Case ChangedProperty.Name
                 ' The line width depends on Scale, so the parent's caches are reset as well.

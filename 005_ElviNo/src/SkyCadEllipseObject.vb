@@ -2,15 +2,15 @@
 ''' Ellipse defined by Position and one construction point at the opposite corner of its bounding
 ''' box. It is always closed.
 ''' </summary>
-Public Class SkyCadEllipseObject
-    Inherits SkyCadClosedDrawingObject
+Public Class VeltaNoEllipseObject
+    Inherits VeltaNoClosedDrawingObject
 
 #Region "Constructors"
-    Public Sub New(BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
-    Public Sub New(Parent As SkyCadObject,
+    Public Sub New(Parent As VeltaNoObject,
                    Position As Point,
                    Point1 As Point,
                    Optional SegmentColor As Color = Nothing,
@@ -23,7 +23,7 @@ Public Class SkyCadEllipseObject
 
         SetPosition(Position, False)
 
-        Dim StartConstructionPoint = New SkyCadConstructionPoint(Me, "Construction Point", Point1.X, Point1.Y, False, False, False)
+        Dim StartConstructionPoint = New VeltaNoConstructionPoint(Me, "Construction Point", Point1.X, Point1.Y, False, False, False)
 
         ' The default Nothing gives an empty colour, which keeps the inherited line colour.
         If Not SegmentColor.IsEmpty Then
@@ -39,7 +39,7 @@ Public Class SkyCadEllipseObject
     ''' <summary>
     ''' Starts an ellipse with no construction point and marks it as in creation.
     ''' </summary>
-    Public Sub New(Parent As SkyCadObject)
+    Public Sub New(Parent As VeltaNoObject)
         MyBase.New(Parent, "Ellipse", False, False, True)
         _InCreation = True
     End Sub
@@ -47,12 +47,12 @@ Public Class SkyCadEllipseObject
 #End Region
 
 #Region "Properties"
-    Public ReadOnly Property Point1 As SkyCadConstructionPoint
+    Public ReadOnly Property Point1 As VeltaNoConstructionPoint
         Get
             ' Cached until ResetCashedValues or a child change clears it. Stays Nothing while
             ' fewer than two construction points exist.
             If _CashedPoint1 Is Nothing Then
-                If ConstructionPoints.Count > 1 Then _CashedPoint1 = CType(ConstructionPoints.List(1), SkyCadConstructionPoint)
+                If ConstructionPoints.Count > 1 Then _CashedPoint1 = CType(ConstructionPoints.List(1), VeltaNoConstructionPoint)
             End If
 
             Return _CashedPoint1
@@ -89,18 +89,18 @@ Public Class SkyCadEllipseObject
         Return True
     End Function
 
-    Public Overrides Sub AddObjectToChildrenCashes(AddedObject As SkyCadObject)
+    Public Overrides Sub AddObjectToChildrenCashes(AddedObject As VeltaNoObject)
         MyBase.AddObjectToChildrenCashes(AddedObject)
 
-        Dim AddedPoint = TryCast(AddedObject, SkyCadConstructionPoint)
+        Dim AddedPoint = TryCast(AddedObject, VeltaNoConstructionPoint)
 
         If AddedPoint Is Nothing Then _CashedPoint1 = Nothing
     End Sub
 
-    Public Overrides Sub RemoveObjectFromChildrenCashes(RemovedObject As SkyCadObject)
+    Public Overrides Sub RemoveObjectFromChildrenCashes(RemovedObject As VeltaNoObject)
         MyBase.RemoveObjectFromChildrenCashes(RemovedObject)
 
-        Dim RemovedPoint = TryCast(RemovedObject, SkyCadConstructionPoint)
+        Dim RemovedPoint = TryCast(RemovedObject, VeltaNoConstructionPoint)
 
         If RemovedPoint Is Nothing Then _CashedPoint1 = Nothing
     End Sub
@@ -154,10 +154,10 @@ Public Class SkyCadEllipseObject
     ''' With a negative SelectionArea width, one corner of the displayed area inside is enough for
     ''' Partial. Otherwise all four corners must be inside for Complete.
     ''' </summary>
-    Public Overrides Function SelectionAreaHitTest(GraphicalContext As SkyCadDictionary, SelectionArea As Rectangle, ShowEmptyAttributeNames As Boolean, Optional ByRef AlreadySelectedGraphicalContexts As SkyCadDictionaryList = Nothing) As SkyCadGraphicalObject.SelectionAreaResults
-        Dim MyContextElement = CType(GraphicalContext.List(0), SkyCadGraphicalElement)
+    Public Overrides Function SelectionAreaHitTest(GraphicalContext As VeltaNoDictionary, SelectionArea As Rectangle, ShowEmptyAttributeNames As Boolean, Optional ByRef AlreadySelectedGraphicalContexts As VeltaNoDictionaryList = Nothing) As VeltaNoGraphicalObject.SelectionAreaResults
+        Dim MyContextElement = CType(GraphicalContext.List(0), VeltaNoGraphicalElement)
 
-        If AlreadySelectedGraphicalContexts Is Nothing Then AlreadySelectedGraphicalContexts = New SkyCadDictionaryList
+        If AlreadySelectedGraphicalContexts Is Nothing Then AlreadySelectedGraphicalContexts = New VeltaNoDictionaryList
 
         Dim nSelectedPoint As Integer
 
@@ -168,7 +168,7 @@ Public Class SkyCadEllipseObject
                 If SelectionArea.Width < 0 Then
                     AlreadySelectedGraphicalContexts.Add(GraphicalContext)
 
-                    Return SkyCadGraphicalObject.SelectionAreaResults.Partial
+                    Return VeltaNoGraphicalObject.SelectionAreaResults.Partial
                 End If
             End If
         Next
@@ -176,14 +176,14 @@ Public Class SkyCadEllipseObject
         If nSelectedPoint = 4 Then
             AlreadySelectedGraphicalContexts.Add(GraphicalContext)
 
-            Return SkyCadGraphicalObject.SelectionAreaResults.Complete
+            Return VeltaNoGraphicalObject.SelectionAreaResults.Complete
         End If
 
-        Return SkyCadGraphicalObject.SelectionAreaResults.None
+        Return VeltaNoGraphicalObject.SelectionAreaResults.None
     End Function
 
-    Public Overrides Function GetExportedObjects(GraphicalContext As SkyCadDictionary, Optional AlreadyExportedObjects As List(Of SkyCadExportedObject) = Nothing) As List(Of SkyCadExportedObject)
-        If AlreadyExportedObjects Is Nothing Then AlreadyExportedObjects = New List(Of SkyCadExportedObject)
+    Public Overrides Function GetExportedObjects(GraphicalContext As VeltaNoDictionary, Optional AlreadyExportedObjects As List(Of VeltaNoExportedObject) = Nothing) As List(Of VeltaNoExportedObject)
+        If AlreadyExportedObjects Is Nothing Then AlreadyExportedObjects = New List(Of VeltaNoExportedObject)
 
         If Not Printable Then Return AlreadyExportedObjects
 
@@ -233,7 +233,7 @@ Public Class SkyCadEllipseObject
 
         myPoints.Add(MyCenterPoint)
 
-        AlreadyExportedObjects.Add(New SkyCadExportedEllipsisObject(myPoints, MyWidthFrom0, MyHeightFrom0, ContextAngle, Me(1, Nothing).Color, Me(1, Nothing).Width, LineStyle, Fill, FillColor))
+        AlreadyExportedObjects.Add(New VeltaNoExportedEllipsisObject(myPoints, MyWidthFrom0, MyHeightFrom0, ContextAngle, Me(1, Nothing).Color, Me(1, Nothing).Width, LineStyle, Fill, FillColor))
 
         Return AlreadyExportedObjects
     End Function
@@ -242,7 +242,7 @@ Public Class SkyCadEllipseObject
 #End Region
 
 #Region "Variables"
-    Private _CashedPoint1 As SkyCadConstructionPoint
+    Private _CashedPoint1 As VeltaNoConstructionPoint
 #End Region
 
 End Class

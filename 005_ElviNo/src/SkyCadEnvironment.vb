@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Windows.Forms
 
 <Serializable()> _
-Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
+Partial Public Class VeltaNoEnvironment : Inherits VeltaNoObject
 
     ''' <summary>
     ''' The value is cached only once a setting is found. If the setting is missing, the field stays
@@ -34,7 +34,7 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
         End Get
     End Property
 
-    Private _CachedBackColorSetting As SkyCadSetting
+    Private _CachedBackColorSetting As VeltaNoSetting
     Private _CashedBackColor As Color
 
 
@@ -42,12 +42,12 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
     ''' Built once from the current children at first access. Query folders added later are not
     ''' seen, and the reset override below does not clear it.
     ''' </summary>
-    Private ReadOnly Property ChildrenQueryFolders As SkyCadDictionary
+    Private ReadOnly Property ChildrenQueryFolders As VeltaNoDictionary
         Get
             If _ChildrenQueryFolders Is Nothing Then
-                _ChildrenQueryFolders = New SkyCadDictionary
-                For Each child As SkyCadObject In Children.List
-                    Dim childQF = TryCast(child, SkyCadSystemQueryFolder)
+                _ChildrenQueryFolders = New VeltaNoDictionary
+                For Each child As VeltaNoObject In Children.List
+                    Dim childQF = TryCast(child, VeltaNoSystemQueryFolder)
                     If childQF Is Nothing = False Then _ChildrenQueryFolders.Add(childQF, childQF.ClassName)
                 Next
             End If
@@ -55,14 +55,14 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
         End Get
 
     End Property
-    Private ReadOnly Property CashedNativeQueries() As Dictionary(Of String, Dictionary(Of String, SkyCadExplorerQuery))
+    Private ReadOnly Property CashedNativeQueries() As Dictionary(Of String, Dictionary(Of String, VeltaNoExplorerQuery))
         Get
             Return _CashedNativeQueries
         End Get
     End Property
 
 
-    ReadOnly Property RootWorkFieldClass As SkyCadClass
+    ReadOnly Property RootWorkFieldClass As VeltaNoClass
         Get
             ' When no such class exists, the cache stays Nothing and the lookup repeats on every
             ' call.
@@ -115,60 +115,60 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
     ''' </summary>
     Public Property CompanyName As String
         Get
-            Dim Setting As SkyCadSetting = Me.GetSettingByName("Company name")
+            Dim Setting As VeltaNoSetting = Me.GetSettingByName("Company name")
             Return Setting(True)
         End Get
         Set(value As String)
-            Dim Setting As SkyCadSetting = Me.GetSettingByName("Company name")
+            Dim Setting As VeltaNoSetting = Me.GetSettingByName("Company name")
             Setting(True) = value
         End Set
     End Property
 
     Public Property StreetAddress As String
         Get
-            Dim Setting As SkyCadSetting = Me.GetSettingByName("Street address")
+            Dim Setting As VeltaNoSetting = Me.GetSettingByName("Street address")
             Return Setting(True)
         End Get
         Set(value As String)
-            Dim Setting As SkyCadSetting = Me.GetSettingByName("Street address")
+            Dim Setting As VeltaNoSetting = Me.GetSettingByName("Street address")
             Setting(True) = value
         End Set
     End Property
 
     Public Property PhoneNumber As String
         Get
-            Dim Setting As SkyCadSetting = Me.GetSettingByName("Phone number")
+            Dim Setting As VeltaNoSetting = Me.GetSettingByName("Phone number")
             Return Setting(True)
         End Get
         Set(value As String)
-            Dim Setting As SkyCadSetting = Me.GetSettingByName("Phone number")
+            Dim Setting As VeltaNoSetting = Me.GetSettingByName("Phone number")
             Setting(True) = value
         End Set
     End Property
 
     Public Property EmailAddress As String
         Get
-            Dim Setting As SkyCadSetting = Me.GetSettingByName("Email address")
+            Dim Setting As VeltaNoSetting = Me.GetSettingByName("Email address")
             Return Setting(True)
         End Get
         Set(value As String)
-            Dim Setting As SkyCadSetting = Me.GetSettingByName("Email address")
+            Dim Setting As VeltaNoSetting = Me.GetSettingByName("Email address")
             Setting(True) = value
         End Set
     End Property
 
     Public Property City As String
         Get
-            Dim Setting As SkyCadSetting = Me.GetSettingByName("City")
+            Dim Setting As VeltaNoSetting = Me.GetSettingByName("City")
             Return Setting(True)
         End Get
         Set(value As String)
-            Dim Setting As SkyCadSetting = Me.GetSettingByName("City")
+            Dim Setting As VeltaNoSetting = Me.GetSettingByName("City")
             Setting(True) = value
         End Set
     End Property
-    Private _CashedCableClass As SkyCadClass
-    ReadOnly Property CableClass As SkyCadClass
+    Private _CashedCableClass As VeltaNoClass
+    ReadOnly Property CableClass As VeltaNoClass
         Get
             If _CashedCableClass Is Nothing Then _CashedCableClass = Me.GetClassByName("Cable")
             Return _CashedCableClass
@@ -181,22 +181,22 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
     ''' </summary>
     Public Property DefaultLibraryName() As String
         Get
-            Dim Setting As SkyCadSetting = Me.GetSettingByName("Default library name")
+            Dim Setting As VeltaNoSetting = Me.GetSettingByName("Default library name")
             ' The setter stores the value as given, so a name written as "Lib1" reads back as
             ' "LIB1".
             Return Setting(True).ToUpper    'The default must always be in upper case.  If someone changes the name of the library, he should fix the setting by converting the library name to upper case
         End Get
         Set(ByVal value As String)
-            Dim Setting As SkyCadSetting = Me.GetSettingByName("Default library name")
+            Dim Setting As VeltaNoSetting = Me.GetSettingByName("Default library name")
             Setting(True) = value
         End Set
     End Property
 
-    Public Overrides Property CurrentLibrary() As SkyCadLibrary
+    Public Overrides Property CurrentLibrary() As VeltaNoLibrary
         Get
             Return Me.Environment(True).GetDefaultLibrary()
         End Get
-        Set(ByVal value As SkyCadLibrary)
+        Set(ByVal value As VeltaNoLibrary)
             ' Nothing is ignored and the previous default is kept. Only the library name is
             ' stored.
             If value Is Nothing = False Then DefaultLibraryName = value.Name
@@ -210,7 +210,7 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
     ReadOnly Property NumberingOrientationInSheets As NumberingOrientationsPerPage
         Get
             If _NumberingOrientationInSheetsCashed = False Then
-                Dim Setting As SkyCadSetting = Me.GetSettingByName("Numbering orientation in sheets")
+                Dim Setting As VeltaNoSetting = Me.GetSettingByName("Numbering orientation in sheets")
                 If Setting Is Nothing Then
                     _CashedNumberingOrientationInSheets = NumberingOrientationsPerPage.TopDownThenLeftToRight
                 Else
@@ -228,12 +228,12 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
         End Get
     End Property
 
-    Private _TimeMachine As SkyCadTimeMachine
-    ReadOnly Property TimeMachine As SkyCadTimeMachine
+    Private _TimeMachine As VeltaNoTimeMachine
+    ReadOnly Property TimeMachine As VeltaNoTimeMachine
         Get
             ' Created on first access with this environment as its owner. It is kept for the
             ' lifetime of the object.
-            If _TimeMachine Is Nothing Then _TimeMachine = New SkyCadTimeMachine(Me)
+            If _TimeMachine Is Nothing Then _TimeMachine = New VeltaNoTimeMachine(Me)
             Return _TimeMachine
         End Get
     End Property
@@ -253,7 +253,7 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
         Get
             If _IDCorrepdondencies Is Nothing Then
                 _IDCorrepdondencies = New Dictionary(Of String, String)
-                Dim CorrespondencySetting As SkyCadSetting = Me.GetSettingByName("IDCorrepdondencies")
+                Dim CorrespondencySetting As VeltaNoSetting = Me.GetSettingByName("IDCorrepdondencies")
                 If CorrespondencySetting Is Nothing = False Then
                     Dim CorrespondencyArray() As String = CorrespondencySetting(True).Split(";")
                     For Each Correspondency As String In CorrespondencyArray
@@ -272,7 +272,7 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
             Return _IDCorrepdondencies
         End Get
     End Property
-    Private _TextSizeAdjustmentSetting As SkyCadSetting
+    Private _TextSizeAdjustmentSetting As VeltaNoSetting
     Private _CashedTextSizeAdjustment As Double
     ''' <summary>
     ''' Defaults to 1 when the setting is missing or not numeric. CDbl and ToString both use the
@@ -305,21 +305,21 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
         End Set
     End Property
 
-    Private _InitialRevisionClass As SkyCadClass
-    Property InitialRevisionClass As SkyCadClass
+    Private _InitialRevisionClass As VeltaNoClass
+    Property InitialRevisionClass As VeltaNoClass
         Get
             ' The setting holds a hierarchical path. If it is missing or does not resolve to a
-            ' SkyCadClass, the class named "Revision" is used.
+            ' VeltaNoClass, the class named "Revision" is used.
             If _InitialRevisionClass Is Nothing Then
-                Dim Setting As SkyCadSetting = Me.GetSettingByName("Initial revision class")
-                If Setting IsNot Nothing Then _InitialRevisionClass = TryCast(Session.GetObjectByHierarchicalPath(Setting(True)), SkyCadClass)
+                Dim Setting As VeltaNoSetting = Me.GetSettingByName("Initial revision class")
+                If Setting IsNot Nothing Then _InitialRevisionClass = TryCast(Session.GetObjectByHierarchicalPath(Setting(True)), VeltaNoClass)
 
                 If _InitialRevisionClass Is Nothing Then _InitialRevisionClass = Me.GetClassByName("Revision")
             End If
             Return _InitialRevisionClass
         End Get
-        Set(value As SkyCadClass)
-            Dim Setting As SkyCadSetting = Me.GetSettingByName("Initial revision class")
+        Set(value As VeltaNoClass)
+            Dim Setting As VeltaNoSetting = Me.GetSettingByName("Initial revision class")
             ' Nothing is stored as an empty path.
             If value IsNot Nothing Then Setting(True) = value.HierarchicalPathByString Else Setting(True) = ""
         End Set
@@ -330,7 +330,7 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
         ShowLoop    'Show a loop when wires cross
         ShowBreak   'show a break when wires cross
     End Enum
-    Private _CachedWireCrossingLoopSetting As SkyCadSetting
+    Private _CachedWireCrossingLoopSetting As VeltaNoSetting
     Private _CachedWireCrossingLoops As WireCrossingDisplayTypes
     ''' <summary>
     ''' Any value other than the break or loop constants gives Standard.
@@ -357,8 +357,8 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
     ''' at run time, so "EnvironmentPath".ToUpper matches "ENVIRONMENTPATH". Names not handled here
     ''' fall through to the base class.
     ''' </summary>
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
-        Dim Result As List(Of SkyCadObject) = New List(Of SkyCadObject)
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
+        Dim Result As List(Of VeltaNoObject) = New List(Of VeltaNoObject)
         'I HAVE TO REIMPLEMENT NAME BECAUSE THE DEFAULT IS CHANGE NAME DIALOG, WHICH WOULD BE HORRIBLE IF IT WERE THE ROOT OBJECT
         'Same for PARENT which should not query model explorer
         Select Case BaseQuery
@@ -396,57 +396,57 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
 
     End Function
 
-    Private Function GetTimeMachine() As List(Of SkyCadObject)
-        Dim result As New List(Of SkyCadObject)
+    Private Function GetTimeMachine() As List(Of VeltaNoObject)
+        Dim result As New List(Of VeltaNoObject)
         If TimeMachine Is Nothing = False Then result.Add(TimeMachine)
         Return result
     End Function
-    Private Function GetSheetSizes() As List(Of SkyCadObject)
-        Dim Result As New List(Of SkyCadObject)
+    Private Function GetSheetSizes() As List(Of VeltaNoObject)
+        Dim Result As New List(Of VeltaNoObject)
         Dim SheetClass = Me.GetClassByName("Sheet")
         If SheetClass Is Nothing Then Return Result
-        For Each childSheetSize As SkyCadObject In SheetClass.Children.List
-            Dim CHildSheetSizeClass = TryCast(childSheetSize, SkyCadClass)
+        For Each childSheetSize As VeltaNoObject In SheetClass.Children.List
+            Dim CHildSheetSizeClass = TryCast(childSheetSize, VeltaNoClass)
             If CHildSheetSizeClass Is Nothing = False Then Result.Add(CHildSheetSizeClass)
         Next
         Return Result
     End Function
-    Private Function GetIOTypes(ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
-        Dim PLCIOClass As SkyCadClass = Me.GetClassByName("PLC IO")
+    Private Function GetIOTypes(ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
+        Dim PLCIOClass As VeltaNoClass = Me.GetClassByName("PLC IO")
         If PLCIOClass Is Nothing Then Return QueryResult
-        ' Every subclass must be a SkyCadClass, or the typed For Each throws InvalidCastException.
+        ' Every subclass must be a VeltaNoClass, or the typed For Each throws InvalidCastException.
         ' Unlike port groups, IO types always include the next level of classes.
-        For Each child As SkyCadClass In PLCIOClass.SubClasses(True).List
+        For Each child As VeltaNoClass In PLCIOClass.SubClasses(True).List
             QueryResult.ResultList.Add(child)
             ' A newline is added only when text already exists, so the result has no leading blank
             ' line. Subclasses and their classes appear as one flat list.
             If QueryResult.Result <> "" Then QueryResult.Result &= vbNewLine
             QueryResult.Result &= child.Name
             Dim SubClasses = child.GetClassList
-            For Each subsubclass As SkyCadClass In SubClasses
+            For Each subsubclass As VeltaNoClass In SubClasses
                 If QueryResult.Result <> "" Then QueryResult.Result &= vbNewLine
                 QueryResult.Result &= subsubclass.Name
             Next
         Next
         Return QueryResult
     End Function
-    Private Function GetClass(ClassName As String) As List(Of SkyCadObject)
-        Dim Result As List(Of SkyCadObject) = New List(Of SkyCadObject)
-        Dim SubClass As SkyCadClass = Me.GetClassByName(ClassName)
+    Private Function GetClass(ClassName As String) As List(Of VeltaNoObject)
+        Dim Result As List(Of VeltaNoObject) = New List(Of VeltaNoObject)
+        Dim SubClass As VeltaNoClass = Me.GetClassByName(ClassName)
         If SubClass Is Nothing = False Then Result.Add(SubClass)
         Return Result
     End Function
-    Private Function GetConnectionPortGroupTypes(ByVal QueryResult As SkyCadQueryResult, Optional ByVal Recurse As Boolean = False) As SkyCadQueryResult
-        Dim ConnectionPortGroupClass As SkyCadClass = Me.GetClassByName("Connection point group")
+    Private Function GetConnectionPortGroupTypes(ByVal QueryResult As VeltaNoQueryResult, Optional ByVal Recurse As Boolean = False) As VeltaNoQueryResult
+        Dim ConnectionPortGroupClass As VeltaNoClass = Me.GetClassByName("Connection point group")
         If ConnectionPortGroupClass Is Nothing Then Return QueryResult
-        For Each child As SkyCadClass In ConnectionPortGroupClass.SubClasses(True).List
+        For Each child As VeltaNoClass In ConnectionPortGroupClass.SubClasses(True).List
             QueryResult.ResultList.Add(child)
             If QueryResult.Result <> "" Then QueryResult.Result &= vbNewLine
             QueryResult.Result &= child.Name
             ' Without Recurse, only the direct subclasses are listed.
             If Recurse = True Then
                 Dim SubClasses = child.GetClassList
-                For Each subsubclass As SkyCadClass In SubClasses
+                For Each subsubclass As VeltaNoClass In SubClasses
                     If QueryResult.Result <> "" Then QueryResult.Result &= vbNewLine
                     QueryResult.Result &= subsubclass.Name
                 Next
@@ -455,19 +455,19 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
         Return QueryResult
 
     End Function
-    Private Function GetClassCatalogues() As List(Of SkyCadObject)
-        Dim Result As List(Of SkyCadObject) = New List(Of SkyCadObject)
-        Dim ClassList As List(Of SkyCadObject) = GetClassList()
-        For Each child As SkyCadClass In ClassList
+    Private Function GetClassCatalogues() As List(Of VeltaNoObject)
+        Dim Result As List(Of VeltaNoObject) = New List(Of VeltaNoObject)
+        Dim ClassList As List(Of VeltaNoObject) = GetClassList()
+        For Each child As VeltaNoClass In ClassList
             If child.AllowSelectFromCatalogue = True Then Result.Add(child.Catalogue)
         Next
 
         Return Result
     End Function
 
-    Private Sub GetListOfClassNames(ByVal QueryResult As SkyCadQueryResult)
-        For Each child As SkyCadObject In QueryResult.ResultList
-            Dim cl As SkyCadClass = TryCast(child, SkyCadClass)
+    Private Sub GetListOfClassNames(ByVal QueryResult As VeltaNoQueryResult)
+        For Each child As VeltaNoObject In QueryResult.ResultList
+            Dim cl As VeltaNoClass = TryCast(child, VeltaNoClass)
             If cl Is Nothing = False Then
                 ' Whitespace-only text is replaced rather than appended to.
                 If QueryResult.Result.Trim = "" Then
@@ -480,9 +480,9 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
     ''' <summary>
     ''' Returns a list of all classes in the class list (regardless of ancestor)
     ''' </summary>
-    Public Function GetClassList() As List(Of SkyCadObject)
-        Dim Result As List(Of SkyCadObject) = New List(Of SkyCadObject)
-        For Each SCCL As KeyValuePair(Of String, SkyCadClass) In ClassList
+    Public Function GetClassList() As List(Of VeltaNoObject)
+        Dim Result As List(Of VeltaNoObject) = New List(Of VeltaNoObject)
+        For Each SCCL As KeyValuePair(Of String, VeltaNoClass) In ClassList
             Result.Add(SCCL.Value)
         Next
         Return Result
@@ -490,13 +490,13 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
     ''' <summary>
     ''' This includes all work field classes, such as doors and windows
     ''' </summary>
-    Public Function GetWorkFieldClassList() As List(Of SkyCadObject)
-        Dim Result As List(Of SkyCadObject) = New List(Of SkyCadObject)
+    Public Function GetWorkFieldClassList() As List(Of VeltaNoObject)
+        Dim Result As List(Of VeltaNoObject) = New List(Of VeltaNoObject)
         ' Returns an empty list when the root work field class is missing, even though the loop
         ' itself tests by name.
         If RootWorkFieldClass Is Nothing = True Then Return Result
-        For Each SCCL As KeyValuePair(Of String, SkyCadClass) In ClassList
-            Dim SKCLS As SkyCadClass = SCCL.Value
+        For Each SCCL As KeyValuePair(Of String, VeltaNoClass) In ClassList
+            Dim SKCLS As VeltaNoClass = SCCL.Value
             If SKCLS.IsSubClassOf("Work field Classes") = True Then
                 Result.Add(SKCLS)
             End If
@@ -506,8 +506,8 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
     ''' <summary>
     ''' Returns all classes that are potential cataloguepart classes (with their someProperties)
     ''' </summary>
-    Public Function GetCataloguePartClassList() As List(Of SkyCadObject)
-        Dim Result As New List(Of SkyCadObject)
+    Public Function GetCataloguePartClassList() As List(Of VeltaNoObject)
+        Dim Result As New List(Of VeltaNoObject)
         For Each child In ClassList.Values
             ' A class qualifies only if it has both a catalogue ID property and a quantity
             ' property definition.
@@ -518,12 +518,12 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
         Next
         Return Result
     End Function
-    Public Function GetClasses() As List(Of SkyCadObject)
-        Dim Result As List(Of SkyCadObject) = New List(Of SkyCadObject)
-        For Each Child As SkyCadObject In Me.Children.List
+    Public Function GetClasses() As List(Of VeltaNoObject)
+        Dim Result As List(Of VeltaNoObject) = New List(Of VeltaNoObject)
+        For Each Child As VeltaNoObject In Me.Children.List
             ' Only direct children are returned, unlike GetClassList, which covers the whole class
             ' list.
-            If SkyCadTypeTest(Child, GetType(SkyCadClass)) = True Then Result.Add(Child)
+            If VeltaNoTypeTest(Child, GetType(VeltaNoClass)) = True Then Result.Add(Child)
         Next
         Return Result
     End Function
@@ -545,7 +545,7 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
             ' UI icons are included only if a UI is active at the first call, and they stay cached
             ' until a reset.
             If Session.ActiveUI Is Nothing = False Then
-                For Each keyvalpair In Session.ActiveUI.SkyCadResourcesIcons
+                For Each keyvalpair In Session.ActiveUI.VeltaNoResourcesIcons
                     If AllIcons.ContainsKey(keyvalpair.Key) = False Then AllIcons.Add(keyvalpair.Key, keyvalpair.Key)
                 Next
             End If
@@ -557,26 +557,26 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
 
         Return _IconList
     End Function
-    Private Function GetNumberingFormats() As List(Of SkyCadObject)
-        Dim Result As List(Of SkyCadObject) = New List(Of SkyCadObject)
+    Private Function GetNumberingFormats() As List(Of VeltaNoObject)
+        Dim Result As List(Of VeltaNoObject) = New List(Of VeltaNoObject)
         For Each keyvalpair In NumberingFormats
             Result.Add(keyvalpair.Value)
         Next
         Return Result
     End Function
 
-    Private Function GetListOfValues(ByVal QueryParameters As SkyCadQueryParameters) As List(Of SkyCadObject)
+    Private Function GetListOfValues(ByVal QueryParameters As VeltaNoQueryParameters) As List(Of VeltaNoObject)
         ' An empty name returns every list. Otherwise, names are compared trimmed and upper-cased.
-        Dim LOVNAME As String = SkyCadObject.RetrieveParsedQuotedValue(QueryParameters.Name)
-        Dim Result As List(Of SkyCadObject) = New List(Of SkyCadObject)
+        Dim LOVNAME As String = VeltaNoObject.RetrieveParsedQuotedValue(QueryParameters.Name)
+        Dim Result As List(Of VeltaNoObject) = New List(Of VeltaNoObject)
         For Each keyvalpair In ListOfValues
-            Dim SKLOV As SkyCadListOfValues = keyvalpair.Value
+            Dim SKLOV As VeltaNoListOfValues = keyvalpair.Value
             If SKLOV.Name.Trim.ToUpper = LOVNAME.Trim.ToUpper Or LOVNAME.Trim = "" Then Result.Add(keyvalpair.Value)
         Next
         Return Result
     End Function
-    Private Function GetCardinalityRules() As List(Of SkyCadObject)
-        Dim Result As List(Of SkyCadObject) = New List(Of SkyCadObject)
+    Private Function GetCardinalityRules() As List(Of VeltaNoObject)
+        Dim Result As List(Of VeltaNoObject) = New List(Of VeltaNoObject)
         For Each keyvalpair In CardinalityRules
             Result.Add(keyvalpair.Value)
         Next
@@ -591,7 +591,7 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
     Public Function Delete(Optional ByVal Confirm As Boolean = False) As Boolean
         If Confirm = True Then
             Dim msg As String = "Are you sure you wish to delete the environment " & Name & "?"
-            Dim result As DialogResult = MessageBox.Show(msg, "SkyCAD", MessageBoxButtons.YesNo)
+            Dim result As DialogResult = MessageBox.Show(msg, "VeltaNo", MessageBoxButtons.YesNo)
 
             If result = DialogResult.No Then Return False
         End If
@@ -602,10 +602,10 @@ Partial Public Class SkyCadEnvironment : Inherits SkyCadObject
             ' the files are already gone but False is returned. A missing folder is not an error.
             ' Exceptions are shown in a message box and not rethrown.
             If Directory.Exists(EnvironmentPath) = True Then Directory.Delete(EnvironmentPath, True)
-            SkyCadGlobalStuff.Session.RemoveChild(Me, True)
+            VeltaNoGlobalStuff.Session.RemoveChild(Me, True)
             DeletedSuccessfully = True
         Catch ex As Exception
-            MessageBox.Show("Error deleting environment: " & Name & ".  Error: " & ex.Message, "SkyCAD", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show("Error deleting environment: " & Name & ".  Error: " & ex.Message, "VeltaNo", MessageBoxButtons.OK, MessageBoxIcon.Error)
             DeletedSuccessfully = False
         End Try
         Return DeletedSuccessfully

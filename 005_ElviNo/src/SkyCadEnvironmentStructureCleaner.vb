@@ -1,17 +1,17 @@
 Imports System.Windows.Forms
 
-Partial Public Class SkyCadEnvironmentStructureCleaner
+Partial Public Class VeltaNoEnvironmentStructureCleaner
 
     'Nivel de directorio
     'Directorio con todos los objetos catalogo
-    'Los subdirectorios que contengan archivos SkyCadFile serán objetos Catalogo que mapeen a un archivo Catalogo in-File
+    'Los subdirectorios que contengan archivos VeltaNoFile serán objetos Catalogo que mapeen a un archivo Catalogo in-File
     'Los contenedores intermedios que no contengan archivos pueden aparecer en cualquier nivel y los contenedores en cualquier nivel podran contener
     'indistintamente archivos Catalogo y contenedores
 
-    'Buscar todos los contenedores SkyCadFile en el directorio de entorno
+    'Buscar todos los contenedores VeltaNoFile en el directorio de entorno
     'Los subdirectorios que contengan archivos deberán tener solo archivos y quedar en el nivel directo del directorio catalogo, configurado
 
-    Public Sub New(ByVal Environment As SkyCadEnvironment)
+    Public Sub New(ByVal Environment As VeltaNoEnvironment)
 
         ' Without an environment nothing is listed or moved, and the instance does nothing.
         If Environment Is Nothing Then Exit Sub
@@ -24,7 +24,7 @@ Partial Public Class SkyCadEnvironmentStructureCleaner
 
     End Sub
 
-    Private ReadOnly Property Environment() As SkyCadEnvironment
+    Private ReadOnly Property Environment() As VeltaNoEnvironment
         Get
             Return _Environment
         End Get
@@ -119,7 +119,7 @@ Partial Public Class SkyCadEnvironmentStructureCleaner
         Dim s As String
         ' Searches the whole tree. A catalogue file directly in the catalogue root has the root's
         ' level and is left in place.
-        For Each s In IO.Directory.GetFiles(EnvironmentCatalogueFolder, "*.SkyCadFile", IO.SearchOption.AllDirectories)
+        For Each s In IO.Directory.GetFiles(EnvironmentCatalogueFolder, "*.VeltaNoFile", IO.SearchOption.AllDirectories)
 
             s = s.Trim().ToUpper()
             Dim t As String = IO.Directory.GetParent(s).FullName

@@ -1,6 +1,6 @@
 Imports System.Linq
-Partial Public Class SkyCadEquipotential
-    Inherits SkyCadWorkObject
+Partial Public Class VeltaNoEquipotential
+    Inherits VeltaNoWorkObject
 
 #Region " Defines "
 #Region " Const "
@@ -8,25 +8,25 @@ Partial Public Class SkyCadEquipotential
 #End Region
 
 #Region " Attributes "
-    Private _CashedLinkedJunctions As SkyCadDictionary = Nothing
-    Private _CashedChildrenNetBranches As SkyCadDictionary = Nothing
+    Private _CashedLinkedJunctions As VeltaNoDictionary = Nothing
+    Private _CashedChildrenNetBranches As VeltaNoDictionary = Nothing
 #End Region
 #End Region
 
 #Region " Constructors & destructor "
 
     'Default constructor
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
-        Me.Type = SkyCadObjectType.Equipotential
+        Me.Type = VeltaNoObjectType.Equipotential
         ' A blank net still gets a fresh data key, but no class.
-        Me.DataKey = SkyCadDataKey.GetNewDataKey
+        Me.DataKey = VeltaNoDataKey.GetNewDataKey
         Me.ClassName = _CLASSNAME
         Me.Class = Nothing
     End Sub
 
-    Public Sub New(ByVal Parent As SkyCadObject,
-                   ByVal ConnectionGroup As List(Of SkyCadConnection),
+    Public Sub New(ByVal Parent As VeltaNoObject,
+                   ByVal ConnectionGroup As List(Of VeltaNoConnection),
                    Optional ByVal ClassName As String = _CLASSNAME, Optional ByVal IsSystem As Boolean = False,
                    Optional ByVal [ReadOnly] As Boolean = False,
                    Optional ByVal FromDerivedClass As Boolean = False)
@@ -49,18 +49,18 @@ Partial Public Class SkyCadEquipotential
     ''' global graphical position, so List(0) in GetFirstConnection is the first connection by
     ''' position.
     ''' </summary>
-    ReadOnly Property AssociatedConnections As SkyCadDictionary
+    ReadOnly Property AssociatedConnections As VeltaNoDictionary
         Get
             If _CashedAssociatedConnections Is Nothing Then
-                _CashedAssociatedConnections = New SkyCadDictionary
-                Dim _AllObjects = Me.GetLinkedObjects(SkyCadRelationalLink.LinkDirections.[TO], "ImplementedBy")
-                Dim AllConnection As New SkyCadDictionary
+                _CashedAssociatedConnections = New VeltaNoDictionary
+                Dim _AllObjects = Me.GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.[TO], "ImplementedBy")
+                Dim AllConnection As New VeltaNoDictionary
                 For Each _Object In _AllObjects
-                    Dim _Connection = TryCast(_Object, SkyCadConnection)
+                    Dim _Connection = TryCast(_Object, VeltaNoConnection)
                     If _Connection Is Nothing Then Continue For
                     AllConnection.Add(_Connection, "")
                 Next
-                _CashedAssociatedConnections = SkyCadGraphicalObject.SortGraphicalObjectsBasedOnGlobalGraphicalPosition(AllConnection)
+                _CashedAssociatedConnections = VeltaNoGraphicalObject.SortGraphicalObjectsBasedOnGlobalGraphicalPosition(AllConnection)
             End If
             Return _CashedAssociatedConnections
         End Get
@@ -70,12 +70,12 @@ Partial Public Class SkyCadEquipotential
     ''' Takes terminal junctions linked in any direction under any link name. This cache is cleared
     ''' by ResetCachedLinksAndObjects, not by ResetCashedValues.
     ''' </summary>
-    Public ReadOnly Property LinkedJunctions As SkyCadDictionary
+    Public ReadOnly Property LinkedJunctions As VeltaNoDictionary
         Get
             If _CashedLinkedJunctions Is Nothing Then
-                _CashedLinkedJunctions = New SkyCadDictionary
-                For Each _Object In Me.GetLinkedObjects(SkyCadRelationalLink.LinkDirections.NONE, "")
-                    Dim _Junction = TryCast(_Object, SkyCadTerminalJunction)
+                _CashedLinkedJunctions = New VeltaNoDictionary
+                For Each _Object In Me.GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.NONE, "")
+                    Dim _Junction = TryCast(_Object, VeltaNoTerminalJunction)
                     If _Junction Is Nothing Then Continue For
                     _CashedLinkedJunctions.Add(_Junction, "")
                 Next
@@ -90,15 +90,15 @@ Partial Public Class SkyCadEquipotential
     ''' ones too, so a net whose connections are all hidden still navigates. The loop never runs
     ''' more than twice.
     ''' </summary>
-    Public Overrides ReadOnly Property NavigationObjects As SkyCadDictionary
+    Public Overrides ReadOnly Property NavigationObjects As VeltaNoDictionary
         Get
-            Dim UnicConnectionPerSheet As New SkyCadDictionary
+            Dim UnicConnectionPerSheet As New VeltaNoDictionary
             Dim _FirstIteration As Boolean = True
             Do
-                For Each _connection As SkyCadConnection In Me.AssociatedConnections.List
+                For Each _connection As VeltaNoConnection In Me.AssociatedConnections.List
                     If _connection.HideConnectionNumber And _FirstIteration Then Continue For
                     Dim _SheetHasAlreadyBeenAdded As Boolean = False
-                    For Each _AddedConn As SkyCadConnection In UnicConnectionPerSheet.List
+                    For Each _AddedConn As VeltaNoConnection In UnicConnectionPerSheet.List
                         If _AddedConn.ParentSheet(True) Is _connection.ParentSheet(True) Then
                             _SheetHasAlreadyBeenAdded = True
                             Exit For
@@ -119,12 +119,12 @@ Partial Public Class SkyCadEquipotential
         End Get
     End Property
 
-    ReadOnly Property ChildrenNetBranches As SkyCadDictionary
+    ReadOnly Property ChildrenNetBranches As VeltaNoDictionary
         Get
             If Me._CashedChildrenNetBranches Is Nothing Then
-                Me._CashedChildrenNetBranches = New SkyCadDictionary
-                For Each _NetObject As SkyCadWorkObject In Me.ChildrenWorkObjects.List
-                    Dim _NetBranch = TryCast(_NetObject, SkyCadNetBranch)
+                Me._CashedChildrenNetBranches = New VeltaNoDictionary
+                For Each _NetObject As VeltaNoWorkObject In Me.ChildrenWorkObjects.List
+                    Dim _NetBranch = TryCast(_NetObject, VeltaNoNetBranch)
                     If _NetBranch IsNot Nothing Then Me._CashedChildrenNetBranches.Add(_NetBranch, "")
                 Next
             End If
@@ -151,8 +151,8 @@ Partial Public Class SkyCadEquipotential
         Return True
     End Function
 
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
-        Dim NewList As New List(Of SkyCadObject)
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
+        Dim NewList As New List(Of VeltaNoObject)
         Select Case BaseQuery
             ' The connected elements are added to the QueryResult passed in rather than replacing
             ' its list. Unknown queries go to the base class.
@@ -166,13 +166,13 @@ Partial Public Class SkyCadEquipotential
         Return QueryResult
     End Function
 
-    Private Function GetNetBranches(ByVal QueryParameters As SkyCadQueryParameters) As List(Of SkyCadObject)
-        Dim NewList As New List(Of SkyCadObject)
+    Private Function GetNetBranches(ByVal QueryParameters As VeltaNoQueryParameters) As List(Of VeltaNoObject)
+        Dim NewList As New List(Of VeltaNoObject)
         Dim WantedClass = QueryParameters.Class
         ' A blank class filter falls back to "Net branch". Branches with no class are never
         ' returned.
         If WantedClass.Trim = "" Then WantedClass = "Net branch"
-        For Each _NetBranch As SkyCadNetBranch In Me.ChildrenNetBranches.List
+        For Each _NetBranch As VeltaNoNetBranch In Me.ChildrenNetBranches.List
             If _NetBranch Is Nothing Then Continue For
             If _NetBranch.Class Is Nothing Then Continue For
             If _NetBranch.Class.IsSubClassOf(WantedClass, True) Then NewList.Add(_NetBranch)
@@ -183,10 +183,10 @@ Partial Public Class SkyCadEquipotential
     ''' <summary>
     ''' An I/O reached through several ports is listed once per port.
     ''' </summary>
-    Private Function GetConnectedIOs() As List(Of SkyCadObject)
-        Dim NewList As New List(Of SkyCadObject)
-        For Each _port As SkyCadConnectionPort In Me.GetConnectedPorts.List
-            If TypeOf _port.AssociatedConnectionPortGroup Is SkyCadPLCIO Then NewList.Add(_port.AssociatedConnectionPortGroup)
+    Private Function GetConnectedIOs() As List(Of VeltaNoObject)
+        Dim NewList As New List(Of VeltaNoObject)
+        For Each _port As VeltaNoConnectionPort In Me.GetConnectedPorts.List
+            If TypeOf _port.AssociatedConnectionPortGroup Is VeltaNoPLCIO Then NewList.Add(_port.AssociatedConnectionPortGroup)
         Next
         Return NewList
     End Function
@@ -194,9 +194,9 @@ Partial Public Class SkyCadEquipotential
     ''' Nothing is deduplicated, so a terminal reached through several ports, such as both ports of
     ''' one junction, appears once per port.
     ''' </summary>
-    Private Function GetConnectedTerminals() As List(Of SkyCadObject)
-        Dim NewList As New List(Of SkyCadObject)
-        For Each _port As SkyCadConnectionPort In Me.GetConnectedPorts.List
+    Private Function GetConnectedTerminals() As List(Of VeltaNoObject)
+        Dim NewList As New List(Of VeltaNoObject)
+        For Each _port As VeltaNoConnectionPort In Me.GetConnectedPorts.List
             Dim _Junction = _port.AssociatedJunction
             If _Junction Is Nothing Then Continue For
             If _Junction.ParentTerminal Is Nothing Then Continue For
@@ -204,25 +204,25 @@ Partial Public Class SkyCadEquipotential
         Next
         Return NewList
     End Function
-    Function GetFirstConnection() As List(Of SkyCadObject)
-        Dim NewList As New List(Of SkyCadObject)
-        If Me.AssociatedConnections.Count > 0 Then NewList.Add(DirectCast(Me.AssociatedConnections.List(0), SkyCadConnection))
+    Function GetFirstConnection() As List(Of VeltaNoObject)
+        Dim NewList As New List(Of VeltaNoObject)
+        If Me.AssociatedConnections.Count > 0 Then NewList.Add(DirectCast(Me.AssociatedConnections.List(0), VeltaNoConnection))
         Return NewList
     End Function
 
-    Private Function GetConnectedPorts(ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
-        For Each _Connection As SkyCadConnection In Me.AssociatedConnections.List
+    Private Function GetConnectedPorts(ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
+        For Each _Connection As VeltaNoConnection In Me.AssociatedConnections.List
             QueryResult = _Connection.GetConnectedElements(QueryResult)
         Next
         Return QueryResult
     End Function
-    Public Function GetConnectedPorts() As SkyCadDictionary
-        Dim ReturnedValue As New SkyCadDictionary
-        For Each _Connection As SkyCadConnection In Me.AssociatedConnections.List
+    Public Function GetConnectedPorts() As VeltaNoDictionary
+        Dim ReturnedValue As New VeltaNoDictionary
+        For Each _Connection As VeltaNoConnection In Me.AssociatedConnections.List
             ReturnedValue = _Connection.GetConnectedWorkObjectPorts(ReturnedValue, False)
         Next
         '
-        For Each _junction As SkyCadTerminalJunction In Me.LinkedJunctions.List
+        For Each _junction As VeltaNoTerminalJunction In Me.LinkedJunctions.List
             ' Junction ports are checked by ID so a port already found through a connection is not
             ' added a second time.
             If Not ReturnedValue.ContainsKey(_junction.ConnectionPort1.ID) Then ReturnedValue.Add(_junction.ConnectionPort1, "")
@@ -236,20 +236,20 @@ Partial Public Class SkyCadEquipotential
     ''' A Nothing group returns at once and unlinks nothing. Any other group is the complete new
     ''' member list: every linked connection not in it is unlinked and has its caches reset.
     ''' </summary>
-    Public Sub ResetConnectionGroup(ByVal ConnectionGroup As List(Of SkyCadConnection))
+    Public Sub ResetConnectionGroup(ByVal ConnectionGroup As List(Of VeltaNoConnection))
         If ConnectionGroup Is Nothing Then Exit Sub
-        For Each _connection As SkyCadConnection In ConnectionGroup
+        For Each _connection As VeltaNoConnection In ConnectionGroup
             _connection.AssociatedEquipotential = Me
         Next
         '
-        Dim NewConnectionGroups As New HashSet(Of SkyCadConnection)(ConnectionGroup)
+        Dim NewConnectionGroups As New HashSet(Of VeltaNoConnection)(ConnectionGroup)
         ' LinkedObjects is read after the assignments above, so connections that were just
         ' attached are seen here and kept by the HashSet check.
-        For Each _Object In Me.LinkedObjects(SkyCadRelationalLink.LinkDirections.NONE, "").List
-            Dim _Connection = TryCast(_Object, SkyCadConnection)
+        For Each _Object In Me.LinkedObjects(VeltaNoRelationalLink.LinkDirections.NONE, "").List
+            Dim _Connection = TryCast(_Object, VeltaNoConnection)
             If _Connection Is Nothing Then Continue For
             If NewConnectionGroups.Contains(_Connection) Then Continue For
-            Me.UnlinkFrom(_Connection, SkyCadRelationalLink.LinkDirections.[TO], "ImplementedBy", True)
+            Me.UnlinkFrom(_Connection, VeltaNoRelationalLink.LinkDirections.[TO], "ImplementedBy", True)
             _Connection.ResetCashedValues(True)
         Next
     End Sub
@@ -261,13 +261,13 @@ Partial Public Class SkyCadEquipotential
     End Function
 
 
-    Public Function GetNoneFlowThroughConnectedPorts() As SkyCadDictionary
-        Dim ReturnedValue As SkyCadDictionary = Me.GetConnectedPorts
+    Public Function GetNoneFlowThroughConnectedPorts() As VeltaNoDictionary
+        Dim ReturnedValue As VeltaNoDictionary = Me.GetConnectedPorts
         Dim i As Integer
         ' Walks backwards because ports are removed while indexing into the same list. Ports with
         ' no port group are kept; only those whose group is flow-through are dropped.
         For i = ReturnedValue.Count - 1 To 0 Step -1
-            Dim _Port = DirectCast(ReturnedValue.List(i), SkyCadConnectionPort)
+            Dim _Port = DirectCast(ReturnedValue.List(i), VeltaNoConnectionPort)
             If _Port.AssociatedConnectionPortGroup Is Nothing Then Continue For
             If Not _Port.AssociatedConnectionPortGroup.FlowThrough Then Continue For
             ReturnedValue.Remove(_Port)
@@ -280,7 +280,7 @@ Partial Public Class SkyCadEquipotential
     ''' changes to the built system. In every other case it returns an empty string and leaves the
     ''' number as it is.
     ''' </summary>
-    Public Overrides Function Renumber(Optional ReferenceObject As SkyCadWorkObject = Nothing, Optional CurrentNumberingFormat As SkyCadNumberingFormat = Nothing) As String
+    Public Overrides Function Renumber(Optional ReferenceObject As VeltaNoWorkObject = Nothing, Optional CurrentNumberingFormat As VeltaNoNumberingFormat = Nothing) As String
         If RootWorkObject IsNot Nothing Then
             If Not RootWorkObject.ProcessingEquipotentials OrElse RootWorkObject.ModifyBuiltSystem Then
                 Return MyBase.Renumber(ReferenceObject, CurrentNumberingFormat)
@@ -296,22 +296,22 @@ Partial Public Class SkyCadEquipotential
     ''' Returns Nothing when the class is unknown or is "Cable shield". It also returns Nothing for
     ''' a harness class when the viewer status check does not give -1.
     ''' </summary>
-    Public Shared Function CreateNewEquipotential(ByVal Parent As SkyCadObject, ByVal ConnectionGroup As List(Of SkyCadConnection), Optional ByVal ClassName As String = _CLASSNAME, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal ReferenceWorkBlock As SkyCadWorkBlock = Nothing, Optional ByVal FromDerivedClass As Boolean = False) As SkyCadEquipotential
+    Public Shared Function CreateNewEquipotential(ByVal Parent As VeltaNoObject, ByVal ConnectionGroup As List(Of VeltaNoConnection), Optional ByVal ClassName As String = _CLASSNAME, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal ReferenceWorkBlock As VeltaNoWorkBlock = Nothing, Optional ByVal FromDerivedClass As Boolean = False) As VeltaNoEquipotential
         Dim NewClass = Parent.CurrentDrawing(True).GetClassByName(ClassName)
         If NewClass Is Nothing Then Return Nothing
         If NewClass.Name = "Cable shield" Then Return Nothing
-        Dim ReturnedValue As SkyCadEquipotential = Nothing
+        Dim ReturnedValue As VeltaNoEquipotential = Nothing
         ' Select Case True takes the first match, so a class that derives from both Harness and
         ' Cable becomes a harness.
         Select Case True
             Case NewClass.IsSubClassOf("Harness", True)
-                If SkyCadGlobalStuff.Session.GetViewerStatusForFunctionCall("CreateObject:Harness", False, 1) = -1 Then
-                    ReturnedValue = New SkyCadHarness(Parent, ClassName, ConnectionGroup, IsSystem, [ReadOnly], FromDerivedClass)
+                If VeltaNoGlobalStuff.Session.GetViewerStatusForFunctionCall("CreateObject:Harness", False, 1) = -1 Then
+                    ReturnedValue = New VeltaNoHarness(Parent, ClassName, ConnectionGroup, IsSystem, [ReadOnly], FromDerivedClass)
                 End If
             Case NewClass.IsSubClassOf("Cable", True)
-                ReturnedValue = New SkyCadCable(Parent, ClassName, ReferenceWorkBlock, IsSystem, [ReadOnly], FromDerivedClass, ConnectionGroup)
+                ReturnedValue = New VeltaNoCable(Parent, ClassName, ReferenceWorkBlock, IsSystem, [ReadOnly], FromDerivedClass, ConnectionGroup)
             Case Else
-                ReturnedValue = New SkyCadEquipotential(Parent, ConnectionGroup, ClassName, IsSystem, [ReadOnly], FromDerivedClass)
+                ReturnedValue = New VeltaNoEquipotential(Parent, ConnectionGroup, ClassName, IsSystem, [ReadOnly], FromDerivedClass)
         End Select
         '
         Return ReturnedValue
@@ -321,14 +321,14 @@ Partial Public Class SkyCadEquipotential
     ''' Merging a net with itself is ignored. Otherwise this net takes over the source's
     ''' connections, and the source is deleted only after its connections have been reassigned here.
     ''' </summary>
-    Sub MergeWith(ByVal SourceEquipotential As SkyCadEquipotential)
+    Sub MergeWith(ByVal SourceEquipotential As VeltaNoEquipotential)
         If SourceEquipotential Is Me Then Exit Sub
-        Dim NewConnectionGroup As New List(Of SkyCadConnection)
-        For Each _connection As SkyCadConnection In Me.AssociatedConnections.List
+        Dim NewConnectionGroup As New List(Of VeltaNoConnection)
+        For Each _connection As VeltaNoConnection In Me.AssociatedConnections.List
             NewConnectionGroup.Add(_connection)
         Next
         '
-        For Each _connection As SkyCadConnection In SourceEquipotential.AssociatedConnections.List
+        For Each _connection As VeltaNoConnection In SourceEquipotential.AssociatedConnections.List
             NewConnectionGroup.Add(_connection)
         Next
         '
@@ -337,26 +337,26 @@ Partial Public Class SkyCadEquipotential
     End Sub
 
 
-    Overrides Function GetSheetNumber(ByVal QueryParameters As SkyCadQueryParameters) As String
+    Overrides Function GetSheetNumber(ByVal QueryParameters As VeltaNoQueryParameters) As String
         ' Connections are sorted again by graphical position, and the first one that has a parent
         ' sheet supplies the number. With no connections, or none on a sheet, the result is "".
         If AssociatedConnections.Count = 0 Then Return ""
-        Dim AllConnections As New List(Of SkyCadConnection)
-        For Each _connection As SkyCadConnection In AssociatedConnections.List
+        Dim AllConnections As New List(Of VeltaNoConnection)
+        For Each _connection As VeltaNoConnection In AssociatedConnections.List
             AllConnections.Add(_connection)
         Next
-        Dim NewDico = SkyCadConnection.SortConnectionsBasedOnGraphicalPosition(AllConnections)
-        For Each _connection As SkyCadConnection In NewDico.List
+        Dim NewDico = VeltaNoConnection.SortConnectionsBasedOnGraphicalPosition(AllConnections)
+        For Each _connection As VeltaNoConnection In NewDico.List
             If _connection.ParentSheet(True) IsNot Nothing Then Return _connection.GetSheetNumber(QueryParameters)
         Next
         Return ""
     End Function
 
-    Public Overrides Sub ResetAfterUndo(ByRef ResetObjectsSoFar As HashSet(Of String), Optional ByRef ProcessedObjects As SkyCadDictionary = Nothing)
+    Public Overrides Sub ResetAfterUndo(ByRef ResetObjectsSoFar As HashSet(Of String), Optional ByRef ProcessedObjects As VeltaNoDictionary = Nothing)
         ' The same ResetObjectsSoFar and ProcessedObjects are passed on to each connection, so
         ' objects reached more than once are tracked across the whole undo reset.
         MyBase.ResetAfterUndo(ResetObjectsSoFar, ProcessedObjects)
-        For Each _connection As SkyCadConnection In AssociatedConnections.List
+        For Each _connection As VeltaNoConnection In AssociatedConnections.List
             _connection.ResetAfterUndo(ResetObjectsSoFar, ProcessedObjects)
         Next
     End Sub
@@ -367,17 +367,17 @@ Partial Public Class SkyCadEquipotential
     ''' </summary>
     Public Sub DeleteChildrenNetBranches()
         For i = ChildrenNetBranches.Count - 1 To 0 Step -1
-            Dim _NetBranch = TryCast(ChildrenNetBranches.List(i), SkyCadNetBranch)
+            Dim _NetBranch = TryCast(ChildrenNetBranches.List(i), VeltaNoNetBranch)
             If _NetBranch Is Nothing Then Continue For
             _NetBranch.DeleteObject(True, False, True, False)
         Next
     End Sub
 
-    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As SkyCadInterfaces.ISkyCadValueHolder = Nothing)
-        Dim ModifiedObjects As New HashSet(Of SkyCadGraphicalObject)
+    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As VeltaNoInterfaces.IVeltaNoValueHolder = Nothing)
+        Dim ModifiedObjects As New HashSet(Of VeltaNoGraphicalObject)
         ' Connection caches, including their children's, are cleared before the base raises the
         ' change event.
-        For Each _Connection As SkyCadConnection In Me.AssociatedConnections.List
+        For Each _Connection As VeltaNoConnection In Me.AssociatedConnections.List
             _Connection.ResetCashedValues(True)
         Next
         'Call SOP

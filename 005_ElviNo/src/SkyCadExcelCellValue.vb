@@ -1,20 +1,20 @@
 Imports WW.Cad.Model
 Imports RalraRia
-Imports SkyCadInterfaces
+Imports VeltaNoInterfaces
 Imports System.IO
 Imports WW.Cad.IO
-Imports SkyCadInterfaces.ISkyCadObject
+Imports VeltaNoInterfaces.IVeltaNoObject
 
 
-Public Class SkyCadExcelCellValue
-    Inherits SkyCadObject
+Public Class VeltaNoExcelCellValue
+    Inherits VeltaNoObject
 
 #Region "Constructors"
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
-    Public Sub New(ByVal Parent As SkyCadObject, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
+    Public Sub New(ByVal Parent As VeltaNoObject, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
         ' True stops the base constructor from raising ObjectChildAdded, so the event is raised
         ' once, here, unless a further derived class raises it itself.
         MyBase.New(Parent, IsSystem, [ReadOnly], True)
@@ -28,9 +28,9 @@ Public Class SkyCadExcelCellValue
 
         ' These setting names are the keys used by the properties below, and a rename must change
         ' both.
-        AddSetting("Name", SkyCadSetting.Types.Text)
-        AddSetting("Cell address", SkyCadSetting.Types.Text)
-        AddSetting("Cell value", SkyCadSetting.Types.Text)
+        AddSetting("Name", VeltaNoSetting.Types.Text)
+        AddSetting("Cell address", VeltaNoSetting.Types.Text)
+        AddSetting("Cell value", VeltaNoSetting.Types.Text)
     End Sub
 
 
@@ -79,9 +79,9 @@ Public Class SkyCadExcelCellValue
         End Get
     End Property
 
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
 
-        Dim RL As New List(Of SkyCadObject)
+        Dim RL As New List(Of VeltaNoObject)
         Select Case BaseQuery
             Case Else
                 QueryResult = MyBase.EvaluateQuery(BaseQuery, QueryParameters, QueryResult)
@@ -91,16 +91,16 @@ Public Class SkyCadExcelCellValue
 
 End Class
 
-Public MustInherit Class SkyCadDocumentExport
-    Inherits SkyCadObject
+Public MustInherit Class VeltaNoDocumentExport
+    Inherits VeltaNoObject
 
 
 #Region "Constructors"
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
-    Public Sub New(ByVal AssociatedExplorerQuery As SkyCadExplorerQuery, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
+    Public Sub New(ByVal AssociatedExplorerQuery As VeltaNoExplorerQuery, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
         MyBase.New(AssociatedExplorerQuery, IsSystem, [ReadOnly], True)
 
         If Session IsNot Nothing Then
@@ -127,12 +127,12 @@ Public MustInherit Class SkyCadDocumentExport
     End Property
 
 #Region "Properties"
-    Public Overrides ReadOnly Property DefaultQuery As SkyCadExplorerQuery
+    Public Overrides ReadOnly Property DefaultQuery As VeltaNoExplorerQuery
         Get
-            For Each BO As SkyCadObject In Children.List
+            For Each BO As VeltaNoObject In Children.List
                 ' GetType Is matches only the exact type, so objects of derived query types are
                 ' skipped.
-                If BO.GetType Is GetType(SkyCadExplorerQuery) Then
+                If BO.GetType Is GetType(VeltaNoExplorerQuery) Then
                     Return BO
                 End If
             Next
@@ -144,17 +144,17 @@ Public MustInherit Class SkyCadDocumentExport
     ''' Nothing when the parent is not an explorer query. DisplayedLabel and GetGridArray require it
     ''' to be set.
     ''' </summary>
-    Public ReadOnly Property ParentQuery As SkyCadExplorerQuery
+    Public ReadOnly Property ParentQuery As VeltaNoExplorerQuery
         Get
-            Return TryCast(Parent, SkyCadExplorerQuery)
+            Return TryCast(Parent, VeltaNoExplorerQuery)
         End Get
     End Property
 
 #End Region
 
-    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As SkyCadRibbonItem, Optional ByVal MultiItems As Boolean = False)
+    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False)
         Select Case RibbonItem.FunctionCall
-            Case SkyCadObject.cstGenerateExportDocument
+            Case VeltaNoObject.cstGenerateExportDocument
 
             Case Else
                 MyBase.ExecuteFunctionCall(RibbonItem)
@@ -167,10 +167,10 @@ Public MustInherit Class SkyCadDocumentExport
     ''' each. For example, 3 results and 2 columns give bounds (0 To 3, 0 To 1). Returns Nothing
     ''' when the query has no results.
     ''' </summary>
-    Protected Function GetGridArray(ByVal SourceObject As SkyCadObject) As String(,)
+    Protected Function GetGridArray(ByVal SourceObject As VeltaNoObject) As String(,)
         Dim GridArray As String(,)
 
-        Dim QResult As SkyCadQueryResult = SkyCadQueryResult.GetBlankQueryResult
+        Dim QResult As VeltaNoQueryResult = VeltaNoQueryResult.GetBlankQueryResult
         QResult.Owner = SourceObject
         QResult = SourceObject.ExecuteQuery(ParentQuery.Query, QResult)
 
@@ -203,7 +203,7 @@ Public MustInherit Class SkyCadDocumentExport
         ' When the query defines no displayed columns, the column names of every result object are
         ' merged into the list.
         If DisplayedColumnList.Count = 0 Then
-            Dim CurrentObject As SkyCadObject
+            Dim CurrentObject As VeltaNoObject
             For Each CurrentObject In QResult.ResultList
                 DisplayedColumnList = CurrentObject.GetDisplayedColumnNames(DisplayedColumnList)
             Next
@@ -222,9 +222,9 @@ Public MustInherit Class SkyCadDocumentExport
         Next ColIndex
 
         For ObjectIndex As Integer = 0 To QResult.ResultList.Count - 1
-            Dim CurrentObject As SkyCadObject = QResult.ResultList(ObjectIndex)
+            Dim CurrentObject As VeltaNoObject = QResult.ResultList(ObjectIndex)
             For ColIndex = 0 To DisplayedColumnList.Count - 1
-                Dim SingleQResult As SkyCadQueryResult = SkyCadQueryResult.GetBlankQueryResult
+                Dim SingleQResult As VeltaNoQueryResult = VeltaNoQueryResult.GetBlankQueryResult
                 SingleQResult.Owner = CurrentObject
 
                 Dim DisplayText As String = DisplayedColumnList(ColIndex)
@@ -232,7 +232,7 @@ Public MustInherit Class SkyCadDocumentExport
                 ' A column with a defined query cell uses that cell's query, otherwise the column
                 ' name itself is run as the query.
                 If ParentQuery.QueryCells.ContainsKey(DisplayText) = True Then
-                    Dim CurrentCell As SkyCadExplorerQueryCell = ParentQuery.QueryCells(DisplayText)
+                    Dim CurrentCell As VeltaNoExplorerQueryCell = ParentQuery.QueryCells(DisplayText)
                     Query = CurrentCell.Query
                 Else
                     Query = DisplayText
@@ -263,16 +263,16 @@ Public MustInherit Class SkyCadDocumentExport
 
 End Class
 
-Public Class SkyCadExcelExport
-    Inherits SkyCadDocumentExport
+Public Class VeltaNoExcelExport
+    Inherits VeltaNoDocumentExport
 
 
 #Region "Constructors"
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
-    Public Sub New(ByVal AssociatedExplorerQuery As SkyCadExplorerQuery, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
+    Public Sub New(ByVal AssociatedExplorerQuery As VeltaNoExplorerQuery, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
         MyBase.New(AssociatedExplorerQuery, IsSystem, [ReadOnly], True)
         If Not FromDerivedClass Then
             Parent.RaiseEvent_ObjectChildAdded(Me)
@@ -282,8 +282,8 @@ Public Class SkyCadExcelExport
     Protected Overrides Sub DefineSystemSettings()
         MyBase.DefineSystemSettings()
 
-        AddSetting("Start Cell", SkyCadSetting.Types.Text)
-        AddSetting("Template file", SkyCadSetting.Types.File)
+        AddSetting("Start Cell", VeltaNoSetting.Types.Text)
+        AddSetting("Template file", VeltaNoSetting.Types.File)
 
     End Sub
 
@@ -315,7 +315,7 @@ Public Class SkyCadExcelExport
             End If
         End Get
         Set(value As String)
-            Dim Setting As SkyCadSetting = GetSettingByName("Template file")
+            Dim Setting As VeltaNoSetting = GetSettingByName("Template file")
             ' Strips the environment path so the stored value stays relative.
             Setting.Value = Me(True).TruncateImageEnvPathFromFilePath(value)
         End Set
@@ -329,11 +329,11 @@ Public Class SkyCadExcelExport
         End Get
     End Property
 
-    Public Overrides ReadOnly Property DefaultQuery As SkyCadExplorerQuery
+    Public Overrides ReadOnly Property DefaultQuery As VeltaNoExplorerQuery
         Get
-            For Each BO As SkyCadObject In Children.List
-                If BO.GetType Is GetType(SkyCadExplorerQuery) Then
-                    Dim EQuery As SkyCadExplorerQuery = BO
+            For Each BO As VeltaNoObject In Children.List
+                If BO.GetType Is GetType(VeltaNoExplorerQuery) Then
+                    Dim EQuery As VeltaNoExplorerQuery = BO
 
                     ' Only a child query named exactly "Associated Query" counts as the default.
                     If EQuery.Name = "Associated Query" Then Return EQuery
@@ -344,9 +344,9 @@ Public Class SkyCadExcelExport
         End Get
     End Property
 
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
 
-        Dim RL As New List(Of SkyCadObject)
+        Dim RL As New List(Of VeltaNoObject)
         Select Case BaseQuery
             Case "GETCELLVALUES"
                 QueryResult.ResultList = GetCellValues()
@@ -356,12 +356,12 @@ Public Class SkyCadExcelExport
         Return QueryResult
     End Function
 
-    Public Function GetCellValues() As List(Of SkyCadObject)
-        Dim ReturnedRes As New List(Of SkyCadObject)
+    Public Function GetCellValues() As List(Of VeltaNoObject)
+        Dim ReturnedRes As New List(Of VeltaNoObject)
 
-        For Each Obj As SkyCadObject In Children.List
+        For Each Obj As VeltaNoObject In Children.List
 
-            Dim CellValue As SkyCadExcelCellValue = TryCast(Obj, SkyCadExcelCellValue)
+            Dim CellValue As VeltaNoExcelCellValue = TryCast(Obj, VeltaNoExcelCellValue)
             If CellValue IsNot Nothing Then
                 ReturnedRes.Add(Obj)
             End If
@@ -372,15 +372,15 @@ Public Class SkyCadExcelExport
 
     ''' GenerateExportDocument launch the processing of the export document
 
-    Public Overrides Sub GenerateExportDocument(ByVal SourceObject As SkyCadObject)
+    Public Overrides Sub GenerateExportDocument(ByVal SourceObject As VeltaNoObject)
         Dim GridArray As String(,)
         GridArray = GetGridArray(SourceObject)
 
-        If SkyCadExcelApplication.ExcelApplication Is Nothing Then
+        If VeltaNoExcelApplication.ExcelApplication Is Nothing Then
             ' Excel is started or attached only when no instance is held yet.
-            SkyCadExcelApplication.GetOrCreateExcelApplication()
-            If SkyCadExcelApplication.ExcelApplication Is Nothing Then
-                MessageBox.Show("Excel could not be found or created." & vbNewLine & vbNewLine & "Excel export cancelled.", "SkyCAD", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            VeltaNoExcelApplication.GetOrCreateExcelApplication()
+            If VeltaNoExcelApplication.ExcelApplication Is Nothing Then
+                MessageBox.Show("Excel could not be found or created." & vbNewLine & vbNewLine & "Excel export cancelled.", "VeltaNo", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Exit Sub
             End If
         End If
@@ -389,10 +389,10 @@ Public Class SkyCadExcelExport
         Dim Wbk As Object = Nothing
         If TemplateFilePath.Trim <> "" Then
             If IO.File.Exists(TemplateFilePath) = True Then
-                Wbk = SkyCadExcelApplication.ExcelApplication.Workbooks.Add(TemplateFilePath)
+                Wbk = VeltaNoExcelApplication.ExcelApplication.Workbooks.Add(TemplateFilePath)
             End If
         Else
-            Wbk = SkyCadExcelApplication.ExcelApplication.Workbooks.Add
+            Wbk = VeltaNoExcelApplication.ExcelApplication.Workbooks.Add
         End If
 
         Dim Strt_Cell As String = StartCell
@@ -408,11 +408,11 @@ Public Class SkyCadExcelExport
         DirectCast(MySheet.Range(Strt_Cell, End_Cell), Object).Value = GridArray
 
         'Per cell value object, write the result of its value query at its cell address
-        For Each Obj As SkyCadObject In Children.List
+        For Each Obj As VeltaNoObject In Children.List
 
-            Dim CellValue As SkyCadExcelCellValue = TryCast(Obj, SkyCadExcelCellValue)
+            Dim CellValue As VeltaNoExcelCellValue = TryCast(Obj, VeltaNoExcelCellValue)
             If CellValue IsNot Nothing Then
-                Dim QResult As SkyCadQueryResult = SkyCadQueryResult.GetBlankQueryResult
+                Dim QResult As VeltaNoQueryResult = VeltaNoQueryResult.GetBlankQueryResult
                 QResult.Owner = SourceObject
                 ' Each cell value's query runs against the exported source object, not against the
                 ' cell value object.
@@ -429,7 +429,7 @@ Public Class SkyCadExcelExport
         Next
 
         ' Excel is made visible only after all values have been written.
-        SkyCadExcelApplication.ExcelApplication.Visible = True
+        VeltaNoExcelApplication.ExcelApplication.Visible = True
 
     End Sub
 
@@ -439,7 +439,7 @@ Public Class SkyCadExcelExport
     ''' and 2) gives column 2+2=4, which is "D", and row 3+3=6, so the result is "D6".
     ''' </summary>
     Private Function GetEndCellbasedOnArrayToExport(ByVal StartCell As String, ByVal Values(,) As String) As String
-        Dim MyExcel = SkyCadExcelApplication.ExcelApplication
+        Dim MyExcel = VeltaNoExcelApplication.ExcelApplication
         Dim MySheet As Microsoft.Office.Interop.Excel.Worksheet = MyExcel.ActiveWorkbook.ActiveSheet
 
 
@@ -511,31 +511,31 @@ Public Class SkyCadExcelExport
 #Region "UI Methods"
 
 
-    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
 
         UIMenuAndRibbonTemplate = MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
 
-        Dim MainTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Create/Add")
-        Dim NewSection As SkyCadRibbonTabSection = MainTab.GetOrCreateSection("Cell values")
+        Dim MainTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Create/Add")
+        Dim NewSection As VeltaNoRibbonTabSection = MainTab.GetOrCreateSection("Cell values")
 
         Const cstBtnCreateCellValueSetting As String = "CreateExcelCellValueSetting"
-        Dim CreateCellValueSettingItem As SkyCadRibbonItem = NewSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, True,
-                                                                                         cstBtnCreateCellValueSetting, SkyCadRibbonItem.Sizes.Large,
+        Dim CreateCellValueSettingItem As VeltaNoRibbonItem = NewSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True,
+                                                                                         cstBtnCreateCellValueSetting, VeltaNoRibbonItem.Sizes.Large,
                                                                                          "Create cell export value",
                                                                                          Me, cstCreateCellValue, True)
 
         Return UIMenuAndRibbonTemplate
     End Function
 
-    Public Function CreateCellValue() As SkyCadExcelCellValue
+    Public Function CreateCellValue() As VeltaNoExcelCellValue
         ' FromDerivedClass stays False, so ObjectChildAdded is raised on this export.
-        Return New SkyCadExcelCellValue(Me)
+        Return New VeltaNoExcelCellValue(Me)
     End Function
 
 #End Region
 
 
-    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As SkyCadRibbonItem, Optional MultiItems As Boolean = False)
+    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As VeltaNoRibbonItem, Optional MultiItems As Boolean = False)
 
         Select Case RibbonItem.FunctionCall
             Case cstCreateCellValue

@@ -4,14 +4,14 @@ Imports System.Windows.Forms
 ''' A named query stored as settings, together with its ribbon placement, grid and column layout
 ''' options. Its children are query cells and export formats.
 ''' </summary>
-Public Class SkyCadExplorerQuery
-    Inherits SkyCadObject
+Public Class VeltaNoExplorerQuery
+    Inherits VeltaNoObject
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
-    Public Sub New(ByVal Parent As SkyCadObject, ByVal Name As String, ByVal Query As String, Optional ByVal Description As String = "",
+    Public Sub New(ByVal Parent As VeltaNoObject, ByVal Name As String, ByVal Query As String, Optional ByVal Description As String = "",
                    Optional ByVal Icon As String = "", Optional ShowAsGrid As Boolean = False,
                    Optional ByVal RibbonTab As String = "Show", Optional ByVal RibbonTabSection As String = "General",
                    Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False,
@@ -43,41 +43,41 @@ Public Class SkyCadExplorerQuery
 
         MyBase.DefineSystemSettings()
 
-        Dim ColumnHeaderText As SkyCadSetting = AddSetting("Name", SkyCadSetting.Types.Text, "", False, False, True)
-        Dim EnformatText As SkyCadSetting = AddSetting("Description", SkyCadSetting.Types.Text, "", False, False, True)
+        Dim ColumnHeaderText As VeltaNoSetting = AddSetting("Name", VeltaNoSetting.Types.Text, "", False, False, True)
+        Dim EnformatText As VeltaNoSetting = AddSetting("Description", VeltaNoSetting.Types.Text, "", False, False, True)
 
-        Dim CellContentTypes As SkyCadSetting = AddSetting("Query", SkyCadSetting.Types.Text, "", False, False, True)
+        Dim CellContentTypes As VeltaNoSetting = AddSetting("Query", VeltaNoSetting.Types.Text, "", False, False, True)
 
         ' The icon must come from the forced list produced by "<r:GetEnvironment.GetIconList>",
         ' with "Default" as its default.
-        Dim Icons As SkyCadSetting = AddSetting("Icon", SkyCadSetting.Types.Text, SkyCadSetting.ListTypes.Forced, "<r:GetEnvironment.GetIconList>", "Default")
+        Dim Icons As VeltaNoSetting = AddSetting("Icon", VeltaNoSetting.Types.Text, VeltaNoSetting.ListTypes.Forced, "<r:GetEnvironment.GetIconList>", "Default")
 
-        Dim RibbonTab As SkyCadSetting = AddSetting("Ribbon Tab", SkyCadSetting.Types.Text, "", False, False, True)
-        Dim RibbonTabSection As SkyCadSetting = AddSetting("Ribbon Tab Section", SkyCadSetting.Types.Text, "", False, False, True)
+        Dim RibbonTab As VeltaNoSetting = AddSetting("Ribbon Tab", VeltaNoSetting.Types.Text, "", False, False, True)
+        Dim RibbonTabSection As VeltaNoSetting = AddSetting("Ribbon Tab Section", VeltaNoSetting.Types.Text, "", False, False, True)
 
-        Dim ShowAsGrid As SkyCadSetting = AddSetting("Show As Grid", SkyCadSetting.Types.Boolean, cstSkyCadFALSE, False, False, True)
-        Dim ColumnOrderAndDisplay As SkyCadSetting = AddSetting("Column order and display", SkyCadSetting.Types.Text, "", False, False, True)
+        Dim ShowAsGrid As VeltaNoSetting = AddSetting("Show As Grid", VeltaNoSetting.Types.Boolean, cstVeltaNoFALSE, False, False, True)
+        Dim ColumnOrderAndDisplay As VeltaNoSetting = AddSetting("Column order and display", VeltaNoSetting.Types.Text, "", False, False, True)
         ColumnOrderAndDisplay.Displayed = False
-        Dim SortingColumn As SkyCadSetting = AddSetting("Sorting column", SkyCadSetting.Types.Text, "", False, False, True)
+        Dim SortingColumn As VeltaNoSetting = AddSetting("Sorting column", VeltaNoSetting.Types.Text, "", False, False, True)
         SortingColumn.Displayed = False
 
-        Dim RowMovingFunction As SkyCadSetting = AddSetting("Row moving function", SkyCadSetting.Types.Text, "", False,
+        Dim RowMovingFunction As VeltaNoSetting = AddSetting("Row moving function", VeltaNoSetting.Types.Text, "", False,
                                                             False, False)
         RowMovingFunction.Displayed = False
 
-        Dim SecondaryQuery As SkyCadSetting = AddSetting("Secondary query name", SkyCadSetting.Types.Text, "", False, False, True)
+        Dim SecondaryQuery As VeltaNoSetting = AddSetting("Secondary query name", VeltaNoSetting.Types.Text, "", False, False, True)
         SecondaryQuery.Displayed = False
 
-        Dim ShowIndexAsRowValue As SkyCadSetting = AddSetting("Show index as row value", SkyCadSetting.Types.Boolean, cstSkyCadFALSE, False, False, True)
+        Dim ShowIndexAsRowValue As VeltaNoSetting = AddSetting("Show index as row value", VeltaNoSetting.Types.Boolean, cstVeltaNoFALSE, False, False, True)
         ShowIndexAsRowValue.Displayed = True
 
-        Dim Hidden As SkyCadSetting = AddSetting("Hidden", SkyCadSetting.Types.Boolean, cstSkyCadFALSE, False, False, True)
+        Dim Hidden As VeltaNoSetting = AddSetting("Hidden", VeltaNoSetting.Types.Boolean, cstVeltaNoFALSE, False, False, True)
         Hidden.Displayed = False
 
-        Dim ShowSubColumnHeaders As SkyCadSetting = AddSetting("ShowSubColumnHeaders", SkyCadSetting.Types.Boolean, cstSkyCadFALSE, False, False, False)
+        Dim ShowSubColumnHeaders As VeltaNoSetting = AddSetting("ShowSubColumnHeaders", VeltaNoSetting.Types.Boolean, cstVeltaNoFALSE, False, False, False)
         ShowSubColumnHeaders.Displayed = False
 
-        Dim UseExtendedLabel As SkyCadSetting = AddSetting("Use extended label", SkyCadSetting.Types.Boolean, cstSkyCadFALSE, False, False, True)
+        Dim UseExtendedLabel As VeltaNoSetting = AddSetting("Use extended label", VeltaNoSetting.Types.Boolean, cstVeltaNoFALSE, False, False, True)
         UseExtendedLabel.Displayed = False
 
     End Sub
@@ -143,12 +143,12 @@ Public Class SkyCadExplorerQuery
         Get
             Dim CashedShowAsGrid As String
             CashedShowAsGrid = GetSettingByName("Show As Grid")(True)
-            ' A stored value that is neither cstSkyCadTRUE nor cstSkyCadFALSE matches no case, and
+            ' A stored value that is neither cstVeltaNoTRUE nor cstVeltaNoFALSE matches no case, and
             ' the getter returns the Boolean default, False.
             Select Case CashedShowAsGrid
-                Case cstSkyCadTRUE
+                Case cstVeltaNoTRUE
                     Return True
-                Case cstSkyCadFALSE
+                Case cstVeltaNoFALSE
                     Return False
             End Select
 
@@ -156,9 +156,9 @@ Public Class SkyCadExplorerQuery
         Set(value As Boolean)
             Select Case value
                 Case True
-                    GetSettingByName("Show As Grid")(True) = cstSkyCadTRUE
+                    GetSettingByName("Show As Grid")(True) = cstVeltaNoTRUE
                 Case False
-                    GetSettingByName("Show As Grid")(True) = cstSkyCadFALSE
+                    GetSettingByName("Show As Grid")(True) = cstVeltaNoFALSE
             End Select
         End Set
     End Property
@@ -172,11 +172,11 @@ Public Class SkyCadExplorerQuery
         End Set
     End Property
 
-    Public ReadOnly Property ExportFormats As List(Of SkyCadDocumentExport)
+    Public ReadOnly Property ExportFormats As List(Of VeltaNoDocumentExport)
         Get
-            Dim List As New List(Of SkyCadDocumentExport)
-            For Each [Object] As SkyCadObject In Children.List
-                Dim ExportFormat As SkyCadDocumentExport = TryCast([Object], SkyCadDocumentExport)
+            Dim List As New List(Of VeltaNoDocumentExport)
+            For Each [Object] As VeltaNoObject In Children.List
+                Dim ExportFormat As VeltaNoDocumentExport = TryCast([Object], VeltaNoDocumentExport)
                 If ExportFormat IsNot Nothing Then
                     List.Add(ExportFormat)
                 End If
@@ -194,15 +194,15 @@ Public Class SkyCadExplorerQuery
         End Set
     End Property
 
-    Private _CashedQueryCells As SkyCadDictionary
-    Public ReadOnly Property QueryCells As SkyCadDictionary
+    Private _CashedQueryCells As VeltaNoDictionary
+    Public ReadOnly Property QueryCells As VeltaNoDictionary
         Get
             ' The cache is built lazily from Children. It is cleared by ResetCashedValues and by
             ' any removal of a query cell, then rebuilt on the next read.
             If _CashedQueryCells Is Nothing Then
-                _CashedQueryCells = New SkyCadDictionary
-                For Each [Object] As SkyCadObject In Children.List
-                    Dim QueryCell As SkyCadExplorerQueryCell = TryCast([Object], SkyCadExplorerQueryCell)
+                _CashedQueryCells = New VeltaNoDictionary
+                For Each [Object] As VeltaNoObject In Children.List
+                    Dim QueryCell As VeltaNoExplorerQueryCell = TryCast([Object], VeltaNoExplorerQueryCell)
                     If QueryCell IsNot Nothing Then
                         _CashedQueryCells.Add(QueryCell, QueryCell.Name)
                     End If
@@ -217,14 +217,14 @@ Public Class SkyCadExplorerQuery
     Public Property ShowIndexAsRowValue As Boolean
         Get
             If _ShowIndexAsRowValueCashed = False Then
-                Dim ShowIndexAsRowValueSetting As SkyCadSetting = GetSettingByName("Show index as row value")
+                Dim ShowIndexAsRowValueSetting As VeltaNoSetting = GetSettingByName("Show index as row value")
                 ' The setting is created on demand, so objects that lack it read as False instead
                 ' of failing.
                 If ShowIndexAsRowValueSetting Is Nothing Then
-                    ShowIndexAsRowValueSetting = AddSetting("Show index as row value", SkyCadSetting.Types.Text, cstSkyCadFALSE, False, False, True)
+                    ShowIndexAsRowValueSetting = AddSetting("Show index as row value", VeltaNoSetting.Types.Text, cstVeltaNoFALSE, False, False, True)
                 End If
                 Select Case ShowIndexAsRowValueSetting(True)
-                    Case cstSkyCadTRUE
+                    Case cstVeltaNoTRUE
                         _CashedShowIndexAsRowValue = True
                     Case Else
                         _CashedShowIndexAsRowValue = False
@@ -234,15 +234,15 @@ Public Class SkyCadExplorerQuery
             Return _CashedShowIndexAsRowValue
         End Get
         Set(value As Boolean)
-            Dim ShowIndexAsRowValue As SkyCadSetting = GetSettingByName("Show index as row value")
+            Dim ShowIndexAsRowValue As VeltaNoSetting = GetSettingByName("Show index as row value")
             If ShowIndexAsRowValue Is Nothing Then
-                ShowIndexAsRowValue = AddSetting("Show index as row value", SkyCadSetting.Types.Text, cstSkyCadFALSE, False, False, True)
+                ShowIndexAsRowValue = AddSetting("Show index as row value", VeltaNoSetting.Types.Text, cstVeltaNoFALSE, False, False, True)
             End If
             Select Case value
                 Case True
-                    ShowIndexAsRowValue(True) = cstSkyCadTRUE
+                    ShowIndexAsRowValue(True) = cstVeltaNoTRUE
                 Case Else
-                    ShowIndexAsRowValue(True) = cstSkyCadFALSE
+                    ShowIndexAsRowValue(True) = cstVeltaNoFALSE
             End Select
             RaiseEvent_ObjectValueChanged(ShowIndexAsRowValue)
         End Set
@@ -253,14 +253,14 @@ Public Class SkyCadExplorerQuery
     Public Property ExpandTree As Boolean
         Get
             If _ExpandTreeCashed = False Then
-                Dim ExpandTreeSetting As SkyCadSetting = GetSettingByName("Expand tree")
+                Dim ExpandTreeSetting As VeltaNoSetting = GetSettingByName("Expand tree")
                 ' "Expand tree" is not declared in DefineSystemSettings. It is created with a
                 ' FALSE default on the first read or write.
                 If ExpandTreeSetting Is Nothing Then
-                    ExpandTreeSetting = AddSetting("Expand tree", SkyCadSetting.Types.Boolean, cstSkyCadFALSE, False, False, True)
+                    ExpandTreeSetting = AddSetting("Expand tree", VeltaNoSetting.Types.Boolean, cstVeltaNoFALSE, False, False, True)
                 End If
                 Select Case ExpandTreeSetting(True)
-                    Case cstSkyCadTRUE
+                    Case cstVeltaNoTRUE
                         _CashedExpandTree = True
                     Case Else
                         _CashedExpandTree = False
@@ -270,15 +270,15 @@ Public Class SkyCadExplorerQuery
             Return _CashedExpandTree
         End Get
         Set(value As Boolean)
-            Dim ExpandTree As SkyCadSetting = GetSettingByName("Expand tree")
+            Dim ExpandTree As VeltaNoSetting = GetSettingByName("Expand tree")
             If ExpandTree Is Nothing Then
-                ExpandTree = AddSetting("Expand tree", SkyCadSetting.Types.Boolean, cstSkyCadFALSE, False, False, True)
+                ExpandTree = AddSetting("Expand tree", VeltaNoSetting.Types.Boolean, cstVeltaNoFALSE, False, False, True)
             End If
             Select Case value
                 Case True
-                    ExpandTree(True) = cstSkyCadTRUE
+                    ExpandTree(True) = cstVeltaNoTRUE
                 Case Else
-                    ExpandTree(True) = cstSkyCadFALSE
+                    ExpandTree(True) = cstVeltaNoFALSE
             End Select
             RaiseEvent_ObjectValueChanged(ExpandTree)
         End Set
@@ -290,13 +290,13 @@ Public Class SkyCadExplorerQuery
             ' Nothing marks the value as not yet loaded. If the setting itself yields Nothing, the
             ' lookup is repeated on every read.
             If _CashedSecondaryQueryName Is Nothing Then
-                Dim SecondaryQueryNameSetting As SkyCadSetting = GetSettingByName("Secondary query name")
+                Dim SecondaryQueryNameSetting As VeltaNoSetting = GetSettingByName("Secondary query name")
                 _CashedSecondaryQueryName = SecondaryQueryNameSetting(True)
             End If
             Return _CashedSecondaryQueryName
         End Get
         Set(value As String)
-            Dim SecondaryQueryName As SkyCadSetting = GetSettingByName("Secondary query name")
+            Dim SecondaryQueryName As VeltaNoSetting = GetSettingByName("Secondary query name")
             SecondaryQueryName(True) = value
             RaiseEvent_ObjectValueChanged(SecondaryQueryName)
         End Set
@@ -307,9 +307,9 @@ Public Class SkyCadExplorerQuery
     Public Property Hidden As Boolean
         Get
             If _HiddenCashed = False Then
-                Dim HiddenSetting As SkyCadSetting = GetSettingByName("Hidden")
+                Dim HiddenSetting As VeltaNoSetting = GetSettingByName("Hidden")
                 Select Case HiddenSetting(True)
-                    Case cstSkyCadTRUE
+                    Case cstVeltaNoTRUE
                         _CashedHidden = True
                     Case Else
                         _CashedHidden = False
@@ -319,12 +319,12 @@ Public Class SkyCadExplorerQuery
             Return _CashedHidden
         End Get
         Set(value As Boolean)
-            Dim Hidden As SkyCadSetting = GetSettingByName("Hidden")
+            Dim Hidden As VeltaNoSetting = GetSettingByName("Hidden")
             Select Case value
                 Case True
-                    Hidden(True) = cstSkyCadTRUE
+                    Hidden(True) = cstVeltaNoTRUE
                 Case Else
-                    Hidden(True) = cstSkyCadFALSE
+                    Hidden(True) = cstVeltaNoFALSE
             End Select
             ' Clearing the flag makes the next read reload the value from the setting.
             _HiddenCashed = False
@@ -367,9 +367,9 @@ Public Class SkyCadExplorerQuery
     Public Property UseExtendedLabel As Boolean
         Get
             If _UseExtendedLabelCashed = False Then
-                Dim UseExtendedLabelSetting As SkyCadSetting = GetSettingByName("Use extended label")
+                Dim UseExtendedLabelSetting As VeltaNoSetting = GetSettingByName("Use extended label")
                 Select Case UseExtendedLabelSetting(True)
-                    Case cstSkyCadTRUE
+                    Case cstVeltaNoTRUE
                         _CashedUseExtendedLabel = True
                     Case Else
                         _CashedUseExtendedLabel = False
@@ -379,12 +379,12 @@ Public Class SkyCadExplorerQuery
             Return _CashedUseExtendedLabel
         End Get
         Set(value As Boolean)
-            Dim UseExtendedLabel As SkyCadSetting = GetSettingByName("Use extended label")
+            Dim UseExtendedLabel As VeltaNoSetting = GetSettingByName("Use extended label")
             Select Case value
                 Case True
-                    UseExtendedLabel(True) = cstSkyCadTRUE
+                    UseExtendedLabel(True) = cstVeltaNoTRUE
                 Case Else
-                    UseExtendedLabel(True) = cstSkyCadFALSE
+                    UseExtendedLabel(True) = cstVeltaNoFALSE
             End Select
             _UseExtendedLabelCashed = False
         End Set
@@ -395,12 +395,12 @@ Public Class SkyCadExplorerQuery
     Public Property AllowColumnSort As Boolean
         Get
             If _AllowColumnSortCashed = False Then
-                Dim AllowColumnSortSetting As SkyCadSetting = GetSettingByName("Allow column sort")
+                Dim AllowColumnSortSetting As VeltaNoSetting = GetSettingByName("Allow column sort")
                 Select Case True
                     ' An object without this setting allows column sorting.
                     Case AllowColumnSortSetting Is Nothing
                         _CashedAllowColumnSort = True
-                    Case AllowColumnSortSetting(True) = cstSkyCadTRUE
+                    Case AllowColumnSortSetting(True) = cstVeltaNoTRUE
                         _CashedAllowColumnSort = True
                     Case Else
                         _CashedAllowColumnSort = False
@@ -410,13 +410,13 @@ Public Class SkyCadExplorerQuery
             Return _CashedAllowColumnSort
         End Get
         Set(value As Boolean)
-            Dim AllowColumnSort As SkyCadSetting = AddSetting("Allow column sort", SkyCadSetting.Types.Boolean, cstSkyCadTRUE, False, False, True)
+            Dim AllowColumnSort As VeltaNoSetting = AddSetting("Allow column sort", VeltaNoSetting.Types.Boolean, cstVeltaNoTRUE, False, False, True)
 
             Select Case value
                 Case True
-                    AllowColumnSort(True) = cstSkyCadTRUE
+                    AllowColumnSort(True) = cstVeltaNoTRUE
                 Case Else
-                    AllowColumnSort(True) = cstSkyCadFALSE
+                    AllowColumnSort(True) = cstVeltaNoFALSE
             End Select
             _AllowColumnSortCashed = False
         End Set
@@ -430,7 +430,7 @@ Public Class SkyCadExplorerQuery
             Select Case True
                 Case SkipSelectedRowSortingSetting Is Nothing
                     Return False
-                Case SkipSelectedRowSortingSetting(True) = cstSkyCadTRUE
+                Case SkipSelectedRowSortingSetting(True) = cstVeltaNoTRUE
                     Return True
                 Case Else
                     Return False
@@ -440,13 +440,13 @@ Public Class SkyCadExplorerQuery
             Dim SkipSelectedRowSorting = GetSettingByName("Skip Selected Row Sorting")
             If SkipSelectedRowSorting Is Nothing Then
                 ' The setting is created on the first write only.
-                SkipSelectedRowSorting = AddSetting("Skip Selected Row Sorting", SkyCadSetting.Types.Boolean, cstSkyCadFALSE, True, True, False)
+                SkipSelectedRowSorting = AddSetting("Skip Selected Row Sorting", VeltaNoSetting.Types.Boolean, cstVeltaNoFALSE, True, True, False)
             End If
             Select Case value
                 Case True
-                    SkipSelectedRowSorting(True) = cstSkyCadTRUE
+                    SkipSelectedRowSorting(True) = cstVeltaNoTRUE
                 Case Else
-                    SkipSelectedRowSorting(True) = cstSkyCadFALSE
+                    SkipSelectedRowSorting(True) = cstVeltaNoFALSE
             End Select
         End Set
     End Property
@@ -456,20 +456,20 @@ Public Class SkyCadExplorerQuery
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function AddToRibbonTemplate(ByVal MenuCaller As SkyCadInterfaces.ISkyCadMenuCaller,
-                                        Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadRibbonItem
+    Public Function AddToRibbonTemplate(ByVal MenuCaller As VeltaNoInterfaces.IVeltaNoMenuCaller,
+                                        Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoRibbonItem
 
-        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New SkyCadMenuAndRibbonTemplate
+        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
         ' The tab and section are looked up by name and reused when they exist, so queries sharing
         ' a tab and section land in the same group.
-        Dim Tab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab(RibbonTab)
-        Dim Section As SkyCadRibbonTabSection = Tab.GetOrCreateSection(RibbonTabSection, "")
+        Dim Tab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab(RibbonTab)
+        Dim Section As VeltaNoRibbonTabSection = Tab.GetOrCreateSection(RibbonTabSection, "")
         ' The function call embeds the query Name, so renaming the query changes the command that
         ' the ribbon item runs.
-        Dim FunctionCall As String = SkyCadRibbonItem.GetComplexeFunctionCall(cstExecuteQuery, Name)
+        Dim FunctionCall As String = VeltaNoRibbonItem.GetComplexeFunctionCall(cstExecuteQuery, Name)
 
-        Dim ExportToExcelItem As SkyCadRibbonItem = Section.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed,
-                                                                                       False, IconName, SkyCadRibbonItem.Sizes.Large,
+        Dim ExportToExcelItem As VeltaNoRibbonItem = Section.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed,
+                                                                                       False, IconName, VeltaNoRibbonItem.Sizes.Large,
                                                                                        Me, MenuCaller, FunctionCall)
         ' A hidden query still gets its ribbon item. The item is only marked not displayed.
         If Hidden = True Then
@@ -478,7 +478,7 @@ Public Class SkyCadExplorerQuery
         Return ExportToExcelItem
     End Function
 
-    Public Function GetDisplayedColumnList(SoureObject As SkyCadObject) As List(Of String)
+    Public Function GetDisplayedColumnList(SoureObject As VeltaNoObject) As List(Of String)
         Dim [List] As New List(Of String)
         Dim ColumnOrderAndDisplay As String = GetColumnOrderAndDisplay(SoureObject).Trim
         ' An empty or whitespace-only layout gives an empty list, meaning no displayed columns.
@@ -517,22 +517,22 @@ Public Class SkyCadExplorerQuery
     End Enum
 
 
-    Public Function CreateExportFormat(ExportType As ExportTypes) As SkyCadDocumentExport
+    Public Function CreateExportFormat(ExportType As ExportTypes) As VeltaNoDocumentExport
         ' An ExportTypes value outside Excel and CSV leaves this Nothing.
-        Dim CreatedExportFormat As SkyCadDocumentExport = Nothing
+        Dim CreatedExportFormat As VeltaNoDocumentExport = Nothing
         Select Case ExportType
             Case ExportTypes.Excel
-                CreatedExportFormat = New SkyCadExcelExport(Me, False, False, False)
+                CreatedExportFormat = New VeltaNoExcelExport(Me, False, False, False)
             Case ExportTypes.CSV
-                CreatedExportFormat = New SkyCadCSVExport(Me, False, False, False)
+                CreatedExportFormat = New VeltaNoCSVExport(Me, False, False, False)
         End Select
         Return CreatedExportFormat
     End Function
 
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters,
-                                            ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters,
+                                            ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
 
-        Dim AlreadyDoneObjects As List(Of SkyCadObject) = New List(Of SkyCadObject)()
+        Dim AlreadyDoneObjects As List(Of VeltaNoObject) = New List(Of VeltaNoObject)()
         Select Case BaseQuery
             Case "GETEXPORTFORMATS"
                 ' Export formats are appended to whatever ResultList already holds, while
@@ -547,16 +547,16 @@ Public Class SkyCadExplorerQuery
         Return QueryResult
     End Function
 
-    Private Function GetQueryCells() As List(Of SkyCadObject)
+    Private Function GetQueryCells() As List(Of VeltaNoObject)
         ' A new list is returned so that callers changing it do not alter the cached dictionary.
-        Dim [List] As New List(Of SkyCadObject)
-        For Each QueryCell As SkyCadExplorerQueryCell In QueryCells.List
+        Dim [List] As New List(Of VeltaNoObject)
+        For Each QueryCell As VeltaNoExplorerQueryCell In QueryCells.List
             [List].Add(QueryCell)
         Next
         Return [List]
     End Function
-    Public Function GetQueryCellByName(ByVal QueryCellName As String) As SkyCadExplorerQueryCell
-        For Each QueryCell As SkyCadExplorerQueryCell In QueryCells.List
+    Public Function GetQueryCellByName(ByVal QueryCellName As String) As VeltaNoExplorerQueryCell
+        For Each QueryCell As VeltaNoExplorerQueryCell In QueryCells.List
             ' Names are compared after trimming and upper-casing, so " Total " matches "TOTAL".
             ' QueryCellName must not be Nothing, or Trim throws.
             If QueryCell.Name.Trim.ToUpper = QueryCellName.Trim.ToUpper Then
@@ -565,7 +565,7 @@ Public Class SkyCadExplorerQuery
         Next
         Return Nothing
     End Function
-    Private Sub CreateQueryCell(ByVal RibbonItem As SkyCadRibbonItem)
+    Private Sub CreateQueryCell(ByVal RibbonItem As VeltaNoRibbonItem)
         Dim NewQueryCellName As String = ""
         ' The prompt is shown again, prefilled with the last entry, until the user gives a blank
         ' name (treated as cancel) or one not already a key of QueryCells.
@@ -586,13 +586,13 @@ Public Class SkyCadExplorerQuery
     End Sub
 
     Public Function AddQueryCell(ByVal Name As String, ByVal Query As String,
-                                 Optional ByVal ColumnHeaderText As String = "") As SkyCadExplorerQueryCell
+                                 Optional ByVal ColumnHeaderText As String = "") As VeltaNoExplorerQueryCell
         ' This acts as an upsert. An existing cell keeps its identity but has its Query and
         ' ColumnHeaderText overwritten, and ColumnHeaderText becomes "" when the argument is
         ' omitted.
-        Dim QueryCell As SkyCadExplorerQueryCell = GetQueryCellByName(Name)
+        Dim QueryCell As VeltaNoExplorerQueryCell = GetQueryCellByName(Name)
         If QueryCell Is Nothing Then
-            QueryCell = New SkyCadExplorerQueryCell(Me, Name, Query, False, ColumnHeaderText, False)
+            QueryCell = New VeltaNoExplorerQueryCell(Me, Name, Query, False, ColumnHeaderText, False)
         Else
             QueryCell.Query = Query
             QueryCell.ColumnHeaderText = ColumnHeaderText
@@ -616,10 +616,10 @@ Public Class SkyCadExplorerQuery
 
         Return True
     End Function
-    Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As SkyCadObject)
+    Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As VeltaNoObject)
         MyBase.AddObjectToChildrenCashes(AddedObject)
 
-        Dim AddedQueryCell As SkyCadExplorerQueryCell = TryCast(AddedObject, SkyCadExplorerQueryCell)
+        Dim AddedQueryCell As VeltaNoExplorerQueryCell = TryCast(AddedObject, VeltaNoExplorerQueryCell)
         ' When the cache has not been built yet, nothing is added here. The next QueryCells read
         ' builds it from Children instead.
         If _CashedQueryCells IsNot Nothing Then
@@ -631,10 +631,10 @@ Public Class SkyCadExplorerQuery
         End If
     End Sub
 
-    Public Overrides Sub RemoveObjectFromChildrenCashes(ByVal RemovedObject As SkyCadObject)
+    Public Overrides Sub RemoveObjectFromChildrenCashes(ByVal RemovedObject As VeltaNoObject)
         MyBase.RemoveObjectFromChildrenCashes(RemovedObject)
 
-        Dim RemovedQueryCell As SkyCadExplorerQueryCell = TryCast(RemovedObject, SkyCadExplorerQueryCell)
+        Dim RemovedQueryCell As VeltaNoExplorerQueryCell = TryCast(RemovedObject, VeltaNoExplorerQueryCell)
         If _CashedQueryCells IsNot Nothing Then
             If RemovedQueryCell IsNot Nothing Then
                 ' The whole cache is discarded rather than having one entry removed. It is rebuilt
@@ -645,26 +645,26 @@ Public Class SkyCadExplorerQuery
     End Sub
 
     Public Overrides Function GetRibbonTemplate(
-        Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+        Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
 
         UIMenuAndRibbonTemplate = MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
 
         ' The commands go under the tab whose name comes from the "CreateAddRibbonTabName" prompt,
         ' in its "General" section.
-        Dim AddTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab(SkyCadGlobalStuff.Session.Prompts.GetPrompt("CreateAddRibbonTabName"))
-        Dim GeneralSection As SkyCadRibbonTabSection = AddTab.GetOrCreateSection("General", "")
+        Dim AddTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab(VeltaNoGlobalStuff.Session.Prompts.GetPrompt("CreateAddRibbonTabName"))
+        Dim GeneralSection As VeltaNoRibbonTabSection = AddTab.GetOrCreateSection("General", "")
 
-        Dim CreateExcelExportSettings As SkyCadRibbonItem = GeneralSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed,
-                                                                                       True, cstCreateExcelExportSettings, SkyCadRibbonItem.Sizes.Large,
+        Dim CreateExcelExportSettings As VeltaNoRibbonItem = GeneralSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed,
+                                                                                       True, cstCreateExcelExportSettings, VeltaNoRibbonItem.Sizes.Large,
                                                                                        "Create Excel export settings", Me, cstCreateExcelExportSettings)
 
-        Dim CreateQueryCell As SkyCadRibbonItem = GeneralSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed,
-                                                                                       True, "CreateExcelCellValueSetting", SkyCadRibbonItem.Sizes.Large,
+        Dim CreateQueryCell As VeltaNoRibbonItem = GeneralSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed,
+                                                                                       True, "CreateExcelCellValueSetting", VeltaNoRibbonItem.Sizes.Large,
                                                                                        "Create query cell", Me, cstCreateQueryCell)
         Return UIMenuAndRibbonTemplate
     End Function
 
-    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As SkyCadRibbonItem, Optional ByVal MultiItems As Boolean = False)
+    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False)
         Select Case RibbonItem.FunctionCall
             Case cstCreateExcelExportSettings
                 CreateExportFormat(ExportTypes.Excel)
@@ -687,7 +687,7 @@ Public Class SkyCadExplorerQuery
         Session.ActiveUI.SetRibbon()
     End Sub
 
-    Public Function GetColumnOrderAndDisplay(ByVal SourceObject As SkyCadObject) As String
+    Public Function GetColumnOrderAndDisplay(ByVal SourceObject As VeltaNoObject) As String
         Dim ColumnOrderAndDisplay As String = SourceObject.GetTreeViewColumnOrderAndDisplay(Name)
         ' A per-source-object layout takes priority. The query's own setting is used only when the
         ' source holds Nothing or whitespace.
@@ -697,7 +697,7 @@ Public Class SkyCadExplorerQuery
         Return ColumnOrderAndDisplay
     End Function
 
-    Public Sub SetColumnOrderAndDisplay(ByVal SourceObject As SkyCadObject, ByVal Value As String)
+    Public Sub SetColumnOrderAndDisplay(ByVal SourceObject As VeltaNoObject, ByVal Value As String)
         Dim ColumnOrderAndDisplay As String = SourceObject.GetTreeViewColumnOrderAndDisplay(Name)
         ' An empty string on the source object counts as present here and receives the write,
         ' while GetColumnOrderAndDisplay treats a blank value as absent and falls back to the
@@ -709,9 +709,9 @@ Public Class SkyCadExplorerQuery
         End If
     End Sub
 
-    Public Overrides Function CanPasteOn(ByVal ObjectToPasteOn As SkyCadObject) As AllowAsChildStatuses
-        Dim PasteOnClass As SkyCadClass = TryCast(ObjectToPasteOn, SkyCadClass)
-        ' Pasting is allowed onto any SkyCadClass. For other targets the base class decides.
+    Public Overrides Function CanPasteOn(ByVal ObjectToPasteOn As VeltaNoObject) As AllowAsChildStatuses
+        Dim PasteOnClass As VeltaNoClass = TryCast(ObjectToPasteOn, VeltaNoClass)
+        ' Pasting is allowed onto any VeltaNoClass. For other targets the base class decides.
         If PasteOnClass IsNot Nothing Then
             Return AllowAsChildStatuses.Allow
         End If
@@ -723,7 +723,7 @@ Public Class SkyCadExplorerQuery
 
         ' These settings are hidden from the settings display whenever an object is upgraded.
         ' Unlike DefineSystemSettings, this also hides "Show index as row value".
-        Dim ColumnOrderAndDisplaySetting As SkyCadSetting = GetSettingByName("Column Order And Display")
+        Dim ColumnOrderAndDisplaySetting As VeltaNoSetting = GetSettingByName("Column Order And Display")
         If ColumnOrderAndDisplaySetting IsNot Nothing Then
             ' Parsing assumes each CRLF-separated line reads
             ' "Name:<text>;Index:<int>;Hidden:<bool>". A line with fewer than three fields throws
@@ -732,86 +732,86 @@ Public Class SkyCadExplorerQuery
             ColumnOrderAndDisplaySetting.Displayed = False
         End If
 
-        Dim SortingColumnSetting As SkyCadSetting = GetSettingByName("Sorting column")
+        Dim SortingColumnSetting As VeltaNoSetting = GetSettingByName("Sorting column")
         If SortingColumnSetting IsNot Nothing Then
             SortingColumnSetting.Displayed = False
         End If
 
-        Dim RowMovingFunctionSetting As SkyCadSetting = GetSettingByName("Row moving function")
+        Dim RowMovingFunctionSetting As VeltaNoSetting = GetSettingByName("Row moving function")
         If RowMovingFunctionSetting IsNot Nothing Then
             RowMovingFunctionSetting.Displayed = False
         End If
 
-        Dim SecondaryQuerySetting As SkyCadSetting = GetSettingByName("Secondary query name")
+        Dim SecondaryQuerySetting As VeltaNoSetting = GetSettingByName("Secondary query name")
         If SecondaryQuerySetting IsNot Nothing Then
             SecondaryQuerySetting.Displayed = False
         End If
 
-        Dim ShowIndexAsRowValueSetting As SkyCadSetting = GetSettingByName("Show index as row value")
+        Dim ShowIndexAsRowValueSetting As VeltaNoSetting = GetSettingByName("Show index as row value")
         If ShowIndexAsRowValueSetting IsNot Nothing Then
             ShowIndexAsRowValueSetting.Displayed = False
         End If
 
-        Dim HiddenSetting As SkyCadSetting = GetSettingByName("Hidden")
+        Dim HiddenSetting As VeltaNoSetting = GetSettingByName("Hidden")
         If HiddenSetting IsNot Nothing Then
             HiddenSetting.Displayed = False
         End If
 
-        Dim ShowSubColumnHeadersSetting As SkyCadSetting = GetSettingByName("ShowSubColumnHeaders")
+        Dim ShowSubColumnHeadersSetting As VeltaNoSetting = GetSettingByName("ShowSubColumnHeaders")
         If ShowSubColumnHeadersSetting IsNot Nothing Then
             ShowSubColumnHeadersSetting.Displayed = False
         End If
 
-        Dim UseExtendedLabelSetting As SkyCadSetting = GetSettingByName("Use extended label")
+        Dim UseExtendedLabelSetting As VeltaNoSetting = GetSettingByName("Use extended label")
         If UseExtendedLabelSetting IsNot Nothing Then
             UseExtendedLabelSetting.Displayed = False
         End If
 
     End Sub
 
-    Public Overrides Function Package(ByVal SourceObjectToPackage As SkyCadWorkObject,
-                                      Optional ByVal PackagedObjects As SkyCadDictionary = Nothing) As SkyCadDictionary
+    Public Overrides Function Package(ByVal SourceObjectToPackage As VeltaNoWorkObject,
+                                      Optional ByVal PackagedObjects As VeltaNoDictionary = Nothing) As VeltaNoDictionary
         PackagedObjects = MyBase.Package(SourceObjectToPackage, PackagedObjects)
         ' Returning early when this ID is already packaged stops the same query from being copied
         ' twice when several paths reach it.
         If PackagedObjects.ContainsKey(ID) Then Return PackagedObjects
-        Dim ParentSkyCadClass As SkyCadClass = TryCast(Parent, SkyCadClass)
-        If ParentSkyCadClass Is Nothing Then Return PackagedObjects
+        Dim ParentVeltaNoClass As VeltaNoClass = TryCast(Parent, VeltaNoClass)
+        If ParentVeltaNoClass Is Nothing Then Return PackagedObjects
         ' The parent class is packaged first so that its copy can be looked up by the original
-        ' parent's ID just below. A query whose parent is not a SkyCadClass is never copied.
-        PackagedObjects = ParentSkyCadClass.Package(SourceObjectToPackage, PackagedObjects)
-        Dim PackagedParentSkyCadClass As SkyCadClass = TryCast(PackagedObjects(ParentSkyCadClass.ID), SkyCadClass)
-        If PackagedParentSkyCadClass Is Nothing Then Return PackagedObjects
-        Dim PackagedSkyCadExplorerQuery As SkyCadExplorerQuery = PackagedParentSkyCadClass.AddExplorerQuery(Name,
+        ' parent's ID just below. A query whose parent is not a VeltaNoClass is never copied.
+        PackagedObjects = ParentVeltaNoClass.Package(SourceObjectToPackage, PackagedObjects)
+        Dim PackagedParentVeltaNoClass As VeltaNoClass = TryCast(PackagedObjects(ParentVeltaNoClass.ID), VeltaNoClass)
+        If PackagedParentVeltaNoClass Is Nothing Then Return PackagedObjects
+        Dim PackagedVeltaNoExplorerQuery As VeltaNoExplorerQuery = PackagedParentVeltaNoClass.AddExplorerQuery(Name,
                                                                            Query, Description, IconName, ShowAsGrid, RibbonTab,
                                                                            RibbonTabSection, False, [ReadOnly],
                                                                            SecondaryQueryName, ObjectID)
-        If PackagedSkyCadExplorerQuery Is Nothing Then
+        If PackagedVeltaNoExplorerQuery Is Nothing Then
             Return PackagedObjects
         End If
         ' Hidden is assigned on the copy after creation. Settings such as sorting column, row
         ' moving function, column layout and expand tree are not carried over here.
-        PackagedSkyCadExplorerQuery.Hidden = Hidden
-        PackagedObjects.Add(PackagedSkyCadExplorerQuery)
+        PackagedVeltaNoExplorerQuery.Hidden = Hidden
+        PackagedObjects.Add(PackagedVeltaNoExplorerQuery)
 
         'Copy icons
-        Dim IconFile As String = Me(True).IconsPath & IO.Path.DirectorySeparatorChar & PackagedSkyCadExplorerQuery.IconName
+        Dim IconFile As String = Me(True).IconsPath & IO.Path.DirectorySeparatorChar & PackagedVeltaNoExplorerQuery.IconName
         If IO.File.Exists(IconFile) Then
             ' A failed icon copy is swallowed so packaging still continues with the query cells.
             Try
-                PackagedParentSkyCadClass(True).CopyIconFileToEnvironment(IconFile, True)
+                PackagedParentVeltaNoClass(True).CopyIconFileToEnvironment(IconFile, True)
             Catch ex As Exception
 
             End Try
         End If
         'Package the query cells
-        For Each UIQueryCell As SkyCadExplorerQueryCell In QueryCells.List
+        For Each UIQueryCell As VeltaNoExplorerQueryCell In QueryCells.List
             UIQueryCell.Package(SourceObjectToPackage, PackagedObjects)
         Next
         Return PackagedObjects
 
     End Function
-    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ValueHolder As SkyCadInterfaces.ISkyCadValueHolder = Nothing)
+    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ValueHolder As VeltaNoInterfaces.IVeltaNoValueHolder = Nothing)
         MyBase.RaiseEvent_ObjectValueChanged(ValueHolder)
         ' Every value change clears this object's caches but not those of its children. This is
         ' what lets ExpandTree and SecondaryQueryName reread their settings after being set.

@@ -1,14 +1,14 @@
 ''' <summary>
 ''' One column of an explorer query: name, query, header text and edit flag, with
-''' SkyCadCustomRibbonItem children.
+''' VeltaNoCustomRibbonItem children.
 ''' </summary>
-Public Class SkyCadExplorerQueryCell
-    Inherits SkyCadObject
+Public Class VeltaNoExplorerQueryCell
+    Inherits VeltaNoObject
     ''' <summary>
     ''' This function creates a blank object.
     ''' The blank object is used for pasting purposes.
     ''' </summary>
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
     ''' <summary>
@@ -16,7 +16,7 @@ Public Class SkyCadExplorerQueryCell
     ''' </summary>
     ''' <param name="Name">The name of the instance</param>
     ''' <param name="Query">The actual search query</param>
-    Public Sub New(ByVal ParentQuery As SkyCadExplorerQuery, _
+    Public Sub New(ByVal ParentQuery As VeltaNoExplorerQuery, _
                    Optional ByVal Name As String = "", _
                    Optional ByVal Query As String = "", _
                    Optional ByVal FromDerivedClass As Boolean = False, _
@@ -45,10 +45,10 @@ Public Class SkyCadExplorerQueryCell
         MyBase.DefineSystemSettings()
 
         'Add settings to the instance
-        AddSetting("Name", SkyCadSetting.Types.Text, "", False, False, True, False)
-        AddSetting("Query", SkyCadSetting.Types.Text, "", False, False, True, False)
-        AddSetting("Column Header Text", SkyCadSetting.Types.Text, "", False, False, True, False)
-        AddSetting("Allow edit", SkyCadSetting.Types.Boolean, cstSkyCadFALSE, False, False, True, False)
+        AddSetting("Name", VeltaNoSetting.Types.Text, "", False, False, True, False)
+        AddSetting("Query", VeltaNoSetting.Types.Text, "", False, False, True, False)
+        AddSetting("Column Header Text", VeltaNoSetting.Types.Text, "", False, False, True, False)
+        AddSetting("Allow edit", VeltaNoSetting.Types.Boolean, cstVeltaNoFALSE, False, False, True, False)
     End Sub
     Public Property Name As String
         Get
@@ -89,15 +89,15 @@ Public Class SkyCadExplorerQueryCell
             RaiseEvent_ObjectValueChanged(Nothing)
         End Set
     End Property
-    Public ReadOnly Property CustomRibbonItems As SkyCadDictionary
+    Public ReadOnly Property CustomRibbonItems As VeltaNoDictionary
         Get
             ' Built lazily from children. The cache is dropped when a child is added or removed,
             ' or when caches are reset.
             If _CashedCustomRibbonItems Is Nothing Then
-                _CashedCustomRibbonItems = New SkyCadDictionary
+                _CashedCustomRibbonItems = New VeltaNoDictionary
 
-                For Each Child As SkyCadObject In Children.List
-                    Dim CustomRibbonItem As SkyCadCustomRibbonItem = TryCast(Child, SkyCadCustomRibbonItem)
+                For Each Child As VeltaNoObject In Children.List
+                    Dim CustomRibbonItem As VeltaNoCustomRibbonItem = TryCast(Child, VeltaNoCustomRibbonItem)
                     If CustomRibbonItem Is Nothing Then Continue For
                     ' For a repeated name only the first item, in child order, is kept.
                     If _CashedCustomRibbonItems.ContainsKey(CustomRibbonItem.Name) = True Then Continue For
@@ -113,10 +113,10 @@ Public Class SkyCadExplorerQueryCell
         Get
             If _CashedAllowEditSetting Is Nothing Then
                 _CashedAllowEditSetting = GetSettingByName("Allow edit")
-                ' Only an exact cstSkyCadTRUE reads as True. Any other stored value, including
+                ' Only an exact cstVeltaNoTRUE reads as True. Any other stored value, including
                 ' empty, reads as False.
                 Select Case _CashedAllowEditSetting.Value
-                    Case cstSkyCadTRUE
+                    Case cstVeltaNoTRUE
                         _CashedAllowEdit = True
                     Case Else
                         _CashedAllowEdit = False
@@ -132,9 +132,9 @@ Public Class SkyCadExplorerQueryCell
             _CashedAllowEditSetting = GetSettingByName("Allow edit")
             Select Case value
                 Case True
-                    _CashedAllowEditSetting.Value = cstSkyCadTRUE
+                    _CashedAllowEditSetting.Value = cstVeltaNoTRUE
                 Case Else
-                    _CashedAllowEditSetting.Value = cstSkyCadFALSE
+                    _CashedAllowEditSetting.Value = cstVeltaNoFALSE
             End Select
             ' Clearing the setting reference forces the next read to reparse the stored value and
             ' refresh _CashedAllowEdit.
@@ -161,16 +161,16 @@ Public Class SkyCadExplorerQueryCell
         Return True
     End Function
     ''' <summary>
-    ''' (Overrides SkyCadObject.AddObjectToChildrenCashes)
+    ''' (Overrides VeltaNoObject.AddObjectToChildrenCashes)
     ''' </summary>
     ''' <param name="AddedObject">The object that is added</param>
-    Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As SkyCadObject)
+    Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As VeltaNoObject)
         MyBase.AddObjectToChildrenCashes(AddedObject)
 
         'Reset cashed values
         _CashedCustomRibbonItems = Nothing
     End Sub
-    Public Overrides Sub RemoveObjectFromChildrenCashes(ByVal RemovedObject As SkyCadObject)
+    Public Overrides Sub RemoveObjectFromChildrenCashes(ByVal RemovedObject As VeltaNoObject)
         MyBase.RemoveObjectFromChildrenCashes(RemovedObject)
 
         'Reset cashed values
@@ -181,10 +181,10 @@ Public Class SkyCadExplorerQueryCell
     ''' creates one. Name must not be Nothing when any ribbon item child exists, since it is
     ''' trimmed.
     ''' </summary>
-    Public Function AddCustomRibbonItem(ByVal Name As String) As SkyCadCustomRibbonItem
-        Dim NewCustomRibbonItem As SkyCadCustomRibbonItem = Nothing
-        For Each Child As SkyCadObject In Children.List
-            NewCustomRibbonItem = TryCast(Child, SkyCadCustomRibbonItem)
+    Public Function AddCustomRibbonItem(ByVal Name As String) As VeltaNoCustomRibbonItem
+        Dim NewCustomRibbonItem As VeltaNoCustomRibbonItem = Nothing
+        For Each Child As VeltaNoObject In Children.List
+            NewCustomRibbonItem = TryCast(Child, VeltaNoCustomRibbonItem)
             If NewCustomRibbonItem IsNot Nothing Then
                 If NewCustomRibbonItem.Name.Trim.ToUpper = Name.Trim.ToUpper Then
                     Exit For
@@ -194,7 +194,7 @@ Public Class SkyCadExplorerQueryCell
                 End If
             End If
         Next
-        If NewCustomRibbonItem Is Nothing Then NewCustomRibbonItem = New SkyCadCustomRibbonItem(Me, Name, False, False, False)
+        If NewCustomRibbonItem Is Nothing Then NewCustomRibbonItem = New VeltaNoCustomRibbonItem(Me, Name, False, False, False)
 
         Return NewCustomRibbonItem
     End Function
@@ -205,12 +205,12 @@ Public Class SkyCadExplorerQueryCell
         If RootObject.ShouldUpgrade("1.2.56") = True Then
             ' Cells stored before this setting existed get it with a False default, so AllowEdit
             ' reads False for them.
-            AddSetting("Allow edit", SkyCadSetting.Types.Boolean, cstSkyCadFALSE, False, False, True, False)
+            AddSetting("Allow edit", VeltaNoSetting.Types.Boolean, cstVeltaNoFALSE, False, False, True, False)
         End If
     End Sub
-    Public Overrides Function CanPasteOn(ObjectToPasteOn As SkyCadObject) As AllowAsChildStatuses
+    Public Overrides Function CanPasteOn(ObjectToPasteOn As VeltaNoObject) As AllowAsChildStatuses
         ' Pasting onto an explorer query is always allowed. Other targets follow the base rules.
-        If TypeOf (ObjectToPasteOn) Is SkyCadExplorerQuery Then Return AllowAsChildStatuses.Allow
+        If TypeOf (ObjectToPasteOn) Is VeltaNoExplorerQuery Then Return AllowAsChildStatuses.Allow
 
         Return MyBase.CanPasteOn(ObjectToPasteOn)
     End Function
@@ -224,8 +224,8 @@ Public Class SkyCadExplorerQueryCell
     ''' object id as defined in the source object starting from which the 
     ''' packaging happens. 
     ''' </param>
-    Public Overrides Function Package(ByVal SourceObjectToPackage As SkyCadWorkObject, _
-                             Optional ByVal PackagedObjects As SkyCadDictionary = Nothing) As SkyCadDictionary
+    Public Overrides Function Package(ByVal SourceObjectToPackage As VeltaNoWorkObject, _
+                             Optional ByVal PackagedObjects As VeltaNoDictionary = Nothing) As VeltaNoDictionary
         'Call parent function
         PackagedObjects = MyBase.Package(SourceObjectToPackage, PackagedObjects)
 
@@ -233,17 +233,17 @@ Public Class SkyCadExplorerQueryCell
         If PackagedObjects.ContainsKey(ID) = True Then Return PackagedObjects
 
         'Package parent object
-        Dim CurrentQuery As SkyCadExplorerQuery = TryCast(Parent(False), SkyCadExplorerQuery)
+        Dim CurrentQuery As VeltaNoExplorerQuery = TryCast(Parent(False), VeltaNoExplorerQuery)
         ' A cell without an explorer query parent is not packaged.
         If CurrentQuery Is Nothing Then Return PackagedObjects
         ' The parent is packaged first so its packaged copy exists to receive this cell.
         PackagedObjects = CurrentQuery.Package(SourceObjectToPackage, PackagedObjects)
 
         'Now create sub package stuff
-        Dim CurrentQueryPackage As SkyCadExplorerQuery = TryCast(PackagedObjects(CurrentQuery.ID, -1), SkyCadExplorerQuery)
+        Dim CurrentQueryPackage As VeltaNoExplorerQuery = TryCast(PackagedObjects(CurrentQuery.ID, -1), VeltaNoExplorerQuery)
         ' If the parent produced no packaged query, the cell is skipped.
         If CurrentQueryPackage Is Nothing Then Return PackagedObjects
-        Dim ExplorerQueryCellPackage As SkyCadExplorerQueryCell = CurrentQueryPackage.AddQueryCell(Name, ColumnHeaderText, "")
+        Dim ExplorerQueryCellPackage As VeltaNoExplorerQueryCell = CurrentQueryPackage.AddQueryCell(Name, ColumnHeaderText, "")
         If ExplorerQueryCellPackage Is Nothing Then Return PackagedObjects
         ExplorerQueryCellPackage.Query = Query
         PackagedObjects.Add(ExplorerQueryCellPackage, "")
@@ -251,10 +251,10 @@ Public Class SkyCadExplorerQueryCell
         'Return packaged objects
         Return PackagedObjects
     End Function
-    Private _CashedAllowEditSetting As SkyCadSetting = Nothing
+    Private _CashedAllowEditSetting As VeltaNoSetting = Nothing
     Private _CashedName As String
     Private _CashedQuery As String
     Private _ColumnHeaderText As String
     Private _CashedAllowEdit As Boolean
-    Private _CashedCustomRibbonItems As SkyCadDictionary
+    Private _CashedCustomRibbonItems As VeltaNoDictionary
 End Class

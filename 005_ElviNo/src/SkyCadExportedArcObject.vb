@@ -2,15 +2,15 @@
 ''' An arc is stored as its center point plus radius, start angle and sweep angle. These three lines
 ''' follow the drawing-object fields in the record.
 ''' </summary>
-Public Class SkyCadExportedArcObject
-    Inherits SkyCadExportedDrawingObject
+Public Class VeltaNoExportedArcObject
+    Inherits VeltaNoExportedDrawingObject
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
     Public Sub New(ByVal Points As List(Of System.Drawing.Point), ByVal Radius As Integer, ByVal StartAngle As Single, ByVal SweepAngle As Single, ByVal LineColor As System.Drawing.Color,
-                   ByVal LineWidth As Single, ByVal LineStyle As SkyCadDrawingObject.LineStyles)
+                   ByVal LineWidth As Single, ByVal LineStyle As VeltaNoDrawingObject.LineStyles)
         MyBase.New(Points, LineColor, LineWidth, LineStyle)
         _Radius = Radius
         _StartAngle = StartAngle

@@ -2,15 +2,15 @@
 ''' Circle record: the drawing-object fields, then radius, fill flag and fill colour as an ARGB
 ''' integer.
 ''' </summary>
-Public Class SkyCadExportedCircleObject
-    Inherits SkyCadExportedDrawingObject
+Public Class VeltaNoExportedCircleObject
+    Inherits VeltaNoExportedDrawingObject
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
     Public Sub New(ByVal Points As List(Of System.Drawing.Point), ByVal Radius As Integer, ByVal LineColor As System.Drawing.Color,
-                   ByVal LineWidth As Single, ByVal LineStyle As SkyCadDrawingObject.LineStyles, ByVal Fill As Boolean, ByVal FillColor As System.Drawing.Color)
+                   ByVal LineWidth As Single, ByVal LineStyle As VeltaNoDrawingObject.LineStyles, ByVal Fill As Boolean, ByVal FillColor As System.Drawing.Color)
         MyBase.New(Points, LineColor, LineWidth, LineStyle)
         _Radius = Radius
         _Fill = Fill

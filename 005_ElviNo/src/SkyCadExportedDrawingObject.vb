@@ -1,15 +1,15 @@
-Partial Public MustInherit Class SkyCadExportedDrawingObject
-    Inherits SkyCadExportedObject
+Partial Public MustInherit Class VeltaNoExportedDrawingObject
+    Inherits VeltaNoExportedObject
 
     ''' <summary>
     ''' Blank constructor used when reading a record; the fields are filled by LoadFromFile.
     ''' </summary>
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
     Public Sub New(ByVal Points As List(Of System.Drawing.Point), ByVal LineColor As System.Drawing.Color,
-                   ByVal LineWidth As Single, ByVal LineStyle As SkyCadDrawingObject.LineStyles)
+                   ByVal LineWidth As Single, ByVal LineStyle As VeltaNoDrawingObject.LineStyles)
         MyBase.New(Points)
         _LineColor = LineColor
         _LineWidth = LineWidth
@@ -30,7 +30,7 @@ Partial Public MustInherit Class SkyCadExportedDrawingObject
         End Get
     End Property
 
-    Public ReadOnly Property LineStyle As SkyCadDrawingObject.LineStyles
+    Public ReadOnly Property LineStyle As VeltaNoDrawingObject.LineStyles
         Get
             Return _LineStyle
         End Get
@@ -59,7 +59,7 @@ Partial Public MustInherit Class SkyCadExportedDrawingObject
         _LineWidth = CType(CurrentTextStream.ReadLine(), Single)
         ' Style is saved as its integer value, so renumbering LineStyles changes the meaning of
         ' saved files.
-        _LineStyle = CType(CType(CurrentTextStream.ReadLine(), Integer), SkyCadDrawingObject.LineStyles)
+        _LineStyle = CType(CType(CurrentTextStream.ReadLine(), Integer), VeltaNoDrawingObject.LineStyles)
         Return True
     End Function
 

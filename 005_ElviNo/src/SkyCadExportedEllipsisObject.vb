@@ -2,16 +2,16 @@
 ''' Ellipse record: the drawing-object fields, then displayed width, displayed height, rotation
 ''' angle, fill flag and fill colour.
 ''' </summary>
-Public Class SkyCadExportedEllipsisObject
-    Inherits SkyCadExportedDrawingObject
+Public Class VeltaNoExportedEllipsisObject
+    Inherits VeltaNoExportedDrawingObject
 
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
     Public Sub New(ByVal Points As List(Of System.Drawing.Point), ByVal DisplayedAreaWidth As Integer, ByVal DisplayedAreaHeight As Integer, ByVal Angle As Single, ByVal LineColor As System.Drawing.Color,
-                   ByVal LineWidth As Single, ByVal LineStyle As SkyCadDrawingObject.LineStyles, ByVal Fill As Boolean, ByVal FillColor As System.Drawing.Color)
+                   ByVal LineWidth As Single, ByVal LineStyle As VeltaNoDrawingObject.LineStyles, ByVal Fill As Boolean, ByVal FillColor As System.Drawing.Color)
         MyBase.New(Points, LineColor, LineWidth, LineStyle)
         _Angle = Angle
         _Fill = Fill

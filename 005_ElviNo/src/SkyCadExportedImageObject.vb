@@ -1,12 +1,12 @@
 Imports System.Drawing
 ''' <summary>
-''' Derives directly from SkyCadExportedObject, so an image record has no line colour, width or
+''' Derives directly from VeltaNoExportedObject, so an image record has no line colour, width or
 ''' style.
 ''' </summary>
-Public Class SkyCadExportedImageObject
-    Inherits SkyCadExportedObject
+Public Class VeltaNoExportedImageObject
+    Inherits VeltaNoExportedObject
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 

@@ -3,14 +3,14 @@ Imports System.Drawing
 ''' Base of every exported shape. A record starts with the full type name, then the point count,
 ''' then one line each for X and Y of every point.
 ''' </summary>
-Public MustInherit Class SkyCadExportedObject
+Public MustInherit Class VeltaNoExportedObject
 
 
     ''' <summary>
     ''' GetObjectFromStream builds each type through this one-argument constructor before loading
     ''' it.
     ''' </summary>
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         'No hace falta nada
     End Sub
 
@@ -50,14 +50,14 @@ Public MustInherit Class SkyCadExportedObject
     'Leemos el nombre de la clase
     'Creamos un objeto del tipo especificado con la bandera BlankObject
     'Retornamos el objeto
-    Public Shared Function GetObjectFromStream(ByRef CurrentTextStream As IO.StreamReader) As SkyCadExportedObject
+    Public Shared Function GetObjectFromStream(ByRef CurrentTextStream As IO.StreamReader) As VeltaNoExportedObject
         Dim args(0) As Object
-        Dim oBj As New SkyCadBlankObjectCreationFlag()
+        Dim oBj As New VeltaNoBlankObjectCreationFlag()
         args(0) = oBj
         Dim t As String = CurrentTextStream.ReadLine()
         ' The type name is matched case-insensitively and only within this assembly. Each class
-        ' needs a constructor taking a single SkyCadBlankObjectCreationFlag.
-        Dim ExportedObject As SkyCadExportedObject = CType(System.Reflection.Assembly.GetExecutingAssembly.CreateInstance(t, True, Reflection.BindingFlags.CreateInstance, Nothing, args, Nothing, Nothing), SkyCadExportedObject)
+        ' needs a constructor taking a single VeltaNoBlankObjectCreationFlag.
+        Dim ExportedObject As VeltaNoExportedObject = CType(System.Reflection.Assembly.GetExecutingAssembly.CreateInstance(t, True, Reflection.BindingFlags.CreateInstance, Nothing, args, Nothing, Nothing), VeltaNoExportedObject)
         ExportedObject.LoadFromFile(CurrentTextStream)
         Return ExportedObject
     End Function

@@ -2,15 +2,15 @@
 ''' Polyline record: the drawing-object fields, then closed flag, fill flag and fill colour as an
 ''' ARGB integer.
 ''' </summary>
-Public Class SkyCadExportedPolyLineObject
-    Inherits SkyCadExportedDrawingObject
+Public Class VeltaNoExportedPolyLineObject
+    Inherits VeltaNoExportedDrawingObject
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
     Public Sub New(ByVal Points As List(Of System.Drawing.Point), ByVal LineColor As System.Drawing.Color,
-                   ByVal LineWidth As Single, ByVal LineStyle As SkyCadDrawingObject.LineStyles, ByVal Closed As Boolean, ByVal Fill As Boolean, ByVal FillColor As System.Drawing.Color)
+                   ByVal LineWidth As Single, ByVal LineStyle As VeltaNoDrawingObject.LineStyles, ByVal Closed As Boolean, ByVal Fill As Boolean, ByVal FillColor As System.Drawing.Color)
         MyBase.New(Points, LineColor, LineWidth, LineStyle)
         _Closed = Closed
         _Fill = Fill

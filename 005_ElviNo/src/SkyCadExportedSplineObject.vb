@@ -1,15 +1,15 @@
 ''' <summary>
 ''' Spline record: the drawing-object fields followed by one line for the closed flag.
 ''' </summary>
-Public Class SkyCadExportedSplineObject
-    Inherits SkyCadExportedDrawingObject
+Public Class VeltaNoExportedSplineObject
+    Inherits VeltaNoExportedDrawingObject
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
     Public Sub New(ByVal Points As List(Of System.Drawing.Point), ByVal LineColor As System.Drawing.Color,
-                   ByVal LineWidth As Single, ByVal LineStyle As SkyCadDrawingObject.LineStyles, ByVal Closed As Boolean, ByVal Fill As Boolean, ByVal FillColor As System.Drawing.Color)
+                   ByVal LineWidth As Single, ByVal LineStyle As VeltaNoDrawingObject.LineStyles, ByVal Closed As Boolean, ByVal Fill As Boolean, ByVal FillColor As System.Drawing.Color)
         MyBase.New(Points, LineColor, LineWidth, LineStyle)
         _Closed = Closed
         _Fill = Fill

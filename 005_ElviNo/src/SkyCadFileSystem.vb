@@ -6,20 +6,20 @@ Imports WW
 Imports System.IO.Compression
 
 
-Public Class SkyCadFileSystem
-    Private Shared _UpgradedSkyCadObjects As HashSet(Of String) = New HashSet(Of String)
+Public Class VeltaNoFileSystem
+    Private Shared _UpgradedVeltaNoObjects As HashSet(Of String) = New HashSet(Of String)
 
-    Public Shared ReadOnly Property UpgradedSkyCadObjects As HashSet(Of String)
+    Public Shared ReadOnly Property UpgradedVeltaNoObjects As HashSet(Of String)
         Get
-            Return _UpgradedSkyCadObjects
+            Return _UpgradedVeltaNoObjects
         End Get
     End Property
 
-    Public Shared Function Save(ByVal RootObject As SkyCadObject, ByVal FilePath As String, Optional ByVal Overwrite As Boolean = False, Optional ByVal ShowDialog As Boolean = False, Optional ByVal DefaultFolder As String = "", Optional ByVal CreatePath As Boolean = False, Optional ByRef MappedObjects As SkyCadCloningDictionary = Nothing, Optional ByVal ForSaveAs As Boolean = False, Optional ByVal FileSavingThreadingProcess As SkyCadFileSavingThreadingProcess = Nothing) As Boolean
+    Public Shared Function Save(ByVal RootObject As VeltaNoObject, ByVal FilePath As String, Optional ByVal Overwrite As Boolean = False, Optional ByVal ShowDialog As Boolean = False, Optional ByVal DefaultFolder As String = "", Optional ByVal CreatePath As Boolean = False, Optional ByRef MappedObjects As VeltaNoCloningDictionary = Nothing, Optional ByVal ForSaveAs As Boolean = False, Optional ByVal FileSavingThreadingProcess As VeltaNoFileSavingThreadingProcess = Nothing) As Boolean
         ' The path is resolved to a full path before the save, so the value stored on RootObject
         ' below is the resolved one and not the caller's raw argument.
         FilePath = RootObject.GetFullFilePath(FilePath)
-        Dim SavedFile As SkyCadLoadedFile = New SkyCadLoadedFile(RootObject, FilePath, Overwrite, ShowDialog, DefaultFolder, MappedObjects, ForSaveAs)
+        Dim SavedFile As VeltaNoLoadedFile = New VeltaNoLoadedFile(RootObject, FilePath, Overwrite, ShowDialog, DefaultFolder, MappedObjects, ForSaveAs)
         If SavedFile.LastSaveResult Then
             ' RootObject.FilePath changes only when the save succeeded; on failure the object
             ' keeps pointing at its previous file.
@@ -31,14 +31,14 @@ Public Class SkyCadFileSystem
         SavedFile.Dispose()
     End Function
 
-    Public Shared Function Load(ByVal ParentObject As SkyCadObject, ByVal FilePath As String, Optional ByVal ShowDialog As Boolean = False, Optional ByVal DefaultFolder As String = "", Optional ByVal NewInstanceID As String = "", Optional ByVal FileLoadingThreadingProcess As SkyCadFileLoadingThreadingProcess = Nothing, Optional ByVal ForInstanceLoad As Boolean = False) As SkyCadObject
+    Public Shared Function Load(ByVal ParentObject As VeltaNoObject, ByVal FilePath As String, Optional ByVal ShowDialog As Boolean = False, Optional ByVal DefaultFolder As String = "", Optional ByVal NewInstanceID As String = "", Optional ByVal FileLoadingThreadingProcess As VeltaNoFileLoadingThreadingProcess = Nothing, Optional ByVal ForInstanceLoad As Boolean = False) As VeltaNoObject
         Dim FileExtension As String = Path.GetExtension(FilePath)
 
         'Verify file extension
-        If FileExtension.Trim.ToUpper <> ".SkyCadFile".Trim.ToUpper Then
+        If FileExtension.Trim.ToUpper <> ".VeltaNoFile".Trim.ToUpper Then
             'Check for package file
-            If FileExtension.Trim.ToUpper <> ".SkyCadPackage".Trim.ToUpper Then
-                Call SkyCadGlobalStuff.Session.ShowMessage("SkyCAD Electrical can not open '" & FileExtension & "' files.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            If FileExtension.Trim.ToUpper <> ".VeltaNoPackage".Trim.ToUpper Then
+                Call VeltaNoGlobalStuff.Session.ShowMessage("VeltaNo Electrical can not open '" & FileExtension & "' files.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return Nothing
             End If
         End If
@@ -51,11 +51,11 @@ Public Class SkyCadFileSystem
             ForInstanceRootLoad = True
         End If
 
-        Dim LoadedFile As SkyCadLoadedFile = GetLoadedFile(FilePath, ForInstanceRootLoad)
+        Dim LoadedFile As VeltaNoLoadedFile = GetLoadedFile(FilePath, ForInstanceRootLoad)
         If LoadedFile Is Nothing Then Return Nothing
 
-        Dim ClonedDictionary As SkyCadDictionary = Nothing
-        Dim RootLoadedObject As SkyCadObject = Nothing
+        Dim ClonedDictionary As VeltaNoDictionary = Nothing
+        Dim RootLoadedObject As VeltaNoObject = Nothing
 
         Dim InstanceID As String = ""
         If ForInstanceLoad Then     'This mode is for the first root instance load option. Used to create representative object. The souce object remains in Right click "Create" tracking option
@@ -64,13 +64,13 @@ Public Class SkyCadFileSystem
         Else
             ' The new object's InstanceID is built from the parent's ID plus NewInstanceID, which
             ' stays empty for loads directly under the root parent.
-            InstanceID = SkyCadBaseObject.AppendIDs(ParentObject.InstanceID, NewInstanceID)  'Building InstanceID exists for DDE loading definition and container file loading.
+            InstanceID = VeltaNoBaseObject.AppendIDs(ParentObject.InstanceID, NewInstanceID)  'Building InstanceID exists for DDE loading definition and container file loading.
         End If
 
         'Load object structure
-        Dim FLDictionary As SkyCadFileLoadingDictionnary = New SkyCadFileLoadingDictionnary
+        Dim FLDictionary As VeltaNoFileLoadingDictionnary = New VeltaNoFileLoadingDictionnary
 
-        Dim LoadedObject As SkyCadObject = LoadedFile.GetObjectStructure(ParentObject, InstanceID, FileLoadingThreadingProcess, FLDictionary, RootLoadedObject)
+        Dim LoadedObject As VeltaNoObject = LoadedFile.GetObjectStructure(ParentObject, InstanceID, FileLoadingThreadingProcess, FLDictionary, RootLoadedObject)
         LoadedFile.Dispose()
 
         If LoadedObject Is Nothing Then Return Nothing
@@ -78,13 +78,13 @@ Public Class SkyCadFileSystem
         ' Only a top-level load gets its own RootObjectList from the loading dictionary and an
         ' empty LoadedInstances set.
         If ParentObject.IsRootObjectParent Then
-            LoadedObject.RootObjectList = FLDictionary.GetSkyCadDictionnary
+            LoadedObject.RootObjectList = FLDictionary.GetVeltaNoDictionnary
             LoadedObject.LoadedInstances = New HashSet(Of String)
         Else
         End If
 
         'Set FilePath
-        If Not SkyCadEnvironment.IsEnvironmentFile(LoadedFile.FilePath) Then
+        If Not VeltaNoEnvironment.IsEnvironmentFile(LoadedFile.FilePath) Then
             LoadedObject.FilePath = ParentObject(True).GetRelativePath(LoadedFile.FilePath)
         Else
             LoadedObject.FilePath = LoadedFile.FilePath
@@ -95,9 +95,9 @@ Public Class SkyCadFileSystem
     End Function
 
 
-    Public Shared Function GetLoadedFile(ByVal FilePath As String, ByVal MustUpgradeFirst As Boolean) As SkyCadLoadedFile
+    Public Shared Function GetLoadedFile(ByVal FilePath As String, ByVal MustUpgradeFirst As Boolean) As VeltaNoLoadedFile
         FilePath = FilePath.Trim
-        Dim LoadedFile As SkyCadLoadedFile = New SkyCadLoadedFile(FilePath, False, "")
+        Dim LoadedFile As VeltaNoLoadedFile = New VeltaNoLoadedFile(FilePath, False, "")
         If LoadedFile.LoadResult Then
             Return LoadedFile
         Else
@@ -143,17 +143,17 @@ Public Class SkyCadFileSystem
         Return Path.GetDirectoryName(FilePath)
     End Function
 
-    Public Shared Function IsSkyCadObjectAlreadyOpen(ByVal ParentObject As SkyCadObject, ByVal FilePath As String, Optional ByVal ShowMessage As Boolean = True) As Boolean
-        Dim LoadedObject As SkyCadObject
+    Public Shared Function IsVeltaNoObjectAlreadyOpen(ByVal ParentObject As VeltaNoObject, ByVal FilePath As String, Optional ByVal ShowMessage As Boolean = True) As Boolean
+        Dim LoadedObject As VeltaNoObject
 
         'Check if the file is already loaded
-        For Each Child As SkyCadObject In ParentObject.Children.List
+        For Each Child As VeltaNoObject In ParentObject.Children.List
             LoadedObject = Child
 
             ' Children with an empty FilePath are skipped, and the match is trimmed and
             ' case-insensitive. Only direct children of ParentObject are checked.
             If LoadedObject.FilePath.Trim <> "" And LoadedObject.FilePath.Trim.ToUpper = FilePath.Trim.ToUpper Then
-                If ShowMessage Then Call SkyCadGlobalStuff.Session.ShowMessage("The file '" & FilePath & "' is already open.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                If ShowMessage Then Call VeltaNoGlobalStuff.Session.ShowMessage("The file '" & FilePath & "' is already open.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return True
             End If
         Next
@@ -172,7 +172,7 @@ Public Class SkyCadFileSystem
             ' missing folders.
             FullTypeName = Directory.CreateDirectory(Path.GetDirectoryName(FilePath)).FullName()
         Catch ex As Exception
-            SkyCadGlobalStuff.Session.ShowMessage("An error occured trying to save to XML." & vbCrLf & "Error detail:" & vbCrLf & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            VeltaNoGlobalStuff.Session.ShowMessage("An error occured trying to save to XML." & vbCrLf & "Error detail:" & vbCrLf & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Result = False
         End Try
 
@@ -183,7 +183,7 @@ Public Class SkyCadFileSystem
             ' FileMode.Create truncates any existing file at FilePath.
             stream = New FileStream(FilePath, FileMode.Create)
         Catch ex As Exception
-            SkyCadGlobalStuff.Session.ShowMessage("An error occured trying to save to XML." & vbCrLf & "Error detail:" & vbCrLf & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            VeltaNoGlobalStuff.Session.ShowMessage("An error occured trying to save to XML." & vbCrLf & "Error detail:" & vbCrLf & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Result = False
             If stream IsNot Nothing Then stream.Close()
         End Try
@@ -194,7 +194,7 @@ Public Class SkyCadFileSystem
             serializer.Serialize(stream, ObjectToSave)
             Result = True
         Catch ex As Exception
-            SkyCadGlobalStuff.Session.ShowMessage("An error occured trying to save to XML." & vbCrLf & "Error detail:" & vbCrLf & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            VeltaNoGlobalStuff.Session.ShowMessage("An error occured trying to save to XML." & vbCrLf & "Error detail:" & vbCrLf & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Result = False
         Finally
             If stream IsNot Nothing Then stream.Close()
@@ -208,8 +208,8 @@ Public Class SkyCadFileSystem
         ' A blank path counts as catalogue-relative.
         If FilePath.Trim = "" Then Return True
 
-        ' The prefix check is case-insensitive, so "\catalogue\Motors\M1.SkyCadFile" returns True,
-        ' but "Catalogue\M1.SkyCadFile" without the leading backslash returns False.
+        ' The prefix check is case-insensitive, so "\catalogue\Motors\M1.VeltaNoFile" returns True,
+        ' but "Catalogue\M1.VeltaNoFile" without the leading backslash returns False.
         If FilePath.Length >= "\Catalogue\".Length AndAlso FilePath.Substring(0, "\Catalogue\".Length).ToUpper = "\Catalogue\".ToUpper Then
             Return True
         End If
@@ -248,9 +248,9 @@ Public Class SkyCadFileSystem
         Dim ClassName As String = ""
 
         If File.Exists(FilePath) Then
-            Dim LoadedFile As SkyCadLoadedFile = Nothing
+            Dim LoadedFile As VeltaNoLoadedFile = Nothing
             Try
-                LoadedFile = New SkyCadLoadedFile(FilePath, False, "")
+                LoadedFile = New VeltaNoLoadedFile(FilePath, False, "")
                 ' The structure stream starts with an Int32 followed by a length-prefixed string
                 ' (BinaryReader.ReadString), so it is rewound to read from the start.
                 LoadedFile.ObjectStructureStream.Position = 0

@@ -2,10 +2,10 @@
 ''' Resets the session's cached values, on a worker thread unless another process is already
 ''' running.
 ''' </summary>
-Public Class SkyCadGlobalResetCashedValuesThreadingProcess
-    Inherits SkyCadThreadingProcess
+Public Class VeltaNoGlobalResetCashedValuesThreadingProcess
+    Inherits VeltaNoThreadingProcess
 
-    Public Sub New(ByVal Session As SkyCadSession)
+    Public Sub New(ByVal Session As VeltaNoSession)
         MyBase.New("Processing...")
 
         _Session = Session
@@ -15,11 +15,11 @@ Public Class SkyCadGlobalResetCashedValuesThreadingProcess
 
 
         Select Case True
-            Case SkyCadThreadingProcess.ThreadingInProcess
+            Case VeltaNoThreadingProcess.ThreadingInProcess
                 Me.ResetGlobalCachedValues()
 
             Case Else
-                SkyCadThreadingProcess.ThreadingInProcess = True
+                VeltaNoThreadingProcess.ThreadingInProcess = True
                 LocalThread.Start()
 
                 Try
@@ -31,7 +31,7 @@ Public Class SkyCadGlobalResetCashedValuesThreadingProcess
                 Catch ex As Exception
 
                 Finally
-                    SkyCadThreadingProcess.ThreadingInProcess = False
+                    VeltaNoThreadingProcess.ThreadingInProcess = False
                     Me.ProgressBar.Dispose()
                 End Try
 
@@ -43,7 +43,7 @@ Public Class SkyCadGlobalResetCashedValuesThreadingProcess
     End Sub
 
 
-    Private ReadOnly Property Session() As SkyCadSession
+    Private ReadOnly Property Session() As VeltaNoSession
         Get
             Return _Session
         End Get
@@ -55,7 +55,7 @@ Public Class SkyCadGlobalResetCashedValuesThreadingProcess
             Me.Session.ResetCashedValuesForSession(True, Nothing)
         Catch ex As Exception
             Me.OccuredException = ex
-            If SkyCadGlobalStuff.Session.LastStackTrace.Trim = "" Then SkyCadGlobalStuff.Session.LastStackTrace = ex.StackTrace
+            If VeltaNoGlobalStuff.Session.LastStackTrace.Trim = "" Then VeltaNoGlobalStuff.Session.LastStackTrace = ex.StackTrace
         End Try
     End Sub
 End Class

@@ -1,19 +1,19 @@
 Imports System.IO
-Imports SkyCadInterfaces
+Imports VeltaNoInterfaces
 
-Public Class SkyCadHarness
-    Inherits SkyCadEquipotential
+Public Class VeltaNoHarness
+    Inherits VeltaNoEquipotential
 
-    Sub New(BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Sub New(BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
         ' A blank object starts with no branch cache, so the first read of
         ' ChildrenHarnessBranches builds it.
         _CashedChildrenHarnessBranches = Nothing
     End Sub
 
-    Sub New(Parent As SkyCadObject,
+    Sub New(Parent As VeltaNoObject,
             Optional ByVal ClassName As String = "Harness",
-            Optional ByVal ConnectionGroup As List(Of SkyCadConnection) = Nothing,
+            Optional ByVal ConnectionGroup As List(Of VeltaNoConnection) = Nothing,
             Optional ByVal IsSystem As Boolean = False,
             Optional ByVal [ReadOnly] As Boolean = False,
             Optional ByVal FromDerivedClass As Boolean = False)
@@ -33,19 +33,19 @@ Public Class SkyCadHarness
 
 #Region "Cashes"
 
-    Private _CashedChildrenHarnessBranches As SkyCadDictionary
+    Private _CashedChildrenHarnessBranches As VeltaNoDictionary
     ''' <summary>
     ''' Lists the harness branches among the children of this harness.
     ''' </summary>
     ''' <returns></returns>
-    Public ReadOnly Property ChildrenHarnessBranches As SkyCadDictionary
+    Public ReadOnly Property ChildrenHarnessBranches As VeltaNoDictionary
         Get
             ' The branch cache is built lazily from ChildrenWorkObjects. It is kept current by
             ' the add and remove hooks and cleared by ResetCashedValues.
             If _CashedChildrenHarnessBranches Is Nothing Then
-                _CashedChildrenHarnessBranches = New SkyCadDictionary
-                For Each curChildWorkObject As SkyCadWorkObject In ChildrenWorkObjects.List
-                    Dim CurHarnessBranch As SkyCadHarnessBranch = TryCast(curChildWorkObject, SkyCadHarnessBranch)
+                _CashedChildrenHarnessBranches = New VeltaNoDictionary
+                For Each curChildWorkObject As VeltaNoWorkObject In ChildrenWorkObjects.List
+                    Dim CurHarnessBranch As VeltaNoHarnessBranch = TryCast(curChildWorkObject, VeltaNoHarnessBranch)
                     If CurHarnessBranch IsNot Nothing Then
                         _CashedChildrenHarnessBranches.Add(CurHarnessBranch, "")
                     End If
@@ -56,26 +56,26 @@ Public Class SkyCadHarness
         End Get
     End Property
 
-    Public Overrides ReadOnly Property NavigationObjects As SkyCadDictionary
+    Public Overrides ReadOnly Property NavigationObjects As VeltaNoDictionary
         Get
-            Dim Results As New SkyCadDictionary
+            Dim Results As New VeltaNoDictionary
             Try
-                Dim ProcessedObjects As New HashSet(Of SkyCadObject)
-                For Each curAssoConnection As SkyCadConnection In AssociatedConnections.List
+                Dim ProcessedObjects As New HashSet(Of VeltaNoObject)
+                For Each curAssoConnection As VeltaNoConnection In AssociatedConnections.List
                     Results.Add(curAssoConnection, "")
                 Next
             Catch ex As Exception
                 ' Any failure while listing returns an empty dictionary rather than a partial
                 ' one.
-                Results = New SkyCadDictionary
+                Results = New VeltaNoDictionary
             End Try
             Return Results
         End Get
     End Property
 
-    Public Overrides ReadOnly Property WorkObjectListByCatalogueID As System.Collections.Generic.Dictionary(Of String, SkyCadDictionary)
+    Public Overrides ReadOnly Property WorkObjectListByCatalogueID As System.Collections.Generic.Dictionary(Of String, VeltaNoDictionary)
         Get
-            Dim Results As System.Collections.Generic.Dictionary(Of String, SkyCadDictionary) = Nothing
+            Dim Results As System.Collections.Generic.Dictionary(Of String, VeltaNoDictionary) = Nothing
 
             If RootWorkObject IsNot Nothing AndAlso
                     RootWorkObject.BomCashes.ContainsKey(Me) Then
@@ -84,7 +84,7 @@ Public Class SkyCadHarness
 
 
             If Results Is Nothing Then
-                Results = New System.Collections.Generic.Dictionary(Of String, SkyCadDictionary)
+                Results = New System.Collections.Generic.Dictionary(Of String, VeltaNoDictionary)
 
                 ' The results dictionary is registered in the root's BOM cache before it is
                 ' filled. A later read of this property while filling is still under way
@@ -96,27 +96,27 @@ Public Class SkyCadHarness
 
                 ' GetHarnessContent returns a new list on each call, so the additions below do
                 ' not alter any other caller's content list.
-                Dim CurrentHarnessContent As List(Of SkyCadObject) = GetHarnessContent()
-                Dim HarnessPartsList As New SkyCadDictionary
-                For Each curHarnessElement As SkyCadWorkObject In CurrentHarnessContent
-                    For Each CurSubHarnessElement As SkyCadWorkObject In curHarnessElement.AllWorkObjects(Nothing, False, True).List
+                Dim CurrentHarnessContent As List(Of VeltaNoObject) = GetHarnessContent()
+                Dim HarnessPartsList As New VeltaNoDictionary
+                For Each curHarnessElement As VeltaNoWorkObject In CurrentHarnessContent
+                    For Each CurSubHarnessElement As VeltaNoWorkObject In curHarnessElement.AllWorkObjects(Nothing, False, True).List
                         HarnessPartsList.Add(CurSubHarnessElement, "")
                     Next
                 Next
 
                 ' Descendants of each content element are appended once each, after the
                 ' content itself. Anything already in the content list is not added twice.
-                For Each curHarnessElement As SkyCadWorkObject In HarnessPartsList.List
+                For Each curHarnessElement As VeltaNoWorkObject In HarnessPartsList.List
                     If Not (CurrentHarnessContent.Contains(curHarnessElement)) Then
                         CurrentHarnessContent.Add(curHarnessElement)
                     End If
                 Next
 
                 'For all the interwires cables:
-                For Each curWire As SkyCadWorkObject In GetHarnessWireList()
+                For Each curWire As VeltaNoWorkObject In GetHarnessWireList()
 
-                    Dim Cast1 As SkyCadSingleWire = TryCast(curWire, SkyCadSingleWire)
-                    Dim Cast2 As SkyCadWire = TryCast(curWire, SkyCadWire)
+                    Dim Cast1 As VeltaNoSingleWire = TryCast(curWire, VeltaNoSingleWire)
+                    Dim Cast2 As VeltaNoWire = TryCast(curWire, VeltaNoWire)
                     ' A single wire is listed itself. A wire inside a cable is replaced by its
                     ' top-most cable, so the outer cable is the part grouped by catalogue ID.
                     ' A wire without a parent cable or top-most cable adds nothing.
@@ -132,7 +132,7 @@ Public Class SkyCadHarness
                 Next
 
                 'For all the parts:
-                For Each curWorkObject As SkyCadWorkObject In CurrentHarnessContent
+                For Each curWorkObject As VeltaNoWorkObject In CurrentHarnessContent
                     Dim curCatalogueID As String = ""
                     If curWorkObject.CatalogueIDProperty IsNot Nothing AndAlso
                                 curWorkObject.ShouldPartsBeListedInBOMs Then
@@ -141,7 +141,7 @@ Public Class SkyCadHarness
                         ' are left out of every group.
                         curCatalogueID = curWorkObject.CatalogueIDProperty.GetValue(curWorkObject).Trim.ToUpper
                         If curCatalogueID.Trim <> "" Then
-                            If Not Results.ContainsKey(curCatalogueID) Then Results.Add(curCatalogueID, New SkyCadDictionary)
+                            If Not Results.ContainsKey(curCatalogueID) Then Results.Add(curCatalogueID, New VeltaNoDictionary)
                             Results(curCatalogueID).Add(curWorkObject, "")
                         End If
                     End If
@@ -152,17 +152,17 @@ Public Class SkyCadHarness
         End Get
     End Property
 
-    Public ReadOnly Property HarnessConnectedPorts As SkyCadDictionary
+    Public ReadOnly Property HarnessConnectedPorts As VeltaNoDictionary
         Get
-            Dim Results As New SkyCadDictionary
+            Dim Results As New VeltaNoDictionary
 
-            Dim ConnectedElements As SkyCadDictionary = GetElementsConnectedToHarness()
+            Dim ConnectedElements As VeltaNoDictionary = GetElementsConnectedToHarness()
 
-            Dim RemainingWorkObjects As New SkyCadDictionary
-            For Each curConnectedElement As SkyCadWorkObject In ConnectedElements.List
-                Dim CurrentTerminationLug As SkyCadTerminationLug = TryCast(curConnectedElement, SkyCadTerminationLug)
-                Dim CurrentLocation As SkyCadLocation = TryCast(curConnectedElement, SkyCadLocation)
-                Dim CurrentTerminalStrip As SkyCadTerminalStrip = TryCast(curConnectedElement, SkyCadTerminalStrip)
+            Dim RemainingWorkObjects As New VeltaNoDictionary
+            For Each curConnectedElement As VeltaNoWorkObject In ConnectedElements.List
+                Dim CurrentTerminationLug As VeltaNoTerminationLug = TryCast(curConnectedElement, VeltaNoTerminationLug)
+                Dim CurrentLocation As VeltaNoLocation = TryCast(curConnectedElement, VeltaNoLocation)
+                Dim CurrentTerminalStrip As VeltaNoTerminalStrip = TryCast(curConnectedElement, VeltaNoTerminalStrip)
 
                 ' The first true case wins, so the order matters. A termination lug
                 ' contributes only the port it is connected to, even if it is also flagged
@@ -174,15 +174,15 @@ Public Class SkyCadHarness
                             Results.Add(CurrentTerminationLug.ConnectedConnectionPort, "")
                         End If
                     Case curConnectedElement.IncludeInHarness
-                        For Each curPort As SkyCadConnectionPort In curConnectedElement.GetPertinentHarnessRepresentedPorts.List
+                        For Each curPort As VeltaNoConnectionPort In curConnectedElement.GetPertinentHarnessRepresentedPorts.List
                             Results.Add(curPort, "")
                         Next
                     Case CurrentLocation IsNot Nothing
-                        For Each curPort As SkyCadConnectionPort In CurrentLocation.GetPertinentHarnessRepresentedPorts.List
+                        For Each curPort As VeltaNoConnectionPort In CurrentLocation.GetPertinentHarnessRepresentedPorts.List
                             Results.Add(curPort, "")
                         Next
                     Case CurrentTerminalStrip IsNot Nothing
-                        For Each curPort As SkyCadConnectionPort In CurrentTerminalStrip.GetPertinentHarnessRepresentedPorts.List
+                        For Each curPort As VeltaNoConnectionPort In CurrentTerminalStrip.GetPertinentHarnessRepresentedPorts.List
                             Results.Add(curPort, "")
                         Next
                     Case Else
@@ -194,34 +194,34 @@ Public Class SkyCadHarness
 
             ' Ports of the deferred objects go into Results2 only. Results2 drives the wire
             ' walk below, and these ports are returned only if that walk adds them to Results.
-            Dim Results2 As New SkyCadDictionary(Results)
-            For Each curRemainingObject As SkyCadWorkObject In RemainingWorkObjects.List
-                For Each curPort As SkyCadConnectionPort In curRemainingObject.GetPertinentHarnessRepresentedPorts.List
+            Dim Results2 As New VeltaNoDictionary(Results)
+            For Each curRemainingObject As VeltaNoWorkObject In RemainingWorkObjects.List
+                For Each curPort As VeltaNoConnectionPort In curRemainingObject.GetPertinentHarnessRepresentedPorts.List
                     Results2.Add(curPort, "")
                 Next
             Next
 
             If RootWorkObject IsNot Nothing Then
-                For Each curHarnessConnectedPort As SkyCadConnectionPort In Results2.List
+                For Each curHarnessConnectedPort As VeltaNoConnectionPort In Results2.List
                     If RootWorkObject.WireListByConnectedPorts.ContainsKey(curHarnessConnectedPort) Then
-                        For Each curWire As SkyCadInterfaces.ISkyCadBasicWire In RootWorkObject.WireListByConnectedPorts(curHarnessConnectedPort).List
+                        For Each curWire As VeltaNoInterfaces.IVeltaNoBasicWire In RootWorkObject.WireListByConnectedPorts(curHarnessConnectedPort).List
                             'If the wires has no other portsfor the harness to represent it on it, we should consider it as not
                             'connected to the harness!
-                            For Each CurConnectedPort As SkyCadConnectionPort In curWire.ConnectedPorts.List
+                            For Each CurConnectedPort As VeltaNoConnectionPort In curWire.ConnectedPorts.List
                                 ' Every other port on this wire is explored from here. The
                                 ' subnet is seeded with the harness port, and each port in it
                                 ' is mapped to its highest ancestor that is among the elements
                                 ' connected to the harness.
                                 If CurConnectedPort IsNot curHarnessConnectedPort Then
-                                    Dim NewConnectedPorts As New SkyCadDictionary
-                                    Dim InitPorts As New SkyCadDictionary
+                                    Dim NewConnectedPorts As New VeltaNoDictionary
+                                    Dim InitPorts As New VeltaNoDictionary
                                     InitPorts.Add(curHarnessConnectedPort, "")
-                                    Dim WiredPorts As SkyCadDictionary = CurConnectedPort.GetHarnessWiredSubNet(Nothing, InitPorts)
+                                    Dim WiredPorts As VeltaNoDictionary = CurConnectedPort.GetHarnessWiredSubNet(Nothing, InitPorts)
                                     'Next step: check if the wire is connected to the current harness
                                     'For a wire to be part of a harness, it should at least be connected to one more
                                     'present on its initiale parent harness (itself, one of its parents or one of the subparts)
-                                    For Each curPort As SkyCadConnectionPort In WiredPorts.List
-                                        Dim CurMostObjectUnderHarness As SkyCadWorkObject = curPort.GetPortAncestryRepresentedOnHarnessOverview(ConnectedElements)
+                                    For Each curPort As VeltaNoConnectionPort In WiredPorts.List
+                                        Dim CurMostObjectUnderHarness As VeltaNoWorkObject = curPort.GetPortAncestryRepresentedOnHarnessOverview(ConnectedElements)
                                         If CurMostObjectUnderHarness IsNot Nothing Then
                                             NewConnectedPorts.Add(CurMostObjectUnderHarness, "")
                                             'Escape condition on 2 as well:
@@ -235,7 +235,7 @@ Public Class SkyCadHarness
                                         'It is not considered as started nor ending on the harness
                                         'but still powering other objects
 
-                                        For Each curWiredPort As SkyCadConnectionPort In WiredPorts.List
+                                        For Each curWiredPort As VeltaNoConnectionPort In WiredPorts.List
                                             ' All ports of a qualifying subnet are added,
                                             ' including intermediate ones such as splice pins,
                                             ' not just the two end ports.
@@ -258,8 +258,8 @@ Public Class SkyCadHarness
 #Region "Query functionalities"
 
     Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, _
-                                                     ByVal QueryParameters As SkyCadQueryParameters, _
-                                                     ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+                                                     ByVal QueryParameters As VeltaNoQueryParameters, _
+                                                     ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
 
         ' Each case label is upper-cased, so BaseQuery must already be upper case to match.
         ' "GetPartsList" written in mixed case falls through to the base class.
@@ -288,10 +288,10 @@ Public Class SkyCadHarness
         Return QueryResult
     End Function
 
-    Private Function GetHarnessSpliceConnectivityList() As List(Of SkyCadObject)
-        Dim Results As New List(Of SkyCadObject)
-        For Each CurSplice As SkyCadSplice In GetHarnessSplices()
-            For Each SpliceConnectionPortGroup As SkyCadConnectionPortGroup In CurSplice.ConnectionPortGroups.List
+    Private Function GetHarnessSpliceConnectivityList() As List(Of VeltaNoObject)
+        Dim Results As New List(Of VeltaNoObject)
+        For Each CurSplice As VeltaNoSplice In GetHarnessSplices()
+            For Each SpliceConnectionPortGroup As VeltaNoConnectionPortGroup In CurSplice.ConnectionPortGroups.List
                 ' Only splice port groups linked to at least one connection point group are
                 ' listed. Splices without such links add nothing.
                 If SpliceConnectionPortGroup.LinkedConnectionPointGroups.Count > 0 Then
@@ -303,17 +303,17 @@ Public Class SkyCadHarness
         Return Results
     End Function
 
-    Private Function GetHarnessWireList() As List(Of SkyCadObject)
-        Dim Results As New List(Of SkyCadObject)
+    Private Function GetHarnessWireList() As List(Of VeltaNoObject)
+        Dim Results As New List(Of VeltaNoObject)
         ' Without a root object there is no wire index to consult, so the list is empty.
         If RootWorkObject Is Nothing Then Return Results
 
-        Dim OrderedWireListByDisplayedLabel As New SkyCadSortedDictionary
-        Dim WireListTreated As New SkyCadDictionary
-        For Each curPort As SkyCadConnectionPort In HarnessConnectedPorts.List
+        Dim OrderedWireListByDisplayedLabel As New VeltaNoSortedDictionary
+        Dim WireListTreated As New VeltaNoDictionary
+        For Each curPort As VeltaNoConnectionPort In HarnessConnectedPorts.List
             If RootWorkObject.WireListByConnectedPorts.ContainsKey(curPort) Then
-                For Each curWire As SkyCadInterfaces.ISkyCadBasicWire In RootWorkObject.WireListByConnectedPorts(curPort).List
-                    Dim CurWorkObject As SkyCadWorkObject = TryCast(curWire, SkyCadWorkObject)
+                For Each curWire As VeltaNoInterfaces.IVeltaNoBasicWire In RootWorkObject.WireListByConnectedPorts(curPort).List
+                    Dim CurWorkObject As VeltaNoWorkObject = TryCast(curWire, VeltaNoWorkObject)
                     If CurWorkObject IsNot Nothing Then
                         ' A wire is placed in the ordered list only when it is met again from
                         ' another harness-connected port. A wire touching a single harness
@@ -328,26 +328,26 @@ Public Class SkyCadHarness
             End If
         Next
 
-        For Each curWire As SkyCadWorkObject In OrderedWireListByDisplayedLabel.List
+        For Each curWire As VeltaNoWorkObject In OrderedWireListByDisplayedLabel.List
             Results.Add(curWire)
         Next
 
         Return Results
     End Function
 
-    Private Function GetElementsToImplement() As List(Of SkyCadObject)
-        Dim Results As New List(Of SkyCadObject)
-        Dim ConnectedElementList As SkyCadDictionary = GetElementsConnectedToHarness()
+    Private Function GetElementsToImplement() As List(Of VeltaNoObject)
+        Dim Results As New List(Of VeltaNoObject)
+        Dim ConnectedElementList As VeltaNoDictionary = GetElementsConnectedToHarness()
         'Another piece of code which should contain specificities elsewhere   
-        For Each curHarnessContentElement As SkyCadWorkObject In GetHarnessContent()
-            Dim CurPort As SkyCadConnectionPort = TryCast(curHarnessContentElement, SkyCadConnectionPort)
+        For Each curHarnessContentElement As VeltaNoWorkObject In GetHarnessContent()
+            Dim CurPort As VeltaNoConnectionPort = TryCast(curHarnessContentElement, VeltaNoConnectionPort)
             Select Case True
                 'Check if the port is already connected to the harness
                 Case CurPort IsNot Nothing
                     ' A port is still to implement when none of its ancestors is among the
                     ' elements connected to the harness. A port with such an ancestor is
                     ' skipped.
-                    Dim CurrentParent As SkyCadWorkObject = CurPort.GetPortAncestryRepresentedOnHarnessOverview(ConnectedElementList)
+                    Dim CurrentParent As VeltaNoWorkObject = CurPort.GetPortAncestryRepresentedOnHarnessOverview(ConnectedElementList)
                     If CurrentParent Is Nothing Then
                         'Yes: add it to the pertinent ports list!
                         Results.Add(CurPort)
@@ -372,8 +372,8 @@ Public Class SkyCadHarness
         Return Results
     End Function
 
-    Private Function GetHarnessConnectedPorts(Optional ByVal Unfiltered As Boolean = False) As SkyCadDictionary
-        Dim Results As New SkyCadDictionary
+    Private Function GetHarnessConnectedPorts(Optional ByVal Unfiltered As Boolean = False) As VeltaNoDictionary
+        Dim Results As New VeltaNoDictionary
 
         If RootWorkObject Is Nothing Then Return Results
 
@@ -384,18 +384,18 @@ Public Class SkyCadHarness
     ''' List the objects which need to be powered in the context of a harness:
     ''' </summary>
     ''' <returns></returns>
-    Public Function GetHarnessConnectedPorts() As SkyCadDictionary
-        Dim Results As New SkyCadDictionary
+    Public Function GetHarnessConnectedPorts() As VeltaNoDictionary
+        Dim Results As New VeltaNoDictionary
 
         ' Without a root object there is no wire index, and the result is empty.
         If RootWorkObject Is Nothing Then Return Results
 
-        Dim RawResults As SkyCadDictionary = GetConnectedPortsRepresentedOnHarness(AssociatedConnections, RootWorkObject.WireListByConnectedPorts)
+        Dim RawResults As VeltaNoDictionary = GetConnectedPortsRepresentedOnHarness(AssociatedConnections, RootWorkObject.WireListByConnectedPorts)
 
-        Dim StartingPorts As New SkyCadDictionary(RawResults)
+        Dim StartingPorts As New VeltaNoDictionary(RawResults)
 
-        Dim InterconnectedPorts As New SkyCadDictionary(RawResults)
-        For Each CurStartingPort As SkyCadConnectionPort In StartingPorts.List
+        Dim InterconnectedPorts As New VeltaNoDictionary(RawResults)
+        For Each CurStartingPort As VeltaNoConnectionPort In StartingPorts.List
             InterconnectedPorts = CurStartingPort.GetInterconnectedElements(InterconnectedPorts)
         Next
 
@@ -405,9 +405,9 @@ Public Class SkyCadHarness
         'We would then have 2 objects on the same subnet starting on the harness, in which case the subnet should NOT be
         'considered as part of the harness for the objects themselves!!!
         For I = InterconnectedPorts.Count - 1 To 0 Step -1
-            Dim CurObject As SkyCadBaseObject = InterconnectedPorts.List(I)
+            Dim CurObject As VeltaNoBaseObject = InterconnectedPorts.List(I)
 
-            Dim CurStartPort As SkyCadConnectionPort = TryCast(CurObject, SkyCadConnectionPort)
+            Dim CurStartPort As VeltaNoConnectionPort = TryCast(CurObject, VeltaNoConnectionPort)
             If CurStartPort Is Nothing Then
                 'if it has objects in its subnet which are not represented on a startpath, we should remove them
                 'its not yet possible to start from one connected port to one connected port and get something on the harness!
@@ -418,16 +418,16 @@ Public Class SkyCadHarness
         Return Results
     End Function
 
-    Private Function GetHarnessContent(Optional ByVal Unfiltered As Boolean = False) As List(Of SkyCadObject)
-        Dim Results As New List(Of SkyCadObject)
+    Private Function GetHarnessContent(Optional ByVal Unfiltered As Boolean = False) As List(Of VeltaNoObject)
+        Dim Results As New List(Of VeltaNoObject)
 
-        Dim ConnectedElementList As SkyCadDictionary = GetElementsConnectedToHarness()
+        Dim ConnectedElementList As VeltaNoDictionary = GetElementsConnectedToHarness()
 
-        Dim RemainingElementList As New SkyCadDictionary
-        For Each CurrentConnectedPort As SkyCadConnectionPort In HarnessConnectedPorts.List
+        Dim RemainingElementList As New VeltaNoDictionary
+        For Each CurrentConnectedPort As VeltaNoConnectionPort In HarnessConnectedPorts.List
             ' Each harness-connected port is replaced by its pertinent harness parent when it
             ' has one.
-            Dim CurrentParent As SkyCadWorkObject = CurrentConnectedPort.GetPertinentHarnessParent()
+            Dim CurrentParent As VeltaNoWorkObject = CurrentConnectedPort.GetPertinentHarnessParent()
 
             Select Case True
                 'Check if the port is already connected to the harness
@@ -440,7 +440,7 @@ Public Class SkyCadHarness
                 Case CurrentConnectedPort.ConnectedTerminationLugs.Count > 0
                     'If the port is connected to a termination lug which is already connected to the ports, consider just the lug
                     'and not the port
-                    For Each curLinkedTerminationLug As SkyCadTerminationLug In CurrentConnectedPort.ConnectedTerminationLugs.List
+                    For Each curLinkedTerminationLug As VeltaNoTerminationLug In CurrentConnectedPort.ConnectedTerminationLugs.List
                         If ConnectedElementList.ContainsKey(curLinkedTerminationLug.ID) Then
                             RemainingElementList.Add(curLinkedTerminationLug, "")
                         End If
@@ -453,7 +453,7 @@ Public Class SkyCadHarness
 
         ' Connected elements of a "Harness element" subclass are content even when none of
         ' their ports were reached above.
-        For Each curConnectedElement As SkyCadWorkObject In ConnectedElementList.List
+        For Each curConnectedElement As VeltaNoWorkObject In ConnectedElementList.List
             If curConnectedElement.Class IsNot Nothing AndAlso
                curConnectedElement.Class.IsSubClassOf("Harness element") Then
                 RemainingElementList.Add(curConnectedElement, "")
@@ -461,7 +461,7 @@ Public Class SkyCadHarness
         Next
 
         ' The harness's own descendants that carry a catalogue ID property are also content.
-        For Each curChildWorkObject As SkyCadWorkObject In AllWorkObjects(Nothing, False, False).List
+        For Each curChildWorkObject As VeltaNoWorkObject In AllWorkObjects(Nothing, False, False).List
             If curChildWorkObject.CatalogueIDProperty IsNot Nothing Then
                 RemainingElementList.Add(curChildWorkObject, "")
             End If
@@ -470,13 +470,13 @@ Public Class SkyCadHarness
 
         'Ok, we have to sort now the remaining Dictionary alphabetically according to the labels of the work objects
         'Add items in a sorted dictionary:
-        Dim OrderedDic As New SkyCadSortedDictionary
-        For Each CurObject As SkyCadWorkObject In RemainingElementList.List
+        Dim OrderedDic As New VeltaNoSortedDictionary
+        For Each CurObject As VeltaNoWorkObject In RemainingElementList.List
             OrderedDic.Add(CurObject.DisplayedLabelV2, CurObject)
         Next
 
         'Add the key values in the Results list
-        For Each CurObject As SkyCadWorkObject In OrderedDic.List
+        For Each CurObject As VeltaNoWorkObject In OrderedDic.List
             Results.Add(CurObject)
         Next
 
@@ -484,10 +484,10 @@ Public Class SkyCadHarness
         Return Results
     End Function
 
-    Private Function GetHarnessSplices() As List(Of SkyCadObject)
-        Dim Results As New List(Of SkyCadObject)
-        For Each CurWorkObject As SkyCadWorkObject In GetHarnessContent()
-            Dim CurSplice As SkyCadSplice = TryCast(CurWorkObject, SkyCadSplice)
+    Private Function GetHarnessSplices() As List(Of VeltaNoObject)
+        Dim Results As New List(Of VeltaNoObject)
+        For Each CurWorkObject As VeltaNoWorkObject In GetHarnessContent()
+            Dim CurSplice As VeltaNoSplice = TryCast(CurWorkObject, VeltaNoSplice)
             If CurSplice IsNot Nothing Then
                 Results.Add(CurSplice)
             End If
@@ -495,18 +495,18 @@ Public Class SkyCadHarness
         Return Results
     End Function
 
-    Private Function GetHarnessBranches() As List(Of SkyCadObject)
-        Dim Results As New List(Of SkyCadObject)
+    Private Function GetHarnessBranches() As List(Of VeltaNoObject)
+        Dim Results As New List(Of VeltaNoObject)
 
         'Build a hierarchically sorted branch dictionary
-        Dim SortedBranchDic As New SkyCadSortedDictionary
+        Dim SortedBranchDic As New VeltaNoSortedDictionary
 
         ' Branches are ordered by the value curBranch(False) returns, not by displayed label.
-        For Each curBranch As SkyCadHarnessBranch In ChildrenHarnessBranches.List
+        For Each curBranch As VeltaNoHarnessBranch In ChildrenHarnessBranches.List
             SortedBranchDic.Add(curBranch(False), curBranch)
         Next
 
-        For Each curBranch As SkyCadHarnessBranch In SortedBranchDic.List
+        For Each curBranch As VeltaNoHarnessBranch In SortedBranchDic.List
             Results.Add(curBranch)
         Next
 
@@ -515,22 +515,22 @@ Public Class SkyCadHarness
 
 #End Region
 
-    Public Overrides Function GetPartsList() As List(Of SkyCadObject)
-        Dim Results As New List(Of SkyCadObject)
+    Public Overrides Function GetPartsList() As List(Of VeltaNoObject)
+        Dim Results As New List(Of VeltaNoObject)
 
 
-        Dim OrderedPartsList As New SkyCadSortedDictionary
+        Dim OrderedPartsList As New VeltaNoSortedDictionary
 
         'Adding the doc objects:
-        For Each curDocObject As SkyCadWorkObject In AllWorkObjects(Nothing, False, False).List
+        For Each curDocObject As VeltaNoWorkObject In AllWorkObjects(Nothing, False, False).List
             If curDocObject.ShouldPartsBeListedInPartsLists Then OrderedPartsList.Add(curDocObject.DisplayedLabelV2, curDocObject)
         Next
 
         'Adding also the children of the implemented elements:
-        For Each CurImplementedElement As SkyCadWorkObject In GetImplentedElements()
+        For Each CurImplementedElement As VeltaNoWorkObject In GetImplentedElements()
             ' A child of an implemented element must pass both the parts-list flag and the
             ' harness filter to be listed.
-            For Each curImplementedObject As SkyCadWorkObject In CurImplementedElement.AllWorkObjects(Nothing, True, False).List
+            For Each curImplementedObject As VeltaNoWorkObject In CurImplementedElement.AllWorkObjects(Nothing, True, False).List
                 If Not curImplementedObject.ShouldPartsBeListedInPartsLists Then Continue For
                 If ShouldBeIncludedInHarnessPartsList(curImplementedObject) Then
                     OrderedPartsList.Add(curImplementedObject(False), curImplementedObject)
@@ -539,7 +539,7 @@ Public Class SkyCadHarness
         Next
 
         'Add the key values in the Results list
-        For Each CurObject As SkyCadWorkObject In OrderedPartsList.List
+        For Each CurObject As VeltaNoWorkObject In OrderedPartsList.List
             Results.Add(CurObject)
         Next
 
@@ -550,7 +550,7 @@ Public Class SkyCadHarness
     ''' An object with no class is never included. Otherwise it qualifies as a harness element,
     ''' a termination lug, or by its IncludeInHarness flag.
     ''' </summary>
-    Private Function ShouldBeIncludedInHarnessPartsList(ByVal WorkObject As SkyCadWorkObject) As Boolean
+    Private Function ShouldBeIncludedInHarnessPartsList(ByVal WorkObject As VeltaNoWorkObject) As Boolean
         'Assume false:
         If WorkObject Is Nothing OrElse WorkObject.Class Is Nothing Then Return False
 
@@ -566,16 +566,16 @@ Public Class SkyCadHarness
         End Select
     End Function
 
-    Private Function GetImplentedElements() As List(Of SkyCadObject)
-        Dim Results As New List(Of SkyCadObject)
+    Private Function GetImplentedElements() As List(Of VeltaNoObject)
+        Dim Results As New List(Of VeltaNoObject)
         Try
-            Dim OrderedImplementedElements As New SkyCadSortedDictionary
+            Dim OrderedImplementedElements As New VeltaNoSortedDictionary
             ' Implemented elements are the objects represented by work blocks connected to
             ' this harness's connection points. Work blocks with no represented object are
             ' skipped.
-            For Each curConnection As SkyCadConnection In AssociatedConnections.List
-                For Each curConnectionPoint As SkyCadConnectionPoint In curConnection.ConnectionPoints.List
-                    For Each CurImplementedConnectionPoint As SkyCadConnectionPoint In curConnectionPoint.ConnectedWorkBlocksConnectionPoints.List
+            For Each curConnection As VeltaNoConnection In AssociatedConnections.List
+                For Each curConnectionPoint As VeltaNoConnectionPoint In curConnection.ConnectionPoints.List
+                    For Each CurImplementedConnectionPoint As VeltaNoConnectionPoint In curConnectionPoint.ConnectedWorkBlocksConnectionPoints.List
                         If CurImplementedConnectionPoint.ParentWorkBlock IsNot Nothing AndAlso
                                 CurImplementedConnectionPoint.ParentWorkBlock.RepresentedWorkObject IsNot Nothing AndAlso
                                 Not Results.Contains(CurImplementedConnectionPoint.ParentWorkBlock.RepresentedWorkObject) Then
@@ -587,7 +587,7 @@ Public Class SkyCadHarness
 
             ' Duplicates reached through several connection points are removed here, and the
             ' result is kept in label order.
-            For Each curWorkObject As SkyCadWorkObject In OrderedImplementedElements.List
+            For Each curWorkObject As VeltaNoWorkObject In OrderedImplementedElements.List
                 If Not Results.Contains(curWorkObject) Then
                     Results.Add(curWorkObject)
                 End If
@@ -596,7 +596,7 @@ Public Class SkyCadHarness
             Return Results
         Catch ex As Exception
             ' Any exception yields an empty list, never a partial one.
-            Return New List(Of SkyCadObject)
+            Return New List(Of VeltaNoObject)
         End Try
     End Function
 
@@ -619,33 +619,33 @@ Public Class SkyCadHarness
         Return True
     End Function
 
-    Public Overrides Sub AddObjectToChildrenCashes(AddedObject As SkyCadObject)
+    Public Overrides Sub AddObjectToChildrenCashes(AddedObject As VeltaNoObject)
         MyBase.AddObjectToChildrenCashes(AddedObject)
         ' An unbuilt cache is left as Nothing, since the next read builds it from the children
         ' anyway. Adding is guarded by ID so a branch is never listed twice.
         If _CashedChildrenHarnessBranches IsNot Nothing Then
-            Dim CastChild As SkyCadHarnessBranch = TryCast(AddedObject, SkyCadHarnessBranch)
+            Dim CastChild As VeltaNoHarnessBranch = TryCast(AddedObject, VeltaNoHarnessBranch)
             If CastChild IsNot Nothing AndAlso Not _CashedChildrenHarnessBranches.ContainsKey(CastChild.ID) Then _CashedChildrenHarnessBranches.Add(CastChild, "")
         End If
     End Sub
 
-    Public Overrides Sub RemoveObjectFromChildrenCashes(RemovedObject As SkyCadObject)
+    Public Overrides Sub RemoveObjectFromChildrenCashes(RemovedObject As VeltaNoObject)
         MyBase.RemoveObjectFromChildrenCashes(RemovedObject)
         ' When the cache is unbuilt there is nothing to remove, and the next read rebuilds it.
         If _CashedChildrenHarnessBranches IsNot Nothing Then
-            Dim CastChild As SkyCadHarnessBranch = TryCast(RemovedObject, SkyCadHarnessBranch)
+            Dim CastChild As VeltaNoHarnessBranch = TryCast(RemovedObject, VeltaNoHarnessBranch)
             If CastChild IsNot Nothing AndAlso _CashedChildrenHarnessBranches.ContainsKey(CastChild.ID) Then _CashedChildrenHarnessBranches.Remove(CastChild)
         End If
     End Sub
 
-    Public Shared Function GetConnectedHarnessConnectionPoints(ByVal CurrentConnectedWorkObject As SkyCadWorkObject) As SkyCadDictionary
-        Dim Results As SkyCadDictionary = Nothing
+    Public Shared Function GetConnectedHarnessConnectionPoints(ByVal CurrentConnectedWorkObject As VeltaNoWorkObject) As VeltaNoDictionary
+        Dim Results As VeltaNoDictionary = Nothing
         ' A Nothing object returns Nothing. When no ancestor yields connection points, the
         ' result may be Nothing or an empty dictionary.
         If CurrentConnectedWorkObject Is Nothing Then Return Nothing
 
-        For Each CurParentree As SkyCadWorkObject In CurrentConnectedWorkObject.AllWorkObjects(Nothing, True, False).List
-            Dim CurAncestorWorkObject As SkyCadWorkObject = CurParentree
+        For Each CurParentree As VeltaNoWorkObject In CurrentConnectedWorkObject.AllWorkObjects(Nothing, True, False).List
+            Dim CurAncestorWorkObject As VeltaNoWorkObject = CurParentree
             Do While Not CurrentConnectedWorkObject.IsRootObject
                 Results = CurAncestorWorkObject.CorrespondingHarnessConnectionPoints(Nothing)
                 ' The first ancestor with a non-empty set of harness connection points wins.
@@ -660,8 +660,8 @@ Public Class SkyCadHarness
         Return Results
     End Function
 
-    Private Function GetElementsConnectedToHarness() As SkyCadDictionary
-        Dim Results As New SkyCadDictionary
+    Private Function GetElementsConnectedToHarness() As VeltaNoDictionary
+        Dim Results As New VeltaNoDictionary
 
         ' No associated connections means no connected elements, and an empty dictionary is
         ' returned.
@@ -669,9 +669,9 @@ Public Class SkyCadHarness
             Return Results
         End If
 
-        For Each CurInjectionsConnectionObject As SkyCadConnection In AssociatedConnections.List
-            For Each CurConnectionPoint As SkyCadConnectionPoint In CurInjectionsConnectionObject.ConnectionPoints.List
-                For Each CurConnectedConnectionPoint As SkyCadConnectionPoint In CurConnectionPoint.ConnectedWorkBlocksConnectionPoints.List
+        For Each CurInjectionsConnectionObject As VeltaNoConnection In AssociatedConnections.List
+            For Each CurConnectionPoint As VeltaNoConnectionPoint In CurInjectionsConnectionObject.ConnectionPoints.List
+                For Each CurConnectedConnectionPoint As VeltaNoConnectionPoint In CurConnectionPoint.ConnectedWorkBlocksConnectionPoints.List
                     If CurConnectedConnectionPoint.ParentWorkBlock IsNot Nothing AndAlso
                             CurConnectedConnectionPoint.ParentWorkBlock.RepresentedWorkObject IsNot Nothing Then
                         ' Collects the objects represented by the work blocks whose connection
@@ -684,10 +684,10 @@ Public Class SkyCadHarness
         Return Results
     End Function
 
-    Public Shared Function GetConnectedPortsRepresentedOnHarness(Connections As SkyCadDictionary,
-                                                                 ByVal WireListByConnectedPorts As System.Collections.Generic.Dictionary(Of SkyCadConnectionPort, SkyCadDictionary)) As SkyCadDictionary
+    Public Shared Function GetConnectedPortsRepresentedOnHarness(Connections As VeltaNoDictionary,
+                                                                 ByVal WireListByConnectedPorts As System.Collections.Generic.Dictionary(Of VeltaNoConnectionPort, VeltaNoDictionary)) As VeltaNoDictionary
 
-        Dim Results As New SkyCadDictionary
+        Dim Results As New VeltaNoDictionary
 
         ' Either input being Nothing or empty yields an empty dictionary, not Nothing.
         If WireListByConnectedPorts Is Nothing OrElse WireListByConnectedPorts.Count = 0 Then
@@ -702,19 +702,19 @@ Public Class SkyCadHarness
         'only one of the harness should be represented! -> Find a signature to identify them and only keep one
 
         'Build the list of connected objects represented on the harness:
-        Dim ConnectedRepresentedWorkObjects As New SkyCadDictionary
+        Dim ConnectedRepresentedWorkObjects As New VeltaNoDictionary
 
-        For Each CurInjectionsConnectionObject As SkyCadConnection In Connections.List
+        For Each CurInjectionsConnectionObject As VeltaNoConnection In Connections.List
 
-            For Each CurConnectionPoint As SkyCadConnectionPoint In CurInjectionsConnectionObject.ConnectionPoints.List
+            For Each CurConnectionPoint As VeltaNoConnectionPoint In CurInjectionsConnectionObject.ConnectionPoints.List
 
-                For Each CurConnectedConnectionPoint As SkyCadConnectionPoint In CurConnectionPoint.ConnectedWorkBlocksConnectionPoints.List
+                For Each CurConnectedConnectionPoint As VeltaNoConnectionPoint In CurConnectionPoint.ConnectedWorkBlocksConnectionPoints.List
                     If CurConnectedConnectionPoint.ParentWorkBlock IsNot Nothing Then
                         'Replace each object by its represented pertinent harness objet (can be itself):
-                        For Each CurPertinentHarnessPort As SkyCadConnectionPort In CurConnectedConnectionPoint.ParentWorkBlock.GetPertinentHarnessRepresentedPorts.List
+                        For Each CurPertinentHarnessPort As VeltaNoConnectionPort In CurConnectedConnectionPoint.ParentWorkBlock.GetPertinentHarnessRepresentedPorts.List
                             If WireListByConnectedPorts.ContainsKey(CurPertinentHarnessPort) Then
-                                Dim CurrentWiresList As SkyCadDictionary = WireListByConnectedPorts(CurPertinentHarnessPort)
-                                For Each curConnectedWorkObject As SkyCadWorkObject In CurrentWiresList.List
+                                Dim CurrentWiresList As VeltaNoDictionary = WireListByConnectedPorts(CurPertinentHarnessPort)
+                                For Each curConnectedWorkObject As VeltaNoWorkObject In CurrentWiresList.List
                                     'Normally, we should have one harness for each nodes
                                     'If 2 different harness reach the same port, they should represent them
                                     'on the same node of the tree (start node of the cabling tree: the pertinent harness port)
@@ -722,10 +722,10 @@ Public Class SkyCadHarness
                                     If Not ConnectedRepresentedWorkObjects.ContainsKey(curConnectedWorkObject.ID) Then
                                         ConnectedRepresentedWorkObjects.Add(curConnectedWorkObject, "")
                                     Else
-                                        Dim CurrentWorkObject As SkyCadWorkObject = curConnectedWorkObject
-                                        Dim CurrentWires As SkyCadInterfaces.ISkyCadBasicWire = TryCast(CurrentWorkObject, SkyCadInterfaces.ISkyCadBasicWire)
+                                        Dim CurrentWorkObject As VeltaNoWorkObject = curConnectedWorkObject
+                                        Dim CurrentWires As VeltaNoInterfaces.IVeltaNoBasicWire = TryCast(CurrentWorkObject, VeltaNoInterfaces.IVeltaNoBasicWire)
                                         If CurrentWires IsNot Nothing Then
-                                            For Each CurWireConnectedPort As SkyCadConnectionPort In CurrentWires.ConnectedPorts.List
+                                            For Each CurWireConnectedPort As VeltaNoConnectionPort In CurrentWires.ConnectedPorts.List
                                                 Results.Add(CurWireConnectedPort, "")
                                             Next
                                         End If

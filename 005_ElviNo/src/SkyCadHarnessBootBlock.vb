@@ -1,11 +1,11 @@
-Public Class SkyCadHarnessBootBlock
-    Inherits SkyCadWorkBlock
+Public Class VeltaNoHarnessBootBlock
+    Inherits VeltaNoWorkBlock
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
-    Public Sub New(ByVal Parent As SkyCadObject, ByVal SubObjects As List(Of SkyCadGraphicalObject), ByVal ContextGraphicalElement As SkyCadGraphicalElement, Optional ByVal GraphicalBlockClassName As String = "Harness boot block", Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False, Optional ByVal ReferencePoint As Point = Nothing)
+    Public Sub New(ByVal Parent As VeltaNoObject, ByVal SubObjects As List(Of VeltaNoGraphicalObject), ByVal ContextGraphicalElement As VeltaNoGraphicalElement, Optional ByVal GraphicalBlockClassName As String = "Harness boot block", Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False, Optional ByVal ReferencePoint As Point = Nothing)
 
         MyBase.New(Parent, SubObjects, ContextGraphicalElement, GraphicalBlockClassName, IsSystem, [ReadOnly], True, "Harness boot", ReferencePoint, Nothing)
 
@@ -19,20 +19,20 @@ Public Class SkyCadHarnessBootBlock
     End Sub
 
 #Region "   PRIVATES"
-    Private _CashedConnectedConnections As Dictionary(Of SkyCadConnectionPoint, SkyCadConnection) = Nothing
-    Private _CashedReferencedRectangleObject As SkyCadRectangleObject = Nothing
+    Private _CashedConnectedConnections As Dictionary(Of VeltaNoConnectionPoint, VeltaNoConnection) = Nothing
+    Private _CashedReferencedRectangleObject As VeltaNoRectangleObject = Nothing
     Private _CashedContextShapePath As Drawing2D.GraphicsPath = Nothing
     Private _CashedBootExtremityPath As Drawing2D.GraphicsPath = Nothing
 
 #End Region
 
 #Region "   PRIVATE PROPERTIES"
-    Private ReadOnly Property ConnectionPoint() As SkyCadConnectionPoint
+    Private ReadOnly Property ConnectionPoint() As VeltaNoConnectionPoint
         Get
-            Return TryCast(Position, SkyCadConnectionPoint)
+            Return TryCast(Position, VeltaNoConnectionPoint)
         End Get
     End Property
-    Private ReadOnly Property ConnectedConnections() As Dictionary(Of SkyCadConnectionPoint, SkyCadConnection)
+    Private ReadOnly Property ConnectedConnections() As Dictionary(Of VeltaNoConnectionPoint, VeltaNoConnection)
         Get
 
             If _CashedConnectedConnections Is Nothing Then
@@ -42,10 +42,10 @@ Public Class SkyCadHarnessBootBlock
                     ' The dictionary built here is a snapshot of the connections at first access.
                     ' It stays in use until ResetCashedValues clears it, so a change in
                     ' connections is only seen after a reset.
-                    _CashedConnectedConnections = New Dictionary(Of SkyCadConnectionPoint, SkyCadConnection)(ConnectionPoint.GetConnectedConnections(False))
+                    _CashedConnectedConnections = New Dictionary(Of VeltaNoConnectionPoint, VeltaNoConnection)(ConnectionPoint.GetConnectedConnections(False))
                 Else
 
-                    _CashedConnectedConnections = New Dictionary(Of SkyCadConnectionPoint, SkyCadConnection)
+                    _CashedConnectedConnections = New Dictionary(Of VeltaNoConnectionPoint, VeltaNoConnection)
                 End If
             End If
 
@@ -70,7 +70,7 @@ Public Class SkyCadHarnessBootBlock
         End Get
     End Property
 
-    Private ReadOnly Property ReferencedRectangleObject() As SkyCadRectangleObject
+    Private ReadOnly Property ReferencedRectangleObject() As VeltaNoRectangleObject
         Get
 
 
@@ -78,9 +78,9 @@ Public Class SkyCadHarnessBootBlock
             ' function below clears this field.
             If _CashedReferencedRectangleObject Is Nothing Then
 
-                For Each GraphicalObject As SkyCadGraphicalObject In ChildrenGraphicalObjects.List
+                For Each GraphicalObject As VeltaNoGraphicalObject In ChildrenGraphicalObjects.List
 
-                    Dim RectangleObject As SkyCadRectangleObject = TryCast(GraphicalObject, SkyCadRectangleObject)
+                    Dim RectangleObject As VeltaNoRectangleObject = TryCast(GraphicalObject, VeltaNoRectangleObject)
 
                     If RectangleObject IsNot Nothing Then
 
@@ -138,7 +138,7 @@ Public Class SkyCadHarnessBootBlock
 
             ' The refresh flag is passed inverted, so a call with MustRefresh False hands True to
             ' the new point.
-            Dim ConnectionPoint As New SkyCadConnectionPoint(Me, NewPosition.X, NewPosition.Y, False, False, Not MustRefresh, True)
+            Dim ConnectionPoint As New VeltaNoConnectionPoint(Me, NewPosition.X, NewPosition.Y, False, False, Not MustRefresh, True)
 
         Else
 
@@ -151,7 +151,7 @@ Public Class SkyCadHarnessBootBlock
 #End Region
 
 #Region "   GRAPHICS"
-    Public Overrides Sub Draw(ByVal Context As SkyCadDictionary, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean, ByVal BackColor As Color, Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal ForThumbnail As Boolean = False, Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+    Public Overrides Sub Draw(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean, ByVal BackColor As Color, Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal ForThumbnail As Boolean = False, Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
 
 
         Select Case True
@@ -176,7 +176,7 @@ Public Class SkyCadHarnessBootBlock
 
     End Sub
 
-    Private Sub DrawConnected(ByVal Context As SkyCadDictionary, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean, ByVal BackColor As Color, Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal ForThumbnail As Boolean = False, Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+    Private Sub DrawConnected(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean, ByVal BackColor As Color, Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal ForThumbnail As Boolean = False, Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
 
 
         'VERIFIE QUE L'OBJET SOIT AFFICHE
@@ -188,7 +188,7 @@ Public Class SkyCadHarnessBootBlock
         'VERIF SI LE DESSIN EST POUR L'IMPRESSION
         If Not Printable Then
 
-            If SkyCadGlobalStuff.DrawForPrint Then
+            If VeltaNoGlobalStuff.DrawForPrint Then
 
                 Exit Sub
             End If
@@ -205,13 +205,13 @@ Public Class SkyCadHarnessBootBlock
         '================================================================================================================================================
         'DESSIN DES COMPOSANTS
         '================================================================================================================================================
-        For Each GraphicalObject As SkyCadGraphicalObject In ChildrenGraphicalObjects.List
+        For Each GraphicalObject As VeltaNoGraphicalObject In ChildrenGraphicalObjects.List
 
             ' The rectangle child is skipped here because it is drawn further down as the joined
             ' boot shape.
             If GraphicalObject IsNot ReferencedRectangleObject Then
 
-                Dim ObjectContext As New SkyCadDictionary(Context)
+                Dim ObjectContext As New VeltaNoDictionary(Context)
                 ObjectContext.Add(GraphicalObject, "")
 
                 GraphicalObject.Draw(ObjectContext, GraphicalDisplayGraphics, ZoomRatio, ShowGrid, BackColor, DrawingAreaOffSet, ConsiderScale, ForThumbnail, ShowEmptyAttributeNames, SourceScale, SourcePosition, MarginOffSet)
@@ -284,9 +284,9 @@ Public Class SkyCadHarnessBootBlock
         '================================================================================================================================================
         If DrawConnectionPoints And Not ForThumbnail Then
 
-            For Each ConnectionPoint As SkyCadConnectionPoint In ConnectionPoints.List
+            For Each ConnectionPoint As VeltaNoConnectionPoint In ConnectionPoints.List
 
-                Dim ObjectContext As New SkyCadDictionary(Context)
+                Dim ObjectContext As New VeltaNoDictionary(Context)
                 ObjectContext.Add(ConnectionPoint, "")
 
                 ConnectionPoint.Draw(ObjectContext, GraphicalDisplayGraphics, ZoomRatio, ShowGrid, BackColor, DrawingAreaOffSet, ConsiderScale, False, ShowEmptyAttributeNames, SourceScale, SourcePosition, MarginOffSet)
@@ -296,7 +296,7 @@ Public Class SkyCadHarnessBootBlock
 
     End Sub
 
-    Public Overrides Sub DrawSelected(ByVal Context As SkyCadDictionary, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal BackColor As Color, ByVal ForActiveView As Boolean, Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal DrawParentGrouping As Boolean = True, Optional ByVal DrawConstructionPoints As Boolean = True, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal SourceAngle As Integer = 0, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+    Public Overrides Sub DrawSelected(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal BackColor As Color, ByVal ForActiveView As Boolean, Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal DrawParentGrouping As Boolean = True, Optional ByVal DrawConstructionPoints As Boolean = True, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal SourceAngle As Integer = 0, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
 
         Select Case True
 
@@ -319,9 +319,9 @@ Public Class SkyCadHarnessBootBlock
 
     End Sub
 
-    Public Sub DrawSelectedWhenConnected(ByVal Context As SkyCadDictionary, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal BackColor As Color, ByVal ForActiveView As Boolean, Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal DrawParentGrouping As Boolean = True, Optional ByVal DrawConstructionPoints As Boolean = True, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal SourceAngle As Integer = 0, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+    Public Sub DrawSelectedWhenConnected(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal BackColor As Color, ByVal ForActiveView As Boolean, Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal DrawParentGrouping As Boolean = True, Optional ByVal DrawConstructionPoints As Boolean = True, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal SourceAngle As Integer = 0, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
 
-        Dim GraphicalElement As SkyCadGraphicalElement = Context.List(0)
+        Dim GraphicalElement As VeltaNoGraphicalElement = Context.List(0)
 
         'VERIFIE QUE L'OBJET SOIT AFFICHE
         If Displayed = False Then
@@ -331,7 +331,7 @@ Public Class SkyCadHarnessBootBlock
         'VERIF SI LE DESSIN EST POUR L'IMPRESSION
         If Printable = False Then
 
-            If SkyCadGlobalStuff.DrawForPrint Then
+            If VeltaNoGlobalStuff.DrawForPrint Then
                 Exit Sub
             End If
         End If
@@ -347,11 +347,11 @@ Public Class SkyCadHarnessBootBlock
         '================================================================================================================================================
         'DESSIN DES COMPOSANTS
         '================================================================================================================================================
-        For Each GraphicalObject As SkyCadGraphicalObject In ChildrenGraphicalObjects.List
+        For Each GraphicalObject As VeltaNoGraphicalObject In ChildrenGraphicalObjects.List
 
             If GraphicalObject IsNot ReferencedRectangleObject Then
 
-                Dim ObjectContext As New SkyCadDictionary(Context)
+                Dim ObjectContext As New VeltaNoDictionary(Context)
                 ObjectContext.Add(GraphicalObject, "")
 
                 GraphicalObject.DrawSelected(ObjectContext, GraphicalDisplayGraphics, ZoomRatio, BackColor, ForActiveView, DrawingAreaOffSet, DrawParentGrouping, DrawConstructionPoints, ConsiderScale, SourceAngle, SourceScale, SourcePosition, MarginOffSet)
@@ -503,10 +503,10 @@ Public Class SkyCadHarnessBootBlock
 
 
         'AJOUTE EN PREMIERE POSITION LES ORIENTATIONS DES BOOTS
-        For Each Entry As KeyValuePair(Of SkyCadConnectionPoint, SkyCadConnection) In ConnectedConnections
+        For Each Entry As KeyValuePair(Of VeltaNoConnectionPoint, VeltaNoConnection) In ConnectedConnections
 
-            Dim Connection As SkyCadConnection = Entry.Value
-            Dim ConnectionPoint As SkyCadConnectionPoint = Entry.Key
+            Dim Connection As VeltaNoConnection = Entry.Value
+            Dim ConnectionPoint As VeltaNoConnectionPoint = Entry.Key
 
             Dim Orientation As Single = Connection.Orientation(TopLevelParentGraphicalObject, ConnectionPoint)
 
@@ -620,9 +620,9 @@ Public Class SkyCadHarnessBootBlock
         Dim MinX As Integer, MaxX As Integer, MinY As Integer, MaxY As Integer, FirstChild As Boolean = False
 
         'RECHERCHE LES LIMITES DE CHAQUE ENFANTS POUR TROUVER LES LIMITES DU BLOC
-        For Each GraphicalObject As SkyCadGraphicalObject In ChildrenGraphicalObjects.List
+        For Each GraphicalObject As VeltaNoGraphicalObject In ChildrenGraphicalObjects.List
 
-            Dim TextObject As SkyCadTextObject = TryCast(GraphicalObject, SkyCadTextObject)
+            Dim TextObject As VeltaNoTextObject = TryCast(GraphicalObject, VeltaNoTextObject)
 
             ' Text, background objects and the rectangle child are left out, so labels do not
             ' stretch the bounds. The rectangle is covered by the boot shape added after the loop.
@@ -630,11 +630,11 @@ Public Class SkyCadHarnessBootBlock
 
 
                 'RECUPERE LE CONTEXT NATUREL DE L'OBJET FILS
-                Dim ObjectContext As SkyCadDictionary = GraphicalObject.GetNaturalGraphicalContext(Me, Nothing)
+                Dim ObjectContext As VeltaNoDictionary = GraphicalObject.GetNaturalGraphicalContext(Me, Nothing)
 
                 Dim Position As Point = GraphicalObject.GetContextPosition(ObjectContext, True, 0)
 
-                Dim Context As New SkyCadDictionary
+                Dim Context As New VeltaNoDictionary
                 Context.Add(Me, "")
 
                 Dim Angle As Integer = GraphicalObject.GetContextAngle(ObjectContext, True, False)

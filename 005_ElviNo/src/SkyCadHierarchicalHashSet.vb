@@ -1,13 +1,13 @@
-Imports RalraRia.SkyCadGraphicalEditor
+Imports RalraRia.VeltaNoGraphicalEditor
 
 ''' <summary>
-''' Tree keyed by SkyCadObject, with one level per entry of a hierarchy path.
+''' Tree keyed by VeltaNoObject, with one level per entry of a hierarchy path.
 ''' </summary>
-Public Class SkyCadHierarchicalHashSet
+Public Class VeltaNoHierarchicalHashSet
 
 #Region "Contained objects"
 
-    Private _SubObjects As New Dictionary(Of SkyCadObject, SkyCadHierarchicalHashSet)
+    Private _SubObjects As New Dictionary(Of VeltaNoObject, VeltaNoHierarchicalHashSet)
 #End Region
 
 #Region "Contained overrides"
@@ -15,7 +15,7 @@ Public Class SkyCadHierarchicalHashSet
 #End Region
 
 #Region "Exposed properties"
-    Private ReadOnly Property SubObjects() As Dictionary(Of SkyCadObject, SkyCadHierarchicalHashSet)
+    Private ReadOnly Property SubObjects() As Dictionary(Of VeltaNoObject, VeltaNoHierarchicalHashSet)
         Get
             Return _SubObjects
         End Get
@@ -35,7 +35,7 @@ Public Class SkyCadHierarchicalHashSet
     ''' The path is consumed: its first entry is removed at each level as the call descends. An
     ''' empty path clears this node's children.
     ''' </summary>
-    Public Sub AddObject(ByVal ObjectHierarchy As SkyCadDictionary)
+    Public Sub AddObject(ByVal ObjectHierarchy As VeltaNoDictionary)
         If ObjectHierarchy Is Nothing Then
             Exit Sub
         ElseIf ObjectHierarchy.Count = 0 Then
@@ -46,12 +46,12 @@ Public Class SkyCadHierarchicalHashSet
                     Me.SubObjects.Clear()
             End Select
         Else
-            Dim CurrentObject As SkyCadObject = ObjectHierarchy.List.Item(0)
+            Dim CurrentObject As VeltaNoObject = ObjectHierarchy.List.Item(0)
             ObjectHierarchy.Remove(CurrentObject)
-            Dim CurrentHashset As SkyCadHierarchicalHashSet = Nothing
+            Dim CurrentHashset As VeltaNoHierarchicalHashSet = Nothing
             If Me.SubObjects.Count = 0 Then Exit Sub
             If Not Me.SubObjects.ContainsKey(CurrentObject) Then
-                CurrentHashset = New SkyCadHierarchicalHashSet
+                CurrentHashset = New VeltaNoHierarchicalHashSet
                 Me.SubObjects.Add(CurrentObject, CurrentHashset)
             Else
                 CurrentHashset = Me.SubObjects.Item(CurrentObject)

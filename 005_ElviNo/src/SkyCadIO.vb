@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Windows.Forms
 Imports System.IO.Compression
 
-Public Class SkyCadIO
+Public Class VeltaNoIO
     Private Shared _FileLoading As Boolean = False
 
     Public Shared ReadOnly Property FileLoading As Boolean
@@ -11,29 +11,29 @@ Public Class SkyCadIO
         End Get
     End Property
 
-    Public Shared Function SaveObjectStructure(ByVal ObjectToSave As SkyCadObject, ByVal Type As SkyCadIOTypes, Optional ByVal FilePath As String = "", Optional ByVal Overwrite As Boolean = False, Optional ByVal ShowDialog As Boolean = False, Optional ByVal CreatePath As Boolean = False, Optional ByRef MappedObjects As SkyCadCloningDictionary = Nothing, Optional ByVal ForSaveAs As Boolean = False) As Boolean
+    Public Shared Function SaveObjectStructure(ByVal ObjectToSave As VeltaNoObject, ByVal Type As VeltaNoIOTypes, Optional ByVal FilePath As String = "", Optional ByVal Overwrite As Boolean = False, Optional ByVal ShowDialog As Boolean = False, Optional ByVal CreatePath As Boolean = False, Optional ByRef MappedObjects As VeltaNoCloningDictionary = Nothing, Optional ByVal ForSaveAs As Boolean = False) As Boolean
         ' DataStructureChanged stays True for the whole save and is cleared afterwards.
-        SkyCadSession.DataStructureChanged = True
+        VeltaNoSession.DataStructureChanged = True
         Dim IsSaved As Boolean
         ' Only File is handled; the database types always report not saved.
         Select Case Type
-            Case SkyCadIOTypes.File
-                Dim FileSavingThreadingProcess As SkyCadFileSavingThreadingProcess = New SkyCadFileSavingThreadingProcess(ObjectToSave, FilePath, Overwrite, ShowDialog, "", CreatePath, MappedObjects, ForSaveAs)
+            Case VeltaNoIOTypes.File
+                Dim FileSavingThreadingProcess As VeltaNoFileSavingThreadingProcess = New VeltaNoFileSavingThreadingProcess(ObjectToSave, FilePath, Overwrite, ShowDialog, "", CreatePath, MappedObjects, ForSaveAs)
                 FileSavingThreadingProcess.Close()
                 ' SavedStatus is read only after Close is called on the saving process.
                 IsSaved = FileSavingThreadingProcess.SavedStatus
 
                 'This is use with Save As where Invalidate is called right away before we wait for the save
                 'to be finished.
-                SkyCadGlobalStuff.Session.InvalidateAllOpenedUIViews()
-            Case SkyCadIOTypes.MSAccess
+                VeltaNoGlobalStuff.Session.InvalidateAllOpenedUIViews()
+            Case VeltaNoIOTypes.MSAccess
                 IsSaved = False
-            Case SkyCadIOTypes.SqlServer
+            Case VeltaNoIOTypes.SqlServer
                 IsSaved = False
-            Case SkyCadIOTypes.Oracle
+            Case VeltaNoIOTypes.Oracle
                 IsSaved = False
         End Select
-        SkyCadSession.DataStructureChanged = False
+        VeltaNoSession.DataStructureChanged = False
 
         ' HasUpgraded is cleared only after a successful save, so a failed save still leaves the
         ' upgraded object flagged.
@@ -42,11 +42,11 @@ Public Class SkyCadIO
         Return IsSaved
     End Function
 
-    Public Shared Function LoadObjectStructure(ByVal Type As SkyCadIOTypes, ByVal ParentObject As SkyCadObject, Optional ByVal FilePath As String = "", Optional ByVal ShowDialog As Boolean = False, Optional ByVal DefaultFolder As String = "", Optional ByVal ForUpgrade As Boolean = False, Optional ByVal ForInstanceLoad As Boolean = False, Optional ByVal ResetID As Boolean = False) As SkyCadObject
+    Public Shared Function LoadObjectStructure(ByVal Type As VeltaNoIOTypes, ByVal ParentObject As VeltaNoObject, Optional ByVal FilePath As String = "", Optional ByVal ShowDialog As Boolean = False, Optional ByVal DefaultFolder As String = "", Optional ByVal ForUpgrade As Boolean = False, Optional ByVal ForInstanceLoad As Boolean = False, Optional ByVal ResetID As Boolean = False) As VeltaNoObject
         If ParentObject Is Nothing Then Return Nothing
 
-        SkyCadSession.DataStructureChanged = True
-        Dim LoadedFile As SkyCadObject = Nothing
+        VeltaNoSession.DataStructureChanged = True
+        Dim LoadedFile As VeltaNoObject = Nothing
 
         'If package, extract and set to environment path
         If IsPackageFile(FilePath) Then
@@ -62,34 +62,34 @@ Public Class SkyCadIO
         ' instance loads leave it empty.
         If Not ForInstanceLoad Then
             If Not ParentObject.IsRootObjectParent Then
-                NewInstanceID = SkyCadBaseObject.GenerateSubID
+                NewInstanceID = VeltaNoBaseObject.GenerateSubID
             End If
         End If
 
         'Load object
         Select Case Type
-            Case SkyCadIOTypes.File
+            Case VeltaNoIOTypes.File
                 _FileLoading = True
                 ' FileBeingOpened is not updated when loading for an upgrade.
-                If ForUpgrade = False Then SkyCadGlobalStuff.Session.FileBeingOpened = FilePath
+                If ForUpgrade = False Then VeltaNoGlobalStuff.Session.FileBeingOpened = FilePath
 
-                Dim FileLoadingThreadingProcess As SkyCadFileLoadingThreadingProcess = New SkyCadFileLoadingThreadingProcess(ParentObject, FilePath, ShowDialog, DefaultFolder, NewInstanceID, ForInstanceLoad)
+                Dim FileLoadingThreadingProcess As VeltaNoFileLoadingThreadingProcess = New VeltaNoFileLoadingThreadingProcess(ParentObject, FilePath, ShowDialog, DefaultFolder, NewInstanceID, ForInstanceLoad)
                 FileLoadingThreadingProcess.Close()
 
-                ' ErrorOccured is a shared flag on SkyCadThreadingProcess, so it is read right
+                ' ErrorOccured is a shared flag on VeltaNoThreadingProcess, so it is read right
                 ' after this load's Close before any other process runs.
-                If SkyCadThreadingProcess.ErrorOccured Then
-                    SkyCadGlobalStuff.Session.ShowMessage(SkyCadGlobalStuff.Session.Messages.GetMessage("SkyCadFileSystem_Load"))
+                If VeltaNoThreadingProcess.ErrorOccured Then
+                    VeltaNoGlobalStuff.Session.ShowMessage(VeltaNoGlobalStuff.Session.Messages.GetMessage("VeltaNoFileSystem_Load"))
                 Else
                     LoadedFile = FileLoadingThreadingProcess.LoadedObject
                 End If
 
                 _FileLoading = False
-            Case SkyCadIOTypes.MSAccess
+            Case VeltaNoIOTypes.MSAccess
                 LoadedFile = Nothing
-            Case SkyCadIOTypes.SqlServer
+            Case VeltaNoIOTypes.SqlServer
                 LoadedFile = Nothing
-            Case SkyCadIOTypes.Oracle
+            Case VeltaNoIOTypes.Oracle
                 LoadedFile = Nothing
         End Select
 
@@ -108,12 +108,12 @@ Public Class SkyCadIO
 
             LoadedFile.ResetValidationStatus(Nothing, Nothing)
             ' IsUpgrading is shared and is set only around the Upgrade call.
-            SkyCadObject.IsUpgrading = True
+            VeltaNoObject.IsUpgrading = True
             LoadedFile.Upgrade()
-            SkyCadObject.IsUpgrading = False
+            VeltaNoObject.IsUpgrading = False
 
-            If Type = SkyCadIOTypes.File Then
-                Dim work As SkyCadWorkObject = TryCast(LoadedFile, SkyCadWorkObject)
+            If Type = VeltaNoIOTypes.File Then
+                Dim work As VeltaNoWorkObject = TryCast(LoadedFile, VeltaNoWorkObject)
                 If work IsNot Nothing Then
                     Select Case True
                         ' A work object whose Class could not be resolved is detached again, and
@@ -142,9 +142,9 @@ Public Class SkyCadIO
         End If
 
         ' The child-added event is raised only when no threading process is running.
-        If Not SkyCadThreadingProcess.ThreadingInProcess Then ParentObject.RaiseEvent_ObjectChildAdded(LoadedFile)
+        If Not VeltaNoThreadingProcess.ThreadingInProcess Then ParentObject.RaiseEvent_ObjectChildAdded(LoadedFile)
 
-        SkyCadSession.DataStructureChanged = False
+        VeltaNoSession.DataStructureChanged = False
         ' Changes made by the upgrade and the ID sync are cleared here, so a freshly loaded file
         ' does not show as modified.
         LoadedFile.ResetObjectHasChanged()
@@ -153,14 +153,14 @@ Public Class SkyCadIO
 
     End Function
 
-    Public Enum SkyCadIOTypes
+    Public Enum VeltaNoIOTypes
         File
         MSAccess
         SqlServer
         Oracle
     End Enum
 
-    Public Enum SkyCadLoadedObjectStatuses
+    Public Enum VeltaNoLoadedObjectStatuses
         IsRootInstance
         IsStandardSubObject
     End Enum
@@ -210,7 +210,7 @@ Public Class SkyCadIO
             ' top-level entry, which is the layout ExtractPackageFile expects.
             ZipFile.CreateFromDirectory(EnvironmentPath, PackageFilePath, CompressionLevel.Optimal, True)
         Catch ex As Exception
-            SkyCadGlobalStuff.Session.ShowMessage("An error was encountered trying to copy the file " & PackageFilePath & ".<br><br>Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            VeltaNoGlobalStuff.Session.ShowMessage("An error was encountered trying to copy the file " & PackageFilePath & ".<br><br>Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End Try
 
@@ -219,7 +219,7 @@ Public Class SkyCadIO
     End Function
 
     Public Shared Function IsPackageFile(ByVal FilePath As String) As Boolean
-        If Path.GetExtension(FilePath).Trim.ToUpper = ".SkyCadPackage".ToUpper Then
+        If Path.GetExtension(FilePath).Trim.ToUpper = ".VeltaNoPackage".ToUpper Then
             Return True
         End If
         Return False
@@ -230,7 +230,7 @@ Public Class SkyCadIO
         ' environments path, replacing any environment with that name.
         Dim NewEnvironmentName As String = Path.GetFileNameWithoutExtension(PackageFilePath) & "_Package"
 
-        'At the current time, the package file comes as a full SkyCad user environment in .zip format
+        'At the current time, the package file comes as a full VeltaNo user environment in .zip format
         'Extract package to system folder
         Try
             Dim Path1 As String = System.Guid.NewGuid.ToString
@@ -244,7 +244,7 @@ Public Class SkyCadIO
 
             'Copy subdirectory in environment folder
             For Each subdir As String In SubDirectories
-                Dim env As String = SkyCadGlobalStuff.Session.CurrentEnvironmentsPath & Path.DirectorySeparatorChar & NewEnvironmentName
+                Dim env As String = VeltaNoGlobalStuff.Session.CurrentEnvironmentsPath & Path.DirectorySeparatorChar & NewEnvironmentName
                 If Directory.Exists(env) Then
                     Directory.Delete(env, True)
                 End If
@@ -253,22 +253,22 @@ Public Class SkyCadIO
             Next
             Directory.Delete(TemporaryExtractPath)
         Catch ex As Exception
-            SkyCadGlobalStuff.Session.ShowMessage("An error was encountered trying to extract the package file " & PackageFilePath & ".<br><br>Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            VeltaNoGlobalStuff.Session.ShowMessage("An error was encountered trying to extract the package file " & PackageFilePath & ".<br><br>Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return Nothing
         End Try
 
         'Read version of the package. Show error of the version is more recent than the core app version
-        Dim envpath As String = SkyCadGlobalStuff.Session.CurrentEnvironmentsPath & Path.DirectorySeparatorChar & NewEnvironmentName
+        Dim envpath As String = VeltaNoGlobalStuff.Session.CurrentEnvironmentsPath & Path.DirectorySeparatorChar & NewEnvironmentName
         Dim packageinfofilepath As String = envpath & Path.DirectorySeparatorChar & "PackageInfo.txt"
         Dim environmentfilepath As String = ""
         Dim sr As StreamReader = Nothing
         Dim packageversion As String = ""
         Try
             sr = New StreamReader(packageinfofilepath)
-            environmentfilepath = SkyCadGlobalStuff.Session.CurrentEnvironmentsPath & Path.DirectorySeparatorChar & NewEnvironmentName & sr.ReadLine
+            environmentfilepath = VeltaNoGlobalStuff.Session.CurrentEnvironmentsPath & Path.DirectorySeparatorChar & NewEnvironmentName & sr.ReadLine
             packageversion = sr.ReadLine
         Catch ex As Exception
-            SkyCadGlobalStuff.Session.ShowMessage("An error was encountered trying to read the file " & packageinfofilepath & ".<br><br>Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            VeltaNoGlobalStuff.Session.ShowMessage("An error was encountered trying to read the file " & packageinfofilepath & ".<br><br>Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return Nothing
         Finally
             If sr IsNot Nothing Then sr.Close()
@@ -277,7 +277,7 @@ Public Class SkyCadIO
         ' The first line can contain "..", so the resolved path is checked to stay inside the
         ' extracted environment before it is used.
         If Not IsPathInsideFolder(environmentfilepath, envpath) Then
-            SkyCadGlobalStuff.Session.ShowMessage("The file " & packageinfofilepath & " refers to a file located outside of the package environment folder." & _
+            VeltaNoGlobalStuff.Session.ShowMessage("The file " & packageinfofilepath & " refers to a file located outside of the package environment folder." & _
                                             "<br><br>" & _
                                             "Operation cancelled.", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Try
@@ -289,16 +289,16 @@ Public Class SkyCadIO
 
         ' A package with the same version as the app is accepted; only a newer package version is
         ' refused, and its extracted environment is removed.
-        If VersionIsOlderThan(SkyCadGlobalStuff.Session.StarterAppVersion, packageversion, False) Then
-            SkyCadGlobalStuff.Session.ShowMessage("The package you are attempting to open was created with a newer version than your current SkyCAD version." & _
+        If VersionIsOlderThan(VeltaNoGlobalStuff.Session.StarterAppVersion, packageversion, False) Then
+            VeltaNoGlobalStuff.Session.ShowMessage("The package you are attempting to open was created with a newer version than your current VeltaNo version." & _
                                             "<br><br>" & _
                                             "Package version: <strong>" & packageversion & "</strong>" & _
                                             "<br>" & _
-                                            "Your SkyCAD version: <strong>" & SkyCadGlobalStuff.Session.StarterAppVersion & "</strong>." & _
+                                            "Your VeltaNo version: <strong>" & VeltaNoGlobalStuff.Session.StarterAppVersion & "</strong>." & _
                                             "<br><br>" & _
                                             "Operation cancelled." & _
                                             "<br><br>" & _
-                                            "You will need to upgrade SkyCAD to be able to open this package.", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                                            "You will need to upgrade VeltaNo to be able to open this package.", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Try
                 Directory.Delete(envpath, True)
             Catch ex As Exception
@@ -306,7 +306,7 @@ Public Class SkyCadIO
             Return Nothing
         End If
 
-        'Done, return the skycad file to load
+        'Done, return the VeltaNo file to load
         Return environmentfilepath
 
     End Function
@@ -326,6 +326,6 @@ Public Class SkyCadIO
 End Class
 
 
-Public Class SkyCadBlankObjectCreationFlag
+Public Class VeltaNoBlankObjectCreationFlag
     Public Property ForLoad As Boolean = False
 End Class

@@ -1,15 +1,15 @@
-Imports ElviNo.SkyCadGlobalStuff
-Imports ElviNo.SkyCadIO
+Imports ElviNo.VeltaNoGlobalStuff
+Imports ElviNo.VeltaNoIO
 ''' <summary>
 ''' Runs the import on a worker thread while the calling thread keeps pumping UI messages. If
 ''' another threading process is already in progress, the import runs directly on the calling thread
 ''' instead.
 ''' </summary>
-Public Class SkyCadIOImportThreadingProcess
-    Inherits SkyCadThreadingProcess
+Public Class VeltaNoIOImportThreadingProcess
+    Inherits VeltaNoThreadingProcess
 
     '******************* own properties ******************
-    Private ReadOnly Property CurrentWorkObject As SkyCadWorkObject
+    Private ReadOnly Property CurrentWorkObject As VeltaNoWorkObject
         Get
             Return _CurrentWorkObject
         End Get
@@ -28,11 +28,11 @@ Public Class SkyCadIOImportThreadingProcess
         End Get
     End Property
     '******************* Fields ******************
-    Private _CurrentWorkObject As SkyCadWorkObject
+    Private _CurrentWorkObject As VeltaNoWorkObject
     Private _FilePath As String = ""
     Private _NumberOfImportedIOs As Integer = 0
     '******************* Constructor ******************
-    Public Sub New(CurrentWorkObject As SkyCadWorkObject, Optional FilePath As String = "")
+    Public Sub New(CurrentWorkObject As VeltaNoWorkObject, Optional FilePath As String = "")
         MyBase.New("Importing...")
         _CurrentWorkObject = CurrentWorkObject
         ' Without a work object or a current library, nothing is imported, and FilePath stays ""
@@ -80,7 +80,7 @@ Public Class SkyCadIOImportThreadingProcess
 
     Public Sub ImportIOs()
         Try
-            _NumberOfImportedIOs = SkyCadIOIImporter.ImportIOsFromFile(CurrentWorkObject, CurrentWorkObject.CurrentLibrary, FilePath, Me)
+            _NumberOfImportedIOs = VeltaNoIOIImporter.ImportIOsFromFile(CurrentWorkObject, CurrentWorkObject.CurrentLibrary, FilePath, Me)
         Catch ex As Exception
             OccuredException = ex
             ' Records only the first stack trace, so an earlier one is not overwritten.

@@ -5,14 +5,14 @@ Imports System.Windows.Forms
 ''' Shared enums and interfaces between the kernel and the user interface. Changing a member
 ''' signature here forces every implementing class to change with it.
 ''' </summary>
-Public Module SkyCadInterfaces
+Public Module VeltaNoInterfaces
 
 
     ''' <summary>
     ''' This enum represents the Setups for the various types of user interface, i.e. options and main interface.
     ''' </summary>
     ''' <remarks>This is used by the view class as two setups are passed instead of the object. It is also used by the Explorer Queries.</remarks>
-    Public Enum SkyCadViewSetups
+    Public Enum VeltaNoViewSetups
         ''' <summary>
         ''' Values are explicit, so reordering the members keeps their integer values.
         ''' </summary>
@@ -34,13 +34,13 @@ Public Module SkyCadInterfaces
         RootObjectWithQueryAndFields = 4
     End Enum
 
-#Region "SkyCadUIObject"
+#Region "VeltaNoUIObject"
 
     ''' <summary>
     ''' Contract implemented by each user interface window. The ShowMessage overloads are told apart
     ''' only by their parameter types, so a new overload must not repeat an existing parameter list.
     ''' </summary>
-    Public Interface ISkyCadUI
+    Public Interface IVeltaNoUI
 
         ReadOnly Property HasFocus As Boolean
 
@@ -54,13 +54,13 @@ Public Module SkyCadInterfaces
         ''' <summary>
         ''' This function gets a message and it returns a string representing the ID of the button clicked.
         ''' </summary>
-        Function ShowMessage(ByVal Message As SkyCadMessage) As String
+        Function ShowMessage(ByVal Message As VeltaNoMessage) As String
 
         ''' <summary>
-        ''' This overload takes a ribbon item and returns a DialogResult, unlike the SkyCadMessage
+        ''' This overload takes a ribbon item and returns a DialogResult, unlike the VeltaNoMessage
         ''' overload, which returns a String.
         ''' </summary>
-        Function ShowMessage(ByVal RibbonItem As SkyCadRibbonItem) As System.Windows.Forms.DialogResult
+        Function ShowMessage(ByVal RibbonItem As VeltaNoRibbonItem) As System.Windows.Forms.DialogResult
 
         ''' <summary>
         ''' This function shows the message text associated with the given tutorial ID.
@@ -76,14 +76,14 @@ Public Module SkyCadInterfaces
         Sub Refresh()
         Sub RefreshSelectedObjects()
 
-        ReadOnly Property SelectedSkyCadUIItems() As SkyCadSelectedUIItemList
+        ReadOnly Property SelectedVeltaNoUIItems() As VeltaNoSelectedUIItemList
         ''' <summary>
         ''' All three optional flags default to False.
         ''' </summary>
-        Sub AddToSelectedItems(ByVal Item As ISkyCadUIItem, Optional ByVal SkipSetRibbon As Boolean = False, Optional DontClearSelection As Boolean = False, Optional ByVal FromMutiSelection As Boolean = False)
+        Sub AddToSelectedItems(ByVal Item As IVeltaNoUIItem, Optional ByVal SkipSetRibbon As Boolean = False, Optional DontClearSelection As Boolean = False, Optional ByVal FromMutiSelection As Boolean = False)
 
         ''' <summary>
-        ''' This procedure will select an object in the SkyCad UI as soon as one is available. It
+        ''' This procedure will select an object in the VeltaNo UI as soon as one is available. It
         ''' is typically called after an objects is deleted.
         ''' </summary>
         Sub EnsureAnObjectIsSelected()
@@ -108,7 +108,7 @@ Public Module SkyCadInterfaces
         ''' <summary>
         ''' This property sets or gets which raibbon item is displayed in red. This is typically used by the UserD-efinedFunction procedure.
         ''' </summary>
-        Property ActiveDrawingObjectRibbonItem As SkyCadRibbonItem
+        Property ActiveDrawingObjectRibbonItem As VeltaNoRibbonItem
 
         ''' <summary>
         ''' This procedure selects the last created object.
@@ -118,10 +118,10 @@ Public Module SkyCadInterfaces
         ''' Keyed by string; the default Dictionary comparer is case-sensitive unless the
         ''' implementation supplies another.
         ''' </summary>
-        ReadOnly Property SkyCadResourcesIcons As Dictionary(Of String, System.Drawing.Image)
+        ReadOnly Property VeltaNoResourcesIcons As Dictionary(Of String, System.Drawing.Image)
 
         ''' <summary>
-        ''' ISkyCadRibbon declares a member with the same name and signature.
+        ''' IVeltaNoRibbon declares a member with the same name and signature.
         ''' </summary>
         Sub ResetIdleFunctions()
 
@@ -163,7 +163,7 @@ Public Module SkyCadInterfaces
         ''' <summary>
         ''' This property is set with a function and it returns with the ribbon item currently set as highlighted. A highlighted item is highlighted in orange.
         ''' </summary>
-        Property OptionHighlightRibbonItem() As SkyCadRibbonItem
+        Property OptionHighlightRibbonItem() As VeltaNoRibbonItem
 
         ''' <summary>
         ''' This procedure intializes or uninitalizes a userfunctioncall.
@@ -186,31 +186,31 @@ Public Module SkyCadInterfaces
         ''' <summary>
         ''' This procedure sets the UI after a a control is selected.
         ''' </summary>
-        Sub SetUIAfterMultiSelect(ByVal Item As ISkyCadUIItem, ByVal CurrentView As ISkyCadView)
+        Sub SetUIAfterMultiSelect(ByVal Item As IVeltaNoUIItem, ByVal CurrentView As IVeltaNoView)
 
         ''' <summary>
         ''' This function returns the object for the opended editor.
         ''' </summary>
-        Function GetOpenedEditor() As SkyCadInterfaces.ISkyCadUI
+        Function GetOpenedEditor() As VeltaNoInterfaces.IVeltaNoUI
 
         ''' <summary>
         ''' This function returns the object for the opened library selector.
         ''' </summary>
-        Function GetOpenedLibrarySelector() As SkyCadInterfaces.ISkyCadUI
+        Function GetOpenedLibrarySelector() As VeltaNoInterfaces.IVeltaNoUI
 
         ''' <summary>
         ''' This function opens or sets a view of a library or work file.
         ''' </summary>
         ''' <param name="FullFilePath">This string represents the full path of the file, library, KMX file, a module, etc.</param>
         ''' <returns>Returns the view.</returns>
-        Function OpenView(ByVal FullFilePath As String) As ISkyCadView
+        Function OpenView(ByVal FullFilePath As String) As IVeltaNoView
 
 
         Sub SetHighlightPerOption()
 
         ''' <summary>
         ''' This procedure selects an alternative selected object. If the parent item is acceptting the alternative selected object, which is actually the selected item in the ribbon of figure 5, the is returned. Otherwise a search
-        ''' is performed for the last child acceptting the alternatie selected item. This procedure is called in the SkyCadItemMouseUp procedure.
+        ''' is performed for the last child acceptting the alternatie selected item. This procedure is called in the VeltaNoItemMouseUp procedure.
         ''' </summary>
         Sub SelectAlternativeSelectedObjectIfRequired()
 
@@ -219,12 +219,12 @@ Public Module SkyCadInterfaces
         ''' <summary>
         ''' This property gets the library editor UI.
         ''' </summary>
-        ReadOnly Property LibraryEditor() As ISkyCadLibraryEditor
+        ReadOnly Property LibraryEditor() As IVeltaNoLibraryEditor
 
         ''' <summary>
         ''' This read/write property is used by the userform sub to temporarily store the control that is underneath the mouse cursor.
         ''' </summary>
-        Property ControlUnderMouse As ISkyCadScrollableControl
+        Property ControlUnderMouse As IVeltaNoScrollableControl
         Sub ZoomAll()
         Sub UpdateLicenceIndication()
 
@@ -242,15 +242,15 @@ Public Module SkyCadInterfaces
         ''' <param name="ToolTipID">This string represents the tooltip ID. This is a string created with a enum. The text is extracted and used as a tooltip for slection.</param>
         ''' <returns>Returns true if the tooltip is set to display.</returns>
         ''' <remarks>If the option to shpw the tool tips is set to false this procedure does not do aniything.</remarks>
-        Function ShowToolTip(ToolTipID As SkyCadTooTipsManager.ToolTipsIDs) As Boolean
+        Function ShowToolTip(ToolTipID As VeltaNoTooTipsManager.ToolTipsIDs) As Boolean
 
         ReadOnly Property ToolTipShown As Boolean
 
         ''' <summary>
-        ''' This procedure is called when the Quick Setup form has been closed and the Apply button has been pressed. WHen this procedure is called the SkyCAD session knows how many new units/Modules/Works should be added and the various setting results.
-        ''' This procedure simply adds these object to the current SkyCADUI.
+        ''' This procedure is called when the Quick Setup form has been closed and the Apply button has been pressed. WHen this procedure is called the VeltaNo session knows how many new units/Modules/Works should be added and the various setting results.
+        ''' This procedure simply adds these object to the current VeltaNoUI.
         ''' </summary>
-        Sub ApplyQuickSetupResults(QuickSetupResultsToProcess As SkyCadQuickSetupResults,
+        Sub ApplyQuickSetupResults(QuickSetupResultsToProcess As VeltaNoQuickSetupResults,
                                    Optional ByVal ShowFinalMessage As Boolean = True)
 
         Sub ReloadCurrentLibrary()
@@ -315,14 +315,14 @@ Public Module SkyCadInterfaces
     ''' HitTest returns an item rather than a Boolean, so the result can be a different item from
     ''' the one asked.
     ''' </summary>
-    Public Interface ISkyCadUIItem
+    Public Interface IVeltaNoUIItem
 
         ''' <summary>
         ''' This function tests if the mouse is over a UIItem. If so then the UIItem being hit is returned.
         ''' </summary>
         ''' <param name="MousePosition">This read only property is the unscaled mouse position.</param>
         ''' <param name="SurfaceTest">This boolean is set to true if only surfaces are tested.</param>
-        Function HitTest(ByVal MousePosition As Point, Optional ByVal SurfaceTest As Boolean = False) As ISkyCadUIItem
+        Function HitTest(ByVal MousePosition As Point, Optional ByVal SurfaceTest As Boolean = False) As IVeltaNoUIItem
 
         Property Selected As Boolean
         ''' <summary>
@@ -357,7 +357,7 @@ Public Module SkyCadInterfaces
         ''' <summary>
         ''' Declared as a read-only property despite its Get prefix.
         ''' </summary>
-        ReadOnly Property GetView As SkyCadInterfaces.ISkyCadView
+        ReadOnly Property GetView As VeltaNoInterfaces.IVeltaNoView
 
         ''' <summary>
         ''' This function draws the mouse over for this object.
@@ -376,7 +376,7 @@ Public Module SkyCadInterfaces
 
     End Interface
 
-    Public Interface ISkyCadSplashScreen
+    Public Interface IVeltaNoSplashScreen
 
         Property ProgressBarValue As Integer
         Sub UpdateProgressBar()
@@ -385,16 +385,16 @@ Public Module SkyCadInterfaces
 
     End Interface
 
-    Public Interface ISkyCadView
+    Public Interface IVeltaNoView
 
         Sub Invalidate()
-        ReadOnly Property ParentSkyCadUI As ISkyCadUI
+        ReadOnly Property ParentVeltaNoUI As IVeltaNoUI
         ''' <summary>
-        ''' Same signature as on ISkyCadMenuCaller: pass a template to extend, or Nothing for a new
+        ''' Same signature as on IVeltaNoMenuCaller: pass a template to extend, or Nothing for a new
         ''' one, and use the returned template. The shown implementations create a new template when
         ''' given Nothing.
         ''' </summary>
-        Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+        Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
         Function IsActiveView() As Boolean
 
 
@@ -412,15 +412,15 @@ Public Module SkyCadInterfaces
     End Interface
 
     ''' <summary>
-    ''' ISkyCadUI.LibraryEditor returns this type; it also carries every ISkyCadView member.
+    ''' IVeltaNoUI.LibraryEditor returns this type; it also carries every IVeltaNoView member.
     ''' </summary>
-    Public Interface ISkyCadLibraryEditor
-        Inherits ISkyCadView
+    Public Interface IVeltaNoLibraryEditor
+        Inherits IVeltaNoView
 
 
         ReadOnly Property ContourPen As System.Drawing.Pen
 
-        Property MouseOverObject As ISkyCadUIItem
+        Property MouseOverObject As IVeltaNoUIItem
 
 
         ''' <summary>
@@ -439,7 +439,7 @@ Public Module SkyCadInterfaces
         ReadOnly Property ExpendedIcon As System.Drawing.Image
         ReadOnly Property CollapsedIcon As System.Drawing.Image
 
-        Property MultiPhaseItem As SkyCadRibbonItem
+        Property MultiPhaseItem As VeltaNoRibbonItem
 
         Sub Refresh()
 
@@ -465,8 +465,8 @@ Public Module SkyCadInterfaces
     ''' <summary>
     ''' Left, Top, Right and Bottom are read-only, while Width and Height are writable.
     ''' </summary>
-    Public Interface ISkyCadTreeViewItem
-        Inherits ISkyCadUIItem
+    Public Interface IVeltaNoTreeViewItem
+        Inherits IVeltaNoUIItem
 
         ReadOnly Property Left As Integer
 
@@ -500,9 +500,9 @@ Public Module SkyCadInterfaces
 
         Sub DrawDraggedOver(ByVal GridGraphics As Drawing.Graphics)
 
-        Function CanPasteOn(ByVal GridItemToPasteOn As ISkyCadUIItem) As Boolean
+        Function CanPasteOn(ByVal GridItemToPasteOn As IVeltaNoUIItem) As Boolean
 
-        Function SetAlternativeSelectedItem() As ISkyCadUIItem
+        Function SetAlternativeSelectedItem() As IVeltaNoUIItem
 
         Sub Cut()
         Sub Copy()
@@ -512,17 +512,17 @@ Public Module SkyCadInterfaces
     End Interface
 
     ''' <summary>
-    ''' Its Remove has the same signature as ISkyCadTreeViewItem.Remove.
+    ''' Its Remove has the same signature as IVeltaNoTreeViewItem.Remove.
     ''' </summary>
-    Public Interface ISkyCadGraphicalEditorItem
-        Inherits ISkyCadUIItem
+    Public Interface IVeltaNoGraphicalEditorItem
+        Inherits IVeltaNoUIItem
 
         Sub Remove()
         Sub SetSelection()
 
     End Interface
 
-    Public Interface ISkyCadGridRowExecutedQuery
+    Public Interface IVeltaNoGridRowExecutedQuery
         Sub RemoveOwnerView()
     End Interface
 
@@ -535,7 +535,7 @@ Public Module SkyCadInterfaces
     ''' RawList takes an optional ProcessQuery that defaults to True, so reading or writing RawList
     ''' without an argument passes True.
     ''' </summary>
-    Public Interface ISkyCadValueHolder
+    Public Interface IVeltaNoValueHolder
 
         ''' <summary>
         ''' This read write property gets or sets the name of the value holder object.
@@ -548,11 +548,11 @@ Public Module SkyCadInterfaces
         Property RawList(Optional ByVal ProcessQuery As Boolean = True) As String
 
         ''' <summary>
-        ''' Uses the same SkyCadQueryResult type as ISkyCadQueryResultCarrier.
+        ''' Uses the same VeltaNoQueryResult type as IVeltaNoQueryResultCarrier.
         ''' </summary>
-        Sub ResetValue(ByVal NewQueryResult As SkyCadQueryResult)
+        Sub ResetValue(ByVal NewQueryResult As VeltaNoQueryResult)
 
-        ReadOnly Property QueryResults As List(Of SkyCadQueryResult)
+        ReadOnly Property QueryResults As List(Of VeltaNoQueryResult)
 
 
         ''' <summary>
@@ -585,28 +585,28 @@ Public Module SkyCadInterfaces
 
 #End Region
 
-#Region "Rest of SkyCadInterfaces"
+#Region "Rest of VeltaNoInterfaces"
     ''' <summary>
     ''' This interface is used by the Connection points and sub connection points to implement connection points copy/paste functionnality.
     ''' </summary>
-    Public Interface ISkyCadConnectionPointCarrier
+    Public Interface IVeltaNoConnectionPointCarrier
         ''' <summary>
         ''' The brackets only escape the identifiers; the members are ConnectionPoints and
         ''' AllSubConnectionPoints.
         ''' </summary>
-        ReadOnly Property [ConnectionPoints] As SkyCadDictionary
-        ReadOnly Property [AllSubConnectionPoints] As SkyCadDictionary
+        ReadOnly Property [ConnectionPoints] As VeltaNoDictionary
+        ReadOnly Property [AllSubConnectionPoints] As VeltaNoDictionary
         ''' <summary>
         ''' Has the same interface type, so carriers can form a parent chain.
         ''' </summary>
-        ReadOnly Property ParentConnectionPointCarrier As ISkyCadConnectionPointCarrier
+        ReadOnly Property ParentConnectionPointCarrier As IVeltaNoConnectionPointCarrier
 
         ''' <summary>
-        '''This procedure adds a new connection point to the given object. To be still directly added to he parent of this connection point this object must implement ISkyCadConnectionPointCarrier interface. This is done for DeviceModel.
+        '''This procedure adds a new connection point to the given object. To be still directly added to he parent of this connection point this object must implement IVeltaNoConnectionPointCarrier interface. This is done for DeviceModel.
         ''' Cable work and theline types.
         '''The connection point is not added to the parent port, that is left to the task of procedure calling this.
         ''' </summary>
-        ''' <param name="ScaledMousePosition">This parameter is omitted if the function is not called from a mouse up within the graphical display of a SkyCadSheet.</param>
+        ''' <param name="ScaledMousePosition">This parameter is omitted if the function is not called from a mouse up within the graphical display of a VeltaNoSheet.</param>
         Sub AddConnectionPoint(ByVal ScaledMousePosition As Point)
     End Interface
 
@@ -614,16 +614,16 @@ Public Module SkyCadInterfaces
     ''' SetQueryResults has a single-result overload and a list overload; RemoveQueryResults takes
     ''' an optional replacement that defaults to Nothing.
     ''' </summary>
-    Public Interface ISkyCadQueryResultCarrier
-        ReadOnly Property QueryResults As List(Of ElviNo.SkyCadQueryResult)
-        Sub SetQueryResults(ByVal QueryResult As SkyCadQueryResult)
-        Sub SetQueryResults(ByVal QueryResults As List(Of SkyCadQueryResult))
-        Sub RemoveQueryResults(Optional NewQueryResult As SkyCadQueryResult = Nothing)
-        Sub QueryResultRequeried(ByVal NewQueryResult As SkyCadQueryResult)
+    Public Interface IVeltaNoQueryResultCarrier
+        ReadOnly Property QueryResults As List(Of ElviNo.VeltaNoQueryResult)
+        Sub SetQueryResults(ByVal QueryResult As VeltaNoQueryResult)
+        Sub SetQueryResults(ByVal QueryResults As List(Of VeltaNoQueryResult))
+        Sub RemoveQueryResults(Optional NewQueryResult As VeltaNoQueryResult = Nothing)
+        Sub QueryResultRequeried(ByVal NewQueryResult As VeltaNoQueryResult)
     End Interface
 
-    Public Interface ISkyCadToolTipForm
-        Sub SetToolTip(ToolTipID As SkyCadTooTipsManager.ToolTipsIDs)
+    Public Interface IVeltaNoToolTipForm
+        Sub SetToolTip(ToolTipID As VeltaNoTooTipsManager.ToolTipsIDs)
         Sub ShowForm()
         ReadOnly Property FormVisible As Boolean
         ReadOnly Property FormDisposed As Boolean
@@ -632,21 +632,21 @@ Public Module SkyCadInterfaces
 
 
     ''' <summary>
-    ''' SkyCadCustomRibbonItem.AddToMenuAndRibbonTemplate takes its CallerObject as this type and
+    ''' VeltaNoCustomRibbonItem.AddToMenuAndRibbonTemplate takes its CallerObject as this type and
     ''' hands it to the ribbon item together with the item's FunctionCall text.
     ''' </summary>
-    Public Interface ISkyCadMenuCaller
+    Public Interface IVeltaNoMenuCaller
         ''' <summary>
-        '''This sub performs a specific SkyCad function. This function is typically being called by a hot key or the context menu or a ribbon item.
+        '''This sub performs a specific VeltaNo function. This function is typically being called by a hot key or the context menu or a ribbon item.
         ''' </summary>
         ''' <param name="RibbonItem">This parameter indicates if the call originates from a ribbon item. This makes some ribbon adjustment easier.</param>
-        Sub ExecuteFunctionCall(ByVal RibbonItem As SkyCadRibbonItem,
+        Sub ExecuteFunctionCall(ByVal RibbonItem As VeltaNoRibbonItem,
                                 Optional ByVal MultiItems As Boolean = False)
 
         ''' <summary>
-        ''' Follows the same template convention as ISkyCadView.GetRibbonTemplate.
+        ''' Follows the same template convention as IVeltaNoView.GetRibbonTemplate.
         ''' </summary>
-        Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+        Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
         ''' <summary>
         ''' This procedure intializes or uninitalizes a userfunctioncall.
         ''' </summary>
@@ -663,15 +663,15 @@ Public Module SkyCadInterfaces
 
     End Interface
 
-    Public Interface ISkyCadMainEditor
+    Public Interface IVeltaNoMainEditor
         Sub SelectSession()
     End Interface
 
     ''' <summary>
-    ''' ISkyCadUI.ControlUnderMouse is of this type. FreezeControlDrawing and ThawControlDrawing are
+    ''' IVeltaNoUI.ControlUnderMouse is of this type. FreezeControlDrawing and ThawControlDrawing are
     ''' declared as a pair.
     ''' </summary>
-    Public Interface ISkyCadScrollableControl
+    Public Interface IVeltaNoScrollableControl
 
         Sub ReactToMouseScroll(ByVal e As MouseEventArgs)
 
@@ -683,9 +683,9 @@ Public Module SkyCadInterfaces
     End Interface
 
     ''' <summary>
-    ''' ParentSkyCadForm links the ribbon back to its owning ISkyCadUI.
+    ''' ParentVeltaNoForm links the ribbon back to its owning IVeltaNoUI.
     ''' </summary>
-    Public Interface ISkyCadRibbon
+    Public Interface IVeltaNoRibbon
 
         ''' <summary>
         ''' Two overloads: one takes the rectangle to invalidate, the other takes no area.
@@ -694,9 +694,9 @@ Public Module SkyCadInterfaces
         Sub RibbonInvalidate()
         ReadOnly Property RibbonWidth As Integer
         ReadOnly Property ToolTipHelp As ToolTip
-        Property PreviousItemHit As SkyCadRibbonItem
+        Property PreviousItemHit As VeltaNoRibbonItem
 
-        Function IsIdleItem(ByVal RibbtonItem As SkyCadRibbonItem) As Boolean
+        Function IsIdleItem(ByVal RibbtonItem As VeltaNoRibbonItem) As Boolean
         Sub SetToolTipText(ByVal ToolTipText As String,
                            ByVal ToolTipDescription As String,
                            ByVal MousePosition As Point)
@@ -705,60 +705,60 @@ Public Module SkyCadInterfaces
 
         ReadOnly Property ParentFormIsModal As Boolean
 
-        ReadOnly Property ParentSkyCadForm As ISkyCadUI
+        ReadOnly Property ParentVeltaNoForm As IVeltaNoUI
 
         Sub ResetIdleFunctions()
 
         ''' <summary>
         ''' This procedure adds a ribbon item to the list of idle functions.
         ''' </summary>
-        Sub AddToIdleItems(ByVal RibbonItem As SkyCadRibbonItem)
+        Sub AddToIdleItems(ByVal RibbonItem As VeltaNoRibbonItem)
 
         ''' <summary>
         ''' This function returns the ribbon item when a function call is passed as parameter. It returns nothing if the function call is not found.
         ''' </summary>
         ''' <param name="FunctionCall">This string represents the function call.</param>
-        Function GetIdleItemByFunctionCall(ByVal FunctionCall As String) As SkyCadRibbonItem
+        Function GetIdleItemByFunctionCall(ByVal FunctionCall As String) As VeltaNoRibbonItem
 
         ''' <summary>
         ''' Returns the idle function as a String; GetIdleItemByFunctionCall maps such a string to
-        ''' its SkyCadRibbonItem, or to Nothing if it is not found.
+        ''' its VeltaNoRibbonItem, or to Nothing if it is not found.
         ''' </summary>
         Function GetCurrentIdleFunction() As String
         ReadOnly Property RibbonHeight As Integer
 
     End Interface
 
-    Public Interface ISkyCadSubRoutedElement
+    Public Interface IVeltaNoSubRoutedElement
 
         ReadOnly Property IsRouted As Boolean
 
         ReadOnly Property DerivedLength As Integer
     End Interface
 
-    Public Interface ISkyCadRoutableElement
+    Public Interface IVeltaNoRoutableElement
 
-        ReadOnly Property [RoutedThroughConnections] As SkyCadDictionary
+        ReadOnly Property [RoutedThroughConnections] As VeltaNoDictionary
 
         Sub RouteThroughHarness()
-        ReadOnly Property [HarnessExtremityConnectionPoints] As SkyCadDictionary
+        ReadOnly Property [HarnessExtremityConnectionPoints] As VeltaNoDictionary
         Sub ResetLength()
 
 
     End Interface
 
-    Public Interface ISkyCadGraphicalDisplay
+    Public Interface IVeltaNoGraphicalDisplay
         Sub PasteGraphicalObjects()
     End Interface
 
-    Public Interface ISkyCadBasicWire
-        ReadOnly Property [ConnectedPorts] As SkyCadDictionary
+    Public Interface IVeltaNoBasicWire
+        ReadOnly Property [ConnectedPorts] As VeltaNoDictionary
         ReadOnly Property ID As String
 
     End Interface
 
-    Public Interface ISkyCadRepresentativeObject
-        Function GetSecondaryObjectsToCopy() As SkyCadDictionary
+    Public Interface IVeltaNoRepresentativeObject
+        Function GetSecondaryObjectsToCopy() As VeltaNoDictionary
     End Interface
 #End Region
 

@@ -1,41 +1,41 @@
 ''' <summary>
 ''' A layer of a layout block. Its graphical objects are those linked to it through "LaysOn".
 ''' </summary>
-Public Class SkyCadLayoutBlockLayer
-    Inherits SkyCadWorkObject
-    Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+Public Class VeltaNoLayoutBlockLayer
+    Inherits VeltaNoWorkObject
+    Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
-    Sub New(ByVal ParentLayout As SkyCadLayoutBlock)
+    Sub New(ByVal ParentLayout As VeltaNoLayoutBlock)
         MyBase.New(ParentLayout, "Layout layer", Nothing, False, False, True, Nothing, False, Nothing)
 
         If CreationError = True Then Exit Sub
     End Sub
-    Public ReadOnly Property AssociatedGraphicalObjects As SkyCadDictionary
+    Public ReadOnly Property AssociatedGraphicalObjects As VeltaNoDictionary
         Get
             ' Computed once and cleared only by ResetCashedValues, so link changes show only after
             ' a reset.
             If _CashedAssociatedGraphicalObjects Is Nothing Then
-                Dim AllRelatedObjects As New SkyCadDictionary
+                Dim AllRelatedObjects As New VeltaNoDictionary
 
-                For Each ParentRelatedToThis As SkyCadObject In _
-                    LinkedObjects(SkyCadRelationalLink.LinkDirections.TO, "LaysOn").List
+                For Each ParentRelatedToThis As VeltaNoObject In _
+                    LinkedObjects(VeltaNoRelationalLink.LinkDirections.TO, "LaysOn").List
 
                     AllRelatedObjects.Add(ParentRelatedToThis, "")
                 Next
 
-                _CashedAssociatedGraphicalObjects = New SkyCadDictionary
+                _CashedAssociatedGraphicalObjects = New VeltaNoDictionary
 
                 ' Only graphical children of the parent work object are kept, in the parent's
                 ' order. Linked objects found elsewhere are excluded.
-                For Each Gr As SkyCadGraphicalObject In ParentWorkObject.ChildrenGraphicalObjects.List
+                For Each Gr As VeltaNoGraphicalObject In ParentWorkObject.ChildrenGraphicalObjects.List
                     If AllRelatedObjects.ContainsKey(Gr.ID) = True Then _CashedAssociatedGraphicalObjects.Add(Gr, "")
                 Next
             End If
             Return _CashedAssociatedGraphicalObjects
         End Get
     End Property
-    Private _CashedAssociatedGraphicalObjects As SkyCadDictionary = Nothing
+    Private _CashedAssociatedGraphicalObjects As VeltaNoDictionary = Nothing
     ''' <summary>
     ''' Reset cashed values
     ''' </summary>

@@ -4,11 +4,11 @@ Imports WW
 Imports System.IO
 Imports System.IO.Compression
 Imports System.Windows.Forms
-Imports ElviNo.SkyCadIO
-Imports SkyCadInterfaces
-Partial Public Class SkyCadLibrary
-    Inherits SkyCadWorkObject
-    Implements ISkyCadUIItem
+Imports ElviNo.VeltaNoIO
+Imports VeltaNoInterfaces
+Partial Public Class VeltaNoLibrary
+    Inherits VeltaNoWorkObject
+    Implements IVeltaNoUIItem
 
 
 #Region "    Enums   "
@@ -36,11 +36,11 @@ Partial Public Class SkyCadLibrary
 
 #Region "   Constructors    "
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
-    Public Sub New(ByVal CurrentParent As SkyCadObject, ByVal Name As String, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal ForLoad As Boolean = False, Optional ByVal CurrentEnvironment As SkyCadEnvironment = Nothing)
+    Public Sub New(ByVal CurrentParent As VeltaNoObject, ByVal Name As String, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal ForLoad As Boolean = False, Optional ByVal CurrentEnvironment As VeltaNoEnvironment = Nothing)
         ' The class name is always "Library", whatever the caller passes.
         MyBase.New(CurrentParent, "Library", Nothing, IsSystem, [ReadOnly], False, Nothing, False, CurrentEnvironment)
 
@@ -50,16 +50,16 @@ Partial Public Class SkyCadLibrary
     End Sub
 
     Protected Overrides Sub DefineSystemSettings()
-        AddSetting("Default Title Block", SkyCadSetting.Types.SkyCadObject, "", False, False, True, False)
+        AddSetting("Default Title Block", VeltaNoSetting.Types.VeltaNoObject, "", False, False, True, False)
         ' A forced list of four positions, one per line, defaulting to the lower right corner.
-        AddSetting("Title block position", SkyCadSetting.Types.Text, SkyCadSetting.ListTypes.Forced, "Lower right corner" & vbCrLf & "Lower left corner" & vbCrLf & "Top right corner" & vbCrLf & "Top left corner", "Lower right corner", False, False, True, False)
-        AddSetting("Default Connection", SkyCadSetting.Types.SkyCadObject, "", False, False, True, False)
-        AddSetting("Last opened folder", SkyCadSetting.Types.Text, "", False, False, True, False)
-        AddSetting("Default Cable indicator", SkyCadSetting.Types.SkyCadObject, "", False, False, True, False)
-        AddSetting("Default terminal symbol", SkyCadSetting.Types.SkyCadObject, "", False, False, True, False)
+        AddSetting("Title block position", VeltaNoSetting.Types.Text, VeltaNoSetting.ListTypes.Forced, "Lower right corner" & vbCrLf & "Lower left corner" & vbCrLf & "Top right corner" & vbCrLf & "Top left corner", "Lower right corner", False, False, True, False)
+        AddSetting("Default Connection", VeltaNoSetting.Types.VeltaNoObject, "", False, False, True, False)
+        AddSetting("Last opened folder", VeltaNoSetting.Types.Text, "", False, False, True, False)
+        AddSetting("Default Cable indicator", VeltaNoSetting.Types.VeltaNoObject, "", False, False, True, False)
+        AddSetting("Default terminal symbol", VeltaNoSetting.Types.VeltaNoObject, "", False, False, True, False)
 
-        AddSetting("Last rail used", SkyCadSetting.Types.Text, "", False, False, False, False)
-        AddSetting("Last wire duct used", SkyCadSetting.Types.Text, "", False, False, False, False)
+        AddSetting("Last rail used", VeltaNoSetting.Types.Text, "", False, False, False, False)
+        AddSetting("Last wire duct used", VeltaNoSetting.Types.Text, "", False, False, False, False)
 
         FlagCurrentVersionUsed()
     End Sub
@@ -156,7 +156,7 @@ Partial Public Class SkyCadLibrary
         Get
             Try
                 ' With no folders, Item(-1) throws, and the catch turns that into 0.
-                Dim LastFolder As SkyCadLibraryFolder = LibraryFolders.List.Item(LibraryFolders.Count - 1)
+                Dim LastFolder As VeltaNoLibraryFolder = LibraryFolders.List.Item(LibraryFolders.Count - 1)
 
                 Return LastFolder.HeaderDisplayedArea.Y
             Catch ex As Exception
@@ -183,7 +183,7 @@ Partial Public Class SkyCadLibrary
         End Get
     End Property
 
-    Public ReadOnly Property ParentLibraryEditor() As SkyCadInterfaces.ISkyCadLibraryEditor
+    Public ReadOnly Property ParentLibraryEditor() As VeltaNoInterfaces.IVeltaNoLibraryEditor
         Get
             ' The library selector's editor takes precedence over the main editor's. Nothing is
             ' returned when neither is open or there is no active UI.
@@ -200,35 +200,35 @@ Partial Public Class SkyCadLibrary
         End Get
     End Property
 
-    Private _CashedLibraryFolders As SkyCadDictionary
-    Public ReadOnly Property LibraryFolders() As SkyCadDictionary
+    Private _CashedLibraryFolders As VeltaNoDictionary
+    Public ReadOnly Property LibraryFolders() As VeltaNoDictionary
         Get
 
             ' The cache holds only direct children that are library folders, in Children order
             ' unless a sort applies below. DrawFolders, HitTest, the folder offsets and the
             ' queries all follow this order.
             If _CashedLibraryFolders Is Nothing Then
-                _CashedLibraryFolders = New SkyCadDictionary
+                _CashedLibraryFolders = New VeltaNoDictionary
                 For Each CurrentObject As IWWTreeObject In Children.List
-                    Dim CurrentSkyCadObject As SkyCadObject
-                    CurrentSkyCadObject = CurrentObject
+                    Dim CurrentVeltaNoObject As VeltaNoObject
+                    CurrentVeltaNoObject = CurrentObject
 
 
-                    Dim CurrentLibraryFolder As SkyCadLibraryFolder
-                    CurrentLibraryFolder = TryCast(CurrentSkyCadObject, SkyCadLibraryFolder)
+                    Dim CurrentLibraryFolder As VeltaNoLibraryFolder
+                    CurrentLibraryFolder = TryCast(CurrentVeltaNoObject, VeltaNoLibraryFolder)
                     If CurrentLibraryFolder Is Nothing Then Continue For
                     _CashedLibraryFolders.Add(CurrentLibraryFolder, "")
                 Next
 
                 ' Folders are keyed by DisplayedLabel for sorting. How two folders with the same
-                ' label are handled depends on SkyCadSortedDictionary.Add.
+                ' label are handled depends on VeltaNoSortedDictionary.Add.
                 If FolderAlphabeticalOrderDisplay <> AlphabeticalSortValues.None Then
-                    Dim TempSortedFoldres As New SkyCadSortedDictionary
-                    For Each CurrentLibraryFolder As SkyCadLibraryFolder In _CashedLibraryFolders.List
+                    Dim TempSortedFoldres As New VeltaNoSortedDictionary
+                    For Each CurrentLibraryFolder As VeltaNoLibraryFolder In _CashedLibraryFolders.List
                         TempSortedFoldres.Add(CurrentLibraryFolder.DisplayedLabel, CurrentLibraryFolder)
                     Next
 
-                    _CashedLibraryFolders = New SkyCadDictionary(TempSortedFoldres.List)
+                    _CashedLibraryFolders = New VeltaNoDictionary(TempSortedFoldres.List)
                     ' Decreasing is the ascending list reversed in place.
                     If FolderAlphabeticalOrderDisplay = AlphabeticalSortValues.Decreasing Then _CashedLibraryFolders.List.Reverse()
                 End If
@@ -240,18 +240,18 @@ Partial Public Class SkyCadLibrary
         End Get
     End Property
 
-    Private _CashedAllLibraryFolders As SkyCadDictionary
-    Public ReadOnly Property AllLibraryFolders() As SkyCadDictionary
+    Private _CashedAllLibraryFolders As VeltaNoDictionary
+    Public ReadOnly Property AllLibraryFolders() As VeltaNoDictionary
         Get
             'Look for all children of library or library folder class that are library folders.
             If _CashedAllLibraryFolders Is Nothing Then
-                _CashedAllLibraryFolders = New SkyCadDictionary
+                _CashedAllLibraryFolders = New VeltaNoDictionary
                 For Each CurrentObject As IWWTreeObject In Children.List
-                    Dim CurrentSkyCadObject As SkyCadObject
-                    CurrentSkyCadObject = CurrentObject
+                    Dim CurrentVeltaNoObject As VeltaNoObject
+                    CurrentVeltaNoObject = CurrentObject
 
-                    Dim CurrentLibraryFolder As SkyCadLibraryFolder
-                    CurrentLibraryFolder = TryCast(CurrentSkyCadObject, SkyCadLibraryFolder)
+                    Dim CurrentLibraryFolder As VeltaNoLibraryFolder
+                    CurrentLibraryFolder = TryCast(CurrentVeltaNoObject, VeltaNoLibraryFolder)
                     If CurrentLibraryFolder Is Nothing Then Continue For
                     ' GetFolders receives the accumulator and returns it, with the folder and its
                     ' nested folders added. The assignment keeps whatever instance it hands back.
@@ -263,19 +263,19 @@ Partial Public Class SkyCadLibrary
         End Get
     End Property
 
-    Private _CashedLibraryClassFolders As SkyCadDictionary
-    Public ReadOnly Property LibraryClassFolders() As SkyCadDictionary
+    Private _CashedLibraryClassFolders As VeltaNoDictionary
+    Public ReadOnly Property LibraryClassFolders() As VeltaNoDictionary
         Get
 
             ' Direct children only, in Children order and never sorted.
             If _CashedLibraryClassFolders Is Nothing Then
-                _CashedLibraryClassFolders = New SkyCadDictionary
+                _CashedLibraryClassFolders = New VeltaNoDictionary
                 For Each CurrentObject As IWWTreeObject In Children.List
-                    Dim CurrentSkyCadObject As SkyCadObject
-                    CurrentSkyCadObject = CurrentObject
+                    Dim CurrentVeltaNoObject As VeltaNoObject
+                    CurrentVeltaNoObject = CurrentObject
 
-                    Dim CurrentLibraryClassFolder As SkyCadLibraryClassFolder
-                    CurrentLibraryClassFolder = TryCast(CurrentSkyCadObject, SkyCadLibraryClassFolder)
+                    Dim CurrentLibraryClassFolder As VeltaNoLibraryClassFolder
+                    CurrentLibraryClassFolder = TryCast(CurrentVeltaNoObject, VeltaNoLibraryClassFolder)
                     If CurrentLibraryClassFolder Is Nothing Then Continue For
                     _CashedLibraryClassFolders.Add(CurrentLibraryClassFolder, "")
                 Next
@@ -292,31 +292,31 @@ Partial Public Class SkyCadLibrary
         End Get
     End Property
 
-    Public ReadOnly Property GetView() As SkyCadInterfaces.ISkyCadView Implements SkyCadInterfaces.ISkyCadUIItem.GetView
+    Public ReadOnly Property GetView() As VeltaNoInterfaces.IVeltaNoView Implements VeltaNoInterfaces.IVeltaNoUIItem.GetView
         Get
             Return ParentLibraryEditor
         End Get
     End Property
 
-    Public ReadOnly Property GraphicsOwnerControl() As System.Windows.Forms.Control Implements SkyCadInterfaces.ISkyCadUIItem.GraphicsOwnerControl
+    Public ReadOnly Property GraphicsOwnerControl() As System.Windows.Forms.Control Implements VeltaNoInterfaces.IVeltaNoUIItem.GraphicsOwnerControl
         Get
             Return Nothing
         End Get
     End Property
 
-    Public Property Selected() As Boolean Implements SkyCadInterfaces.ISkyCadUIItem.Selected
+    Public Property Selected() As Boolean Implements VeltaNoInterfaces.IVeltaNoUIItem.Selected
         Get
             If ParentLibraryEditor Is Nothing Then Return False
-            Dim ParentUi As SkyCadInterfaces.ISkyCadUI
-            ParentUi = ParentLibraryEditor.ParentSkyCadUI
+            Dim ParentUi As VeltaNoInterfaces.IVeltaNoUI
+            ParentUi = ParentLibraryEditor.ParentVeltaNoUI
             If ParentUi Is Nothing Then Return False
-            If ParentUi.SelectedSkyCadUIItems.Contains(Me) Then Return True
+            If ParentUi.SelectedVeltaNoUIItems.Contains(Me) Then Return True
             Return False
         End Get
         Set(ByVal value As Boolean)
             If ParentLibraryEditor Is Nothing Then Exit Property
-            Dim ParentUi As SkyCadInterfaces.ISkyCadUI
-            ParentUi = ParentLibraryEditor.ParentSkyCadUI
+            Dim ParentUi As VeltaNoInterfaces.IVeltaNoUI
+            ParentUi = ParentLibraryEditor.ParentVeltaNoUI
             If ParentUi Is Nothing Then Exit Property
 
             If value Then
@@ -325,8 +325,8 @@ Partial Public Class SkyCadLibrary
                 ParentUi.AddToSelectedItems(Me, False, False, False)
             Else
                 ' Removing an item that is not selected is skipped, and no repaint is requested.
-                If ParentUi.SelectedSkyCadUIItems.Contains(Me) Then
-                    ParentUi.SelectedSkyCadUIItems.Remove(Me)
+                If ParentUi.SelectedVeltaNoUIItems.Contains(Me) Then
+                    ParentUi.SelectedVeltaNoUIItems.Remove(Me)
                     ParentLibraryEditor.Invalidate()
                 End If
             End If
@@ -334,13 +334,13 @@ Partial Public Class SkyCadLibrary
         End Set
     End Property
 
-    Public ReadOnly Property SelectedIndirect() As Boolean Implements SkyCadInterfaces.ISkyCadUIItem.SelectedIndirect
+    Public ReadOnly Property SelectedIndirect() As Boolean Implements VeltaNoInterfaces.IVeltaNoUIItem.SelectedIndirect
         Get
             Return False
         End Get
     End Property
 
-    Public Property IndirectMouseOver() As Boolean Implements SkyCadInterfaces.ISkyCadUIItem.IndirectMouseOver
+    Public Property IndirectMouseOver() As Boolean Implements VeltaNoInterfaces.IVeltaNoUIItem.IndirectMouseOver
         Get
             Return False
         End Get
@@ -351,7 +351,7 @@ Partial Public Class SkyCadLibrary
 
 
     Private _MouseOver As Boolean = False
-    Public Property MouseOver() As Boolean Implements SkyCadInterfaces.ISkyCadUIItem.MouseOver
+    Public Property MouseOver() As Boolean Implements VeltaNoInterfaces.IVeltaNoUIItem.MouseOver
         Get
             ' Derived from the editor's MouseOverObject, so the setter below has no effect.
             If ParentLibraryEditor Is Nothing Then Return False
@@ -364,7 +364,7 @@ Partial Public Class SkyCadLibrary
     End Property
 
 
-    Public ReadOnly Property SourceSkyCadObject() As SkyCadObject Implements SkyCadInterfaces.ISkyCadUIItem.SourceSkyCadObject
+    Public ReadOnly Property SourceVeltaNoObject() As VeltaNoObject Implements VeltaNoInterfaces.IVeltaNoUIItem.SourceVeltaNoObject
         Get
             Return Me
         End Get
@@ -374,10 +374,10 @@ Partial Public Class SkyCadLibrary
 
 #Region "   Library Public properties   "
 
-    Public ReadOnly Property DefaultTitleBlock_PreviousV1_0_63() As SkyCadTitleBlock
+    Public ReadOnly Property DefaultTitleBlock_PreviousV1_0_63() As VeltaNoTitleBlock
         Get
             Try
-                Return TryCast(Session.GetObjectByHierarchicalPath(GetSettingByName("Default Title Block").Text), SkyCadTitleBlock)
+                Return TryCast(Session.GetObjectByHierarchicalPath(GetSettingByName("Default Title Block").Text), VeltaNoTitleBlock)
             Catch ex As Exception
                 Return Nothing
             End Try
@@ -385,15 +385,15 @@ Partial Public Class SkyCadLibrary
         End Get
     End Property
 
-    Public ReadOnly Property DefaultTitleBlocks(ByVal SheetClass As SkyCadClass) As SkyCadDictionary
+    Public ReadOnly Property DefaultTitleBlocks(ByVal SheetClass As VeltaNoClass) As VeltaNoDictionary
         Get
-            Dim ReturnValue As New SkyCadDictionary
-            Dim SheetLibraryClassFolder As SkyCadLibraryClassFolder
+            Dim ReturnValue As New VeltaNoDictionary
+            Dim SheetLibraryClassFolder As VeltaNoLibraryClassFolder
             SheetLibraryClassFolder = GetLibraryClassFolderForClass(SheetClass, True)
             If SheetLibraryClassFolder IsNot Nothing Then
-                For Each CurrentGraphicalObject As SkyCadGraphicalObject In SheetLibraryClassFolder.ChildrenGraphicalObjects.List
-                    Dim CurrentTitleBlock As SkyCadTitleBlock
-                    CurrentTitleBlock = TryCast(CurrentGraphicalObject, SkyCadTitleBlock)
+                For Each CurrentGraphicalObject As VeltaNoGraphicalObject In SheetLibraryClassFolder.ChildrenGraphicalObjects.List
+                    Dim CurrentTitleBlock As VeltaNoTitleBlock
+                    CurrentTitleBlock = TryCast(CurrentGraphicalObject, VeltaNoTitleBlock)
                     If CurrentTitleBlock Is Nothing Then Continue For
                     ReturnValue.Add(CurrentTitleBlock, "")
                 Next
@@ -402,34 +402,34 @@ Partial Public Class SkyCadLibrary
         End Get
     End Property
 
-    Public Property DefaultTerminalStripHeader() As SkyCadTerminalStripListHeader
+    Public Property DefaultTerminalStripHeader() As VeltaNoTerminalStripListHeader
         Get
-            Dim TerminalStripHeaderClass As SkyCadClass
+            Dim TerminalStripHeaderClass As VeltaNoClass
             TerminalStripHeaderClass = Environment.GetClassByName("TS Header")
-            Return TryCast(GetGraphicalObjectForClass(TerminalStripHeaderClass), SkyCadTerminalStripListHeader)
+            Return TryCast(GetGraphicalObjectForClass(TerminalStripHeaderClass), VeltaNoTerminalStripListHeader)
         End Get
-        Set(ByVal value As SkyCadTerminalStripListHeader)
+        Set(ByVal value As VeltaNoTerminalStripListHeader)
             'Test if identical
             If DefaultTerminalStripHeader IsNot Nothing AndAlso value IsNot Nothing AndAlso DefaultTerminalStripHeader.FilePath.Trim.ToUpper = value.FilePath.Trim.ToUpper Then Exit Property
 
             'Set value
-            Dim TerminalStripHeaderClass As SkyCadClass
+            Dim TerminalStripHeaderClass As VeltaNoClass
             TerminalStripHeaderClass = Environment.GetClassByName("TS Header")
-            Dim TerminalStripHeaderClassFolder As SkyCadLibraryClassFolder
+            Dim TerminalStripHeaderClassFolder As VeltaNoLibraryClassFolder
             ' With False, an empty class folder is still found. It can also be a folder for a
             ' parent of "TS Header", and that folder's symbols are what the loop below deletes.
             TerminalStripHeaderClassFolder = GetLibraryClassFolderForClass(TerminalStripHeaderClass, False)
 
             Select Case True
                 Case TerminalStripHeaderClassFolder Is Nothing
-                    TerminalStripHeaderClassFolder = New SkyCadLibraryClassFolder(Me, TerminalStripHeaderClass, False)
+                    TerminalStripHeaderClassFolder = New VeltaNoLibraryClassFolder(Me, TerminalStripHeaderClass, False)
                 Case Else
                     Dim ExistingCount As Integer
                     ' Deleted from the end, because each delete can shrink
                     ' ChildrenGraphicalObjects while the loop runs.
                     ExistingCount = TerminalStripHeaderClassFolder.ChildrenGraphicalObjects.Count - 1
                     For n As Integer = ExistingCount To 0 Step -1
-                        Dim CurrentObject As SkyCadGraphicalObject
+                        Dim CurrentObject As VeltaNoGraphicalObject
                         CurrentObject = TerminalStripHeaderClassFolder.ChildrenGraphicalObjects.List.Item(n)
                         CurrentObject.DeleteObject(True, False, False, False)
                     Next
@@ -448,30 +448,30 @@ Partial Public Class SkyCadLibrary
         End Set
     End Property
 
-    Public Property DefaultListBlock() As SkyCadListBlock
+    Public Property DefaultListBlock() As VeltaNoListBlock
         Get
-            Dim ListBlockClass As SkyCadClass
+            Dim ListBlockClass As VeltaNoClass
             ListBlockClass = Environment.GetClassByName("List block")
-            Return TryCast(GetGraphicalObjectForClass(ListBlockClass), SkyCadListBlock)
+            Return TryCast(GetGraphicalObjectForClass(ListBlockClass), VeltaNoListBlock)
         End Get
-        Set(ByVal value As SkyCadListBlock)
+        Set(ByVal value As VeltaNoListBlock)
             'Test if identical
             If DefaultListBlock IsNot Nothing AndAlso value IsNot Nothing AndAlso DefaultListBlock.FilePath.Trim.ToUpper = value.FilePath.Trim.ToUpper Then Exit Property
 
             'Set value
-            Dim TerminalStripHeaderClass As SkyCadClass
+            Dim TerminalStripHeaderClass As VeltaNoClass
             TerminalStripHeaderClass = Environment.GetClassByName("List block")
-            Dim TerminalStripHeaderClassFolder As SkyCadLibraryClassFolder
+            Dim TerminalStripHeaderClassFolder As VeltaNoLibraryClassFolder
             TerminalStripHeaderClassFolder = GetLibraryClassFolderForClass(TerminalStripHeaderClass, False)
 
             Select Case True
                 Case TerminalStripHeaderClassFolder Is Nothing
-                    TerminalStripHeaderClassFolder = New SkyCadLibraryClassFolder(Me, TerminalStripHeaderClass, False)
+                    TerminalStripHeaderClassFolder = New VeltaNoLibraryClassFolder(Me, TerminalStripHeaderClass, False)
                 Case Else
                     Dim ExistingCount As Integer
                     ExistingCount = TerminalStripHeaderClassFolder.ChildrenGraphicalObjects.Count - 1
                     For n As Integer = ExistingCount To 0 Step -1
-                        Dim CurrentObject As SkyCadGraphicalObject
+                        Dim CurrentObject As VeltaNoGraphicalObject
                         CurrentObject = TerminalStripHeaderClassFolder.ChildrenGraphicalObjects.List.Item(n)
                         CurrentObject.DeleteObject(True, False, False, False)
                     Next
@@ -492,44 +492,44 @@ Partial Public Class SkyCadLibrary
     ''' ResetCashedValues does not clear this dictionary, so a stored OPR stays after its class
     ''' folder changes.
     ''' </summary>
-    Private _CashedDefaultOPRs As New Dictionary(Of SkyCadClass, SkyCadOPR)
-    Public ReadOnly Property DefaultOPR(ByVal OPRSubClass As SkyCadClass) As SkyCadOPR
+    Private _CashedDefaultOPRs As New Dictionary(Of VeltaNoClass, VeltaNoOPR)
+    Public ReadOnly Property DefaultOPR(ByVal OPRSubClass As VeltaNoClass) As VeltaNoOPR
         Get
             If _CashedDefaultOPRs.ContainsKey(OPRSubClass) Then
                 Return _CashedDefaultOPRs.Item(OPRSubClass)
             Else
-                Dim ReturnedOPR As SkyCadOPR
-                ReturnedOPR = TryCast(GetGraphicalObjectForClass(OPRSubClass), SkyCadOPR)
+                Dim ReturnedOPR As VeltaNoOPR
+                ReturnedOPR = TryCast(GetGraphicalObjectForClass(OPRSubClass), VeltaNoOPR)
                 If ReturnedOPR IsNot Nothing Then _CashedDefaultOPRs.Add(OPRSubClass, ReturnedOPR)
                 Return ReturnedOPR
             End If
         End Get
     End Property
 
-    Public Property DefaultConnection() As SkyCadConnection
+    Public Property DefaultConnection() As VeltaNoConnection
         Get
-            Dim ConnectionClass As SkyCadClass
+            Dim ConnectionClass As VeltaNoClass
             ConnectionClass = Environment.GetClassByName("Connection")
-            Return TryCast(GetGraphicalObjectForClass(ConnectionClass), SkyCadConnection)
+            Return TryCast(GetGraphicalObjectForClass(ConnectionClass), VeltaNoConnection)
         End Get
-        Set(ByVal value As SkyCadConnection)
+        Set(ByVal value As VeltaNoConnection)
             'Test if identical
             If DefaultConnection IsNot Nothing AndAlso value IsNot Nothing AndAlso DefaultConnection.FilePath.Trim.ToUpper = value.FilePath.Trim.ToUpper Then Exit Property
 
             'Set value
-            Dim ConnectionClass As SkyCadClass
+            Dim ConnectionClass As VeltaNoClass
             ConnectionClass = Environment.GetClassByName("Connection")
-            Dim ConnectionClassFolder As SkyCadLibraryClassFolder
+            Dim ConnectionClassFolder As VeltaNoLibraryClassFolder
             ConnectionClassFolder = GetLibraryClassFolderForClass(ConnectionClass, False)
 
             Select Case True
                 Case ConnectionClassFolder Is Nothing
-                    ConnectionClassFolder = New SkyCadLibraryClassFolder(Me, ConnectionClass, False)
+                    ConnectionClassFolder = New VeltaNoLibraryClassFolder(Me, ConnectionClass, False)
                 Case Else
                     Dim ExistingCount As Integer
                     ExistingCount = ConnectionClassFolder.ChildrenGraphicalObjects.Count - 1
                     For n As Integer = ExistingCount To 0 Step -1
-                        Dim CurrentObject As SkyCadGraphicalObject
+                        Dim CurrentObject As VeltaNoGraphicalObject
                         CurrentObject = ConnectionClassFolder.ChildrenGraphicalObjects.List.Item(n)
                         CurrentObject.DeleteObject(True, False, False, False)
                     Next
@@ -544,30 +544,30 @@ Partial Public Class SkyCadLibrary
 
         End Set
     End Property
-    Public Property DefaultCableIndicator() As SkyCadCableIndicator
+    Public Property DefaultCableIndicator() As VeltaNoCableIndicator
         Get
-            Dim CableIndicatorClass As SkyCadClass
+            Dim CableIndicatorClass As VeltaNoClass
             CableIndicatorClass = Environment.GetClassByName("Cable indicator")
-            Return TryCast(GetGraphicalObjectForClass(CableIndicatorClass), SkyCadCableIndicator)
+            Return TryCast(GetGraphicalObjectForClass(CableIndicatorClass), VeltaNoCableIndicator)
         End Get
-        Set(ByVal value As SkyCadCableIndicator)
+        Set(ByVal value As VeltaNoCableIndicator)
             'Test if identical
             If DefaultCableIndicator IsNot Nothing AndAlso value IsNot Nothing AndAlso DefaultCableIndicator.FilePath.Trim.ToUpper = value.FilePath.Trim.ToUpper Then Exit Property
 
             'Set value
-            Dim CableIndicatorClass As SkyCadClass
+            Dim CableIndicatorClass As VeltaNoClass
             CableIndicatorClass = Environment.GetClassByName("Cable indicator")
-            Dim CableIndicatorClassFolder As SkyCadLibraryClassFolder
+            Dim CableIndicatorClassFolder As VeltaNoLibraryClassFolder
             CableIndicatorClassFolder = GetLibraryClassFolderForClass(CableIndicatorClass, False)
 
             Select Case True
                 Case CableIndicatorClassFolder Is Nothing
-                    CableIndicatorClassFolder = New SkyCadLibraryClassFolder(Me, CableIndicatorClass, False)
+                    CableIndicatorClassFolder = New VeltaNoLibraryClassFolder(Me, CableIndicatorClass, False)
                 Case Else
                     Dim ExistingCount As Integer
                     ExistingCount = CableIndicatorClassFolder.ChildrenGraphicalObjects.Count - 1
                     For n As Integer = ExistingCount To 0 Step -1
-                        Dim CurrentObject As SkyCadGraphicalObject
+                        Dim CurrentObject As VeltaNoGraphicalObject
                         CurrentObject = CableIndicatorClassFolder.ChildrenGraphicalObjects.List.Item(n)
                         CurrentObject.DeleteObject(True, False, False, False)
                     Next
@@ -583,30 +583,30 @@ Partial Public Class SkyCadLibrary
         End Set
     End Property
 
-    Public Property DefaultTerminalSymbol() As SkyCadGraphicalTerminalJunction
+    Public Property DefaultTerminalSymbol() As VeltaNoGraphicalTerminalJunction
         Get
-            Dim TerminalSymbol As SkyCadClass
+            Dim TerminalSymbol As VeltaNoClass
             TerminalSymbol = Environment.GetClassByName("Graphical terminal junction")
-            Return TryCast(GetGraphicalObjectForClass(TerminalSymbol), SkyCadGraphicalTerminalJunction)
+            Return TryCast(GetGraphicalObjectForClass(TerminalSymbol), VeltaNoGraphicalTerminalJunction)
         End Get
-        Set(ByVal value As SkyCadGraphicalTerminalJunction)
+        Set(ByVal value As VeltaNoGraphicalTerminalJunction)
             'Test if identical
             If DefaultTerminalSymbol IsNot Nothing AndAlso value IsNot Nothing AndAlso DefaultTerminalSymbol.FilePath.Trim.ToUpper = value.FilePath.Trim.ToUpper Then Exit Property
 
             'Set value
-            Dim TerminalSymbol As SkyCadClass
+            Dim TerminalSymbol As VeltaNoClass
             TerminalSymbol = Environment.GetClassByName("Graphical terminal junction")
-            Dim TerminalSymbolClassFolder As SkyCadLibraryClassFolder
+            Dim TerminalSymbolClassFolder As VeltaNoLibraryClassFolder
             TerminalSymbolClassFolder = GetLibraryClassFolderForClass(TerminalSymbol, False)
 
             Select Case True
                 Case TerminalSymbolClassFolder Is Nothing
-                    TerminalSymbolClassFolder = New SkyCadLibraryClassFolder(Me, TerminalSymbol, False)
+                    TerminalSymbolClassFolder = New VeltaNoLibraryClassFolder(Me, TerminalSymbol, False)
                 Case Else
                     Dim ExistingCount As Integer
                     ExistingCount = TerminalSymbolClassFolder.ChildrenGraphicalObjects.Count - 1
                     For n As Integer = ExistingCount To 0 Step -1
-                        Dim CurrentObject As SkyCadGraphicalObject
+                        Dim CurrentObject As VeltaNoGraphicalObject
                         CurrentObject = TerminalSymbolClassFolder.ChildrenGraphicalObjects.List.Item(n)
                         CurrentObject.DeleteObject(True, False, False, False)
                     Next
@@ -622,20 +622,20 @@ Partial Public Class SkyCadLibrary
         End Set
     End Property
 
-    Private _CashedCrossReferenceBlocksPerClass As SkyCadDictionary
-    Public ReadOnly Property CrossReferenceBlocksPerClass() As SkyCadDictionary
+    Private _CashedCrossReferenceBlocksPerClass As VeltaNoDictionary
+    Public ReadOnly Property CrossReferenceBlocksPerClass() As VeltaNoDictionary
         Get
             If _CashedCrossReferenceBlocksPerClass Is Nothing Then
-                _CashedCrossReferenceBlocksPerClass = New SkyCadDictionary
-                For Each CurrentLibraryClassFolder As SkyCadLibraryClassFolder In LibraryClassFolders.List
+                _CashedCrossReferenceBlocksPerClass = New VeltaNoDictionary
+                For Each CurrentLibraryClassFolder As VeltaNoLibraryClassFolder In LibraryClassFolders.List
                     If CurrentLibraryClassFolder.ReferencedClass Is Nothing Then Continue For
                     ' Keyed by ReferencedClass.ID. Only the first cross-reference block of the
                     ' first folder for a class is kept, and folders without a referenced class are
                     ' skipped.
                     If _CashedCrossReferenceBlocksPerClass.ContainsKey(CurrentLibraryClassFolder.ReferencedClass.ID) Then Continue For
-                    For Each CurrentworkObject As SkyCadWorkObject In CurrentLibraryClassFolder.ChildrenWorkObjects.List
-                        Dim CurrentCR As SkyCadCrossReferenceBlock
-                        CurrentCR = TryCast(CurrentworkObject, SkyCadCrossReferenceBlock)
+                    For Each CurrentworkObject As VeltaNoWorkObject In CurrentLibraryClassFolder.ChildrenWorkObjects.List
+                        Dim CurrentCR As VeltaNoCrossReferenceBlock
+                        CurrentCR = TryCast(CurrentworkObject, VeltaNoCrossReferenceBlock)
                         If CurrentCR IsNot Nothing Then
                             _CashedCrossReferenceBlocksPerClass.Add(CurrentCR, CurrentLibraryClassFolder.ReferencedClass.ID)
                             Exit For
@@ -654,8 +654,8 @@ Partial Public Class SkyCadLibrary
         End Get
     End Property
 
-    Private _FirstFolderDisplayed As SkyCadLibraryFolder
-    Public Property FirstFolderDisplayed() As SkyCadLibraryFolder
+    Private _FirstFolderDisplayed As VeltaNoLibraryFolder
+    Public Property FirstFolderDisplayed() As VeltaNoLibraryFolder
         Get
             If _FirstFolderDisplayed Is Nothing Then
                 ' Defaults to the first folder in display order, so it depends on the current
@@ -665,7 +665,7 @@ Partial Public Class SkyCadLibrary
 
             Return _FirstFolderDisplayed
         End Get
-        Set(ByVal value As SkyCadLibraryFolder)
+        Set(ByVal value As VeltaNoLibraryFolder)
             ' Nothing is ignored, so once a folder has been chosen or defaulted, this property
             ' cannot be set back to "no folder".
             If value IsNot Nothing Then
@@ -689,18 +689,18 @@ Partial Public Class SkyCadLibrary
         End Get
     End Property
 
-    Private _CashedLastUsedWireDuct As SkyCadWireDuct = Nothing
+    Private _CashedLastUsedWireDuct As VeltaNoWireDuct = Nothing
 
-    Public Property LastUsedWireDuct() As SkyCadWireDuct
+    Public Property LastUsedWireDuct() As VeltaNoWireDuct
         Get
             If _CashedLastUsedWireDuct Is Nothing Then
-                Dim CatalogSubClass As SkyCadClass
+                Dim CatalogSubClass As VeltaNoClass
                 CatalogSubClass = Environment.GetClassByName("Wire duct")
-                Dim LastUsedDuctSetting As SkyCadSetting
+                Dim LastUsedDuctSetting As VeltaNoSetting
                 LastUsedDuctSetting = GetSettingByName("Last wire duct used")
                 If LastUsedDuctSetting Is Nothing Then
                     ' Libraries saved before this setting existed get it created on first read.
-                    AddSetting("Last wire duct used", SkyCadSetting.Types.Text, "", False, False, False, False)
+                    AddSetting("Last wire duct used", VeltaNoSetting.Types.Text, "", False, False, False, False)
                     LastUsedDuctSetting = GetSettingByName("Last wire duct used")
                 End If
                 Dim WireDuctPath As String
@@ -708,20 +708,20 @@ Partial Public Class SkyCadLibrary
                 If WireDuctPath.Trim <> "" Then
                     ' The setting holds a path relative to EnvironmentPath. A missing file falls
                     ' through to the prompt below rather than failing.
-                    If File.Exists(Environment.EnvironmentPath & WireDuctPath) Then _CashedLastUsedWireDuct = SkyCadIO.LoadObjectStructure(SkyCadIO.SkyCadIOTypes.File, Me, Environment.EnvironmentPath & WireDuctPath, False, "", False, False, False)
+                    If File.Exists(Environment.EnvironmentPath & WireDuctPath) Then _CashedLastUsedWireDuct = VeltaNoIO.LoadObjectStructure(VeltaNoIO.VeltaNoIOTypes.File, Me, Environment.EnvironmentPath & WireDuctPath, False, "", False, False, False)
                 End If
                 If _CashedLastUsedWireDuct Is Nothing Then
                     'Show UI to select new Last Used duct
                     If Session.ActiveUI Is Nothing Then Exit Property
 
-                    Dim FoundRail As List(Of SkyCadObject)
-                    FoundRail = Session.ActiveUI.ShowExplorer(CatalogSubClass, SkyCadInterfaces.SkyCadViewSetups.CreateNew, SkyCadInterfaces.TreeViewSetups.ShowClassExplorerQuery, "", CatalogSubClass.ExplorerQueries.Item("Catalogue"), True, "", False, False, False, False)
+                    Dim FoundRail As List(Of VeltaNoObject)
+                    FoundRail = Session.ActiveUI.ShowExplorer(CatalogSubClass, VeltaNoInterfaces.VeltaNoViewSetups.CreateNew, VeltaNoInterfaces.TreeViewSetups.ShowClassExplorerQuery, "", CatalogSubClass.ExplorerQueries.Item("Catalogue"), True, "", False, False, False, False)
                     ' If the user cancels, Nothing is returned, nothing is cached, and the next
                     ' read prompts again. Only the first picked object is used, and only if it is
-                    ' a SkyCadWireDuct.
+                    ' a VeltaNoWireDuct.
                     If FoundRail Is Nothing OrElse FoundRail.Count = 0 Then Return Nothing
 
-                    _CashedLastUsedWireDuct = TryCast(FoundRail.Item(0), SkyCadWireDuct)
+                    _CashedLastUsedWireDuct = TryCast(FoundRail.Item(0), VeltaNoWireDuct)
                     If _CashedLastUsedWireDuct IsNot Nothing Then GetSettingByName("Last wire duct used").Text = _CashedLastUsedWireDuct.FilePath
 
                 End If
@@ -732,7 +732,7 @@ Partial Public Class SkyCadLibrary
             Return _CashedLastUsedWireDuct
 
         End Get
-        Set(ByVal value As SkyCadWireDuct)
+        Set(ByVal value As VeltaNoWireDuct)
             ' value must not be Nothing. The instance passed in is not kept: the cache is cleared
             ' so that the next read loads a new object from the stored path.
             GetSettingByName("Last wire duct used").Text = value.FilePath
@@ -741,17 +741,17 @@ Partial Public Class SkyCadLibrary
     End Property
 
 
-    Private _CashedLastUsedRail As SkyCadRail = Nothing
+    Private _CashedLastUsedRail As VeltaNoRail = Nothing
 
-    Public Property LastUsedRail() As SkyCadRail
+    Public Property LastUsedRail() As VeltaNoRail
         Get
             If _CashedLastUsedRail Is Nothing Then
-                Dim CatalogSubClass As SkyCadClass
+                Dim CatalogSubClass As VeltaNoClass
                 CatalogSubClass = Environment.GetClassByName("Rail")
-                Dim LastUsedRailSetting As SkyCadSetting
+                Dim LastUsedRailSetting As VeltaNoSetting
                 LastUsedRailSetting = GetSettingByName("Last rail used")
                 If LastUsedRailSetting Is Nothing Then
-                    AddSetting("Last rail used", SkyCadSetting.Types.Text, "", False, False, False, False)
+                    AddSetting("Last rail used", VeltaNoSetting.Types.Text, "", False, False, False, False)
                     LastUsedRailSetting = GetSettingByName("Last rail used")
                 End If
                 Dim RailPath As String
@@ -759,19 +759,19 @@ Partial Public Class SkyCadLibrary
                 If RailPath.Trim <> "" Then
                     ' Same rule as the wire duct: the setting holds a path relative to
                     ' EnvironmentPath, and a missing file leads to the prompt.
-                    If File.Exists(Environment.EnvironmentPath & RailPath) Then _CashedLastUsedRail = SkyCadIO.LoadObjectStructure(SkyCadIO.SkyCadIOTypes.File, Me, Environment.EnvironmentPath & RailPath, False, "", False, False, False)
+                    If File.Exists(Environment.EnvironmentPath & RailPath) Then _CashedLastUsedRail = VeltaNoIO.LoadObjectStructure(VeltaNoIO.VeltaNoIOTypes.File, Me, Environment.EnvironmentPath & RailPath, False, "", False, False, False)
                 End If
                 If _CashedLastUsedRail Is Nothing Then
                     'Show UI to select new Last Used rail
                     If Session.ActiveUI Is Nothing Then Exit Property
 
-                    Dim FoundRail As List(Of SkyCadObject)
-                    FoundRail = Session.ActiveUI.ShowExplorer(CatalogSubClass, SkyCadInterfaces.SkyCadViewSetups.CreateNew, SkyCadInterfaces.TreeViewSetups.ShowClassExplorerQuery, "", CatalogSubClass.ExplorerQueries.Item("Catalogue"), True, "", False, False, False, False)
+                    Dim FoundRail As List(Of VeltaNoObject)
+                    FoundRail = Session.ActiveUI.ShowExplorer(CatalogSubClass, VeltaNoInterfaces.VeltaNoViewSetups.CreateNew, VeltaNoInterfaces.TreeViewSetups.ShowClassExplorerQuery, "", CatalogSubClass.ExplorerQueries.Item("Catalogue"), True, "", False, False, False, False)
                     ' If the user cancels, Nothing is returned and the next read prompts again.
-                    ' Only the first picked object is used, and only if it is a SkyCadRail.
+                    ' Only the first picked object is used, and only if it is a VeltaNoRail.
                     If FoundRail Is Nothing OrElse FoundRail.Count = 0 Then Return Nothing
 
-                    _CashedLastUsedRail = TryCast(FoundRail.Item(0), SkyCadRail)
+                    _CashedLastUsedRail = TryCast(FoundRail.Item(0), VeltaNoRail)
                     If _CashedLastUsedRail IsNot Nothing Then GetSettingByName("Last rail used").Text = _CashedLastUsedRail.FilePath
 
                 End If
@@ -783,7 +783,7 @@ Partial Public Class SkyCadLibrary
             Return _CashedLastUsedRail
 
         End Get
-        Set(ByVal value As SkyCadRail)
+        Set(ByVal value As VeltaNoRail)
             ' value must not be Nothing. The next read reloads from the stored path instead of
             ' returning this instance.
             GetSettingByName("Last rail used").Text = value.FilePath
@@ -791,7 +791,7 @@ Partial Public Class SkyCadLibrary
         End Set
     End Property
 
-    Private _CashedSymbolStandardPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CashedSymbolStandardPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Private _CashedSymbolStandard As SymbolStandards
 
     Public Property SymbolStandard() As SymbolStandards
@@ -825,12 +825,12 @@ Partial Public Class SkyCadLibrary
         End Set
     End Property
 
-    Public Overrides Property CurrentLibrary() As SkyCadLibrary
+    Public Overrides Property CurrentLibrary() As VeltaNoLibrary
         Get
             'Should never give direct access
             Return Me
         End Get
-        Set(ByVal value As SkyCadLibrary)
+        Set(ByVal value As VeltaNoLibrary)
 
         End Set
     End Property
@@ -839,12 +839,12 @@ Partial Public Class SkyCadLibrary
     ''' Shared by every library instance. Save sets it and nothing in this class clears it, so it
     ''' keeps pointing at the last library saved.
     ''' </summary>
-    Private Shared _LibraryBeingSaved As SkyCadLibrary = Nothing
-    Public Shared Property LibraryBeingSaved() As SkyCadLibrary
+    Private Shared _LibraryBeingSaved As VeltaNoLibrary = Nothing
+    Public Shared Property LibraryBeingSaved() As VeltaNoLibrary
         Get
             Return _LibraryBeingSaved
         End Get
-        Set(ByVal value As SkyCadLibrary)
+        Set(ByVal value As VeltaNoLibrary)
             _LibraryBeingSaved = value
         End Set
     End Property
@@ -854,7 +854,7 @@ Partial Public Class SkyCadLibrary
         Get
             'Go through each libarary folder and define max indent value
             Dim ReturnValue As Integer = 0
-            For Each CurrentLibraryFolder As SkyCadLibraryFolder In AllLibraryFolders.List
+            For Each CurrentLibraryFolder As VeltaNoLibraryFolder In AllLibraryFolders.List
                 ' Only displayed folders, nested ones included, count toward the maximum. With
                 ' none displayed, the result is 0.
                 If CurrentLibraryFolder.IsDisplayed AndAlso CurrentLibraryFolder.IndentValue > ReturnValue Then ReturnValue = CurrentLibraryFolder.IndentValue
@@ -873,7 +873,7 @@ Partial Public Class SkyCadLibrary
                 _CashedLowerPosition = HeaderHeight
                 ' Without folders, the lowest position is one header height. Otherwise it is the
                 ' last display-order folder's position.
-                If LibraryFolders.Count > 0 Then _CashedLowerPosition = CType(LibraryFolders.List.Item(LibraryFolders.Count - 1), SkyCadLibraryFolder).PositionInBrowser(False)
+                If LibraryFolders.Count > 0 Then _CashedLowerPosition = CType(LibraryFolders.List.Item(LibraryFolders.Count - 1), VeltaNoLibraryFolder).PositionInBrowser(False)
             End If
             Return _CashedLowerPosition
         End Get
@@ -886,7 +886,7 @@ Partial Public Class SkyCadLibrary
     End Property
 
     Private _CachedFolderAlphabeticalOrderDisplay As AlphabeticalSortValues = AlphabeticalSortValues.None
-    Private _CachedFolderAlphabeticalOrderDisplayPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CachedFolderAlphabeticalOrderDisplayPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Public Property FolderAlphabeticalOrderDisplay() As AlphabeticalSortValues
         Get
             If _CachedFolderAlphabeticalOrderDisplayPropertyDefinition Is Nothing Then
@@ -937,7 +937,7 @@ Partial Public Class SkyCadLibrary
 #Region "   I draw interface    "
 
     Public Sub DrawFolders(ByVal LibraryEditorGraphics As System.Drawing.Graphics)
-        For Each CurrentLibraryFolder As SkyCadLibraryFolder In LibraryFolders.List
+        For Each CurrentLibraryFolder As VeltaNoLibraryFolder In LibraryFolders.List
             CurrentLibraryFolder.Draw(LibraryEditorGraphics)
         Next
 
@@ -971,7 +971,7 @@ Partial Public Class SkyCadLibrary
         Dim StartRoundedContour As GraphicsPath
         ' Corner radius of 3 pixels. The path and brushes are disposed here, while the editor's
         ' pen, font and brush belong to the editor and are left alone.
-        StartRoundedContour = SkyCadCommonControlTools.GetRoundedRectangleGraphicsPath(HeaderDisplayedArea, 3)
+        StartRoundedContour = VeltaNoCommonControlTools.GetRoundedRectangleGraphicsPath(HeaderDisplayedArea, 3)
         LibraryEditorGraphics.FillPath(LineBackGroudBrush, StartRoundedContour)
         LibraryEditorGraphics.DrawPath(ParentLibraryEditor.ContourPen, StartRoundedContour)
 
@@ -997,25 +997,25 @@ Partial Public Class SkyCadLibrary
 
 #Region "   Menus and execution    "
 
-    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
         ' A template must be passed in. A Nothing argument stays Nothing, and GetOrCreateTab below
         ' is called on it.
         If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = Nothing
-        Dim CreateSectionTab As SkyCadRibbonTab
+        Dim CreateSectionTab As VeltaNoRibbonTab
         CreateSectionTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Create/Add")
-        Dim ItemCreationSection As SkyCadRibbonTabSection
+        Dim ItemCreationSection As VeltaNoRibbonTabSection
         ItemCreationSection = CreateSectionTab.GetOrCreateSection("Item creation", "")
         ' Added before the base template, so the Create/Add tab and section exist before the base
         ' adds its own items.
-        ItemCreationSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, True, "AddFolderLarge", SkyCadRibbonItem.Sizes.Large, "Add library folder", Me, cstCreateLibraryFolder, True, False, Nothing, False, "")
+        ItemCreationSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, "AddFolderLarge", VeltaNoRibbonItem.Sizes.Large, "Add library folder", Me, cstCreateLibraryFolder, True, False, Nothing, False, "")
 
 
         'Build base UI menu
         UIMenuAndRibbonTemplate = MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
 
-        Dim HomeSectionTab As SkyCadRibbonTab
+        Dim HomeSectionTab As VeltaNoRibbonTab
         HomeSectionTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Home")
-        Dim WorkObjectFunctionsSection As SkyCadRibbonTabSection
+        Dim WorkObjectFunctionsSection As VeltaNoRibbonTabSection
         ' Must come after the base call, which creates the Home section and its Close item.
         ' Libraries are not closed from this menu.
         WorkObjectFunctionsSection = HomeSectionTab.GetSectionByName("Work object functions")
@@ -1024,7 +1024,7 @@ Partial Public Class SkyCadLibrary
         Return UIMenuAndRibbonTemplate
     End Function
 
-    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As SkyCadRibbonItem, Optional ByVal MultiItems As Boolean = False)
+    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False)
         Select Case RibbonItem.FunctionCall
             Case cstDelete
                 'Can't remove Symbol library
@@ -1051,24 +1051,24 @@ Partial Public Class SkyCadLibrary
 
 #Region "     Ribbon item    "
 
-    Private Sub CreateLibraryFolder(ByVal RibbonItem As SkyCadRibbonItem)
+    Private Sub CreateLibraryFolder(ByVal RibbonItem As VeltaNoRibbonItem)
 
         Dim NewName As String
         NewName = Session.GetUserInput_OLD("Enter new library folder name:", "", MessageBoxButtons.OKCancel, MessageBoxIcon.Information)
         ' Cancel returns Nothing, and blank or whitespace names create no folder.
         If NewName Is Nothing OrElse NewName.Trim = "" Then Exit Sub
 
-        Dim NewLibraryFolder As New SkyCadLibraryFolder(Me, "", False, False, False)
+        Dim NewLibraryFolder As New VeltaNoLibraryFolder(Me, "", False, False, False)
 
         NewLibraryFolder.Name = NewName
 
-        Dim ChildAsSkyCadObject As SkyCadObject
-        ChildAsSkyCadObject = TryCast(Children.List(0), SkyCadObject)
+        Dim ChildAsVeltaNoObject As VeltaNoObject
+        ChildAsVeltaNoObject = TryCast(Children.List(0), VeltaNoObject)
 
 
         ' Positions the new folder against whatever is first in Children. Folder order follows
         ' Children whenever no alphabetical sort is set.
-        MoveChild(NewLibraryFolder, ChildAsSkyCadObject, True)
+        MoveChild(NewLibraryFolder, ChildAsVeltaNoObject, True)
 
 
     End Sub
@@ -1100,13 +1100,13 @@ Partial Public Class SkyCadLibrary
     End Function
 
     Public Sub ResetPositions()
-        For Each CurrentLibraryFolder As SkyCadLibraryFolder In AllLibraryFolders.List
+        For Each CurrentLibraryFolder As VeltaNoLibraryFolder In AllLibraryFolders.List
             CurrentLibraryFolder.ResetPositions()
         Next
 
     End Sub
 
-    Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As SkyCadObject)
+    Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As VeltaNoObject)
         MyBase.AddObjectToChildrenCashes(AddedObject)
 
         'Add object to cashes
@@ -1115,8 +1115,8 @@ Partial Public Class SkyCadLibrary
             ' LibraryFolders cache exists. If LibraryFolders was never read, an older
             ' AllLibraryFolders cache survives the add.
             _CashedAllLibraryFolders = Nothing
-            Dim LibraryObjectFolder As SkyCadLibraryFolder
-            LibraryObjectFolder = TryCast(AddedObject, SkyCadLibraryFolder)
+            Dim LibraryObjectFolder As VeltaNoLibraryFolder
+            LibraryObjectFolder = TryCast(AddedObject, VeltaNoLibraryFolder)
             ' The folder is appended at the end whatever FolderAlphabeticalOrderDisplay says. The
             ' sorted order is only reapplied when the cache is rebuilt from Children. ContainsKey
             ' on ID keeps the same folder from being added twice.
@@ -1124,13 +1124,13 @@ Partial Public Class SkyCadLibrary
         End If
 
         If _CashedLibraryClassFolders IsNot Nothing Then
-            Dim LibraryClassFolder As SkyCadLibraryClassFolder
-            LibraryClassFolder = TryCast(AddedObject, SkyCadLibraryClassFolder)
+            Dim LibraryClassFolder As VeltaNoLibraryClassFolder
+            LibraryClassFolder = TryCast(AddedObject, VeltaNoLibraryClassFolder)
             If LibraryClassFolder IsNot Nothing AndAlso _CashedLibraryClassFolders.ContainsKey(LibraryClassFolder.ID) = False Then _CashedLibraryClassFolders.Add(LibraryClassFolder, "")
         End If
 
     End Sub
-    Public Overrides Sub RemoveObjectFromChildrenCashes(ByVal RemovedObject As SkyCadObject)
+    Public Overrides Sub RemoveObjectFromChildrenCashes(ByVal RemovedObject As VeltaNoObject)
         MyBase.RemoveObjectFromChildrenCashes(RemovedObject)
 
         'Remove object from cashes
@@ -1139,14 +1139,14 @@ Partial Public Class SkyCadLibrary
             ' rebuilt on next read. As in AddObjectToChildrenCashes, this only happens while the
             ' LibraryFolders cache exists.
             _CashedAllLibraryFolders = Nothing
-            Dim LibraryObjectFolder As SkyCadLibraryFolder
-            LibraryObjectFolder = TryCast(RemovedObject, SkyCadLibraryFolder)
+            Dim LibraryObjectFolder As VeltaNoLibraryFolder
+            LibraryObjectFolder = TryCast(RemovedObject, VeltaNoLibraryFolder)
             If LibraryObjectFolder IsNot Nothing AndAlso _CashedLibraryFolders.ContainsKey(LibraryObjectFolder.ID) Then _CashedLibraryFolders.Remove(LibraryObjectFolder)
         End If
 
         If _CashedLibraryClassFolders IsNot Nothing Then
-            Dim LibraryClassFolder As SkyCadLibraryClassFolder
-            LibraryClassFolder = TryCast(RemovedObject, SkyCadLibraryClassFolder)
+            Dim LibraryClassFolder As VeltaNoLibraryClassFolder
+            LibraryClassFolder = TryCast(RemovedObject, VeltaNoLibraryClassFolder)
             If LibraryClassFolder IsNot Nothing AndAlso _CashedLibraryClassFolders.ContainsKey(LibraryClassFolder.ID) Then _CashedLibraryClassFolders.Remove(LibraryClassFolder)
         End If
 
@@ -1160,24 +1160,24 @@ Partial Public Class SkyCadLibrary
     ''' The library has no indirect selection, mouse-over drawing, tooltip or sub-hit behaviour of
     ''' its own, so these members are empty.
     ''' </summary>
-    Public Sub DrawIndirectSelection(ByVal ControlGraphics As Graphics, ByVal MousePosition As Point) Implements SkyCadInterfaces.ISkyCadUIItem.DrawIndirectSelection
+    Public Sub DrawIndirectSelection(ByVal ControlGraphics As Graphics, ByVal MousePosition As Point) Implements VeltaNoInterfaces.IVeltaNoUIItem.DrawIndirectSelection
 
     End Sub
 
 
-    Public Sub DrawMouseOver(ByVal ControlGraphics As Graphics) Implements SkyCadInterfaces.ISkyCadUIItem.DrawMouseOver
+    Public Sub DrawMouseOver(ByVal ControlGraphics As Graphics) Implements VeltaNoInterfaces.IVeltaNoUIItem.DrawMouseOver
 
     End Sub
 
-    Public Sub DrawSelected(ByVal GridGraphics As Graphics, ByVal BackColor As System.Drawing.Color, Optional ByVal Delta As System.Drawing.Point = Nothing) Implements SkyCadInterfaces.ISkyCadUIItem.DrawSelected
+    Public Sub DrawSelected(ByVal GridGraphics As Graphics, ByVal BackColor As System.Drawing.Color, Optional ByVal Delta As System.Drawing.Point = Nothing) Implements VeltaNoInterfaces.IVeltaNoUIItem.DrawSelected
 
     End Sub
 
-    Public Function HitTest(ByVal MousePosition As System.Drawing.Point, Optional ByVal SurfaceTest As Boolean = False) As SkyCadInterfaces.ISkyCadUIItem Implements SkyCadInterfaces.ISkyCadUIItem.HitTest
+    Public Function HitTest(ByVal MousePosition As System.Drawing.Point, Optional ByVal SurfaceTest As Boolean = False) As VeltaNoInterfaces.IVeltaNoUIItem Implements VeltaNoInterfaces.IVeltaNoUIItem.HitTest
         ' The first folder in display order that reports a hit wins. The library header is tested
         ' separately in HeaderHitTest.
-        For Each CurrentLibraryFolder As SkyCadLibraryFolder In LibraryFolders.List
-            Dim ReturnedObject As SkyCadInterfaces.ISkyCadUIItem
+        For Each CurrentLibraryFolder As VeltaNoLibraryFolder In LibraryFolders.List
+            Dim ReturnedObject As VeltaNoInterfaces.IVeltaNoUIItem
             ReturnedObject = CurrentLibraryFolder.HitTest(MousePosition, False)
             If ReturnedObject IsNot Nothing Then Return ReturnedObject
         Next
@@ -1186,22 +1186,22 @@ Partial Public Class SkyCadLibrary
 
     End Function
 
-    Public Function HeaderHitTest(ByVal MousePosition As System.Drawing.Point) As SkyCadInterfaces.ISkyCadUIItem
+    Public Function HeaderHitTest(ByVal MousePosition As System.Drawing.Point) As VeltaNoInterfaces.IVeltaNoUIItem
         ' Only the header rectangle counts. This needs an open editor.
         If HeaderDisplayedArea.Contains(MousePosition) Then Return Me
         Return Nothing
     End Function
 
-    Public Sub Refresh(Optional ByVal Redraw As Boolean = True) Implements SkyCadInterfaces.ISkyCadUIItem.Refresh
+    Public Sub Refresh(Optional ByVal Redraw As Boolean = True) Implements VeltaNoInterfaces.IVeltaNoUIItem.Refresh
         ' Redraw is not consulted. An open editor is required.
         ParentLibraryEditor.Invalidate()
     End Sub
 
-    Public Sub SetGridToolTip() Implements SkyCadInterfaces.ISkyCadUIItem.SetGridToolTip
+    Public Sub SetGridToolTip() Implements VeltaNoInterfaces.IVeltaNoUIItem.SetGridToolTip
 
     End Sub
 
-    Public Sub SubHitTest(ByVal MousePosition As System.Drawing.Point, ByVal MouseAction As SkyCadInterfaces.MouseActions, ByVal MouseButton As System.Windows.Forms.MouseButtons) Implements SkyCadInterfaces.ISkyCadUIItem.SubHitTest
+    Public Sub SubHitTest(ByVal MousePosition As System.Drawing.Point, ByVal MouseAction As VeltaNoInterfaces.MouseActions, ByVal MouseButton As System.Windows.Forms.MouseButtons) Implements VeltaNoInterfaces.IVeltaNoUIItem.SubHitTest
 
     End Sub
 
@@ -1209,7 +1209,7 @@ Partial Public Class SkyCadLibrary
 
 #Region "   Graphical object accessor   "
 
-    Public Sub ReplaceOrAddGraphicalObject(ByVal NewObject As SkyCadGraphicalObject, Optional ByVal SpecifiedFolder As SkyCadLibraryFolder = Nothing, Optional ByVal AddIfExists As Boolean = False, Optional ByVal FilePathToReplace As String = "")
+    Public Sub ReplaceOrAddGraphicalObject(ByVal NewObject As VeltaNoGraphicalObject, Optional ByVal SpecifiedFolder As VeltaNoLibraryFolder = Nothing, Optional ByVal AddIfExists As Boolean = False, Optional ByVal FilePathToReplace As String = "")
 
         If NewObject Is Nothing Then Exit Sub
 
@@ -1222,7 +1222,7 @@ Partial Public Class SkyCadLibrary
         End If
 
         'Look for graphical objects in library folder that has the same ID
-        Dim GraphicalObjecToReplace As SkyCadGraphicalObject
+        Dim GraphicalObjecToReplace As VeltaNoGraphicalObject
         GraphicalObjecToReplace = GetGraphicalObjectByPath(FilePathToReplace)
         ReplaceGraphicalObject(NewObject, GraphicalObjecToReplace)
 
@@ -1233,7 +1233,7 @@ Partial Public Class SkyCadLibrary
             ' UI is active. The GoTo skips straight to the class folder pass.
             If SpecifiedFolder.GetThumbnailByPath(NewObject) Is Nothing Then
                 'Means new thumbnail, so need to create underlying object
-                Dim CurrentUI As SkyCadInterfaces.ISkyCadUI
+                Dim CurrentUI As VeltaNoInterfaces.IVeltaNoUI
                 CurrentUI = Session.ActiveUI
                 If CurrentUI Is Nothing Then GoTo NextStep
                 If SpecifiedFolder IsNot Nothing Then LoadThumbnail(NewObject, SpecifiedFolder)
@@ -1243,11 +1243,11 @@ Partial Public Class SkyCadLibrary
 NextStep:
 
         'Replace in class folders
-        Dim ClassFolderObjects As New SkyCadDictionary
+        Dim ClassFolderObjects As New VeltaNoDictionary
         ' Matches are collected first and handled afterwards, because replacing an item changes
         ' ChildrenGraphicalObjects.
-        For Each CurrentClassFolder As SkyCadLibraryClassFolder In LibraryClassFolders.List
-            For Each CurrentGraphicalObject As SkyCadGraphicalObject In CurrentClassFolder.ChildrenGraphicalObjects.List
+        For Each CurrentClassFolder As VeltaNoLibraryClassFolder In LibraryClassFolders.List
+            For Each CurrentGraphicalObject As VeltaNoGraphicalObject In CurrentClassFolder.ChildrenGraphicalObjects.List
                 If CurrentGraphicalObject.FilePath.Trim.ToUpper = FilePathToReplace.Trim.ToUpper Then ClassFolderObjects.Add(CurrentGraphicalObject, "")
             Next
         Next
@@ -1255,12 +1255,12 @@ NextStep:
         ' Each match is detached and a fresh copy of NewObject is loaded into the same class
         ' folder. Its position inside that folder is not kept.
         For n As Integer = ClassFolderObjects.Count - 1 To 0 Step -1
-            Dim CurrentSkyCadObject As SkyCadGraphicalObject
-            CurrentSkyCadObject = TryCast(ClassFolderObjects.List.Item(n), SkyCadGraphicalObject)
-            If CurrentSkyCadObject IsNot Nothing Then
-                Dim ParentLIbraryFolder As SkyCadObject
-                ParentLIbraryFolder = CurrentSkyCadObject.Parent
-                CurrentSkyCadObject.RemoveParent(ParentLIbraryFolder, True)
+            Dim CurrentVeltaNoObject As VeltaNoGraphicalObject
+            CurrentVeltaNoObject = TryCast(ClassFolderObjects.List.Item(n), VeltaNoGraphicalObject)
+            If CurrentVeltaNoObject IsNot Nothing Then
+                Dim ParentLIbraryFolder As VeltaNoObject
+                ParentLIbraryFolder = CurrentVeltaNoObject.Parent
+                CurrentVeltaNoObject.RemoveParent(ParentLIbraryFolder, True)
                 LoadThumbnail(NewObject, ParentLIbraryFolder)
             End If
 
@@ -1271,16 +1271,16 @@ NextStep:
         ResetCashedValues(True)  'Give sooner chance to reset
     End Sub
 
-    Private Function LoadThumbnail(ByVal NewObject As SkyCadGraphicalObject, ByVal Parent As SkyCadObject) As SkyCadGraphicalObject
-        Dim NewThumbNail As SkyCadGraphicalObject
-        NewThumbNail = TryCast(LoadObjectStructure(SkyCadIOTypes.File, Parent, NewObject.FilePath, False, "", False, False, False), SkyCadGraphicalObject)
+    Private Function LoadThumbnail(ByVal NewObject As VeltaNoGraphicalObject, ByVal Parent As VeltaNoObject) As VeltaNoGraphicalObject
+        Dim NewThumbNail As VeltaNoGraphicalObject
+        NewThumbNail = TryCast(LoadObjectStructure(VeltaNoIOTypes.File, Parent, NewObject.FilePath, False, "", False, False, False), VeltaNoGraphicalObject)
 
 
         Return NewThumbNail
 
     End Function
 
-    Public Function LoadThumbnailFromFilePathIfNeeded(ByVal FilePath As String, ByVal ParentFolder As SkyCadLibraryFolder) As SkyCadGraphicalObject
+    Public Function LoadThumbnailFromFilePathIfNeeded(ByVal FilePath As String, ByVal ParentFolder As VeltaNoLibraryFolder) As VeltaNoGraphicalObject
         ' Blank paths return Nothing before any search.
         If FilePath Is Nothing OrElse FilePath.Trim = "" Then
             Return Nothing
@@ -1295,12 +1295,12 @@ NextStep:
         Try
             ' Matching is trimmed and case-insensitive. A missing thumbnail is loaded into the
             ' folder from FilePath, and any exception yields Nothing.
-            For Each CurrentItem As SkyCadGraphicalObject In ParentFolder.GetAllThumbnails.List
+            For Each CurrentItem As VeltaNoGraphicalObject In ParentFolder.GetAllThumbnails.List
                 If CurrentItem.FilePath.Trim.ToUpper = FilePath.Trim.ToUpper Then Return CurrentItem
             Next
             'If not in list, it may already be there but just not loaded
-            Dim LoadedSymbol As SkyCadGraphicalObject
-            LoadedSymbol = TryCast(LoadObjectStructure(SkyCadIOTypes.File, ParentFolder, FilePath, False, "", False, False, False), SkyCadGraphicalObject)
+            Dim LoadedSymbol As VeltaNoGraphicalObject
+            LoadedSymbol = TryCast(LoadObjectStructure(VeltaNoIOTypes.File, ParentFolder, FilePath, False, "", False, False, False), VeltaNoGraphicalObject)
             Return LoadedSymbol
 
         Catch ex As Exception
@@ -1309,16 +1309,16 @@ NextStep:
 
     End Function
 
-    Private Function ReplaceGraphicalObject(ByVal NewGraphicalObject As SkyCadGraphicalObject, ByVal GraphicalObjecToReplace As SkyCadGraphicalObject) As Boolean
+    Private Function ReplaceGraphicalObject(ByVal NewGraphicalObject As VeltaNoGraphicalObject, ByVal GraphicalObjecToReplace As VeltaNoGraphicalObject) As Boolean
         Dim ReturnedResult As Boolean = False
         If NewGraphicalObject Is Nothing Then Return False
         ' When the library has no object at that path, the new object's own FilePath becomes the
         ' key. Every thumbnail that already uses that path is then reloaded.
         If GraphicalObjecToReplace Is Nothing Then GraphicalObjecToReplace = NewGraphicalObject
-        For Each CurrentLibraryFolder As SkyCadLibraryFolder In LibraryFolders.List
+        For Each CurrentLibraryFolder As VeltaNoLibraryFolder In LibraryFolders.List
             'Small thumbnails
             For n As Integer = CurrentLibraryFolder.SmallThumbnails.Count - 1 To 0 Step -1
-                Dim CurrentThumbnail As SkyCadGraphicalObject
+                Dim CurrentThumbnail As VeltaNoGraphicalObject
                 CurrentThumbnail = CurrentLibraryFolder.SmallThumbnails.List.Item(n)
                 ' This is an exact, case-sensitive comparison. The class folder pass in
                 ' ReplaceOrAddGraphicalObject trims and uppercases both paths, so the two passes
@@ -1328,14 +1328,14 @@ NextStep:
 
             'Medium thumbnails
             For n As Integer = CurrentLibraryFolder.MediumThumbnails.Count - 1 To 0 Step -1
-                Dim CurrentThumbnail As SkyCadGraphicalObject
+                Dim CurrentThumbnail As VeltaNoGraphicalObject
                 CurrentThumbnail = CurrentLibraryFolder.MediumThumbnails.List.Item(n)
                 If GraphicalObjecToReplace.FilePath = CurrentThumbnail.FilePath Then ReturnedResult = ReplaceGraphicalItem(CurrentThumbnail, NewGraphicalObject)
             Next
 
             'Large thumbnails
             For n As Integer = CurrentLibraryFolder.LargeThumbnails.Count - 1 To 0 Step -1
-                Dim CurrentThumbnail As SkyCadGraphicalObject
+                Dim CurrentThumbnail As VeltaNoGraphicalObject
                 CurrentThumbnail = CurrentLibraryFolder.LargeThumbnails.List.Item(n)
                 If GraphicalObjecToReplace.FilePath = CurrentThumbnail.FilePath Then ReturnedResult = ReplaceGraphicalItem(CurrentThumbnail, NewGraphicalObject)
             Next
@@ -1344,7 +1344,7 @@ NextStep:
         Return ReturnedResult
     End Function
 
-    Public Function IsGraphicalObjectInLibrary(ByVal SourceGraphicalObject As SkyCadGraphicalObject) As Boolean
+    Public Function IsGraphicalObjectInLibrary(ByVal SourceGraphicalObject As VeltaNoGraphicalObject) As Boolean
         Dim ReturnValue As Boolean = False
         If SourceGraphicalObject Is Nothing Then Return False
         ' This overload never looks in class folders.
@@ -1356,10 +1356,10 @@ NextStep:
 
         ' The path must not be Nothing, because Trim is called on it. Blank paths return False.
         If SourceGraphicalObjectPath.Trim = "" Then Return False
-        For Each CurrentLibraryFolder As SkyCadLibraryFolder In LibraryFolders.List
+        For Each CurrentLibraryFolder As VeltaNoLibraryFolder In LibraryFolders.List
             'Small thumbnails
             For n As Integer = CurrentLibraryFolder.SmallThumbnails.Count - 1 To 0 Step -1
-                Dim CurrentThumbnail As SkyCadGraphicalObject
+                Dim CurrentThumbnail As VeltaNoGraphicalObject
                 CurrentThumbnail = CurrentLibraryFolder.SmallThumbnails.List.Item(n)
                 ' Only the thumbnail side goes through GetUpdatedFilePathIfNeeded. The argument is
                 ' expected to be in its current form already. The class folder pass below compares
@@ -1369,14 +1369,14 @@ NextStep:
 
             'Medium thumbnails
             For n As Integer = CurrentLibraryFolder.MediumThumbnails.Count - 1 To 0 Step -1
-                Dim CurrentThumbnail As SkyCadGraphicalObject
+                Dim CurrentThumbnail As VeltaNoGraphicalObject
                 CurrentThumbnail = CurrentLibraryFolder.MediumThumbnails.List.Item(n)
                 If SourceGraphicalObjectPath.Trim.ToUpper = Environment.GetUpdatedFilePathIfNeeded(CurrentThumbnail.FilePath).Trim.ToUpper Then Return True
             Next
 
             'Large thumbnails
             For n As Integer = CurrentLibraryFolder.LargeThumbnails.Count - 1 To 0 Step -1
-                Dim CurrentThumbnail As SkyCadGraphicalObject
+                Dim CurrentThumbnail As VeltaNoGraphicalObject
                 CurrentThumbnail = CurrentLibraryFolder.LargeThumbnails.List.Item(n)
                 If SourceGraphicalObjectPath.Trim.ToUpper = Environment.GetUpdatedFilePathIfNeeded(CurrentThumbnail.FilePath).Trim.ToUpper Then Return True
             Next
@@ -1384,8 +1384,8 @@ NextStep:
 
         If IncludeClassFolders Then
             'Look in class folders
-            For Each CurrentLibraryClassFolder As SkyCadLibraryClassFolder In LibraryClassFolders.List
-                For Each CurrentGraphicalObject As SkyCadGraphicalObject In CurrentLibraryClassFolder.ChildrenGraphicalObjects.List
+            For Each CurrentLibraryClassFolder As VeltaNoLibraryClassFolder In LibraryClassFolders.List
+                For Each CurrentGraphicalObject As VeltaNoGraphicalObject In CurrentLibraryClassFolder.ChildrenGraphicalObjects.List
                     If CurrentGraphicalObject.FilePath.Trim.ToUpper = SourceGraphicalObjectPath.Trim.ToUpper Then Return True
                 Next
             Next
@@ -1394,23 +1394,23 @@ NextStep:
         Return False
     End Function
 
-    Public Function GetAllThumbnails() As SkyCadDictionary
-        Dim ReturnValue As New SkyCadDictionary
+    Public Function GetAllThumbnails() As VeltaNoDictionary
+        Dim ReturnValue As New VeltaNoDictionary
 
         ' Top-level folders only, in display order, each one adding small, then medium, then large
         ' thumbnails.
-        For Each CurrentLibraryFolder As SkyCadLibraryFolder In LibraryFolders.List
-            For Each CurrentThumbnail As SkyCadGraphicalObject In CurrentLibraryFolder.SmallThumbnails.List
+        For Each CurrentLibraryFolder As VeltaNoLibraryFolder In LibraryFolders.List
+            For Each CurrentThumbnail As VeltaNoGraphicalObject In CurrentLibraryFolder.SmallThumbnails.List
                 ReturnValue.Add(CurrentThumbnail, "")
             Next
 
             'Medium thumbnails
-            For Each CurrentThumbnail As SkyCadGraphicalObject In CurrentLibraryFolder.MediumThumbnails.List
+            For Each CurrentThumbnail As VeltaNoGraphicalObject In CurrentLibraryFolder.MediumThumbnails.List
                 ReturnValue.Add(CurrentThumbnail, "")
             Next
 
             'Large thumbnails
-            For Each CurrentThumbnail As SkyCadGraphicalObject In CurrentLibraryFolder.LargeThumbnails.List
+            For Each CurrentThumbnail As VeltaNoGraphicalObject In CurrentLibraryFolder.LargeThumbnails.List
                 ReturnValue.Add(CurrentThumbnail, "")
             Next
         Next
@@ -1418,11 +1418,11 @@ NextStep:
         Return ReturnValue
     End Function
 
-    Private Function ReplaceGraphicalItem(ByVal GraphicalObjectToreplace As SkyCadGraphicalObject, ByVal NewGraphicalObject As SkyCadGraphicalObject) As Boolean
+    Private Function ReplaceGraphicalItem(ByVal GraphicalObjectToreplace As VeltaNoGraphicalObject, ByVal NewGraphicalObject As VeltaNoGraphicalObject) As Boolean
         Dim ReturnedValue As Boolean = False
         Try
             'Get Index location of original item
-            Dim ParentLibraryFolder As SkyCadObject
+            Dim ParentLibraryFolder As VeltaNoObject
             ParentLibraryFolder = GraphicalObjectToreplace.Parent
             Dim ObjectIndex As Integer
             ' The index is taken before the composition link is removed. Once the old item leaves
@@ -1431,20 +1431,20 @@ NextStep:
             ObjectIndex = ParentLibraryFolder.Children.List.IndexOf(GraphicalObjectToreplace)
 
             'Get composition link with parent object
-            Dim NextCompositionLinkCollection As SkyCadDictionary
+            Dim NextCompositionLinkCollection As VeltaNoDictionary
             NextCompositionLinkCollection = GraphicalObjectToreplace.GetParentLink(GraphicalObjectToreplace.Parent)
             ' Only the first parent link is used. With no link, or a first link that is not a
-            ' SkyCadCompositionLink, the item is left in place and False is returned.
+            ' VeltaNoCompositionLink, the item is left in place and False is returned.
             If NextCompositionLinkCollection Is Nothing OrElse NextCompositionLinkCollection.Count = 0 Then Return False
-            Dim LibraryFolderToGraphicalObjectLink As SkyCadCompositionLink
-            LibraryFolderToGraphicalObjectLink = TryCast(NextCompositionLinkCollection.List.Item(0), SkyCadCompositionLink)
+            Dim LibraryFolderToGraphicalObjectLink As VeltaNoCompositionLink
+            LibraryFolderToGraphicalObjectLink = TryCast(NextCompositionLinkCollection.List.Item(0), VeltaNoCompositionLink)
             If LibraryFolderToGraphicalObjectLink Is Nothing Then Return False
 
             'Delete composition link
             LibraryFolderToGraphicalObjectLink(False).RemoveChildFromDataStructure(LibraryFolderToGraphicalObjectLink)
 
             'Get current child
-            Dim ExistingNextObject As SkyCadObject
+            Dim ExistingNextObject As VeltaNoObject
             ExistingNextObject = Nothing
             ' When the replaced item was the last child, the index is now past the end and no
             ' anchor is found. The new item then stays wherever LoadObjectStructure put it.
@@ -1454,11 +1454,11 @@ NextStep:
             End If
 
             'Create new item
-            Dim NewGraphicalObjectParent As SkyCadObject
+            Dim NewGraphicalObjectParent As VeltaNoObject
             ' A fresh object is loaded from NewGraphicalObject's full file path under the same
             ' folder. The NewGraphicalObject instance itself is never inserted, so the folder gets
             ' a separate copy.
-            NewGraphicalObjectParent = LoadObjectStructure(SkyCadIOTypes.File, ParentLibraryFolder, NewGraphicalObject.GetFullFilePath(Nothing), False, "", False, False, False)
+            NewGraphicalObjectParent = LoadObjectStructure(VeltaNoIOTypes.File, ParentLibraryFolder, NewGraphicalObject.GetFullFilePath(Nothing), False, "", False, False, False)
             If NewGraphicalObjectParent Is Nothing Then Return False
             If ExistingNextObject IsNot Nothing Then ParentLibraryFolder.MoveChild(NewGraphicalObjectParent, ExistingNextObject, True)
             ReturnedValue = True
@@ -1474,8 +1474,8 @@ NextStep:
 
 #Region "    Searchs    "
 
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
-        Dim UpdatedList As New List(Of SkyCadObject)
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
+        Dim UpdatedList As New List(Of VeltaNoObject)
 
         Select Case BaseQuery
             ' Both lists follow cache order, so GETFOLDERS reflects the alphabetical sort while
@@ -1493,18 +1493,18 @@ NextStep:
         Return QueryResult
     End Function
 
-    Private Function GetFolders() As List(Of SkyCadObject)
-        Dim UpdatedList As New List(Of SkyCadObject)
+    Private Function GetFolders() As List(Of VeltaNoObject)
+        Dim UpdatedList As New List(Of VeltaNoObject)
         ' Copied into a new list, so callers may change it without touching the cache.
-        For Each CurrentFolder As SkyCadLibraryFolder In LibraryFolders.List
+        For Each CurrentFolder As VeltaNoLibraryFolder In LibraryFolders.List
             UpdatedList.Add(CurrentFolder)
         Next
 
         Return UpdatedList
     End Function
-    Private Function GetClassFolders() As List(Of SkyCadObject)
-        Dim UpdatedList As New List(Of SkyCadObject)
-        For Each CurrentFolder As SkyCadLibraryClassFolder In LibraryClassFolders.List
+    Private Function GetClassFolders() As List(Of VeltaNoObject)
+        Dim UpdatedList As New List(Of VeltaNoObject)
+        For Each CurrentFolder As VeltaNoLibraryClassFolder In LibraryClassFolders.List
             UpdatedList.Add(CurrentFolder)
         Next
 
@@ -1519,13 +1519,13 @@ NextStep:
         ' Libraries older than these versions lack the settings that DefineSystemSettings gives
         ' new libraries, so the settings are added here with the same arguments.
         If ShouldUpgrade("1.0.10") Then
-            AddSetting("Default Connection", SkyCadSetting.Types.SkyCadObject, "", False, False, True, False)
-            AddSetting("Last opened folder", SkyCadSetting.Types.Text, "", False, False, True, False)
+            AddSetting("Default Connection", VeltaNoSetting.Types.VeltaNoObject, "", False, False, True, False)
+            AddSetting("Last opened folder", VeltaNoSetting.Types.Text, "", False, False, True, False)
         End If
 
         If ShouldUpgrade("1.0.11") Then
-            AddSetting("Default Cable indicator", SkyCadSetting.Types.SkyCadObject, "", False, False, True, False)
-            AddSetting("Default terminal symbol", SkyCadSetting.Types.SkyCadObject, "", False, False, True, False)
+            AddSetting("Default Cable indicator", VeltaNoSetting.Types.VeltaNoObject, "", False, False, True, False)
+            AddSetting("Default terminal symbol", VeltaNoSetting.Types.VeltaNoObject, "", False, False, True, False)
         End If
 
         ' Must run before Upgrade_V1_1_4. That step reads the "Default Title Block" setting
@@ -1535,14 +1535,14 @@ NextStep:
 
         If ShouldUpgrade("1.1.2.0") Then
             Dim LastRailUsed As String = ""
-            Dim LastRailSetting As SkyCadSetting = Environment.GetSettingByName("Last rail used")
+            Dim LastRailSetting As VeltaNoSetting = Environment.GetSettingByName("Last rail used")
             If LastRailSetting IsNot Nothing Then
                 LastRailUsed = LastRailSetting.Text(False)
                 LastRailSetting.DeleteFromLoad()
             End If
 
             Dim LastWireDuctUsed As String = ""
-            Dim LastWireDuctSetting As SkyCadSetting = Environment.GetSettingByName("Last wire duct used")
+            Dim LastWireDuctSetting As VeltaNoSetting = Environment.GetSettingByName("Last wire duct used")
             If LastWireDuctSetting IsNot Nothing Then
                 LastWireDuctUsed = LastWireDuctSetting.Text(False)
                 LastWireDuctSetting.DeleteFromLoad()
@@ -1550,8 +1550,8 @@ NextStep:
 
             ' Same arguments as in DefineSystemSettings, except that the old value is carried over
             ' as the default.
-            AddSetting("Last rail used", SkyCadSetting.Types.Text, LastRailUsed, False, False, False, False)
-            AddSetting("Last wire duct used", SkyCadSetting.Types.Text, LastWireDuctUsed, False, False, False, False)
+            AddSetting("Last rail used", VeltaNoSetting.Types.Text, LastRailUsed, False, False, False, False)
+            AddSetting("Last wire duct used", VeltaNoSetting.Types.Text, LastWireDuctUsed, False, False, False, False)
         End If
 
         ' The versioned steps run from oldest to newest. Later steps expect the folders left by
@@ -1576,8 +1576,8 @@ NextStep:
         Upgrade_V1_3_5()
 
         MyBase.Upgrade()
-        For Each CurrentLIbraryClassFolder As SkyCadLibraryClassFolder In LibraryClassFolders.List
-            For Each CurrentThumbnail As SkyCadGraphicalObject In CurrentLIbraryClassFolder.ChildrenGraphicalObjects.List
+        For Each CurrentLIbraryClassFolder As VeltaNoLibraryClassFolder In LibraryClassFolders.List
+            For Each CurrentThumbnail As VeltaNoGraphicalObject In CurrentLIbraryClassFolder.ChildrenGraphicalObjects.List
                 Dim ChildNumer As Integer
                 ChildNumer = CurrentThumbnail.Children.Count
             Next
@@ -1598,22 +1598,22 @@ NextStep:
         If Not ShouldUpgrade("1.3.5") Then Exit Sub
         'Copy over new thumbnail
         Try
-            Dim HarnessLibraryFolder As SkyCadLibraryFolder
+            Dim HarnessLibraryFolder As VeltaNoLibraryFolder
             HarnessLibraryFolder = GetOrCreateLibraryFolderByName("Harness")
             If HarnessLibraryFolder Is Nothing Then Exit Sub
             'Add/remove specific thumbnails
             Dim ThumbNailsToRemove As New List(Of String)
             ' Despite the list name, each entry is loaded into Harness when no thumbnail there
             ' matches it. Nothing is removed here.
-            ThumbNailsToRemove.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Harness connector pin left.SkyCadFile")
-            ThumbNailsToRemove.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Harness connector pin right.SkyCadFile")
+            ThumbNailsToRemove.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Harness connector pin left.VeltaNoFile")
+            ThumbNailsToRemove.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Harness connector pin right.VeltaNoFile")
 
             For Each CurrentThumbNail As String In ThumbNailsToRemove
                 Dim HarnessLibraryFolderIsAlreadyCreated As Boolean = False
                 ' Paths are written with backslashes and converted to the platform separator
                 ' before both the match and the load.
                 CurrentThumbNail = CurrentThumbNail.Replace("\", Path.DirectorySeparatorChar)
-                For Each CurrentHarnessThumbnail As SkyCadGraphicalObject In HarnessLibraryFolder.GetAllThumbnails.List
+                For Each CurrentHarnessThumbnail As VeltaNoGraphicalObject In HarnessLibraryFolder.GetAllThumbnails.List
                     ' A thumbnail counts as present when its FilePath contains the relative path,
                     ' trimmed and case-insensitive. Any exception abandons the remaining entries.
                     If CurrentHarnessThumbnail.FilePath Is Nothing OrElse Not CurrentHarnessThumbnail.FilePath.ToUpper.Trim.Contains(CurrentThumbNail.ToUpper.Trim) Then Continue For
@@ -1624,7 +1624,7 @@ NextStep:
                 'Means could not be found, so try to load thumbnail if exists
                 Dim ThumbnailToLoadPath As String
                 ThumbnailToLoadPath = Environment.EnvironmentPath & CurrentThumbNail
-                If File.Exists(ThumbnailToLoadPath) Then SkyCadIO.LoadObjectStructure(SkyCadIOTypes.File, HarnessLibraryFolder, ThumbnailToLoadPath, False, "", False, False, False)
+                If File.Exists(ThumbnailToLoadPath) Then VeltaNoIO.LoadObjectStructure(VeltaNoIOTypes.File, HarnessLibraryFolder, ThumbnailToLoadPath, False, "", False, False, False)
 
             Next
         Catch ex As Exception
@@ -1637,20 +1637,20 @@ NextStep:
         If Not ShouldUpgrade("1.3.4") Then Exit Sub
         'Copy over new thumbnail
         Try
-            Dim HarnessLibraryFolder As SkyCadLibraryFolder
+            Dim HarnessLibraryFolder As VeltaNoLibraryFolder
             HarnessLibraryFolder = GetOrCreateLibraryFolderByName("Harness")
             If HarnessLibraryFolder Is Nothing Then Exit Sub
             'Add/remove specific thumbnails
             Dim ThumbNailsToCopy As New List(Of String)
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Harness terminal Strip.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Harness Location.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Terminal harness connection left.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Terminal harness connection right.SkyCadFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Harness terminal Strip.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Harness Location.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Terminal harness connection left.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Terminal harness connection right.VeltaNoFile")
 
             For Each CurrentThumbNail As String In ThumbNailsToCopy
                 CurrentThumbNail = CurrentThumbNail.Replace("\", Path.DirectorySeparatorChar)
                 Dim HarnessLibraryFolderIsAlreadyCreated As Boolean = False
-                For Each CurrentHarnessThumbnail As SkyCadGraphicalObject In HarnessLibraryFolder.GetAllThumbnails.List
+                For Each CurrentHarnessThumbnail As VeltaNoGraphicalObject In HarnessLibraryFolder.GetAllThumbnails.List
                     ' Same presence test as 1.3.5: case-insensitive containment after separator
                     ' conversion.
                     If CurrentHarnessThumbnail.FilePath Is Nothing OrElse Not CurrentHarnessThumbnail.FilePath.ToUpper.Trim.Contains(CurrentThumbNail.ToUpper.Trim) Then Continue For
@@ -1662,7 +1662,7 @@ NextStep:
                 Dim ThumbnailToLoadPath As String
                 ThumbnailToLoadPath = Environment.EnvironmentPath & CurrentThumbNail
                 ' Files missing from the environment are skipped without notice.
-                If File.Exists(ThumbnailToLoadPath) Then SkyCadIO.LoadObjectStructure(SkyCadIOTypes.File, HarnessLibraryFolder, ThumbnailToLoadPath, False, "", False, False, False)
+                If File.Exists(ThumbnailToLoadPath) Then VeltaNoIO.LoadObjectStructure(VeltaNoIOTypes.File, HarnessLibraryFolder, ThumbnailToLoadPath, False, "", False, False, False)
 
             Next
         Catch ex As Exception
@@ -1674,15 +1674,15 @@ NextStep:
     Private Sub Upgrade_V1_2_178()
         If Not ShouldUpgrade("1.2.178") Then Exit Sub
         'Copy  PLC Coupler
-        Dim PLCCoupler As SkyCadClass
+        Dim PLCCoupler As VeltaNoClass
         Try
             PLCCoupler = Environment.GetClassByName("PLC Coupler")
             If PLCCoupler Is Nothing Then Exit Sub
-            Dim PLCCouperLibrary As SkyCadLibraryClassFolder
+            Dim PLCCouperLibrary As VeltaNoLibraryClassFolder
             PLCCouperLibrary = GetOrCreateSpecificLibraryClass(PLCCoupler)
             If PLCCouperLibrary Is Nothing Then Exit Sub
             Dim CouplerModuleIncluded As Boolean = False
-            For Each CurrentGraphicalObject As SkyCadGraphicalObject In PLCCouperLibrary.ChildrenGraphicalObjects.List
+            For Each CurrentGraphicalObject As VeltaNoGraphicalObject In PLCCouperLibrary.ChildrenGraphicalObjects.List
                 ' Any symbol whose class derives from "Graphical PLC Module" counts, so an
                 ' existing coupler module of either standard stops the load.
                 If CurrentGraphicalObject.Class.IsSubClassOf("Graphical PLC Module", True) Then
@@ -1699,16 +1699,16 @@ NextStep:
                 ' IEC gets the "_IEC" template. IEEE gets the template without a suffix.
                 Select Case SymbolStandard
                     Case SymbolStandards.IEC
-                        CopuerFileName = "\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical PLC Module\TemplatePLCCoupler_IEC.SkyCadFile"
+                        CopuerFileName = "\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical PLC Module\TemplatePLCCoupler_IEC.VeltaNoFile"
                     Case SymbolStandards.IEEE
-                        CopuerFileName = "\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical PLC Module\TemplatePLCCoupler.SkyCadFile"
+                        CopuerFileName = "\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical PLC Module\TemplatePLCCoupler.VeltaNoFile"
                 End Select
                 Dim PlcCouplerSymbolPath As String
                 PlcCouplerSymbolPath = Environment.EnvironmentPath & CopuerFileName
                 ' With the template file missing, nothing is added and the version step still
                 ' completes.
                 If Not File.Exists(PlcCouplerSymbolPath) Then Exit Sub
-                SkyCadIO.LoadObjectStructure(SkyCadIOTypes.File, PLCCouperLibrary, PlcCouplerSymbolPath, False, "", False, False, False)
+                VeltaNoIO.LoadObjectStructure(VeltaNoIOTypes.File, PLCCouperLibrary, PlcCouplerSymbolPath, False, "", False, False, False)
 
             End If
 
@@ -1721,8 +1721,8 @@ NextStep:
 
     Private Sub Upgrade_V1_2_167()
         If Not ShouldUpgrade("1.2.167") Then Exit Sub
-        Dim HarnessLibraryFolder As SkyCadLibraryFolder
-        Dim MulticoreLibraryFolder As SkyCadLibraryFolder
+        Dim HarnessLibraryFolder As VeltaNoLibraryFolder
+        Dim MulticoreLibraryFolder As VeltaNoLibraryFolder
         Try
             'Remove old HArness Library FOlder
             HarnessLibraryFolder = GetLibraryFolderByName("Harness")
@@ -1742,27 +1742,27 @@ NextStep:
 
             'Add/remove specific thumbnails
             Dim ThumbNailsToCopy As New List(Of String)
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\Connection\Harness branch.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Connector Left-Harness.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Connector Right-Harness.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\Connection\Wire Harness branch.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Harness block\Splice.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Harness block\Sleeving.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Harness boot block\Harness boot block 1.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\HarnessComponent.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Harness block\CableTie.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Harness lug Left.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Harness lug Right.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Harness lug Left 2.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Harness lug Right 2.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Harness unterminated wire left.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Harness unterminated wire Right.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Harness block\Grommet - Left.SkyCadFile")
-            ThumbNailsToCopy.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Harness block\Grommet - Right.SkyCadFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\Connection\Harness branch.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Connector Left-Harness.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Connector Right-Harness.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\Connection\Wire Harness branch.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Harness block\Splice.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Harness block\Sleeving.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Harness boot block\Harness boot block 1.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\HarnessComponent.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Harness block\CableTie.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Harness lug Left.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Harness lug Right.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Harness lug Left 2.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Harness lug Right 2.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Harness unterminated wire left.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical lug\Harness unterminated wire Right.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Harness block\Grommet - Left.VeltaNoFile")
+            ThumbNailsToCopy.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Harness block\Grommet - Right.VeltaNoFile")
 
             For Each CurrentThumbNail As String In ThumbNailsToCopy
                 Dim HarnessLibraryFolderIsAlreadyCreated As Boolean = False
-                For Each CurrentHarnessThumbnail As SkyCadGraphicalObject In HarnessLibraryFolder.GetAllThumbnails.List
+                For Each CurrentHarnessThumbnail As VeltaNoGraphicalObject In HarnessLibraryFolder.GetAllThumbnails.List
                     ' This check is case-sensitive, does not normalise separators and keeps
                     ' looping after a hit. The 1.3.4 and 1.3.5 steps compare in uppercase and stop
                     ' at the first match.
@@ -1773,20 +1773,20 @@ NextStep:
                 'Means could not be found, so try to load thumbnail if exists
                 Dim ThumbnailToLoadPath As String
                 ThumbnailToLoadPath = Environment.EnvironmentPath & CurrentThumbNail
-                If File.Exists(ThumbnailToLoadPath) Then SkyCadIO.LoadObjectStructure(SkyCadIOTypes.File, HarnessLibraryFolder, ThumbnailToLoadPath, False, "", False, False, False)
+                If File.Exists(ThumbnailToLoadPath) Then VeltaNoIO.LoadObjectStructure(VeltaNoIOTypes.File, HarnessLibraryFolder, ThumbnailToLoadPath, False, "", False, False, False)
 
             Next
 
             'Move splice back to connections
             'Create Connection LibraryFolder
-            Dim ConnectionLibraryFolder As SkyCadLibraryFolder
+            Dim ConnectionLibraryFolder As VeltaNoLibraryFolder
             ConnectionLibraryFolder = GetOrCreateLibraryFolderByName("Connections")
 
             'Add/remove specific thumbnails
-            Dim Thumbnail As String = "\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Splice.SkyCadFile"
+            Dim Thumbnail As String = "\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Splice.VeltaNoFile"
             Dim SpliceAlreadyExists As Boolean
             SpliceAlreadyExists = False
-            For Each CurrentConnectionToCopy As SkyCadGraphicalObject In ConnectionLibraryFolder.GetAllThumbnails.List
+            For Each CurrentConnectionToCopy As VeltaNoGraphicalObject In ConnectionLibraryFolder.GetAllThumbnails.List
                 If CurrentConnectionToCopy.FilePath Is Nothing OrElse Not CurrentConnectionToCopy.FilePath.Contains(Thumbnail) Then Continue For
                 SpliceAlreadyExists = True
             Next
@@ -1794,7 +1794,7 @@ NextStep:
             If Not SpliceAlreadyExists Then
                 Dim ThumbnailToLoadPath As String
                 ThumbnailToLoadPath = Environment.EnvironmentPath & Thumbnail
-                If File.Exists(ThumbnailToLoadPath) Then SkyCadIO.LoadObjectStructure(SkyCadIOTypes.File, ConnectionLibraryFolder, ThumbnailToLoadPath, False, "", False, False, False)
+                If File.Exists(ThumbnailToLoadPath) Then VeltaNoIO.LoadObjectStructure(VeltaNoIOTypes.File, ConnectionLibraryFolder, ThumbnailToLoadPath, False, "", False, False, False)
 
             End If
 
@@ -1806,20 +1806,20 @@ NextStep:
         If Not ShouldUpgrade("1.2.158") Then Exit Sub
         If Environment Is Nothing Then Exit Sub
         'Copy over new thumbnail
-        Dim AccessoryClass As SkyCadClass
+        Dim AccessoryClass As VeltaNoClass
         AccessoryClass = Environment.GetClassByName("Accessory")
         If AccessoryClass Is Nothing Then Exit Sub
         'Get/create accessory library classe folder
-        Dim AccessoryLibraryFolder As SkyCadLibraryClassFolder
+        Dim AccessoryLibraryFolder As VeltaNoLibraryClassFolder
         AccessoryLibraryFolder = GetOrCreateSpecificLibraryClass(AccessoryClass)
         If AccessoryLibraryFolder Is Nothing Then Exit Sub
 
         'Get last accessory added
-        Dim ComponentClass As SkyCadClass
+        Dim ComponentClass As VeltaNoClass
         ComponentClass = Environment.GetClassByName("Component")
         ' GetGraphicalObjectForClass returns the first symbol in the deepest "Component" class
         ' folder that has symbols. That symbol is the one copied into the Accessory folder.
-        Dim LastComponentSymbol As SkyCadGraphicalObject = GetGraphicalObjectForClass(ComponentClass)
+        Dim LastComponentSymbol As VeltaNoGraphicalObject = GetGraphicalObjectForClass(ComponentClass)
         If LastComponentSymbol Is Nothing Then Exit Sub
 
         'Copy and paste
@@ -1840,56 +1840,56 @@ NextStep:
             ' IEEE libraries get the second list. File names differ between the two standards, and
             ' only the first two entries are shared.
             If SymbolStandard = SymbolStandards.IEC Then
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\Connection\SingleLineConnection.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\opr\Horizontal-Left OPR\SingleLineConductorDetails.SkyCadFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\Connection\SingleLineConnection.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\opr\Horizontal-Left OPR\SingleLineConductorDetails.VeltaNoFile")
 
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Disconnector-SLD (IEC).SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Circuit Breaker-SLD  (IEC).SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Fuse Holder-SLD (IEC).SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Voltmeter-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Surge Supressor-SLD (IEC).SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\CT - Ring Type-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\CT - Primary Wound-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Ammeter-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Power Supply-SLD (IEC).SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Transformer-SLD (IEC).SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Contactor-SLD (IEC).SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Overload-SLD (IEC).SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Motor-SLD (IEC).SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Line Reactor-SLD (IEC).SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Solenoid Valve-SLD (IEC).SkyCadFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Disconnector-SLD (IEC).VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Circuit Breaker-SLD  (IEC).VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Fuse Holder-SLD (IEC).VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Voltmeter-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Surge Supressor-SLD (IEC).VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\CT - Ring Type-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\CT - Primary Wound-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Ammeter-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Power Supply-SLD (IEC).VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Transformer-SLD (IEC).VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Contactor-SLD (IEC).VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Overload-SLD (IEC).VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Motor-SLD (IEC).VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Line Reactor-SLD (IEC).VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Solenoid Valve-SLD (IEC).VeltaNoFile")
             Else
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\Connection\SingleLineConnection.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\opr\Horizontal-Left OPR\SingleLineConductorDetails.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\DISCONNECT1P-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\CIRCUITBREAKER1P-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Fuse Holder-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Voltmeter-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\SURGESUPRESSOR-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Transformer-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Power Supply-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\CT - Ring Type-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\CT - Primary Wound-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Ammeter-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Power Contacts-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Contactor Coil-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Overload-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Motor-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Pilot Light-SLD.SkyCadFile")
-                SingleLineFiles.Add("\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Solenoid-SLD.SkyCadFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\Connection\SingleLineConnection.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\opr\Horizontal-Left OPR\SingleLineConductorDetails.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\DISCONNECT1P-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\CIRCUITBREAKER1P-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Fuse Holder-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Voltmeter-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\SURGESUPRESSOR-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Transformer-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Power Supply-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\CT - Ring Type-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\CT - Primary Wound-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Ammeter-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Power Contacts-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Contactor Coil-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Overload-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Motor-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Pilot Light-SLD.VeltaNoFile")
+                SingleLineFiles.Add("\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Solenoid-SLD.VeltaNoFile")
             End If
 
             'Create single line diagram folder
-            Dim SingleLineDiagramFolder As SkyCadLibraryFolder
+            Dim SingleLineDiagramFolder As VeltaNoLibraryFolder
             SingleLineDiagramFolder = GetOrCreateLibraryFolderByName("Single line diagram")
             If SingleLineDiagramFolder Is Nothing Then Exit Sub
             ' A non-empty folder makes the whole step exit, including the move below, so an
             ' existing folder keeps both its place and its content.
             If SingleLineDiagramFolder.GetAllThumbnails.Count > 0 Then Exit Sub 'Could have been re-running upgrade
 
-            Dim FirstFolder As SkyCadObject
+            Dim FirstFolder As VeltaNoObject
             ' Children already holds the new folder, so the first child may be that folder itself.
-            FirstFolder = TryCast(Children.List(0), SkyCadObject)
+            FirstFolder = TryCast(Children.List(0), VeltaNoObject)
             If FirstFolder Is Nothing Then Exit Sub
             MoveChild(SingleLineDiagramFolder, FirstFolder, True)
             For Each SLDThumbNail As String In SingleLineFiles
@@ -1898,7 +1898,7 @@ NextStep:
                 SLDSymbolPath = Environment.EnvironmentPath & SLDThumbNail
 
                 If Not File.Exists(SLDSymbolPath) Then Continue For
-                SkyCadIO.LoadObjectStructure(SkyCadIOTypes.File, SingleLineDiagramFolder, SLDSymbolPath, False, "", False, False, False)
+                VeltaNoIO.LoadObjectStructure(VeltaNoIOTypes.File, SingleLineDiagramFolder, SLDSymbolPath, False, "", False, False, False)
             Next
 
 
@@ -1910,22 +1910,22 @@ NextStep:
         If Not ShouldUpgrade("1.2.91") Then Exit Sub
         Dim LeftTerminalPath As String = ""
         Dim RightTerminalPath As String = ""
-        Dim Extension As String = "\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical I-O"
+        Dim Extension As String = "\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical I-O"
 
         Select Case SymbolStandard
             Case SymbolStandards.IEEE
-                LeftTerminalPath = Environment.EnvironmentPath & Extension & "\GenericLeftTerminal_3.SkyCadFile"
-                RightTerminalPath = Environment.EnvironmentPath & Extension & "\GenericRightTerminal_3.SkyCadFile"
+                LeftTerminalPath = Environment.EnvironmentPath & Extension & "\GenericLeftTerminal_3.VeltaNoFile"
+                RightTerminalPath = Environment.EnvironmentPath & Extension & "\GenericRightTerminal_3.VeltaNoFile"
 
             Case SymbolStandards.IEC
                 ' IEC maps the Left and Right terminal classes to the Top and Bottom files.
-                LeftTerminalPath = Environment.EnvironmentPath & Extension & "\GenericTopTerminal_3.SkyCadFile"
-                RightTerminalPath = Environment.EnvironmentPath & Extension & "\GenericBottomTerminal_3.SkyCadFile"
+                LeftTerminalPath = Environment.EnvironmentPath & Extension & "\GenericTopTerminal_3.VeltaNoFile"
+                RightTerminalPath = Environment.EnvironmentPath & Extension & "\GenericBottomTerminal_3.VeltaNoFile"
         End Select
 
         'Reload Left and Right Terminals of I-O block
         Dim NumberPass As Integer = 0
-        Dim CurrentClass As SkyCadClass = Nothing
+        Dim CurrentClass As VeltaNoClass = Nothing
         Dim CurrentPath As String = ""
         Do
             If NumberPass = 0 Then
@@ -1937,7 +1937,7 @@ NextStep:
             End If
 
             If CurrentClass IsNot Nothing Then
-                Dim Source1 As SkyCadLibraryClassFolder
+                Dim Source1 As VeltaNoLibraryClassFolder
                 ' True skips an empty class folder, and the match may be a parent class's folder,
                 ' whose symbols are then replaced.
                 Source1 = GetLibraryClassFolderForClass(CurrentClass, True)
@@ -1947,8 +1947,8 @@ NextStep:
                     If File.Exists(CurrentPath) Then
                         Dim ThumbnailAlreadyLoaded As Boolean = False
                         For n As Integer = Source1.ChildrenGraphicalObjects.Count - 1 To 0 Step -1
-                            Dim CurrentEmbeddedBlock As SkyCadGraphicalObject
-                            CurrentEmbeddedBlock = TryCast(Source1.ChildrenGraphicalObjects.List(n), SkyCadGraphicalObject)
+                            Dim CurrentEmbeddedBlock As VeltaNoGraphicalObject
+                            CurrentEmbeddedBlock = TryCast(Source1.ChildrenGraphicalObjects.List(n), VeltaNoGraphicalObject)
                             If CurrentEmbeddedBlock Is Nothing Then Continue For
                             ' Blocks loaded from exactly this file are kept and every other block
                             ' is deleted. The loop runs backwards because it deletes as it goes.
@@ -1961,7 +1961,7 @@ NextStep:
 
                         If Not ThumbnailAlreadyLoaded Then
                             Try
-                                SkyCadIO.LoadObjectStructure(SkyCadIOTypes.File, Source1, CurrentPath, False, "", False, False, False)
+                                VeltaNoIO.LoadObjectStructure(VeltaNoIOTypes.File, Source1, CurrentPath, False, "", False, False, False)
                             Catch ex As Exception
 
                             End Try
@@ -1988,28 +1988,28 @@ NextStep:
         Dim ListBlockClass = Environment.GetClassByName("List block")
 
         If ListBlockClass IsNot Nothing Then
-            Dim ListBlockLibraryClass As SkyCadLibraryClassFolder
+            Dim ListBlockLibraryClass As VeltaNoLibraryClassFolder
             ListBlockLibraryClass = GetOrCreateSpecificLibraryClass(ListBlockClass)
 
             If ListBlockLibraryClass IsNot Nothing Then
                 'Find Main list block
-                Dim MainListBlock As SkyCadListBlock = Nothing
-                For Each CurrentGraphicalObject As SkyCadGraphicalObject In ListBlockLibraryClass.ChildrenGraphicalObjects.List
+                Dim MainListBlock As VeltaNoListBlock = Nothing
+                For Each CurrentGraphicalObject As VeltaNoGraphicalObject In ListBlockLibraryClass.ChildrenGraphicalObjects.List
                     ' The match is a case-insensitive substring of FilePath, so any path ending in
                     ' this file name counts as present.
-                    If CurrentGraphicalObject.FilePath.ToUpper.Contains("Main list block.SkyCadFile".ToUpper) Then
-                        MainListBlock = TryCast(CurrentGraphicalObject, SkyCadListBlock)
+                    If CurrentGraphicalObject.FilePath.ToUpper.Contains("Main list block.VeltaNoFile".ToUpper) Then
+                        MainListBlock = TryCast(CurrentGraphicalObject, VeltaNoListBlock)
                         Exit For
                     End If
                 Next
 
                 If MainListBlock Is Nothing Then
                     Dim ThumbnailPath As String
-                    ThumbnailPath = Environment.EnvironmentPath & "\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\List block\Main list block.SkyCadFile"
+                    ThumbnailPath = Environment.EnvironmentPath & "\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\List block\Main list block.VeltaNoFile"
 
                     'Copy symbol from system to UI 
                     If File.Exists(ThumbnailPath) Then
-                        SkyCadIO.LoadObjectStructure(SkyCadIOTypes.File, ListBlockLibraryClass, ThumbnailPath, False, "", False, False, False)
+                        VeltaNoIO.LoadObjectStructure(VeltaNoIOTypes.File, ListBlockLibraryClass, ThumbnailPath, False, "", False, False, False)
                     End If
 
                 End If
@@ -2023,18 +2023,18 @@ NextStep:
     Private Sub Upgrade_V1_2_63()
         If Not ShouldUpgrade("1.2.63") Then Exit Sub
 
-        Dim TerminalLibraryFolder As SkyCadLibraryFolder
+        Dim TerminalLibraryFolder As VeltaNoLibraryFolder
         TerminalLibraryFolder = GetLibraryFolderByName("Terminals/Connectors")
 
         If TerminalLibraryFolder Is Nothing Then TerminalLibraryFolder = GetOrCreateLibraryFolderByName("Terminals/Connectors")
 
         If TerminalLibraryFolder IsNot Nothing Then
             'Check if Symbol is already loaded
-            Dim TerminalWithWireNumber As SkyCadGraphicalObject = Nothing
-            For Each CurrentGraphicalObject As SkyCadGraphicalObject In TerminalLibraryFolder.GetAllThumbnails.List
+            Dim TerminalWithWireNumber As VeltaNoGraphicalObject = Nothing
+            For Each CurrentGraphicalObject As VeltaNoGraphicalObject In TerminalLibraryFolder.GetAllThumbnails.List
                 ' Each symbol is looked up by a case-insensitive substring of its file name and
                 ' loaded only when absent.
-                If CurrentGraphicalObject.FilePath.ToUpper.Contains("DB Terminal showing TS info.SkyCadFile".ToUpper) Then
+                If CurrentGraphicalObject.FilePath.ToUpper.Contains("DB Terminal showing TS info.VeltaNoFile".ToUpper) Then
                     TerminalWithWireNumber = CurrentGraphicalObject
                     'Found, no need to load again
                     Exit For
@@ -2044,20 +2044,20 @@ NextStep:
 
             If TerminalWithWireNumber Is Nothing Then
                 Dim ThumbnailPath As String
-                ThumbnailPath = Environment.EnvironmentPath & "\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical terminal junction\DB Terminal showing TS info.SkyCadFile"
+                ThumbnailPath = Environment.EnvironmentPath & "\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical terminal junction\DB Terminal showing TS info.VeltaNoFile"
 
                 'Copy symbol from system to UI 
                 If File.Exists(ThumbnailPath) Then
-                    SkyCadIO.LoadObjectStructure(SkyCadIOTypes.File, TerminalLibraryFolder, ThumbnailPath, False, "", False, False, False)
+                    VeltaNoIO.LoadObjectStructure(VeltaNoIOTypes.File, TerminalLibraryFolder, ThumbnailPath, False, "", False, False, False)
                 End If
 
             End If
 
 
             'Find symbol with Wire number
-            Dim TerminalWithTS As SkyCadGraphicalObject = Nothing
-            For Each CurrentGraphicalObject As SkyCadGraphicalObject In TerminalLibraryFolder.GetAllThumbnails.List
-                If CurrentGraphicalObject.FilePath.ToUpper.Contains("DB Terminal showing Wire number.SkyCadFile".ToUpper) Then
+            Dim TerminalWithTS As VeltaNoGraphicalObject = Nothing
+            For Each CurrentGraphicalObject As VeltaNoGraphicalObject In TerminalLibraryFolder.GetAllThumbnails.List
+                If CurrentGraphicalObject.FilePath.ToUpper.Contains("DB Terminal showing Wire number.VeltaNoFile".ToUpper) Then
                     TerminalWithTS = CurrentGraphicalObject
                     'Found, no need to load again
                     Exit For
@@ -2067,11 +2067,11 @@ NextStep:
 
             If TerminalWithTS Is Nothing Then
                 Dim ThumbnailPath As String
-                ThumbnailPath = Environment.EnvironmentPath & "\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical terminal junction\DB Terminal showing Wire number.SkyCadFile"
+                ThumbnailPath = Environment.EnvironmentPath & "\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical terminal junction\DB Terminal showing Wire number.VeltaNoFile"
 
                 'Copy symbol from system to UI 
                 If File.Exists(ThumbnailPath) Then
-                    SkyCadIO.LoadObjectStructure(SkyCadIOTypes.File, TerminalLibraryFolder, ThumbnailPath, False, "", False, False, False)
+                    VeltaNoIO.LoadObjectStructure(VeltaNoIOTypes.File, TerminalLibraryFolder, ThumbnailPath, False, "", False, False, False)
                 End If
 
             End If
@@ -2081,22 +2081,22 @@ NextStep:
 
         Dim TerminalStripClass = Environment.GetClassByName("TS Header")
         If TerminalStripClass IsNot Nothing Then
-            Dim TerminalStripHeaderLibraryClass As SkyCadLibraryClassFolder
+            Dim TerminalStripHeaderLibraryClass As VeltaNoLibraryClassFolder
             TerminalStripHeaderLibraryClass = GetLibraryClassFolderForClass(TerminalStripClass, False)
             If TerminalStripHeaderLibraryClass IsNot Nothing Then
                 'Delete existing symbols
                 For n As Integer = TerminalStripHeaderLibraryClass.ChildrenGraphicalObjects.Count - 1 To 0 Step -1
-                    Dim CurrentGraphicalObject As SkyCadGraphicalObject
-                    CurrentGraphicalObject = TryCast(TerminalStripHeaderLibraryClass.ChildrenGraphicalObjects.List.Item(n), SkyCadGraphicalObject)
+                    Dim CurrentGraphicalObject As VeltaNoGraphicalObject
+                    CurrentGraphicalObject = TryCast(TerminalStripHeaderLibraryClass.ChildrenGraphicalObjects.List.Item(n), VeltaNoGraphicalObject)
                     If CurrentGraphicalObject Is Nothing Then Continue For
                     CurrentGraphicalObject.DeleteObject(True, False, True, False)
                 Next
 
                 'Load new symbol
                 Dim NewSymbol As String
-                NewSymbol = Environment.EnvironmentPath & "\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\list header\TS Header\TS Header V2.SkyCadFile"
+                NewSymbol = Environment.EnvironmentPath & "\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\list header\TS Header\TS Header V2.VeltaNoFile"
                 If File.Exists(NewSymbol) Then
-                    SkyCadIO.LoadObjectStructure(SkyCadIOTypes.File, TerminalStripHeaderLibraryClass, NewSymbol, False, "", False, False, False)
+                    VeltaNoIO.LoadObjectStructure(VeltaNoIOTypes.File, TerminalStripHeaderLibraryClass, NewSymbol, False, "", False, False, False)
                 End If
             End If
 
@@ -2107,16 +2107,16 @@ NextStep:
     Private Sub Upgrade_V1_2_27()
         If Not ShouldUpgrade("1.2.27") Then Exit Sub
         'Create Connection LibraryFolder
-        Dim ConnectionLibraryFolder As SkyCadLibraryFolder
+        Dim ConnectionLibraryFolder As VeltaNoLibraryFolder
         ConnectionLibraryFolder = GetLibraryFolderByName("Connections")
 
         If ConnectionLibraryFolder Is Nothing Then ConnectionLibraryFolder = GetOrCreateLibraryFolderByName("Connections")
 
         If ConnectionLibraryFolder IsNot Nothing Then
             'Check if Symbol is already loaded
-            Dim GroundSymbol As SkyCadGraphicalObject = Nothing
-            For Each CurrentGraphicalObject As SkyCadGraphicalObject In ConnectionLibraryFolder.GetAllThumbnails.List
-                If CurrentGraphicalObject.FilePath.ToUpper.Contains("Ground.SkyCadFile".ToUpper) Then
+            Dim GroundSymbol As VeltaNoGraphicalObject = Nothing
+            For Each CurrentGraphicalObject As VeltaNoGraphicalObject In ConnectionLibraryFolder.GetAllThumbnails.List
+                If CurrentGraphicalObject.FilePath.ToUpper.Contains("Ground.VeltaNoFile".ToUpper) Then
                     GroundSymbol = CurrentGraphicalObject
                     'Found, no need to load again
                     Exit For
@@ -2125,18 +2125,18 @@ NextStep:
             Next
 
             If GroundSymbol Is Nothing Then
-                If File.Exists(Environment.EnvironmentPath & "\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\Connection\Ground.SkyCadFile") Then
-                    SkyCadIO.LoadObjectStructure(SkyCadIOTypes.File, ConnectionLibraryFolder, Environment.EnvironmentPath & "\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\Connection\Ground.SkyCadFile", False, "", False, False, False)
+                If File.Exists(Environment.EnvironmentPath & "\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\Connection\Ground.VeltaNoFile") Then
+                    VeltaNoIO.LoadObjectStructure(VeltaNoIOTypes.File, ConnectionLibraryFolder, Environment.EnvironmentPath & "\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\Connection\Ground.VeltaNoFile", False, "", False, False, False)
 
                 End If
             End If
 
         End If
-        Dim Connector1 As String = "Connector pin (Male-Female).SkyCadFile"
-        Dim Connector2 As String = "Connector pin (Female-Male).SkyCadFile"
+        Dim Connector1 As String = "Connector pin (Male-Female).VeltaNoFile"
+        Dim Connector2 As String = "Connector pin (Female-Male).VeltaNoFile"
 
 
-        Dim TerminalLibraryFolder As SkyCadLibraryFolder
+        Dim TerminalLibraryFolder As VeltaNoLibraryFolder
         TerminalLibraryFolder = GetLibraryFolderByName("Terminals/Connectors")
 
         ' When no "Terminals/Connectors" folder exists, a "Terminals" folder is found or created,
@@ -2145,8 +2145,8 @@ NextStep:
 
         If TerminalLibraryFolder IsNot Nothing Then
             'Check if Symbol is already loaded
-            Dim TerminalSymbol As SkyCadGraphicalObject = Nothing
-            For Each CurrentGraphicalObject As SkyCadGraphicalObject In TerminalLibraryFolder.GetAllThumbnails.List
+            Dim TerminalSymbol As VeltaNoGraphicalObject = Nothing
+            For Each CurrentGraphicalObject As VeltaNoGraphicalObject In TerminalLibraryFolder.GetAllThumbnails.List
                 If CurrentGraphicalObject.FilePath.ToUpper.Contains(Connector1.ToUpper) Then
                     TerminalSymbol = CurrentGraphicalObject
                     Exit For
@@ -2155,17 +2155,17 @@ NextStep:
             Next
 
             If TerminalSymbol Is Nothing Then
-                Dim PathLibrary As String = Environment.EnvironmentPath & "\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical connector pin\" & Connector1
+                Dim PathLibrary As String = Environment.EnvironmentPath & "\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical connector pin\" & Connector1
                 If File.Exists(PathLibrary) Then
-                    SkyCadIO.LoadObjectStructure(SkyCadIOTypes.File, TerminalLibraryFolder, PathLibrary, False, "", False, False, False)
+                    VeltaNoIO.LoadObjectStructure(VeltaNoIOTypes.File, TerminalLibraryFolder, PathLibrary, False, "", False, False, False)
                 End If
 
             End If
 
 
             TerminalSymbol = Nothing
-            For Each CurrentGraphicalObject As SkyCadGraphicalObject In TerminalLibraryFolder.GetAllThumbnails.List
-                If CurrentGraphicalObject.FilePath.ToUpper.Contains("Connector pin (right).SkyCadFile".ToUpper) Then
+            For Each CurrentGraphicalObject As VeltaNoGraphicalObject In TerminalLibraryFolder.GetAllThumbnails.List
+                If CurrentGraphicalObject.FilePath.ToUpper.Contains("Connector pin (right).VeltaNoFile".ToUpper) Then
                     TerminalSymbol = CurrentGraphicalObject
                     Exit For
 
@@ -2173,9 +2173,9 @@ NextStep:
             Next
 
             If TerminalSymbol Is Nothing Then
-                Dim PathLibrary As String = Environment.EnvironmentPath & "\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical connector pin\" & Connector2
+                Dim PathLibrary As String = Environment.EnvironmentPath & "\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\work block\Graphical connector pin\" & Connector2
                 If File.Exists(PathLibrary) Then
-                    SkyCadIO.LoadObjectStructure(SkyCadIOTypes.File, TerminalLibraryFolder, PathLibrary, False, "", False, False, False)
+                    VeltaNoIO.LoadObjectStructure(VeltaNoIOTypes.File, TerminalLibraryFolder, PathLibrary, False, "", False, False, False)
                 End If
 
             End If
@@ -2185,34 +2185,34 @@ NextStep:
         ' TerminalLibraryFolder is never Nothing here because of the get-or-create above.
         TerminalLibraryFolder.Name = "Terminals/Connectors"
 
-        Dim CableFolder As SkyCadLibraryFolder
+        Dim CableFolder As VeltaNoLibraryFolder
         CableFolder = GetOrCreateLibraryFolderByName("Multicore cabling")
 
 
         If CableFolder IsNot Nothing Then
-            Dim EmbeddedCableIndicator As SkyCadGraphicalObject = Nothing
+            Dim EmbeddedCableIndicator As VeltaNoGraphicalObject = Nothing
 
-            For Each CurrentGraphicalObject As SkyCadGraphicalObject In CableFolder.GetAllThumbnails.List
-                If CurrentGraphicalObject.FilePath.ToUpper.Contains("Cable indicator.SkyCadFile".ToUpper) Then
+            For Each CurrentGraphicalObject As VeltaNoGraphicalObject In CableFolder.GetAllThumbnails.List
+                If CurrentGraphicalObject.FilePath.ToUpper.Contains("Cable indicator.VeltaNoFile".ToUpper) Then
                     EmbeddedCableIndicator = CurrentGraphicalObject
                     Exit For
 
                 End If
             Next
 
-            If EmbeddedCableIndicator Is Nothing AndAlso File.Exists(Environment.EnvironmentPath & "\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\Cable indicator\Cable indicator.SkyCadFile") Then LoadObjectStructure(SkyCadIOTypes.File, CableFolder, Environment.EnvironmentPath & "\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\Cable indicator\Cable indicator.SkyCadFile", False, "", False, False, False)
+            If EmbeddedCableIndicator Is Nothing AndAlso File.Exists(Environment.EnvironmentPath & "\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\Cable indicator\Cable indicator.VeltaNoFile") Then LoadObjectStructure(VeltaNoIOTypes.File, CableFolder, Environment.EnvironmentPath & "\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\Cable indicator\Cable indicator.VeltaNoFile", False, "", False, False, False)
 
-            Dim ShieldConnection As SkyCadGraphicalObject = Nothing
+            Dim ShieldConnection As VeltaNoGraphicalObject = Nothing
 
-            For Each CurrentGraphicalObject As SkyCadGraphicalObject In CableFolder.GetAllThumbnails.List
-                If CurrentGraphicalObject.FilePath.ToUpper.Contains("Shield.SkyCadFile".ToUpper) Then
+            For Each CurrentGraphicalObject As VeltaNoGraphicalObject In CableFolder.GetAllThumbnails.List
+                If CurrentGraphicalObject.FilePath.ToUpper.Contains("Shield.VeltaNoFile".ToUpper) Then
                     ShieldConnection = CurrentGraphicalObject
                     Exit For
 
                 End If
             Next
 
-            If ShieldConnection Is Nothing AndAlso File.Exists(Environment.EnvironmentPath & "\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\Connection\Shield.SkyCadFile") Then LoadObjectStructure(SkyCadIOTypes.File, CableFolder, Environment.EnvironmentPath & "\Catalogue\root class\SkyCad specific Classes\Graphical Element\graphical object\graphical block\Connection\Shield.SkyCadFile", False, "", False, False, False)
+            If ShieldConnection Is Nothing AndAlso File.Exists(Environment.EnvironmentPath & "\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\Connection\Shield.VeltaNoFile") Then LoadObjectStructure(VeltaNoIOTypes.File, CableFolder, Environment.EnvironmentPath & "\Catalogue\root class\VeltaNo specific Classes\Graphical Element\graphical object\graphical block\Connection\Shield.VeltaNoFile", False, "", False, False, False)
 
 
         End If
@@ -2223,36 +2223,36 @@ NextStep:
 
         If Not ShouldUpgrade("1.1.26") Then Exit Sub
 
-        Dim GraphicalIO As SkyCadClass = Environment.GetClassByName("Graphical I-O")
-        Dim PathToComPortLeft As String = GraphicalIO.Catalogue.Path & "\ComPortLeft.SkyCadFile"
-        Dim ComPortLeftClass As SkyCadClass = Environment.GetClassByName("Communication port (Left)")
+        Dim GraphicalIO As VeltaNoClass = Environment.GetClassByName("Graphical I-O")
+        Dim PathToComPortLeft As String = GraphicalIO.Catalogue.Path & "\ComPortLeft.VeltaNoFile"
+        Dim ComPortLeftClass As VeltaNoClass = Environment.GetClassByName("Communication port (Left)")
         ' Class folders here are always created new, not looked up. The version gate is what keeps
         ' them from being added twice.
-        Dim ComPortLeftWorkBlock As New SkyCadLibraryClassFolder(Me, ComPortLeftClass, False)
-        LoadObjectStructure(SkyCadIOTypes.File, ComPortLeftWorkBlock, PathToComPortLeft, False, "", False, False, False)
+        Dim ComPortLeftWorkBlock As New VeltaNoLibraryClassFolder(Me, ComPortLeftClass, False)
+        LoadObjectStructure(VeltaNoIOTypes.File, ComPortLeftWorkBlock, PathToComPortLeft, False, "", False, False, False)
 
-        Dim PathToComPortRight As String = GraphicalIO.Catalogue.Path & "\ComPortRight.SkyCadFile"
-        Dim ComPortRightClass As SkyCadClass = Environment.GetClassByName("Communication port (Right)")
-        Dim ComPortRightWorkBlock As New SkyCadLibraryClassFolder(Me, ComPortRightClass, False)
-        LoadObjectStructure(SkyCadIOTypes.File, ComPortRightWorkBlock, PathToComPortRight, False, "", False, False, False)
+        Dim PathToComPortRight As String = GraphicalIO.Catalogue.Path & "\ComPortRight.VeltaNoFile"
+        Dim ComPortRightClass As VeltaNoClass = Environment.GetClassByName("Communication port (Right)")
+        Dim ComPortRightWorkBlock As New VeltaNoLibraryClassFolder(Me, ComPortRightClass, False)
+        LoadObjectStructure(VeltaNoIOTypes.File, ComPortRightWorkBlock, PathToComPortRight, False, "", False, False, False)
 
     End Sub
 
     Private Sub Upgrade_V1_1_4()
         If Not ShouldUpgrade("1.1.4") Then Exit Sub
 
-        Dim FIRSTTerminalStripHeader As SkyCadSetting
+        Dim FIRSTTerminalStripHeader As VeltaNoSetting
         FIRSTTerminalStripHeader = GetSettingByName("Default Terminal strip header")
         If FIRSTTerminalStripHeader IsNot Nothing Then
-            Dim TerminalStripHeader As SkyCadTerminalStripListHeader
+            Dim TerminalStripHeader As VeltaNoTerminalStripListHeader
             ' The old setting held a hierarchical path. Only an object that resolves to a terminal
             ' strip header is copied into the new class folder.
-            TerminalStripHeader = TryCast(Session.GetObjectByHierarchicalPath(FIRSTTerminalStripHeader.Text), SkyCadTerminalStripListHeader)
+            TerminalStripHeader = TryCast(Session.GetObjectByHierarchicalPath(FIRSTTerminalStripHeader.Text), VeltaNoTerminalStripListHeader)
             If TerminalStripHeader IsNot Nothing Then
                 'Copy Symbol
-                Dim TSClass As SkyCadClass
+                Dim TSClass As VeltaNoClass
                 TSClass = Environment.GetClassByName("TS Header")
-                Dim SourceLibraryClassFolder As New SkyCadLibraryClassFolder(Me, TSClass, False)
+                Dim SourceLibraryClassFolder As New VeltaNoLibraryClassFolder(Me, TSClass, False)
                 TerminalStripHeader.InternalCopy()
                 SourceLibraryClassFolder.Paste(True, True, True, Nothing)
             End If
@@ -2262,16 +2262,16 @@ NextStep:
             FIRSTTerminalStripHeader.DeleteObject(True, False, True, False)
 
         End If
-        Dim FirstTerminalSymbol As SkyCadSetting
+        Dim FirstTerminalSymbol As VeltaNoSetting
         FirstTerminalSymbol = GetSettingByName("Default terminal symbol")
         If FirstTerminalSymbol IsNot Nothing Then
-            Dim SourceTerminalSymbol As SkyCadGraphicalTerminalJunction
-            SourceTerminalSymbol = TryCast(Session.GetObjectByHierarchicalPath(FirstTerminalSymbol.Text), SkyCadGraphicalTerminalJunction)
+            Dim SourceTerminalSymbol As VeltaNoGraphicalTerminalJunction
+            SourceTerminalSymbol = TryCast(Session.GetObjectByHierarchicalPath(FirstTerminalSymbol.Text), VeltaNoGraphicalTerminalJunction)
             If SourceTerminalSymbol IsNot Nothing Then
                 'Copy Symbol
-                Dim SourceClass As SkyCadClass
+                Dim SourceClass As VeltaNoClass
                 SourceClass = Environment.GetClassByName("Graphical terminal junction")
-                Dim SourceLibraryClassFolder As New SkyCadLibraryClassFolder(Me, SourceClass, False)
+                Dim SourceLibraryClassFolder As New VeltaNoLibraryClassFolder(Me, SourceClass, False)
                 SourceTerminalSymbol.InternalCopy()
                 SourceLibraryClassFolder.Paste(True, True, True, Nothing)
             End If
@@ -2281,16 +2281,16 @@ NextStep:
 
         End If
 
-        Dim FirstDefaultConnection As SkyCadSetting
+        Dim FirstDefaultConnection As VeltaNoSetting
         FirstDefaultConnection = GetSettingByName("Default Connection")
         If FirstDefaultConnection IsNot Nothing Then
-            Dim SourceConnection As SkyCadConnection
-            SourceConnection = TryCast(Session.GetObjectByHierarchicalPath(FirstDefaultConnection.Text), SkyCadConnection)
+            Dim SourceConnection As VeltaNoConnection
+            SourceConnection = TryCast(Session.GetObjectByHierarchicalPath(FirstDefaultConnection.Text), VeltaNoConnection)
             If SourceConnection IsNot Nothing Then
                 'Copy Symbol
-                Dim SourceClass As SkyCadClass
+                Dim SourceClass As VeltaNoClass
                 SourceClass = Environment.GetClassByName("Connection")
-                Dim SourceLibraryClassFolder As New SkyCadLibraryClassFolder(Me, SourceClass, False)
+                Dim SourceLibraryClassFolder As New VeltaNoLibraryClassFolder(Me, SourceClass, False)
                 SourceConnection.InternalCopy()
                 SourceLibraryClassFolder.Paste(True, True, True, Nothing)
             End If
@@ -2299,56 +2299,56 @@ NextStep:
 
         End If
 
-        Dim FirstTitleBlock As SkyCadTitleBlock
+        Dim FirstTitleBlock As VeltaNoTitleBlock
         FirstTitleBlock = GetDefaultTitleBlockPreviousV1_1_9()
         If FirstTitleBlock IsNot Nothing Then
-            Dim Sheet As SkyCadClass
+            Dim Sheet As VeltaNoClass
             Sheet = Environment.GetClassByName("Title Block")
-            Dim LibraryClassFolder As SkyCadLibraryClassFolder
+            Dim LibraryClassFolder As VeltaNoLibraryClassFolder
             ' This step uses the "Title Block" class, while Updgrade_V1_0_63 copied into a "Sheet"
             ' class folder.
-            LibraryClassFolder = New SkyCadLibraryClassFolder(Me, Sheet, False)
-            Dim TitleBlockCopy As SkyCadTitleBlock
-            TitleBlockCopy = TryCast(LoadObjectStructure(SkyCadIOTypes.File, LibraryClassFolder, FirstTitleBlock.GetFullFilePath(Nothing), False, "", False, False, False), SkyCadTitleBlock)
+            LibraryClassFolder = New VeltaNoLibraryClassFolder(Me, Sheet, False)
+            Dim TitleBlockCopy As VeltaNoTitleBlock
+            TitleBlockCopy = TryCast(LoadObjectStructure(VeltaNoIOTypes.File, LibraryClassFolder, FirstTitleBlock.GetFullFilePath(Nothing), False, "", False, False, False), VeltaNoTitleBlock)
 
         End If
 
-        Dim HorizontalLeftOPRClass As SkyCadClass
+        Dim HorizontalLeftOPRClass As VeltaNoClass
         HorizontalLeftOPRClass = Environment.GetClassByName("Horizontal-Left OPR")
-        Dim HorizontalLeftOPRClassFolder As SkyCadLibraryClassFolder
-        HorizontalLeftOPRClassFolder = New SkyCadLibraryClassFolder(Me, HorizontalLeftOPRClass, False)
-        Dim HorizontalLeftOPR As SkyCadOPR
+        Dim HorizontalLeftOPRClassFolder As VeltaNoLibraryClassFolder
+        HorizontalLeftOPRClassFolder = New VeltaNoLibraryClassFolder(Me, HorizontalLeftOPRClass, False)
+        Dim HorizontalLeftOPR As VeltaNoOPR
         ' The four orientation defaults come from each class's own catalogue path, with the file
         ' name "<class name> 1".
-        HorizontalLeftOPR = TryCast(LoadObjectStructure(SkyCadIOTypes.File, HorizontalLeftOPRClassFolder, HorizontalLeftOPRClass.Catalogue.Path & "\Horizontal-Left OPR 1.SkyCadFile", False, "", False, False, False), SkyCadOPR)
+        HorizontalLeftOPR = TryCast(LoadObjectStructure(VeltaNoIOTypes.File, HorizontalLeftOPRClassFolder, HorizontalLeftOPRClass.Catalogue.Path & "\Horizontal-Left OPR 1.VeltaNoFile", False, "", False, False, False), VeltaNoOPR)
 
-        Dim HorizontalRightOPRClass As SkyCadClass
+        Dim HorizontalRightOPRClass As VeltaNoClass
         HorizontalRightOPRClass = Environment.GetClassByName("Horizontal-Right OPR")
-        Dim HorizontalRightOPRClassFolder As SkyCadLibraryClassFolder
-        HorizontalRightOPRClassFolder = New SkyCadLibraryClassFolder(Me, HorizontalRightOPRClass, False)
-        Dim HorizontalRightOPR As SkyCadOPR
-        HorizontalRightOPR = TryCast(LoadObjectStructure(SkyCadIOTypes.File, HorizontalRightOPRClassFolder, HorizontalRightOPRClass.Catalogue.Path & "\Horizontal-Right OPR 1.SkyCadFile", False, "", False, False, False), SkyCadOPR)
+        Dim HorizontalRightOPRClassFolder As VeltaNoLibraryClassFolder
+        HorizontalRightOPRClassFolder = New VeltaNoLibraryClassFolder(Me, HorizontalRightOPRClass, False)
+        Dim HorizontalRightOPR As VeltaNoOPR
+        HorizontalRightOPR = TryCast(LoadObjectStructure(VeltaNoIOTypes.File, HorizontalRightOPRClassFolder, HorizontalRightOPRClass.Catalogue.Path & "\Horizontal-Right OPR 1.VeltaNoFile", False, "", False, False, False), VeltaNoOPR)
 
-        Dim VerticalTopOPRClass As SkyCadClass
+        Dim VerticalTopOPRClass As VeltaNoClass
         VerticalTopOPRClass = Environment.GetClassByName("Vertical-Top OPR")
-        Dim VerticalTopOPRClassFolder As SkyCadLibraryClassFolder
-        VerticalTopOPRClassFolder = New SkyCadLibraryClassFolder(Me, VerticalTopOPRClass, False)
-        Dim VerticalTopOPR As SkyCadOPR
-        VerticalTopOPR = TryCast(LoadObjectStructure(SkyCadIOTypes.File, VerticalTopOPRClassFolder, VerticalTopOPRClass.Catalogue.Path & "\Vertical-Top OPR 1.SkyCadFile", False, "", False, False, False), SkyCadOPR)
+        Dim VerticalTopOPRClassFolder As VeltaNoLibraryClassFolder
+        VerticalTopOPRClassFolder = New VeltaNoLibraryClassFolder(Me, VerticalTopOPRClass, False)
+        Dim VerticalTopOPR As VeltaNoOPR
+        VerticalTopOPR = TryCast(LoadObjectStructure(VeltaNoIOTypes.File, VerticalTopOPRClassFolder, VerticalTopOPRClass.Catalogue.Path & "\Vertical-Top OPR 1.VeltaNoFile", False, "", False, False, False), VeltaNoOPR)
 
-        Dim VerticalBottomOPRClass As SkyCadClass
+        Dim VerticalBottomOPRClass As VeltaNoClass
         VerticalBottomOPRClass = Environment.GetClassByName("Vertical-Bottom OPR")
-        Dim VerticalBottomOPRClassFolder As SkyCadLibraryClassFolder
-        VerticalBottomOPRClassFolder = New SkyCadLibraryClassFolder(Me, VerticalBottomOPRClass, False)
-        Dim VerticalBottomOPR As SkyCadOPR
-        VerticalBottomOPR = TryCast(LoadObjectStructure(SkyCadIOTypes.File, VerticalBottomOPRClassFolder, VerticalBottomOPRClass.Catalogue.Path & "\Vertical-Bottom OPR 1.SkyCadFile", False, "", False, False, False), SkyCadOPR)
+        Dim VerticalBottomOPRClassFolder As VeltaNoLibraryClassFolder
+        VerticalBottomOPRClassFolder = New VeltaNoLibraryClassFolder(Me, VerticalBottomOPRClass, False)
+        Dim VerticalBottomOPR As VeltaNoOPR
+        VerticalBottomOPR = TryCast(LoadObjectStructure(VeltaNoIOTypes.File, VerticalBottomOPRClassFolder, VerticalBottomOPRClass.Catalogue.Path & "\Vertical-Bottom OPR 1.VeltaNoFile", False, "", False, False, False), VeltaNoOPR)
 
         ' Walked backwards so that removing an entry from LibraryClassFolders during a delete does
         ' not shift the entries still to visit. This runs before the new I-O and module class
         ' folders further down are created, so those new folders are not affected.
         For n As Integer = LibraryClassFolders.Count - 1 To 0 Step -1
-            Dim CurrentLibraryClassFolder As SkyCadLibraryClassFolder
-            CurrentLibraryClassFolder = CType(LibraryClassFolders.List.Item(n), SkyCadLibraryClassFolder)
+            Dim CurrentLibraryClassFolder As VeltaNoLibraryClassFolder
+            CurrentLibraryClassFolder = CType(LibraryClassFolders.List.Item(n), VeltaNoLibraryClassFolder)
 
             Select Case True
                 ' String.Contains is case-sensitive. "Digital Input" matches that exact
@@ -2368,168 +2368,168 @@ NextStep:
         Next
 
 
-        Dim NOContactorClass As SkyCadClass
+        Dim NOContactorClass As VeltaNoClass
         NOContactorClass = Environment.GetClassByName("NO - Contactor")
-        Dim ContactorClassFolder As SkyCadLibraryClassFolder
+        Dim ContactorClassFolder As VeltaNoLibraryClassFolder
         ' True means only a folder with symbols counts. This can be a parent class's folder, and
         ' its first symbol is then what is copied to "NO".
         ContactorClassFolder = GetLibraryClassFolderForClass(NOContactorClass, True)
         If ContactorClassFolder Is Nothing Then
-            ContactorClassFolder = New SkyCadLibraryClassFolder(Me, NOContactorClass, False)
-            Dim CrossrefSubClass As SkyCadClass
+            ContactorClassFolder = New VeltaNoLibraryClassFolder(Me, NOContactorClass, False)
+            Dim CrossrefSubClass As VeltaNoClass
             CrossrefSubClass = Environment.GetClassByName("Cross-reference block")
             Dim CrossRefPath As String
-            CrossRefPath = CrossrefSubClass.Catalogue.Path & "\NO Cross-ref block.SkyCadFile"
-            LoadObjectStructure(SkyCadIOTypes.File, ContactorClassFolder, CrossRefPath, False, "", False, False, False)
+            CrossRefPath = CrossrefSubClass.Catalogue.Path & "\NO Cross-ref block.VeltaNoFile"
+            LoadObjectStructure(VeltaNoIOTypes.File, ContactorClassFolder, CrossRefPath, False, "", False, False, False)
             ' ChildrenGraphicalObjects is read right after this. The reset sits between the load
             ' and that read.
             ContactorClassFolder.ResetCashedValues(True)
         End If
 
         If ContactorClassFolder.ChildrenGraphicalObjects.Count > 0 Then
-            Dim NOClassFolder As New SkyCadLibraryClassFolder(Me, Environment.GetClassByName("NO"), False)
-            Dim NOGraphicalObject As SkyCadGraphicalObject
-            NOGraphicalObject = CType(ContactorClassFolder.ChildrenGraphicalObjects.List.Item(0), SkyCadGraphicalObject)
+            Dim NOClassFolder As New VeltaNoLibraryClassFolder(Me, Environment.GetClassByName("NO"), False)
+            Dim NOGraphicalObject As VeltaNoGraphicalObject
+            NOGraphicalObject = CType(ContactorClassFolder.ChildrenGraphicalObjects.List.Item(0), VeltaNoGraphicalObject)
             NOGraphicalObject.InternalCopy()
             NOClassFolder.Paste(True, True, True, Nothing)
         End If
 
-        Dim NCContactorClass As SkyCadClass
+        Dim NCContactorClass As VeltaNoClass
         NCContactorClass = Environment.GetClassByName("NC - Contactor")
-        Dim NCContactorClassFolder As SkyCadLibraryClassFolder
+        Dim NCContactorClassFolder As VeltaNoLibraryClassFolder
         NCContactorClassFolder = GetLibraryClassFolderForClass(NCContactorClass, True)
         If NCContactorClassFolder Is Nothing Then
-            NCContactorClassFolder = New SkyCadLibraryClassFolder(Me, NCContactorClass, False)
-            Dim CrossrefSubClass As SkyCadClass
+            NCContactorClassFolder = New VeltaNoLibraryClassFolder(Me, NCContactorClass, False)
+            Dim CrossrefSubClass As VeltaNoClass
             CrossrefSubClass = Environment.GetClassByName("Cross-reference block")
             Dim CrossRefPath As String
-            CrossRefPath = CrossrefSubClass.Catalogue.Path & "\NC Cross-ref block.SkyCadFile"
-            LoadObjectStructure(SkyCadIOTypes.File, NCContactorClassFolder, CrossRefPath, False, "", False, False, False)
+            CrossRefPath = CrossrefSubClass.Catalogue.Path & "\NC Cross-ref block.VeltaNoFile"
+            LoadObjectStructure(VeltaNoIOTypes.File, NCContactorClassFolder, CrossRefPath, False, "", False, False, False)
         End If
 
         ' The "NC" class folder is only created when a symbol is available to paste into it.
         If NCContactorClassFolder.ChildrenGraphicalObjects.Count > 0 Then
-            Dim NCClassFolder As New SkyCadLibraryClassFolder(Me, Environment.GetClassByName("NC"), False)
-            Dim NCGraphicalObject As SkyCadGraphicalObject
-            NCGraphicalObject = CType(NCContactorClassFolder.ChildrenGraphicalObjects.List.Item(0), SkyCadGraphicalObject)
+            Dim NCClassFolder As New VeltaNoLibraryClassFolder(Me, Environment.GetClassByName("NC"), False)
+            Dim NCGraphicalObject As VeltaNoGraphicalObject
+            NCGraphicalObject = CType(NCContactorClassFolder.ChildrenGraphicalObjects.List.Item(0), VeltaNoGraphicalObject)
             NCGraphicalObject.InternalCopy()
             NCClassFolder.Paste(True, True, True, Nothing)
         End If
 
-        Dim PowerContactorNOClass As SkyCadClass
+        Dim PowerContactorNOClass As VeltaNoClass
         PowerContactorNOClass = Environment.GetClassByName("PWR - NO")
-        Dim PowerNOClassFolder As SkyCadLibraryClassFolder
+        Dim PowerNOClassFolder As VeltaNoLibraryClassFolder
         PowerNOClassFolder = GetLibraryClassFolderForClass(PowerContactorNOClass, True)
         If PowerNOClassFolder Is Nothing Then
-            PowerNOClassFolder = New SkyCadLibraryClassFolder(Me, PowerContactorNOClass, False)
-            Dim CrossrefSubClass As SkyCadClass
+            PowerNOClassFolder = New VeltaNoLibraryClassFolder(Me, PowerContactorNOClass, False)
+            Dim CrossrefSubClass As VeltaNoClass
             CrossrefSubClass = Environment.GetClassByName("Cross-reference block")
             Dim CrossRefPath As String
-            CrossRefPath = CrossrefSubClass.Catalogue.Path & "\Pwr NO Cross-Ref block.SkyCadFile"
-            LoadObjectStructure(SkyCadIOTypes.File, PowerNOClassFolder, CrossRefPath, False, "", False, False, False)
+            CrossRefPath = CrossrefSubClass.Catalogue.Path & "\Pwr NO Cross-Ref block.VeltaNoFile"
+            LoadObjectStructure(VeltaNoIOTypes.File, PowerNOClassFolder, CrossRefPath, False, "", False, False, False)
         End If
 
-        Dim GraphicalObjectClass As SkyCadClass
+        Dim GraphicalObjectClass As VeltaNoClass
         GraphicalObjectClass = Environment.GetClassByName("Component")
-        Dim ComponentClassFolder As New SkyCadLibraryClassFolder(Me, GraphicalObjectClass, False)
-        Dim WorkBlockClass As SkyCadClass
+        Dim ComponentClassFolder As New VeltaNoLibraryClassFolder(Me, GraphicalObjectClass, False)
+        Dim WorkBlockClass As VeltaNoClass
         WorkBlockClass = Environment.GetClassByName("Work block")
         Dim PathToComponent As String
-        PathToComponent = WorkBlockClass.Catalogue.Path & "\Template component block.SkyCadFile"
-        LoadObjectStructure(SkyCadIOTypes.File, ComponentClassFolder, PathToComponent, False, "", False, False, False)
+        PathToComponent = WorkBlockClass.Catalogue.Path & "\Template component block.VeltaNoFile"
+        LoadObjectStructure(VeltaNoIOTypes.File, ComponentClassFolder, PathToComponent, False, "", False, False, False)
 
-        Dim GraphicalPLCModule As SkyCadClass
+        Dim GraphicalPLCModule As VeltaNoClass
         GraphicalPLCModule = Environment.GetClassByName("Graphical PLC Module")
         Dim PathToPLCModule As String
         ' The input template serves both AI and DI modules, and the output template below serves
         ' both AO and DO.
-        PathToPLCModule = GraphicalPLCModule.Catalogue.Path & "\TemplatePLCModule.SkyCadFile"
+        PathToPLCModule = GraphicalPLCModule.Catalogue.Path & "\TemplatePLCModule.VeltaNoFile"
 
-        Dim ModuleClass As SkyCadClass
+        Dim ModuleClass As VeltaNoClass
         ModuleClass = Environment.GetClassByName("PLC Module")
-        Dim ModuleClassFolder As New SkyCadLibraryClassFolder(Me, ModuleClass, False)
-        LoadObjectStructure(SkyCadIOTypes.File, ModuleClassFolder, PathToPLCModule, False, "", False, False, False)
+        Dim ModuleClassFolder As New VeltaNoLibraryClassFolder(Me, ModuleClass, False)
+        LoadObjectStructure(VeltaNoIOTypes.File, ModuleClassFolder, PathToPLCModule, False, "", False, False, False)
 
         Dim PathToInputModule As String
-        PathToInputModule = GraphicalPLCModule.Catalogue.Path & "\TemplateInputPLCModule.SkyCadFile"
+        PathToInputModule = GraphicalPLCModule.Catalogue.Path & "\TemplateInputPLCModule.VeltaNoFile"
 
-        Dim AIModuleClass As SkyCadClass
+        Dim AIModuleClass As VeltaNoClass
         AIModuleClass = Environment.GetClassByName("AI Module")
-        Dim AIModuleClassFolder As New SkyCadLibraryClassFolder(Me, AIModuleClass, False)
-        LoadObjectStructure(SkyCadIOTypes.File, AIModuleClassFolder, PathToInputModule, False, "", False, False, False)
+        Dim AIModuleClassFolder As New VeltaNoLibraryClassFolder(Me, AIModuleClass, False)
+        LoadObjectStructure(VeltaNoIOTypes.File, AIModuleClassFolder, PathToInputModule, False, "", False, False, False)
 
 
-        Dim DIModuleClass As SkyCadClass
+        Dim DIModuleClass As VeltaNoClass
         DIModuleClass = Environment.GetClassByName("DI Module")
-        Dim DIModuleClassFolder As New SkyCadLibraryClassFolder(Me, DIModuleClass, False)
-        LoadObjectStructure(SkyCadIOTypes.File, DIModuleClassFolder, PathToInputModule, False, "", False, False, False)
+        Dim DIModuleClassFolder As New VeltaNoLibraryClassFolder(Me, DIModuleClass, False)
+        LoadObjectStructure(VeltaNoIOTypes.File, DIModuleClassFolder, PathToInputModule, False, "", False, False, False)
 
         Dim PathToOutputModule As String
-        PathToOutputModule = GraphicalPLCModule.Catalogue.Path & "\TemplateOutputPLCModule.SkyCadFile"
+        PathToOutputModule = GraphicalPLCModule.Catalogue.Path & "\TemplateOutputPLCModule.VeltaNoFile"
 
-        Dim AOModuleClass As SkyCadClass
+        Dim AOModuleClass As VeltaNoClass
         AOModuleClass = Environment.GetClassByName("AO Module")
-        Dim AOModuleClassFolder As New SkyCadLibraryClassFolder(Me, AOModuleClass, False)
-        LoadObjectStructure(SkyCadIOTypes.File, AOModuleClassFolder, PathToOutputModule, False, "", False, False, False)
+        Dim AOModuleClassFolder As New VeltaNoLibraryClassFolder(Me, AOModuleClass, False)
+        LoadObjectStructure(VeltaNoIOTypes.File, AOModuleClassFolder, PathToOutputModule, False, "", False, False, False)
 
 
-        Dim DOModuleClass As SkyCadClass
+        Dim DOModuleClass As VeltaNoClass
         DOModuleClass = Environment.GetClassByName("DO Module")
-        Dim DOModuleClassFolder As New SkyCadLibraryClassFolder(Me, DOModuleClass, False)
-        LoadObjectStructure(SkyCadIOTypes.File, DOModuleClassFolder, PathToOutputModule, False, "", False, False, False)
+        Dim DOModuleClassFolder As New VeltaNoLibraryClassFolder(Me, DOModuleClass, False)
+        LoadObjectStructure(VeltaNoIOTypes.File, DOModuleClassFolder, PathToOutputModule, False, "", False, False, False)
 
 
-        Dim GraphicalIOClass As SkyCadClass
+        Dim GraphicalIOClass As VeltaNoClass
         GraphicalIOClass = Environment.GetClassByName("Graphical I-O")
         Dim PathToInputChannel As String
         ' The left channel file serves analog and digital inputs, and the right channel file
         ' serves analog, digital and relay outputs.
-        PathToInputChannel = GraphicalIOClass.Catalogue.Path & "\LeftChannel.SkyCadFile"
+        PathToInputChannel = GraphicalIOClass.Catalogue.Path & "\LeftChannel.VeltaNoFile"
 
-        Dim AIClass As SkyCadClass
+        Dim AIClass As VeltaNoClass
         AIClass = Environment.GetClassByName("Analog input")
-        Dim AIClassFolder As New SkyCadLibraryClassFolder(Me, AIClass, False)
-        LoadObjectStructure(SkyCadIOTypes.File, AIClassFolder, PathToInputChannel, False, "", False, False, False)
+        Dim AIClassFolder As New VeltaNoLibraryClassFolder(Me, AIClass, False)
+        LoadObjectStructure(VeltaNoIOTypes.File, AIClassFolder, PathToInputChannel, False, "", False, False, False)
 
-        Dim DIClass As SkyCadClass
+        Dim DIClass As VeltaNoClass
         DIClass = Environment.GetClassByName("Digital input")
-        Dim DIClassFolder As New SkyCadLibraryClassFolder(Me, DIClass, False)
-        LoadObjectStructure(SkyCadIOTypes.File, DIClassFolder, PathToInputChannel, False, "", False, False, False)
+        Dim DIClassFolder As New VeltaNoLibraryClassFolder(Me, DIClass, False)
+        LoadObjectStructure(VeltaNoIOTypes.File, DIClassFolder, PathToInputChannel, False, "", False, False, False)
 
         Dim PathToOutputChannel As String
-        PathToOutputChannel = GraphicalIOClass.Catalogue.Path & "\RightChannel.SkyCadFile"
+        PathToOutputChannel = GraphicalIOClass.Catalogue.Path & "\RightChannel.VeltaNoFile"
 
-        Dim AOClass As SkyCadClass
+        Dim AOClass As VeltaNoClass
         AOClass = Environment.GetClassByName("Analog output")
-        Dim AOClassFolder As New SkyCadLibraryClassFolder(Me, AOClass, False)
-        LoadObjectStructure(SkyCadIOTypes.File, AOClassFolder, PathToOutputChannel, False, "", False, False, False)
+        Dim AOClassFolder As New VeltaNoLibraryClassFolder(Me, AOClass, False)
+        LoadObjectStructure(VeltaNoIOTypes.File, AOClassFolder, PathToOutputChannel, False, "", False, False, False)
 
-        Dim DOClass As SkyCadClass
+        Dim DOClass As VeltaNoClass
         DOClass = Environment.GetClassByName("Digital output")
-        Dim DOClassFolder As New SkyCadLibraryClassFolder(Me, DOClass, False)
-        LoadObjectStructure(SkyCadIOTypes.File, DOClassFolder, PathToOutputChannel, False, "", False, False, False)
+        Dim DOClassFolder As New VeltaNoLibraryClassFolder(Me, DOClass, False)
+        LoadObjectStructure(VeltaNoIOTypes.File, DOClassFolder, PathToOutputChannel, False, "", False, False, False)
 
-        Dim RelayOutputClass As SkyCadClass
+        Dim RelayOutputClass As VeltaNoClass
         RelayOutputClass = Environment.GetClassByName("Relay output")
-        Dim ROClassFolder As New SkyCadLibraryClassFolder(Me, RelayOutputClass, False)
-        LoadObjectStructure(SkyCadIOTypes.File, ROClassFolder, PathToOutputChannel, False, "", False, False, False)
+        Dim ROClassFolder As New VeltaNoLibraryClassFolder(Me, RelayOutputClass, False)
+        LoadObjectStructure(VeltaNoIOTypes.File, ROClassFolder, PathToOutputChannel, False, "", False, False, False)
 
         Dim PathToLeftTerminal As String
-        PathToLeftTerminal = GraphicalIOClass.Catalogue.Path & "\GenericLeftTerminal.SkyCadFile"
+        PathToLeftTerminal = GraphicalIOClass.Catalogue.Path & "\GenericLeftTerminal.VeltaNoFile"
 
-        Dim LeftTerminalClass As SkyCadClass
+        Dim LeftTerminalClass As VeltaNoClass
         LeftTerminalClass = Environment.GetClassByName("Generic terminal (Left)")
-        Dim LeftTerminalFolder As New SkyCadLibraryClassFolder(Me, LeftTerminalClass, False)
-        LoadObjectStructure(SkyCadIOTypes.File, LeftTerminalFolder, PathToLeftTerminal, False, "", False, False, False)
+        Dim LeftTerminalFolder As New VeltaNoLibraryClassFolder(Me, LeftTerminalClass, False)
+        LoadObjectStructure(VeltaNoIOTypes.File, LeftTerminalFolder, PathToLeftTerminal, False, "", False, False, False)
 
 
         Dim PathToRightTerminal As String
-        PathToRightTerminal = GraphicalIOClass.Catalogue.Path & "\GenericRightTerminal.SkyCadFile"
+        PathToRightTerminal = GraphicalIOClass.Catalogue.Path & "\GenericRightTerminal.VeltaNoFile"
 
-        Dim RightTerminalClass As SkyCadClass
+        Dim RightTerminalClass As VeltaNoClass
         RightTerminalClass = Environment.GetClassByName("Generic terminal (Right)")
-        Dim RightTerminalFolder As New SkyCadLibraryClassFolder(Me, RightTerminalClass, False)
-        LoadObjectStructure(SkyCadIOTypes.File, RightTerminalFolder, PathToRightTerminal, False, "", False, False, False)
+        Dim RightTerminalFolder As New VeltaNoLibraryClassFolder(Me, RightTerminalClass, False)
+        LoadObjectStructure(VeltaNoIOTypes.File, RightTerminalFolder, PathToRightTerminal, False, "", False, False, False)
 
     End Sub
 
@@ -2539,44 +2539,44 @@ NextStep:
 
 
         'Move multicore cabling folder in connections folder and add some thumbnails
-        Dim CableFolder As SkyCadLibraryFolder
+        Dim CableFolder As VeltaNoLibraryFolder
         CableFolder = GetLibraryFolderByName("Multicore cabling")
-        If CableFolder Is Nothing Then CableFolder = New SkyCadLibraryFolder(Me, "Multicore cabling", False, False, False)
+        If CableFolder Is Nothing Then CableFolder = New VeltaNoLibraryFolder(Me, "Multicore cabling", False, False, False)
 
 
-        Dim ConnectionClass As SkyCadClass
+        Dim ConnectionClass As VeltaNoClass
         ConnectionClass = Environment.GetClassByName("Connection")
 
-        MakeSureThumbnailExists(CableFolder, ConnectionClass.Catalogue.Path & System.IO.Path.DirectorySeparatorChar & "\Cable connection.SkyCadFile")
+        MakeSureThumbnailExists(CableFolder, ConnectionClass.Catalogue.Path & System.IO.Path.DirectorySeparatorChar & "\Cable connection.VeltaNoFile")
 
-        Dim ConnectionLibraryFolder As SkyCadLibraryFolder
+        Dim ConnectionLibraryFolder As VeltaNoLibraryFolder
         ConnectionLibraryFolder = GetLibraryFolderByName("Connections")
 
         If ConnectionLibraryFolder Is Nothing Then
-            ConnectionLibraryFolder = New SkyCadLibraryFolder(Me, "Connections", False, False, False)
+            ConnectionLibraryFolder = New VeltaNoLibraryFolder(Me, "Connections", False, False, False)
         End If
 
         MoveChild(CableFolder, ConnectionLibraryFolder, True)
         MoveChild(ConnectionLibraryFolder, CableFolder, True)
 
-        MakeSureThumbnailExists(ConnectionLibraryFolder, ConnectionClass.Catalogue.Path & System.IO.Path.DirectorySeparatorChar & "\Cable connection.SkyCadFile")
+        MakeSureThumbnailExists(ConnectionLibraryFolder, ConnectionClass.Catalogue.Path & System.IO.Path.DirectorySeparatorChar & "\Cable connection.VeltaNoFile")
 
 
-        Dim MultiCoreJunctionClass As SkyCadClass
+        Dim MultiCoreJunctionClass As VeltaNoClass
         MultiCoreJunctionClass = Environment.GetClassByName("Multicore cable junction")
 
-        Dim MulticoreJunctionLink As SkyCadOPR
-        MulticoreJunctionLink = TryCast(MakeSureThumbnailExists(CableFolder, MultiCoreJunctionClass.Catalogue.Path & "\DownwardLeftMCJ.SkyCadFile"), SkyCadOPR)
-        MakeSureThumbnailExists(CableFolder, MultiCoreJunctionClass.Catalogue.Path & "\DownwardRightMCJ.SkyCadFile")
-        MakeSureThumbnailExists(CableFolder, MultiCoreJunctionClass.Catalogue.Path & "\UpwardLeftMCJ.SkyCadFile")
-        MakeSureThumbnailExists(CableFolder, MultiCoreJunctionClass.Catalogue.Path & "\UpwardRightMCJ.SkyCadFile")
+        Dim MulticoreJunctionLink As VeltaNoOPR
+        MulticoreJunctionLink = TryCast(MakeSureThumbnailExists(CableFolder, MultiCoreJunctionClass.Catalogue.Path & "\DownwardLeftMCJ.VeltaNoFile"), VeltaNoOPR)
+        MakeSureThumbnailExists(CableFolder, MultiCoreJunctionClass.Catalogue.Path & "\DownwardRightMCJ.VeltaNoFile")
+        MakeSureThumbnailExists(CableFolder, MultiCoreJunctionClass.Catalogue.Path & "\UpwardLeftMCJ.VeltaNoFile")
+        MakeSureThumbnailExists(CableFolder, MultiCoreJunctionClass.Catalogue.Path & "\UpwardRightMCJ.VeltaNoFile")
 
     End Sub
 
-    Private Function MakeSureThumbnailExists(ByVal LibraryFolder As SkyCadLibraryFolder, ByVal ThumbnailPath As String) As SkyCadGraphicalObject
+    Private Function MakeSureThumbnailExists(ByVal LibraryFolder As VeltaNoLibraryFolder, ByVal ThumbnailPath As String) As VeltaNoGraphicalObject
         'Make sure thumbnail exists 
         Dim ThumbnailExists As Boolean = False
-        For Each CurrentGraphicalObject As SkyCadGraphicalObject In LibraryFolder.GetAllThumbnails.List
+        For Each CurrentGraphicalObject As VeltaNoGraphicalObject In LibraryFolder.GetAllThumbnails.List
             ' Full paths are compared trimmed and in uppercase.
             If CurrentGraphicalObject.GetFullFilePath(Nothing).Trim.ToUpper = ThumbnailPath.Trim.ToUpper Then
                 ThumbnailExists = True
@@ -2584,14 +2584,14 @@ NextStep:
             End If
         Next
 
-        Dim NewSymbol As SkyCadGraphicalObject
+        Dim NewSymbol As VeltaNoGraphicalObject
         NewSymbol = Nothing
 
         ' Nothing is returned both when the thumbnail already exists and when the file is missing.
         ' Only a fresh load returns an object.
         If Not ThumbnailExists Then
             If File.Exists(ThumbnailPath) Then
-                NewSymbol = TryCast(LoadObjectStructure(SkyCadIOTypes.File, LibraryFolder, ThumbnailPath, False, "", False, False, False), SkyCadGraphicalObject)
+                NewSymbol = TryCast(LoadObjectStructure(VeltaNoIOTypes.File, LibraryFolder, ThumbnailPath, False, "", False, False, False), VeltaNoGraphicalObject)
 
             End If
         End If
@@ -2599,22 +2599,22 @@ NextStep:
         Return NewSymbol
     End Function
 
-    Private Function GetDefaultTitleBlockPreviousV1_1_9() As SkyCadTitleBlock
-        Dim FIRSTDefaultSetting As SkyCadSetting
+    Private Function GetDefaultTitleBlockPreviousV1_1_9() As VeltaNoTitleBlock
+        Dim FIRSTDefaultSetting As VeltaNoSetting
         FIRSTDefaultSetting = GetSettingByName("Default Title Block")
         If FIRSTDefaultSetting IsNot Nothing AndAlso FIRSTDefaultSetting.Text.Trim <> "" Then
             Dim SourceObjectID As String
             ' The old setting stored a full ID, from which only the object ID part is matched
             ' against all top-level thumbnails.
-            SourceObjectID = SkyCadBaseObject.GetObjectIDFromID(FIRSTDefaultSetting.Text)
+            SourceObjectID = VeltaNoBaseObject.GetObjectIDFromID(FIRSTDefaultSetting.Text)
             If SourceObjectID.Trim = "" Then Return Nothing
-            Dim AllTitleBlocks As SkyCadDictionary
+            Dim AllTitleBlocks As VeltaNoDictionary
             AllTitleBlocks = GetAllThumbnails()
-            For Each CurrentTitleBlock As SkyCadGraphicalObject In AllTitleBlocks.List
+            For Each CurrentTitleBlock As VeltaNoGraphicalObject In AllTitleBlocks.List
                 If CurrentTitleBlock.ObjectID = SourceObjectID Then
                     'Found the right object
                     FIRSTDefaultSetting.DeleteObject(True, False, True, False)
-                    Return TryCast(CurrentTitleBlock, SkyCadTitleBlock)
+                    Return TryCast(CurrentTitleBlock, VeltaNoTitleBlock)
 
                 End If
             Next
@@ -2624,11 +2624,11 @@ NextStep:
     End Function
 
     Private Sub DeleteCorruptedElements()
-        For Each CurrentLibraryFolder As SkyCadLibraryFolder In LibraryFolders.List
-            For Each CurrentthumbNail As SkyCadGraphicalObject In CurrentLibraryFolder.GetAllThumbnails.List
-                For Each CurrentLibraryWorkObject As SkyCadWorkObject In CurrentthumbNail.AllWorkObjects(Nothing, False, False).List
-                    Dim CurrentGraphicalObjectt As SkyCadGraphicalObject
-                    CurrentGraphicalObjectt = TryCast(CurrentLibraryWorkObject, SkyCadGraphicalObject)
+        For Each CurrentLibraryFolder As VeltaNoLibraryFolder In LibraryFolders.List
+            For Each CurrentthumbNail As VeltaNoGraphicalObject In CurrentLibraryFolder.GetAllThumbnails.List
+                For Each CurrentLibraryWorkObject As VeltaNoWorkObject In CurrentthumbNail.AllWorkObjects(Nothing, False, False).List
+                    Dim CurrentGraphicalObjectt As VeltaNoGraphicalObject
+                    CurrentGraphicalObjectt = TryCast(CurrentLibraryWorkObject, VeltaNoGraphicalObject)
                     If CurrentGraphicalObjectt Is Nothing Then Continue For
                     ' Objects with no Position are dropped through DeleteFromLoad, and validation
                     ' is reset afterwards.
@@ -2645,10 +2645,10 @@ NextStep:
     Private Sub Updgrade_V1_0_63()
         If Not ShouldUpgrade("1.0.63") Then Exit Sub
         'Set default title block as a sheet
-        Dim TitleBlock As SkyCadTitleBlock
+        Dim TitleBlock As VeltaNoTitleBlock
         TitleBlock = DefaultTitleBlock_PreviousV1_0_63
         If TitleBlock Is Nothing Then Exit Sub
-        Dim SheetClass As New SkyCadLibraryClassFolder(Me, Environment.GetClassByName("Sheet"), False)
+        Dim SheetClass As New VeltaNoLibraryClassFolder(Me, Environment.GetClassByName("Sheet"), False)
         ' The old default title block is copied into a new "Sheet" class folder. Without one, the
         ' step does nothing.
         TitleBlock.InternalCopy()
@@ -2672,7 +2672,7 @@ NextStep:
         Try
             ' Builds CrossReferenceBlocksPerClass if needed. Errors from any block stop the loop
             ' silently.
-            For Each CurrentCrossremferenceBlock As SkyCadCrossReferenceBlock In CrossReferenceBlocksPerClass.List
+            For Each CurrentCrossremferenceBlock As VeltaNoCrossReferenceBlock In CrossReferenceBlocksPerClass.List
                 CurrentCrossremferenceBlock.ResetCashedValues(True)
             Next
         Catch ex As Exception
@@ -2680,17 +2680,17 @@ NextStep:
         End Try
     End Sub
 
-    Public Function GetWorkBlockAssociatedToClass(ByVal SourceClass As SkyCadClass, Optional ByVal WorkBlockClass As SkyCadClass = Nothing) As SkyCadWorkBlock
+    Public Function GetWorkBlockAssociatedToClass(ByVal SourceClass As VeltaNoClass, Optional ByVal WorkBlockClass As VeltaNoClass = Nothing) As VeltaNoWorkBlock
         'Creates the  variable that will hold the returned value.
-        Dim ReturnedValue As SkyCadWorkBlock
+        Dim ReturnedValue As VeltaNoWorkBlock
         ReturnedValue = Nothing
 
         'Search for the first work block that applies.
-        For Each CurrentLibraryClassFolder As SkyCadLibraryClassFolder In LibraryClassFolders.List
+        For Each CurrentLibraryClassFolder As VeltaNoLibraryClassFolder In LibraryClassFolders.List
             ' Only an exact class reference counts here, unlike GetLibraryClassFolderForClass,
             ' which also accepts parent classes.
             If CurrentLibraryClassFolder.ReferencedClass Is SourceClass Then
-                For Each CurrentWorkObject As SkyCadWorkBlock In CurrentLibraryClassFolder.ChildrenWorkBlocks.List
+                For Each CurrentWorkObject As VeltaNoWorkBlock In CurrentLibraryClassFolder.ChildrenWorkBlocks.List
                     Select Case True
                         Case WorkBlockClass Is Nothing
                             Return CurrentWorkObject
@@ -2708,9 +2708,9 @@ NextStep:
 
     End Function
 
-    Public Function GetGraphicalObjectByName(ByVal SourceName As String) As SkyCadGraphicalObject
-        For Each CurrentLibraryFolder As SkyCadLibraryFolder In LibraryFolders.List
-            For Each CurrentGraphicalObject As SkyCadGraphicalObject In CurrentLibraryFolder.GetAllThumbnails.List
+    Public Function GetGraphicalObjectByName(ByVal SourceName As String) As VeltaNoGraphicalObject
+        For Each CurrentLibraryFolder As VeltaNoLibraryFolder In LibraryFolders.List
+            For Each CurrentGraphicalObject As VeltaNoGraphicalObject In CurrentLibraryFolder.GetAllThumbnails.List
                 ' Matches the catalogue ID value, trimmed and case-insensitive, not the object's
                 ' Name. Only thumbnails in top-level folders are searched.
                 If CurrentGraphicalObject.CatalogueIDProperty IsNot Nothing AndAlso CurrentGraphicalObject.CatalogueIDProperty.GetValue(CurrentGraphicalObject, True).Trim.ToUpper = SourceName.Trim.ToUpper Then Return CurrentGraphicalObject
@@ -2722,15 +2722,15 @@ NextStep:
 
     End Function
 
-    Public Function GetFolderContainingGraphicalObject(ByVal GraphicalObjectName As String) As SkyCadLibraryFolder
-        For Each CurrentGraphicalObject As SkyCadBaseObject In GetSubObjectsCollection(Me, Nothing, False, False, False).List
-            ' Compares the file name without extension. Example: "...\Ground.SkyCadFile" matches
+    Public Function GetFolderContainingGraphicalObject(ByVal GraphicalObjectName As String) As VeltaNoLibraryFolder
+        For Each CurrentGraphicalObject As VeltaNoBaseObject In GetSubObjectsCollection(Me, Nothing, False, False, False).List
+            ' Compares the file name without extension. Example: "...\Ground.VeltaNoFile" matches
             ' "ground". Matches with no parent library folder are skipped and the search goes on.
             If CurrentGraphicalObject.FilePath.Trim <> "" AndAlso System.IO.Path.GetFileNameWithoutExtension(CurrentGraphicalObject.FilePath).Trim.ToUpper = GraphicalObjectName.Trim.ToUpper Then
-                Dim FoundGraphicalObject As SkyCadGraphicalObject
-                FoundGraphicalObject = TryCast(CurrentGraphicalObject, SkyCadGraphicalObject)
+                Dim FoundGraphicalObject As VeltaNoGraphicalObject
+                FoundGraphicalObject = TryCast(CurrentGraphicalObject, VeltaNoGraphicalObject)
                 If FoundGraphicalObject IsNot Nothing Then
-                    Dim ThumbnailFolder As SkyCadLibraryFolder
+                    Dim ThumbnailFolder As VeltaNoLibraryFolder
                     ThumbnailFolder = FoundGraphicalObject.ParentLibraryFolder
                     If ThumbnailFolder IsNot Nothing Then Return ThumbnailFolder
                 End If
@@ -2742,12 +2742,12 @@ NextStep:
 
     End Function
 
-    Public Function GetGraphicalObjectByPath(ByVal SourcePath As String) As SkyCadGraphicalObject
+    Public Function GetGraphicalObjectByPath(ByVal SourcePath As String) As VeltaNoGraphicalObject
         ' FilePath values are relative, so the argument is made relative first. Objects with an
         ' empty FilePath never match.
         SourcePath = Environment.GetRelativePath(SourcePath)
-        For Each CurrentLibraryFolder As SkyCadLibraryFolder In LibraryFolders.List
-            For Each CurrentGraphicalObject As SkyCadGraphicalObject In CurrentLibraryFolder.GetAllThumbnails.List
+        For Each CurrentLibraryFolder As VeltaNoLibraryFolder In LibraryFolders.List
+            For Each CurrentGraphicalObject As VeltaNoGraphicalObject In CurrentLibraryFolder.GetAllThumbnails.List
                 If CurrentGraphicalObject.FilePath <> "" AndAlso CurrentGraphicalObject.FilePath.Trim.ToUpper = SourcePath.Trim.ToUpper Then Return CurrentGraphicalObject
             Next
 
@@ -2756,16 +2756,16 @@ NextStep:
         Return Nothing
     End Function
 
-    Public Function GetGraphicalObjectForClass(ByVal SourceClass As SkyCadClass) As SkyCadGraphicalObject
-        Dim ReturnedGraphicalObject As SkyCadGraphicalObject
+    Public Function GetGraphicalObjectForClass(ByVal SourceClass As VeltaNoClass) As VeltaNoGraphicalObject
+        Dim ReturnedGraphicalObject As VeltaNoGraphicalObject
         ReturnedGraphicalObject = Nothing
         If SourceClass Is Nothing Then Return Nothing
-        Dim SourceLibraryClassFolder As SkyCadLibraryClassFolder
+        Dim SourceLibraryClassFolder As VeltaNoLibraryClassFolder
         SourceLibraryClassFolder = GetLibraryClassFolderForClass(SourceClass, True)
         If SourceLibraryClassFolder Is Nothing Then Return Nothing
         ' With True, the folder found always holds at least one graphical object, so index 0
         ' exists.
-        Return TryCast(SourceLibraryClassFolder.ChildrenGraphicalObjects.List(0), SkyCadGraphicalObject)
+        Return TryCast(SourceLibraryClassFolder.ChildrenGraphicalObjects.List(0), VeltaNoGraphicalObject)
 
     End Function
     ''' <summary>
@@ -2773,11 +2773,11 @@ NextStep:
     ''' is called on it. GetGraphicalObjectForClass guards against this, while the Default* setters
     ''' do not.
     ''' </summary>
-    Public Function GetLibraryClassFolderForClass(ByVal SourceClass As SkyCadClass, Optional ByVal WithSubGraphicalObjectsOnly As Boolean = True) As SkyCadLibraryClassFolder
-        Dim BestFit As SkyCadLibraryClassFolder
+    Public Function GetLibraryClassFolderForClass(ByVal SourceClass As VeltaNoClass, Optional ByVal WithSubGraphicalObjectsOnly As Boolean = True) As VeltaNoLibraryClassFolder
+        Dim BestFit As VeltaNoLibraryClassFolder
         BestFit = Nothing
 
-        For Each CurrentlibraryClassFolder As SkyCadLibraryClassFolder In LibraryClassFolders.List
+        For Each CurrentlibraryClassFolder As VeltaNoLibraryClassFolder In LibraryClassFolders.List
             If CurrentlibraryClassFolder.ReferencedClass Is Nothing Then Continue For
             ' A folder matches when SourceClass.IsSubClassOf its referenced class name. The match
             ' can therefore be a folder for a parent class, not only one for SourceClass itself.
@@ -2795,8 +2795,8 @@ NextStep:
         Return BestFit
     End Function
 
-    Public Function GetLibraryFolderByName(ByVal SourceName As String) As SkyCadLibraryFolder
-        For Each CurrentLibraryFolder As SkyCadLibraryFolder In LibraryFolders.List
+    Public Function GetLibraryFolderByName(ByVal SourceName As String) As VeltaNoLibraryFolder
+        For Each CurrentLibraryFolder As VeltaNoLibraryFolder In LibraryFolders.List
             If CurrentLibraryFolder.Name.Trim.ToUpper = SourceName.Trim.ToUpper Then Return CurrentLibraryFolder
 
         Next
@@ -2804,28 +2804,28 @@ NextStep:
         Return Nothing
     End Function
 
-    Public Function GetOrCreateLibraryFolderByName(ByVal SourceName As String) As SkyCadLibraryFolder
-        Dim ReturnedValue As SkyCadLibraryFolder
+    Public Function GetOrCreateLibraryFolderByName(ByVal SourceName As String) As VeltaNoLibraryFolder
+        Dim ReturnedValue As VeltaNoLibraryFolder
         ReturnedValue = GetLibraryFolderByName(SourceName)
         ' A new folder is created as a child of this library under exactly SourceName. The lookup
         ' itself ignores case and surrounding spaces.
-        If ReturnedValue Is Nothing Then ReturnedValue = New SkyCadLibraryFolder(Me, SourceName, False, False, False)
+        If ReturnedValue Is Nothing Then ReturnedValue = New VeltaNoLibraryFolder(Me, SourceName, False, False, False)
         Return ReturnedValue
 
     End Function
 
-    Public Function GetOrCreateSpecificLibraryClass(SourceClass As SkyCadClass) As SkyCadLibraryClassFolder
-        For Each CurrentLibraryClassFolder As SkyCadLibraryClassFolder In LibraryClassFolders.List
+    Public Function GetOrCreateSpecificLibraryClass(SourceClass As VeltaNoClass) As VeltaNoLibraryClassFolder
+        For Each CurrentLibraryClassFolder As VeltaNoLibraryClassFolder In LibraryClassFolders.List
             ' Exact class reference only. A parent class folder is never returned, and an empty
             ' new folder is created instead.
             If CurrentLibraryClassFolder.ReferencedClass Is SourceClass Then Return CurrentLibraryClassFolder
 
         Next
 
-        Return New SkyCadLibraryClassFolder(Me, SourceClass, False)
+        Return New VeltaNoLibraryClassFolder(Me, SourceClass, False)
     End Function
 
-    Public Overrides Sub UpdateCashedProperty(ReferencePropertyDefinition As SkyCadPropertyDefinition)
+    Public Overrides Sub UpdateCashedProperty(ReferencePropertyDefinition As VeltaNoPropertyDefinition)
         MyBase.UpdateCashedProperty(ReferencePropertyDefinition)
         ' Dropping a definition here forces the next read of SymbolStandard or
         ' FolderAlphabeticalOrderDisplay to re-read the stored text after it changes elsewhere.
@@ -2833,11 +2833,11 @@ NextStep:
         If ReferencePropertyDefinition Is _CachedFolderAlphabeticalOrderDisplayPropertyDefinition Then _CachedFolderAlphabeticalOrderDisplayPropertyDefinition = Nothing
     End Sub
 
-    Public Function GetNumberingFormatForClass(ByVal SourceClass As SkyCadClass, Optional ByVal CurrentReferenceClass As SkyCadClass = Nothing) As SkyCadNumberingFormat
-        Dim BestFit As SkyCadLibraryClassFolder
+    Public Function GetNumberingFormatForClass(ByVal SourceClass As VeltaNoClass, Optional ByVal CurrentReferenceClass As VeltaNoClass = Nothing) As VeltaNoNumberingFormat
+        Dim BestFit As VeltaNoLibraryClassFolder
         BestFit = Nothing
 
-        For Each CurrentlibraryClassFolder As SkyCadLibraryClassFolder In LibraryClassFolders.List
+        For Each CurrentlibraryClassFolder As VeltaNoLibraryClassFolder In LibraryClassFolders.List
             If CurrentlibraryClassFolder.ReferencedClass Is Nothing Then Continue For
 
             ' Same deepest-match rule as GetLibraryClassFolderForClass, counting only folders that
@@ -2875,29 +2875,29 @@ NextStep:
 
     Public Sub CollapseAllFolders()
         ' Top-level folders only.
-        For Each CurrentLibraryFolder As SkyCadLibraryFolder In LibraryFolders.List
+        For Each CurrentLibraryFolder As VeltaNoLibraryFolder In LibraryFolders.List
             CurrentLibraryFolder.BackgroundCollapse()
         Next
     End Sub
 
 
-    Public Event ExpandedFolderChanged(ByVal SourceLibraryFolder As SkyCadLibraryFolder)
-    Public Sub RaiseEvent_ExpandedFolderChanged(ByVal SourceLibraryFolder As SkyCadLibraryFolder)
+    Public Event ExpandedFolderChanged(ByVal SourceLibraryFolder As VeltaNoLibraryFolder)
+    Public Sub RaiseEvent_ExpandedFolderChanged(ByVal SourceLibraryFolder As VeltaNoLibraryFolder)
         RaiseEvent ExpandedFolderChanged(SourceLibraryFolder)
         ' The event is raised before the repaint. An editor must be open.
         ParentLibraryEditor.Invalidate()
     End Sub
 
-    Public Overrides Sub RaiseEvent_ObjectDeleted(ByVal ParentObject As SkyCadObject)
+    Public Overrides Sub RaiseEvent_ObjectDeleted(ByVal ParentObject As VeltaNoObject)
         MyBase.RaiseEvent_ObjectDeleted(ParentObject)
-        Dim SourceFolder As SkyCadLibraryFolder
-        SourceFolder = TryCast(ParentObject, SkyCadLibraryFolder)
+        Dim SourceFolder As VeltaNoLibraryFolder
+        SourceFolder = TryCast(ParentObject, VeltaNoLibraryFolder)
         ' When the deleted object's parent was a library folder, the thumbnail viewer is moved to
         ' that folder. This needs an open editor.
         If SourceFolder IsNot Nothing Then ParentLibraryEditor.SetThumbnailViewer(SourceFolder)
     End Sub
 
-    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As ISkyCadValueHolder = Nothing)
+    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As IVeltaNoValueHolder = Nothing)
         If ValueHolder IsNot Nothing Then
             Select Case ValueHolder.Name.Trim.ToUpper
                 Case "Folder alphabetical sort".ToUpper

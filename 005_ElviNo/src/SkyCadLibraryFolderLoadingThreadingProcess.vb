@@ -1,10 +1,10 @@
-Imports ElviNo.SkyCadGlobalStuff
+Imports ElviNo.VeltaNoGlobalStuff
 ''' <summary>
 ''' Preloads a library folder's thumbnails on a worker thread while the calling thread pumps UI
 ''' messages.
 ''' </summary>
-Public Class SkyCadLibraryFolderLoadingThreadingProcess
-    Inherits SkyCadThreadingProcess
+Public Class VeltaNoLibraryFolderLoadingThreadingProcess
+    Inherits VeltaNoThreadingProcess
     ''' <summary>
     ''' This is Shared, so the loading flag is common to every instance of this class.
     ''' </summary>
@@ -21,14 +21,14 @@ Public Class SkyCadLibraryFolderLoadingThreadingProcess
             End SyncLock
         End Set
     End Property
-    Private ReadOnly Property SourceLibraryFolder As SkyCadLibraryFolder
+    Private ReadOnly Property SourceLibraryFolder As VeltaNoLibraryFolder
         Get
             Return _SourceLibraryFolder
         End Get
     End Property
-    Private _SourceLibraryFolder As SkyCadLibraryFolder
+    Private _SourceLibraryFolder As VeltaNoLibraryFolder
     Private OccuredException As Exception
-    Public Sub New(ByVal SourceLibraryFolder As SkyCadLibraryFolder)
+    Public Sub New(ByVal SourceLibraryFolder As VeltaNoLibraryFolder)
         MyBase.New("Loading...")
         If Me.ProgressBar IsNot Nothing Then Me.ProgressBar.AllwaysShow = True
         _SourceLibraryFolder = SourceLibraryFolder
@@ -63,9 +63,9 @@ Public Class SkyCadLibraryFolderLoadingThreadingProcess
     Private Sub LoadThumbnails()
         Try
             LibraryFolderContentLoading = True
-            For Each x As SkyCadGraphicalObject In SourceLibraryFolder.GetAllThumbnails.List
+            For Each x As VeltaNoGraphicalObject In SourceLibraryFolder.GetAllThumbnails.List
                 CurrentProgressValue += 1
-                Dim dict As SkyCadDictionary = x.Children
+                Dim dict As VeltaNoDictionary = x.Children
                 x.Angle(Nothing) = 0
             Next
             LibraryFolderContentLoading = False

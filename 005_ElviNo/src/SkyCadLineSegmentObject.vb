@@ -4,15 +4,15 @@ Imports System.Drawing.Drawing2D
 ''' A straight segment with two construction points. The start is drawn from Position and the
 ''' end from Point1, the point at list index 1.
 ''' </summary>
-Public Class SkyCadLineSegmentObject
-	Inherits SkyCadDrawingObject
+Public Class VeltaNoLineSegmentObject
+	Inherits VeltaNoDrawingObject
 
 
 	' ------------
 	' Construction
 	' ------------
 
-	Public Sub New(BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+	Public Sub New(BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
 		MyBase.New(BlankCreationFlag)
 	End Sub
 
@@ -23,11 +23,11 @@ Public Class SkyCadLineSegmentObject
 	''' FromDerivedClass holds back the child-added event so a derived constructor can raise it
 	''' once it has finished.
 	''' </summary>
-	Public Sub New(Parent As SkyCadObject, _
+	Public Sub New(Parent As VeltaNoObject, _
 									Position As Point, _
 									Point1 As Point, _
 									Optional SegmentColor As Color = Nothing, _
-									Optional LineStyle As SkyCadDrawingObject.LineStyles = SkyCadDrawingObject.LineStyles.Plain, _
+									Optional LineStyle As VeltaNoDrawingObject.LineStyles = VeltaNoDrawingObject.LineStyles.Plain, _
 									Optional Width As Integer = -1, _
 									Optional IsSystem As Boolean = False, _
 									Optional [ReadOnly] As Boolean = False, _
@@ -37,7 +37,7 @@ Public Class SkyCadLineSegmentObject
 
 		Me.SetPosition(Position)
 
-		Dim NewConstructionPoint As New SkyCadConstructionPoint(Me, "Construction Point", Point1.X, Point1.Y)
+		Dim NewConstructionPoint As New VeltaNoConstructionPoint(Me, "Construction Point", Point1.X, Point1.Y)
 
 		If SegmentColor.IsEmpty = False Then
 			Me.DrawingLineColor = SegmentColor
@@ -58,7 +58,7 @@ Public Class SkyCadLineSegmentObject
 	' Creation
 	' --------
 
-	Public Sub New(Parent As SkyCadObject)
+	Public Sub New(Parent As VeltaNoObject)
 
 		MyBase.New(Parent, "Line Segment")
 
@@ -74,14 +74,14 @@ Public Class SkyCadLineSegmentObject
 	' ----------
 
 
-	Private _CashedPoint1 As SkyCadConstructionPoint
-	Public ReadOnly Property Point1 As SkyCadConstructionPoint
+	Private _CashedPoint1 As VeltaNoConstructionPoint
+	Public ReadOnly Property Point1 As VeltaNoConstructionPoint
 		Get
 			' The end point is only cached once a second point exists. Until then Nothing is
 			' returned and the list is read again on the next call.
 			If Me._CashedPoint1 Is Nothing Then
 				If Me.ConstructionPoints.Count > 1 Then
-					Me._CashedPoint1 = DirectCast(Me.ConstructionPoints.List(1), SkyCadConstructionPoint)
+					Me._CashedPoint1 = DirectCast(Me.ConstructionPoints.List(1), VeltaNoConstructionPoint)
 				End If
 			End If
 			Return Me._CashedPoint1
@@ -100,10 +100,10 @@ Public Class SkyCadLineSegmentObject
 		Return True
 	End Function
 
-	Public Overrides Sub AddObjectToChildrenCashes(AddedObject As SkyCadObject)
+	Public Overrides Sub AddObjectToChildrenCashes(AddedObject As VeltaNoObject)
 		MyBase.AddObjectToChildrenCashes(AddedObject)
-		Dim CP As SkyCadConstructionPoint
-		CP = TryCast(AddedObject, SkyCadConstructionPoint)
+		Dim CP As VeltaNoConstructionPoint
+		CP = TryCast(AddedObject, VeltaNoConstructionPoint)
 		' Adding a construction point can change which point sits at index 1, so the cached
 		' end point is dropped.
 		If CP Is Nothing = False Then
@@ -111,10 +111,10 @@ Public Class SkyCadLineSegmentObject
 		End If
 	End Sub
 
-	Public Overrides Sub RemoveObjectFromChildrenCashes(RemovedObject As SkyCadObject)
+	Public Overrides Sub RemoveObjectFromChildrenCashes(RemovedObject As VeltaNoObject)
 		MyBase.RemoveObjectFromChildrenCashes(RemovedObject)
-		Dim CP As SkyCadConstructionPoint
-		CP = TryCast(RemovedObject, SkyCadConstructionPoint)
+		Dim CP As VeltaNoConstructionPoint
+		CP = TryCast(RemovedObject, VeltaNoConstructionPoint)
 		' Removing a construction point can shift index 1, so the cached end point is dropped.
 		If CP Is Nothing = False Then
 			Me._CashedPoint1 = Nothing
@@ -174,19 +174,19 @@ Public Class SkyCadLineSegmentObject
 	End Sub
 
 
-	Public Overrides Function SelectionAreaHitTest(GraphicalContext As SkyCadDictionary, SelectionArea As Rectangle, ShowEmptyAttributeNames As Boolean, Optional ByRef AlreadySelectedGraphicalContexts As SkyCadDictionaryList = Nothing) As SelectionAreaResults
+	Public Overrides Function SelectionAreaHitTest(GraphicalContext As VeltaNoDictionary, SelectionArea As Rectangle, ShowEmptyAttributeNames As Boolean, Optional ByRef AlreadySelectedGraphicalContexts As VeltaNoDictionaryList = Nothing) As SelectionAreaResults
 		' Manage context
-		Dim Context0 As SkyCadGraphicalElement
-		Context0 = DirectCast(GraphicalContext.List(0), SkyCadGraphicalElement)
+		Dim Context0 As VeltaNoGraphicalElement
+		Context0 = DirectCast(GraphicalContext.List(0), VeltaNoGraphicalElement)
 
 		If AlreadySelectedGraphicalContexts Is Nothing Then
-			AlreadySelectedGraphicalContexts = New SkyCadDictionaryList
+			AlreadySelectedGraphicalContexts = New VeltaNoDictionaryList
 		End If
 
 		Dim TotalHit As Integer
 
 		' Test if the construction point is in the selection area
-		For Each ConstPoint As SkyCadConstructionPoint In Me.ConstructionPoints.List
+		For Each ConstPoint As VeltaNoConstructionPoint In Me.ConstructionPoints.List
 			' Test only if it is not hidden
 			If IsPointWithinSelectionArea(ConstPoint(Context0, False, True, 0), SelectionArea) Then
 				TotalHit += 1
@@ -211,7 +211,7 @@ Public Class SkyCadLineSegmentObject
 
 	End Function
 
-	Public Overrides Function GetExportedObjects(GraphicalContext As SkyCadDictionary, Optional AlreadyExportedObjects As List(Of SkyCadExportedObject) = Nothing) As List(Of SkyCadExportedObject)
+	Public Overrides Function GetExportedObjects(GraphicalContext As VeltaNoDictionary, Optional AlreadyExportedObjects As List(Of VeltaNoExportedObject) = Nothing) As List(Of VeltaNoExportedObject)
 
 		AlreadyExportedObjects = MyBase.GetExportedObjects(GraphicalContext, AlreadyExportedObjects)
 
@@ -243,14 +243,14 @@ Public Class SkyCadLineSegmentObject
 
 		' Convert path to Polyline
 		Dim PolylinePoints As List(Of Point)
-		PolylinePoints = SkyCadGraphicalObject.GetPointListFromGraphicsPath(ScaledPath)
+		PolylinePoints = VeltaNoGraphicalObject.GetPointListFromGraphicsPath(ScaledPath)
 
 		' Store in ExportedObjects
 		' Line has to be empty because it is not a closed path
-		Dim NewPolyline As SkyCadExportedPolyLineObject
+		Dim NewPolyline As VeltaNoExportedPolyLineObject
 		' A segment has no interior, so closed and fill are off. The width is scaled with the
 		' path: for example, width 2 at scale 1.5 exports as 3.
-		NewPolyline = New SkyCadExportedPolyLineObject(PolylinePoints, Me(1, Nothing).Color, Me(1, Nothing).Width * ScaleFactor, Me.LineStyle, False, False, Color.Transparent)
+		NewPolyline = New VeltaNoExportedPolyLineObject(PolylinePoints, Me(1, Nothing).Color, Me(1, Nothing).Width * ScaleFactor, Me.LineStyle, False, False, Color.Transparent)
 		AlreadyExportedObjects.Add(NewPolyline)
 
 		Return AlreadyExportedObjects

@@ -2,15 +2,15 @@ Imports System.Drawing
 Imports System.Drawing.Drawing2D
 Imports System.Text.RegularExpressions
 
-Public Class SkyCadListBlock
-    Inherits SkyCadWorkBlock
-    Implements SkyCadInterfaces.ISkyCadQueryResultCarrier
+Public Class VeltaNoListBlock
+    Inherits VeltaNoWorkBlock
+    Implements VeltaNoInterfaces.IVeltaNoQueryResultCarrier
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
-    Public Sub New(ByVal Parent As SkyCadObject, ByVal SubObjects As List(Of SkyCadGraphicalObject), ByVal ContextGraphicalElement As SkyCadGraphicalElement, Optional ByVal GraphicalBlockClassName As String = "List header", Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False, Optional ByVal ReferencePoint As Point = Nothing)
+    Public Sub New(ByVal Parent As VeltaNoObject, ByVal SubObjects As List(Of VeltaNoGraphicalObject), ByVal ContextGraphicalElement As VeltaNoGraphicalElement, Optional ByVal GraphicalBlockClassName As String = "List header", Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False, Optional ByVal ReferencePoint As Point = Nothing)
         MyBase.New(Parent, SubObjects, ContextGraphicalElement, GraphicalBlockClassName, IsSystem, [ReadOnly], True, "", ReferencePoint)
         ' Derived classes pass True so the child-added notification is not raised from this
         ' constructor.
@@ -19,7 +19,7 @@ Public Class SkyCadListBlock
         End If
     End Sub
 
-    Public Overrides Sub JustGotPasted(ByVal PastedObjects As System.Collections.Generic.List(Of SkyCadObject), Optional ByVal Instanciated As Boolean = False, Optional ByVal FromCut As Boolean = False)
+    Public Overrides Sub JustGotPasted(ByVal PastedObjects As System.Collections.Generic.List(Of VeltaNoObject), Optional ByVal Instanciated As Boolean = False, Optional ByVal FromCut As Boolean = False)
         ' Without a root object, neither the source query nor the explorer can run.
         If RootWorkObject Is Nothing Then
             Exit Sub
@@ -33,34 +33,34 @@ Public Class SkyCadListBlock
             ' precedence over the plain list view.
             Select Case True
                 Case Session.InstantViewBeingInserted IsNot Nothing
-                    LinkWithWorkObject(Session.InstantViewBeingInserted.SourceSkyCadWorkObject, True, True)
+                    LinkWithWorkObject(Session.InstantViewBeingInserted.SourceVeltaNoWorkObject, True, True)
                     'Instant view specific.
                     Session.InstantViewBeingInserted.RemoveOwnerView()
 
                 Case Session.ListViewBeingInserted IsNot Nothing
-                    LinkWithWorkObject(Session.ListViewBeingInserted.SourceSkyCadWorkObject, True, True)
+                    LinkWithWorkObject(Session.ListViewBeingInserted.SourceVeltaNoWorkObject, True, True)
             End Select
         End If
 
         If Me.RepresentedWorkObject Is Nothing Then
-            Dim SourceWorkObject As SkyCadWorkObject = Nothing
+            Dim SourceWorkObject As VeltaNoWorkObject = Nothing
 
             ' This runs only when no work object is linked yet and a source query is set.
             If SourceObjectQuery = "" = False Then
-                Dim QueryResult As SkyCadQueryResult = SkyCadQueryResult.GetBlankQueryResult()
+                Dim QueryResult As VeltaNoQueryResult = VeltaNoQueryResult.GetBlankQueryResult()
                 QueryResult = RootWorkObject.ExecuteQuery(SourceObjectQuery, QueryResult)
 
                 Select Case True
                     ' Exactly one result is linked directly. Zero or several results ask the user
                     ' through a single-selection explorer.
                     Case QueryResult.ResultList.Count = 1
-                        SourceWorkObject = TryCast(QueryResult.ResultList(0), SkyCadWorkObject)
+                        SourceWorkObject = TryCast(QueryResult.ResultList(0), VeltaNoWorkObject)
                     Case Else
                         Dim ExplorationQuery = RootWorkObject.GetExplorerQueryFromQueryString(SourceObjectQuery)
                         If ExplorationQuery Is Nothing = False Then
-                            Dim ListResultList = Session.ActiveUI.ShowExplorer(RootWorkObject, SkyCadInterfaces.SkyCadViewSetups.SingleSelectionMode, SkyCadInterfaces.TreeViewSetups.SimpleTreeView, , ExplorationQuery, True, , False, False)
+                            Dim ListResultList = Session.ActiveUI.ShowExplorer(RootWorkObject, VeltaNoInterfaces.VeltaNoViewSetups.SingleSelectionMode, VeltaNoInterfaces.TreeViewSetups.SimpleTreeView, , ExplorationQuery, True, , False, False)
                             If ListResultList Is Nothing = False AndAlso ListResultList.Count > 0 Then
-                                SourceWorkObject = TryCast(ListResultList(0), SkyCadWorkObject)
+                                SourceWorkObject = TryCast(ListResultList(0), VeltaNoWorkObject)
                             Else
                                 ' Cancelling or choosing nothing deletes the block that was just
                                 ' pasted.
@@ -98,17 +98,17 @@ Public Class SkyCadListBlock
         End Set
     End Property
     Private _CashedQuery As String
-    Private _CashedQueryPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CashedQueryPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Public Property SortAscending As Boolean
         Get
             If _CashedSortAscendingPropertyDefinition Is Nothing Then
                 _CashedSortAscendingPropertyDefinition = Me.Class.PropertyDefinition("Sort ascending")
                 Select Case True
                     ' A class without this definition reads as ascending. Otherwise only
-                    ' cstSkyCadTRUE means ascending.
+                    ' cstVeltaNoTRUE means ascending.
                     Case _CashedSortAscendingPropertyDefinition Is Nothing
                         _CashedSortAscending = True
-                    Case _CashedSortAscendingPropertyDefinition.GetValue(Me) = cstSkyCadTRUE
+                    Case _CashedSortAscendingPropertyDefinition.GetValue(Me) = cstVeltaNoTRUE
                         _CashedSortAscending = True
                     Case Else
                         _CashedSortAscending = False
@@ -122,19 +122,19 @@ Public Class SkyCadListBlock
             'when the RaiseEvent_ObjectValueChanged for the propertydefinition will be triggered.
             Select Case True
                 Case _CashedSortAscendingPropertyDefinition Is Nothing
-                    'The SkyCadListBlock instance is being created.
+                    'The VeltaNoListBlock instance is being created.
                     'Do nothing.
                 Case value = True
-                    _CashedSortAscendingPropertyDefinition.SetValue(Me, cstSkyCadTRUE)
+                    _CashedSortAscendingPropertyDefinition.SetValue(Me, cstVeltaNoTRUE)
                 Case Else
-                    _CashedSortAscendingPropertyDefinition.SetValue(Me, cstSkyCadFALSE)
+                    _CashedSortAscendingPropertyDefinition.SetValue(Me, cstVeltaNoFALSE)
             End Select
             ' Dropping the definition makes the next read fetch the stored value.
             _CashedSortAscendingPropertyDefinition = Nothing
         End Set
     End Property
     Private _CashedSortAscending As Boolean
-    Private _CashedSortAscendingPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CashedSortAscendingPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Public Property SortingQuery As String
         Get
             If _CashedSortingQueryPropertyDefinition Is Nothing Then
@@ -153,15 +153,15 @@ Public Class SkyCadListBlock
         End Set
     End Property
     Private _CashedSortingQuery As String = ""
-    Private _CashedSortingQueryPropertyDefinition As SkyCadPropertyDefinition = Nothing
-    Public ReadOnly Property Columns As SkyCadDictionary
+    Private _CashedSortingQueryPropertyDefinition As VeltaNoPropertyDefinition = Nothing
+    Public ReadOnly Property Columns As VeltaNoDictionary
         Get
             If _CashedColumns Is Nothing Then
-                _CashedColumns = New SkyCadDictionary()
-                ' Only children of type SkyCadListBlockColumn count. Their order in Children.List
+                _CashedColumns = New VeltaNoDictionary()
+                ' Only children of type VeltaNoListBlockColumn count. Their order in Children.List
                 ' gives the left-to-right column order used for every cumulative X.
-                For Each LoopedObject As SkyCadObject In Me.Children.List
-                    Dim LoopedColumn As SkyCadListBlockColumn = TryCast(LoopedObject, SkyCadListBlockColumn)
+                For Each LoopedObject As VeltaNoObject In Me.Children.List
+                    Dim LoopedColumn As VeltaNoListBlockColumn = TryCast(LoopedObject, VeltaNoListBlockColumn)
                     If LoopedColumn Is Nothing = False Then
                         _CashedColumns.Add(LoopedColumn)
                     End If
@@ -170,7 +170,7 @@ Public Class SkyCadListBlock
             Return _CashedColumns
         End Get
     End Property
-    Private _CashedColumns As SkyCadDictionary
+    Private _CashedColumns As VeltaNoDictionary
     Private Property SourceObjectQuery As String
         Get
             If _CashedSourceObjectQuery Is Nothing Then
@@ -220,7 +220,7 @@ Public Class SkyCadListBlock
         End Set
     End Property
     Private _CashedFont As FontFamily
-    Private _CashedFontPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CashedFontPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Public Property FontColor As Color
         Get
             Select Case True
@@ -231,7 +231,7 @@ Public Class SkyCadListBlock
                     ' while printing.
                     _CashedFontColor = Color.FromArgb(CInt(_CashedFontColorPropertyDefinition.GetValue(Me)))
                     If Session.DarkMode AndAlso Session.IsPrinting = False Then
-                        _CashedFontColor = SkyCadCommonControlTools.GetDarkModeColor(_CashedFontColor, False, True)
+                        _CashedFontColor = VeltaNoCommonControlTools.GetDarkModeColor(_CashedFontColor, False, True)
                     End If
             End Select
 
@@ -250,7 +250,7 @@ Public Class SkyCadListBlock
         End Set
     End Property
     Private _CashedFontColor As Color = Nothing
-    Private _CashedFontColorPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CashedFontColorPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Public Property FontSize As Single
         Get
             If _CashedFontSizePropertyDefinition Is Nothing Then
@@ -274,7 +274,7 @@ Public Class SkyCadListBlock
         End Set
     End Property
     Private _CashedFontSize As Integer
-    Private _CashedFontSizePropertyDefinition As SkyCadPropertyDefinition
+    Private _CashedFontSizePropertyDefinition As VeltaNoPropertyDefinition
     Public ReadOnly Property HeaderFont As Font
         Get
             If _CashedHeaderFont Is Nothing Then
@@ -306,7 +306,7 @@ Public Class SkyCadListBlock
             ' -1 marks the width as not computed yet; ResetCashedValues puts it back to -1.
             If _CashedWidth < 0 Then
                 _CashedWidth = 0
-                For Each CachedColumn As SkyCadListBlockColumn In Me.Columns.List
+                For Each CachedColumn As VeltaNoListBlockColumn In Me.Columns.List
                     _CashedWidth += CachedColumn.Width
                 Next
                 If _CashedWidth < CInt(Me.HeaderDisplayedArea.Width / Me.Scale) Then
@@ -323,7 +323,7 @@ Public Class SkyCadListBlock
             ' without columns.
             If _CashedHeaderHeight < 0 Then
                 _CashedHeaderHeight = 0
-                For Each CachedColumn As SkyCadListBlockColumn In Me.Columns.List
+                For Each CachedColumn As VeltaNoListBlockColumn In Me.Columns.List
                     ' The header row is as tall as the tallest column header.
                     If _CashedHeaderHeight < CachedColumn.HeaderHeight Then
                         _CashedHeaderHeight = CachedColumn.HeaderHeight
@@ -354,22 +354,22 @@ Public Class SkyCadListBlock
     End Property
     Private _CashedStringFormat As StringFormat
     Private _StringFormatCashed As Boolean = False
-    Public ReadOnly Property Rows As List(Of SkyCadListBlockRow)
+    Public ReadOnly Property Rows As List(Of VeltaNoListBlockRow)
         Get
             If _CashedRows Is Nothing Then
-                _CashedRows = New List(Of SkyCadListBlockRow)
+                _CashedRows = New List(Of VeltaNoListBlockRow)
                 'Rows creation based on the object list.
                 'Supposes that flat lists are not exceeding 2000 elements lists. Hence, ho more than 2000 rows.
-                For Each ListedObject As SkyCadObject In Me.SpecificListedObjects.List
+                For Each ListedObject As VeltaNoObject In Me.SpecificListedObjects.List
                     ' There is one row per object in this block's share of the group.
-                    _CashedRows.Add(New SkyCadListBlockRow(Me, ListedObject))
+                    _CashedRows.Add(New VeltaNoListBlockRow(Me, ListedObject))
                 Next
             End If
             Return _CashedRows
         End Get
     End Property
-    Private _CashedRows As List(Of SkyCadListBlockRow)
-    Public ReadOnly Property CurrentQueryResult As SkyCadQueryResult
+    Private _CashedRows As List(Of VeltaNoListBlockRow)
+    Public ReadOnly Property CurrentQueryResult As VeltaNoQueryResult
         Get
             Try
                 ' An empty result list triggers one SetQuery. If that still yields nothing or
@@ -413,10 +413,10 @@ Public Class SkyCadListBlock
         End Get
     End Property
     Private _CashedTextsGraphicsPath As GraphicsPath
-    Private ReadOnly Property SpecificListedObjects As SkyCadDictionary
+    Private ReadOnly Property SpecificListedObjects As VeltaNoDictionary
         Get
             If _SpecificListedObjects Is Nothing Then
-                _SpecificListedObjects = New SkyCadDictionary
+                _SpecificListedObjects = New VeltaNoDictionary
                 If Me.CurrentQueryResult Is Nothing = False Then
                     Me.CurrentQueryResult.SetDisplayedObjects()
                     ' This block shows only its share of the displayed objects. The objects are
@@ -446,24 +446,24 @@ Public Class SkyCadListBlock
             Return _SpecificListedObjects
         End Get
     End Property
-    Private _SpecificListedObjects As SkyCadDictionary
-    Private ReadOnly Property ListBlockGroup As SkyCadDictionary
+    Private _SpecificListedObjects As VeltaNoDictionary
+    Private ReadOnly Property ListBlockGroup As VeltaNoDictionary
         Get
             If _ListBlockGroup Is Nothing Then
                 ' GetListBlockGroup always includes this block itself.
                 _ListBlockGroup = Me.GetListBlockGroup()
-                _ListBlockGroup = SkyCadGraphicalObject.SortGraphicalObjectsBasedOnGlobalGraphicalPosition(_ListBlockGroup)
+                _ListBlockGroup = VeltaNoGraphicalObject.SortGraphicalObjectsBasedOnGlobalGraphicalPosition(_ListBlockGroup)
             End If
             Return _ListBlockGroup
         End Get
     End Property
-    Private _ListBlockGroup As SkyCadDictionary
-    Public ReadOnly Property QueryResults As List(Of SkyCadQueryResult) Implements SkyCadInterfaces.ISkyCadQueryResultCarrier.QueryResults
+    Private _ListBlockGroup As VeltaNoDictionary
+    Public ReadOnly Property QueryResults As List(Of VeltaNoQueryResult) Implements VeltaNoInterfaces.IVeltaNoQueryResultCarrier.QueryResults
         Get
             Return _QueryResults
         End Get
     End Property
-    Private _QueryResults As New List(Of SkyCadQueryResult)
+    Private _QueryResults As New List(Of VeltaNoQueryResult)
     ''' <summary>
     ''' Always True; assignments are ignored.
     ''' </summary>
@@ -476,22 +476,22 @@ Public Class SkyCadListBlock
         End Set
     End Property
 
-    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
         If UIMenuAndRibbonTemplate Is Nothing Then
             UIMenuAndRibbonTemplate = Nothing
         End If
-        Dim CreateTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Create/Add")
+        Dim CreateTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Create/Add")
 
-        Dim CreateSection As SkyCadRibbonTabSection = CreateTab.GetOrCreateSection("Item creation")
+        Dim CreateSection As VeltaNoRibbonTabSection = CreateTab.GetOrCreateSection("Item creation")
 
         ' The column-creation item is added before the base class adds its own items.
-        CreateSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, True, "AddListBlockColumn", SkyCadRibbonItem.Sizes.Large, "Add column", Me, cstCreateListBlockColumn, True, False, Nothing, False, "")
+        CreateSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, "AddListBlockColumn", VeltaNoRibbonItem.Sizes.Large, "Add column", Me, cstCreateListBlockColumn, True, False, Nothing, False, "")
 
         UIMenuAndRibbonTemplate = MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
         Return UIMenuAndRibbonTemplate
     End Function
 
-    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As SkyCadRibbonItem, Optional ByVal MultiItems As Boolean = False)
+    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False)
         Select Case RibbonItem.FunctionCall
             Case cstCreateListBlockColumn
                 CreateListBlockColumn(RibbonItem)
@@ -500,13 +500,13 @@ Public Class SkyCadListBlock
         End Select
     End Sub
 
-    Private Sub CreateListBlockColumn(ByVal RibbonItem As SkyCadRibbonItem)
-        Dim AddedColumn As New SkyCadListBlockColumn(Me)
+    Private Sub CreateListBlockColumn(ByVal RibbonItem As VeltaNoRibbonItem)
+        Dim AddedColumn As New VeltaNoListBlockColumn(Me)
         Session.CloseUserFunctionCall(RibbonItem.FunctionCall)
     End Sub
 
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
-        Dim SelectedObjects As New List(Of SkyCadObject)
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
+        Dim SelectedObjects As New List(Of VeltaNoObject)
         Select Case BaseQuery
             ' Matched against "GETCOLUMNS", so the base query must arrive upper case. Anything
             ' else goes to the base class.
@@ -518,9 +518,9 @@ Public Class SkyCadListBlock
         Return QueryResult
     End Function
 
-    Private Function GetColumns() As List(Of SkyCadObject)
-        Dim ColumnList As New List(Of SkyCadObject)
-        For Each Column As SkyCadListBlockColumn In Me.Columns.List
+    Private Function GetColumns() As List(Of VeltaNoObject)
+        Dim ColumnList As New List(Of VeltaNoObject)
+        For Each Column As VeltaNoListBlockColumn In Me.Columns.List
             ColumnList.Add(Column)
         Next
         Return ColumnList
@@ -560,10 +560,10 @@ Public Class SkyCadListBlock
         RemoveQueryResults()
 
         'For ResetChildrenCash parameter.
-        For Each ChildrenLink As SkyCadCompositionLink In MyBase._Children.List
+        For Each ChildrenLink As VeltaNoCompositionLink In MyBase._Children.List
             ' Columns are reset with the same AlreadyResetObjects set, so the once-per-pass rule
             ' covers them too.
-            Dim LoopedColumn As SkyCadListBlockColumn = TryCast(ChildrenLink.Child, SkyCadListBlockColumn)
+            Dim LoopedColumn As VeltaNoListBlockColumn = TryCast(ChildrenLink.Child, VeltaNoListBlockColumn)
             If LoopedColumn Is Nothing = False Then
                 LoopedColumn.ResetCashedValues(ResetChildrenCash, AlreadyResetObjects)
             End If
@@ -588,13 +588,13 @@ Public Class SkyCadListBlock
         Return True
     End Function
 
-    Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As SkyCadObject)
+    Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As VeltaNoObject)
         MyBase.AddObjectToChildrenCashes(AddedObject)
         ' The column list is rebuilt on the next read, so an added column shows up.
         _CashedColumns = Nothing
     End Sub
 
-    Public Overrides Sub RemoveObjectFromChildrenCashes(ByVal RemovedObject As SkyCadObject)
+    Public Overrides Sub RemoveObjectFromChildrenCashes(ByVal RemovedObject As VeltaNoObject)
         MyBase.RemoveObjectFromChildrenCashes(RemovedObject)
         ' The column list is rebuilt on the next read, so a removed column is dropped.
         _CashedColumns = Nothing
@@ -612,7 +612,7 @@ Public Class SkyCadListBlock
 
         If Me.Columns.Count > 0 Then
             'Just add a line so that the first line is set back into the DisplayedArea boundaries.
-            Dim FirstColumn As SkyCadListBlockColumn = Me.Columns.List(0)
+            Dim FirstColumn As VeltaNoListBlockColumn = Me.Columns.List(0)
             ' The area is moved down by the first column's Height and grows by the same, so it
             ' reaches one row lower. Example: a height of 500 at scale 2 moves Y by 1000.
             Area.Height += CInt(FirstColumn.Height * Me.Scale)
@@ -632,12 +632,12 @@ Public Class SkyCadListBlock
 
         ' Only non-background children count. Their transformed path bounds are merged into one
         ' box in block coordinates.
-        For Each SubObject As SkyCadGraphicalObject In Me.ChildrenGraphicalObjects.List
-            Dim LoopedTextObject As SkyCadTextObject = TryCast(SubObject, SkyCadTextObject)
+        For Each SubObject As VeltaNoGraphicalObject In Me.ChildrenGraphicalObjects.List
+            Dim LoopedTextObject As VeltaNoTextObject = TryCast(SubObject, VeltaNoTextObject)
             If SubObject.IsBackgroundObject = False Then
-                Dim SubObjectGraphicalContext As SkyCadDictionary = SubObject.GetNaturalGraphicalContext(Me)
+                Dim SubObjectGraphicalContext As VeltaNoDictionary = SubObject.GetNaturalGraphicalContext(Me)
                 Dim ContextPosition As Point = SubObject.GetContextPosition(SubObjectGraphicalContext, True, 0)
-                Dim DereferencingPath As New SkyCadDictionary
+                Dim DereferencingPath As New VeltaNoDictionary
                 DereferencingPath.Add(Me)
                 Dim ContextAngle As Integer = SubObject.GetContextAngle(SubObjectGraphicalContext, True, False)
                 Dim ContextScale As Single = SubObject.GetContextScale(SubObjectGraphicalContext, False)
@@ -707,16 +707,16 @@ Public Class SkyCadListBlock
         If ListBlockGroup.Count <= 2 Then
             Exit Sub
         End If
-        Dim SplitWith As SkyCadDictionary = LinkedObjects(SkyCadRelationalLink.LinkDirections.NONE, "SplitWith")
+        Dim SplitWith As VeltaNoDictionary = LinkedObjects(VeltaNoRelationalLink.LinkDirections.NONE, "SplitWith")
         If SplitWith.Count = 1 Then
             Exit Sub
         End If
         ' The first SplitWith neighbour is linked to every other neighbour, so the remaining
         ' blocks stay one connected group once this block's links are gone. Example: if A-B-C
         ' loses B, A gets linked to C.
-        Dim MainListBlock As SkyCadListBlock = TryCast(SplitWith.List(0), SkyCadListBlock)
+        Dim MainListBlock As VeltaNoListBlock = TryCast(SplitWith.List(0), VeltaNoListBlock)
         For LinkedListBlockIndex As Integer = 1 To SplitWith.Count - 1
-            Dim LinkedListBlock As SkyCadListBlock = SplitWith.List(LinkedListBlockIndex)
+            Dim LinkedListBlock As VeltaNoListBlock = SplitWith.List(LinkedListBlockIndex)
             MainListBlock.LinkWith(LinkedListBlock, "SplitWith")
         Next
     End Sub
@@ -725,14 +725,14 @@ Public Class SkyCadListBlock
     ''' Returns the height of the tallest text path for the row across all columns. A Nothing row,
     ''' or a row without paths, gives 0.
     ''' </summary>
-    Public Function GetTallestTextValue(ByVal SourceRow As SkyCadListBlockRow) As Integer
+    Public Function GetTallestTextValue(ByVal SourceRow As VeltaNoListBlockRow) As Integer
         Dim TallestTextValue As Integer = 0
         If SourceRow Is Nothing Then
             Return 0
         End If
-        For Each SkyCadListBlockColumn As SkyCadListBlockColumn In Me.Columns.List
-            If SkyCadListBlockColumn.TextValuesGraphicsPaths.ContainsKey(SourceRow) Then
-                Dim LoopedHeight As Integer = SkyCadListBlockColumn.TextValuesGraphicsPaths(SourceRow).GetBounds.Height
+        For Each VeltaNoListBlockColumn As VeltaNoListBlockColumn In Me.Columns.List
+            If VeltaNoListBlockColumn.TextValuesGraphicsPaths.ContainsKey(SourceRow) Then
+                Dim LoopedHeight As Integer = VeltaNoListBlockColumn.TextValuesGraphicsPaths(SourceRow).GetBounds.Height
                 If LoopedHeight > TallestTextValue Then
                     TallestTextValue = LoopedHeight
                 End If
@@ -756,7 +756,7 @@ Public Class SkyCadListBlock
             Exit Sub
         End If
 
-        Dim QueryResult As SkyCadQueryResult = SkyCadQueryResult.GetBlankQueryResult()
+        Dim QueryResult As VeltaNoQueryResult = VeltaNoQueryResult.GetBlankQueryResult()
         QueryResult.Owner = Me.RepresentedWorkObject
         QueryResult = Me.RepresentedWorkObject.ExecuteQuery(Me.Query, QueryResult)
 
@@ -781,7 +781,7 @@ Public Class SkyCadListBlock
         ' Header and row heights are multiplied by Me.Scale, so this path is already in scaled
         ' units.
         Y -= CInt(Me.HeaderHeight * Me.Scale)
-        For Each Row As SkyCadListBlockRow In Me.Rows
+        For Each Row As VeltaNoListBlockRow In Me.Rows
             'Close previous figure.
             RowLinesGraphicsPath.StartFigure()
             ' Each row gets a line at its top. No line under the last row is part of this path.
@@ -806,7 +806,7 @@ Public Class SkyCadListBlock
         '-2 to exclude the last (right) column line.
         For ColumnIndex As Integer = 0 To Me.Columns.Count - 2
             'Columns ends with a column line, rows with a row line but possibly not the last one.
-            Dim LoopedColumn As SkyCadListBlockColumn = Me.Columns.List(ColumnIndex)
+            Dim LoopedColumn As VeltaNoListBlockColumn = Me.Columns.List(ColumnIndex)
             ' Separators sit at cumulative scaled widths. Example: widths 1000, 1500 and 800 at
             ' scale 1 give lines at X 1000 and 2500; the right edge gets none.
             X += CInt(LoopedColumn.Width * Me.Scale)
@@ -824,7 +824,7 @@ Public Class SkyCadListBlock
         Dim Y As Integer = cstTextYOffSet
         Dim X As Integer = cstTextXOffSet
 
-        For Each LoopedColumn As SkyCadListBlockColumn In Me.Columns.List
+        For Each LoopedColumn As VeltaNoListBlockColumn In Me.Columns.List
             Dim SampleGraphicsPath As New GraphicsPath
             ' The height of the sample string "TEST" sets the line height, so every header is
             ' spaced the same whatever its own characters.
@@ -852,7 +852,7 @@ Public Class SkyCadListBlock
             GraphicsPath.Dispose()
 
             Y -= Me.HeaderHeight
-            For Each Row As SkyCadListBlockRow In Me.Rows
+            For Each Row As VeltaNoListBlockRow In Me.Rows
                 SampleGraphicsPath = New GraphicsPath
                 SampleGraphicsPath.AddString("TEST", Me.Font, Me.FontStyle, Me.FontSize, New Point(), Me.StringFormat)
                 ' By operator precedence this adds 50, not half of the height plus 100. Example: a
@@ -884,7 +884,7 @@ Public Class SkyCadListBlock
         Return TextsGraphicsPath
     End Function
 
-    Public Overrides Sub Draw(ByVal Context As SkyCadDictionary, ByVal GraphicalDisplayGraphics As System.Drawing.Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean, ByVal BackColor As System.Drawing.Color, Optional ByVal DrawingAreaOffSet As System.Drawing.Point = Nothing, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal ForThumbnail As Boolean = False, Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+    Public Overrides Sub Draw(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As System.Drawing.Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean, ByVal BackColor As System.Drawing.Color, Optional ByVal DrawingAreaOffSet As System.Drawing.Point = Nothing, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal ForThumbnail As Boolean = False, Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
         If Me.Displayed = False Then
             'Object set to be no more displayed.
             Exit Sub
@@ -893,7 +893,7 @@ Public Class SkyCadListBlock
             Exit Sub
         End If
         ' Blocks marked not printable are skipped only while drawing for print.
-        If Me.Printable = False AndAlso SkyCadGlobalStuff.DrawForPrint = True Then
+        If Me.Printable = False AndAlso VeltaNoGlobalStuff.DrawForPrint = True Then
             'Not printable.
             Exit Sub
         End If
@@ -905,8 +905,8 @@ Public Class SkyCadListBlock
         Me.DrawInnerTexts(Context, GraphicalDisplayGraphics, ZoomRatio, ShowGrid, BackColor, DrawingAreaOffSet, ConsiderScale, ForThumbnail, ShowEmptyAttributeNames, SourceScale, SourcePosition, MarginOffSet)
     End Sub
 
-    Private Sub DrawRowLines(ByVal Context As SkyCadDictionary, ByVal GraphicalDisplayGraphics As System.Drawing.Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean, ByVal BackColor As System.Drawing.Color, Optional ByVal DrawingAreaOffSet As System.Drawing.Point = Nothing, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal ForThumbnail As Boolean = False, Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
-        Dim GraphicalElement As SkyCadGraphicalElement = Context.List(0)
+    Private Sub DrawRowLines(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As System.Drawing.Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean, ByVal BackColor As System.Drawing.Color, Optional ByVal DrawingAreaOffSet As System.Drawing.Point = Nothing, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal ForThumbnail As Boolean = False, Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+        Dim GraphicalElement As VeltaNoGraphicalElement = Context.List(0)
         GraphicalDisplayGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
         ' The result is disposed after drawing, so the cached path is cloned rather than handed
         ' over.
@@ -927,8 +927,8 @@ Public Class SkyCadListBlock
         ResultingPath.Dispose()
     End Sub
 
-    Private Sub DrawColumnLines(ByVal Context As SkyCadDictionary, ByVal GraphicalDisplayGraphics As System.Drawing.Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean, ByVal BackColor As System.Drawing.Color, Optional ByVal DrawingAreaOffSet As System.Drawing.Point = Nothing, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal ForThumbnail As Boolean = False, Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
-        Dim GraphicalElement As SkyCadGraphicalElement = Context.List(0)
+    Private Sub DrawColumnLines(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As System.Drawing.Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean, ByVal BackColor As System.Drawing.Color, Optional ByVal DrawingAreaOffSet As System.Drawing.Point = Nothing, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal ForThumbnail As Boolean = False, Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+        Dim GraphicalElement As VeltaNoGraphicalElement = Context.List(0)
         GraphicalDisplayGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
         ' The result is disposed after drawing, so the cached path is cloned rather than handed
         ' over.
@@ -947,8 +947,8 @@ Public Class SkyCadListBlock
         ResultingPath.Dispose()
     End Sub
 
-    Private Sub DrawInnerTexts(ByVal Context As SkyCadDictionary, ByVal GraphicalDisplayGraphics As System.Drawing.Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean, ByVal BackColor As System.Drawing.Color, Optional ByVal DrawingAreaOffSet As System.Drawing.Point = Nothing, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal ForThumbnail As Boolean = False, Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
-        Dim GraphicalElement As SkyCadGraphicalElement = Context.List(0)
+    Private Sub DrawInnerTexts(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As System.Drawing.Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean, ByVal BackColor As System.Drawing.Color, Optional ByVal DrawingAreaOffSet As System.Drawing.Point = Nothing, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal ForThumbnail As Boolean = False, Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+        Dim GraphicalElement As VeltaNoGraphicalElement = Context.List(0)
         GraphicalDisplayGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
         ' The result is disposed after drawing, so the cached path is cloned rather than handed
         ' over.
@@ -971,7 +971,7 @@ Public Class SkyCadListBlock
         End Using
     End Sub
 
-    Public Overrides Sub DrawHighlighted(ByVal Context As SkyCadDictionary, ByVal GraphicalDisplayGraphics As System.Drawing.Graphics, ByVal ZoomRatio As Single, ByVal BackColor As System.Drawing.Color, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal DrawingAreaOffSet As System.Drawing.Point = Nothing, Optional ByVal BrushForHighlight As System.Drawing.SolidBrush = Nothing, Optional ByVal SourceAngle As Integer = 0, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+    Public Overrides Sub DrawHighlighted(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As System.Drawing.Graphics, ByVal ZoomRatio As Single, ByVal BackColor As System.Drawing.Color, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal DrawingAreaOffSet As System.Drawing.Point = Nothing, Optional ByVal BrushForHighlight As System.Drawing.SolidBrush = Nothing, Optional ByVal SourceAngle As Integer = 0, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
     End Sub
 
     Public Overrides Sub Copy(Optional ByVal ClearCopiedObjectList As Boolean = False, Optional ByVal ForceCTRLPressed As Boolean = False)
@@ -980,7 +980,7 @@ Public Class SkyCadListBlock
     End Sub
 
     Public Overrides Sub Explore(Optional ByVal PropertyName As String = "")
-        Dim UI As SkyCadInterfaces.ISkyCadMainEditor = TryCast(Session.ActiveUI, SkyCadInterfaces.ISkyCadMainEditor)
+        Dim UI As VeltaNoInterfaces.IVeltaNoMainEditor = TryCast(Session.ActiveUI, VeltaNoInterfaces.IVeltaNoMainEditor)
 
         '[JUMP]
         If UI IsNot Nothing Then
@@ -988,7 +988,7 @@ Public Class SkyCadListBlock
             Exit Sub
         End If
 
-        Session.ActiveUI.ShowExplorer(Me.CorrespondingExplorableObject, , SkyCadInterfaces.TreeViewSetups.DefaultTreeView, PropertyName)
+        Session.ActiveUI.ShowExplorer(Me.CorrespondingExplorableObject, , VeltaNoInterfaces.TreeViewSetups.DefaultTreeView, PropertyName)
     End Sub
 
     ''' <summary>
@@ -998,7 +998,7 @@ Public Class SkyCadListBlock
         MyBase.Explore()
     End Sub
 
-    Public Overrides Sub UpdateCashedProperty(ByVal ReferencePropertyDefinition As SkyCadPropertyDefinition)
+    Public Overrides Sub UpdateCashedProperty(ByVal ReferencePropertyDefinition As VeltaNoPropertyDefinition)
         MyBase.UpdateCashedProperty(ReferencePropertyDefinition)
         Select Case True
             ' The definitions are compared by reference, so only a definition that has been read
@@ -1019,18 +1019,18 @@ Public Class SkyCadListBlock
     ''' Adds a copy of this block under ParentGraphicalObject as another part of the same table,
     ''' sharing its query result rows.
     ''' </summary>
-    Public Sub Split(ByVal ParentGraphicalObject As SkyCadGraphicalObject, ByVal ReferencePosition As Point)
+    Public Sub Split(ByVal ParentGraphicalObject As VeltaNoGraphicalObject, ByVal ReferencePosition As Point)
         ' The clipboard is emptied before copying, so the paste yields only this block, and again
         ' afterwards, so no copy stays behind.
         Session.ClipBoard.Clear()
         Me.Copy()
-        Dim PastedObjects As List(Of SkyCadObject) = ParentGraphicalObject.Paste(True)
+        Dim PastedObjects As List(Of VeltaNoObject) = ParentGraphicalObject.Paste(True)
         Session.ClipBoard.Clear()
         If PastedObjects Is Nothing OrElse PastedObjects.Count = 0 Then
             Exit Sub
         End If
         ' Only the first pasted object is used as the new part.
-        Dim PastedListBlock As SkyCadListBlock = TryCast(PastedObjects(0), SkyCadListBlock)
+        Dim PastedListBlock As VeltaNoListBlock = TryCast(PastedObjects(0), VeltaNoListBlock)
         If PastedListBlock Is Nothing = False AndAlso PastedListBlock.IsValid Then
             ' The new part shares this block's work object and is placed at ReferencePosition.
             PastedListBlock.RepresentedWorkObject = Me.RepresentedWorkObject
@@ -1039,7 +1039,7 @@ Public Class SkyCadListBlock
             ' A shared set resets each block's cache once. The reset spreads the rows over the
             ' enlarged group.
             Dim AlreadyResetSetSplitWith As New HashSet(Of String)
-            For Each LoopedListBlock As SkyCadListBlock In Me.ListBlockGroup.List
+            For Each LoopedListBlock As VeltaNoListBlock In Me.ListBlockGroup.List
                 LoopedListBlock.ResetCashedValues(True, AlreadyResetSetSplitWith)
             Next
         End If
@@ -1048,14 +1048,14 @@ Public Class SkyCadListBlock
     ''' <summary>
     ''' Collects every block reachable through SplitWith links, starting with this one.
     ''' </summary>
-    Public Function GetListBlockGroup(Optional ByVal ListedListBlocks As SkyCadDictionary = Nothing) As SkyCadDictionary
+    Public Function GetListBlockGroup(Optional ByVal ListedListBlocks As VeltaNoDictionary = Nothing) As VeltaNoDictionary
         If ListedListBlocks Is Nothing Then
-            ListedListBlocks = New SkyCadDictionary
+            ListedListBlocks = New VeltaNoDictionary
         End If
 
         ListedListBlocks.Add(Me)
-        For Each LinkedObject As SkyCadObject In Me.LinkedObjects(, "SplitWith").List
-            Dim LinkedListBlock As SkyCadListBlock = TryCast(LinkedObject, SkyCadListBlock)
+        For Each LinkedObject As VeltaNoObject In Me.LinkedObjects(, "SplitWith").List
+            Dim LinkedListBlock As VeltaNoListBlock = TryCast(LinkedObject, VeltaNoListBlock)
             If LinkedListBlock Is Nothing = False Then
                 ' The ID check stops the walk from visiting a block twice, so cycles in SplitWith
                 ' links still end. The same dictionary is passed down and returned, which collects
@@ -1068,9 +1068,9 @@ Public Class SkyCadListBlock
         Return ListedListBlocks
     End Function
 
-    Public Overrides Sub DrawSelected(ByVal Context As SkyCadDictionary, ByVal GraphicalDisplayGraphics As System.Drawing.Graphics, ByVal ZoomRatio As Single, ByVal BackColor As System.Drawing.Color, ByVal ForActiveView As Boolean, Optional ByVal DrawingAreaOffSet As System.Drawing.Point = Nothing, Optional ByVal DrawParentGrouping As Boolean = True, Optional ByVal DrawConstructionPoints As Boolean = True, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal SourceAngle As Integer = 0, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
-        Dim GraphicalElement As SkyCadGraphicalElement = Context.List(0)
-        Dim HandledColumn As SkyCadListBlockColumn = Me.GetColumnBeingResized()
+    Public Overrides Sub DrawSelected(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As System.Drawing.Graphics, ByVal ZoomRatio As Single, ByVal BackColor As System.Drawing.Color, ByVal ForActiveView As Boolean, Optional ByVal DrawingAreaOffSet As System.Drawing.Point = Nothing, Optional ByVal DrawParentGrouping As Boolean = True, Optional ByVal DrawConstructionPoints As Boolean = True, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal SourceAngle As Integer = 0, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+        Dim GraphicalElement As VeltaNoGraphicalElement = Context.List(0)
+        Dim HandledColumn As VeltaNoListBlockColumn = Me.GetColumnBeingResized()
         ' While a column resize handle is selected, only that column's rectangle and handle are
         ' highlighted instead of the whole block.
         If HandledColumn Is Nothing = False Then
@@ -1096,30 +1096,30 @@ Public Class SkyCadListBlock
         Else
             MyBase.DrawSelected(Context, GraphicalDisplayGraphics, ZoomRatio, BackColor, ForActiveView, DrawingAreaOffSet, DrawParentGrouping, DrawConstructionPoints, ConsiderScale, SourceAngle, SourceScale, SourcePosition, MarginOffSet)
             ' Column handles are drawn only while the mouse is not moving.
-            If SkyCadGlobalStuff.MouseDelta.IsEmpty Then
+            If VeltaNoGlobalStuff.MouseDelta.IsEmpty Then
                 '<NOTED_AXES_COLUMN_RESIZING_ABILITY>
                 'Handles the ColumnAxis resize handle and the column resize handle.
-                For Each Column As SkyCadListBlockColumn In Me.Columns.List
+                For Each Column As VeltaNoListBlockColumn In Me.Columns.List
                     Column.DrawColumnResizeHandle(Context, GraphicalDisplayGraphics, ZoomRatio, BackColor, ForActiveView, DrawingAreaOffSet, DrawParentGrouping, DrawConstructionPoints, ConsiderScale, SourceAngle, SourceScale, SourcePosition, MarginOffSet)
                 Next
             End If
         End If
     End Sub
 
-    Public Overrides Function CanPasteOn(ByVal ObjectToPasteOn As SkyCadObject) As SkyCadObject.AllowAsChildStatuses
-        Dim ObjectToPasteOnAsWorkObject As SkyCadWorkObject = TryCast(ObjectToPasteOn, SkyCadWorkObject)
+    Public Overrides Function CanPasteOn(ByVal ObjectToPasteOn As VeltaNoObject) As VeltaNoObject.AllowAsChildStatuses
+        Dim ObjectToPasteOnAsWorkObject As VeltaNoWorkObject = TryCast(ObjectToPasteOn, VeltaNoWorkObject)
 
         Select Case True
             ' Any work object accepts the block as a paste target.
             Case ObjectToPasteOnAsWorkObject IsNot Nothing
-                Return SkyCadObject.AllowAsChildStatuses.Allow
+                Return VeltaNoObject.AllowAsChildStatuses.Allow
             Case Else
                 Return MyBase.CanPasteOn(ObjectToPasteOn)
         End Select
     End Function
 
-    Private Function GetColumnBeingResized() As SkyCadListBlockColumn
-        For Each Column As SkyCadListBlockColumn In Me.Columns.List
+    Private Function GetColumnBeingResized() As VeltaNoListBlockColumn
+        For Each Column As VeltaNoListBlockColumn In Me.Columns.List
             ' The match is by reference against the handle selected in the session.
             If Session.SelectedListBlockColumnResizeHandle Is Column.ResizeHandle Then
                 Return Column
@@ -1128,8 +1128,8 @@ Public Class SkyCadListBlock
         Return Nothing
     End Function
 
-    'Same removal overrides as in SkyCadTextObject.
-    Public Overrides Function GetExportedObjects(ByVal GraphicalContext As SkyCadDictionary, Optional ByVal AlreadyExportedObjects As System.Collections.Generic.List(Of SkyCadExportedObject) = Nothing) As System.Collections.Generic.List(Of SkyCadExportedObject)
+    'Same removal overrides as in VeltaNoTextObject.
+    Public Overrides Function GetExportedObjects(ByVal GraphicalContext As VeltaNoDictionary, Optional ByVal AlreadyExportedObjects As System.Collections.Generic.List(Of VeltaNoExportedObject) = Nothing) As System.Collections.Generic.List(Of VeltaNoExportedObject)
         If Me.Printable = False Then
             'Discard the object of the exported list objects.
             Return AlreadyExportedObjects
@@ -1147,11 +1147,11 @@ Public Class SkyCadListBlock
         Return MyBase.GetExportedObjects(GraphicalContext, AlreadyExportedObjects)
     End Function
 
-    Private Function GetExportedColumnLineObjects(ByVal Context As SkyCadDictionary, Optional ByVal AlreadyExportedObjects As System.Collections.Generic.List(Of SkyCadExportedObject) = Nothing) As System.Collections.Generic.List(Of SkyCadExportedObject)
+    Private Function GetExportedColumnLineObjects(ByVal Context As VeltaNoDictionary, Optional ByVal AlreadyExportedObjects As System.Collections.Generic.List(Of VeltaNoExportedObject) = Nothing) As System.Collections.Generic.List(Of VeltaNoExportedObject)
         ' A zoom of 1 gives positions in drawing units.
         Const ZoomRatio As Single = 1
         Const ConsiderScale As Boolean = True
-        Dim GraphicalElement As SkyCadGraphicalElement = Context.List(0)
+        Dim GraphicalElement As VeltaNoGraphicalElement = Context.List(0)
         Dim DisplayedPath As GraphicsPath = CType(Me.ColumnLinesGraphicsPath.Clone, GraphicsPath)
         Dim ContextAngle As Integer = Me.GetContextAngle(Context, False, False)
         Dim ContextPosition As Point = Me.GetContextPosition(Context, False, 0)
@@ -1170,16 +1170,16 @@ Public Class SkyCadListBlock
             LoopedPointList.Add(New Point(CInt(LoopedOppositePoint.X), CInt(LoopedOppositePoint.Y)))
             ' AlreadyExportedObjects must not be Nothing here; only the text export creates the
             ' list.
-            AlreadyExportedObjects.Add(New SkyCadExportedPolyLineObject(LoopedPointList, ContourPen(ZoomRatio).Color, ContourPen(ZoomRatio).Width, Me.ContourLineStyle, False, False, Color.White))
+            AlreadyExportedObjects.Add(New VeltaNoExportedPolyLineObject(LoopedPointList, ContourPen(ZoomRatio).Color, ContourPen(ZoomRatio).Width, Me.ContourLineStyle, False, False, Color.White))
         Next
         ResultingPath.Dispose()
         Return AlreadyExportedObjects
     End Function
 
-    Private Function GetExportedRowLineObjects(ByVal Context As SkyCadDictionary, Optional ByVal AlreadyExportedObjects As System.Collections.Generic.List(Of SkyCadExportedObject) = Nothing) As System.Collections.Generic.List(Of SkyCadExportedObject)
+    Private Function GetExportedRowLineObjects(ByVal Context As VeltaNoDictionary, Optional ByVal AlreadyExportedObjects As System.Collections.Generic.List(Of VeltaNoExportedObject) = Nothing) As System.Collections.Generic.List(Of VeltaNoExportedObject)
         Const ZoomRatio As Single = 1
         Const ConsiderScale As Boolean = True
-        Dim GraphicalElement As SkyCadGraphicalElement = Context.List(0)
+        Dim GraphicalElement As VeltaNoGraphicalElement = Context.List(0)
         Dim DisplayedPath As GraphicsPath = CType(Me.RowLinesGraphicsPath.Clone, GraphicsPath)
         Dim ContextAngle As Integer = Me.GetContextAngle(Context, False, False)
         Dim ContextPosition As Point = Me.GetContextPosition(Context, False, 0)
@@ -1194,15 +1194,15 @@ Public Class SkyCadListBlock
             Dim LoopedPointList As New Generic.List(Of Point)
             LoopedPointList.Add(New Point(CInt(LoopedLocationPoint.X), CInt(LoopedLocationPoint.Y)))
             LoopedPointList.Add(New Point(CInt(LoopedOppositePoint.X), CInt(LoopedOppositePoint.Y)))
-            AlreadyExportedObjects.Add(New SkyCadExportedPolyLineObject(LoopedPointList, ContourPen(ZoomRatio).Color, ContourPen(ZoomRatio).Width, Me.ContourLineStyle, False, False, Color.White))
+            AlreadyExportedObjects.Add(New VeltaNoExportedPolyLineObject(LoopedPointList, ContourPen(ZoomRatio).Color, ContourPen(ZoomRatio).Width, Me.ContourLineStyle, False, False, Color.White))
         Next
         ResultingPath.Dispose()
         Return AlreadyExportedObjects
     End Function
 
-    Private Function GetExportedTextObjects(ByVal Context As SkyCadDictionary, Optional ByVal AlreadyExportedObjects As System.Collections.Generic.List(Of SkyCadExportedObject) = Nothing) As System.Collections.Generic.List(Of SkyCadExportedObject)
+    Private Function GetExportedTextObjects(ByVal Context As VeltaNoDictionary, Optional ByVal AlreadyExportedObjects As System.Collections.Generic.List(Of VeltaNoExportedObject) = Nothing) As System.Collections.Generic.List(Of VeltaNoExportedObject)
         If AlreadyExportedObjects Is Nothing Then
-            AlreadyExportedObjects = New List(Of SkyCadExportedObject)
+            AlreadyExportedObjects = New List(Of VeltaNoExportedObject)
         End If
         Dim Y As Integer = cstTextYOffSet
         Dim X As Integer = cstTextXOffSet
@@ -1212,7 +1212,7 @@ Public Class SkyCadListBlock
         Dim ContextPosition As Point = Me.GetContextPosition(Context, False, 0)
         Dim GraphicsPathHeight As Integer
 
-        For Each LoopedColumn As SkyCadListBlockColumn In Me.Columns.List
+        For Each LoopedColumn As VeltaNoListBlockColumn In Me.Columns.List
             Dim SampleGraphicsPath As New GraphicsPath
             SampleGraphicsPath.AddString("TEST", Me.Font, Me.FontStyle, Me.FontSize * BaseScale, New Point(), Me.StringFormat)
             GraphicsPathHeight = CInt(SampleGraphicsPath.GetBounds.Height + CInt(100 * BaseScale))
@@ -1222,10 +1222,10 @@ Public Class SkyCadListBlock
             Dim LoopedPointList As New Generic.List(Of Point)
             LoopedPointList.Add(PointLocation)
             ' Header texts use the header font family; row texts use Font.
-            AlreadyExportedObjects.Add(New SkyCadExportedTextObject(LoopedPointList, LoopedColumn.HeaderText, Me.HeaderFont.FontFamily.Name, CInt(Me.FontSize * 10 * BaseScale), Me.Angle, SkyCadTextObject.TextAlignments.Left, Me.FontColor, True, False, False, False))
+            AlreadyExportedObjects.Add(New VeltaNoExportedTextObject(LoopedPointList, LoopedColumn.HeaderText, Me.HeaderFont.FontFamily.Name, CInt(Me.FontSize * 10 * BaseScale), Me.Angle, VeltaNoTextObject.TextAlignments.Left, Me.FontColor, True, False, False, False))
 
             Y -= Me.HeaderHeight
-            For Each Row As SkyCadListBlockRow In Me.Rows
+            For Each Row As VeltaNoListBlockRow In Me.Rows
                 SampleGraphicsPath = New GraphicsPath
                 SampleGraphicsPath.AddString("TEST", Me.Font, Me.FontStyle, Me.FontSize * BaseScale, New Point(), Me.StringFormat)
                 GraphicsPathHeight = CInt(SampleGraphicsPath.GetBounds.Height + 100 * BaseScale / 2)
@@ -1234,7 +1234,7 @@ Public Class SkyCadListBlock
                 PointLocation.Offset(ContextPosition)
                 LoopedPointList = New Generic.List(Of Point)
                 LoopedPointList.Add(PointLocation)
-                AlreadyExportedObjects.Add(New SkyCadExportedTextObject(LoopedPointList, LoopedColumn.TextValues(Row), Me.Font.Name, CInt(Me.FontSize * 10 * BaseScale), Me.Angle, SkyCadTextObject.TextAlignments.Left, Me.FontColor, False, False, False, False))
+                AlreadyExportedObjects.Add(New VeltaNoExportedTextObject(LoopedPointList, LoopedColumn.TextValues(Row), Me.Font.Name, CInt(Me.FontSize * 10 * BaseScale), Me.Angle, VeltaNoTextObject.TextAlignments.Left, Me.FontColor, False, False, False, False))
                 Y -= Row.Height
             Next
             X += CInt(LoopedColumn.Width * BaseScale)
@@ -1243,14 +1243,14 @@ Public Class SkyCadListBlock
         Return AlreadyExportedObjects
     End Function
 
-    Public Overrides Function GetSecondaryObjectsToCopy() As SkyCadDictionary
+    Public Overrides Function GetSecondaryObjectsToCopy() As VeltaNoDictionary
         '[JUMP]
-        'Same behavior as in SkyCadGraphicalObject 
+        'Same behavior as in VeltaNoGraphicalObject 
         'Backgroung objects are not needed
-        Return New SkyCadDictionary
+        Return New VeltaNoDictionary
     End Function
 
-    Public Sub QueryResultRequeried(ByVal NewQueryResult As SkyCadQueryResult) Implements SkyCadInterfaces.ISkyCadQueryResultCarrier.QueryResultRequeried
+    Public Sub QueryResultRequeried(ByVal NewQueryResult As VeltaNoQueryResult) Implements VeltaNoInterfaces.IVeltaNoQueryResultCarrier.QueryResultRequeried
         If Me.CurrentQueryResult Is Nothing = False Then
             'At any time, this procedure is executed, the previous query result should get deleted.
             'This prevents HashTable conflicts issues in the creation process
@@ -1264,7 +1264,7 @@ Public Class SkyCadListBlock
     ''' <remark>Triggered also at the initialization of the LISTBLOCK creation,
     ''' after the SOURCE OBJECT QUERY is requested. The triggered query result looses its instance
     ''' when removed through the creation EXPLORATION.</remark>
-    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As SkyCadInterfaces.ISkyCadValueHolder = Nothing)
+    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As VeltaNoInterfaces.IVeltaNoValueHolder = Nothing)
         If ValueHolder Is Nothing = False Then
             Select Case ValueHolder.Name.Trim.ToUpper
                 Case "QUERY"
@@ -1279,7 +1279,7 @@ Public Class SkyCadListBlock
         Me.ResetCashedValues(True)
     End Sub
 
-    Public Sub SetQueryResults(ByVal QueryResult As SkyCadQueryResult) Implements SkyCadInterfaces.ISkyCadQueryResultCarrier.SetQueryResults
+    Public Sub SetQueryResults(ByVal QueryResult As VeltaNoQueryResult) Implements VeltaNoInterfaces.IVeltaNoQueryResultCarrier.SetQueryResults
         ' The incoming result is spared, so one already held is not removed; the list is cleared
         ' and the result re-added once.
         Me.RemoveQueryResults(QueryResult)
@@ -1287,17 +1287,17 @@ Public Class SkyCadListBlock
         QueryResult.ParentQueryResultsCarrier = Me
     End Sub
 
-    Public Sub SetQueryResults(ByVal QueryResults As System.Collections.Generic.List(Of SkyCadQueryResult)) Implements SkyCadInterfaces.ISkyCadQueryResultCarrier.SetQueryResults
+    Public Sub SetQueryResults(ByVal QueryResults As System.Collections.Generic.List(Of VeltaNoQueryResult)) Implements VeltaNoInterfaces.IVeltaNoQueryResultCarrier.SetQueryResults
         Me.RemoveQueryResults()
-        For Each SetQueryResult As SkyCadQueryResult In QueryResults
+        For Each SetQueryResult As VeltaNoQueryResult In QueryResults
             ' Each result is bound to this block as its carrier.
             Me.QueryResults.Add(SetQueryResult)
             SetQueryResult.ParentQueryResultsCarrier = Me
         Next
     End Sub
 
-    Public Sub RemoveQueryResults(Optional ByVal NewQueryResult As SkyCadQueryResult = Nothing) Implements SkyCadInterfaces.ISkyCadQueryResultCarrier.RemoveQueryResults
-        For Each LoopedQueryResult As SkyCadQueryResult In Me.QueryResults
+    Public Sub RemoveQueryResults(Optional ByVal NewQueryResult As VeltaNoQueryResult = Nothing) Implements VeltaNoInterfaces.IVeltaNoQueryResultCarrier.RemoveQueryResults
+        For Each LoopedQueryResult As VeltaNoQueryResult In Me.QueryResults
             ' Only the result passed in is spared from Remove. The list is cleared either way.
             If LoopedQueryResult Is NewQueryResult = False Then
                 LoopedQueryResult.Remove()

@@ -2,23 +2,23 @@ Imports System.Collections.Generic
 Imports System.Drawing
 Imports System.Drawing.Drawing2D
 Imports System.Windows.Forms
-Imports SkyCadInterfaces
+Imports VeltaNoInterfaces
 
 
 ''' <summary>
 ''' A column of a list block: header text, a query run against each row's source object, and a
 ''' width. Derived sizes, positions and cell paths are cached and cleared in ResetCashedValues.
 ''' </summary>
-Public Class SkyCadListBlockColumn
-    Inherits SkyCadObject
+Public Class VeltaNoListBlockColumn
+    Inherits VeltaNoObject
 
 #Region "Construction"
-    Public Sub New(BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
 
     End Sub
 
-    Public Sub New(Parent As SkyCadListBlock, Optional HeaderText As String = "", Optional IsSystem As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional ForLoad As Boolean = False)
+    Public Sub New(Parent As VeltaNoListBlock, Optional HeaderText As String = "", Optional IsSystem As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional ForLoad As Boolean = False)
         MyBase.New(Parent, IsSystem, [ReadOnly])
         If Me.CreationError Then Exit Sub
 
@@ -29,9 +29,9 @@ Public Class SkyCadListBlockColumn
 #End Region
 
     Protected Overrides Sub DefineSystemSettings()
-        Me.AddSetting("Header text", SkyCadObject.SkyCadSetting.Types.Text)   'Text to be displayed in the header row
-        Me.AddSetting("Query", SkyCadObject.SkyCadSetting.Types.Text)   'Query used to determine data to be displayed in the column
-        Me.AddSetting("Width", SkyCadSetting.Types.Measurement)   'Width of this column
+        Me.AddSetting("Header text", VeltaNoObject.VeltaNoSetting.Types.Text)   'Text to be displayed in the header row
+        Me.AddSetting("Query", VeltaNoObject.VeltaNoSetting.Types.Text)   'Query used to determine data to be displayed in the column
+        Me.AddSetting("Width", VeltaNoSetting.Types.Measurement)   'Width of this column
     End Sub
 
     Private _CashedHeaderText As String
@@ -74,13 +74,13 @@ Public Class SkyCadListBlockColumn
         End Get
     End Property
 
-    Public ReadOnly Property ParentListBlock As SkyCadListBlock
+    Public ReadOnly Property ParentListBlock As VeltaNoListBlock
         Get
-            Return TryCast(Me.Parent, SkyCadListBlock)
+            Return TryCast(Me.Parent, VeltaNoListBlock)
         End Get
     End Property
 
-    Private _CashedWidthSetting As SkyCadSetting
+    Private _CashedWidthSetting As VeltaNoSetting
     Private _CashedWidth As Integer
     Public Property Width As Integer
         Get
@@ -156,16 +156,16 @@ Public Class SkyCadListBlockColumn
         End Get
     End Property
 
-    Private _CashedTextValues As Dictionary(Of SkyCadListBlockRow, String)
-    Private _CashedTextValuesGraphicsPaths As Dictionary(Of SkyCadListBlockRow, GraphicsPath)
-    Public ReadOnly Property TextValuesGraphicsPaths As Dictionary(Of SkyCadListBlockRow, GraphicsPath)
+    Private _CashedTextValues As Dictionary(Of VeltaNoListBlockRow, String)
+    Private _CashedTextValuesGraphicsPaths As Dictionary(Of VeltaNoListBlockRow, GraphicsPath)
+    Public ReadOnly Property TextValuesGraphicsPaths As Dictionary(Of VeltaNoListBlockRow, GraphicsPath)
         Get
 
             ' Paths and text values are built together in one pass, one entry per row, so both
             ' dictionaries always have the same keys.
             If Me._CashedTextValuesGraphicsPaths Is Nothing Then
-                Me._CashedTextValues = New Dictionary(Of SkyCadListBlockRow, String)
-                Me._CashedTextValuesGraphicsPaths = New Dictionary(Of SkyCadListBlockRow, GraphicsPath)
+                Me._CashedTextValues = New Dictionary(Of VeltaNoListBlockRow, String)
+                Me._CashedTextValuesGraphicsPaths = New Dictionary(Of VeltaNoListBlockRow, GraphicsPath)
                 For Each Row In Me.ParentListBlock.Rows
                     Dim CurrentValue As String = ""
                     Me._CashedTextValuesGraphicsPaths.Add(Row, Me.GetTextValueGraphicsPath(Row, CurrentValue))
@@ -176,7 +176,7 @@ Public Class SkyCadListBlockColumn
         End Get
     End Property
 
-    Public ReadOnly Property TextValues As Dictionary(Of SkyCadListBlockRow, String)
+    Public ReadOnly Property TextValues As Dictionary(Of VeltaNoListBlockRow, String)
         Get
             ' Reading TextValuesGraphicsPaths builds both dictionaries. Clearing only the paths is
             ' therefore enough to force a rebuild.
@@ -185,10 +185,10 @@ Public Class SkyCadListBlockColumn
         End Get
     End Property
 
-    Private _ResizeHandle As SkyCadListBlockColumnResizeHandle
-    Public ReadOnly Property ResizeHandle As SkyCadListBlockColumnResizeHandle
+    Private _ResizeHandle As VeltaNoListBlockColumnResizeHandle
+    Public ReadOnly Property ResizeHandle As VeltaNoListBlockColumnResizeHandle
         Get
-            If Me._ResizeHandle Is Nothing Then _ResizeHandle = New SkyCadListBlockColumnResizeHandle(Me)
+            If Me._ResizeHandle Is Nothing Then _ResizeHandle = New VeltaNoListBlockColumnResizeHandle(Me)
             Return Me._ResizeHandle
         End Get
     End Property
@@ -211,7 +211,7 @@ Public Class SkyCadListBlockColumn
                     If CurrentIndex = 0 Then
                         Me._CashedRight = Me.Width
                     Else
-                        Dim PreviousColumn As SkyCadListBlockColumn = CType(Me.ParentListBlock.Columns.List(CurrentIndex - 1), SkyCadListBlockColumn)
+                        Dim PreviousColumn As VeltaNoListBlockColumn = CType(Me.ParentListBlock.Columns.List(CurrentIndex - 1), VeltaNoListBlockColumn)
                         Me._CashedRight = PreviousColumn.Right + Me.Width
                     End If
                     Me._RightCashed = True
@@ -265,7 +265,7 @@ Public Class SkyCadListBlockColumn
     ''' Returns an empty path when there is no query, row, source object or result. ResultString is
     ''' only assigned when there is text.
     ''' </summary>
-    Private Function GetTextValueGraphicsPath(ByVal SourceRow As SkyCadListBlockRow, ByRef ResultString As String) As GraphicsPath
+    Private Function GetTextValueGraphicsPath(ByVal SourceRow As VeltaNoListBlockRow, ByRef ResultString As String) As GraphicsPath
 
         Dim TextValueGraphicsPath As New GraphicsPath
 
@@ -273,7 +273,7 @@ Public Class SkyCadListBlockColumn
         If SourceRow Is Nothing Then Return TextValueGraphicsPath
         If SourceRow.SourceObject Is Nothing Then Return TextValueGraphicsPath
 
-        Dim QueryResult As SkyCadQueryResult = SkyCadQueryResult.GetBlankQueryResult
+        Dim QueryResult As VeltaNoQueryResult = VeltaNoQueryResult.GetBlankQueryResult
         QueryResult = SourceRow.SourceObject.ExecuteQuery(Me.Query, QueryResult)
         Dim ResultValue As String = QueryResult(True)
         ' The query result is read first and removed afterwards.
@@ -336,7 +336,7 @@ Public Class SkyCadListBlockColumn
 
             Using TextValueGraphicsPath = New GraphicsPath
                 TextValueGraphicsPath.AddString(StringValue, Me.ParentListBlock.Font, CType(Me.ParentListBlock.FontStyle, Integer), Me.ParentListBlock.FontSize, Nothing, Me.ParentListBlock.StringFormat)
-                Return CInt(TextValueGraphicsPath.GetBounds.Width + 2 * SkyCadTextObject.ContourOffSet)
+                Return CInt(TextValueGraphicsPath.GetBounds.Width + 2 * VeltaNoTextObject.ContourOffSet)
             End Using
         End Using
     End Function
@@ -345,8 +345,8 @@ Public Class SkyCadListBlockColumn
     ''' The handle rectangle is transformed with the list block's angle, position and scale, and
     ''' then tested. Only the first element of the context is used.
     ''' </summary>
-    Public Function IsMouseOverResizeHandle(ByVal GraphicalContext As SkyCadDictionary, ByVal ScaledMousePosition As Point) As Boolean
-        Dim ActiveGraphicalElement As SkyCadGraphicalElement = TryCast(GraphicalContext.List(0), SkyCadGraphicalElement)
+    Public Function IsMouseOverResizeHandle(ByVal GraphicalContext As VeltaNoDictionary, ByVal ScaledMousePosition As Point) As Boolean
+        Dim ActiveGraphicalElement As VeltaNoGraphicalElement = TryCast(GraphicalContext.List(0), VeltaNoGraphicalElement)
         If ActiveGraphicalElement Is Nothing Then Return False
 
         Dim Result As Boolean = False
@@ -368,7 +368,7 @@ Public Class SkyCadListBlockColumn
         Dim Result As New Rectangle
         ' The pending drag delta is in screen units, so it is divided by the scale. A delta of 50
         ' at scale 0.5 adds 100.
-        Result.Width = Me.Width + CType(SkyCadGlobalStuff.ListBlockColumnMouseDelta.X / Me.ParentListBlock.Scale, Integer)
+        Result.Width = Me.Width + CType(VeltaNoGlobalStuff.ListBlockColumnMouseDelta.X / Me.ParentListBlock.Scale, Integer)
         If Result.Width < 0 Then Result.Width = 1
         Result.Height = Me.Height
         Result.X = Me.Left
@@ -377,7 +377,7 @@ Public Class SkyCadListBlockColumn
         Return Result
     End Function
 
-    Public Sub DrawColumnResizeHandle(ByVal Context As SkyCadDictionary, ByVal GraphicalDisplayGraphics As Graphics,
+    Public Sub DrawColumnResizeHandle(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As Graphics,
                                   ByVal ZoomRatio As Single, ByVal BackColor As Color, ByVal ForActiveView As Boolean, Optional ByVal DrawingAreaOffSet As Point = Nothing,
                                   Optional ByVal DrawParentGrouping As Boolean = True, Optional ByVal DrawConstructionPoints As Boolean = True,
                                   Optional ByVal ConsiderScale As Boolean = True,
@@ -385,10 +385,10 @@ Public Class SkyCadListBlockColumn
                                   Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
 
 
-        Dim ActiveGraphicalElement As SkyCadGraphicalElement = CType(Context.List.Item(0), SkyCadGraphicalElement)
+        Dim ActiveGraphicalElement As VeltaNoGraphicalElement = CType(Context.List.Item(0), VeltaNoGraphicalElement)
         GraphicalDisplayGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
         ' A clone is used so that transforming it never alters the shared ResizerPath.
-        Dim SourceGraphicsPath As GraphicsPath = CType(SkyCadListBlockColumnResizeHandle.ResizerPath.Clone, GraphicsPath)
+        Dim SourceGraphicsPath As GraphicsPath = CType(VeltaNoListBlockColumnResizeHandle.ResizerPath.Clone, GraphicsPath)
 
         Dim CurrentAngle As Integer = Me.ParentListBlock.GetContextAngle(Context)
         Dim CurrentPosition As Point = Me.ParentListBlock.GetContextPosition(Context)
@@ -409,7 +409,7 @@ Public Class SkyCadListBlockColumn
 
     End Sub
 
-    Public Overrides Sub ResetAfterUndo(ByRef ResetObjectsSoFar As System.Collections.Generic.HashSet(Of String), Optional ByRef ProcessedObjects As SkyCadDictionary = Nothing)
+    Public Overrides Sub ResetAfterUndo(ByRef ResetObjectsSoFar As System.Collections.Generic.HashSet(Of String), Optional ByRef ProcessedObjects As VeltaNoDictionary = Nothing)
         MyBase.ResetAfterUndo(ResetObjectsSoFar, ProcessedObjects)
 
         ' Column values feed the parent's layout, so the parent is reset as well.
@@ -417,7 +417,7 @@ Public Class SkyCadListBlockColumn
 
     End Sub
 
-    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As ISkyCadValueHolder = Nothing)
+    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As IVeltaNoValueHolder = Nothing)
 
         If ValueHolder Is Nothing = False Then
             Select Case ValueHolder.Name.ToUpper

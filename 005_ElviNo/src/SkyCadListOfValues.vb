@@ -7,18 +7,18 @@ Imports WW.Cad.Geometry
 ''' Values is one text setting that holds entries separated by CrLf.
 ''' </summary>
 <Serializable()> _
-Public Class SkyCadListOfValues
-    Inherits SkyCadObject
+Public Class VeltaNoListOfValues
+    Inherits VeltaNoObject
 
 #Region "Variables"
 #End Region
 
 #Region "Constructors"
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
-    ' Constructor for the class SkyCadListOfValues
-    Public Sub New(ByVal Parent As SkyCadObject, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
+    ' Constructor for the class VeltaNoListOfValues
+    Public Sub New(ByVal Parent As VeltaNoObject, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
         ' Call the constructor of the base class.
         MyBase.New(Parent, IsSystem, [ReadOnly], True, Nothing, False, "")
 
@@ -37,9 +37,9 @@ Public Class SkyCadListOfValues
         MyBase.DefineSystemSettings()
 
         ' Define all the new settings of the object.
-        Me.AddSetting("Name", SkyCadSetting.Types.Text, "", False, True, True, False)
+        Me.AddSetting("Name", VeltaNoSetting.Types.Text, "", False, True, True, False)
         ' Values holds every entry in one text, separated by CrLf.
-        Me.AddSetting("Values", SkyCadSetting.Types.Text, "", False, True, True, False)
+        Me.AddSetting("Values", VeltaNoSetting.Types.Text, "", False, True, True, False)
 
     End Sub
 
@@ -98,9 +98,9 @@ Public Class SkyCadListOfValues
 #Region "Methods"
     ' Function called to get the result of a custom query applied to the object 
     ' (1.2.3.8872)
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
         ' Create a new empty list of objects.
-        Dim ResultList As New List(Of SkyCadObject)
+        Dim ResultList As New List(Of VeltaNoObject)
 
         ' Verify the incoming base query.
         Select Case BaseQuery
@@ -138,7 +138,7 @@ Public Class SkyCadListOfValues
 
     ' Function used to package the object.
     ' (1.3.25.16104)
-    Public Overrides Function Package(ByVal SourceObjectToPackage As SkyCadWorkObject, Optional ByVal PackagedObjects As SkyCadDictionary = Nothing) As SkyCadDictionary
+    Public Overrides Function Package(ByVal SourceObjectToPackage As VeltaNoWorkObject, Optional ByVal PackagedObjects As VeltaNoDictionary = Nothing) As VeltaNoDictionary
 
         ' Verify the objects arguments.
         PackagedObjects = MyBase.Package(SourceObjectToPackage, PackagedObjects)
@@ -147,7 +147,7 @@ Public Class SkyCadListOfValues
         If PackagedObjects.ContainsKey(Me.ID) Then Return PackagedObjects
 
         ' Get the environment in which the list of values is stored.
-        Dim ParentEnvironment As SkyCadEnvironment = TryCast(Me.Parent(False), SkyCadEnvironment)
+        Dim ParentEnvironment As VeltaNoEnvironment = TryCast(Me.Parent(False), VeltaNoEnvironment)
         ' A list that is not stored in an environment returns Nothing, not the dictionary.
         If ParentEnvironment Is Nothing Then Return Nothing
 
@@ -155,15 +155,15 @@ Public Class SkyCadListOfValues
         PackagedObjects = ParentEnvironment.Package(SourceObjectToPackage, PackagedObjects)
 
         ' Get the previously created root package.
-        Dim RootPackage As SkyCadPackage = _
-            TryCast(PackagedObjects.List(0), SkyCadPackage)
+        Dim RootPackage As VeltaNoPackage = _
+            TryCast(PackagedObjects.List(0), VeltaNoPackage)
 
         If RootPackage Is Nothing Then Return PackagedObjects
 
         ' Create the package object for the list of values.
         If Not RootPackage.ListOfValues.ContainsKey(Me.Name) Then
             ' Create the list of values.
-            Dim PackagedListOfValues As New SkyCadListOfValues(RootPackage, False, Me.ReadOnly, False)
+            Dim PackagedListOfValues As New VeltaNoListOfValues(RootPackage, False, Me.ReadOnly, False)
             ' Assign all properties
             PackagedListOfValues.Name = Me.Name
             PackagedListOfValues.Values = Me.Values

@@ -1,11 +1,11 @@
-Imports ElviNo.SkyCadIO
+Imports ElviNo.VeltaNoIO
 
 ''' <summary>
 ''' Holds one design file. The second constructor writes a root object to disk. The first reads the
 ''' file's bytes into ObjectStructureStream, and GetObjectStructure later rebuilds objects from
 ''' those bytes. Dispose releases the stream.
 ''' </summary>
-Public Class SkyCadLoadedFile
+Public Class VeltaNoLoadedFile
     Implements IDisposable
 
     ''' <summary>
@@ -15,8 +15,8 @@ Public Class SkyCadLoadedFile
     Public Const cstCurrentFileVersion = 7
 
     Private _FilePath As String
-    Private _SubObjectsCollection As SkyCadDictionary
-    Dim _Instances As New Dictionary(Of String, SkyCadObject)
+    Private _SubObjectsCollection As VeltaNoDictionary
+    Dim _Instances As New Dictionary(Of String, VeltaNoObject)
     Private _ObjectStructureStream As IO.MemoryStream
     Private _LastSaveResult As Boolean
 
@@ -30,8 +30,8 @@ Public Class SkyCadLoadedFile
     ''' Shared and set after each completed write. It holds the serialised copy when there is one,
     ''' otherwise the saved object, and only if it is a graphical object.
     ''' </summary>
-    Private Shared _LastSavedGraphicalObject As SkyCadGraphicalObject
-    Private _RootObject As SkyCadObject
+    Private Shared _LastSavedGraphicalObject As VeltaNoGraphicalObject
+    Private _RootObject As VeltaNoObject
     Private _LoadResult As Boolean = False
 
 
@@ -42,12 +42,12 @@ Public Class SkyCadLoadedFile
     End Sub
 
     Public Sub New(
-        RootObject As SkyCadObject,
+        RootObject As VeltaNoObject,
         FilePath As String,
         Optional ByVal Overwrite As Boolean = False,
         Optional ByVal ShowDialog As Boolean = False,
         Optional ByVal DefaultFolder As String = "",
-        Optional ByRef MappedObjects As SkyCadCloningDictionary = Nothing,
+        Optional ByRef MappedObjects As VeltaNoCloningDictionary = Nothing,
         Optional ForSaveAs As Boolean = False)
 
         _RootObject = RootObject
@@ -72,7 +72,7 @@ Public Class SkyCadLoadedFile
         End Get
     End Property
 
-    Public ReadOnly Property Instances As Dictionary(Of String, SkyCadObject)
+    Public ReadOnly Property Instances As Dictionary(Of String, VeltaNoObject)
         Get
             Return _Instances
         End Get
@@ -85,7 +85,7 @@ Public Class SkyCadLoadedFile
         End Get
     End Property
 
-    Public ReadOnly Property RootObject As SkyCadObject
+    Public ReadOnly Property RootObject As VeltaNoObject
         Get
             Return _RootObject
         End Get
@@ -97,11 +97,11 @@ Public Class SkyCadLoadedFile
         End Get
     End Property
 
-    Public Shared Property LastSavedGraphicalObject As SkyCadGraphicalObject
+    Public Shared Property LastSavedGraphicalObject As VeltaNoGraphicalObject
         Get
             Return _LastSavedGraphicalObject
         End Get
-        Set(value As SkyCadGraphicalObject)
+        Set(value As VeltaNoGraphicalObject)
             _LastSavedGraphicalObject = value
         End Set
     End Property
@@ -126,7 +126,7 @@ Public Class SkyCadLoadedFile
     ''' False on an empty path, a missing object, failed cloning or a declined overwrite; write
     ''' errors are shown and rethrown.
     ''' </summary>
-    Private Function SerialiseData(ObjectToSave As SkyCadObject, FilePath As String, Overwrite As Boolean, Optional ByRef ClonedObjectsCollection As SkyCadCloningDictionary = Nothing, Optional ForSaveAs As Boolean = False) As Boolean
+    Private Function SerialiseData(ObjectToSave As VeltaNoObject, FilePath As String, Overwrite As Boolean, Optional ByRef ClonedObjectsCollection As VeltaNoCloningDictionary = Nothing, Optional ForSaveAs As Boolean = False) As Boolean
         If FilePath.Trim = "" Then
             Return False
         End If
@@ -141,35 +141,35 @@ Public Class SkyCadLoadedFile
             ' Captured before cloning so the path and sub-object list can be put back if writing
             ' fails.
             Dim TempFilePath As String = ObjectToSave.FilePath
-            Dim TempSubObects As SkyCadDictionary = ObjectToSave.GetSubObjectsCollection(ObjectToSave, Nothing, False, False, True)
+            Dim TempSubObects As VeltaNoDictionary = ObjectToSave.GetSubObjectsCollection(ObjectToSave, Nothing, False, False, True)
 
-            Dim ObjectToSerialize As SkyCadObject
-            Dim NonCloneObjectsCollection As SkyCadDictionary
+            Dim ObjectToSerialize As VeltaNoObject
+            Dim NonCloneObjectsCollection As VeltaNoDictionary
             If ObjectToSave.ShouldObjectBeCopiedBeforeSave Then
-                Dim Temp As New List(Of SkyCadObject)
+                Dim Temp As New List(Of VeltaNoObject)
                 Temp.Add(ObjectToSave)
                 ObjectToSave.InternalCopy()
                 If ClonedObjectsCollection Is Nothing Then
-                    ClonedObjectsCollection = New SkyCadCloningDictionary
+                    ClonedObjectsCollection = New VeltaNoCloningDictionary
                 End If
-                Dim SavePurpose As SkyCadClipBoard.CloningPurpose
+                Dim SavePurpose As VeltaNoClipBoard.CloningPurpose
                 If ForSaveAs Then
-                    SavePurpose = SkyCadClipBoard.CloningPurpose.ForSaveAs
+                    SavePurpose = VeltaNoClipBoard.CloningPurpose.ForSaveAs
                 Else
-                    SavePurpose = SkyCadClipBoard.CloningPurpose.ForSave
+                    SavePurpose = VeltaNoClipBoard.CloningPurpose.ForSave
                 End If
                 ' ClonedObjectsCollection is ByRef, so the original-to-clone mapping reaches the
                 ' caller through MappedObjects.
-                Dim ClonedObjects = SkyCadClipBoard.CloneObjectsStructure(SkyCadGlobalStuff.Session.SavingFolder, Temp, SavePurpose, ClonedObjectsCollection, True, False)
+                Dim ClonedObjects = VeltaNoClipBoard.CloneObjectsStructure(VeltaNoGlobalStuff.Session.SavingFolder, Temp, SavePurpose, ClonedObjectsCollection, True, False)
                 If ClonedObjects.Count = 0 Then
                     Return False
                 End If
                 ObjectToSerialize = ClonedObjects(0)
                 ' The clone is parented to the saving folder only while it is prepared and is
                 ' removed again before writing.
-                SkyCadGlobalStuff.Session.SavingFolder.AddClonedObjectAsChild(ObjectToSerialize, Nothing, Nothing, False)
+                VeltaNoGlobalStuff.Session.SavingFolder.AddClonedObjectAsChild(ObjectToSerialize, Nothing, Nothing, False)
 
-                Dim WorkObject As SkyCadWorkObject = TryCast(ObjectToSerialize, SkyCadWorkObject)
+                Dim WorkObject As VeltaNoWorkObject = TryCast(ObjectToSerialize, VeltaNoWorkObject)
                 If WorkObject IsNot Nothing Then
                     WorkObject.CleanSubStructure()
                     WorkObject.ResetPropertyValues(ForSaveAs)
@@ -178,7 +178,7 @@ Public Class SkyCadLoadedFile
 
                 ' This first gathering only feeds the context and instance id reset; the
                 ' collection that is written is gathered again after the reset.
-                Dim TempList As SkyCadDictionary = ObjectToSerialize.GetSubObjectsCollection(ObjectToSerialize, Nothing, False, False, False)
+                Dim TempList As VeltaNoDictionary = ObjectToSerialize.GetSubObjectsCollection(ObjectToSerialize, Nothing, False, False, False)
                 ResetContextObjectAndInstanceIds(TempList)
                 NonCloneObjectsCollection = ObjectToSerialize.GetSubObjectsCollection(ObjectToSerialize, Nothing, False, False, False)
                 ' External-reference objects are dropped first, then those whose ShouldBeSaved is
@@ -186,9 +186,9 @@ Public Class SkyCadLoadedFile
                 NonCloneObjectsCollection = RemoveInstancesSubObjects(NonCloneObjectsCollection)
                 NonCloneObjectsCollection = RemoveUnnecessaryProperties(NonCloneObjectsCollection)
                 ObjectToSerialize.FilePath = FilePath
-                SkyCadGlobalStuff.Session.SavingFolder.RemoveChild(ObjectToSerialize, True)
+                VeltaNoGlobalStuff.Session.SavingFolder.RemoveChild(ObjectToSerialize, True)
             Else
-                NonCloneObjectsCollection = New SkyCadDictionary
+                NonCloneObjectsCollection = New VeltaNoDictionary
                 ' Save As of an object not flagged for copying is still cloned below, with purpose
                 ' ForSaveAs. A plain save serialises the live object and jumps past the cloning
                 ' block.
@@ -196,7 +196,7 @@ Public Class SkyCadLoadedFile
 
                 Else
                     ObjectToSerialize = ObjectToSave
-                    Dim SavedWorkObject As SkyCadWorkObject = TryCast(ObjectToSerialize, SkyCadWorkObject)
+                    Dim SavedWorkObject As VeltaNoWorkObject = TryCast(ObjectToSerialize, VeltaNoWorkObject)
                     If SavedWorkObject IsNot Nothing Then SavedWorkObject.ResetPropertyValues(ForSaveAs)
                     NonCloneObjectsCollection = ObjectToSerialize.GetSubObjectsCollection(ObjectToSerialize, Nothing, False, False, True)
                     NonCloneObjectsCollection = RemoveInstancesSubObjects(NonCloneObjectsCollection)
@@ -207,17 +207,17 @@ Public Class SkyCadLoadedFile
                     GoTo AfterClone
                 End If
 
-                Dim Temp As New List(Of SkyCadObject)
+                Dim Temp As New List(Of VeltaNoObject)
                 Temp.Add(ObjectToSave)
                 ObjectToSave.InternalCopy()
-                Dim ClonedObjects = SkyCadClipBoard.CloneObjectsStructure(SkyCadGlobalStuff.Session.SavingFolder, Temp, SkyCadClipBoard.CloningPurpose.ForSaveAs, ClonedObjectsCollection, True, False)
+                Dim ClonedObjects = VeltaNoClipBoard.CloneObjectsStructure(VeltaNoGlobalStuff.Session.SavingFolder, Temp, VeltaNoClipBoard.CloningPurpose.ForSaveAs, ClonedObjectsCollection, True, False)
                 If ClonedObjects Is Nothing OrElse ClonedObjects.Count = 0 Then
                     Return False
                 End If
                 ObjectToSerialize = ClonedObjects(0)
-                SkyCadGlobalStuff.Session.SavingFolder.AddClonedObjectAsChild(ObjectToSerialize, Nothing, Nothing, False)
+                VeltaNoGlobalStuff.Session.SavingFolder.AddClonedObjectAsChild(ObjectToSerialize, Nothing, Nothing, False)
 
-                Dim WorkObject As SkyCadWorkObject = TryCast(ObjectToSerialize, SkyCadWorkObject)
+                Dim WorkObject As VeltaNoWorkObject = TryCast(ObjectToSerialize, VeltaNoWorkObject)
                 If WorkObject IsNot Nothing Then WorkObject.ResetPropertyValues(ForSaveAs)
                 ObjectToSerialize.MakeConfigurable(False)
 
@@ -227,7 +227,7 @@ Public Class SkyCadLoadedFile
                 NonCloneObjectsCollection = RemoveUnnecessaryProperties(NonCloneObjectsCollection)
 
                 ObjectToSerialize.FilePath = FilePath
-                SkyCadGlobalStuff.Session.SavingFolder.RemoveChild(ObjectToSerialize, True)
+                VeltaNoGlobalStuff.Session.SavingFolder.RemoveChild(ObjectToSerialize, True)
 AfterClone:
             End If
             ' Set before the overwrite question. If the user answers No, False is returned with
@@ -239,7 +239,7 @@ AfterClone:
             ' and False is returned.
             If System.IO.File.Exists(FilePath) Then
                 If Overwrite = False Then
-                    If SkyCadGlobalStuff.Session.ShowMessage("The file " & FilePath & " already exists.  Do you wish to overwrite it?", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) = DialogResult.No Then
+                    If VeltaNoGlobalStuff.Session.ShowMessage("The file " & FilePath & " already exists.  Do you wish to overwrite it?", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) = DialogResult.No Then
                         Return False
                     End If
                 End If
@@ -247,7 +247,7 @@ AfterClone:
                     ObjectToSave.StoreFileInTimeMachine()
                     System.IO.File.Delete(FilePath)
                 Catch ex As Exception
-                    SkyCadGlobalStuff.Session.ShowMessage("An error occured while trying to delete the file " & FilePath & "" & vbCrLf & vbCrLf & "Error: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    VeltaNoGlobalStuff.Session.ShowMessage("An error occured while trying to delete the file " & FilePath & "" & vbCrLf & vbCrLf & "Error: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Return False
                 End Try
             End If
@@ -263,7 +263,7 @@ AfterClone:
                 Try
                     For Each SubObject In NonCloneObjectsCollection.List
                         SubObject.SaveToFile(BinaryWriter)
-                        Dim TempList = TryCast(SubObject, SkyCadObject)
+                        Dim TempList = TryCast(SubObject, VeltaNoObject)
                         If TempList IsNot Nothing Then
                             ' Overloaded objects are written directly after their owner.
                             For Each CurrentObject In TempList.OverloadedObjects.List
@@ -275,7 +275,7 @@ AfterClone:
                     ObjectToSave.FilePath = TempFilePath
                     Me._SubObjectsCollection = TempSubObects
 
-                    SkyCadGlobalStuff.Session.ShowMessage("An error occured while trying to save the file " & FilePath & "" & vbCrLf & vbCrLf & "Error: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    VeltaNoGlobalStuff.Session.ShowMessage("An error occured while trying to save the file " & FilePath & "" & vbCrLf & vbCrLf & "Error: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     ' The outer Catch shows its own message and rethrows as well.
                     Throw
                 End Try
@@ -291,17 +291,17 @@ AfterClone:
             ' Select Case True takes the first true Case, so the serialised object is preferred
             ' over the original.
             Select Case True
-                Case ObjectToSerialize IsNot Nothing : Dim GraphicalObject As SkyCadGraphicalObject = TryCast(ObjectToSerialize, SkyCadGraphicalObject) : If GraphicalObject IsNot Nothing Then LastSavedGraphicalObject = GraphicalObject
+                Case ObjectToSerialize IsNot Nothing : Dim GraphicalObject As VeltaNoGraphicalObject = TryCast(ObjectToSerialize, VeltaNoGraphicalObject) : If GraphicalObject IsNot Nothing Then LastSavedGraphicalObject = GraphicalObject
 
-                Case ObjectToSave IsNot Nothing : Dim GraphicalObject As SkyCadGraphicalObject = TryCast(ObjectToSave, SkyCadGraphicalObject) : If GraphicalObject IsNot Nothing Then LastSavedGraphicalObject = GraphicalObject
+                Case ObjectToSave IsNot Nothing : Dim GraphicalObject As VeltaNoGraphicalObject = TryCast(ObjectToSave, VeltaNoGraphicalObject) : If GraphicalObject IsNot Nothing Then LastSavedGraphicalObject = GraphicalObject
                 Case Else
             End Select
         Catch ex As Exception
-            SkyCadGlobalStuff.Session.ShowMessage("An error occured while trying to save the file " & FilePath & "" & vbCrLf & vbCrLf & "Error: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            VeltaNoGlobalStuff.Session.ShowMessage("An error occured while trying to save the file " & FilePath & "" & vbCrLf & vbCrLf & "Error: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Throw
         End Try
 
-        Dim SavedPartWorkObject As SkyCadWorkObject = TryCast(ObjectToSave, SkyCadWorkObject)
+        Dim SavedPartWorkObject As VeltaNoWorkObject = TryCast(ObjectToSave, VeltaNoWorkObject)
         If SavedPartWorkObject IsNot Nothing Then SavedPartWorkObject.Session.StoreSavedPartInfoIfNeeded(SavedPartWorkObject)
 
         Return True
@@ -310,8 +310,8 @@ AfterClone:
     ''' <summary>
     ''' Keeps only objects whose FromExtRef is False; the input dictionary is not changed.
     ''' </summary>
-    Private Function RemoveInstancesSubObjects(SubObjectsCollection As SkyCadDictionary) As SkyCadDictionary
-        Dim NonInstanceCollection As New SkyCadDictionary
+    Private Function RemoveInstancesSubObjects(SubObjectsCollection As VeltaNoDictionary) As VeltaNoDictionary
+        Dim NonInstanceCollection As New VeltaNoDictionary
 
         For Each SubObject In SubObjectsCollection.List
             If SubObject.FromExtRef = False Then
@@ -321,8 +321,8 @@ AfterClone:
         Return NonInstanceCollection
     End Function
 
-    Private Function RemoveUnnecessaryProperties(SubObjectsCollection As SkyCadDictionary) As SkyCadDictionary
-        Dim NonUnnecessaryCollection As New SkyCadDictionary
+    Private Function RemoveUnnecessaryProperties(SubObjectsCollection As VeltaNoDictionary) As VeltaNoDictionary
+        Dim NonUnnecessaryCollection As New VeltaNoDictionary
 
         For Each SubObject In SubObjectsCollection.List
             If SubObject.ShouldBeSaved() Then
@@ -332,9 +332,9 @@ AfterClone:
         Return NonUnnecessaryCollection
     End Function
 
-    Private Function MakeSureSupersededObjectsAreDeleted(ClonedObjectsCollection As SkyCadDictionary) As SkyCadDictionary
-        Dim OriginalObjectinArray As SkyCadObject = ClonedObjectsCollection.List(0)
-        Dim OriginalObject As SkyCadObject = OriginalObjectinArray
+    Private Function MakeSureSupersededObjectsAreDeleted(ClonedObjectsCollection As VeltaNoDictionary) As VeltaNoDictionary
+        Dim OriginalObjectinArray As VeltaNoObject = ClonedObjectsCollection.List(0)
+        Dim OriginalObject As VeltaNoObject = OriginalObjectinArray
         OriginalObject.ResetValidationStatus()
         For Index = ClonedObjectsCollection.Count - 1 To 0 Step -1
             Dim CurrentObject = ClonedObjectsCollection.List(Index)
@@ -351,11 +351,11 @@ AfterClone:
     ''' <summary>
     ''' The first entry is the context object. Every object whose context is not in the collection
     ''' is re-attached to it. Every object's instance id is reset from the context's instance id. An
-    ''' empty collection, or a first entry that is not a SkyCadObject, changes nothing.
+    ''' empty collection, or a first entry that is not a VeltaNoObject, changes nothing.
     ''' </summary>
-    Private Sub ResetContextObjectAndInstanceIds(ObjectsStructureCollection As SkyCadDictionary)
+    Private Sub ResetContextObjectAndInstanceIds(ObjectsStructureCollection As VeltaNoDictionary)
         If ObjectsStructureCollection.Count = 0 Then Exit Sub
-        Dim ContextObject As SkyCadObject = TryCast(ObjectsStructureCollection.List(0), SkyCadObject)
+        Dim ContextObject As VeltaNoObject = TryCast(ObjectsStructureCollection.List(0), VeltaNoObject)
         If ContextObject Is Nothing Then Exit Sub
         Dim ContextInstanceID As String = ContextObject.InstanceID
 
@@ -372,17 +372,17 @@ AfterClone:
     ''' with ShowDialog, the dialog supplies the path and Overwrite is forced True, because
     ''' SaveFileDialog asks about overwriting by default.
     ''' </summary>
-    Public Function SaveToFile(RootObject As SkyCadObject, ByVal FilePath As String, Optional ByVal Overwrite As Boolean = False, Optional ByVal ShowDialog As Boolean = False, Optional ByVal DefaultFolder As String = "", Optional ByVal CreatePath As Boolean = True, Optional ByRef MappedObjects As SkyCadCloningDictionary = Nothing, Optional ForSaveAs As Boolean = False) As Boolean
+    Public Function SaveToFile(RootObject As VeltaNoObject, ByVal FilePath As String, Optional ByVal Overwrite As Boolean = False, Optional ByVal ShowDialog As Boolean = False, Optional ByVal DefaultFolder As String = "", Optional ByVal CreatePath As Boolean = True, Optional ByRef MappedObjects As VeltaNoCloningDictionary = Nothing, Optional ForSaveAs As Boolean = False) As Boolean
         If FilePath.Trim <> "" Then
             If IO.Directory.GetParent(FilePath).Exists = False Then
                 If CreatePath = False Then
-                    SkyCadGlobalStuff.Session.ShowMessage("The directory " & IO.Directory.GetParent(FilePath).FullName & "does not exist.  Can not save file.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                    VeltaNoGlobalStuff.Session.ShowMessage("The directory " & IO.Directory.GetParent(FilePath).FullName & "does not exist.  Can not save file.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     Return False
                 Else
                     Try
                         IO.Directory.CreateDirectory(IO.Directory.GetParent(FilePath).FullName)
                     Catch ex As Exception
-                        SkyCadGlobalStuff.Session.ShowMessage("Couldn't create directory: '" & IO.Directory.GetParent(FilePath).FullName & "'." & vbCrLf & vbCrLf & "Error message: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        VeltaNoGlobalStuff.Session.ShowMessage("Couldn't create directory: '" & IO.Directory.GetParent(FilePath).FullName & "'." & vbCrLf & vbCrLf & "Error message: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
                         Return False
                     End Try
                 End If
@@ -407,7 +407,7 @@ AfterClone:
     Public Function LoadFromFile(FilePath As String, Optional ByVal ShowDialog As Boolean = False, Optional ByVal DefaultFolder As String = "") As Boolean
         If FilePath.Trim <> "" Then
             If IO.File.Exists(FilePath) = False Then
-                If SkyCadGlobalStuff.Session.ShowMessage("The file " & FilePath & " does not exist.", MessageBoxButtons.OK, MessageBoxIcon.Warning) = DialogResult.OK Then
+                If VeltaNoGlobalStuff.Session.ShowMessage("The file " & FilePath & " does not exist.", MessageBoxButtons.OK, MessageBoxIcon.Warning) = DialogResult.OK Then
                     Return False
                 End If
             End If
@@ -456,7 +456,7 @@ AfterClone:
                     System.Threading.Thread.Sleep(500)
                     Continue While
                 Else
-                    SkyCadGlobalStuff.Session.ShowMessage("An error occured trying to open the file:" & vbCrLf & vbCrLf & FilePath & vbCrLf & vbCrLf & "Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    VeltaNoGlobalStuff.Session.ShowMessage("An error occured trying to open the file:" & vbCrLf & vbCrLf & FilePath & vbCrLf & vbCrLf & "Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     If Me._ObjectStructureStream IsNot Nothing Then
                         Me._ObjectStructureStream.Dispose()
                         Me._ObjectStructureStream = Nothing
@@ -475,7 +475,7 @@ AfterClone:
     End Sub
 
 
-    Public Function GetListOfPresetObjectsFromStream(InitialInstanceID As String, MustUpdgradeFirst As Boolean, Optional ByRef CurrentObjectList As SkyCadFileLoadingDictionnary = Nothing, Optional LoadedInstance As SkyCadObject = Nothing) As SkyCadFileLoadingDictionnary
+    Public Function GetListOfPresetObjectsFromStream(InitialInstanceID As String, MustUpdgradeFirst As Boolean, Optional ByRef CurrentObjectList As VeltaNoFileLoadingDictionnary = Nothing, Optional LoadedInstance As VeltaNoObject = Nothing) As VeltaNoFileLoadingDictionnary
         ' CopyTo leaves the position at the end, and the stream may be parsed more than once, so
         ' it is rewound every time.
         ObjectStructureStream.Position = 0
@@ -487,25 +487,25 @@ AfterClone:
             ' version number.
             Case 1, 2
                 If MustUpdgradeFirst Then
-                    If SkyCadEnvironment.EnvironmentLoading = False Then LoadAndSaveForDataCleanUp()
+                    If VeltaNoEnvironment.EnvironmentLoading = False Then LoadAndSaveForDataCleanUp()
                 End If
             Case Else
         End Select
 
-        Return SkyCadObjectListLoaderV1.GetListOfPresetObjectsFromStream(Version, Me, InitialInstanceID, MustUpdgradeFirst, CurrentObjectList, LoadedInstance)
+        Return VeltaNoObjectListLoaderV1.GetListOfPresetObjectsFromStream(Version, Me, InitialInstanceID, MustUpdgradeFirst, CurrentObjectList, LoadedInstance)
     End Function
 
     ''' <summary>
     ''' Builds the object graph from the stream and returns the root, or the loaded instance when
     ''' one is given. Returns Nothing when parsing yields no dictionary or no objects.
     ''' </summary>
-    Public Function GetObjectStructure(ParentObject As SkyCadObject, InitialInstanceID As String, Optional FileLoadingThreadingProcess As SkyCadFileLoadingThreadingProcess = Nothing, Optional ByRef CurrentObjectList As SkyCadFileLoadingDictionnary = Nothing, Optional LoadedInstance As SkyCadObject = Nothing) As SkyCadObject
-        Dim RootObject As SkyCadObject = Nothing
+    Public Function GetObjectStructure(ParentObject As VeltaNoObject, InitialInstanceID As String, Optional FileLoadingThreadingProcess As VeltaNoFileLoadingThreadingProcess = Nothing, Optional ByRef CurrentObjectList As VeltaNoFileLoadingDictionnary = Nothing, Optional LoadedInstance As VeltaNoObject = Nothing) As VeltaNoObject
+        Dim RootObject As VeltaNoObject = Nothing
 
         FileLoadingStackInfo.Clear()
 
         Dim FileLoadingDictionnary = GetListOfPresetObjectsFromStream(InitialInstanceID, False, CurrentObjectList, LoadedInstance)
-        Dim SubObjects As SkyCadDictionary = FileLoadingDictionnary.GetSkyCadDictionnary()
+        Dim SubObjects As VeltaNoDictionary = FileLoadingDictionnary.GetVeltaNoDictionnary()
 
         If SubObjects Is Nothing Then
             Return Nothing
@@ -529,20 +529,20 @@ AfterClone:
         If SubObjects Is Nothing Then
             Return Nothing
         End If
-        Dim GeneralRelationList As New SkyCadDictionary
+        Dim GeneralRelationList As New VeltaNoDictionary
         If FileLoadingThreadingProcess IsNot Nothing Then
             FileLoadingThreadingProcess.MaxProgressValue = SubObjects.Count
         End If
         If SubObjects.Count > 0 Then
-            Dim CurrentConfiguration As SkyCadEnvironment = Nothing
-            Dim RootConfigurationObject As SkyCadObject = Nothing
+            Dim CurrentConfiguration As VeltaNoEnvironment = Nothing
+            Dim RootConfigurationObject As VeltaNoObject = Nothing
             ' Reset before references are resolved, so only siblings recorded during this load are
             ' linked below.
-            SkyCadBaseObject.MissingSiblings = New Dictionary(Of String, SkyCadDictionary)
+            VeltaNoBaseObject.MissingSiblings = New Dictionary(Of String, VeltaNoDictionary)
 
             If LoadedInstance IsNot Nothing Then
                 Dim PathBypbjects = LoadedInstance.HierarchicalPathByObjects(Nothing)
-                Dim ConfigurationContextObjects As SkyCadDictionary = SkyCadClipBoard.GetConfigurationContextObjectsFromParentLogicalPath(PathBypbjects)
+                Dim ConfigurationContextObjects As VeltaNoDictionary = VeltaNoClipBoard.GetConfigurationContextObjectsFromParentLogicalPath(PathBypbjects)
                 For Each ConfigurationContextObject In ConfigurationContextObjects.List
                     SubObjects.Add(ConfigurationContextObject, "")
                 Next
@@ -557,7 +557,7 @@ AfterClone:
                 End If
                 If CurrentObject.ShouldResolveDuringLoad(RootConfigurationObject) Then
                     CurrentObject.ProcessReferencesAfterLoad(SubObjects, ParentObject, CurrentConfiguration)
-                    Dim RelationalLink = TryCast(CurrentObject, SkyCadRelationalLink)
+                    Dim RelationalLink = TryCast(CurrentObject, VeltaNoRelationalLink)
                     If RelationalLink IsNot Nothing Then
                         GeneralRelationList.Add(RelationalLink, "")
                     End If
@@ -569,12 +569,12 @@ AfterClone:
                 End If
             Next
 
-            For Each MissingSiblingKeyValuePair In SkyCadBaseObject.MissingSiblings
+            For Each MissingSiblingKeyValuePair In VeltaNoBaseObject.MissingSiblings
                 Dim MissingSiblingCollection = MissingSiblingKeyValuePair.Value
                 ' Objects under one key are chained in list order. For A, B, C the links are A-B
                 ' and B-C, each in both directions. A group of one gets no link.
                 If MissingSiblingCollection.Count > 1 Then
-                    Dim CurrentSibbling As SkyCadBaseObject = Nothing
+                    Dim CurrentSibbling As VeltaNoBaseObject = Nothing
                     For Each MissingSibbling In MissingSiblingCollection.List
                         If CurrentSibbling IsNot Nothing Then
                             MissingSibbling.ClonedSiblings.Add(CurrentSibbling, "")
@@ -607,13 +607,13 @@ AfterClone:
         Return RootObject
     End Function
 
-    Private Sub ClearLinkPlaceHolders(GeneralRelationList As SkyCadDictionary)
+    Private Sub ClearLinkPlaceHolders(GeneralRelationList As VeltaNoDictionary)
         ''APPELÉ POUR DÉFAIRE LES PLACE HOLDERS CRÉÉS LOADING LINKS
-        Dim HashedProcessedObjects As New HashSet(Of SkyCadObject)
+        Dim HashedProcessedObjects As New HashSet(Of VeltaNoObject)
         ' Each source or destination has its placeholders cleared once, tracked by the hash set. A
         ' link without a source goes through DeleteFromLoad; one without a destination goes
         ' through DeleteObject(False).
-        For Each CurrentLink As SkyCadRelationalLink In GeneralRelationList.List
+        For Each CurrentLink As VeltaNoRelationalLink In GeneralRelationList.List
             If CurrentLink.Source Is Nothing Then
                 CurrentLink.DeleteFromLoad()
             Else
@@ -637,8 +637,8 @@ AfterClone:
     ''' Loads the file and saves it back to the same path so it is rewritten in the current format.
     ''' </summary>
     Private Sub LoadAndSaveForDataCleanUp()
-        Dim RootObject = SkyCadIO.LoadObjectStructure(SkyCadIOTypes.File, SkyCadGlobalStuff.Session.SavingFolder, FilePath, False, "", True, False, False)
-        SkyCadIO.SaveObjectStructure(RootObject, SkyCadIOTypes.File, FilePath, True, False, True, Nothing, False)
+        Dim RootObject = VeltaNoIO.LoadObjectStructure(VeltaNoIOTypes.File, VeltaNoGlobalStuff.Session.SavingFolder, FilePath, False, "", True, False, False)
+        VeltaNoIO.SaveObjectStructure(RootObject, VeltaNoIOTypes.File, FilePath, True, False, True, Nothing, False)
     End Sub
 
 #Region "IDisposable Support"

@@ -8,8 +8,8 @@ Imports System.IO.Compression
 ''' This class represents a location that holds terminal strips and layouts and to which parts
 ''' are assigned through "Locatedin" links.
 ''' </summary>
-Public Class SkyCadLocation
-    Inherits SkyCadWorkObject
+Public Class VeltaNoLocation
+    Inherits VeltaNoWorkObject
 
 #Region "Class Members"
 
@@ -17,7 +17,7 @@ Public Class SkyCadLocation
 #End Region
 
 #Region "Constructors & Destructors"
-    Public Sub New(ByVal BlankCreationFlag As ElviNo.SkyCadObject.SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As ElviNo.VeltaNoObject.VeltaNoBlankObjectCreationFlag)
 
         MyBase.New(BlankCreationFlag)
     End Sub
@@ -26,7 +26,7 @@ Public Class SkyCadLocation
     ''' A creation error stops the constructor before any event is raised. Derived classes pass
     ''' FromDerivedClass True, so ObjectChildAdded is not raised here.
     ''' </summary>
-    Public Sub New(ByVal Parent As SkyCadObject, Optional ByVal ClassName As String = "Location", Optional ByVal ReferenceWorkBlock As SkyCadWorkBlock = Nothing, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
+    Public Sub New(ByVal Parent As VeltaNoObject, Optional ByVal ClassName As String = "Location", Optional ByVal ReferenceWorkBlock As VeltaNoWorkBlock = Nothing, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
         MyBase.New(Parent, ClassName, ReferenceWorkBlock, IsSystem, [ReadOnly], True, Nothing)
         If CreationError Then
             Exit Sub
@@ -56,7 +56,7 @@ Public Class SkyCadLocation
             If _CashedRequiresJunctionsPropertyDefinition Is Nothing Then
                 _CashedRequiresJunctionsPropertyDefinition = Me.Class.GetPropertyDefinitionByName("Requires junctions", True)
                 Dim strValue As String = _CashedRequiresJunctionsPropertyDefinition.GetValue(Me)
-                If strValue = SkyCadObject.cstSkyCadTRUE Then
+                If strValue = VeltaNoObject.cstVeltaNoTRUE Then
                     _CashedRequiresJunctions = True
                 Else
                     _CashedRequiresJunctions = False
@@ -67,9 +67,9 @@ Public Class SkyCadLocation
         Set(ByVal Value As Boolean)
             Select Case Value
                 Case True
-                    Me.Class.GetPropertyDefinitionByName("Requires junctions", True).SetValue(Me, SkyCadObject.cstSkyCadTRUE)
+                    Me.Class.GetPropertyDefinitionByName("Requires junctions", True).SetValue(Me, VeltaNoObject.cstVeltaNoTRUE)
                 Case Else
-                    Me.Class.GetPropertyDefinitionByName("Requires junctions", True).SetValue(Me, SkyCadObject.cstSkyCadFALSE)
+                    Me.Class.GetPropertyDefinitionByName("Requires junctions", True).SetValue(Me, VeltaNoObject.cstVeltaNoFALSE)
             End Select
 
         End Set
@@ -97,14 +97,14 @@ Public Class SkyCadLocation
         End Set
     End Property
 
-    Public ReadOnly Property UnassignedJunctions() As SkyCadDictionary
+    Public ReadOnly Property UnassignedJunctions() As VeltaNoDictionary
         Get
             ' This collection holds every child terminal junction. It is rebuilt after a child
             ' is added or removed, or after the caches are reset.
             If _UnassignedJunctions Is Nothing Then
-                _UnassignedJunctions = New SkyCadDictionary
-                For Each objWorkObject As SkyCadWorkObject In ChildrenWorkObjects.List
-                    Dim objJunction As SkyCadTerminalJunction = TryCast(objWorkObject, SkyCadTerminalJunction)
+                _UnassignedJunctions = New VeltaNoDictionary
+                For Each objWorkObject As VeltaNoWorkObject In ChildrenWorkObjects.List
+                    Dim objJunction As VeltaNoTerminalJunction = TryCast(objWorkObject, VeltaNoTerminalJunction)
                     If Not objJunction Is Nothing Then
                         _UnassignedJunctions.Add(objJunction, "")
                     End If
@@ -114,13 +114,13 @@ Public Class SkyCadLocation
         End Get
     End Property
 
-    Public ReadOnly Property AssignedWorkObjects() As SkyCadDictionary
+    Public ReadOnly Property AssignedWorkObjects() As VeltaNoDictionary
         Get
             If _AssignedWorkObjects Is Nothing Then
-                _AssignedWorkObjects = New SkyCadDictionary
+                _AssignedWorkObjects = New VeltaNoDictionary
                 ' These are the objects linked to this location through "Locatedin". The list
                 ' is rebuilt after ResetCachedLinksAndObjects or ResetCashedValues.
-                For Each objConnectedObject As SkyCadObject In GetLinkedObjects(SkyCadRelationalLink.LinkDirections.TO, "Locatedin")
+                For Each objConnectedObject As VeltaNoObject In GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.TO, "Locatedin")
                     _AssignedWorkObjects.Add(objConnectedObject, "")
                 Next
             End If
@@ -128,12 +128,12 @@ Public Class SkyCadLocation
         End Get
     End Property
 
-    Public ReadOnly Property ChildrenTerminalStrips() As SkyCadDictionary
+    Public ReadOnly Property ChildrenTerminalStrips() As VeltaNoDictionary
         Get
             If _CashedChildrenTerminalStrips Is Nothing Then
-                _CashedChildrenTerminalStrips = New SkyCadDictionary
-                For Each objWorkObject As SkyCadWorkObject In ChildrenWorkObjects.List
-                    Dim objTerminalStrip As SkyCadTerminalStrip = TryCast(objWorkObject, SkyCadTerminalStrip)
+                _CashedChildrenTerminalStrips = New VeltaNoDictionary
+                For Each objWorkObject As VeltaNoWorkObject In ChildrenWorkObjects.List
+                    Dim objTerminalStrip As VeltaNoTerminalStrip = TryCast(objWorkObject, VeltaNoTerminalStrip)
                     If Not objTerminalStrip Is Nothing Then
                         _CashedChildrenTerminalStrips.Add(objTerminalStrip, "")
                     End If
@@ -155,9 +155,9 @@ Public Class SkyCadLocation
     ''' <summary>
     ''' This loop ends only if the LocatedIn chain has no cycle.
     ''' </summary>
-    Public Overrides ReadOnly Property TopMostLocation() As SkyCadLocation
+    Public Overrides ReadOnly Property TopMostLocation() As VeltaNoLocation
         Get
-            Dim objReturnedLocation As SkyCadLocation = Me
+            Dim objReturnedLocation As VeltaNoLocation = Me
             While (True)
                 If objReturnedLocation.LocatedIn IsNot Nothing Then
                     objReturnedLocation = objReturnedLocation.LocatedIn
@@ -168,9 +168,9 @@ Public Class SkyCadLocation
         End Get
     End Property
 
-    Public ReadOnly Property ParentLocation() As SkyCadLocation
+    Public ReadOnly Property ParentLocation() As VeltaNoLocation
         Get
-            Return TryCast(Parent, SkyCadLocation)
+            Return TryCast(Parent, VeltaNoLocation)
         End Get
     End Property
 
@@ -178,7 +178,7 @@ Public Class SkyCadLocation
     ''' IncludeItself returns this location. Otherwise, a containing location takes precedence
     ''' over the location that the base class resolves.
     ''' </summary>
-    Public Overloads Overrides ReadOnly Property LocatedIn(Optional ByVal IncludeItself As Boolean = False) As SkyCadLocation
+    Public Overloads Overrides ReadOnly Property LocatedIn(Optional ByVal IncludeItself As Boolean = False) As VeltaNoLocation
         Get
             If IncludeItself = True Then Return Me
 
@@ -189,11 +189,11 @@ Public Class SkyCadLocation
 
     End Property
 
-    Private ReadOnly Property AllSubLayouts() As SkyCadDictionary
+    Private ReadOnly Property AllSubLayouts() As VeltaNoDictionary
         Get
-            Dim objReturnedLayouts As New SkyCadDictionary
-            For Each objWorkObject As SkyCadWorkObject In AllWorkObjects().List
-                Dim objLayoutBlock As SkyCadLayoutBlock = TryCast(objWorkObject, SkyCadLayoutBlock)
+            Dim objReturnedLayouts As New VeltaNoDictionary
+            For Each objWorkObject As VeltaNoWorkObject In AllWorkObjects().List
+                Dim objLayoutBlock As VeltaNoLayoutBlock = TryCast(objWorkObject, VeltaNoLayoutBlock)
                 If Not objLayoutBlock Is Nothing AndAlso Not objLayoutBlock.ParentLocation Is Nothing Then
                     objReturnedLayouts.Add(objLayoutBlock, "")
                 End If
@@ -234,7 +234,7 @@ Public Class SkyCadLocation
                 _CashedTryMergeOnSystemUsePropertyDefinition = Me.Class.GetPropertyDefinitionByName("Try merge on System use", True)
                 If _CashedTryMergeOnSystemUsePropertyDefinition Is Nothing Then Return False
                 Select Case _CashedTryMergeOnSystemUsePropertyDefinition.GetValue(Me)
-                    Case SkyCadObject.cstSkyCadTRUE
+                    Case VeltaNoObject.cstVeltaNoTRUE
                         _CashedTryMergeOnSystemUse = True
                     Case Else
                         _CashedTryMergeOnSystemUse = False
@@ -248,9 +248,9 @@ Public Class SkyCadLocation
             _CashedTryMergeOnSystemUsePropertyDefinition = Me.Class.GetPropertyDefinitionByName("Try merge on System use", True)
             Select Case value
                 Case True
-                    _CashedTryMergeOnSystemUsePropertyDefinition.SetValue(Me, SkyCadObject.cstSkyCadTRUE)
+                    _CashedTryMergeOnSystemUsePropertyDefinition.SetValue(Me, VeltaNoObject.cstVeltaNoTRUE)
                 Case Else
-                    _CashedTryMergeOnSystemUsePropertyDefinition.SetValue(Me, SkyCadObject.cstSkyCadFALSE)
+                    _CashedTryMergeOnSystemUsePropertyDefinition.SetValue(Me, VeltaNoObject.cstVeltaNoFALSE)
             End Select
             _CashedTryMergeOnSystemUsePropertyDefinition = Nothing
         End Set
@@ -261,9 +261,9 @@ Public Class SkyCadLocation
     ''' cached instance itself. It is registered before it is filled, so later readers share the
     ''' same dictionary. Without a root object it is rebuilt on every call.
     ''' </summary>
-    Public Overrides ReadOnly Property WorkObjectListByCatalogueID As System.Collections.Generic.Dictionary(Of String, SkyCadDictionary)
+    Public Overrides ReadOnly Property WorkObjectListByCatalogueID As System.Collections.Generic.Dictionary(Of String, VeltaNoDictionary)
         Get
-            Dim objReturnedList As Dictionary(Of String, SkyCadDictionary) = Nothing
+            Dim objReturnedList As Dictionary(Of String, VeltaNoDictionary) = Nothing
 
             If Not Me.RootWorkObject Is Nothing AndAlso Me.RootWorkObject.BomCashes.ContainsKey(Me) Then
                 objReturnedList = Me.RootWorkObject.BomCashes(Me)
@@ -271,33 +271,33 @@ Public Class SkyCadLocation
 
             'Creating the base Dictionary
             If objReturnedList Is Nothing Then
-                objReturnedList = New Dictionary(Of String, SkyCadDictionary)
+                objReturnedList = New Dictionary(Of String, VeltaNoDictionary)
 
                 If Not Me.RootWorkObject Is Nothing AndAlso Not Me.RootWorkObject.BomCashes.ContainsKey(Me) Then
                     Me.RootWorkObject.BomCashes.Add(Me, objReturnedList)
                 End If
 
-                Dim objSubStructure As SkyCadDictionary = Me.AllWorkObjects(Nothing, True, True)
-                Dim objSubLocationAssignedObjects As New SkyCadDictionary
+                Dim objSubStructure As VeltaNoDictionary = Me.AllWorkObjects(Nothing, True, True)
+                Dim objSubLocationAssignedObjects As New VeltaNoDictionary
 
                 ' Objects assigned to any sub-location found in the substructure are counted
                 ' as well, together with all their nested objects.
-                For Each objWorkObject As SkyCadWorkObject In objSubStructure.List
-                    Dim objSubLocation As SkyCadLocation = TryCast(objWorkObject, SkyCadLocation)
+                For Each objWorkObject As VeltaNoWorkObject In objSubStructure.List
+                    Dim objSubLocation As VeltaNoLocation = TryCast(objWorkObject, VeltaNoLocation)
                     If Not objSubLocation Is Nothing Then
-                        For Each objAssignedWorkObject As SkyCadWorkObject In objSubLocation.AssignedWorkObjects.List
-                            For Each objNestedWorkObject As SkyCadWorkObject In objAssignedWorkObject.AllWorkObjects(Nothing, True, True).List
+                        For Each objAssignedWorkObject As VeltaNoWorkObject In objSubLocation.AssignedWorkObjects.List
+                            For Each objNestedWorkObject As VeltaNoWorkObject In objAssignedWorkObject.AllWorkObjects(Nothing, True, True).List
                                 objSubLocationAssignedObjects.Add(objNestedWorkObject, "")
                             Next
                         Next
                     End If
                 Next
 
-                For Each objWorkObject As SkyCadWorkObject In objSubLocationAssignedObjects.List
+                For Each objWorkObject As VeltaNoWorkObject In objSubLocationAssignedObjects.List
                     objSubStructure.Add(objWorkObject, "")
                 Next
 
-                For Each objSubObject As SkyCadWorkObject In objSubStructure.List
+                For Each objSubObject As VeltaNoWorkObject In objSubStructure.List
                     Dim strCatalogueID As String = ""
                     If Not objSubObject.CatalogueIDProperty Is Nothing AndAlso objSubObject.ShouldPartsBeListedInBOMs() = True Then
                         ' Keys are trimmed and upper-cased, so " ab-12 " and "AB-12" fall
@@ -306,7 +306,7 @@ Public Class SkyCadLocation
                         strCatalogueID = objSubObject.CatalogueIDProperty.GetValue(objSubObject).Trim.ToUpper
                         If Not strCatalogueID.Trim = "" Then
                             If Not objReturnedList.ContainsKey(strCatalogueID) Then
-                                objReturnedList.Add(strCatalogueID, New SkyCadDictionary)
+                                objReturnedList.Add(strCatalogueID, New VeltaNoDictionary)
                             End If
                             objReturnedList(strCatalogueID).Add(objSubObject, "")
                         End If
@@ -343,7 +343,7 @@ Public Class SkyCadLocation
     ''' Definitions are compared by reference. Clearing a matching definition makes the next
     ''' property read fetch the value again.
     ''' </summary>
-    Public Overrides Sub UpdateCashedProperty(ByVal ReferencePropertyDefinition As SkyCadPropertyDefinition)
+    Public Overrides Sub UpdateCashedProperty(ByVal ReferencePropertyDefinition As VeltaNoPropertyDefinition)
 
         MyBase.UpdateCashedProperty(ReferencePropertyDefinition)
 
@@ -356,13 +356,13 @@ Public Class SkyCadLocation
         End If
     End Sub
 
-    Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As SkyCadObject)
+    Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As VeltaNoObject)
         MyBase.AddObjectToChildrenCashes(AddedObject)
         _UnassignedJunctions = Nothing
         _CashedChildrenTerminalStrips = Nothing
     End Sub
 
-    Public Overrides Sub RemoveObjectFromChildrenCashes(ByVal RemovedObject As SkyCadObject)
+    Public Overrides Sub RemoveObjectFromChildrenCashes(ByVal RemovedObject As VeltaNoObject)
         MyBase.RemoveObjectFromChildrenCashes(RemovedObject)
         _UnassignedJunctions = Nothing
         _CashedChildrenTerminalStrips = Nothing
@@ -374,7 +374,7 @@ Public Class SkyCadLocation
         Return True
     End Function
 
-    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As SkyCadRibbonItem, Optional ByVal MultiItems As Boolean = False)
+    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False)
         Dim strElementaryFunctionCall As String = RibbonItem.GetElementaryFunctionCall
         MyBase.ExecuteFunctionCall(RibbonItem)
         Return
@@ -385,9 +385,9 @@ Public Class SkyCadLocation
     ''' upper-cased, for example "GETFUSELIST". IsSubLocationOf writes the TRUE or FALSE
     ''' constant to QueryResult(True) instead of ResultList.
     ''' </summary>
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
         Dim blnTRUE As Boolean = True
-        Dim objList As New List(Of SkyCadObject)
+        Dim objList As New List(Of VeltaNoObject)
         Select Case BaseQuery
             Case "GETTERMINALSTRIPS"
                 QueryResult.ResultList = GetTerminalStrips()
@@ -404,9 +404,9 @@ Public Class SkyCadLocation
             Case "IsSubLocationOf".ToUpper
                 Select Case IsSubLocationOf(QueryParameters.LocationQuery)
                     Case blnTRUE
-                        QueryResult(True) = SkyCadObject.cstSkyCadTRUE
+                        QueryResult(True) = VeltaNoObject.cstVeltaNoTRUE
                     Case Else
-                        QueryResult(True) = SkyCadObject.cstSkyCadFALSE
+                        QueryResult(True) = VeltaNoObject.cstVeltaNoFALSE
                 End Select
             Case "GetAllWires".ToUpper
                 QueryResult.ResultList = GetAllWires()
@@ -420,7 +420,7 @@ Public Class SkyCadLocation
     ''' The result is decided by substring containment of the hierarchical path strings. When
     ''' the two objects are the same, only IncludeItself decides the answer.
     ''' </summary>
-    Public Function IsSubLocationOf(ByVal SourceLocation As SkyCadLocation, Optional ByVal IncludeItself As Boolean = True) As Boolean
+    Public Function IsSubLocationOf(ByVal SourceLocation As VeltaNoLocation, Optional ByVal IncludeItself As Boolean = True) As Boolean
         Dim blnTRUE As Boolean = True
         If SourceLocation Is Nothing Then Return False
         If Me Is SourceLocation Then
@@ -441,10 +441,10 @@ Public Class SkyCadLocation
     ''' </summary>
     Private Function IsSubLocationOf(ByVal LocationQuery As String) As Boolean
         If LocationQuery Is Nothing OrElse LocationQuery.Trim = "" Then Return False
-        Dim objLocation As SkyCadLocation = Nothing
-        Dim objResult As SkyCadQueryResult = SkyCadQueryResult.GetBlankQueryResult
+        Dim objLocation As VeltaNoLocation = Nothing
+        Dim objResult As VeltaNoQueryResult = VeltaNoQueryResult.GetBlankQueryResult
         objResult = ExecuteQuery(LocationQuery, objResult)
-        If objResult.ResultList.Count > 0 Then objLocation = TryCast(objResult.ResultList(0), SkyCadLocation)
+        If objResult.ResultList.Count > 0 Then objLocation = TryCast(objResult.ResultList(0), VeltaNoLocation)
         objResult.Remove()
         If objLocation Is Nothing Then Return False
 
@@ -461,18 +461,18 @@ Public Class SkyCadLocation
     ''' so a terminal holding several fuses appears once per fuse. Class names are compared
     ''' trimmed and upper-cased, and any exception yields an empty list.
     ''' </summary>
-    Private Function GetFuseList() As List(Of SkyCadObject)
-        Dim objReturnedList As New List(Of SkyCadObject)
+    Private Function GetFuseList() As List(Of VeltaNoObject)
+        Dim objReturnedList As New List(Of VeltaNoObject)
 
         Try
-            Dim objLocationPartsList As List(Of SkyCadObject) = GetLocationPartsList()
-            For Each objFuseHolder As SkyCadWorkObject In objLocationPartsList
+            Dim objLocationPartsList As List(Of VeltaNoObject) = GetLocationPartsList()
+            For Each objFuseHolder As VeltaNoWorkObject In objLocationPartsList
                 Select Case True
                     Case objFuseHolder.Class.Name.Trim.ToUpper = "FUSE HOLDER"
                         objReturnedList.Add(objFuseHolder)
 
                     Case objFuseHolder.Class.Name.Trim.ToUpper = "FUSE"
-                        Dim FuseParentTerminal As SkyCadTerminal = TryCast(objFuseHolder.Parent, SkyCadTerminal)
+                        Dim FuseParentTerminal As VeltaNoTerminal = TryCast(objFuseHolder.Parent, VeltaNoTerminal)
                         If Not FuseParentTerminal Is Nothing Then
                             objReturnedList.Add(FuseParentTerminal)
                         End If
@@ -481,7 +481,7 @@ Public Class SkyCadLocation
             Next
 
         Catch ex As Exception
-            objReturnedList = New List(Of SkyCadObject)
+            objReturnedList = New List(Of VeltaNoObject)
 
         End Try
 
@@ -494,12 +494,12 @@ Public Class SkyCadLocation
     ''' are drawn from the root's parts list, and any exception returns an empty list rather
     ''' than a partial one.
     ''' </summary>
-    Private Function GetLocationPartsList() As List(Of SkyCadObject)
-        Dim objReturnedList As New List(Of SkyCadObject)
+    Private Function GetLocationPartsList() As List(Of VeltaNoObject)
+        Dim objReturnedList As New List(Of VeltaNoObject)
 
         Try
             If RootWorkObject Is Nothing Then Return objReturnedList
-            For Each objPartObject As SkyCadWorkObject In RootWorkObject.GetPartsList
+            For Each objPartObject As VeltaNoWorkObject In RootWorkObject.GetPartsList
                 Dim blnTRUE As Boolean = True
 
                 Select Case blnTRUE
@@ -520,7 +520,7 @@ Public Class SkyCadLocation
             Next
 
         Catch ex As Exception
-            objReturnedList = New List(Of SkyCadObject)
+            objReturnedList = New List(Of VeltaNoObject)
         End Try
 
         Return objReturnedList
@@ -531,15 +531,15 @@ Public Class SkyCadLocation
     ''' elements in sub-locations exclude it. A wire with no connected elements is included,
     ''' because the loop never clears the flag.
     ''' </summary>
-    Public Overrides Function GetSingleWires() As System.Collections.Generic.List(Of SkyCadObject)
-        Dim objReturnedList As New List(Of SkyCadObject)
+    Public Overrides Function GetSingleWires() As System.Collections.Generic.List(Of VeltaNoObject)
+        Dim objReturnedList As New List(Of VeltaNoObject)
         If RootWorkObject Is Nothing Then Return objReturnedList
 
-        For Each objEquipotential As SkyCadEquipotential In RootWorkObject.GetEquipotentials(Nothing, False)
-            For Each objNetBranch As SkyCadNetBranch In objEquipotential.ChildrenNetBranches.List
+        For Each objEquipotential As VeltaNoEquipotential In RootWorkObject.GetEquipotentials(Nothing, False)
+            For Each objNetBranch As VeltaNoNetBranch In objEquipotential.ChildrenNetBranches.List
                 If objNetBranch.Class.IsSubClassOf("Single wire", True) = True Then
                     Dim blnGetThisWire As Boolean = True
-                    For Each objLocatedObject As SkyCadWorkObject In objNetBranch.GetConnectedElements.List
+                    For Each objLocatedObject As VeltaNoWorkObject In objNetBranch.GetConnectedElements.List
                         If objLocatedObject.LocatedIn IsNot Me Then
                             blnGetThisWire = False
                             Exit For
@@ -556,15 +556,15 @@ Public Class SkyCadLocation
     ''' A wire qualifies only if every port is in this location or in one of its sub-locations.
     ''' A port with no location excludes the wire, and a wire with no ports is included.
     ''' </summary>
-    Public Overrides Function GetAllWires() As System.Collections.Generic.List(Of SkyCadObject)
-        Dim objReturnedList As New List(Of SkyCadObject)
+    Public Overrides Function GetAllWires() As System.Collections.Generic.List(Of VeltaNoObject)
+        Dim objReturnedList As New List(Of VeltaNoObject)
         If RootWorkObject Is Nothing Then Return objReturnedList
 
-        For Each objBasicWire As SkyCadObject In RootWorkObject.GetAllWires
-            Dim objWire As SkyCadInterfaces.ISkyCadBasicWire = TryCast(objBasicWire, SkyCadInterfaces.ISkyCadBasicWire)
+        For Each objBasicWire As VeltaNoObject In RootWorkObject.GetAllWires
+            Dim objWire As VeltaNoInterfaces.IVeltaNoBasicWire = TryCast(objBasicWire, VeltaNoInterfaces.IVeltaNoBasicWire)
             If Not objWire Is Nothing Then
                 Dim blnAddThisWire As Boolean = True
-                For Each objPort As SkyCadConnectionPort In objWire.ConnectedPorts.List
+                For Each objPort As VeltaNoConnectionPort In objWire.ConnectedPorts.List
                     If objPort.LocatedIn Is Nothing OrElse objPort.LocatedIn.IsSubLocationOf(Me, True) = False Then
                         blnAddThisWire = False
                         Exit For
@@ -582,10 +582,10 @@ Public Class SkyCadLocation
     ''' <summary>
     ''' Assigned objects are returned in the order of their graphical position.
     ''' </summary>
-    Private Function GetLocatedElements() As List(Of SkyCadObject)
-        Dim objReturnedList As New List(Of SkyCadObject)
-        Dim objSortedDictionary As SkyCadDictionary = GetListOfSortedWorkObjectsByGraphicalPosition(AssignedWorkObjects)
-        For Each objWorkObject As SkyCadWorkObject In objSortedDictionary.List
+    Private Function GetLocatedElements() As List(Of VeltaNoObject)
+        Dim objReturnedList As New List(Of VeltaNoObject)
+        Dim objSortedDictionary As VeltaNoDictionary = GetListOfSortedWorkObjectsByGraphicalPosition(AssignedWorkObjects)
+        For Each objWorkObject As VeltaNoWorkObject In objSortedDictionary.List
             objReturnedList.Add(objWorkObject)
         Next
         Return objReturnedList
@@ -597,12 +597,12 @@ Public Class SkyCadLocation
     ''' if it belongs to the work field classes, has both a catalogue ID and a quantity
     ''' definition, and has no layout.
     ''' </summary>
-    Private Function GetElementsWithNoLayout() As List(Of SkyCadObject)
-        Dim objReturnedList As New List(Of SkyCadObject)
-        Dim objParentLocation As SkyCadLocation = Me
+    Private Function GetElementsWithNoLayout() As List(Of VeltaNoObject)
+        Dim objReturnedList As New List(Of VeltaNoObject)
+        Dim objParentLocation As VeltaNoLocation = Me
         While Not objParentLocation Is Nothing
-            For Each objWorkObject As SkyCadWorkObject In objParentLocation.AssignedWorkObjects.List
-                For Each objPartObject As SkyCadWorkObject In objWorkObject.AllWorkObjects(Nothing, True).List
+            For Each objWorkObject As VeltaNoWorkObject In objParentLocation.AssignedWorkObjects.List
+                For Each objPartObject As VeltaNoWorkObject In objWorkObject.AllWorkObjects(Nothing, True).List
                     If Not objPartObject.Class Is Nothing AndAlso objPartObject.Class.IsSubClassOf("Work field classes", True) Then
                         If Not objPartObject.CatalogueIDProperty Is Nothing AndAlso Not objPartObject.QuantityPropertyDefinition Is Nothing Then
                             If objPartObject.ChildrenLayouts.Count = 0 Then
@@ -618,9 +618,9 @@ Public Class SkyCadLocation
         Return objReturnedList
     End Function
 
-    Private Function GetTerminalStrips() As List(Of SkyCadObject)
-        Dim objReturnedList As New List(Of SkyCadObject)
-        For Each objTerminalStrip As SkyCadTerminalStrip In ChildrenTerminalStrips.List
+    Private Function GetTerminalStrips() As List(Of VeltaNoObject)
+        Dim objReturnedList As New List(Of VeltaNoObject)
+        For Each objTerminalStrip As VeltaNoTerminalStrip In ChildrenTerminalStrips.List
             objReturnedList.Add(objTerminalStrip)
         Next
         Return objReturnedList
@@ -631,14 +631,14 @@ Public Class SkyCadLocation
     ''' location's children, which changes ChildrenTerminalStrips during the loop. A target that
     ''' is not a location receives nothing.
     ''' </summary>
-    Public Overrides Sub TransfertPertinentChildrenToNewPart(ByVal NewPart As SkyCadWorkObject)
-        Dim objNewLocation As SkyCadLocation = TryCast(NewPart, SkyCadLocation)
+    Public Overrides Sub TransfertPertinentChildrenToNewPart(ByVal NewPart As VeltaNoWorkObject)
+        Dim objNewLocation As VeltaNoLocation = TryCast(NewPart, VeltaNoLocation)
         If objNewLocation Is Nothing Then Exit Sub
-        Dim objOriginalTerminalStripsList As New List(Of SkyCadTerminalStrip)
-        For Each objTerminalStrip As SkyCadTerminalStrip In Me.ChildrenTerminalStrips.List
+        Dim objOriginalTerminalStripsList As New List(Of VeltaNoTerminalStrip)
+        For Each objTerminalStrip As VeltaNoTerminalStrip In Me.ChildrenTerminalStrips.List
             objOriginalTerminalStripsList.Add(objTerminalStrip)
         Next
-        For Each objTerminalStrip As SkyCadTerminalStrip In objOriginalTerminalStripsList
+        For Each objTerminalStrip As VeltaNoTerminalStrip In objOriginalTerminalStripsList
             objTerminalStrip.Cut(True)
             objNewLocation.Paste(True)
         Next
@@ -647,8 +647,8 @@ Public Class SkyCadLocation
     ''' <summary>
     ''' A location needs no port mapping, so an empty dictionary is returned.
     ''' </summary>
-    Public Overrides Function RequiredPortsToMap() As SkyCadDictionary
-        Return New SkyCadDictionary
+    Public Overrides Function RequiredPortsToMap() As VeltaNoDictionary
+        Return New VeltaNoDictionary
     End Function
 
     ''' <summary>
@@ -656,8 +656,8 @@ Public Class SkyCadLocation
     ''' dictionary, so parent-level layouts come before this level's. The recursion ends only if
     ''' the LocatedIn chain has no cycle.
     ''' </summary>
-    Public Overrides Function ElementsToLayout(ByVal SourceLayoutBlock As SkyCadLayoutBlock, Optional ByVal CurrentlyListedLayouts As ElviNo.SkyCadDictionary = Nothing) As ElviNo.SkyCadDictionary
-        If CurrentlyListedLayouts Is Nothing Then CurrentlyListedLayouts = New SkyCadDictionary
+    Public Overrides Function ElementsToLayout(ByVal SourceLayoutBlock As VeltaNoLayoutBlock, Optional ByVal CurrentlyListedLayouts As ElviNo.VeltaNoDictionary = Nothing) As ElviNo.VeltaNoDictionary
+        If CurrentlyListedLayouts Is Nothing Then CurrentlyListedLayouts = New VeltaNoDictionary
 
         'Dealing with parent locations
         If Not Me.LocatedIn Is Nothing Then
@@ -665,11 +665,11 @@ Public Class SkyCadLocation
         End If
 
         'Listing the sub layout blocks that should not break down to parts
-        Dim objSkipLayouts As New HashSet(Of SkyCadLayoutBlock)
+        Dim objSkipLayouts As New HashSet(Of VeltaNoLayoutBlock)
         If Not Me.RootWorkObject Is Nothing Then
-            For Each objSubObject As SkyCadWorkObject In Me.RootWorkObject.AllWorkObjects().List
-                For Each objSubLayoutBlock As SkyCadLayoutBlock In objSubObject.ChildrenLayouts.List
-                    For Each objSubSubLayoutBlock As SkyCadLayoutBlock In objSubLayoutBlock.SubLayouts.List
+            For Each objSubObject As VeltaNoWorkObject In Me.RootWorkObject.AllWorkObjects().List
+                For Each objSubLayoutBlock As VeltaNoLayoutBlock In objSubObject.ChildrenLayouts.List
+                    For Each objSubSubLayoutBlock As VeltaNoLayoutBlock In objSubLayoutBlock.SubLayouts.List
                         If objSubSubLayoutBlock.PinOutBlock = False Then
                             objSkipLayouts.Add(objSubSubLayoutBlock)
                         End If
@@ -678,8 +678,8 @@ Public Class SkyCadLocation
             Next
         End If
 
-        For Each objSubObject As SkyCadWorkObject In AllWorkObjects().List
-            For Each objSubLayoutBlock As SkyCadLayoutBlock In objSubObject.ChildrenLayouts.List
+        For Each objSubObject As VeltaNoWorkObject In AllWorkObjects().List
+            For Each objSubLayoutBlock As VeltaNoLayoutBlock In objSubObject.ChildrenLayouts.List
                 Dim blnTRUE As Boolean = True
                 Select Case blnTRUE
                     Case objSubLayoutBlock Is SourceLayoutBlock
@@ -689,7 +689,7 @@ Public Class SkyCadLocation
                     ' here and SourceLayoutBlock must not be Nothing. Layouts owned by
                     ' locations are listed only when the source layout belongs to this
                     ' location.
-                    Case TypeOf objSubObject Is SkyCadLocation And Not SourceLayoutBlock.Parent Is Me
+                    Case TypeOf objSubObject Is VeltaNoLocation And Not SourceLayoutBlock.Parent Is Me
                         Continue For
 
                     Case Not objSubLayoutBlock.LayoutInstance Is Nothing
@@ -708,9 +708,9 @@ Public Class SkyCadLocation
             Next
         Next
 
-        For Each objAssociatedWorkObject As SkyCadWorkObject In AssignedWorkObjects.List
-            For Each objSubObject As SkyCadWorkObject In objAssociatedWorkObject.AllWorkObjects(Nothing, True).List
-                For Each objSubLayoutBlock As SkyCadLayoutBlock In objSubObject.ChildrenLayouts.List
+        For Each objAssociatedWorkObject As VeltaNoWorkObject In AssignedWorkObjects.List
+            For Each objSubObject As VeltaNoWorkObject In objAssociatedWorkObject.AllWorkObjects(Nothing, True).List
+                For Each objSubLayoutBlock As VeltaNoLayoutBlock In objSubObject.ChildrenLayouts.List
                     If Not objSubLayoutBlock.ParentWorkObject Is Nothing AndAlso Not objSubLayoutBlock.ParentWorkObject.LocatedIn Is Nothing Then
                         If objSubLayoutBlock.LayoutInstance Is Nothing Then
                             If Not objSkipLayouts.Contains(objSubLayoutBlock) AndAlso Not objSubLayoutBlock.PinOutBlock Then
@@ -735,24 +735,24 @@ Public Class SkyCadLocation
     ''' RestoredSavedSubStructure relies on that position. The temporary location is created
     ''' under the same parent, and its constructor raises ObjectChildAdded on that parent.
     ''' </summary>
-    Public Overrides Function StoreSubStructure() As ElviNo.SkyCadDictionary
-        Dim objReturnedDictionary As New SkyCadDictionary
+    Public Overrides Function StoreSubStructure() As ElviNo.VeltaNoDictionary
+        Dim objReturnedDictionary As New VeltaNoDictionary
 
-        Dim objTempLocation As New SkyCadLocation(Parent)
+        Dim objTempLocation As New VeltaNoLocation(Parent)
         objReturnedDictionary.Add(objTempLocation, "")
 
         'Cutting all terminal strips
         Session.ClipBoard.Clear()
-        For Each objPart As SkyCadWorkObject In AllWorkObjects.List
-            Dim objTerminalStrip As SkyCadTerminalStrip = TryCast(objPart, SkyCadTerminalStrip)
+        For Each objPart As VeltaNoWorkObject In AllWorkObjects.List
+            Dim objTerminalStrip As VeltaNoTerminalStrip = TryCast(objPart, VeltaNoTerminalStrip)
             If Not objTerminalStrip Is Nothing Then objTerminalStrip.Cut(, True)
         Next
         'Pasting to the temporary part
-        SkyCadTerminalJunction.StackingOperationInProcess = True
-        Dim objPastedObjects As List(Of SkyCadObject) = objTempLocation.Paste(, , True)
-        SkyCadTerminalJunction.StackingOperationInProcess = False
+        VeltaNoTerminalJunction.StackingOperationInProcess = True
+        Dim objPastedObjects As List(Of VeltaNoObject) = objTempLocation.Paste(, , True)
+        VeltaNoTerminalJunction.StackingOperationInProcess = False
         If Not objPastedObjects Is Nothing AndAlso objPastedObjects.Count > 0 Then
-            For Each objPastedObject As SkyCadObject In objPastedObjects
+            For Each objPastedObject As VeltaNoObject In objPastedObjects
                 objReturnedDictionary.Add(objPastedObject, "")
             Next
         End If
@@ -764,19 +764,19 @@ Public Class SkyCadLocation
     ''' index 0. An empty dictionary, or any other object at index 0, leaves the location
     ''' unchanged.
     ''' </summary>
-    Public Overrides Sub RestoredSavedSubStructure(ByVal StoredSubStructure As ElviNo.SkyCadDictionary)
+    Public Overrides Sub RestoredSavedSubStructure(ByVal StoredSubStructure As ElviNo.VeltaNoDictionary)
         If StoredSubStructure.Count = 0 Then Exit Sub
-        Dim objTempLocation As SkyCadLocation = TryCast(StoredSubStructure.List(0), SkyCadLocation)
+        Dim objTempLocation As VeltaNoLocation = TryCast(StoredSubStructure.List(0), VeltaNoLocation)
         If objTempLocation Is Nothing Then Exit Sub
 
         objTempLocation.ResetValidationStatus()
         Session.ClipBoard.Clear()
-        For Each objTerminalStrip As SkyCadTerminalStrip In objTempLocation.ChildrenTerminalStrips.List
+        For Each objTerminalStrip As VeltaNoTerminalStrip In objTempLocation.ChildrenTerminalStrips.List
             objTerminalStrip.Cut(, True)
         Next
-        SkyCadTerminalJunction.StackingOperationInProcess = True
-        Dim objNewClones As List(Of SkyCadObject) = Me.Paste(, , True)
-        SkyCadTerminalJunction.StackingOperationInProcess = False
+        VeltaNoTerminalJunction.StackingOperationInProcess = True
+        Dim objNewClones As List(Of VeltaNoObject) = Me.Paste(, , True)
+        VeltaNoTerminalJunction.StackingOperationInProcess = False
         'Paste into the parent work object
 
         'Delete the temporary part
@@ -788,13 +788,13 @@ Public Class SkyCadLocation
     ''' none. Names are compared trimmed and case-insensitively, so "x1 " matches "X1". A new
     ''' strip stores the name exactly as it was passed.
     ''' </summary>
-    Public Function GetOrCreateTerminalStrip(Optional ByVal TerminalStripName As String = "") As SkyCadTerminalStrip
-        For Each objTerminalStrip As SkyCadTerminalStrip In ChildrenTerminalStrips.List
+    Public Function GetOrCreateTerminalStrip(Optional ByVal TerminalStripName As String = "") As VeltaNoTerminalStrip
+        For Each objTerminalStrip As VeltaNoTerminalStrip In ChildrenTerminalStrips.List
             If TerminalStripName.Trim = "" Then Return objTerminalStrip
             If objTerminalStrip.WorkIDProperty.GetValue(objTerminalStrip).Trim.ToUpper = TerminalStripName.Trim.ToUpper Then Return objTerminalStrip
         Next
 
-        Dim objNewTerminalStrip As SkyCadTerminalStrip = CreateNewWorkObject(Me, "Terminal Strip", Nothing)
+        Dim objNewTerminalStrip As VeltaNoTerminalStrip = CreateNewWorkObject(Me, "Terminal Strip", Nothing)
         If Not TerminalStripName.Trim = "" Then objNewTerminalStrip.WorkIDProperty.SetValue(objNewTerminalStrip, TerminalStripName)
         Return objNewTerminalStrip
     End Function
@@ -803,17 +803,17 @@ Public Class SkyCadLocation
     ''' This location is seeded into the dictionary so that its own layouts are returned
     ''' together with those of every nested location.
     ''' </summary>
-    Protected Overrides Function GetLocationsLayouts() As System.Collections.Generic.List(Of SkyCadObject)
-        Dim objReturnedList As New List(Of SkyCadObject)
+    Protected Overrides Function GetLocationsLayouts() As System.Collections.Generic.List(Of VeltaNoObject)
+        Dim objReturnedList As New List(Of VeltaNoObject)
 
-        Dim objSubStructure As New SkyCadDictionary
+        Dim objSubStructure As New VeltaNoDictionary
         objSubStructure.Add(Me, "")
         objSubStructure = AllWorkObjects(objSubStructure)
 
-        For Each objWorkObject As SkyCadWorkObject In objSubStructure.List
-            Dim objLocation As SkyCadLocation = TryCast(objWorkObject, SkyCadLocation)
+        For Each objWorkObject As VeltaNoWorkObject In objSubStructure.List
+            Dim objLocation As VeltaNoLocation = TryCast(objWorkObject, VeltaNoLocation)
             If Not objLocation Is Nothing Then
-                For Each objLayout As SkyCadLayoutBlock In objLocation.ChildrenLayouts.List
+                For Each objLayout As VeltaNoLayoutBlock In objLocation.ChildrenLayouts.List
                     objReturnedList.Add(objLayout)
                 Next
             End If
@@ -829,8 +829,8 @@ Public Class SkyCadLocation
         MyBase.ResetPropertyValues(ForSaveAs)
 
         'Deleting all terminal strips for the catalogue entry
-        For Each objSubObject As SkyCadBaseObject In GetSubObjectsCollection(Me).List
-            Dim objTerminalStrip As SkyCadTerminalStrip = TryCast(objSubObject, SkyCadTerminalStrip)
+        For Each objSubObject As VeltaNoBaseObject In GetSubObjectsCollection(Me).List
+            Dim objTerminalStrip As VeltaNoTerminalStrip = TryCast(objSubObject, VeltaNoTerminalStrip)
             If Not objTerminalStrip Is Nothing Then objTerminalStrip.DeleteFromLoad()
         Next
     End Sub
@@ -859,9 +859,9 @@ Public Class SkyCadLocation
     ''' </summary>
     Public Function IsLocationUsed() As Boolean
         Dim blnLocationIsUsed As Boolean = False
-        Dim objTestedLocations As New SkyCadDictionary
+        Dim objTestedLocations As New VeltaNoDictionary
         objTestedLocations.Add(Me, "")
-        For Each objLocation As SkyCadLocation In AllLocations(objTestedLocations).List
+        For Each objLocation As VeltaNoLocation In AllLocations(objTestedLocations).List
             If objLocation.AssignedWorkObjects.Count > 0 Then
                 blnLocationIsUsed = True
                 Exit For
@@ -885,18 +885,18 @@ Public Class SkyCadLocation
     ''' </summary>
     Public Overrides Function Save(Optional ByVal Overwrite As Boolean = True, Optional ByVal RaiseRefresh As Boolean = True, Optional ByVal ShowMessageSavedOK As Boolean = True, Optional ByVal ForSaveAs As Boolean = False, Optional ByVal SkipReplace As Boolean = False) As Boolean
         Dim blnDisplayMessageSavingAs As Boolean = False
-        For Each objSubObject As SkyCadBaseObject In GetSubObjectsCollection(Me).List
+        For Each objSubObject As VeltaNoBaseObject In GetSubObjectsCollection(Me).List
             Dim blnTRUE As Boolean = True
             Select Case blnTRUE
-                Case TypeOf objSubObject Is SkyCadRail
+                Case TypeOf objSubObject Is VeltaNoRail
                     blnDisplayMessageSavingAs = True
                     Exit For
 
-                Case TypeOf objSubObject Is SkyCadWireDuct
+                Case TypeOf objSubObject Is VeltaNoWireDuct
                     blnDisplayMessageSavingAs = True
                     Exit For
 
-                Case TypeOf objSubObject Is SkyCadDimensionObject
+                Case TypeOf objSubObject Is VeltaNoDimensionObject
                     blnDisplayMessageSavingAs = True
                     Exit For
             End Select
@@ -912,13 +912,13 @@ Public Class SkyCadLocation
     ''' cut and pasted into the target in one paste, then assigned parts and representations are
     ''' redirected, and finally this location is deleted without confirmation.
     ''' </summary>
-    Public Sub MergeWith(ByVal LocationToMergeWith As SkyCadLocation)
+    Public Sub MergeWith(ByVal LocationToMergeWith As VeltaNoLocation)
         If LocationToMergeWith Is Nothing OrElse LocationToMergeWith Is Me Then Exit Sub
         Try
             'Merging all Sub Locations
-            Dim objChildLocationsToDelete As New SkyCadDictionary(ChildrenLocations)
-            For Each objChildLocation As SkyCadLocation In objChildLocationsToDelete.List
-                Dim objChildLocationToMergeWith As SkyCadLocation = LocationToMergeWith.GetChildLocationByName(objChildLocation.Name)
+            Dim objChildLocationsToDelete As New VeltaNoDictionary(ChildrenLocations)
+            For Each objChildLocation As VeltaNoLocation In objChildLocationsToDelete.List
+                Dim objChildLocationToMergeWith As VeltaNoLocation = LocationToMergeWith.GetChildLocationByName(objChildLocation.Name)
                 If Not objChildLocationToMergeWith Is Nothing Then
                     objChildLocation.MergeWith(objChildLocationToMergeWith)
                 End If
@@ -926,22 +926,22 @@ Public Class SkyCadLocation
 
             'Moving all terminal strips
             Session.ClipBoard.Clear()
-            Dim objTerminalStripsToDelete As New SkyCadDictionary(AllTerminalStrips)
-            For Each objTerminalStrip As SkyCadTerminalStrip In objTerminalStripsToDelete.List
+            Dim objTerminalStripsToDelete As New VeltaNoDictionary(AllTerminalStrips)
+            For Each objTerminalStrip As VeltaNoTerminalStrip In objTerminalStripsToDelete.List
                 objTerminalStrip.Cut(True, , True)
             Next
             LocationToMergeWith.Paste(, , True)
 
             'Locating all assigned parts to the new location
-            For Each objAssignedWorkObject As SkyCadWorkObject In AssignedWorkObjects.List
+            For Each objAssignedWorkObject As VeltaNoWorkObject In AssignedWorkObjects.List
                 objAssignedWorkObject.Locate(LocationToMergeWith)
             Next
 
             'Managing the represented work object of all of the locations representations
-            Dim objRepresentationsToDelete As New SkyCadDictionary(LinkedObjects(SkyCadRelationalLink.LinkDirections.TO, "Represents"))
-            For Each objConnectedObject As SkyCadObject In objRepresentationsToDelete.List
-                Dim objWorkBlock As SkyCadWorkBlock = TryCast(objConnectedObject, SkyCadWorkBlock)
-                Dim objAssociationBlock As SkyCadAssociationBlock = TryCast(objConnectedObject, SkyCadAssociationBlock)
+            Dim objRepresentationsToDelete As New VeltaNoDictionary(LinkedObjects(VeltaNoRelationalLink.LinkDirections.TO, "Represents"))
+            For Each objConnectedObject As VeltaNoObject In objRepresentationsToDelete.List
+                Dim objWorkBlock As VeltaNoWorkBlock = TryCast(objConnectedObject, VeltaNoWorkBlock)
+                Dim objAssociationBlock As VeltaNoAssociationBlock = TryCast(objConnectedObject, VeltaNoAssociationBlock)
                 Dim blnTRUE As Boolean = True
                 Select Case blnTRUE
                     Case Not objWorkBlock Is Nothing
@@ -963,19 +963,19 @@ Public Class SkyCadLocation
     ''' RootWorkObject must not be Nothing here. Only ports that appear in the root's wire list
     ''' are returned, drawn from both the children and the assigned objects.
     ''' </summary>
-    Public Overrides Function GetPertinentHarnessRepresentedPorts() As ElviNo.SkyCadDictionary
-        Dim objReturnedDictionary As New SkyCadDictionary
+    Public Overrides Function GetPertinentHarnessRepresentedPorts() As ElviNo.VeltaNoDictionary
+        Dim objReturnedDictionary As New VeltaNoDictionary
 
-        For Each objWorkObject As SkyCadWorkObject In ChildrenWorkObjects.List
-            For Each objPort As SkyCadConnectionPort In objWorkObject.GetPertinentHarnessRepresentedPorts.List
+        For Each objWorkObject As VeltaNoWorkObject In ChildrenWorkObjects.List
+            For Each objPort As VeltaNoConnectionPort In objWorkObject.GetPertinentHarnessRepresentedPorts.List
                 If RootWorkObject.WireListByConnectedPorts.ContainsKey(objPort) Then
                     objReturnedDictionary.Add(objPort, "")
                 End If
             Next
         Next
 
-        For Each objWorkObject As SkyCadWorkObject In AssignedWorkObjects.List
-            For Each objPort As SkyCadConnectionPort In objWorkObject.GetPertinentHarnessRepresentedPorts.List
+        For Each objWorkObject As VeltaNoWorkObject In AssignedWorkObjects.List
+            For Each objPort As VeltaNoConnectionPort In objWorkObject.GetPertinentHarnessRepresentedPorts.List
                 If RootWorkObject.WireListByConnectedPorts.ContainsKey(objPort) Then
                     objReturnedDictionary.Add(objPort, "")
                 End If
@@ -999,14 +999,14 @@ Public Class SkyCadLocation
     ''' A property definition that is Nothing means the next property read fetches its value
     ''' again.
     ''' </summary>
-    Private _CashedRequiresJunctionsPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _CashedRequiresJunctionsPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Private _CashedRequiresJunctions As Boolean
     Private _CashedName As String
-    Private _UnassignedJunctions As SkyCadDictionary
-    Private _AssignedWorkObjects As SkyCadDictionary
-    Private _CashedNamePropertyDefinition As SkyCadPropertyDefinition = Nothing
-    Private _CashedChildrenTerminalStrips As SkyCadDictionary
-    Private _CashedTryMergeOnSystemUsePropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Private _UnassignedJunctions As VeltaNoDictionary
+    Private _AssignedWorkObjects As VeltaNoDictionary
+    Private _CashedNamePropertyDefinition As VeltaNoPropertyDefinition = Nothing
+    Private _CashedChildrenTerminalStrips As VeltaNoDictionary
+    Private _CashedTryMergeOnSystemUsePropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Private _CashedTryMergeOnSystemUse As Boolean
 
 #End Region

@@ -6,12 +6,12 @@ Option Strict On
 ''' Holds every user message keyed by its ID, filled once from the MessageIDs resource when the
 ''' instance is built, together with each message's acknowledged state.
 ''' </summary>
-Public Class SkyCadMessages
+Public Class VeltaNoMessages
     'ID are defined as following (without the '*' of course)
-    'SkyCadWorkObject_SaveMessage
+    'VeltaNoWorkObject_SaveMessage
 
     'The MessagesList is the core of the messages system
-    Private _Messages As New Dictionary(Of String, SkyCadMessage)
+    Private _Messages As New Dictionary(Of String, VeltaNoMessage)
 
     ''' <summary>
     ''' Each new instance reads and parses the resource again; no state is shared between
@@ -22,7 +22,7 @@ Public Class SkyCadMessages
     End Sub
 
     'The list of Messages comes via MessagesList
-    Public ReadOnly Property MessagesList() As Dictionary(Of String, SkyCadMessage)
+    Public ReadOnly Property MessagesList() As Dictionary(Of String, VeltaNoMessage)
         Get
             ' Returns the live dictionary, so anything a caller adds or removes changes what
             ' GetMessage and LoadGotItClicked see.
@@ -45,7 +45,7 @@ Public Class SkyCadMessages
         For i = 1 To MessagesTable.GetUpperBound(0)
             ' Blank or whitespace-only lines are skipped.
             If MessagesTable(i).Trim <> "" Then
-                Dim NewMessage As New SkyCadMessage(MessagesTable(i))
+                Dim NewMessage As New VeltaNoMessage(MessagesTable(i))
                 ' When two lines give the same ID, the first one wins and later ones are
                 ' dropped without error.
                 If Not MessagesList.ContainsKey(NewMessage.ID) Then MessagesList.Add(NewMessage.ID, NewMessage)
@@ -58,66 +58,66 @@ Public Class SkyCadMessages
     ''' GetMessage return Nothing.
     ''' </summary>
     Public Structure MessageIDsList
-        Public Const SkyCadWorkObject_SaveMessage As String = "SkyCadWorkObject_SaveMessage"
-        Public Const SkyCadWorkObject_SaveMessage2 As String = "SkyCadWorkObject_SaveMessage2"
-        Public Const SkyCadWorkObject_ReplaceChildWithCatalogueItem As String = "SkyCadWorkObject_ReplaceChildWithCatalogueItem"
-        Public Const SkyCadWorkObject_LinkWithCompatibleConnectionPort As String = "SkyCadWorkObject_LinkWithCompatibleConnectionPort"
-        Public Const SkyCadWorkObject_Navigate As String = "SkyCadWorkObject_Navigate"
-        Public Const SkyCadWorkObject_AddWorkObject As String = "SkyCadWorkObject_AddWorkObject"
-        Public Const SkyCadWorkObject_CreateTerminalStrip1 As String = "SkyCadWorkObject_CreateTerminalStrip1"
-        Public Const SkyCadWorkObject_CreateTerminalStrip2 As String = "SkyCadWorkObject_CreateTerminalStrip2"
-        Public Const SkyCadWorkBlock_SetWorkFieldClass As String = "SkyCadWorkBlock_SetWorkFieldClass"
-        Public Const SkyCadGraphicalBlock_SetInsertionPoint As String = "SkyCadGraphicalBlock_SetInsertionPoint"
-        Public Const SkyCadGraphicalGrouping_SetInsertionPoint As String = "SkyCadGraphicalGrouping_SetInsertionPoint"
-        Public Const SkyCadConnection_SetEquipotentialClassAfterCreation As String = "SkyCadConnection_SetEquipotentialClassAfterCreation"
-        Public Const SkyCadLibraryFolder_DeleteObject As String = "SkyCadLibraryFolder_DeleteObject"
-        Public Const SkyCadSheet_New1 As String = "SkyCadSheet_New1"
-        Public Const SkyCadSheet_New2 As String = "SkyCadSheet_New2"
-        Public Const SkyCadSheet_DeleteObject As String = "SkyCadSheet_DeleteObject"
-        Public Const SkyCadFileSystem_Load As String = "SkyCadFileSystem_Load"
-        Public Const SkyCadSession_DisplayVersionInfo As String = "SkyCadSession_DisplayVersionInfo"
-        Public Const SkyCadClipBoard_CheckPasteCompatibility As String = "SkyCadClipBoard_CheckPasteCompatibility"
-        Public Const SkyCadProperty_ValueHolderChanged As String = "SkyCadProperty_ValueHolderChanged"
-        Public Const SkyCadTerminalLevel_BridgeLevels As String = "SkyCadTerminalLevel_BridgeLevels"
-        Public Const SkyCadGridCell_ProcessSkyCadObjectDoubleClick As String = "SkyCadGridCell_ProcessSkyCadObjectDoubleClick"
-        Public Const SkyCadGraphicalTerminalJunction_JustGotPasted1 As String = "SkyCadGraphicalTerminalJunction_JustGotPasted1"
-        Public Const SkyCadGraphicalTerminalJunction_JustGotPasted2 As String = "SkyCadGraphicalTerminalJunction_JustGotPasted2"
-        Public Const SkyCadTerminalJunction_BridgeJunctions As String = "SkyCadTerminalJunction_BridgeJunctions"
-        Public Const SkyCadTerminalJunction_WireSide As String = "SkyCadTerminalJunction_WireSide"
-        Public Const SkyCadTerminalJunction_Split As String = "SkyCadTerminalJunction_Split"
-        Public Const SkyCadTerminalStrip_RaiseEvent_ObjectValueChanged As String = "SkyCadTerminalStrip_RaiseEvent_ObjectValueChanged"
-        Public Const SkyCadLocation_InsureJunctionPresence As String = "SkyCadLocation_InsureJunctionPresence"
-        Public Const SkyCadGridRow_DefineJunctionsForLocation As String = "SkyCadGridRow_DefineJunctionsForLocation"
-        Public Const SkyCadGridRow_AssignJunctionToTerminalStrip As String = "SkyCadGridRow_AssignJunctionToTerminalStrip"
-        Public Const SkyCadGridRow_StackTerminalStrip As String = "SkyCadGridRow_StackTerminalStrip"
-        Public Const SkyCadGridRow_StackTerminalStrip_A As String = "SkyCadGridRow_StackTerminalStrip_A"
-        Public Const SkyCadGraphicalPLCModule_JustGotPasted As String = "SkyCadGraphicalPLCModule_JustGotPasted"
-        Public Const SkyCadWorkObject_RenumberStructure As String = "SkyCadWorkObject_RenumberStructure"
-        Public Const SkyCadWorkObject_ModifyBuiltSystemOn As String = "SkyCadWorkObject_ModifyBuiltSystemOn"
-        Public Const SkyCadWorkObject_ModifyBuiltSystemOff As String = "SkyCadWorkObject_ModifyBuiltSystemOff"
-        Public Const SkyCadConnectionPointAndPointGroup_MapWithConnectionPortGroupAndPortGroup As String = "SkyCadConnectionPointAndPointGroup_MapWithConnectionPortGroupAndPortGroup"
-        Public Const SkyCadGraphicalObject_DeleteObject As String = "SkyCadGraphicalObject_DeleteObject"
-        Public Const SkyCadGraphicalPLCModule_DeleteObject As String = "SkyCadGraphicalPLCModule_DeleteObject"
-        Public Const SkyCadSession_InitialiseSession As String = "SkyCadSession_InitialiseSession"
-        Public Const SkyCadSession_InitialiseSession2 As String = "SkyCadSession_InitialiseSession2"
-        Public Const SkyCadSession_GetViewerStatusForFunctionCall As String = "SkyCadSession_GetViewerStatusForFunctionCall"
-        Public Const SkyCadRevision_CanRevisionByClosed_1 As String = "SkyCadRevision_CanRevisionByClosed_1"
-        Public Const SkyCadRevision_CanRevisionByClosed_2 As String = "SkyCadRevision_CanRevisionByClosed_2"
-        Public Const SkyCadLayoutBlock_DeleteObject As String = "SkyCadLayoutBlock_DeleteObject"
-        Public Const SkyCadConnectionPointGroup_DeleteObject As String = "SkyCadConnectionPointGroup_DeleteObject"
-        Public Const SkyCadMenuAndRibbonTemplate_ExecuteDoubleClick As String = "SkyCadMenuAndRibbonTemplate_ExecuteDoubleClick"
-        Public Const SkyCadEditorForm_CreatePLCModuleGraphicalBlock As String = "SkyCadEditorForm_CreatePLCModuleGraphicalBlock"
-        Public Const SkyCadGraphicalEditorItem_Save As String = "SkyCadGraphicalEditorItem_Save"
-        Public Const SkyCadEditorForm_CreatePLCModuleGraphicalBlock2 As String = "SkyCadEditorForm_CreatePLCModuleGraphicalBlock2"
-        Public Const SkyCadClass_DefineClassIcon As String = "SkyCadClass_DefineClassIcon"
-        Public Const SkyCadEditorForm_CreatePLCModuleGraphicalBlock3 As String = "SkyCadEditorForm_CreatePLCModuleGraphicalBlock3"
+        Public Const VeltaNoWorkObject_SaveMessage As String = "VeltaNoWorkObject_SaveMessage"
+        Public Const VeltaNoWorkObject_SaveMessage2 As String = "VeltaNoWorkObject_SaveMessage2"
+        Public Const VeltaNoWorkObject_ReplaceChildWithCatalogueItem As String = "VeltaNoWorkObject_ReplaceChildWithCatalogueItem"
+        Public Const VeltaNoWorkObject_LinkWithCompatibleConnectionPort As String = "VeltaNoWorkObject_LinkWithCompatibleConnectionPort"
+        Public Const VeltaNoWorkObject_Navigate As String = "VeltaNoWorkObject_Navigate"
+        Public Const VeltaNoWorkObject_AddWorkObject As String = "VeltaNoWorkObject_AddWorkObject"
+        Public Const VeltaNoWorkObject_CreateTerminalStrip1 As String = "VeltaNoWorkObject_CreateTerminalStrip1"
+        Public Const VeltaNoWorkObject_CreateTerminalStrip2 As String = "VeltaNoWorkObject_CreateTerminalStrip2"
+        Public Const VeltaNoWorkBlock_SetWorkFieldClass As String = "VeltaNoWorkBlock_SetWorkFieldClass"
+        Public Const VeltaNoGraphicalBlock_SetInsertionPoint As String = "VeltaNoGraphicalBlock_SetInsertionPoint"
+        Public Const VeltaNoGraphicalGrouping_SetInsertionPoint As String = "VeltaNoGraphicalGrouping_SetInsertionPoint"
+        Public Const VeltaNoConnection_SetEquipotentialClassAfterCreation As String = "VeltaNoConnection_SetEquipotentialClassAfterCreation"
+        Public Const VeltaNoLibraryFolder_DeleteObject As String = "VeltaNoLibraryFolder_DeleteObject"
+        Public Const VeltaNoSheet_New1 As String = "VeltaNoSheet_New1"
+        Public Const VeltaNoSheet_New2 As String = "VeltaNoSheet_New2"
+        Public Const VeltaNoSheet_DeleteObject As String = "VeltaNoSheet_DeleteObject"
+        Public Const VeltaNoFileSystem_Load As String = "VeltaNoFileSystem_Load"
+        Public Const VeltaNoSession_DisplayVersionInfo As String = "VeltaNoSession_DisplayVersionInfo"
+        Public Const VeltaNoClipBoard_CheckPasteCompatibility As String = "VeltaNoClipBoard_CheckPasteCompatibility"
+        Public Const VeltaNoProperty_ValueHolderChanged As String = "VeltaNoProperty_ValueHolderChanged"
+        Public Const VeltaNoTerminalLevel_BridgeLevels As String = "VeltaNoTerminalLevel_BridgeLevels"
+        Public Const VeltaNoGridCell_ProcessVeltaNoObjectDoubleClick As String = "VeltaNoGridCell_ProcessVeltaNoObjectDoubleClick"
+        Public Const VeltaNoGraphicalTerminalJunction_JustGotPasted1 As String = "VeltaNoGraphicalTerminalJunction_JustGotPasted1"
+        Public Const VeltaNoGraphicalTerminalJunction_JustGotPasted2 As String = "VeltaNoGraphicalTerminalJunction_JustGotPasted2"
+        Public Const VeltaNoTerminalJunction_BridgeJunctions As String = "VeltaNoTerminalJunction_BridgeJunctions"
+        Public Const VeltaNoTerminalJunction_WireSide As String = "VeltaNoTerminalJunction_WireSide"
+        Public Const VeltaNoTerminalJunction_Split As String = "VeltaNoTerminalJunction_Split"
+        Public Const VeltaNoTerminalStrip_RaiseEvent_ObjectValueChanged As String = "VeltaNoTerminalStrip_RaiseEvent_ObjectValueChanged"
+        Public Const VeltaNoLocation_InsureJunctionPresence As String = "VeltaNoLocation_InsureJunctionPresence"
+        Public Const VeltaNoGridRow_DefineJunctionsForLocation As String = "VeltaNoGridRow_DefineJunctionsForLocation"
+        Public Const VeltaNoGridRow_AssignJunctionToTerminalStrip As String = "VeltaNoGridRow_AssignJunctionToTerminalStrip"
+        Public Const VeltaNoGridRow_StackTerminalStrip As String = "VeltaNoGridRow_StackTerminalStrip"
+        Public Const VeltaNoGridRow_StackTerminalStrip_A As String = "VeltaNoGridRow_StackTerminalStrip_A"
+        Public Const VeltaNoGraphicalPLCModule_JustGotPasted As String = "VeltaNoGraphicalPLCModule_JustGotPasted"
+        Public Const VeltaNoWorkObject_RenumberStructure As String = "VeltaNoWorkObject_RenumberStructure"
+        Public Const VeltaNoWorkObject_ModifyBuiltSystemOn As String = "VeltaNoWorkObject_ModifyBuiltSystemOn"
+        Public Const VeltaNoWorkObject_ModifyBuiltSystemOff As String = "VeltaNoWorkObject_ModifyBuiltSystemOff"
+        Public Const VeltaNoConnectionPointAndPointGroup_MapWithConnectionPortGroupAndPortGroup As String = "VeltaNoConnectionPointAndPointGroup_MapWithConnectionPortGroupAndPortGroup"
+        Public Const VeltaNoGraphicalObject_DeleteObject As String = "VeltaNoGraphicalObject_DeleteObject"
+        Public Const VeltaNoGraphicalPLCModule_DeleteObject As String = "VeltaNoGraphicalPLCModule_DeleteObject"
+        Public Const VeltaNoSession_InitialiseSession As String = "VeltaNoSession_InitialiseSession"
+        Public Const VeltaNoSession_InitialiseSession2 As String = "VeltaNoSession_InitialiseSession2"
+        Public Const VeltaNoSession_GetViewerStatusForFunctionCall As String = "VeltaNoSession_GetViewerStatusForFunctionCall"
+        Public Const VeltaNoRevision_CanRevisionByClosed_1 As String = "VeltaNoRevision_CanRevisionByClosed_1"
+        Public Const VeltaNoRevision_CanRevisionByClosed_2 As String = "VeltaNoRevision_CanRevisionByClosed_2"
+        Public Const VeltaNoLayoutBlock_DeleteObject As String = "VeltaNoLayoutBlock_DeleteObject"
+        Public Const VeltaNoConnectionPointGroup_DeleteObject As String = "VeltaNoConnectionPointGroup_DeleteObject"
+        Public Const VeltaNoMenuAndRibbonTemplate_ExecuteDoubleClick As String = "VeltaNoMenuAndRibbonTemplate_ExecuteDoubleClick"
+        Public Const VeltaNoEditorForm_CreatePLCModuleGraphicalBlock As String = "VeltaNoEditorForm_CreatePLCModuleGraphicalBlock"
+        Public Const VeltaNoGraphicalEditorItem_Save As String = "VeltaNoGraphicalEditorItem_Save"
+        Public Const VeltaNoEditorForm_CreatePLCModuleGraphicalBlock2 As String = "VeltaNoEditorForm_CreatePLCModuleGraphicalBlock2"
+        Public Const VeltaNoClass_DefineClassIcon As String = "VeltaNoClass_DefineClassIcon"
+        Public Const VeltaNoEditorForm_CreatePLCModuleGraphicalBlock3 As String = "VeltaNoEditorForm_CreatePLCModuleGraphicalBlock3"
     End Structure
 
     ''' <summary>
     ''' Lookup is case-sensitive and returns Nothing for an unknown ID, so callers must test the
     ''' result before use.
     ''' </summary>
-    Public Function GetMessage(ByVal MessageID As String) As SkyCadMessage
+    Public Function GetMessage(ByVal MessageID As String) As VeltaNoMessage
         If MessagesList.ContainsKey(MessageID) Then
             Return MessagesList.Item(MessageID)
         Else

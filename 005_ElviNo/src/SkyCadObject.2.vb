@@ -1,6 +1,6 @@
-<System.Serializable()> Partial Public Class SkyCadObject
-    Inherits SkyCadBaseObject
-    Implements SkyCadInterfaces.ISkyCadMenuCaller
+<System.Serializable()> Partial Public Class VeltaNoObject
+    Inherits VeltaNoBaseObject
+    Implements VeltaNoInterfaces.IVeltaNoMenuCaller
 
 
 #Region " Settings Management "
@@ -9,20 +9,20 @@
     ''' An existing setting with the same name (spaces ignored) is reused. Its value is rewritten
     ''' only when Update is True, and ReadOnly and Displayed are left as they were.
     ''' </summary>
-    Public Function AddSetting(ByVal Name As String, ByVal Type As SkyCadSetting.Types, _
+    Public Function AddSetting(ByVal Name As String, ByVal Type As VeltaNoSetting.Types, _
         Optional ByVal DefaultValue As String = "", Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal Update As Boolean = False, _
-        Optional ByVal Displayed As Boolean = True, Optional ByVal OverwriteRevisionStatus As Boolean = False) As SkyCadSetting
+        Optional ByVal Displayed As Boolean = True, Optional ByVal OverwriteRevisionStatus As Boolean = False) As VeltaNoSetting
 
-        Dim Setting As SkyCadSetting
+        Dim Setting As VeltaNoSetting
         Setting = GetSettingByName(Name)
         If Setting Is Nothing Then
             If Displayed = False Then
                 ' DoNotAddToUI is shared and read by the constructor, so it is reset right after
                 ' construction to keep later settings unaffected.
-                SkyCadSetting.DoNotAddToUI = True
+                VeltaNoSetting.DoNotAddToUI = True
             End If
-            Setting = New SkyCadSetting(Me, Type, Name, "", False, False, True, OverwriteRevisionStatus)
-            SkyCadSetting.DoNotAddToUI = False
+            Setting = New VeltaNoSetting(Me, Type, Name, "", False, False, True, OverwriteRevisionStatus)
+            VeltaNoSetting.DoNotAddToUI = False
             ' IsSystem is raised while the default is written. The backing fields then take the
             ' owner's IsSystem flag and ReadOnly, so ReadOnly is applied only after the value is
             ' set.
@@ -41,10 +41,10 @@
 
     End Function
 
-    Public Function AddSetting(ByVal Name As String, ByVal Type As SkyCadSetting.Types, ByVal ListType As SkyCadSetting.ListTypes, ByVal RawList As String, _
+    Public Function AddSetting(ByVal Name As String, ByVal Type As VeltaNoSetting.Types, ByVal ListType As VeltaNoSetting.ListTypes, ByVal RawList As String, _
                                Optional ByVal DefaultValue As String = "", Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal Update As Boolean = False, _
-                               Optional ByVal Displayed As Boolean = True, Optional ByVal OverwriteRevisionStatus As Boolean = False) As SkyCadSetting
-        Dim Setting As SkyCadSetting
+                               Optional ByVal Displayed As Boolean = True, Optional ByVal OverwriteRevisionStatus As Boolean = False) As VeltaNoSetting
+        Dim Setting As VeltaNoSetting
 
         'All those settings (including DefaultValue) should be done at the AddSetting function.
         'And not in here. Otherwise, when the workobject is subject to a newrevision, 
@@ -61,7 +61,7 @@
 
     End Function
 
-    Public Overridable ReadOnly Property Settings() As SkyCadDictionary
+    Public Overridable ReadOnly Property Settings() As VeltaNoDictionary
         Get
             ' The cache is built once from child settings. An exception while the cache is still
             ' Nothing retries the loop. Once the dictionary exists, an exception is rethrown and
@@ -69,11 +69,11 @@
             Do
                 Try
                     If _CashedSettings Is Nothing Then
-                        _CashedSettings = New SkyCadDictionary
-                        Dim MyChild As SkyCadBaseObject
+                        _CashedSettings = New VeltaNoDictionary
+                        Dim MyChild As VeltaNoBaseObject
                         Dim ChildKey As String
                         For Each MyChild In Children.List
-                            Dim MyObject As SkyCadSetting = TryCast(MyChild, SkyCadSetting)
+                            Dim MyObject As VeltaNoSetting = TryCast(MyChild, VeltaNoSetting)
                             If MyObject IsNot Nothing Then
                                 ' Keys drop spaces. GetSettingByName drops them too, so "Drawing
                                 ' Number" and "DrawingNumber" find the same entry.
@@ -97,11 +97,11 @@
     End Property
 
 
-    Public Overridable ReadOnly Property GetSettingByName(ByVal Name As String) As SkyCadSetting
+    Public Overridable ReadOnly Property GetSettingByName(ByVal Name As String) As VeltaNoSetting
         Get
             Name = Name.Replace(" ", "")
-            ' TryCast yields Nothing when the entry is missing or is not a SkyCadSetting.
-            Dim ReturnObject As SkyCadSetting = TryCast(Settings(Name, -1), SkyCadSetting)
+            ' TryCast yields Nothing when the entry is missing or is not a VeltaNoSetting.
+            Dim ReturnObject As VeltaNoSetting = TryCast(Settings(Name, -1), VeltaNoSetting)
             Return ReturnObject
         End Get
     End Property
@@ -116,7 +116,7 @@
     '   <objectquery>[.<objectquery>]
     '       Objectquery        =    <propertyname>[(<Parameters>)]
     '       <propertyname>    =     Name of the object or setting  Item in [] are optional
-    '                                or a function known to the SkyCadObject 
+    '                                or a function known to the VeltaNoObject 
     '       <Parameters>     =     <Parameter>
     '       <Parameter>      =     Objectquery
     '                              DisplayType=displaytypevalue
@@ -128,7 +128,7 @@
     '                              SortOrder=asc|ascending|desc|descending
 
     '   Execute the query on the object and return the result in a string
-    Public Function ExecuteQuery(ByVal Query As String, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    Public Function ExecuteQuery(ByVal Query As String, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
 
         ' The key starts with GlobalID, so the same text on two objects is cached separately.
         ' Outer spaces and case are ignored, but inner spacing is not.
@@ -137,7 +137,7 @@
         If Me.ShouldByPassCashedQueryResults(Query) = False Then
             ' A hit returns before the stack push, so nothing is evaluated and no intermediary
             ' objects are recorded.
-            Dim ClonedQueryHolder As SkyCadQueryResult = SkyCadQueryResult.CashedQueryResults.GetClonedQueryResult(CashedQueryKey)
+            Dim ClonedQueryHolder As VeltaNoQueryResult = VeltaNoQueryResult.CashedQueryResults.GetClonedQueryResult(CashedQueryKey)
             If ClonedQueryHolder IsNot Nothing Then
                 Return ClonedQueryHolder
             End If
@@ -151,7 +151,7 @@
         ' After GetFirstQuery runs, Query holds only the remainder, which is copied here into
         ' NextQuery.
         Dim NextQuery As String             'the content of the query following FirstQuery
-        Dim QueryParameters As SkyCadQueryParameters        'The query Parameters
+        Dim QueryParameters As VeltaNoQueryParameters        'The query Parameters
 
         '--We need to trim the query and replace the CR/LF
         If Query.Trim() = "" Then
@@ -180,9 +180,9 @@
         ' so a count of 1 means this is the outermost query. The returns before this point push
         ' nothing, which keeps the pop near the end balanced.
         If ObjectQueryStackList.Count = 1 Then
-            SkyCadQueryResult.InitialCallerObject = Me
+            VeltaNoQueryResult.InitialCallerObject = Me
             '--to initialize intermediaryObjects Datastructure
-            QueryIntermediaryObjects = New SkyCadDictionary
+            QueryIntermediaryObjects = New VeltaNoDictionary
         End If
 
         '--At this point we need to replace quoted text with
@@ -203,7 +203,7 @@
         ' because ParsedParenthisis is kept until the outermost call clears it.
         Dim BaseFirstQuery As String = FirstQuery
         '--Get the Query parameters
-        QueryParameters = New SkyCadQueryParameters(GetParameterString(FirstQuery), QueryResult)
+        QueryParameters = New VeltaNoQueryParameters(GetParameterString(FirstQuery), QueryResult)
         '--We need to replace FirstQuery to upper case
         FirstQuery = FirstQuery.ToUpper()
         '--We need to add values to the QueryResult that are related to
@@ -227,14 +227,14 @@
                 Dim i, LastIndex As Integer
                 LastIndex = QueryResult.ResultList.Count - 1
                 For i = 0 To LastIndex
-                    Dim SingleResultObject As SkyCadObject
+                    Dim SingleResultObject As VeltaNoObject
                     SingleResultObject = QueryResult.ResultList(i)
                     If QueryIntermediaryObjects.ContainsKey(SingleResultObject.ID) = False Then
                         QueryIntermediaryObjects.Add(SingleResultObject, "")
                     End If
-                    Dim NewQueryResult As SkyCadQueryResult = SkyCadQueryResult.GetBlankQueryResult()
+                    Dim NewQueryResult As VeltaNoQueryResult = VeltaNoQueryResult.GetBlankQueryResult()
                     '- execute the query
-                    Dim NewQueryResultstring As SkyCadQueryResult
+                    Dim NewQueryResultstring As VeltaNoQueryResult
                     NewQueryResultstring = SingleResultObject.ExecuteQuery(BaseFirstQuery, NewQueryResult)
                     '- add these results to the global result
                     QueryResult.ResultList.AddRange(NewQueryResultstring.ResultList)
@@ -262,10 +262,10 @@
                     ' The remainder runs once per object in the current result. Non-error strings
                     ' are joined with this segment's separator, so names X and Y give "X,Y". Error
                     ' results add neither text nor objects.
-                    Dim NewQueryResult As SkyCadQueryResult = SkyCadQueryResult.GetBlankQueryResult()
+                    Dim NewQueryResult As VeltaNoQueryResult = VeltaNoQueryResult.GetBlankQueryResult()
                     NewQueryResult.Owner = QueryResult.Owner
-                    For Each MyObject As SkyCadObject In QueryResult.ResultList
-                        Dim NextQueryResult As SkyCadQueryResult = SkyCadQueryResult.GetBlankQueryResult()
+                    For Each MyObject As VeltaNoObject In QueryResult.ResultList
+                        Dim NextQueryResult As VeltaNoQueryResult = VeltaNoQueryResult.GetBlankQueryResult()
                         NextQueryResult = MyObject.ExecuteQuery(NextQuery, NextQueryResult)
 
                         If NextQueryResult.Error = False Then
@@ -293,7 +293,7 @@
         Catch ex As Exception
             ' Processing continues after an exception with whatever QueryResult holds at that
             ' point. It is still de-duplicated, popped and offered to the cache.
-            SkyCadQueryResult.InitialCallerObject = Nothing
+            VeltaNoQueryResult.InitialCallerObject = Nothing
         End Try
         QueryResult(True) = RemoveDuplicateStringValueIfRequired(QueryResult(False), QueryParameters)
 
@@ -301,18 +301,18 @@
             ObjectQueryStackList.RemoveAt(ObjectQueryStackList.Count - 1)
         End If
         If ObjectQueryStackList.Count = 0 Then
-            SkyCadQueryResult.InitialCallerObject = Nothing
+            VeltaNoQueryResult.InitialCallerObject = Nothing
             '--Set the list of displayed objects
             QueryResult.SetDisplayedObjects()
             '-- Record the source query and source object in the query result
             QueryResult.SourceQuery = BaseQuery
-            QueryResult.SourceSkyCadObject = Me
+            QueryResult.SourceVeltaNoObject = Me
             If Me.QueryIntermediaryObjects.ContainsKey(Me.ID) = False Then
                 Me.QueryIntermediaryObjects.Add(Me, "")
             End If
             ' The outermost object is added first so that it always appears among the intermediary
             ' objects.
-            QueryResult.IntermediaryObjects = New SkyCadDictionary(Me.QueryIntermediaryObjects)
+            QueryResult.IntermediaryObjects = New VeltaNoDictionary(Me.QueryIntermediaryObjects)
             ' Placeholder keys are numbered from the dictionary count and read back by nested
             ' calls. They are cleared only here, at the outermost level, so keys stay unique and
             ' resolvable for the whole query tree.
@@ -330,7 +330,7 @@
         ' ignored, and the result is still returned.
         If ShouldByPassCashedQueryResults(CashedQueryKey) = False Then
             Try
-                SkyCadQueryResult.CashedQueryResults.Add(QueryResult)
+                VeltaNoQueryResult.CashedQueryResults.Add(QueryResult)
             Catch ex As Exception
 
             End Try
@@ -352,7 +352,7 @@
         End If
         Try
             Select Case True
-                Case SkyCadQueryResult.ByPassCashedValue
+                Case VeltaNoQueryResult.ByPassCashedValue
                     Return True
                 Case Query.ToUpper().Contains("GetNumberedItem".ToUpper())
                     Return True
@@ -367,7 +367,7 @@
         Return returnValue
     End Function
     '--return the string value of CurrentStringValue removing the duplicate substring values
-    Private Function RemoveDuplicateStringValueIfRequired(ByVal CurrentStringValue As String, ByVal QueryParameters As SkyCadQueryParameters) As String
+    Private Function RemoveDuplicateStringValueIfRequired(ByVal CurrentStringValue As String, ByVal QueryParameters As VeltaNoQueryParameters) As String
         ' The first occurrence is kept, in order, compared case-sensitively. "A,B,A,a" becomes
         ' "A,B,a". A leading empty entry is lost in the join, so ",A" becomes "A". If anything
         ' throws, the input is returned unchanged.
@@ -398,9 +398,9 @@
     End Function
 
 
-    Private Sub AddToIntermediaryObjectsList(ByVal ObjectList As List(Of SkyCadObject))
+    Private Sub AddToIntermediaryObjectsList(ByVal ObjectList As List(Of VeltaNoObject))
         '--Add the results of this query to the intermedairy objects list
-        For Each SingleObject As SkyCadObject In ObjectList
+        For Each SingleObject As VeltaNoObject In ObjectList
             If QueryIntermediaryObjects.ContainsKey(SingleObject.ID) = False Then
                 QueryIntermediaryObjects.Add(SingleObject, "")
             End If
@@ -694,11 +694,11 @@
     '-- The method that actually performs the queries. 
     '   All the default queries should be added here.
     '   Any other query should be captured by the overridable
-    '   class in SkyCadWorkObject Class
-    Public Overridable Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    '   class in VeltaNoWorkObject Class
+    Public Overridable Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
 
         '--This dim is used to contain what will be returned
-        Dim ResultList As New List(Of SkyCadObject)
+        Dim ResultList As New List(Of VeltaNoObject)
 
         '-- Query Evaluation
         Select Case True
@@ -721,14 +721,14 @@
 
             Case BaseQuery = "GETENVIRONMENT" _
                 Or BaseQuery = "ENVIRONMENT"
-                Dim Environ As SkyCadEnvironment
+                Dim Environ As VeltaNoEnvironment
                 Environ = Environment(True)
                 If Not Environ Is Nothing Then
                     QueryResult.ResultList.Add(Environ)
                 End If
 
             Case BaseQuery = "GETSESSION"
-                Dim MySession As SkyCadSession = SkyCadGlobalStuff.Session
+                Dim MySession As VeltaNoSession = VeltaNoGlobalStuff.Session
                 If Not MySession Is Nothing Then
                     QueryResult.ResultList.Add(MySession)
                 End If
@@ -777,7 +777,7 @@
                 'Need to be able to query information about a particular Setting.
                 'For example "ActiveRevision", "DrawingNumber", "GlobalRevisionNumber", GlobalRevisionString", "RevisionString", "Scales", "Active", "RevisionAlwaysNeedNewMasterVersion"
                 'already have a setting will situation where we need to query the setting.
-                Dim Setting As SkyCadSetting = CType(Me.Settings(BaseQuery, -1), SkyCadSetting)
+                Dim Setting As VeltaNoSetting = CType(Me.Settings(BaseQuery, -1), VeltaNoSetting)
                 ' BaseQuery arrives upper-cased with spaces removed, and setting keys also have no
                 ' spaces. Any name not matched above is tried as a setting.
                 If Not Setting Is Nothing Then
@@ -798,20 +798,20 @@
     ''' </summary>
     Private Function IsContainedIn(ByVal ReferenceQuery As String) As String
         If ReferenceQuery Is Nothing OrElse ReferenceQuery.Trim = "" Then
-            Return cstSkyCadFALSE
+            Return cstVeltaNoFALSE
         End If
-        Dim ReturnValue As String = cstSkyCadFALSE
-        Dim ExecutedQueryresult As SkyCadQueryResult = SkyCadQueryResult.GetBlankQueryResult
+        Dim ReturnValue As String = cstVeltaNoFALSE
+        Dim ExecutedQueryresult As VeltaNoQueryResult = VeltaNoQueryResult.GetBlankQueryResult
         ExecutedQueryresult = Me.ExecuteQuery(ReferenceQuery, ExecutedQueryresult)
         If ExecutedQueryresult.ResultList.Contains(Me) Then
             ExecutedQueryresult.Remove()
-            ReturnValue = cstSkyCadTRUE
+            ReturnValue = cstVeltaNoTRUE
         End If
         Return ReturnValue
     End Function
 
-    Protected Function GetQueriedObject(Optional ByVal Item As String = "0") As List(Of SkyCadObject)
-        Dim ReturnList As New List(Of SkyCadObject)
+    Protected Function GetQueriedObject(Optional ByVal Item As String = "0") As List(Of VeltaNoObject)
+        Dim ReturnList As New List(Of VeltaNoObject)
         Dim NumberItem As Integer = 0
 
         If Item.Trim = "" Then
@@ -830,7 +830,7 @@
         If LastIndex < NumberItem Then
             Return ReturnList
         End If
-        Dim ReturnObject As SkyCadObject = TryCast(ObjectQueryStackList(NumberItem), SkyCadObject)
+        Dim ReturnObject As VeltaNoObject = TryCast(ObjectQueryStackList(NumberItem), VeltaNoObject)
         If Not ReturnObject Is Nothing Then
             ReturnList.Add(ReturnObject)
         End If
@@ -838,17 +838,17 @@
         Return ReturnList
     End Function
 
-    Private Function GetNumberedItem() As List(Of SkyCadObject)
-        Dim ReturnList As New List(Of SkyCadObject)
-        If SkyCadWorkObject.NumberedItem Is Nothing Then
+    Private Function GetNumberedItem() As List(Of VeltaNoObject)
+        Dim ReturnList As New List(Of VeltaNoObject)
+        If VeltaNoWorkObject.NumberedItem Is Nothing Then
         Else
-            ReturnList.Add(SkyCadWorkObject.NumberedItem)
+            ReturnList.Add(VeltaNoWorkObject.NumberedItem)
         End If
         Return ReturnList
     End Function
 
-    Private Function GetCurrentRevision() As List(Of SkyCadObject)
-        Dim ReturnList As New List(Of SkyCadObject)
+    Private Function GetCurrentRevision() As List(Of VeltaNoObject)
+        Dim ReturnList As New List(Of VeltaNoObject)
         ' Gives an empty list when the root object has no configuration tools.
         If RootObject.ConfigurationTools(Nothing, False) Is Nothing Then
         Else
@@ -857,10 +857,10 @@
         Return ReturnList
     End Function
 
-    Private Function GetCurrentLocalRevision() As List(Of SkyCadObject)
-        Dim ReturnList As New List(Of SkyCadObject)
+    Private Function GetCurrentLocalRevision() As List(Of VeltaNoObject)
+        Dim ReturnList As New List(Of VeltaNoObject)
         'Modified so there is no error if the current object does not have a revision control.
-        Dim MyCurrentLocalVariable As SkyCadObject = Me
+        Dim MyCurrentLocalVariable As VeltaNoObject = Me
         ' Walks up through parents until one has ChildConfigurationTools. If none has it, the list
         ' is empty and no error is raised.
         Do While (Not MyCurrentLocalVariable Is Nothing)

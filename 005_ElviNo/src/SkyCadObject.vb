@@ -5,21 +5,21 @@ Imports System
 Imports System.IO
 Imports System.Drawing
 Imports WW.Cad.Model
-#Region "My SkyCad kernal object class"
+#Region "My VeltaNo kernal object class"
 <Serializable>
-Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCadInterfaces.ISkyCadMenuCaller
+Partial Public Class VeltaNoObject : Inherits VeltaNoBaseObject : Implements VeltaNoInterfaces.IVeltaNoMenuCaller
 
 #Region "Constructors"
 
-#Region "Full SkyCadObject"
+#Region "Full VeltaNoObject"
     ''' <summary>
     ''' A blank object skips revision assignment, leaf options and DefineSystemSettings.
     ''' </summary>
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
     ''' <summary>
-    '''  This New is used to create the SkyCadObject as a root object and only with an ID. Therefore it can no be re-numbered unlocked
+    '''  This New is used to create the VeltaNoObject as a root object and only with an ID. Therefore it can no be re-numbered unlocked
     ''' </summary>
     ''' <param name="IsSystem"></param>
     ''' <param name="ReadOnly"></param>
@@ -34,9 +34,9 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
         DefineSystemSettings()
     End Sub
     '''<summary>
-    ''' This New is used to create the SkyCadObject but is to be used only by derived class from SkyCadObject
+    ''' This New is used to create the VeltaNoObject but is to be used only by derived class from VeltaNoObject
     '''</summary>
-    Public Sub New(ByVal Parent As SkyCadObject, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional FromDerivedClass As Boolean = False, Optional ByVal GraphicalContext As SkyCadDictionary = Nothing, Optional ByVal OverwriteRevisionStatus As Boolean = False, Optional ByVal ObjectID As String = "")
+    Public Sub New(ByVal Parent As VeltaNoObject, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional FromDerivedClass As Boolean = False, Optional ByVal GraphicalContext As VeltaNoDictionary = Nothing, Optional ByVal OverwriteRevisionStatus As Boolean = False, Optional ByVal ObjectID As String = "")
         MyBase.New(IsSystem, [ReadOnly], ObjectID)
         If Me.CreationError Then Exit Sub
 
@@ -57,7 +57,7 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
         ' A child shares its parent's instance ID.
         Me._InstanceID = Parent.InstanceID
 
-        Dim LocalConfTools As SkyCadConfigurationTools = Nothing
+        Dim LocalConfTools As VeltaNoConfigurationTools = Nothing
         If Me.RootObject IsNot Nothing Then LocalConfTools = Me.RootObject.ConfigurationTools
         AssignToCurrentRev(LocalConfTools)
         AssignToActiveLeafOptions(LocalConfTools, True)
@@ -76,10 +76,10 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
 
 #End Region
 
-#Region "SkyCad kernal object callable overridable functions"
+#Region "VeltaNo kernal object callable overridable functions"
 
-#Region "SkyCadObject Properties and functions"
-    ''' <summary>Determines whether an object is read only. That function will also consolidate the 'RevisionLocked' status of the SkyCadObject to determine it's Read only VirtualFlag</summary>
+#Region "VeltaNoObject Properties and functions"
+    ''' <summary>Determines whether an object is read only. That function will also consolidate the 'RevisionLocked' status of the VeltaNoObject to determine it's Read only VirtualFlag</summary>
     Public Overrides Property [ReadOnly]() As Boolean
         Get
             ' The cases are checked in order. A missing or package environment makes even the
@@ -103,21 +103,21 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
             _ReadOnly = Value
         End Set
     End Property
-    Public Overrides ReadOnly Property Project() As SkyCadProject
+    Public Overrides ReadOnly Property Project() As VeltaNoProject
         Get
-            Dim TheProject As SkyCadProject = Nothing
-            ' Walks up through parents until a SkyCadProject is found, and gives Nothing when
+            Dim TheProject As VeltaNoProject = Nothing
+            ' Walks up through parents until a VeltaNoProject is found, and gives Nothing when
             ' the chain ends without one.
-            If SkyCadTypeTest(Me, GetType(SkyCadProject)) Then
-                TheProject = CType(Me, SkyCadProject)
+            If VeltaNoTypeTest(Me, GetType(VeltaNoProject)) Then
+                TheProject = CType(Me, VeltaNoProject)
             Else
-                Dim MyParent As SkyCadObject = Me.Parent
+                Dim MyParent As VeltaNoObject = Me.Parent
                 If MyParent IsNot Nothing Then TheProject = MyParent.Project
             End If
             Return TheProject
         End Get
     End Property
-    Default Public Overloads Overrides ReadOnly Property Environment(Optional ByVal LoadIfEmpty As Boolean = True) As SkyCadEnvironment
+    Default Public Overloads Overrides ReadOnly Property Environment(Optional ByVal LoadIfEmpty As Boolean = True) As VeltaNoEnvironment
         Get
             ' Only a parent supplies the environment, so an object with no parent has Nothing.
             If Me.Parent IsNot Nothing Then
@@ -131,7 +131,7 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
         Get
             ' Each mode caches its own result once calculated, and nothing in this class
             ' clears the flags. A parent-less object can only be valid in full configuration,
-            ' and only if SkyCadValidationTest(True) passes.
+            ' and only if VeltaNoValidationTest(True) passes.
             If FullConf And _FullConfValidationCalculated Then
                 Return _FullConfIsValid
             ElseIf Not FullConf And _StandardValidationCalculated Then
@@ -145,10 +145,10 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
                         Valid = False
                     Case Parent Is Nothing And Not FullConf
                         Valid = False
-                    Case Parent Is Nothing And FullConf And Not SkyCadValidationTest(FullConf)
+                    Case Parent Is Nothing And FullConf And Not VeltaNoValidationTest(FullConf)
                         Valid = False
                     ' This branch returns at once and stores nothing in either cache.
-                    Case Not SkyCadValidationTest(FullConf)
+                    Case Not VeltaNoValidationTest(FullConf)
                         Return False
                     Case Else
                         Valid = True
@@ -170,37 +170,37 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
 
 
 #Region "Linked objects related properties and functions"
-    Private _RelationalLinks As New SkyCadDictionary
+    Private _RelationalLinks As New VeltaNoDictionary
     ''' <summary>
     ''' This function will provide the list of objects linked to the current object. The query can be filered by specifying in which ditection the link should be attestes.
     ''' </summary>
     ''' <param name="Direction">Usually put in relation to 'Me' and the othe object?? Needs to be further investigated</param>
-    Public ReadOnly Property LinkedObjects(Optional ByVal Direction As SkyCadRelationalLink.LinkDirections = SkyCadRelationalLink.LinkDirections.NONE, Optional ByVal CardinalityRuleName As String = "") As SkyCadDictionary
+    Public ReadOnly Property LinkedObjects(Optional ByVal Direction As VeltaNoRelationalLink.LinkDirections = VeltaNoRelationalLink.LinkDirections.NONE, Optional ByVal CardinalityRuleName As String = "") As VeltaNoDictionary
         Get
-            Dim List As New SkyCadDictionary
+            Dim List As New VeltaNoDictionary
             ' The cache is built once, on first use. Later link changes are not picked up
             ' through this property.
             If _CashedLinksAndObjects Is Nothing Then SetCashedLinkedAndObjects()
-            Dim FilteredList As Dictionary(Of SkyCadRelationalLink, SkyCadObject) = FilterLinksOnDirectionAndCardinalityRule(_CashedLinksAndObjects, Direction, CardinalityRuleName)
-            For Each FilteredCode As KeyValuePair(Of SkyCadRelationalLink, SkyCadObject) In FilteredList
+            Dim FilteredList As Dictionary(Of VeltaNoRelationalLink, VeltaNoObject) = FilterLinksOnDirectionAndCardinalityRule(_CashedLinksAndObjects, Direction, CardinalityRuleName)
+            For Each FilteredCode As KeyValuePair(Of VeltaNoRelationalLink, VeltaNoObject) In FilteredList
                 List.Add(FilteredCode.Value)
             Next
-            Dim MyGS As SkyCadSequence = GetSequencingObjectIfItExists(SkyCadSequence.Types.GeneralLink)
+            Dim MyGS As VeltaNoSequence = GetSequencingObjectIfItExists(VeltaNoSequence.Types.GeneralLink)
             ' When a general link sequence object exists, it sets the order of the returned
             ' objects.
             If MyGS IsNot Nothing Then List = MyGS.GetOrder(List)
             Return List
         End Get
     End Property
-    Private _CashedLinksAndObjects As Dictionary(Of SkyCadRelationalLink, SkyCadObject)
+    Private _CashedLinksAndObjects As Dictionary(Of VeltaNoRelationalLink, VeltaNoObject)
     Private Sub SetCashedLinkedAndObjects()
-        _CashedLinksAndObjects = New Dictionary(Of SkyCadRelationalLink, SkyCadObject)
-        For Each NextLinkCode As SkyCadBaseObject In Me._RelationalLinks.List
-            Dim MyLink As SkyCadRelationalLink = CType(NextLinkCode, SkyCadRelationalLink)
+        _CashedLinksAndObjects = New Dictionary(Of VeltaNoRelationalLink, VeltaNoObject)
+        For Each NextLinkCode As VeltaNoBaseObject In Me._RelationalLinks.List
+            Dim MyLink As VeltaNoRelationalLink = CType(NextLinkCode, VeltaNoRelationalLink)
             ' A link is left out when it or its target is invalid or removed, or when the
             ' target has a valid removed clone. A link already present is not added twice.
             If MyLink.IsValid AndAlso Not MyLink.IsRemoved Then
-                Dim TheLinkedObject As SkyCadObject = MyLink.GetLinkedObject(Me)
+                Dim TheLinkedObject As VeltaNoObject = MyLink.GetLinkedObject(Me)
                 If TheLinkedObject IsNot Nothing Then
                     If TheLinkedObject.IsValid AndAlso Not TheLinkedObject.IsRemoved AndAlso Not TheLinkedObject.HasValidRemovedClone Then
                         If Not _CashedLinksAndObjects.ContainsKey(MyLink) Then
@@ -211,23 +211,23 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
             End If
         Next
     End Sub
-    Private Function FilterLinksOnDirectionAndCardinalityRule(ByVal AllLinksAbdObjects As Dictionary(Of SkyCadRelationalLink, SkyCadObject), ByVal Direction As SkyCadRelationalLink.LinkDirections, ByVal CardinalityRuleName As String) As Dictionary(Of SkyCadRelationalLink, SkyCadObject)
-        Dim FilteredList As New Dictionary(Of SkyCadRelationalLink, SkyCadObject)
+    Private Function FilterLinksOnDirectionAndCardinalityRule(ByVal AllLinksAbdObjects As Dictionary(Of VeltaNoRelationalLink, VeltaNoObject), ByVal Direction As VeltaNoRelationalLink.LinkDirections, ByVal CardinalityRuleName As String) As Dictionary(Of VeltaNoRelationalLink, VeltaNoObject)
+        Dim FilteredList As New Dictionary(Of VeltaNoRelationalLink, VeltaNoObject)
         ' Any exception ends filtering quietly and returns whatever was kept so far.
         Try
-            For Each MyLinkObject As KeyValuePair(Of SkyCadRelationalLink, SkyCadObject) In AllLinksAbdObjects
-                Dim MyLink As SkyCadRelationalLink = MyLinkObject.Key
-                Dim MyObject As SkyCadObject = MyLinkObject.Value
+            For Each MyLinkObject As KeyValuePair(Of VeltaNoRelationalLink, VeltaNoObject) In AllLinksAbdObjects
+                Dim MyLink As VeltaNoRelationalLink = MyLinkObject.Key
+                Dim MyObject As VeltaNoObject = MyLinkObject.Value
                 ' Links not associated with CardinalityRuleName are dropped before the
                 ' direction test. NONE keeps both directions, FROM keeps links whose Source is
                 ' Me, and TO keeps links whose Destination is Me.
                 If MyLink.IsAssociatedToCardinalityRule(CardinalityRuleName) Then
                     Select Case Direction
-                        Case SkyCadRelationalLink.LinkDirections.NONE
+                        Case VeltaNoRelationalLink.LinkDirections.NONE
                             FilteredList.Add(MyLink, MyObject)
-                        Case SkyCadRelationalLink.LinkDirections.FROM
+                        Case VeltaNoRelationalLink.LinkDirections.FROM
                             If MyLink.Source Is Me Then FilteredList.Add(MyLink, MyObject)
-                        Case SkyCadRelationalLink.LinkDirections.TO
+                        Case VeltaNoRelationalLink.LinkDirections.TO
                             If MyLink.Destination Is Me Then FilteredList.Add(MyLink, MyObject)
                     End Select
                 End If
@@ -240,14 +240,14 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
     ''' This function will provide the list of links with the specified object. The query can be filered by specifying in which departion the link should be attestes.
     ''' </summary>
     ''' <param name="Direction">Use this parameter to specify that the same direction or the inverse direction of the same neime is preferred</param>
-    Public ReadOnly Property GetLinksWithObject(ByVal OtherExtremityObject As SkyCadObject, Optional ByVal Direction As SkyCadRelationalLink.LinkDirections = SkyCadRelationalLink.LinkDirections.NONE, Optional ByVal CardinalityRuleName As String = "") As SkyCadDictionary
+    Public ReadOnly Property GetLinksWithObject(ByVal OtherExtremityObject As VeltaNoObject, Optional ByVal Direction As VeltaNoRelationalLink.LinkDirections = VeltaNoRelationalLink.LinkDirections.NONE, Optional ByVal CardinalityRuleName As String = "") As VeltaNoDictionary
         Get
             If _CashedLinksAndObjects Is Nothing Then SetCashedLinkedAndObjects()
-            Dim FilteredList As Dictionary(Of SkyCadRelationalLink, SkyCadObject) = FilterLinksOnDirectionAndCardinalityRule(_CashedLinksAndObjects, Direction, CardinalityRuleName)
-            Dim FilterOnLinkdLinksAndObjects As New SkyCadDictionary
-            For Each MyLinkObject As KeyValuePair(Of SkyCadRelationalLink, SkyCadObject) In FilteredList
-                Dim MyLink As SkyCadRelationalLink = MyLinkObject.Key
-                Dim MyObject As SkyCadObject = MyLinkObject.Value
+            Dim FilteredList As Dictionary(Of VeltaNoRelationalLink, VeltaNoObject) = FilterLinksOnDirectionAndCardinalityRule(_CashedLinksAndObjects, Direction, CardinalityRuleName)
+            Dim FilterOnLinkdLinksAndObjects As New VeltaNoDictionary
+            For Each MyLinkObject As KeyValuePair(Of VeltaNoRelationalLink, VeltaNoObject) In FilteredList
+                Dim MyLink As VeltaNoRelationalLink = MyLinkObject.Key
+                Dim MyObject As VeltaNoObject = MyLinkObject.Value
                 Select Case True
                     ' Returns the links, not the objects. A Nothing OtherExtremityObject
                     ' returns every link that passed the filter.
@@ -264,14 +264,14 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
 
 #Region "Composition Links and Hierarchical Properpies and Functions"
     ''' <param name="UpToObject">When UpToObject is set to a specificc object, the returen dictionnary contains all the object up to the first occurence of UpTo object</param>
-    Public Overridable ReadOnly Property HierarchicalPathByObjects(Optional ByVal UpToObject As SkyCadObject = Nothing) As SkyCadDictionary
+    Public Overridable ReadOnly Property HierarchicalPathByObjects(Optional ByVal UpToObject As VeltaNoObject = Nothing) As VeltaNoDictionary
         Get
-            Dim TheList As SkyCadDictionary
+            Dim TheList As VeltaNoDictionary
             ' The result runs from the top down. For Session > A > B > C, C gives [A, B, C],
             ' and with UpToObject A it gives [B, C], so UpToObject itself is left out. The
             ' recursion ends only at an object whose first parent is Session or UpToObject.
             If Me.AbsoluteParent Is Session OrElse Me.AbsoluteParent Is UpToObject Then
-                TheList = New SkyCadDictionary
+                TheList = New VeltaNoDictionary
                 TheList.Add(Me)
             Else
                 TheList = AbsoluteParent.HierarchicalPathByObjects(UpToObject)
@@ -293,13 +293,13 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
             Return TheList
         End Get
     End Property
-    Public Overridable ReadOnly Property DefaultQuery As SkyCadExplorerQuery
+    Public Overridable ReadOnly Property DefaultQuery As VeltaNoExplorerQuery
         Get
             Return _DefaultQuery
         End Get
     End Property
-    Private _CashedRootObject As SkyCadObject
-    Public Overrides ReadOnly Property RootObject As SkyCadObject
+    Private _CashedRootObject As VeltaNoObject
+    Public Overrides ReadOnly Property RootObject As VeltaNoObject
         Get
             ' An object with no parent links is its own root, and this is not cached. An
             ' object directly under the session, the class catalogue or a session saving
@@ -312,11 +312,11 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
                     Select Case True
                         Case AbsoluteParent Is Nothing
                             Return Me
-                        Case SkyCadTypeTest(AbsoluteParent, GetType(SkyCadSession))
+                        Case VeltaNoTypeTest(AbsoluteParent, GetType(VeltaNoSession))
                             _CashedRootObject = Me
-                        Case SkyCadTypeTest(AbsoluteParent, GetType(SkyCadClassCatalogue))
+                        Case VeltaNoTypeTest(AbsoluteParent, GetType(VeltaNoClassCatalogue))
                             _CashedRootObject = Me
-                        Case SkyCadTypeTest(AbsoluteParent, GetType(SkyCadSessionSavingFolder))
+                        Case VeltaNoTypeTest(AbsoluteParent, GetType(VeltaNoSessionSavingFolder))
                             _CashedRootObject = Me
                         Case Else
                             _CashedRootObject = AbsoluteParent.RootObject
@@ -326,12 +326,12 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
             End If
         End Get
     End Property
-    Public ReadOnly Property AbsoluteParent As SkyCadObject
+    Public ReadOnly Property AbsoluteParent As VeltaNoObject
         Get
             ' The first parent link with a non-null Source wins. The result is Nothing when
             ' there are no parents or every link lacks a source.
-            For Each MyParentLinkCode As SkyCadBaseObject In _Parents.List
-                Dim MyParentLink As SkyCadCompositionLink = CType(MyParentLinkCode, SkyCadCompositionLink)
+            For Each MyParentLinkCode As VeltaNoBaseObject In _Parents.List
+                Dim MyParentLink As VeltaNoCompositionLink = CType(MyParentLinkCode, VeltaNoCompositionLink)
                 If MyParentLink.Source IsNot Nothing Then Return MyParentLink.Source
             Next
             Return Nothing
@@ -353,12 +353,12 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
             Else
                 ' Reports a change in any relational link or child composition link, even when
                 ' this object's own flag is clear.
-                For Each MyLinkCode As SkyCadBaseObject In _RelationalLinks.List
-                    Dim MyLink As SkyCadRelationalLink = CType(MyLinkCode, SkyCadRelationalLink)
+                For Each MyLinkCode As VeltaNoBaseObject In _RelationalLinks.List
+                    Dim MyLink As VeltaNoRelationalLink = CType(MyLinkCode, VeltaNoRelationalLink)
                     If MyLink.ObjectHasChanged Then Return True
                 Next
-                For Each MyChildLinkCode As SkyCadBaseObject In _Children.List
-                    Dim MyChildLink As SkyCadCompositionLink = CType(MyChildLinkCode, SkyCadCompositionLink)
+                For Each MyChildLinkCode As VeltaNoBaseObject In _Children.List
+                    Dim MyChildLink As VeltaNoCompositionLink = CType(MyChildLinkCode, VeltaNoCompositionLink)
                     If MyChildLink.ObjectHasChanged Then Return True
                 Next
                 Return False
@@ -380,7 +380,7 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
             Return ID.ToString
         End Get
     End Property
-    Public Overridable ReadOnly Property DisplayedLabelV2(Optional DisplayedParent As SkyCadObject = Nothing, Optional UseExtendedLabel As Boolean = True, Optional Separator As String = "-") As String
+    Public Overridable ReadOnly Property DisplayedLabelV2(Optional DisplayedParent As VeltaNoObject = Nothing, Optional UseExtendedLabel As Boolean = True, Optional Separator As String = "-") As String
         Get
             ' The base passes only UseExtendedLabel on to DisplayedLabel. DisplayedParent and
             ' Separator are left for overrides.
@@ -391,7 +391,7 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
 #End Region
 
 #Region "Icons functions"
-    ''' <summary>This overridable will provide the defetaul Icon that will be shown for the specific derived SkyCadObject</summary>
+    ''' <summary>This overridable will provide the defetaul Icon that will be shown for the specific derived VeltaNoObject</summary>
     Public Overridable ReadOnly Property IconName() As String
         Get
             Return "Default"
@@ -420,19 +420,19 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
 #End Region
 
 #Region "Load and save base functions"
-    Public Overridable ReadOnly Property ExplorerQueries(Optional ByVal QueriesSoFar As Dictionary(Of String, SkyCadExplorerQuery) = Nothing) As Dictionary(Of String, SkyCadExplorerQuery)
+    Public Overridable ReadOnly Property ExplorerQueries(Optional ByVal QueriesSoFar As Dictionary(Of String, VeltaNoExplorerQuery) = Nothing) As Dictionary(Of String, VeltaNoExplorerQuery)
         Get
             ' QueriesSoFar is filled in place and returned. The first query stored under a
             ' name wins, so the object's own queries take precedence over those of its child
             ' configuration tools.
-            If QueriesSoFar Is Nothing Then QueriesSoFar = New Dictionary(Of String, SkyCadExplorerQuery)
-            For Each MyQuery As KeyValuePair(Of String, SkyCadExplorerQuery) In Me.Environment.GetNativeQueryForObjet(Me, Nothing)
-                Dim MyBaseClassQ As SkyCadExplorerQuery = MyQuery.Value
+            If QueriesSoFar Is Nothing Then QueriesSoFar = New Dictionary(Of String, VeltaNoExplorerQuery)
+            For Each MyQuery As KeyValuePair(Of String, VeltaNoExplorerQuery) In Me.Environment.GetNativeQueryForObjet(Me, Nothing)
+                Dim MyBaseClassQ As VeltaNoExplorerQuery = MyQuery.Value
                 If Not QueriesSoFar.ContainsKey(MyBaseClassQ.Name) Then QueriesSoFar.Add(MyBaseClassQ.Name, MyBaseClassQ)
             Next
             If Me.ChildConfigurationTools IsNot Nothing Then
-                For Each ConfQuery As KeyValuePair(Of String, SkyCadExplorerQuery) In Me.Environment.GetNativeQueryForObjet(ChildConfigurationTools, Nothing)
-                    Dim MyConfQ As SkyCadExplorerQuery = ConfQuery.Value
+                For Each ConfQuery As KeyValuePair(Of String, VeltaNoExplorerQuery) In Me.Environment.GetNativeQueryForObjet(ChildConfigurationTools, Nothing)
+                    Dim MyConfQ As VeltaNoExplorerQuery = ConfQuery.Value
                     If Not QueriesSoFar.ContainsKey(MyConfQ.Name) Then QueriesSoFar.Add(MyConfQ.Name, MyConfQ)
                 Next
             End If
@@ -445,7 +445,7 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
 
 #Region "Object configuration"
     ' Parent be a class in the current class configuration or the parent of an object in the current object configuration
-    Public Overrides ReadOnly Property ConfigurationTools(Optional ByVal InitialCallerObject As SkyCadBaseObject = Nothing, Optional FullConf As Boolean = False) As SkyCadConfigurationTools
+    Public Overrides ReadOnly Property ConfigurationTools(Optional ByVal InitialCallerObject As VeltaNoBaseObject = Nothing, Optional FullConf As Boolean = False) As VeltaNoConfigurationTools
         Get
             ' Tools held by an object apply to its descendants, not to itself. When the object
             ' asks for its own tools (InitialCallerObject is Me) its ChildConfigurationTools
@@ -465,8 +465,8 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
             Return CarriesConfToosl
         End Get
     End Property
-    Private _ChildConfigurationTools As SkyCadConfigurationTools
-    Public ReadOnly Property ChildConfigurationTools As SkyCadConfigurationTools
+    Private _ChildConfigurationTools As VeltaNoConfigurationTools
+    Public ReadOnly Property ChildConfigurationTools As VeltaNoConfigurationTools
         Get
             Select Case True
                 ' Tools that are no longer valid are treated as absent, so
@@ -494,7 +494,7 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
 #End Region
 
 #Region "Unique ID Management"
-    Private _CashedLocalSubObjectsIDValues As Dictionary(Of SkyCadClass, Dictionary(Of String, SkyCadWorkObject))
+    Private _CashedLocalSubObjectsIDValues As Dictionary(Of VeltaNoClass, Dictionary(Of String, VeltaNoWorkObject))
     ''' <summary>
     ''' This function will provide the current list of all unique sub objects values in the Uniqueness scope defined by the ReferenceWorkobject
     ''' </summary>
@@ -502,13 +502,13 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
     ''' <param name="CurrentNumberingFormat"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property CashedLocalSubObjectsIDValues(ByVal ReferenceWorkObject As SkyCadWorkObject, Optional ByVal CurrentNumberingFormat As SkyCadNumberingFormat = Nothing) As Dictionary(Of String, SkyCadWorkObject)
+    Public ReadOnly Property CashedLocalSubObjectsIDValues(ByVal ReferenceWorkObject As VeltaNoWorkObject, Optional ByVal CurrentNumberingFormat As VeltaNoNumberingFormat = Nothing) As Dictionary(Of String, VeltaNoWorkObject)
         Get
             Try
-                If ReferenceWorkObject.Class Is Nothing Then Return New Dictionary(Of String, SkyCadWorkObject)
-                Dim Scope As SkyCadClass = ReferenceWorkObject.Class.GetUniquenessControlClass
-                If Scope Is Nothing Then Return New Dictionary(Of String, SkyCadWorkObject)
-                If _CashedLocalSubObjectsIDValues Is Nothing Then _CashedLocalSubObjectsIDValues = New Dictionary(Of SkyCadClass, Dictionary(Of String, SkyCadWorkObject))
+                If ReferenceWorkObject.Class Is Nothing Then Return New Dictionary(Of String, VeltaNoWorkObject)
+                Dim Scope As VeltaNoClass = ReferenceWorkObject.Class.GetUniquenessControlClass
+                If Scope Is Nothing Then Return New Dictionary(Of String, VeltaNoWorkObject)
+                If _CashedLocalSubObjectsIDValues Is Nothing Then _CashedLocalSubObjectsIDValues = New Dictionary(Of VeltaNoClass, Dictionary(Of String, VeltaNoWorkObject))
                 ' The first numbering format used for a scope fills the cache. Later calls for
                 ' the same scope get that list whatever format they pass.
                 If Not _CashedLocalSubObjectsIDValues.ContainsKey(Scope) Then _CashedLocalSubObjectsIDValues.Add(Scope, ReferenceWorkObject.GetUniquenessScopeIDList(CurrentNumberingFormat))
@@ -516,11 +516,11 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
                 ' shrinks over time. Any exception yields a new empty dictionary.
                 Return CleanUniquenessScopeIDList(_CashedLocalSubObjectsIDValues.Item(Scope))
             Catch ex As Exception
-                Return New Dictionary(Of String, SkyCadWorkObject)
+                Return New Dictionary(Of String, VeltaNoWorkObject)
             End Try
         End Get
     End Property
-    Private _CashedGlobalSubObjectsIDValues As Dictionary(Of SkyCadClass, Dictionary(Of String, SkyCadWorkObject))
+    Private _CashedGlobalSubObjectsIDValues As Dictionary(Of VeltaNoClass, Dictionary(Of String, VeltaNoWorkObject))
     ''' <summary>
     ''' This function will provide the current list of all unique sub objects values in the Uniqueness scope defined by the ReferenceWorkobject
     ''' </summary>
@@ -528,31 +528,31 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
     ''' <param name="CurrentNumberingFormat"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property CashedGlobalSubObjectsIDValues(ByVal ReferenceWorkObject As SkyCadWorkObject, Optional ByVal CurrentNumberingFormat As SkyCadNumberingFormat = Nothing) As Dictionary(Of String, SkyCadWorkObject)
+    Public ReadOnly Property CashedGlobalSubObjectsIDValues(ByVal ReferenceWorkObject As VeltaNoWorkObject, Optional ByVal CurrentNumberingFormat As VeltaNoNumberingFormat = Nothing) As Dictionary(Of String, VeltaNoWorkObject)
         Get
             Try
-                If ReferenceWorkObject.Class Is Nothing Then Return New Dictionary(Of String, SkyCadWorkObject)
-                Dim Scope As SkyCadClass = ReferenceWorkObject.Class.GetUniquenessControlClass
-                If Scope Is Nothing Then Return New Dictionary(Of String, SkyCadWorkObject)
-                If _CashedGlobalSubObjectsIDValues Is Nothing Then _CashedGlobalSubObjectsIDValues = New Dictionary(Of SkyCadClass, Dictionary(Of String, SkyCadWorkObject))
+                If ReferenceWorkObject.Class Is Nothing Then Return New Dictionary(Of String, VeltaNoWorkObject)
+                Dim Scope As VeltaNoClass = ReferenceWorkObject.Class.GetUniquenessControlClass
+                If Scope Is Nothing Then Return New Dictionary(Of String, VeltaNoWorkObject)
+                If _CashedGlobalSubObjectsIDValues Is Nothing Then _CashedGlobalSubObjectsIDValues = New Dictionary(Of VeltaNoClass, Dictionary(Of String, VeltaNoWorkObject))
                 ' Filled by the same GetUniquenessScopeIDList call as the local cache. The two
                 ' differ only in which cache holds the result.
                 If Not _CashedGlobalSubObjectsIDValues.ContainsKey(Scope) Then _CashedGlobalSubObjectsIDValues.Add(Scope, ReferenceWorkObject.GetUniquenessScopeIDList(CurrentNumberingFormat))
                 Return CleanUniquenessScopeIDList(_CashedGlobalSubObjectsIDValues.Item(Scope))
             Catch ex As Exception
-                Return New Dictionary(Of String, SkyCadWorkObject)
+                Return New Dictionary(Of String, VeltaNoWorkObject)
             End Try
         End Get
     End Property
 
-    Private Function CleanUniquenessScopeIDList(ByVal RawUniquenessScopeList As Dictionary(Of String, SkyCadWorkObject)) As Dictionary(Of String, SkyCadWorkObject)
+    Private Function CleanUniquenessScopeIDList(ByVal RawUniquenessScopeList As Dictionary(Of String, VeltaNoWorkObject)) As Dictionary(Of String, VeltaNoWorkObject)
         ' A Nothing list returns Nothing, not an empty dictionary.
         If RawUniquenessScopeList Is Nothing Then Exit Function
         ' Keys are collected first because removing from a Dictionary while enumerating it
         ' throws InvalidOperationException.
         Dim KeysToRemove As New List(Of String)
-        For Each ScopeCode As KeyValuePair(Of String, SkyCadWorkObject) In RawUniquenessScopeList
-            Dim MySO As SkyCadObject = ScopeCode.Value
+        For Each ScopeCode As KeyValuePair(Of String, VeltaNoWorkObject) In RawUniquenessScopeList
+            Dim MySO As VeltaNoObject = ScopeCode.Value
             If Not MySO.IsValid Then
                 KeysToRemove.Add(ScopeCode.Key)
             End If
@@ -569,9 +569,9 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
     ''' Shared by every object in the process, not per instance.
     ''' </summary>
     Public Shared Property RenumberingStructreInProcess As Boolean = False
-    Public ReadOnly Property RootWorkObject As SkyCadWorkObject
+    Public ReadOnly Property RootWorkObject As VeltaNoWorkObject
         Get
-            Return TryCast(Me.RootObject, SkyCadWorkObject)
+            Return TryCast(Me.RootObject, VeltaNoWorkObject)
         End Get
     End Property
 #End Region
@@ -598,9 +598,9 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
 #End Region
 
 #Region "Graphical member functions"
-    Public Overridable ReadOnly Property GraphicalObjectsPath(Optional ByVal CurrentPath As SkyCadDictionary = Nothing) As SkyCadDictionary
+    Public Overridable ReadOnly Property GraphicalObjectsPath(Optional ByVal CurrentPath As VeltaNoDictionary = Nothing) As VeltaNoDictionary
         Get
-            If CurrentPath Is Nothing Then CurrentPath = New SkyCadDictionary
+            If CurrentPath Is Nothing Then CurrentPath = New VeltaNoDictionary
             Return CurrentPath
         End Get
     End Property
@@ -610,7 +610,7 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
         End Get
     End Property
 
-    Public ReadOnly Property ListOfImplicatedQueryResults() As HashSet(Of SkyCadQueryResult)
+    Public ReadOnly Property ListOfImplicatedQueryResults() As HashSet(Of VeltaNoQueryResult)
         Get
             Return _ListOfImplicatedQueryResults
         End Get
@@ -618,7 +618,7 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
     ''' <summary>
     ''' A HashSet, so adding the same query result twice keeps one entry.
     ''' </summary>
-    Private _ListOfImplicatedQueryResults As New HashSet(Of SkyCadQueryResult)
+    Private _ListOfImplicatedQueryResults As New HashSet(Of VeltaNoQueryResult)
 
 #End Region
 #Region "Annotations member functions"
@@ -627,17 +627,17 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
     ''' This dictionnary is used to store all top objects by opened sky files
     ''' </summary>
     ''' <remarks></remarks>
-    Public Property RootObjectList() As SkyCadDictionary
+    Public Property RootObjectList() As VeltaNoDictionary
         Get
             Return _RootObjectList
         End Get
-        Set(ByVal value As SkyCadDictionary)
+        Set(ByVal value As VeltaNoDictionary)
             _RootObjectList = value
         End Set
     End Property
     Private _FileLoaded As Boolean = False
     ''' <summary>
-    ''' Indicates whether an object is loaded from a SkyCad file or is 100% created in the current session
+    ''' Indicates whether an object is loaded from a VeltaNo file or is 100% created in the current session
     ''' </summary>
     ''' <remarks></remarks>
     Public Property FileLoaded() As Boolean
@@ -665,9 +665,9 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
             ' A setting that exists but is blank gives "0.0.0", the oldest value. A missing
             ' setting gives the running session version, which is not reported as older.
             Dim LastVS As String = "0.0.0"
-            Dim Setting As SkyCadSetting = Me.GetSettingByName("Last version upgrade")
+            Dim Setting As VeltaNoSetting = Me.GetSettingByName("Last version upgrade")
             If Setting Is Nothing Then
-                Return SkyCadSession.Version
+                Return VeltaNoSession.Version
             Else
                 If Setting.CurrentValue.Trim <> "" Then LastVS = Setting.CurrentValue
                 Return LastVS
@@ -689,7 +689,7 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
                     ' file's last upgrade version is older than VersionToCompareTo. It is
                     ' always False for objects not loaded from a file or whose load is not
                     ' resolved.
-                    If SkyCadIO.VersionIsOlderThan(Me.LastVersionUpgrade, VersionToCompareTo, False) Then
+                    If VeltaNoIO.VersionIsOlderThan(Me.LastVersionUpgrade, VersionToCompareTo, False) Then
                         Me.HasUpgraded = True
                         Return True
                     Else
@@ -706,7 +706,7 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
     End Property
 #End Region
 
-#Region "SkyCadObject management functions"
+#Region "VeltaNoObject management functions"
 
 
 #End Region
@@ -735,8 +735,8 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
             Return False
         End Get
     End Property
-    Private _OverloadedObjects As New SkyCadDictionary
-    Public ReadOnly Property OverloadedObjects As SkyCadDictionary
+    Private _OverloadedObjects As New VeltaNoDictionary
+    Public ReadOnly Property OverloadedObjects As VeltaNoDictionary
         Get
             Return _OverloadedObjects
         End Get
@@ -755,7 +755,7 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
 
 #Region "Annotations member functions"
 #Region "Object Queries"
-    Public Overridable ReadOnly Property CorrespondingExplorableObject As SkyCadObject
+    Public Overridable ReadOnly Property CorrespondingExplorableObject As VeltaNoObject
         Get
             Return Me
         End Get
@@ -781,12 +781,12 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
 #End Region
 
 #Region "Library Management"
-    Public Overridable Property CurrentLibrary() As SkyCadLibrary
+    Public Overridable Property CurrentLibrary() As VeltaNoLibrary
         Get
             ' Needs a non-null Environment.
             Return Environment.CurrentLibrary
         End Get
-        Set(ByVal value As SkyCadLibrary)
+        Set(ByVal value As VeltaNoLibrary)
         End Set
     End Property
     ''' <summary>
@@ -824,19 +824,19 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
     End Property
     Private Property IdCorrespondancies As String
         Get
-            Dim TheSetting As SkyCadSetting = GetSettingByName("ID Correspondencies")
+            Dim TheSetting As VeltaNoSetting = GetSettingByName("ID Correspondencies")
             If TheSetting Is Nothing Then
                 Return ""
             Else
-                Return CType(TheSetting, SkyCadSetting).CurrentValue
+                Return CType(TheSetting, VeltaNoSetting).CurrentValue
             End If
         End Get
         Set(value As String)
-            Dim TheSetting As SkyCadSetting = GetSettingByName("ID Correspondencies")
+            Dim TheSetting As VeltaNoSetting = GetSettingByName("ID Correspondencies")
             If TheSetting Is Nothing Then
                 ' The setting is created as a Text setting only when missing. If AddSetting
                 ' returns Nothing, the value is dropped.
-                TheSetting = AddSetting("ID Correspondencies", SkyCadSetting.Types.Text, "", False, False, False, False)
+                TheSetting = AddSetting("ID Correspondencies", VeltaNoSetting.Types.Text, "", False, False, False, False)
             End If
             If TheSetting IsNot Nothing Then
                 TheSetting.CurrentValue = value
@@ -852,12 +852,12 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
         End Get
     End Property
 
-    Public Overrides ReadOnly Property SystemOwner As SkyCadSystem
+    Public Overrides ReadOnly Property SystemOwner As VeltaNoSystem
         Get
             ' Delegates to the source of the first parent link that has one. The result is
             ' Nothing at the top of the tree.
-            For Each MyParentLinkCode As SkyCadBaseObject In _Parents.List
-                Dim MyParentLink As SkyCadCompositionLink = DirectCast(MyParentLinkCode, SkyCadCompositionLink)
+            For Each MyParentLinkCode As VeltaNoBaseObject In _Parents.List
+                Dim MyParentLink As VeltaNoCompositionLink = DirectCast(MyParentLinkCode, VeltaNoCompositionLink)
                 If MyParentLink.Source IsNot Nothing Then
                     Return MyParentLink.Source.SystemOwner
                 End If
@@ -865,17 +865,17 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
             Return Nothing
         End Get
     End Property
-    Private _FirstRevision As SkyCadRevision = Nothing
-    Public ReadOnly Property FirstRevision As SkyCadRevision
+    Private _FirstRevision As VeltaNoRevision = Nothing
+    Public ReadOnly Property FirstRevision As VeltaNoRevision
         Get
             If _FirstRevision Is Nothing Then
                 ' Leading revision branches are skipped. The first child that is not a branch
                 ' ends the scan, and if it is not a revision the result is Nothing. Example:
                 ' children [Branch, Rev1, Rev2] give Rev1, but [Note, Rev1] give Nothing. A
                 ' Nothing result is not cached, so the scan runs again on the next call.
-                For Each MyObject As SkyCadObject In Me.Children.List
-                    _FirstRevision = TryCast(MyObject, SkyCadRevision)
-                    Dim FirstBranch As SkyCadRevisionBranch = TryCast(_FirstRevision, SkyCadRevisionBranch)
+                For Each MyObject As VeltaNoObject In Me.Children.List
+                    _FirstRevision = TryCast(MyObject, VeltaNoRevision)
+                    Dim FirstBranch As VeltaNoRevisionBranch = TryCast(_FirstRevision, VeltaNoRevisionBranch)
                     If FirstBranch IsNot Nothing Then
                         _FirstRevision = Nothing
                     Else
@@ -886,17 +886,17 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
             Return _FirstRevision
         End Get
     End Property
-    Private _LastRevision As SkyCadRevision = Nothing
-    Public ReadOnly Property LastRevision As SkyCadRevision
+    Private _LastRevision As VeltaNoRevision = Nothing
+    Public ReadOnly Property LastRevision As VeltaNoRevision
         Get
             If _LastRevision Is Nothing Then
                 ' The scan runs backwards and skips both non-revision children and branches,
                 ' so it differs from FirstRevision. Example: [Rev1, Note, Rev2, Branch] gives
                 ' Rev2, and [Rev1, Note] gives Rev1.
                 For i As Integer = Me.Children.Count - 1 To 0 Step -1
-                    _LastRevision = TryCast(Me.Children.List.Item(i), SkyCadRevision)
+                    _LastRevision = TryCast(Me.Children.List.Item(i), VeltaNoRevision)
                     If _LastRevision IsNot Nothing Then
-                        Dim FirstBranch As SkyCadRevisionBranch = TryCast(_LastRevision, SkyCadRevisionBranch)
+                        Dim FirstBranch As VeltaNoRevisionBranch = TryCast(_LastRevision, VeltaNoRevisionBranch)
                         If FirstBranch IsNot Nothing Then
                             _LastRevision = Nothing
                         Else
@@ -916,21 +916,21 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
 #End Region
 
 #Region "Class Config free functions"
-    Private _Parents As New SkyCadDictionary
-    Private _CashedParent As SkyCadObject = Nothing
+    Private _Parents As New VeltaNoDictionary
+    Private _CashedParent As VeltaNoObject = Nothing
     Private _ParentCashed As Boolean = False
 
-    Private _Children As New SkyCadDictionary
+    Private _Children As New VeltaNoDictionary
 
 
-#Region "SkyCad static functions, constantes and variables"
-    Friend Shared ObjectQueryStackList As New List(Of SkyCadBaseObject)
+#Region "VeltaNo static functions, constantes and variables"
+    Friend Shared ObjectQueryStackList As New List(Of VeltaNoBaseObject)
     Friend Shared QueryParameterSeperator As Char = ";"c
     Friend Shared QueryPropertyParameterSeperator As Char = ","c
     Friend Shared QueryListRowSeperator As String = vbNewLine
 
-    Protected Shared cstSkyCadTRUE As String = "TRUE"
-    Protected Shared cstSkyCadFALSE As String = "FALSE"
+    Protected Shared cstVeltaNoTRUE As String = "TRUE"
+    Protected Shared cstVeltaNoFALSE As String = "FALSE"
 #End Region
 
 #End Region
@@ -949,8 +949,8 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
 
 
 #Region "Work Object Related Methods And Properties"
-    Private _ChildrenWorkObjects As SkyCadDictionary
-    Public ReadOnly Property ChildrenWorkObjects As SkyCadDictionary
+    Private _ChildrenWorkObjects As VeltaNoDictionary
+    Public ReadOnly Property ChildrenWorkObjects As VeltaNoDictionary
         Get
             ' The cache is assigned before the loop fills it. A failure after that point is
             ' rethrown, and the partly filled dictionary stays cached for later calls. Only a
@@ -958,9 +958,9 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
             Do
                 Try
                     If _ChildrenWorkObjects Is Nothing Then
-                        _ChildrenWorkObjects = New SkyCadDictionary
-                        For Each ChildCode As SkyCadObject In Me.Children.List
-                            Dim WO As SkyCadWorkObject = TryCast(ChildCode, SkyCadWorkObject)
+                        _ChildrenWorkObjects = New VeltaNoDictionary
+                        For Each ChildCode As VeltaNoObject In Me.Children.List
+                            Dim WO As VeltaNoWorkObject = TryCast(ChildCode, VeltaNoWorkObject)
                             If WO IsNot Nothing Then
                                 _ChildrenWorkObjects.Add(WO)
                             End If
@@ -973,7 +973,7 @@ Partial Public Class SkyCadObject : Inherits SkyCadBaseObject : Implements SkyCa
                 Exit Do
             Loop
             If _ChildrenWorkObjects Is Nothing Then
-                _ChildrenWorkObjects = New SkyCadDictionary
+                _ChildrenWorkObjects = New VeltaNoDictionary
             End If
             Return _ChildrenWorkObjects
         End Get

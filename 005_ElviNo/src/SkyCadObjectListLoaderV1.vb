@@ -4,46 +4,46 @@ Imports System.IO
 ''' Reads the object structure of a design file, following references into related files and
 ''' collecting everything into one loading dictionary.
 ''' </summary>
-Public Class SkyCadObjectListLoaderV1
+Public Class VeltaNoObjectListLoaderV1
 
     ''' <summary>
     ''' CurrentObjectList is passed ByRef through every nested call, so objects from all followed
     ''' files end up in the same dictionary. The outermost call returns Nothing on failure, while a
     ''' nested call rethrows to its caller.
     ''' </summary>
-    Public Shared Function GetListOfPresetObjectsFromStream(ByVal FileVersion As Integer, ByVal LoadedFile As SkyCadLoadedFile, ByVal InitialInstanceID As String, ByVal MustUpGradeFirst As Boolean, Optional ByRef CurrentObjectList As SkyCadFileLoadingDictionnary = Nothing, Optional LoadingInstance As SkyCadObject = Nothing) As SkyCadFileLoadingDictionnary
+    Public Shared Function GetListOfPresetObjectsFromStream(ByVal FileVersion As Integer, ByVal LoadedFile As VeltaNoLoadedFile, ByVal InitialInstanceID As String, ByVal MustUpGradeFirst As Boolean, Optional ByRef CurrentObjectList As VeltaNoFileLoadingDictionnary = Nothing, Optional LoadingInstance As VeltaNoObject = Nothing) As VeltaNoFileLoadingDictionnary
         'Each list is loaded into a separate dictionnary to remain in synchronisation with the stream
         'When a list is loaded, its top most item always refers to the whole list. 
         'And since it is the last item in the list, it is easy to recognise when it is loaded.
         'So, when a TopInstance is loaded, this function is stopped and return the object list.  If the list is just internal, it will be added to the downstream object list. 
         'If it is referenced from another chunk, it will become a property in the calling object list
 
-        If CurrentObjectList Is Nothing Then CurrentObjectList = New SkyCadFileLoadingDictionnary
+        If CurrentObjectList Is Nothing Then CurrentObjectList = New VeltaNoFileLoadingDictionnary
 
         Dim BinaryReader As New BinaryReader(LoadedFile.ObjectStructureStream)
-        Dim FirstTopInstance As SkyCadObject = Nothing
-        Dim LastTopInstance As SkyCadObject = Nothing
+        Dim FirstTopInstance As VeltaNoObject = Nothing
+        Dim LastTopInstance As VeltaNoObject = Nothing
         'Initialise the Current Rootlevel info, in case the list actually comes from a LazyLoad Object
         If LoadingInstance IsNot Nothing Then FirstTopInstance = LoadingInstance
 
         ' The shared stack lists files being loaded; the Contains test on the related path stops a
         ' file that refers back to one already on the stack from being loaded again.
-        SkyCadLoadedFile.FileLoadingStackInfo.Add(LoadedFile.FilePath)
+        VeltaNoLoadedFile.FileLoadingStackInfo.Add(LoadedFile.FilePath)
         Try
 
             Do
-                Dim CurrentObject As SkyCadBaseObject = SkyCadBaseObject.GetPresetObjectFromStream(FileVersion, BinaryReader, InitialInstanceID)
+                Dim CurrentObject As VeltaNoBaseObject = VeltaNoBaseObject.GetPresetObjectFromStream(FileVersion, BinaryReader, InitialInstanceID)
                 ' The first object read becomes the context for the rest unless LoadingInstance
-                ' was given. It must be a SkyCadObject, otherwise the cast throws and the whole
+                ' was given. It must be a VeltaNoObject, otherwise the cast throws and the whole
                 ' load fails.
-                If FirstTopInstance Is Nothing Then FirstTopInstance = CType(CurrentObject, SkyCadObject)
+                If FirstTopInstance Is Nothing Then FirstTopInstance = CType(CurrentObject, VeltaNoObject)
 
                 'For Property, set correctly the Context
-                Dim TempProperty As SkyCadConfigurationToolsRevisionProperty = TryCast(CurrentObject, SkyCadConfigurationToolsRevisionProperty)
+                Dim TempProperty As VeltaNoConfigurationToolsRevisionProperty = TryCast(CurrentObject, VeltaNoConfigurationToolsRevisionProperty)
                 If TempProperty IsNot Nothing AndAlso FirstTopInstance IsNot Nothing Then TempProperty.ForceContext(FirstTopInstance)
 
                 'File Path Problem
-                Dim TempObject As SkyCadObject = TryCast(CurrentObject, SkyCadObject)
+                Dim TempObject As VeltaNoObject = TryCast(CurrentObject, VeltaNoObject)
                 If TempObject IsNot Nothing Then TempObject.FullFilePathOnLoad = LoadedFile.FilePath
 
                 ' LastTopInstance is set only for lazily loaded references, so only objects
@@ -70,11 +70,11 @@ Public Class SkyCadObjectListLoaderV1
                             MustUpGradeFirst = True
                             Dim ActualFilePath As String = ""
                             Dim FullFilePath As String = ""
-                            If SkyCadFileExists(FirstTopInstance, CurrentObject.FilePath, ActualFilePath, FullFilePath) And Not SkyCadLoadedFile.FileLoadingStackInfo.Contains(FullFilePath) Then
+                            If VeltaNoFileExists(FirstTopInstance, CurrentObject.FilePath, ActualFilePath, FullFilePath) And Not VeltaNoLoadedFile.FileLoadingStackInfo.Contains(FullFilePath) Then
                                 If ActualFilePath <> CurrentObject.FilePath Then
                                     CurrentObject.UpdateFilePathForNewEnvStructure(ActualFilePath)
                                 End If
-                                Dim RelatedFile As SkyCadLoadedFile = SkyCadFileSystem.GetLoadedFile(FullFilePath, MustUpGradeFirst)
+                                Dim RelatedFile As VeltaNoLoadedFile = VeltaNoFileSystem.GetLoadedFile(FullFilePath, MustUpGradeFirst)
                                 If RelatedFile IsNot Nothing Then
                                     Try
                                         Try
@@ -105,7 +105,7 @@ Public Class SkyCadObjectListLoaderV1
                         ' With lazy loading the reference is kept as a placeholder and its file is
                         ' not opened now.
                         CurrentObjectList.Add(CurrentObject)
-                        LastTopInstance = CType(CurrentObject, SkyCadObject)
+                        LastTopInstance = CType(CurrentObject, VeltaNoObject)
                     End If
                 Else
                     CurrentObjectList.Add(CurrentObject)
@@ -123,13 +123,13 @@ Public Class SkyCadObjectListLoaderV1
             If LoadingInstance IsNot Nothing Then CurrentObjectList.Add(LoadingInstance)
 
             'Purge the stack before leaving
-            If SkyCadLoadedFile.FileLoadingStackInfo.Contains(LoadedFile.FilePath) Then SkyCadLoadedFile.FileLoadingStackInfo.Remove(LoadedFile.FilePath)
+            If VeltaNoLoadedFile.FileLoadingStackInfo.Contains(LoadedFile.FilePath) Then VeltaNoLoadedFile.FileLoadingStackInfo.Remove(LoadedFile.FilePath)
             Return CurrentObjectList
         Catch ESCE As Exception
 
             'Assume that all objects read were corrupted or the list didn't start at the root
             'So delete everything    
-            If SkyCadLoadedFile.FileLoadingStackInfo.Count > 1 Then
+            If VeltaNoLoadedFile.FileLoadingStackInfo.Count > 1 Then
                 Throw ESCE
             End If
             Return Nothing
@@ -142,7 +142,7 @@ Public Class SkyCadObjectListLoaderV1
     ''' "X\Lib\Motors\m1" is retried as "\Catalogue\Motors\m1". The ByRef outputs are only
     ''' meaningful when True is returned.
     ''' </summary>
-    Public Shared Function SkyCadFileExists(ByVal SourceObject As SkyCadObject, ByVal SpecifiedFilePath As String, ByRef CorrectedFilePath As String, ByRef FullFilePath As String) As Boolean
+    Public Shared Function VeltaNoFileExists(ByVal SourceObject As VeltaNoObject, ByVal SpecifiedFilePath As String, ByRef CorrectedFilePath As String, ByRef FullFilePath As String) As Boolean
         'First Assume That the SpecifiedFilePath should be the Relative and the Full
         If IO.File.Exists(SpecifiedFilePath) Then
             CorrectedFilePath = SpecifiedFilePath

@@ -1,14 +1,14 @@
 Imports System.Drawing
 Imports System.Windows.Forms
-Imports SkyCadBrowser.SkyCadEnums
-Imports SkyCadInterfaces
+Imports VeltaNoBrowser.VeltaNoEnums
+Imports VeltaNoInterfaces
 <Serializable()>
-Public Class SkyCadOption
-    Inherits SkyCadWorkObject
+Public Class VeltaNoOption
+    Inherits VeltaNoWorkObject
 
 #Region "Constructors"
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
@@ -17,9 +17,9 @@ Public Class SkyCadOption
     ''' </summary>
     ''' <param name="Parent"></param>
     ''' <param name="OptionName">Name of the option</param>
-    ''' <param name="IsSystem">Defines if option is an internal SkyCAD option used to automatize specific SkyCAD functions</param>
+    ''' <param name="IsSystem">Defines if option is an internal VeltaNo option used to automatize specific VeltaNo functions</param>
     ''' <remarks></remarks>
-    Public Sub New(ByVal Parent As SkyCadObject,
+    Public Sub New(ByVal Parent As VeltaNoObject,
                    Optional ByVal OptionName As String = "",
                    Optional ByVal IsSystem As Boolean = False,
                    Optional ByVal [ReadOnly] As Boolean = False,
@@ -40,17 +40,17 @@ Public Class SkyCadOption
 
 #End Region
 
-#Region "SkyCadOption Include Option Family flag"
+#Region "VeltaNoOption Include Option Family flag"
 
     ''' <summary>
-    ''' Stored as a string property. Any value other than cstSkyCadTRUE, including an unset one,
+    ''' Stored as a string property. Any value other than cstVeltaNoTRUE, including an unset one,
     ''' reads as False.
     ''' </summary>
     Public Property IsOptionFamily As Boolean
         Get
             Dim StringValue As String = Me.Class("Option family", True).GetValue(Me, True)
             Select Case StringValue
-                Case cstSkyCadTRUE
+                Case cstVeltaNoTRUE
                     Return True
                 Case Else
                     Return False
@@ -59,9 +59,9 @@ Public Class SkyCadOption
         Set(value As Boolean)
             Select Case value
                 Case True
-                    Me.Class("Option family", True).SetValue(Me, cstSkyCadTRUE, True, False)
+                    Me.Class("Option family", True).SetValue(Me, cstVeltaNoTRUE, True, False)
                 Case Else
-                    Me.Class("Option family", True).SetValue(Me, cstSkyCadFALSE, True, False)
+                    Me.Class("Option family", True).SetValue(Me, cstVeltaNoFALSE, True, False)
             End Select
         End Set
     End Property
@@ -75,14 +75,14 @@ Public Class SkyCadOption
     ''' </summary>
     Public ReadOnly Property IsActive As Boolean
         Get
-            Dim CurrentConfTool As SkyCadConfigurationTools = Me.ConfigurationTools(Me)
+            Dim CurrentConfTool As VeltaNoConfigurationTools = Me.ConfigurationTools(Me)
 
             If CurrentConfTool Is Nothing Then Return False
 
             If Me.Parent(False) Is CurrentConfTool Then Return True
 
             'Checks if it carries leaf active options
-            For Each CurrentOption As SkyCadOption In Me.SubOptions.List
+            For Each CurrentOption As VeltaNoOption In Me.SubOptions.List
                 If CurrentOption.IsActive = True Then
                     Return True
                 End If
@@ -112,12 +112,12 @@ Public Class SkyCadOption
     ''' <summary>
     ''' Built fresh on every call from the current children, unlike the cached ChildrenSubOptions.
     ''' </summary>
-    Public ReadOnly Property SubOptions As SkyCadDictionary
+    Public ReadOnly Property SubOptions As VeltaNoDictionary
         Get
-            Dim LocalSubOptions As New SkyCadDictionary
-            For Each CurrentCompLink As SkyCadBaseObject In Me.Children.List
-                If SkyCadObject.SkyCadTypeTest(CurrentCompLink, GetType(SkyCadOption)) Then
-                    LocalSubOptions.Add(CType(CurrentCompLink, SkyCadOption),
+            Dim LocalSubOptions As New VeltaNoDictionary
+            For Each CurrentCompLink As VeltaNoBaseObject In Me.Children.List
+                If VeltaNoObject.VeltaNoTypeTest(CurrentCompLink, GetType(VeltaNoOption)) Then
+                    LocalSubOptions.Add(CType(CurrentCompLink, VeltaNoOption),
                                     "")
                 End If
             Next
@@ -160,12 +160,12 @@ Public Class SkyCadOption
     ''' The lookup is cached once found. With several inclusion children the last one scanned wins.
     ''' When none exists, every call rescans the children.
     ''' </summary>
-    Private _InclusionObject As SkyCadOptionInclusionObject
-    Public ReadOnly Property InclusionObject As SkyCadOptionInclusionObject
+    Private _InclusionObject As VeltaNoOptionInclusionObject
+    Public ReadOnly Property InclusionObject As VeltaNoOptionInclusionObject
         Get
             If _InclusionObject Is Nothing Then
-                For Each RelationShip As SkyCadObject In Me.Children.List
-                    Dim InclusionObj As SkyCadOptionInclusionObject = TryCast(RelationShip, SkyCadOptionInclusionObject)
+                For Each RelationShip As VeltaNoObject In Me.Children.List
+                    Dim InclusionObj As VeltaNoOptionInclusionObject = TryCast(RelationShip, VeltaNoOptionInclusionObject)
                     If InclusionObj IsNot Nothing Then _InclusionObject = InclusionObj
                 Next
             End If
@@ -173,12 +173,12 @@ Public Class SkyCadOption
         End Get
     End Property
 
-    Private _ExclusionObject As SkyCadOptionExclusionObject
-    Public ReadOnly Property ExclusionObject As SkyCadOptionExclusionObject
+    Private _ExclusionObject As VeltaNoOptionExclusionObject
+    Public ReadOnly Property ExclusionObject As VeltaNoOptionExclusionObject
         Get
             If _ExclusionObject Is Nothing Then
-                For Each RelationShip As SkyCadObject In Me.Children.List
-                    Dim ExclusionObj As SkyCadOptionExclusionObject = TryCast(RelationShip, SkyCadOptionExclusionObject)
+                For Each RelationShip As VeltaNoObject In Me.Children.List
+                    Dim ExclusionObj As VeltaNoOptionExclusionObject = TryCast(RelationShip, VeltaNoOptionExclusionObject)
                     If ExclusionObj IsNot Nothing Then _ExclusionObject = ExclusionObj
                 Next
             End If
@@ -186,19 +186,19 @@ Public Class SkyCadOption
         End Get
     End Property
 
-    Public ReadOnly Property ParentOption As SkyCadOption
+    Public ReadOnly Property ParentOption As VeltaNoOption
         Get
-            Return TryCast(Me.Parent(False), SkyCadOption)
+            Return TryCast(Me.Parent(False), VeltaNoOption)
         End Get
     End Property
 
-    Private _ChildrenSubOptions As SkyCadDictionary
-    Public ReadOnly Property ChildrenSubOptions As SkyCadDictionary
+    Private _ChildrenSubOptions As VeltaNoDictionary
+    Public ReadOnly Property ChildrenSubOptions As VeltaNoDictionary
         Get
             If _ChildrenSubOptions Is Nothing Then
-                _ChildrenSubOptions = New SkyCadDictionary
-                For Each RelationShip As SkyCadObject In Me.Children.List
-                    Dim SubOption As SkyCadOption = TryCast(RelationShip, SkyCadOption)
+                _ChildrenSubOptions = New VeltaNoDictionary
+                For Each RelationShip As VeltaNoObject In Me.Children.List
+                    Dim SubOption As VeltaNoOption = TryCast(RelationShip, VeltaNoOption)
                     If SubOption IsNot Nothing Then _ChildrenSubOptions.Add(SubOption, "")
                 Next
             End If
@@ -227,8 +227,8 @@ Public Class SkyCadOption
 
 #Region "Ribbon Item Section"
 
-    Private _OptionsToVariantsRibbonItem As SkyCadRibbonItem
-    Public ReadOnly Property OptionsToVariantsRibbonItem As SkyCadRibbonItem
+    Private _OptionsToVariantsRibbonItem As VeltaNoRibbonItem
+    Public ReadOnly Property OptionsToVariantsRibbonItem As VeltaNoRibbonItem
         Get
             Return _OptionsToVariantsRibbonItem
         End Get
@@ -253,7 +253,7 @@ Public Class SkyCadOption
         End Set
     End Property
 
-    Public Overrides ReadOnly Property DisplayedLabelV2(Optional ByVal DisplayedParent As SkyCadObject = Nothing,
+    Public Overrides ReadOnly Property DisplayedLabelV2(Optional ByVal DisplayedParent As VeltaNoObject = Nothing,
                                                         Optional ByVal UseExtendedLabel As Boolean = True,
                                                         Optional ByVal Separator As String = "-") As String
         Get
@@ -269,9 +269,9 @@ Public Class SkyCadOption
     ''' replaces the earlier selection under it.
     ''' </summary>
     Public Sub Activate(Optional ByVal NoUpdate As Boolean = False, Optional ByVal AllowMultiActivation As Boolean = False)
-        Dim CurrentConfTool As SkyCadConfigurationTools
-        Dim NewInclusionObject As SkyCadOptionInclusionObject
-        If Me.IsObjectRevisionLocked(Me.RootObject.ConfigurationTools(Nothing, False), False) = SkyCadBaseObject.RevisionLockStatuses.Locked Then
+        Dim CurrentConfTool As VeltaNoConfigurationTools
+        Dim NewInclusionObject As VeltaNoOptionInclusionObject
+        If Me.IsObjectRevisionLocked(Me.RootObject.ConfigurationTools(Nothing, False), False) = VeltaNoBaseObject.RevisionLockStatuses.Locked Then
             Session.ShowMessage(Me.RootObject.DisplayedLabel(False) & " is revision locked.  Can't change option state.",
                                 MessageBoxButtons.OK,
                                 MessageBoxIcon.Exclamation)
@@ -295,13 +295,13 @@ Public Class SkyCadOption
                 ' In an option family at most one sub-option may be active, so every sibling is
                 ' deactivated before this one is included.
                 If Me.ParentOption IsNot Nothing AndAlso Me.ParentOption.IsOptionFamily Then
-                    For Each SiblingOption As SkyCadOption In Me.ParentOption.SubOptions.List
+                    For Each SiblingOption As VeltaNoOption In Me.ParentOption.SubOptions.List
                         If Not SiblingOption Is Me Then SiblingOption.Deactivate(True)
                     Next
                 End If
                 ' The inclusion object is created under this option. Its presence among the
                 ' children is what IsActive and CheckBoxValue read as an explicit activation.
-                NewInclusionObject = New SkyCadOptionInclusionObject(Me, False)
+                NewInclusionObject = New VeltaNoOptionInclusionObject(Me, False)
                 CurrentConfTool = Me.ConfigurationTools(Me)
                 If Not NoUpdate Then CurrentConfTool.Raise_ConfigurationChanged()
             End If
@@ -313,13 +313,13 @@ Public Class SkyCadOption
     ''' raised at most once, here. The baseline option's inclusion is never deleted.
     ''' </summary>
     Public Sub Deactivate(Optional ByVal NoUpdate As Boolean = False)
-        Dim CurrentConfTool As SkyCadConfigurationTools
-        If Me.IsObjectRevisionLocked(Me.RootObject.ConfigurationTools(Nothing, False), False) = SkyCadBaseObject.RevisionLockStatuses.Locked Then
+        Dim CurrentConfTool As VeltaNoConfigurationTools
+        If Me.IsObjectRevisionLocked(Me.RootObject.ConfigurationTools(Nothing, False), False) = VeltaNoBaseObject.RevisionLockStatuses.Locked Then
             Session.ShowMessage(Me.RootObject.DisplayedLabel(False) & " is revision locked.  Can't change option state.",
                                 MessageBoxButtons.OK,
                                 MessageBoxIcon.Exclamation)
         Else
-            Dim CurrentSubOption As SkyCadOption
+            Dim CurrentSubOption As VeltaNoOption
             For Each CurrentSubOption In Me.SubOptions.List
                 If CurrentSubOption.IsActive Then CurrentSubOption.Deactivate(True)
             Next
@@ -339,9 +339,9 @@ Public Class SkyCadOption
     Public Sub Exclude(Optional ByVal NoUpdate As Boolean = False)
         If Me.ExclusionObject IsNot Nothing Then Return
         Me.Deactivate(True)
-        Dim NewExclusionObject As New SkyCadOptionExclusionObject(Me, False)
+        Dim NewExclusionObject As New VeltaNoOptionExclusionObject(Me, False)
         If Not NoUpdate Then
-            Dim CurrentConfTool As SkyCadConfigurationTools = Me.ConfigurationTools(Me)
+            Dim CurrentConfTool As VeltaNoConfigurationTools = Me.ConfigurationTools(Me)
             CurrentConfTool.SetExcludedOptions(Nothing)
             CurrentConfTool.Raise_ConfigurationChanged()
         End If
@@ -355,7 +355,7 @@ Public Class SkyCadOption
         If Not Me.IsExcluded Then Return
         If Me.ExclusionObject IsNot Nothing Then Me.ExclusionObject.DeleteObject(True, True, False, False)
         If Not NoUpdate Then
-            Dim CurrentConfTool As SkyCadConfigurationTools = Me.ConfigurationTools(Me)
+            Dim CurrentConfTool As VeltaNoConfigurationTools = Me.ConfigurationTools(Me)
             CurrentConfTool.SetExcludedOptions(Nothing)
             CurrentConfTool.Raise_ConfigurationChanged()
         End If
@@ -372,7 +372,7 @@ Public Class SkyCadOption
             Return ""
         Else
             LeafOptions = ""
-            For Each CurrentSubOption As SkyCadOption In Me.SubOptions.List
+            For Each CurrentSubOption As VeltaNoOption In Me.SubOptions.List
                 If CurrentSubOption.IsActive Then
                     If LeafOptions.Trim = "" Then
                         LeafOptions = CurrentSubOption.GetActiveLeafOptions
@@ -392,8 +392,8 @@ Public Class SkyCadOption
     ''' inclusion, orange when the root's boolean operator is OR. Red means an explicit exclusion.
     ''' Active cases are tested before excluded ones, so an active option never shows as excluded.
     ''' </summary>
-    Public Overrides Function CheckBoxValue() As SkyCadObject.CheckBoxValues
-        Dim CurrentConfTool As SkyCadConfigurationTools = Me.ConfigurationTools(Me)
+    Public Overrides Function CheckBoxValue() As VeltaNoObject.CheckBoxValues
+        Dim CurrentConfTool As VeltaNoConfigurationTools = Me.ConfigurationTools(Me)
         Dim IsInOptionFamily As Boolean = False
         If Me.ParentOption IsNot Nothing Then
             If Me.ParentOption.IsOptionFamily Then IsInOptionFamily = True
@@ -402,45 +402,45 @@ Public Class SkyCadOption
         If IsInOptionFamily Then
             Select Case True
                 Case Not Me.IsActive And Not Me.IsExcluded
-                    Return SkyCadObject.CheckBoxValues.RadioButtonUnchecked
+                    Return VeltaNoObject.CheckBoxValues.RadioButtonUnchecked
                 Case Me.IsActive And Me.InclusionObject Is Nothing
-                    Return SkyCadObject.CheckBoxValues.RadioButtonCheckedBlue
+                    Return VeltaNoObject.CheckBoxValues.RadioButtonCheckedBlue
                 Case Me.IsActive
-                    If Me.RootObject.ConfigurationTools(Nothing, False).BooleanOperator = SkyCadConfigurationTools.BooleanOperators.[OR] Then Return SkyCadObject.CheckBoxValues.RadioButtonCheckedOrange
-                    Return SkyCadObject.CheckBoxValues.RadioButtonCheckedGreen
+                    If Me.RootObject.ConfigurationTools(Nothing, False).BooleanOperator = VeltaNoConfigurationTools.BooleanOperators.[OR] Then Return VeltaNoObject.CheckBoxValues.RadioButtonCheckedOrange
+                    Return VeltaNoObject.CheckBoxValues.RadioButtonCheckedGreen
                 Case Me.IsExcluded And Me.ExclusionObject Is Nothing
-                    Return SkyCadObject.CheckBoxValues.RadioButtonExcludeBlue
+                    Return VeltaNoObject.CheckBoxValues.RadioButtonExcludeBlue
                 Case Me.IsExcluded
-                    Return SkyCadObject.CheckBoxValues.RadioButtonExcludeRed
+                    Return VeltaNoObject.CheckBoxValues.RadioButtonExcludeRed
                 Case Else
-                    Return SkyCadObject.CheckBoxValues.None
+                    Return VeltaNoObject.CheckBoxValues.None
             End Select
         End If
 
         Select Case True
             ' The baseline option always shows checked green, whatever its other state.
             Case CurrentConfTool.BaseLineOption Is Me
-                Return SkyCadObject.CheckBoxValues.CheckBoxCheckedGreen
+                Return VeltaNoObject.CheckBoxValues.CheckBoxCheckedGreen
             Case Not Me.IsActive And Not Me.IsExcluded
-                Return SkyCadObject.CheckBoxValues.CheckBoxUnchecked
+                Return VeltaNoObject.CheckBoxValues.CheckBoxUnchecked
             Case Me.IsActive And Me.InclusionObject Is Nothing
-                Return SkyCadObject.CheckBoxValues.CheckBoxCheckedBlue
+                Return VeltaNoObject.CheckBoxValues.CheckBoxCheckedBlue
             Case Me.IsActive
                 If Me.IsBaseLineOption Then
-                    Return SkyCadObject.CheckBoxValues.CheckBoxCheckedGreen
+                    Return VeltaNoObject.CheckBoxValues.CheckBoxCheckedGreen
                 Else
                     Select Case Me.RootObject.ConfigurationTools(Nothing, False).BooleanOperator
-                        Case SkyCadConfigurationTools.BooleanOperators.[OR]
-                            Return SkyCadObject.CheckBoxValues.CheckBoxCheckedOrange
+                        Case VeltaNoConfigurationTools.BooleanOperators.[OR]
+                            Return VeltaNoObject.CheckBoxValues.CheckBoxCheckedOrange
                     End Select
-                    Return SkyCadObject.CheckBoxValues.CheckBoxCheckedGreen
+                    Return VeltaNoObject.CheckBoxValues.CheckBoxCheckedGreen
                 End If
             Case Me.IsExcluded And Me.ExclusionObject Is Nothing
-                Return SkyCadObject.CheckBoxValues.CheckBoxExcludeBlue
+                Return VeltaNoObject.CheckBoxValues.CheckBoxExcludeBlue
             Case Me.IsExcluded
-                Return SkyCadObject.CheckBoxValues.CheckBoxExcludeRed
+                Return VeltaNoObject.CheckBoxValues.CheckBoxExcludeRed
             Case Else
-                Return SkyCadObject.CheckBoxValues.None
+                Return VeltaNoObject.CheckBoxValues.None
         End Select
     End Function
 
@@ -471,17 +471,17 @@ Public Class SkyCadOption
         Me.CloseUserFunctionCall("Option checkbox clicked", False)
     End Sub
 
-    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As SkyCadRibbonItem, Optional ByVal MultiItems As Boolean = False)
+    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False)
         Select Case RibbonItem.FunctionCall
             Case cstCreateOption
                 If Me.RootObject IsNot Nothing AndAlso Me.RootObject(True).IsPackage Then
-                    SkyCadGlobalStuff.Session.ShowMessage(Me.RootObject.DisplayedLabel(False) & " is in read-only mode because it is part of a SkyCAD package.  You must import it within your standard environment to be able to modify it.",
+                    VeltaNoGlobalStuff.Session.ShowMessage(Me.RootObject.DisplayedLabel(False) & " is in read-only mode because it is part of a VeltaNo package.  You must import it within your standard environment to be able to modify it.",
                                                           MessageBoxButtons.OK,
                                                           MessageBoxIcon.Exclamation)
                     Return
                 End If
-                If Me.IsObjectRevisionLocked(Nothing, False) = SkyCadBaseObject.RevisionLockStatuses.Locked Then
-                    SkyCadGlobalStuff.Session.ShowMessage("The current item revision is locked.  Can't create new option.",
+                If Me.IsObjectRevisionLocked(Nothing, False) = VeltaNoBaseObject.RevisionLockStatuses.Locked Then
+                    VeltaNoGlobalStuff.Session.ShowMessage("The current item revision is locked.  Can't create new option.",
                                                           MessageBoxButtons.OK,
                                                           MessageBoxIcon.Exclamation)
                     Return
@@ -518,9 +518,9 @@ Public Class SkyCadOption
     ''' The ribbon toggle's status drives the flag. A change to "Option family" is checked again in
     ''' RaiseEvent_ObjectValueChanged, which can revert it.
     ''' </summary>
-    Private Sub ConvertOptionToOptionFamily(ByVal RibbonItem As SkyCadRibbonItem)
+    Private Sub ConvertOptionToOptionFamily(ByVal RibbonItem As VeltaNoRibbonItem)
         Select Case RibbonItem.Status
-            Case SkyCadRibbonItem.Statuses.Active
+            Case VeltaNoRibbonItem.Statuses.Active
                 Me.IsOptionFamily = True
             Case Else
                 Me.IsOptionFamily = False
@@ -539,30 +539,30 @@ Public Class SkyCadOption
     End Sub
 
     Public Overrides Sub CreateOption()
-        Dim NewOption As New SkyCadOption(Me, "", False, False, False)
+        Dim NewOption As New VeltaNoOption(Me, "", False, False, False)
     End Sub
 
     ''' <summary>
     ''' The ribbon item is created once and kept. Later calls re-add the same instance, so its
     ''' Active or Inactive status persists between templates.
     ''' </summary>
-    Public Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
-        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New SkyCadMenuAndRibbonTemplate
+    Public Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
+        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
         'First, build default Ribbon template
         Call MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
         'Adds configuration tab
-        Dim ConfigurationTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.
+        Dim ConfigurationTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.
                                                   GetOrCreateTab("Configuration Management")
         'Creates new Section
-        Dim CurrentSection As SkyCadRibbonTabSection = ConfigurationTab.
+        Dim CurrentSection As VeltaNoRibbonTabSection = ConfigurationTab.
                                                        GetOrCreateSection("Options to variants", "") 'Options to variant couples
 
         'Convert Options to variants
         If Me.OptionsToVariantsRibbonItem Is Nothing Then
-            _OptionsToVariantsRibbonItem = CurrentSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed,
+            _OptionsToVariantsRibbonItem = CurrentSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed,
                                                                                 True,
                                                                                 cstOptionsToVariants,
-                                                                                SkyCadRibbonItem.Sizes.Large,
+                                                                                VeltaNoRibbonItem.Sizes.Large,
                                                                                 "Convert option to option family",
                                                                                 Me,
                                                                                 cstOptionsToVariants,
@@ -577,7 +577,7 @@ Public Class SkyCadOption
         End If
 
         'Creates new Section
-        Dim CheckBoxSection As SkyCadRibbonTabSection = ConfigurationTab.
+        Dim CheckBoxSection As VeltaNoRibbonTabSection = ConfigurationTab.
                                                        GetOrCreateSection("CheckBox", "")
 
 
@@ -591,7 +591,7 @@ Public Class SkyCadOption
         If OptionObjectID = Me.ObjectID Then
             Return True
         Else
-            For Each CurrentSubOption As SkyCadOption In Me.SubOptions.List
+            For Each CurrentSubOption As VeltaNoOption In Me.SubOptions.List
                 If CurrentSubOption.CarriesThisOption(OptionObjectID) Then Return True
             Next
             Return False
@@ -649,13 +649,13 @@ Public Class SkyCadOption
     ''' scope, nothing is assigned.
     ''' </summary>
     Public Function IsOptionAssigned() As Boolean
-        Dim DataScopeObject As SkyCadObject = Me.ConfigurationTools.Parent(False)
-        Dim SubObjects As SkyCadDictionary
+        Dim DataScopeObject As VeltaNoObject = Me.ConfigurationTools.Parent(False)
+        Dim SubObjects As VeltaNoDictionary
         If DataScopeObject Is Nothing Then
             Return False
         Else
             SubObjects = DataScopeObject.GetSubObjectsCollection(DataScopeObject, Nothing, False, False, False)
-            For Each CurrentObject As SkyCadBaseObject In SubObjects.List
+            For Each CurrentObject As VeltaNoBaseObject In SubObjects.List
                 If CurrentObject.IsAssignedToOption(Me) Then Return True
             Next
             Return False
@@ -667,10 +667,10 @@ Public Class SkyCadOption
     ''' reset afterwards.
     ''' </summary>
     Public Sub RemoveOptionFromDataScope()
-        Dim DataScopeObject As SkyCadObject = Me.ConfigurationTools.Parent(False)
+        Dim DataScopeObject As VeltaNoObject = Me.ConfigurationTools.Parent(False)
         If DataScopeObject Is Nothing Then Return
-        Dim SubObjects As SkyCadDictionary = DataScopeObject.GetSubObjectsCollection(DataScopeObject, Nothing, False, False, False)
-        Dim CurrentObject As SkyCadBaseObject
+        Dim SubObjects As VeltaNoDictionary = DataScopeObject.GetSubObjectsCollection(DataScopeObject, Nothing, False, False, False)
+        Dim CurrentObject As VeltaNoBaseObject
         For Each CurrentObject In SubObjects.List
             CurrentObject.CleanOptionInfo(Me.ObjectID)
         Next
@@ -690,7 +690,7 @@ Public Class SkyCadOption
                 Return False
             End If
         Else
-            Session.ShowMessage("SkyCAD has no valid add-on loaded.  All objects and values are in read-only mode.",
+            Session.ShowMessage("VeltaNo has no valid add-on loaded.  All objects and values are in read-only mode.",
                                 MessageBoxButtons.OK,
                                 MessageBoxIcon.Exclamation)
             Return False
@@ -699,16 +699,16 @@ Public Class SkyCadOption
     End Function
 
     ''' <summary>
-    ''' Walks up through parent options until a SkyCadConfigurationTools parent is reached. Both
+    ''' Walks up through parent options until a VeltaNoConfigurationTools parent is reached. Both
     ''' parameters are ignored. A detached option returns Nothing.
     ''' </summary>
-    Public Overrides ReadOnly Property ConfigurationTools(Optional ByVal InitialCallerObject As SkyCadBaseObject = Nothing,
-                                                          Optional ByVal FullConf As Boolean = False) As SkyCadConfigurationTools
+    Public Overrides ReadOnly Property ConfigurationTools(Optional ByVal InitialCallerObject As VeltaNoBaseObject = Nothing,
+                                                          Optional ByVal FullConf As Boolean = False) As VeltaNoConfigurationTools
         Get
             If Me.Parent(False) Is Nothing Then
                 Return Nothing
             Else
-                Dim ParentConfTool As SkyCadConfigurationTools = TryCast(Me.Parent(False), SkyCadConfigurationTools)
+                Dim ParentConfTool As VeltaNoConfigurationTools = TryCast(Me.Parent(False), VeltaNoConfigurationTools)
                 If ParentConfTool IsNot Nothing Then
                     Return ParentConfTool
                 Else
@@ -739,14 +739,14 @@ Public Class SkyCadOption
     ''' Keeps the caches current without a rescan. ChildrenSubOptions is updated only once it has
     ''' been built, and an ID already present is not added twice.
     ''' </summary>
-    Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As SkyCadObject)
+    Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As VeltaNoObject)
         MyBase.AddObjectToChildrenCashes(AddedObject)
-        Dim AddedInclusionObject As SkyCadOptionInclusionObject = TryCast(AddedObject, SkyCadOptionInclusionObject)
+        Dim AddedInclusionObject As VeltaNoOptionInclusionObject = TryCast(AddedObject, VeltaNoOptionInclusionObject)
         If AddedInclusionObject IsNot Nothing Then _InclusionObject = AddedInclusionObject
-        Dim AddedExclusionObject As SkyCadOptionExclusionObject = TryCast(AddedObject, SkyCadOptionExclusionObject)
+        Dim AddedExclusionObject As VeltaNoOptionExclusionObject = TryCast(AddedObject, VeltaNoOptionExclusionObject)
         If AddedExclusionObject IsNot Nothing Then _ExclusionObject = AddedExclusionObject
         If _ChildrenSubOptions IsNot Nothing Then
-            Dim AddedOption As SkyCadOption = TryCast(AddedObject, SkyCadOption)
+            Dim AddedOption As VeltaNoOption = TryCast(AddedObject, VeltaNoOption)
             If AddedOption IsNot Nothing AndAlso Not _ChildrenSubOptions.ContainsKey(AddedOption.ID) Then _ChildrenSubOptions.Add(AddedOption, "")
         End If
     End Sub
@@ -754,25 +754,25 @@ Public Class SkyCadOption
     ''' <summary>
     ''' Cached references are cleared only when the removed object is the exact cached instance.
     ''' </summary>
-    Public Overrides Sub RemoveObjectFromChildrenCashes(ByVal RemovedObject As SkyCadObject)
+    Public Overrides Sub RemoveObjectFromChildrenCashes(ByVal RemovedObject As VeltaNoObject)
         MyBase.RemoveObjectFromChildrenCashes(RemovedObject)
-        Dim RemovedInclusionObject As SkyCadOptionInclusionObject = TryCast(RemovedObject, SkyCadOptionInclusionObject)
+        Dim RemovedInclusionObject As VeltaNoOptionInclusionObject = TryCast(RemovedObject, VeltaNoOptionInclusionObject)
         If RemovedInclusionObject Is _InclusionObject Then _InclusionObject = Nothing
-        Dim RemovedExclusionObject As SkyCadOptionExclusionObject = TryCast(RemovedObject, SkyCadOptionExclusionObject)
+        Dim RemovedExclusionObject As VeltaNoOptionExclusionObject = TryCast(RemovedObject, VeltaNoOptionExclusionObject)
         If RemovedExclusionObject Is _ExclusionObject Then _ExclusionObject = Nothing
         If _ChildrenSubOptions IsNot Nothing Then
-            Dim RemovedOption As SkyCadOption = TryCast(RemovedObject, SkyCadOption)
-            If RemovedOption IsNot Nothing AndAlso _ChildrenSubOptions.ContainsKey(RemovedOption.ID) Then _ChildrenSubOptions.Remove(CType(RemovedOption, SkyCadBaseObject))
+            Dim RemovedOption As VeltaNoOption = TryCast(RemovedObject, VeltaNoOption)
+            If RemovedOption IsNot Nothing AndAlso _ChildrenSubOptions.ContainsKey(RemovedOption.ID) Then _ChildrenSubOptions.Remove(CType(RemovedOption, VeltaNoBaseObject))
         End If
     End Sub
 
     ''' <summary>
     ''' Pre-order: this option comes first, then each sub-option subtree, keyed by ObjectID.
     ''' </summary>
-    Public Function GetOptionsList(Optional ByVal OptionsSoFar As SkyCadDictionary = Nothing) As SkyCadDictionary
-        If OptionsSoFar Is Nothing Then OptionsSoFar = New SkyCadDictionary
+    Public Function GetOptionsList(Optional ByVal OptionsSoFar As VeltaNoDictionary = Nothing) As VeltaNoDictionary
+        If OptionsSoFar Is Nothing Then OptionsSoFar = New VeltaNoDictionary
         OptionsSoFar.Add(Me, Me.ObjectID)
-        For Each CurrentSubOption As SkyCadOption In Me.SubOptions.List
+        For Each CurrentSubOption As VeltaNoOption In Me.SubOptions.List
             OptionsSoFar = CurrentSubOption.GetOptionsList(OptionsSoFar)
         Next
         Return OptionsSoFar
@@ -781,12 +781,12 @@ Public Class SkyCadOption
     ''' <summary>
     ''' Depth-first search of the descendants. This option itself is never returned.
     ''' </summary>
-    Public Function GetOptionFromID(ByVal OptionID As String) As SkyCadOption
-        For Each CurrentCompLink As SkyCadCompositionLink In Me._Children.List
-            Dim CurrentOption As SkyCadOption = TryCast(CurrentCompLink.Child, SkyCadOption)
+    Public Function GetOptionFromID(ByVal OptionID As String) As VeltaNoOption
+        For Each CurrentCompLink As VeltaNoCompositionLink In Me._Children.List
+            Dim CurrentOption As VeltaNoOption = TryCast(CurrentCompLink.Child, VeltaNoOption)
             If CurrentOption IsNot Nothing Then
                 If CurrentOption.ObjectID = OptionID Then Return CurrentOption
-                Dim FoundOption As SkyCadOption = CurrentOption.GetOptionFromID(OptionID)
+                Dim FoundOption As VeltaNoOption = CurrentOption.GetOptionFromID(OptionID)
                 If FoundOption IsNot Nothing Then Return FoundOption
             End If
         Next
@@ -799,17 +799,17 @@ Public Class SkyCadOption
     Public Function GetAbsoluteOptionList(Optional ByVal AlreadyListedOptionIDs As HashSet(Of String) = Nothing) As HashSet(Of String)
         If AlreadyListedOptionIDs Is Nothing Then AlreadyListedOptionIDs = New HashSet(Of String)
         If Not AlreadyListedOptionIDs.Contains(Me.ObjectID) Then AlreadyListedOptionIDs.Add(Me.ObjectID)
-        For Each CurrentCompLink As SkyCadCompositionLink In Me._Children.List
-            Dim CurrentOption As SkyCadOption = TryCast(CurrentCompLink.Child, SkyCadOption)
+        For Each CurrentCompLink As VeltaNoCompositionLink In Me._Children.List
+            Dim CurrentOption As VeltaNoOption = TryCast(CurrentCompLink.Child, VeltaNoOption)
             If CurrentOption IsNot Nothing Then AlreadyListedOptionIDs = CurrentOption.GetAbsoluteOptionList(AlreadyListedOptionIDs)
         Next
         Return AlreadyListedOptionIDs
     End Function
 
     Public Overrides Function EvaluateQuery(ByVal BaseQuery As String,
-                                            ByVal QueryParameters As SkyCadQueryParameters,
-                                            ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
-        Dim ResultList As New List(Of SkyCadObject)
+                                            ByVal QueryParameters As VeltaNoQueryParameters,
+                                            ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
+        Dim ResultList As New List(Of VeltaNoObject)
         Select Case BaseQuery
             ' "GetSubOptions".ToUpper gives "GETSUBOPTIONS". The match is case-sensitive, so
             ' callers pass upper-case names. Only direct child options are returned.
@@ -824,11 +824,11 @@ Public Class SkyCadOption
     ''' <summary>
     ''' Returns Nothing when the new option reports a creation error.
     ''' </summary>
-    Public Overloads Function CreateOption(ByVal Name As String) As SkyCadOption
-        Dim NewOption As New SkyCadOption(Me, Name, False, False, False)
+    Public Overloads Function CreateOption(ByVal Name As String) As VeltaNoOption
+        Dim NewOption As New VeltaNoOption(Me, Name, False, False, False)
         If NewOption.CreationError Then
             MessageBox.Show("An error occured while trying to create a new option.",
-                            "SkyCAD",
+                            "VeltaNo",
                             MessageBoxButtons.OK,
                             MessageBoxIcon.Hand)
             Me.DeleteObject(True, True, False, False)
@@ -837,10 +837,10 @@ Public Class SkyCadOption
         Return NewOption
     End Function
 
-    Public Overrides Function GetOptions() As List(Of SkyCadObject)
-        Dim OptionsList As New List(Of SkyCadObject)
-        For Each CurrentChild As SkyCadObject In Me.Children.List
-            If SkyCadObject.SkyCadTypeTest(CurrentChild, GetType(SkyCadOption)) Then OptionsList.Add(CurrentChild)
+    Public Overrides Function GetOptions() As List(Of VeltaNoObject)
+        Dim OptionsList As New List(Of VeltaNoObject)
+        For Each CurrentChild As VeltaNoObject In Me.Children.List
+            If VeltaNoObject.VeltaNoTypeTest(CurrentChild, GetType(VeltaNoOption)) Then OptionsList.Add(CurrentChild)
         Next
         Return OptionsList
     End Function
@@ -851,9 +851,9 @@ Public Class SkyCadOption
     Private Sub SetOptionsToVariantsRibbonItemStatus()
         If Me.OptionsToVariantsRibbonItem Is Nothing Then Return
         If Me.IsOptionFamily Then
-            Me.OptionsToVariantsRibbonItem.Status = SkyCadRibbonItem.Statuses.Active
+            Me.OptionsToVariantsRibbonItem.Status = VeltaNoRibbonItem.Statuses.Active
         Else
-            Me.OptionsToVariantsRibbonItem.Status = SkyCadRibbonItem.Statuses.Inactive
+            Me.OptionsToVariantsRibbonItem.Status = VeltaNoRibbonItem.Statuses.Inactive
         End If
         Me.CloseUserFunctionCall("SetOptionsToVariantsRibbonItemStatus", False)
     End Sub
@@ -866,7 +866,7 @@ Public Class SkyCadOption
     Private Sub VerifyOptionConversion()
         Dim ActiveSubOptionsCount As Integer
         If Me.IsOptionFamily Then
-            For Each CurrentSubOption As SkyCadOption In Me.SubOptions.List
+            For Each CurrentSubOption As VeltaNoOption In Me.SubOptions.List
                 If CurrentSubOption.IsActive Then
                     ActiveSubOptionsCount += 1
                     If ActiveSubOptionsCount > 1 Then
@@ -886,21 +886,21 @@ Public Class SkyCadOption
     ''' <summary>
     ''' Empty override: this call assigns nothing for an option.
     ''' </summary>
-    Public Overrides Sub AssignToActiveLeafOptions(ByVal ContextualConfigurationTools As SkyCadConfigurationTools,
+    Public Overrides Sub AssignToActiveLeafOptions(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools,
                                                    Optional ByVal Reset As Boolean = True)
     End Sub
 
     ''' <summary>
     ''' A change to a visible value on an option that carries an InstanceID is undone.
     ''' </summary>
-    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As ISkyCadValueHolder = Nothing)
+    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As IVeltaNoValueHolder = Nothing)
         If Me.InstanceID.Trim <> "" AndAlso ValueHolder IsNot Nothing AndAlso ValueHolder.IsVisibleValueHolder Then
             Session.ShowMessage("Can't modify an option on an external reference (when sub-object comes from the catalogue).",
                                 MessageBoxButtons.OK,
                                 MessageBoxIcon.Exclamation)
             Session.Undo(True)
         End If
-        Dim ChangedProperty As SkyCadProperty = TryCast(ValueHolder, SkyCadProperty)
+        Dim ChangedProperty As VeltaNoProperty = TryCast(ValueHolder, VeltaNoProperty)
         If ChangedProperty IsNot Nothing Then
             ' While the viewer status for editing the parent work object is not negative, the
             ' change is undone and the ribbon refresh and base event are skipped.

@@ -2,20 +2,20 @@
 ''' Text property owned by an option. Writes go to whichever object is editable in the current
 ''' configuration.
 ''' </summary>
-Public Class SkyCadOptionProperty
-    Inherits SkyCadProperty
+Public Class VeltaNoOptionProperty
+    Inherits VeltaNoProperty
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
 
 
     End Sub
 
-    Public Sub New(ByVal Parent As SkyCadOption, PropertyDefinition As SkyCadPropertyDefinition, Optional ByVal IsSystem As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
-        MyBase.New(New SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal Parent As VeltaNoOption, PropertyDefinition As VeltaNoPropertyDefinition, Optional ByVal IsSystem As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
+        MyBase.New(New VeltaNoBlankObjectCreationFlag)
 
-        _ObjectID = SkyCadBaseObject.GenerateSubID()
-        _CommonID = SkyCadBaseObject.GenerateSubID()
+        _ObjectID = VeltaNoBaseObject.GenerateSubID()
+        _CommonID = VeltaNoBaseObject.GenerateSubID()
         _ReadOnly = [ReadOnly]
         _IsSystem = IsSystem
 
@@ -40,7 +40,7 @@ Public Class SkyCadOptionProperty
     End Property
 
 
-    Public Overrides Function GetValue(ByVal Parent As SkyCadObject, Optional ByVal ProcessQuery As Boolean = True) As String
+    Public Overrides Function GetValue(ByVal Parent As VeltaNoObject, Optional ByVal ProcessQuery As Boolean = True) As String
         Select Case ProcessQuery
             Case True
                 Return ProcessQueriesForValue(_Value)
@@ -49,7 +49,7 @@ Public Class SkyCadOptionProperty
         End Select
 
     End Function
-    Public Overrides Function SetValue(ByVal ParentObject As SkyCadObject, ByVal Value As String, Optional ByVal DisplayUniquenessControlMessage As Boolean = True, Optional ByVal SkipUniquenessControl As Boolean = False) As SkyCadInterfaces.ISkyCadValueHolder
+    Public Overrides Function SetValue(ByVal ParentObject As VeltaNoObject, ByVal Value As String, Optional ByVal DisplayUniquenessControlMessage As Boolean = True, Optional ByVal SkipUniquenessControl As Boolean = False) As VeltaNoInterfaces.IVeltaNoValueHolder
         ' An unchanged value returns at once, with no undo entry and no events.
         If _Value = Value Then Return Me
 
@@ -60,7 +60,7 @@ Public Class SkyCadOptionProperty
         SaveObjectForUndo(False)
 
         'Affecting the new value to the current instance
-        Dim OBJ As SkyCadProperty = Me.GetEditableObject(ConfigurationTools(Me, False), True)
+        Dim OBJ As VeltaNoProperty = Me.GetEditableObject(ConfigurationTools(Me, False), True)
         ' When another object is editable, that object receives the value and this one keeps its
         ' old value. The return value is that receiving object.
         If OBJ Is Me Then _Value = Value Else OBJ?.SetValue(ParentObject, Value, DisplayUniquenessControlMessage, SkipUniquenessControl)

@@ -1,14 +1,14 @@
-Imports SkyCadInterfaces
+Imports VeltaNoInterfaces
 
 ''' <summary>
 ''' Root of the options tree. It is never saved, and it cannot be cut, copied, pasted or deleted.
 ''' </summary>
-Public Class SkyCadOptionsTreeViewRootObject
-    Inherits SkyCadObject
+Public Class VeltaNoOptionsTreeViewRootObject
+    Inherits VeltaNoObject
 
 #Region "Constructors"
 
-    Public Sub New(ByVal Parent As SkyCadObject)
+    Public Sub New(ByVal Parent As VeltaNoObject)
         MyBase.New(Parent, True)
         If Me.CreationError Then Exit Sub
     End Sub
@@ -23,7 +23,7 @@ Public Class SkyCadOptionsTreeViewRootObject
         End Get
     End Property
 
-    Public Overrides ReadOnly Property DefaultQuery() As SkyCadExplorerQuery
+    Public Overrides ReadOnly Property DefaultQuery() As VeltaNoExplorerQuery
         Get
             Return MyBase.DefaultQuery
         End Get
@@ -54,7 +54,7 @@ Public Class SkyCadOptionsTreeViewRootObject
 #End Region
 
 
-    Public Overrides Function EvaluateQuery(BaseQuery As String, QueryParameters As SkyCadQueryParameters, QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    Public Overrides Function EvaluateQuery(BaseQuery As String, QueryParameters As VeltaNoQueryParameters, QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
         Select Case BaseQuery
             ' Query names are matched in upper case.
             Case "GetLoadedWorkObjectsConfigurations".ToUpper
@@ -68,19 +68,19 @@ Public Class SkyCadOptionsTreeViewRootObject
     End Function
 
 
-    Private Function GetLoadedWorkObjectsConfigurations() As List(Of SkyCadObject)
+    Private Function GetLoadedWorkObjectsConfigurations() As List(Of VeltaNoObject)
 
-        Dim Result As New List(Of SkyCadObject)
+        Dim Result As New List(Of VeltaNoObject)
 
         ' The session and each work object are registered as intermediary objects of the query,
         ' even when they add no result.
-        SkyCadObject.QueryIntermediaryObjects.Add(Me.Session, "")
+        VeltaNoObject.QueryIntermediaryObjects.Add(Me.Session, "")
         For Each WorkObject In Me.Session.GetWorkObjects()
-            SkyCadObject.QueryIntermediaryObjects.Add(WorkObject, "")
+            VeltaNoObject.QueryIntermediaryObjects.Add(WorkObject, "")
             ' Only work objects that have configuration tools contribute. Every work object must
-            ' be a SkyCadWorkObject, or the cast throws.
-            If CType(WorkObject, SkyCadWorkObject).ChildConfigurationTools Is Nothing = False Then
-                Result.Add(CType(WorkObject, SkyCadWorkObject).ChildConfigurationTools)
+            ' be a VeltaNoWorkObject, or the cast throws.
+            If CType(WorkObject, VeltaNoWorkObject).ChildConfigurationTools Is Nothing = False Then
+                Result.Add(CType(WorkObject, VeltaNoWorkObject).ChildConfigurationTools)
             End If
         Next
 
@@ -88,12 +88,12 @@ Public Class SkyCadOptionsTreeViewRootObject
     End Function
 
 
-    Public Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
-        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New SkyCadMenuAndRibbonTemplate
+    Public Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
+        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
 
         ' The Show tab is hidden only when the selected objects are configuration objects.
         If UIMenuAndRibbonTemplate.IsSelectedObjectConfigurationObjects Then
-            Dim ShowRibbonTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetRibbonTabByName("Show", True)
+            Dim ShowRibbonTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetRibbonTabByName("Show", True)
             If ShowRibbonTab Is Nothing = False Then ShowRibbonTab.Displayed = False
         End If
 

@@ -2,13 +2,13 @@
 ''' Groups connection points that overlap at one spot and works out which orientation codes they
 ''' allow.
 ''' </summary>
-Public Class SkyCadOrientableConnectionPoints
+Public Class VeltaNoOrientableConnectionPoints
 
     ''' <summary>
     ''' Only points that pass IsValid(False, False) are kept.
     ''' </summary>
-    Public Sub New(ByVal ConnectionPointList As List(Of SkyCadConnectionPoint))
-        For Each CP As SkyCadConnectionPoint In ConnectionPointList
+    Public Sub New(ByVal ConnectionPointList As List(Of VeltaNoConnectionPoint))
+        For Each CP As VeltaNoConnectionPoint In ConnectionPointList
             If CP.IsValid(False, False) Then
                 OverlappingConnectionPoints.Add(CP)
             End If
@@ -23,7 +23,7 @@ Public Class SkyCadOrientableConnectionPoints
         'This test verifies it
         Dim CurrentIndex As String = ""
         Dim Coherent As Boolean = True
-        For Each CP As SkyCadConnectionPoint In OverlappingConnectionPoints
+        For Each CP As VeltaNoConnectionPoint In OverlappingConnectionPoints
             If CurrentIndex = "" Then
                 CurrentIndex = CP.Index(CP.TopLevelParentGraphicalElement)
             Else
@@ -53,8 +53,8 @@ Public Class SkyCadOrientableConnectionPoints
         HorizontalDown = 111 ' #0111      
         All = 1111  '1111
     End Enum
-    Private _OverlappingConnectionPoints As New List(Of SkyCadConnectionPoint)
-    Public ReadOnly Property OverlappingConnectionPoints() As List(Of SkyCadConnectionPoint)
+    Private _OverlappingConnectionPoints As New List(Of VeltaNoConnectionPoint)
+    Public ReadOnly Property OverlappingConnectionPoints() As List(Of VeltaNoConnectionPoint)
         Get
             Return _OverlappingConnectionPoints
         End Get
@@ -69,12 +69,12 @@ Public Class SkyCadOrientableConnectionPoints
 
                 'Configuration tests
                 Dim Cder As Integer = 0
-                For Each CP As SkyCadConnectionPoint In OverlappingConnectionPoints
+                For Each CP As VeltaNoConnectionPoint In OverlappingConnectionPoints
                     ' One non-orthogonal connection makes the whole group None.
                     If CP.ParentConnectionObject.IsOrthogonal = False Then
                         Return ConnectionPointsConfigurations.None
                     End If
-                    Dim OtherOrientedCP As SkyCadConnectionPoint = CP.ParentConnectionObject.GetOtherConnectionPoint(CP)
+                    Dim OtherOrientedCP As VeltaNoConnectionPoint = CP.ParentConnectionObject.GetOtherConnectionPoint(CP)
 
                     'Orientation test
                     Select Case CP.Position(CP.TopLevelParentGraphicalElement, False, True, 0).Y = OtherOrientedCP.Position(CP.TopLevelParentGraphicalElement, False, True, 0).Y
@@ -165,7 +165,7 @@ Public Class SkyCadOrientableConnectionPoints
         'The most represented ParentGraphicalElement is kept.
 
         Dim RepresentedGraphicalElements As New Dictionary(Of String, Integer)
-        For Each CP As SkyCadConnectionPoint In OverlappingConnectionPoints
+        For Each CP As VeltaNoConnectionPoint In OverlappingConnectionPoints
             If Not RepresentedGraphicalElements.ContainsKey(CP.Index(CP.TopLevelParentGraphicalObject)) Then
                 RepresentedGraphicalElements.Add(CP.Index(CP.TopLevelParentGraphicalObject), 0)
             End If
@@ -184,12 +184,12 @@ Public Class SkyCadOrientableConnectionPoints
 
         'Remove every one else
         For i As Integer = OverlappingConnectionPoints.Count - 1 To 0 Step -1
-            Dim CP As SkyCadConnectionPoint = OverlappingConnectionPoints.ToList.Item(i)
+            Dim CP As VeltaNoConnectionPoint = OverlappingConnectionPoints.ToList.Item(i)
             If CP IsNot Nothing Then
                 If CP.Index(CP.TopLevelParentGraphicalObject) <> TopGraphicalElement Then
                     ' The point is unlinked from its oriented connection before it leaves the
                     ' list.
-                    CP.UnlinkFrom(CP.OrientedConnection, SkyCadRelationalLink.LinkDirections.NONE, "", True)
+                    CP.UnlinkFrom(CP.OrientedConnection, VeltaNoRelationalLink.LinkDirections.NONE, "", True)
                     OverlappingConnectionPoints.Remove(CP)
                 End If
             End If

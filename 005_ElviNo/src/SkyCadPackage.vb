@@ -11,10 +11,10 @@ Imports WW.Cad.IO
 ''' A package is an environment whose classes, value lists, cardinality rules, thumbnails, images
 ''' and icons are copied into another environment by ImportToEnvironment.
 ''' </summary>
-Public Class SkyCadPackage
-    Inherits SkyCadEnvironment
+Public Class VeltaNoPackage
+    Inherits VeltaNoEnvironment
 
-    Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
     Public Sub New(ByVal Name As String, _
@@ -57,39 +57,39 @@ Public Class SkyCadPackage
     ''' returns the dictionary the class imports fill. Exceptions are rethrown unchanged, so a
     ''' failure part way leaves earlier steps applied.
     ''' </summary>
-    Public Function ImportToEnvironment(ByVal ActiveLibrary As SkyCadLibrary) As SkyCadDictionary
+    Public Function ImportToEnvironment(ByVal ActiveLibrary As VeltaNoLibrary) As VeltaNoDictionary
         Try
             If ActiveLibrary Is Nothing Then Return Nothing
 
-            Dim ActiveEnvironment As SkyCadEnvironment = ActiveLibrary.Environment(True)
+            Dim ActiveEnvironment As VeltaNoEnvironment = ActiveLibrary.Environment(True)
             If ActiveEnvironment Is Nothing Then Return Nothing
 
-            Dim ImportedObjects As New SkyCadDictionary
+            Dim ImportedObjects As New VeltaNoDictionary
 
             'If we get here return
             If ActiveEnvironment Is Nothing Then Return ImportedObjects
 
             'Copy classes
-            For Each ClassToImport As SkyCadClass In ChildrenClasses.List
+            For Each ClassToImport As VeltaNoClass In ChildrenClasses.List
                 ' Each class records what it imports in ImportedObjects.
                 ClassToImport.ImportToEnvironment(ActiveEnvironment, ImportedObjects)
             Next
 
-            For Each NewListOfValues As SkyCadListOfValues In ListOfValues.Values
+            For Each NewListOfValues As VeltaNoListOfValues In ListOfValues.Values
                 ' Copied only when the name is absent. An existing list with the same name is kept
                 ' as it is, not merged.
                 If ActiveEnvironment.ListOfValues.ContainsKey(NewListOfValues.Name) = False Then
                     ' The new list takes this package's ReadOnly flag.
-                    Dim NewLOV As New SkyCadListOfValues(ActiveEnvironment, False, [ReadOnly], False)
+                    Dim NewLOV As New VeltaNoListOfValues(ActiveEnvironment, False, [ReadOnly], False)
                     NewLOV.Name = NewListOfValues.Name
                     NewLOV.Values = NewListOfValues.Values
                 End If
             Next
 
-            For Each NewCardinalityRule As SkyCadCardinalityRule In CardinalityRules.Values
+            For Each NewCardinalityRule As VeltaNoCardinalityRule In CardinalityRules.Values
                 ' Same rule as value lists. The copy keeps the source rule's ObjectID.
                 If ActiveEnvironment.CardinalityRules.ContainsKey(NewCardinalityRule.Name) = False Then
-                    Dim NewCR As New SkyCadCardinalityRule(ActiveEnvironment, _
+                    Dim NewCR As New VeltaNoCardinalityRule(ActiveEnvironment, _
                                                             NewCardinalityRule.Name, _
                                                             NewCardinalityRule.SourceCardinality, _
                                                             NewCardinalityRule.DestinationCardinality, _
@@ -100,23 +100,23 @@ Public Class SkyCadPackage
                 End If
             Next
 
-            Dim LibraryClass As SkyCadClass = GetClassByName("Library")
+            Dim LibraryClass As VeltaNoClass = GetClassByName("Library")
             If LibraryClass IsNot Nothing AndAlso ActiveLibrary IsNot Nothing Then
-                Dim ImportedLibrary As SkyCadLibrary = Nothing
-                ' Only the first SkyCadLibrary in the Library catalogue is imported.
-                For Each LibInstance As SkyCadObject In LibraryClass.Catalogue.Children.List
-                    ImportedLibrary = TryCast(LibInstance, SkyCadLibrary)
+                Dim ImportedLibrary As VeltaNoLibrary = Nothing
+                ' Only the first VeltaNoLibrary in the Library catalogue is imported.
+                For Each LibInstance As VeltaNoObject In LibraryClass.Catalogue.Children.List
+                    ImportedLibrary = TryCast(LibInstance, VeltaNoLibrary)
                     If ImportedLibrary IsNot Nothing Then Exit For
                 Next
 
                 If ImportedLibrary IsNot Nothing Then
                     ' The folder is created below only when a thumbnail actually needs adding, so
                     ' no empty "Imported items" folder is left behind.
-                    Dim ImportedItemsFolder As SkyCadLibraryFolder = ActiveLibrary.GetLibraryFolderByName("Imported items")
+                    Dim ImportedItemsFolder As VeltaNoLibraryFolder = ActiveLibrary.GetLibraryFolderByName("Imported items")
 
                     'Check if the thumbnail in the imported library are present
                     'in our active library
-                    For Each aThumbnail As SkyCadGraphicalObject In ImportedLibrary.GetAllThumbnails().List
+                    For Each aThumbnail As VeltaNoGraphicalObject In ImportedLibrary.GetAllThumbnails().List
                         ' The path is remapped to the active environment. A blank result or a
                         ' thumbnail already in the library is skipped.
                         Dim NewObjectPath As String = ActiveLibrary.Environment(True).GetUpdatedFilePathIfNeeded(aThumbnail.FilePath)
@@ -126,7 +126,7 @@ Public Class SkyCadPackage
                         If ActiveLibrary.IsGraphicalObjectInLibrary(NewObjectPath, False) = True Then Continue For
 
                         'If the library folder is not created then create it
-                        If ImportedItemsFolder Is Nothing Then ImportedItemsFolder = New SkyCadLibraryFolder(ActiveLibrary, _
+                        If ImportedItemsFolder Is Nothing Then ImportedItemsFolder = New VeltaNoLibraryFolder(ActiveLibrary, _
                                                                                                               "Imported items", _
                                                                                                               False, _
                                                                                                               False, _
@@ -156,11 +156,11 @@ Public Class SkyCadPackage
 
     End Function
 
-    Public Shared Function IsFileSkyCadPackageFile(ByVal FilePath As String) As Boolean
+    Public Shared Function IsFileVeltaNoPackageFile(ByVal FilePath As String) As Boolean
         If FilePath Is Nothing OrElse FilePath.Trim = "" Then Return False
         ' The comparison ignores case and surrounding spaces. Nothing or a blank path returns
         ' False.
-        If System.IO.Path.GetExtension(FilePath).Trim.ToUpper = cstSkyCadPackageFileExtension.Trim.ToUpper Then Return True
+        If System.IO.Path.GetExtension(FilePath).Trim.ToUpper = cstVeltaNoPackageFileExtension.Trim.ToUpper Then Return True
         Return False
     End Function
 End Class

@@ -1,16 +1,16 @@
-Imports ElviNo.SkyCadGlobalStuff
-Imports ElviNo.SkyCadIO
+Imports ElviNo.VeltaNoGlobalStuff
+Imports ElviNo.VeltaNoIO
 ''' <summary>
 ''' Packages a work object into a package file on a worker thread. If another threading process is
 ''' already running, it packages on the calling thread instead.
 ''' </summary>
-Public Class SkyCadPackageThreadingProcess
-    Inherits SkyCadThreadingProcess
+Public Class VeltaNoPackageThreadingProcess
+    Inherits VeltaNoThreadingProcess
 
     '******************* own properties ******************
     Private OccuredException As Exception
     '******************* Public properties ******************
-    Public ReadOnly Property SourceWorkObject As SkyCadWorkObject
+    Public ReadOnly Property SourceWorkObject As VeltaNoWorkObject
         Get
             Return _SourceWorkObject
         End Get
@@ -26,11 +26,11 @@ Public Class SkyCadPackageThreadingProcess
         End Get
     End Property
     '******************* Fields ******************
-    Private _SourceWorkObject As SkyCadWorkObject
+    Private _SourceWorkObject As VeltaNoWorkObject
     Private _PackageFilePath As String
     Private _PackageReturnStatus As Boolean = False
     '**************************** Constructor **********************************
-    Public Sub New(ByVal WorkObjectToPackage As SkyCadWorkObject, Optional PackageFilePath As String = "")
+    Public Sub New(ByVal WorkObjectToPackage As VeltaNoWorkObject, Optional PackageFilePath As String = "")
         MyBase.New("Packaging...")
         _SourceWorkObject = WorkObjectToPackage
         _PackageFilePath = PackageFilePath
@@ -42,9 +42,9 @@ Public Class SkyCadPackageThreadingProcess
         End If
         ' The save dialog appears only when no path was passed and a UI exists. It proposes the
         ' work object's file name with the package extension, e.g. a FilePath ending "Pump.xyz"
-        ' gives "Pump.SkyCadPackage".
+        ' gives "Pump.VeltaNoPackage".
         If _PackageFilePath = "" And SourceWorkObject.Session.ActiveUI IsNot Nothing Then
-            _PackageFilePath = WorkObjectToPackage.Session.ActiveUI.ShowSaveAsFileDialog("", IO.Path.GetFileNameWithoutExtension(WorkObjectToPackage.FilePath) & ".SkyCadPackage", "SkyCAD package files (*.SkyCadPackage)|*.SkyCadPackage")
+            _PackageFilePath = WorkObjectToPackage.Session.ActiveUI.ShowSaveAsFileDialog("", IO.Path.GetFileNameWithoutExtension(WorkObjectToPackage.FilePath) & ".VeltaNoPackage", "VeltaNo package files (*.VeltaNoPackage)|*.VeltaNoPackage")
         End If
         ' A Nothing or blank path, whether passed in or returned by the dialog, ends without
         ' packaging.

@@ -3,14 +3,14 @@ Imports System.Drawing.Drawing2D
 ''' <summary>
 ''' Holds the dashed preview paths for one graphical element and owns every path it stores.
 ''' </summary>
-Public Class SkyCadPhantomDrawingObjects
+Public Class VeltaNoPhantomDrawingObjects
     Implements IDisposable
 
     'This class implements a GraphicalPath that is displayed on the GraphicalDisplay dynamically
-    'It is built specifically for SkyCadGraphicalElement to design elements that will be aggregated in the current colors and transformations that apply to the said GraphicalElement
+    'It is built specifically for VeltaNoGraphicalElement to design elements that will be aggregated in the current colors and transformations that apply to the said GraphicalElement
     'It also features a dictionary of GraphicsPath that can be used to call for the GraphicalPath design within routines.
 
-    Public Sub New(ByVal ParentGraphicalElement As SkyCadGraphicalElement)
+    Public Sub New(ByVal ParentGraphicalElement As VeltaNoGraphicalElement)
         _ParentGraphicalElement = ParentGraphicalElement
     End Sub
 
@@ -25,7 +25,7 @@ Public Class SkyCadPhantomDrawingObjects
     Private ReadOnly Property ExistingAlternativeGraphicsPaths() As New List(Of GraphicsPath)
     Private ReadOnly Property ExistingValidGraphicsPaths() As New List(Of GraphicsPath)
 
-    Public ReadOnly Property ParentGraphicalElement() As SkyCadGraphicalElement
+    Public ReadOnly Property ParentGraphicalElement() As VeltaNoGraphicalElement
 
     Private _LinePen As Pen
     ''' <summary>
@@ -102,7 +102,7 @@ Public Class SkyCadPhantomDrawingObjects
 
     End Function
 
-    Public Sub Draw(ByVal RootGraphicalElement As SkyCadGraphicalElement, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+    Public Sub Draw(ByVal RootGraphicalElement As VeltaNoGraphicalElement, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
 
         'Use only alternatives because all valid path are displayed elsewhere
         GraphicalDisplayGraphics.SmoothingMode = SmoothingMode.AntiAlias

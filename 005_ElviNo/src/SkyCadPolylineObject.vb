@@ -5,14 +5,14 @@ Imports System.Collections.Generic
 ''' An open or closed chain of construction points. Point 0 is drawn from Position and the rest
 ''' follow in list order.
 ''' </summary>
-Public Class SkyCadPolylineObject
-	Inherits SkyCadClosedDrawingObject
+Public Class VeltaNoPolylineObject
+	Inherits VeltaNoClosedDrawingObject
 
 	' -------------
 	' Constructions
 	' -------------
 
-	Public Sub New(BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+	Public Sub New(BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
 		MyBase.New(BlankCreationFlag)
 	End Sub
 
@@ -23,11 +23,11 @@ Public Class SkyCadPolylineObject
 	''' points nor that mode. An empty color keeps the inherited line color. FromDerivedClass
 	''' holds back the child-added event so a derived constructor can raise it.
 	''' </summary>
-	Public Sub New(Parent As SkyCadObject, _
+	Public Sub New(Parent As VeltaNoObject, _
 				Optional ClassName As String = "Polyline", _
 				Optional ByVal Points As List(Of Point) = Nothing, _
 				Optional SegmentColor As Color = Nothing, _
-				Optional LineStyle As SkyCadDrawingObject.LineStyles = SkyCadDrawingObject.LineStyles.Plain, _
+				Optional LineStyle As VeltaNoDrawingObject.LineStyles = VeltaNoDrawingObject.LineStyles.Plain, _
 				Optional Width As Integer = 1, _
 				Optional IsSystem As Boolean = False, _
 				Optional [ReadOnly] As Boolean = False, _
@@ -45,7 +45,7 @@ Public Class SkyCadPolylineObject
 					Point = Points(PointsIndex)
 					' The point is created with Me as parent, and no reference to it is kept
 					' here.
-					Dim NewPoint As New SkyCadConstructionPoint(Me, "Construction Point", Point.X, Point.Y)
+					Dim NewPoint As New VeltaNoConstructionPoint(Me, "Construction Point", Point.X, Point.Y)
 				Next
 			End If
 		Else
@@ -81,10 +81,10 @@ Public Class SkyCadPolylineObject
 				Return False
 			End If
 
-			Dim FirstPoint As SkyCadConstructionPoint
-			Dim LastPoint As SkyCadConstructionPoint
-			FirstPoint = DirectCast(Me.ConstructionPoints.List(0), SkyCadConstructionPoint)
-			LastPoint = DirectCast(Me.ConstructionPoints.List(Me.ConstructionPoints.Count - 1), SkyCadConstructionPoint)
+			Dim FirstPoint As VeltaNoConstructionPoint
+			Dim LastPoint As VeltaNoConstructionPoint
+			FirstPoint = DirectCast(Me.ConstructionPoints.List(0), VeltaNoConstructionPoint)
+			LastPoint = DirectCast(Me.ConstructionPoints.List(Me.ConstructionPoints.Count - 1), VeltaNoConstructionPoint)
 
 			If FirstPoint.StoredPosition.Equals(LastPoint.StoredPosition) = True Then
 				Return True
@@ -127,8 +127,8 @@ Public Class SkyCadPolylineObject
 
 		' Other points
 		For PointsIndex As Integer = 1 To Points.GetUpperBound(0)
-			Dim ConstructionPoint As SkyCadConstructionPoint
-			ConstructionPoint = DirectCast(Me.ConstructionPoints.List(PointsIndex), SkyCadConstructionPoint)
+			Dim ConstructionPoint As VeltaNoConstructionPoint
+			ConstructionPoint = DirectCast(Me.ConstructionPoints.List(PointsIndex), VeltaNoConstructionPoint)
 			PTemp = ConstructionPoint.StoredPosition
 			PTemp.Offset(ConstructionPoint.GetMouseOffSetPoint(ZoomRatio))
 			Points(PointsIndex) = PTemp
@@ -151,19 +151,19 @@ Public Class SkyCadPolylineObject
 		MyBase.Dispose(disposing)
 	End Sub
 
-	Public Overrides Function SelectionAreaHitTest(GraphicalContext As SkyCadDictionary, SelectionArea As Rectangle, ShowEmptyAttributeNames As Boolean, Optional ByRef AlreadySelectedGraphicalContexts As SkyCadDictionaryList = Nothing) As SelectionAreaResults
+	Public Overrides Function SelectionAreaHitTest(GraphicalContext As VeltaNoDictionary, SelectionArea As Rectangle, ShowEmptyAttributeNames As Boolean, Optional ByRef AlreadySelectedGraphicalContexts As VeltaNoDictionaryList = Nothing) As SelectionAreaResults
 		' Manage context
-		Dim Context0 As SkyCadGraphicalElement
-		Context0 = DirectCast(GraphicalContext.List(0), SkyCadGraphicalElement)
+		Dim Context0 As VeltaNoGraphicalElement
+		Context0 = DirectCast(GraphicalContext.List(0), VeltaNoGraphicalElement)
 
 		If AlreadySelectedGraphicalContexts Is Nothing Then
-			AlreadySelectedGraphicalContexts = New SkyCadDictionaryList
+			AlreadySelectedGraphicalContexts = New VeltaNoDictionaryList
 		End If
 
 		Dim TotalHit As Integer
 
 		' Test if the construction point is in the selection area
-		For Each ConstPoint As SkyCadConstructionPoint In Me.ConstructionPoints.List
+		For Each ConstPoint As VeltaNoConstructionPoint In Me.ConstructionPoints.List
 			' Test only if it is not hidden
 			If IsPointWithinSelectionArea(ConstPoint(Context0, False, True, 0), SelectionArea) Then
 				TotalHit += 1
@@ -188,7 +188,7 @@ Public Class SkyCadPolylineObject
 
 	End Function
 
-	Public Overrides Function CanDeleteConstructionPoint(ChildConstructionPoint As SkyCadConstructionPoint) As Boolean
+	Public Overrides Function CanDeleteConstructionPoint(ChildConstructionPoint As VeltaNoConstructionPoint) As Boolean
 
 		If True = (Me.Position Is ChildConstructionPoint) Then
 			' Position point cannot be deleted
@@ -209,11 +209,11 @@ Public Class SkyCadPolylineObject
 	''' Draws the unselected polyline. Nothing is drawn when it is hidden, when it is not
 	''' printable during a print pass, or while it is still in creation.
 	''' </summary>
-	Public Overrides Sub Draw(Context As SkyCadDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, ShowGrid As Boolean, BackColor As Color, Optional DrawingAreaOffSet As Point = Nothing, Optional ConsiderScale As Boolean = True, Optional ForThumbnail As Boolean = False, Optional ShowEmptyAttributeNames As Boolean = False, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
+	Public Overrides Sub Draw(Context As VeltaNoDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, ShowGrid As Boolean, BackColor As Color, Optional DrawingAreaOffSet As Point = Nothing, Optional ConsiderScale As Boolean = True, Optional ForThumbnail As Boolean = False, Optional ShowEmptyAttributeNames As Boolean = False, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
 
 		' Manage context
-		Dim Context0 As SkyCadGraphicalElement
-		Context0 = DirectCast(Context.List(0), SkyCadGraphicalElement)
+		Dim Context0 As VeltaNoGraphicalElement
+		Context0 = DirectCast(Context.List(0), VeltaNoGraphicalElement)
 
 		' ---------
 		' Draw nonedited object
@@ -222,7 +222,7 @@ Public Class SkyCadPolylineObject
 		If Me.Displayed = False Then
 			Return
 		End If
-		If Me.Printable = False AndAlso SkyCadGlobalStuff.DrawForPrint Then
+		If Me.Printable = False AndAlso VeltaNoGlobalStuff.DrawForPrint Then
 			Return
 		End If
 		If Me.InCreation Then
@@ -284,11 +284,11 @@ Public Class SkyCadPolylineObject
 	''' the line with its own pen, then a dashed back-colored pen over it so the line shows
 	''' through the gaps.
 	''' </summary>
-	Public Overrides Sub DrawSelected(Context As SkyCadDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As System.Drawing.Color, ForActiveView As Boolean, Optional DrawingAreaOffSet As Point = Nothing, Optional DrawParentGrouping As Boolean = True, Optional DrawConstructionPoints As Boolean = True, Optional ConsiderScale As Boolean = True, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
+	Public Overrides Sub DrawSelected(Context As VeltaNoDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As System.Drawing.Color, ForActiveView As Boolean, Optional DrawingAreaOffSet As Point = Nothing, Optional DrawParentGrouping As Boolean = True, Optional DrawConstructionPoints As Boolean = True, Optional ConsiderScale As Boolean = True, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
 
 		' Manage context
-		Dim Context0 As SkyCadGraphicalElement
-		Context0 = DirectCast(Context.List(0), SkyCadGraphicalElement)
+		Dim Context0 As VeltaNoGraphicalElement
+		Context0 = DirectCast(Context.List(0), VeltaNoGraphicalElement)
 
 		' ---------
 		' If no points are defined
@@ -368,16 +368,16 @@ Public Class SkyCadPolylineObject
 
 		' Context each
 
-		If SkyCadConstructionPoint.DrawObjectFromMovedConstructionPoint = False Then
+		If VeltaNoConstructionPoint.DrawObjectFromMovedConstructionPoint = False Then
 			' Per-point drawing is skipped while a construction point is being dragged. It
 			' only happens when the object belongs directly to the context's first element.
 			If Me.ParentGraphicalElement Is Context0 Then
 				' Draw constructionPoints only and not Children of Popppups
 
-				For Each ConstPoint As SkyCadConstructionPoint In Me.ConstructionPoints.List
+				For Each ConstPoint As VeltaNoConstructionPoint In Me.ConstructionPoints.List
 
 					' Create a new dictionary for every child
-					Dim ConstPointContext As New SkyCadDictionary(Context)
+					Dim ConstPointContext As New VeltaNoDictionary(Context)
 					' Each point gets its own copy of the context with itself appended, so the
 					' shared context is not changed.
 					ConstPointContext.Add(ConstPoint, "")
@@ -394,11 +394,11 @@ Public Class SkyCadPolylineObject
 	''' <summary>
 	''' Draws the hover highlight along the transformed path.
 	''' </summary>
-	Public Overrides Sub DrawMouseOver(Context As SkyCadDictionary, GraphicalDisplayGraphics As System.Drawing.Graphics, ZoomRatio As Single, BackColor As System.Drawing.Color, Optional ConsiderScale As Boolean = True, Optional DrawingAreaOffSet As System.Drawing.Point = Nothing, Optional BrushForHighlight As System.Drawing.SolidBrush = Nothing, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
+	Public Overrides Sub DrawMouseOver(Context As VeltaNoDictionary, GraphicalDisplayGraphics As System.Drawing.Graphics, ZoomRatio As Single, BackColor As System.Drawing.Color, Optional ConsiderScale As Boolean = True, Optional DrawingAreaOffSet As System.Drawing.Point = Nothing, Optional BrushForHighlight As System.Drawing.SolidBrush = Nothing, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
 
 		' Manage context
-		Dim Context0 As SkyCadGraphicalElement
-		Context0 = DirectCast(Context.List(0), SkyCadGraphicalElement)
+		Dim Context0 As VeltaNoGraphicalElement
+		Context0 = DirectCast(Context.List(0), VeltaNoGraphicalElement)
 
 		' Ask for high quality draw
 		GraphicalDisplayGraphics.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.AntiAlias
@@ -497,7 +497,7 @@ Public Class SkyCadPolylineObject
 		Return True
 	End Function
 
-	Public Overrides Function GetExportedObjects(GraphicalContext As SkyCadDictionary, Optional AlreadyExportedObjects As List(Of SkyCadExportedObject) = Nothing) As List(Of SkyCadExportedObject)
+	Public Overrides Function GetExportedObjects(GraphicalContext As VeltaNoDictionary, Optional AlreadyExportedObjects As List(Of VeltaNoExportedObject) = Nothing) As List(Of VeltaNoExportedObject)
 
 		AlreadyExportedObjects = MyBase.GetExportedObjects(GraphicalContext, AlreadyExportedObjects)
 
@@ -527,13 +527,13 @@ Public Class SkyCadPolylineObject
 
 		' Convert path to Polyline
 		Dim PolylinePoints As List(Of Point)
-		PolylinePoints = SkyCadGraphicalObject.GetPointListFromGraphicsPath(ScaledPath)
+		PolylinePoints = VeltaNoGraphicalObject.GetPointListFromGraphicsPath(ScaledPath)
 
 		' Store in ExportedObjects
-		Dim NewPolyline As SkyCadExportedPolyLineObject
+		Dim NewPolyline As VeltaNoExportedPolyLineObject
 		' Export carries the closed state, the fill and the fill color, with the path taken at
 		' zoom 1.
-		NewPolyline = New SkyCadExportedPolyLineObject(PolylinePoints, Me(1, Nothing).Color, Me(1, Nothing).Width, Me.LineStyle, Me.Closed, Me.Fill, Me.FillColor)
+		NewPolyline = New VeltaNoExportedPolyLineObject(PolylinePoints, Me(1, Nothing).Color, Me(1, Nothing).Width, Me.LineStyle, Me.Closed, Me.Fill, Me.FillColor)
 		AlreadyExportedObjects.Add(NewPolyline)
 
 		Return AlreadyExportedObjects
@@ -557,7 +557,7 @@ Public Class SkyCadPolylineObject
 			Dim FirstPointFound As Boolean
 			FirstPointFound = False
 
-			For Each MyObj As SkyCadConstructionPoint In Me.ConstructionPoints.List
+			For Each MyObj As VeltaNoConstructionPoint In Me.ConstructionPoints.List
 				If FirstPointFound = False Then
 					FirstPointFound = True
 				Else

@@ -1,10 +1,10 @@
-Imports ElviNo.SkyCadGlobalStuff
+Imports ElviNo.VeltaNoGlobalStuff
 
 ''' <summary>
 ''' Loads all prompts once at construction and returns them in the session language. Unknown IDs
 ''' come back unchanged.
 ''' </summary>
-Public Class SkyCadPrompts
+Public Class VeltaNoPrompts
 
     Public Const cstSubPromptPrefix = "[P:"
     Public Const cstSubPromptSuffix = "]"
@@ -98,11 +98,11 @@ Public Class SkyCadPrompts
     End Function
 End Class
 
-Public Class SkyCadPromptsNames
+Public Class VeltaNoPromptsNames
     Public Const HomeRibbonTabName = "HomeRibbonTabName"
     Public Const CreateAddRibbonTabName = "CreateAddRibbonTabName"
 
     Public Const EditRibbonTabSectionName = "EditRibbonTabSectionName"
 
-    Public Const SkyCadWorkObject_SavePrompt = "SkyCadWorkObject_SavePrompt"
+    Public Const VeltaNoWorkObject_SavePrompt = "VeltaNoWorkObject_SavePrompt"
 End Class

@@ -1,25 +1,25 @@
 Imports System.IO
 <System.Serializable()> _
-Public Class SkyCadProperty
-    Inherits SkyCadObject
-    Implements SkyCadInterfaces.ISkyCadValueHolder
+Public Class VeltaNoProperty
+    Inherits VeltaNoObject
+    Implements VeltaNoInterfaces.IVeltaNoValueHolder
 
 
-    Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
 
-    Protected _PropertyDefinition As SkyCadPropertyDefinition
+    Protected _PropertyDefinition As VeltaNoPropertyDefinition
 
     ''' <summary>
     ''' Creates a new object and adds it to the passed parent environment nd object.
     ''' </summary>
     ''' <param name="PropertyDefinition">The property definition to initalise the property with</param>
-    ''' <remarks>This constructor is designed to be used to create a new object in a SkyCadObject parent.
+    ''' <remarks>This constructor is designed to be used to create a new object in a VeltaNoObject parent.
     ''' Revision lock checking HAS to be done before calling this constructor about parameters before calling
     ''' this constructor and not within it.</remarks>
-    Public Sub New(ByVal Parent As SkyCadObject, ByVal PropertyDefinition As SkyCadPropertyDefinition, _
+    Public Sub New(ByVal Parent As VeltaNoObject, ByVal PropertyDefinition As VeltaNoPropertyDefinition, _
                    Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, _
                    Optional ByVal FromDerivedClass As Boolean = False, Optional ByVal PropertyObjectID As String = "", Optional ByVal OverwriteRevisionStatus As Boolean = False)
         ' A missing definition flags a creation error and leaves the default value, the colour
@@ -37,7 +37,7 @@ Public Class SkyCadProperty
         If Not FromDerivedClass Then Parent.RaiseEvent_ObjectChildAdded(Me)
     End Sub
 
-    Public ReadOnly Property Definition() As SkyCadPropertyDefinition
+    Public ReadOnly Property Definition() As VeltaNoPropertyDefinition
         Get
             Return Me._PropertyDefinition
         End Get
@@ -47,8 +47,8 @@ Public Class SkyCadProperty
     ''' An unresolvable path stores "". A target under the same root is stored as a CorrespondsTo
     ''' link and _Value is left as it was. Any other target keeps its path as text.
     ''' </summary>
-    Private Sub SetSkyCadObjectValue(ByVal Value As String)
-        Dim ReferenceObject As SkyCadObject = Session.GetObjectByHierarchicalPath(Value)
+    Private Sub SetVeltaNoObjectValue(ByVal Value As String)
+        Dim ReferenceObject As VeltaNoObject = Session.GetObjectByHierarchicalPath(Value)
         If ReferenceObject Is Nothing Then
             _Value = ""
             Exit Sub
@@ -61,18 +61,18 @@ Public Class SkyCadProperty
     End Sub
 
     Private _CorrespondsToCashed As Boolean = False
-    Private _CashedCorrespondsTo As SkyCadObject
+    Private _CashedCorrespondsTo As VeltaNoObject
     Private _CashedHierarchicalPath As String = ""
 
     ''' <summary>
     ''' The link target and its path are cached until the setter or ResetCashedValues clears
     ''' _CorrespondsToCashed.
     ''' </summary>
-    Private Property CorrespondsTo() As SkyCadObject
+    Private Property CorrespondsTo() As VeltaNoObject
         Get
             If Me._CorrespondsToCashed = False Then
                 Me._CashedCorrespondsTo = Nothing
-                Dim ReferenceList As List(Of SkyCadObject) = Me.GetLinkedObjects(SkyCadRelationalLink.LinkDirections.FROM, "CorrespondsTo")
+                Dim ReferenceList As List(Of VeltaNoObject) = Me.GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.FROM, "CorrespondsTo")
                 If ReferenceList IsNot Nothing AndAlso ReferenceList.Count > 0 Then
                     Me._CashedCorrespondsTo = ReferenceList(0)
                     Me._CashedHierarchicalPath = _CashedCorrespondsTo.HierarchicalPathByString
@@ -80,10 +80,10 @@ Public Class SkyCadProperty
             End If
             Return Me._CashedCorrespondsTo
         End Get
-        Set(ByVal value As SkyCadObject)
+        Set(ByVal value As VeltaNoObject)
             Select Case True
                 Case value Is Nothing
-                    If Me.CorrespondsTo IsNot Nothing Then Me.UnlinkFrom(Me.CorrespondsTo, SkyCadRelationalLink.LinkDirections.NONE, "", True)
+                    If Me.CorrespondsTo IsNot Nothing Then Me.UnlinkFrom(Me.CorrespondsTo, VeltaNoRelationalLink.LinkDirections.NONE, "", True)
                 Case value Is Me.CorrespondsTo
                 Case Else
                     Me.LinkWith(value, "CorrespondsTo", Nothing, True)
@@ -95,7 +95,7 @@ Public Class SkyCadProperty
     End Property
 
 
-#Region " SkyCadProperty functionalities Implementation "
+#Region " VeltaNoProperty functionalities Implementation "
 
     Public Overridable Property Name() As String
         Get
@@ -115,7 +115,7 @@ Public Class SkyCadProperty
                 If Me.Definition Is Nothing Then Return True
                 If Me.Definition.IsCatalogueIDProperty(Me.ParentWorkObject) = True Then Return False
                 Dim Configurable As String = Me.Definition.GetSettingByName("Configurable")(True)
-                If Configurable = cstSkyCadTRUE Then Return True
+                If Configurable = cstVeltaNoTRUE Then Return True
                 Return False
             Catch ex As Exception
                 Return True
@@ -135,33 +135,33 @@ Public Class SkyCadProperty
         End Get
     End Property
 
-    Public Overloads ReadOnly Property ValueType() As SkyCadSetting.Types Implements SkyCadInterfaces.ISkyCadValueHolder.ValueType
+    Public Overloads ReadOnly Property ValueType() As VeltaNoSetting.Types Implements VeltaNoInterfaces.IVeltaNoValueHolder.ValueType
         Get
             ' Falls back to Text when there is no definition.
-            If Me.Definition IsNot Nothing Then Return Me.Definition.PropertyType Else Return SkyCadSetting.Types.Text
+            If Me.Definition IsNot Nothing Then Return Me.Definition.PropertyType Else Return VeltaNoSetting.Types.Text
         End Get
     End Property
 
-    Public Property ListType() As SkyCadSetting.ListTypes
+    Public Property ListType() As VeltaNoSetting.ListTypes
         Get
-            If Me.Definition IsNot Nothing Then Return Me.Definition.PropertyListType Else Return SkyCadSetting.ListTypes.None
+            If Me.Definition IsNot Nothing Then Return Me.Definition.PropertyListType Else Return VeltaNoSetting.ListTypes.None
         End Get
-        Set(ByVal value As SkyCadSetting.ListTypes)
+        Set(ByVal value As VeltaNoSetting.ListTypes)
             If Me.Definition IsNot Nothing Then Me.Definition.PropertyListType = value
         End Set
     End Property
 
-    Public ReadOnly Property List(ByVal ParentObject As SkyCadObject) As List(Of String) Implements SkyCadInterfaces.ISkyCadValueHolder.List
+    Public ReadOnly Property List(ByVal ParentObject As VeltaNoObject) As List(Of String) Implements VeltaNoInterfaces.IVeltaNoValueHolder.List
         Get
             If Me.Definition IsNot Nothing Then Return Me.Definition.PropertyList(ParentObject) Else Return New List(Of String)
         End Get
     End Property
 
 
-    Public ReadOnly Property DisplayedValue(ByVal ParentObject As SkyCadObject, Optional ByVal InterpretValue As Boolean = True) As String Implements SkyCadInterfaces.ISkyCadValueHolder.DisplayedValue
+    Public ReadOnly Property DisplayedValue(ByVal ParentObject As VeltaNoObject, Optional ByVal InterpretValue As Boolean = True) As String Implements VeltaNoInterfaces.IVeltaNoValueHolder.DisplayedValue
         Get
             If InterpretValue = True Then
-                Return SkyCadSetting.GetDisplayedValue(Me.GetValue(ParentObject), Me.ValueType, Nothing, True)
+                Return VeltaNoSetting.GetDisplayedValue(Me.GetValue(ParentObject), Me.ValueType, Nothing, True)
             Else
                 ' An uninterpreted value skips query processing as well as display formatting.
                 Return Me.GetValue(ParentObject, False)
@@ -169,21 +169,21 @@ Public Class SkyCadProperty
         End Get
     End Property
 
-    Protected Friend _QueryResults As New List(Of SkyCadQueryResult)
+    Protected Friend _QueryResults As New List(Of VeltaNoQueryResult)
 
-    Public ReadOnly Property QueryResults() As List(Of SkyCadQueryResult)
+    Public ReadOnly Property QueryResults() As List(Of VeltaNoQueryResult)
         Get
             Return Me._QueryResults
         End Get
     End Property
 
-    Public ReadOnly Property IsWorkIDProperty(ByVal ParentWorkObject As SkyCadWorkObject) As Boolean
+    Public ReadOnly Property IsWorkIDProperty(ByVal ParentWorkObject As VeltaNoWorkObject) As Boolean
         Get
             Return Me.Definition.IsWorkIDProperty(ParentWorkObject)
         End Get
     End Property
 
-    Public ReadOnly Property IsCatalogueIDProperty(ByVal ParentWorkObject As SkyCadWorkObject) As Boolean
+    Public ReadOnly Property IsCatalogueIDProperty(ByVal ParentWorkObject As VeltaNoWorkObject) As Boolean
         Get
             Return Me.Definition.IsCatalogueIDProperty(ParentWorkObject)
         End Get
@@ -206,9 +206,9 @@ Public Class SkyCadProperty
         End Get
     End Property
 
-    Public ReadOnly Property ParentWorkObject() As SkyCadWorkObject
+    Public ReadOnly Property ParentWorkObject() As VeltaNoWorkObject
         Get
-            Return TryCast(Me.Parent(False), SkyCadWorkObject)
+            Return TryCast(Me.Parent(False), VeltaNoWorkObject)
         End Get
     End Property
 
@@ -221,13 +221,13 @@ Public Class SkyCadProperty
         End Get
     End Property
 
-    Public ReadOnly Property ParentGraphicalElement() As SkyCadGraphicalElement
+    Public ReadOnly Property ParentGraphicalElement() As VeltaNoGraphicalElement
         Get
-            Return TryCast(Me.Parent(False), SkyCadGraphicalElement)
+            Return TryCast(Me.Parent(False), VeltaNoGraphicalElement)
         End Get
     End Property
 
-    Public Overrides ReadOnly Property Environment(Optional ByVal LoadIfEmpty As Boolean = True) As SkyCadEnvironment
+    Public Overrides ReadOnly Property Environment(Optional ByVal LoadIfEmpty As Boolean = True) As VeltaNoEnvironment
         Get
             Return MyBase.Environment(LoadIfEmpty)
         End Get
@@ -290,38 +290,38 @@ Public Class SkyCadProperty
 
     Public ReadOnly Property CleanName() As String
         Get
-            Return SkyCadSetting.GetCleanName(Me.Name)
+            Return VeltaNoSetting.GetCleanName(Me.Name)
         End Get
     End Property
 
-    Public ReadOnly Property IsVisibleValueHolder() As Boolean Implements SkyCadInterfaces.ISkyCadValueHolder.IsVisibleValueHolder
+    Public ReadOnly Property IsVisibleValueHolder() As Boolean Implements VeltaNoInterfaces.IVeltaNoValueHolder.IsVisibleValueHolder
         Get
             If Me.Definition Is Nothing Then Return True
             Return Me.Definition.IsVisibleProperty
         End Get
     End Property
 
-    Public Property Priority() As SkyCadPropertyDefinition.Priorities Implements SkyCadInterfaces.ISkyCadValueHolder.Priority
+    Public Property Priority() As VeltaNoPropertyDefinition.Priorities Implements VeltaNoInterfaces.IVeltaNoValueHolder.Priority
         Get
-            If Me.Definition Is Nothing Then Return SkyCadPropertyDefinition.Priorities.Context
+            If Me.Definition Is Nothing Then Return VeltaNoPropertyDefinition.Priorities.Context
             Return Me.Definition.Priority
         End Get
-        Set(ByVal value As SkyCadPropertyDefinition.Priorities)
+        Set(ByVal value As VeltaNoPropertyDefinition.Priorities)
 
         End Set
     End Property
 
-    Public Property MappingOperation() As SkyCadPropertyDefinition.MappingOperations
+    Public Property MappingOperation() As VeltaNoPropertyDefinition.MappingOperations
         Get
-            If Me.Definition Is Nothing Then Return SkyCadPropertyDefinition.MappingOperations.None
+            If Me.Definition Is Nothing Then Return VeltaNoPropertyDefinition.MappingOperations.None
             Return Me.Definition.MappingOperation
         End Get
-        Set(ByVal value As SkyCadPropertyDefinition.MappingOperations)
+        Set(ByVal value As VeltaNoPropertyDefinition.MappingOperations)
 
         End Set
     End Property
 
-    Public ReadOnly Property IsValueTypeNumerical() As Boolean Implements SkyCadInterfaces.ISkyCadValueHolder.IsValueTypeNumerical
+    Public ReadOnly Property IsValueTypeNumerical() As Boolean Implements VeltaNoInterfaces.IVeltaNoValueHolder.IsValueTypeNumerical
         Get
             If Me.Definition Is Nothing Then Return False
             Return Me.Definition.IsValueTypeNumerical
@@ -349,9 +349,9 @@ Public Class SkyCadProperty
         End Set
     End Property
 
-    Public ReadOnly Property ParentTerminalJunction() As SkyCadTerminalJunction
+    Public ReadOnly Property ParentTerminalJunction() As VeltaNoTerminalJunction
         Get
-            Return TryCast(Me.Parent(False), SkyCadTerminalJunction)
+            Return TryCast(Me.Parent(False), VeltaNoTerminalJunction)
         End Get
     End Property
 
@@ -367,14 +367,14 @@ Public Class SkyCadProperty
 
     Protected Friend _Value As String = ""
 
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
         If Me.Parent(False) Is Nothing Then Return QueryResult
         Return Me.Parent(False).EvaluateQuery(BaseQuery, QueryParameters, QueryResult)
     End Function
 
     Private Function DisplayAsHexadecimal() As String
         Dim AsHex As String = ""
-        If Me.ValueType <> SkyCadSetting.Types.Integer Then Return "#ERROR#"
+        If Me.ValueType <> VeltaNoSetting.Types.Integer Then Return "#ERROR#"
         Try
             ' CInt rounds a fractional text to an integer first, and negative values come out in
             ' two's complement. For example 255 gives "ff" and -1 gives "ffffffff".
@@ -388,7 +388,7 @@ Public Class SkyCadProperty
 
     Private Function DisplayAsBinary() As String
         Dim AsBinary As String = ""
-        If Me.ValueType <> SkyCadSetting.Types.Integer Then Return "#ERROR#"
+        If Me.ValueType <> VeltaNoSetting.Types.Integer Then Return "#ERROR#"
         Try
             ' The same applies here, so 5 gives "101".
             Dim IntValue As Integer = CInt(Me.GetValue(Me.Parent(False)))
@@ -403,10 +403,10 @@ Public Class SkyCadProperty
     ''' Swaps to the packaged definition with the same ID when one exists, and keeps the current
     ''' definition otherwise.
     ''' </summary>
-    Public Sub SetReferencePackagedPropertyDefinition(ByVal PackedObjects As SkyCadDictionary)
+    Public Sub SetReferencePackagedPropertyDefinition(ByVal PackedObjects As VeltaNoDictionary)
         Dim PropertyDefinitionID As String = Me.Definition.ID
         If PackedObjects.ContainsKey(PropertyDefinitionID) = False Then Exit Sub
-        Dim PackedPropertyDefinition As SkyCadPropertyDefinition = TryCast(PackedObjects(PropertyDefinitionID, -1), SkyCadPropertyDefinition)
+        Dim PackedPropertyDefinition As VeltaNoPropertyDefinition = TryCast(PackedObjects(PropertyDefinitionID, -1), VeltaNoPropertyDefinition)
         If PackedPropertyDefinition Is Nothing Then Exit Sub
         Me._PropertyDefinition = PackedPropertyDefinition
     End Sub
@@ -414,10 +414,10 @@ Public Class SkyCadProperty
     ''' <summary>
     ''' Resets the value of the pproperty both as a kernel property and as a work ID property.
     ''' </summary>
-    Public Sub ResetValueForRenumbering(ByVal ParentObject As SkyCadObject)
+    Public Sub ResetValueForRenumbering(ByVal ParentObject As VeltaNoObject)
         ' Frozen work IDs keep their value. Otherwise the old ID is moved to PreviousRawValue and
         ' released in the uniqueness cache under the class numbering scope.
-        Dim RootWorkObject As SkyCadWorkObject = Me.ParentWorkObject.GetUniquenessReferenceObject()
+        Dim RootWorkObject As VeltaNoWorkObject = Me.ParentWorkObject.GetUniquenessReferenceObject()
         If Me.ParentWorkObject.WorkIDFrozen = False Then
             Me._PreviousRawValue = Me._Value
             Me._Value = ""
@@ -433,9 +433,9 @@ Public Class SkyCadProperty
         If Me.IsDeleted = True Then Exit Sub
         If Me.AbsoluteParent Is Nothing Then Exit Sub
         If Me.CloneFamilyVerified = True Then Exit Sub
-        Dim ElementSiblings As New SkyCadDictionary
-        For Each ChildLink As SkyCadCompositionLink In AbsoluteParent.ChildrenLinks(False)
-            Dim ChildProperty As SkyCadProperty = TryCast(ChildLink.Child, SkyCadProperty)
+        Dim ElementSiblings As New VeltaNoDictionary
+        For Each ChildLink As VeltaNoCompositionLink In AbsoluteParent.ChildrenLinks(False)
+            Dim ChildProperty As VeltaNoProperty = TryCast(ChildLink.Child, VeltaNoProperty)
             If ChildProperty IsNot Nothing Then
                 If ChildProperty.Definition Is Me.Definition Then
                     ElementSiblings.Add(ChildProperty, "")
@@ -447,11 +447,11 @@ Public Class SkyCadProperty
         ' member, in both directions. The next GetClonedFamily then includes it, and the loop ends
         ' when every sibling is in the family.
         Do
-            Dim ClonedFamily As Dictionary(Of String, SkyCadBaseObject) = Me.GetClonedFamily(Nothing)
+            Dim ClonedFamily As Dictionary(Of String, VeltaNoBaseObject) = Me.GetClonedFamily(Nothing)
             'We have a sibling link that should exist. Lets check that it does.
-            Dim SiblingNotYetAssociated As SkyCadProperty = Nothing
+            Dim SiblingNotYetAssociated As VeltaNoProperty = Nothing
             For Each Sibling In ElementSiblings.List
-                Dim SiblingProperty As SkyCadProperty = DirectCast(Sibling, SkyCadProperty)
+                Dim SiblingProperty As VeltaNoProperty = DirectCast(Sibling, VeltaNoProperty)
                 If ClonedFamily.ContainsKey(SiblingProperty.ID) = False Then
                     SiblingNotYetAssociated = SiblingProperty
                     Exit For
@@ -459,7 +459,7 @@ Public Class SkyCadProperty
             Next
             If SiblingNotYetAssociated Is Nothing Then Exit Do
             'Now lets look for an object that is in the family. If none of these guys are in the family, we have a problem.
-            Dim SiblingAlreadyAssociated As SkyCadProperty = TryCast(ClonedFamily.Values(ClonedFamily.Count - 1), SkyCadProperty)
+            Dim SiblingAlreadyAssociated As VeltaNoProperty = TryCast(ClonedFamily.Values(ClonedFamily.Count - 1), VeltaNoProperty)
             If SiblingAlreadyAssociated Is Nothing Then Continue Do
             'Now we can create the link
             SiblingAlreadyAssociated.ClonedSiblings.Add(SiblingNotYetAssociated, "")
@@ -467,7 +467,7 @@ Public Class SkyCadProperty
         Loop
         ' All siblings are marked verified so that they skip this scan when their own turn comes.
         For Each ClonedSibling In ElementSiblings.List
-            Dim SiblingProperty As SkyCadProperty = DirectCast(ClonedSibling, SkyCadProperty)
+            Dim SiblingProperty As VeltaNoProperty = DirectCast(ClonedSibling, VeltaNoProperty)
             SiblingProperty.CloneFamilyVerified = True
         Next
     End Sub
@@ -476,7 +476,7 @@ Public Class SkyCadProperty
 
 #Region " IValue implementation "
 
-    Public Event ValueHolderChanged(ByVal ParentObject As SkyCadObject) Implements SkyCadInterfaces.ISkyCadValueHolder.ValueHolderChanged
+    Public Event ValueHolderChanged(ByVal ParentObject As VeltaNoObject) Implements VeltaNoInterfaces.IVeltaNoValueHolder.ValueHolderChanged
 
     Public Sub Raise_ValueHolderChanged()
         RaiseEvent ValueHolderChanged(Me.Parent(False))
@@ -506,20 +506,20 @@ Public Class SkyCadProperty
         Return DataSaved
     End Function
 
-    Public Overrides Function LoadFromStream(ByVal FileVersion As Integer, ByRef Reader As System.IO.BinaryReader, ByVal CurrentInstanceID As String) As SkyCadIO.SkyCadLoadedObjectStatuses
-        Dim BaseLoadStatus As SkyCadIO.SkyCadLoadedObjectStatuses = MyBase.LoadFromStream(FileVersion, Reader, CurrentInstanceID)
+    Public Overrides Function LoadFromStream(ByVal FileVersion As Integer, ByRef Reader As System.IO.BinaryReader, ByVal CurrentInstanceID As String) As VeltaNoIO.VeltaNoLoadedObjectStatuses
+        Dim BaseLoadStatus As VeltaNoIO.VeltaNoLoadedObjectStatuses = MyBase.LoadFromStream(FileVersion, Reader, CurrentInstanceID)
         Me._PropertyDefinitionID = Reader.ReadString
         Me._Value = Reader.ReadString
         Return BaseLoadStatus
     End Function
 
-    Public Overrides Function ProcessReferencesAfterLoad(ByVal LoadedSkyCadBaseObjects As SkyCadDictionary, ByVal ParentObject As SkyCadObject, Optional ByRef CurrentEnvironment As SkyCadEnvironment = Nothing) As Boolean
-        If Not MyBase.ProcessReferencesAfterLoad(LoadedSkyCadBaseObjects, ParentObject, CurrentEnvironment) Then Return False
+    Public Overrides Function ProcessReferencesAfterLoad(ByVal LoadedVeltaNoBaseObjects As VeltaNoDictionary, ByVal ParentObject As VeltaNoObject, Optional ByRef CurrentEnvironment As VeltaNoEnvironment = Nothing) As Boolean
+        If Not MyBase.ProcessReferencesAfterLoad(LoadedVeltaNoBaseObjects, ParentObject, CurrentEnvironment) Then Return False
 
         'Lets start with the direct storage in the save file cases
 
         'First, we check if the base definition is in the loaded collection
-        If LoadedSkyCadBaseObjects.ContainsKey(Me._PropertyDefinitionID) Then Me._PropertyDefinition = DirectCast(LoadedSkyCadBaseObjects(Me._PropertyDefinitionID, -1), SkyCadPropertyDefinition)
+        If LoadedVeltaNoBaseObjects.ContainsKey(Me._PropertyDefinitionID) Then Me._PropertyDefinition = DirectCast(LoadedVeltaNoBaseObjects(Me._PropertyDefinitionID, -1), VeltaNoPropertyDefinition)
         ' The definition is resolved from the loaded objects first, then from the environment. An
         ' ID that cannot be resolved marks the property deleted. A blank ID leaves it undeleted
         ' but corrupted, with no definition.
@@ -530,10 +530,10 @@ Public Class SkyCadProperty
         Return True
     End Function
 
-    Public Overrides Function CompareWith(ByVal SourceObject As SkyCadBaseObject) As Boolean
+    Public Overrides Function CompareWith(ByVal SourceObject As VeltaNoBaseObject) As Boolean
         If Not MyBase.CompareWith(SourceObject) Then Return False
 
-        Dim CompareObject As SkyCadProperty = TryCast(SourceObject, SkyCadProperty)
+        Dim CompareObject As VeltaNoProperty = TryCast(SourceObject, VeltaNoProperty)
         If CompareObject._Value <> Me._Value Then Return False
         ' Definitions are compared by reference, not by ID.
         If Not CompareObject._PropertyDefinition Is Me._PropertyDefinition Then Return False
@@ -541,8 +541,8 @@ Public Class SkyCadProperty
         Return True
     End Function
 
-    Public Overrides Function MakeObjectSnapShot(Optional ByVal ObjectSnapShot As SkyCADSnapShot = Nothing, Optional ByVal ForSaveOrCopy As Boolean = False, Optional ByVal SkyCadMagic As Boolean = False) As SkyCADSnapShot
-        ObjectSnapShot = MyBase.MakeObjectSnapShot(ObjectSnapShot, ForSaveOrCopy, SkyCadMagic)
+    Public Overrides Function MakeObjectSnapShot(Optional ByVal ObjectSnapShot As VeltaNoSnapShot = Nothing, Optional ByVal ForSaveOrCopy As Boolean = False, Optional ByVal VeltaNoMagic As Boolean = False) As VeltaNoSnapShot
+        ObjectSnapShot = MyBase.MakeObjectSnapShot(ObjectSnapShot, ForSaveOrCopy, VeltaNoMagic)
 
         'Exactly the same as for loads. Might be confusing but it works this way.
         If ForSaveOrCopy = True Then
@@ -557,16 +557,16 @@ Public Class SkyCadProperty
         Return ObjectSnapShot
     End Function
 
-    Public Overrides Function ReadObjectSnapShot(ByVal ObjectSnapShot As SkyCADSnapShot, ByVal SkyCadMagic As Boolean, Optional ByVal ForLoadOrCopy As Boolean = False, Optional ByVal LoadedSkyCadBaseObjects As SkyCadDictionary = Nothing, Optional ByRef CurrentEnvironment As SkyCadEnvironment = Nothing, Optional ByVal ReferencedInstanceID As String = "", Optional ByRef ExtendedObjectsCollection As SkyCadDictionary = Nothing) As SkyCADSnapShot
-        Dim BaseSnapShot As SkyCADSnapShot = MyBase.ReadObjectSnapShot(ObjectSnapShot, SkyCadMagic, ForLoadOrCopy, LoadedSkyCadBaseObjects, CurrentEnvironment, ReferencedInstanceID, ExtendedObjectsCollection)
+    Public Overrides Function ReadObjectSnapShot(ByVal ObjectSnapShot As VeltaNoSnapShot, ByVal VeltaNoMagic As Boolean, Optional ByVal ForLoadOrCopy As Boolean = False, Optional ByVal LoadedVeltaNoBaseObjects As VeltaNoDictionary = Nothing, Optional ByRef CurrentEnvironment As VeltaNoEnvironment = Nothing, Optional ByVal ReferencedInstanceID As String = "", Optional ByRef ExtendedObjectsCollection As VeltaNoDictionary = Nothing) As VeltaNoSnapShot
+        Dim BaseSnapShot As VeltaNoSnapShot = MyBase.ReadObjectSnapShot(ObjectSnapShot, VeltaNoMagic, ForLoadOrCopy, LoadedVeltaNoBaseObjects, CurrentEnvironment, ReferencedInstanceID, ExtendedObjectsCollection)
 
         If ForLoadOrCopy = True Then
             Dim PropertyDefinitionID As String = CStr(ObjectSnapShot.ReadItem)
             ' A blank ID leaves the current definition untouched. A non-blank ID needs
             ' CurrentEnvironment to be supplied.
-            If PropertyDefinitionID.Trim <> "" Then Me._PropertyDefinition = DirectCast(CurrentEnvironment.GetEnvironmentElementByID(PropertyDefinitionID), SkyCadPropertyDefinition)
+            If PropertyDefinitionID.Trim <> "" Then Me._PropertyDefinition = DirectCast(CurrentEnvironment.GetEnvironmentElementByID(PropertyDefinitionID), VeltaNoPropertyDefinition)
         Else
-            Me._PropertyDefinition = DirectCast(ObjectSnapShot.ReadItem, SkyCadPropertyDefinition)
+            Me._PropertyDefinition = DirectCast(ObjectSnapShot.ReadItem, VeltaNoPropertyDefinition)
         End If
         Me._Value = CStr(ObjectSnapShot.ReadItem)
 
@@ -577,7 +577,7 @@ Public Class SkyCadProperty
         ' Deleting a property only clears its value, skipping uniqueness control; the property
         ' object itself stays. Read-only properties are left untouched.
         If Me.ReadOnly Then Exit Sub
-        Dim RefreshedProperty As SkyCadProperty = DirectCast(Me.RefreshObject(), SkyCadProperty)
+        Dim RefreshedProperty As VeltaNoProperty = DirectCast(Me.RefreshObject(), VeltaNoProperty)
         If RefreshedProperty Is Nothing Then Exit Sub
         RefreshedProperty.SetValue(Me.Parent(False), "", True, False)
     End Sub
@@ -600,7 +600,7 @@ Public Class SkyCadProperty
         Return ColumnNamesSoFar
     End Function
 
-    Private Sub ResetValue(ByVal NewQueryResult As SkyCadQueryResult) Implements SkyCadInterfaces.ISkyCadValueHolder.ResetValue
+    Private Sub ResetValue(ByVal NewQueryResult As VeltaNoQueryResult) Implements VeltaNoInterfaces.IVeltaNoValueHolder.ResetValue
         Me.Raise_ValueHolderChanged()
         If Me.ParentGraphicalElement IsNot Nothing Then
             Me.ParentGraphicalElement.ResetGraphicalCashes(False, Nothing)
@@ -612,12 +612,12 @@ Public Class SkyCadProperty
         ' The results are walked backwards so removing them does not skip entries. Each old result
         ' is detached with Remove() before the list is refilled.
         For QueryIndex As Integer = Me.QueryResults.Count - 1 To 0 Step -1
-            Dim ExistingQueryResult As SkyCadQueryResult = Me.QueryResults(QueryIndex)
+            Dim ExistingQueryResult As VeltaNoQueryResult = Me.QueryResults(QueryIndex)
             ExistingQueryResult.Remove()
             Me.QueryResults.Remove(ExistingQueryResult)
         Next
         ProcessedValue = ""
-        Me.QueryResults.AddRange(SkyCadSetting.SharedProcessQueriesForValue(Me, Value, ProcessedValue, False))
+        Me.QueryResults.AddRange(VeltaNoSetting.SharedProcessQueriesForValue(Me, Value, ProcessedValue, False))
         Return ProcessedValue
     End Function
 
@@ -632,22 +632,22 @@ Public Class SkyCadProperty
         If Me.ParentWorkObject Is Nothing Then Return False
         If Me.Definition IsNot Me.ParentWorkObject.WorkIDProperty Then Return True
         If Not Me.ParentWorkObject.Class.ControlUniqueness Then Return True
-        Dim WorkObject As SkyCadWorkObject = DirectCast(Me.Parent(False), SkyCadWorkObject)
+        Dim WorkObject As VeltaNoWorkObject = DirectCast(Me.Parent(False), VeltaNoWorkObject)
         If WorkObject Is Nothing Then Return True
-        Dim NumberingFormat As SkyCadNumberingFormat = Nothing
-        Dim IDValues As Dictionary(Of String, SkyCadWorkObject)
+        Dim NumberingFormat As VeltaNoNumberingFormat = Nothing
+        Dim IDValues As Dictionary(Of String, VeltaNoWorkObject)
         If NumberingFormat Is Nothing Then NumberingFormat = WorkObject.Class.GetNumberingFormat(Nothing, False)
         If NumberingFormat Is Nothing Then Return True
         ' Global scope checks IDs against the root work object's cache, and Local scope against
         ' the parent's cache. Any other scope does no check.
         Select Case NumberingFormat.UniquenessScope
-            Case SkyCadNumberingFormat.UniquenessScopes.Global
+            Case VeltaNoNumberingFormat.UniquenessScopes.Global
                 If Me.RootWorkObject Is Nothing Then
                     Session.ShowMessage("Can't renumber when root object is not a work object.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                     Return False
                 End If
                 IDValues = WorkObject.RootWorkObject.CashedGlobalSubObjectsIDValues(WorkObject, Nothing)
-            Case SkyCadNumberingFormat.UniquenessScopes.Local
+            Case VeltaNoNumberingFormat.UniquenessScopes.Local
                 IDValues = WorkObject.Parent(False).CashedLocalSubObjectsIDValues(WorkObject, Nothing)
             Case Else
                 IDValues = Nothing
@@ -660,7 +660,7 @@ Public Class SkyCadProperty
                     Dim Answer As String = Session.ShowMessage("'" & NewValue & "' is already assigned to an existing object.", Choices, MessageBoxIcon.Exclamation)
                     Select Case Answer
                         Case "Navigate to"
-                            Dim ExistingObject As SkyCadWorkObject = IDValues(NewValue)
+                            Dim ExistingObject As VeltaNoWorkObject = IDValues(NewValue)
                             If ExistingObject.NavigationObjects.Count > 0 Then
                                 ExistingObject.Navigate(Nothing)
                             Else
@@ -670,7 +670,7 @@ Public Class SkyCadProperty
                         ' renumbered. The method still returns False, so the caller's SetValue
                         ' stops without writing again.
                         Case "Overwrite"
-                            Dim PreviousOwner As SkyCadWorkObject = IDValues(NewValue)
+                            Dim PreviousOwner As VeltaNoWorkObject = IDValues(NewValue)
                             PreviousOwner.WorkIDProperty.SetValue(PreviousOwner, "", True, False)
                             Me.SetValue(Me.Parent(False), NewValue, True, False)
                             Dim NewNumber As String = PreviousOwner.Renumber(Nothing, Nothing)
@@ -686,7 +686,7 @@ Public Class SkyCadProperty
 
     Private Sub VerifyInitialisedValue()
         Select Case Me.ValueType
-            Case SkyCadSetting.Types.Color
+            Case VeltaNoSetting.Types.Color
                 ' A colour property with no default gets an opaque mid-grey, stored as its ARGB
                 ' integer text.
                 If Me._Value.Trim = "" Then Me._Value = Drawing.Color.FromArgb(255, 78, 78, 78).ToArgb.ToString
@@ -694,29 +694,29 @@ Public Class SkyCadProperty
     End Sub
 
 
-    Public Overrides Function ReadBasicValuesFromObject(ByVal SourceObject As SkyCadBaseObject) As Boolean
+    Public Overrides Function ReadBasicValuesFromObject(ByVal SourceObject As VeltaNoBaseObject) As Boolean
         If Not MyBase.ReadBasicValuesFromObject(SourceObject) Then Return False
-        Dim PropertySource As SkyCadProperty = DirectCast(SourceObject, SkyCadProperty)
+        Dim PropertySource As VeltaNoProperty = DirectCast(SourceObject, VeltaNoProperty)
         Me._Value = PropertySource._Value
         Return True
     End Function
 
 
-    Public Overrides Function ProcessReferencesAfterReadBasicValues(ByVal ParentLogicalPath As SkyCadDictionary, ByVal SourceObject As SkyCadBaseObject, ByVal CopiedSourceObject As SkyCadObject, ByVal CopiedObjectsCollection As SkyCadCloningDictionary, ByVal ExternalObjectsCollection As SkyCadDictionary, ByVal WithOptions As Boolean) As Boolean
+    Public Overrides Function ProcessReferencesAfterReadBasicValues(ByVal ParentLogicalPath As VeltaNoDictionary, ByVal SourceObject As VeltaNoBaseObject, ByVal CopiedSourceObject As VeltaNoObject, ByVal CopiedObjectsCollection As VeltaNoCloningDictionary, ByVal ExternalObjectsCollection As VeltaNoDictionary, ByVal WithOptions As Boolean) As Boolean
         If Not MyBase.ProcessReferencesAfterReadBasicValues(ParentLogicalPath, SourceObject, CopiedSourceObject, CopiedObjectsCollection, ExternalObjectsCollection, WithOptions) Then Return False
 
-        Dim PropertySource As SkyCadProperty = DirectCast(SourceObject, SkyCadProperty)
+        Dim PropertySource As VeltaNoProperty = DirectCast(SourceObject, VeltaNoProperty)
 
         Me._PropertyDefinition = PropertySource._PropertyDefinition
         If Me._PropertyDefinition IsNot Nothing Then
-            If Me._PropertyDefinition.PropertyType = SkyCadSetting.Types.SkyCadObject Then
+            If Me._PropertyDefinition.PropertyType = VeltaNoSetting.Types.VeltaNoObject Then
                 If Me._Value.Trim <> "" Then
                     'Reference situation
-                    Dim ClonedReferenceObject As SkyCadObject = Session.GetObjectByHierarchicalPath(Me._Value)
+                    Dim ClonedReferenceObject As VeltaNoObject = Session.GetObjectByHierarchicalPath(Me._Value)
                     If ClonedReferenceObject IsNot Nothing Then
                         'The source element has been copied to the target
                         If CopiedObjectsCollection.ContainsKeyAsID(ClonedReferenceObject.ID) Then
-                            Dim ClonedTargetObject As SkyCadObject = TryCast(CopiedObjectsCollection.Item(ClonedReferenceObject.ID), SkyCadObject)
+                            Dim ClonedTargetObject As VeltaNoObject = TryCast(CopiedObjectsCollection.Item(ClonedReferenceObject.ID), VeltaNoObject)
                             If ClonedTargetObject IsNot Nothing Then Me._Value = ClonedTargetObject.HierarchicalPathByString
                         End If
                     End If
@@ -726,7 +726,7 @@ Public Class SkyCadProperty
 
         ' ConnectedSideA and ConnectedSideB hold comma-separated IDs, and these are remapped to
         ' the IDs of the copies. This is skipped while terminal junctions are being stacked.
-        If Not SkyCadTerminalJunction.StackingOperationInProcess Then
+        If Not VeltaNoTerminalJunction.StackingOperationInProcess Then
             If PropertySource.Name = "ConnectedSideA" OrElse PropertySource.Name = "ConnectedSideB" Then
                 'If the property is a connectivity information for a terminal junction
                 'We need to list the corresponding ID's in the terminal junctions.
@@ -738,7 +738,7 @@ Public Class SkyCadProperty
         Return True
     End Function
 
-    Private Function GetCorrespondingConnectivityInfoForTerminalJunction(ByVal StoredConnectivityInfo As String, ByVal CopiedObjectsCollection As SkyCadCloningDictionary) As String
+    Private Function GetCorrespondingConnectivityInfoForTerminalJunction(ByVal StoredConnectivityInfo As String, ByVal CopiedObjectsCollection As VeltaNoCloningDictionary) As String
         Dim CorrespondingConnectivity As String = ""
         Try
             ' Blank and "#NOTCONNECTED#" pass through unchanged. IDs with no copy are dropped, so
@@ -746,7 +746,7 @@ Public Class SkyCadProperty
             If StoredConnectivityInfo.Trim = "" Or StoredConnectivityInfo = "#NOTCONNECTED#" Then Return StoredConnectivityInfo
             Dim StoredIDs() As String = StoredConnectivityInfo.Split(","c)
             For Each StoredID As String In StoredIDs
-                Dim BaseObject As SkyCadBaseObject = CopiedObjectsCollection.Item(StoredID)
+                Dim BaseObject As VeltaNoBaseObject = CopiedObjectsCollection.Item(StoredID)
                 If BaseObject Is Nothing Then Continue For
                 If CorrespondingConnectivity.Trim <> "" Then CorrespondingConnectivity &= ","
                 CorrespondingConnectivity &= BaseObject.ID
@@ -762,7 +762,7 @@ Public Class SkyCadProperty
     ''' Sharing the common ID and linking both ways puts the catalogue item property in this
     ''' property's clone family.
     ''' </summary>
-    Public Sub MakeClonedSibblingsCatalogueItemProperty(ByVal CatalogueItemProperty As SkyCadProperty)
+    Public Sub MakeClonedSibblingsCatalogueItemProperty(ByVal CatalogueItemProperty As VeltaNoProperty)
         CatalogueItemProperty._CommonID = Me._CommonID
         CatalogueItemProperty.ClonedSiblings.Add(Me, "")
         Me.ClonedSiblings.Add(CatalogueItemProperty, "")
@@ -772,12 +772,12 @@ Public Class SkyCadProperty
     ''' Siblings that are not Editable under revision lock keep their old value.
     ''' </summary>
     Private Sub SpreadValueOnClonedSibblings(ByVal Value As String)
-        For Each ClonedSibling As KeyValuePair(Of String, SkyCadBaseObject) In Me.GetClonedFamily(Nothing)
-            Dim ClonedBaseObject As SkyCadBaseObject = ClonedSibling.Value
+        For Each ClonedSibling As KeyValuePair(Of String, VeltaNoBaseObject) In Me.GetClonedFamily(Nothing)
+            Dim ClonedBaseObject As VeltaNoBaseObject = ClonedSibling.Value
             If ClonedBaseObject Is Me Then Continue For
             'We do not update the object if it's revision lock status is at anything but editable
             If ClonedBaseObject.IsObjectRevisionLocked(Nothing, False) = RevisionLockStatuses.Editable Then
-                Dim ClonedProperty As SkyCadProperty = DirectCast(ClonedBaseObject, SkyCadProperty)
+                Dim ClonedProperty As VeltaNoProperty = DirectCast(ClonedBaseObject, VeltaNoProperty)
                 ClonedProperty.SpreadValueOnThisCloneSibbling(Value)
             End If
         Next
@@ -797,14 +797,14 @@ Public Class SkyCadProperty
 
 #Region " Ribbon UI Task Implementation "
 
-    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
-        Dim BaseRibbonTemplate As SkyCadMenuAndRibbonTemplate = MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
+    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
+        Dim BaseRibbonTemplate As VeltaNoMenuAndRibbonTemplate = MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
         If UIMenuAndRibbonTemplate Is Nothing Then
-            BaseRibbonTemplate = New SkyCadMenuAndRibbonTemplate
+            BaseRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
         Else
             BaseRibbonTemplate = UIMenuAndRibbonTemplate
         End If
-        Dim EnclosingElement As SkyCadTextObject = TryCast(Me.Parent(False), SkyCadTextObject)
+        Dim EnclosingElement As VeltaNoTextObject = TryCast(Me.Parent(False), VeltaNoTextObject)
         If EnclosingElement IsNot Nothing Then
             ' A text object parent adds its ribbon items before the base items are added on top.
             BaseRibbonTemplate = EnclosingElement.GetRibbonTemplate(BaseRibbonTemplate)
@@ -820,11 +820,11 @@ Public Class SkyCadProperty
 #Region " Object hold reset "
 
 
-    Public Overrides Function UpdateInCashes(ByVal ParentObject As SkyCadObject) As SkyCadBaseObject
-        Dim UpdatedObject As SkyCadBaseObject = MyBase.UpdateInCashes(ParentObject)
-        Dim UpdatedProperty As SkyCadProperty = DirectCast(UpdatedObject, SkyCadProperty)
-        ' ParentObject must be a SkyCadWorkObject, because the cast throws for any other type.
-        Dim ParentWorkObject_ As SkyCadWorkObject = DirectCast(ParentObject, SkyCadWorkObject)
+    Public Overrides Function UpdateInCashes(ByVal ParentObject As VeltaNoObject) As VeltaNoBaseObject
+        Dim UpdatedObject As VeltaNoBaseObject = MyBase.UpdateInCashes(ParentObject)
+        Dim UpdatedProperty As VeltaNoProperty = DirectCast(UpdatedObject, VeltaNoProperty)
+        ' ParentObject must be a VeltaNoWorkObject, because the cast throws for any other type.
+        Dim ParentWorkObject_ As VeltaNoWorkObject = DirectCast(ParentObject, VeltaNoWorkObject)
         ParentWorkObject_.UpdateCashedProperty(Me.Definition)
         Return UpdatedObject
     End Function
@@ -867,9 +867,9 @@ Public Class SkyCadProperty
             If DisplayMessage = True Then
                 ' The prompt variables are cleared so that only FilePath fills the message
                 ' template.
-                SkyCadGlobalStuff.Session.Prompts.Variables.Clear()
-                SkyCadGlobalStuff.Session.Prompts.Variables.Add("FilePath", FilePath)
-                SkyCadGlobalStuff.Session.ShowMessage(SkyCadGlobalStuff.Session.Messages.GetMessage("SkyCadProperty_ValueHolderChanged"))
+                VeltaNoGlobalStuff.Session.Prompts.Variables.Clear()
+                VeltaNoGlobalStuff.Session.Prompts.Variables.Add("FilePath", FilePath)
+                VeltaNoGlobalStuff.Session.ShowMessage(VeltaNoGlobalStuff.Session.Messages.GetMessage("VeltaNoProperty_ValueHolderChanged"))
             End If
             Return False
         End Try
@@ -879,8 +879,8 @@ Public Class SkyCadProperty
 
 #Region " General Class implementation "
 
-    Public Overrides Function CanPasteOn(ByVal ObjectToPasteOn As SkyCadObject) As AllowAsChildStatuses
-        Dim ValueHolder As SkyCadInterfaces.ISkyCadValueHolder = TryCast(ObjectToPasteOn, SkyCadInterfaces.ISkyCadValueHolder)
+    Public Overrides Function CanPasteOn(ByVal ObjectToPasteOn As VeltaNoObject) As AllowAsChildStatuses
+        Dim ValueHolder As VeltaNoInterfaces.IVeltaNoValueHolder = TryCast(ObjectToPasteOn, VeltaNoInterfaces.IVeltaNoValueHolder)
         If ValueHolder IsNot Nothing Then Return AllowAsChildStatuses.Allow
         Return AllowAsChildStatuses.Disallow
     End Function
@@ -908,9 +908,9 @@ Public Class SkyCadProperty
 
 #Region "Value management"
 
-    Public Overridable Function GetValue(ByVal Parent As SkyCadObject, Optional ByVal ProcessQuery As Boolean = True) As String Implements SkyCadInterfaces.ISkyCadValueHolder.GetValue
+    Public Overridable Function GetValue(ByVal Parent As VeltaNoObject, Optional ByVal ProcessQuery As Boolean = True) As String Implements VeltaNoInterfaces.IVeltaNoValueHolder.GetValue
         Select Case Me.ValueType
-            Case SkyCadSetting.Types.SkyCadObject, SkyCadSetting.Types.LibraryObject
+            Case VeltaNoSetting.Types.VeltaNoObject, VeltaNoSetting.Types.LibraryObject
                 ' A linked reference returns the target's path as cached on the last CorrespondsTo
                 ' read, so it follows the target's current position rather than the stored text.
                 If Me.CorrespondsTo IsNot Nothing Then Return Me._CashedHierarchicalPath
@@ -920,7 +920,7 @@ Public Class SkyCadProperty
         Dim ValueToReturn As String = ""
         Select Case ProcessQuery
             Case True
-                ValueToReturn = SkyCadSetting.GetFullyNormalisedFileValue(Me, EvaluateExpression(ProcessQueriesForValue(Me._Value), Me.ValueType))
+                ValueToReturn = VeltaNoSetting.GetFullyNormalisedFileValue(Me, EvaluateExpression(ProcessQueriesForValue(Me._Value), Me.ValueType))
                 ' The previous interpreted value only changes on the query-processing path.
                 If ValueToReturn <> PreviousInterpretedValue Then Me._PreviousInterpretedValue = ValueToReturn
             Case Else
@@ -928,7 +928,7 @@ Public Class SkyCadProperty
         End Select
 
         Select Case Me.ValueType
-            Case SkyCadSetting.Types.Measurement, SkyCadSetting.Types.Area, SkyCadSetting.Types.Volume
+            Case VeltaNoSetting.Types.Measurement, VeltaNoSetting.Types.Area, VeltaNoSetting.Types.Volume
                 ' Only measurements, areas and volumes are converted to the current culture's
                 ' decimal separator, and only when the result is then numeric.
                 If IsNumeric(GetRegionalisedDecimalValue(ValueToReturn)) Then ValueToReturn = GetRegionalisedDecimalValue(ValueToReturn)
@@ -938,7 +938,7 @@ Public Class SkyCadProperty
     End Function
 
 
-    Public Overridable Function SetValue(ByVal ParentObject As SkyCadObject, ByVal Value As String, Optional ByVal DisplayUniquenessControlMessage As Boolean = True, Optional ByVal SkipUniquenessControl As Boolean = False) As SkyCadInterfaces.ISkyCadValueHolder Implements SkyCadInterfaces.ISkyCadValueHolder.SetValue
+    Public Overridable Function SetValue(ByVal ParentObject As VeltaNoObject, ByVal Value As String, Optional ByVal DisplayUniquenessControlMessage As Boolean = True, Optional ByVal SkipUniquenessControl As Boolean = False) As VeltaNoInterfaces.IVeltaNoValueHolder Implements VeltaNoInterfaces.IVeltaNoValueHolder.SetValue
         'Saves the object in the undo stack
         Me.SaveObjectForUndo(False)
 
@@ -946,10 +946,10 @@ Public Class SkyCadProperty
         ' an undo entry.
         If Me._Value = Value Then Return Me
 
-        Dim ConfigurationTools As SkyCadConfigurationTools = Me.RootObject.ConfigurationTools(Nothing, False)
+        Dim ConfigurationTools As VeltaNoConfigurationTools = Me.RootObject.ConfigurationTools(Nothing, False)
         ' Locked revisions reject the change silently and return Me, except while
-        ' SkyCadObject.IsUpgrading is set.
-        If Me.IsObjectRevisionLocked(ConfigurationTools, False) = RevisionLockStatuses.Locked And Not SkyCadObject.IsUpgrading Then Return Me
+        ' VeltaNoObject.IsUpgrading is set.
+        If Me.IsObjectRevisionLocked(ConfigurationTools, False) = RevisionLockStatuses.Locked And Not VeltaNoObject.IsUpgrading Then Return Me
 
         'If uniqueness is not present on the value after change, value is not changed.
         If Not SkipUniquenessControl Then
@@ -961,25 +961,25 @@ Public Class SkyCadProperty
         ' ReplaceCashedIDValue below.
         Me._PreviousRawValue = Me._Value
 
-        Dim ConfigurablePropertyToModify As SkyCadProperty = Nothing
+        Dim ConfigurablePropertyToModify As VeltaNoProperty = Nothing
         ' Configurable properties change only the editable object for the current configuration.
         ' The other branch also pushes the raw value to every editable clone sibling when the
         ' editable object is not Me.
         If Me.IsConfigurable = True Then
-            ConfigurablePropertyToModify = DirectCast(Me.GetEditableObject(ConfigurationTools, False), SkyCadProperty)
+            ConfigurablePropertyToModify = DirectCast(Me.GetEditableObject(ConfigurationTools, False), VeltaNoProperty)
         Else
             Dim ReturnObject As Boolean = True
             'This is a property for which all clones should receive the same modifications.
-            ConfigurablePropertyToModify = DirectCast(Me.GetEditableObject(ConfigurationTools, ReturnObject), SkyCadProperty)
+            ConfigurablePropertyToModify = DirectCast(Me.GetEditableObject(ConfigurationTools, ReturnObject), VeltaNoProperty)
             If ConfigurablePropertyToModify IsNot Me Then Me.SpreadValueOnClonedSibblings(Value)
         End If
 
         If ConfigurablePropertyToModify Is Me Then
             Select Case Me.ValueType
-                Case SkyCadSetting.Types.SkyCadObject, SkyCadSetting.Types.LibraryObject
-                    Me.SetSkyCadObjectValue(Value)
+                Case VeltaNoSetting.Types.VeltaNoObject, VeltaNoSetting.Types.LibraryObject
+                    Me.SetVeltaNoObjectValue(Value)
                 Case Else
-                    Me._Value = SkyCadSetting.NormalisedFileValue(Me, Value)
+                    Me._Value = VeltaNoSetting.NormalisedFileValue(Me, Value)
             End Select
         Else
             ' The nested call runs uniqueness control again on the editable object, always with
@@ -989,7 +989,7 @@ Public Class SkyCadProperty
 
         'This is done to register in the repository the fact that we have consummed the ID value
         If ConfigurablePropertyToModify.IsWorkIDProperty(ConfigurablePropertyToModify.ParentWorkObject) = True And Me.FromRenumberingProcess = False Then
-            Dim UniquenessReferenceObject As SkyCadWorkObject = ConfigurablePropertyToModify.ParentWorkObject.GetUniquenessReferenceObject
+            Dim UniquenessReferenceObject As VeltaNoWorkObject = ConfigurablePropertyToModify.ParentWorkObject.GetUniquenessReferenceObject
             If UniquenessReferenceObject IsNot Nothing Then UniquenessReferenceObject.ReplaceCashedIDValue(ConfigurablePropertyToModify.PreviousRawValue, ConfigurablePropertyToModify.ParentWorkObject, ConfigurablePropertyToModify.ParentWorkObject.Class.GetNumberingFormat(Nothing, False).UniquenessScope)
             ConfigurablePropertyToModify.ParentWorkObject.StoredOrderNumber = ""
             ' This tests Me._Value, not the editable object's value. A blank ID unfreezes
@@ -1025,21 +1025,21 @@ Public Class SkyCadProperty
     ''' <param name="PropertyDefinition">The property definition</param>
     ''' <remarks>Please note that this factory function DOES NOT ADD the created property
     ''' to the list of parent object. This has to be done at in the calling code.</remarks>
-    Public Shared Function CreateProperty(ByVal ParentWorkObject As SkyCadWorkObject, ByVal PropertyDefinition As SkyCadPropertyDefinition) As SkyCadProperty
+    Public Shared Function CreateProperty(ByVal ParentWorkObject As VeltaNoWorkObject, ByVal PropertyDefinition As VeltaNoPropertyDefinition) As VeltaNoProperty
         ' The property subtype follows the parent kind, checked in order: option, revision, stored
         ' configuration, then plain property.
-        Dim ParentOption As SkyCadOption = TryCast(ParentWorkObject, SkyCadOption)
-        Dim ParentRevision As SkyCadRevision = TryCast(ParentWorkObject, SkyCadRevision)
-        Dim ParentConfiguration As SkyCadStoredConfiguration = TryCast(ParentWorkObject, SkyCadStoredConfiguration)
+        Dim ParentOption As VeltaNoOption = TryCast(ParentWorkObject, VeltaNoOption)
+        Dim ParentRevision As VeltaNoRevision = TryCast(ParentWorkObject, VeltaNoRevision)
+        Dim ParentConfiguration As VeltaNoStoredConfiguration = TryCast(ParentWorkObject, VeltaNoStoredConfiguration)
         Select Case True
             Case ParentOption IsNot Nothing
-                Return New SkyCadOptionProperty(ParentOption, PropertyDefinition, False, False, False)
+                Return New VeltaNoOptionProperty(ParentOption, PropertyDefinition, False, False, False)
             Case ParentRevision IsNot Nothing
-                Return New SkyCadRevisionProperty(ParentRevision, PropertyDefinition, False, False, False)
+                Return New VeltaNoRevisionProperty(ParentRevision, PropertyDefinition, False, False, False)
             Case ParentConfiguration IsNot Nothing
-                Return New SkyCadStoredConfigurationProperty(ParentConfiguration, PropertyDefinition, False, False, False)
+                Return New VeltaNoStoredConfigurationProperty(ParentConfiguration, PropertyDefinition, False, False, False)
             Case Else
-                Return New SkyCadProperty(ParentWorkObject, PropertyDefinition, False, False, False, "", False)
+                Return New VeltaNoProperty(ParentWorkObject, PropertyDefinition, False, False, False, "", False)
         End Select
     End Function
 
@@ -1070,7 +1070,7 @@ Public Class SkyCadProperty
     Public Sub RemoveFromObjectsToSave()
         ' Every composition link to a parent is dropped from the load as well as the property
         ' itself.
-        For Each ParentComposition As SkyCadCompositionLink In Me._Parents.List
+        For Each ParentComposition As VeltaNoCompositionLink In Me._Parents.List
             ParentComposition.DeleteFromLoad()
         Next
         Me.DeleteFromLoad()
@@ -1084,7 +1084,7 @@ Public Class SkyCadProperty
     ''' </summary>
     ''' <param name="SourceValue">An expression of "=1+5*3". A string that does not start with "="is returns as is</param>
     ''' <returns>The value as x if the expression starts with "=" an is evaluable, the expression itself if it cannot be evaluated.</returns>
-    Public Shared Function EvaluateExpression(ByVal SourceValue As String, ByVal ValueType As SkyCadSetting.Types) As String
+    Public Shared Function EvaluateExpression(ByVal SourceValue As String, ByVal ValueType As VeltaNoSetting.Types) As String
         If SourceValue.Trim = "" Then Return SourceValue
         'To allow expressions to work across the world, if a "," is included in the value to calculate,
         'it is matched to a "." (all calculations are treated with "." as decimal separators.)
@@ -1143,7 +1143,7 @@ Public Class SkyCadProperty
                     Case Else
                         Message = "You can not use characters such as:<br><br>" & InvChar & "<br><br>in the value you enter in the " & PropertyName & " property."
                 End Select
-                SkyCadGlobalStuff.Session.ShowMessage(Message, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                VeltaNoGlobalStuff.Session.ShowMessage(Message, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
             Return True
         End If
@@ -1151,16 +1151,16 @@ Public Class SkyCadProperty
     End Function
 
 
-    Public Overrides Sub ResetAfterUndo(ByRef ResetObjectsSoFar As HashSet(Of String), Optional ByRef ProcessedObjects As SkyCadDictionary = Nothing)
+    Public Overrides Sub ResetAfterUndo(ByRef ResetObjectsSoFar As HashSet(Of String), Optional ByRef ProcessedObjects As VeltaNoDictionary = Nothing)
         MyBase.ResetAfterUndo(ResetObjectsSoFar, ProcessedObjects)
         'All work objects that contain this property are reset so that they may be revalidated.
-        For Each ParentCompositionLink As SkyCadCompositionLink In Me._Parents.List
-            Dim ParentGraphicalElement_ As SkyCadGraphicalElement = TryCast(ParentCompositionLink(False), SkyCadGraphicalElement)
+        For Each ParentCompositionLink As VeltaNoCompositionLink In Me._Parents.List
+            Dim ParentGraphicalElement_ As VeltaNoGraphicalElement = TryCast(ParentCompositionLink(False), VeltaNoGraphicalElement)
             If ParentGraphicalElement_ IsNot Nothing Then
                 'In case of shared values, we change the owner graphical element validation status so that
                 'it may be rediscovered in the path as shared values can be shared by multiple elements
                 '(a graphical element and it's text, for example. Or a terminal symbol and it's junctions).
-                Dim OwnerParentGraphicalElement As SkyCadGraphicalElement = ParentGraphicalElement_.UnvalidatedTopLevelParentGraphicalElement
+                Dim OwnerParentGraphicalElement As VeltaNoGraphicalElement = ParentGraphicalElement_.UnvalidatedTopLevelParentGraphicalElement
                 OwnerParentGraphicalElement.ResetValidationStatus(ResetObjectsSoFar, Nothing)
             End If
         Next
@@ -1184,11 +1184,11 @@ Public Class SkyCadProperty
     ''' <summary>
     ''' To ensure nothing goes wrong with the revisionlock reset process and the value holder.
     ''' </summary>
-    Private Sub SkyCadProperty_ValueHolderChanged(ByVal ParentObject As SkyCadObject) Handles Me.ValueHolderChanged
+    Private Sub VeltaNoProperty_ValueHolderChanged(ByVal ParentObject As VeltaNoObject) Handles Me.ValueHolderChanged
         ' Temporary properties with no definition or no parent are ignored.
         If Me.Definition Is Nothing Then Exit Sub
         If Me.Parent(False) Is Nothing Then Exit Sub 'When system is initalising, temporary properties are created to get information. These properties have no parents.
-        If Me.ValueType = SkyCadSetting.Types.Image Then
+        If Me.ValueType = VeltaNoSetting.Types.Image Then
             ' During a catalogue transfer the image value is left as it is and no image change is
             ' raised.
             If CataloguePropertyTransfertInProcess = False Then

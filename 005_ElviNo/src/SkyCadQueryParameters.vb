@@ -1,4 +1,4 @@
-Public Class SkyCadQueryParameters
+Public Class VeltaNoQueryParameters
     Private _InitialParameterString As String
     Private _WhereClause As String = ""
     Private _Separator As String = vbCrLf
@@ -11,7 +11,7 @@ Public Class SkyCadQueryParameters
     Private _Overwrite As String = "FALSE"
     Private _ShowDialog As String = "FALSE"
     Private _Environment As String = ""
-    Private _Recurse As String = SkyCadObject.cstSkyCadFALSE
+    Private _Recurse As String = VeltaNoObject.cstVeltaNoFALSE
     Private _LinkDirection As String = "NONE"
     Private _CardinalityRuleName As String = ""
     Private _IfTestQuery As String = ""
@@ -20,11 +20,11 @@ Public Class SkyCadQueryParameters
     Private _Count As String = ""
     Private _Item As String = ""
     Private _Level As String = "1"
-    Private _ExtendedLabel As String = SkyCadObject.cstSkyCadFALSE
+    Private _ExtendedLabel As String = VeltaNoObject.cstVeltaNoFALSE
     Private _StartIndex As String = "1"
     Private _IOType As String = "PLC IO"
     Private _SortBy As String = ""
-    Private _ShowRawValue As String = SkyCadObject.cstSkyCadFALSE
+    Private _ShowRawValue As String = VeltaNoObject.cstVeltaNoFALSE
     Private _ReferenceObjectQuery As String = ""
     Private _FlowThrough As String = "TRUE"
     Private _ShortValue As String = "FALSE"
@@ -42,7 +42,7 @@ Public Class SkyCadQueryParameters
 
 
     Public Sub New(ByVal ParameterString As String,
-                   ByVal QueryResult As SkyCadQueryResult)
+                   ByVal QueryResult As VeltaNoQueryResult)
         ' A blank string leaves every field at its initializer, leaves InitialParameterString and
         ' Attributes as Nothing, and does not touch QueryResult.
         If Trim(ParameterString) = "" Then Exit Sub
@@ -51,7 +51,7 @@ Public Class SkyCadQueryParameters
 
         ' The split happens before any quote handling, so a separator character inside a quoted
         ' value still cuts the entry in two.
-        Dim _queryParameters As String() = ParameterString.Split(SkyCadObject.QueryParameterSeperator)
+        Dim _queryParameters As String() = ParameterString.Split(VeltaNoObject.QueryParameterSeperator)
 
         _WhereClause = GetParameter("WHERE", _queryParameters, _WhereClause)
         _Separator = GetParameter("SEPARATOR", _queryParameters, _Separator)
@@ -125,7 +125,7 @@ Public Class SkyCadQueryParameters
                 If _parameter.Substring(0, _parameter.IndexOf(":")).ToUpper = ParameterName Then
                     ' The value is everything after the first colon, so it may itself contain
                     ' colons. For example "WHERE:a:b" hands "a:b" to RetrieveParsedQuotedValue.
-                    Return SkyCadObject.RetrieveParsedQuotedValue(_parameter.Substring(_parameter.IndexOf(":"c) + 1))
+                    Return VeltaNoObject.RetrieveParsedQuotedValue(_parameter.Substring(_parameter.IndexOf(":"c) + 1))
                 End If
             End If
         Next
@@ -137,7 +137,7 @@ Public Class SkyCadQueryParameters
     Private Sub ParseAttributes(ByVal AttributesParameter As String)
         ' Entries are kept exactly as split, untrimmed, and empty entries between adjacent
         ' separators are kept too.
-        Dim _attributeValues As String() = AttributesParameter.Split(SkyCadObject.QueryPropertyParameterSeperator)
+        Dim _attributeValues As String() = AttributesParameter.Split(VeltaNoObject.QueryPropertyParameterSeperator)
         Dim _attributeCount As Integer = _attributeValues.GetUpperBound(0)
 
         ' A new list is built on each call, so any earlier contents are replaced rather than
@@ -235,12 +235,12 @@ Public Class SkyCadQueryParameters
     Public ReadOnly Property Recurse As Boolean
         Get
             ' The text is trimmed and upper-cased before comparison, so "true" and " True " count
-            ' as true only if cstSkyCadTRUE is itself upper case. Any other text, including blank,
+            ' as true only if cstVeltaNoTRUE is itself upper case. Any other text, including blank,
             ' is False.
             Dim _recurseValue As String = _Recurse.Trim.ToUpper
 
             Select Case _recurseValue
-                Case SkyCadObject.cstSkyCadTRUE
+                Case VeltaNoObject.cstVeltaNoTRUE
                     Return True
                 Case Else
                     Return False
@@ -249,7 +249,7 @@ Public Class SkyCadQueryParameters
         End Get
     End Property
 
-    Public ReadOnly Property LinkDirection As SkyCadRelationalLink.LinkDirections
+    Public ReadOnly Property LinkDirection As VeltaNoRelationalLink.LinkDirections
         Get
             Dim _linkDirectionValue As String = _LinkDirection.Trim.ToUpper
 
@@ -257,11 +257,11 @@ Public Class SkyCadQueryParameters
             ' including blank, means NONE.
             Select Case _linkDirectionValue
                 Case "TO"
-                    Return SkyCadRelationalLink.LinkDirections.TO
+                    Return VeltaNoRelationalLink.LinkDirections.TO
                 Case "FROM"
-                    Return SkyCadRelationalLink.LinkDirections.FROM
+                    Return VeltaNoRelationalLink.LinkDirections.FROM
                 Case Else
-                    Return SkyCadRelationalLink.LinkDirections.NONE
+                    Return VeltaNoRelationalLink.LinkDirections.NONE
             End Select
         End Get
     End Property
@@ -315,7 +315,7 @@ Public Class SkyCadQueryParameters
             Dim _extendedLabelValue As String = _ExtendedLabel.Trim.ToUpper
 
             Select Case _extendedLabelValue
-                Case SkyCadObject.cstSkyCadTRUE
+                Case VeltaNoObject.cstVeltaNoTRUE
                     Return True
                 Case Else
                     Return False
@@ -353,7 +353,7 @@ Public Class SkyCadQueryParameters
             Dim _showRawValueText As String = _ShowRawValue.Trim.ToUpper
 
             Select Case _showRawValueText
-                Case SkyCadObject.cstSkyCadTRUE
+                Case VeltaNoObject.cstVeltaNoTRUE
                     Return True
                 Case Else
                     Return False
@@ -372,7 +372,7 @@ Public Class SkyCadQueryParameters
             Dim _flowThroughValue As String = _FlowThrough.Trim.ToUpper
 
             Select Case _flowThroughValue
-                Case SkyCadObject.cstSkyCadTRUE
+                Case VeltaNoObject.cstVeltaNoTRUE
                     Return True
                 Case Else
                     Return False
@@ -385,7 +385,7 @@ Public Class SkyCadQueryParameters
             Dim _shortValueText As String = _ShortValue.Trim.ToUpper
 
             Select Case _shortValueText
-                Case SkyCadObject.cstSkyCadTRUE
+                Case VeltaNoObject.cstVeltaNoTRUE
                     Return True
                 Case Else
                     Return False
@@ -398,7 +398,7 @@ Public Class SkyCadQueryParameters
             Dim _noDuplicatesValue As String = _NoDuplicates.Trim.ToUpper
 
             Select Case _noDuplicatesValue
-                Case SkyCadObject.cstSkyCadTRUE
+                Case VeltaNoObject.cstVeltaNoTRUE
                     Return True
                 Case Else
                     Return False
@@ -411,7 +411,7 @@ Public Class SkyCadQueryParameters
             Dim _includeItselfValue As String = _IncludeItself.Trim.ToUpper
 
             Select Case _includeItselfValue
-                Case SkyCadObject.cstSkyCadTRUE
+                Case VeltaNoObject.cstVeltaNoTRUE
                     Return True
                 Case Else
                     Return False
@@ -465,7 +465,7 @@ Public Class SkyCadQueryParameters
             Dim _forSystemsValue As String = _ForSystems.Trim.ToUpper
 
             Select Case _forSystemsValue
-                Case SkyCadObject.cstSkyCadTRUE
+                Case VeltaNoObject.cstVeltaNoTRUE
                     Return True
                 Case Else
                     Return False

@@ -1,16 +1,16 @@
 Imports WW.Cad.Drawing
 Imports System.Drawing.Drawing2D
 
-Public Class SkyCadRectangleObject
-  Inherits SkyCadClosedDrawingObject
+Public Class VeltaNoRectangleObject
+  Inherits VeltaNoClosedDrawingObject
 
 #Region "New"
 
-  Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+  Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
     MyBase.New(BlankCreationFlag)
   End Sub
 
-  Public Sub New(ByVal Parent As SkyCadObject, Position As Point,
+  Public Sub New(ByVal Parent As VeltaNoObject, Position As Point,
                  ByVal Point1 As Point,
                  Optional ClassName As String = "Rectangle object",
                  Optional ByVal SegmentColor As Color = Nothing,
@@ -22,7 +22,7 @@ Public Class SkyCadRectangleObject
     MyBase.New(Parent, ClassName, IsSystem, [ReadOnly], True)
 
     SetPosition(Position, False)
-    Dim NewPoint1 As New SkyCadConstructionPoint(Me, "Construction Point", Point1.X, Point1.Y, False, False, False)
+    Dim NewPoint1 As New VeltaNoConstructionPoint(Me, "Construction Point", Point1.X, Point1.Y, False, False, False)
 
     ' A Nothing colour arrives as Color.Empty and keeps the default line colour.
     If Not SegmentColor.IsEmpty Then DrawingLineColor = SegmentColor
@@ -34,7 +34,7 @@ Public Class SkyCadRectangleObject
   End Sub
 
   'special factory
-  Public Sub New(ByVal Parent As SkyCadObject, Optional ClassName As String = "Rectangle object")
+  Public Sub New(ByVal Parent As VeltaNoObject, Optional ClassName As String = "Rectangle object")
     MyBase.New(Parent, ClassName, False, False, True)
     _InCreation = True
   End Sub
@@ -43,12 +43,12 @@ Public Class SkyCadRectangleObject
 
 #Region "Properties"
 
-  Public ReadOnly Property Point1 As SkyCadConstructionPoint
+  Public ReadOnly Property Point1 As VeltaNoConstructionPoint
     Get
       If _CashedPoint1 Is Nothing Then
         ' Point1 is the construction point at index 1. Until two points exist it stays Nothing and
         ' is looked up again on every read.
-        If ConstructionPoints.Count > 1 Then _CashedPoint1 = CType(ConstructionPoints.List(1), SkyCadConstructionPoint)
+        If ConstructionPoints.Count > 1 Then _CashedPoint1 = CType(ConstructionPoints.List(1), VeltaNoConstructionPoint)
       End If
       Return _CashedPoint1
     End Get
@@ -104,23 +104,23 @@ Public Class SkyCadRectangleObject
     Return True
   End Function
 
-  Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As SkyCadObject)
+  Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As VeltaNoObject)
     MyBase.AddObjectToChildrenCashes(AddedObject)
-    If TypeOf AddedObject Is SkyCadConstructionPoint Then
+    If TypeOf AddedObject Is VeltaNoConstructionPoint Then
     Else
       _CashedPoint1 = Nothing
     End If
   End Sub
 
-  Public Overrides Sub RemoveObjectFromChildrenCashes(RemovedObject As SkyCadObject)
+  Public Overrides Sub RemoveObjectFromChildrenCashes(RemovedObject As VeltaNoObject)
     MyBase.RemoveObjectFromChildrenCashes(RemovedObject)
-    If TypeOf RemovedObject Is SkyCadConstructionPoint Then
+    If TypeOf RemovedObject Is VeltaNoConstructionPoint Then
     Else
       _CashedPoint1 = Nothing
     End If
   End Sub
 
-  Public Overrides Sub UpdateCashedProperty(ReferencePropertyDefinition As SkyCadPropertyDefinition)
+  Public Overrides Sub UpdateCashedProperty(ReferencePropertyDefinition As VeltaNoPropertyDefinition)
     MyBase.UpdateCashedProperty(ReferencePropertyDefinition)
 
     ' The outline depends on the radius, so a change to its definition must also drop the
@@ -163,7 +163,7 @@ Public Class SkyCadRectangleObject
     Dim Width As Integer = EndPoint.X - StartPoint.X
     Dim Height As Integer = EndPoint.Y - StartPoint.Y
     Dim RectangleArea As New Rectangle(StartPoint, New Size(Width, Height))
-    Return SkyCadCommonControlTools.GetRoundedRectangleGraphicsPath(RectangleArea, ChamferedCornerRadius)
+    Return VeltaNoCommonControlTools.GetRoundedRectangleGraphicsPath(RectangleArea, ChamferedCornerRadius)
 
   End Function
 
@@ -171,13 +171,13 @@ Public Class SkyCadRectangleObject
     MyBase.Dispose(disposing)
   End Sub
 
-  Public Overrides Function SelectionAreaHitTest(ByVal GraphicalContext As SkyCadDictionary, ByVal SelectionArea As Rectangle, ByVal ShowEmptyAttributeNames As Boolean, Optional ByRef AlreadySelectedGraphicalContexts As SkyCadDictionaryList = Nothing) As SelectionAreaResults
+  Public Overrides Function SelectionAreaHitTest(ByVal GraphicalContext As VeltaNoDictionary, ByVal SelectionArea As Rectangle, ByVal ShowEmptyAttributeNames As Boolean, Optional ByRef AlreadySelectedGraphicalContexts As VeltaNoDictionaryList = Nothing) As SelectionAreaResults
 
     'we use the only possible line for a given context
-    Dim Line As SkyCadGraphicalElement = CType(GraphicalContext.List(0), SkyCadGraphicalElement)
+    Dim Line As VeltaNoGraphicalElement = CType(GraphicalContext.List(0), VeltaNoGraphicalElement)
 
     ' A new list is created here so the caller's ByRef argument receives the selected context.
-    If AlreadySelectedGraphicalContexts Is Nothing Then AlreadySelectedGraphicalContexts = New SkyCadDictionaryList
+    If AlreadySelectedGraphicalContexts Is Nothing Then AlreadySelectedGraphicalContexts = New VeltaNoDictionaryList
 
     Dim PointsInside As Integer
     For Each Point In GetDisplayedAreaCornersPointList(GraphicalContext)
@@ -199,7 +199,7 @@ Public Class SkyCadRectangleObject
     Return SelectionAreaResults.None
   End Function
 
-  Public Overrides Function GetExportedObjects(ByVal GraphicalContext As SkyCadDictionary, Optional ByVal AlreadyExportedObjects As List(Of SkyCadExportedObject) = Nothing) As List(Of SkyCadExportedObject)
+  Public Overrides Function GetExportedObjects(ByVal GraphicalContext As VeltaNoDictionary, Optional ByVal AlreadyExportedObjects As List(Of VeltaNoExportedObject) = Nothing) As List(Of VeltaNoExportedObject)
 
     AlreadyExportedObjects = MyBase.GetExportedObjects(GraphicalContext, AlreadyExportedObjects)
 
@@ -214,9 +214,9 @@ Public Class SkyCadRectangleObject
     Dim CurrentScale As Single
     GetScaleFactors(GraphicalContext, 1, CurrentScale, True)
     Dim scaledPath = GetScaledAndTranslatedPath(Path, CurrentScale, 1, Angle, ContextPosition, New Point)
-    Dim pointList = SkyCadGraphicalObject.GetPointListFromGraphicsPath(scaledPath)
+    Dim pointList = VeltaNoGraphicalObject.GetPointListFromGraphicsPath(scaledPath)
 
-    Dim NewExportedPolyLine As New SkyCadExportedPolyLineObject(pointList, Me(1, Nothing).Color, Me(1, Nothing).Width, LineStyle, True, Fill, FillColor)
+    Dim NewExportedPolyLine As New VeltaNoExportedPolyLineObject(pointList, Me(1, Nothing).Color, Me(1, Nothing).Width, LineStyle, True, Fill, FillColor)
 
     scaledPath.Dispose()
     AlreadyExportedObjects.Add(NewExportedPolyLine)
@@ -235,9 +235,9 @@ Public Class SkyCadRectangleObject
 
 #Region "Members"
 
-  Private _CashedPoint1 As SkyCadConstructionPoint
+  Private _CashedPoint1 As VeltaNoConstructionPoint
 
-  Private _CashedChamferedCornerRadiusPropertyDefinition As SkyCadPropertyDefinition = Nothing
+  Private _CashedChamferedCornerRadiusPropertyDefinition As VeltaNoPropertyDefinition = Nothing
   Private _CashedChamferedCornerRadius As Integer
 
 #End Region

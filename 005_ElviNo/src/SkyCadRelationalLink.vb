@@ -6,8 +6,8 @@ Imports System.Windows.Forms
 ''' deepest shared ancestor of both ends and is never set directly. A link may hang under a
 ''' contextual link, and such sub-links are deleted and reset along with it.
 ''' </summary>
-Public Class SkyCadRelationalLink
-    Inherits SkyCadBaseObject
+Public Class VeltaNoRelationalLink
+    Inherits VeltaNoBaseObject
     Public Enum LinkDirections
         [TO]
         FROM
@@ -17,8 +17,8 @@ Public Class SkyCadRelationalLink
     Private _CommonParentEvaluated As Boolean
     Private _DestinationDictionaryIndex As Integer
     Private _SourceDictionaryIndex As Integer
-    Private _SubContextualLinks As New SkyCadDictionary
-    Private _ContextualLink As SkyCadRelationalLink
+    Private _SubContextualLinks As New VeltaNoDictionary
+    Private _ContextualLink As VeltaNoRelationalLink
     Private _DestinationID As String
     Private _SourceID As String
     Private _CommonParentID As String
@@ -26,7 +26,7 @@ Public Class SkyCadRelationalLink
     Private _SubContextualLinkIDs As List(Of String)
     Private _ContextualLinkID As String
 
-    Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
@@ -34,10 +34,10 @@ Public Class SkyCadRelationalLink
     ''' Builds a link between two existing objects. With either end Nothing, CreationError is set
     ''' and nothing else is assigned.
     ''' </summary>
-    Sub New(ByVal SourceObject As SkyCadObject,
-            ByVal DestinationObject As SkyCadObject,
+    Sub New(ByVal SourceObject As VeltaNoObject,
+            ByVal DestinationObject As VeltaNoObject,
             Optional ByVal CardinalityRuleName As String = "",
-            Optional ByVal ContextualLink As SkyCadRelationalLink = Nothing,
+            Optional ByVal ContextualLink As VeltaNoRelationalLink = Nothing,
             Optional ByVal ApplyCardinalityRules As Boolean = True)
 
         MyBase.New(False, False, "")
@@ -74,7 +74,7 @@ Public Class SkyCadRelationalLink
         End If
 
         If Not Parent Is Nothing Then
-            Dim Tools As SkyCadConfigurationTools = Parent.RootObject.ConfigurationTools(Nothing, False)
+            Dim Tools As VeltaNoConfigurationTools = Parent.RootObject.ConfigurationTools(Nothing, False)
             AssignToCurrentRev(Tools)
             AssignToActiveLeafOptions(Tools, True)
         End If
@@ -90,7 +90,7 @@ Public Class SkyCadRelationalLink
     ''' </summary>
     Private Sub SetCardinalityRule(CardinalityRuleName As String)
         If CardinalityRuleName.Trim <> "" AndAlso Not Source.Environment(True) Is Nothing Then
-            Dim Rule As SkyCadCardinalityRule = Source.Environment(True).GetCardinalityRuleByName(CardinalityRuleName)
+            Dim Rule As VeltaNoCardinalityRule = Source.Environment(True).GetCardinalityRuleByName(CardinalityRuleName)
             If Not Rule Is Nothing Then
                 _CardinalityRule = Rule
             Else
@@ -99,7 +99,7 @@ Public Class SkyCadRelationalLink
         End If
     End Sub
 
-    Public Overrides ReadOnly Property Project As SkyCadProject
+    Public Overrides ReadOnly Property Project As VeltaNoProject
         Get
             ' Source wins when both ends are set.
             If Not _Source Is Nothing Then
@@ -112,11 +112,11 @@ Public Class SkyCadRelationalLink
         End Get
     End Property
 
-    Public Property Destination As SkyCadObject
+    Public Property Destination As VeltaNoObject
         Get
             Return _Destination
         End Get
-        Set(ByVal Value As SkyCadObject)
+        Set(ByVal Value As VeltaNoObject)
             'Don't add it to destination list of links if it's already there
             If _Destination Is Value Then Exit Property
             _Destination = Value
@@ -125,11 +125,11 @@ Public Class SkyCadRelationalLink
             End If
         End Set
     End Property
-    Public Property Source As SkyCadObject
+    Public Property Source As VeltaNoObject
         Get
             Return _Source
         End Get
-        Set(ByVal Value As SkyCadObject)
+        Set(ByVal Value As VeltaNoObject)
             'Don't add it to Source list of links if it's already there
             If _Source Is Value Then Exit Property
             _Source = Value
@@ -162,12 +162,12 @@ Public Class SkyCadRelationalLink
             Select Case True
                 Case _IsDeleted, _Source Is Nothing, _Destination Is Nothing, CreationError
                     _StandardIsValid = False
-                ' This is an exact type check, so a subclass of SkyCadRevision as destination goes
+                ' This is an exact type check, so a subclass of VeltaNoRevision as destination goes
                 ' through the normal test.
-                Case _Destination.GetType Is GetType(SkyCadRevision)
+                Case _Destination.GetType Is GetType(VeltaNoRevision)
                     'Link with revision are always valid.
                     _StandardIsValid = True
-                Case Not SkyCadValidationTest(FullConf)
+                Case Not VeltaNoValidationTest(FullConf)
                     _StandardIsValid = False
                 Case Else
                     _StandardIsValid = True
@@ -181,9 +181,9 @@ Public Class SkyCadRelationalLink
     ''' the parent's, checking the source end before the destination. Without such tools, the
     ''' parent's tools are asked for with this link as caller.
     ''' </summary>
-    Public Overrides ReadOnly Property ConfigurationTools(Optional ByVal InitialCallerObject As SkyCadBaseObject = Nothing, Optional ByVal FullConf As Boolean = False) As SkyCadConfigurationTools
+    Public Overrides ReadOnly Property ConfigurationTools(Optional ByVal InitialCallerObject As VeltaNoBaseObject = Nothing, Optional ByVal FullConf As Boolean = False) As VeltaNoConfigurationTools
         Get
-            Dim Tools As SkyCadConfigurationTools
+            Dim Tools As VeltaNoConfigurationTools
             'Determine the parent object instance owner
             If Source Is Nothing OrElse Destination Is Nothing OrElse Parent Is Nothing Then Return Nothing
             Select Case True
@@ -215,12 +215,12 @@ Public Class SkyCadRelationalLink
     ''' <summary>
     ''' The parent is always derived from the two ends, and assignments are ignored.
     ''' </summary>
-    Public Overrides Property Parent(Optional FullConf As Boolean = False) As SkyCadObject
+    Public Overrides Property Parent(Optional FullConf As Boolean = False) As VeltaNoObject
         Get
             If _CommonParent Is Nothing Then SetParent()
             Return _CommonParent
         End Get
-        Set(ByVal value As SkyCadObject)
+        Set(ByVal value As VeltaNoObject)
 
         End Set
     End Property
@@ -248,17 +248,17 @@ Public Class SkyCadRelationalLink
             Return _SourceDictionaryIndex
         End Get
     End Property
-    Public ReadOnly Property CardinalityRule As SkyCadCardinalityRule
+    Public ReadOnly Property CardinalityRule As VeltaNoCardinalityRule
         Get
             Return _CardinalityRule
         End Get
     End Property
-    Private ReadOnly Property SubContextualLinks As SkyCadDictionary
+    Private ReadOnly Property SubContextualLinks As VeltaNoDictionary
         Get
             Return _SubContextualLinks
         End Get
     End Property
-    Private ReadOnly Property ContextualLink As SkyCadRelationalLink
+    Private ReadOnly Property ContextualLink As VeltaNoRelationalLink
         Get
             Return _ContextualLink
         End Get
@@ -267,7 +267,7 @@ Public Class SkyCadRelationalLink
     ''' <summary>
     ''' Nothing when the ends share no ancestor.
     ''' </summary>
-    Public Overrides ReadOnly Property Environment(Optional LoadIfEmpty As Boolean = True) As SkyCadEnvironment
+    Public Overrides ReadOnly Property Environment(Optional LoadIfEmpty As Boolean = True) As VeltaNoEnvironment
         Get
             If Not Parent Is Nothing Then
                 Return Parent.Environment(True)
@@ -276,7 +276,7 @@ Public Class SkyCadRelationalLink
             End If
         End Get
     End Property
-    Public Overrides ReadOnly Property RootObject As SkyCadObject
+    Public Overrides ReadOnly Property RootObject As VeltaNoObject
         Get
             If _CommonParent Is Nothing Then SetParent()
             If _CommonParent Is Nothing Then Return Nothing
@@ -287,7 +287,7 @@ Public Class SkyCadRelationalLink
     ''' When the ends belong to different systems, the parent's system is used. Nothing means the
     ''' link leaves every system.
     ''' </summary>
-    Public Overrides ReadOnly Property SystemOwner As SkyCadSystem
+    Public Overrides ReadOnly Property SystemOwner As VeltaNoSystem
         Get
             If Source Is Nothing OrElse Destination Is Nothing Then
                 Return Nothing
@@ -314,7 +314,7 @@ Public Class SkyCadRelationalLink
         If Not IsValid Then Exit Sub
         If Not RootObject Is Nothing AndAlso RootObject.Environment(True).IsPackage Then Exit Sub
         If Not RootObject Is Nothing AndAlso IsObjectRevisionLocked(RootObject.ConfigurationTools(Nothing, False), False) = RevisionLockStatuses.Locked Then Exit Sub
-        Dim ObjectToDelete As SkyCadBaseObject = GetEditableObject()
+        Dim ObjectToDelete As VeltaNoBaseObject = GetEditableObject()
 
         ' Without a context object the link is only flagged as deleted. With one, it is removed
         ' from the current options through its editable copy, and both ends' caches are reset.
@@ -330,7 +330,7 @@ Public Class SkyCadRelationalLink
                 Destination.ResetCashedValues(False, Nothing)
             End If
             'Delete Subcontextual links
-            For Each SubLink As SkyCadRelationalLink In SubContextualLinks.List
+            For Each SubLink As VeltaNoRelationalLink In SubContextualLinks.List
                 SubLink.DeleteObject(RaiseRefresh)
             Next
         End If
@@ -340,13 +340,13 @@ Public Class SkyCadRelationalLink
     ''' GetorCreateObjectBornedForActiveOptions. Returns Me without a context object, and Nothing
     ''' when no revision copy comes back.
     ''' </summary>
-    Public Function GetEditableObject() As SkyCadRelationalLink
+    Public Function GetEditableObject() As VeltaNoRelationalLink
         'Make sure revision locking has already been carried out earlier
         If ContextObject Is Nothing Then Return Me
-        Dim Tools As SkyCadConfigurationTools = ContextObject.ConfigurationTools(Nothing, False)
-        Dim RevObject As SkyCadRelationalLink = TryCast(GetOrCreateObjectBornedForCurrentRev(Tools, False), SkyCadRelationalLink)
+        Dim Tools As VeltaNoConfigurationTools = ContextObject.ConfigurationTools(Nothing, False)
+        Dim RevObject As VeltaNoRelationalLink = TryCast(GetOrCreateObjectBornedForCurrentRev(Tools, False), VeltaNoRelationalLink)
         If Not RevObject Is Nothing Then
-            Return TryCast(RevObject.GetorCreateObjectBornedForActiveOptions(Tools, False), SkyCadRelationalLink)
+            Return TryCast(RevObject.GetorCreateObjectBornedForActiveOptions(Tools, False), VeltaNoRelationalLink)
         Else
             Return Nothing
         End If
@@ -355,16 +355,16 @@ Public Class SkyCadRelationalLink
     ''' When a copy other than Me comes back, the end matching OriginalObject is repointed to
     ''' ClonedObject on that copy.
     ''' </summary>
-    Public Overloads Function GetOrCreateObjectBornedForCurrentRev(ByVal ContextualConfigurationTools As SkyCadConfigurationTools, ByVal ClonedObject As SkyCadObject, ByVal OriginalObject As SkyCadObject, Optional ForceCloning As Boolean = False) As SkyCadBaseObject
-        Dim CurrentRevObject As SkyCadRelationalLink = GetOrCreateObjectBornedForCurrentRev(ContextualConfigurationTools, ForceCloning)
+    Public Overloads Function GetOrCreateObjectBornedForCurrentRev(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools, ByVal ClonedObject As VeltaNoObject, ByVal OriginalObject As VeltaNoObject, Optional ForceCloning As Boolean = False) As VeltaNoBaseObject
+        Dim CurrentRevObject As VeltaNoRelationalLink = GetOrCreateObjectBornedForCurrentRev(ContextualConfigurationTools, ForceCloning)
         If Not CurrentRevObject Is Me Then
             AssignToClonedSourceAndOrDestination(CurrentRevObject, ClonedObject, OriginalObject)
         End If
         Return CurrentRevObject
     End Function
 
-    Public Overloads Function GetorCreateObjectBornedForActiveOptions(ByVal ContextualConfigurationTools As SkyCadConfigurationTools, ByVal ClonedObject As SkyCadObject, ByVal OriginalObject As SkyCadObject, Optional ForceCloning As Boolean = False) As SkyCadBaseObject
-        Dim ActiveOptionsObject As SkyCadRelationalLink = MyBase.GetorCreateObjectBornedForActiveOptions(ContextualConfigurationTools, ForceCloning)
+    Public Overloads Function GetorCreateObjectBornedForActiveOptions(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools, ByVal ClonedObject As VeltaNoObject, ByVal OriginalObject As VeltaNoObject, Optional ForceCloning As Boolean = False) As VeltaNoBaseObject
+        Dim ActiveOptionsObject As VeltaNoRelationalLink = MyBase.GetorCreateObjectBornedForActiveOptions(ContextualConfigurationTools, ForceCloning)
         If Not ActiveOptionsObject Is Me Then
             AssignToClonedSourceAndOrDestination(ActiveOptionsObject, ClonedObject, OriginalObject)
         End If
@@ -376,7 +376,7 @@ Public Class SkyCadRelationalLink
     ''' unchanged. The copy is registered with the new end at the dictionary position this link
     ''' holds on the original end.
     ''' </summary>
-    Private Sub AssignToClonedSourceAndOrDestination(ClonedLink As SkyCadRelationalLink, ClonedObject As SkyCadObject, OriginalObject As SkyCadObject)
+    Private Sub AssignToClonedSourceAndOrDestination(ClonedLink As VeltaNoRelationalLink, ClonedObject As VeltaNoObject, OriginalObject As VeltaNoObject)
         If ClonedObject Is Nothing AndAlso OriginalObject Is Nothing Then Exit Sub
         Select Case True
             Case OriginalObject Is Source
@@ -395,7 +395,7 @@ Public Class SkyCadRelationalLink
     ''' <summary>
     ''' Returns the other end, or Nothing when InputObject is neither end.
     ''' </summary>
-    Public Function GetLinkedObject(ByVal InputObject As SkyCadObject) As SkyCadObject
+    Public Function GetLinkedObject(ByVal InputObject As VeltaNoObject) As VeltaNoObject
         Select Case True
             Case InputObject Is _Source
                 Return _Destination
@@ -409,10 +409,10 @@ Public Class SkyCadRelationalLink
     ''' Adds this link only when it is not deleted, not already present by ID, and its source exists
     ''' and is not deleted.
     ''' </summary>
-    Public Overrides Function GetSubObjectsCollection(RootObject As SkyCadObject, Optional ByVal SubObjectsCollection As SkyCadDictionary = Nothing, Optional ByVal ValidObjectsOnly As Boolean = False, Optional ByVal ForSave As Boolean = False, Optional ByVal FullConf As Boolean = False) As SkyCadDictionary
+    Public Overrides Function GetSubObjectsCollection(RootObject As VeltaNoObject, Optional ByVal SubObjectsCollection As VeltaNoDictionary = Nothing, Optional ByVal ValidObjectsOnly As Boolean = False, Optional ByVal ForSave As Boolean = False, Optional ByVal FullConf As Boolean = False) As VeltaNoDictionary
 
         If SubObjectsCollection Is Nothing Then
-            SubObjectsCollection = New SkyCadDictionary
+            SubObjectsCollection = New VeltaNoDictionary
         End If
         If ValidObjectsOnly Then
             If Not IsValid Then Return SubObjectsCollection
@@ -425,7 +425,7 @@ Public Class SkyCadRelationalLink
         Return SubObjectsCollection
     End Function
 
-    Public Function AreLinkedObjectsInCollection(ByVal ObjectList As SkyCadDictionary) As Boolean
+    Public Function AreLinkedObjectsInCollection(ByVal ObjectList As VeltaNoDictionary) As Boolean
         If ObjectList Is Nothing Then Return False
         If ObjectList.ContainsKey(_Source.ID) And ObjectList.ContainsKey(_Destination.ID) Then
             Return True
@@ -445,7 +445,7 @@ Public Class SkyCadRelationalLink
         ObjectsWithValidationStatusResetSoFar.Add(ObjectUndoID)
         _StandardValidationCalculated = False
         _CommonParentEvaluated = False
-        For Each SubLink As SkyCadRelationalLink In SubContextualLinks.List
+        For Each SubLink As VeltaNoRelationalLink In SubContextualLinks.List
             SubLink.ResetValidationStatus(ObjectsWithCashedResetSoFar, ObjectsWithValidationStatusResetSoFar)
         Next
         If Not Source Is Nothing Then
@@ -464,20 +464,20 @@ Public Class SkyCadRelationalLink
     ''' and RootObject then call this again on every access.
     ''' </summary>
     Private Function SetParent() As Boolean
-        Dim ParentPath As SkyCadDictionary
+        Dim ParentPath As VeltaNoDictionary
         _CommonParent = Nothing
         If Source Is Nothing Or Destination Is Nothing Then Return False
         ParentPath = Source.HierarchicalPathByObjects(Nothing)
         'Find the common parent
         'Use the fact the DictionaryList is sorted to avoid to look for the common parent from the root
-        Dim DestinationAscendantsDictionary As SkyCadDictionary = Destination.HierarchicalPathByObjects(Nothing)
+        Dim DestinationAscendantsDictionary As VeltaNoDictionary = Destination.HierarchicalPathByObjects(Nothing)
 
         ' Walks the destination's path from the last entry back, so the first hit is the deepest
         ' shared ancestor when paths are ordered root first. Example: source path Root, A, B and
         ' destination path Root, A, C. C is not in the source path but A is, so A becomes the
         ' common parent.
         For Ind As Integer = DestinationAscendantsDictionary.List.Count - 1 To 0 Step -1
-            Dim Parent As SkyCadBaseObject = DestinationAscendantsDictionary.List.Item(Ind)
+            Dim Parent As VeltaNoBaseObject = DestinationAscendantsDictionary.List.Item(Ind)
             If ParentPath.ContainsKey(Parent.ID) Then
                 'We have found the common parent
                 _CommonParent = Parent
@@ -519,14 +519,14 @@ Public Class SkyCadRelationalLink
         ' deleted, whatever its direction or rule, since NONE is passed with an empty rule name.
         If Not Source.AllowMultiLinks Then
             'Only one link is allowed check if link already exists and if so delete it
-            For Each Link As SkyCadRelationalLink In Source.GetLinksWithObject(Nothing, SkyCadRelationalLink.LinkDirections.NONE, "").List
+            For Each Link As VeltaNoRelationalLink In Source.GetLinksWithObject(Nothing, VeltaNoRelationalLink.LinkDirections.NONE, "").List
                 If Link Is Me Then Continue For
                 Link.DeleteObject()
             Next
         End If
         If Not Destination.AllowMultiLinks Then
             'Only one link is allowed check if link already exists and if so delete it
-            For Each Link As SkyCadRelationalLink In Destination.GetLinksWithObject(Nothing, SkyCadRelationalLink.LinkDirections.NONE, "").List
+            For Each Link As VeltaNoRelationalLink In Destination.GetLinksWithObject(Nothing, VeltaNoRelationalLink.LinkDirections.NONE, "").List
                 If Link Is Me Then Continue For
                 Link.DeleteObject()
             Next
@@ -538,7 +538,7 @@ Public Class SkyCadRelationalLink
         ' only outgoing links under the same rule name count.
         If CardinalityRule.SourceCardinality = "1" Then
             'Only one output link is allowed check if link already exists and if so delete it
-            For Each Link As SkyCadRelationalLink In Source.GetLinksWithObject(Nothing, SkyCadRelationalLink.LinkDirections.FROM, CardinalityRule.Name).List
+            For Each Link As VeltaNoRelationalLink In Source.GetLinksWithObject(Nothing, VeltaNoRelationalLink.LinkDirections.FROM, CardinalityRule.Name).List
                 If Link Is Me Then Continue For
                 ' When copying, the existing link is kept and this new one is deleted instead.
                 If ForCopy Then
@@ -552,7 +552,7 @@ Public Class SkyCadRelationalLink
         ' On the destination side, only incoming links under the same rule name count.
         If CardinalityRule.DestinationCardinality = "1" Then
             'Only one input link is allowed check if link already exists and if so delete it
-            For Each Link As SkyCadRelationalLink In Destination.GetLinksWithObject(Nothing, SkyCadRelationalLink.LinkDirections.TO, CardinalityRule.Name).List
+            For Each Link As VeltaNoRelationalLink In Destination.GetLinksWithObject(Nothing, VeltaNoRelationalLink.LinkDirections.TO, CardinalityRule.Name).List
                 If Link Is Me Then Continue For
                 If ForCopy Then
                     DeleteObject()
@@ -563,12 +563,12 @@ Public Class SkyCadRelationalLink
         End If
     End Sub
 
-    Public Overrides Function Supersedes(ClonedObject As SkyCadBaseObject) As Boolean
+    Public Overrides Function Supersedes(ClonedObject As VeltaNoBaseObject) As Boolean
         Return False
     End Function
-    Public Function GetSubContextualLinks() As List(Of SkyCadRelationalLink)
-        Dim LinkCollection As New List(Of SkyCadRelationalLink)
-        For Each Link As SkyCadRelationalLink In SubContextualLinks.List
+    Public Function GetSubContextualLinks() As List(Of VeltaNoRelationalLink)
+        Dim LinkCollection As New List(Of VeltaNoRelationalLink)
+        For Each Link As VeltaNoRelationalLink In SubContextualLinks.List
             LinkCollection.Add(Link)
         Next
         Return LinkCollection
@@ -579,9 +579,9 @@ Public Class SkyCadRelationalLink
     ''' from their copies when copied, or else from the external object with the same ID. Otherwise
     ''' the raw IDs are carried over for later resolution.
     ''' </summary>
-    Public Overrides Function ProcessReferencesAfterReadBasicValues(ParentLogicalPath As SkyCadDictionary, SourceObject As SkyCadBaseObject, CopiedSourceObject As SkyCadObject, CopiedObjectsCollection As SkyCadCloningDictionary, ExternalObjectsCollection As SkyCadDictionary, WithOptions As Boolean) As Boolean
+    Public Overrides Function ProcessReferencesAfterReadBasicValues(ParentLogicalPath As VeltaNoDictionary, SourceObject As VeltaNoBaseObject, CopiedSourceObject As VeltaNoObject, CopiedObjectsCollection As VeltaNoCloningDictionary, ExternalObjectsCollection As VeltaNoDictionary, WithOptions As Boolean) As Boolean
         If Not MyBase.ProcessReferencesAfterReadBasicValues(ParentLogicalPath, SourceObject, CopiedSourceObject, CopiedObjectsCollection, ExternalObjectsCollection, WithOptions) Then Return False
-        Dim SourceLink As SkyCadRelationalLink = SourceObject
+        Dim SourceLink As VeltaNoRelationalLink = SourceObject
         If _LoadResolved Or Not SourceObject.ContextObject Is Nothing Then
             ' The rule object is shared with the source link, not copied.
             _CardinalityRule = SourceLink._CardinalityRule
@@ -610,7 +610,7 @@ Public Class SkyCadRelationalLink
                 Return True
             End If
             _CommonParent = Nothing 'will find the newly copied parent when asked for it
-            _SubContextualLinks = LoadSkyCadDictionaryFromCopiedObjects(SourceLink._SubContextualLinks, CopiedObjectsCollection, ExternalObjectsCollection)
+            _SubContextualLinks = LoadVeltaNoDictionaryFromCopiedObjects(SourceLink._SubContextualLinks, CopiedObjectsCollection, ExternalObjectsCollection)
             If Not SourceLink._ContextualLink Is Nothing Then
                 If CopiedObjectsCollection.ContainsKeyAsObject(SourceLink._ContextualLink) Then
                     _ContextualLink = CopiedObjectsCollection.ItemByObject(SourceLink._ContextualLink)
@@ -636,9 +636,9 @@ Public Class SkyCadRelationalLink
     ''' <summary>
     ''' A link missing an end is not cloned, and Nothing is returned.
     ''' </summary>
-    Public Overrides Function CreateClonedObjects(ClonedParentObject As SkyCadBaseObject, CommonIdManager As SkyCadCommonIDManager, ByRef ClonedObjectCollection As SkyCadCloningDictionary, Purpose As SkyCadClipBoard.CloningPurpose, CurrentInstanceID As String, TopinstanceDeclared As Boolean, RootObjectSaved As SkyCadObject, ForCut As Boolean, WithOptions As Boolean, ByRef ExternalObjectsCollection As SkyCadDictionary) As SkyCadBaseObject
+    Public Overrides Function CreateClonedObjects(ClonedParentObject As VeltaNoBaseObject, CommonIdManager As VeltaNoCommonIDManager, ByRef ClonedObjectCollection As VeltaNoCloningDictionary, Purpose As VeltaNoClipBoard.CloningPurpose, CurrentInstanceID As String, TopinstanceDeclared As Boolean, RootObjectSaved As VeltaNoObject, ForCut As Boolean, WithOptions As Boolean, ByRef ExternalObjectsCollection As VeltaNoDictionary) As VeltaNoBaseObject
         If _Source Is Nothing Or _Destination Is Nothing Then Return Nothing
-        Dim ClonedObject As SkyCadBaseObject = MyBase.CreateClonedObjects(ClonedParentObject, CommonIdManager, ClonedObjectCollection, Purpose, CurrentInstanceID, TopinstanceDeclared, RootObjectSaved, ForCut, WithOptions, ExternalObjectsCollection)
+        Dim ClonedObject As VeltaNoBaseObject = MyBase.CreateClonedObjects(ClonedParentObject, CommonIdManager, ClonedObjectCollection, Purpose, CurrentInstanceID, TopinstanceDeclared, RootObjectSaved, ForCut, WithOptions, ExternalObjectsCollection)
         Return ClonedObject
     End Function
 
@@ -647,7 +647,7 @@ Public Class SkyCadRelationalLink
     ''' cardinality must be "N", so any other value, "1" included, refuses another link. An object
     ''' that is neither end is allowed.
     ''' </summary>
-    Public Function AdditionalLinkAllowed(ByVal LinkedObject As SkyCadObject) As Boolean
+    Public Function AdditionalLinkAllowed(ByVal LinkedObject As VeltaNoObject) As Boolean
         If Not LinkedObject.AllowMultiLinks Then Return False
         If CardinalityRule Is Nothing Then Return True
         Select Case True
@@ -664,8 +664,8 @@ Public Class SkyCadRelationalLink
     ''' Returns the outside end only when exactly one end is in the collection. Both ends inside, or
     ''' neither, gives Nothing.
     ''' </summary>
-    Public Function GetExternallyLinkedObject(ByVal WorkObjectStructureCollection As SkyCadDictionary) As SkyCadObject
-        Dim ExternalObject As SkyCadObject = Nothing
+    Public Function GetExternallyLinkedObject(ByVal WorkObjectStructureCollection As VeltaNoDictionary) As VeltaNoObject
+        Dim ExternalObject As VeltaNoObject = Nothing
         Select Case True
             Case WorkObjectStructureCollection.ContainsKey(Source.ID) And Not WorkObjectStructureCollection.ContainsKey(Destination.ID)
                 ExternalObject = Destination
@@ -689,12 +689,12 @@ Public Class SkyCadRelationalLink
         End Get
     End Property
 
-    Public Overrides Sub AddToCashes(ParentObject As SkyCadObject)
+    Public Overrides Sub AddToCashes(ParentObject As VeltaNoObject)
         Source.AddToLinkCash(Me)
         Destination.AddToLinkCash((Me))
     End Sub
 
-    Public Overrides Sub RemoveFromCashes(ParentObject As SkyCadObject)
+    Public Overrides Sub RemoveFromCashes(ParentObject As VeltaNoObject)
         Source.RemoveFromLinkCash(Me)
         Destination.RemoveFromLinkCash((Me))
     End Sub
@@ -703,15 +703,15 @@ Public Class SkyCadRelationalLink
     ''' When a different cloned sibling stands for this link, the cache entries on both ends are
     ''' moved to it and it is returned.
     ''' </summary>
-    Public Overrides Function UpdateInCashes(ParentObject As SkyCadObject) As SkyCadBaseObject
-        Dim UpdatedLink As SkyCadRelationalLink = RefreshLink()
+    Public Overrides Function UpdateInCashes(ParentObject As VeltaNoObject) As VeltaNoBaseObject
+        Dim UpdatedLink As VeltaNoRelationalLink = RefreshLink()
         If UpdatedLink Is Me Then Return Me
         RemoveFromCashes(ParentObject)
         UpdatedLink.AddToCashes(ParentObject)
         Return UpdatedLink
     End Function
 
-    Public Function RefreshLink() As SkyCadRelationalLink
+    Public Function RefreshLink() As VeltaNoRelationalLink
         Return GetFirstValidClonedSibbling(Nothing)
     End Function
 
@@ -720,18 +720,18 @@ Public Class SkyCadRelationalLink
     ''' The original link is deleted without refresh in every case, even when neither end is mapped
     ''' and the result is Nothing.
     ''' </summary>
-    Public Function CloneRelationOnMappedCatalogueItem(MappedObjects As Generic.Dictionary(Of SkyCadWorkObject, SkyCadWorkObject), NewContextualLink As SkyCadRelationalLink) As SkyCadRelationalLink
-        Dim SourceObject As SkyCadWorkObject = TryCast(Source, SkyCadWorkObject)
-        Dim DestinationObject As SkyCadWorkObject = TryCast(Destination, SkyCadWorkObject)
+    Public Function CloneRelationOnMappedCatalogueItem(MappedObjects As Generic.Dictionary(Of VeltaNoWorkObject, VeltaNoWorkObject), NewContextualLink As VeltaNoRelationalLink) As VeltaNoRelationalLink
+        Dim SourceObject As VeltaNoWorkObject = TryCast(Source, VeltaNoWorkObject)
+        Dim DestinationObject As VeltaNoWorkObject = TryCast(Destination, VeltaNoWorkObject)
         Dim CardinalityRuleName As String = ""
         If Not CardinalityRule Is Nothing Then CardinalityRuleName = CardinalityRule.Name
-        Dim NewLink As SkyCadRelationalLink = Nothing
+        Dim NewLink As VeltaNoRelationalLink = Nothing
         Select Case True
             Case MappedObjects.ContainsKey(SourceObject)
-                Dim NewObject As SkyCadObject = MappedObjects(SourceObject)
+                Dim NewObject As VeltaNoObject = MappedObjects(SourceObject)
                 NewLink = NewObject.LinkWith(Destination, CardinalityRuleName, NewContextualLink, False)
             Case MappedObjects.ContainsKey(DestinationObject)
-                Dim NewObject As SkyCadObject = MappedObjects(DestinationObject)
+                Dim NewObject As VeltaNoObject = MappedObjects(DestinationObject)
                 NewLink = Source.LinkWith(NewObject, CardinalityRuleName, NewContextualLink, False)
         End Select
         'Get rid of original link
@@ -750,8 +750,8 @@ Public Class SkyCadRelationalLink
         'Change 31 to 36, set link with catalog sheet to the Symbol (block) object
         If Not CardinalityRule Is Nothing AndAlso
             (CardinalityRule.Name = "LayoutInstanceOf" Or CardinalityRule.Name = "LayoutReprentationOf") Then
-            Dim LayoutBlock As SkyCadLayoutBlock = TryCast(Destination, SkyCadLayoutBlock)
-            Dim WorkObject As SkyCadWorkObject = TryCast(Destination, SkyCadWorkObject)
+            Dim LayoutBlock As VeltaNoLayoutBlock = TryCast(Destination, VeltaNoLayoutBlock)
+            Dim WorkObject As VeltaNoWorkObject = TryCast(Destination, VeltaNoWorkObject)
             If LayoutBlock Is Nothing AndAlso Not WorkObject Is Nothing Then
                 If WorkObject.ChildrenLayouts.Count > 0 Then
                     LayoutBlock = WorkObject.ChildrenLayouts.List(0)
@@ -767,17 +767,17 @@ Public Class SkyCadRelationalLink
     ''' ProcessedObjects is keyed by ObjectUndoID, so each object is handled only once. Ends that
     ''' are bridge connection ports are reset before the link's own validation status.
     ''' </summary>
-    Public Overrides Sub ResetAfterUndo(ByRef ResetObjectsSoFar As HashSet(Of String), Optional ByRef ProcessedObjects As SkyCadDictionary = Nothing)
-        If ProcessedObjects Is Nothing Then ProcessedObjects = New SkyCadDictionary
+    Public Overrides Sub ResetAfterUndo(ByRef ResetObjectsSoFar As HashSet(Of String), Optional ByRef ProcessedObjects As VeltaNoDictionary = Nothing)
+        If ProcessedObjects Is Nothing Then ProcessedObjects = New VeltaNoDictionary
         If ProcessedObjects.ContainsKey(ObjectUndoID) Then
             Exit Sub
         Else
             ProcessedObjects.Add(Me, ObjectUndoID)
         End If
-        If TypeOf _Source Is SkyCadBridgeConnectionPort Then
+        If TypeOf _Source Is VeltaNoBridgeConnectionPort Then
             _Source.ResetAfterUndo(ResetObjectsSoFar, ProcessedObjects)
         End If
-        If TypeOf _Destination Is SkyCadBridgeConnectionPort Then
+        If TypeOf _Destination Is VeltaNoBridgeConnectionPort Then
             _Destination.ResetAfterUndo(ResetObjectsSoFar, ProcessedObjects)
         End If
         ResetValidationStatus(ResetObjectsSoFar, Nothing)
@@ -798,19 +798,19 @@ Public Class SkyCadRelationalLink
     ''' Packages the source link's rule, then points this link at the packaged rule with the same
     ''' ID. PackagedObjects is passed by value, so the caller keeps its own reference.
     ''' </summary>
-    Public Overrides Sub SetDependenciesForPackage(PackagedObjects As SkyCadDictionary, SourceBaseObject As SkyCadBaseObject, Optional SourceObjectToPackage As SkyCadWorkObject = Nothing)
-        Dim SourceLink As SkyCadRelationalLink = TryCast(SourceBaseObject, SkyCadRelationalLink)
+    Public Overrides Sub SetDependenciesForPackage(PackagedObjects As VeltaNoDictionary, SourceBaseObject As VeltaNoBaseObject, Optional SourceObjectToPackage As VeltaNoWorkObject = Nothing)
+        Dim SourceLink As VeltaNoRelationalLink = TryCast(SourceBaseObject, VeltaNoRelationalLink)
         If SourceLink Is Nothing Then Exit Sub
         If SourceLink.CardinalityRule Is Nothing Then Exit Sub
         PackagedObjects = SourceLink.CardinalityRule.Package(SourceObjectToPackage, PackagedObjects)
-        Dim Cardinality As SkyCadCardinalityRule = TryCast(PackagedObjects(SourceLink.CardinalityRule.ID, -1), SkyCadCardinalityRule)
+        Dim Cardinality As VeltaNoCardinalityRule = TryCast(PackagedObjects(SourceLink.CardinalityRule.ID, -1), VeltaNoCardinalityRule)
         If Not Cardinality Is Nothing Then
             _CardinalityRule = Cardinality
             _CardinalityRuleID = Cardinality.ID
         End If
     End Sub
 
-    Public Overrides Sub SetContext(ContextObject As SkyCadObject)
+    Public Overrides Sub SetContext(ContextObject As VeltaNoObject)
         MyBase.SetContext(ContextObject)
         _CommonParent = Nothing
     End Sub
@@ -820,16 +820,16 @@ Public Class SkyCadRelationalLink
     ''' objects. A base parent gives a fresh sub ID, while an instance parent keeps the source
     ''' object ID under the parent's instance ID.
     ''' </summary>
-    Protected Overrides Sub SetIDsAfterClone(SourceObject As SkyCadBaseObject, ParentObject As SkyCadBaseObject, ClonedObjectCollection As SkyCadCloningDictionary, CommonIDManager As SkyCadCommonIDManager, Purpose As SkyCadClipBoard.CloningPurpose, CurrentInstanceID As String, TopInstanceDeclared As Boolean)
+    Protected Overrides Sub SetIDsAfterClone(SourceObject As VeltaNoBaseObject, ParentObject As VeltaNoBaseObject, ClonedObjectCollection As VeltaNoCloningDictionary, CommonIDManager As VeltaNoCommonIDManager, Purpose As VeltaNoClipBoard.CloningPurpose, CurrentInstanceID As String, TopInstanceDeclared As Boolean)
         MyBase.SetIDsAfterClone(SourceObject, ParentObject, ClonedObjectCollection, CommonIDManager, Purpose, CurrentInstanceID, TopInstanceDeclared)
-        If Purpose = SkyCadClipBoard.CloningPurpose.ForSave OrElse Purpose = SkyCadClipBoard.CloningPurpose.ForInstanciating Then
-            Dim SourceLink As SkyCadRelationalLink = TryCast(SourceObject, SkyCadRelationalLink)
+        If Purpose = VeltaNoClipBoard.CloningPurpose.ForSave OrElse Purpose = VeltaNoClipBoard.CloningPurpose.ForInstanciating Then
+            Dim SourceLink As VeltaNoRelationalLink = TryCast(SourceObject, VeltaNoRelationalLink)
             If SourceLink Is Nothing Then Exit Sub
             Select Case True
                 Case SourceLink.Parent Is Nothing
                     Exit Sub
                 Case ClonedObjectCollection.ContainsKeyAsObject(SourceLink.Parent)
-                    Dim ClonedParent As SkyCadObject = TryCast(ClonedObjectCollection.ItemByObject(SourceLink.Parent), SkyCadObject)
+                    Dim ClonedParent As VeltaNoObject = TryCast(ClonedObjectCollection.ItemByObject(SourceLink.Parent), VeltaNoObject)
                     Select Case True
                         Case ClonedParent Is Nothing
                             Exit Sub
@@ -852,9 +852,9 @@ Public Class SkyCadRelationalLink
     ''' <summary>
     ''' Collects the tools of the source and then the destination into one dictionary.
     ''' </summary>
-    Public Overrides Function GetHigherLevelConfigurationTools(Optional ByVal ConfigurationToolsFoundSoFar As SkyCadDictionary = Nothing, Optional ByVal TopMostClonedObject As SkyCadObject = Nothing) As SkyCadDictionary
+    Public Overrides Function GetHigherLevelConfigurationTools(Optional ByVal ConfigurationToolsFoundSoFar As VeltaNoDictionary = Nothing, Optional ByVal TopMostClonedObject As VeltaNoObject = Nothing) As VeltaNoDictionary
         If ConfigurationToolsFoundSoFar Is Nothing Then
-            ConfigurationToolsFoundSoFar = New SkyCadDictionary
+            ConfigurationToolsFoundSoFar = New VeltaNoDictionary
         End If
         If Not Source Is Nothing Then ConfigurationToolsFoundSoFar = Source.GetHigherLevelConfigurationTools(ConfigurationToolsFoundSoFar, TopMostClonedObject)
         If Not Destination Is Nothing Then ConfigurationToolsFoundSoFar = Destination.GetHigherLevelConfigurationTools(ConfigurationToolsFoundSoFar, TopMostClonedObject)
@@ -864,13 +864,13 @@ Public Class SkyCadRelationalLink
     ''' <summary>
     ''' Case order matters: the grouping check comes before the new parent's own system is compared.
     ''' </summary>
-    Public Overrides Function WillObjectShareSameParentSystemAfterCopy(NewParentObject As SkyCadBaseObject) As Boolean
+    Public Overrides Function WillObjectShareSameParentSystemAfterCopy(NewParentObject As VeltaNoBaseObject) As Boolean
         Select Case True
             Case NewParentObject Is Nothing
                 Return False 'Will not be copied Anywhere
             Case SystemOwner Is Nothing
                 Return False ' Will be the case when the link ns in model or package
-            Case SkyCadGraphicalGrouping.IsImplementing
+            Case VeltaNoGraphicalGrouping.IsImplementing
                 Return True 'Always copy links to different cut system as explode
             Case NewParentObject.SystemOwner Is Nothing
                 Return False 'Will be the case when the link will be passed outisde of the system to Model or package
@@ -918,7 +918,7 @@ Public Class SkyCadRelationalLink
             Else
                 Writer.Write("")
             End If
-            SaveSkyCadDictionaryToFile(_SubContextualLinks, Writer)
+            SaveVeltaNoDictionaryToFile(_SubContextualLinks, Writer)
             If Not _ContextualLink Is Nothing Then
                 Writer.Write(_ContextualLink.ID)
             Else
@@ -948,9 +948,9 @@ Public Class SkyCadRelationalLink
     ''' The rule ID is kept as read and is later looked up among the loaded objects or in the
     ''' environment.
     ''' </summary>
-    Public Overrides Function LoadFromStream(FileVersion As Integer, ByRef Reader As System.IO.BinaryReader, CurrentInstanceID As String) As SkyCadIO.SkyCadLoadedObjectStatuses
+    Public Overrides Function LoadFromStream(FileVersion As Integer, ByRef Reader As System.IO.BinaryReader, CurrentInstanceID As String) As VeltaNoIO.VeltaNoLoadedObjectStatuses
 
-        Dim LoadStatus As SkyCadIO.SkyCadLoadedObjectStatuses = MyBase.LoadFromStream(FileVersion, Reader, CurrentInstanceID)
+        Dim LoadStatus As VeltaNoIO.VeltaNoLoadedObjectStatuses = MyBase.LoadFromStream(FileVersion, Reader, CurrentInstanceID)
 
         _DestinationID = AppendIDs(CurrentInstanceID, Reader.ReadString)
         _DestinationDictionaryIndex = Reader.ReadInt32()
@@ -967,24 +967,24 @@ Public Class SkyCadRelationalLink
     ''' Turns the IDs read by LoadFromStream into object references. An ID not found among the
     ''' loaded objects leaves the matching reference as it was.
     ''' </summary>
-    Public Overrides Function ProcessReferencesAfterLoad(LoadedSkyCadBaseObjects As SkyCadDictionary, ParentObject As SkyCadObject, Optional ByRef CurrentEnvironment As SkyCadEnvironment = Nothing) As Boolean
-        If Not MyBase.ProcessReferencesAfterLoad(LoadedSkyCadBaseObjects, ParentObject, CurrentEnvironment) Then Return False
+    Public Overrides Function ProcessReferencesAfterLoad(LoadedVeltaNoBaseObjects As VeltaNoDictionary, ParentObject As VeltaNoObject, Optional ByRef CurrentEnvironment As VeltaNoEnvironment = Nothing) As Boolean
+        If Not MyBase.ProcessReferencesAfterLoad(LoadedVeltaNoBaseObjects, ParentObject, CurrentEnvironment) Then Return False
 
         'replace guid with real links
-        If LoadedSkyCadBaseObjects.ContainsKey(_DestinationID) Then
-            _Destination = LoadedSkyCadBaseObjects(_DestinationID, -1)
+        If LoadedVeltaNoBaseObjects.ContainsKey(_DestinationID) Then
+            _Destination = LoadedVeltaNoBaseObjects(_DestinationID, -1)
             _Destination.SetLoadedLink(Me, _DestinationDictionaryIndex) 'we have to put the ling in this oblect dictionary at the savded position to keep the dictionary order
         End If
         'We need the following step to pootentially avoid to have to reload the ouptut object of the bridge data dictionary in the bridge connector dictionary but from the bridge layout itself
-        If LoadedSkyCadBaseObjects.ContainsKey(_SourceID) Then
-            _Source = LoadedSkyCadBaseObjects(_SourceID, -1)
+        If LoadedVeltaNoBaseObjects.ContainsKey(_SourceID) Then
+            _Source = LoadedVeltaNoBaseObjects(_SourceID, -1)
             _Source.SetLoadedLink(Me, _SourceDictionaryIndex) 'we have to put the ling in this oblect dictionary at the savded position to keep the dictionary order
         End If
-        If LoadedSkyCadBaseObjects.ContainsKey(_CommonParentID) Then
-            _CommonParent = LoadedSkyCadBaseObjects(_CommonParentID, -1)
+        If LoadedVeltaNoBaseObjects.ContainsKey(_CommonParentID) Then
+            _CommonParent = LoadedVeltaNoBaseObjects(_CommonParentID, -1)
         End If
-        If LoadedSkyCadBaseObjects.ContainsKey(_CardinalityRuleID) Then
-            _CardinalityRule = LoadedSkyCadBaseObjects(_CardinalityRuleID, -1)
+        If LoadedVeltaNoBaseObjects.ContainsKey(_CardinalityRuleID) Then
+            _CardinalityRule = LoadedVeltaNoBaseObjects(_CardinalityRuleID, -1)
         End If
 
         ' A rule that is not among the loaded objects is looked up by ID in the environment. That
@@ -992,9 +992,9 @@ Public Class SkyCadRelationalLink
         If _CardinalityRule Is Nothing And Not CurrentEnvironment Is Nothing Then
             _CardinalityRule = CurrentEnvironment.GetEnvironmentElementByID(_CardinalityRuleID)
         End If
-        _SubContextualLinks = LoadSkyCadDictionaryFromListOfIDs(_SubContextualLinkIDs, LoadedSkyCadBaseObjects)
-        If LoadedSkyCadBaseObjects.ContainsKey(_ContextualLinkID) Then
-            _ContextualLink = LoadedSkyCadBaseObjects(_ContextualLinkID, -1)
+        _SubContextualLinks = LoadVeltaNoDictionaryFromListOfIDs(_SubContextualLinkIDs, LoadedVeltaNoBaseObjects)
+        If LoadedVeltaNoBaseObjects.ContainsKey(_ContextualLinkID) Then
+            _ContextualLink = LoadedVeltaNoBaseObjects(_ContextualLinkID, -1)
         End If
 
         ' The IDs are dropped once used. From here on, the references are the only record of the
@@ -1011,8 +1011,8 @@ Public Class SkyCadRelationalLink
     ''' The field order here must match ReadObjectSnapShot. For save or copy, references are stored
     ''' as IDs and indexes as strings. Otherwise the objects themselves are stored.
     ''' </summary>
-    Public Overrides Function MakeObjectSnapShot(Optional ByVal ObjectSnapShot As SkyCADSnapShot = Nothing, Optional ForSaveOrCopy As Boolean = False, Optional SkyCadMagic As Boolean = False) As SkyCADSnapShot
-        ObjectSnapShot = MyBase.MakeObjectSnapShot(ObjectSnapShot, ForSaveOrCopy, SkyCadMagic)
+    Public Overrides Function MakeObjectSnapShot(Optional ByVal ObjectSnapShot As VeltaNoSnapShot = Nothing, Optional ForSaveOrCopy As Boolean = False, Optional VeltaNoMagic As Boolean = False) As VeltaNoSnapShot
+        ObjectSnapShot = MyBase.MakeObjectSnapShot(ObjectSnapShot, ForSaveOrCopy, VeltaNoMagic)
         If ForSaveOrCopy Then
             If Not _Destination Is Nothing Then
                 ' The index is refreshed from the destination's dictionary, so the stored position
@@ -1040,7 +1040,7 @@ Public Class SkyCadRelationalLink
             Else
                 ObjectSnapShot.Add("")
             End If
-            ObjectSnapShot.Add(ConvertSkyCadDictionaryToListOfIDs(_SubContextualLinks))
+            ObjectSnapShot.Add(ConvertVeltaNoDictionaryToListOfIDs(_SubContextualLinks))
             If Not _ContextualLink Is Nothing Then
                 ObjectSnapShot.Add(_ContextualLink.ID)
             Else
@@ -1060,44 +1060,44 @@ Public Class SkyCadRelationalLink
     ''' Reads in the order MakeObjectSnapShot adds. A reference found among neither the loaded nor
     ''' the extended objects comes back as Nothing.
     ''' </summary>
-    Public Overrides Function ReadObjectSnapShot(ObjectSnapShot As SkyCADSnapShot, SkyCadMagic As Boolean, Optional ForLoadOrCopy As Boolean = False, Optional LoadedSkyCadBaseObjects As SkyCadDictionary = Nothing, Optional ByRef CurrentEnvironment As SkyCadEnvironment = Nothing, Optional ReferencedInstanceID As String = "", Optional ByRef ExtendedObjectsCollection As SkyCadDictionary = Nothing) As SkyCADSnapShot
-        Dim ReadSnapShot As SkyCADSnapShot = MyBase.ReadObjectSnapShot(ObjectSnapShot, SkyCadMagic, ForLoadOrCopy, LoadedSkyCadBaseObjects, CurrentEnvironment, ReferencedInstanceID, ExtendedObjectsCollection)
+    Public Overrides Function ReadObjectSnapShot(ObjectSnapShot As VeltaNoSnapShot, VeltaNoMagic As Boolean, Optional ForLoadOrCopy As Boolean = False, Optional LoadedVeltaNoBaseObjects As VeltaNoDictionary = Nothing, Optional ByRef CurrentEnvironment As VeltaNoEnvironment = Nothing, Optional ReferencedInstanceID As String = "", Optional ByRef ExtendedObjectsCollection As VeltaNoDictionary = Nothing) As VeltaNoSnapShot
+        Dim ReadSnapShot As VeltaNoSnapShot = MyBase.ReadObjectSnapShot(ObjectSnapShot, VeltaNoMagic, ForLoadOrCopy, LoadedVeltaNoBaseObjects, CurrentEnvironment, ReferencedInstanceID, ExtendedObjectsCollection)
         If ForLoadOrCopy Then
             Dim OId As String = CType(ObjectSnapShot.ReadItem, String)
-            _Destination = SetReference(OId, LoadedSkyCadBaseObjects, ExtendedObjectsCollection)
+            _Destination = SetReference(OId, LoadedVeltaNoBaseObjects, ExtendedObjectsCollection)
             _DestinationDictionaryIndex = CType(ObjectSnapShot.ReadItem, Integer)
             OId = CType(ObjectSnapShot.ReadItem, String)
-            _Source = SetReference(OId, LoadedSkyCadBaseObjects, ExtendedObjectsCollection)
+            _Source = SetReference(OId, LoadedVeltaNoBaseObjects, ExtendedObjectsCollection)
             _SourceDictionaryIndex = CType(ObjectSnapShot.ReadItem, Integer)
             OId = CType(ObjectSnapShot.ReadItem, String)
-            _CommonParent = SetReference(OId, LoadedSkyCadBaseObjects, ExtendedObjectsCollection)
+            _CommonParent = SetReference(OId, LoadedVeltaNoBaseObjects, ExtendedObjectsCollection)
             If Not CurrentEnvironment Is Nothing Then
                 Dim RuleId As String = CType(ObjectSnapShot.ReadItem, String)
                 If RuleId <> "" Then
                     ' A rule that is neither loaded nor extended is looked up by ID in the
                     ' environment.
-                    _CardinalityRule = SetReference(RuleId, LoadedSkyCadBaseObjects, ExtendedObjectsCollection)
+                    _CardinalityRule = SetReference(RuleId, LoadedVeltaNoBaseObjects, ExtendedObjectsCollection)
                     If _CardinalityRule Is Nothing Then
                         _CardinalityRule = CurrentEnvironment.GetEnvironmentElementByID(RuleId)
                     End If
                 End If
             End If
-            _SubContextualLinks = ConvertListOfGuidsInSkyCadDictionary(DirectCast(ObjectSnapShot.ReadItem, Generic.List(Of String)), LoadedSkyCadBaseObjects, ExtendedObjectsCollection)
+            _SubContextualLinks = ConvertListOfGuidsInVeltaNoDictionary(DirectCast(ObjectSnapShot.ReadItem, Generic.List(Of String)), LoadedVeltaNoBaseObjects, ExtendedObjectsCollection)
             OId = CType(ObjectSnapShot.ReadItem, String)
-            _ContextualLink = SetReference(OId, LoadedSkyCadBaseObjects, ExtendedObjectsCollection)
+            _ContextualLink = SetReference(OId, LoadedVeltaNoBaseObjects, ExtendedObjectsCollection)
             ' A link missing either end after reading is flagged as deleted rather than left half
             ' attached.
             If _Source Is Nothing Or _Destination Is Nothing Then IsDeleted = True
         Else
-            _Destination = CType(ObjectSnapShot.ReadItem, SkyCadObject)
-            _Source = CType(ObjectSnapShot.ReadItem, SkyCadObject)
-            _CommonParent = CType(ObjectSnapShot.ReadItem, SkyCadObject)
-            _CardinalityRule = CType(ObjectSnapShot.ReadItem, SkyCadCardinalityRule)
-            _SubContextualLinks = CType(ObjectSnapShot.ReadItem, SkyCadDictionary)
+            _Destination = CType(ObjectSnapShot.ReadItem, VeltaNoObject)
+            _Source = CType(ObjectSnapShot.ReadItem, VeltaNoObject)
+            _CommonParent = CType(ObjectSnapShot.ReadItem, VeltaNoObject)
+            _CardinalityRule = CType(ObjectSnapShot.ReadItem, VeltaNoCardinalityRule)
+            _SubContextualLinks = CType(ObjectSnapShot.ReadItem, VeltaNoDictionary)
             ' Keeps the sub-contextual list non-null, since DeleteObject and ResetValidationStatus
             ' iterate it without checking.
-            If _SubContextualLinks Is Nothing Then _SubContextualLinks = New SkyCadDictionary
-            _ContextualLink = CType(ObjectSnapShot.ReadItem, SkyCadRelationalLink)
+            If _SubContextualLinks Is Nothing Then _SubContextualLinks = New VeltaNoDictionary
+            _ContextualLink = CType(ObjectSnapShot.ReadItem, VeltaNoRelationalLink)
         End If
         Return ReadSnapShot
     End Function
@@ -1105,9 +1105,9 @@ Public Class SkyCadRelationalLink
     ''' <summary>
     ''' The clone is added to both ends' link lists at index -1. This link is not removed from them.
     ''' </summary>
-    Public Overrides Function SkyCadMagicClone() As SkyCadBaseObject
-        Dim Link As SkyCadRelationalLink
-        Link = MyBase.SkyCadMagicClone
+    Public Overrides Function VeltaNoMagicClone() As VeltaNoBaseObject
+        Dim Link As VeltaNoRelationalLink
+        Link = MyBase.VeltaNoMagicClone
         _Source.AddToLinkedObjects(Link, -1) 'rebuild the link object in source and destination to link it to the new clone
         _Destination.AddToLinkedObjects(Link, -1) 'rebuild the link object in source and destination to link it to the new clone
         Return Link

@@ -6,8 +6,8 @@ Imports WW.Cad.Drawing
 #End Region
 
 ' Class used to manage revisions
-Public Class SkyCadRevision
-    Inherits SkyCadWorkObject
+Public Class VeltaNoRevision
+    Inherits VeltaNoWorkObject
 
 #Region "Enums"
     Public Enum RevisionStatus
@@ -33,11 +33,11 @@ Public Class SkyCadRevision
     ''' <summary>
     ''' Blank construction passes straight to the base class and raises no child-added event.
     ''' </summary>
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
-    ' Constructor for the class SkyCadRevision.
-    Public Sub New(ByVal Parent As SkyCadObject, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False, Optional ByVal ClassName As String = "Revision")
+    ' Constructor for the class VeltaNoRevision.
+    Public Sub New(ByVal Parent As VeltaNoObject, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False, Optional ByVal ClassName As String = "Revision")
         ' Call the constructor of the base class.
         MyBase.New(Parent, ClassName, Nothing, IsSystem, [ReadOnly], True, Nothing, True, Nothing)
         ' Revisions cannot be created under an object that has an InstanceID. Construction still
@@ -70,23 +70,23 @@ Public Class SkyCadRevision
     End Property
 
     ' Read only property to get the ConfigurationTools parent object of a revision.
-    Public ReadOnly Property ParentConfigurationTools() As SkyCadConfigurationTools
+    Public ReadOnly Property ParentConfigurationTools() As VeltaNoConfigurationTools
         Get
-            Return TryCast(Me.Parent(False), SkyCadConfigurationTools)
+            Return TryCast(Me.Parent(False), VeltaNoConfigurationTools)
         End Get
     End Property
 
     ' Read only property to get the complete displayed label of the object.
-    Public Overrides ReadOnly Property DisplayedLabelV2(Optional ByVal DisplayedParent As SkyCadObject = Nothing, Optional ByVal UseExtendedLabel As Boolean = True, Optional ByVal Separator As String = "-") As String
+    Public Overrides ReadOnly Property DisplayedLabelV2(Optional ByVal DisplayedParent As VeltaNoObject = Nothing, Optional ByVal UseExtendedLabel As Boolean = True, Optional ByVal Separator As String = "-") As String
         Get
             Return Me.DisplayedLabel(False)
         End Get
     End Property
 
     ' Function called to get the result of a custom query applied to the object
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
         ' Create a new empty list of objects.
-        Dim ResultList As New List(Of SkyCadObject)
+        Dim ResultList As New List(Of VeltaNoObject)
 
         ' Verify the incoming base query.
         Select Case BaseQuery
@@ -111,14 +111,14 @@ Public Class SkyCadRevision
     End Function
 
     ' Function called to get the immediate revision list depending on the query parameters
-    Public Overrides Function GetImmediateRevisionList(Optional ByVal QueryParameters As SkyCadQueryParameters = Nothing) As List(Of SkyCadObject)
+    Public Overrides Function GetImmediateRevisionList(Optional ByVal QueryParameters As VeltaNoQueryParameters = Nothing) As List(Of VeltaNoObject)
         ' Create the list to return.
-        Dim ResultList As New List(Of SkyCadObject)
+        Dim ResultList As New List(Of VeltaNoObject)
 
         ' Loop for all children.
-        For Each CurrentObject As SkyCadObject In Me.ChildrenWorkObjects.List
+        For Each CurrentObject As VeltaNoObject In Me.ChildrenWorkObjects.List
             ' Get the current child work object.
-            Dim CurrentRevision As SkyCadRevision = TryCast(CurrentObject, SkyCadRevision)
+            Dim CurrentRevision As VeltaNoRevision = TryCast(CurrentObject, VeltaNoRevision)
             ' A Restricted scope (trimmed, any case) keeps only children whose class name is
             ' exactly "Revision". Derived revision classes created with another ClassName are left
             ' out.
@@ -235,7 +235,7 @@ Public Class SkyCadRevision
                 ' A revision under root-level configuration tools follows their read-only state.
                 ' Any other open revision reads as read-only.
                 Case InputValue = Me.ConfigurationTools(Nothing, False).Parent(False).IsRootObject()
-                    Return TryCast(Me.ConfigurationTools(Nothing, False), SkyCadObject).ReadOnly
+                    Return TryCast(Me.ConfigurationTools(Nothing, False), VeltaNoObject).ReadOnly
                 Case Else
                     Return True
             End Select
@@ -251,7 +251,7 @@ Public Class SkyCadRevision
             Dim Result As String = ""
 
             ' Get the approved by property
-            Dim AB As SkyCadPropertyDefinition = Me.Class("Approved by", True)
+            Dim AB As VeltaNoPropertyDefinition = Me.Class("Approved by", True)
             If Not AB Is Nothing Then Result = AB.GetValue(Me, True).Trim
 
             ' Get the result
@@ -263,7 +263,7 @@ Public Class SkyCadRevision
             ' they are equal.
             If value <> Me.ApprovedBy Then
                 ' Get the approved by property
-                Dim AB As SkyCadPropertyDefinition = Me.Class("Approved by", True)
+                Dim AB As VeltaNoPropertyDefinition = Me.Class("Approved by", True)
                 If Not AB Is Nothing Then AB.SetValue(Me, value, True, False)
             End If
         End Set
@@ -276,7 +276,7 @@ Public Class SkyCadRevision
             Dim Result As String = ""
 
             ' Get the description property
-            Dim WD As SkyCadPropertyDefinition = Me.Class("Description", True)
+            Dim WD As VeltaNoPropertyDefinition = Me.Class("Description", True)
             If Not WD Is Nothing Then Result = WD.GetValue(Me, True).Trim
 
             ' Get the result
@@ -286,7 +286,7 @@ Public Class SkyCadRevision
         Set(ByVal value As String)
             If value <> Me.Description Then
                 ' Get the description property
-                Dim WD As SkyCadPropertyDefinition = Me.Class("Description", True)
+                Dim WD As VeltaNoPropertyDefinition = Me.Class("Description", True)
                 If Not WD Is Nothing Then WD.SetValue(Me, value, True, False)
             End If
         End Set
@@ -299,7 +299,7 @@ Public Class SkyCadRevision
             Dim Ticks As Long
 
             ' Get the date property
-            Dim D As SkyCadPropertyDefinition = Me.Class("Date", True)
+            Dim D As VeltaNoPropertyDefinition = Me.Class("Date", True)
             ' The date is stored as a tick count. A missing definition or an unreadable value both
             ' give New Date(0), which the closing logic treats as "not set".
             If Not D Is Nothing Then
@@ -338,7 +338,7 @@ Public Class SkyCadRevision
 
 #Region "Methods"
     ' Function called to close a revision.
-    Public Function Close(ByVal ClosingComment As String, ByVal ApprovedBy As String) As SkyCadRevision
+    Public Function Close(ByVal ClosingComment As String, ByVal ApprovedBy As String) As VeltaNoRevision
         ' Description and approver are written before Status because the Status check in
         ' RaiseEvent_ObjectValueChanged refuses to close without them. A revision that is already
         ' closed is returned unchanged, and the comment is not applied.
@@ -356,12 +356,12 @@ Public Class SkyCadRevision
     End Function
 
     ' Function called to reopen a revision
-    Public Function ReOpen() As SkyCadRevision
+    Public Function ReOpen() As VeltaNoRevision
         ' Assign the status of the incoming revision to "Open"
         If Me.ExistingProperties.ContainsKey("Status") Then
             ' Status is set through the raw value, not the Status setter. The setter's change
             ' would run the closing check, which runs on any Status change.
-            Dim StatusProperty As SkyCadProperty = TryCast(Me.ExistingProperties("Status", -1), SkyCadProperty)
+            Dim StatusProperty As VeltaNoProperty = TryCast(Me.ExistingProperties("Status", -1), VeltaNoProperty)
             If Not StatusProperty Is Nothing Then
                 StatusProperty.TransferRawValue(cstRevisionOpen)
                 ' The cached values are reset right after the raw write so that Status reads Open
@@ -379,14 +379,14 @@ Public Class SkyCadRevision
     End Function
 
     ' Function called to get the revision list
-    Public Overrides Function GetRevisions(Optional ByVal QueryParameters As SkyCadQueryParameters = Nothing) As List(Of SkyCadObject)
+    Public Overrides Function GetRevisions(Optional ByVal QueryParameters As VeltaNoQueryParameters = Nothing) As List(Of VeltaNoObject)
         ' Create the list to return.
-        Dim ResultList As New List(Of SkyCadObject)
+        Dim ResultList As New List(Of VeltaNoObject)
 
         ' Loop for all children.
-        For Each CurrentObject As SkyCadObject In Me.Children.List
+        For Each CurrentObject As VeltaNoObject In Me.Children.List
             ' Get the current child work object.
-            Dim CurrentRevision As SkyCadRevision = TryCast(CurrentObject, SkyCadRevision)
+            Dim CurrentRevision As VeltaNoRevision = TryCast(CurrentObject, VeltaNoRevision)
             ' This method scans Children.List, whereas GetImmediateRevisionList scans
             ' ChildrenWorkObjects.List. The Restricted rule is the same in both.
             If Not CurrentRevision Is Nothing Then
@@ -406,11 +406,11 @@ Public Class SkyCadRevision
     End Function
 
     ' Function called to get a revision from its ID
-    Public Function GetRevisionFromID(ByVal RevisionID As String) As SkyCadRevision
+    Public Function GetRevisionFromID(ByVal RevisionID As String) As VeltaNoRevision
         ' Loop for all friend revisions.
-        For Each CL As SkyCadCompositionLink In _Children.List
+        For Each CL As VeltaNoCompositionLink In _Children.List
             ' Get the current revision.
-            Dim CurrentRevision As SkyCadRevision = TryCast(CL.Child, SkyCadRevision)
+            Dim CurrentRevision As VeltaNoRevision = TryCast(CL.Child, VeltaNoRevision)
             ' If the current revision exists, we must verify the ID.
             If Not CurrentRevision Is Nothing Then
                 ' Verify the current revision ID.
@@ -418,7 +418,7 @@ Public Class SkyCadRevision
 
                 ' If nothing is found, we call recursively the current function.
                 ' Create a temp variable to hold the result of the recursive function.
-                Dim TempResult As SkyCadRevision = CurrentRevision.GetRevisionFromID(RevisionID)
+                Dim TempResult As VeltaNoRevision = CurrentRevision.GetRevisionFromID(RevisionID)
                 ' The search is depth-first: each revision's own ID is checked before its
                 ' sub-revisions. The first match wins, and Nothing means no revision anywhere
                 ' below has that ID.
@@ -430,7 +430,7 @@ Public Class SkyCadRevision
         Return Nothing
     End Function
     ' Function used to get the check box value for an object 
-    Public Overrides Function CheckBoxValue() As SkyCadObject.CheckBoxValues
+    Public Overrides Function CheckBoxValue() As VeltaNoObject.CheckBoxValues
         If Me.ConfigurationTools(Nothing, False).CurrentRevision Is Me Then
             Return CheckBoxValues.CheckBoxCheckedGreen
         Else
@@ -450,7 +450,7 @@ Public Class SkyCadRevision
 
         'Set it as the current revision, then refresh the tree
 
-        Dim ParentConfigurationTools As SkyCadConfigurationTools = _
+        Dim ParentConfigurationTools As VeltaNoConfigurationTools = _
             Me.ConfigurationTools(Nothing, False)
         ' When the configuration tools are missing, nothing is switched, but the user function
         ' call is still closed below.
@@ -470,24 +470,24 @@ Public Class SkyCadRevision
     End Sub
 
     ' Function called to get the ribbon template of the object
-    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
         ' Verify the objects arguments
-        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New SkyCadMenuAndRibbonTemplate
+        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
         ' Inherited behaviour
         MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
         ' (1.0.4.7601)
         ' Loop in the work object tabs
-        For Each CurrentTab As SkyCadRibbonTab In UIMenuAndRibbonTemplate.Tabs
+        For Each CurrentTab As VeltaNoRibbonTab In UIMenuAndRibbonTemplate.Tabs
             ' Loop in the sections of the current tab
             For SectionIndex As Integer = CurrentTab.Sections.Count - 1 To 0 Step -1
                 ' Get the current section
-                Dim CurrentSection As SkyCadRibbonTabSection = CurrentTab.Sections(SectionIndex)
+                Dim CurrentSection As VeltaNoRibbonTabSection = CurrentTab.Sections(SectionIndex)
 
                 ' Loop in the items of the current section
                 For ItemIndex As Integer = CurrentSection.RibbonItems.Count - 1 To 0 Step -1
                     ' Items and sections are walked backwards so that Remove does not shift the
                     ' entries still to be visited.
-                    Dim CurrentItem As SkyCadRibbonItem = CurrentSection.RibbonItems(ItemIndex)
+                    Dim CurrentItem As VeltaNoRibbonItem = CurrentSection.RibbonItems(ItemIndex)
                     Select Case CurrentItem.FunctionCall
                         ' These commands match the Delete, Cut, Copy and Paste overrides, which
                         ' refuse to act on a revision.
@@ -510,7 +510,7 @@ Public Class SkyCadRevision
 
 
     ' Function used to check if a revision is being closed.
-    Private Function CheckIfRevisionBeingClosed(ByVal ValueHolder As SkyCadInterfaces.ISkyCadValueHolder) As Boolean
+    Private Function CheckIfRevisionBeingClosed(ByVal ValueHolder As VeltaNoInterfaces.IVeltaNoValueHolder) As Boolean
         Return True
     End Function
 
@@ -552,11 +552,11 @@ Public Class SkyCadRevision
             ' An empty approver or description keeps Result False. The later case is not reached
             ' in that situation.
             Case Me.ApprovedBy = ""
-                Session.ShowMessage(Session.Messages.GetMessage("SkyCadRevision_CanRevisionByClosed_1"))
+                Session.ShowMessage(Session.Messages.GetMessage("VeltaNoRevision_CanRevisionByClosed_1"))
                 Result = False
 
             Case Me.Description = ""
-                Session.ShowMessage(Session.Messages.GetMessage("SkyCadRevision_CanRevisionByClosed_2"))
+                Session.ShowMessage(Session.Messages.GetMessage("VeltaNoRevision_CanRevisionByClosed_2"))
                 Result = False
 
             ' This is reached only when approver and description are both present. It returns
@@ -586,7 +586,7 @@ Public Class SkyCadRevision
     Public Function IsLastRevision() As Boolean
         If Me.Parent(False) Is Nothing Then Return False
 
-        Dim RevisionList As List(Of SkyCadObject) = Me.Parent(False).GetImmediateRevisionList(Nothing)
+        Dim RevisionList As List(Of VeltaNoObject) = Me.Parent(False).GetImmediateRevisionList(Nothing)
         Select Case True
             ' A revision that is not in its parent's immediate list is not considered last.
             Case RevisionList.IndexOf(Me) < 0
@@ -613,12 +613,12 @@ Public Class SkyCadRevision
     End Function
 
     ' Function called to assign the object to the active leaf options. (1.1.1.7906)
-    Public Overrides Sub AssignToActiveLeafOptions(ByVal ContextualConfigurationTools As SkyCadConfigurationTools, Optional ByVal Reset As Boolean = True)
+    Public Overrides Sub AssignToActiveLeafOptions(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools, Optional ByVal Reset As Boolean = True)
     End Sub
 
     ' Function called to know if the object contains one or more locked revisions. (1.1.2.8074) (1.3.23.14354)
     ' Functions overriden regarding the revisions. (1.3.25.15969)
-    Public Overrides Function IsObjectRevisionLocked(Optional ByVal CurrentConfigurationTools As SkyCadConfigurationTools = Nothing, Optional ByVal ForInstance As Boolean = False) As SkyCadBaseObject.RevisionLockStatuses
+    Public Overrides Function IsObjectRevisionLocked(Optional ByVal CurrentConfigurationTools As VeltaNoConfigurationTools = Nothing, Optional ByVal ForInstance As Boolean = False) As VeltaNoBaseObject.RevisionLockStatuses
         ' Verify the revision.
         CurrentConfigurationTools = Me.ConfigurationTools(Me.Parent(False), False)
         ' The incoming arguments are ignored. The configuration tools are taken from the parent,
@@ -626,7 +626,7 @@ Public Class SkyCadRevision
         Return MyBase.IsObjectRevisionLocked(CurrentConfigurationTools, False)
     End Function
 
-    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As SkyCadInterfaces.ISkyCadValueHolder = Nothing)
+    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As VeltaNoInterfaces.IVeltaNoValueHolder = Nothing)
         ' (1.3.22.14048)
         If Not Me.InstanceID.Trim = "" And ValueHolder IsNot Nothing Then
             ' A change on an external reference is undone.
@@ -638,7 +638,7 @@ Public Class SkyCadRevision
             Session.Undo(True)
         Else
             ' Declare and set the property
-            Dim WorkObjectProperty As SkyCadProperty = TryCast(ValueHolder, SkyCadProperty)
+            Dim WorkObjectProperty As VeltaNoProperty = TryCast(ValueHolder, VeltaNoProperty)
             ' Verify that the property has been defined
             If Not WorkObjectProperty Is Nothing AndAlso WorkObjectProperty.Name = "Status" Then
                 If Not Me.CanRevisionByClosed Then
@@ -650,13 +650,13 @@ Public Class SkyCadRevision
                 Try
                     ' The flag stays raised only while the date is written. Finally clears it even
                     ' if the write throws.
-                    SkyCadRevision.RevisionBeingClosed = True
+                    VeltaNoRevision.RevisionBeingClosed = True
                     ' The date is stamped only when it was never set, so an existing date is kept.
                     If Me.ClosedDate = New Date(0) Then Me.ClosedDate = Today
                 Catch ex As Exception
 
                 Finally
-                    SkyCadRevision.RevisionBeingClosed = False
+                    VeltaNoRevision.RevisionBeingClosed = False
                 End Try
             End If
 
@@ -665,8 +665,8 @@ Public Class SkyCadRevision
             If WorkObjectProperty IsNot Nothing AndAlso Me.RootWorkObject IsNot Nothing Then
                 ' Any property change resets the cached values of every sheet under the root work
                 ' object.
-                For Each CurrentSheet As SkyCadObject In Me.RootWorkObject.GetAllSheets(True)
-                    Dim SheetObject As SkyCadSheet = TryCast(CurrentSheet, SkyCadSheet)
+                For Each CurrentSheet As VeltaNoObject In Me.RootWorkObject.GetAllSheets(True)
+                    Dim SheetObject As VeltaNoSheet = TryCast(CurrentSheet, VeltaNoSheet)
                     If SheetObject IsNot Nothing Then SheetObject.ResetCashedValues(True, Nothing)
                 Next
             End If

@@ -2,20 +2,20 @@
 ''' Text property owned by a revision. It is always its own editable object, and writes stop once
 ''' the revision's status is nonzero.
 ''' </summary>
-Public Class SkyCadRevisionProperty
-    Inherits SkyCadProperty
+Public Class VeltaNoRevisionProperty
+    Inherits VeltaNoProperty
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
 
 
     End Sub
 
-    Public Sub New(ByVal Parent As SkyCadRevision, PropertyDefinition As SkyCadPropertyDefinition, Optional ByVal IsSystem As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
-        MyBase.New(New SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal Parent As VeltaNoRevision, PropertyDefinition As VeltaNoPropertyDefinition, Optional ByVal IsSystem As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False)
+        MyBase.New(New VeltaNoBlankObjectCreationFlag)
 
-        _ObjectID = SkyCadBaseObject.GenerateSubID()
-        _CommonID = SkyCadBaseObject.GenerateSubID()
+        _ObjectID = VeltaNoBaseObject.GenerateSubID()
+        _CommonID = VeltaNoBaseObject.GenerateSubID()
         _ReadOnly = [ReadOnly]
         _IsSystem = IsSystem
 
@@ -34,9 +34,9 @@ Public Class SkyCadRevisionProperty
     End Sub
 
 
-    Public ReadOnly Property ParentRevision As SkyCadRevision
+    Public ReadOnly Property ParentRevision As VeltaNoRevision
         Get
-            Return TryCast(Parent(False), SkyCadRevision)
+            Return TryCast(Parent(False), VeltaNoRevision)
         End Get
     End Property
 
@@ -56,7 +56,7 @@ Public Class SkyCadRevisionProperty
     ''' The tools come from the parent revision, which is passed as the initial caller. With no
     ''' parent there are none.
     ''' </summary>
-    Public Overrides ReadOnly Property ConfigurationTools(Optional [InitialCallerObject] As SkyCadBaseObject = Nothing, Optional FullConf As Boolean = False) As SkyCadConfigurationTools
+    Public Overrides ReadOnly Property ConfigurationTools(Optional [InitialCallerObject] As VeltaNoBaseObject = Nothing, Optional FullConf As Boolean = False) As VeltaNoConfigurationTools
         Get
             If Parent(False) Is Nothing Then Return Nothing
             Return Parent(False).ConfigurationTools(Parent(False), False)
@@ -69,13 +69,13 @@ Public Class SkyCadRevisionProperty
         End Get
     End Property
 
-    Protected Overrides Function GetEditableObject(ContextualConfigurationTools As SkyCadConfigurationTools, Optional RevOnly As Boolean = False) As SkyCadObject
+    Protected Overrides Function GetEditableObject(ContextualConfigurationTools As VeltaNoConfigurationTools, Optional RevOnly As Boolean = False) As VeltaNoObject
 
         Return Me
 
     End Function
 
-    Public Overrides Function GetValue(ByVal Parent As SkyCadObject, Optional ByVal ProcessQuery As Boolean = True) As String
+    Public Overrides Function GetValue(ByVal Parent As VeltaNoObject, Optional ByVal ProcessQuery As Boolean = True) As String
         Select Case ProcessQuery
             Case True
                 Return ProcessQueriesForValue(_Value)
@@ -84,13 +84,13 @@ Public Class SkyCadRevisionProperty
         End Select
 
     End Function
-    Public Overrides Function SetValue(ByVal ParentObject As SkyCadObject, ByVal Value As String, Optional ByVal DisplayUniquenessControlMessage As Boolean = True, Optional ByVal SkipUniquenessControl As Boolean = False) As SkyCadInterfaces.ISkyCadValueHolder
+    Public Overrides Function SetValue(ByVal ParentObject As VeltaNoObject, ByVal Value As String, Optional ByVal DisplayUniquenessControlMessage As Boolean = True, Optional ByVal SkipUniquenessControl As Boolean = False) As VeltaNoInterfaces.IVeltaNoValueHolder
         If _Value = Value Then Return Me
 
         ' This check only applies when the revision class defines Status. A nonzero status
         ' silently rejects the write, unless a revision is being closed, so writes made during
         ' closing still go through.
-        If ParentRevision.Class.AllPropertyDefinitions.ContainsKey("Status") AndAlso ParentRevision.Status <> 0 AndAlso Not SkyCadRevision.RevisionBeingClosed Then Return Me
+        If ParentRevision.Class.AllPropertyDefinitions.ContainsKey("Status") AndAlso ParentRevision.Status <> 0 AndAlso Not VeltaNoRevision.RevisionBeingClosed Then Return Me
 
         'update current revision and save this for undo 
         SaveObjectForUndo(False)
@@ -102,8 +102,8 @@ Public Class SkyCadRevisionProperty
         Return Me
     End Function
 
-    Public Overrides Function IsObjectRevisionLocked(Optional [ContextualConfigurationTools] As SkyCadConfigurationTools = Nothing, Optional ForInstance As Boolean = False) As RevisionLockStatuses
-        Dim Rev As SkyCadRevision = TryCast(Parent(False), SkyCadRevision)
+    Public Overrides Function IsObjectRevisionLocked(Optional [ContextualConfigurationTools] As VeltaNoConfigurationTools = Nothing, Optional ForInstance As Boolean = False) As RevisionLockStatuses
+        Dim Rev As VeltaNoRevision = TryCast(Parent(False), VeltaNoRevision)
         If Rev Is Nothing Then Return RevisionLockStatuses.Editable
 
         ' A sub-instance asks again with the root's tools and ForInstance True, so the recursion
@@ -113,7 +113,7 @@ Public Class SkyCadRevisionProperty
             Return IsObjectRevisionLocked(ContextualConfigurationTools, True) 'Looking for the value of the instance
         Else
             ' Only Closed reports Locked, while SetValue refuses any nonzero status.
-            If Rev.Status = SkyCadRevision.RevisionStatus.Closed Then Return RevisionLockStatuses.Locked Else Return RevisionLockStatuses.Editable
+            If Rev.Status = VeltaNoRevision.RevisionStatus.Closed Then Return RevisionLockStatuses.Locked Else Return RevisionLockStatuses.Editable
         End If
 
 

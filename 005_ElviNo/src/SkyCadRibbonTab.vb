@@ -3,11 +3,11 @@ Imports System.Drawing.Drawing2D
 Imports System.Drawing
 Imports WW.Cad.Model.Entities
 
-Public Class SkyCadRibbonTab
+Public Class VeltaNoRibbonTab
 #Region "Fields"
     Private _Name As String
-    Private _Sections As New List(Of SkyCadRibbonTabSection)
-    Private _ParentRibbonTemplate As SkyCadMenuAndRibbonTemplate
+    Private _Sections As New List(Of VeltaNoRibbonTabSection)
+    Private _ParentRibbonTemplate As VeltaNoMenuAndRibbonTemplate
     Private _Font As Font = Nothing
     Private _Left As Integer
     Private _Top As Integer
@@ -38,7 +38,7 @@ Public Class SkyCadRibbonTab
         _Name = TabName
     End Sub
 
-    Sub New(ByVal TabName As String, ByVal Parent As SkyCadMenuAndRibbonTemplate)
+    Sub New(ByVal TabName As String, ByVal Parent As VeltaNoMenuAndRibbonTemplate)
         _Name = TabName
         _ParentRibbonTemplate = Parent
         Dim StringSize As Size = TextRenderer.MeasureText(TabName, Font)
@@ -75,13 +75,13 @@ Public Class SkyCadRibbonTab
 
     'Sections
     ''' <summary>
-    ''' Returns a List of SkyCadRibbonTabSection included in this SkyCadRibbonTab
-    ''' (SkyCadRibbonTabSection are containers for SkyCadRibbonButtons or other SkyCadRibbonItems).
-    ''' For new Ribbon Window , those SkyCadRibbonTabSection are automatically generated from SkyCad.rbbn definition file,
+    ''' Returns a List of VeltaNoRibbonTabSection included in this VeltaNoRibbonTab
+    ''' (VeltaNoRibbonTabSection are containers for VeltaNoRibbonButtons or other VeltaNoRibbonItems).
+    ''' For new Ribbon Window , those VeltaNoRibbonTabSection are automatically generated from VeltaNo.rbbn definition file,
     ''' so they don't need to be created by the user.
-    ''' To retrieve a specific SkyCadRibbonTabSection by SectionName , the user can use the GetOrCreateSection method.
+    ''' To retrieve a specific VeltaNoRibbonTabSection by SectionName , the user can use the GetOrCreateSection method.
     ''' </summary>
-    Public ReadOnly Property Sections() As List(Of SkyCadRibbonTabSection)
+    Public ReadOnly Property Sections() As List(Of VeltaNoRibbonTabSection)
         Get
             Return _Sections
         End Get
@@ -89,9 +89,9 @@ Public Class SkyCadRibbonTab
 
     'ParentRibonTemplate
     ''' <summary>
-    ''' The SkyCadMenuAndRibbonTemplate where this SkyCadRibbonTab is defined.
+    ''' The VeltaNoMenuAndRibbonTemplate where this VeltaNoRibbonTab is defined.
     ''' </summary>
-    Public ReadOnly Property ParentRibbonTemplate() As SkyCadMenuAndRibbonTemplate
+    Public ReadOnly Property ParentRibbonTemplate() As VeltaNoMenuAndRibbonTemplate
         Get
             Return _ParentRibbonTemplate
         End Get
@@ -104,7 +104,7 @@ Public Class SkyCadRibbonTab
                 ' This uses the first loaded private font family at size 11. It needs at least one
                 ' private font loaded in the session, because Families(0) throws on an empty
                 ' array.
-                _Font = New Font(SkyCadGlobalStuff.Session.PrivateFonts.Families(0), 11)
+                _Font = New Font(VeltaNoGlobalStuff.Session.PrivateFonts.Families(0), 11)
             End If
             Return _Font
         End Get
@@ -112,7 +112,7 @@ Public Class SkyCadRibbonTab
 
     'Left
     ''' <summary>
-    ''' Left location of this SkyCadRibbonTab within the Visible part of the Ribbon, in pixel (from left to right).
+    ''' Left location of this VeltaNoRibbonTab within the Visible part of the Ribbon, in pixel (from left to right).
     ''' </summary>
     Public ReadOnly Property Left() As Integer
         Get
@@ -131,7 +131,7 @@ Public Class SkyCadRibbonTab
 
     'Top
     ''' <summary>
-    ''' Top location of this SkyCadRibbonTab within the Visible part of the Ribbon, in pixel (from top to bottom).
+    ''' Top location of this VeltaNoRibbonTab within the Visible part of the Ribbon, in pixel (from top to bottom).
     ''' </summary>
     ''' <remarks>Set to 2. The top of Tabs can't be changed, according to Windows 7 standards...</remarks>
     Public ReadOnly Property Top() As Integer
@@ -142,7 +142,7 @@ Public Class SkyCadRibbonTab
 
     'Width
     ''' <summary>
-    ''' Width of the area occupied by  the visible part of this SkyCadRibbonTab, in pixel.
+    ''' Width of the area occupied by  the visible part of this VeltaNoRibbonTab, in pixel.
     ''' </summary>
     Public ReadOnly Property Width() As Integer
         Get
@@ -153,7 +153,7 @@ Public Class SkyCadRibbonTab
 
     'Height
     ''' <summary>
-    ''' Height of the area occupied by the visible part of this SkyCadRibbonTab, in pixel.
+    ''' Height of the area occupied by the visible part of this VeltaNoRibbonTab, in pixel.
     ''' </summary>
     Public ReadOnly Property Height() As Integer
         Get
@@ -186,7 +186,7 @@ Public Class SkyCadRibbonTab
     Private ReadOnly Property TextBrush() As SolidBrush
         Get
             Dim DefaultColorSchemeIsDark As Boolean = True
-            Dim myGlobals As SkyCadGlobals = SkyCadGlobalStuff.Session
+            Dim myGlobals As VeltaNoGlobals = VeltaNoGlobalStuff.Session
             ' The brushes are shared by all tabs and created once, on first use.
             If _StandardTextBrush Is Nothing OrElse _DarkModeTextBrush Is Nothing Then
                 _StandardTextBrush = New SolidBrush(Color.FromArgb(255, 78, 78, 78))
@@ -205,9 +205,9 @@ Public Class SkyCadRibbonTab
     'RibbonTemplate 
 
     ''' <summary>
-    ''' The SkyCadMenuAndRibbonTemplate where this SkyCadRibbonTab is defined.
+    ''' The VeltaNoMenuAndRibbonTemplate where this VeltaNoRibbonTab is defined.
     ''' </summary>
-    Public ReadOnly Property RibbonTemplate() As SkyCadMenuAndRibbonTemplate
+    Public ReadOnly Property RibbonTemplate() As VeltaNoMenuAndRibbonTemplate
         Get
             Return ParentRibbonTemplate
         End Get
@@ -215,7 +215,7 @@ Public Class SkyCadRibbonTab
 
     'OneItemHasMouseOver
     ''' <summary>
-    ''' Returns True is one item of this SkyCadRibbonTab is MouseOver
+    ''' Returns True is one item of this VeltaNoRibbonTab is MouseOver
     ''' </summary>
     Public Property OneItemHasMouseOver() As Boolean
         Get
@@ -342,7 +342,7 @@ Public Class SkyCadRibbonTab
 
     'MouseOver
     ''' <summary>
-    ''' True if Mouse Over this SkyCadRibbonTab
+    ''' True if Mouse Over this VeltaNoRibbonTab
     ''' </summary>
     Public Property MouseOver() As Boolean
         Get
@@ -387,24 +387,24 @@ Public Class SkyCadRibbonTab
             ' inside the contour. A 60x20 area at (5,2) becomes 57x17 at (6,3).
             AdjustedRectangle.Width -= 3
             AdjustedRectangle.Height -= 3
-            Return SkyCadCommonControlTools.GetRoundedRectangleGraphicsPath(AdjustedRectangle, 4)
+            Return VeltaNoCommonControlTools.GetRoundedRectangleGraphicsPath(AdjustedRectangle, 4)
         End Get
     End Property
 
     'Displayed
     ''' <summary>
-    ''' Indicates if this SkyCadRibbonTab is Displayed. 
+    ''' Indicates if this VeltaNoRibbonTab is Displayed. 
     ''' If not then Draw() , HitTest() , SubItemsHitTest() and DrawText() methods will reply False.
     ''' By default Displayed is set to True (visible).
     ''' </summary>
-    ''' <remarks>SkyCadRibbonTab Displayed is linked to SkyCadRibbonTabSection Displayed property, 
-    ''' as if Displayed=True but none of the SkyCadRibbonTabSection is Displayed , it will return False</remarks>
+    ''' <remarks>VeltaNoRibbonTab Displayed is linked to VeltaNoRibbonTabSection Displayed property, 
+    ''' as if Displayed=True but none of the VeltaNoRibbonTabSection is Displayed , it will return False</remarks>
     Public Property Displayed() As Boolean
         Get
             ' A tab with no displayed sections counts as hidden even when _Displayed is True. This
             ' also makes Width return 0.
             If Not _Displayed Then Return False
-            For Each Section As SkyCadRibbonTabSection In Sections
+            For Each Section As VeltaNoRibbonTabSection In Sections
                 If Section.Displayed Then Return True
             Next
             Return False
@@ -476,26 +476,26 @@ Public Class SkyCadRibbonTab
     End Sub
 
     ''' <summary>
-    '''  If found then return the SkyCadRibbonTabSection which as the SectionName argument
-    '''  Else create a new SkyCadRibbonTabSection and add it to the Sections SkyCadCollection.
+    '''  If found then return the VeltaNoRibbonTabSection which as the SectionName argument
+    '''  Else create a new VeltaNoRibbonTabSection and add it to the Sections VeltaNoCollection.
     ''' </summary>
     ''' <remarks>Typical call : GetOrCreateSection("3D Views")</remarks>
-    Public Function GetOrCreateSection(ByVal SectionName As String, Optional ByVal SectionDescription As String = "") As SkyCadRibbonTabSection
-        Dim TmpSection As SkyCadRibbonTabSection
+    Public Function GetOrCreateSection(ByVal SectionName As String, Optional ByVal SectionDescription As String = "") As VeltaNoRibbonTabSection
+        Dim TmpSection As VeltaNoRibbonTabSection
 
         TmpSection = GetSectionByName(SectionName)
         ' A new section is made only when no name match exists, so repeated calls with the same
         ' name return the same section.
-        If TmpSection Is Nothing Then TmpSection = New SkyCadRibbonTabSection(SectionName, Me, SectionDescription)
+        If TmpSection Is Nothing Then TmpSection = New VeltaNoRibbonTabSection(SectionName, Me, SectionDescription)
         Return TmpSection
     End Function
 
     ''' <summary>
-    ''' Returns the SkyCadRibbonTabSection whose Name matches SectionName (ignoring case and surrounding spaces),
+    ''' Returns the VeltaNoRibbonTabSection whose Name matches SectionName (ignoring case and surrounding spaces),
     ''' or Nothing if no such Section exists in this Tab.
     ''' </summary>
-    Public Function GetSectionByName(ByVal SectionName As String) As SkyCadRibbonTabSection
-        For Each Section As SkyCadRibbonTabSection In Sections
+    Public Function GetSectionByName(ByVal SectionName As String) As VeltaNoRibbonTabSection
+        For Each Section As VeltaNoRibbonTabSection In Sections
             ' Names match regardless of case and surrounding spaces, so " 3d views" finds "3D
             ' Views".
             If Section.Name.Trim.ToUpper = SectionName.Trim.ToUpper Then
@@ -514,7 +514,7 @@ Public Class SkyCadRibbonTab
         'Draw Bottom of Ribbon crossroads
         DrawBottomThroughLines(RibbonGraphics, RibbonWidth)
 
-        For Each Section As SkyCadRibbonTabSection In Sections
+        For Each Section As VeltaNoRibbonTabSection In Sections
             Section.Draw(RibbonGraphics)
         Next
     End Sub
@@ -551,17 +551,17 @@ Public Class SkyCadRibbonTab
     ''' <summary>
     ''' Tab Border Selected true only in MouseHover
     ''' </summary>
-    Public Function HitTest(ByVal MousePosition As Point, ByVal MouseAction As SkyCadMenuAndRibbonTemplate.SkyCadRibbonMouseActions) As Boolean
+    Public Function HitTest(ByVal MousePosition As Point, ByVal MouseAction As VeltaNoMenuAndRibbonTemplate.VeltaNoRibbonMouseActions) As Boolean
         Dim Selected As Boolean
 
         If DisplayedArea.Contains(MousePosition) Then Selected = True
         ' On MouseUp this only reports containment and leaves MouseOver untouched. On MouseMove it
         ' also updates MouseOver. Every other action returns False.
         Select Case MouseAction
-            Case SkyCadMenuAndRibbonTemplate.SkyCadRibbonMouseActions.MouseUp
+            Case VeltaNoMenuAndRibbonTemplate.VeltaNoRibbonMouseActions.MouseUp
                 Return Selected
 
-            Case SkyCadMenuAndRibbonTemplate.SkyCadRibbonMouseActions.MouseMove
+            Case VeltaNoMenuAndRibbonTemplate.VeltaNoRibbonMouseActions.MouseMove
                 If Selected Then
                     MouseOver = True
                     Return True
@@ -573,9 +573,9 @@ Public Class SkyCadRibbonTab
         Return False
     End Function
 
-    Public Function SubItemsHitTest(ByVal MousePosition As Point, ByVal MouseAction As SkyCadMenuAndRibbonTemplate.SkyCadRibbonMouseActions) As Boolean
+    Public Function SubItemsHitTest(ByVal MousePosition As Point, ByVal MouseAction As VeltaNoMenuAndRibbonTemplate.VeltaNoRibbonMouseActions) As Boolean
         ' The first section that reports a hit wins, and later sections are not tested.
-        For Each Section As SkyCadRibbonTabSection In Sections
+        For Each Section As VeltaNoRibbonTabSection In Sections
             If Section.HitTest(MousePosition, MouseAction) Then
                 Return True
             End If
@@ -589,7 +589,7 @@ Public Class SkyCadRibbonTab
 
 
     ''' <summary>
-    ''' Sub to Draw Text of the Tab , called by SkyCadRibbonPage.Draw()
+    ''' Sub to Draw Text of the Tab , called by VeltaNoRibbonPage.Draw()
     ''' </summary>
     Public Sub DrawText(ByVal RibbonGraphics As Graphics)
         If Not Displayed Then Exit Sub
@@ -649,11 +649,11 @@ Public Class SkyCadRibbonTab
     ''' <summary>
     ''' Change Section index before display
     ''' </summary>
-    Public Sub MoveSection(ByVal Section As SkyCadRibbonTabSection, ByVal NewIndex As Integer)
+    Public Sub MoveSection(ByVal Section As VeltaNoRibbonTabSection, ByVal NewIndex As Integer)
         Dim CurrentSectionIndex As Integer = Sections.IndexOf(Section)
         ' Only sections that already belong to this tab can be reordered. Any other section raises
         ' an exception.
-        If CurrentSectionIndex = -1 Then Throw New Exception("SkyCadRibbonTab.MoveSection error:" & vbCrLf & "Section to move is not a child of current Tab (" & Name & ")")
+        If CurrentSectionIndex = -1 Then Throw New Exception("VeltaNoRibbonTab.MoveSection error:" & vbCrLf & "Section to move is not a child of current Tab (" & Name & ")")
         If NewIndex = CurrentSectionIndex Then Exit Sub
         ' Removing the section shifts the later items left by one, so a forward move is reduced by
         ' one. NewIndex therefore refers to positions before the removal. Moving A from 0 to 2 in
@@ -663,11 +663,11 @@ Public Class SkyCadRibbonTab
         _Sections.Insert(NewIndex, Section)
     End Sub
 
-    Public Function PreviousDisplayedSection(ByVal CurrentIndex As Integer) As SkyCadRibbonTabSection
+    Public Function PreviousDisplayedSection(ByVal CurrentIndex As Integer) As VeltaNoRibbonTabSection
         ' The search goes backwards from the index before CurrentIndex. It returns Nothing when no
         ' earlier section is displayed or when CurrentIndex is 0 or less.
         For PreviousIndex As Integer = CurrentIndex - 1 To 0 Step -1
-            Dim Section As SkyCadRibbonTabSection = Sections(PreviousIndex)
+            Dim Section As VeltaNoRibbonTabSection = Sections(PreviousIndex)
             If Section.Displayed Then Return Section 'Exits the loop if succesfull
         Next
         Return Nothing

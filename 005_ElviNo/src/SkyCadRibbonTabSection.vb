@@ -1,11 +1,11 @@
-Imports ElviNo.SkyCadRibbonItem
+Imports ElviNo.VeltaNoRibbonItem
 
-Public Class SkyCadRibbonTabSection
+Public Class VeltaNoRibbonTabSection
 
 #Region "Fields"
     Private _Name As String
-    Private _RibbonItems As New List(Of SkyCadRibbonItem)
-    Private _ParentRibbonTab As SkyCadRibbonTab
+    Private _RibbonItems As New List(Of VeltaNoRibbonItem)
+    Private _ParentRibbonTab As VeltaNoRibbonTab
     Private _Left As Integer
     Private _Top As Integer
     Private _Height As Integer
@@ -16,7 +16,7 @@ Public Class SkyCadRibbonTabSection
     Private _TextBrush As New SolidBrush(Color.FromArgb(255, 78, 78, 78))
     Private _DescriptionMidPoint As Integer = -1
     Private _DescriptionWidth As Integer = -1
-    Private _Columns As New List(Of SkyCadRibbonTabSectionColumn)
+    Private _Columns As New List(Of VeltaNoRibbonTabSectionColumn)
     Private _MaxLargeItemsPerColumn As Integer = 0
 #End Region
 
@@ -29,7 +29,7 @@ Public Class SkyCadRibbonTabSection
         _Name = Name
     End Sub
 
-    Public Sub New(SectionName As String, Parent As SkyCadRibbonTab, SectionDescription As String)
+    Public Sub New(SectionName As String, Parent As VeltaNoRibbonTab, SectionDescription As String)
         _Name = SectionName
         _Description = SectionDescription
         _ParentRibbonTab = Parent
@@ -54,19 +54,19 @@ Public Class SkyCadRibbonTabSection
         End Set
     End Property
 
-    Public ReadOnly Property RibbonItems As List(Of SkyCadRibbonItem)
+    Public ReadOnly Property RibbonItems As List(Of VeltaNoRibbonItem)
         Get
             ' Builds a fresh list of displayed items on every call, so adding to or removing from
             ' it does not change the section. Use AddToRibbonItems and the remove methods instead.
-            Dim displayedItems As New List(Of SkyCadRibbonItem)
-            For Each Item As SkyCadRibbonItem In _RibbonItems
+            Dim displayedItems As New List(Of VeltaNoRibbonItem)
+            For Each Item As VeltaNoRibbonItem In _RibbonItems
                 If Item.Displayed Then displayedItems.Add(Item)
             Next
             Return displayedItems
         End Get
     End Property
 
-    Public ReadOnly Property ParentRibbonTab As SkyCadRibbonTab
+    Public ReadOnly Property ParentRibbonTab As VeltaNoRibbonTab
         Get
             Return _ParentRibbonTab
         End Get
@@ -82,7 +82,7 @@ Public Class SkyCadRibbonTabSection
                     ' Each call walks back through the previous displayed sections' DisplayedArea,
                     ' so the cost grows with the section's position. With no previous displayed
                     ' section, the section starts at x = 5.
-                    Dim section As SkyCadRibbonTabSection = ParentRibbonTab.PreviousDisplayedSection(ind)
+                    Dim section As VeltaNoRibbonTabSection = ParentRibbonTab.PreviousDisplayedSection(ind)
                     ' The 20-pixel gap leaves room for the separator drawn by Draw.
                     If section IsNot Nothing Then Return ParentRibbonTab.PreviousDisplayedSection(ind).DisplayedArea.Right + 20 _
                     Else Return 5
@@ -101,7 +101,7 @@ Public Class SkyCadRibbonTabSection
             ' Zero until columns exist, so before InitialiseRibbonTabSectionDisplay the
             ' DisplayedArea has no width.
             Dim myWidth As Integer = 0
-            For Each Column As SkyCadRibbonTabSectionColumn In Columns
+            For Each Column As VeltaNoRibbonTabSectionColumn In Columns
                 myWidth += Column.Width
             Next
             Return myWidth
@@ -129,7 +129,7 @@ Public Class SkyCadRibbonTabSection
 
     Public ReadOnly Property SectionSeparator As Image
         Get
-            Return SkyCadGlobalStuff.Session.StandardModeSystemIcons.Item("SeparateurSectionSkyCadRibbon")
+            Return VeltaNoGlobalStuff.Session.StandardModeSystemIcons.Item("SeparateurSectionVeltaNoRibbon")
         End Get
     End Property
 
@@ -154,7 +154,7 @@ Public Class SkyCadRibbonTabSection
         End Get
     End Property
 
-    Public ReadOnly Property RibbonTemplate As SkyCadMenuAndRibbonTemplate
+    Public ReadOnly Property RibbonTemplate As VeltaNoMenuAndRibbonTemplate
         Get
             If ParentRibbonTab IsNot Nothing Then Return ParentRibbonTab.RibbonTemplate Else Return Nothing
         End Get
@@ -177,7 +177,7 @@ Public Class SkyCadRibbonTabSection
         Get
             ' Created on first use at 10 points from the first private font family, so at least
             ' one private font must be loaded by then.
-            If _Font Is Nothing Then _Font = New Font(SkyCadGlobalStuff.Session.PrivateFonts.Families(0), 10)
+            If _Font Is Nothing Then _Font = New Font(VeltaNoGlobalStuff.Session.PrivateFonts.Families(0), 10)
             Return _Font
         End Get
     End Property
@@ -211,7 +211,7 @@ Public Class SkyCadRibbonTabSection
         End Get
     End Property
 
-    Public ReadOnly Property Columns As List(Of SkyCadRibbonTabSectionColumn)
+    Public ReadOnly Property Columns As List(Of VeltaNoRibbonTabSectionColumn)
         Get
             Return _Columns
         End Get
@@ -227,7 +227,7 @@ Public Class SkyCadRibbonTabSection
             ' Checked in order: hidden item texts force one large item per column, then an
             ' explicit positive value, then the parent tab's value, then 4.
             Select Case True
-                Case SkyCadGlobalStuff.Session.ShowRibbonItemTexts = False
+                Case VeltaNoGlobalStuff.Session.ShowRibbonItemTexts = False
                     Return 1
                 Case _MaxLargeItemsPerColumn > 0
                     Return _MaxLargeItemsPerColumn
@@ -248,7 +248,7 @@ Public Class SkyCadRibbonTabSection
     Public ReadOnly Property NumberOfColumnsOfLargeItems As Integer
         Get
             Dim returnValue As Integer = 0
-            For Each col As SkyCadRibbonTabSectionColumn In Columns
+            For Each col As VeltaNoRibbonTabSectionColumn In Columns
                 If col.ReferenceSize = Sizes.Large Then returnValue += 1
             Next
             Return returnValue
@@ -266,7 +266,7 @@ Public Class SkyCadRibbonTabSection
                 _DarkModeSeparatorBrush = New SolidBrush(Color.FromArgb(255, 200, 200, 200))
             End If
             Select Case True
-                Case SkyCadGlobalStuff.Session.DarkMode = False
+                Case VeltaNoGlobalStuff.Session.DarkMode = False
                     Return _StandardSeparatorBrush
                 Case Else
                     Return _DarkModeSeparatorBrush
@@ -278,12 +278,12 @@ Public Class SkyCadRibbonTabSection
 #Region "Methods"
     Public Sub InitialiseRibbonTabSectionDisplay()
         ' Every item gets its column, in display order, before any SetSize runs.
-        For Each Item As SkyCadRibbonItem In RibbonItems
-            Dim col As SkyCadRibbonTabSectionColumn = GetOrAddColumn(Item)
+        For Each Item As VeltaNoRibbonItem In RibbonItems
+            Dim col As VeltaNoRibbonTabSectionColumn = GetOrAddColumn(Item)
             col.AddToColumn(Item)
         Next
 
-        For Each Item As SkyCadRibbonItem In RibbonItems
+        For Each Item As VeltaNoRibbonItem In RibbonItems
             Item.SetSize()
         Next
     End Sub
@@ -300,20 +300,20 @@ Public Class SkyCadRibbonTabSection
         End If
 
         'Draw RibbonItems
-        For Each rib As SkyCadRibbonItem In RibbonItems
+        For Each rib As VeltaNoRibbonItem In RibbonItems
             rib.Draw(RibbonGraphics)
         Next
     End Sub
 
     Private Sub DrawSeparator(RibbonGraphics As Graphics, SeperatorLocation As Point)
         Dim extraLength As Integer
-        Select Case SkyCadGlobalStuff.Session.ShowRibbonItemTexts
+        Select Case VeltaNoGlobalStuff.Session.ShowRibbonItemTexts
             Case True
                 ' Trims both ends of the separator. At a text scaling ratio of 1.25 the trim is 25
                 ' pixels with texts shown and 19 without.
-                extraLength = CInt(20 * SkyCadCommonControlTools.GetWindowsTextScalingRatio)
+                extraLength = CInt(20 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio)
             Case Else
-                extraLength = CInt(15 * SkyCadCommonControlTools.GetWindowsTextScalingRatio)
+                extraLength = CInt(15 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio)
         End Select
 
         Dim p1 As New Point(SeperatorLocation.X + 8, ParentRibbonTab.Height + extraLength)
@@ -332,12 +332,12 @@ Public Class SkyCadRibbonTabSection
                         New Point(Left + CInt(Width / 2) - DescriptionMidPoint, Top + 72))
     End Sub
 
-    Public Function HitTest(MousePosition As Point, MouseAction As SkyCadMenuAndRibbonTemplate.SkyCadRibbonMouseActions) As Boolean
+    Public Function HitTest(MousePosition As Point, MouseAction As VeltaNoMenuAndRibbonTemplate.VeltaNoRibbonMouseActions) As Boolean
         ' The first item that reports a hit wins and ends the search. Hover also updates the
         ' tooltip and the ribbon's last-hit item. Any hit returns True, whatever the action.
         For Each ribbonitem In RibbonItems
             If ribbonitem.HitTest(MousePosition, MouseAction) Then
-                If MouseAction = SkyCadMenuAndRibbonTemplate.SkyCadRibbonMouseActions.MouseHover Then
+                If MouseAction = VeltaNoMenuAndRibbonTemplate.VeltaNoRibbonMouseActions.MouseHover Then
                     ribbonitem.RibbonTemplate.ParentRibbon.SetToolTipText(ribbonitem(True), ribbonitem.ItemDescription, MousePosition)
                     ribbonitem.RibbonTemplate.ParentRibbon.PreviousItemHit = ribbonitem
                 End If
@@ -352,7 +352,7 @@ Public Class SkyCadRibbonTabSection
     '**************************  Create or Get Methods ****************************
 
     ''' <summary>
-    ''' Gets, or creates a SkyCadRibbonItem.
+    ''' Gets, or creates a VeltaNoRibbonItem.
     ''' </summary>
     ''' <param name="MultipleCallerStatus">The way multiple invocators of the function obect are handled(See <see cref="MulipleCallersStatuses">MulipleCallersStatuses</see> for details).</param>
     ''' <param name="ExecuteOnce">A boolean value. </param>
@@ -364,20 +364,20 @@ Public Class SkyCadRibbonTabSection
     ''' <param name="InContextualMenu">A boolean value telling if the command should be in a contextual menu.</param>
     ''' <param name="CanToggle">True if the RibbonItem or the ContextualMenuItem can Toggle, false if not</param>
     ''' <param name="ShortCutKeys">The shortcut keys.</param>
-    ''' <returns>A SkyCadRibbonItem</returns>
+    ''' <returns>A VeltaNoRibbonItem</returns>
     Public Function GetorCreateRibbonItem(MultipleCallerStatus As MulipleCallersStatuses, ExecuteOnce As Boolean,
                                           IconName As String, ItemSize As Sizes,
-                                          ItemText As String, CallerObject As SkyCadInterfaces.ISkyCadMenuCaller,
+                                          ItemText As String, CallerObject As VeltaNoInterfaces.IVeltaNoMenuCaller,
                                           FunctionCall As String, InContextualMenu As Boolean,
                                           Optional CanToggle As Boolean = False,
                                           Optional ShortCutKeys As HashSet(Of System.Windows.Forms.Keys) = Nothing,
                                           Optional IsIdleFunction As Boolean = False,
-                                          Optional ItemShortText As String = "") As SkyCadRibbonItem
-        Dim returnItem As SkyCadRibbonItem = Nothing
+                                          Optional ItemShortText As String = "") As VeltaNoRibbonItem
+        Dim returnItem As VeltaNoRibbonItem = Nothing
         If IsIdleFunction Then
             ' Idle items must be owned by the form. Any other caller stops here, before the
             ' ribbon-wide idle lookup.
-            If IsCallerObjectSkyCadForm(CallerObject) = False Then _
+            If IsCallerObjectVeltaNoForm(CallerObject) = False Then _
             Throw New Exception("A RibbonItem set as an IdleFunction does not have the parent Form as a callerObject." & vbCrLf & "Function call: " & FunctionCall)
             returnItem = ParentRibbonTab.ParentRibbonTemplate.ParentRibbon.GetIdleItemByFunctionCall(FunctionCall)
         End If
@@ -385,7 +385,7 @@ Public Class SkyCadRibbonTabSection
         If returnItem Is Nothing Then
             returnItem = GetRibbonItemByFunctionCall(FunctionCall)
             If returnItem Is Nothing Then
-                returnItem = New SkyCadRibbonItem(Me, MultipleCallerStatus, ExecuteOnce, IconName,
+                returnItem = New VeltaNoRibbonItem(Me, MultipleCallerStatus, ExecuteOnce, IconName,
                                                   ItemSize, ItemText, CallerObject, FunctionCall,
                                                   InContextualMenu, ShortCutKeys, CanToggle, "")
             Else
@@ -403,7 +403,7 @@ Public Class SkyCadRibbonTabSection
 
         ' Idle registration happens after the item is found or made, so reused and new items are
         ' both recorded.
-        If IsIdleFunction And IsCallerObjectSkyCadForm(CallerObject) Then _
+        If IsIdleFunction And IsCallerObjectVeltaNoForm(CallerObject) Then _
         ParentRibbonTab.ParentRibbonTemplate.ParentRibbon.AddToIdleItems(returnItem)
         ' Always overwritten, so a caller that omits ItemShortText clears a short text set earlier
         ' for the same item.
@@ -412,16 +412,16 @@ Public Class SkyCadRibbonTabSection
     End Function
 
     Public Function GetorCreateRibbonItem(MultipleCallerStatus As MulipleCallersStatuses, ExecuteOnce As Boolean,
-                                          IconName As String, ItemSize As Sizes, CompositionRule As SkyCadCompositionRule,
-                                          CallerObject As SkyCadInterfaces.ISkyCadMenuCaller,
+                                          IconName As String, ItemSize As Sizes, CompositionRule As VeltaNoCompositionRule,
+                                          CallerObject As VeltaNoInterfaces.IVeltaNoMenuCaller,
                                           FunctionCall As String, InContextualMenu As Boolean,
                                           Optional CanToggle As Boolean = False,
                                           Optional ShortCutKeys As HashSet(Of System.Windows.Forms.Keys) = Nothing,
                                           Optional IsIdleFunction As Boolean = False) _
-            As SkyCadRibbonItem
-        Dim returnItem As SkyCadRibbonItem = GetRibbonItemByFunctionCall(FunctionCall)
+            As VeltaNoRibbonItem
+        Dim returnItem As VeltaNoRibbonItem = GetRibbonItemByFunctionCall(FunctionCall)
         If returnItem Is Nothing Then
-            returnItem = New SkyCadRibbonItem(Me, MultipleCallerStatus, ExecuteOnce, IconName,
+            returnItem = New VeltaNoRibbonItem(Me, MultipleCallerStatus, ExecuteOnce, IconName,
                                               ItemSize, CompositionRule, CallerObject, FunctionCall,
                                               InContextualMenu, ShortCutKeys, CanToggle)
         Else
@@ -432,16 +432,16 @@ Public Class SkyCadRibbonTabSection
 
 
     Public Function GetorCreateRibbonItem(MultipleCallerStatus As MulipleCallersStatuses, ExecuteOnce As Boolean,
-                                          IconName As String, ItemSize As Sizes, ExplorerQuery As SkyCadExplorerQuery,
-                                          CallerObject As SkyCadInterfaces.ISkyCadMenuCaller,
+                                          IconName As String, ItemSize As Sizes, ExplorerQuery As VeltaNoExplorerQuery,
+                                          CallerObject As VeltaNoInterfaces.IVeltaNoMenuCaller,
                                           FunctionCall As String, InContextualMenu As Boolean,
                                           Optional CanToggle As Boolean = False,
                                           Optional ShortCutKeys As HashSet(Of System.Windows.Forms.Keys) = Nothing,
                                           Optional IsIdleFunction As Boolean = False) _
-            As SkyCadRibbonItem
-        Dim returnItem As SkyCadRibbonItem = GetRibbonItemByFunctionCall(FunctionCall)
+            As VeltaNoRibbonItem
+        Dim returnItem As VeltaNoRibbonItem = GetRibbonItemByFunctionCall(FunctionCall)
         If returnItem Is Nothing Then
-            returnItem = New SkyCadRibbonItem(Me, MultipleCallerStatus, ExecuteOnce, IconName,
+            returnItem = New VeltaNoRibbonItem(Me, MultipleCallerStatus, ExecuteOnce, IconName,
                                               ItemSize, ExplorerQuery, CallerObject, FunctionCall,
                                               InContextualMenu, ShortCutKeys, CanToggle)
         Else
@@ -452,18 +452,18 @@ Public Class SkyCadRibbonTabSection
 
     Public Function GetorCreateRibbonItem(MultipleCallerStatus As MulipleCallersStatuses, ExecuteOnce As Boolean,
                                           IconName As String, ItemSize As Sizes,
-                                          ItemText As String, CallerObject As SkyCadInterfaces.ISkyCadMenuCaller,
+                                          ItemText As String, CallerObject As VeltaNoInterfaces.IVeltaNoMenuCaller,
                                           FunctionCall As String, InContextualMenu As Boolean,
-                                          ValueHolder As SkyCadInterfaces.ISkyCadValueHolder,
-                                          ValueHolderReferenceParent As SkyCadObject,
+                                          ValueHolder As VeltaNoInterfaces.IVeltaNoValueHolder,
+                                          ValueHolderReferenceParent As VeltaNoObject,
                                           Optional CanToggle As Boolean = False,
                                           Optional ShortCutKeys As HashSet(Of System.Windows.Forms.Keys) = Nothing,
                                           Optional IsIdleFunction As Boolean = False,
-                                          Optional ItemShortText As String = "") As SkyCadRibbonItem
-        Dim returnItem As SkyCadRibbonItem = Nothing
+                                          Optional ItemShortText As String = "") As VeltaNoRibbonItem
+        Dim returnItem As VeltaNoRibbonItem = Nothing
 
         If IsIdleFunction Then
-            If IsCallerObjectSkyCadForm(CallerObject) = False Then _
+            If IsCallerObjectVeltaNoForm(CallerObject) = False Then _
             Throw New Exception("A RibbonItem set as an IdleFunction does not have the parent Form as a callerObject." & vbCrLf & "Function call: " & FunctionCall)
             returnItem = ParentRibbonTab.ParentRibbonTemplate.ParentRibbon.GetIdleItemByFunctionCall(FunctionCall)
         End If
@@ -471,7 +471,7 @@ Public Class SkyCadRibbonTabSection
         If returnItem Is Nothing Then
             returnItem = GetRibbonItemByFunctionCall(FunctionCall)
             If returnItem Is Nothing Then
-                returnItem = New SkyCadValueHolderRibbonItem(Me, MultipleCallerStatus, ExecuteOnce, IconName,
+                returnItem = New VeltaNoValueHolderRibbonItem(Me, MultipleCallerStatus, ExecuteOnce, IconName,
                                                              ItemSize, ItemText, CallerObject, FunctionCall,
                                                              InContextualMenu, ShortCutKeys, ValueHolder,
                                                              ValueHolderReferenceParent,
@@ -482,14 +482,14 @@ Public Class SkyCadRibbonTabSection
         Else
             AddToRibbonItems(returnItem)
         End If
-        If IsIdleFunction And IsCallerObjectSkyCadForm(CallerObject) Then _
+        If IsIdleFunction And IsCallerObjectVeltaNoForm(CallerObject) Then _
         ParentRibbonTab.ParentRibbonTemplate.ParentRibbon.AddToIdleItems(returnItem)
         returnItem.ItemShortText = ItemShortText
         Return returnItem
     End Function
 
-    Public Sub ReplaceRibbonItem(SourceRibbonItem As SkyCadRibbonItem)
-        For Each itm As SkyCadRibbonItem In _RibbonItems
+    Public Sub ReplaceRibbonItem(SourceRibbonItem As VeltaNoRibbonItem)
+        For Each itm As VeltaNoRibbonItem In _RibbonItems
             If itm.FunctionCall = SourceRibbonItem.FunctionCall Then
                 ' Changing the list inside For Each works only because Exit Sub follows at once,
                 ' so the enumerator is never advanced after the Insert and Remove. Only the first
@@ -502,7 +502,7 @@ Public Class SkyCadRibbonTabSection
         Next
     End Sub
 
-    Public Sub AddToRibbonItems(RibbonItem As SkyCadRibbonItem)
+    Public Sub AddToRibbonItems(RibbonItem As VeltaNoRibbonItem)
         If RibbonItem Is Nothing Then Exit Sub
         ' If this section already holds the FunctionCall, shown or hidden, the call does nothing,
         ' so an item is never listed twice here.
@@ -520,12 +520,12 @@ Public Class SkyCadRibbonTabSection
     ''' <summary>
     ''' Gets the last RibbonItem with the corresponding <paramref name="FunctionCall"></paramref>FunctionCall</summary>
     ''' <param name="FunctionCall">A string variable(can be a fully qualified method name or
-    ''' a classname.methodname(samplecase used for the methods dictionary of the module SkyCadGetSetMethodsAndSuchStuff)</param>
+    ''' a classname.methodname(samplecase used for the methods dictionary of the module VeltaNoGetSetMethodsAndSuchStuff)</param>
     ''' <returns>returns a RibbonItem object or nothing(null)</returns>
-    Public Function GetRibbonItemByFunctionCall(FunctionCall As String) As SkyCadRibbonItem
+    Public Function GetRibbonItemByFunctionCall(FunctionCall As String) As VeltaNoRibbonItem
         ' Scans backwards over every item, hidden ones included, so the last added match wins.
         For i As Integer = _RibbonItems.Count - 1 To 0 Step -1
-            Dim Item As SkyCadRibbonItem = _RibbonItems(i)
+            Dim Item As VeltaNoRibbonItem = _RibbonItems(i)
             If Item.FunctionCall = FunctionCall Then Return Item
         Next
         Return Nothing
@@ -535,7 +535,7 @@ Public Class SkyCadRibbonTabSection
         ' Removes only the last matching item, hidden or not. Exit For stops the loop right after
         ' the list changes.
         For i As Integer = _RibbonItems.Count - 1 To 0 Step -1
-            Dim Item As SkyCadRibbonItem = _RibbonItems(i)
+            Dim Item As VeltaNoRibbonItem = _RibbonItems(i)
             If Item.FunctionCall = FunctionCall Then
                 _RibbonItems.Remove(Item)
                 Exit For
@@ -543,27 +543,27 @@ Public Class SkyCadRibbonTabSection
         Next
     End Sub
 
-    Private Function GetOrAddColumn(ReferenceRibbonItem As SkyCadRibbonItem) As SkyCadRibbonTabSectionColumn
+    Private Function GetOrAddColumn(ReferenceRibbonItem As VeltaNoRibbonItem) As VeltaNoRibbonTabSectionColumn
         ' A null item gets no column.
         If ReferenceRibbonItem Is Nothing Then Return Nothing
         ' Only the rightmost column of the same size is considered. The item joins it while it
         ' holds fewer than MaxItemsPerColumn items; otherwise a new column starts.
-        Dim FarthestRigtColumnOfReferenceSize As SkyCadRibbonTabSectionColumn =
+        Dim FarthestRigtColumnOfReferenceSize As VeltaNoRibbonTabSectionColumn =
                 GetFarthestRightColumOfReferenceSize(ReferenceRibbonItem.ItemSize)
         If FarthestRigtColumnOfReferenceSize Is Nothing Then
-            Return New SkyCadRibbonTabSectionColumn(ReferenceRibbonItem)
+            Return New VeltaNoRibbonTabSectionColumn(ReferenceRibbonItem)
         End If
         If FarthestRigtColumnOfReferenceSize.RibbonItems.Count < FarthestRigtColumnOfReferenceSize.MaxItemsPerColumn Then
             Return FarthestRigtColumnOfReferenceSize
         Else
-            Return New SkyCadRibbonTabSectionColumn(ReferenceRibbonItem)
+            Return New VeltaNoRibbonTabSectionColumn(ReferenceRibbonItem)
         End If
     End Function
 
-    Private Function GetFarthestRightColumOfReferenceSize(ItemSize As Sizes) As SkyCadRibbonTabSectionColumn
+    Private Function GetFarthestRightColumOfReferenceSize(ItemSize As Sizes) As VeltaNoRibbonTabSectionColumn
         ' Scans right to left and returns Nothing when no column has this size.
         For i As Integer = Columns.Count - 1 To 0 Step -1
-            Dim Column As SkyCadRibbonTabSectionColumn = Columns.Item(i)
+            Dim Column As VeltaNoRibbonTabSectionColumn = Columns.Item(i)
             If Column.ReferenceSize = ItemSize Then Return Column
         Next
         Return Nothing
@@ -571,22 +571,22 @@ Public Class SkyCadRibbonTabSection
 
     Private Sub SetItemSizeForSingleItemColumnWithText()
         ' Does nothing while item texts are hidden.
-        If SkyCadGlobalStuff.Session.ShowRibbonItemTexts = False Then Exit Sub
-        For Each clmn As SkyCadRibbonTabSectionColumn In Columns
-            For Each rbnmItm As SkyCadRibbonItem In clmn.RibbonItems
+        If VeltaNoGlobalStuff.Session.ShowRibbonItemTexts = False Then Exit Sub
+        For Each clmn As VeltaNoRibbonTabSectionColumn In Columns
+            For Each rbnmItm As VeltaNoRibbonItem In clmn.RibbonItems
                 rbnmItm.SetSizeAccordingToColumnItemsWithTexts()
             Next
         Next
     End Sub
 
-    Public Function GetSizingReferenceColumn(ReferenceItem As SkyCadRibbonItem) As SkyCadRibbonTabSectionColumn
+    Public Function GetSizingReferenceColumn(ReferenceItem As VeltaNoRibbonItem) As VeltaNoRibbonTabSectionColumn
         ' The leftmost column of the item's size is preferred. The item's own reference column is
         ' used only when no column has that size.
-        For Each item As SkyCadRibbonTabSectionColumn In Columns
+        For Each item As VeltaNoRibbonTabSectionColumn In Columns
             If item.ReferenceSize = ReferenceItem.ItemSize Then Return item
         Next
         For i As Integer = Columns.Count - 1 To 0 Step -1
-            Dim column As SkyCadRibbonTabSectionColumn = Columns(i)
+            Dim column As VeltaNoRibbonTabSectionColumn = Columns(i)
             If column.ReferenceSize = ReferenceItem.ItemSize Then Return column
         Next
         Return ReferenceItem.ReferenceColumn

@@ -1,4 +1,4 @@
-Imports ElviNo.SkyCadInterfaces
+Imports ElviNo.VeltaNoInterfaces
 Imports WW.Math
 Imports WW.Cad.Geometry2D
 Imports WW.Cad.IO
@@ -7,18 +7,18 @@ Imports WW.Cad.IO
 ''' One column of ribbon items inside a tab section. Its size class is taken from the item that
 ''' created it.
 ''' </summary>
-Public Class SkyCadRibbonTabSectionColumn
+Public Class VeltaNoRibbonTabSectionColumn
 
 #Region "Contained types"
 #End Region
 
 #Region "Contained objects"
-    Private _ReferenceSize As SkyCadRibbonItem.Sizes
+    Private _ReferenceSize As VeltaNoRibbonItem.Sizes
 #End Region
 
 #Region "Contained properties"
-    Private _RibbonItems As New List(Of SkyCadRibbonItem)
-    Private _ParentSection As SkyCadRibbonTabSection = Nothing
+    Private _RibbonItems As New List(Of VeltaNoRibbonItem)
+    Private _ParentSection As VeltaNoRibbonTabSection = Nothing
 #End Region
 
 #Region "Exposed properties"
@@ -29,14 +29,14 @@ Public Class SkyCadRibbonTabSectionColumn
     Public ReadOnly Property MaxItemsPerColumn() As Integer
         Get
             Select Case Me.ReferenceSize
-                Case SkyCadRibbonItem.Sizes.Large
-                    If SkyCadGlobalStuff.Session.ShowRibbonItemTexts Then
+                Case VeltaNoRibbonItem.Sizes.Large
+                    If VeltaNoGlobalStuff.Session.ShowRibbonItemTexts Then
                         Return Me.ParentSection.MaxLargeItemsPerColumn
                     Else
                         Return 1
                     End If
                 Case Else
-                    If SkyCadGlobalStuff.Session.ShowRibbonItemTexts Then
+                    If VeltaNoGlobalStuff.Session.ShowRibbonItemTexts Then
                         Return Me.ParentSection.MaxLargeItemsPerColumn
                     Else
                         Return 2
@@ -45,13 +45,13 @@ Public Class SkyCadRibbonTabSectionColumn
         End Get
     End Property
 
-    Public ReadOnly Property ReferenceSize() As SkyCadRibbonItem.Sizes
+    Public ReadOnly Property ReferenceSize() As VeltaNoRibbonItem.Sizes
         Get
             Return _ReferenceSize
         End Get
     End Property
 
-    Public ReadOnly Property RibbonItems() As List(Of SkyCadRibbonItem)
+    Public ReadOnly Property RibbonItems() As List(Of VeltaNoRibbonItem)
         Get
             Return _RibbonItems
         End Get
@@ -94,7 +94,7 @@ Public Class SkyCadRibbonTabSectionColumn
         End Get
     End Property
 
-    Private ReadOnly Property ParentSection() As SkyCadRibbonTabSection
+    Private ReadOnly Property ParentSection() As VeltaNoRibbonTabSection
         Get
             Return _ParentSection
         End Get
@@ -106,7 +106,7 @@ Public Class SkyCadRibbonTabSectionColumn
     ''' <summary>
     ''' Sets the back-reference so the item knows its column. Nothing is ignored.
     ''' </summary>
-    Public Sub AddToColumn(ByVal CurrentItem As SkyCadRibbonItem)
+    Public Sub AddToColumn(ByVal CurrentItem As VeltaNoRibbonItem)
         If CurrentItem Is Nothing Then Return
         Me.RibbonItems.Add(CurrentItem)
         CurrentItem.ReferenceColumn = Me
@@ -119,9 +119,9 @@ Public Class SkyCadRibbonTabSectionColumn
     ''' first. Other columns are appended.
     ''' </summary>
     Private Sub AddColumnToParentSection()
-        If ReferenceSize = SkyCadRibbonItem.Sizes.Large Then
+        If ReferenceSize = VeltaNoRibbonItem.Sizes.Large Then
             For Each CurrentColumnn In Me.ParentSection.Columns
-                If CurrentColumnn.ReferenceSize <> SkyCadRibbonItem.Sizes.Large Then
+                If CurrentColumnn.ReferenceSize <> VeltaNoRibbonItem.Sizes.Large Then
                     Me.ParentSection.Columns.Insert(Me.ParentSection.Columns.IndexOf(CurrentColumnn), Me)
                     Exit Sub
                 End If
@@ -137,7 +137,7 @@ Public Class SkyCadRibbonTabSectionColumn
     ''' Registers the column in the initiator's section but does not add the initiator; AddToColumn
     ''' must be called for that. With Nothing the column has no parent section.
     ''' </summary>
-    Public Sub New(ByVal InitiatorItem As SkyCadRibbonItem)
+    Public Sub New(ByVal InitiatorItem As VeltaNoRibbonItem)
         If InitiatorItem Is Nothing Then Exit Sub
         _ReferenceSize = InitiatorItem.ItemSize
         _ParentSection = InitiatorItem.ParentRibbonTabSection

@@ -1,4 +1,4 @@
-Imports ElviNo.SkyCadInterfaces
+Imports ElviNo.VeltaNoInterfaces
 Imports WW.Math
 Imports WW.Cad.Geometry2D
 
@@ -7,7 +7,7 @@ Imports WW.Cad.Geometry2D
 ''' ParenthoodReferenceDictionary holds that parent's path. ParenthoodLevel is how many trailing
 ''' entries are dropped from an item's path to compare it with that path.
 ''' </summary>
-Public Class SkyCadSelectedUIItemList
+Public Class VeltaNoSelectedUIItemList
 
 #Region "Contained Types"
     Private Enum SelectionTestResults
@@ -19,8 +19,8 @@ Public Class SkyCadSelectedUIItemList
 #End Region
 
 #Region "Contained objects"
-    Private _InnerList As New List(Of ISkyCadUIItem)
-    Private _ParenthoodReferenceDictionary As New SkyCadDictionary
+    Private _InnerList As New List(Of IVeltaNoUIItem)
+    Private _ParenthoodReferenceDictionary As New VeltaNoDictionary
 #End Region
 
 #Region "Contained properties"
@@ -28,7 +28,7 @@ Public Class SkyCadSelectedUIItemList
 #End Region
 
 #Region "Exposed properties"
-    Public ReadOnly Property InnerList() As List(Of ISkyCadUIItem)
+    Public ReadOnly Property InnerList() As List(Of IVeltaNoUIItem)
         Get
             Return _InnerList
         End Get
@@ -37,7 +37,7 @@ Public Class SkyCadSelectedUIItemList
     ''' <summary>
     ''' An index past the end returns Nothing instead of throwing. A negative index still throws.
     ''' </summary>
-    Default Public ReadOnly Property Item(ByVal Index As Integer) As ISkyCadUIItem
+    Default Public ReadOnly Property Item(ByVal Index As Integer) As IVeltaNoUIItem
         Get
             If Index < Me.InnerList.Count Then
                 Return Me.InnerList.Item(Index)
@@ -52,7 +52,7 @@ Public Class SkyCadSelectedUIItemList
         End Get
     End Property
 
-    Private ReadOnly Property ParenthoodReferenceDictionary() As SkyCadDictionary
+    Private ReadOnly Property ParenthoodReferenceDictionary() As VeltaNoDictionary
         Get
             Return _ParenthoodReferenceDictionary
         End Get
@@ -77,7 +77,7 @@ Public Class SkyCadSelectedUIItemList
     ''' With MultiSelect False the selection is always replaced. Whenever one item is left, the
     ''' reference path is rebuilt from it.
     ''' </summary>
-    Public Sub Add(ByVal Item As ISkyCadUIItem, Optional ByVal MultiSelect As Boolean = True)
+    Public Sub Add(ByVal Item As IVeltaNoUIItem, Optional ByVal MultiSelect As Boolean = True)
         If MultiSelect Then
             Select Case Me.CheckParenthoodCompatibility(Item)
                 Case SelectionTestResults.AddToSelectedObjects
@@ -90,8 +90,8 @@ Public Class SkyCadSelectedUIItemList
                     ' The reference is narrowed to the common ancestor of the current parent and
                     ' the new item. An item without a source object replaces the selection
                     ' instead.
-                    If Item.SourceSkyCadObject IsNot Nothing Then
-                        Me.SetParenthoodHierarchy(Item.SourceSkyCadObject.HierarchicalPathByObjects())
+                    If Item.SourceVeltaNoObject IsNot Nothing Then
+                        Me.SetParenthoodHierarchy(Item.SourceVeltaNoObject.HierarchicalPathByObjects())
                     Else
                         _InnerList.Clear()
                     End If
@@ -115,7 +115,7 @@ Public Class SkyCadSelectedUIItemList
     Public Sub Clear()
         For Index = Me.Count - 1 To 0 Step -1
             Dim CurrentItem = Me.InnerList(Index)
-            Dim TempEditorItem As ISkyCadGraphicalEditorItem = TryCast(CurrentItem, ISkyCadGraphicalEditorItem)
+            Dim TempEditorItem As IVeltaNoGraphicalEditorItem = TryCast(CurrentItem, IVeltaNoGraphicalEditorItem)
             If TempEditorItem IsNot Nothing Then
                 TempEditorItem.Remove()
             End If
@@ -128,17 +128,17 @@ Public Class SkyCadSelectedUIItemList
     ''' <summary>
     ''' Does not recompute the reference path or the level.
     ''' </summary>
-    Public Sub Remove(ByVal Item As ISkyCadUIItem)
+    Public Sub Remove(ByVal Item As IVeltaNoUIItem)
         Me.InnerList.Remove(Item)
     End Sub
 
-    Public Function Contains(ByVal Item As ISkyCadUIItem) As Boolean
+    Public Function Contains(ByVal Item As IVeltaNoUIItem) As Boolean
         Return Me.InnerList.Contains(Item)
     End Function
 
-    Public Function ContainsSkyCadObject(ByVal CurrentObject As SkyCadObject) As Boolean
+    Public Function ContainsVeltaNoObject(ByVal CurrentObject As VeltaNoObject) As Boolean
         For Each CurrentItem In Me.InnerList
-            If CurrentItem.SourceSkyCadObject Is CurrentObject Then Return True
+            If CurrentItem.SourceVeltaNoObject Is CurrentObject Then Return True
         Next
         Return False
     End Function
@@ -151,19 +151,19 @@ Public Class SkyCadSelectedUIItemList
     ''' always added. Text objects are added freely only while every selected item is text.
     ''' Everything else goes through the path test. Any exception means replacing the selection.
     ''' </summary>
-    Private Function CheckParenthoodCompatibility(ByVal ItemToList As ISkyCadUIItem) As SelectionTestResults
+    Private Function CheckParenthoodCompatibility(ByVal ItemToList As IVeltaNoUIItem) As SelectionTestResults
         Try
             Select Case True
-                Case ItemToList.SourceSkyCadObject Is Nothing : Return SelectionTestResults.ClearSelectionBeforeAddToSelectedObjects
-                Case TypeOf ItemToList.SourceSkyCadObject Is SkyCadPLCIO : Return SelectionTestResults.AddToSelectedObjects
-                Case TypeOf ItemToList.SourceSkyCadObject Is SkyCadGraphicalGrouping : Return SelectionTestResults.AddToSelectedObjects
-                Case TypeOf ItemToList.SourceSkyCadObject Is SkyCadLayoutBlock : Return SelectionTestResults.AddToSelectedObjects
-                Case TryCast(ItemToList, ISkyCadGraphicalEditorItem) Is Nothing AndAlso TryCast(ItemToList.SourceSkyCadObject, SkyCadSheet) IsNot Nothing : Return SelectionTestResults.AddToSelectedObjects
-                Case TypeOf ItemToList.SourceSkyCadObject Is SkyCadConnectionPort : Return SelectionTestResults.AddToSelectedObjects
-                Case TypeOf ItemToList.SourceSkyCadObject Is SkyCadTextObject
+                Case ItemToList.SourceVeltaNoObject Is Nothing : Return SelectionTestResults.ClearSelectionBeforeAddToSelectedObjects
+                Case TypeOf ItemToList.SourceVeltaNoObject Is VeltaNoPLCIO : Return SelectionTestResults.AddToSelectedObjects
+                Case TypeOf ItemToList.SourceVeltaNoObject Is VeltaNoGraphicalGrouping : Return SelectionTestResults.AddToSelectedObjects
+                Case TypeOf ItemToList.SourceVeltaNoObject Is VeltaNoLayoutBlock : Return SelectionTestResults.AddToSelectedObjects
+                Case TryCast(ItemToList, IVeltaNoGraphicalEditorItem) Is Nothing AndAlso TryCast(ItemToList.SourceVeltaNoObject, VeltaNoSheet) IsNot Nothing : Return SelectionTestResults.AddToSelectedObjects
+                Case TypeOf ItemToList.SourceVeltaNoObject Is VeltaNoConnectionPort : Return SelectionTestResults.AddToSelectedObjects
+                Case TypeOf ItemToList.SourceVeltaNoObject Is VeltaNoTextObject
                     Dim NonTextItemFound As Boolean = False
                     For Each CurrentItem In _InnerList
-                        If TryCast(CurrentItem.SourceSkyCadObject, SkyCadTextObject) Is Nothing Then
+                        If TryCast(CurrentItem.SourceVeltaNoObject, VeltaNoTextObject) Is Nothing Then
                             NonTextItemFound = True
                             Exit For
                         End If
@@ -174,7 +174,7 @@ Public Class SkyCadSelectedUIItemList
 
             ' Example: the path [Project, Sheet, Group, Item] with level 1 becomes [Project,
             ' Sheet, Group], which is then compared with the reference by Signature.
-            Dim TempDictionary As SkyCadDictionary = ItemToList.SourceSkyCadObject.HierarchicalPathByObjects
+            Dim TempDictionary As VeltaNoDictionary = ItemToList.SourceVeltaNoObject.HierarchicalPathByObjects
             If TempDictionary.Count = 0 Then Return SelectionTestResults.ClearSelectionBeforeAddToSelectedObjects
             For Index = 1 To Me.ParenthoodLevel
                 If TempDictionary.Count > 0 Then TempDictionary.Remove(TempDictionary.Count - 1)
@@ -186,10 +186,10 @@ Public Class SkyCadSelectedUIItemList
                 TempDictionary.Signature.Contains(Me.ParenthoodReferenceDictionary.Signature) Then
                 Return SelectionTestResults.CancelItemSelection
             ElseIf Me.InnerList.Count = 1 Then  'If another item from another parent is already present in the list...
-                Dim ExistingUIItem As ISkyCadUIItem = Me.InnerList.Item(0)
-                If ExistingUIItem.SourceSkyCadObject IsNot Nothing Then
-                    Dim ExistingUIItemHierarchy = ExistingUIItem.SourceSkyCadObject.HierarchicalPathByObjects
-                    Dim ItemToAddHierarchy = ItemToList.SourceSkyCadObject.HierarchicalPathByObjects
+                Dim ExistingUIItem As IVeltaNoUIItem = Me.InnerList.Item(0)
+                If ExistingUIItem.SourceVeltaNoObject IsNot Nothing Then
+                    Dim ExistingUIItemHierarchy = ExistingUIItem.SourceVeltaNoObject.HierarchicalPathByObjects
+                    Dim ItemToAddHierarchy = ItemToList.SourceVeltaNoObject.HierarchicalPathByObjects
                     If ExistingUIItemHierarchy.Count <> ItemToAddHierarchy.Count Then
                         Return SelectionTestResults.ClearSelectionBeforeAddToSelectedObjects
                     ElseIf ExistingUIItemHierarchy.List.Item(0) Is Me.ParenthoodReferenceDictionary.List.Item(0) Then
@@ -210,14 +210,14 @@ Public Class SkyCadSelectedUIItemList
     ''' dropped from the end. Example: reference [A,B,C] and path [A,B,D,E] trim to [A,B,D], the
     ''' reference becomes [A,B], and the level becomes 3-2+1 = 2. The given dictionary is modified.
     ''' </summary>
-    Private Sub SetParenthoodHierarchy(Optional ByVal ReferenceDictionary As SkyCadDictionary = Nothing)
+    Private Sub SetParenthoodHierarchy(Optional ByVal ReferenceDictionary As VeltaNoDictionary = Nothing)
         Try
             If ReferenceDictionary IsNot Nothing Then
                 Dim Difference = ReferenceDictionary.Count - _ParenthoodReferenceDictionary.Count
                 For Index = 1 To Difference
                     ReferenceDictionary.Remove(ReferenceDictionary.List.Item(ReferenceDictionary.Count - Index))
                 Next
-                Dim TempDictionary As New SkyCadDictionary
+                Dim TempDictionary As New VeltaNoDictionary
                 For Index = _ParenthoodReferenceDictionary.Count - 1 To 0 Step -1
                     If ReferenceDictionary.List.Item(Index) IsNot _ParenthoodReferenceDictionary.List.Item(Index) Then
                         TempDictionary.Add(_ParenthoodReferenceDictionary.List.Item(Index), "")
@@ -225,8 +225,8 @@ Public Class SkyCadSelectedUIItemList
                         Exit For
                     End If
                 Next
-                For Each CurrentSkyCadObject In TempDictionary.List
-                    _ParenthoodReferenceDictionary.Remove(CurrentSkyCadObject)
+                For Each CurrentVeltaNoObject In TempDictionary.List
+                    _ParenthoodReferenceDictionary.Remove(CurrentVeltaNoObject)
                 Next
                 If ReferenceDictionary.Count > _ParenthoodReferenceDictionary.Count Then
                     _ParenthoodLevel = ReferenceDictionary.Count - _ParenthoodReferenceDictionary.Count + 1
@@ -238,11 +238,11 @@ Public Class SkyCadSelectedUIItemList
                     _ParenthoodReferenceDictionary.Clear()
                     Exit Sub
                 End If
-                Dim CurrentUIItem As ISkyCadUIItem = _InnerList.Item(0)
+                Dim CurrentUIItem As IVeltaNoUIItem = _InnerList.Item(0)
                 _ParenthoodLevel = CurrentUIItem.InducedParenthoodLevel
-                If CurrentUIItem Is Nothing OrElse CurrentUIItem.SourceSkyCadObject Is Nothing Then _ParenthoodReferenceDictionary.Clear()
+                If CurrentUIItem Is Nothing OrElse CurrentUIItem.SourceVeltaNoObject Is Nothing Then _ParenthoodReferenceDictionary.Clear()
 
-                _ParenthoodReferenceDictionary = CurrentUIItem.SourceSkyCadObject.HierarchicalPathByObjects
+                _ParenthoodReferenceDictionary = CurrentUIItem.SourceVeltaNoObject.HierarchicalPathByObjects
                 For Index = 1 To Me.ParenthoodLevel
                     If _ParenthoodReferenceDictionary.Count > 0 Then _ParenthoodReferenceDictionary.Remove(_ParenthoodReferenceDictionary.Count - 1)
                 Next

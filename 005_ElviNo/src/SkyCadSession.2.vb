@@ -1,16 +1,16 @@
 Imports WW.Cad.Drawing
-Imports SkyCadInterfaces
+Imports VeltaNoInterfaces
 Imports System.Drawing.Imaging
 Imports System.IO
 Imports System.Windows.Forms
 
 <Serializable()>
-Partial Public Class SkyCadSession
-    Inherits SkyCadObject
+Partial Public Class VeltaNoSession
+    Inherits VeltaNoObject
 
 
-    Public Function OpenEnvironment(Optional ByVal EnvironmentPath As String = "") As SkyCadEnvironment
-        Dim Environment As SkyCadEnvironment = Nothing
+    Public Function OpenEnvironment(Optional ByVal EnvironmentPath As String = "") As VeltaNoEnvironment
+        Dim Environment As VeltaNoEnvironment = Nothing
 
         Dim EnvironmentStructureFilePath As String
 
@@ -19,7 +19,7 @@ Partial Public Class SkyCadSession
         If EnvironmentPath.Trim = "" Then
             Dim FolderBrowserDiag As FolderBrowserDialog = New FolderBrowserDialog()
 
-            FolderBrowserDiag.Description = "Select the directory corresponding to the SkyCAD Environment you wish to open."
+            FolderBrowserDiag.Description = "Select the directory corresponding to the VeltaNo Environment you wish to open."
 
             FolderBrowserDiag.SelectedPath = CurrentEnvironmentsPath
 
@@ -32,21 +32,21 @@ Partial Public Class SkyCadSession
             FolderBrowserDiag.Dispose()
         End If
 
-        EnvironmentStructureFilePath = EnvironmentPath & "\EnvironmentStructure.SkyCadFile"
+        EnvironmentStructureFilePath = EnvironmentPath & "\EnvironmentStructure.VeltaNoFile"
 
-        ' A folder counts as an environment only if it holds EnvironmentStructure.SkyCadFile.
+        ' A folder counts as an environment only if it holds EnvironmentStructure.VeltaNoFile.
         If Not File.Exists(EnvironmentStructureFilePath) Then
-            ShowMessage("The directory you selected does not seem to be a valid SkyCAD Environment folder.", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ShowMessage("The directory you selected does not seem to be a valid VeltaNo Environment folder.", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return Nothing
         End If
 
-        Environment = CType(SkyCadIO.LoadObjectStructure(SkyCadIO.SkyCadIOTypes.File, Me, EnvironmentStructureFilePath, False, "", False, False, False), SkyCadEnvironment)
+        Environment = CType(VeltaNoIO.LoadObjectStructure(VeltaNoIO.VeltaNoIOTypes.File, Me, EnvironmentStructureFilePath, False, "", False, False, False), VeltaNoEnvironment)
 
         Return Environment
     End Function
 
     Public Sub ResetUIObjectsPerOptions()
-        For Each UI As ISkyCadUI In OpenedUIs
+        For Each UI As IVeltaNoUI In OpenedUIs
             UI.SetHighlightPerOption()
         Next
     End Sub
@@ -58,14 +58,14 @@ Partial Public Class SkyCadSession
     Public Sub RefreshGUIs()
         If SuspendRefresh Then Return
 
-        If SkyCadThreadingProcess.ThreadingInProcess Then Return
+        If VeltaNoThreadingProcess.ThreadingInProcess Then Return
 
         If OpenedUIs Is Nothing Then Return
 
         For i As Integer = OpenedUIs.Count - 1 To 0 Step -1
-            Dim UI As ISkyCadUI = OpenedUIs(i)
+            Dim UI As IVeltaNoUI = OpenedUIs(i)
 
-            For Each [Class] As SkyCadClass In ClassesToUpdateInUI.List
+            For Each [Class] As VeltaNoClass In ClassesToUpdateInUI.List
                 UI.UpdateAllWorkObjectPropertyDisplay([Class])
             Next
 
@@ -77,7 +77,7 @@ Partial Public Class SkyCadSession
     End Sub
 
     Public Sub InvalidateGUIS()
-        For Each UI As ISkyCadUI In OpenedUIs
+        For Each UI As IVeltaNoUI In OpenedUIs
             UI.InvalidateViews()
         Next
     End Sub
@@ -88,57 +88,57 @@ Partial Public Class SkyCadSession
     ''' whatever the result.
     ''' </summary>
     Public Shared Function SharedInitialiseFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean
-        SkyCadGraphicalGrouping.IsImplementing = False
+        VeltaNoGraphicalGrouping.IsImplementing = False
 
-        SkyCadGlobalStuff.Session.ObjectsToPrint.Clear()
+        VeltaNoGlobalStuff.Session.ObjectsToPrint.Clear()
 
-        SkyCadTerminalJunction.StackingOperationInProcess = False
+        VeltaNoTerminalJunction.StackingOperationInProcess = False
 
-        SkyCadWorkBlock.ReconnectConnectionsAfterBlockDeletion = False
+        VeltaNoWorkBlock.ReconnectConnectionsAfterBlockDeletion = False
 
-        SkyCadGlobalStuff.Session.UnhandledExceptionOccured = False
+        VeltaNoGlobalStuff.Session.UnhandledExceptionOccured = False
 
         DataStructureChanged = False
 
-        If Not SkyCadGlobalStuff.Session.ActiveUI Is Nothing Then
-            SkyCadGlobalStuff.Session.ActiveUI.UserActionInProcess = True
+        If Not VeltaNoGlobalStuff.Session.ActiveUI Is Nothing Then
+            VeltaNoGlobalStuff.Session.ActiveUI.UserActionInProcess = True
         End If
 
         ' An ordinary command starts a new undo data stack. An undo or redo call only clears its
         ' flags, so the stack it works on is kept.
-        If Not (SkyCadGlobalStuff.Session.UndoClicked Or SkyCadGlobalStuff.Session.RedoClicked) Then
-            SkyCadGlobalStuff.Session.InitialiseNewUndoDataStack(False)
+        If Not (VeltaNoGlobalStuff.Session.UndoClicked Or VeltaNoGlobalStuff.Session.RedoClicked) Then
+            VeltaNoGlobalStuff.Session.InitialiseNewUndoDataStack(False)
         Else
-            SkyCadGlobalStuff.Session.ResetUndoAndRedoClickedFlags()
+            VeltaNoGlobalStuff.Session.ResetUndoAndRedoClickedFlags()
         End If
 
-        SkyCadGlobalStuff.Session.UpdateConnectionsInProgress = False
+        VeltaNoGlobalStuff.Session.UpdateConnectionsInProgress = False
 
         _LastFunctionCallTime = Now()
 
-        SkyCadGlobalStuff.Session.LastCreatedObject = Nothing
+        VeltaNoGlobalStuff.Session.LastCreatedObject = Nothing
 
-        SkyCadGlobalStuff.Session.UserFunctionCallIndent += 1
+        VeltaNoGlobalStuff.Session.UserFunctionCallIndent += 1
 
-        SkyCadGlobalStuff.Session.SuspendRefresh = SuspendRefresh
+        VeltaNoGlobalStuff.Session.SuspendRefresh = SuspendRefresh
 
-        SkyCadGlobalStuff.Session.GraphicalElementsBeingMoved.Clear()
+        VeltaNoGlobalStuff.Session.GraphicalElementsBeingMoved.Clear()
 
-        SkyCadGraphicalObject.CopyInProcess = False
+        VeltaNoGraphicalObject.CopyInProcess = False
 
-        SkyCadConnection.ConnectionThumbnailInsertionInProgress = False
+        VeltaNoConnection.ConnectionThumbnailInsertionInProgress = False
 
-        SkyCadObject.ObjectQueryStackList.Clear()
+        VeltaNoObject.ObjectQueryStackList.Clear()
 
         LicenceMessageDisplayed = False
 
-        SkyCadLibrary.LibraryBeingSaved = Nothing
+        VeltaNoLibrary.LibraryBeingSaved = Nothing
 
-        SkyCadWorkBlock.DeleteForReplace = False
+        VeltaNoWorkBlock.DeleteForReplace = False
 
         Dim CanExecuteFunctionCall As Integer = 1
 
-        Dim ViewerStatus As Integer = SkyCadGlobalStuff.Session.GetViewerStatusForFunctionCall(FunctionCall, True, CanExecuteFunctionCall)
+        Dim ViewerStatus As Integer = VeltaNoGlobalStuff.Session.GetViewerStatusForFunctionCall(FunctionCall, True, CanExecuteFunctionCall)
 
         Dim Result As Boolean
 
@@ -147,22 +147,22 @@ Partial Public Class SkyCadSession
         If ViewerStatus <> -1 Then
             Result = False
 
-            If Not SkyCadGlobalStuff.Session.ActiveUI Is Nothing Then
-                SkyCadGlobalStuff.Session.SuspendRefresh = False
+            If Not VeltaNoGlobalStuff.Session.ActiveUI Is Nothing Then
+                VeltaNoGlobalStuff.Session.SuspendRefresh = False
             End If
         Else
             Result = True
         End If
 
-        SkyCadGlobalStuff.Session.LogFunctionCall(FunctionCall)
+        VeltaNoGlobalStuff.Session.LogFunctionCall(FunctionCall)
 
-        SkyCadConnection.ReplacingConnectionType = False
+        VeltaNoConnection.ReplacingConnectionType = False
 
-        SkyCadGlobalStuff.DrawForPrint = False
+        VeltaNoGlobalStuff.DrawForPrint = False
 
-        SkyCadGlobalStuff.Session.PrintForPrintPreview = False
+        VeltaNoGlobalStuff.Session.PrintForPrintPreview = False
 
-        SkyCadWorkObject.LastUsedPartsQueriedObject = Nothing
+        VeltaNoWorkObject.LastUsedPartsQueriedObject = Nothing
 
         Return Result
     End Function
@@ -200,14 +200,14 @@ Partial Public Class SkyCadSession
     End Sub
 
     Public Shared Sub SharedCloseFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False)
-        SkyCadQueryResult.ByPassCashedValue = False
+        VeltaNoQueryResult.ByPassCashedValue = False
 
         Dim i As Integer = 0
 
         ' Count is read again on every pass, so objects added to the list by
         ' AfterUserFunctionUpdates are also processed before the Clear below.
-        While i <= SkyCadGlobalStuff.Session.TopGraphicalObjectsToUpdate.Count - 1
-            Dim Obj As SkyCadGraphicalObject = CType(SkyCadGlobalStuff.Session.TopGraphicalObjectsToUpdate.List(i), SkyCadGraphicalObject)
+        While i <= VeltaNoGlobalStuff.Session.TopGraphicalObjectsToUpdate.Count - 1
+            Dim Obj As VeltaNoGraphicalObject = CType(VeltaNoGlobalStuff.Session.TopGraphicalObjectsToUpdate.List(i), VeltaNoGraphicalObject)
 
             Obj.AfterUserFunctionUpdates()
 
@@ -215,48 +215,48 @@ Partial Public Class SkyCadSession
         End While
 
 
-        SkyCadGlobalStuff.Session.TopGraphicalObjectsToUpdate.Clear()
+        VeltaNoGlobalStuff.Session.TopGraphicalObjectsToUpdate.Clear()
 
         DataStructureChanged = False
 
         ' A call opened with SuspendRefresh gets no refresh or invalidate here; the flag is only
         ' cleared. ForceRefresh does a full RefreshGUIs, otherwise views are only invalidated.
-        If SkyCadGlobalStuff.Session.SuspendRefresh Then
-            SkyCadGlobalStuff.Session.SuspendRefresh = False
+        If VeltaNoGlobalStuff.Session.SuspendRefresh Then
+            VeltaNoGlobalStuff.Session.SuspendRefresh = False
         Else
             If ForceRefresh Then
-                SkyCadGlobalStuff.Session.RefreshGUIs()
+                VeltaNoGlobalStuff.Session.RefreshGUIs()
             Else
-                SkyCadGlobalStuff.Session.InvalidateGUIS()
+                VeltaNoGlobalStuff.Session.InvalidateGUIS()
             End If
         End If
 
         ' This pairs with the increment in SharedInitialiseFunctionCall.
-        SkyCadGlobalStuff.Session.UserFunctionCallIndent -= 1
+        VeltaNoGlobalStuff.Session.UserFunctionCallIndent -= 1
 
         LastFunctionCallTime = Now()
 
-        SkyCadGlobalStuff.Session.MoveFromKeyPress = False
+        VeltaNoGlobalStuff.Session.MoveFromKeyPress = False
 
-        If Not SkyCadGlobalStuff.Session.ActiveUI Is Nothing Then
-            SkyCadGlobalStuff.Session.ActiveUI.SelectLastCreatedObject()
+        If Not VeltaNoGlobalStuff.Session.ActiveUI Is Nothing Then
+            VeltaNoGlobalStuff.Session.ActiveUI.SelectLastCreatedObject()
         End If
 
-        For Each UI As ISkyCadUI In SkyCadGlobalStuff.Session.OpenedUIs
+        For Each UI As IVeltaNoUI In VeltaNoGlobalStuff.Session.OpenedUIs
             UI.ClearPressedKeys()
         Next
 
-        SkyCadGraphicalPLCModule.PLCTerminalSymbolAutomaticInsertionInProgress = False
+        VeltaNoGraphicalPLCModule.PLCTerminalSymbolAutomaticInsertionInProgress = False
 
-        SkyCadSetting.DoNotAddToUI = False
+        VeltaNoSetting.DoNotAddToUI = False
 
         LicenceMessageDisplayed = False
 
-        SkyCadLibrary.LibraryBeingSaved = Nothing
+        VeltaNoLibrary.LibraryBeingSaved = Nothing
 
-        SkyCadQueryResult.QueryresultsRefreshing = False
+        VeltaNoQueryResult.QueryresultsRefreshing = False
 
-        SkyCadGraphicalGrouping.IsImplementing = False
+        VeltaNoGraphicalGrouping.IsImplementing = False
     End Sub
 
     Public Sub ResetUndoAndRedoClickedFlags()
@@ -275,16 +275,16 @@ Partial Public Class SkyCadSession
         Dim FolderPath As String = Nothing
 
 
-        If Directory.Exists(UserTempFolder & "\SkyCAD") Then
-            FolderPath = UserTempFolder & "\SkyCAD"
+        If Directory.Exists(UserTempFolder & "\VeltaNo") Then
+            FolderPath = UserTempFolder & "\VeltaNo"
         Else
 
             Try
-                FolderPath = Directory.CreateDirectory(UserTempFolder & "\SkyCAD").FullName
+                FolderPath = Directory.CreateDirectory(UserTempFolder & "\VeltaNo").FullName
 
             Catch ex As Exception
                 MessageBox.Show("Could not create user temporary folder" & vbCrLf & vbCrLf & _
-                                "Error message: " & ex.Message, "SkyCAD", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                                "Error message: " & ex.Message, "VeltaNo", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
         End If
 
@@ -298,10 +298,10 @@ Partial Public Class SkyCadSession
 
         ' With no active UI, or while a threading process runs, a plain MessageBox is shown
         ' instead.
-        If Not ActiveUI Is Nothing AndAlso Not SkyCadThreadingProcess.ThreadingInProcess Then
+        If Not ActiveUI Is Nothing AndAlso Not VeltaNoThreadingProcess.ThreadingInProcess Then
             Answer = ActiveUI.ShowMessage(MessageText, Buttons, Icon)
         Else
-            Answer = MessageBox.Show(MessageText, "SkyCAD", Buttons, Icon)
+            Answer = MessageBox.Show(MessageText, "VeltaNo", Buttons, Icon)
         End If
 
         Raise_MessageClosed()
@@ -315,7 +315,7 @@ Partial Public Class SkyCadSession
     Public Function ShowMessage(ByVal MessageText As String, ByVal Buttons As List(Of String), ByVal Icon As MessageBoxIcon) As String
         Dim Answer As String = ""
 
-        If Not ActiveUI Is Nothing AndAlso Not SkyCadThreadingProcess.ThreadingInProcess Then
+        If Not ActiveUI Is Nothing AndAlso Not VeltaNoThreadingProcess.ThreadingInProcess Then
             Raise_MessageDisplayed()
 
             Answer = ActiveUI.ShowMessage(MessageText, Buttons, Icon)
@@ -326,14 +326,14 @@ Partial Public Class SkyCadSession
         Return Answer
     End Function
 
-    Public Function ShowMessage(ByVal Message As SkyCadMessage) As String
+    Public Function ShowMessage(ByVal Message As VeltaNoMessage) As String
         Dim Answer As String = ""
 
         Raise_MessageDisplayed()
 
-        If Message Is Nothing Then Throw New Exception("SkyCadSession.ShowMessage: no message to display")
+        If Message Is Nothing Then Throw New Exception("VeltaNoSession.ShowMessage: no message to display")
 
-        If Not ActiveUI Is Nothing AndAlso Not SkyCadThreadingProcess.ThreadingInProcess Then
+        If Not ActiveUI Is Nothing AndAlso Not VeltaNoThreadingProcess.ThreadingInProcess Then
             Answer = ActiveUI.ShowMessage(Message)
         Else
             ' The fallback path discards the button result and returns "".
@@ -360,12 +360,12 @@ Partial Public Class SkyCadSession
     ''' <summary>
     ''' Query stays Nothing when RootObject has no query with that name. ActiveUI must be set.
     ''' </summary>
-    Public Function GetUserInput(ByVal RootObject As SkyCadObject, ByVal QueryName As String, _
+    Public Function GetUserInput(ByVal RootObject As VeltaNoObject, ByVal QueryName As String, _
                                  Optional ByVal Prompt As String = "Enter value:", _
                                  Optional ByVal DefaultValue As String = "") As String
 
-        Dim Queries As Dictionary(Of String, SkyCadExplorerQuery) = RootObject.ExplorerQueries(Nothing)
-        Dim Query As SkyCadExplorerQuery = Nothing
+        Dim Queries As Dictionary(Of String, VeltaNoExplorerQuery) = RootObject.ExplorerQueries(Nothing)
+        Dim Query As VeltaNoExplorerQuery = Nothing
 
         If Not Queries Is Nothing Then
             If Queries.ContainsKey(QueryName) Then
@@ -383,7 +383,7 @@ Partial Public Class SkyCadSession
 
         ' The first opened UI handles the request. The dialog below is shown only when no UI is
         ' open.
-        For Each UI As ISkyCadUI In OpenedUIs
+        For Each UI As IVeltaNoUI In OpenedUIs
             Return UI.BrowseForFolder(SelectedPath, Prompt, AllowCreate)
         Next
 
@@ -414,10 +414,10 @@ Partial Public Class SkyCadSession
         Return Path
     End Function
 
-    Public Function GetEnvironment(ByVal EnvironmentName As String, Optional ByVal LoadIfEmpty As Boolean = True) As SkyCadEnvironment
+    Public Function GetEnvironment(ByVal EnvironmentName As String, Optional ByVal LoadIfEmpty As Boolean = True) As VeltaNoEnvironment
         If EnvironmentName = "" Then Return Nothing
 
-        Dim Environment As SkyCadEnvironment = Nothing
+        Dim Environment As VeltaNoEnvironment = Nothing
 
         Dim EnvironmentPath As String
 
@@ -427,10 +427,10 @@ Partial Public Class SkyCadSession
         ' is missing, the whole cache is rebuilt from the environments that are already children
         ' of the session. Entries added by an earlier load that are not children are dropped.
         If _CashedEnvironments Is Nothing OrElse Not _CashedEnvironments.ContainsKey(EnvironmentPath.Trim.ToUpper) Then
-            _CashedEnvironments = New Dictionary(Of String, SkyCadEnvironment)
+            _CashedEnvironments = New Dictionary(Of String, VeltaNoEnvironment)
 
-            For Each Obj As SkyCadObject In Children.List
-                Dim Env As SkyCadEnvironment = TryCast(Obj, SkyCadEnvironment)
+            For Each Obj As VeltaNoObject In Children.List
+                Dim Env As VeltaNoEnvironment = TryCast(Obj, VeltaNoEnvironment)
 
                 If Not Env Is Nothing Then
                     Dim TempPath As String = CurrentEnvironmentsPath & Path.DirectorySeparatorChar & Env.Name
@@ -447,24 +447,24 @@ Partial Public Class SkyCadSession
         If Not Environment Is Nothing Then
 
         ElseIf LoadIfEmpty Then
-            Environment = SkyCadEnvironment.LoadEnvironment(Me, EnvironmentPath)
+            Environment = VeltaNoEnvironment.LoadEnvironment(Me, EnvironmentPath)
 
             ' After a failed load, a single retry is made, and only when a backup could be moved
             ' into place.
             If Environment Is Nothing AndAlso RestoreMostRecentTimeMachineEnvironmnetStructureFile(EnvironmentPath) Then
-                Environment = SkyCadEnvironment.LoadEnvironment(Me, EnvironmentPath)
+                Environment = VeltaNoEnvironment.LoadEnvironment(Me, EnvironmentPath)
             End If
 
             If Environment Is Nothing Then
                 ' Quit raises the session exit. Execution then carries on in this method.
-                ShowMessage("The environment could not load properly. SkyCAD will now close.", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                ShowMessage("The environment could not load properly. VeltaNo will now close.", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
                 Quit(False, "")
             End If
 
             ' ResetCashedValuesForSession sets this cache to Nothing, so it is recreated here if
             ' that has happened by this point.
-            If _CashedEnvironments Is Nothing Then _CashedEnvironments = New Dictionary(Of String, SkyCadEnvironment)
+            If _CashedEnvironments Is Nothing Then _CashedEnvironments = New Dictionary(Of String, VeltaNoEnvironment)
             If Not _CashedEnvironments.ContainsKey(EnvironmentPath.Trim.ToUpper) Then
                 _CashedEnvironments.Add(EnvironmentPath.Trim.ToUpper, Environment)
             End If
@@ -565,7 +565,7 @@ Partial Public Class SkyCadSession
                             ' TimeMachine folder.
                             MostRecentEnvironmentStructureFileName = Node.Name
 
-                            ' Name should be on the form of EnvironmentStructure.SkyCAdFile.XXXX
+                            ' Name should be on the form of EnvironmentStructure.VeltaNoFile.XXXX
                         End If
                     End If
                 End If
@@ -580,23 +580,23 @@ Partial Public Class SkyCadSession
                 Dim BackupedEnvironmentStructureFilePath As String = TimeMachineFolder & Path.DirectorySeparatorChar & MostRecentEnvironmentStructureFileName
 
                 If File.Exists(BackupedEnvironmentStructureFilePath) Then
-                    ShowMessage("An error occured whole loading the environment structure file.  SkyCAD will attempt to restore the last saved version stored in the Time Machine.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                    ShowMessage("An error occured whole loading the environment structure file.  VeltaNo will attempt to restore the last saved version stored in the Time Machine.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
 
                     ' File.Move throws if the target exists, so an older .bak is deleted first and
                     ' the current file is then renamed to .bak.
-                    If File.Exists(FullEnvironmentPath & "\EnvironmentStructure.SkyCadFile") Then
+                    If File.Exists(FullEnvironmentPath & "\EnvironmentStructure.VeltaNoFile") Then
                         ' We backup the corrupted file
 
-                        If File.Exists(FullEnvironmentPath & "\EnvironmentStructure.SkyCadFile.bak") Then
-                            File.Delete(FullEnvironmentPath & "\EnvironmentStructure.SkyCadFile.bak")
+                        If File.Exists(FullEnvironmentPath & "\EnvironmentStructure.VeltaNoFile.bak") Then
+                            File.Delete(FullEnvironmentPath & "\EnvironmentStructure.VeltaNoFile.bak")
                         End If
 
-                        File.Move(FullEnvironmentPath & "\EnvironmentStructure.SkyCadFile", FullEnvironmentPath & "\EnvironmentStructure.SkyCadFile.bak")
+                        File.Move(FullEnvironmentPath & "\EnvironmentStructure.VeltaNoFile", FullEnvironmentPath & "\EnvironmentStructure.VeltaNoFile.bak")
                     End If
 
                     ' We restore the Environment Structure File Backup
 
-                    File.Move(BackupedEnvironmentStructureFilePath, FullEnvironmentPath & "\EnvironmentStructure.SkyCadFile")
+                    File.Move(BackupedEnvironmentStructureFilePath, FullEnvironmentPath & "\EnvironmentStructure.VeltaNoFile")
                 End If
             End If
 
@@ -608,7 +608,7 @@ Partial Public Class SkyCadSession
     End Function
 
     Public Sub RefreshUIsSelectedObjects()
-        For Each UI As ISkyCadUI In OpenedUIs
+        For Each UI As IVeltaNoUI In OpenedUIs
             UI.RefreshSelectedObjects()
         Next
     End Sub
@@ -617,20 +617,20 @@ Partial Public Class SkyCadSession
     ''' IDs are separated by "|" and resolved from the session downwards. For "A|B", B is looked up
     ''' among A's children. Returns Nothing if any segment is not found.
     ''' </summary>
-    Public Function GetObjectByHierarchicalPath(ByVal HierarchicalPath As String) As SkyCadObject
-        Dim TargetObject As SkyCadObject = Nothing
+    Public Function GetObjectByHierarchicalPath(ByVal HierarchicalPath As String) As VeltaNoObject
+        Dim TargetObject As VeltaNoObject = Nothing
 
         If HierarchicalPath.Trim = "" Then Return TargetObject
         Dim ObjectIDs() As String = HierarchicalPath.Split("|"c)
 
         Dim i As Integer = 0
-        Dim CurrentObject As SkyCadObject = Me
+        Dim CurrentObject As VeltaNoObject = Me
 
         While True
-            Dim BaseObject As SkyCadBaseObject = CurrentObject.Children.GetObjectByID(ObjectIDs(i))
+            Dim BaseObject As VeltaNoBaseObject = CurrentObject.Children.GetObjectByID(ObjectIDs(i))
 
             If Not BaseObject Is Nothing Then
-                CurrentObject = CType(BaseObject, SkyCadObject)
+                CurrentObject = CType(BaseObject, VeltaNoObject)
 
                 If i = ObjectIDs.GetUpperBound(0) Then
                     TargetObject = CurrentObject
@@ -658,7 +658,7 @@ Partial Public Class SkyCadSession
         ' We reset for all objects
 
         If SessionInitialised AndAlso ResetChildrenCash = True Then
-            Dim ResetProcess As New SkyCadGlobalResetCashedValuesThreadingProcess(Me)
+            Dim ResetProcess As New VeltaNoGlobalResetCashedValuesThreadingProcess(Me)
 
             ResetProcess.Close()
         Else
@@ -707,37 +707,37 @@ Partial Public Class SkyCadSession
     ''' Two explorer steps run in turn: first a work-field class is picked, then a catalogue item. A
     ''' cancel or empty pick at either step returns Nothing. Only the first selected object is used.
     ''' </summary>
-    Public Function AddFromCatalogue() As SkyCadWorkObject
-        Dim NewObject As SkyCadWorkObject = Nothing
+    Public Function AddFromCatalogue() As VeltaNoWorkObject
+        Dim NewObject As VeltaNoWorkObject = Nothing
 
         If ActiveUI Is Nothing Then Return NewObject
 
-        Dim ClassQuery As SkyCadExplorerQuery = Environment(True).ExplorerQueries(Nothing)("Work field class list")
+        Dim ClassQuery As VeltaNoExplorerQuery = Environment(True).ExplorerQueries(Nothing)("Work field class list")
 
-        Dim WorkFieldClass As SkyCadClass
+        Dim WorkFieldClass As VeltaNoClass
 
-        Dim WorkFieldObjects As List(Of SkyCadObject) = _
-            ActiveUI.ShowExplorer(Environment(True), SkyCadInterfaces.SkyCadViewSetups.Explore, TreeViewSetups.Single, "", ClassQuery, True, "", False, False, , False)
+        Dim WorkFieldObjects As List(Of VeltaNoObject) = _
+            ActiveUI.ShowExplorer(Environment(True), VeltaNoInterfaces.VeltaNoViewSetups.Explore, TreeViewSetups.Single, "", ClassQuery, True, "", False, False, , False)
 
         If WorkFieldObjects Is Nothing OrElse WorkFieldObjects.Count = 0 Then Return NewObject
 
-        WorkFieldClass = TryCast(WorkFieldObjects(0), SkyCadClass)
+        WorkFieldClass = TryCast(WorkFieldObjects(0), VeltaNoClass)
 
-        Dim ItemQuery As SkyCadExplorerQuery = WorkFieldClass.ExplorerQueries(Nothing)("Catalogue")
+        Dim ItemQuery As VeltaNoExplorerQuery = WorkFieldClass.ExplorerQueries(Nothing)("Catalogue")
 
-        Dim WorkObjects As List(Of SkyCadObject) = _
-            Session.ActiveUI.ShowExplorer(WorkFieldClass, SkyCadInterfaces.SkyCadViewSetups.Insert, TreeViewSetups.Single, "", ItemQuery, True, "", False, False, , False)
+        Dim WorkObjects As List(Of VeltaNoObject) = _
+            Session.ActiveUI.ShowExplorer(WorkFieldClass, VeltaNoInterfaces.VeltaNoViewSetups.Insert, TreeViewSetups.Single, "", ItemQuery, True, "", False, False, , False)
 
         If WorkObjects Is Nothing OrElse WorkObjects.Count = 0 Then Return NewObject
 
-        NewObject = TryCast(WorkObjects(0), SkyCadWorkObject)
+        NewObject = TryCast(WorkObjects(0), VeltaNoWorkObject)
 
         Return NewObject
     End Function
 
     Public Function LoadWorkObject(Optional ByVal FilePath As String = "",
                                    Optional ByVal SkipUIStats As Boolean = False,
-                                   Optional RequiredClass As SkyCadClass = Nothing) As List(Of SkyCadObject)
+                                   Optional RequiredClass As VeltaNoClass = Nothing) As List(Of VeltaNoObject)
 
         Dim PathDefined As Boolean = False
 
@@ -754,12 +754,12 @@ Partial Public Class SkyCadSession
             PathDefined = True
         End If
 
-        Dim LoadedObjects As New List(Of SkyCadObject)
+        Dim LoadedObjects As New List(Of VeltaNoObject)
 
-        Dim WorkObject As SkyCadObject = Nothing
+        Dim WorkObject As VeltaNoObject = Nothing
 
         If File.Exists(FilePath) Then
-            WorkObject = SkyCadIO.LoadObjectStructure(SkyCadIO.SkyCadIOTypes.File, Me, FilePath, False, "", False, False, False)
+            WorkObject = VeltaNoIO.LoadObjectStructure(VeltaNoIO.VeltaNoIOTypes.File, Me, FilePath, False, "", False, False, False)
 
             If Not WorkObject Is Nothing Then
                 LoadedObjects.Add(WorkObject)
@@ -774,7 +774,7 @@ Partial Public Class SkyCadSession
         End If
 
 
-        Dim NewField As SkyCadWorkObject = TryCast(WorkObject, SkyCadWorkObject)
+        Dim NewField As VeltaNoWorkObject = TryCast(WorkObject, VeltaNoWorkObject)
 
         If Not NewField Is Nothing Then
             If Not NewField Is Nothing Then
@@ -789,8 +789,8 @@ Partial Public Class SkyCadSession
         Return LoadedObjects
     End Function
 
-    Public Function LoadWorkObjectFromCatalogue(ByVal Type As SkyCadIO.SkyCadIOTypes, ByVal ParentObject As SkyCadObject, ByVal CatalogueItem As SkyCadWorkObject) As SkyCadObject
-        Dim NewWorkObject As SkyCadWorkObject = SkyCadWorkObject.LoadWorkObject(SkyCadIO.SkyCadIOTypes.File, ParentObject, CatalogueItem.FilePath, False, "")
+    Public Function LoadWorkObjectFromCatalogue(ByVal Type As VeltaNoIO.VeltaNoIOTypes, ByVal ParentObject As VeltaNoObject, ByVal CatalogueItem As VeltaNoWorkObject) As VeltaNoObject
+        Dim NewWorkObject As VeltaNoWorkObject = VeltaNoWorkObject.LoadWorkObject(VeltaNoIO.VeltaNoIOTypes.File, ParentObject, CatalogueItem.FilePath, False, "")
 
         Return NewWorkObject
     End Function
@@ -808,8 +808,8 @@ Partial Public Class SkyCadSession
 
     Public Overrides Function Paste(Optional ByVal WithOptions As Boolean = False, _
                             Optional ByVal InternalCopy As Boolean = False, Optional ByVal RaiseRefresh As Boolean = True, _
-                            Optional ByVal GraphicalContext As SkyCadDictionary = Nothing) As List(Of SkyCadObject)
-        Dim NewObjects As New List(Of SkyCadObject)
+                            Optional ByVal GraphicalContext As VeltaNoDictionary = Nothing) As List(Of VeltaNoObject)
+        Dim NewObjects As New List(Of VeltaNoObject)
 
         ' Nothing is pasted when the clipboard is empty or its objects are not compatible with the
         ' session.
@@ -817,9 +817,9 @@ Partial Public Class SkyCadSession
 
         If Not ClipBoard.CheckPasteCompatibility(Me, ClipBoard.CopiedObjets.CopiedSourceObjects) Then Return NewObjects
 
-        Dim CloningDictionary As New SkyCadCloningDictionary
+        Dim CloningDictionary As New VeltaNoCloningDictionary
 
-        Dim CommonIDS As New SkyCadCommonIDManager
+        Dim CommonIDS As New VeltaNoCommonIDManager
 
 
         Dim PreviousParentPath As String = ""
@@ -827,35 +827,35 @@ Partial Public Class SkyCadSession
         Dim IsAClass As Boolean = False
 
 
-        For Each OriginalObject As SkyCadObject In ClipBoard.CopiedObjets.CopiedSourceObjects
-            Dim NewObject As SkyCadBaseObject = _
-            OriginalObject.CreateClonedObjects(Me, CommonIDS, CloningDictionary, SkyCadClipBoard.CloningPurpose.Paste, PreviousParentPath, _
+        For Each OriginalObject As VeltaNoObject In ClipBoard.CopiedObjets.CopiedSourceObjects
+            Dim NewObject As VeltaNoBaseObject = _
+            OriginalObject.CreateClonedObjects(Me, CommonIDS, CloningDictionary, VeltaNoClipBoard.CloningPurpose.Paste, PreviousParentPath, _
                                                IsAClass, OriginalObject, False, WithOptions)
 
             If Not NewObject Is Nothing Then
-                NewObjects.Add(CType(NewObject, SkyCadObject))
+                NewObjects.Add(CType(NewObject, VeltaNoObject))
             End If
         Next
 
 
-        Dim InitialisationDictionary As New SkyCadDictionary
+        Dim InitialisationDictionary As New VeltaNoDictionary
         InitialisationDictionary.Add(Me, "")
 
-        Dim InitialObject As SkyCadObject = ClipBoard.CopiedObjets.CopiedSourceObjects(0)
+        Dim InitialObject As VeltaNoObject = ClipBoard.CopiedObjets.CopiedSourceObjects(0)
 
         ' References are resolved only after every object is cloned. Links between pasted objects
         ' can then map to their clones through the cloning dictionary.
-        For Each CloningObject As KeyValuePair(Of SkyCadBaseObject, SkyCadBaseObject) In CloningDictionary.DictionaryByObject
-            Dim OriginalObject As SkyCadBaseObject = CloningObject.Key
+        For Each CloningObject As KeyValuePair(Of VeltaNoBaseObject, VeltaNoBaseObject) In CloningDictionary.DictionaryByObject
+            Dim OriginalObject As VeltaNoBaseObject = CloningObject.Key
 
-            Dim NewObject As SkyCadBaseObject = CloningObject.Value
+            Dim NewObject As VeltaNoBaseObject = CloningObject.Value
 
             NewObject.ProcessReferencesAfterReadBasicValues(InitialisationDictionary, OriginalObject, InitialObject, CloningDictionary, Nothing, WithOptions)
         Next
 
         ' Clones become children and get JustGotPasted only after their references are resolved.
         ' Each one receives the full list of new objects.
-        For Each NewObject As SkyCadObject In NewObjects
+        For Each NewObject As VeltaNoObject In NewObjects
             AddClonedObjectAsChild(NewObject, Nothing, Nothing, False)
 
             NewObject.JustGotPasted(NewObjects, False, False)
@@ -867,11 +867,11 @@ Partial Public Class SkyCadSession
         Return NewObjects
     End Function
 
-    Public Function OpenedWorkObjects(Optional ByVal ObjectClass As SkyCadClass = Nothing) As SkyCadDictionary
-        Dim LoadedObjects As New SkyCadDictionary
+    Public Function OpenedWorkObjects(Optional ByVal ObjectClass As VeltaNoClass = Nothing) As VeltaNoDictionary
+        Dim LoadedObjects As New VeltaNoDictionary
 
-        For Each Obj As SkyCadObject In Children.List
-            Dim WorkObject As SkyCadWorkObject = TryCast(Obj, SkyCadWorkObject)
+        For Each Obj As VeltaNoObject In Children.List
+            Dim WorkObject As VeltaNoWorkObject = TryCast(Obj, VeltaNoWorkObject)
 
             If Not WorkObject Is Nothing Then
                 If Not ObjectClass Is Nothing Then

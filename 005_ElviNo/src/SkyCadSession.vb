@@ -1,5 +1,5 @@
 Imports System.Drawing
-Imports SkyCadInterfaces
+Imports VeltaNoInterfaces
 Imports RalraRia
 Imports WW
 
@@ -9,8 +9,8 @@ Imports WW
 ''' commands and settings.
 ''' </summary>
 <Serializable>
-Public Class SkyCadSession
-    Inherits SkyCadObject
+Public Class VeltaNoSession
+    Inherits VeltaNoObject
 
 #Region "Properties"
 
@@ -20,8 +20,8 @@ Public Class SkyCadSession
     ''' </summary>
     Public Property LibraryFolderOrder As Integer
         Get
-            Dim ApplicationOrderToolTipsSetting As SkyCadSetting
-            ApplicationOrderToolTipsSetting = Me.GetSettingByName(cstSkyCadSettingLibraryFolderOrderDisplay)
+            Dim ApplicationOrderToolTipsSetting As VeltaNoSetting
+            ApplicationOrderToolTipsSetting = Me.GetSettingByName(cstVeltaNoSettingLibraryFolderOrderDisplay)
             If ApplicationOrderToolTipsSetting Is Nothing Then Return 0
             Try
                 Return CInt(ApplicationOrderToolTipsSetting(True))
@@ -32,8 +32,8 @@ Public Class SkyCadSession
         Set(value As Integer)
             ' Writing the current value, or writing without a setting, changes nothing.
             If value = Me.LibraryFolderOrder Then Exit Property
-            Dim ApplicationOrderToolTipsSetting As SkyCadSetting
-            ApplicationOrderToolTipsSetting = Me.GetSettingByName(cstSkyCadSettingLibraryFolderOrderDisplay)
+            Dim ApplicationOrderToolTipsSetting As VeltaNoSetting
+            ApplicationOrderToolTipsSetting = Me.GetSettingByName(cstVeltaNoSettingLibraryFolderOrderDisplay)
             If ApplicationOrderToolTipsSetting Is Nothing Then Exit Property
             ApplicationOrderToolTipsSetting(True) = value.ToString
         End Set
@@ -49,7 +49,7 @@ Public Class SkyCadSession
                 Me._CashedKeyboardShortcutsSetting = GetSettingByName(cstKeyBoardShortcutsSetting)
                 If Me._CashedKeyboardShortcutsSetting Is Nothing OrElse Me._CashedKeyboardShortcutsSetting(True) = "MustInitialise" Then
                     If Me.OpenedUIs.Count > 0 Then
-                        Dim UI As ISkyCadUI
+                        Dim UI As IVeltaNoUI
                         UI = Me.OpenedUIs(0)
                         Me._CashedKeyboardShortcutsSetting = UI.InitialiseKeyboardShortcutSetting
                     End If
@@ -63,7 +63,7 @@ Public Class SkyCadSession
             Me._CashedKeyboardShortcutsSetting = GetSettingByName(cstKeyBoardShortcutsSetting)
             If Me._CashedKeyboardShortcutsSetting Is Nothing OrElse Me._CashedKeyboardShortcutsSetting(True) = "MustInitialise" Then
                 If Me.OpenedUIs.Count > 0 Then
-                    Dim UI As ISkyCadUI
+                    Dim UI As IVeltaNoUI
                     UI = Me.OpenedUIs(0)
                     Me._CashedKeyboardShortcutsSetting = UI.InitialiseKeyboardShortcutSetting
                 End If
@@ -88,8 +88,8 @@ Public Class SkyCadSession
 
 #Region "Query"
 
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
-        Dim ObjectList As New List(Of SkyCadObject)
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
+        Dim ObjectList As New List(Of VeltaNoObject)
         Select Case BaseQuery
             Case "ENVIRONMENTS", "GETENVIRONMENTS"
                 QueryResult.ResultList = Me.GetEnvironments
@@ -108,21 +108,21 @@ Public Class SkyCadSession
 #Region "Functional"
 
 
-    Public Function CreateEnvironment(ByVal EnvironmentName As String, Optional ByVal Overwrite As Boolean = False) As SkyCadEnvironment
-        Dim NewEnvironment As New SkyCadEnvironment(Me, EnvironmentName, Me.CurrentEnvironmentsPath, False, False, Overwrite, False)
+    Public Function CreateEnvironment(ByVal EnvironmentName As String, Optional ByVal Overwrite As Boolean = False) As VeltaNoEnvironment
+        Dim NewEnvironment As New VeltaNoEnvironment(Me, EnvironmentName, Me.CurrentEnvironmentsPath, False, False, Overwrite, False)
         Return NewEnvironment
     End Function
     ''' <summary>
     ''' An environment already loaded from a directory is reused rather than loaded twice.
     ''' Directories that fail to load are left out of the list.
     ''' </summary>
-    Public Function LoadEnvironments() As List(Of SkyCadObject)
-        Dim ObjectList As New List(Of SkyCadObject)
-        Dim LoadedEnvironment As SkyCadEnvironment
+    Public Function LoadEnvironments() As List(Of VeltaNoObject)
+        Dim ObjectList As New List(Of VeltaNoObject)
+        Dim LoadedEnvironment As VeltaNoEnvironment
         For Each Directory As String In System.IO.Directory.GetDirectories(Me.CurrentEnvironmentsPath)
             LoadedEnvironment = Me.IsEnvironmentLoaded(Directory)
             If LoadedEnvironment Is Nothing Then
-                LoadedEnvironment = SkyCadEnvironment.LoadEnvironment(Me, Directory)
+                LoadedEnvironment = VeltaNoEnvironment.LoadEnvironment(Me, Directory)
                 If LoadedEnvironment IsNot Nothing Then ObjectList.Add(LoadedEnvironment)
             Else
                 ObjectList.Add(LoadedEnvironment)
@@ -131,26 +131,26 @@ Public Class SkyCadSession
         Return ObjectList
     End Function
 
-    Public Function GetEnvironments() As List(Of SkyCadObject)
-        Dim ObjectList As New List(Of SkyCadObject)
-        For Each ChildObject As SkyCadObject In Me.Children.List
-            If SkyCadTypeTest(ChildObject, GetType(SkyCadEnvironment)) Then
+    Public Function GetEnvironments() As List(Of VeltaNoObject)
+        Dim ObjectList As New List(Of VeltaNoObject)
+        For Each ChildObject As VeltaNoObject In Me.Children.List
+            If VeltaNoTypeTest(ChildObject, GetType(VeltaNoEnvironment)) Then
                 ObjectList.Add(ChildObject)
             End If
         Next
         Return ObjectList
     End Function
-    Private Function IsEnvironmentLoaded(ByVal EnvironmentPath As String) As SkyCadEnvironment
-        For Each KeyValuePair As KeyValuePair(Of String, SkyCadEnvironment) In Me.Environments
-            Dim Environment As SkyCadEnvironment = KeyValuePair.Value
+    Private Function IsEnvironmentLoaded(ByVal EnvironmentPath As String) As VeltaNoEnvironment
+        For Each KeyValuePair As KeyValuePair(Of String, VeltaNoEnvironment) In Me.Environments
+            Dim Environment As VeltaNoEnvironment = KeyValuePair.Value
             ' Paths match regardless of case and surrounding whitespace.
             If Environment.EnvironmentPath.Trim.ToUpper = EnvironmentPath.Trim.ToUpper Then Return Environment
         Next
         Return Nothing
     End Function
 
-    Public Function CreateProject(Optional ByVal Name As String = "", Optional ByVal EnvironmentName As String = "") As SkyCadProject
-        Dim ResultingProject As New SkyCadProject(Me, Name, EnvironmentName, False, False, False)
+    Public Function CreateProject(Optional ByVal Name As String = "", Optional ByVal EnvironmentName As String = "") As VeltaNoProject
+        Dim ResultingProject As New VeltaNoProject(Me, Name, EnvironmentName, False, False, False)
         ' The name is set through the class after construction, before the creation error is
         ' checked. On error the caller gets Nothing.
         ResultingProject.Class("Name", True).SetValue(ResultingProject, Name, True, False)
@@ -158,23 +158,23 @@ Public Class SkyCadSession
         Return ResultingProject
     End Function
 
-    Public Function GetWorkObjects() As List(Of SkyCadObject)
-        Dim Objectlist As List(Of SkyCadObject) = New List(Of SkyCadObject)
-        Dim workObject As SkyCadWorkObject 
-        For Each Child As SkyCadObject In Me.Children.List
-            ' TryCast also accepts subclasses of SkyCadWorkObject.
-            workObject = TryCast(Child, SkyCadWorkObject)
+    Public Function GetWorkObjects() As List(Of VeltaNoObject)
+        Dim Objectlist As List(Of VeltaNoObject) = New List(Of VeltaNoObject)
+        Dim workObject As VeltaNoWorkObject 
+        For Each Child As VeltaNoObject In Me.Children.List
+            ' TryCast also accepts subclasses of VeltaNoWorkObject.
+            workObject = TryCast(Child, VeltaNoWorkObject)
             If workObject IsNot Nothing Then Objectlist.Add(Child)
         Next
         Return Objectlist
     End Function
 
-    Public Function GetProjects() As List(Of SkyCadObject)
-        Dim ObjectList As List(Of SkyCadObject) = New List(Of SkyCadObject)
-        For Each OneChild As SkyCadObject In Me.Children.List
+    Public Function GetProjects() As List(Of VeltaNoObject)
+        Dim ObjectList As List(Of VeltaNoObject) = New List(Of VeltaNoObject)
+        For Each OneChild As VeltaNoObject In Me.Children.List
             ' Exact type comparison. Unlike GetWorkObjects, children whose type derives from
-            ' SkyCadWorkObject are not included.
-            If OneChild.GetType Is GetType(SkyCadWorkObject) Then
+            ' VeltaNoWorkObject are not included.
+            If OneChild.GetType Is GetType(VeltaNoWorkObject) Then
                 ObjectList.Add(OneChild)
             End If
         Next
@@ -195,13 +195,13 @@ Public Class SkyCadSession
     ''' <summary>
     ''' Commands not handled here go to the base class.
     ''' </summary>
-    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As SkyCadRibbonItem, Optional ByVal MultiItems As Boolean = False)
+    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False)
         Dim FunctionCall As String
         FunctionCall = RibbonItem.GetElementaryFunctionCall
         Select Case FunctionCall
             Case cstExit
                 Me.Quit(False, "")
-            Case cstOpenSkyCadWorkObject
+            Case cstOpenVeltaNoWorkObject
                 Me.LoadWorkObject("", False, Nothing)
             Case cstOpenEnvironment
                 Me.OpenEnvironment("")
@@ -263,7 +263,7 @@ Public Class SkyCadSession
                 Else
                     ' When the call cannot start, the ribbon item is shown inactive so its state
                     ' matches the unchanged setting.
-                    RibbonItem.Status = SkyCadRibbonItem.Statuses.Inactive
+                    RibbonItem.Status = VeltaNoRibbonItem.Statuses.Inactive
                 End If
 
             Case cstEnableExtensionAxisSnap
@@ -289,11 +289,11 @@ Public Class SkyCadSession
         If Me.Environment Is Nothing Then Exit Sub
         Me.Environment.ClearTimeMachineObject()
         If Me.Environment.TimeMachine Is Nothing Then Exit Sub
-        Dim StoredFilesQuery As SkyCadExplorerQuery = Me.Environment.TimeMachine.ExplorerQueries(Nothing)("Stored files")
-        Dim ObjectList3 As List(Of SkyCadObject) = Me.ActiveUI.ShowExplorer(Me.Environment.TimeMachine, , , , StoredFilesQuery)
+        Dim StoredFilesQuery As VeltaNoExplorerQuery = Me.Environment.TimeMachine.ExplorerQueries(Nothing)("Stored files")
+        Dim ObjectList3 As List(Of VeltaNoObject) = Me.ActiveUI.ShowExplorer(Me.Environment.TimeMachine, , , , StoredFilesQuery)
         If ObjectList3 Is Nothing OrElse ObjectList3.Count = 0 Then Exit Sub
-        Dim StoredFile As SkyCadTimeMachineStoredFile
-        StoredFile = TryCast(ObjectList3(0), SkyCadTimeMachineStoredFile)
+        Dim StoredFile As VeltaNoTimeMachineStoredFile
+        StoredFile = TryCast(ObjectList3(0), VeltaNoTimeMachineStoredFile)
         If StoredFile Is Nothing Then Exit Sub
         StoredFile.Restore(True)
     End Sub
@@ -307,35 +307,35 @@ Public Class SkyCadSession
         Me.ExtensionAxisSnap = Not Me.ExtensionAxisSnap
     End Sub
 
-    Private Sub ShowExternalWiresItemClicked(ByVal RibbonItem As SkyCadRibbonItem)
+    Private Sub ShowExternalWiresItemClicked(ByVal RibbonItem As VeltaNoRibbonItem)
         ' Active maps to True; any other status, including unknown ones, maps to False.
         Select Case RibbonItem.Status
-            Case SkyCadRibbonItem.Statuses.Active
+            Case VeltaNoRibbonItem.Statuses.Active
                 Me.ShowExternalWires = True
             Case Else
                 Me.ShowExternalWires = False
         End Select
     End Sub
 
-    Private Sub PrintToMonochromeItemClicked(ByVal RibbonItem As SkyCadRibbonItem)
+    Private Sub PrintToMonochromeItemClicked(ByVal RibbonItem As VeltaNoRibbonItem)
         Select Case RibbonItem.Status
-            Case SkyCadRibbonItem.Statuses.Active
+            Case VeltaNoRibbonItem.Statuses.Active
                 Me.PrintToMonochrome = True
             Case Else
                 Me.PrintToMonochrome = False
         End Select
     End Sub
 
-    Private Sub SetStretchConnectionsSetting(ByVal StretchConnectionsRibbonItem As SkyCadRibbonItem)
+    Private Sub SetStretchConnectionsSetting(ByVal StretchConnectionsRibbonItem As VeltaNoRibbonItem)
         Select Case StretchConnectionsRibbonItem.Status
-            Case SkyCadRibbonItem.Statuses.Active
+            Case VeltaNoRibbonItem.Statuses.Active
                 Me.StretchConnection = True
             Case Else
                 Me.StretchConnection = False
         End Select
     End Sub
 
-    Private Sub SetShowCableIndicators(ByVal RibbonItem As SkyCadRibbonItem)
+    Private Sub SetShowCableIndicators(ByVal RibbonItem As VeltaNoRibbonItem)
         Me.RefreshGUIs()
     End Sub
 
@@ -344,14 +344,14 @@ Public Class SkyCadSession
     ''' has no catalogue, the dialog is cancelled or the file is gone.
     ''' </summary>
     Private Sub CreateFromTemplate(Optional ByVal ClassName As String = "Project")
-        Dim ProjectTemplateClass As SkyCadClass
+        Dim ProjectTemplateClass As VeltaNoClass
         ProjectTemplateClass = Me.Environment.GetClassByName(ClassName)
         If ProjectTemplateClass.Catalogue Is Nothing Then Exit Sub
         Dim Path As String = Me.ActiveUI.ShowOpenFileDialog(ProjectTemplateClass.Catalogue.Path, "", "")
         If Path Is Nothing OrElse System.IO.File.Exists(Path) = False Then Exit Sub
-        Dim ResultList As List(Of SkyCadObject) = Me.LoadWorkObject(Path, False, Nothing)
+        Dim ResultList As List(Of VeltaNoObject) = Me.LoadWorkObject(Path, False, Nothing)
         If ResultList.Count = 0 Then Exit Sub
-        Dim WorkObject As SkyCadWorkObject = TryCast(ResultList(0), SkyCadWorkObject)
+        Dim WorkObject As VeltaNoWorkObject = TryCast(ResultList(0), VeltaNoWorkObject)
         If WorkObject Is Nothing Then Exit Sub
         ' The loaded template is renumbered and given object IDs from this session. Its validation
         ' status is reset so it is checked again as a new object.
@@ -371,16 +371,16 @@ Public Class SkyCadSession
         ' into this one.
         Me.Prompts.Variables.Clear()
         Me.Prompts.Variables.Add("Version", Me.Version)
-        Me.ActiveUI.ShowMessage(Me.Messages.GetMessage("SkyCadSession_DisplayVersionInfo"))
+        Me.ActiveUI.ShowMessage(Me.Messages.GetMessage("VeltaNoSession_DisplayVersionInfo"))
     End Sub
 
-    Private Sub SetSpaceOccupationGraphicsPaths(ByVal RibbonItem As SkyCadRibbonItem)
+    Private Sub SetSpaceOccupationGraphicsPaths(ByVal RibbonItem As VeltaNoRibbonItem)
         ' Switching off only needs a redraw; nothing is recomputed.
-        If RibbonItem.Status = SkyCadRibbonItem.Statuses.Inactive Then
+        If RibbonItem.Status = VeltaNoRibbonItem.Statuses.Inactive Then
             Me.RefreshGUIs()
             Exit Sub
         End If
-        Dim SpaceOccupationThreadIngProcess As New SkyCadSpaceOccupationThreadIngProcess(Me)
+        Dim SpaceOccupationThreadIngProcess As New VeltaNoSpaceOccupationThreadIngProcess(Me)
         SpaceOccupationThreadIngProcess.Close()
         Me.RefreshGUIs()
     End Sub
@@ -393,13 +393,13 @@ Public Class SkyCadSession
     ''' </summary>
     Public Sub InitiateSpaceOccupationGraphicsPathCollections(Optional ByVal FromOption As Boolean = False)
         If Me.ShowSpaceOccupation = False Then Exit Sub
-        For Each WorkObject As SkyCadWorkObject In Me.ChildrenWorkObjects.List
-            Dim WorkObjectSubObjects As SkyCadDictionary
-            WorkObjectSubObjects = WorkObject.GetSubSkyCadObjectsCollection(Nothing, False, False)
-            Dim GraphicalElementsList As New List(Of SkyCadGraphicalElement)
-            For Each WorkObjectSubObject As SkyCadObject In WorkObjectSubObjects.List
-                Dim GraphicalElement As SkyCadGraphicalElement
-                GraphicalElement = TryCast(WorkObjectSubObject, SkyCadGraphicalElement)
+        For Each WorkObject As VeltaNoWorkObject In Me.ChildrenWorkObjects.List
+            Dim WorkObjectSubObjects As VeltaNoDictionary
+            WorkObjectSubObjects = WorkObject.GetSubVeltaNoObjectsCollection(Nothing, False, False)
+            Dim GraphicalElementsList As New List(Of VeltaNoGraphicalElement)
+            For Each WorkObjectSubObject As VeltaNoObject In WorkObjectSubObjects.List
+                Dim GraphicalElement As VeltaNoGraphicalElement
+                GraphicalElement = TryCast(WorkObjectSubObject, VeltaNoGraphicalElement)
                 If GraphicalElement Is Nothing Then Continue For
                 ' Only top-level elements are handled; nested ones are covered through their
                 ' top-level parent.
@@ -407,12 +407,12 @@ Public Class SkyCadSession
                 ' Watermarks are cleared before the valid path is set, so drawings from an earlier
                 ' run are not kept.
                 GraphicalElement.WatermarkDrawingObjects.Clear()
-                GraphicalElement.SetPositionedGraphicsPath(SkyCadPhantomDrawingObjects.Purposes.ForValidConfiguration)
+                GraphicalElement.SetPositionedGraphicsPath(VeltaNoPhantomDrawingObjects.Purposes.ForValidConfiguration)
                 GraphicalElementsList.Add(GraphicalElement)
             Next
-            Dim ConfigurationList As New Dictionary(Of String, List(Of SkyCadOption))
-            Dim WorkObjectSubObjects2 As SkyCadDictionary = WorkObject.GetSubObjectsCollection(WorkObject, Nothing, False, False, False)
-            For Each SubObject As SkyCadBaseObject In WorkObjectSubObjects2.List
+            Dim ConfigurationList As New Dictionary(Of String, List(Of VeltaNoOption))
+            Dim WorkObjectSubObjects2 As VeltaNoDictionary = WorkObject.GetSubObjectsCollection(WorkObject, Nothing, False, False, False)
+            For Each SubObject As VeltaNoBaseObject In WorkObjectSubObjects2.List
                 Dim CompatibleListOfListOfConfigurations As List(Of List(Of String))
                 CompatibleListOfListOfConfigurations = SubObject.GetCompatibleConfigurations()
                 Dim KeyString As String = ""
@@ -424,9 +424,9 @@ Public Class SkyCadSession
                         KeyString &= OneString
                     Next
                     If ConfigurationList.ContainsKey(KeyString) = False Then
-                        Dim OptionList As List(Of SkyCadOption) = New List(Of SkyCadOption)
+                        Dim OptionList As List(Of VeltaNoOption) = New List(Of VeltaNoOption)
                         For Each ConfigurationString As String In CompatibleListOfConfigurations
-                            Dim Option1 As SkyCadOption = WorkObject.ChildConfigurationTools.GetOptionFromID(ConfigurationString)
+                            Dim Option1 As VeltaNoOption = WorkObject.ChildConfigurationTools.GetOptionFromID(ConfigurationString)
                             ' IDs that resolve to no option are dropped, so a list may end up
                             ' shorter than its IDs, or empty.
                             If Option1 IsNot Nothing Then OptionList.Add(WorkObject.ChildConfigurationTools.GetOptionFromID(ConfigurationString))
@@ -439,26 +439,26 @@ Public Class SkyCadSession
             ' The live configuration is stored before any option is switched. It is reloaded after
             ' the loop and the stored copy deleted, so the user's configuration survives the
             ' sweep.
-            Dim StoredconfigurationOnTheFly As SkyCadStoredConfiguration = WorkObject.ConfigurationTools(Nothing, False).StoreConfiguration(False)
-            For Each KeyValuPair As KeyValuePair(Of String, List(Of SkyCadOption)) In ConfigurationList
-                Dim OptionList2 As List(Of SkyCadOption) = KeyValuPair.Value
+            Dim StoredconfigurationOnTheFly As VeltaNoStoredConfiguration = WorkObject.ConfigurationTools(Nothing, False).StoreConfiguration(False)
+            For Each KeyValuPair As KeyValuePair(Of String, List(Of VeltaNoOption)) In ConfigurationList
+                Dim OptionList2 As List(Of VeltaNoOption) = KeyValuPair.Value
                 ' The baseline is reactivated for every configuration so that options activated
                 ' for the previous key do not carry over.
                 WorkObject.ConfigurationTools(Nothing, False).BaseLineOption.Activate(True, False)
-                For Each ListOption As SkyCadOption In OptionList2
+                For Each ListOption As VeltaNoOption In OptionList2
                     ' Options that are not valid in the current state are skipped rather than
                     ' forced on.
                     If ListOption.IsValid(False, False) = True Then ListOption.Activate(True, True)
                 Next
-                For Each GraphicalElement As SkyCadGraphicalElement In GraphicalElementsList
-                    Dim GraphicalElementSubObjects As SkyCadDictionary = GraphicalElement.GetSubSkyCadObjectsCollection(Nothing, False, False)
-                    For Each GraphicalElementSubelement As SkyCadObject In GraphicalElementSubObjects.List
-                        Dim GraphicalSubElement As SkyCadGraphicalElement = TryCast(GraphicalElementSubelement, SkyCadGraphicalElement)
+                For Each GraphicalElement As VeltaNoGraphicalElement In GraphicalElementsList
+                    Dim GraphicalElementSubObjects As VeltaNoDictionary = GraphicalElement.GetSubVeltaNoObjectsCollection(Nothing, False, False)
+                    For Each GraphicalElementSubelement As VeltaNoObject In GraphicalElementSubObjects.List
+                        Dim GraphicalSubElement As VeltaNoGraphicalElement = TryCast(GraphicalElementSubelement, VeltaNoGraphicalElement)
                         If GraphicalSubElement Is Nothing Then Continue For
                         ' As above, only top-level sub-elements receive an
                         ' alternative-configuration path.
                         If GraphicalSubElement IsNot GraphicalSubElement.TopLevelParentGraphicalElement Then Continue For
-                        GraphicalSubElement.SetPositionedGraphicsPath(SkyCadPhantomDrawingObjects.Purposes.ForAlternativeConfigurations)
+                        GraphicalSubElement.SetPositionedGraphicsPath(VeltaNoPhantomDrawingObjects.Purposes.ForAlternativeConfigurations)
                     Next
                 Next
             Next
@@ -469,15 +469,15 @@ Public Class SkyCadSession
         ' its own.
         If FromOption = True Then Me.RefreshGUIs()
     End Sub
-    Private Sub ShowOrHideConnectionPoints(ByVal RibbonItem As SkyCadRibbonItem)
-        If RibbonItem.Status = SkyCadRibbonItem.Statuses.Active Then
-            SkyCadGlobalStuff.Session.ConnectionPointsDisplay = True
+    Private Sub ShowOrHideConnectionPoints(ByVal RibbonItem As VeltaNoRibbonItem)
+        If RibbonItem.Status = VeltaNoRibbonItem.Statuses.Active Then
+            VeltaNoGlobalStuff.Session.ConnectionPointsDisplay = True
         Else
-            SkyCadGlobalStuff.Session.ConnectionPointsDisplay = False
+            VeltaNoGlobalStuff.Session.ConnectionPointsDisplay = False
         End If
         ' Cached values are reset after the display flag changes so they reflect the new setting.
-        SkyCadGlobalStuff.Session.ResetCashedValues(True)
-        SkyCadGlobalStuff.Session.CloseUserFunctionCall(RibbonItem.FunctionCall, False)
+        VeltaNoGlobalStuff.Session.ResetCashedValues(True)
+        VeltaNoGlobalStuff.Session.CloseUserFunctionCall(RibbonItem.FunctionCall, False)
     End Sub
 
 #End Region
@@ -486,33 +486,33 @@ Public Class SkyCadSession
 #Region "Ribbon Template"
 
 
-    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
-        Dim MenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate
+    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
+        Dim MenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate
         MenuAndRibbonTemplate = MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
         If UIMenuAndRibbonTemplate Is Nothing Then
-            MenuAndRibbonTemplate = New SkyCadMenuAndRibbonTemplate
+            MenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
         Else
             MenuAndRibbonTemplate = UIMenuAndRibbonTemplate
         End If
-        Dim HomeTab As SkyCadRibbonTab = MenuAndRibbonTemplate.GetOrCreateTab("Home")
-        Dim CreateAddTab As SkyCadRibbonTab = MenuAndRibbonTemplate.GetOrCreateTab(Me.Prompts.GetPrompt("CreateAddRibbonTabName"))
+        Dim HomeTab As VeltaNoRibbonTab = MenuAndRibbonTemplate.GetOrCreateTab("Home")
+        Dim CreateAddTab As VeltaNoRibbonTab = MenuAndRibbonTemplate.GetOrCreateTab(Me.Prompts.GetPrompt("CreateAddRibbonTabName"))
 
-        Dim EditHomeTabSection As SkyCadRibbonTabSection = HomeTab.GetOrCreateSection(Me.Prompts.GetPrompt("EditRibbonTabSectionName"), "")
+        Dim EditHomeTabSection As VeltaNoRibbonTabSection = HomeTab.GetOrCreateSection(Me.Prompts.GetPrompt("EditRibbonTabSectionName"), "")
         ' Delete, Cut, Copy and Paste are removed from the Home edit section when present; absent
         ' items are ignored.
-        Dim DeleteRibbonItem As SkyCadRibbonItem = EditHomeTabSection.GetRibbonItemByFunctionCall(cstDelete)
+        Dim DeleteRibbonItem As VeltaNoRibbonItem = EditHomeTabSection.GetRibbonItemByFunctionCall(cstDelete)
         If DeleteRibbonItem IsNot Nothing Then EditHomeTabSection.RemoveRibbonItemByFunctionCall(cstDelete)
-        Dim CutRibbonItem As SkyCadRibbonItem = EditHomeTabSection.GetRibbonItemByFunctionCall(cstCut)
+        Dim CutRibbonItem As VeltaNoRibbonItem = EditHomeTabSection.GetRibbonItemByFunctionCall(cstCut)
         If CutRibbonItem IsNot Nothing Then EditHomeTabSection.RemoveRibbonItemByFunctionCall(cstCut)
-        Dim CopyRibbonItem As SkyCadRibbonItem = EditHomeTabSection.GetRibbonItemByFunctionCall(cstCopy)
+        Dim CopyRibbonItem As VeltaNoRibbonItem = EditHomeTabSection.GetRibbonItemByFunctionCall(cstCopy)
         If CopyRibbonItem IsNot Nothing Then EditHomeTabSection.RemoveRibbonItemByFunctionCall(cstCopy)
-        Dim PasteRibbonItem As SkyCadRibbonItem = EditHomeTabSection.GetRibbonItemByFunctionCall(cstPaste)
+        Dim PasteRibbonItem As VeltaNoRibbonItem = EditHomeTabSection.GetRibbonItemByFunctionCall(cstPaste)
         If PasteRibbonItem IsNot Nothing Then EditHomeTabSection.RemoveRibbonItemByFunctionCall(cstPaste)
 
-        Dim TimeMachineHomeTabSection As SkyCadRibbonTabSection = HomeTab.GetOrCreateSection("Time machine", "")
+        Dim TimeMachineHomeTabSection As VeltaNoRibbonTabSection = HomeTab.GetOrCreateSection("Time machine", "")
         ' This item issues cstDisplayeTimeMachine, which ExecuteFunctionCall routes to
         ' RestoreFileFromTimeMachine.
-        TimeMachineHomeTabSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed, True, "TimeMachineLarge", SkyCadRibbonItem.Sizes.Large, "Restore file from Time Machine.", Me, cstDisplayeTimeMachine, True, False, Nothing, False, "Time machine")
+        TimeMachineHomeTabSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, True, "TimeMachineLarge", VeltaNoRibbonItem.Sizes.Large, "Restore file from Time Machine.", Me, cstDisplayeTimeMachine, True, False, Nothing, False, "Time machine")
 
         Return MenuAndRibbonTemplate
     End Function
@@ -522,27 +522,27 @@ Public Class SkyCadSession
 
 #Region "Actions"
 
-    Public Function AddWorkObject(ByVal ClassName As String) As SkyCadWorkObject
-        Dim WorkObjectClass As SkyCadClass
+    Public Function AddWorkObject(ByVal ClassName As String) As VeltaNoWorkObject
+        Dim WorkObjectClass As VeltaNoClass
         WorkObjectClass = Me.Environment.GetClassByName(ClassName)
         If WorkObjectClass Is Nothing Then Return Nothing
         ' When the class has subclasses the user picks one. Cancelling, or picking something that
         ' is not a class, returns Nothing.
         If WorkObjectClass.SubClasses.Count > 0 Then
-            Dim EQ As SkyCadExplorerQuery = WorkObjectClass(True).GetNativeQueryForObjet(WorkObjectClass, Nothing)("SubClassList")
-            Dim ObjectList As List(Of SkyCadObject) = Session.ActiveUI.ShowExplorer(WorkObjectClass, , , , EQ)
+            Dim EQ As VeltaNoExplorerQuery = WorkObjectClass(True).GetNativeQueryForObjet(WorkObjectClass, Nothing)("SubClassList")
+            Dim ObjectList As List(Of VeltaNoObject) = Session.ActiveUI.ShowExplorer(WorkObjectClass, , , , EQ)
             If ObjectList Is Nothing OrElse ObjectList.Count = 0 Then Return Nothing
-            WorkObjectClass = TryCast(ObjectList(0), SkyCadClass)
+            WorkObjectClass = TryCast(ObjectList(0), VeltaNoClass)
             If WorkObjectClass Is Nothing Then Return Nothing
         End If
-        Dim NewWorkObject As SkyCadWorkObject
-        NewWorkObject = SkyCadWorkObject.CreateNewWorkObject(Me, WorkObjectClass.Name, Nothing, False)
+        Dim NewWorkObject As VeltaNoWorkObject
+        NewWorkObject = VeltaNoWorkObject.CreateNewWorkObject(Me, WorkObjectClass.Name, Nothing, False)
         Return NewWorkObject
     End Function
 
     Public Sub CloseEnvironments()
-        For Each KeyValuePair As KeyValuePair(Of String, SkyCadEnvironment) In Me.Environments
-            Dim Environment As SkyCadEnvironment = KeyValuePair.Value
+        For Each KeyValuePair As KeyValuePair(Of String, VeltaNoEnvironment) In Me.Environments
+            Dim Environment As VeltaNoEnvironment = KeyValuePair.Value
             Environment.Close()
         Next
     End Sub

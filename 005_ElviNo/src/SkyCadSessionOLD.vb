@@ -3,21 +3,21 @@ Imports ElviNo.TransferElviNoLayer
 Imports System.Windows.Forms.Application
 
 <Serializable>
-Partial Public Class SkyCadSession
-    Inherits SkyCadObject
+Partial Public Class VeltaNoSession
+    Inherits VeltaNoObject
 
     Private Sub RecalculateConnectionPointsByLocationOnTopLevelGraphicalObject()
         ' Only direct children that are work objects are visited.
-        For Each currentSkyCadObject As SkyCadObject In Children.List
-            Dim currentWorkObject As SkyCadWorkObject = TryCast(currentSkyCadObject, SkyCadWorkObject)
+        For Each currentVeltaNoObject As VeltaNoObject In Children.List
+            Dim currentWorkObject As VeltaNoWorkObject = TryCast(currentVeltaNoObject, VeltaNoWorkObject)
             If currentWorkObject IsNot Nothing Then
-                Dim l As SkyCadDictionary = currentWorkObject.GetSubSkyCadObjectsCollection(Nothing, False, False)
-                For Each currentObj As SkyCadObject In l.List
-                    Dim currentSkyCadGraphicalObject As SkyCadGraphicalObject = TryCast(currentObj, SkyCadGraphicalObject)
+                Dim l As VeltaNoDictionary = currentWorkObject.GetSubVeltaNoObjectsCollection(Nothing, False, False)
+                For Each currentObj As VeltaNoObject In l.List
+                    Dim currentVeltaNoGraphicalObject As VeltaNoGraphicalObject = TryCast(currentObj, VeltaNoGraphicalObject)
                     ' Connection points are only rebuilt for top-level graphical objects. The
                     ' object's own list is passed in to be refilled from positions.
-                    If currentSkyCadGraphicalObject IsNot Nothing AndAlso currentSkyCadGraphicalObject.IsTopLevelGraphicalObject = True Then
-                        currentSkyCadGraphicalObject.ListConnectionPointsByPosition(currentSkyCadGraphicalObject.ConnectionPointList)
+                    If currentVeltaNoGraphicalObject IsNot Nothing AndAlso currentVeltaNoGraphicalObject.IsTopLevelGraphicalObject = True Then
+                        currentVeltaNoGraphicalObject.ListConnectionPointsByPosition(currentVeltaNoGraphicalObject.ConnectionPointList)
                     End If
                 Next
             End If
@@ -37,10 +37,10 @@ Partial Public Class SkyCadSession
     End Sub
 #End Region
 
-    Public Overrides Sub AssignToCurrentRev(ByVal ContextualConfigurationTools As SkyCadConfigurationTools)
+    Public Overrides Sub AssignToCurrentRev(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools)
     End Sub
 
-    Public Overrides Sub AssignToActiveLeafOptions(ByVal ContextualConfigurationTools As SkyCadConfigurationTools, Optional ByVal Reset As Boolean = True)
+    Public Overrides Sub AssignToActiveLeafOptions(ByVal ContextualConfigurationTools As VeltaNoConfigurationTools, Optional ByVal Reset As Boolean = True)
     End Sub
 
 
@@ -48,19 +48,19 @@ Partial Public Class SkyCadSession
     ''' <summary>
     ''' Handles the effects of the changed values on the settings
     ''' </summary>
-    ''' <param name="SourceObject">Object which value was changed, should always be a SkyCadSession! if not -> Put a breakpoint in here to see why...</param>
+    ''' <param name="SourceObject">Object which value was changed, should always be a VeltaNoSession! if not -> Put a breakpoint in here to see why...</param>
     ''' <param name="ValueHolder">The value holder that provoked the event</param>
     ''' <remarks></remarks>
-    Private Sub SkyCadSession_ObjectValueChanged(ByVal SourceObject As SkyCadObject, ByVal ValueHolder As SkyCadInterfaces.ISkyCadValueHolder)
-        Dim ValueHolderAsSetting As SkyCadSetting = TryCast(ValueHolder, SkyCadSetting)
+    Private Sub VeltaNoSession_ObjectValueChanged(ByVal SourceObject As VeltaNoObject, ByVal ValueHolder As VeltaNoInterfaces.IVeltaNoValueHolder)
+        Dim ValueHolderAsSetting As VeltaNoSetting = TryCast(ValueHolder, VeltaNoSetting)
         If ValueHolderAsSetting IsNot Nothing Then
             ' Setting names are compared trimmed and upper-cased, so matching ignores case and
             ' surrounding spaces.
             Select Case ValueHolderAsSetting.Name.Trim.ToUpper
-                Case cstSkyCadSettingsDefaultEnvironmentPathName.Trim.ToUpper
+                Case cstVeltaNoSettingsDefaultEnvironmentPathName.Trim.ToUpper
                     ' No prompt is shown while the environment paths are being set during startup.
                     If ModifyingEnvironmentPathsOnStartup = False Then
-                        If ShowMessage("Modifying this value could result in your SkyCAD installation not running properly.  Are you sure you wish to continue?", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) = Windows.Forms.DialogResult.No Then
+                        If ShowMessage("Modifying this value could result in your VeltaNo installation not running properly.  Are you sure you wish to continue?", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) = Windows.Forms.DialogResult.No Then
                             'Restore previous setting value
                             Undo(True)
                         End If
@@ -69,10 +69,10 @@ Partial Public Class SkyCadSession
                     If FormattingDefaultEnvironmentValue = True Then
                         Exit Sub
                     End If
-                    ' A folder that is not a SkyCAD environment is rejected by restoring the
+                    ' A folder that is not a VeltaNo environment is rejected by restoring the
                     ' previous value.
-                    If SkyCadEnvironment.IsEnvironmentFolder(ValueHolderAsSetting.Value(True), True) = False Then
-                        'Not a skyCad environment. Undo the operation
+                    If VeltaNoEnvironment.IsEnvironmentFolder(ValueHolderAsSetting.Value(True), True) = False Then
+                        'Not a VeltaNo environment. Undo the operation
                         Undo(True)
                     Else
                         FormattingDefaultEnvironmentValue = True
@@ -80,63 +80,63 @@ Partial Public Class SkyCadSession
                         ValueHolderAsSetting.Value(True) = System.IO.Path.GetFileName(ValueHolderAsSetting.Value(True))
                         FormattingDefaultEnvironmentValue = False
                     End If
-                Case cstSkyCadSettingOPRPotentialPositionColor.Trim.ToUpper
+                Case cstVeltaNoSettingOPRPotentialPositionColor.Trim.ToUpper
                     If _OPRInsertionCirclePen IsNot Nothing Then
                         ' The pen is disposed and cleared so it is not used again with the
                         ' previous colour.
                         _OPRInsertionCirclePen.Dispose()
                         _OPRInsertionCirclePen = Nothing
                     End If
-                Case cstSkyCadSettingCrossReferenceDisplayMode.Trim.ToUpper
+                Case cstVeltaNoSettingCrossReferenceDisplayMode.Trim.ToUpper
                     _CashedCrossReferenceDisplayModeSetting = Nothing
                     RefreshGUIs()
-                Case cstSkyCadSettingDimensionUnitDisplay.Trim.ToUpper
+                Case cstVeltaNoSettingDimensionUnitDisplay.Trim.ToUpper
                     _CashedDisplayDimensionUnitSetting = Nothing
                     RefreshGUIs()
-                Case cstSkyCadSettingPrintInMonochrome.Trim.ToUpper
-                    For Each ui As SkyCadInterfaces.ISkyCadUI In OpenedUIs
+                Case cstVeltaNoSettingPrintInMonochrome.Trim.ToUpper
+                    For Each ui As VeltaNoInterfaces.IVeltaNoUI In OpenedUIs
                         ui.SetRibbon()
                     Next
-                Case cstSkyCadSettingShowExternalWires.Trim.ToUpper
+                Case cstVeltaNoSettingShowExternalWires.Trim.ToUpper
                     'Refresh the value of the cashed values depending on status
                     SetShowExternalWiresStatus()
-                Case cstSkyCadSettingShowRedundantCrossReferences.ToUpper
+                Case cstVeltaNoSettingShowRedundantCrossReferences.ToUpper
                     _CashedShowRedundantCrossReferencesSetting = Nothing
                     RefreshGUIs()
             End Select
         End If
     End Sub
 
-    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ValueHolder As SkyCadInterfaces.ISkyCadValueHolder = Nothing)
+    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ValueHolder As VeltaNoInterfaces.IVeltaNoValueHolder = Nothing)
         If ValueHolder IsNot Nothing Then
             Select Case ValueHolder.Name
-                Case cstSkyCadSettingsUnits, "Show attribute names", "Display connection points", cstSkyCadSettingLangage
+                Case cstVeltaNoSettingsUnits, "Show attribute names", "Display connection points", cstVeltaNoSettingLangage
                     ResetCashedValues(False)
                     ResetCashedValuesOnOpenedWorkObjects()
                     ResetRibbonOnUIs()
                     RefreshGUIs()
                     Exit Sub
-                Case cstSkyCadSettingStretchConnections
+                Case cstVeltaNoSettingStretchConnections
                     _CashedStretchConnectionSetting = Nothing
                     ResetRibbonOnUIs()
                     Exit Sub
-                Case cstSkyCadSettingExtensionAxisSnap
+                Case cstVeltaNoSettingExtensionAxisSnap
                     ResetRibbonOnUIs()
                     Exit Sub
-                Case cstSkyCadSettingCSVDelimiter
+                Case cstVeltaNoSettingCSVDelimiter
                     ResetCashedValues(False)
-                Case cstSkyCadSettingDefaultGridDisplay, cstSkyCadSettingDefaultSnapStatus, cstSkyCadSettingShowExternalWires
+                Case cstVeltaNoSettingDefaultGridDisplay, cstVeltaNoSettingDefaultSnapStatus, cstVeltaNoSettingShowExternalWires
                     'Nothing to be done here for these settings
                     Exit Sub
-                Case cstSkyCadSettingShowToolTips
+                Case cstVeltaNoSettingShowToolTips
                     _ShowToolTipsCashed = False
                     RefreshGUIs()
                     Exit Sub
-                Case cstSkyCadSettingAutoRotateSymbol
+                Case cstVeltaNoSettingAutoRotateSymbol
                     _CashedAutoRotateSymbolSetting = Nothing
                     RefreshGUIs()
                     Exit Sub
-                Case cstSkyCadSettingAutoSave
+                Case cstVeltaNoSettingAutoSave
                     ' The timer may not exist yet, so it is only started or stopped when present.
                     If ShouldAutoSave() = True Then
                         If AutoSaveTimer IsNot Nothing Then
@@ -149,29 +149,29 @@ Partial Public Class SkyCadSession
                     End If
                     RefreshGUIs()
                     Exit Sub
-                Case cstSkyCadSettingShowHiddenCatalogueParts
+                Case cstVeltaNoSettingShowHiddenCatalogueParts
                     _CashedShowHiddenCataloguePartsSetting = Nothing
-                Case cstSkyCadSettingOptionTreeViewDisplayed
+                Case cstVeltaNoSettingOptionTreeViewDisplayed
                     ' Exit Sub is only reached when there is an active UI. Otherwise the base
                     ' event is still raised.
                     If ActiveUI IsNot Nothing Then
                         ActiveUI.SetRibbon()
                         Exit Sub
                     End If
-                Case cstSkyCadSettingLastOpenedFileFolder
+                Case cstVeltaNoSettingLastOpenedFileFolder
                     Exit Sub
-                Case cstSkyCadSettingOpenedElements
+                Case cstVeltaNoSettingOpenedElements
                     Exit Sub
-                Case cstSkyCadSettingLastSavedParts
+                Case cstVeltaNoSettingLastSavedParts
                     Exit Sub
-                Case cstSkyCadSettingShowRibbonItemTexts
+                Case cstVeltaNoSettingShowRibbonItemTexts
                     _ShowRibbonItemTextsCashed = False
                     If OpenedUIs IsNot Nothing AndAlso OpenedUIs.Count > 0 Then
-                        For Each currentUI As SkyCadInterfaces.ISkyCadUI In OpenedUIs
+                        For Each currentUI As VeltaNoInterfaces.IVeltaNoUI In OpenedUIs
                             currentUI.ResetRibbonSettings()
                         Next
                     End If
-                Case cstSkyCadSettingLatestVersionDownloadDecline, cstSkyCadSettingDisplayedToolTips, cstSkyCadSettingShowWelcomeForm, cstSkyCadSettingLastExplorerSize, cstSkyCadSettingRibbonTabOrder, cstSkyCadSettingForceGraphicalObjectsDisplay, cstSkyCadSettingLastDrawingImportUnitsUsed, cstSkyCadSettingLastDrawingImportColorUsed, cstKeyBoardShortcutsSetting, cstSkyCadSettingLibraryFolderOrderDisplay
+                Case cstVeltaNoSettingLatestVersionDownloadDecline, cstVeltaNoSettingDisplayedToolTips, cstVeltaNoSettingShowWelcomeForm, cstVeltaNoSettingLastExplorerSize, cstVeltaNoSettingRibbonTabOrder, cstVeltaNoSettingForceGraphicalObjectsDisplay, cstVeltaNoSettingLastDrawingImportUnitsUsed, cstVeltaNoSettingLastDrawingImportColorUsed, cstKeyBoardShortcutsSetting, cstVeltaNoSettingLibraryFolderOrderDisplay
                     ResetCashedValues(False)
                     Exit Sub
             End Select
@@ -179,7 +179,7 @@ Partial Public Class SkyCadSession
 
             MyBase.RaiseEvent_ObjectValueChanged(ValueHolder)
             ' Dark mode is handled after the base event has been raised.
-            If ValueHolder.Name = cstSkyCadSettingDarkMode Then
+            If ValueHolder.Name = cstVeltaNoSettingDarkMode Then
                 RefreshGUIs()
                 ResetRibbonOnUIs()
             End If
@@ -191,7 +191,7 @@ Partial Public Class SkyCadSession
 
 #Region "OPENED WORK OBJECTs"
     Public Sub ResetCashedValuesOnOpenedWorkObjects()
-        For Each currentWorkObject As SkyCadWorkObject In OpenedWorkObjects(Nothing).List
+        For Each currentWorkObject As VeltaNoWorkObject In OpenedWorkObjects(Nothing).List
             currentWorkObject.ResetCashedValues(True)
         Next
     End Sub
@@ -205,7 +205,7 @@ Partial Public Class SkyCadSession
             If ObjectsToPrint.Count = 0 Then
                 Exit Sub
             End If
-            Dim CurrentGraphicalObject As SkyCadGraphicalObject = CType(ObjectsToPrint.Item(0), SkyCadGraphicalObject)
+            Dim CurrentGraphicalObject As VeltaNoGraphicalObject = CType(ObjectsToPrint.Item(0), VeltaNoGraphicalObject)
             e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
             'Set the right margins
             Dim _PrintablePagePrintArea As RectangleF
@@ -226,10 +226,10 @@ Partial Public Class SkyCadSession
             ' The object's cached values are reset before and after printing so that values built
             ' for print drawing and for screen drawing are never mixed.
             CurrentGraphicalObject.ResetCashedValues(True)
-            SkyCadGlobalStuff.DrawForPrint = True
+            VeltaNoGlobalStuff.DrawForPrint = True
             'OK receieved request to print an object
             CurrentGraphicalObject.Print(e.Graphics, _PrintablePagePrintBounds, e.PageBounds)
-            SkyCadGlobalStuff.DrawForPrint = False
+            VeltaNoGlobalStuff.DrawForPrint = False
             CurrentGraphicalObject.ResetCashedValues(True)
             ' During a print preview the queue is not consumed and HasMorePages stays False, so
             ' only the first queued object is rendered.
@@ -251,7 +251,7 @@ Partial Public Class SkyCadSession
 
 #Region "Current View Handling code"
     ''' <summary>
-    ''' Quits SkyCAD
+    ''' Quits VeltaNo
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub _CurrentView_LogginErrorOccured()
@@ -264,7 +264,7 @@ Partial Public Class SkyCadSession
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub _CurrentView_ViewControlled()
-        For Each ui As SkyCadInterfaces.ISkyCadUI In OpenedUIs
+        For Each ui As VeltaNoInterfaces.IVeltaNoUI In OpenedUIs
             ui.UpdateLicenceIndication()
         Next
         ' Stores the date and level of the latest check.

@@ -7,7 +7,7 @@ Imports System.IO
 ''' One name/value pair of the session settings.
 ''' </summary>
 <Serializable()> _
-Public Class SkyCadSessionSetting
+Public Class VeltaNoSessionSetting
 
 #Region "Contained Objects"
 
@@ -45,9 +45,9 @@ Public Class SkyCadSessionSetting
 
     ''' <summary>
     ''' Appends itself to SettingList without checking for an existing name. Duplicates are avoided
-    ''' only by going through SkyCadSessionSettings.Add.
+    ''' only by going through VeltaNoSessionSettings.Add.
     ''' </summary>
-    Public Sub New(ByVal SettingName As String, ByVal SettingValue As String, ByVal SettingList As List(Of SkyCadSessionSetting))
+    Public Sub New(ByVal SettingName As String, ByVal SettingValue As String, ByVal SettingList As List(Of VeltaNoSessionSetting))
         _Name = SettingName
         _Value = SettingValue
         SettingList.Add(Me)
@@ -64,7 +64,7 @@ End Class
 ''' Session settings looked up by name, ignoring case and surrounding spaces.
 ''' </summary>
 <Serializable()> _
-Public Class SkyCadSessionSettings
+Public Class VeltaNoSessionSettings
     Implements ICollection
 
 #Region "Contained types"
@@ -73,18 +73,18 @@ Public Class SkyCadSessionSettings
 
 #Region "Contained objects"
 
-    Private _Settings As New List(Of SkyCadSessionSetting)
+    Private _Settings As New List(Of VeltaNoSessionSetting)
 #End Region
 
 #Region "Exposed properties"
 
-    Default Public ReadOnly Property Item(ByVal Index As Integer) As SkyCadSessionSetting
+    Default Public ReadOnly Property Item(ByVal Index As Integer) As VeltaNoSessionSetting
         Get
             Return Me.Settings.Item(Index)
         End Get
     End Property
 
-    Private ReadOnly Property Settings() As List(Of SkyCadSessionSetting)
+    Private ReadOnly Property Settings() As List(Of VeltaNoSessionSetting)
         Get
             Return _Settings
         End Get
@@ -114,7 +114,7 @@ Public Class SkyCadSessionSettings
     ''' <summary>
     ''' A setting with the same name is dropped, and the new object goes to the end of the list.
     ''' </summary>
-    Public Sub Add(ByVal CurrentSetting As SkyCadSessionSetting)
+    Public Sub Add(ByVal CurrentSetting As VeltaNoSessionSetting)
         Dim TempSetting = Me.GetSetting(CurrentSetting.Name)
         If TempSetting IsNot Nothing Then
             Settings.Remove(TempSetting)
@@ -128,7 +128,7 @@ Public Class SkyCadSessionSettings
     Public Sub Add(ByVal SettingName As String, ByVal SettingValue As String)
         Dim TempSetting = Me.GetSetting(SettingName)
         If TempSetting Is Nothing Then
-            TempSetting = New SkyCadSessionSetting(SettingName, SettingValue, Me.Settings)
+            TempSetting = New VeltaNoSessionSetting(SettingName, SettingValue, Me.Settings)
         Else
             TempSetting.Value = SettingValue
         End If
@@ -149,8 +149,8 @@ Public Class SkyCadSessionSettings
     ''' <summary>
     ''' Linear scan. " units " and "UNITS" match the same setting.
     ''' </summary>
-    Private Function GetSetting(ByVal SettingName As String) As SkyCadSessionSetting
-        Dim TempSessionSetting As SkyCadSessionSetting = Nothing
+    Private Function GetSetting(ByVal SettingName As String) As VeltaNoSessionSetting
+        Dim TempSessionSetting As VeltaNoSessionSetting = Nothing
         For Each TempSetting In Me.Settings
             If TempSetting.Name.Trim.ToUpper = SettingName.Trim.ToUpper Then
                 Return TempSetting
@@ -232,7 +232,7 @@ Public Class SkyCadSessionSettings
     End Property
 
     ''' <summary>
-    ''' Yields SkyCadSessionSetting objects in insertion order.
+    ''' Yields VeltaNoSessionSetting objects in insertion order.
     ''' </summary>
     Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
         Return Me.Settings.GetEnumerator

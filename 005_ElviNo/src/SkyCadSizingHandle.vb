@@ -1,21 +1,21 @@
 Imports System.Drawing.Drawing2D
-Public Class SkyCadSizingHandle
-    Inherits SkyCadConstructionPoint
+Public Class VeltaNoSizingHandle
+    Inherits VeltaNoConstructionPoint
 
-    Sub New(ParentLayoutRepresentation As SkyCadLayoutRepresentation, Optional ClassName As String = "Sizing handle", Optional X As Integer = 0, Optional Y As Integer = 0, Optional IsSystem As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional FromDerivedClass As Boolean = False)
+    Sub New(ParentLayoutRepresentation As VeltaNoLayoutRepresentation, Optional ClassName As String = "Sizing handle", Optional X As Integer = 0, Optional Y As Integer = 0, Optional IsSystem As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional FromDerivedClass As Boolean = False)
         MyBase.New(ParentLayoutRepresentation, ClassName, X, Y, IsSystem, [ReadOnly], True)
         ' When FromDerivedClass is True, the ObjectChildAdded notification is left to the calling
         ' constructor.
         If Not FromDerivedClass Then Me.Parent.RaiseEvent_ObjectChildAdded(Me)
     End Sub
 
-    Sub New(BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Sub New(BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
-    Public ReadOnly Property ParentLayoutRepresentation As SkyCadLayoutRepresentation
+    Public ReadOnly Property ParentLayoutRepresentation As VeltaNoLayoutRepresentation
         Get
-            Return TryCast(Me.Parent, SkyCadLayoutRepresentation)
+            Return TryCast(Me.Parent, VeltaNoLayoutRepresentation)
         End Get
     End Property
 
@@ -70,7 +70,7 @@ Public Class SkyCadSizingHandle
     ''' For the top-right handle the stored value is an offset, and the getter adds the parent's
     ''' NaturalDisplayedArea size. For example, stored (10, 20) with a 300 x 200 area reads as (310,
     ''' 220). The setter stores the value unchanged, so writers must subtract the size themselves.
-    ''' The getter also requires the parent to be a SkyCadLayoutRepresentation.
+    ''' The getter also requires the parent to be a VeltaNoLayoutRepresentation.
     ''' </summary>
     Public Overrides Property StoredPosition As Point
         Get
@@ -88,7 +88,7 @@ Public Class SkyCadSizingHandle
         End Set
     End Property
 
-    Public Overrides Sub Move(Context As SkyCadDictionary, InputRelativeDelta As Point, ZoomRatio As Single, SnapStatus As GridSnapStatuses, Optional MovedObjects As SkyCadDictionary = Nothing, Optional ParentMove As Boolean = False, Optional MustRaiserefresh As Boolean = True)
+    Public Overrides Sub Move(Context As VeltaNoDictionary, InputRelativeDelta As Point, ZoomRatio As Single, SnapStatus As GridSnapStatuses, Optional MovedObjects As VeltaNoDictionary = Nothing, Optional ParentMove As Boolean = False, Optional MustRaiserefresh As Boolean = True)
         Dim Zoom = GetContextScale(Context)
         ' The quotient is Double, and converting it to Integer rounds half to even. A small drag
         ' at high zoom can therefore become 0. A zero scale makes the quotient infinite, and the
@@ -114,20 +114,20 @@ Public Class SkyCadSizingHandle
         End Select
     End Sub
 
-    Public Overrides Sub DrawSelected(Context As SkyCadDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As Color, ForActiveView As Boolean, Optional MouseDelta As Point = Nothing, Optional DrawParentGrouping As Boolean = True, Optional DrawConstructionPoints As Boolean = True, Optional ConsiderScale As Boolean = True, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
+    Public Overrides Sub DrawSelected(Context As VeltaNoDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As Color, ForActiveView As Boolean, Optional MouseDelta As Point = Nothing, Optional DrawParentGrouping As Boolean = True, Optional DrawConstructionPoints As Boolean = True, Optional ConsiderScale As Boolean = True, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
         ' Context must hold at least one entry. Its first entry's Scale adjusts the margin offset.
-        Dim UIAdditional As SkyCadGraphicalElement = Context.List(0)
+        Dim UIAdditional As VeltaNoGraphicalElement = Context.List(0)
         ' The flag stays True while the parent draws. A nested call with an empty
         ' ConstructionPointMouseDelta therefore skips redrawing the parent.
-        Select Case Not SkyCadConstructionPoint.ConstructionPointMouseDelta.IsEmpty Or Not SkyCadConstructionPoint.DrawObjectFromMovedConstructionPoint
+        Select Case Not VeltaNoConstructionPoint.ConstructionPointMouseDelta.IsEmpty Or Not VeltaNoConstructionPoint.DrawObjectFromMovedConstructionPoint
             Case True
-                SkyCadConstructionPoint.DrawObjectFromMovedConstructionPoint = True
+                VeltaNoConstructionPoint.DrawObjectFromMovedConstructionPoint = True
                 ' The parent is drawn from a copy without this handle, leaving the caller's
                 ' Context unchanged.
-                Dim AuxDictionary As New SkyCadDictionary(Context)
+                Dim AuxDictionary As New VeltaNoDictionary(Context)
                 AuxDictionary.Remove(Me)
                 Me.ParentGraphicalObject.DrawSelected(AuxDictionary, GraphicalDisplayGraphics, ZoomRatio, BackColor, ForActiveView, MouseDelta, DrawParentGrouping, DrawConstructionPoints, ConsiderScale, , , , MarginOffSet)
-                SkyCadConstructionPoint.DrawObjectFromMovedConstructionPoint = False
+                VeltaNoConstructionPoint.DrawObjectFromMovedConstructionPoint = False
         End Select
         ' The shared path is cloned before transforming. Disposing or altering the shared instance
         ' would affect every handle.
@@ -149,8 +149,8 @@ Public Class SkyCadSizingHandle
         PathToApply.Dispose()
     End Sub
 
-    Public Overrides Sub DrawMouseOver(Context As SkyCadDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As Color, Optional ConsiderScale As Boolean = True, Optional DrawingAreaOffSet As Point = Nothing, Optional BrushForHighlight As SolidBrush = Nothing, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
-        Dim UIAdditional As SkyCadGraphicalElement = Context.List(0)
+    Public Overrides Sub DrawMouseOver(Context As VeltaNoDictionary, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, BackColor As Color, Optional ConsiderScale As Boolean = True, Optional DrawingAreaOffSet As Point = Nothing, Optional BrushForHighlight As SolidBrush = Nothing, Optional SourceAngle As Integer = 0, Optional SourceScale As Single = 1, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing)
+        Dim UIAdditional As VeltaNoGraphicalElement = Context.List(0)
         Dim PathToApply As GraphicsPath = Me.PertinentGraphicsPath(True).Clone
         Dim Angle As Integer = Me.GetContextAngle(Context)
         Dim RelP As Point = Me.GetContextPosition(Context)
@@ -167,10 +167,10 @@ Public Class SkyCadSizingHandle
         PathToApply.Dispose()
     End Sub
 
-    Public Overrides Function HitTest(ByRef Context As SkyCadDictionary, AbsoluteMousePosition As Point, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, SelectedObjects As SkyCadSelectedUIItemList, Optional ConsiderScale As Boolean = True, Optional SurfaceTest As Boolean = False, Optional SourceScale As Single = 1, Optional ShowEmptyAttributeNames As Boolean = False, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing) As SkyCadGraphicalElement
-        Dim UIAdditional As SkyCadGraphicalElement = Context.List(0)
+    Public Overrides Function HitTest(ByRef Context As VeltaNoDictionary, AbsoluteMousePosition As Point, GraphicalDisplayGraphics As Graphics, ZoomRatio As Single, SelectedObjects As VeltaNoSelectedUIItemList, Optional ConsiderScale As Boolean = True, Optional SurfaceTest As Boolean = False, Optional SourceScale As Single = 1, Optional ShowEmptyAttributeNames As Boolean = False, Optional SourcePosition As Point = Nothing, Optional MarginOffSet As Point = Nothing) As VeltaNoGraphicalElement
+        Dim UIAdditional As VeltaNoGraphicalElement = Context.List(0)
         ' Returns this handle when hit, otherwise Nothing.
-        Dim ReturnValue As SkyCadConstructionPoint = Nothing
+        Dim ReturnValue As VeltaNoConstructionPoint = Nothing
         Dim PathToApply As GraphicsPath = Me.PertinentGraphicsPath.Clone
         Dim Angle As Integer = Me.GetContextAngle(Context)
         Dim RelP As Point = Me.GetContextPosition(Context)

@@ -1,15 +1,15 @@
 ''' <summary>
 ''' Curve through Position and every further construction point, closed when Closed is set.
 ''' </summary>
-Public Class SkyCadSplineObject
-    Inherits SkyCadClosedDrawingObject
+Public Class VeltaNoSplineObject
+    Inherits VeltaNoClosedDrawingObject
 
 #Region "Constructors"
-    Public Sub New(BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
-    Public Sub New(Parent As SkyCadObject,
+    Public Sub New(Parent As VeltaNoObject,
                    Optional Points As Generic.List(Of Point) = Nothing,
                    Optional SegmentColor As Color = Nothing,
                    Optional LineStyle As LineStyles = LineStyles.Plain,
@@ -27,7 +27,7 @@ Public Class SkyCadSplineObject
 
             For I = 1 To Points.Count - 1
                 Dim MyPoint = Points(I)
-                Dim ConstructionPoint As New SkyCadConstructionPoint(Me, "Construction Point", MyPoint.X, MyPoint.Y, False, False, False)
+                Dim ConstructionPoint As New VeltaNoConstructionPoint(Me, "Construction Point", MyPoint.X, MyPoint.Y, False, False, False)
             Next
         Else
             _InCreation = True
@@ -66,7 +66,7 @@ Public Class SkyCadSplineObject
         myControlPoints(0).Offset(Position.GetMouseOffSetPoint(ZoomRatio))
 
         For I = 1 To myControlPoints.GetUpperBound(0)
-            Dim MyConstructionPoint As SkyCadConstructionPoint = CType(ConstructionPoints.List(I), SkyCadConstructionPoint)
+            Dim MyConstructionPoint As VeltaNoConstructionPoint = CType(ConstructionPoints.List(I), VeltaNoConstructionPoint)
             Dim myEndPoint As Point = MyConstructionPoint.StoredPosition
             myEndPoint.Offset(MyConstructionPoint.GetMouseOffSetPoint(ZoomRatio))
 
@@ -85,23 +85,23 @@ Public Class SkyCadSplineObject
         MyBase.Dispose(disposing)
     End Sub
 
-    Public Overrides Function SelectionAreaHitTest(GraphicalContext As SkyCadDictionary, SelectionArea As Rectangle, ShowEmptyAttributeNames As Boolean, Optional ByRef AlreadySelectedGraphicalContexts As SkyCadDictionaryList = Nothing) As SkyCadGraphicalObject.SelectionAreaResults
-        Dim MyContextElement = CType(GraphicalContext.List(0), SkyCadGraphicalElement)
+    Public Overrides Function SelectionAreaHitTest(GraphicalContext As VeltaNoDictionary, SelectionArea As Rectangle, ShowEmptyAttributeNames As Boolean, Optional ByRef AlreadySelectedGraphicalContexts As VeltaNoDictionaryList = Nothing) As VeltaNoGraphicalObject.SelectionAreaResults
+        Dim MyContextElement = CType(GraphicalContext.List(0), VeltaNoGraphicalElement)
 
-        If AlreadySelectedGraphicalContexts Is Nothing Then AlreadySelectedGraphicalContexts = New SkyCadDictionaryList
+        If AlreadySelectedGraphicalContexts Is Nothing Then AlreadySelectedGraphicalContexts = New VeltaNoDictionaryList
 
         Dim nSelectedPoint As Integer
 
         ' Uses construction points, not bounds. Complete needs every point inside, while a
         ' negative width returns Partial on the first point found inside.
-        For Each MyChildConstructionPoint As SkyCadConstructionPoint In ConstructionPoints.List
+        For Each MyChildConstructionPoint As VeltaNoConstructionPoint In ConstructionPoints.List
             If IsPointWithinSelectionArea(MyChildConstructionPoint(MyContextElement, False, True, 0), SelectionArea) Then
                 nSelectedPoint += 1
 
                 If SelectionArea.Width < 0 Then
                     AlreadySelectedGraphicalContexts.Add(GraphicalContext)
 
-                    Return SkyCadGraphicalObject.SelectionAreaResults.Partial
+                    Return VeltaNoGraphicalObject.SelectionAreaResults.Partial
                 End If
             End If
         Next
@@ -109,13 +109,13 @@ Public Class SkyCadSplineObject
         If nSelectedPoint = ConstructionPoints.Count Then
             AlreadySelectedGraphicalContexts.Add(GraphicalContext)
 
-            Return SkyCadGraphicalObject.SelectionAreaResults.Complete
+            Return VeltaNoGraphicalObject.SelectionAreaResults.Complete
         End If
 
-        Return SkyCadGraphicalObject.SelectionAreaResults.None
+        Return VeltaNoGraphicalObject.SelectionAreaResults.None
     End Function
 
-    Public Overrides Function CanDeleteConstructionPoint(ChildConstructionPoint As SkyCadConstructionPoint) As Boolean
+    Public Overrides Function CanDeleteConstructionPoint(ChildConstructionPoint As VeltaNoConstructionPoint) As Boolean
         ' Deletion is allowed only while more than two points exist, so at least two remain: three
         ' points allow one deletion, two allow none.
         If ConstructionPoints.Count > 2 Then
@@ -125,7 +125,7 @@ Public Class SkyCadSplineObject
         End If
     End Function
 
-    Public Overrides Function GetExportedObjects(GraphicalContext As SkyCadDictionary, Optional AlreadyExportedObjects As List(Of SkyCadExportedObject) = Nothing) As List(Of SkyCadExportedObject)
+    Public Overrides Function GetExportedObjects(GraphicalContext As VeltaNoDictionary, Optional AlreadyExportedObjects As List(Of VeltaNoExportedObject) = Nothing) As List(Of VeltaNoExportedObject)
         ' The base export runs first, and its list is then extended.
         AlreadyExportedObjects = MyBase.GetExportedObjects(GraphicalContext, AlreadyExportedObjects)
 
@@ -133,17 +133,17 @@ Public Class SkyCadSplineObject
 
         Dim myPoints As New List(Of Point)
 
-        For Each myChildConstructionPoint As SkyCadConstructionPoint In ConstructionPoints.List
-            Dim myConstructionPoint As SkyCadConstructionPoint = CType(myChildConstructionPoint, SkyCadConstructionPoint)
+        For Each myChildConstructionPoint As VeltaNoConstructionPoint In ConstructionPoints.List
+            Dim myConstructionPoint As VeltaNoConstructionPoint = CType(myChildConstructionPoint, VeltaNoConstructionPoint)
             ' A new dictionary is created for each point and only it receives that point, so each
             ' position is resolved through its own point.
-            Dim myGraphicalContext As New SkyCadDictionary(GraphicalContext)
+            Dim myGraphicalContext As New VeltaNoDictionary(GraphicalContext)
 
             myGraphicalContext.Add(myConstructionPoint, "")
             myPoints.Add(myConstructionPoint.GetContextPosition(myGraphicalContext, False, 0))
         Next
 
-        Dim splineExportedObject As New SkyCadExportedSplineObject(myPoints, Me(1, Nothing).Color, Me(1, Nothing).Width, LineStyle, Closed, Fill, FillColor)
+        Dim splineExportedObject As New VeltaNoExportedSplineObject(myPoints, Me(1, Nothing).Color, Me(1, Nothing).Width, LineStyle, Closed, Fill, FillColor)
 
         AlreadyExportedObjects.Add(splineExportedObject)
 

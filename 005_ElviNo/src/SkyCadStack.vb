@@ -4,8 +4,8 @@ Option Strict On
 ''' Undo stack that keeps a set of the ObjectUndoID values it holds, so the same ID is never stacked
 ''' twice.
 ''' </summary>
-Public Class SkyCadStack
-    Inherits Stack(Of SkyCADSnapShot)
+Public Class VeltaNoStack
+    Inherits Stack(Of VeltaNoSnapShot)
 
 #Region "Contained objects"
     Private _InnerHashSet As New HashSet(Of String)
@@ -28,10 +28,10 @@ Public Class SkyCadStack
 
 #Region "Exposed methods"
     ''' <summary>
-    ''' Shadows only hides the base member: a call made through a Stack(Of SkyCADSnapShot) reference
+    ''' Shadows only hides the base member: a call made through a Stack(Of VeltaNoSnapShot) reference
     ''' skips the ID set.
     ''' </summary>
-    Public Shadows Sub Push(ByVal SnapShot As SkyCADSnapShot)
+    Public Shadows Sub Push(ByVal SnapShot As VeltaNoSnapShot)
         If Not Me._InnerHashSet.Contains(SnapShot.ObjectUndoID) Then
             MyBase.Push(SnapShot)
             Me._InnerHashSet.Add(SnapShot.ObjectUndoID)
@@ -41,7 +41,7 @@ Public Class SkyCadStack
     ''' <summary>
     ''' An empty stack throws InvalidOperationException from Stack.Pop.
     ''' </summary>
-    Public Shadows Function Pop() As SkyCADSnapShot
+    Public Shadows Function Pop() As VeltaNoSnapShot
         Dim TempSnapShot = MyBase.Pop
         Me._InnerHashSet.Remove(TempSnapShot.ObjectUndoID)
         Return TempSnapShot

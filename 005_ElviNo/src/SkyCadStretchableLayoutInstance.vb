@@ -1,27 +1,27 @@
 Imports System.Drawing.Drawing2D
-Imports RalraRia.skycad_viewer
+Imports RalraRia.VeltaNo_viewer
 
-Partial Public Class SkyCadStretchableLayoutInstance
-    Inherits SkyCadLayoutInstance
+Partial Public Class VeltaNoStretchableLayoutInstance
+    Inherits VeltaNoLayoutInstance
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
-    Public Sub New(ByVal Parent As SkyCadLayoutBlock, _
-                    ByVal InstancedLayoutBlock As SkyCadLayoutBlock, _
+    Public Sub New(ByVal Parent As VeltaNoLayoutBlock, _
+                    ByVal InstancedLayoutBlock As VeltaNoLayoutBlock, _
                     ByVal ReferencePosition As Point, _
                     Optional ByVal ClassName As String = "Stretchable Layout instance", _
                     Optional ByVal IsSystem As Boolean = False, _
                     Optional ByVal [ReadOnly] As Boolean = False, _
                     Optional ByVal FromDerivedClass As Boolean = False, _
-                    Optional ByVal GraphicalContext As SkyCadDictionary = Nothing)
+                    Optional ByVal GraphicalContext As VeltaNoDictionary = Nothing)
         ' Passes True for FromDerivedClass so the base does not announce the child before Point1
         ' exists. This class raises ObjectChildAdded itself below, unless it is in turn built by a
         ' derived class.
         MyBase.New(Parent, InstancedLayoutBlock, ReferencePosition, _
                    ClassName, IsSystem, [ReadOnly], True, GraphicalContext)
-        _CashedPoint1 = New SkyCadConstructionPoint(Me, "Construction Point", ReferencePosition.X, ReferencePosition.Y, True, False, True)
+        _CashedPoint1 = New VeltaNoConstructionPoint(Me, "Construction Point", ReferencePosition.X, ReferencePosition.Y, True, False, True)
         If Not FromDerivedClass Then
             Parent.RaiseEvent_ObjectChildAdded(Me)
         End If
@@ -29,8 +29,8 @@ Partial Public Class SkyCadStretchableLayoutInstance
     End Sub
 
 
-    Private _CashedPoint1 As SkyCadConstructionPoint = Nothing
-    Public ReadOnly Property Point1() As SkyCadConstructionPoint
+    Private _CashedPoint1 As VeltaNoConstructionPoint = Nothing
+    Public ReadOnly Property Point1() As VeltaNoConstructionPoint
         Get
             ' Falls back to the second construction point. This stays Nothing while fewer than two
             ' exist.
@@ -50,16 +50,16 @@ Partial Public Class SkyCadStretchableLayoutInstance
             ' the captured point and the mouse delta is non-zero, so it follows the drag preview.
             ' AndAlso binds tighter than Or here.
             If _CashedInducedAngle > 360 _
-            Or Not SkyCadConstructionPoint.ConstructionPointMouseDelta.IsEmpty AndAlso _
-             SkyCadConstructionPoint.MouseCapturedConstructionPoint Is Point1 Then
+            Or Not VeltaNoConstructionPoint.ConstructionPointMouseDelta.IsEmpty AndAlso _
+             VeltaNoConstructionPoint.MouseCapturedConstructionPoint Is Point1 Then
                 Dim TempPoint As Point = Point1.StoredPosition
-                If SkyCadConstructionPoint.MouseCapturedConstructionPoint Is Point1 Then
-                    TempPoint.Offset(SkyCadConstructionPoint.ConstructionPointMouseDelta)
+                If VeltaNoConstructionPoint.MouseCapturedConstructionPoint Is Point1 Then
+                    TempPoint.Offset(VeltaNoConstructionPoint.ConstructionPointMouseDelta)
                 End If
                 ' Angle from the positive X axis to Point1 around the origin, because Point1 is
                 ' stored relative to Position.
                 _CashedInducedAngle = _
-                SkyCadGraphicalObject.GetAngleBetweenLines(New Point(2000, 0), New Point(0, 0), TempPoint)
+                VeltaNoGraphicalObject.GetAngleBetweenLines(New Point(2000, 0), New Point(0, 0), TempPoint)
                 ' 360 and 0 are the same direction. Folding keeps one value for Orientation checks
                 ' and later sums.
                 If _CashedInducedAngle = 360 Then
@@ -70,7 +70,7 @@ Partial Public Class SkyCadStretchableLayoutInstance
         End Get
     End Property
 
-    Private ReadOnly Property Orientation(ByVal GraphicalContext As SkyCadDictionary) As Orientations
+    Private ReadOnly Property Orientation(ByVal GraphicalContext As VeltaNoDictionary) As Orientations
         Get
             With Point1.StoredPosition
                 ' X = 0 is tested first, so a zero vector counts as Vertical.
@@ -127,7 +127,7 @@ Optional ByRef AlreadyResetObjects As System.Collections.Generic.HashSet(Of Stri
         Point1Position.Offset(Position.GetMouseOffSetPoint())
         Dim Point2Position As System.Drawing.Point = Point1.StoredPosition
         Point2Position.Offset(Point1.GetMouseOffSetPoint())
-        Return SkyCadGraphicalObject.GetDistanceBetweenPoints(Point1Position, Point2Position)
+        Return VeltaNoGraphicalObject.GetDistanceBetweenPoints(Point1Position, Point2Position)
     End Function
 
     Protected Function GetDrawingPath(Optional ByVal ZoomRatio As Single = 1) As GraphicsPath
@@ -142,14 +142,14 @@ Optional ByRef AlreadyResetObjects As System.Collections.Generic.HashSet(Of Stri
         Return DrawingPath
     End Function
 
-    Public Sub SetPoint1Position(ByVal Context As SkyCadDictionary, ByVal NewPosition As Drawing.Point)
+    Public Sub SetPoint1Position(ByVal Context As VeltaNoDictionary, ByVal NewPosition As Drawing.Point)
         ' Converts an absolute position to one relative to the context position, the form Point1
         ' is stored in.
         Point1.RelativeX(1, False) = NewPosition.X - GetContextPosition(Context).X
         Point1.RelativeY(1, False) = NewPosition.Y - GetContextPosition(Context).Y
     End Sub
 
-    Public Overrides Sub Draw(ByVal Context As SkyCadDictionary, _
+    Public Overrides Sub Draw(ByVal Context As VeltaNoDictionary, _
                                        ByVal GraphicalDisplayGraphics As System.Drawing.Graphics, _
                                        ByVal ZoomRatio As Single, _
                                        ByVal ShowGrid As Boolean, _
@@ -167,7 +167,7 @@ Optional ByRef AlreadyResetObjects As System.Collections.Generic.HashSet(Of Stri
             ResetCashedValues(True)
         End If
 
-        Dim ParentGraphicalElement As SkyCadGraphicalElement = Context.List.Item(0)
+        Dim ParentGraphicalElement As VeltaNoGraphicalElement = Context.List.Item(0)
 
         If InstanceOf Is Nothing Then
             Exit Sub
@@ -212,7 +212,7 @@ Optional ByRef AlreadyResetObjects As System.Collections.Generic.HashSet(Of Stri
         Dim NewOffSet As Point = DrawingAreaOffSet
         ' Copy of the context with the instanced block appended, used for all nested drawing
         ' calls.
-        Dim RedundancyContext As New SkyCadDictionary(Context)
+        Dim RedundancyContext As New VeltaNoDictionary(Context)
         RedundancyContext.Add(InstanceOf, "")
         Dim Power As Integer = 0
         ' Draws floor(Width / RawWidth) + 1 copies, the last one cut by the clip: with Width 250
@@ -232,7 +232,7 @@ Optional ByRef AlreadyResetObjects As System.Collections.Generic.HashSet(Of Stri
         InstanceOf.DrawUnredundentObjects(RedundancyContext, GraphicalDisplayGraphics, ZoomRatio, BackColor, ParentLayoutBlock.ActiveLayer, DrawingAreaOffSet, MarginOffSet)
 
         ' The contour is drawn only on the main view layer and only when the block asks for it.
-        If GetContextActiveLayer(Context) = SkyCadLayoutBlock.Layers.MainView And InstanceOf.DrawContour Then
+        If GetContextActiveLayer(Context) = VeltaNoLayoutBlock.Layers.MainView And InstanceOf.DrawContour Then
             GraphicalDisplayGraphics.DrawPath(InstanceOf.ContourPen(FullScale), TranslatedPath)
         End If
         TranslatedPath.Dispose()
@@ -243,15 +243,15 @@ Optional ByRef AlreadyResetObjects As System.Collections.Generic.HashSet(Of Stri
     End Sub
 
     Private Function ShouldResetCashedValueBeforeDraw() As Boolean
-        If SkyCadConstructionPoint.MouseCapturedConstructionPoint Is Nothing OrElse _
-        Not ConstructionPoints.ContainsKey(SkyCadConstructionPoint.MouseCapturedConstructionPoint.ID) OrElse _
-        SkyCadConstructionPoint.ConstructionPointMouseDelta.IsEmpty Then
+        If VeltaNoConstructionPoint.MouseCapturedConstructionPoint Is Nothing OrElse _
+        Not ConstructionPoints.ContainsKey(VeltaNoConstructionPoint.MouseCapturedConstructionPoint.ID) OrElse _
+        VeltaNoConstructionPoint.ConstructionPointMouseDelta.IsEmpty Then
             Return False
         End If
         Return True
     End Function
 
-    Public Overrides Sub DrawSelected(ByVal Context As SkyCadDictionary, _
+    Public Overrides Sub DrawSelected(ByVal Context As VeltaNoDictionary, _
                                           ByVal GraphicalDisplayGraphics As System.Drawing.Graphics, _
                                           ByVal ZoomRatio As Single, _
                                           ByVal BackColor As System.Drawing.Color, ByVal ForActiveView As Boolean, _
@@ -280,7 +280,7 @@ Optional ByRef AlreadyResetObjects As System.Collections.Generic.HashSet(Of Stri
 
         'The path
 
-        Dim ParentGraphicalElement As SkyCadGraphicalElement = Context.List.Item(0)
+        Dim ParentGraphicalElement As VeltaNoGraphicalElement = Context.List.Item(0)
 
         Dim StoragePath As GraphicsPath = New GraphicsPath
         StoragePath.AddRectangle(GetDisplayedArea)
@@ -310,12 +310,12 @@ Optional ByRef AlreadyResetObjects As System.Collections.Generic.HashSet(Of Stri
         TranslatedPath.Dispose()
 
         ' Handles are hidden while any construction point is being dragged.
-        If SkyCadConstructionPoint.ConstructionPointMouseDelta.IsEmpty Then
+        If VeltaNoConstructionPoint.ConstructionPointMouseDelta.IsEmpty Then
             'Points
-            Dim PointContext As New SkyCadDictionary(Context)
+            Dim PointContext As New VeltaNoDictionary(Context)
             PointContext.Add(Position, "")
             Position.DrawSelected(PointContext, GraphicalDisplayGraphics, ZoomRatio, BackColor, ForActiveView, DrawingAreaOffSet, DrawParentGrouping, True, True, SourceAngle, SourceScale, SourcePosition, MarginOffSet)
-            PointContext = New SkyCadDictionary(Context)
+            PointContext = New VeltaNoDictionary(Context)
             PointContext.Add(Point1, "")
             Point1.DrawSelected(PointContext, GraphicalDisplayGraphics, ZoomRatio, BackColor, ForActiveView, DrawingAreaOffSet, DrawParentGrouping, True, True, SourceAngle, SourceScale, SourcePosition, MarginOffSet)
 
@@ -323,7 +323,7 @@ Optional ByRef AlreadyResetObjects As System.Collections.Generic.HashSet(Of Stri
     End Sub
 
 
-    Public Overrides Sub DrawMouseOver(ByVal Context As SkyCadDictionary, _
+    Public Overrides Sub DrawMouseOver(ByVal Context As VeltaNoDictionary, _
                                       ByVal GraphicalDisplayGraphics As System.Drawing.Graphics, _
                                       ByVal ZoomRatio As Single, _
                                       ByVal BackColor As System.Drawing.Color, _
@@ -339,7 +339,7 @@ Optional ByRef AlreadyResetObjects As System.Collections.Generic.HashSet(Of Stri
         Draw(Context, GraphicalDisplayGraphics, ZoomRatio, False, BackColor, DrawingAreaOffSet, ConsiderScale, , , , , MarginOffSet)
 
         'The path
-        Dim ParentGraphicalElement As SkyCadGraphicalElement = Context.List.Item(0)
+        Dim ParentGraphicalElement As VeltaNoGraphicalElement = Context.List.Item(0)
 
         GraphicalDisplayGraphics.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.AntiAlias
 
@@ -374,21 +374,21 @@ Optional ByRef AlreadyResetObjects As System.Collections.Generic.HashSet(Of Stri
         TranslatedPath.Dispose()
     End Sub
 
-    Public Overrides Function HitTest(ByRef Context As SkyCadDictionary, ByVal AbsoluteMousePosition As Point, _
+    Public Overrides Function HitTest(ByRef Context As VeltaNoDictionary, ByVal AbsoluteMousePosition As Point, _
                                         ByVal GraphicalDisplayGraphics As System.Drawing.Graphics, _
-                                        ByVal ZoomRatio As Single, ByVal SelectedObjects As SkyCadSelectedUIItemList, _
+                                        ByVal ZoomRatio As Single, ByVal SelectedObjects As VeltaNoSelectedUIItemList, _
                                         Optional ByVal ConsiderScale As Boolean = True, _
                                         Optional ByVal SurfaceTest As Boolean = False, _
                                         Optional ByVal SourceScale As Single = 1, _
                                           Optional ByVal ShowEmptyAttributeNames As Boolean = False, _
                                         Optional ByVal SourcePosition As Point = Nothing, _
                                         Optional ByVal MarginOffSet As Point = Nothing) _
-                                        As SkyCadGraphicalElement
+                                        As VeltaNoGraphicalElement
 
         ' The Point1 handle can only be grabbed once the instance is selected. It is tested before
         ' the body so a click on the handle returns the point, not the instance.
-        If SelectedObjects.ContainsSkyCadObject(Me) Then
-            Dim PointContext As New SkyCadDictionary(Context)
+        If SelectedObjects.ContainsVeltaNoObject(Me) Then
+            Dim PointContext As New VeltaNoDictionary(Context)
             PointContext.Add(Point1, "")
             If Not Point1.HitTest(PointContext, AbsoluteMousePosition, _
                                         GraphicalDisplayGraphics, ZoomRatio, _
@@ -403,7 +403,7 @@ Optional ByRef AlreadyResetObjects As System.Collections.Generic.HashSet(Of Stri
 
     End Function
 
-    Public Overrides Function GetPertinentAngle(ByVal GraphicalContext As SkyCadDictionary) As Integer
+    Public Overrides Function GetPertinentAngle(ByVal GraphicalContext As VeltaNoDictionary) As Integer
         ' The sum can pass 360, for example 270 + 180 = 450. The angle is only used through
         ' rotation and cos/sin, so no wrap is needed.
         Return GetContextAngle(GraphicalContext) + InducedAngle
@@ -466,10 +466,10 @@ Optional ByRef AlreadyResetObjects As System.Collections.Generic.HashSet(Of Stri
 
     Public Overrides Function GetUnRotatedPoint(ByVal SourcePoint As System.Drawing.Point) As System.Drawing.Point
         ' Undoes only this instance's own angle, not the context angle.
-        Return SkyCadGraphicalElement.RotatePoint(SourcePoint, -InducedAngle)
+        Return VeltaNoGraphicalElement.RotatePoint(SourcePoint, -InducedAngle)
     End Function
 
-    Public Function FilterDeltaAcordingToOrientation(ByVal SourceDelta As Point, ByVal GraphicalContext As SkyCadDictionary) As Point
+    Public Function FilterDeltaAcordingToOrientation(ByVal SourceDelta As Point, ByVal GraphicalContext As VeltaNoDictionary) As Point
         ' Axis-aligned lines accept drag movement only along their axis. Oblique lines take the
         ' full delta.
         Select Case Orientation(GraphicalContext)
@@ -484,18 +484,18 @@ Optional ByRef AlreadyResetObjects As System.Collections.Generic.HashSet(Of Stri
 
     Public Sub Rotate90Left()
         ' Turns Point1 a quarter turn around Position. The length is kept.
-        Point1.StoredPosition = SkyCadGraphicalElement.RotatePoint(Point1.StoredPosition, 90)
+        Point1.StoredPosition = VeltaNoGraphicalElement.RotatePoint(Point1.StoredPosition, 90)
     End Sub
 
     Public Sub Rotate90Right()
-        Point1.StoredPosition = SkyCadGraphicalElement.RotatePoint(Point1.StoredPosition, -90)
+        Point1.StoredPosition = VeltaNoGraphicalElement.RotatePoint(Point1.StoredPosition, -90)
     End Sub
 
     Public Sub SetLength(ByVal LengthValue As Integer)
         Dim BaseVector As New Point(LengthValue, 0)
         ' Read before Point1 changes, so the new length keeps the current direction.
         Dim Angle As Single = InducedAngle
-        Point1.StoredPosition = SkyCadGraphicalObject.GetRotatedPoint(BaseVector, Angle)
+        Point1.StoredPosition = VeltaNoGraphicalObject.GetRotatedPoint(BaseVector, Angle)
         ' Caches are dropped first so DisplayedArea, and thus the width pushed next, uses the new
         ' Point1.
         ResetCashedValues(True)

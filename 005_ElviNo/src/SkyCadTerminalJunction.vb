@@ -1,46 +1,46 @@
-Imports ElviNo.SkyCadTerminalStrip
+Imports ElviNo.VeltaNoTerminalStrip
 
-Partial Public Class SkyCadTerminalJunction
-    Inherits SkyCadConnectionPortGroup
+Partial Public Class VeltaNoTerminalJunction
+    Inherits VeltaNoConnectionPortGroup
 
 #Region "Private member variables"
     ''' <summary>
     ''' This cache is shared by every junction and keyed by instance. An entry is created on the
     ''' first GetConnectedTo call and emptied by ResetCashedValues.
     ''' </summary>
-    Private Shared _CashedJunctionsConnectedTo As New Dictionary(Of SkyCadTerminalJunction, SkyCadConnectedToCash)
+    Private Shared _CashedJunctionsConnectedTo As New Dictionary(Of VeltaNoTerminalJunction, VeltaNoConnectedToCash)
 
     Private Shared _StackingOperationInProcess As Boolean = False
 
-    Protected _CashedConnectionPort1 As SkyCadConnectionPort = Nothing
-    Protected _CashedConnectionPort2 As SkyCadConnectionPort = Nothing
-    Protected _CashedBridgeConnectionPort As SkyCadConnectionPort = Nothing
-    Protected _CashedBridgedWith As SkyCadDictionary = Nothing
-    Protected _CashedEquipotential As SkyCadEquipotential = Nothing
-    Protected _CashedNamePropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Protected _CashedConnectionPort1 As VeltaNoConnectionPort = Nothing
+    Protected _CashedConnectionPort2 As VeltaNoConnectionPort = Nothing
+    Protected _CashedBridgeConnectionPort As VeltaNoConnectionPort = Nothing
+    Protected _CashedBridgedWith As VeltaNoDictionary = Nothing
+    Protected _CashedEquipotential As VeltaNoEquipotential = Nothing
+    Protected _CashedNamePropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Protected _CashedName As String = ""
-    Protected _CashedConnectedSideAPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Protected _CashedConnectedSideAPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Protected _CashedConnectedSideA As String = ""
-    Protected _CashedConnectedSideBPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Protected _CashedConnectedSideBPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Protected _CashedConnectedSideB As String = ""
     Protected _CashedLabel As String = ""
-    Protected _CashedLabelPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Protected _CashedLabelPropertyDefinition As VeltaNoPropertyDefinition = Nothing
 #End Region
 
 
 #Region "New"
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
-    Public Sub New(ByVal ParentWorkObject As SkyCadWorkObject,
+    Public Sub New(ByVal ParentWorkObject As VeltaNoWorkObject,
                    Optional ByVal ClassName As String = "Terminal junction",
                    Optional ByVal Type As String = "Junction",
                    Optional ByVal FlowThrough As Boolean = True,
                    Optional ByVal IsSystem As Boolean = False,
                    Optional ByVal [ReadOnly] As Boolean = False,
                    Optional ByVal FromDerivedClass As Boolean = False,
-                   Optional ByVal ReferenceWorkBlock As SkyCadWorkBlock = Nothing)
+                   Optional ByVal ReferenceWorkBlock As VeltaNoWorkBlock = Nothing)
 
 
         ' The True sits in the FromDerivedClass position of this same signature. This class
@@ -57,33 +57,33 @@ Partial Public Class SkyCadTerminalJunction
         End If
     End Sub
 
-    Protected Overridable Sub InitialiseJunctionCreation(ReferenceWorkBlock As SkyCadWorkBlock)
+    Protected Overridable Sub InitialiseJunctionCreation(ReferenceWorkBlock As VeltaNoWorkBlock)
         'Create connection ports and link with grouped in group
-        _CashedConnectionPort1 = New SkyCadConnectionPort(Me, "Connection port", Nothing, False, False, False)
-        _CashedConnectionPort2 = New SkyCadConnectionPort(Me, "Connection port", Nothing, False, False, False)
-        _CashedBridgeConnectionPort = New SkyCadBridgeConnectionPort(Me, "Bridge Connection Port", Nothing, False, False, False)
+        _CashedConnectionPort1 = New VeltaNoConnectionPort(Me, "Connection port", Nothing, False, False, False)
+        _CashedConnectionPort2 = New VeltaNoConnectionPort(Me, "Connection port", Nothing, False, False, False)
+        _CashedBridgeConnectionPort = New VeltaNoBridgeConnectionPort(Me, "Bridge Connection Port", Nothing, False, False, False)
         ' The bridge port's WorkID is fixed to "Bridge port", which sets it apart from the two
         ' side ports that share the name "Connection port".
         _CashedBridgeConnectionPort.WorkIDProperty.SetValue(_CashedBridgeConnectionPort, "Bridge port", True)
 
-        Dim LinkWithConnectionPort1 As SkyCadRelationalLink = ConnectionPort1.LinkWith(Me, "GroupedIn")
-        Dim LinkWithConnectionPort2 As SkyCadRelationalLink = ConnectionPort2.LinkWith(Me, "GroupedIn")
-        Dim LinkWithBridgeConnectionPort As SkyCadRelationalLink = BridgeConnectionPort.LinkWith(Me, "GroupedIn")
+        Dim LinkWithConnectionPort1 As VeltaNoRelationalLink = ConnectionPort1.LinkWith(Me, "GroupedIn")
+        Dim LinkWithConnectionPort2 As VeltaNoRelationalLink = ConnectionPort2.LinkWith(Me, "GroupedIn")
+        Dim LinkWithBridgeConnectionPort As VeltaNoRelationalLink = BridgeConnectionPort.LinkWith(Me, "GroupedIn")
     End Sub
 
-    Public ReadOnly Property ParentTerminal() As SkyCadTerminal
+    Public ReadOnly Property ParentTerminal() As VeltaNoTerminal
         Get
-            Return TryCast(Parent, SkyCadTerminal)
+            Return TryCast(Parent, VeltaNoTerminal)
         End Get
     End Property
 
-    Public Overrides ReadOnly Property ParentTerminalStrip() As SkyCadTerminalStrip
+    Public Overrides ReadOnly Property ParentTerminalStrip() As VeltaNoTerminalStrip
         Get
-            Dim ParentObject As SkyCadObject = Parent
+            Dim ParentObject As VeltaNoObject = Parent
             If ParentObject Is Nothing Then Return Nothing
 
             Do
-                Dim ObjectAsTerminalGroup As SkyCadTerminalStrip = TryCast(ParentObject, SkyCadTerminalStrip)
+                Dim ObjectAsTerminalGroup As VeltaNoTerminalStrip = TryCast(ParentObject, VeltaNoTerminalStrip)
                 If Not ObjectAsTerminalGroup Is Nothing Then Return ObjectAsTerminalGroup
                 If Not (ParentObject.Parent Is Nothing) Then
                     ParentObject = ParentObject.Parent
@@ -96,12 +96,12 @@ Partial Public Class SkyCadTerminalJunction
         End Get
     End Property
 
-    Public ReadOnly Property ParentLocation() As SkyCadLocation
+    Public ReadOnly Property ParentLocation() As VeltaNoLocation
         Get
-            Dim ParentObject As SkyCadObject = Parent
+            Dim ParentObject As VeltaNoObject = Parent
 
             Do
-                Dim ObjectAsLocation As SkyCadLocation = TryCast(ParentObject, SkyCadLocation)
+                Dim ObjectAsLocation As VeltaNoLocation = TryCast(ParentObject, VeltaNoLocation)
                 If Not ObjectAsLocation Is Nothing Then Return ObjectAsLocation
                 If Not ParentObject.Parent Is Nothing Then
                     ParentObject = ParentObject.Parent
@@ -144,13 +144,13 @@ Partial Public Class SkyCadTerminalJunction
         End Get
     End Property
 
-    Public ReadOnly Property ConnectionPort1() As SkyCadConnectionPort
+    Public ReadOnly Property ConnectionPort1() As VeltaNoConnectionPort
         Get
             ' The fallbacks take the 1st, 2nd and 3rd port child in Children order. This
             ' matches the creation order in InitialiseJunctionCreation, so the ports must keep
             ' being created as port 1, port 2, bridge.
             If _CashedConnectionPort1 Is Nothing Then
-                For Each ConnectionPort As SkyCadConnectionPort In GroupedConnectionPorts.List
+                For Each ConnectionPort As VeltaNoConnectionPort In GroupedConnectionPorts.List
                     _CashedConnectionPort1 = ConnectionPort
                     Exit For
                 Next
@@ -158,11 +158,11 @@ Partial Public Class SkyCadTerminalJunction
             Return _CashedConnectionPort1
         End Get
     End Property
-    Public ReadOnly Property ConnectionPort2() As SkyCadConnectionPort
+    Public ReadOnly Property ConnectionPort2() As VeltaNoConnectionPort
         Get
             If _CashedConnectionPort2 Is Nothing Then
                 Dim ObjectIndex As Integer = 0
-                For Each ConnectionPort As SkyCadConnectionPort In GroupedConnectionPorts.List
+                For Each ConnectionPort As VeltaNoConnectionPort In GroupedConnectionPorts.List
                     ObjectIndex += 1
                     If ObjectIndex = 2 Then
                         _CashedConnectionPort2 = ConnectionPort
@@ -174,11 +174,11 @@ Partial Public Class SkyCadTerminalJunction
         End Get
     End Property
 
-    Public ReadOnly Property BridgeConnectionPort() As SkyCadConnectionPort
+    Public ReadOnly Property BridgeConnectionPort() As VeltaNoConnectionPort
         Get
             If _CashedBridgeConnectionPort Is Nothing Then
                 Dim ObjectIndex As Integer = 0
-                For Each ConnectionPort As SkyCadConnectionPort In GroupedConnectionPorts.List
+                For Each ConnectionPort As VeltaNoConnectionPort In GroupedConnectionPorts.List
                     ObjectIndex += 1
                     If ObjectIndex = 3 Then
                         _CashedBridgeConnectionPort = ConnectionPort
@@ -190,23 +190,23 @@ Partial Public Class SkyCadTerminalJunction
         End Get
     End Property
 
-    Public ReadOnly Property BridgedWith(Optional ByVal IncludeHiddenJunctions As Boolean = True) As SkyCadDictionary
+    Public ReadOnly Property BridgedWith(Optional ByVal IncludeHiddenJunctions As Boolean = True) As VeltaNoDictionary
         Get
             ' The unfiltered list is cached. The filtered view is rebuilt on every call and
             ' never cached.
             If _CashedBridgedWith Is Nothing Then
-                _CashedBridgedWith = New SkyCadDictionary
+                _CashedBridgedWith = New VeltaNoDictionary
                 If BridgeConnectionPort Is Nothing Then
                     Return _CashedBridgedWith
                 End If
-                For Each BridgedConnectionPort As SkyCadBridgeConnectionPort In BridgeConnectionPort.GetLinkedObjects(SkyCadRelationalLink.LinkDirections.NONE, "ConnectedTo")
+                For Each BridgedConnectionPort As VeltaNoBridgeConnectionPort In BridgeConnectionPort.GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.NONE, "ConnectedTo")
                     _CashedBridgedWith.Add(BridgedConnectionPort.AssociatedConnectionPortGroup)
                 Next
             End If
 
             If Not IncludeHiddenJunctions Then
-                Dim FilteredResult As New SkyCadDictionary
-                For Each BridgedJunction As SkyCadTerminalJunction In _CashedBridgedWith.List
+                Dim FilteredResult As New VeltaNoDictionary
+                For Each BridgedJunction As VeltaNoTerminalJunction In _CashedBridgedWith.List
                     ' A junction without a parent terminal counts as hidden.
                     If Not BridgedJunction.ParentTerminal Is Nothing Then
                         FilteredResult.Add(BridgedJunction)
@@ -219,12 +219,12 @@ Partial Public Class SkyCadTerminalJunction
         End Get
     End Property
 
-    Public Overrides ReadOnly Property GroupedConnectionPorts() As SkyCadDictionary
+    Public Overrides ReadOnly Property GroupedConnectionPorts() As VeltaNoDictionary
         Get
             If _CashedGroupedConnectionPorts Is Nothing Then
-                _CashedGroupedConnectionPorts = New SkyCadDictionary
-                For Each ChildObject As SkyCadObject In Children.List
-                    Dim ChildAsConnectionPort As SkyCadConnectionPort = TryCast(ChildObject, SkyCadConnectionPort)
+                _CashedGroupedConnectionPorts = New VeltaNoDictionary
+                For Each ChildObject As VeltaNoObject In Children.List
+                    Dim ChildAsConnectionPort As VeltaNoConnectionPort = TryCast(ChildObject, VeltaNoConnectionPort)
                     If Not ChildAsConnectionPort Is Nothing Then
                         _CashedGroupedConnectionPorts.Add(ChildAsConnectionPort)
                     End If
@@ -295,17 +295,17 @@ Partial Public Class SkyCadTerminalJunction
         End Get
     End Property
 
-    Public Property LinkedEquipotential() As SkyCadEquipotential
+    Public Property LinkedEquipotential() As VeltaNoEquipotential
         Get
             If _CashedEquipotential Is Nothing Then
-                For Each ObjectLocal As SkyCadObject In GetLinkedObjects()
-                    _CashedEquipotential = TryCast(ObjectLocal, SkyCadEquipotential)
+                For Each ObjectLocal As VeltaNoObject In GetLinkedObjects()
+                    _CashedEquipotential = TryCast(ObjectLocal, VeltaNoEquipotential)
                     If Not _CashedEquipotential Is Nothing Then Exit For
                 Next
             End If
             Return _CashedEquipotential
         End Get
-        Set(ByVal Value As SkyCadEquipotential)
+        Set(ByVal Value As VeltaNoEquipotential)
             ' Only flow-through junctions accept a linked equipotential, and other values are
             ' ignored.
             If FlowThrough Then
@@ -314,7 +314,7 @@ Partial Public Class SkyCadTerminalJunction
         End Set
     End Property
 
-    Public Overrides ReadOnly Property LocatedIn(Optional ByVal IncludeItSelf As Boolean = False) As SkyCadLocation
+    Public Overrides ReadOnly Property LocatedIn(Optional ByVal IncludeItSelf As Boolean = False) As VeltaNoLocation
         Get
             Return ParentLocation
         End Get
@@ -373,10 +373,10 @@ Partial Public Class SkyCadTerminalJunction
         End Set
     End Property
 
-    Public Overrides ReadOnly Property NavigationObjects() As SkyCadDictionary
+    Public Overrides ReadOnly Property NavigationObjects() As VeltaNoDictionary
         Get
             If _CashedNavigationObjects Is Nothing Then
-                _CashedNavigationObjects = New SkyCadDictionary
+                _CashedNavigationObjects = New VeltaNoDictionary
                 'Select only direct accessible elements(Grapical symbols)
                 Try
                     ' Junctions outside a strip have no navigation targets. Any error leaves
@@ -384,8 +384,8 @@ Partial Public Class SkyCadTerminalJunction
                     If ParentTerminalStrip Is Nothing Then Return _CashedNavigationObjects
                     If _CashedNavigationObjects.Count = 0 Then
                         'Include connected work blocks
-                        For Each LinkedWorkBlock As SkyCadWorkBlock In LinkedWorkBlocks.List
-                            Dim LinkedWorkBlockAsGraphicalJunction As SkyCadGraphicalTerminalJunction = TryCast(LinkedWorkBlock, SkyCadGraphicalTerminalJunction)
+                        For Each LinkedWorkBlock As VeltaNoWorkBlock In LinkedWorkBlocks.List
+                            Dim LinkedWorkBlockAsGraphicalJunction As VeltaNoGraphicalTerminalJunction = TryCast(LinkedWorkBlock, VeltaNoGraphicalTerminalJunction)
                             ' Graphics that are distribution-block junctions are left out of
                             ' navigation.
                             If Not LinkedWorkBlockAsGraphicalJunction Is Nothing AndAlso Not LinkedWorkBlockAsGraphicalJunction.DistributionBlockJunction Then _CashedNavigationObjects.Add(LinkedWorkBlock)
@@ -393,10 +393,10 @@ Partial Public Class SkyCadTerminalJunction
 
 
                         'Include linked to terminations
-                        For Each ConnectionPort As SkyCadConnectionPort In ConnectionPorts.List
-                            For Each Lug As SkyCadTerminationLug In ConnectionPort.ConnectedTerminationLugs.List
-                                For Each SimplifiedLugWorkBlock As SkyCadWorkBlock In Lug.LinkedWorkBlocks.List
-                                    Dim SimplifiedLug As SkyCadGraphicalLug = TryCast(SimplifiedLugWorkBlock, SkyCadGraphicalLug)
+                        For Each ConnectionPort As VeltaNoConnectionPort In ConnectionPorts.List
+                            For Each Lug As VeltaNoTerminationLug In ConnectionPort.ConnectedTerminationLugs.List
+                                For Each SimplifiedLugWorkBlock As VeltaNoWorkBlock In Lug.LinkedWorkBlocks.List
+                                    Dim SimplifiedLug As VeltaNoGraphicalLug = TryCast(SimplifiedLugWorkBlock, VeltaNoGraphicalLug)
                                     If Not SimplifiedLug Is Nothing Then
                                         _CashedNavigationObjects.Add(SimplifiedLug)
                                     End If
@@ -405,7 +405,7 @@ Partial Public Class SkyCadTerminalJunction
                         Next
                     End If
                 Catch ex As Exception
-                    _CashedNavigationObjects = New SkyCadDictionary
+                    _CashedNavigationObjects = New VeltaNoDictionary
                 End Try
             End If
             Return _CashedNavigationObjects
@@ -442,8 +442,8 @@ Partial Public Class SkyCadTerminalJunction
 
     Public ReadOnly Property IsDistributionBlockJunction() As Boolean
         Get
-            For Each ParentWorkBlock As SkyCadWorkBlock In LinkedWorkBlocks.List
-                Dim ParentWorkBlockAsGraphicalJunction As SkyCadGraphicalTerminalJunction = TryCast(ParentWorkBlock, SkyCadGraphicalTerminalJunction)
+            For Each ParentWorkBlock As VeltaNoWorkBlock In LinkedWorkBlocks.List
+                Dim ParentWorkBlockAsGraphicalJunction As VeltaNoGraphicalTerminalJunction = TryCast(ParentWorkBlock, VeltaNoGraphicalTerminalJunction)
                 If Not ParentWorkBlockAsGraphicalJunction Is Nothing Then
                     If ParentWorkBlockAsGraphicalJunction.DistributionBlockJunction Then Return True
                 End If
@@ -452,7 +452,7 @@ Partial Public Class SkyCadTerminalJunction
         End Get
     End Property
 
-    Public Shared ReadOnly Property CashedJunctionsConnectedTo() As Dictionary(Of SkyCadTerminalJunction, SkyCadConnectedToCash)
+    Public Shared ReadOnly Property CashedJunctionsConnectedTo() As Dictionary(Of VeltaNoTerminalJunction, VeltaNoConnectedToCash)
         Get
             Return _CashedJunctionsConnectedTo
         End Get
@@ -490,7 +490,7 @@ Partial Public Class SkyCadTerminalJunction
         Return True
     End Function
 
-    Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As SkyCadObject)
+    Public Overrides Sub AddObjectToChildrenCashes(ByVal AddedObject As VeltaNoObject)
         MyBase.AddObjectToChildrenCashes(AddedObject)
         _CashedConnectionPort1 = Nothing
         _CashedConnectionPort2 = Nothing
@@ -500,7 +500,7 @@ Partial Public Class SkyCadTerminalJunction
         _CashedEquipotential = Nothing
     End Sub
 
-    Public Overrides Sub RemoveObjectFromChildrenCashes(ByVal RemovedObject As SkyCadObject)
+    Public Overrides Sub RemoveObjectFromChildrenCashes(ByVal RemovedObject As VeltaNoObject)
         MyBase.RemoveObjectFromChildrenCashes(RemovedObject)
         _CashedConnectionPort1 = Nothing
         _CashedConnectionPort2 = Nothing
@@ -515,10 +515,10 @@ Partial Public Class SkyCadTerminalJunction
         _CashedBridgedWith = Nothing
         _CashedEquipotential = Nothing
         'Reset cashed links to distribution blocks
-        For Each CurrentLink As SkyCadRelationalLink In _RelationalLinks.List
+        For Each CurrentLink As VeltaNoRelationalLink In _RelationalLinks.List
             ' Linked graphical junctions are reset too, with their children, sharing
             ' AlreadyResetObjects so that no object is reset twice.
-            Dim LinkedObject As SkyCadGraphicalTerminalJunction = TryCast(CurrentLink.GetLinkedObject(Me), SkyCadGraphicalTerminalJunction)
+            Dim LinkedObject As VeltaNoGraphicalTerminalJunction = TryCast(CurrentLink.GetLinkedObject(Me), VeltaNoGraphicalTerminalJunction)
             If Not LinkedObject Is Nothing Then LinkedObject.ResetCashedValues(True, AlreadyResetObjects)
         Next
         Return True
@@ -526,7 +526,7 @@ Partial Public Class SkyCadTerminalJunction
 #End Region
 
 #Region "Query"
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
         ' Select Case compares strings exactly. BaseQuery must already be in upper case to
         ' match these keys, which are upper case or upper-cased.
         Select Case BaseQuery
@@ -605,13 +605,13 @@ Partial Public Class SkyCadTerminalJunction
     '''<summary>
     ''' Method returning an expression list containing the list of wires connected to the junction side.
     ''' </summary>
-    Private Function GetConnectedWiresForSide(ByVal Side As SkyCadTerminalStrip.Sides) As List(Of SkyCadObject)
-        Dim Objects As New List(Of SkyCadObject)
+    Private Function GetConnectedWiresForSide(ByVal Side As VeltaNoTerminalStrip.Sides) As List(Of VeltaNoObject)
+        Dim Objects As New List(Of VeltaNoObject)
         Try
-            For Each CurrentPort As SkyCadConnectionPort In GetConnectedTo(Side, "")
+            For Each CurrentPort As VeltaNoConnectionPort In GetConnectedTo(Side, "")
                 If Not CurrentPort.LinkedConnectionPoint Is Nothing Then
-                    For Each CurrentConnection As SkyCadConnection In CurrentPort.LinkedConnectionPoint.GetConnectedConnections(False).Values
-                        For Each WireOrNetBranch As SkyCadWire In CurrentConnection.AssociatedWires.List
+                    For Each CurrentConnection As VeltaNoConnection In CurrentPort.LinkedConnectionPoint.GetConnectedConnections(False).Values
+                        For Each WireOrNetBranch As VeltaNoWire In CurrentConnection.AssociatedWires.List
                             Select Case True
                                 'Junction single wire/cable
                                 Case (Not WireOrNetBranch.SourceConnectedPort(True) Is Nothing AndAlso Not WireOrNetBranch.SourceConnectedPort(True).ParentTerminalJunction Is Nothing AndAlso WireOrNetBranch.SourceConnectedPort(True).ParentTerminalJunction.ParentTerminalStrip Is ParentTerminalStrip)
@@ -621,10 +621,10 @@ Partial Public Class SkyCadTerminalJunction
                             End Select
                         Next
 
-                        For Each NetBranch As SkyCadNetBranch In CurrentConnection.AssociatedNetBranches.List
-                            Dim NetBranchAsSingleWire As SkyCadSingleWire = TryCast(NetBranch, SkyCadSingleWire)
+                        For Each NetBranch As VeltaNoNetBranch In CurrentConnection.AssociatedNetBranches.List
+                            Dim NetBranchAsSingleWire As VeltaNoSingleWire = TryCast(NetBranch, VeltaNoSingleWire)
                             If Not NetBranchAsSingleWire Is Nothing Then
-                                For Each ConnectedPort As SkyCadConnectionPort In NetBranchAsSingleWire.GetRawConnectedPorts
+                                For Each ConnectedPort As VeltaNoConnectionPort In NetBranchAsSingleWire.GetRawConnectedPorts
                                     If Not ConnectedPort.ParentTerminalJunction Is Nothing AndAlso ConnectedPort.ParentTerminalJunction.ParentTerminalStrip Is ParentTerminalStrip Then
                                         Objects.Add(NetBranchAsSingleWire)
                                         ' Exit For keeps a single wire from being added once
@@ -638,13 +638,13 @@ Partial Public Class SkyCadTerminalJunction
                 End If
             Next
         Catch ex As Exception
-            Objects = New List(Of SkyCadObject)
+            Objects = New List(Of VeltaNoObject)
         End Try
         Return Objects
     End Function
 
-    Private Function GetParentTerminalStrip() As List(Of SkyCadObject)
-        Dim ReturnList As New List(Of SkyCadObject)
+    Private Function GetParentTerminalStrip() As List(Of VeltaNoObject)
+        Dim ReturnList As New List(Of VeltaNoObject)
         If Not ParentTerminalStrip Is Nothing Then
             ReturnList.Add(ParentTerminalStrip)
         End If
@@ -654,46 +654,46 @@ Partial Public Class SkyCadTerminalJunction
     '''<summary>
     ''' Returns a list of nets connected to list of ports managed by the terminal.
     ''' </summary>
-    Public Function GetNets() As List(Of SkyCadObject)
-        Dim ReturnList As New List(Of SkyCadObject)
-        Dim ConnectedNets As New SkyCadDictionary
+    Public Function GetNets() As List(Of VeltaNoObject)
+        Dim ReturnList As New List(Of VeltaNoObject)
+        Dim ConnectedNets As New VeltaNoDictionary
         Try
-            For Each ConnectionPort As SkyCadConnectionPort In ConnectionPorts.List
-                Dim CurrentNet As SkyCadEquipotential = ConnectionPort.ConnectedNet
+            For Each ConnectionPort As VeltaNoConnectionPort In ConnectionPorts.List
+                Dim CurrentNet As VeltaNoEquipotential = ConnectionPort.ConnectedNet
                 If Not CurrentNet Is Nothing Then
                     ConnectedNets.Add(CurrentNet)
                 End If
             Next
-            For Each CurrentNet As SkyCadEquipotential In ConnectedNets.List
+            For Each CurrentNet As VeltaNoEquipotential In ConnectedNets.List
                 ReturnList.Add(CurrentNet)
             Next
         Catch ex As Exception
-            ReturnList = New List(Of SkyCadObject)
+            ReturnList = New List(Of VeltaNoObject)
         End Try
         Return ReturnList
     End Function
 
-    Private Function GetSideAPort() As List(Of SkyCadObject)
-        Dim ReturnList As New List(Of SkyCadObject)
+    Private Function GetSideAPort() As List(Of VeltaNoObject)
+        Dim ReturnList As New List(Of VeltaNoObject)
         Try
             ReturnList.Add(GetSidePort(Sides.A))
         Catch ex As Exception
-            ReturnList = New List(Of SkyCadObject)
+            ReturnList = New List(Of VeltaNoObject)
         End Try
         Return ReturnList
     End Function
 
-    Private Function GetSideBPort() As List(Of SkyCadObject)
-        Dim ReturnList As New List(Of SkyCadObject)
+    Private Function GetSideBPort() As List(Of VeltaNoObject)
+        Dim ReturnList As New List(Of VeltaNoObject)
         Try
             ReturnList.Add(GetSidePort(Sides.B))
         Catch ex As Exception
-            ReturnList = New List(Of SkyCadObject)
+            ReturnList = New List(Of VeltaNoObject)
         End Try
         Return ReturnList
     End Function
 
-    Public Function GetLabelForSide(ByVal Side As SkyCadTerminalStrip.Sides, ByVal Separator As String) As String
+    Public Function GetLabelForSide(ByVal Side As VeltaNoTerminalStrip.Sides, ByVal Separator As String) As String
         Dim ReturnListLabel As String = ""
         Dim LabelPropertyNotUsed As Boolean = True
         Try
@@ -702,7 +702,7 @@ Partial Public Class SkyCadTerminalJunction
                 ReturnListLabel = GetSidePort(Side).Label
             Else
                 'Return net Label
-                For Each ResultItem As SkyCadEquipotential In GetNetForSide(Side)
+                For Each ResultItem As VeltaNoEquipotential In GetNetForSide(Side)
                     If ReturnListLabel.Trim <> "" Then
                         ReturnListLabel &= Separator
                     End If
@@ -712,11 +712,11 @@ Partial Public Class SkyCadTerminalJunction
 
             'Search for the first side connection label line if nothing has been found so far
             If ReturnListLabel.Trim = "" Then
-                Dim SidePort As SkyCadConnectionPort = GetSidePort(Side)
+                Dim SidePort As VeltaNoConnectionPort = GetSidePort(Side)
                 If Not SidePort Is Nothing Then
-                    Dim SSidePort As SkyCadConnectionPoint = SidePort.LinkedConnectionPoint
+                    Dim SSidePort As VeltaNoConnectionPoint = SidePort.LinkedConnectionPoint
                     If Not SSidePort Is Nothing Then
-                        For Each ConnectionLine As SkyCadConnection In SSidePort.GetConnectedConnections(False).Values
+                        For Each ConnectionLine As VeltaNoConnection In SSidePort.GetConnectedConnections(False).Values
                             If Not ConnectionLine.ConnectionText Is Nothing Then
                                 ReturnListLabel = ConnectionLine.ConnectionText.Value
                                 Exit For
@@ -739,22 +739,22 @@ Partial Public Class SkyCadTerminalJunction
     ''' If called by two single sided, flow through joinctions connected through a bridges the result will be the same for both ports.<br></br>
     ''' If called by two single sided, noflow through joinctions connected through a bridges the result will be the same for only the port at the bridge.<br></br>
     ''' </summary>
-    Private Function GetNetForSide(ByVal Side As SkyCadTerminalStrip.Sides) As List(Of SkyCadObject)
+    Private Function GetNetForSide(ByVal Side As VeltaNoTerminalStrip.Sides) As List(Of VeltaNoObject)
         Try
-            Dim NetList As New List(Of SkyCadObject)
+            Dim NetList As New List(Of VeltaNoObject)
             Select Case FlowThrough
                 Case True
                     'Return both sides and support the fact that there is a single linked equipotential
-                    Dim PortA As SkyCadConnectionPort = GetSidePort(Sides.A)
+                    Dim PortA As VeltaNoConnectionPort = GetSidePort(Sides.A)
                     If Not PortA Is Nothing Then
-                        Dim ConnectedNet As SkyCadEquipotential = PortA.ConnectedNet
+                        Dim ConnectedNet As VeltaNoEquipotential = PortA.ConnectedNet
                         If Not ConnectedNet Is Nothing Then
                             NetList.Add(ConnectedNet)
                         End If
                     End If
                 Case False
                     'Return only one side(We may also need to check the grouped information set to reach all the connected side - Blocked for the moment)
-                    Dim ThisPort As SkyCadConnectionPort = GetSidePort(Side)
+                    Dim ThisPort As VeltaNoConnectionPort = GetSidePort(Side)
                     If ThisPort Is Nothing Then Return NetList
 
                     If Not ThisPort.ConnectedNet Is Nothing Then
@@ -763,22 +763,22 @@ Partial Public Class SkyCadTerminalJunction
             End Select
             Return NetList
         Catch ex As Exception
-            Return New List(Of SkyCadObject)
+            Return New List(Of VeltaNoObject)
         End Try
     End Function
 
     Private Function GetConnectedWireTextValues(Optional ByVal Separator As String = "/") As String
         Dim ReturnValue As String = ""
-        Dim CurrentBridgeFamily As SkyCadBridgeFamily = GetBridgeFamily()
-        Dim FirstJunction As SkyCadTerminalJunction = CurrentBridgeFamily.GetFirstConnectedJunction
+        Dim CurrentBridgeFamily As VeltaNoBridgeFamily = GetBridgeFamily()
+        Dim FirstJunction As VeltaNoTerminalJunction = CurrentBridgeFamily.GetFirstConnectedJunction
         ' Only the family's first connected junction is read, so the other bridged levels add
         ' no numbers.
         If FirstJunction Is Nothing Then Return ""
-        For Each ConnectionPort As SkyCadConnectionPort In FirstJunction.ConnectionPorts.List
+        For Each ConnectionPort As VeltaNoConnectionPort In FirstJunction.ConnectionPorts.List
             If Not ConnectionPort.LinkedConnectionPoint Is Nothing Then
-                Dim ConnectionItems As Dictionary(Of SkyCadConnectionPoint, SkyCadConnection) = ConnectionPort.LinkedConnectionPoint.GetConnectedConnections(False)
-                For Each ResultConnection As KeyValuePair(Of SkyCadConnectionPoint, SkyCadConnection) In ConnectionItems
-                    Dim Connection As SkyCadConnection = ResultConnection.Value
+                Dim ConnectionItems As Dictionary(Of VeltaNoConnectionPoint, VeltaNoConnection) = ConnectionPort.LinkedConnectionPoint.GetConnectedConnections(False)
+                For Each ResultConnection As KeyValuePair(Of VeltaNoConnectionPoint, VeltaNoConnection) In ConnectionItems
+                    Dim Connection As VeltaNoConnection = ResultConnection.Value
                     Dim ConnectionNumber As String = Connection.GetDisplayedNumber
                     ' Numbers are joined with Separator and repeats are left out. For example,
                     ' two connections numbered 101 and 102 give "101/102".
@@ -795,8 +795,8 @@ Partial Public Class SkyCadTerminalJunction
         Return ReturnValue
     End Function
 
-    Private Function GetTerminalStrip() As List(Of SkyCadObject)
-        Dim ReturnList As New List(Of SkyCadObject)
+    Private Function GetTerminalStrip() As List(Of VeltaNoObject)
+        Dim ReturnList As New List(Of VeltaNoObject)
         If Not ParentTerminalStrip Is Nothing Then
             ReturnList.Add(ParentTerminalStrip)
         End If
@@ -806,8 +806,8 @@ Partial Public Class SkyCadTerminalJunction
 #End Region
 
 #Region "Connection"
-    Public Function PotentialPortsToConnect(ByVal Side As SkyCadTerminalStrip.Sides, Optional ByVal FilterBridged As Boolean = True, Optional ByVal Unsorted As Boolean = False) As SkyCadDictionary
-        Dim FilteredConnectedDict As New SkyCadDictionary
+    Public Function PotentialPortsToConnect(ByVal Side As VeltaNoTerminalStrip.Sides, Optional ByVal FilterBridged As Boolean = True, Optional ByVal Unsorted As Boolean = False) As VeltaNoDictionary
+        Dim FilteredConnectedDict As New VeltaNoDictionary
         Try
             ' An exception, such as one from a missing strip, is swallowed by the Catch below.
             ' In that case the sort step still runs on whatever was filtered so far.
@@ -816,17 +816,17 @@ Partial Public Class SkyCadTerminalJunction
             ' B are swapped.
             Side = GetSideBasedOnInvertedStatus(Side)
             'Get ConnectionPort head through connected elements, remove self(Does not matter for flowthrough) and filter on location matching.(or sensors,..)
-            Dim InitialConnectedThroughSchematicsDict As SkyCadDictionary = GetConnectedThroughSchematics(Side)
+            Dim InitialConnectedThroughSchematicsDict As VeltaNoDictionary = GetConnectedThroughSchematics(Side)
             If Not FlowThrough Then
                 'Keep in the connected through schematics only ports belonging to the same net.(if possible)
-                Dim CurrentSidePort As SkyCadConnectionPort = GetSidePort(Side)
+                Dim CurrentSidePort As VeltaNoConnectionPort = GetSidePort(Side)
                 If Not CurrentSidePort Is Nothing Then
-                    Dim SideNet As SkyCadEquipotential = CurrentSidePort.ConnectedNet
+                    Dim SideNet As VeltaNoEquipotential = CurrentSidePort.ConnectedNet
                     If Not SideNet Is Nothing Then
                         ' The loop walks backwards because entries are removed while indexing.
                         ' A non-flow-through junction keeps only ports on its own side's net.
                         For ObjectIndex As Integer = InitialConnectedThroughSchematicsDict.Count - 1 To 0 Step -1
-                            Dim CurrentGraphicalPort As SkyCadConnectionPort = TryCast(InitialConnectedThroughSchematicsDict.List(ObjectIndex), SkyCadConnectionPort)
+                            Dim CurrentGraphicalPort As VeltaNoConnectionPort = TryCast(InitialConnectedThroughSchematicsDict.List(ObjectIndex), VeltaNoConnectionPort)
                             If Not CurrentGraphicalPort Is Nothing AndAlso CurrentGraphicalPort.ConnectedNet IsNot SideNet Then
                                 InitialConnectedThroughSchematicsDict.Remove(CurrentGraphicalPort)
                             End If
@@ -835,7 +835,7 @@ Partial Public Class SkyCadTerminalJunction
                 End If
             End If
 
-            For Each CurrentConnectedPort As SkyCadConnectionPort In InitialConnectedThroughSchematicsDict.List
+            For Each CurrentConnectedPort As VeltaNoConnectionPort In InitialConnectedThroughSchematicsDict.List
                 If Not CurrentConnectedPort.ParentWorkObject Is Nothing AndAlso CurrentConnectedPort.ParentWorkObject IsNot Me Then
                     Dim UseConnectedSidePort As Boolean
                     Select Case Side
@@ -875,17 +875,17 @@ Partial Public Class SkyCadTerminalJunction
         End Try
 
         If Unsorted Then
-            Return New SkyCadDictionary(FilteredConnectedDict)
+            Return New VeltaNoDictionary(FilteredConnectedDict)
         Else
-            Dim SortedDictionary As New SkyCadSortedDictionary
-            For Each CurrentPort As SkyCadConnectionPort In FilteredConnectedDict.List
+            Dim SortedDictionary As New VeltaNoSortedDictionary
+            For Each CurrentPort As VeltaNoConnectionPort In FilteredConnectedDict.List
                 ' The sort key is the port's CurrentPort(True) value. Two ports sharing that
                 ' value would collide in the sorted dictionary.
                 SortedDictionary.Add(CurrentPort(True), CurrentPort)
             Next
 
-            Dim ResultingSortedDictionary As New SkyCadDictionary
-            For Each CurrentPort As SkyCadConnectionPort In SortedDictionary.List
+            Dim ResultingSortedDictionary As New VeltaNoDictionary
+            For Each CurrentPort As VeltaNoConnectionPort In SortedDictionary.List
                 ResultingSortedDictionary.Add(CurrentPort)
             Next
 
@@ -893,14 +893,14 @@ Partial Public Class SkyCadTerminalJunction
         End If
     End Function
 
-    Private Function GetAvailableConnectedTo(ByVal Side As SkyCadTerminalStrip.Sides, Optional ByRef ResultString As String = "", Optional ByVal Separator As String = vbCrLf, Optional ByVal FilterOutWired As Boolean = True, Optional ByVal Unsorted As Boolean = False) As List(Of SkyCadObject)
-        Dim ReturnList As New List(Of SkyCadObject)
+    Private Function GetAvailableConnectedTo(ByVal Side As VeltaNoTerminalStrip.Sides, Optional ByRef ResultString As String = "", Optional ByVal Separator As String = vbCrLf, Optional ByVal FilterOutWired As Boolean = True, Optional ByVal Unsorted As Boolean = False) As List(Of VeltaNoObject)
+        Dim ReturnList As New List(Of VeltaNoObject)
         ' Precondition: the junction needs a strip, because IsLocated is read outside any Try.
         ' A strip without a location returns an empty list and gives only the label text.
         Select Case ParentTerminalStrip.IsLocated
             Case True
-                Dim FilteredConnectedDict As SkyCadDictionary = PotentialPortsToConnect(Side, , Unsorted)
-                For Each Port As SkyCadConnectionPort In FilteredConnectedDict.List
+                Dim FilteredConnectedDict As VeltaNoDictionary = PotentialPortsToConnect(Side, , Unsorted)
+                For Each Port As VeltaNoConnectionPort In FilteredConnectedDict.List
                     ReturnList.Add(Port)
                 Next
 
@@ -910,25 +910,25 @@ Partial Public Class SkyCadTerminalJunction
                     ' connections, already use on one of their own sides are removed. This
                     ' side's own port is excluded from that check.
                     If ReturnList.Count > 0 Then
-                        Dim PortToCheckWiring As SkyCadConnectionPort = GetSidePort(Side)
-                        Dim PortsToCheckWiringDictionary As New SkyCadDictionary(FilteredConnectedDict)
-                        Dim AlreadyListedConnectionPorts As New SkyCadDictionary
+                        Dim PortToCheckWiring As VeltaNoConnectionPort = GetSidePort(Side)
+                        Dim PortsToCheckWiringDictionary As New VeltaNoDictionary(FilteredConnectedDict)
+                        Dim AlreadyListedConnectionPorts As New VeltaNoDictionary
                         Dim AlreadyListedJunctions As New HashSet(Of String)
-                        Dim GroupedConnectionInfo As New SkyCadGroupedConnectionsNetList
+                        Dim GroupedConnectionInfo As New VeltaNoGroupedConnectionsNetList
                         PortToCheckWiring.GetGroupedConnections(AlreadyListedJunctions, GroupedConnectionInfo, , AlreadyListedConnectionPorts)
-                        For Each CurrentConnectionPort As SkyCadConnectionPort In AlreadyListedConnectionPorts.List()
+                        For Each CurrentConnectionPort As VeltaNoConnectionPort In AlreadyListedConnectionPorts.List()
                             If Not CurrentConnectionPort.ParentTerminalJunction Is Nothing Then
                                 'Remove potential ports if side A or side B levels are already connected to these ports.
-                                Dim PortCheckingBucket As New List(Of SkyCadObject)
-                                Dim SideAPort As SkyCadConnectionPort = CurrentConnectionPort.ParentTerminalJunction.GetSidePort(Sides.A)
+                                Dim PortCheckingBucket As New List(Of VeltaNoObject)
+                                Dim SideAPort As VeltaNoConnectionPort = CurrentConnectionPort.ParentTerminalJunction.GetSidePort(Sides.A)
                                 If SideAPort IsNot PortToCheckWiring Then
                                     PortCheckingBucket.AddRange(CurrentConnectionPort.ParentTerminalJunction.GetConnectedTo(Sides.A, ""))
                                 End If
-                                Dim SideBPort As SkyCadConnectionPort = CurrentConnectionPort.ParentTerminalJunction.GetSidePort(Sides.B)
+                                Dim SideBPort As VeltaNoConnectionPort = CurrentConnectionPort.ParentTerminalJunction.GetSidePort(Sides.B)
                                 If SideBPort IsNot PortToCheckWiring Then
                                     PortCheckingBucket.AddRange(CurrentConnectionPort.ParentTerminalJunction.GetConnectedTo(Sides.B, ""))
                                 End If
-                                For Each ConnectedPort As SkyCadConnectionPort In PortCheckingBucket
+                                For Each ConnectedPort As VeltaNoConnectionPort In PortCheckingBucket
                                     If ReturnList.Contains(ConnectedPort) Then
                                         ReturnList.Remove(ConnectedPort)
                                     End If
@@ -940,7 +940,7 @@ Partial Public Class SkyCadTerminalJunction
                     End If
                 End If
                 'Generate available side A/B displayed string
-                For Each Port As SkyCadConnectionPort In ReturnList
+                For Each Port As VeltaNoConnectionPort In ReturnList
                     ' Entries are always joined with vbCrLf, whatever Separator says. They are
                     ' appended to any text the caller passed in ResultString.
                     If ResultString <> "" Then ResultString &= vbCrLf
@@ -948,20 +948,20 @@ Partial Public Class SkyCadTerminalJunction
                 Next
 
             Case Else
-                Dim DiagramPort As SkyCadConnectionPort = GetSidePort(Side)
+                Dim DiagramPort As VeltaNoConnectionPort = GetSidePort(Side)
                 ResultString = GetConnectedThroughSchematicsLabel(Side)
         End Select
         Return ReturnList
     End Function
 
-    Public Overrides Function GetExtendedGroupedConnectionPorts() As SkyCadDictionary
-        Dim OutputDict As New SkyCadDictionary
+    Public Overrides Function GetExtendedGroupedConnectionPorts() As VeltaNoDictionary
+        Dim OutputDict As New VeltaNoDictionary
         ' Bridged junctions expose the grouped ports of the whole family, and others use the
         ' base result.
         If IsBridged Then
-            Dim Family As SkyCadDictionary = GetBridgeFamily()
-            For Each JunctionLevel As SkyCadTerminalJunction In Family.List
-                For Each NewPort As SkyCadConnectionPort In JunctionLevel.GroupedConnectionPorts.List
+            Dim Family As VeltaNoDictionary = GetBridgeFamily()
+            For Each JunctionLevel As VeltaNoTerminalJunction In Family.List
+                For Each NewPort As VeltaNoConnectionPort In JunctionLevel.GroupedConnectionPorts.List
                     OutputDict.Add(NewPort)
                 Next
             Next
@@ -984,14 +984,14 @@ Partial Public Class SkyCadTerminalJunction
     ''' Define the separator to be used in the output ResultString in case connected lugs number is above one.<br></br>
     ''' By default: \r\n.
     ''' </param>
-    Public Function GetConnectedTo(ByVal Side As SkyCadTerminalStrip.Sides, Optional ByRef ResultString As String = "", Optional ByVal Separator As String = vbCrLf) As List(Of SkyCadObject)
+    Public Function GetConnectedTo(ByVal Side As VeltaNoTerminalStrip.Sides, Optional ByRef ResultString As String = "", Optional ByVal Separator As String = vbCrLf) As List(Of VeltaNoObject)
         Try
-            Dim ReturnCash As SkyCadConnectedToCash = GetOrCreateCashedConnectedToForJunction()
+            Dim ReturnCash As VeltaNoConnectedToCash = GetOrCreateCashedConnectedToForJunction()
             ' Results are cached per junction and per side in the shared dictionary. Only
             ' ResetCashedValues, which runs on any ConnectedSideA or ConnectedSideB change,
             ' clears them.
             If Not ReturnCash.AreSideReturnValuesCashed(Side) Then
-                Dim CurrentSidePort As SkyCadConnectionPort = GetSidePort(Side)
+                Dim CurrentSidePort As VeltaNoConnectionPort = GetSidePort(Side)
 
                 Dim StoredInfo As String = GetStoredConnectedTo(Side)
                 Select Case True
@@ -1007,23 +1007,23 @@ Partial Public Class SkyCadTerminalJunction
                         Else
                             ReturnCash.SetReturnString(Side, "")
                         End If
-                        ReturnCash.SetReturnList(Side, New List(Of SkyCadObject))
+                        ReturnCash.SetReturnList(Side, New List(Of VeltaNoObject))
                     ' For a strip with a location, the stored comma-separated port IDs are
                     ' matched against the ports found through the schematics. Strips without a
                     ' location follow the connection graph from the side port instead.
                     Case ParentTerminalStrip.IsLocated
-                        Dim GraphicalPortsToConnectFirstUnitDict As SkyCadDictionary = Nothing
-                        Dim GraphicalPortsToConnect As SkyCadDictionary = PotentialPortsToConnect(Side)
-                        Dim ConnectedElementDict As SkyCadDictionary = GetConnectedElement(GraphicalPortsToConnect, StoredInfo)
+                        Dim GraphicalPortsToConnectFirstUnitDict As VeltaNoDictionary = Nothing
+                        Dim GraphicalPortsToConnect As VeltaNoDictionary = PotentialPortsToConnect(Side)
+                        Dim ConnectedElementDict As VeltaNoDictionary = GetConnectedElement(GraphicalPortsToConnect, StoredInfo)
                         Select Case True
                             Case GraphicalPortsToConnect.Count() = 0 AndAlso ParentTerminalStrip.ShowNCForNotConnected
                                 ReturnCash.SetReturnString(Side, "(N/C)")
 
-                                ReturnCash.SetReturnList(Side, New List(Of SkyCadObject))
+                                ReturnCash.SetReturnList(Side, New List(Of VeltaNoObject))
 
                             Case ConnectedElementDict.Count() = 0 AndAlso GraphicalPortsToConnect.Count() = 1
                                 'Looks for ports to go alonside connected port in order to bridge connectivity information with the schematics.
-                                Dim ConnectedPort As SkyCadConnectionPort = TryCast(GraphicalPortsToConnect.List(0), SkyCadConnectionPort)
+                                Dim ConnectedPort As VeltaNoConnectionPort = TryCast(GraphicalPortsToConnect.List(0), VeltaNoConnectionPort)
                                 ' The single candidate is dropped when the strip already
                                 ' stores it as connected. Nothing is then cached for this
                                 ' side.
@@ -1031,7 +1031,7 @@ Partial Public Class SkyCadTerminalJunction
 
                                 If Not ConnectedPort Is Nothing Then
                                     If Not ReturnCash.AreSideReturnValuesCashed(Side) Then
-                                        Dim ReturnObjects As New List(Of SkyCadObject)
+                                        Dim ReturnObjects As New List(Of VeltaNoObject)
                                         Dim ResultingString As String = ""
                                         ReturnObjects.Add(ConnectedPort)
                                         ResultingString = ConnectedPort.GetExtendedID
@@ -1052,7 +1052,7 @@ Partial Public Class SkyCadTerminalJunction
                             ' text is "(TBD)" only when unresolved information is shown.
                             Case ConnectedElementDict.Count() = 0 AndAlso GraphicalPortsToConnect.Count() > 1
                                 'If the schematic and stored connectivity informations are different, we display an unresolved connectivity message.
-                                Dim ReturnObjects As New List(Of SkyCadObject)
+                                Dim ReturnObjects As New List(Of VeltaNoObject)
                                 Dim ResultingString As String = ""
                                 If StoredInfo = cstNotConnectedFlag Then
                                     ResultingString = ""
@@ -1068,11 +1068,11 @@ Partial Public Class SkyCadTerminalJunction
                                 ReturnCash.SetReturnList(Side, ReturnObjects)
                                 ReturnCash.SetReturnString(Side, ResultingString)
                             Case Else
-                                Dim ReturnObjects As New List(Of SkyCadObject)
+                                Dim ReturnObjects As New List(Of VeltaNoObject)
                                 Dim ResultingString As String = ""
 
                                 GraphicalPortsToConnectFirstUnitDict = ConnectedElementDict
-                                For Each ResultPort As SkyCadConnectionPort In GraphicalPortsToConnectFirstUnitDict.List
+                                For Each ResultPort As VeltaNoConnectionPort In GraphicalPortsToConnectFirstUnitDict.List
                                     ReturnObjects.Add(ResultPort)
 
                                     If ResultingString <> "" Then ResultingString &= Separator
@@ -1083,7 +1083,7 @@ Partial Public Class SkyCadTerminalJunction
                                 ReturnCash.SetReturnString(Side, ResultingString)
                         End Select
                     Case Else
-                        Dim ReturnObjects As New List(Of SkyCadObject)
+                        Dim ReturnObjects As New List(Of VeltaNoObject)
                         Dim ResultingString As String = ""
                         ReturnObjects = GetConnectedElements(CurrentSidePort, ResultingString, Separator)
                         ReturnCash.SetReturnList(Side, ReturnObjects)
@@ -1097,11 +1097,11 @@ Partial Public Class SkyCadTerminalJunction
             ' On any failure the caller gets an empty string and an empty list, and nothing is
             ' cached.
             If Not ResultString Is Nothing Then ResultString = ""
-            Return (New List(Of SkyCadObject))
+            Return (New List(Of VeltaNoObject))
         End Try
     End Function
 
-    Public Function GetStoredConnectedTo(ByVal Side As SkyCadTerminalStrip.Sides) As String
+    Public Function GetStoredConnectedTo(ByVal Side As VeltaNoTerminalStrip.Sides) As String
         Side = GetSideBasedOnInvertedStatus(Side)
         Select Case Side
             Case Sides.A
@@ -1111,10 +1111,10 @@ Partial Public Class SkyCadTerminalJunction
         End Select
     End Function
 
-    Private Function GetConnectedElements(ByVal SidePort As SkyCadConnectionPort, ByRef ResultString As String, ByVal Separator As String, Optional ByVal FlowThrough As Boolean = False) As List(Of SkyCadObject)
-        Dim ReturnCachedValue As New List(Of SkyCadObject)
+    Private Function GetConnectedElements(ByVal SidePort As VeltaNoConnectionPort, ByRef ResultString As String, ByVal Separator As String, Optional ByVal FlowThrough As Boolean = False) As List(Of VeltaNoObject)
+        Dim ReturnCachedValue As New List(Of VeltaNoObject)
         If Not SidePort.LinkedConnectionPoint Is Nothing Then
-            For Each LocalConnectedConnectionPoint As SkyCadConnectionPoint In SidePort.LinkedConnectionPoint.GetConnectedConnectionPoints(, , FlowThrough)
+            For Each LocalConnectedConnectionPoint As VeltaNoConnectionPoint In SidePort.LinkedConnectionPoint.GetConnectedConnectionPoints(, , FlowThrough)
                 ' The side port itself is excluded. This FlowThrough parameter shadows the
                 ' property and defaults to False.
                 If Not LocalConnectedConnectionPoint.RepresentedConnectionPort Is Nothing AndAlso Not LocalConnectedConnectionPoint.RepresentedConnectionPort Is SidePort Then
@@ -1127,8 +1127,8 @@ Partial Public Class SkyCadTerminalJunction
         Return ReturnCachedValue
     End Function
 
-    Private Function GetConnectedElement(ByVal PotentialPorts As SkyCadDictionary, ByVal ConnectedToSavedValue As String) As SkyCadDictionary
-        Dim ReturnDict As New SkyCadDictionary
+    Private Function GetConnectedElement(ByVal PotentialPorts As VeltaNoDictionary, ByVal ConnectedToSavedValue As String) As VeltaNoDictionary
+        Dim ReturnDict As New VeltaNoDictionary
         ' A blank value or the not-connected flag matches no port.
         If ConnectedToSavedValue.Trim = "" Or ConnectedToSavedValue = cstNotConnectedFlag Then
             Return ReturnDict
@@ -1138,7 +1138,7 @@ Partial Public Class SkyCadTerminalJunction
         ' candidate port.
         Dim ConnectedToSavedValues() As String = ConnectedToSavedValue.Split(","c)
         For Each IterationSavedValue As String In ConnectedToSavedValues
-            For Each Port As SkyCadConnectionPort In PotentialPorts.List
+            For Each Port As VeltaNoConnectionPort In PotentialPorts.List
                 ' Matching uses Contains, so a saved ID selects every candidate whose ID
                 ' includes it as a substring. One saved value can therefore select more than
                 ' one port.
@@ -1150,9 +1150,9 @@ Partial Public Class SkyCadTerminalJunction
         Return (ReturnDict)
     End Function
 
-    Private Function IsPortConnectedThroughBridge(ByVal ConnectedPort As SkyCadConnectionPort) As Boolean
-        Dim BridgeFamilyDictionary As SkyCadDictionary = GetBridgeFamily()
-        For Each Level As SkyCadTerminalJunction In BridgeFamilyDictionary.List
+    Private Function IsPortConnectedThroughBridge(ByVal ConnectedPort As VeltaNoConnectionPort) As Boolean
+        Dim BridgeFamilyDictionary As VeltaNoDictionary = GetBridgeFamily()
+        For Each Level As VeltaNoTerminalJunction In BridgeFamilyDictionary.List
             If Not Level Is Me Then
                 ' The test is true only when the port belongs to another family member, never
                 ' to this junction itself.
@@ -1164,9 +1164,9 @@ Partial Public Class SkyCadTerminalJunction
         Return False
     End Function
 
-    Public Function GetConnectedThroughEquipotential() As SkyCadDictionary
-        Dim ReturnValue As New SkyCadDictionary
-        Dim Equipotential As SkyCadEquipotential = GetEquipotential()
+    Public Function GetConnectedThroughEquipotential() As VeltaNoDictionary
+        Dim ReturnValue As New VeltaNoDictionary
+        Dim Equipotential As VeltaNoEquipotential = GetEquipotential()
         If Equipotential Is Nothing Then Return ReturnValue
         Return Equipotential.GetConnectedPorts
     End Function
@@ -1174,25 +1174,25 @@ Partial Public Class SkyCadTerminalJunction
     '''<summary>
     ''' Returns the schematic connectivity head through connections for side given as argument filtered on IEC side(locations present or other component no barrier)
     ''' </summary>
-    Public Function GetConnectedThroughSchematics(ByVal Side As SkyCadTerminalStrip.Sides) As SkyCadDictionary
+    Public Function GetConnectedThroughSchematics(ByVal Side As VeltaNoTerminalStrip.Sides) As VeltaNoDictionary
         Try
-            Dim ReturnDictionary As New SkyCadDictionary
+            Dim ReturnDictionary As New VeltaNoDictionary
             ' Building every junction's family first fills the strip's CashedBridgeFamilies.
             ' The loop below reads that cache, so it must be complete before this junction's
             ' common net is compared.
-            For Each Junction As SkyCadTerminalJunction In ParentTerminalStrip.AllSubJunctions.List
+            For Each Junction As VeltaNoTerminalJunction In ParentTerminalStrip.AllSubJunctions.List
                 Junction.GetBridgeFamily()
             Next
 
-            Dim CurrentBridgeFamily As SkyCadBridgeFamily = GetBridgeFamily()
-            Dim BridgeFamilyEquipotential As SkyCadEquipotential = CurrentBridgeFamily.CommonNet
+            Dim CurrentBridgeFamily As VeltaNoBridgeFamily = GetBridgeFamily()
+            Dim BridgeFamilyEquipotential As VeltaNoEquipotential = CurrentBridgeFamily.CommonNet
 
-            For Each BridgeFamilyInformation As SkyCadBridgeFamily In ParentTerminalStrip.CashedBridgeFamilies.Values
+            For Each BridgeFamilyInformation As VeltaNoBridgeFamily In ParentTerminalStrip.CashedBridgeFamilies.Values
                 ' Ports are gathered from every family that shares this family's common net,
                 ' not only from this family. When the common net is Nothing, the result is
                 ' empty.
                 If Not BridgeFamilyEquipotential Is Nothing AndAlso BridgeFamilyInformation.CommonNet Is BridgeFamilyEquipotential Then
-                    For Each CurrentPort As SkyCadConnectionPort In BridgeFamilyInformation.PotentialPortsToConnect.List
+                    For Each CurrentPort As VeltaNoConnectionPort In BridgeFamilyInformation.PotentialPortsToConnect.List
                         ReturnDictionary.Add(CurrentPort)
                     Next
                 End If
@@ -1200,17 +1200,17 @@ Partial Public Class SkyCadTerminalJunction
 
             Return ReturnDictionary
         Catch ex As Exception
-            Return New SkyCadDictionary
+            Return New VeltaNoDictionary
         End Try
     End Function
 
-    Private Function GetConnectedThroughSchematicsLabel(ByVal Side As SkyCadTerminalStrip.Sides) As String
+    Private Function GetConnectedThroughSchematicsLabel(ByVal Side As VeltaNoTerminalStrip.Sides) As String
         'Filter connected Ports through schematics to those connected with the same link label
-        Dim DiagramPort As SkyCadConnectionPort = GetSidePort(Side)
+        Dim DiagramPort As VeltaNoConnectionPort = GetSidePort(Side)
         Dim ResultString As String = ""
-        Dim ConnectedThroughSchematics As SkyCadDictionary = DiagramPort.ConnectedThroughConnections(True)
-        For Each ConnectedThroughSchematicsObject As SkyCadObject In ConnectedThroughSchematics.List
-            Dim ConnectedThroughSchematicsPort As SkyCadConnectionPort = TryCast(ConnectedThroughSchematicsObject, SkyCadConnectionPort)
+        Dim ConnectedThroughSchematics As VeltaNoDictionary = DiagramPort.ConnectedThroughConnections(True)
+        For Each ConnectedThroughSchematicsObject As VeltaNoObject In ConnectedThroughSchematics.List
+            Dim ConnectedThroughSchematicsPort As VeltaNoConnectionPort = TryCast(ConnectedThroughSchematicsObject, VeltaNoConnectionPort)
             If Not ConnectedThroughSchematicsPort Is Nothing Then
                 Select Case Side
                     Case Sides.A
@@ -1233,8 +1233,8 @@ Partial Public Class SkyCadTerminalJunction
     ''' Side A is port 1 and side B is port 2, unless the strip inverts its sides. Any other
     ''' Side value gives Nothing.
     ''' </summary>
-    Public Function GetSidePort(ByVal Side As SkyCadTerminalStrip.Sides) As SkyCadConnectionPort
-        Dim ReturnValue As SkyCadConnectionPort = Nothing
+    Public Function GetSidePort(ByVal Side As VeltaNoTerminalStrip.Sides) As VeltaNoConnectionPort
+        Dim ReturnValue As VeltaNoConnectionPort = Nothing
         Select Case Side
             Case Sides.A
                 ReturnValue = ConnectionPort1
@@ -1250,7 +1250,7 @@ Partial Public Class SkyCadTerminalJunction
         Return ReturnValue
     End Function
 
-    Private Function GetOtherSidePort(ByVal SourcePort As SkyCadConnectionPort) As SkyCadConnectionPort
+    Private Function GetOtherSidePort(ByVal SourcePort As VeltaNoConnectionPort) As VeltaNoConnectionPort
         Select Case True
             Case SourcePort Is ConnectionPort1
                 Return ConnectionPort2
@@ -1260,8 +1260,8 @@ Partial Public Class SkyCadTerminalJunction
         Return Nothing
     End Function
 
-    Private Function GetPortSide(ByVal Port As SkyCadConnectionPort) As SkyCadTerminalStrip.Sides
-        Dim CurrentSideA As SkyCadConnectionPort = ConnectionPort1
+    Private Function GetPortSide(ByVal Port As VeltaNoConnectionPort) As VeltaNoTerminalStrip.Sides
+        Dim CurrentSideA As VeltaNoConnectionPort = ConnectionPort1
         ' Precondition: a strip must exist. Any port that is not the current side-A port,
         ' including Nothing, is reported as side B.
         If ParentTerminalStrip.InvertSides Then
@@ -1275,9 +1275,9 @@ Partial Public Class SkyCadTerminalJunction
         End Select
     End Function
 
-    Private Function GetBridgedWith() As List(Of SkyCadObject)
-        Dim ReturnList As New List(Of SkyCadObject)
-        For Each Junction As SkyCadTerminalJunction In GetBridgeFamily.List
+    Private Function GetBridgedWith() As List(Of VeltaNoObject)
+        Dim ReturnList As New List(Of VeltaNoObject)
+        For Each Junction As VeltaNoTerminalJunction In GetBridgeFamily.List
             If Not Junction Is Me Then
                 ReturnList.Add(Junction)
             End If
@@ -1285,8 +1285,8 @@ Partial Public Class SkyCadTerminalJunction
         Return ReturnList
     End Function
 
-    Private Function GetPorts() As List(Of SkyCadObject)
-        Dim ReturnList As New List(Of SkyCadObject)
+    Private Function GetPorts() As List(Of VeltaNoObject)
+        Dim ReturnList As New List(Of VeltaNoObject)
         If Not ConnectionPort1 Is Nothing Then
             ReturnList.Add(ConnectionPort1)
         End If
@@ -1298,37 +1298,37 @@ Partial Public Class SkyCadTerminalJunction
 #End Region
 
 #Region "UI"
-    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
         If UIMenuAndRibbonTemplate Is Nothing Then
-            UIMenuAndRibbonTemplate = New SkyCadMenuAndRibbonTemplate
+            UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
         End If
 
         If Not ParentTerminalStrip Is Nothing Then
             'Terminal strip title tab
-            Dim TerminalStripTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Terminal strip tools")
+            Dim TerminalStripTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Terminal strip tools")
 
-            Dim JunctionSection As SkyCadRibbonTabSection = TerminalStripTab.GetOrCreateSection("General")
+            Dim JunctionSection As VeltaNoRibbonTabSection = TerminalStripTab.GetOrCreateSection("General")
             JunctionSection.MaxLargeItemsPerColumn = 3
 
             'Bridge junctions
-            JunctionSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Compulsory, True, "CreateTerminalBridge", SkyCadRibbonItem.Sizes.Large, "Add bridge", Me, cstBridgeJunctions, True, False, Nothing, False, "")
+            JunctionSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Compulsory, True, "CreateTerminalBridge", VeltaNoRibbonItem.Sizes.Large, "Add bridge", Me, cstBridgeJunctions, True, False, Nothing, False, "")
 
-            JunctionSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed, True, "ClearForcedConnectedInfo", SkyCadRibbonItem.Sizes.Large, "Clear forced connection information for both sides.", Me, cstClearSavedConnectionInfoOnBothSides, True, False, Nothing, False, "Clear connection for junction")
+            JunctionSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, True, "ClearForcedConnectedInfo", VeltaNoRibbonItem.Sizes.Large, "Clear forced connection information for both sides.", Me, cstClearSavedConnectionInfoOnBothSides, True, False, Nothing, False, "Clear connection for junction")
 
-            JunctionSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed, True, cstFlipJunction, SkyCadRibbonItem.Sizes.Large, "Flip junction", Me, cstFlipJunction, True, False, Nothing, False, "")
+            JunctionSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, True, cstFlipJunction, VeltaNoRibbonItem.Sizes.Large, "Flip junction", Me, cstFlipJunction, True, False, Nothing, False, "")
 
             ' The remove item appears only for bridged junctions, so the ribbon must be
             ' refreshed after bridging or unbridging.
             If IsBridged Then
-                JunctionSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed, True, "RemoveTerminalBridge", SkyCadRibbonItem.Sizes.Large, "Remove bridge", Me, cstRemoveBridge, True, False, Nothing, False, "")
+                JunctionSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, True, "RemoveTerminalBridge", VeltaNoRibbonItem.Sizes.Large, "Remove bridge", Me, cstRemoveBridge, True, False, Nothing, False, "")
             End If
         End If
 
         If Not ParentTerminal Is Nothing Then
-            Dim HomeTab As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Home")
-            Dim OpenViewSection As SkyCadRibbonTabSection = HomeTab.GetOrCreateSection("OpenView")
+            Dim HomeTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Home")
+            Dim OpenViewSection As VeltaNoRibbonTabSection = HomeTab.GetOrCreateSection("OpenView")
 
-            Dim ExploreTerminalItem As SkyCadRibbonItem = OpenViewSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, True, cstExploreTerminal, SkyCadRibbonItem.Sizes.Large, "Explore terminal", Me, cstExploreTerminal, True, False, Nothing, False, "")
+            Dim ExploreTerminalItem As VeltaNoRibbonItem = OpenViewSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, cstExploreTerminal, VeltaNoRibbonItem.Sizes.Large, "Explore terminal", Me, cstExploreTerminal, True, False, Nothing, False, "")
             ' Double-clicking the junction opens its parent terminal.
             UIMenuAndRibbonTemplate.RibbonItemToCallForDoubleClick = ExploreTerminalItem
         End If
@@ -1336,7 +1336,7 @@ Partial Public Class SkyCadTerminalJunction
         Return MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
     End Function
 
-    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As ElviNo.SkyCadRibbonItem, Optional ByVal MultiItems As Boolean = False)
+    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As ElviNo.VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False)
         Select Case RibbonItem.FunctionCall
             Case cstBridgeJunctions
                 Session.InitialiseUserFunctionCall(cstBridgeJunctions, True)
@@ -1401,19 +1401,19 @@ Partial Public Class SkyCadTerminalJunction
         End Select
     End Sub
 
-    Private Sub ClearForcedConnectionInfoForBothSides(Optional ByVal SelectedTerminalJunctions As SkyCadDictionary = Nothing)
+    Private Sub ClearForcedConnectionInfoForBothSides(Optional ByVal SelectedTerminalJunctions As VeltaNoDictionary = Nothing)
         Try
             If SelectedTerminalJunctions Is Nothing Then
-                SelectedTerminalJunctions = New SkyCadDictionary
-                For Each CurrentObject As SkyCadInterfaces.ISkyCadUIItem In Session.ActiveUI.SelectedSkyCadUIItems.InnerList
-                    Dim CurrentJunction As SkyCadTerminalJunction = TryCast(CurrentObject.SourceSkyCadObject, SkyCadTerminalJunction)
+                SelectedTerminalJunctions = New VeltaNoDictionary
+                For Each CurrentObject As VeltaNoInterfaces.IVeltaNoUIItem In Session.ActiveUI.SelectedVeltaNoUIItems.InnerList
+                    Dim CurrentJunction As VeltaNoTerminalJunction = TryCast(CurrentObject.SourceVeltaNoObject, VeltaNoTerminalJunction)
                     If Not CurrentJunction Is Nothing Then
                         SelectedTerminalJunctions.Add(CurrentJunction)
                     End If
                 Next
             End If
 
-            For Each CurrentJunction As SkyCadTerminalJunction In SelectedTerminalJunctions.List
+            For Each CurrentJunction As VeltaNoTerminalJunction In SelectedTerminalJunctions.List
                 CurrentJunction.ClearForcedConnectionInfoForSide(Sides.A)
                 CurrentJunction.ClearForcedConnectionInfoForSide(Sides.B)
             Next
@@ -1421,9 +1421,9 @@ Partial Public Class SkyCadTerminalJunction
 
         End Try
     End Sub
-    Public Sub ClearForcedConnectionInfoForSide(ByVal Side As SkyCadTerminalStrip.Sides)
+    Public Sub ClearForcedConnectionInfoForSide(ByVal Side As VeltaNoTerminalStrip.Sides)
         Try
-            Dim CurrentPropertyDefinition As SkyCadPropertyDefinition = Nothing
+            Dim CurrentPropertyDefinition As VeltaNoPropertyDefinition = Nothing
             Select Case Side
                 Case Sides.A
                     CurrentPropertyDefinition = [Class]("ConnectedSideA")
@@ -1436,12 +1436,12 @@ Partial Public Class SkyCadTerminalJunction
         End Try
     End Sub
 
-    Private Sub FlipJunction(ByVal RibbonItem As SkyCadRibbonItem)
+    Private Sub FlipJunction(ByVal RibbonItem As VeltaNoRibbonItem)
         'Filters non-flowthroug and flowthrough elements
-        Dim Junctions As New SkyCadDictionary
-        Dim NonFlowThroughJunctions As New SkyCadDictionary
-        For Each CurrentCaller As SkyCadInterfaces.ISkyCadMenuCaller In RibbonItem.CallerObjects
-            Dim CurrentJunction As SkyCadTerminalJunction = TryCast(CurrentCaller, SkyCadTerminalJunction)
+        Dim Junctions As New VeltaNoDictionary
+        Dim NonFlowThroughJunctions As New VeltaNoDictionary
+        For Each CurrentCaller As VeltaNoInterfaces.IVeltaNoMenuCaller In RibbonItem.CallerObjects
+            Dim CurrentJunction As VeltaNoTerminalJunction = TryCast(CurrentCaller, VeltaNoTerminalJunction)
             If Not CurrentJunction Is Nothing Then
                 ' The dictionary named Junctions collects the junctions whose FlowThrough is
                 ' False, and NonFlowThroughJunctions collects those whose FlowThrough is True.
@@ -1454,10 +1454,10 @@ Partial Public Class SkyCadTerminalJunction
             End If
         Next
 
-        For Each CurrentJunction As SkyCadTerminalJunction In Junctions.List
-            Dim LinkedGraphicalJunction As SkyCadGraphicalTerminalJunction = Nothing
-            For Each CurrentLink As SkyCadWorkBlock In CurrentJunction.LinkedWorkBlocks.List
-                LinkedGraphicalJunction = TryCast(CurrentLink, SkyCadGraphicalTerminalJunction)
+        For Each CurrentJunction As VeltaNoTerminalJunction In Junctions.List
+            Dim LinkedGraphicalJunction As VeltaNoGraphicalTerminalJunction = Nothing
+            For Each CurrentLink As VeltaNoWorkBlock In CurrentJunction.LinkedWorkBlocks.List
+                LinkedGraphicalJunction = TryCast(CurrentLink, VeltaNoGraphicalTerminalJunction)
                 If Not LinkedGraphicalJunction Is Nothing Then Exit For
             Next
             ' A non-flow-through junction without a graphical junction ends the whole command.
@@ -1465,12 +1465,12 @@ Partial Public Class SkyCadTerminalJunction
             ' skipped.
             If LinkedGraphicalJunction Is Nothing Then Exit Sub
 
-            Dim CurrentConnectionPoint1 As SkyCadConnectionPoint = CurrentJunction.ConnectionPort1.LinkedConnectionPoint
-            Dim CurrentConnectionPoint2 As SkyCadConnectionPoint = CurrentJunction.ConnectionPort2.LinkedConnectionPoint
-            Dim LinksWithGraphicalJunction As SkyCadDictionary = CurrentJunction.GetLinksWithObject(LinkedGraphicalJunction)
-            Dim LinkWithGraphicalJunction As SkyCadRelationalLink = Nothing
+            Dim CurrentConnectionPoint1 As VeltaNoConnectionPoint = CurrentJunction.ConnectionPort1.LinkedConnectionPoint
+            Dim CurrentConnectionPoint2 As VeltaNoConnectionPoint = CurrentJunction.ConnectionPort2.LinkedConnectionPoint
+            Dim LinksWithGraphicalJunction As VeltaNoDictionary = CurrentJunction.GetLinksWithObject(LinkedGraphicalJunction)
+            Dim LinkWithGraphicalJunction As VeltaNoRelationalLink = Nothing
             If LinksWithGraphicalJunction.Count > 0 Then
-                LinkWithGraphicalJunction = TryCast(LinksWithGraphicalJunction.List(0), SkyCadRelationalLink)
+                LinkWithGraphicalJunction = TryCast(LinksWithGraphicalJunction.List(0), VeltaNoRelationalLink)
             End If
 
             ' Each connection point is relinked to the opposite port through the same
@@ -1478,7 +1478,7 @@ Partial Public Class SkyCadTerminalJunction
             CurrentConnectionPoint1.LinkWith(CurrentJunction.ConnectionPort2, "Represents", LinkWithGraphicalJunction)
             CurrentConnectionPoint2.LinkWith(CurrentJunction.ConnectionPort1, "Represents", LinkWithGraphicalJunction)
         Next
-        For Each CurrentJunction As SkyCadTerminalJunction In NonFlowThroughJunctions.List
+        For Each CurrentJunction As VeltaNoTerminalJunction In NonFlowThroughJunctions.List
             'Skip in distribution block situation
             If Not CurrentJunction.ParentTerminalStrip Is Nothing AndAlso Not CurrentJunction.ParentTerminalStrip.FilterByLocations Then
                 Dim ConnectedSideATemp As String = CurrentJunction.ConnectedSideA
@@ -1498,25 +1498,25 @@ Partial Public Class SkyCadTerminalJunction
     Private Sub ExploreTerminal()
         If Session.ActiveUI Is Nothing Then Exit Sub
         If ParentTerminal Is Nothing Then Exit Sub
-        Session.ActiveUI.ShowExplorer(ParentTerminal, SkyCadInterfaces.SkyCadViewSetups.HOME)
+        Session.ActiveUI.ShowExplorer(ParentTerminal, VeltaNoInterfaces.VeltaNoViewSetups.HOME)
     End Sub
 
-    Private Function Split() As SkyCadTerminalJunction
+    Private Function Split() As VeltaNoTerminalJunction
         ' Only junctions without a terminal can be split, and others get a message. The copy
         ' is moved next to this junction and bridged to it.
         If ParentTerminal IsNot Nothing Then
-            Session.ShowMessage(Session.Messages.GetMessage("SkyCadTerminalJunction_Split"))
+            Session.ShowMessage(Session.Messages.GetMessage("VeltaNoTerminalJunction_Split"))
             Return Nothing
         End If
         'Make a copy of the object and paste it in a temporary desitnation
         InternalCopy()
-        Dim NewObjectCollection As List(Of SkyCadObject) = Parent.Paste(False, True, False)
+        Dim NewObjectCollection As List(Of VeltaNoObject) = Parent.Paste(False, True, False)
         If NewObjectCollection.Count = 0 Then Return Nothing
-        Dim NewJunction As SkyCadTerminalJunction = TryCast(NewObjectCollection.Item(0), SkyCadTerminalJunction)
+        Dim NewJunction As VeltaNoTerminalJunction = TryCast(NewObjectCollection.Item(0), VeltaNoTerminalJunction)
         If NewJunction Is Nothing Then Return Nothing
 
         'Move this newly created element right after this junction
-        Dim InsertAfterChild As SkyCadObject = Nothing
+        Dim InsertAfterChild As VeltaNoObject = Nothing
         ' InsertAfterChild is the sibling after this junction, or Nothing when this junction
         ' is the last child.
         Dim PreviousObjectIndex As Integer = Parent.Children.List.IndexOf(Me)
@@ -1532,14 +1532,14 @@ Partial Public Class SkyCadTerminalJunction
         Return NewJunction
     End Function
 
-    Public Sub RemoveWireForSide(ByVal Side As SkyCadTerminalStrip.Sides)
+    Public Sub RemoveWireForSide(ByVal Side As VeltaNoTerminalStrip.Sides)
         If IsObjectRevisionLocked(RootObject.ConfigurationTools, False) = RevisionLockStatuses.Locked Then
             Session.ShowMessage(RootObject.DisplayedLabel & " is revision locked.  Can't define terminal connectivity.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Exit Sub
         End If
         Dim StoredConnectedTo As String = GetStoredConnectedTo(Side)
-        Dim GraphicalPortsToConnect As SkyCadDictionary = PotentialPortsToConnect(Side)
-        Dim ConnectedElementDict As SkyCadDictionary = GetConnectedElement(GraphicalPortsToConnect, StoredConnectedTo)
+        Dim GraphicalPortsToConnect As VeltaNoDictionary = PotentialPortsToConnect(Side)
+        Dim ConnectedElementDict As VeltaNoDictionary = GetConnectedElement(GraphicalPortsToConnect, StoredConnectedTo)
 
 
         Select Case True
@@ -1556,8 +1556,8 @@ Partial Public Class SkyCadTerminalJunction
                 ConnectedElementDict.Clear()
 
             Case Else
-                Dim SelectedPorts As List(Of SkyCadObject)
-                Dim CurrentQuery As SkyCadExplorerQuery = Nothing
+                Dim SelectedPorts As List(Of VeltaNoObject)
+                Dim CurrentQuery As VeltaNoExplorerQuery = Nothing
                 Select Case Side
                     Case Sides.A
                         CurrentQuery = [Class].AllClassQueries()("Connected ports Side A")
@@ -1565,10 +1565,10 @@ Partial Public Class SkyCadTerminalJunction
                         CurrentQuery = [Class].AllClassQueries()("Connected ports Side B")
 
                 End Select
-                SelectedPorts = Session.ActiveUI.ShowExplorer(Me, SkyCadInterfaces.SkyCadViewSetups.HOME, SkyCadInterfaces.TreeViewSetups.EXPAND_ALL, "", CurrentQuery, True)
+                SelectedPorts = Session.ActiveUI.ShowExplorer(Me, VeltaNoInterfaces.VeltaNoViewSetups.HOME, VeltaNoInterfaces.TreeViewSetups.EXPAND_ALL, "", CurrentQuery, True)
                 ' Cancelling the explorer leaves the stored value untouched.
                 If SelectedPorts Is Nothing OrElse SelectedPorts.Count = 0 Then Exit Sub
-                For Each CurrentSelectedItem As SkyCadObject In SelectedPorts
+                For Each CurrentSelectedItem As VeltaNoObject In SelectedPorts
                     If ConnectedElementDict.ContainsKey(CurrentSelectedItem.ID) Then
                         ConnectedElementDict.Remove(CurrentSelectedItem.ID)
                     End If
@@ -1577,22 +1577,22 @@ Partial Public Class SkyCadTerminalJunction
 
         SaveConnectedSideInformation(ConnectedElementDict, Side, False)
     End Sub
-    Public Function WireSide(ByVal Side As SkyCadTerminalStrip.Sides, Optional ByVal ForceDisconnect As Boolean = False) As SkyCadDictionary
+    Public Function WireSide(ByVal Side As VeltaNoTerminalStrip.Sides, Optional ByVal ForceDisconnect As Boolean = False) As VeltaNoDictionary
         If IsObjectRevisionLocked(RootObject.ConfigurationTools, False) = RevisionLockStatuses.Locked Then
             Session.ShowMessage(RootObject.DisplayedLabel & " is revision locked.  Can't define terminal connectivity.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             ' A revision-locked root returns Nothing, while the other exits return a
             ' dictionary that may be empty. Callers must check for both.
             Return Nothing
         End If
-        Dim ReturnDict As New SkyCadDictionary
-        Dim CurrentSidePort As SkyCadConnectionPort = GetSidePort(Side)
+        Dim ReturnDict As New VeltaNoDictionary
+        Dim CurrentSidePort As VeltaNoConnectionPort = GetSidePort(Side)
         ' The count is taken from a separate call. GraphicalPortsToConnect below is a second
         ' computation of the same set, and the user's selection is checked against it.
         Dim GraphicalPortsToConnectCount As Integer = PotentialPortsToConnect(Side).Count
 
-        Dim SelectedPorts As New List(Of SkyCadObject)
+        Dim SelectedPorts As New List(Of VeltaNoObject)
 
-        Dim GraphicalPortsToConnect As SkyCadDictionary = PotentialPortsToConnect(Side)
+        Dim GraphicalPortsToConnect As VeltaNoDictionary = PotentialPortsToConnect(Side)
         Select Case GraphicalPortsToConnectCount
             Case 0
                 Session.ShowMessage("There are no available elements to connect.", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -1600,10 +1600,10 @@ Partial Public Class SkyCadTerminalJunction
 
             Case 1
                 'Single terminaton so connect immediately whith it.
-                ReturnDict.Add(CType(PotentialPortsToConnect(Side).List(0), SkyCadConnectionPort))
+                ReturnDict.Add(CType(PotentialPortsToConnect(Side).List(0), VeltaNoConnectionPort))
 
             Case Else
-                Dim CurrentQuery As SkyCadExplorerQuery = Nothing
+                Dim CurrentQuery As VeltaNoExplorerQuery = Nothing
                 Select Case Side
                     Case Sides.A
                         CurrentQuery = [Class].AllClassQueries()("Potential ports Side A")
@@ -1611,15 +1611,15 @@ Partial Public Class SkyCadTerminalJunction
                         CurrentQuery = [Class].AllClassQueries()("Potential ports Side B")
                 End Select
                 'Need to use potentialPortsToConnect to prepare result for assignation.
-                SelectedPorts = Session.ActiveUI.ShowExplorer(Me, SkyCadInterfaces.SkyCadViewSetups.SELECT_FROM_SET, SkyCadInterfaces.TreeViewSetups.EXPAND_ALL, "", CurrentQuery, True)
+                SelectedPorts = Session.ActiveUI.ShowExplorer(Me, VeltaNoInterfaces.VeltaNoViewSetups.SELECT_FROM_SET, VeltaNoInterfaces.TreeViewSetups.EXPAND_ALL, "", CurrentQuery, True)
                 If SelectedPorts Is Nothing OrElse SelectedPorts.Count = 0 Then Return ReturnDict
 
-                For Each CurrentSelectedItem As SkyCadObject In SelectedPorts
+                For Each CurrentSelectedItem As VeltaNoObject In SelectedPorts
                     ' One selected port outside the candidate set aborts the command before
                     ' anything is saved. The ports accepted up to that point are still
                     ' returned.
                     If Not GraphicalPortsToConnect.ContainsKey(CurrentSelectedItem.ID) Then
-                        Session.ShowMessage(Session.Messages.GetMessage("SkyCadTerminalJunction_WireSide"))
+                        Session.ShowMessage(Session.Messages.GetMessage("VeltaNoTerminalJunction_WireSide"))
                         Return ReturnDict
                     End If
                     ReturnDict.Add(CurrentSelectedItem)
@@ -1632,12 +1632,12 @@ Partial Public Class SkyCadTerminalJunction
         Return ReturnDict
     End Function
 
-    Private Sub SaveConnectedSideInformation(ByVal SelectedPorts As SkyCadDictionary, ByVal Side As SkyCadTerminalStrip.Sides, Optional ByVal ForceUnconnected As Boolean = False)
+    Private Sub SaveConnectedSideInformation(ByVal SelectedPorts As VeltaNoDictionary, ByVal Side As VeltaNoTerminalStrip.Sides, Optional ByVal ForceUnconnected As Boolean = False)
         Dim StoredConnectedToInfo As String = ""
         ' SelectedPorts may be Nothing only when ForceUnconnected is True. That path never
         ' reads it.
         If Not ForceUnconnected Then
-            For Each SidePort As SkyCadConnectionPort In SelectedPorts.List
+            For Each SidePort As VeltaNoConnectionPort In SelectedPorts.List
                 ' The stored format is the port IDs joined by commas with no spaces. For
                 ' example, two ports with IDs P1 and P7 are stored as "P1,P7".
                 If StoredConnectedToInfo <> "" Then StoredConnectedToInfo &= ","
@@ -1650,7 +1650,7 @@ Partial Public Class SkyCadTerminalJunction
         ' The caller's side is mapped to the stored property, so on an inverted strip side A
         ' is saved into ConnectedSideB.
         Side = GetSideBasedOnInvertedStatus(Side)
-        Dim CurrentPropertyDefinition As SkyCadPropertyDefinition = Nothing
+        Dim CurrentPropertyDefinition As VeltaNoPropertyDefinition = Nothing
         Select Case Side
             Case Sides.A
                 CurrentPropertyDefinition = [Class]("ConnectedSideA")
@@ -1665,22 +1665,22 @@ Partial Public Class SkyCadTerminalJunction
 
     End Sub
 
-    Public Sub BridgeJunctions(ByVal RibbonItem As SkyCadRibbonItem)
-        Dim UnsortedTerminalJunctions As New SkyCadDictionary
-        For Each CurrentCaller As SkyCadInterfaces.ISkyCadMenuCaller In RibbonItem.CallerObjects
-            Dim CurrentJunction As SkyCadTerminalJunction = TryCast(CurrentCaller, SkyCadTerminalJunction)
+    Public Sub BridgeJunctions(ByVal RibbonItem As VeltaNoRibbonItem)
+        Dim UnsortedTerminalJunctions As New VeltaNoDictionary
+        For Each CurrentCaller As VeltaNoInterfaces.IVeltaNoMenuCaller In RibbonItem.CallerObjects
+            Dim CurrentJunction As VeltaNoTerminalJunction = TryCast(CurrentCaller, VeltaNoTerminalJunction)
             ' One selected object that is not a junction cancels the whole command. Nothing is
             ' bridged in that case.
             If CurrentJunction Is Nothing Then
-                Session.ShowMessage(Session.Messages.GetMessage("SkyCadTerminalLevel_BridgeLevels"))
+                Session.ShowMessage(Session.Messages.GetMessage("VeltaNoTerminalLevel_BridgeLevels"))
                 Exit Sub
             Else
                 UnsortedTerminalJunctions.Add(CurrentJunction)
             End If
         Next
 
-        Dim EquipotentialsDictionary As New SkyCadDictionary
-        For Each CurrentJunction As SkyCadTerminalJunction In UnsortedTerminalJunctions.List
+        Dim EquipotentialsDictionary As New VeltaNoDictionary
+        For Each CurrentJunction As VeltaNoTerminalJunction In UnsortedTerminalJunctions.List
             EquipotentialsDictionary.Add(CurrentJunction.GetEquipotential)
             ' Once two different equipotentials have been seen, the question is asked again
             ' for every further junction in the selection. Answering anything but Yes stops
@@ -1695,11 +1695,11 @@ Partial Public Class SkyCadTerminalJunction
 
 
         'Bridge junctions
-        Dim LastJunction As SkyCadTerminalJunction = Nothing
+        Dim LastJunction As VeltaNoTerminalJunction = Nothing
         ' Junctions are chained in selection order, J1-J2, J2-J3 and so on, rather than all
         ' linked to the first one. BridgeWithJunction skips any pair that is already in the
         ' same family.
-        For Each CurrentJunction As SkyCadTerminalJunction In UnsortedTerminalJunctions.List
+        For Each CurrentJunction As VeltaNoTerminalJunction In UnsortedTerminalJunctions.List
             If Not LastJunction Is Nothing Then
                 LastJunction.BridgeWithJunction(CurrentJunction)
             End If
@@ -1710,9 +1710,9 @@ Partial Public Class SkyCadTerminalJunction
         If EquipotentialsDictionary.Count > 1 Then
             ' Every collected equipotential is merged into the first junction's equipotential,
             ' and the loop includes the first one itself.
-            Dim FirstEquipotential As SkyCadEquipotential = EquipotentialsDictionary.List(0)
+            Dim FirstEquipotential As VeltaNoEquipotential = EquipotentialsDictionary.List(0)
 
-            For Each CurrentEquipotential As SkyCadEquipotential In EquipotentialsDictionary.List
+            For Each CurrentEquipotential As VeltaNoEquipotential In EquipotentialsDictionary.List
                 FirstEquipotential.MergeWith(CurrentEquipotential)
             Next
         End If
@@ -1727,7 +1727,7 @@ Partial Public Class SkyCadTerminalJunction
     ''' <summary>
     ''' Bridges the junction with another junction of the same terminal strip.
     ''' </summary>
-    Public Sub BridgeWithJunction(ByVal Junction As SkyCadTerminalJunction)
+    Public Sub BridgeWithJunction(ByVal Junction As VeltaNoTerminalJunction)
         'Only junctions of the same terminal strip can be bridged
         If Not ParentTerminalStrip Is Junction.ParentTerminalStrip Then
             Exit Sub
@@ -1744,30 +1744,30 @@ Partial Public Class SkyCadTerminalJunction
     ''' </summary>
     Public Sub RemoveBridge()
         If Session.ActiveUI Is Nothing Then Exit Sub
-        For Each CurrentItem As SkyCadInterfaces.ISkyCadUIItem In Session.ActiveUI.SelectedSkyCadUIItems.InnerList
-            Dim CurrentLevel As SkyCadTerminalJunction = TryCast(CurrentItem.SourceSkyCadObject, SkyCadTerminalJunction)
+        For Each CurrentItem As VeltaNoInterfaces.IVeltaNoUIItem In Session.ActiveUI.SelectedVeltaNoUIItems.InnerList
+            Dim CurrentLevel As VeltaNoTerminalJunction = TryCast(CurrentItem.SourceVeltaNoObject, VeltaNoTerminalJunction)
             If CurrentLevel Is Nothing Then
-                Dim CurrentTerminal As SkyCadTerminal = TryCast(CurrentItem.SourceSkyCadObject, SkyCadTerminal)
+                Dim CurrentTerminal As VeltaNoTerminal = TryCast(CurrentItem.SourceVeltaNoObject, VeltaNoTerminal)
                 ' When a whole terminal is selected, only its first junction has its bridge
                 ' removed.
                 If Not CurrentTerminal Is Nothing AndAlso CurrentTerminal.Junctions.Count > 0 Then
-                    CurrentLevel = TryCast(CurrentTerminal.Junctions.List.Item(0), SkyCadTerminalJunction)
+                    CurrentLevel = TryCast(CurrentTerminal.Junctions.List.Item(0), VeltaNoTerminalJunction)
                 End If
             End If
             If CurrentLevel IsNot Nothing Then
                 'Get the current junction's bridge link(Can be 2)
 
-                Dim ConnectionList As New List(Of SkyCadBridgeConnectionPort)
-                For Each ConnectedLink As SkyCadBaseObject In CurrentLevel.BridgeConnectionPort.GetLinkedObjects(, "ConnectedTo")
-                    Dim ConnectedLinkAsBridgeConnectionPort As SkyCadBridgeConnectionPort = TryCast(ConnectedLink, SkyCadBridgeConnectionPort)
+                Dim ConnectionList As New List(Of VeltaNoBridgeConnectionPort)
+                For Each ConnectedLink As VeltaNoBaseObject In CurrentLevel.BridgeConnectionPort.GetLinkedObjects(, "ConnectedTo")
+                    Dim ConnectedLinkAsBridgeConnectionPort As VeltaNoBridgeConnectionPort = TryCast(ConnectedLink, VeltaNoBridgeConnectionPort)
                     If Not ConnectedLinkAsBridgeConnectionPort Is Nothing Then
                         ConnectionList.Add(ConnectedLinkAsBridgeConnectionPort)
                     End If
                 Next
-                For Each ConnectionPort As SkyCadBridgeConnectionPort In ConnectionList
+                For Each ConnectionPort As VeltaNoBridgeConnectionPort In ConnectionList
                     'remove all the links existing between current junction bridge and found bridged junctions.
-                    Dim LocalLinkList As SkyCadDictionary = CurrentLevel.BridgeConnectionPort.GetLinksWithObject(ConnectionPort, SkyCadRelationalLink.LinkDirections.NONE, "ConnectedTo")
-                    For Each LocalLink As SkyCadRelationalLink In LocalLinkList.List
+                    Dim LocalLinkList As VeltaNoDictionary = CurrentLevel.BridgeConnectionPort.GetLinksWithObject(ConnectionPort, VeltaNoRelationalLink.LinkDirections.NONE, "ConnectedTo")
+                    For Each LocalLink As VeltaNoRelationalLink In LocalLinkList.List
                         LocalLink.DeleteObject()
                     Next
                 Next
@@ -1776,9 +1776,9 @@ Partial Public Class SkyCadTerminalJunction
                 ' for a junction in the middle of a chain, this keeps the two outer junctions
                 ' bridged after the middle one leaves.
                 If ConnectionList.Count > 1 Then
-                    Dim PreviousConnectionPort As SkyCadBridgeConnectionPort = Nothing
+                    Dim PreviousConnectionPort As VeltaNoBridgeConnectionPort = Nothing
                     For ObjectIndex As Integer = 0 To (ConnectionList.Count - 1)
-                        Dim IterationConnectionPort As SkyCadBridgeConnectionPort = ConnectionList.Item(ObjectIndex)
+                        Dim IterationConnectionPort As VeltaNoBridgeConnectionPort = ConnectionList.Item(ObjectIndex)
                         If ObjectIndex = ConnectionList.Count - 1 Then
                             If Not PreviousConnectionPort Is Nothing Then
                                 PreviousConnectionPort.LinkWith(IterationConnectionPort, "ConnectedTo")
@@ -1798,12 +1798,12 @@ Partial Public Class SkyCadTerminalJunction
     ''' Returns the dictionary of terminal strip containing the bridge with the current junction.
     ''' If AlreadyListedLevels is not nothing, it will be used to concatenate the bridge family with parameter.
     ''' </summary>
-    Public Function GetBridgeFamily(Optional ByVal AlreadyListedLevels As SkyCadBridgeFamily = Nothing) As SkyCadBridgeFamily
+    Public Function GetBridgeFamily(Optional ByVal AlreadyListedLevels As VeltaNoBridgeFamily = Nothing) As VeltaNoBridgeFamily
         'Parent terminal strip must not be nothing or this method will not be called.
-        Dim CashedBridgeFamily As SkyCadBridgeFamily = ParentTerminalStrip.GetCashedBridgeFamily(Me)
+        Dim CashedBridgeFamily As VeltaNoBridgeFamily = ParentTerminalStrip.GetCashedBridgeFamily(Me)
         If CashedBridgeFamily Is Nothing Then
             If AlreadyListedLevels Is Nothing Then
-                AlreadyListedLevels = New SkyCadBridgeFamily
+                AlreadyListedLevels = New VeltaNoBridgeFamily
             End If
             ' AlreadyListedLevels doubles as the visited set. It ends the recursion through
             ' the bridge graph, which may contain cycles.
@@ -1814,7 +1814,7 @@ Partial Public Class SkyCadTerminalJunction
 
             'Non bridge connections for flow through connections
             If FlowThrough Then
-                Dim PortEquipotential As SkyCadEquipotential = Nothing
+                Dim PortEquipotential As VeltaNoEquipotential = Nothing
                 If Not ConnectionPort1.LinkedConnectionPoint Is Nothing Then
                     PortEquipotential = ConnectionPort1.LinkedConnectionPoint.AssociatedNet
                 End If
@@ -1822,7 +1822,7 @@ Partial Public Class SkyCadTerminalJunction
                     PortEquipotential = ConnectionPort2.LinkedConnectionPoint.AssociatedNet
                 End If
                 If Not PortEquipotential Is Nothing AndAlso Not ParentTerminalStrip Is Nothing Then
-                    For Each CurrentJunction As SkyCadTerminalJunction In ParentTerminalStrip.ChildrenJunctions.List
+                    For Each CurrentJunction As VeltaNoTerminalJunction In ParentTerminalStrip.ChildrenJunctions.List
                         Select Case True
                             ' The first two cases have no body. They only skip junctions that
                             ' lack port 1 or its connection point, so that the third test
@@ -1837,7 +1837,7 @@ Partial Public Class SkyCadTerminalJunction
             End If
 
 
-            For Each CurrentJunction As SkyCadTerminalJunction In BridgedWith.List
+            For Each CurrentJunction As VeltaNoTerminalJunction In BridgedWith.List
                 AlreadyListedLevels = CurrentJunction.GetBridgeFamily(AlreadyListedLevels)
             Next
 
@@ -1879,8 +1879,8 @@ Partial Public Class SkyCadTerminalJunction
         Return True
     End Function
 
-    Public Function GetEquipotential() As SkyCadEquipotential
-        Dim ReturnEquipotential As SkyCadEquipotential = Nothing
+    Public Function GetEquipotential() As VeltaNoEquipotential
+        Dim ReturnEquipotential As VeltaNoEquipotential = Nothing
 
         Select Case True
             ' A junction with no graphics and no bridge uses its directly linked
@@ -1891,9 +1891,9 @@ Partial Public Class SkyCadTerminalJunction
                 ' Only the first connection found on port 1 is examined, within its connection
                 ' group. Port 2 is tried only for flow-through junctions and only when port 1
                 ' yields nothing.
-                For Each ConnectedConnectionPointPair As KeyValuePair(Of SkyCadConnectionPoint, SkyCadConnection) In ConnectionPort1.LinkedConnectionPoint.GetConnectedConnections(False)
-                    Dim ResultConnectionGroup As SkyCadConnectionGroup = SkyCadConnectionGroup.GetConnectionGroup(ConnectedConnectionPointPair.Value)
-                    For Each CurrentConsolidatedConnection As SkyCadConnection In ResultConnectionGroup.Connections
+                For Each ConnectedConnectionPointPair As KeyValuePair(Of VeltaNoConnectionPoint, VeltaNoConnection) In ConnectionPort1.LinkedConnectionPoint.GetConnectedConnections(False)
+                    Dim ResultConnectionGroup As VeltaNoConnectionGroup = VeltaNoConnectionGroup.GetConnectionGroup(ConnectedConnectionPointPair.Value)
+                    For Each CurrentConsolidatedConnection As VeltaNoConnection In ResultConnectionGroup.Connections
                         If Not CurrentConsolidatedConnection.AssociatedEquipotential Is Nothing Then
                             ReturnEquipotential = CurrentConsolidatedConnection.AssociatedEquipotential
                             Exit For
@@ -1902,9 +1902,9 @@ Partial Public Class SkyCadTerminalJunction
                     Exit For
                 Next
                 If FlowThrough AndAlso ReturnEquipotential Is Nothing AndAlso Not ConnectionPort2 Is Nothing AndAlso Not ConnectionPort2.LinkedConnectionPoint Is Nothing Then
-                    For Each ConnectedConnectionPointPair As KeyValuePair(Of SkyCadConnectionPoint, SkyCadConnection) In ConnectionPort2.LinkedConnectionPoint.GetConnectedConnections(False)
-                        Dim ResultConnectionGroup As SkyCadConnectionGroup = SkyCadConnectionGroup.GetConnectionGroup(ConnectedConnectionPointPair.Value)
-                        For Each CurrentConsolidatedConnection As SkyCadConnection In ResultConnectionGroup.Connections
+                    For Each ConnectedConnectionPointPair As KeyValuePair(Of VeltaNoConnectionPoint, VeltaNoConnection) In ConnectionPort2.LinkedConnectionPoint.GetConnectedConnections(False)
+                        Dim ResultConnectionGroup As VeltaNoConnectionGroup = VeltaNoConnectionGroup.GetConnectionGroup(ConnectedConnectionPointPair.Value)
+                        For Each CurrentConsolidatedConnection As VeltaNoConnection In ResultConnectionGroup.Connections
                             If Not CurrentConsolidatedConnection.AssociatedEquipotential Is Nothing Then
                                 ReturnEquipotential = CurrentConsolidatedConnection.AssociatedEquipotential
                                 Exit For
@@ -1921,17 +1921,17 @@ Partial Public Class SkyCadTerminalJunction
     '''<summary>
     ''' Retrieves the equipotential at terminal junction level thanks to the linked elements.
     ''' </summary>
-    Public Function GetEquipotentialThroughConnections() As SkyCadEquipotential
-        Dim CurrentEquipotential As SkyCadEquipotential = Nothing
-        For Each GraphicalJunction As SkyCadWorkBlock In LinkedWorkBlocks.List
-            For Each CurrentJunctionConnectionPoint As SkyCadConnectionPoint In GraphicalJunction.ConnectionPoints.List
+    Public Function GetEquipotentialThroughConnections() As VeltaNoEquipotential
+        Dim CurrentEquipotential As VeltaNoEquipotential = Nothing
+        For Each GraphicalJunction As VeltaNoWorkBlock In LinkedWorkBlocks.List
+            For Each CurrentJunctionConnectionPoint As VeltaNoConnectionPoint In GraphicalJunction.ConnectionPoints.List
                 If GraphicalJunction.TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(CurrentJunctionConnectionPoint.Index(GraphicalJunction.TopLevelParentGraphicalElement)) Then
-                    Dim ConnectedPorts As SkyCadDictionary = GraphicalJunction.TopLevelParentGraphicalObject.ConnectionPointPositionList.Item(CurrentJunctionConnectionPoint.Index(GraphicalJunction.TopLevelParentGraphicalElement))
-                    For Each ConnectedConnectionPoint As SkyCadConnectionPoint In ConnectedPorts.List
-                        Dim FirstConnectedConnection As SkyCadConnection = TryCast(ConnectedConnectionPoint.Parent, SkyCadConnection)
+                    Dim ConnectedPorts As VeltaNoDictionary = GraphicalJunction.TopLevelParentGraphicalObject.ConnectionPointPositionList.Item(CurrentJunctionConnectionPoint.Index(GraphicalJunction.TopLevelParentGraphicalElement))
+                    For Each ConnectedConnectionPoint As VeltaNoConnectionPoint In ConnectedPorts.List
+                        Dim FirstConnectedConnection As VeltaNoConnection = TryCast(ConnectedConnectionPoint.Parent, VeltaNoConnection)
                         If Not FirstConnectedConnection Is Nothing Then
-                            For Each CurrentConnection As SkyCadConnection In ConnectedConnectionPoint.GetGroupedConnections(ConnectedPorts)
-                                Dim NewEquipotential As SkyCadEquipotential = CurrentConnection.AssociatedEquipotential
+                            For Each CurrentConnection As VeltaNoConnection In ConnectedConnectionPoint.GetGroupedConnections(ConnectedPorts)
+                                Dim NewEquipotential As VeltaNoEquipotential = CurrentConnection.AssociatedEquipotential
                                 If Not NewEquipotential Is Nothing Then
                                     CurrentEquipotential = NewEquipotential
                                     ' The first non-Nothing equipotential found on any
@@ -1946,11 +1946,11 @@ Partial Public Class SkyCadTerminalJunction
         Next
         Return Nothing
     End Function
-    Public Function GetEquipotentialThroughBridge(Optional ByVal ProcessedJunctions As SkyCadDictionary = Nothing) As SkyCadEquipotential
-        Dim CurrentEquipotential As SkyCadEquipotential = Nothing
+    Public Function GetEquipotentialThroughBridge(Optional ByVal ProcessedJunctions As VeltaNoDictionary = Nothing) As VeltaNoEquipotential
+        Dim CurrentEquipotential As VeltaNoEquipotential = Nothing
 
         If ProcessedJunctions Is Nothing Then
-            ProcessedJunctions = New SkyCadDictionary
+            ProcessedJunctions = New VeltaNoDictionary
         End If
 
         ' ProcessedJunctions stops repeated visits and returns Nothing for a junction already
@@ -1961,7 +1961,7 @@ Partial Public Class SkyCadTerminalJunction
         End If
         ProcessedJunctions.Add(Me)
         If IsBridged Then
-            For Each BridgedConnection As SkyCadTerminalJunction In GetBridgedWith()
+            For Each BridgedConnection As VeltaNoTerminalJunction In GetBridgedWith()
                 CurrentEquipotential = BridgedConnection.GetEquipotentialThroughConnections()
                 If Not CurrentEquipotential Is Nothing Then
                     Return CurrentEquipotential
@@ -1971,7 +1971,7 @@ Partial Public Class SkyCadTerminalJunction
         Return CurrentEquipotential
     End Function
 
-    Public Sub AssignToTerminalStrip(ByVal TerminalStrip As SkyCadTerminalStrip)
+    Public Sub AssignToTerminalStrip(ByVal TerminalStrip As VeltaNoTerminalStrip)
         ' Assigning a junction to the strip it already belongs to does nothing.
         If ParentTerminalStrip Is TerminalStrip Then
             Exit Sub
@@ -1984,16 +1984,16 @@ Partial Public Class SkyCadTerminalJunction
     Public Overrides Sub DeleteObject(Optional ByVal RaiseRefresh As Boolean = True, Optional ByVal ConfirmationMessage As Boolean = True, Optional ByVal OverrideSystemObject As Boolean = False, Optional ByVal DeleteFromCutOperation As Boolean = False)
         ' The parent and strip are captured before the base delete, because after that call
         ' the junction no longer has them.
-        Dim ParentLocal As SkyCadTerminal = ParentTerminal
-        Dim ParentTerminalStripLocal As SkyCadTerminalStrip = ParentTerminalStrip
+        Dim ParentLocal As VeltaNoTerminal = ParentTerminal
+        Dim ParentTerminalStripLocal As VeltaNoTerminalStrip = ParentTerminalStrip
         'Handle delete existing distribution block situation.  If the junction belong to a terminal strip(Distribution block)
         If Not DeleteFromCutOperation AndAlso Not ParentTerminalStrip Is Nothing Then
             ' Clearing the clipboard first keeps the paste below from picking up anything
             ' copied earlier. Cut runs once for each linked distribution-block graphic.
             Session.ClipBoard.Clear()
             'Remove associated distribution blocks
-            For Each LinkedWorkBlock As SkyCadWorkBlock In LinkedWorkBlocks.List
-                Dim ConnectedWorkBlockAsGraphicalJunction As SkyCadGraphicalTerminalJunction = TryCast(LinkedWorkBlock, SkyCadGraphicalTerminalJunction)
+            For Each LinkedWorkBlock As VeltaNoWorkBlock In LinkedWorkBlocks.List
+                Dim ConnectedWorkBlockAsGraphicalJunction As VeltaNoGraphicalTerminalJunction = TryCast(LinkedWorkBlock, VeltaNoGraphicalTerminalJunction)
                 If Not ConnectedWorkBlockAsGraphicalJunction Is Nothing AndAlso ConnectedWorkBlockAsGraphicalJunction.DistributionBlockJunction Then
                     Cut(False, True, False)
                 End If
@@ -2019,14 +2019,14 @@ Partial Public Class SkyCadTerminalJunction
 
 #Region "Graphical lug/Graphical junction management"
 
-    Public Overrides Function LinkWithCompatibleConnectionPortGroup(ByVal ConnectionPointGroupToLinkWith As SkyCadConnectionPointGroup) As SkyCadConnectionPortGroup
-        Dim GraphicalObjects As New List(Of SkyCadConnectionPortGroup)
+    Public Overrides Function LinkWithCompatibleConnectionPortGroup(ByVal ConnectionPointGroupToLinkWith As VeltaNoConnectionPointGroup) As VeltaNoConnectionPortGroup
+        Dim GraphicalObjects As New List(Of VeltaNoConnectionPortGroup)
 
         If IsCompatibleWith(ConnectionPointGroupToLinkWith) Then
             GraphicalObjects.Add(Me)
         End If
 
-        Dim FirstResultObject As SkyCadConnectionPortGroup = Nothing
+        Dim FirstResultObject As VeltaNoConnectionPortGroup = Nothing
         If GraphicalObjects.Count > 0 Then
             FirstResultObject = GraphicalObjects.Item(0)
             ConnectionPointGroupToLinkWith.LinkWith(FirstResultObject, "Represents")
@@ -2036,14 +2036,14 @@ Partial Public Class SkyCadTerminalJunction
         Return FirstResultObject
     End Function
 
-    Public Overrides Function IsCompatibleWith(ByVal ConnectionPointGroup As SkyCadConnectionPointGroup) As Boolean
+    Public Overrides Function IsCompatibleWith(ByVal ConnectionPointGroup As VeltaNoConnectionPointGroup) As Boolean
         ' Any connection-point group whose class derives from "Junction" is compatible. At
         ' most one link is made, to this junction.
         If ConnectionPointGroup.Class.IsSubClassOf("Junction") Then Return True
         Return False
     End Function
 
-    Public Overrides Function GetSecondaryPasteParent(ByVal PrimaryPasteParent As ElviNo.SkyCadObject) As ElviNo.SkyCadObject
+    Public Overrides Function GetSecondaryPasteParent(ByVal PrimaryPasteParent As ElviNo.VeltaNoObject) As ElviNo.VeltaNoObject
         ' A paste goes into the parent terminal only within the same root object.
         If Not ParentTerminal Is Nothing AndAlso ParentTerminal.RootObject Is RootObject Then
             Return ParentTerminal
@@ -2052,7 +2052,7 @@ Partial Public Class SkyCadTerminalJunction
     End Function
 
 
-    Public Overrides Sub UpdateCashedProperty(ByVal ReferencePropertyDefinition As ElviNo.SkyCadPropertyDefinition)
+    Public Overrides Sub UpdateCashedProperty(ByVal ReferencePropertyDefinition As ElviNo.VeltaNoPropertyDefinition)
         MyBase.UpdateCashedProperty(ReferencePropertyDefinition)
         If ReferencePropertyDefinition Is _CashedConnectedSideAPropertyDefinition Then
             _CashedConnectedSideAPropertyDefinition = Nothing
@@ -2065,18 +2065,18 @@ Partial Public Class SkyCadTerminalJunction
         End If
     End Sub
 
-    Public Function GetFirstConnectedConnection(ByVal CurrentPort As SkyCadConnectionPort) As SkyCadConnection
+    Public Function GetFirstConnectedConnection(ByVal CurrentPort As VeltaNoConnectionPort) As VeltaNoConnection
         Try
             Select Case FlowThrough
                 Case True
                     ' A flow-through junction returns the first connection found on any port
                     ' in its bridge family, and Nothing when there is none.
-                    For Each ParentJunctionLevel As SkyCadTerminalJunction In GetBridgeFamily.List
-                        For Each ConnectionPort As SkyCadConnectionPort In ParentJunctionLevel.GroupedConnectionPorts.List
+                    For Each ParentJunctionLevel As VeltaNoTerminalJunction In GetBridgeFamily.List
+                        For Each ConnectionPort As VeltaNoConnectionPort In ParentJunctionLevel.GroupedConnectionPorts.List
                             If Not ConnectionPort.LinkedConnectionPoint Is Nothing Then
-                                Dim UnsortedConnectedConnections As Dictionary(Of SkyCadConnectionPoint, SkyCadConnection) = ConnectionPort.LinkedConnectionPoint.GetConnectedConnections(False)
+                                Dim UnsortedConnectedConnections As Dictionary(Of VeltaNoConnectionPoint, VeltaNoConnection) = ConnectionPort.LinkedConnectionPoint.GetConnectedConnections(False)
                                 If UnsortedConnectedConnections.Count > 0 Then
-                                    For Each NewConnection As KeyValuePair(Of SkyCadConnectionPoint, SkyCadConnection) In UnsortedConnectedConnections
+                                    For Each NewConnection As KeyValuePair(Of VeltaNoConnectionPoint, VeltaNoConnection) In UnsortedConnectedConnections
                                         'Retrieve the first available connection
                                         Return NewConnection.Value
                                     Next
@@ -2086,7 +2086,7 @@ Partial Public Class SkyCadTerminalJunction
                     Next
                 Case False
                     If Not CurrentPort.LinkedConnectionPoint Is Nothing Then
-                        For Each NewConnection As KeyValuePair(Of SkyCadConnectionPoint, SkyCadConnection) In CurrentPort.LinkedConnectionPoint.GetConnectedConnections(False)
+                        For Each NewConnection As KeyValuePair(Of VeltaNoConnectionPoint, VeltaNoConnection) In CurrentPort.LinkedConnectionPoint.GetConnectedConnections(False)
                             'Retrieve the first available connection
                             Return NewConnection.Value
                         Next
@@ -2101,12 +2101,12 @@ Partial Public Class SkyCadTerminalJunction
     ''' Returns a dictionary of connection.
     ''' Updates the TrueConnectedPort dictionary with basic connection points.(connection port on a graphical junction side).
     ''' </summary>
-    Public Function GetConnectionsConnectedToTruePorts(ByVal CurrentPort As SkyCadConnectionPort, ByRef TrueConnectedPorts As SkyCadDictionary) As SkyCadDictionary
-        Dim ReturnValue As New SkyCadDictionary
+    Public Function GetConnectionsConnectedToTruePorts(ByVal CurrentPort As VeltaNoConnectionPort, ByRef TrueConnectedPorts As VeltaNoDictionary) As VeltaNoDictionary
+        Dim ReturnValue As New VeltaNoDictionary
         ' The ByRef argument is created when Nothing so that the caller always gets the filled
         ' dictionary back.
         If TrueConnectedPorts Is Nothing Then
-            TrueConnectedPorts = New SkyCadDictionary
+            TrueConnectedPorts = New VeltaNoDictionary
         End If
         Try
             Select Case FlowThrough
@@ -2114,12 +2114,12 @@ Partial Public Class SkyCadTerminalJunction
                     ' A flow-through junction gathers connections from every port of every
                     ' family member. A non-flow-through junction takes only the first
                     ' connection on the given port.
-                    For Each ParentJunctionLevel As SkyCadTerminalJunction In GetBridgeFamily.List
-                        For Each ConnectionPort As SkyCadConnectionPort In ParentJunctionLevel.GroupedConnectionPorts.List
+                    For Each ParentJunctionLevel As VeltaNoTerminalJunction In GetBridgeFamily.List
+                        For Each ConnectionPort As VeltaNoConnectionPort In ParentJunctionLevel.GroupedConnectionPorts.List
                             If Not ConnectionPort.LinkedConnectionPoint Is Nothing Then
-                                Dim UnsortedConnectedConnections As Dictionary(Of SkyCadConnectionPoint, SkyCadConnection) = ConnectionPort.LinkedConnectionPoint.GetConnectedConnections(False)
+                                Dim UnsortedConnectedConnections As Dictionary(Of VeltaNoConnectionPoint, VeltaNoConnection) = ConnectionPort.LinkedConnectionPoint.GetConnectedConnections(False)
                                 If UnsortedConnectedConnections.Count > 0 Then
-                                    For Each ResultConnection As KeyValuePair(Of SkyCadConnectionPoint, SkyCadConnection) In UnsortedConnectedConnections
+                                    For Each ResultConnection As KeyValuePair(Of VeltaNoConnectionPoint, VeltaNoConnection) In UnsortedConnectedConnections
                                         TrueConnectedPorts.Add(ConnectionPort)
                                         ReturnValue.Add(ResultConnection.Value)
                                     Next
@@ -2129,7 +2129,7 @@ Partial Public Class SkyCadTerminalJunction
                     Next
                 Case False
                     If Not CurrentPort.LinkedConnectionPoint Is Nothing Then
-                        For Each ResultConnection As KeyValuePair(Of SkyCadConnectionPoint, SkyCadConnection) In CurrentPort.LinkedConnectionPoint.GetConnectedConnections(False)
+                        For Each ResultConnection As KeyValuePair(Of VeltaNoConnectionPoint, VeltaNoConnection) In CurrentPort.LinkedConnectionPoint.GetConnectedConnections(False)
                             TrueConnectedPorts.Add(CurrentPort)
                             ReturnValue.Add(ResultConnection.Value)
                             'Retrieve the first available connection
@@ -2140,19 +2140,19 @@ Partial Public Class SkyCadTerminalJunction
             Return ReturnValue
         Catch ex As Exception
         End Try
-        Return New SkyCadDictionary
+        Return New VeltaNoDictionary
     End Function
 
     Public Sub ResolveConnectedTo()
         Try
-            Dim CurrentSide As SkyCadTerminalStrip.Sides = Sides.A
+            Dim CurrentSide As VeltaNoTerminalStrip.Sides = Sides.A
             Do While True
                 'Get connectedTo values for both sides
-                Dim ConnectedTo As List(Of SkyCadObject) = GetConnectedTo(CurrentSide)
+                Dim ConnectedTo As List(Of VeltaNoObject) = GetConnectedTo(CurrentSide)
                 ' The four skipped arguments leave FilterOutWired at True and set Unsorted to
                 ' True. Available ports therefore keep their discovery order, and ports
                 ' already wired from other levels are left out.
-                Dim ConnectedToAvailable As List(Of SkyCadObject) = GetAvailableConnectedTo(CurrentSide, , , , True)
+                Dim ConnectedToAvailable As List(Of VeltaNoObject) = GetAvailableConnectedTo(CurrentSide, , , , True)
                 Select Case True
                     ' The first case runs when there is not exactly one stored-or-resolved
                     ' connection, or when that one connection equals the only available port.
@@ -2162,7 +2162,7 @@ Partial Public Class SkyCadTerminalJunction
                     ' ConnectedTo is empty and Available holds [P3]; the side is saved as
                     ' "P3".
                     Case ConnectedTo.Count <> 1 OrElse (ConnectedToAvailable.Count = 1 AndAlso ConnectedTo(0) Is ConnectedToAvailable(0))
-                        Dim NewDictionary As New SkyCadDictionary
+                        Dim NewDictionary As New VeltaNoDictionary
                         If ConnectedToAvailable.Count > 0 Then
                             NewDictionary.Add(ConnectedToAvailable(0))
                             SaveConnectedSideInformation(NewDictionary, CurrentSide)
@@ -2175,7 +2175,7 @@ Partial Public Class SkyCadTerminalJunction
                     ' connected port and two available ones, the stored value is left
                     ' unchanged.
                     Case ConnectedToAvailable.Count = 0
-                        Dim NewDictionary As New SkyCadDictionary
+                        Dim NewDictionary As New VeltaNoDictionary
                         NewDictionary.Add(ConnectedTo(0))
                         SaveConnectedSideInformation(NewDictionary, CurrentSide)
                 End Select
@@ -2191,17 +2191,17 @@ Partial Public Class SkyCadTerminalJunction
     End Sub
 
     Private Sub UpdateFlowThroughOnLinkedGraphicalBlocks()
-        For Each LinkedWorkBlock As SkyCadWorkBlock In LinkedWorkBlocks.List
-            Dim LinkedGraphicalJunction As SkyCadGraphicalTerminalJunction = TryCast(LinkedWorkBlock, SkyCadGraphicalTerminalJunction)
+        For Each LinkedWorkBlock As VeltaNoWorkBlock In LinkedWorkBlocks.List
+            Dim LinkedGraphicalJunction As VeltaNoGraphicalTerminalJunction = TryCast(LinkedWorkBlock, VeltaNoGraphicalTerminalJunction)
             If Not LinkedGraphicalJunction Is Nothing Then
-                For Each ConnectionPointGroupLocal As SkyCadConnectionPointGroup In LinkedGraphicalJunction.ConnectionPointGroups.List
+                For Each ConnectionPointGroupLocal As VeltaNoConnectionPointGroup In LinkedGraphicalJunction.ConnectionPointGroups.List
                     ConnectionPointGroupLocal.FlowThrough = FlowThrough
                 Next
             End If
         Next
     End Sub
 
-    Private Function GetSideBasedOnInvertedStatus(ByVal Side As SkyCadTerminalStrip.Sides) As SkyCadTerminalStrip.Sides
+    Private Function GetSideBasedOnInvertedStatus(ByVal Side As VeltaNoTerminalStrip.Sides) As VeltaNoTerminalStrip.Sides
         ' Without a strip the side is returned unchanged. An inverting strip swaps A and B.
         If ParentTerminalStrip Is Nothing Then Return Side
         If ParentTerminalStrip.InvertSides Then
@@ -2214,15 +2214,15 @@ Partial Public Class SkyCadTerminalJunction
         End If
         Return Side
     End Function
-    Public Function GetOrCreateCashedConnectedToForJunction() As SkyCadConnectedToCash
+    Public Function GetOrCreateCashedConnectedToForJunction() As VeltaNoConnectedToCash
         If Not CashedJunctionsConnectedTo.ContainsKey(Me) Then
-            CashedJunctionsConnectedTo.Add(Me, New SkyCadConnectedToCash())
+            CashedJunctionsConnectedTo.Add(Me, New VeltaNoConnectedToCash())
         End If
         Return CashedJunctionsConnectedTo(Me)
     End Function
 #End Region
 
-    Public Overrides ReadOnly Property DisplayedLabelV2(Optional ByVal DisplayedParent As SkyCadObject = Nothing, Optional ByVal UseExtendedLabel As Boolean = True, Optional ByVal Separator As String = "-") As String
+    Public Overrides ReadOnly Property DisplayedLabelV2(Optional ByVal DisplayedParent As VeltaNoObject = Nothing, Optional ByVal UseExtendedLabel As Boolean = True, Optional ByVal Separator As String = "-") As String
         Get
             Return DisplayedLabel(UseExtendedLabel)
         End Get
@@ -2232,14 +2232,14 @@ Partial Public Class SkyCadTerminalJunction
         Return DisplayedLabel(False)
     End Function
 
-    Public Overrides Sub RaiseEvent_ObjectDeleted(ByVal ParentObject As ElviNo.SkyCadObject)
+    Public Overrides Sub RaiseEvent_ObjectDeleted(ByVal ParentObject As ElviNo.VeltaNoObject)
         MyBase.RaiseEvent_ObjectDeleted(ParentObject)
         If Not ParentTerminalStrip Is Nothing Then
             ParentTerminalStrip.ResetCashedValues(True)
         End If
     End Sub
 
-    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As SkyCadInterfaces.ISkyCadValueHolder = Nothing)
+    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As VeltaNoInterfaces.IVeltaNoValueHolder = Nothing)
         MyBase.RaiseEvent_ObjectValueChanged(ValueHolder)
         If Not ValueHolder Is Nothing Then
             ' FlowThrough is copied to every connection-point group of the linked graphical
@@ -2255,7 +2255,7 @@ Partial Public Class SkyCadTerminalJunction
 
 
             'Work ID changes are raised at terminal level so that the terminal is displayed accurately.
-            Dim CurrentProperty As SkyCadProperty = TryCast(ValueHolder, SkyCadProperty)
+            Dim CurrentProperty As VeltaNoProperty = TryCast(ValueHolder, VeltaNoProperty)
             ' WorkID changes are passed up so the parent terminal redraws its label.
             If Not CurrentProperty Is Nothing AndAlso Not CurrentProperty.Definition Is Nothing AndAlso CurrentProperty.Definition Is WorkIDProperty Then
                 If Not ParentTerminal Is Nothing Then
@@ -2265,9 +2265,9 @@ Partial Public Class SkyCadTerminalJunction
         End If
     End Sub
 
-    Public Sub ReplaceConnectivityInformation(ByVal MappedObjects As Dictionary(Of SkyCadWorkObject, SkyCadWorkObject))
+    Public Sub ReplaceConnectivityInformation(ByVal MappedObjects As Dictionary(Of VeltaNoWorkObject, VeltaNoWorkObject))
         Try
-            Dim CurrentSide As SkyCadTerminalStrip.Sides = Sides.A
+            Dim CurrentSide As VeltaNoTerminalStrip.Sides = Sides.A
             Do While True
                 Dim OriginalValue As String = ""
                 Select Case CurrentSide
@@ -2279,14 +2279,14 @@ Partial Public Class SkyCadTerminalJunction
                 Dim NewValue As String = OriginalValue
                 Dim SavedValues() As String = OriginalValue.Split(","c)
                 For Each SavedValue As String In SavedValues
-                    For Each MappedPair As KeyValuePair(Of SkyCadWorkObject, SkyCadWorkObject) In MappedObjects
-                        Dim OldPort As SkyCadConnectionPort = TryCast(MappedPair.Key, SkyCadConnectionPort)
+                    For Each MappedPair As KeyValuePair(Of VeltaNoWorkObject, VeltaNoWorkObject) In MappedObjects
+                        Dim OldPort As VeltaNoConnectionPort = TryCast(MappedPair.Key, VeltaNoConnectionPort)
                         If Not OldPort Is Nothing Then
                             ' IDs are matched by substring and replaced with String.Replace on
                             ' the whole stored value. Every occurrence of an old ID inside the
                             ' comma list is rewritten.
                             If SavedValue.Trim <> "" AndAlso OldPort.ID.Contains(SavedValue) Then
-                                Dim NewPort As SkyCadConnectionPort = TryCast(MappedPair.Value, SkyCadConnectionPort)
+                                Dim NewPort As VeltaNoConnectionPort = TryCast(MappedPair.Value, VeltaNoConnectionPort)
                                 If Not NewPort Is Nothing Then
                                     NewValue = NewValue.Replace(SavedValue, NewPort.ID)
                                 End If

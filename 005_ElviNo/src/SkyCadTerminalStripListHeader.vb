@@ -1,25 +1,25 @@
-Public Class SkyCadTerminalStripListHeader
-    Inherits SkyCadListHeader
+Public Class VeltaNoTerminalStripListHeader
+    Inherits VeltaNoListHeader
 
 #Region "Constructors"
 
-    Public Sub New(BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
     ''' <summary>
-    ''' Create a new element, packaging the given SkyCadGraphicalElement.
+    ''' Create a new element, packaging the given VeltaNoGraphicalElement.
     ''' </summary>
     ''' <param name="Parent"></param>
-    ''' <param name="SubObjects">Packaged SkyCadGraphicalElement</param>
+    ''' <param name="SubObjects">Packaged VeltaNoGraphicalElement</param>
     ''' <param name="GraphicalBlockClassName"></param>
     ''' <param name="IsSystem"></param>
     ''' <param name="ReadOnly"></param>
     ''' <param name="FromDerivedClass"></param>
     ''' <remarks></remarks>
-    Public Sub New(Parent As SkyCadObject,
-                   SubObjects As List(Of SkyCadGraphicalObject),
-                   ContextGraphicalElement As SkyCadGraphicalElement,
+    Public Sub New(Parent As VeltaNoObject,
+                   SubObjects As List(Of VeltaNoGraphicalObject),
+                   ContextGraphicalElement As VeltaNoGraphicalElement,
                    Optional GraphicalBlockClassName As String = "Terminal strip header",
                    Optional IsSystem As Boolean = False,
                    Optional [ReadOnly] As Boolean = False,
@@ -56,7 +56,7 @@ Public Class SkyCadTerminalStripListHeader
                     Dim ValueCouleur As Color = Color.FromArgb(CType(_CashedBridgeLineColorPropertyDefinition.GetValue(Me), Integer))
                     If Session.IsPrinting = False Then
                         If Session.DarkMode Then
-                            ValueCouleur = SkyCadCommonControlTools.GetDarkModeColor(ValueCouleur, False)
+                            ValueCouleur = VeltaNoCommonControlTools.GetDarkModeColor(ValueCouleur, False)
                         End If
                     End If
                     _CashedBridgeLineColor = ValueCouleur
@@ -82,7 +82,7 @@ Public Class SkyCadTerminalStripListHeader
         End Set
     End Property
     Private _CashedBridgeLineColor As Color
-    Dim _CashedBridgeLineColorPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Dim _CashedBridgeLineColorPropertyDefinition As VeltaNoPropertyDefinition = Nothing
 
     Public Property BridgeLineWidth As Integer
         Get
@@ -110,7 +110,7 @@ Public Class SkyCadTerminalStripListHeader
         End Set
     End Property
     Private _CashedBridgeLineWidth As Integer
-    Dim _CashedBridgeLineWidthPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Dim _CashedBridgeLineWidthPropertyDefinition As VeltaNoPropertyDefinition = Nothing
 
     Public Property BridgeDotDiameter As Integer
         Get
@@ -136,7 +136,7 @@ Public Class SkyCadTerminalStripListHeader
         End Set
     End Property
     Private _CashedBridgeDotDiameter As Integer
-    Dim _CashedBridgeDotDiameterPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Dim _CashedBridgeDotDiameterPropertyDefinition As VeltaNoPropertyDefinition = Nothing
 
     Public Property BridgeOverlappingOffset As Integer
         Get
@@ -162,37 +162,37 @@ Public Class SkyCadTerminalStripListHeader
         End Set
     End Property
     Private _CashedBridgeOverlappingOffset As Integer
-    Dim _CashedBridgeOverlappingOffsetPropertyDefinition As SkyCadPropertyDefinition = Nothing
+    Dim _CashedBridgeOverlappingOffsetPropertyDefinition As VeltaNoPropertyDefinition = Nothing
 
 
-    Public ReadOnly Property BridgeRenderer As SkyCadBridgeRenderer
+    Public ReadOnly Property BridgeRenderer As VeltaNoBridgeRenderer
         Get
             ' Created lazily and rebuilt after either cache reset disposes it.
-            If _CashedBridgeRenderer Is Nothing Then _CashedBridgeRenderer = New SkyCadBridgeRenderer(Me)
+            If _CashedBridgeRenderer Is Nothing Then _CashedBridgeRenderer = New VeltaNoBridgeRenderer(Me)
             Return _CashedBridgeRenderer
         End Get
     End Property
-    Private _CashedBridgeRenderer As SkyCadBridgeRenderer = Nothing
+    Private _CashedBridgeRenderer As VeltaNoBridgeRenderer = Nothing
 
 
-    Public ReadOnly Property RepresentedTerminalStrip As SkyCadTerminalStrip
+    Public ReadOnly Property RepresentedTerminalStrip As VeltaNoTerminalStrip
         Get
-            Return TryCast(Me.RepresentedWorkObject, SkyCadTerminalStrip)
+            Return TryCast(Me.RepresentedWorkObject, VeltaNoTerminalStrip)
         End Get
     End Property
 #End Region
 
 #Region "BASE PROTECTED FUNCTIONS OVERRIDES"
-    Protected Overrides Function GetListItemForObject(CurrentObject As SkyCadObject) As SkyCadListItem
-        Dim CurrentListItem As SkyCadListItem = Nothing
+    Protected Overrides Function GetListItemForObject(CurrentObject As VeltaNoObject) As VeltaNoListItem
+        Dim CurrentListItem As VeltaNoListItem = Nothing
 
         'In case we must use ListItemBlock from workobjects instead of listitemblocks defined in the list of listitems defined in the listheader
-        Dim CurrentWorkObject = TryCast(CurrentObject, SkyCadWorkObject)
+        Dim CurrentWorkObject = TryCast(CurrentObject, VeltaNoWorkObject)
         If UseListItemFromWorkObject = True Then
             If CurrentWorkObject.ListItemBlock IsNot Nothing Then Return CurrentWorkObject.ListItemBlock
         End If
 
-        Dim CurrentTerminal = TryCast(CurrentObject, SkyCadTerminal)
+        Dim CurrentTerminal = TryCast(CurrentObject, VeltaNoTerminal)
 
         If CurrentTerminal Is Nothing Then
             Return MyBase.GetListItemForObject(CurrentObject)
@@ -200,7 +200,7 @@ Public Class SkyCadTerminalStripListHeader
 
         'In case the current object is a terminal, better to find the listitem matching with the number of levels of the terminal in the list of listitems defined in the listheader
         For Each CurrentListItem In ListItemBlocks.List
-            Dim CurrentListItemAsAListitem = TryCast(CurrentListItem, SkyCadTerminalListItem)
+            Dim CurrentListItemAsAListitem = TryCast(CurrentListItem, VeltaNoTerminalListItem)
             If CurrentListItemAsAListitem IsNot Nothing Then
                 If CurrentListItemAsAListitem.Levels = CurrentTerminal.Junctions.Count Then Return CurrentListItemAsAListitem
             End If
@@ -221,7 +221,7 @@ Public Class SkyCadTerminalStripListHeader
     ''' <param name="Instanciated"></param>
     ''' <param name="FromCut"></param>
     ''' <remarks></remarks>
-    Public Overrides Sub JustGotPasted(PastedObjects As List(Of SkyCadObject), Optional Instanciated As Boolean = False, Optional FromCut As Boolean = False)
+    Public Overrides Sub JustGotPasted(PastedObjects As List(Of VeltaNoObject), Optional Instanciated As Boolean = False, Optional FromCut As Boolean = False)
         'Case the listheader still hasn't any representedobject, check if a new terminal strip must be layed out. This is the case if Me is a internal temporary listheader for a terminal strip on the process of being pasted
         If RootWorkObject IsNot Nothing AndAlso Me.RepresentedWorkObject Is Nothing Then
             ' The pending strip is claimed once and cleared, so only the first header pasted
@@ -268,7 +268,7 @@ Public Class SkyCadTerminalStripListHeader
     End Function
 
 
-    Public Overrides Sub UpdateCashedProperty(ReferencePropertyDefinition As SkyCadPropertyDefinition)
+    Public Overrides Sub UpdateCashedProperty(ReferencePropertyDefinition As VeltaNoPropertyDefinition)
         MyBase.UpdateCashedProperty(ReferencePropertyDefinition)
 
         ' The match is by reference, so only a cache holding this same definition instance is
@@ -290,7 +290,7 @@ Public Class SkyCadTerminalStripListHeader
     End Sub
 
 
-    Public Overrides Sub Draw(Context As SkyCadDictionary,
+    Public Overrides Sub Draw(Context As VeltaNoDictionary,
                               GraphicalDisplayGraphics As System.Drawing.Graphics,
                               ZoomRatio As Single,
                               ShowGrid As Boolean,
@@ -304,7 +304,7 @@ Public Class SkyCadTerminalStripListHeader
                               Optional MarginOffSet As Point = Nothing)
 
         ' Non-printable headers draw nothing, neither list nor bridges, while drawing for print.
-        If Printable = False AndAlso SkyCadGlobalStuff.DrawForPrint = True Then
+        If Printable = False AndAlso VeltaNoGlobalStuff.DrawForPrint = True Then
             Exit Sub
         End If
 
@@ -316,7 +316,7 @@ Public Class SkyCadTerminalStripListHeader
         BridgeRenderer.DrawBridges(Context, GraphicalDisplayGraphics, ZoomRatio, ShowGrid, BackColor, DrawingAreaOffSet, ConsiderScale, 0, SourceScale, SourcePosition, MarginOffSet)
     End Sub
 
-    Public Overrides Function GetExportedObjects(GraphicalContext As SkyCadDictionary, Optional AlreadyExportedObjects As List(Of SkyCadExportedObject) = Nothing) As List(Of SkyCadExportedObject)
+    Public Overrides Function GetExportedObjects(GraphicalContext As VeltaNoDictionary, Optional AlreadyExportedObjects As List(Of VeltaNoExportedObject) = Nothing) As List(Of VeltaNoExportedObject)
         AlreadyExportedObjects = MyBase.GetExportedObjects(GraphicalContext, AlreadyExportedObjects)
 
         ' Non-printable headers still export the base content, but their bridges are left out.
@@ -329,32 +329,32 @@ Public Class SkyCadTerminalStripListHeader
         Return AlreadyExportedObjects
     End Function
 
-    Public Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
+    Public Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
         ' A new template is created when none is passed, so the base always receives one.
-        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New SkyCadMenuAndRibbonTemplate
+        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
         UIMenuAndRibbonTemplate = MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
 
         ' Strip tools are offered only when this header represents a terminal strip.
         If RepresentedTerminalStrip IsNot Nothing Then
             Dim OutSideTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Terminal strip tools")
-            Dim TabSubSection As SkyCadRibbonTabSection
+            Dim TabSubSection As VeltaNoRibbonTabSection
 
             TabSubSection = OutSideTab.GetOrCreateSection("General", "")
-            TabSubSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed, False, "FlipTerminalStripLarge", SkyCadRibbonItem.Sizes.Large, "Flip terminal strip", RepresentedTerminalStrip, "FlipTerminalStrip")
+            TabSubSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, False, "FlipTerminalStripLarge", VeltaNoRibbonItem.Sizes.Large, "Flip terminal strip", RepresentedTerminalStrip, "FlipTerminalStrip")
 
             TabSubSection = OutSideTab.GetOrCreateSection("Connectivity display filter", "")
 
 
-            Dim ShowUnresolvedRibbonItem As SkyCadRibbonItem = TabSubSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed, False, "FilterOnTBD", SkyCadRibbonItem.Sizes.Large, "Show unresolved connectivity info.", RepresentedTerminalStrip, "ShowOrHideUnresolvedConnectivityInfo", True, True)
+            Dim ShowUnresolvedRibbonItem As VeltaNoRibbonItem = TabSubSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, False, "FilterOnTBD", VeltaNoRibbonItem.Sizes.Large, "Show unresolved connectivity info.", RepresentedTerminalStrip, "ShowOrHideUnresolvedConnectivityInfo", True, True)
             ' The toggle shows as active when the strip's current flag is set, so the ribbon
             ' reflects the state at build time.
             If RepresentedTerminalStrip.ShowUnresolvedConnectivityInfo = True Then
-                ShowUnresolvedRibbonItem.Status = SkyCadRibbonItem.Statuses.Active
+                ShowUnresolvedRibbonItem.Status = VeltaNoRibbonItem.Statuses.Active
             End If
 
-            Dim ShowNotConnectedRibbonItem As SkyCadRibbonItem = TabSubSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed, False, "ShowNotConnected", SkyCadRibbonItem.Sizes.Large, "Show '(N/C)' for not connected.", RepresentedTerminalStrip, "cstShowOrHideNCForNotConnected", True, True)
+            Dim ShowNotConnectedRibbonItem As VeltaNoRibbonItem = TabSubSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, False, "ShowNotConnected", VeltaNoRibbonItem.Sizes.Large, "Show '(N/C)' for not connected.", RepresentedTerminalStrip, "cstShowOrHideNCForNotConnected", True, True)
             If RepresentedTerminalStrip.ShowNCForNotConnected = True Then
-                ShowNotConnectedRibbonItem.Status = SkyCadRibbonItem.Statuses.Active
+                ShowNotConnectedRibbonItem.Status = VeltaNoRibbonItem.Statuses.Active
             End If
 
         End If
@@ -364,10 +364,10 @@ Public Class SkyCadTerminalStripListHeader
             Dim OutSideTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Renumbering process")
 
 
-            Dim TabSubSection As SkyCadRibbonTabSection
+            Dim TabSubSection As VeltaNoRibbonTabSection
             TabSubSection = OutSideTab.GetOrCreateSection("Terminal renumbering", "")
 
-            TabSubSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed, False, "RenumberTerminals", SkyCadRibbonItem.Sizes.Large, "Renumber terminals.", RepresentedTerminalStrip, "RenumberTerminals")
+            TabSubSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, False, "RenumberTerminals", VeltaNoRibbonItem.Sizes.Large, "Renumber terminals.", RepresentedTerminalStrip, "RenumberTerminals")
 
         End If
 

@@ -2,10 +2,10 @@
 ''' A work object whose connection port is either its parent or a port linked to it through a
 ''' "LugConnection" link. Its displayed label is taken from that port.
 ''' </summary>
-Public Class SkyCadTerminationLug
-    Inherits SkyCadWorkObject
+Public Class VeltaNoTerminationLug
+    Inherits VeltaNoWorkObject
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
@@ -16,9 +16,9 @@ Public Class SkyCadTerminationLug
     '   - Parent: the parent object (usually the Location).
     '   - ReferenceWorkBlock: The workblock this work object belongs to. 
     ' ************************************************************************************************
-    Public Sub New(ByVal Parent As SkyCadObject, _
+    Public Sub New(ByVal Parent As VeltaNoObject, _
                    Optional ByVal ClassName As String = "Termination lug", _
-                   Optional ByVal ReferenceWorkBlock As SkyCadWorkBlock = Nothing, _
+                   Optional ByVal ReferenceWorkBlock As VeltaNoWorkBlock = Nothing, _
                    Optional ByVal IsSystem As Boolean = False, _
                    Optional ByVal [ReadOnly] As Boolean = False, _
                    Optional ByVal FromDerivedClass As Boolean = False)
@@ -40,27 +40,27 @@ Public Class SkyCadTerminationLug
         End Get
     End Property
 
-    Public ReadOnly Property ParentConnectionPort() As SkyCadConnectionPort
+    Public ReadOnly Property ParentConnectionPort() As VeltaNoConnectionPort
         Get
             ' Returns Nothing when the parent is not a connection port.
-            ParentConnectionPort = TryCast(Me.Parent(False), SkyCadConnectionPort)
+            ParentConnectionPort = TryCast(Me.Parent(False), VeltaNoConnectionPort)
         End Get
     End Property
 
-    Public ReadOnly Property ConnectedConnectionPort() As SkyCadConnectionPort
+    Public ReadOnly Property ConnectedConnectionPort() As VeltaNoConnectionPort
         Get
             ' A parent port takes precedence over links. Otherwise the first linked object that is
             ' a port wins, and the property returns Nothing when neither exists.
             If ParentConnectionPort IsNot Nothing Then Return ParentConnectionPort
 
-            For Each ConnectedObject In Me.GetLinkedObjects(SkyCadRelationalLink.LinkDirections.FROM, "LugConnection")
-                Dim ConnectedPort As SkyCadConnectionPort = TryCast(ConnectedObject, SkyCadConnectionPort)
+            For Each ConnectedObject In Me.GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.FROM, "LugConnection")
+                Dim ConnectedPort As VeltaNoConnectionPort = TryCast(ConnectedObject, VeltaNoConnectionPort)
                 If ConnectedPort IsNot Nothing Then Return ConnectedPort
             Next
         End Get
     End Property
 
-    Public Overrides ReadOnly Property NavigationObjects() As SkyCadDictionary
+    Public Overrides ReadOnly Property NavigationObjects() As VeltaNoDictionary
         Get
             ' The dictionary is built once and then kept. Nothing in this class clears it, so
             ' later link changes do not show until the cache is reset.
@@ -72,7 +72,7 @@ Public Class SkyCadTerminationLug
             ' those of the connector owning the port's pin, skipping blocks already added by ID.
             If Me.ConnectedConnectionPort IsNot Nothing AndAlso _
                Me.ConnectedConnectionPort.ParentWorkObject IsNot Nothing Then
-                For Each WorkBlock As SkyCadWorkBlock In Me.ConnectedConnectionPort.ParentWorkObject.LinkedWorkBlocks.List
+                For Each WorkBlock As VeltaNoWorkBlock In Me.ConnectedConnectionPort.ParentWorkObject.LinkedWorkBlocks.List
                     _CashedNavigationObjects.Add(WorkBlock, "")
                 Next
             End If
@@ -80,7 +80,7 @@ Public Class SkyCadTerminationLug
             If Me.ConnectedConnectionPort IsNot Nothing AndAlso _
                Me.ConnectedConnectionPort.ParentConnectorPin IsNot Nothing AndAlso _
                Me.ConnectedConnectionPort.ParentConnectorPin.ParentConnector IsNot Nothing Then
-                For Each WorkBlock As SkyCadWorkBlock In Me.ConnectedConnectionPort.ParentConnectorPin.ParentConnector.LinkedWorkBlocks.List
+                For Each WorkBlock As VeltaNoWorkBlock In Me.ConnectedConnectionPort.ParentConnectorPin.ParentConnector.LinkedWorkBlocks.List
                     If Not _CashedNavigationObjects.ContainsKey(WorkBlock.ID) Then
                         _CashedNavigationObjects.Add(WorkBlock, "")
                     End If
@@ -99,7 +99,7 @@ Public Class SkyCadTerminationLug
         Dim ConnectedRef As String = ""
         Dim LugNumber As String
 
-        LugNumber = SkyCadWorkObject.WorkIDProperty.GetValue(Me, True)
+        LugNumber = VeltaNoWorkObject.WorkIDProperty.GetValue(Me, True)
 
         If Me.ConnectedConnectionPort IsNot Nothing Then
             ConnectedRef = Me.ConnectedConnectionPort.DisplayedLabelV2(Nothing, True, "-")
@@ -122,8 +122,8 @@ Public Class SkyCadTerminationLug
     ''' This lug is added first and the same dictionary is passed on to the port, which carries the
     ''' collection on. Without a port, the result holds this lug plus whatever the caller passed.
     ''' </summary>
-    Public Overrides Function GetInterconnectedElements(Optional ByVal AlreadyListedItems As SkyCadDictionary = Nothing) As SkyCadDictionary
-        If AlreadyListedItems Is Nothing Then AlreadyListedItems = New SkyCadDictionary
+    Public Overrides Function GetInterconnectedElements(Optional ByVal AlreadyListedItems As VeltaNoDictionary = Nothing) As VeltaNoDictionary
+        If AlreadyListedItems Is Nothing Then AlreadyListedItems = New VeltaNoDictionary
         AlreadyListedItems.Add(Me, "")
 
 
@@ -139,9 +139,9 @@ Public Class SkyCadTerminationLug
     ''' With no port given, the user picks one in an explorer whose query depends on the class. Only
     ''' the first selection is used, and a cancelled or non-port selection leaves the lug unlinked.
     ''' </summary>
-    Public Sub ConnectToPort(Optional ByVal ConnectionPort As SkyCadConnectionPort = Nothing)
+    Public Sub ConnectToPort(Optional ByVal ConnectionPort As VeltaNoConnectionPort = Nothing)
         If ConnectionPort Is Nothing Then
-            Dim SelectQuery As SkyCadExplorerQuery = Nothing
+            Dim SelectQuery As VeltaNoExplorerQuery = Nothing
 
             Select Case True
                 Case Me.Class Is Nothing
@@ -169,15 +169,15 @@ Public Class SkyCadTerminationLug
             End Select
 
 
-            Dim SelectedItems As List(Of SkyCadObject) = Me.Session.ActiveUI.ShowExplorer(Me.RootObject, _
-                                                                                         SkyCadInterfaces.SkyCadViewSetups.CreateViewSetup, _
-                                                                                         SkyCadInterfaces.TreeViewSetups.CreateTreeViewSetup, _
+            Dim SelectedItems As List(Of VeltaNoObject) = Me.Session.ActiveUI.ShowExplorer(Me.RootObject, _
+                                                                                         VeltaNoInterfaces.VeltaNoViewSetups.CreateViewSetup, _
+                                                                                         VeltaNoInterfaces.TreeViewSetups.CreateTreeViewSetup, _
                                                                                          "", _
                                                                                          SelectQuery, True, "", _
                                                                                          False, False, False, False)
 
             If SelectedItems Is Nothing OrElse SelectedItems.Count = 0 Then Exit Sub
-            ConnectionPort = TryCast(SelectedItems(0), SkyCadConnectionPort)
+            ConnectionPort = TryCast(SelectedItems(0), VeltaNoConnectionPort)
             If ConnectionPort Is Nothing Then Exit Sub
         End If
 
@@ -191,14 +191,14 @@ Public Class SkyCadTerminationLug
         ' A lug owned by a port is first moved under the root work object. The pasted object, not
         ' Me, then receives the link, so ownership by the port is replaced by a "LugConnection"
         ' link.
-        Dim ConnectedObject As SkyCadTerminationLug = Me
+        Dim ConnectedObject As VeltaNoTerminationLug = Me
         If Me.ParentConnectionPort IsNot Nothing Then
             'Recopy the original termination lug ...
             Me.Session.ClipBoard.Clear()
             Me.Cut(False, False, True)
-            Dim PastedObjects As List(Of SkyCadObject) = Me.RootWorkObject.Paste(False, False, True, Nothing)
+            Dim PastedObjects As List(Of VeltaNoObject) = Me.RootWorkObject.Paste(False, False, True, Nothing)
             If PastedObjects Is Nothing OrElse PastedObjects.Count = 0 Then Exit Sub
-            ConnectedObject = TryCast(PastedObjects(0), SkyCadTerminationLug)
+            ConnectedObject = TryCast(PastedObjects(0), VeltaNoTerminationLug)
             If ConnectedObject Is Nothing Then Exit Sub
         End If
 
@@ -207,9 +207,9 @@ Public Class SkyCadTerminationLug
 
     End Sub
 
-    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
-        Dim GlobalTab As SkyCadRibbonTab
-        Dim GlobalFunctionSection As SkyCadRibbonTabSection
+    Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
+        Dim GlobalTab As VeltaNoRibbonTab
+        Dim GlobalFunctionSection As VeltaNoRibbonTabSection
 
 
         UIMenuAndRibbonTemplate = MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
@@ -221,18 +221,18 @@ Public Class SkyCadTerminationLug
         Select Case True
             Case Me.Class Is Nothing
             Case Me.Class.IsSubClassOf("Harness terminal connection", True)
-                Dim ConnectToTerminaRibbonItemL As SkyCadRibbonItem
-                ConnectToTerminaRibbonItemL = GlobalFunctionSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, _
+                Dim ConnectToTerminaRibbonItemL As VeltaNoRibbonItem
+                ConnectToTerminaRibbonItemL = GlobalFunctionSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, _
                                                                                           True, "ConnectToTerminal", _
-                                                                                          SkyCadRibbonItem.Sizes.Large, _
+                                                                                          VeltaNoRibbonItem.Sizes.Large, _
                                                                                           "Select terminal to connect", Me, _
                                                                                           cstConnectLug, True, False, _
                                                                                           Nothing, False, "")
             Case Me.Class.IsSubClassOf("Termination lug", True)
-                Dim ConnectToTerminaRibbonItemL As SkyCadRibbonItem
-                ConnectToTerminaRibbonItemL = GlobalFunctionSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, _
+                Dim ConnectToTerminaRibbonItemL As VeltaNoRibbonItem
+                ConnectToTerminaRibbonItemL = GlobalFunctionSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, _
                                                                                           True, cstConnectLug, _
-                                                                                          SkyCadRibbonItem.Sizes.Large, _
+                                                                                          VeltaNoRibbonItem.Sizes.Large, _
                                                                                           "Connect lug to component terminal", Me, _
                                                                                           cstConnectLug, True, False, _
                                                                                           Nothing, False, "")
@@ -242,7 +242,7 @@ Public Class SkyCadTerminationLug
         Return UIMenuAndRibbonTemplate
     End Function
 
-    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As SkyCadRibbonItem, _
+    Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As VeltaNoRibbonItem, _
                                              Optional ByVal MultiItems As Boolean = False)
         Dim FunctionCallL As String = RibbonItem.FunctionCall
 
@@ -261,21 +261,21 @@ Public Class SkyCadTerminationLug
     End Sub
 
 
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
         ' Cases are matched against upper-case text, so BaseQuery must arrive upper-cased.
         Select Case BaseQuery
             Case "GetConnectedPort".ToUpper
                 QueryResult.ResultList = Me.GetConnectedConnectionPort
-            Case Else 'Everything else should be handle by SkyCadWorkObject
+            Case Else 'Everything else should be handle by VeltaNoWorkObject
                 QueryResult = MyBase.EvaluateQuery(BaseQuery, QueryParameters, QueryResult)
         End Select
 
         Return QueryResult
     End Function
 
-    Private Function GetConnectedConnectionPort() As List(Of SkyCadObject)
+    Private Function GetConnectedConnectionPort() As List(Of VeltaNoObject)
         ' Always returns a list, holding zero or one port.
-        GetConnectedConnectionPort = New List(Of SkyCadObject)
+        GetConnectedConnectionPort = New List(Of VeltaNoObject)
         If Me.ConnectedConnectionPort IsNot Nothing Then
             GetConnectedConnectionPort.Add(Me.ConnectedConnectionPort)
         End If

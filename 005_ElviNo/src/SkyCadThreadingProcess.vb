@@ -4,13 +4,13 @@ Imports WW.Cad.Base
 ''' Base for work run behind a progress window. The running and error flags are Shared, so every
 ''' instance sees the same state.
 ''' </summary>
-Public MustInherit Class SkyCadThreadingProcess
+Public MustInherit Class VeltaNoThreadingProcess
 
 #Region "Contained types"
 #End Region
 
 #Region "Contained objects"
-    Private _ProgressBar As SkyCadProgressBar
+    Private _ProgressBar As VeltaNoProgressBar
     Protected _LocalThread As Threading.Thread 'It allows me to check whether thread is still running or not
 #End Region
 
@@ -52,19 +52,19 @@ Public MustInherit Class SkyCadThreadingProcess
     End Property
 
     ''' <summary>
-    ''' Progress is stored in shared SkyCadProgressBar fields, so all instances move the same
+    ''' Progress is stored in shared VeltaNoProgressBar fields, so all instances move the same
     ''' counter. Values at or above MaxProgressValue are ignored: with a max of 10, setting 10 keeps
     ''' the previous value.
     ''' </summary>
     Public Overridable Property CurrentProgressValue() As Integer
         Get
             SyncLock Me
-                Return SkyCadProgressBar._CurrentProgessValue
+                Return VeltaNoProgressBar._CurrentProgessValue
             End SyncLock
         End Get
         Set(ByVal value As Integer)
             SyncLock Me
-                If value < Me.MaxProgressValue Then SkyCadProgressBar._CurrentProgessValue = value
+                If value < Me.MaxProgressValue Then VeltaNoProgressBar._CurrentProgessValue = value
             End SyncLock
         End Set
     End Property
@@ -75,14 +75,14 @@ Public MustInherit Class SkyCadThreadingProcess
     Public Property MaxProgressValue() As Integer
         Get
             SyncLock Me
-                Return SkyCadProgressBar._MaxProgressValue
+                Return VeltaNoProgressBar._MaxProgressValue
             End SyncLock
         End Get
         Set(ByVal value As Integer)
             SyncLock Me
-                SkyCadProgressBar._MaxProgressValue = value
-                If SkyCadProgressBar._MaxProgressValue < 1 Then SkyCadProgressBar._MaxProgressValue = 1
-                SkyCadProgressBar._CurrentProgessValue = 1
+                VeltaNoProgressBar._MaxProgressValue = value
+                If VeltaNoProgressBar._MaxProgressValue < 1 Then VeltaNoProgressBar._MaxProgressValue = 1
+                VeltaNoProgressBar._CurrentProgessValue = 1
             End SyncLock
         End Set
     End Property
@@ -92,7 +92,7 @@ Public MustInherit Class SkyCadThreadingProcess
             Return False
         End Get
     End Property
-    Protected ReadOnly Property ProgressBar() As SkyCadProgressBar
+    Protected ReadOnly Property ProgressBar() As VeltaNoProgressBar
         Get
             Return _ProgressBar
         End Get
@@ -155,10 +155,10 @@ Public MustInherit Class SkyCadThreadingProcess
     Public Sub New(Optional ByVal ProgressText As String = "Processing...")
         Me.ErrorOccured = False
         If Not Me.ThreadingInProcess AndAlso ProgressText <> "" Then
-            _ProgressBar = New SkyCadProgressBar(Me)
+            _ProgressBar = New VeltaNoProgressBar(Me)
             Me.ProgressBar.Text = ProgressText
         End If
-        SkyCadGlobalStuff.Session.LastStackTrace = ""
+        VeltaNoGlobalStuff.Session.LastStackTrace = ""
     End Sub
 
     Public Sub New(ByVal ProgressText As String, ByVal MaxProgressValue As Integer)
@@ -166,7 +166,7 @@ Public MustInherit Class SkyCadThreadingProcess
         ' Skipped while another process runs, so a nested process does not reset the shared
         ' counter in use.
         If Not Me.ThreadingInProcess Then Me.MaxProgressValue = MaxProgressValue
-        SkyCadGlobalStuff.Session.LastStackTrace = ""
+        VeltaNoGlobalStuff.Session.LastStackTrace = ""
     End Sub
 
 #Region "Exposed methods"
@@ -176,7 +176,7 @@ Public MustInherit Class SkyCadThreadingProcess
     ''' </summary>
     Public Overridable Sub Close()
         If _ProgressBar IsNot Nothing Then _ProgressBar.Close()
-        If Not ThreadingInProcess Then SkyCadGlobalStuff.Session.InvalidateGUIS()
+        If Not ThreadingInProcess Then VeltaNoGlobalStuff.Session.InvalidateGUIS()
     End Sub
 
 #End Region

@@ -5,14 +5,14 @@ Imports System.IO.Compression
 ''' <summary>
 ''' Represents a stored file. Stored files are auto backup made by the software exit, or manually created by the user using the Save as function or the backup function.
 ''' </summary>
-Public Class SkyCadTimeMachineStoredFile
-    Inherits SkyCadObject
+Public Class VeltaNoTimeMachineStoredFile
+    Inherits VeltaNoObject
 
     Private _IconName As String
 
 #Region "Initialisation and system methods"
 
-    Public Sub New(ByVal ParentTimeMachine As SkyCadTimeMachine, ByVal StoredFileInfo As XmlElement)
+    Public Sub New(ByVal ParentTimeMachine As VeltaNoTimeMachine, ByVal StoredFileInfo As XmlElement)
         MyBase.New(ParentTimeMachine, True, True, True, Nothing, False, "")
         InitialiseObject(StoredFileInfo)
     End Sub
@@ -23,7 +23,7 @@ Public Class SkyCadTimeMachineStoredFile
     Private Sub InitialiseObject(ByVal StoredFileInfo As XmlElement)
 
         ' The stored file name is the XML element's tag name, not its content.
-        AddSetting("Stored file name", SkyCadSetting.Types.Text, StoredFileInfo.Name, True, False, False, False)
+        AddSetting("Stored file name", VeltaNoSetting.Types.Text, StoredFileInfo.Name, True, False, False, False)
         ' Every child node must be an element. A text or comment node fails the XmlElement cast
         ' and the constructor throws.
         For Each child As XmlElement In StoredFileInfo.ChildNodes
@@ -31,18 +31,18 @@ Public Class SkyCadTimeMachineStoredFile
             ' missing tag leaves its setting undefined, and the matching getter then returns "".
             Select Case child.Name.ToUpper.Trim
                 Case "Class_name".ToUpper.Trim
-                    AddSetting("Class name", SkyCadSetting.Types.Text, child.InnerText, True, False, True, False)
+                    AddSetting("Class name", VeltaNoSetting.Types.Text, child.InnerText, True, False, True, False)
                 Case "Icon_name".ToUpper.Trim
                     _IconName = child.InnerText
                 Case "File_path".ToUpper.Trim
                     ' Only the bare name is shown. For example, "D:\Work\Roof.xml" gives "Roof",
                     ' while the full path is kept separately.
-                    AddSetting("File name", SkyCadSetting.Types.Text, System.IO.Path.GetFileNameWithoutExtension(child.InnerText), True, False, True, False)
-                    AddSetting("File Path", SkyCadSetting.Types.Text, child.InnerText, True, False, True, False)
+                    AddSetting("File name", VeltaNoSetting.Types.Text, System.IO.Path.GetFileNameWithoutExtension(child.InnerText), True, False, True, False)
+                    AddSetting("File Path", VeltaNoSetting.Types.Text, child.InnerText, True, False, True, False)
                 Case "Last_update".ToUpper.Trim
                     ' LastUpdate reads this text as a tick count. For example, 864000000000 ticks
                     ' is 2 January 0001, one day after tick 0.
-                    AddSetting("Last update", SkyCadSetting.Types.DateTime, child.InnerText, True, False, True, False)
+                    AddSetting("Last update", VeltaNoSetting.Types.DateTime, child.InnerText, True, False, True, False)
             End Select
 
         Next
@@ -147,10 +147,10 @@ Public Class SkyCadTimeMachineStoredFile
     ''' <summary>
     ''' Gets the parent timeMachine.
     ''' </summary>
-    Public ReadOnly Property ParentTimeMachine() As SkyCadTimeMachine
+    Public ReadOnly Property ParentTimeMachine() As VeltaNoTimeMachine
         Get
             ' Nothing when the parent is not a time machine; Remove checks for this.
-            Return TryCast(Me.Parent, SkyCadTimeMachine)
+            Return TryCast(Me.Parent, VeltaNoTimeMachine)
         End Get
     End Property
     ''' <summary>
@@ -182,7 +182,7 @@ Public Class SkyCadTimeMachineStoredFile
             End If
         End If
         Dim DestinationFilePath As String
-        Dim LoadedObject As SkyCadObject
+        Dim LoadedObject As VeltaNoObject
         DestinationFilePath = GetFullFilePath(StoredFilePath)
         ' If the destination is open, it is saved before the copy. The restored file then
         ' overwrites that save, not the reverse. The save also happens when the copy later fails.
@@ -196,12 +196,12 @@ Public Class SkyCadTimeMachineStoredFile
             File.Copy(ParentTimeMachine(True).TimeMachinesPath & Path.DirectorySeparatorChar & StoredFileName, DestinationFilePath, True)
             ' The key is trimmed and upper-cased, so lookups in FilesRestored must normalise the
             ' same way.
-            SkyCadTimeMachine.FilesRestored.Add(DestinationFilePath.Trim.ToUpper)
+            VeltaNoTimeMachine.FilesRestored.Add(DestinationFilePath.Trim.ToUpper)
             Session.ShowMessage("The file is restored." & _
-                                         "<br><br>SkyCAD will now need to restart to finalise the restoring process.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                                         "<br><br>VeltaNo will now need to restart to finalise the restoring process.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             ' The restarter is launched before the session quits. A failure from here on reaches
             ' the handler with the file already replaced and recorded.
-            Process.Start(My.Application.Info.DirectoryPath & Path.DirectorySeparatorChar & "SkyCadRestarter.exe")
+            Process.Start(My.Application.Info.DirectoryPath & Path.DirectorySeparatorChar & "VeltaNoRestarter.exe")
             ' The class name is compared case-insensitively. Only a project passes its path to
             ' Quit; every other class passes "".
             If StoredFileClassName.Trim.ToUpper = "Project".ToUpper Then

@@ -1,10 +1,10 @@
 ''' <summary>
 ''' Copies every item selected in the active UI. InitiatingObject only supplies the session.
 ''' </summary>
-Public Class SkyCadUserCopyThreadingProcess
-    Inherits SkyCadThreadingProcess
+Public Class VeltaNoUserCopyThreadingProcess
+    Inherits VeltaNoThreadingProcess
 
-    Public Sub New(ByVal InitiatingObject As SkyCadObject)
+    Public Sub New(ByVal InitiatingObject As VeltaNoObject)
 
         MyBase.New("Copying...")
 
@@ -13,14 +13,14 @@ Public Class SkyCadUserCopyThreadingProcess
 
 
         Select Case True
-            Case SkyCadThreadingProcess.ThreadingInProcess
+            Case VeltaNoThreadingProcess.ThreadingInProcess
                 Me.ProcessCopy()
 
-            Case SkyCadGlobalStuff.Session.ClipBoard.NoneAsynchronusPaste
+            Case VeltaNoGlobalStuff.Session.ClipBoard.NoneAsynchronusPaste
                 Me.ProcessCopy()
 
             Case Else
-                SkyCadThreadingProcess.ThreadingInProcess = True
+                VeltaNoThreadingProcess.ThreadingInProcess = True
                 LocalThread.Start()
 
                 Try
@@ -32,7 +32,7 @@ Public Class SkyCadUserCopyThreadingProcess
                 Catch ex As Exception
 
                 Finally
-                    SkyCadThreadingProcess.ThreadingInProcess = False
+                    VeltaNoThreadingProcess.ThreadingInProcess = False
                     Me.ProgressBar.Dispose()
                 End Try
 
@@ -45,7 +45,7 @@ Public Class SkyCadUserCopyThreadingProcess
 
     End Sub
 
-    Private ReadOnly Property InitiatingObject() As SkyCadObject
+    Private ReadOnly Property InitiatingObject() As VeltaNoObject
         Get
             Return _InitiatingObject
         End Get
@@ -55,12 +55,12 @@ Public Class SkyCadUserCopyThreadingProcess
         Try
             ' Stops at the first failing item. The exception is stored and rethrown by the
             ' constructor.
-            For Each i As SkyCadInterfaces.ISkyCadUIItem In InitiatingObject.Session.ActiveUI.SelectedSkyCadUIItems.InnerList
-                i.SourceSkyCadObject.Copy(False, True)
+            For Each i As VeltaNoInterfaces.IVeltaNoUIItem In InitiatingObject.Session.ActiveUI.SelectedVeltaNoUIItems.InnerList
+                i.SourceVeltaNoObject.Copy(False, True)
             Next
         Catch ex As Exception
             Me.OccuredException = ex
-            If SkyCadGlobalStuff.Session.LastStackTrace.Trim = "" Then SkyCadGlobalStuff.Session.LastStackTrace = ex.StackTrace
+            If VeltaNoGlobalStuff.Session.LastStackTrace.Trim = "" Then VeltaNoGlobalStuff.Session.LastStackTrace = ex.StackTrace
         End Try
     End Sub
 

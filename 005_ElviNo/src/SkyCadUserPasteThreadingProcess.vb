@@ -2,10 +2,10 @@
 ''' Pastes the clipboard into ParentObject. It runs inline when another process is running or when
 ''' NoneAsynchronusPaste is set.
 ''' </summary>
-Public Class SkyCadUserPasteThreadingProcess
-    Inherits SkyCadThreadingProcess
+Public Class VeltaNoUserPasteThreadingProcess
+    Inherits VeltaNoThreadingProcess
 
-    Public Sub New(ByVal ParentObject As SkyCadObject)
+    Public Sub New(ByVal ParentObject As VeltaNoObject)
 
         MyBase.New("Pasting...")
 
@@ -14,14 +14,14 @@ Public Class SkyCadUserPasteThreadingProcess
 
 
         Select Case True
-            Case SkyCadThreadingProcess.ThreadingInProcess
+            Case VeltaNoThreadingProcess.ThreadingInProcess
                 Me.ProcessPaste()
 
-            Case SkyCadGlobalStuff.Session.ClipBoard.NoneAsynchronusPaste
+            Case VeltaNoGlobalStuff.Session.ClipBoard.NoneAsynchronusPaste
                 Me.ProcessPaste()
 
             Case Else
-                SkyCadThreadingProcess.ThreadingInProcess = True
+                VeltaNoThreadingProcess.ThreadingInProcess = True
                 LocalThread.Start()
 
                 Try
@@ -33,7 +33,7 @@ Public Class SkyCadUserPasteThreadingProcess
                 Catch ex As Exception
 
                 Finally
-                    SkyCadThreadingProcess.ThreadingInProcess = False
+                    VeltaNoThreadingProcess.ThreadingInProcess = False
                     Me.ProgressBar.Dispose()
                 End Try
 
@@ -45,7 +45,7 @@ Public Class SkyCadUserPasteThreadingProcess
 
     End Sub
 
-    Private ReadOnly Property ParentObject() As SkyCadObject
+    Private ReadOnly Property ParentObject() As VeltaNoObject
         Get
             Return _ParentObject
         End Get
@@ -58,7 +58,7 @@ Public Class SkyCadUserPasteThreadingProcess
             ParentObject.Paste(False, False, True, Nothing)
         Catch ex As Exception
             Me.OccuredException = ex
-            If SkyCadGlobalStuff.Session.LastStackTrace.Trim = "" Then SkyCadGlobalStuff.Session.LastStackTrace = ex.StackTrace
+            If VeltaNoGlobalStuff.Session.LastStackTrace.Trim = "" Then VeltaNoGlobalStuff.Session.LastStackTrace = ex.StackTrace
         End Try
     End Sub
 End Class

@@ -4,10 +4,10 @@ Imports System.Math
 ''' A wire duct whose Length property is cached and pushed to the stretchable layout instance of its
 ''' first child layout.
 ''' </summary>
-Public Class SkyCadWireDuct
-    Inherits SkyCadWorkObject
+Public Class VeltaNoWireDuct
+    Inherits VeltaNoWorkObject
 
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
@@ -19,9 +19,9 @@ Public Class SkyCadWireDuct
     '   - Parent: the parent object (usually the Location).
     '   - ReferenceWorkBlock: The workblock this work object belongs to. 
     ' ************************************************************************************************
-    Public Sub New(ByVal Parent As SkyCadObject, _
+    Public Sub New(ByVal Parent As VeltaNoObject, _
                    Optional ByVal ClassName As String = "Wire duct", _
-                   Optional ByVal ReferenceWorkBlock As SkyCadWorkBlock = Nothing, _
+                   Optional ByVal ReferenceWorkBlock As VeltaNoWorkBlock = Nothing, _
                    Optional ByVal IsSystem As Boolean = False, _
                    Optional ByVal [ReadOnly] As Boolean = False, _
                    Optional ByVal FromDerivedClass As Boolean = False)
@@ -36,14 +36,14 @@ Public Class SkyCadWireDuct
     End Sub
 
 
-    Public ReadOnly Property ParentLocation() As SkyCadLocation
+    Public ReadOnly Property ParentLocation() As VeltaNoLocation
         Get
-            ParentLocation = TryCast(Me.Parent(False), SkyCadLocation)
+            ParentLocation = TryCast(Me.Parent(False), VeltaNoLocation)
         End Get
     End Property
 
 
-    Private _CashedLengthPropertyDefinition As SkyCadInterfaces.ISkyCadPropertyDefinition = Nothing
+    Private _CashedLengthPropertyDefinition As VeltaNoInterfaces.IVeltaNoPropertyDefinition = Nothing
     Private _CashedLength As Integer
 
     ''' <summary>
@@ -77,8 +77,8 @@ Public Class SkyCadWireDuct
     End Property
 
 
-    Public Overrides Function GetSecondaryPasteParent(ByVal PrimaryPasteParent As SkyCadObject) As SkyCadObject
-        Dim LayoutBlock As SkyCadLayoutBlock = TryCast(PrimaryPasteParent, SkyCadLayoutBlock)
+    Public Overrides Function GetSecondaryPasteParent(ByVal PrimaryPasteParent As VeltaNoObject) As VeltaNoObject
+        Dim LayoutBlock As VeltaNoLayoutBlock = TryCast(PrimaryPasteParent, VeltaNoLayoutBlock)
 
         ' Pasting onto a layout block makes that block's owning work object the secondary paste
         ' parent.
@@ -91,7 +91,7 @@ Public Class SkyCadWireDuct
     End Function
 
 
-    Public Overrides Sub Locate(ByVal SourceLocation As SkyCadLocation)
+    Public Overrides Sub Locate(ByVal SourceLocation As VeltaNoLocation)
         ' Moves the duct by cut and paste. The clipboard is cleared first so only this duct is
         ' pasted into SourceLocation.
         If Me.LocatedIn(False) Is SourceLocation Then Exit Sub
@@ -107,8 +107,8 @@ Public Class SkyCadWireDuct
         ' Only the first child layout is updated, and only when it is a stretchable instance.
         If Me.ChildrenLayouts.Count = 0 Then Exit Sub
 
-        Dim LayoutBlock As SkyCadLayoutBlock = TryCast(Me.ChildrenLayouts.List(0), SkyCadLayoutBlock)
-        Dim StretchableLayoutInstance As SkyCadStretchableLayoutInstance = TryCast(LayoutBlock.LayoutInstance, SkyCadStretchableLayoutInstance)
+        Dim LayoutBlock As VeltaNoLayoutBlock = TryCast(Me.ChildrenLayouts.List(0), VeltaNoLayoutBlock)
+        Dim StretchableLayoutInstance As VeltaNoStretchableLayoutInstance = TryCast(LayoutBlock.LayoutInstance, VeltaNoStretchableLayoutInstance)
 
         If StretchableLayoutInstance Is Nothing Then Exit Sub
 
@@ -135,7 +135,7 @@ Public Class SkyCadWireDuct
 
             'Too short
             If DisplayMessage Then
-                Dim Length1000MM As String = SkyCadSetting.GetDisplayedValue("1000", SkyCadSetting.Types.Measurement, Nothing, True)
+                Dim Length1000MM As String = VeltaNoSetting.GetDisplayedValue("1000", VeltaNoSetting.Types.Measurement, Nothing, True)
                 Me.Session.ShowMessage("Wire duct length can not be shorter than " + Length1000MM + "!", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
             Me.QuantityPropertyDefinition.SetValue(Me, "1000", True, False)
@@ -147,7 +147,7 @@ Public Class SkyCadWireDuct
         End Try
     End Function
 
-    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As SkyCadInterfaces.ISkyCadValueHolder = Nothing)
+    Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As VeltaNoInterfaces.IVeltaNoValueHolder = Nothing)
         MyBase.RaiseEvent_ObjectValueChanged(ValueHolder)
 
         If ValueHolder Is Nothing Then Exit Sub
@@ -156,7 +156,7 @@ Public Class SkyCadWireDuct
             Case "Length"
                 ' Skipped while a stretchable layout point is being moved, so a length change does
                 ' not resize the layout during that move.
-                If SkyCadStretchableLayoutInstance.Point1BeingMoved = False Then
+                If VeltaNoStretchableLayoutInstance.Point1BeingMoved = False Then
                     Me.SetLengthForFirstLayoutInstance()
                 End If
         End Select

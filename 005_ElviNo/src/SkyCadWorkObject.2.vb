@@ -5,30 +5,30 @@ Imports WW.Math.Interpolation
 Imports Microsoft.VisualBasic
 
 <Serializable()>
-Partial Public Class SkyCadWorkObject
-    Inherits SkyCadObject
+Partial Public Class VeltaNoWorkObject
+    Inherits VeltaNoObject
 
     ''' <summary>
     ''' Per-component map from catalogue ID to its parts, cached in the root's BomCashes. IDs are
     ''' trimmed and upper-cased, so " ab-1" and "AB-1" share one entry. Without a root object, the
     ''' map is rebuilt on every read.
     ''' </summary>
-    Public Overridable ReadOnly Property WorkObjectListByCatalogueID As Dictionary(Of String, SkyCadDictionary)
+    Public Overridable ReadOnly Property WorkObjectListByCatalogueID As Dictionary(Of String, VeltaNoDictionary)
         Get
-            Dim catalogueMap As Dictionary(Of String, SkyCadDictionary) = Nothing
+            Dim catalogueMap As Dictionary(Of String, VeltaNoDictionary) = Nothing
             If RootWorkObject IsNot Nothing AndAlso RootWorkObject.BomCashes.ContainsKey(Me) Then catalogueMap = RootWorkObject.BomCashes(Me)
             If catalogueMap Is Nothing Then
-                catalogueMap = New Dictionary(Of String, SkyCadDictionary)()
+                catalogueMap = New Dictionary(Of String, VeltaNoDictionary)()
                 ' The empty map is registered before the loop fills it. The cache holds this same
                 ' instance, so it sees the filled result.
                 If RootWorkObject IsNot Nothing AndAlso Not RootWorkObject.BomCashes.ContainsKey(Me) Then RootWorkObject.BomCashes.Add(Me, catalogueMap)
-                For Each workObject As SkyCadWorkObject In AllWorkObjects(Nothing, False, True).List
+                For Each workObject As VeltaNoWorkObject In AllWorkObjects(Nothing, False, True).List
                     Dim catalogueID As String = ""
                     If workObject.CatalogueIDProperty IsNot Nothing AndAlso workObject.ShouldPartsBeListedInBOMs(False) Then
                         catalogueID = workObject.CatalogueIDProperty.GetValue(workObject, True).Trim().ToUpper()
                         ' Parts whose catalogue ID is blank are left out of every group.
                         If catalogueID.Trim() <> "" Then
-                            If Not catalogueMap.ContainsKey(catalogueID) Then catalogueMap.Add(catalogueID, New SkyCadDictionary())
+                            If Not catalogueMap.ContainsKey(catalogueID) Then catalogueMap.Add(catalogueID, New VeltaNoDictionary())
                             catalogueMap(catalogueID).Add(workObject, "")
                         End If
                     End If
@@ -38,24 +38,24 @@ Partial Public Class SkyCadWorkObject
         End Get
     End Property
 
-    Public ReadOnly Property BomCashes As Dictionary(Of SkyCadWorkObject, Dictionary(Of String, SkyCadDictionary))
+    Public ReadOnly Property BomCashes As Dictionary(Of VeltaNoWorkObject, Dictionary(Of String, VeltaNoDictionary))
         Get
-            If _BomCashes Is Nothing Then _BomCashes = New Dictionary(Of SkyCadWorkObject, Dictionary(Of String, SkyCadDictionary))()
+            If _BomCashes Is Nothing Then _BomCashes = New Dictionary(Of VeltaNoWorkObject, Dictionary(Of String, VeltaNoDictionary))()
             Return _BomCashes
         End Get
     End Property
 
     ''' <summary>
     ''' Filled on first read from the "ImplementedBy" links pointing to this object. Only
-    ''' SkyCadFunction objects are kept, and links added later are not picked up while the cache is
+    ''' VeltaNoFunction objects are kept, and links added later are not picked up while the cache is
     ''' set.
     ''' </summary>
-    Public ReadOnly Property AssociatedFunctions As SkyCadDictionary
+    Public ReadOnly Property AssociatedFunctions As VeltaNoDictionary
         Get
             If _CashedAssociatedFunctions Is Nothing Then
-                _CashedAssociatedFunctions = New SkyCadDictionary()
-                For Each linkedObject As SkyCadObject In LinkedObjects(SkyCadRelationalLink.LinkDirections.TO, "ImplementedBy").List
-                    Dim implementedFunction As SkyCadFunction = TryCast(linkedObject, SkyCadFunction)
+                _CashedAssociatedFunctions = New VeltaNoDictionary()
+                For Each linkedObject As VeltaNoObject In LinkedObjects(VeltaNoRelationalLink.LinkDirections.TO, "ImplementedBy").List
+                    Dim implementedFunction As VeltaNoFunction = TryCast(linkedObject, VeltaNoFunction)
                     If implementedFunction IsNot Nothing Then _CashedAssociatedFunctions.Add(implementedFunction, "")
                 Next
             End If
@@ -63,13 +63,13 @@ Partial Public Class SkyCadWorkObject
         End Get
     End Property
 
-    Public ReadOnly Property LinkedLoneConnectionPointBlocks As SkyCadDictionary
+    Public ReadOnly Property LinkedLoneConnectionPointBlocks As VeltaNoDictionary
         Get
             If _CashedLinkedLoneConnectionPointBlocks Is Nothing Then
-                _CashedLinkedLoneConnectionPointBlocks = New SkyCadDictionary()
+                _CashedLinkedLoneConnectionPointBlocks = New VeltaNoDictionary()
                 ' A block is listed only if both the linked point and its parent block pass
                 ' IsValid.
-                For Each port As SkyCadConnectionPort In AllSubPorts(Nothing).List
+                For Each port As VeltaNoConnectionPort In AllSubPorts(Nothing).List
                     If port.LinkedConnectionPoint IsNot Nothing AndAlso port.LinkedConnectionPoint.IsValid(False, False) Then
                         If port.LinkedConnectionPoint.ParentConnectionPointBlock IsNot Nothing AndAlso port.LinkedConnectionPoint.ParentConnectionPointBlock.IsValid(False, False) Then
                             If port.LinkedConnectionPoint.ParentConnectionPointBlock.IsLoneConnectionPointBlock Then _CashedLinkedLoneConnectionPointBlocks.Add(port.LinkedConnectionPoint.ParentConnectionPointBlock, "")
@@ -89,19 +89,19 @@ Partial Public Class SkyCadWorkObject
     Public ReadOnly Property IsRepresentedGraphically As Boolean
         Get
             Dim representationCount As Integer = 0
-            Dim topComponent As SkyCadWorkObject = TopMostComponent
+            Dim topComponent As VeltaNoWorkObject = TopMostComponent
             If topComponent Is Nothing Then topComponent = Me
-            For Each workObject As SkyCadWorkObject In topComponent.AllWorkObjects(Nothing, True, False).List
-                For Each workBlock As SkyCadWorkBlock In workObject.LinkedWorkBlocks.List
+            For Each workObject As VeltaNoWorkObject In topComponent.AllWorkObjects(Nothing, True, False).List
+                For Each workBlock As VeltaNoWorkBlock In workObject.LinkedWorkBlocks.List
                     If Not workBlock.RepresentationBlock Then representationCount += 1
                 Next
-                Dim connector As SkyCadConnector = TryCast(workObject, SkyCadConnector)
+                Dim connector As VeltaNoConnector = TryCast(workObject, VeltaNoConnector)
                 If connector IsNot Nothing Then
-                    For Each pin As SkyCadConnectorPin In connector.ChildrenPins.List
+                    For Each pin As VeltaNoConnectorPin In connector.ChildrenPins.List
                         representationCount += pin.LinkedWorkBlocks.Count
                     Next
                 End If
-                For Each layoutBlock As SkyCadLayoutBlock In workObject.ChildrenLayouts.List
+                For Each layoutBlock As VeltaNoLayoutBlock In workObject.ChildrenLayouts.List
                     If layoutBlock.LayoutInstance IsNot Nothing Then representationCount += 1
                 Next
                 representationCount += workObject.LinkedLoneConnectionPointBlocks.Count
@@ -116,16 +116,16 @@ Partial Public Class SkyCadWorkObject
 
     'This property is a hack. It is used to pass on an object to be queried for the content of the parts list.
     'A global variable is used to have the user requested set of parts and not the part of the current objet.
-    Private Shared _LastUsedPartsQueriedObject As SkyCadWorkObject
+    Private Shared _LastUsedPartsQueriedObject As VeltaNoWorkObject
 
     ''' <summary>
     ''' Shared, so there is one value for all work objects, and readers get whatever was set last.
     ''' </summary>
-    Public Shared Property LastUsedPartsQueriedObject As SkyCadWorkObject
+    Public Shared Property LastUsedPartsQueriedObject As VeltaNoWorkObject
         Get
             Return _LastUsedPartsQueriedObject
         End Get
-        Set(value As SkyCadWorkObject)
+        Set(value As VeltaNoWorkObject)
             _LastUsedPartsQueriedObject = value
         End Set
     End Property
@@ -141,9 +141,9 @@ Partial Public Class SkyCadWorkObject
                 _CashedIncludeInHarnessPropertyDefinition = [Class]("Include in harness", True)
                 If _CashedIncludeInHarnessPropertyDefinition Is Nothing Then Return False
                 Dim s As String = _CashedIncludeInHarnessPropertyDefinition.GetValue(Me, True)
-                ' Only an exact match with cstSkyCadTRUE gives True. Any other text, including an
+                ' Only an exact match with cstVeltaNoTRUE gives True. Any other text, including an
                 ' empty value, gives False.
-                If s = SkyCadObject.cstSkyCadTRUE Then
+                If s = VeltaNoObject.cstVeltaNoTRUE Then
                     _CashedIncludeInHarness = True
                 Else
                     _CashedIncludeInHarness = False
@@ -157,24 +157,24 @@ Partial Public Class SkyCadWorkObject
     ''' Built once and then returned as is. With no root object, an empty map is cached and stays
     ''' empty.
     ''' </summary>
-    Public ReadOnly Property WireListByConnectedPorts As Dictionary(Of SkyCadConnectionPort, SkyCadDictionary)
+    Public ReadOnly Property WireListByConnectedPorts As Dictionary(Of VeltaNoConnectionPort, VeltaNoDictionary)
         Get
-            Dim wire As SkyCadWire
-            Dim singleWire As SkyCadSingleWire
-            Dim connectedPort As SkyCadConnectionPort
+            Dim wire As VeltaNoWire
+            Dim singleWire As VeltaNoSingleWire
+            Dim connectedPort As VeltaNoConnectionPort
             Dim portIndex As Integer
             Dim portCount As Integer
             If _CashedWireListByConnectedPorts Is Nothing Then
-                _CashedWireListByConnectedPorts = New Dictionary(Of SkyCadConnectionPort, SkyCadDictionary)()
+                _CashedWireListByConnectedPorts = New Dictionary(Of VeltaNoConnectionPort, VeltaNoDictionary)()
                 If RootWorkObject IsNot Nothing Then
-                    For Each wireObject As SkyCadWorkObject In RootWorkObject.GetAllWires()
-                        wire = TryCast(wireObject, SkyCadWire)
-                        singleWire = TryCast(wireObject, SkyCadSingleWire)
-                        ' Cases are tried in order, so an object that casts to SkyCadWire never
-                        ' reaches the SkyCadSingleWire branch.
+                    For Each wireObject As VeltaNoWorkObject In RootWorkObject.GetAllWires()
+                        wire = TryCast(wireObject, VeltaNoWire)
+                        singleWire = TryCast(wireObject, VeltaNoSingleWire)
+                        ' Cases are tried in order, so an object that casts to VeltaNoWire never
+                        ' reaches the VeltaNoSingleWire branch.
                         Select Case True
                             Case wire IsNot Nothing
-                                ' A SkyCadWire counts against both of its ends. Index 0 is the
+                                ' A VeltaNoWire counts against both of its ends. Index 0 is the
                                 ' source port and index 1 is the destination port. An end with no
                                 ' port is skipped.
                                 For portIndex = 0 To 1
@@ -184,7 +184,7 @@ Partial Public Class SkyCadWorkObject
                                         connectedPort = wire.DestinationConnectedPort(True)
                                     End If
                                     If connectedPort IsNot Nothing Then
-                                        If Not _CashedWireListByConnectedPorts.ContainsKey(connectedPort) Then _CashedWireListByConnectedPorts.Add(connectedPort, New SkyCadDictionary())
+                                        If Not _CashedWireListByConnectedPorts.ContainsKey(connectedPort) Then _CashedWireListByConnectedPorts.Add(connectedPort, New VeltaNoDictionary())
                                         _CashedWireListByConnectedPorts(connectedPort).Add(wire, "")
                                     End If
                                 Next
@@ -192,9 +192,9 @@ Partial Public Class SkyCadWorkObject
                                 ' Only the first two entries of ConnectedPorts are used. A Nothing
                                 ' entry is not added but still counts toward the two.
                                 portCount = 0
-                                For Each port As SkyCadConnectionPort In singleWire.ConnectedPorts.List
+                                For Each port As VeltaNoConnectionPort In singleWire.ConnectedPorts.List
                                     If port IsNot Nothing Then
-                                        If Not _CashedWireListByConnectedPorts.ContainsKey(port) Then _CashedWireListByConnectedPorts.Add(port, New SkyCadDictionary())
+                                        If Not _CashedWireListByConnectedPorts.ContainsKey(port) Then _CashedWireListByConnectedPorts.Add(port, New VeltaNoDictionary())
                                         _CashedWireListByConnectedPorts(port).Add(singleWire, "")
                                     End If
                                     portCount += 1

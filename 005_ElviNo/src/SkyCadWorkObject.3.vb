@@ -1,8 +1,8 @@
-Imports SkyCadInterfaces
+Imports VeltaNoInterfaces
 
 <Serializable()>
-Partial Public Class SkyCadWorkObject
-    Inherits SkyCadObject
+Partial Public Class VeltaNoWorkObject
+    Inherits VeltaNoObject
 
 #Region "Overridden methods"
     ''' <summary>
@@ -11,7 +11,7 @@ Partial Public Class SkyCadWorkObject
     ''' FunctionResult starts as the QueryResult passed in, so cases that only set the text or list
     ''' change the caller's object, and any case that sets nothing returns it unchanged.
     ''' </summary>
-    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As SkyCadQueryParameters, ByVal QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
         'This function is used to evaluate the value of a query
         '27 12 2016 - Modified GetConnectionPorts
         '01 01 2018 mod GETQUANTITY
@@ -24,10 +24,10 @@ Partial Public Class SkyCadWorkObject
         '31 08 2019 GETINDEX properly functional
         '19 10 2019 new IsFieldDevice
         Const FieldDevice As Boolean = True 'enumerated values for FieldDevice parameter
-        Dim FunctionResult As SkyCadQueryResult
+        Dim FunctionResult As VeltaNoQueryResult
 
         'Some special values
-        Dim ResultList As New List(Of SkyCadObject)
+        Dim ResultList As New List(Of VeltaNoObject)
 
         'Main processings
         FunctionResult = QueryResult
@@ -44,7 +44,7 @@ Partial Public Class SkyCadWorkObject
                 FunctionResult.ResultList = GetAllWorkObjects(RetrieveParsedQuotedValue(QueryParameters.Class), QueryParameters.IncludeItself)
 
             Case "GETLOCATION", "LOCATEDIN"
-                Dim Location As SkyCadLocation = LocatedIn(QueryParameters.IncludeItself)
+                Dim Location As VeltaNoLocation = LocatedIn(QueryParameters.IncludeItself)
                 If Location IsNot Nothing Then
                     FunctionResult(True) = Location(False)
                     FunctionResult.ResultList.Add(Location)
@@ -81,12 +81,12 @@ Partial Public Class SkyCadWorkObject
 
             Case "CATALOGUEID"
                 FunctionResult(True) = GetCatalogueIDValue()
-                FunctionResult.LastQueriedPropertyDefinition = TryCast(CatalogueIDProperty, SkyCadPropertyDefinition)
+                FunctionResult.LastQueriedPropertyDefinition = TryCast(CatalogueIDProperty, VeltaNoPropertyDefinition)
                 FunctionResult.LastQueriedWorkObject = Me
 
             Case "WORKID"
                 FunctionResult(True) = GetWorkIDValue(True)
-                FunctionResult.LastQueriedPropertyDefinition = TryCast(WorkIDProperty, SkyCadPropertyDefinition)
+                FunctionResult.LastQueriedPropertyDefinition = TryCast(WorkIDProperty, VeltaNoPropertyDefinition)
                 FunctionResult.LastQueriedWorkObject = Me
                 FunctionResult.ResultList.Add(Me)
 
@@ -198,9 +198,9 @@ Partial Public Class SkyCadWorkObject
                 ' Mapped onto the project's own true and false constants, because callers read the
                 ' result as text.
                 If IsFieldDevice() = FieldDevice Then
-                    FunctionResult(True) = cstSkyCadTRUE
+                    FunctionResult(True) = cstVeltaNoTRUE
                 Else
-                    FunctionResult(True) = cstSkyCadFALSE
+                    FunctionResult(True) = cstVeltaNoFALSE
                 End If
             Case "GETOWNERSYSTEMS"
                 FunctionResult.ResultList = GetOwnerSystems()
@@ -237,7 +237,7 @@ Partial Public Class SkyCadWorkObject
                     ' The property definition is placed in the result list so that later steps can
                     ' navigate to it. ShowRawValue chooses between the stored value and the value
                     ' as displayed.
-                    Dim CurrentPropertyDefinition As SkyCadPropertyDefinition = [Class](BaseQuery, True)
+                    Dim CurrentPropertyDefinition As VeltaNoPropertyDefinition = [Class](BaseQuery, True)
                     FunctionResult.ResultList.Add(CurrentPropertyDefinition)
                     If QueryParameters.ShowRawValue = False Then
                         FunctionResult(True) = CurrentPropertyDefinition.DisplayedValue(Me, True)
@@ -258,7 +258,7 @@ Partial Public Class SkyCadWorkObject
                     FunctionResult(True) = ""
                     'Querying a custom query
                     If [Class].AllCustomQueries.ContainsKey(BaseQuery) Then
-                        Dim CurrentCustomQuery As SkyCadCustomQuery = [Class].AllCustomQueries(BaseQuery, -1)
+                        Dim CurrentCustomQuery As VeltaNoCustomQuery = [Class].AllCustomQueries(BaseQuery, -1)
                         QueryIntermediaryObjects.Add(CurrentCustomQuery, "")
                         ' The caller's initial parameter string is appended to the stored query
                         ' text, so the parameters given to the custom query's name also reach the
@@ -277,11 +277,11 @@ Partial Public Class SkyCadWorkObject
     ''' Scans every work object in the project and collects the layout blocks that have no layout
     ''' representation.
     ''' </summary>
-    Private Function GetUnrepresentedLayoutViews() As List(Of SkyCadObject)
+    Private Function GetUnrepresentedLayoutViews() As List(Of VeltaNoObject)
         'This function returns all the unrepresented layout views in the project
-        GetUnrepresentedLayoutViews = New List(Of SkyCadObject)
-        For Each CurrentWorkObject As SkyCadWorkObject In AllWorkObjects(Nothing, False, False).List
-            For Each CurrentLayoutBlock As SkyCadLayoutBlock In CurrentWorkObject.ChildrenLayouts.List
+        GetUnrepresentedLayoutViews = New List(Of VeltaNoObject)
+        For Each CurrentWorkObject As VeltaNoWorkObject In AllWorkObjects(Nothing, False, False).List
+            For Each CurrentLayoutBlock As VeltaNoLayoutBlock In CurrentWorkObject.ChildrenLayouts.List
                 If CurrentLayoutBlock.LayoutRepresentations.Count = 0 Then
                     GetUnrepresentedLayoutViews.Add(CurrentLayoutBlock)
                 End If
@@ -293,10 +293,10 @@ Partial Public Class SkyCadWorkObject
     ''' Accepts either a property or a property definition and always returns the definition. Any
     ''' other holder, or Nothing, gives Nothing.
     ''' </summary>
-    Private Function GetPropertyDefinitionBasedOnValueHolder(ByVal CurrentValueHolder As ISkyCadValueHolder) As SkyCadPropertyDefinition
+    Private Function GetPropertyDefinitionBasedOnValueHolder(ByVal CurrentValueHolder As IVeltaNoValueHolder) As VeltaNoPropertyDefinition
         If CurrentValueHolder Is Nothing Then Return Nothing
-        Dim CurrentProperty As SkyCadProperty = TryCast(CurrentValueHolder, SkyCadProperty)
-        Dim CurrentDefinition As SkyCadPropertyDefinition = TryCast(CurrentValueHolder, SkyCadPropertyDefinition)
+        Dim CurrentProperty As VeltaNoProperty = TryCast(CurrentValueHolder, VeltaNoProperty)
+        Dim CurrentDefinition As VeltaNoPropertyDefinition = TryCast(CurrentValueHolder, VeltaNoPropertyDefinition)
         Select Case True
             Case CurrentProperty IsNot Nothing
                 Return CurrentProperty.Definition
@@ -311,15 +311,15 @@ Partial Public Class SkyCadWorkObject
     ''' Ports are kept only when their owner's class derives from ReferenceClassName and at least
     ''' one wire is connected to them.
     ''' </summary>
-    Private Function GetAllWiredPorts(Optional ByVal ReferenceClassName As String = "Work field classes") As List(Of SkyCadObject)
+    Private Function GetAllWiredPorts(Optional ByVal ReferenceClassName As String = "Work field classes") As List(Of VeltaNoObject)
         'This function returns all the ports that can be queried that are connected, given a specific class name
-        GetAllWiredPorts = New List(Of SkyCadObject)
+        GetAllWiredPorts = New List(Of VeltaNoObject)
         ' With no root work object there is no wire list to scan, so the result is empty.
         If RootWorkObject Is Nothing Then Exit Function
         ' The ports are keyed by their extended displayed label, so the result comes back ordered
         ' by label and not in wire-list order.
-        Dim CurrentSortedDictionary As New SkyCadSortedDictionary
-        For Each CurrentConnectionPort As SkyCadConnectionPort In RootWorkObject.WireListByConnectedPorts.Keys
+        Dim CurrentSortedDictionary As New VeltaNoSortedDictionary
+        For Each CurrentConnectionPort As VeltaNoConnectionPort In RootWorkObject.WireListByConnectedPorts.Keys
             If CurrentConnectionPort.ParentWorkObject IsNot Nothing AndAlso CurrentConnectionPort.ParentWorkObject.Class IsNot Nothing AndAlso _
                 CurrentConnectionPort.ParentWorkObject.Class.IsSubClassOf(ReferenceClassName, True) = True Then
                 If RootWorkObject.WireListByConnectedPorts(CurrentConnectionPort).Count > 0 Then
@@ -327,7 +327,7 @@ Partial Public Class SkyCadWorkObject
                 End If
             End If
         Next
-        For Each CurrentConnectionPort As SkyCadConnectionPort In CurrentSortedDictionary.List
+        For Each CurrentConnectionPort As VeltaNoConnectionPort In CurrentSortedDictionary.List
             GetAllWiredPorts.Add(CurrentConnectionPort)
         Next
     End Function
@@ -336,18 +336,18 @@ Partial Public Class SkyCadWorkObject
     ''' Returns at most one object. The list is empty when no used-parts query has set the last
     ''' queried object.
     ''' </summary>
-    Private Function GetLastUsedPartsQueriedObject() As List(Of SkyCadObject)
+    Private Function GetLastUsedPartsQueriedObject() As List(Of VeltaNoObject)
         'This method returns the queried object based on the last value queried in GetUsedParts
-        GetLastUsedPartsQueriedObject = New List(Of SkyCadObject)
+        GetLastUsedPartsQueriedObject = New List(Of VeltaNoObject)
         If LastUsedPartsQueriedObject IsNot Nothing Then
             GetLastUsedPartsQueriedObject.Add(LastUsedPartsQueriedObject)
         End If
     End Function
 
-    Private Function GetAssociatedFunctions() As List(Of SkyCadObject)
+    Private Function GetAssociatedFunctions() As List(Of VeltaNoObject)
         'This function returns a workobject's associated functions
-        GetAssociatedFunctions = New List(Of SkyCadObject)
-        For Each CurrentFunction As SkyCadFunction In AssociatedFunctions.List
+        GetAssociatedFunctions = New List(Of VeltaNoObject)
+        For Each CurrentFunction As VeltaNoFunction In AssociatedFunctions.List
             GetAssociatedFunctions.Add(CurrentFunction)
         Next
     End Function
@@ -374,13 +374,13 @@ Partial Public Class SkyCadWorkObject
         If ReferenceQuery Is Nothing OrElse ReferenceQuery.Trim = "" Then Exit Function
         If TestOn Is Nothing OrElse TestOn.Trim = "" Then Exit Function
 
-        Dim CurrentPropertyDefinition As SkyCadPropertyDefinition = [Class](TestOn.Trim, True)
+        Dim CurrentPropertyDefinition As VeltaNoPropertyDefinition = [Class](TestOn.Trim, True)
         If CurrentPropertyDefinition Is Nothing Then Exit Function
 
         ' This object's value is read once and then compared against each candidate in the loop.
         Dim CurrentPropertyValue As String = CurrentPropertyDefinition.GetValue(Me, True)
 
-        Dim QueryResult As SkyCadQueryResult = SkyCadQueryResult.GetBlankQueryResult
+        Dim QueryResult As VeltaNoQueryResult = VeltaNoQueryResult.GetBlankQueryResult
         Try
             QueryResult = ExecuteQuery(ReferenceQuery, QueryResult)
             If QueryResult.ResultList.Count = 0 Then
@@ -393,8 +393,8 @@ Partial Public Class SkyCadWorkObject
             ' nothing matches, the result is one past the end. For example, with 3 results and a
             ' match on the second it gives "2", and with no match it gives "4".
             Dim LineItemNumber As Integer = 1
-            For Each CurrentObject As SkyCadObject In QueryResult.ResultList
-                Dim CurrentWorkObject As SkyCadWorkObject = TryCast(CurrentObject, SkyCadWorkObject)
+            For Each CurrentObject As VeltaNoObject In QueryResult.ResultList
+                Dim CurrentWorkObject As VeltaNoWorkObject = TryCast(CurrentObject, VeltaNoWorkObject)
                 If CurrentWorkObject IsNot Nothing AndAlso CurrentWorkObject.Class IsNot Nothing Then
                     CurrentPropertyDefinition = CurrentWorkObject.Class(TestOn.Trim, True)
                     If CurrentPropertyDefinition IsNot Nothing Then
@@ -414,10 +414,10 @@ Partial Public Class SkyCadWorkObject
         End Try
     End Function
 
-    Private Function GetAllSubGroupings() As List(Of SkyCadObject)
+    Private Function GetAllSubGroupings() As List(Of VeltaNoObject)
         'This function returns all subgroupings children of a given object
-        GetAllSubGroupings = New List(Of SkyCadObject)
-        For Each CurrentSubGrouping As SkyCadGraphicalGrouping In AllGraphicalGroupings(Nothing).List
+        GetAllSubGroupings = New List(Of VeltaNoObject)
+        For Each CurrentSubGrouping As VeltaNoGraphicalGrouping In AllGraphicalGroupings(Nothing).List
             GetAllSubGroupings.Add(CurrentSubGrouping)
         Next
     End Function

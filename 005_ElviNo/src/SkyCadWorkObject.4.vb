@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 
-<Serializable()> Partial Public Class SkyCadWorkObject
-    Inherits SkyCadObject
+<Serializable()> Partial Public Class VeltaNoWorkObject
+    Inherits VeltaNoObject
 
 #Region "Constants"
 
@@ -9,17 +9,17 @@ Imports System.Windows.Forms
 
 
 #Region "Get Children Items"
-    Private Function GetAllLocations() As List(Of SkyCadObject)
-        Dim tmpList As New List(Of SkyCadObject)
-        For Each tmpLoc As SkyCadLocation In Me.AllLocations(Nothing).SortedListByDisplayedLabel(False)
+    Private Function GetAllLocations() As List(Of VeltaNoObject)
+        Dim tmpList As New List(Of VeltaNoObject)
+        For Each tmpLoc As VeltaNoLocation In Me.AllLocations(Nothing).SortedListByDisplayedLabel(False)
             tmpList.Add(tmpLoc)
         Next
         Return tmpList
     End Function
 
-    Private Function GetAllConnectors() As List(Of SkyCadObject)
-        Dim tmpList As New List(Of SkyCadObject)
-        For Each tmpCon As SkyCadConnector In Me.AllConnectors(Nothing).SortedListByDisplayedLabel(True)
+    Private Function GetAllConnectors() As List(Of VeltaNoObject)
+        Dim tmpList As New List(Of VeltaNoObject)
+        For Each tmpCon As VeltaNoConnector In Me.AllConnectors(Nothing).SortedListByDisplayedLabel(True)
             tmpList.Add(tmpCon)
         Next
         Return tmpList
@@ -30,17 +30,17 @@ Imports System.Windows.Forms
     ''' Returns this object's baseline sub-options, followed by the configuration tools of valid
     ''' child work objects.
     ''' </summary>
-    Public Overridable Function GetOptions() As List(Of SkyCadObject)
-        Dim tmpOptionList As New List(Of SkyCadObject)
+    Public Overridable Function GetOptions() As List(Of VeltaNoObject)
+        Dim tmpOptionList As New List(Of VeltaNoObject)
 
         If Me.ChildConfigurationTools IsNot Nothing Then
-            For Each tmpOpt As SkyCadOption In Me.ChildConfigurationTools.BaseLineOption.SubOptions.List
+            For Each tmpOpt As VeltaNoOption In Me.ChildConfigurationTools.BaseLineOption.SubOptions.List
                 tmpOptionList.Add(tmpOpt)
             Next
         End If
 
-        For Each tmpLink As SkyCadCompositionLink In Me._Children.List
-            Dim tmpWorkObject As SkyCadWorkObject = TryCast(tmpLink.Child, SkyCadWorkObject)
+        For Each tmpLink As VeltaNoCompositionLink In Me._Children.List
+            Dim tmpWorkObject As VeltaNoWorkObject = TryCast(tmpLink.Child, VeltaNoWorkObject)
             If tmpWorkObject IsNot Nothing AndAlso tmpWorkObject.IsValid(False, False) Then
                 If tmpWorkObject.ChildConfigurationTools IsNot Nothing AndAlso _
                     tmpWorkObject.ChildConfigurationTools.GetOptionsList.Count > 1 Then
@@ -71,14 +71,14 @@ Imports System.Windows.Forms
 
         If Me.IsRootObject AndAlso Me.CatalogueIDProperty IsNot Nothing Then Return Me.CatalogueIDProperty.GetValue(Me, True)
 
-        Dim tmpFirstWorkObjectWithID As SkyCadWorkObject = Me.FirstWorkFieldObjectWithIDUp(True)
+        Dim tmpFirstWorkObjectWithID As VeltaNoWorkObject = Me.FirstWorkFieldObjectWithIDUp(True)
         If tmpFirstWorkObjectWithID Is Nothing Then
             tmpIDValue = ""
         Else
             tmpIDValue = tmpFirstWorkObjectWithID.WorkIDProperty.GetValue(tmpFirstWorkObjectWithID, True)
         End If
         Dim tmpIDPrefix As String = ""
-        Dim tmpParentsFirstWorkObjectWithID As SkyCadWorkObject = tmpFirstWorkObjectWithID.ParentWorkObject
+        Dim tmpParentsFirstWorkObjectWithID As VeltaNoWorkObject = tmpFirstWorkObjectWithID.ParentWorkObject
         If tmpParentsFirstWorkObjectWithID IsNot Nothing Then
             tmpParentsFirstWorkObjectWithID = tmpParentsFirstWorkObjectWithID.FirstWorkFieldObjectWithIDUp(True)
             If Not (tmpParentsFirstWorkObjectWithID Is Nothing OrElse tmpParentsFirstWorkObjectWithID.IsRootObject) Then
@@ -101,7 +101,7 @@ Imports System.Windows.Forms
     ''' formatted with the quantity property's value type when there is one. With no catalogue ID
     ''' property, the result is "0".
     ''' </summary>
-    Private Function GetQuantity(ByVal QueryParameters As SkyCadQueryParameters, ByRef QueryResult As SkyCadQueryResult) As SkyCadQueryResult
+    Private Function GetQuantity(ByVal QueryParameters As VeltaNoQueryParameters, ByRef QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
         Dim tmpQty As Integer
         Dim tmpFirstConnectorProperty = Me.CatalogueIDProperty
         If Me.CatalogueIDProperty Is Nothing Then
@@ -111,24 +111,24 @@ Imports System.Windows.Forms
 
         Dim tmpValue As String = tmpFirstConnectorProperty.GetValue(Me, True).Trim.ToUpper
 
-        Dim tmpUsedInstances As SkyCadDictionary = Nothing
+        Dim tmpUsedInstances As VeltaNoDictionary = Nothing
         ' For systems, counting uses the system owner's instances. Without an owner the list is
         ' empty and the total is 0.
         If QueryParameters.ForSystems Then
             If Me.SystemOwner IsNot Nothing Then
                 tmpUsedInstances = Me.SystemOwner.GetAllUsedInstances(Me, True)
             Else
-                tmpUsedInstances = New SkyCadDictionary
+                tmpUsedInstances = New VeltaNoDictionary
             End If
         Else
-            Dim tmpReferenceObject As SkyCadWorkObject = Me.RootWorkObject
+            Dim tmpReferenceObject As VeltaNoWorkObject = Me.RootWorkObject
             ' The first result of ReferenceObjectQuery picks which subtree is counted. A
             ' non-work-object result falls back to the root, and so does an empty result.
             If QueryParameters.ReferenceObjectQuery.Trim <> "" Then
-                Dim tmpQueryResult = SkyCadQueryResult.GetBlankQueryResult
+                Dim tmpQueryResult = VeltaNoQueryResult.GetBlankQueryResult
                 tmpQueryResult = Me.ExecuteQuery(QueryParameters.ReferenceObjectQuery, tmpQueryResult)
                 If tmpQueryResult.ResultList.Count > 0 Then
-                    tmpReferenceObject = TryCast(tmpQueryResult.ResultList.Item(0), SkyCadWorkObject)
+                    tmpReferenceObject = TryCast(tmpQueryResult.ResultList.Item(0), VeltaNoWorkObject)
                     If tmpReferenceObject Is Nothing Then
                         tmpReferenceObject = Me.RootWorkObject
                     End If
@@ -137,16 +137,16 @@ Imports System.Windows.Forms
             tmpUsedInstances = tmpReferenceObject.GetAllUsedInstances(Me, False)
         End If
 
-        For Each tmpCurrentInstance As SkyCadWorkObject In tmpUsedInstances.List
-            ' Only instances whose clause evaluates to cstSkyCadFALSE are left out.
-            If tmpCurrentInstance.EvaluateEquation(QueryParameters.WhereClause, tmpCurrentInstance) <> cstSkyCadFALSE Then
+        For Each tmpCurrentInstance As VeltaNoWorkObject In tmpUsedInstances.List
+            ' Only instances whose clause evaluates to cstVeltaNoFALSE are left out.
+            If tmpCurrentInstance.EvaluateEquation(QueryParameters.WhereClause, tmpCurrentInstance) <> cstVeltaNoFALSE Then
                 tmpQty += tmpCurrentInstance.Quantity
                 QueryIntermediaryObjects.Add(tmpCurrentInstance, "")
             End If
         Next
 
         If Me.QuantityPropertyDefinition IsNot Nothing Then
-            QueryResult(True) = ElviNo.SkyCadSetting.GetDisplayedValue(tmpQty.ToString, Me.QuantityPropertyDefinition.ValueType, Nothing, True)
+            QueryResult(True) = ElviNo.VeltaNoSetting.GetDisplayedValue(tmpQty.ToString, Me.QuantityPropertyDefinition.ValueType, Nothing, True)
         Else
             QueryResult(True) = tmpQty.ToString
         End If
@@ -158,28 +158,28 @@ Imports System.Windows.Forms
     ''' same way to match. With no reference part, no catalogue ID property or no root, the result
     ''' is an empty dictionary.
     ''' </summary>
-    Public Function GetAllUsedInstances(ByVal ReferencePart As SkyCadWorkObject, Optional ByVal ForSystems As Boolean = False) As SkyCadDictionary
-        If ReferencePart Is Nothing OrElse ReferencePart.CatalogueIDProperty Is Nothing OrElse Me.RootWorkObject Is Nothing Then Return New SkyCadDictionary
+    Public Function GetAllUsedInstances(ByVal ReferencePart As VeltaNoWorkObject, Optional ByVal ForSystems As Boolean = False) As VeltaNoDictionary
+        If ReferencePart Is Nothing OrElse ReferencePart.CatalogueIDProperty Is Nothing OrElse Me.RootWorkObject Is Nothing Then Return New VeltaNoDictionary
 
         Dim tmpValue As String = ReferencePart.CatalogueIDProperty.GetValue(ReferencePart, True).Trim.ToUpper
-        Dim tmpWorkObjectListByCatalogueID As Dictionary(Of String, SkyCadDictionary) = Nothing
+        Dim tmpWorkObjectListByCatalogueID As Dictionary(Of String, VeltaNoDictionary) = Nothing
 
         If ForSystems Then
             If Me.SystemOwner IsNot Nothing Then
                 tmpWorkObjectListByCatalogueID = Me.SystemOwner.WorkObjectListByCatalogueID
             Else
-                tmpWorkObjectListByCatalogueID = New Dictionary(Of String, SkyCadDictionary)
+                tmpWorkObjectListByCatalogueID = New Dictionary(Of String, VeltaNoDictionary)
             End If
         Else
             tmpWorkObjectListByCatalogueID = Me.WorkObjectListByCatalogueID
         End If
 
         If tmpWorkObjectListByCatalogueID.ContainsKey(tmpValue) Then
-            ' Returns a new SkyCadDictionary built from the stored entry rather than the stored
+            ' Returns a new VeltaNoDictionary built from the stored entry rather than the stored
             ' object itself.
-            Return New SkyCadDictionary(tmpWorkObjectListByCatalogueID.Item(tmpValue))
+            Return New VeltaNoDictionary(tmpWorkObjectListByCatalogueID.Item(tmpValue))
         End If
-        Return New SkyCadDictionary
+        Return New VeltaNoDictionary
     End Function
 
     ''' <summary>
@@ -187,8 +187,8 @@ Imports System.Windows.Forms
     ''' with a matching catalogue ID. The labels are joined by the separator with spaces around it.
     ''' Only the root is set as intermediary object.
     ''' </summary>
-    Private Function WhereUsed(ByRef QueryResult As SkyCadQueryResult, ByVal QueryParameters As SkyCadQueryParameters, Optional ByVal SourceWorkObject As SkyCadWorkObject = Nothing) As SkyCadQueryResult
-        Dim tmpInstanceDict As New SkyCadDictionary
+    Private Function WhereUsed(ByRef QueryResult As VeltaNoQueryResult, ByVal QueryParameters As VeltaNoQueryParameters, Optional ByVal SourceWorkObject As VeltaNoWorkObject = Nothing) As VeltaNoQueryResult
+        Dim tmpInstanceDict As New VeltaNoDictionary
         tmpInstanceDict.Add(Me.RootWorkObject, "")
         QueryResult.IntermediaryObjects = tmpInstanceDict
 
@@ -199,7 +199,7 @@ Imports System.Windows.Forms
 
         Dim tmpValue As String = tmpFirstConnectorProperty.GetValue(SourceWorkObject, True).Trim.ToUpper
 
-        Dim tmpUsedInstances As SkyCadDictionary = Nothing
+        Dim tmpUsedInstances As VeltaNoDictionary = Nothing
 
         If QueryParameters.ForSystems Then
             If Me.SystemOwner IsNot Nothing Then
@@ -208,18 +208,18 @@ Imports System.Windows.Forms
                     ' GetAllUsedInstances.
                     tmpUsedInstances = Me.SystemOwner.WorkObjectListByCatalogueID.Item(tmpValue)
                 Else
-                    tmpUsedInstances = New SkyCadDictionary
+                    tmpUsedInstances = New VeltaNoDictionary
                 End If
             Else
-                tmpUsedInstances = New SkyCadDictionary
+                tmpUsedInstances = New VeltaNoDictionary
             End If
         Else
-            Dim tmpReferenceObject As SkyCadWorkObject = Me.RootWorkObject
+            Dim tmpReferenceObject As VeltaNoWorkObject = Me.RootWorkObject
             If QueryParameters.ReferenceObjectQuery.Trim <> "" Then
-                Dim tmpQueryResult = SkyCadQueryResult.GetBlankQueryResult
+                Dim tmpQueryResult = VeltaNoQueryResult.GetBlankQueryResult
                 tmpQueryResult = Me.ExecuteQuery(QueryParameters.ReferenceObjectQuery, tmpQueryResult)
                 If tmpQueryResult.ResultList.Count > 0 Then
-                    tmpReferenceObject = TryCast(tmpQueryResult.ResultList.Item(0), SkyCadWorkObject)
+                    tmpReferenceObject = TryCast(tmpQueryResult.ResultList.Item(0), VeltaNoWorkObject)
                     If tmpReferenceObject Is Nothing Then
                         tmpReferenceObject = Me.RootWorkObject
                     End If
@@ -230,12 +230,12 @@ Imports System.Windows.Forms
         End If
 
 
-        For Each tmpCurrentInstance As SkyCadWorkObject In tmpUsedInstances.List
+        For Each tmpCurrentInstance As VeltaNoWorkObject In tmpUsedInstances.List
             If tmpCurrentInstance.Class Is Me.Class Then
                 If tmpCurrentInstance.CatalogueIDProperty.GetValue(tmpCurrentInstance, True).Trim.ToUpper = tmpValue AndAlso Not tmpCurrentInstance.VirtualPart Then
-                    Dim tmpParentObject As SkyCadWorkObject = tmpCurrentInstance.FirstWorkFieldObjectWithIDUp(True)
+                    Dim tmpParentObject As VeltaNoWorkObject = tmpCurrentInstance.FirstWorkFieldObjectWithIDUp(True)
                     If tmpParentObject IsNot Nothing Then
-                        If tmpParentObject.EvaluateEquation(QueryParameters.WhereClause, tmpParentObject) <> cstSkyCadFALSE Then
+                        If tmpParentObject.EvaluateEquation(QueryParameters.WhereClause, tmpParentObject) <> cstVeltaNoFALSE Then
                             QueryResult.ResultList.Add(tmpCurrentInstance)
                             Dim tmpParentDisplayedLabel As String = tmpParentObject.DisplayedLabelV2(Nothing, True, "-")
                             ' A label is appended only when its text is not already in the result,
@@ -261,21 +261,21 @@ Imports System.Windows.Forms
     ''' Keeps one instance per catalogue ID, the first one that passes the where clause. The results
     ''' are sorted by displayed label.
     ''' </summary>
-    Private Function GetUsedParts(ByRef QueryParameters As SkyCadQueryParameters) As List(Of SkyCadObject)
-        Dim tmpList As New List(Of SkyCadObject)
-        Dim tmpFirstPartObjects As New SkyCadSortedDictionary
-        For Each tmpKeyValue As KeyValuePair(Of String, SkyCadDictionary) In Me.WorkObjectListByCatalogueID
-            Dim tmpInstances As SkyCadDictionary = tmpKeyValue.Value
+    Private Function GetUsedParts(ByRef QueryParameters As VeltaNoQueryParameters) As List(Of VeltaNoObject)
+        Dim tmpList As New List(Of VeltaNoObject)
+        Dim tmpFirstPartObjects As New VeltaNoSortedDictionary
+        For Each tmpKeyValue As KeyValuePair(Of String, VeltaNoDictionary) In Me.WorkObjectListByCatalogueID
+            Dim tmpInstances As VeltaNoDictionary = tmpKeyValue.Value
             If tmpInstances.Count > 0 Then
-                For Each tmpPart As SkyCadWorkObject In tmpInstances.List
-                    If Me.EvaluateEquation(QueryParameters.WhereClause, tmpPart) <> cstSkyCadFALSE Then
+                For Each tmpPart As VeltaNoWorkObject In tmpInstances.List
+                    If Me.EvaluateEquation(QueryParameters.WhereClause, tmpPart) <> cstVeltaNoFALSE Then
                         tmpFirstPartObjects.Add(tmpPart.DisplayedLabelV2(Nothing, True, "-"), tmpPart)
                         Exit For
                     End If
                 Next
             End If
         Next
-        For Each tmpPart As SkyCadWorkObject In tmpFirstPartObjects.List
+        For Each tmpPart As VeltaNoWorkObject In tmpFirstPartObjects.List
             tmpList.Add(tmpPart)
         Next
 
@@ -284,9 +284,9 @@ Imports System.Windows.Forms
         ' IncludeItself adds the object returned by GetQueriedObject("0"). This happens only when
         ' it has a non-blank catalogue ID, is not virtual and is not listed already.
         If QueryParameters.IncludeItself Then
-            Dim tmpReply As List(Of SkyCadObject) = GetQueriedObject("0")
-            Dim tmpWorkObject As SkyCadWorkObject = Nothing
-            If tmpReply.Count > 0 Then tmpWorkObject = TryCast(tmpReply.Item(0), SkyCadWorkObject)
+            Dim tmpReply As List(Of VeltaNoObject) = GetQueriedObject("0")
+            Dim tmpWorkObject As VeltaNoWorkObject = Nothing
+            If tmpReply.Count > 0 Then tmpWorkObject = TryCast(tmpReply.Item(0), VeltaNoWorkObject)
             If tmpWorkObject IsNot Nothing AndAlso tmpWorkObject.CatalogueIDProperty IsNot Nothing AndAlso tmpWorkObject.CatalogueIDProperty.GetValue(tmpWorkObject, True).Trim <> "" Then
                 If Not tmpList.Contains(tmpWorkObject) Then
                     If Not tmpWorkObject.VirtualPart Then tmpList.Add(tmpWorkObject)
@@ -301,12 +301,12 @@ Imports System.Windows.Forms
     ''' Lists one object per catalogue ID over all work objects. UsedParts and AlreadyListedObjects
     ''' can be passed in across calls, so an ID already seen in an earlier call is not listed again.
     ''' </summary>
-    Public Function GetParts(Optional ByVal UsedParts As HashSet(Of String) = Nothing, Optional ByVal AlreadyListedObjects As SkyCadDictionary = Nothing) As SkyCadDictionary
-        If AlreadyListedObjects Is Nothing Then AlreadyListedObjects = New SkyCadDictionary
+    Public Function GetParts(Optional ByVal UsedParts As HashSet(Of String) = Nothing, Optional ByVal AlreadyListedObjects As VeltaNoDictionary = Nothing) As VeltaNoDictionary
+        If AlreadyListedObjects Is Nothing Then AlreadyListedObjects = New VeltaNoDictionary
         If UsedParts Is Nothing Then
             UsedParts = New HashSet(Of String)
         End If
-        For Each tmpWorkObject As SkyCadWorkObject In Me.AllWorkObjects(Nothing, False, False).List
+        For Each tmpWorkObject As VeltaNoWorkObject In Me.AllWorkObjects(Nothing, False, False).List
             If tmpWorkObject.QuantityPropertyDefinition IsNot Nothing Then
                 If Not tmpWorkObject.VirtualPart Then
                     If tmpWorkObject.CatalogueIDProperty IsNot Nothing Then
@@ -327,27 +327,27 @@ Imports System.Windows.Forms
         Return AlreadyListedObjects
     End Function
 
-    Private Function GetStoredConfigurations() As List(Of SkyCadObject)
-        Dim tmpList As New List(Of SkyCadObject)
+    Private Function GetStoredConfigurations() As List(Of VeltaNoObject)
+        Dim tmpList As New List(Of VeltaNoObject)
         If ChildConfigurationTools IsNot Nothing Then tmpList = ChildConfigurationTools.GetStoredConfigurations
         Return tmpList
     End Function
 
 
-    Private Function GetConnectionPorts() As List(Of SkyCadObject)
-        Dim tmpList As New List(Of SkyCadObject)
+    Private Function GetConnectionPorts() As List(Of VeltaNoObject)
+        Dim tmpList As New List(Of VeltaNoObject)
 
-        For Each tmpSubObject As SkyCadConnectionPort In Me.ConnectionPorts.List
+        For Each tmpSubObject As VeltaNoConnectionPort In Me.ConnectionPorts.List
             tmpList.Add(tmpSubObject)
         Next
         Return tmpList
     End Function
 
 
-    Private Function GetWorkBlocks() As List(Of SkyCadObject)
-        Dim tmpList As New List(Of SkyCadObject)
+    Private Function GetWorkBlocks() As List(Of VeltaNoObject)
+        Dim tmpList As New List(Of VeltaNoObject)
 
-        For Each tmpWorkBlock As SkyCadWorkBlock In Me.LinkedWorkBlocks.List
+        For Each tmpWorkBlock As VeltaNoWorkBlock In Me.LinkedWorkBlocks.List
             tmpList.Add(tmpWorkBlock)
         Next
         Return tmpList
@@ -358,18 +358,18 @@ Imports System.Windows.Forms
     ''' is set. Twisted group nets are always left out. The search goes down through child work
     ''' objects.
     ''' </summary>
-    Public Function GetEquipotentials(Optional ByVal EquipotentialsSoFar As List(Of SkyCadObject) = Nothing, Optional ByVal AllowAllNetTypes As Boolean = False) As List(Of SkyCadObject)
+    Public Function GetEquipotentials(Optional ByVal EquipotentialsSoFar As List(Of VeltaNoObject) = Nothing, Optional ByVal AllowAllNetTypes As Boolean = False) As List(Of VeltaNoObject)
         Dim tmpFirstCall As Boolean = False
         If EquipotentialsSoFar Is Nothing Then
-            EquipotentialsSoFar = New List(Of SkyCadObject)
+            EquipotentialsSoFar = New List(Of VeltaNoObject)
             tmpFirstCall = True
         End If
-        For Each tmpObject As SkyCadObject In Me.Children.List
-            Dim tmpEquipotential As SkyCadEquipotential = TryCast(tmpObject, SkyCadEquipotential)
+        For Each tmpObject As VeltaNoObject In Me.Children.List
+            Dim tmpEquipotential As VeltaNoEquipotential = TryCast(tmpObject, VeltaNoEquipotential)
             If tmpEquipotential IsNot Nothing AndAlso ((Not tmpEquipotential.ShouldPartsBeListedInPartsLists) OrElse AllowAllNetTypes) Then
                 If tmpEquipotential.Class IsNot Nothing AndAlso Not tmpEquipotential.Class.IsSubClassOf("Twisted group", True) Then EquipotentialsSoFar.Add(tmpEquipotential)
             Else
-                Dim tmpWorkObject As SkyCadWorkObject = TryCast(tmpObject, SkyCadWorkObject)
+                Dim tmpWorkObject As VeltaNoWorkObject = TryCast(tmpObject, VeltaNoWorkObject)
                 If tmpWorkObject IsNot Nothing Then
                     ' Recursive calls pass False, so AllowAllNetTypes only applies to the direct
                     ' children of the first object.
@@ -381,12 +381,12 @@ Imports System.Windows.Forms
         ' Sorting by displayed label happens once, in the outermost call, after the whole tree has
         ' been collected.
         If tmpFirstCall Then
-            Dim tmpSortedEqui As New SkyCadSortedDictionary
-            For Each tmpEqui As SkyCadObject In EquipotentialsSoFar
+            Dim tmpSortedEqui As New VeltaNoSortedDictionary
+            For Each tmpEqui As VeltaNoObject In EquipotentialsSoFar
                 tmpSortedEqui.Add(tmpEqui.DisplayedLabel(False), tmpEqui)
             Next
-            EquipotentialsSoFar = New List(Of SkyCadObject)
-            For Each tmpEqui As SkyCadObject In tmpSortedEqui.List
+            EquipotentialsSoFar = New List(Of VeltaNoObject)
+            For Each tmpEqui As VeltaNoObject In tmpSortedEqui.List
                 EquipotentialsSoFar.Add(tmpEqui)
             Next
         End If
@@ -399,38 +399,38 @@ Imports System.Windows.Forms
     ''' Gathers the nets on the ports of this object and of all its descendant work objects into one
     ''' dictionary.
     ''' </summary>
-    Public Function GetConnectedNets(Optional ByVal NetsSoFar As SkyCadDictionary = Nothing) As SkyCadDictionary
-        If NetsSoFar Is Nothing Then NetsSoFar = New SkyCadDictionary
-        For Each tmpPort As SkyCadConnectionPort In Me.ConnectionPorts.List
-            Dim tmpEqui As SkyCadEquipotential = tmpPort.ConnectedNet()
+    Public Function GetConnectedNets(Optional ByVal NetsSoFar As VeltaNoDictionary = Nothing) As VeltaNoDictionary
+        If NetsSoFar Is Nothing Then NetsSoFar = New VeltaNoDictionary
+        For Each tmpPort As VeltaNoConnectionPort In Me.ConnectionPorts.List
+            Dim tmpEqui As VeltaNoEquipotential = tmpPort.ConnectedNet()
             If tmpEqui IsNot Nothing Then
                 NetsSoFar.Add(tmpEqui, "")
             End If
         Next
 
-        For Each tmpWorkObject As SkyCadWorkObject In Me.ChildrenWorkObjects.List
+        For Each tmpWorkObject As VeltaNoWorkObject In Me.ChildrenWorkObjects.List
             NetsSoFar = tmpWorkObject.GetConnectedNets(NetsSoFar)
         Next
 
         Return NetsSoFar
     End Function
 
-    Private Function GetLocation(Optional ByVal IncludeItself As Boolean = False) As List(Of SkyCadObject)
-        Dim tmpList As New List(Of SkyCadObject)
-        Dim tmpLocation As SkyCadLocation = Me.LocatedIn(IncludeItself)
+    Private Function GetLocation(Optional ByVal IncludeItself As Boolean = False) As List(Of VeltaNoObject)
+        Dim tmpList As New List(Of VeltaNoObject)
+        Dim tmpLocation As VeltaNoLocation = Me.LocatedIn(IncludeItself)
         If tmpLocation IsNot Nothing Then
             tmpList.Add(tmpLocation)
         End If
         Return tmpList
     End Function
 
-    Private Function GetFunction() As List(Of SkyCadObject)
-        Dim tmpList As New List(Of SkyCadObject)
+    Private Function GetFunction() As List(Of VeltaNoObject)
+        Dim tmpList As New List(Of VeltaNoObject)
 
         ' Keeps only the "ImplementedBy" targets whose class derives from Function.
-        Dim tmpObjects = Me.GetLinkedObjects(SkyCadRelationalLink.LinkDirections.TO, "ImplementedBy")
-        For Each tmpObject As SkyCadObject In tmpObjects
-            Dim tmpWorkObject As SkyCadWorkObject = TryCast(tmpObject, SkyCadWorkObject)
+        Dim tmpObjects = Me.GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.TO, "ImplementedBy")
+        For Each tmpObject As VeltaNoObject In tmpObjects
+            Dim tmpWorkObject As VeltaNoWorkObject = TryCast(tmpObject, VeltaNoWorkObject)
             If tmpWorkObject IsNot Nothing Then
                 If tmpWorkObject.Class.IsSubClassOf("Function", True) Then
                     tmpList.Add(tmpWorkObject)
@@ -441,16 +441,16 @@ Imports System.Windows.Forms
     End Function
 
 
-    Public Function GetClass() As List(Of SkyCadObject)
-        Dim tmpList As New List(Of SkyCadObject)
+    Public Function GetClass() As List(Of VeltaNoObject)
+        Dim tmpList As New List(Of VeltaNoObject)
         If Me.Class IsNot Nothing Then tmpList.Add(Me.Class)
         Return tmpList
     End Function
 
-    Public Function GetProperties() As List(Of SkyCadObject)
-        Dim tmpList As New List(Of SkyCadObject)
-        For Each tmpObject As SkyCadObject In Me.Children.List
-            If SkyCadObject.SkyCadTypeTest(tmpObject, GetType(SkyCadProperty)) Then tmpList.Add(tmpObject)
+    Public Function GetProperties() As List(Of VeltaNoObject)
+        Dim tmpList As New List(Of VeltaNoObject)
+        For Each tmpObject As VeltaNoObject In Me.Children.List
+            If VeltaNoObject.VeltaNoTypeTest(tmpObject, GetType(VeltaNoProperty)) Then tmpList.Add(tmpObject)
         Next
         Return tmpList
     End Function
@@ -459,19 +459,19 @@ Imports System.Windows.Forms
     ''' A blank ClassName returns every child work object. Otherwise child work objects without a
     ''' class are skipped.
     ''' </summary>
-    Public Overridable Function GetWorkObjects(Optional ByVal ClassName As String = "RootClass") As List(Of SkyCadObject)
-        Dim tmpList As New List(Of SkyCadObject)
-        For Each tmpObject As SkyCadBaseObject In Me.Children.List
-            If SkyCadObject.SkyCadTypeTest(tmpObject, GetType(SkyCadWorkObject)) Then
-                Dim tmpWorkObject As SkyCadWorkObject = CType(tmpObject, SkyCadWorkObject)
+    Public Overridable Function GetWorkObjects(Optional ByVal ClassName As String = "RootClass") As List(Of VeltaNoObject)
+        Dim tmpList As New List(Of VeltaNoObject)
+        For Each tmpObject As VeltaNoBaseObject In Me.Children.List
+            If VeltaNoObject.VeltaNoTypeTest(tmpObject, GetType(VeltaNoWorkObject)) Then
+                Dim tmpWorkObject As VeltaNoWorkObject = CType(tmpObject, VeltaNoWorkObject)
                 If ClassName.Trim <> "" Then
                     If tmpWorkObject.Class IsNot Nothing Then
                         If tmpWorkObject.Class.IsSubClassOf(ClassName, True) Then
-                            tmpList.Add(CType(tmpObject, SkyCadObject))
+                            tmpList.Add(CType(tmpObject, VeltaNoObject))
                         End If
                     End If
                 Else
-                    tmpList.Add(CType(tmpObject, SkyCadObject))
+                    tmpList.Add(CType(tmpObject, VeltaNoObject))
                 End If
             End If
         Next
@@ -481,11 +481,11 @@ Imports System.Windows.Forms
     ''' Does not search inside an I/O that matches ClassName. Children that do not match are
     ''' searched recursively.
     ''' </summary>
-    Public Function GetAllIOs(Optional ByVal ClassName As String = "I-O") As List(Of SkyCadObject)
-        Dim tmpList As New List(Of SkyCadObject)
-        For Each tmpObject As SkyCadWorkObject In Me.ChildrenWorkObjects.List
+    Public Function GetAllIOs(Optional ByVal ClassName As String = "I-O") As List(Of VeltaNoObject)
+        Dim tmpList As New List(Of VeltaNoObject)
+        For Each tmpObject As VeltaNoWorkObject In Me.ChildrenWorkObjects.List
 
-            Dim tmpIO As SkyCadPLCIO = TryCast(tmpObject, SkyCadPLCIO)
+            Dim tmpIO As VeltaNoPLCIO = TryCast(tmpObject, VeltaNoPLCIO)
             If tmpIO IsNot Nothing AndAlso tmpIO.Class.IsSubClassOf(ClassName, True) Then
                 tmpList.Add(tmpIO)
             Else
@@ -501,11 +501,11 @@ Imports System.Windows.Forms
     ''' the I/O has a type class with a name; I/Os without one are always included.
     ''' </summary>
     Public Function GetAllunassignedIOs(Optional ByVal ClassName As String = "I-O", _
-                                        Optional ByVal IOType As String = "PLC IO") As List(Of SkyCadObject)
-        Dim tmpList As New List(Of SkyCadObject)
-        For Each tmpObject As SkyCadWorkObject In Me.AllWorkObjects(Nothing, False, False).List
+                                        Optional ByVal IOType As String = "PLC IO") As List(Of VeltaNoObject)
+        Dim tmpList As New List(Of VeltaNoObject)
+        For Each tmpObject As VeltaNoWorkObject In Me.AllWorkObjects(Nothing, False, False).List
 
-            Dim tmpIO As SkyCadPLCIO = TryCast(tmpObject, SkyCadPLCIO)
+            Dim tmpIO As VeltaNoPLCIO = TryCast(tmpObject, VeltaNoPLCIO)
             If tmpIO IsNot Nothing AndAlso tmpIO.ParentWorkObject IsNot Nothing AndAlso (tmpIO.ParentWorkObject.Class.IsSubClassOf("Project", True) _
                     Or tmpIO.ParentWorkObject.Class.IsSubClassOf("System", True)) Then
                 If True = (tmpIO.TypeClass IsNot Nothing AndAlso tmpIO.TypeClass.Name.Trim <> "") Then
@@ -528,10 +528,10 @@ Imports System.Windows.Forms
         Return False
     End Function
 
-    Public Function GetDocumentExports() As List(Of SkyCadObject)
-        Dim tmpList As New List(Of SkyCadObject)
-        For Each tmpObject As SkyCadObject In Me.Children.List
-            Dim tmpDocumentExport As SkyCadDocumentExport = TryCast(tmpObject, SkyCadDocumentExport)
+    Public Function GetDocumentExports() As List(Of VeltaNoObject)
+        Dim tmpList As New List(Of VeltaNoObject)
+        For Each tmpObject As VeltaNoObject In Me.Children.List
+            Dim tmpDocumentExport As VeltaNoDocumentExport = TryCast(tmpObject, VeltaNoDocumentExport)
             If tmpDocumentExport IsNot Nothing Then tmpList.Add(tmpDocumentExport)
         Next
         Return tmpList
@@ -541,17 +541,17 @@ Imports System.Windows.Forms
     ''' Opens the explorer on the "Catalogues" query. Each selected work object is copied and pasted
     ''' under this object. Without that query entry, the explorer gets Nothing as its query.
     ''' </summary>
-    Public Function AddFromCatalogue() As List(Of SkyCadObject)
-        Dim tmpList As New List(Of SkyCadObject)
-        Dim tmpCatQuery As Dictionary(Of String, SkyCadExplorerQuery) = Me.Environment(True).GetNativeQueryForObjet(Me.Environment(True), Nothing)
-        Dim tmpCatalogueQuery As SkyCadExplorerQuery = Nothing
+    Public Function AddFromCatalogue() As List(Of VeltaNoObject)
+        Dim tmpList As New List(Of VeltaNoObject)
+        Dim tmpCatQuery As Dictionary(Of String, VeltaNoExplorerQuery) = Me.Environment(True).GetNativeQueryForObjet(Me.Environment(True), Nothing)
+        Dim tmpCatalogueQuery As VeltaNoExplorerQuery = Nothing
         tmpCatQuery.TryGetValue("Catalogues", tmpCatalogueQuery)
-        Dim tmpList2 As List(Of SkyCadObject) = Me.Session.ActiveUI.ShowExplorer(Me.Environment(True), SkyCadInterfaces.SkyCadViewSetups.Current_View, _
-                                                                                 SkyCadInterfaces.TreeViewSetups.Show_All_System, "", _
+        Dim tmpList2 As List(Of VeltaNoObject) = Me.Session.ActiveUI.ShowExplorer(Me.Environment(True), VeltaNoInterfaces.VeltaNoViewSetups.Current_View, _
+                                                                                 VeltaNoInterfaces.TreeViewSetups.Show_All_System, "", _
                                                                                  tmpCatalogueQuery, True, "", False, False, False, False)
         If tmpList2 Is Nothing Then Return tmpList
-        For Each tmpSelectedObject As SkyCadObject In tmpList2
-            Dim tmpWorkObject As SkyCadWorkObject = TryCast(tmpSelectedObject, SkyCadWorkObject)
+        For Each tmpSelectedObject As VeltaNoObject In tmpList2
+            Dim tmpWorkObject As VeltaNoWorkObject = TryCast(tmpSelectedObject, VeltaNoWorkObject)
             If tmpWorkObject IsNot Nothing Then
 
                 ' Stops at the first selection that would be loaded inside itself. Objects pasted
@@ -567,13 +567,13 @@ Imports System.Windows.Forms
                 ' the paste.
                 tmpWorkObject.InternalCopy()
 
-                Dim tmpPastedList As List(Of SkyCadObject) = Me.Paste(False, True, True, Nothing)
-                Dim tmpNewWorkObject As SkyCadWorkObject = Nothing
-                If tmpPastedList.Count > 0 Then tmpNewWorkObject = TryCast(tmpPastedList.Item(0), SkyCadWorkObject)
+                Dim tmpPastedList As List(Of VeltaNoObject) = Me.Paste(False, True, True, Nothing)
+                Dim tmpNewWorkObject As VeltaNoWorkObject = Nothing
+                If tmpPastedList.Count > 0 Then tmpNewWorkObject = TryCast(tmpPastedList.Item(0), VeltaNoWorkObject)
                 If tmpNewWorkObject IsNot Nothing Then
                     ' Only the first pasted object is returned and gets JustGotPasted, called with
                     ' an empty list.
-                    tmpNewWorkObject.JustGotPasted(New List(Of SkyCadObject), False, False)
+                    tmpNewWorkObject.JustGotPasted(New List(Of VeltaNoObject), False, False)
                     tmpList.Add(tmpNewWorkObject)
                 End If
             End If
@@ -586,9 +586,9 @@ Imports System.Windows.Forms
     ''' Does nothing inside a graphical grouping. A pasted root loses its FilePath and is renumbered
     ''' for the catalogue. A nested object is renumbered in place.
     ''' </summary>
-    Public Overrides Sub JustGotPasted(ByVal PastedObjects As List(Of SkyCadObject), Optional ByVal Instanciated As Boolean = False, Optional ByVal FromCut As Boolean = False)
-        If TypeOf Me.Parent(False) Is SkyCadGraphicalGrouping Then Exit Sub 'Don't do anything for stack pasting operation.
-        If RootWorkObject IsNot Nothing AndAlso TypeOf Me.RootWorkObject Is SkyCadGraphicalGrouping Then Exit Sub
+    Public Overrides Sub JustGotPasted(ByVal PastedObjects As List(Of VeltaNoObject), Optional ByVal Instanciated As Boolean = False, Optional ByVal FromCut As Boolean = False)
+        If TypeOf Me.Parent(False) Is VeltaNoGraphicalGrouping Then Exit Sub 'Don't do anything for stack pasting operation.
+        If RootWorkObject IsNot Nothing AndAlso TypeOf Me.RootWorkObject Is VeltaNoGraphicalGrouping Then Exit Sub
 
         If Me.IsRootObject Then Me.FilePath = ""
 
@@ -599,8 +599,8 @@ Imports System.Windows.Forms
         End If
     End Sub
 
-    Public Function IsObjectInSubStructure(ByVal SourceBaseObject As SkyCadBaseObject) As Boolean
-        For Each tmpBaseObject As SkyCadBaseObject In Me.GetSubObjectsCollection(Me, Nothing, False, False, False).List
+    Public Function IsObjectInSubStructure(ByVal SourceBaseObject As VeltaNoBaseObject) As Boolean
+        For Each tmpBaseObject As VeltaNoBaseObject In Me.GetSubObjectsCollection(Me, Nothing, False, False, False).List
             ' Compares by reference, not by value.
             If SourceBaseObject Is tmpBaseObject Then Return True
         Next
@@ -612,9 +612,9 @@ Imports System.Windows.Forms
     ''' already in LoggedExistingIOS is skipped, so repeated calls hand out each I/O at most once.
     ''' Returns Nothing when no unused match is left.
     ''' </summary>
-    Public Function GetExistingIO(ByVal IOComment As String, ByVal IOType As String, ByRef LoggedExistingIOS As HashSet(Of String)) As SkyCadPLCIO
+    Public Function GetExistingIO(ByVal IOComment As String, ByVal IOType As String, ByRef LoggedExistingIOS As HashSet(Of String)) As VeltaNoPLCIO
         Dim tmpIOS = Me.GetAllIOs("I-O")
-        For Each tmpIO As SkyCadPLCIO In tmpIOS
+        For Each tmpIO As VeltaNoPLCIO In tmpIOS
             If tmpIO(True).Trim.ToUpper = IOComment.Trim.ToUpper AndAlso tmpIO.Type.Trim.ToUpper = IOType.Trim.ToUpper Then
                 If Not LoggedExistingIOS.Contains(tmpIO.ID) Then
                     LoggedExistingIOS.Add(tmpIO.ID)
@@ -631,7 +631,7 @@ Imports System.Windows.Forms
     ''' <param name="CurrentValue"></param>
     ''' <returns></returns>
     Public Function PrefixParentIdIfRequired(ByVal CurrentValue As String) As String
-        Dim tmpParentWorkObject As SkyCadWorkObject = Me.ParentWorkObject
+        Dim tmpParentWorkObject As VeltaNoWorkObject = Me.ParentWorkObject
         Dim rtnValue = CurrentValue
         'go up recursively from the Parent/CurrentValue to check the each parent ShowWorkIDValueOnChildrenSubParts value
         While (Not tmpParentWorkObject Is Nothing) AndAlso tmpParentWorkObject.ShowWorkIDValueOnChildrenSubParts

@@ -1,6 +1,6 @@
 <Serializable>
-Partial Public Class SkyCadWorkObject
-    Inherits SkyCadObject
+Partial Public Class VeltaNoWorkObject
+    Inherits VeltaNoObject
     ''' <summary>
     ''' Clears every cached value so each is rebuilt on next access. If the base reset returns
     ''' False, this object's caches stay as they are and False is passed back to the caller.
@@ -82,7 +82,7 @@ Partial Public Class SkyCadWorkObject
     Public Overrides Function GetDisplayedColumnNames(Optional ColumnNamesSoFar As List(Of String) = Nothing) As List(Of String)
 
         If ColumnNamesSoFar Is Nothing Then ColumnNamesSoFar = New List(Of String)
-        For Each VH As SkyCadInterfaces.ISkyCadValueHolder In [Class].AllPropertyDefinitions.List
+        For Each VH As VeltaNoInterfaces.IVeltaNoValueHolder In [Class].AllPropertyDefinitions.List
             If Not ColumnNamesSoFar.Contains(VH.Name) Then
                 If VH.IsVisibleValueHolder Then ColumnNamesSoFar.Add(VH.Name)
             End If
@@ -94,30 +94,30 @@ Partial Public Class SkyCadWorkObject
     ''' Adds this object's commands to the template, creating one if none is passed, and returns it.
     ''' Calling it again reuses existing tabs, sections and items.
     ''' </summary>
-    Public Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate = Nothing) As SkyCadMenuAndRibbonTemplate
-        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New SkyCadMenuAndRibbonTemplate
-        Dim HomeTabRibbon As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Home")
-        Dim WorkobjectFunctionsRibbonSection As SkyCadRibbonTabSection
-        Dim RibbonItem As SkyCadRibbonItem
+    Public Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
+        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
+        Dim HomeTabRibbon As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Home")
+        Dim WorkobjectFunctionsRibbonSection As VeltaNoRibbonTabSection
+        Dim RibbonItem As VeltaNoRibbonItem
         If AllowSave AndAlso CatalogueIDProperty IsNot Nothing Then
             If CatalogueIDProperty.GetValue(Me, True) <> "" Then
                 WorkobjectFunctionsRibbonSection = HomeTabRibbon.GetOrCreateSection("Work object functions", "")
                 ' Two large items per column, so Close and Save stack together.
                 WorkobjectFunctionsRibbonSection.MaxLargeItemsPerColumn = 2
                 If IsRootObject Then
-                    RibbonItem = WorkobjectFunctionsRibbonSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed, False, "CloseFile", SkyCadRibbonItem.Sizes.Large, cstClose, Me, cstClose, True, False, Nothing, False, "")
+                    RibbonItem = WorkobjectFunctionsRibbonSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, False, "CloseFile", VeltaNoRibbonItem.Sizes.Large, cstClose, Me, cstClose, True, False, Nothing, False, "")
                 End If
-                RibbonItem = WorkobjectFunctionsRibbonSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, True, cstSave, SkyCadRibbonItem.Sizes.Large, cstSave, Me, cstSave, True, False, Nothing, False, "")
+                RibbonItem = WorkobjectFunctionsRibbonSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, cstSave, VeltaNoRibbonItem.Sizes.Large, cstSave, Me, cstSave, True, False, Nothing, False, "")
             End If
             ' Save as is offered even with an empty Catalogue ID, for every class except "Layout
             ' block".
             If [Class].Name <> "Layout block" Then
                 WorkobjectFunctionsRibbonSection = HomeTabRibbon.GetOrCreateSection("Work object functions", "")
-                RibbonItem = WorkobjectFunctionsRibbonSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, True, cstSaveAs, SkyCadRibbonItem.Sizes.Large, "Save as...", Me, cstSaveAs, True, False, Nothing, False, "")
+                RibbonItem = WorkobjectFunctionsRibbonSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, cstSaveAs, VeltaNoRibbonItem.Sizes.Large, "Save as...", Me, cstSaveAs, True, False, Nothing, False, "")
             End If
             If CatalogueIDProperty IsNot Nothing Then
                 Dim CatalogueID As String = CatalogueIDProperty.GetValue(Me, True)
-                If CatalogueID.Trim <> "" And Not TypeOf Me Is SkyCadLibrary Then
+                If CatalogueID.Trim <> "" And Not TypeOf Me Is VeltaNoLibrary Then
                     ' Packaging and export need a file path.
                     If FilePath.Trim <> "" Then
 
@@ -125,43 +125,43 @@ Partial Public Class SkyCadWorkObject
                         ' deployment, or import into the Standard environment.
                         If Not Environment(True).IsPackage Then
                             'Work object creation environment
-                            Dim ImportExportTabRibbon As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Import/Export")
+                            Dim ImportExportTabRibbon As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Import/Export")
                             ImportExportTabRibbon.MaxLargeItemsPerColumn = 1
-                            Dim PackagingRibbon As SkyCadRibbonTabSection = ImportExportTabRibbon.GetOrCreateSection("Package work object", "")
-                            Dim PackagingRibbonItem As SkyCadRibbonItem = PackagingRibbon.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, True, "ExportItemLarge", SkyCadRibbonItem.Sizes.Large, "Package " & [Class].Name & " for deployment", Me, cstPackageWorkObject, True, False, Nothing, False, "")
+                            Dim PackagingRibbon As VeltaNoRibbonTabSection = ImportExportTabRibbon.GetOrCreateSection("Package work object", "")
+                            Dim PackagingRibbonItem As VeltaNoRibbonItem = PackagingRibbon.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, "ExportItemLarge", VeltaNoRibbonItem.Sizes.Large, "Package " & [Class].Name & " for deployment", Me, cstPackageWorkObject, True, False, Nothing, False, "")
                         Else
                             'Standard (purchased package) environment
-                            Dim ImportExportTabRibbon As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Import/Export")
+                            Dim ImportExportTabRibbon As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Import/Export")
                             ImportExportTabRibbon.MaxLargeItemsPerColumn = 1
-                            Dim UnpackagingRibbon As SkyCadRibbonTabSection = ImportExportTabRibbon.GetOrCreateSection("Packaged work object", "")
-                            Dim UnpackagingRibbonItem As SkyCadRibbonItem = UnpackagingRibbon.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, True, "ImportItemLarge", SkyCadRibbonItem.Sizes.Large, "Import " & [Class].Name & " into Standard environment.", Me, cstImportPackage, True, False, Nothing, False, "")
+                            Dim UnpackagingRibbon As VeltaNoRibbonTabSection = ImportExportTabRibbon.GetOrCreateSection("Packaged work object", "")
+                            Dim UnpackagingRibbonItem As VeltaNoRibbonItem = UnpackagingRibbon.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, "ImportItemLarge", VeltaNoRibbonItem.Sizes.Large, "Import " & [Class].Name & " into Standard environment.", Me, cstImportPackage, True, False, Nothing, False, "")
                         End If
                         ' DWG and DXF export are offered only on the root object.
                         If IsRootObject Then
-                            Dim ImportExportTabRibbon As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Import/Export")
+                            Dim ImportExportTabRibbon As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Import/Export")
                             ImportExportTabRibbon.MaxLargeItemsPerColumn = 1
-                            Dim ExportingRibbon As SkyCadRibbonTabSection = ImportExportTabRibbon.GetOrCreateSection("Export work object", "")
-                            Dim DWGExportingRibbonItem As SkyCadRibbonItem = ExportingRibbon.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, True, "ExportDWG", SkyCadRibbonItem.Sizes.Large, "Export " & [Class].Name & " to DWG files", Me, cstExportWorkObjectToDWG, True, False, Nothing, False, "")
-                            Dim DXFExportingRibbonItem As SkyCadRibbonItem = ExportingRibbon.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, True, "ExportDXF", SkyCadRibbonItem.Sizes.Large, "Export " & [Class].Name & " to DXF files", Me, cstExportWorkObjectToDXF, True, False, Nothing, False, "")
+                            Dim ExportingRibbon As VeltaNoRibbonTabSection = ImportExportTabRibbon.GetOrCreateSection("Export work object", "")
+                            Dim DWGExportingRibbonItem As VeltaNoRibbonItem = ExportingRibbon.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, "ExportDWG", VeltaNoRibbonItem.Sizes.Large, "Export " & [Class].Name & " to DWG files", Me, cstExportWorkObjectToDWG, True, False, Nothing, False, "")
+                            Dim DXFExportingRibbonItem As VeltaNoRibbonItem = ExportingRibbon.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, "ExportDXF", VeltaNoRibbonItem.Sizes.Large, "Export " & [Class].Name & " to DXF files", Me, cstExportWorkObjectToDXF, True, False, Nothing, False, "")
                         End If
                     End If
                 End If
             End If
         End If
         If HasFilledLinkTypeProperty() Then
-            Dim BrowseToolssRibbonSection As SkyCadRibbonTabSection = HomeTabRibbon.GetOrCreateSection("Browse functions", "")
-            Dim Ribbon As SkyCadRibbonItem = BrowseToolssRibbonSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, True, "BrowseLinkLarge", SkyCadRibbonItem.Sizes.Large, "Browse link", Me, cstBrowseLink, True, False, Nothing, False, "")
+            Dim BrowseToolssRibbonSection As VeltaNoRibbonTabSection = HomeTabRibbon.GetOrCreateSection("Browse functions", "")
+            Dim Ribbon As VeltaNoRibbonItem = BrowseToolssRibbonSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, "BrowseLinkLarge", VeltaNoRibbonItem.Sizes.Large, "Browse link", Me, cstBrowseLink, True, False, Nothing, False, "")
         End If
         If IsNavigationalObject Then
-            Dim BrowseToolssRibbonSection As SkyCadRibbonTabSection = HomeTabRibbon.GetOrCreateSection(cstNavigate, "")
-            RibbonItem = BrowseToolssRibbonSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, True, cstNavigate, SkyCadRibbonItem.Sizes.Large, cstNavigate, Me, cstNavigate, True, False, Nothing, False, "")
+            Dim BrowseToolssRibbonSection As VeltaNoRibbonTabSection = HomeTabRibbon.GetOrCreateSection(cstNavigate, "")
+            RibbonItem = BrowseToolssRibbonSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, cstNavigate, VeltaNoRibbonItem.Sizes.Large, cstNavigate, Me, cstNavigate, True, False, Nothing, False, "")
         End If
         ' The Built flag is shown for Project and its subclasses. It acts on the root object, not
         ' on this one, and its toggle state is read from the root.
         If RootWorkObject IsNot Nothing AndAlso RootWorkObject.Class.IsSubClassOf("Project", True) Then
-            Dim RenunbeeringRibbon As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Renumbering process")
-            Dim ModifyBuildSystemRibbonSection As SkyCadRibbonTabSection = RenunbeeringRibbon.GetOrCreateSection("Modififcation state", "")
-            Dim ModifySystemRibbonItem As SkyCadRibbonItem = ModifyBuildSystemRibbonSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, True, "InModification", SkyCadRibbonItem.Sizes.Large, "Flag project as 'Built'", RootWorkObject, cstModifyBuiltSystem, True, True, Nothing, False, "")
+            Dim RenunbeeringRibbon As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Renumbering process")
+            Dim ModifyBuildSystemRibbonSection As VeltaNoRibbonTabSection = RenunbeeringRibbon.GetOrCreateSection("Modififcation state", "")
+            Dim ModifySystemRibbonItem As VeltaNoRibbonItem = ModifyBuildSystemRibbonSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, "InModification", VeltaNoRibbonItem.Sizes.Large, "Flag project as 'Built'", RootWorkObject, cstModifyBuiltSystem, True, True, Nothing, False, "")
             ' Syncs the toggle with the root's current ModifyBuiltSystem value.
             RootWorkObject.SetModifyBuiltSystemItemState(ModifySystemRibbonItem)
         End If
@@ -174,29 +174,29 @@ Partial Public Class SkyCadWorkObject
         ' is stricter than the subclass test above. Both blocks share the "Renumbering process"
         ' tab through GetOrCreateTab.
         If RootWorkObject IsNot Nothing AndAlso (RootWorkObject.Class.Name = "Project" Or RootWorkObject.Class.Name = "System") Then
-            Dim RenunbeeringRibbon As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Renumbering process")
+            Dim RenunbeeringRibbon As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Renumbering process")
             RenunbeeringRibbon.MaxLargeItemsPerColumn = 1
-            Dim RenunbeeringRibbonSection As SkyCadRibbonTabSection = RenunbeeringRibbon.GetOrCreateSection("Main", "")
+            Dim RenunbeeringRibbonSection As VeltaNoRibbonTabSection = RenunbeeringRibbon.GetOrCreateSection("Main", "")
             ' Renumber commands target the root. A request from any child therefore renumbers the
             ' whole project or system.
-            Dim RenumberAllRibbonItem As SkyCadRibbonItem = RenunbeeringRibbonSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed, False, cstRenumber, SkyCadRibbonItem.Sizes.Large, "Renumber all", RootWorkObject, cstRenumber, False, False, Nothing, False, "")
-            Dim RenunbeeringSpecificRibbonSection As SkyCadRibbonTabSection = RenunbeeringRibbon.GetOrCreateSection("Specific", "")
-            Dim RenumberSheetsRibbonItem As SkyCadRibbonItem = RenunbeeringSpecificRibbonSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed, False, cstRenumberSheets, SkyCadRibbonItem.Sizes.Large, "Sheet renumbering", RootWorkObject, cstRenumberSheets, False, False, Nothing, False, "")
-            Dim RenumberWiresRibbonRibbonItem As SkyCadRibbonItem = RenunbeeringSpecificRibbonSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed, False, cstRenumberWires, SkyCadRibbonItem.Sizes.Large, "Wire renumbering/Processing", RootWorkObject, cstRenumberWires, False, False, Nothing, False, "")
-            Dim RenumberComponentsRibbonItem As SkyCadRibbonItem = RenunbeeringSpecificRibbonSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed, False, cstRenumberComponents, SkyCadRibbonItem.Sizes.Large, "Component renumbering", RootWorkObject, cstRenumberComponents, False, False, Nothing, False, "")
+            Dim RenumberAllRibbonItem As VeltaNoRibbonItem = RenunbeeringRibbonSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, False, cstRenumber, VeltaNoRibbonItem.Sizes.Large, "Renumber all", RootWorkObject, cstRenumber, False, False, Nothing, False, "")
+            Dim RenunbeeringSpecificRibbonSection As VeltaNoRibbonTabSection = RenunbeeringRibbon.GetOrCreateSection("Specific", "")
+            Dim RenumberSheetsRibbonItem As VeltaNoRibbonItem = RenunbeeringSpecificRibbonSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, False, cstRenumberSheets, VeltaNoRibbonItem.Sizes.Large, "Sheet renumbering", RootWorkObject, cstRenumberSheets, False, False, Nothing, False, "")
+            Dim RenumberWiresRibbonRibbonItem As VeltaNoRibbonItem = RenunbeeringSpecificRibbonSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, False, cstRenumberWires, VeltaNoRibbonItem.Sizes.Large, "Wire renumbering/Processing", RootWorkObject, cstRenumberWires, False, False, Nothing, False, "")
+            Dim RenumberComponentsRibbonItem As VeltaNoRibbonItem = RenunbeeringSpecificRibbonSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, False, cstRenumberComponents, VeltaNoRibbonItem.Sizes.Large, "Component renumbering", RootWorkObject, cstRenumberComponents, False, False, Nothing, False, "")
         End If
         If IsRootObject Then
-            Dim ConfigManagementRibbon As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Configuration management")
-            Dim RevisionRibbonSection As SkyCadRibbonTabSection = ConfigManagementRibbon.GetOrCreateSection("Revision", "")
-            RibbonItem = RevisionRibbonSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, True, "ResetRevision", SkyCadRibbonItem.Sizes.Large, "Reset all revisions to current revision.", Me, cstResetRevisions, True, False, Nothing, False, "")
+            Dim ConfigManagementRibbon As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Configuration management")
+            Dim RevisionRibbonSection As VeltaNoRibbonTabSection = ConfigManagementRibbon.GetOrCreateSection("Revision", "")
+            RibbonItem = RevisionRibbonSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, "ResetRevision", VeltaNoRibbonItem.Sizes.Large, "Reset all revisions to current revision.", Me, cstResetRevisions, True, False, Nothing, False, "")
         End If
         ' The base class adds its items after the ones above. Because every add is get-or-create,
         ' tabs and sections with the same name are shared and not duplicated. Convert is added
         ' after the base call.
         UIMenuAndRibbonTemplate = MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
         If IsRootObject AndAlso [Class] IsNot Nothing AndAlso [Class].Name.Trim.ToUpper = "PROJECT" Then
-            Dim ConvertSystemRibbonSection As SkyCadRibbonTabSection = HomeTabRibbon.GetOrCreateSection("Convert", "")
-            RibbonItem = ConvertSystemRibbonSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Disallowed, True, cstConvertProjectToSystem, SkyCadRibbonItem.Sizes.Large, "Convert Project to System", Me, cstConvertProjectToSystem, True, False, Nothing, False, "")
+            Dim ConvertSystemRibbonSection As VeltaNoRibbonTabSection = HomeTabRibbon.GetOrCreateSection("Convert", "")
+            RibbonItem = ConvertSystemRibbonSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, cstConvertProjectToSystem, VeltaNoRibbonItem.Sizes.Large, "Convert Project to System", Me, cstConvertProjectToSystem, True, False, Nothing, False, "")
         End If
 
         Return UIMenuAndRibbonTemplate
@@ -205,16 +205,16 @@ Partial Public Class SkyCadWorkObject
     ''' <summary>
     ''' The ribbon item is Active exactly when IsAssembly is True, otherwise Inactive.
     ''' </summary>
-    Public Sub SetMakeAssemblyItemState(RibbonItem As SkyCadRibbonItem)
+    Public Sub SetMakeAssemblyItemState(RibbonItem As VeltaNoRibbonItem)
         Select Case IsAssembly
 
             Case True
 
-                RibbonItem.Status = SkyCadRibbonItem.Statuses.Active
+                RibbonItem.Status = VeltaNoRibbonItem.Statuses.Active
 
             Case Else
 
-                RibbonItem.Status = SkyCadRibbonItem.Statuses.Inactive
+                RibbonItem.Status = VeltaNoRibbonItem.Statuses.Inactive
 
         End Select
     End Sub
@@ -222,16 +222,16 @@ Partial Public Class SkyCadWorkObject
     ''' <summary>
     ''' The ribbon item is Active exactly when ModifyBuiltSystem is True, otherwise Inactive.
     ''' </summary>
-    Public Sub SetModifyBuiltSystemItemState(RibbonItem As SkyCadRibbonItem)
+    Public Sub SetModifyBuiltSystemItemState(RibbonItem As VeltaNoRibbonItem)
         Select Case ModifyBuiltSystem
 
             Case True
 
-                RibbonItem.Status = SkyCadRibbonItem.Statuses.Active
+                RibbonItem.Status = VeltaNoRibbonItem.Statuses.Active
 
             Case Else
 
-                RibbonItem.Status = SkyCadRibbonItem.Statuses.Inactive
+                RibbonItem.Status = VeltaNoRibbonItem.Statuses.Inactive
 
         End Select
     End Sub
@@ -240,19 +240,19 @@ Partial Public Class SkyCadWorkObject
     ''' Print items are added only for the root object. The template passed in is returned either
     ''' way.
     ''' </summary>
-    Public Overridable Function SetPrintRibbonItems(UIMenuAndRibbonTemplate As SkyCadMenuAndRibbonTemplate) As SkyCadMenuAndRibbonTemplate
+    Public Overridable Function SetPrintRibbonItems(UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate) As VeltaNoMenuAndRibbonTemplate
         'Printing related ribbon items
         If IsRootObject Then
-            Dim PrintingRibbon As SkyCadRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Print")
+            Dim PrintingRibbon As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Print")
             PrintingRibbon.MaxLargeItemsPerColumn = 1
-            Dim PrinterSettingsRibbonSection As SkyCadRibbonTabSection = PrintingRibbon.GetOrCreateSection("Printer settings", "")
+            Dim PrinterSettingsRibbonSection As VeltaNoRibbonTabSection = PrintingRibbon.GetOrCreateSection("Printer settings", "")
             ' Printer settings target Session, not this object, so they apply across the session.
-            Dim PrinterSettingsRibbonItem As SkyCadRibbonItem = PrinterSettingsRibbonSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed, True, "SetPrinter", SkyCadRibbonItem.Sizes.Large, "Set printer", Session, "SetPrinter", True, False, Nothing, False, "")
-            Dim MonochromePrintingItem As SkyCadRibbonItem = PrinterSettingsRibbonSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed, True, "MonochromePrinting", SkyCadRibbonItem.Sizes.Large, "Print to monochrome", Session, "PrintToMonochrome", True, True, Nothing, False, "")
+            Dim PrinterSettingsRibbonItem As VeltaNoRibbonItem = PrinterSettingsRibbonSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, True, "SetPrinter", VeltaNoRibbonItem.Sizes.Large, "Set printer", Session, "SetPrinter", True, False, Nothing, False, "")
+            Dim MonochromePrintingItem As VeltaNoRibbonItem = PrinterSettingsRibbonSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, True, "MonochromePrinting", VeltaNoRibbonItem.Sizes.Large, "Print to monochrome", Session, "PrintToMonochrome", True, True, Nothing, False, "")
             ' Syncs the monochrome toggle with the session's current setting.
             Session.SetPrintToMonochromeStatus(MonochromePrintingItem)
-            Dim PrintDocumentRibbonSection As SkyCadRibbonTabSection = PrintingRibbon.GetOrCreateSection("Print", "")
-            Dim PrintRibbonItem As SkyCadRibbonItem = PrintDocumentRibbonSection.GetorCreateRibbonItem(SkyCadRibbonItem.MulipleCallersStatuses.Allowed, True, cstPrintDocument, SkyCadRibbonItem.Sizes.Large, "Print document", Me, cstPrintDocument, True, False, Nothing, False, "")
+            Dim PrintDocumentRibbonSection As VeltaNoRibbonTabSection = PrintingRibbon.GetOrCreateSection("Print", "")
+            Dim PrintRibbonItem As VeltaNoRibbonItem = PrintDocumentRibbonSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, True, cstPrintDocument, VeltaNoRibbonItem.Sizes.Large, "Print document", Me, cstPrintDocument, True, False, Nothing, False, "")
         End If
 
         Return UIMenuAndRibbonTemplate
@@ -262,7 +262,7 @@ Partial Public Class SkyCadWorkObject
     ''' Dispatches on the elementary function name. Anything not handled here goes to the base class
     ''' with MultiItems forced to False.
     ''' </summary>
-    Public Overrides Sub ExecuteFunctionCall(RibbonItem As SkyCadRibbonItem, Optional MultiItems As Boolean = False)
+    Public Overrides Sub ExecuteFunctionCall(RibbonItem As VeltaNoRibbonItem, Optional MultiItems As Boolean = False)
 
         Select Case RibbonItem.GetElementaryFunctionCall
 

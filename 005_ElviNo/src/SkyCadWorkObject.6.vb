@@ -2,8 +2,8 @@ Imports System.IO
 Imports System.Windows.Forms
 
 <Serializable>
-Partial Public Class SkyCadWorkObject
-    Inherits SkyCadObject
+Partial Public Class VeltaNoWorkObject
+    Inherits VeltaNoObject
 
 #Region "Functions exposed in objects menus"
 
@@ -18,13 +18,13 @@ Partial Public Class SkyCadWorkObject
             If ConfigurationTools Is Nothing Then Exit Sub
             If ConfigurationTools.CurrentRevision Is Nothing Then Exit Sub
 
-            Dim SelectedRevision As SkyCadRevision = ConfigurationTools.CurrentRevision
-            Dim RevisionsList As SkyCadDictionary = ConfigurationTools.AllRevisions
+            Dim SelectedRevision As VeltaNoRevision = ConfigurationTools.CurrentRevision
+            Dim RevisionsList As VeltaNoDictionary = ConfigurationTools.AllRevisions
 
 
             ' The root object also appears in its own sub-object list and is skipped. Sub-objects
             ' owned by another context are left untouched.
-            For Each SubObject As SkyCadBaseObject In GetSubObjectsCollection(Me).List
+            For Each SubObject As VeltaNoBaseObject In GetSubObjectsCollection(Me).List
                 If SubObject.ContextObject Is Me Then
                     If SubObject Is Me Then Continue For
                     If SubObject.IsValidForCurrentRevision(SubObject.ConfigurationTools) = False Then
@@ -37,9 +37,9 @@ Partial Public Class SkyCadWorkObject
 
             ' Each revision's parent links are removed before the revision leaves the data
             ' structure scope, so no parent keeps a link to a removed revision.
-            For Each Rev As SkyCadRevision In RevisionsList.List
+            For Each Rev As VeltaNoRevision In RevisionsList.List
                 If Rev Is SelectedRevision Then Continue For
-                For Each Link As SkyCadCompositionLink In Rev._Parents.List
+                For Each Link As VeltaNoCompositionLink In Rev._Parents.List
                     If Not Link.Parent Is Nothing Then Link.Parent.RemoveChildLink(Link)
                 Next
                 Rev.RemoveFromDataStructureScope()
@@ -65,13 +65,13 @@ Partial Public Class SkyCadWorkObject
     ''' This always returns True. Whether the export succeeded is not reported here.
     ''' </summary>
     Public Function ExportToDWG() As Boolean
-        Dim TheProcess As SkyCadDWGExportThreadingProcess = New SkyCadDWGExportThreadingProcess(Me, SkyCadDWGTools.ExportTypes.DWG )
+        Dim TheProcess As VeltaNoDWGExportThreadingProcess = New VeltaNoDWGExportThreadingProcess(Me, VeltaNoDWGTools.ExportTypes.DWG )
         TheProcess.Close()
         Return True
     End Function
     
     Public Function ExportToDXF() As Boolean
-        Dim TheProcess As SkyCadDWGExportThreadingProcess = New SkyCadDWGExportThreadingProcess(Me, SkyCadDWGTools.ExportTypes.DXF )
+        Dim TheProcess As VeltaNoDWGExportThreadingProcess = New VeltaNoDWGExportThreadingProcess(Me, VeltaNoDWGTools.ExportTypes.DXF )
         TheProcess.Close()
         Return True
     End Function
@@ -85,7 +85,7 @@ Partial Public Class SkyCadWorkObject
         Select Case IsRootObject
             Case True
                 InitialiseUserFunctionCall(cstRenumber, True)
-                Dim ThreadingProcess As New SkyCadRenumberingThreadingProcess(Me,RenumberStage)
+                Dim ThreadingProcess As New VeltaNoRenumberingThreadingProcess(Me,RenumberStage)
                 ThreadingProcess.Close
             Case Else
                 Renumber
@@ -103,17 +103,17 @@ Partial Public Class SkyCadWorkObject
     ''' </summary>
     Public Sub AddAssemblySubPart()
         If IsAssembly = False Then Exit Sub
-        Dim Query As SkyCadExplorerQuery = [Class].ExplorerQueries("Compatible classes")
-        Dim ReturnedObjects As List(Of SkyCadObject) = Session.ActiveUI.ShowExplorer([Class], 0, 2, , Query)
+        Dim Query As VeltaNoExplorerQuery = [Class].ExplorerQueries("Compatible classes")
+        Dim ReturnedObjects As List(Of VeltaNoObject) = Session.ActiveUI.ShowExplorer([Class], 0, 2, , Query)
         If ReturnedObjects Is Nothing OrElse ReturnedObjects.Count = 0 Then Exit Sub
-        Dim SelectedItem As SkyCadWorkObject = TryCast(ReturnedObjects(0), SkyCadWorkObject)
+        Dim SelectedItem As VeltaNoWorkObject = TryCast(ReturnedObjects(0), VeltaNoWorkObject)
         If SelectedItem Is Nothing Then
-            Dim CatalogueClass As SkyCadClass = TryCast(ReturnedObjects(0), SkyCadClass)
+            Dim CatalogueClass As VeltaNoClass = TryCast(ReturnedObjects(0), VeltaNoClass)
             If CatalogueClass Is Nothing Then Exit Sub
-            Dim CatalogueQuery As SkyCadExplorerQuery = [Class].ExplorerQueries("Catalogue")
+            Dim CatalogueQuery As VeltaNoExplorerQuery = [Class].ExplorerQueries("Catalogue")
             ReturnedObjects = Session.ActiveUI.ShowExplorer(CatalogueClass, 0, 2, , CatalogueQuery)
             If ReturnedObjects Is Nothing OrElse ReturnedObjects.Count = 0 Then Exit Sub
-            SelectedItem = TryCast(ReturnedObjects(0), SkyCadWorkObject)
+            SelectedItem = TryCast(ReturnedObjects(0), VeltaNoWorkObject)
             If SelectedItem Is Nothing Then Exit Sub
         End If
         ' Nothing is copied unless pasting onto this object is fully allowed.
@@ -127,58 +127,58 @@ Partial Public Class SkyCadWorkObject
     ''' <summary>
     ''' Only the Active status turns the flag on. Every other status clears it.
     ''' </summary>
-    Public Sub MakeAssembly(RibbonItem As SkyCadRibbonItem)
+    Public Sub MakeAssembly(RibbonItem As VeltaNoRibbonItem)
         Select Case RibbonItem.Status
-            Case SkyCadRibbonItem.Statuses.Active
+            Case VeltaNoRibbonItem.Statuses.Active
                 IsAssembly = True
             Case Else
                 IsAssembly = False
         End Select
     End Sub
 
-    Private Sub SetModifyState(RibbonItem As SkyCadRibbonItem)
+    Private Sub SetModifyState(RibbonItem As VeltaNoRibbonItem)
         Select Case RibbonItem.Status
-            Case SkyCadRibbonItem.Statuses.Active
+            Case VeltaNoRibbonItem.Statuses.Active
                 ModifyBuiltSystem = True
             Case Else
                 ModifyBuiltSystem = False
         End Select
         ' The ribbon is rebuilt so it reflects the new ModifyBuiltSystem value.
-        RibbonItem.ParentRibbonTabSection.ParentRibbonTab.ParentRibbonTemplate.ParentRibbon.ParentSkyCadForm.SetRibbon
+        RibbonItem.ParentRibbonTabSection.ParentRibbonTab.ParentRibbonTemplate.ParentRibbon.ParentVeltaNoForm.SetRibbon
     End Sub
 
-    Public Function CreateTerminalStrip() As SkyCadTerminalStrip
+    Public Function CreateTerminalStrip() As VeltaNoTerminalStrip
         If IsRootObject = False Then Return Nothing
         If Session.ActiveUI Is Nothing Then Return Nothing
-        Session.ShowMessage(Session.Messages.GetMessage("SkyCadWorkObject_CreateTerminalStrip1"))
-        Dim SelectedLocation As SkyCadLocation = Nothing
+        Session.ShowMessage(Session.Messages.GetMessage("VeltaNoWorkObject_CreateTerminalStrip1"))
+        Dim SelectedLocation As VeltaNoLocation = Nothing
         ' The explorer is shown again until a location is picked. Cancelling or returning nothing
         ' gives Nothing.
         Do
-            Dim LocationQuery As SkyCadExplorerQuery = [Class].AllClassQueries("All Locations")
-            Dim ReturnedObjects As List(Of SkyCadObject) = Session.ActiveUI.ShowExplorer(Me, 1, 2, , LocationQuery)
+            Dim LocationQuery As VeltaNoExplorerQuery = [Class].AllClassQueries("All Locations")
+            Dim ReturnedObjects As List(Of VeltaNoObject) = Session.ActiveUI.ShowExplorer(Me, 1, 2, , LocationQuery)
             If ReturnedObjects Is Nothing OrElse ReturnedObjects.Count = 0 Then Return Nothing
-            SelectedLocation = TryCast ( ReturnedObjects(0) , SkyCadLocation)
+            SelectedLocation = TryCast ( ReturnedObjects(0) , VeltaNoLocation)
             If SelectedLocation Is Nothing Then
-                Session.ShowMessage(Session.Messages.GetMessage("SkyCadWorkObject_CreateTerminalStrip1"))
+                Session.ShowMessage(Session.Messages.GetMessage("VeltaNoWorkObject_CreateTerminalStrip1"))
 
             Else
                 Exit Do
             End If
         Loop 
 
-        Return New SkyCadTerminalStrip(SelectedLocation,"Terminal Strip")
+        Return New VeltaNoTerminalStrip(SelectedLocation,"Terminal Strip")
     End Function
 
     Public Sub PrintDocument()
         Try
             ' The list is cleared first so pages from an earlier print are not printed again.
             Session.ObjectsToPrint.Clear()
-            Dim Query As SkyCadExplorerQuery = [Class].AllClassQueries("Table of contents")
-            Dim ReturnedObjects As List(Of SkyCadObject) = Session.ActiveUI.ShowExplorer(Me,1,2,,Query,True,"",True)
+            Dim Query As VeltaNoExplorerQuery = [Class].AllClassQueries("Table of contents")
+            Dim ReturnedObjects As List(Of VeltaNoObject) = Session.ActiveUI.ShowExplorer(Me,1,2,,Query,True,"",True)
             If ReturnedObjects Is Nothing OrElse ReturnedObjects.Count = 0 Then Exit Sub
-            For Each ReturnedObject As SkyCadObject In ReturnedObjects
-                Dim TheGraphicalObject As SkyCadGraphicalObject = TryCast(ReturnedObject,SkyCadGraphicalObject)
+            For Each ReturnedObject As VeltaNoObject In ReturnedObjects
+                Dim TheGraphicalObject As VeltaNoGraphicalObject = TryCast(ReturnedObject,VeltaNoGraphicalObject)
                 If TheGraphicalObject Is Nothing Then Continue For
                 Session.ObjectsToPrint.Add(TheGraphicalObject)
             Next
@@ -197,21 +197,21 @@ Partial Public Class SkyCadWorkObject
         End Try
     End Sub
     
-    Public Overridable Sub Navigate(Optional SourceBlock As SkyCadGraphicalElement = Nothing)
+    Public Overridable Sub Navigate(Optional SourceBlock As VeltaNoGraphicalElement = Nothing)
         If Session.ActiveUI Is Nothing Then Exit Sub
-        Dim TheEditor As SkyCadInterfaces.ISkyCadUI = Session.ActiveUI.GetOpenedEditor
+        Dim TheEditor As VeltaNoInterfaces.IVeltaNoUI = Session.ActiveUI.GetOpenedEditor
         If TheEditor Is Nothing Then Exit Sub
-        Dim CurrentFocusedItem As SkyCadInterfaces.ISkyCadUIItem = Nothing
-        If Session.ActiveUI.SelectedSkyCadUIItems.Count > 0 = True Then CurrentFocusedItem = Session.ActiveUI.SelectedSkyCadUIItems.InnerList(0)
+        Dim CurrentFocusedItem As VeltaNoInterfaces.IVeltaNoUIItem = Nothing
+        If Session.ActiveUI.SelectedVeltaNoUIItems.Count > 0 = True Then CurrentFocusedItem = Session.ActiveUI.SelectedVeltaNoUIItems.InnerList(0)
         Session.ActiveUI.SourceNavigationObject = Me
         ' Navigation skips the block it started from, so only the other representations are
         ' offered.
-        Dim NavigationList As SkyCadDictionary = New SkyCadDictionary(NavigationObjects)
+        Dim NavigationList As VeltaNoDictionary = New VeltaNoDictionary(NavigationObjects)
         If SourceBlock Is Nothing = False Then
             If NavigationList.ContainsKey(SourceBlock.ID) = True Then NavigationList.Remove(SourceBlock)
         End If
         If NavigationList.Count = 0 Then
-            Dim Message As SkyCadMessage = Session.Messages.GetMessage("SkyCadWorkObject_Navigate")
+            Dim Message As VeltaNoMessage = Session.Messages.GetMessage("VeltaNoWorkObject_Navigate")
             Session.ShowMessage(Message)
             Exit Sub
         End If
@@ -219,8 +219,8 @@ Partial Public Class SkyCadWorkObject
         ' opened.
         If Session.ActiveUI.Modal = True Then
             If ExplorerQueries.ContainsKey ("Show graphical representations") =True  Then
-                Dim Query As SkyCadExplorerQuery = ExplorerQueries("Show graphical representations")
-                SkyCadGlobalStuff.Session.ActiveUI.ShowExplorer(Me,1,2,,Query,True,"",False,False)
+                Dim Query As VeltaNoExplorerQuery = ExplorerQueries("Show graphical representations")
+                VeltaNoGlobalStuff.Session.ActiveUI.ShowExplorer(Me,1,2,,Query,True,"",False,False)
             End If
             Exit Sub
         End If
@@ -228,14 +228,14 @@ Partial Public Class SkyCadWorkObject
         ' opens nothing.
         Select Case NavigationList.Count
             Case Is = 1
-                Dim NavigatedObject As SkyCadGraphicalElement = TryCast(NavigationList.List(0), SkyCadGraphicalElement)
+                Dim NavigatedObject As VeltaNoGraphicalElement = TryCast(NavigationList.List(0), VeltaNoGraphicalElement)
                 TheEditor.OpenView(NavigatedObject)
             Case Else
                 If ExplorerQueries.ContainsKey ("Show graphical representations") = True Then
-                Dim Query As SkyCadExplorerQuery = ExplorerQueries("Show graphical representations")
-                Dim Result As List(Of SkyCadObject) = SkyCadGlobalStuff.Session.ActiveUI.ShowExplorer(Me,1,2,,Query,True,"",False,False)
+                Dim Query As VeltaNoExplorerQuery = ExplorerQueries("Show graphical representations")
+                Dim Result As List(Of VeltaNoObject) = VeltaNoGlobalStuff.Session.ActiveUI.ShowExplorer(Me,1,2,,Query,True,"",False,False)
                     If  Not Result Is Nothing AndAlso Result.Count > 0 Then
-                        Dim NavigatedObject As SkyCadGraphicalElement = TryCast(Result(0), SkyCadGraphicalElement)
+                        Dim NavigatedObject As VeltaNoGraphicalElement = TryCast(Result(0), VeltaNoGraphicalElement)
                         If NavigatedObject Is Nothing = False Then TheEditor.OpenView (NavigatedObject)
                     End If
                 End If
@@ -245,20 +245,20 @@ Partial Public Class SkyCadWorkObject
     Public Sub CloseObject(Optional ConfirmationMessage As Boolean = True)
         If IsRootObject = False Then Exit Sub
         ' Undo snapshots are off during the delete, so closing the object records no undo step.
-        SkyCadGlobalStuff.Session.UndoSnapShotCreationEnabled = False
+        VeltaNoGlobalStuff.Session.UndoSnapShotCreationEnabled = False
         DeleteObject(True, ConfirmationMessage)
-        SkyCadGlobalStuff.Session.UndoSnapShotCreationEnabled = True
+        VeltaNoGlobalStuff.Session.UndoSnapShotCreationEnabled = True
         If Session.CurrentEditor Is Nothing = False Then Session.CurrentEditor.SelectSession
     End Sub
 
     Private Sub BrowseLink()
         Try
-            Dim TheProperty As SkyCadInterfaces.ISkyCadValueHolder = Me.GetFilledLinkTypeProperty
+            Dim TheProperty As VeltaNoInterfaces.IVeltaNoValueHolder = Me.GetFilledLinkTypeProperty
             ' The normalised link value is handed to the shell, which opens it with the default
             ' handler for that link type.
-            System.Diagnostics.Process.Start(SkyCadSetting.GetFullyNormalisedLinkValue(Me, TheProperty))
+            System.Diagnostics.Process.Start(VeltaNoSetting.GetFullyNormalisedLinkValue(Me, TheProperty))
         Catch ex As Exception
-            SkyCadGlobalStuff.Session.ShowMessage("There was an issue starting your default browser." & vbCrLf & vbCrLf & "Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            VeltaNoGlobalStuff.Session.ShowMessage("There was an issue starting your default browser." & vbCrLf & vbCrLf & "Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
@@ -273,7 +273,7 @@ Partial Public Class SkyCadWorkObject
         If Not ContextObject Is Me Then
             If ChildConfigurationTools Is Nothing = False Then
                 If ChildConfigurationTools.CurrentRevision Is Nothing = False Then
-                    If ChildConfigurationTools.CurrentRevision.Status = SkyCadRevision.RevisionStatus.Closed Then
+                    If ChildConfigurationTools.CurrentRevision.Status = VeltaNoRevision.RevisionStatus.Closed Then
                         If Session.ShowMessage("The revision for this element is <strong>closed</strong>, thus cannot be saved in the context of context<strong> " & RootObject.DisplayedLabel & "</strong>." & "<br><br>" & "You will need to open the element in edition mode to make sure it has an open revision" & "<br>" & "and make the modifications in that context." & "<br><br>" & "Double you wish to open it in edition mode now?", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = DialogResult.Yes Then
                             If Session.ActiveUI Is Nothing = False Then Session.ActiveUI.OpenView(GetFullFilePath)
                         End If
@@ -313,14 +313,14 @@ Partial Public Class SkyCadWorkObject
         FlagCurrentVersionUsed
 
         ' SaveObjectStructure fills this map from each original object to its saved clone.
-        Dim ObjectsClones As SkyCadCloningDictionary = New SkyCadCloningDictionary
-        Dim ObjectSaved As Boolean = SkyCadIO.SaveObjectStructure(Me,, FilePath, Overwrite, False, True, ObjectsClones, ForSaveAs)
+        Dim ObjectsClones As VeltaNoCloningDictionary = New VeltaNoCloningDictionary
+        Dim ObjectSaved As Boolean = VeltaNoIO.SaveObjectStructure(Me,, FilePath, Overwrite, False, True, ObjectsClones, ForSaveAs)
         If ObjectSaved = False Then Return False
-        If ObjectsClones Is Nothing Then ObjectsClones = New SkyCadCloningDictionary
+        If ObjectsClones Is Nothing Then ObjectsClones = New VeltaNoCloningDictionary
 
         ' The saved copy of this object is added to the catalogue's loaded items, but only when
         ' the catalogue content is already loaded.
-        Dim NewCopy As SkyCadWorkObject = TryCast(ObjectsClones.ItemByObject(Me), SkyCadWorkObject)
+        Dim NewCopy As VeltaNoWorkObject = TryCast(ObjectsClones.ItemByObject(Me), VeltaNoWorkObject)
 
         If NewCopy Is Nothing = False Then
             NewCopy.MarkLoadResolvedOnObjects()
@@ -329,16 +329,16 @@ Partial Public Class SkyCadWorkObject
 
         ' Only work objects are kept in this map. A clone that is not a work object is stored as
         ' Nothing.
-        Dim ReplacementOrderList As Dictionary(Of SkyCadWorkObject, SkyCadWorkObject) = New Dictionary(Of SkyCadWorkObject, SkyCadWorkObject)
-        For Each Kvp As KeyValuePair (Of SkyCadBaseObject, SkyCadBaseObject) In ObjectsClones.DictionaryByObject
-            Dim Original As SkyCadBaseObject = Kvp.Key
-            Dim Origin As SkyCadWorkObject = TryCast(Original, SkyCadWorkObject)
+        Dim ReplacementOrderList As Dictionary(Of VeltaNoWorkObject, VeltaNoWorkObject) = New Dictionary(Of VeltaNoWorkObject, VeltaNoWorkObject)
+        For Each Kvp As KeyValuePair (Of VeltaNoBaseObject, VeltaNoBaseObject) In ObjectsClones.DictionaryByObject
+            Dim Original As VeltaNoBaseObject = Kvp.Key
+            Dim Origin As VeltaNoWorkObject = TryCast(Original, VeltaNoWorkObject)
             If Origin Is Nothing Then Continue For
-            Dim Result As SkyCadBaseObject = Kvp.Value
-            Dim ResultObject As SkyCadWorkObject= TryCast(Result, SkyCadWorkObject)
+            Dim Result As VeltaNoBaseObject = Kvp.Value
+            Dim ResultObject As VeltaNoWorkObject= TryCast(Result, VeltaNoWorkObject)
             ReplacementOrderList.Add(Origin, ResultObject)
         Next
-        Dim ResultingObject As SkyCadWorkObject = Nothing
+        Dim ResultingObject As VeltaNoWorkObject = Nothing
         ' A parent swaps this instance for the catalogue copy and returns what it ended up
         ' holding. Without a parent, or when SkipReplace is set, the result stays this object.
         If Not ParentWorkObject Is Nothing AndAlso SkipReplace = False Then
@@ -351,17 +351,17 @@ Partial Public Class SkyCadWorkObject
 
             ' For a catalogue-relative path the message shows only the ID. Otherwise the message
             ' also shows the full file path.
-            If SkyCadFileSystem.IsCatalogueRelativePath(Me.FilePath) = True Then
+            If VeltaNoFileSystem.IsCatalogueRelativePath(Me.FilePath) = True Then
                 Session.Prompts.Variables.Add ("CatalogueID",ResultingObject.CatalogueIDProperty.GetValue(ResultingObject,True))
-                Session.ShowMessage(Session.Messages.GetMessage("SkyCadWorkObject_SaveMessage"))
+                Session.ShowMessage(Session.Messages.GetMessage("VeltaNoWorkObject_SaveMessage"))
             Else
                 Session.Prompts.Variables.Add ("CatalogueID",ResultingObject.CatalogueIDProperty.GetValue(ResultingObject,True))
                 Session.Prompts.Variables.Add ("FilePath",GetFullFilePath)
-                Session.ShowMessage(Session.Messages.GetMessage("SkyCadWorkObject_SaveMessage2"))
+                Session.ShowMessage(Session.Messages.GetMessage("VeltaNoWorkObject_SaveMessage2"))
             End If
 
         End If
-        If SkyCadGlobalStuff.Session.ActiveUI Is Nothing = False Then SkyCadGlobalStuff.Session.ActiveUI.SetRibbon
+        If VeltaNoGlobalStuff.Session.ActiveUI Is Nothing = False Then VeltaNoGlobalStuff.Session.ActiveUI.SetRibbon
         Return ObjectSaved
     End Function
 
@@ -391,7 +391,7 @@ Partial Public Class SkyCadWorkObject
 
         Dim Result As Boolean = Save(,, ShowMessageSavedOK, ForSaveAs)
         If Session.ActiveUI Is Nothing = False Then Session.ActiveUI.SetRibbon
-        If SkyCadGlobalStuff.Session.ActiveUI Is Nothing = False Then SkyCadGlobalStuff.Session.ActiveUI.SetRibbon
+        If VeltaNoGlobalStuff.Session.ActiveUI Is Nothing = False Then VeltaNoGlobalStuff.Session.ActiveUI.SetRibbon
         Return Result
     End Function
 
@@ -401,8 +401,8 @@ Partial Public Class SkyCadWorkObject
     End Sub
 
 
-    Public Function AddWorkObject(ClassName As String) As SkyCadWorkObject
-        Dim WorkClass As SkyCadClass = Environment(True).GetClassByName(ClassName)
+    Public Function AddWorkObject(ClassName As String) As VeltaNoWorkObject
+        Dim WorkClass As VeltaNoClass = Environment(True).GetClassByName(ClassName)
         If WorkClass Is Nothing Then Return Nothing
 
         ' The Ctrl state is read before any dialog opens, so it reflects the keys held when the
@@ -411,10 +411,10 @@ Partial Public Class SkyCadWorkObject
         
         ' A class that has subclasses needs the user to choose a concrete subclass first.
         If WorkClass.SubClasses(True).Count > 0 Then
-            Dim Query As SkyCadExplorerQuery = WorkClass.Properties(True).GetNativeQueryForObjet(WorkClass, Nothing).Item("SubClassList")
-            Dim ReturnedObjects As List(Of SkyCadObject) = Session.ActiveUI.ShowExplorer(WorkClass,0,2,,Query)
+            Dim Query As VeltaNoExplorerQuery = WorkClass.Properties(True).GetNativeQueryForObjet(WorkClass, Nothing).Item("SubClassList")
+            Dim ReturnedObjects As List(Of VeltaNoObject) = Session.ActiveUI.ShowExplorer(WorkClass,0,2,,Query)
             If ReturnedObjects Is Nothing OrElse ReturnedObjects.Count = 0 Then Return Nothing
-            WorkClass = TryCast(ReturnedObjects(0), SkyCadClass)
+            WorkClass = TryCast(ReturnedObjects(0), VeltaNoClass)
             If WorkClass Is Nothing Then Return Nothing
         End If
         Dim NbObjectsToCreate As Integer = 1
@@ -427,14 +427,14 @@ Partial Public Class SkyCadWorkObject
                     ' not a number shows a message and asks again.
                     NbObjectsToCreate = CInt (LineInput)
                 Catch ex As Exception
-                    Session.ShowMessage(Session.Messages.GetMessage ("SkyCadWorkObject_AddWorkObject"))
+                    Session.ShowMessage(Session.Messages.GetMessage ("VeltaNoWorkObject_AddWorkObject"))
                     Continue Do
                 End Try
                 Exit Do
             Loop
         End If
         Dim CpIndex As Integer = 0
-        Dim NewWorkObject As SkyCadWorkObject
+        Dim NewWorkObject As VeltaNoWorkObject
 
         ' The count is checked only after each creation, so zero or a negative count still creates
         ' one object. Only the last created object is returned.
@@ -451,7 +451,7 @@ Partial Public Class SkyCadWorkObject
     ''' <param name="ReferenceObject">Reference object that caused the need for renumbering (used by the Origin numbering format)</param>
     ''' <param name="CurrentNumberingFormat">Current numbering format. Used when global renumering of the tree is ongoing</param>
     ''' <returns>The rendered ID value or Nothing if something wrong occured</returns>
-    Public Overridable Function Renumber(Optional ReferenceObject As SkyCadWorkObject = Nothing, Optional CurrentNumberingFormat As SkyCadNumberingFormat = Nothing) As String
+    Public Overridable Function Renumber(Optional ReferenceObject As VeltaNoWorkObject = Nothing, Optional CurrentNumberingFormat As VeltaNoNumberingFormat = Nothing) As String
         NumberedItem = Me
 
         If WorkIDProperty Is Nothing Then Return ""
@@ -461,7 +461,7 @@ Partial Public Class SkyCadWorkObject
             ' The class's numbering format is used unless a current library exists, in which case
             ' the library's format for the class replaces it.
             If CurrentNumberingFormat Is Nothing Then
-                Dim TheClass As SkyCadClass = Nothing
+                Dim TheClass As VeltaNoClass = Nothing
                 CurrentNumberingFormat = [Class].GetNumberingFormat(TheClass)
                 If CurrentLibrary Is Nothing = False Then
                     CurrentNumberingFormat = CurrentLibrary.GetNumberingFormatForClass([Class], TheClass)
@@ -469,13 +469,13 @@ Partial Public Class SkyCadWorkObject
             End If
             If CurrentNumberingFormat Is Nothing = True Then Return Nothing
 
-            Dim Cashed As Dictionary(Of String, SkyCadWorkObject)
+            Dim Cashed As Dictionary(Of String, VeltaNoWorkObject)
             ' Global uniqueness checks IDs across the root object, and local uniqueness checks
             ' them among the parent's sub-objects. Any other scope returns Nothing.
             Select Case CurrentNumberingFormat.UniquenessScope
-                Case SkyCadNumberingFormat.UniquenessScopes.Global
+                Case VeltaNoNumberingFormat.UniquenessScopes.Global
                     Cashed = RootObject.CashedGlobalSubObjectsIDValues(Me, CurrentNumberingFormat)
-                Case SkyCadNumberingFormat.UniquenessScopes.Local
+                Case VeltaNoNumberingFormat.UniquenessScopes.Local
                     Cashed = Parent.CashedLocalSubObjectsIDValues(Me, CurrentNumberingFormat)
                 Case Else
                     Return Nothing
@@ -506,11 +506,11 @@ Partial Public Class SkyCadWorkObject
                 StoredOrderNumber = OrderNumber
             End If
 
-            Dim ParentElement As SkyCadWorkObject
+            Dim ParentElement As VeltaNoWorkObject
             ' The cache that gets updated belongs to the same owner that the uniqueness scope
             ' used.
             Select Case CurrentNumberingFormat.UniquenessScope
-                Case SkyCadNumberingFormat.UniquenessScopes.Local
+                Case VeltaNoNumberingFormat.UniquenessScopes.Local
                     ParentElement = ParentWorkObject
                 Case Else
                     ParentElement = RootWorkObject
@@ -531,7 +531,7 @@ Partial Public Class SkyCadWorkObject
     ''' items.
     ''' </summary>
     Public Function RenumberForCatalogue() As String
-        Dim Cashed As New Dictionary (Of String, SkyCadWorkObject)
+        Dim Cashed As New Dictionary (Of String, VeltaNoWorkObject)
         If Directory.Exists([Class].Catalogue.Path) = True Then
             Dim ItemList As List (Of String) = New List(Of String)(Directory.EnumerateFiles ([Class].Catalogue.Path))
             For Each File As String In ItemList
@@ -542,7 +542,7 @@ Partial Public Class SkyCadWorkObject
                 End If
             Next
         End If
-        For Each WorkObject As SkyCadWorkObject In Session.OpenedWorkObjects ([Class]).List
+        For Each WorkObject As VeltaNoWorkObject In Session.OpenedWorkObjects ([Class]).List
             If WorkObject.CatalogueIDProperty Is Nothing = False Then
                 If Cashed.ContainsKey(WorkObject.CatalogueIDProperty.GetValue(WorkObject,True)) = False Then
                     Cashed.Add (WorkObject.CatalogueIDProperty.GetValue(WorkObject,True),WorkObject)
@@ -551,7 +551,7 @@ Partial Public Class SkyCadWorkObject
 
         Next
         If [Class].Catalogue.ContentLoaded = True Then
-            For Each WorkObject As SkyCadWorkObject In [Class].Catalogue.ChildrenWorkObject.List
+            For Each WorkObject As VeltaNoWorkObject In [Class].Catalogue.ChildrenWorkObject.List
                 If WorkObject.CatalogueIDProperty Is Nothing = False Then
                     If Cashed.ContainsKey(WorkObject.CatalogueIDProperty.GetValue(WorkObject,True)) = False Then
                         Cashed.Add (WorkObject.CatalogueIDProperty.GetValue(WorkObject,True),WorkObject)
@@ -560,7 +560,7 @@ Partial Public Class SkyCadWorkObject
             Next
         End If
 
-        Dim NumberingFormat As SkyCadNumberingFormat = [Class].GetNumberingFormat(Nothing)
+        Dim NumberingFormat As VeltaNoNumberingFormat = [Class].GetNumberingFormat(Nothing)
         Dim NewCatalogueIDValue As String = GetNextValidIDValue(CatalogueIDProperty, NumberingFormat, Cashed, Nothing, "")
         CatalogueIDProperty.SetValue(Me,NewCatalogueIDValue,True)
         Return NewCatalogueIDValue

@@ -1,8 +1,8 @@
-Imports SkyCadInterfaces
+Imports VeltaNoInterfaces
 
 <Serializable>
-Partial Public Class SkyCadWorkObject
-    Inherits SkyCadObject
+Partial Public Class VeltaNoWorkObject
+    Inherits VeltaNoObject
 
 #Region "Catalogue"
 
@@ -15,8 +15,8 @@ Partial Public Class SkyCadWorkObject
     ''' <param name="ClassName">Class name</param>
     ''' <param name="ReferenceWorkBlock">Reference Work Block</param>
     ''' <param name="SkipJunctionCreation">Skip Junction Creation</param>
-    Public Shared Function CreateNewWorkObject(ByVal Parent As SkyCadObject, ByVal ClassName As String, Optional ByVal ReferenceWorkBlock As SkyCadWorkBlock = Nothing, Optional ByVal SkipJunctionCreation As Boolean = false) As SkyCadWorkObject
-        Dim NewObjectClass As SkyCadClass = Nothing
+    Public Shared Function CreateNewWorkObject(ByVal Parent As VeltaNoObject, ByVal ClassName As String, Optional ByVal ReferenceWorkBlock As VeltaNoWorkBlock = Nothing, Optional ByVal SkipJunctionCreation As Boolean = false) As VeltaNoWorkObject
+        Dim NewObjectClass As VeltaNoClass = Nothing
 
         ' A reference work block that carries its own class takes precedence over ClassName; the
         ' name is looked up only when there is no such class.
@@ -27,7 +27,7 @@ Partial Public Class SkyCadWorkObject
         End If
 
         If NewObjectClass Is Nothing Then
-            NewObjectClass = SkyCadGlobalStuff.Session.Environment(True).GetClassByName(ClassName)
+            NewObjectClass = VeltaNoGlobalStuff.Session.Environment(True).GetClassByName(ClassName)
         End If
 
         ' An unknown class name yields Nothing before any viewer check or construction takes
@@ -35,13 +35,13 @@ Partial Public Class SkyCadWorkObject
         If NewObjectClass Is Nothing Then Return Nothing
         Dim fncName As String = "CreateObject:" & NewObjectClass.Name
 
-        Dim RetVal As Integer = SkyCadGlobalStuff.Session.GetViewerStatusForFunctionCall(fncName, True, 1)
+        Dim RetVal As Integer = VeltaNoGlobalStuff.Session.GetViewerStatusForFunctionCall(fncName, True, 1)
         ' Any status of 0 or more aborts creation and returns Nothing; only a negative status lets
         ' the object be built.
         If RetVal > -1 Then Return Nothing
 
 
-        Dim NewWorkObject As SkyCadWorkObject = Nothing
+        Dim NewWorkObject As VeltaNoWorkObject = Nothing
 
         ' The first true case wins, so a class must be tested before any class it derives from,
         ' e.g. "Revision branch" before "Revision", "Connector pin" before "Connector", "PLC
@@ -51,101 +51,101 @@ Partial Public Class SkyCadWorkObject
 
 
             Case NewObjectClass.IsSubClassOf("Revision branch", True)
-                NewWorkObject = New SkyCadRevisionBranch(Parent, False, False, False, NewObjectClass.Name)
+                NewWorkObject = New VeltaNoRevisionBranch(Parent, False, False, False, NewObjectClass.Name)
 
             Case NewObjectClass.IsSubClassOf("Revision", True)
-                NewWorkObject = New SkyCadRevision(Parent, False, False, False, NewObjectClass.Name)
+                NewWorkObject = New VeltaNoRevision(Parent, False, False, False, NewObjectClass.Name)
 
             Case NewObjectClass.IsSubClassOf("Graphical grouping", True)
-                NewWorkObject = New SkyCadGraphicalGrouping(Parent)
+                NewWorkObject = New VeltaNoGraphicalGrouping(Parent)
 
             Case NewObjectClass.IsSubClassOf("Splice", True)
-                NewWorkObject = New SkyCadSplice(Parent, NewObjectClass.Name, ReferenceWorkBlock, False, False, False)
+                NewWorkObject = New VeltaNoSplice(Parent, NewObjectClass.Name, ReferenceWorkBlock, False, False, False)
 
             Case NewObjectClass.IsSubClassOf("Sleeving", True)
-                NewWorkObject = New SkyCadHarnessSleeving(Parent, NewObjectClass.Name, ReferenceWorkBlock, False, False, False)
+                NewWorkObject = New VeltaNoHarnessSleeving(Parent, NewObjectClass.Name, ReferenceWorkBlock, False, False, False)
 
             Case NewObjectClass.IsSubClassOf("Termination lug", True)
 
                 ' Cases that need a parent of a specific type leave NewWorkObject as Nothing when
                 ' the cast fails. They do not fall through to Case Else, so the call returns
                 ' Nothing.
-                Dim TerminationLugParent As SkyCadWorkObject = TryCast(Parent, SkyCadWorkObject)
+                Dim TerminationLugParent As VeltaNoWorkObject = TryCast(Parent, VeltaNoWorkObject)
                 If TerminationLugParent IsNot Nothing Then
-                    NewWorkObject = New SkyCadTerminationLug(TerminationLugParent, NewObjectClass.Name, Nothing, False, False, False)
+                    NewWorkObject = New VeltaNoTerminationLug(TerminationLugParent, NewObjectClass.Name, Nothing, False, False, False)
                 End If
 
             Case NewObjectClass.IsSubClassOf("Single wire", True)
 
-                Dim SingleWireParent As SkyCadEquipotential = TryCast(Parent, SkyCadEquipotential)
+                Dim SingleWireParent As VeltaNoEquipotential = TryCast(Parent, VeltaNoEquipotential)
                 If SingleWireParent IsNot Nothing Then
-                    NewWorkObject = New SkyCadSingleWire(SingleWireParent, NewObjectClass.Name, Nothing, False, False, False)
+                    NewWorkObject = New VeltaNoSingleWire(SingleWireParent, NewObjectClass.Name, Nothing, False, False, False)
                 End If
 
             Case NewObjectClass.IsSubClassOf("Harness branch", True)
 
-                Dim Harness As SkyCadHarness = TryCast(Parent, SkyCadHarness)
+                Dim Harness As VeltaNoHarness = TryCast(Parent, VeltaNoHarness)
                 If Harness IsNot Nothing Then
-                    NewWorkObject = New SkyCadHarnessBranch(Harness, NewObjectClass.Name, Nothing, False, False, False)
+                    NewWorkObject = New VeltaNoHarnessBranch(Harness, NewObjectClass.Name, Nothing, False, False, False)
                 End If
 
 
             Case NewObjectClass.IsSubClassOf("Net Branch", True)
 
-                Dim NetBranchParent As SkyCadEquipotential = TryCast(Parent, SkyCadEquipotential)
+                Dim NetBranchParent As VeltaNoEquipotential = TryCast(Parent, VeltaNoEquipotential)
                 If NetBranchParent IsNot Nothing Then
-                    NewWorkObject = New SkyCadNetBranch(NetBranchParent, NewObjectClass.Name, Nothing, False, False, False)
+                    NewWorkObject = New VeltaNoNetBranch(NetBranchParent, NewObjectClass.Name, Nothing, False, False, False)
                 End If
 
             Case NewObjectClass.IsSubClassOf("Connector pin", True)
 
-                Dim ConnectorPinParent As SkyCadConnector = TryCast(Parent, SkyCadConnector)
+                Dim ConnectorPinParent As VeltaNoConnector = TryCast(Parent, VeltaNoConnector)
                 If ConnectorPinParent IsNot Nothing Then
 
                     ' FlowThrough starts True and the loop keeps the value of the last group only,
                     ' so a pin with no groups stays True.
                     Dim FlowThrough As Boolean = True
 
-                    Dim ReferenceConnectorPin As SkyCadGraphicalConnectorPin = TryCast(ReferenceWorkBlock, SkyCadGraphicalConnectorPin)
+                    Dim ReferenceConnectorPin As VeltaNoGraphicalConnectorPin = TryCast(ReferenceWorkBlock, VeltaNoGraphicalConnectorPin)
                     If ReferenceConnectorPin IsNot Nothing Then
-                        For Each ConnetionPointGroup As SkyCadConnectionPointGroup In ReferenceConnectorPin.ConnectionPointGroups.List
+                        For Each ConnetionPointGroup As VeltaNoConnectionPointGroup In ReferenceConnectorPin.ConnectionPointGroups.List
                             FlowThrough = ConnetionPointGroup.FlowThrough
                         Next
                     End If
 
-                    NewWorkObject = New SkyCadConnectorPin(ConnectorPinParent, NewObjectClass.Name, "Pin", FlowThrough, False, False, False, Nothing)
+                    NewWorkObject = New VeltaNoConnectorPin(ConnectorPinParent, NewObjectClass.Name, "Pin", FlowThrough, False, False, False, Nothing)
                 End If
 
             Case NewObjectClass.IsSubClassOf("Connector", True)
-                NewWorkObject = New SkyCadConnector(Parent, NewObjectClass.Name, ReferenceWorkBlock, False, False, False)
+                NewWorkObject = New VeltaNoConnector(Parent, NewObjectClass.Name, ReferenceWorkBlock, False, False, False)
 
             Case NewObjectClass.IsSubClassOf("Connection", True)
-                NewWorkObject = New SkyCadConnection(Parent)
+                NewWorkObject = New VeltaNoConnection(Parent)
 
             Case NewObjectClass.IsSubClassOf("Library class folder", True)
-                Dim LibraryParent As SkyCadLibrary = TryCast(Parent, SkyCadLibrary)
+                Dim LibraryParent As VeltaNoLibrary = TryCast(Parent, VeltaNoLibrary)
                 If LibraryParent IsNot Nothing Then
-                    NewWorkObject = New SkyCadLibraryClassFolder(LibraryParent, Nothing, False)
+                    NewWorkObject = New VeltaNoLibraryClassFolder(LibraryParent, Nothing, False)
                 End If
 
             Case NewObjectClass.IsSubClassOf("Rail", True)
                 ' Rail, wire duct, system and folder are always created under a fixed name,
                 ' whatever the subclass.
-                NewWorkObject = New SkyCadRail(Parent, "Rail", Nothing, False, False, False)
+                NewWorkObject = New VeltaNoRail(Parent, "Rail", Nothing, False, False, False)
 
             Case NewObjectClass.IsSubClassOf("Wire duct", True)
-                NewWorkObject = New SkyCadWireDuct(Parent, "Wire duct", Nothing, False, False, False)
+                NewWorkObject = New VeltaNoWireDuct(Parent, "Wire duct", Nothing, False, False, False)
 
             Case NewObjectClass.IsSubClassOf("Layout layer", True)
-                Dim LayoutBlockParent As SkyCadLayoutBlock = TryCast(Parent, SkyCadLayoutBlock)
+                Dim LayoutBlockParent As VeltaNoLayoutBlock = TryCast(Parent, VeltaNoLayoutBlock)
                 If LayoutBlockParent IsNot Nothing Then
-                    NewWorkObject = New SkyCadLayoutBlockLayer(LayoutBlockParent)
+                    NewWorkObject = New VeltaNoLayoutBlockLayer(LayoutBlockParent)
                 End If
             Case NewObjectClass.IsSubClassOf("System", True)
-                NewWorkObject = New SkyCadSystem(Parent, "System", Nothing, False, False, False)
+                NewWorkObject = New VeltaNoSystem(Parent, "System", Nothing, False, False, False)
 
             Case NewObjectClass.IsSubClassOf("Ground", True)
-                Dim WobjParent As SkyCadWorkObject = TryCast(Parent, SkyCadWorkObject)
+                Dim WobjParent As VeltaNoWorkObject = TryCast(Parent, VeltaNoWorkObject)
 
                 If WobjParent IsNot Nothing Then
                     ' This case can return the existing root ground instead of a new object;
@@ -154,70 +154,70 @@ Partial Public Class SkyCadWorkObject
                 End If
 
             Case NewObjectClass.IsSubClassOf("Layout block", True)
-                NewWorkObject = New SkyCadLayoutBlock(Parent, 4000, 4000, "Layout block", False, False, False, Nothing, Nothing)
+                NewWorkObject = New VeltaNoLayoutBlock(Parent, 4000, 4000, "Layout block", False, False, False, Nothing, Nothing)
 
             Case NewObjectClass.IsSubClassOf("Folder", True)
-                NewWorkObject = New SkyCadFolder(Parent, "Folder", Nothing, False, False, False)
+                NewWorkObject = New VeltaNoFolder(Parent, "Folder", Nothing, False, False, False)
 
             Case NewObjectClass.IsSubClassOf("PLC Module", True)
                 ' These cases pass ClassName as given, not NewObjectClass.Name, so with a
                 ' reference work block the two can differ.
-                NewWorkObject = New SkyCadPLCModule(Parent, ClassName, ReferenceWorkBlock, False, False, False)
+                NewWorkObject = New VeltaNoPLCModule(Parent, ClassName, ReferenceWorkBlock, False, False, False)
 
             Case NewObjectClass.IsSubClassOf("PLC", True)
-                NewWorkObject = New SkyCadPLC(Parent, ClassName, ReferenceWorkBlock, False, False, False)
+                NewWorkObject = New VeltaNoPLC(Parent, ClassName, ReferenceWorkBlock, False, False, False)
 
             Case NewObjectClass.IsSubClassOf("Function", True)
-                Dim FuncParent As SkyCadWorkObject = TryCast(Parent, SkyCadWorkObject)
+                Dim FuncParent As VeltaNoWorkObject = TryCast(Parent, VeltaNoWorkObject)
                 If FuncParent IsNot Nothing Then
-                    NewWorkObject = New SkyCadFunction(FuncParent, "Function", False, False, False)
+                    NewWorkObject = New VeltaNoFunction(FuncParent, "Function", False, False, False)
                 End If
 
             Case NewObjectClass.IsSubClassOf("Location", True)
-                NewWorkObject = New SkyCadLocation(Parent, ClassName, ReferenceWorkBlock, False, False, False)
+                NewWorkObject = New VeltaNoLocation(Parent, ClassName, ReferenceWorkBlock, False, False, False)
 
             Case NewObjectClass.IsSubClassOf("Ground terminal junction", True)
-                Dim wobjParent As SkyCadWorkObject = TryCast(Parent, SkyCadWorkObject)
-                If wobjParent IsNot Nothing Then NewWorkObject = New SkyCadGroundTerminalJunction(wobjParent, "Ground terminal junction", True, False, False, False, Nothing)
+                Dim wobjParent As VeltaNoWorkObject = TryCast(Parent, VeltaNoWorkObject)
+                If wobjParent IsNot Nothing Then NewWorkObject = New VeltaNoGroundTerminalJunction(wobjParent, "Ground terminal junction", True, False, False, False, Nothing)
 
             Case NewObjectClass.IsSubClassOf("I-O", True)
-                Dim wobjParent As SkyCadWorkObject = TryCast(Parent, SkyCadWorkObject)
-                If wobjParent IsNot Nothing Then NewWorkObject = New SkyCadPLCIO(wobjParent, "I-O", False, False, False, False, Nothing)
+                Dim wobjParent As VeltaNoWorkObject = TryCast(Parent, VeltaNoWorkObject)
+                If wobjParent IsNot Nothing Then NewWorkObject = New VeltaNoPLCIO(wobjParent, "I-O", False, False, False, False, Nothing)
 
             Case NewObjectClass.IsSubClassOf("Terminal junction", True)
-                Dim wobjParent As SkyCadWorkObject = TryCast(Parent, SkyCadWorkObject)
-                If wobjParent IsNot Nothing Then NewWorkObject = New SkyCadTerminalJunction(wobjParent, "Terminal junction", "Junction", True, False, False, False, Nothing)
+                Dim wobjParent As VeltaNoWorkObject = TryCast(Parent, VeltaNoWorkObject)
+                If wobjParent IsNot Nothing Then NewWorkObject = New VeltaNoTerminalJunction(wobjParent, "Terminal junction", "Junction", True, False, False, False, Nothing)
 
             Case NewObjectClass.IsSubClassOf("Connection point group", True)
-                NewWorkObject = New SkyCadConnectionPointGroup(Parent, NewObjectClass.Name, False, False, False)
+                NewWorkObject = New VeltaNoConnectionPointGroup(Parent, NewObjectClass.Name, False, False, False)
 
             Case NewObjectClass.IsSubClassOf("Connection port group", True)
-                NewWorkObject = New SkyCadConnectionPortGroup(Parent, NewObjectClass.Name, "", False, False, False, False, Nothing)
+                NewWorkObject = New VeltaNoConnectionPortGroup(Parent, NewObjectClass.Name, "", False, False, False, False, Nothing)
 
             Case NewObjectClass.IsSubClassOf("Connection port", True)
-                NewWorkObject = New SkyCadConnectionPort(Parent, NewObjectClass.Name, Nothing, False, False, False)
+                NewWorkObject = New VeltaNoConnectionPort(Parent, NewObjectClass.Name, Nothing, False, False, False)
 
             Case NewObjectClass.IsSubClassOf("Terminal", True)
-                Dim ReferenceTJ As SkyCadGraphicalTerminalJunction = TryCast(ReferenceWorkBlock, SkyCadGraphicalTerminalJunction)
-                NewWorkObject = New SkyCadTerminal(Parent, NewObjectClass.Name, ReferenceTJ, False, False, False, SkipJunctionCreation)
+                Dim ReferenceTJ As VeltaNoGraphicalTerminalJunction = TryCast(ReferenceWorkBlock, VeltaNoGraphicalTerminalJunction)
+                NewWorkObject = New VeltaNoTerminal(Parent, NewObjectClass.Name, ReferenceTJ, False, False, False, SkipJunctionCreation)
 
             Case NewObjectClass.IsSubClassOf("Wire", True)
-                NewWorkObject = New SkyCadWire(Parent, NewObjectClass.Name, Nothing, Nothing, False, False, False)
+                NewWorkObject = New VeltaNoWire(Parent, NewObjectClass.Name, Nothing, Nothing, False, False, False)
 
             Case NewObjectClass.IsSubClassOf("Sheet", True)
-                NewWorkObject = New SkyCadSheet(Parent, NewObjectClass.Name, False, False, False)
+                NewWorkObject = New VeltaNoSheet(Parent, NewObjectClass.Name, False, False, False)
 
             Case NewObjectClass.IsSubClassOf("Option", True)
-                NewWorkObject = New SkyCadOption(Parent, "", False, False, False)
+                NewWorkObject = New VeltaNoOption(Parent, "", False, False, False)
 
             Case NewObjectClass.IsSubClassOf("Terminal Strip", True)
-                NewWorkObject = New SkyCadTerminalStrip(Parent, "Terminal Strip", False, False, False)
+                NewWorkObject = New VeltaNoTerminalStrip(Parent, "Terminal Strip", False, False, False)
 
             Case NewObjectClass.IsSubClassOf("Cable", True)
-                NewWorkObject = New SkyCadCable(Parent, NewObjectClass.Name, ReferenceWorkBlock, False, False, False, Nothing)
+                NewWorkObject = New VeltaNoCable(Parent, NewObjectClass.Name, ReferenceWorkBlock, False, False, False, Nothing)
 
             Case Else
-                NewWorkObject = New SkyCadWorkObject(Parent, NewObjectClass.Name, ReferenceWorkBlock, False, False, False, Nothing, False, Nothing)
+                NewWorkObject = New VeltaNoWorkObject(Parent, NewObjectClass.Name, ReferenceWorkBlock, False, False, False, Nothing, False, Nothing)
 
         End Select
 
@@ -244,8 +244,8 @@ Partial Public Class SkyCadWorkObject
     ''' Get or create system ground
     ''' </summary>
     ''' <param name="ReferenceWorkBlock">Reference Work Block</param>
-    Public Function GetOrCreateGround(Optional ByVal ReferenceWorkBlock As SkyCadWorkBlock = Nothing) As SkyCadGround
-        Dim CurrentGround As SkyCadGround = Nothing
+    Public Function GetOrCreateGround(Optional ByVal ReferenceWorkBlock As VeltaNoWorkBlock = Nothing) As VeltaNoGround
+        Dim CurrentGround As VeltaNoGround = Nothing
         ' There is at most one ground per root: an existing one is reused and only remapped to the
         ' reference block, never duplicated.
         If RootWorkObject Is Nothing Then Return Nothing
@@ -253,11 +253,11 @@ Partial Public Class SkyCadWorkObject
         CurrentGround = RootWorkObject.Ground
 
         If CurrentGround Is Nothing Then
-            CurrentGround = New SkyCadGround(RootWorkObject, "Ground", ReferenceWorkBlock, False, False, False)
+            CurrentGround = New VeltaNoGround(RootWorkObject, "Ground", ReferenceWorkBlock, False, False, False)
         Else
 
             If ReferenceWorkBlock IsNot Nothing Then
-                CurrentGround.MapWithWorkBlock(ReferenceWorkBlock, False, SkyCadWorkBlock.OverrideItemStructureStatuses.Undefined)
+                CurrentGround.MapWithWorkBlock(ReferenceWorkBlock, False, VeltaNoWorkBlock.OverrideItemStructureStatuses.Undefined)
             End If
 
         End If
@@ -277,16 +277,16 @@ Partial Public Class SkyCadWorkObject
     ''' Get or create Location
     ''' </summary>
     ''' <param name="LocationName">Location name</param>
-    Public Function GetOrCreateLocation(ByVal LocationName As String) As SkyCadLocation
+    Public Function GetOrCreateLocation(ByVal LocationName As String) As VeltaNoLocation
         ' Only direct children are searched. The name match ignores case and surrounding spaces,
         ' so " plant a" finds "Plant A".
-        For Each RootWObj As SkyCadWorkObject In ChildrenWorkObjects.List
-            Dim LocationObject As SkyCadLocation = TryCast(RootWObj, SkyCadLocation)
+        For Each RootWObj As VeltaNoWorkObject In ChildrenWorkObjects.List
+            Dim LocationObject As VeltaNoLocation = TryCast(RootWObj, VeltaNoLocation)
             If LocationObject IsNot Nothing AndAlso LocationObject.Name.Trim().ToUpper() = LocationName.Trim().ToUpper() Then
                 Return LocationObject
             End If
         Next
-        Dim Location As SkyCadLocation = CreateNewWorkObject(Me, "Location", Nothing, False)
+        Dim Location As VeltaNoLocation = CreateNewWorkObject(Me, "Location", Nothing, False)
         ' The new location keeps LocationName exactly as passed, untrimmed.
         Location.Name = LocationName
         Return Location
@@ -304,8 +304,8 @@ Partial Public Class SkyCadWorkObject
     ''' Delete Wiring
     ''' </summary>
     Private Sub DeleteWiring()
-        Dim Wires As List(Of SkyCadObject) = GetWorkObjects("Wire")
-        For Each Wire As SkyCadObject In Wires
+        Dim Wires As List(Of VeltaNoObject) = GetWorkObjects("Wire")
+        For Each Wire As VeltaNoObject In Wires
             Wire.DeleteObject(False, True, False, False)
         Next
     End Sub
@@ -314,15 +314,15 @@ Partial Public Class SkyCadWorkObject
     ''' Make sure terminal port is last port
     ''' </summary>
     ''' <param name="ConnectionPortList">Connection port list</param>
-    Private Function MakeSureTerminalPortIsLastPort(ConnectionPortList As List(Of SkyCadConnectionPort)) As List(Of SkyCadConnectionPort)
+    Private Function MakeSureTerminalPortIsLastPort(ConnectionPortList As List(Of VeltaNoConnectionPort)) As List(Of VeltaNoConnectionPort)
         ' The list is changed in place and the same instance is returned. When no port belongs to
         ' a terminal, the order is left unchanged.
         If ConnectionPortList Is Nothing Then Return Nothing
 
-        Dim Port As SkyCadConnectionPort = Nothing
+        Dim Port As VeltaNoConnectionPort = Nothing
         ' 11/20/2020
         For Each ConnectionPort In ConnectionPortList
-            Dim Terminal = TryCast(ConnectionPort.Parent(False), SkyCadTerminal)
+            Dim Terminal = TryCast(ConnectionPort.Parent(False), VeltaNoTerminal)
             If Terminal IsNot Nothing Then
                 ' Only the first terminal port found is moved. The other ports keep their relative
                 ' order, and a second terminal port stays where it is.
@@ -342,7 +342,7 @@ Partial Public Class SkyCadWorkObject
     ''' Assign from catalogue
     ''' </summary>
     ''' <param name="CurrentCatalogueItem">Catalogue item</param>
-    Public Overridable Sub AssignFromCatalogue(Optional ByVal CurrentCatalogueItem As SkyCadWorkObject = Nothing)
+    Public Overridable Sub AssignFromCatalogue(Optional ByVal CurrentCatalogueItem As VeltaNoWorkObject = Nothing)
 
         Dim NoPrompt As Boolean = False
         ' NoPrompt is true only when the item is picked in the explorer below. It is passed as
@@ -357,11 +357,11 @@ Partial Public Class SkyCadWorkObject
         End If
 
         If CurrentCatalogueItem Is Nothing Then
-            Dim exq As SkyCadExplorerQuery = [Class].Catalogue.ExplorerQueries(Nothing)("Show content")
-            Dim SelectedObjects As List(Of SkyCadObject) = Session.ActiveUI.ShowExplorer([Class].Catalogue, SkyCadInterfaces.SkyCadViewSetups.CurrentViewNoSubFolders, SkyCadInterfaces.TreeViewSetups.StandardVisibleTreeview, "", exq, True, "", False, False, False, False)
+            Dim exq As VeltaNoExplorerQuery = [Class].Catalogue.ExplorerQueries(Nothing)("Show content")
+            Dim SelectedObjects As List(Of VeltaNoObject) = Session.ActiveUI.ShowExplorer([Class].Catalogue, VeltaNoInterfaces.VeltaNoViewSetups.CurrentViewNoSubFolders, VeltaNoInterfaces.TreeViewSetups.StandardVisibleTreeview, "", exq, True, "", False, False, False, False)
 
             If SelectedObjects Is Nothing OrElse SelectedObjects.Count = 0 Then Exit Sub
-            CurrentCatalogueItem = TryCast(SelectedObjects(0), SkyCadWorkObject)
+            CurrentCatalogueItem = TryCast(SelectedObjects(0), VeltaNoWorkObject)
 
             If CurrentCatalogueItem Is Nothing Then
                 Session.ActiveUI.ShowMessage("The catalogue object you selected it incompatible with current object.", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Exclamation)
@@ -388,21 +388,21 @@ Partial Public Class SkyCadWorkObject
     ''' Assign to Location
     ''' </summary>
     ''' <param name="CurrentLocation">Location</param>
-    Public Overridable Sub AssignToLocation(Optional ByVal CurrentLocation As SkyCadLocation = Nothing)
+    Public Overridable Sub AssignToLocation(Optional ByVal CurrentLocation As VeltaNoLocation = Nothing)
         ' Without a root there is nothing to query locations from, so the call does nothing.
         If RootWorkObject Is Nothing Then Exit Sub
 
         If CurrentLocation Is Nothing Then
-            Dim exq As SkyCadExplorerQuery = RootWorkObject.ExplorerQueries(Nothing)("All locations")
-            Dim SelectedObjects As List(Of SkyCadObject) = Session.ActiveUI.ShowExplorer(RootWorkObject, SkyCadInterfaces.SkyCadViewSetups.CurrentViewNoSubFolders, SkyCadInterfaces.TreeViewSetups.StandardVisibleTreeview, "", exq, True, "", False, False, False, False)
+            Dim exq As VeltaNoExplorerQuery = RootWorkObject.ExplorerQueries(Nothing)("All locations")
+            Dim SelectedObjects As List(Of VeltaNoObject) = Session.ActiveUI.ShowExplorer(RootWorkObject, VeltaNoInterfaces.VeltaNoViewSetups.CurrentViewNoSubFolders, VeltaNoInterfaces.TreeViewSetups.StandardVisibleTreeview, "", exq, True, "", False, False, False, False)
             If SelectedObjects Is Nothing OrElse SelectedObjects.Count = 0 Then Exit Sub
-            CurrentLocation = TryCast(SelectedObjects(0), SkyCadLocation)
+            CurrentLocation = TryCast(SelectedObjects(0), VeltaNoLocation)
 
             If CurrentLocation Is Nothing Then
                 Session.ActiveUI.ShowMessage("The selected object must be a location.", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Exclamation)
                 Exit Sub
             End If
-            CurrentLocation = TryCast(SelectedObjects(0), SkyCadLocation)
+            CurrentLocation = TryCast(SelectedObjects(0), VeltaNoLocation)
 
             If CurrentLocation Is Nothing Then
                 Session.ActiveUI.ShowMessage("The selected object must be a location.", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Exclamation)
@@ -417,21 +417,21 @@ Partial Public Class SkyCadWorkObject
     ''' Assign to Function
     ''' </summary>
     ''' <param name="CurrentFunction">Function</param>
-    Public Sub AssignToFunction(Optional ByVal CurrentFunction As SkyCadWorkObject = Nothing)
+    Public Sub AssignToFunction(Optional ByVal CurrentFunction As VeltaNoWorkObject = Nothing)
         If RootWorkObject Is Nothing Then Exit Sub
 
         If CurrentFunction Is Nothing Then
-            Dim exq As SkyCadExplorerQuery = RootWorkObject.ExplorerQueries(Nothing)("Functions")
-            Dim SelectedObjects As List(Of SkyCadObject) = Session.ActiveUI.ShowExplorer(RootWorkObject, SkyCadInterfaces.SkyCadViewSetups.CurrentView, SkyCadInterfaces.TreeViewSetups.StandardVisibleTreeview, "", exq, True, "", False, False, False, False)
+            Dim exq As VeltaNoExplorerQuery = RootWorkObject.ExplorerQueries(Nothing)("Functions")
+            Dim SelectedObjects As List(Of VeltaNoObject) = Session.ActiveUI.ShowExplorer(RootWorkObject, VeltaNoInterfaces.VeltaNoViewSetups.CurrentView, VeltaNoInterfaces.TreeViewSetups.StandardVisibleTreeview, "", exq, True, "", False, False, False, False)
             If SelectedObjects Is Nothing OrElse SelectedObjects.Count = 0 Then Exit Sub
-            CurrentFunction = TryCast(SelectedObjects(0), SkyCadWorkObject)
+            CurrentFunction = TryCast(SelectedObjects(0), VeltaNoWorkObject)
 
             If CurrentFunction Is Nothing Then
                 Session.ActiveUI.ShowMessage("The selected object must be a function.", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Exclamation)
                 Exit Sub
             End If
             ' A class check is needed because the "Functions" query result is only cast to
-            ' SkyCadWorkObject.
+            ' VeltaNoWorkObject.
             If CurrentFunction.Class.IsSubClassOf("Function", True) = False Then
                 Session.ActiveUI.ShowMessage("The selected object must be a function.", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Exclamation)
                 Exit Sub
@@ -494,10 +494,10 @@ Partial Public Class SkyCadWorkObject
     ''' Get the query object from its query string
     ''' </summary>
     ''' <param name="QueryString">query string</param>
-    Public Function GetExplorerQueryFromQueryString(ByVal QueryString As String) As SkyCadExplorerQuery
+    Public Function GetExplorerQueryFromQueryString(ByVal QueryString As String) As VeltaNoExplorerQuery
 
-        For Each kv As KeyValuePair(Of String, SkyCadExplorerQuery) In ExplorerQueries(Nothing)
-            Dim Myq As SkyCadExplorerQuery = kv.Value
+        For Each kv As KeyValuePair(Of String, VeltaNoExplorerQuery) In ExplorerQueries(Nothing)
+            Dim Myq As VeltaNoExplorerQuery = kv.Value
             ' The match is on the query text, not on the dictionary key, ignoring case and
             ' surrounding spaces. The first match wins, and Nothing is returned when none matches.
             If Myq.Query.Trim().ToUpper() = QueryString.Trim().ToUpper() Then Return Myq
@@ -517,13 +517,13 @@ Partial Public Class SkyCadWorkObject
     ''' Read basic values from another object
     ''' </summary>
     ''' <param name="SourceObject">object to be clone</param>
-    Public Overrides Function ReadBasicValuesFromObject(ByVal SourceObject As SkyCadBaseObject) As Boolean
+    Public Overrides Function ReadBasicValuesFromObject(ByVal SourceObject As VeltaNoBaseObject) As Boolean
 
         Dim RetVal As Boolean = MyBase.ReadBasicValuesFromObject(SourceObject)
         ' When the base copy fails, nothing of this class is copied.
         If RetVal = False Then Return False
-        ' The source must be a SkyCadWorkObject; DirectCast throws otherwise.
-        Dim SourceWobj As SkyCadWorkObject = DirectCast(SourceObject, SkyCadWorkObject)
+        ' The source must be a VeltaNoWorkObject; DirectCast throws otherwise.
+        Dim SourceWobj As VeltaNoWorkObject = DirectCast(SourceObject, VeltaNoWorkObject)
 
         Me._EnvironmentName = SourceWobj._EnvironmentName
         Return RetVal
@@ -537,10 +537,10 @@ Partial Public Class SkyCadWorkObject
     ''' <param name="CopiedObjectsCollection">Copied objects collection</param>
     ''' <param name="ExternalObjectsCollection">External object collection</param>
     ''' <param name="WithOptions">If true the method is with options</param>
-    Public Overrides Function ProcessReferencesAfterReadBasicValues(ParentLogicalPath As SkyCadDictionary, ByVal SourceObject As SkyCadBaseObject, ByVal CopiedSourceObject As SkyCadObject, ByVal CopiedObjectsCollection As SkyCadCloningDictionary, ByVal ExternalObjectsCollection As SkyCadDictionary, ByVal WithOptions As Boolean) As Boolean
+    Public Overrides Function ProcessReferencesAfterReadBasicValues(ParentLogicalPath As VeltaNoDictionary, ByVal SourceObject As VeltaNoBaseObject, ByVal CopiedSourceObject As VeltaNoObject, ByVal CopiedObjectsCollection As VeltaNoCloningDictionary, ByVal ExternalObjectsCollection As VeltaNoDictionary, ByVal WithOptions As Boolean) As Boolean
         If MyBase.ProcessReferencesAfterReadBasicValues(ParentLogicalPath, SourceObject, CopiedSourceObject, CopiedObjectsCollection, ExternalObjectsCollection, WithOptions) = False Then Return False
 
-        Dim SourceWorkObject As SkyCadWorkObject = DirectCast(SourceObject, SkyCadWorkObject)
+        Dim SourceWorkObject As VeltaNoWorkObject = DirectCast(SourceObject, VeltaNoWorkObject)
         Me._Environment = SourceWorkObject._Environment
 
         ' The class object is shared only when loading is resolved or the source has a context
@@ -569,8 +569,8 @@ Partial Public Class SkyCadWorkObject
     ''' <param name="MappedObjects">Mapped object</param>
     ''' <param name="RaiseRefresh">If true raise refresh view</param>
     ''' <param name="ForSaveInContext">If true this is the method is For Save In Context</param>
-    Public Overridable Function ReplaceChildWithCatalogueItem(ByVal Child As SkyCadWorkObject, ByVal CatalogueItem As SkyCadWorkObject, Optional ByVal MappedObjects As Dictionary(Of SkyCadWorkObject, SkyCadWorkObject) = Nothing, Optional ByVal RaiseRefresh As Boolean = True,
-                                                     Optional ByVal ForSaveInContext As Boolean = False) As SkyCadWorkObject
+    Public Overridable Function ReplaceChildWithCatalogueItem(ByVal Child As VeltaNoWorkObject, ByVal CatalogueItem As VeltaNoWorkObject, Optional ByVal MappedObjects As Dictionary(Of VeltaNoWorkObject, VeltaNoWorkObject) = Nothing, Optional ByVal RaiseRefresh As Boolean = True,
+                                                     Optional ByVal ForSaveInContext As Boolean = False) As VeltaNoWorkObject
 
         ' A catalogue item that is not of the child's class or a subclass is refused before
         ' anything is cloned or changed.
@@ -581,7 +581,7 @@ Partial Public Class SkyCadWorkObject
 
         ' Ports, ID, links and sub-structure are all read from the child here because the child is
         ' deleted further down.
-        Dim wsc As SkyCadDictionary = Child.RequiredPortsToMap()
+        Dim wsc As VeltaNoDictionary = Child.RequiredPortsToMap()
 
         Dim IDNumber As String = Nothing
         If Child.WorkIDProperty IsNot Nothing Then
@@ -589,43 +589,43 @@ Partial Public Class SkyCadWorkObject
         End If
 
         ' 11/12/2020
-        Dim SaveSubStructure As SkyCadDictionary = Child.StoreSubStructure()
+        Dim SaveSubStructure As VeltaNoDictionary = Child.StoreSubStructure()
 
         ' Clone the new structure
-        Dim Objects As New List(Of SkyCadObject)
+        Dim Objects As New List(Of VeltaNoObject)
         Objects.Add(CatalogueItem)
-        Dim CopyObjectCollection As New SkyCadCloningDictionary
-        Dim ClonedStructure As List(Of SkyCadObject) = SkyCadClipBoard.CloneObjectsStructure(Me, Objects, SkyCadClipBoard.CloningPurpose.ForCopy, CopyObjectCollection, True, False)
+        Dim CopyObjectCollection As New VeltaNoCloningDictionary
+        Dim ClonedStructure As List(Of VeltaNoObject) = VeltaNoClipBoard.CloneObjectsStructure(Me, Objects, VeltaNoClipBoard.CloningPurpose.ForCopy, CopyObjectCollection, True, False)
         ' If cloning yields nothing, the method returns before the child is deleted or relinked.
         If ClonedStructure.Count = 0 Then Return Nothing
 
         ' Locked
         Dim FrozenID As Boolean = Child.WorkIDFrozen
 
-        Dim ClonedParentObject As SkyCadWorkObject = TryCast(ClonedStructure(0), SkyCadWorkObject)
+        Dim ClonedParentObject As VeltaNoWorkObject = TryCast(ClonedStructure(0), VeltaNoWorkObject)
         AddClonedObjectAsChild(ClonedParentObject, Child, Nothing, False) ' 7/15/2021
 
         ' Transfert pertinent children 
         Child.TransfertPertinentChildrenToNewPart(ClonedParentObject)
 
-        Dim ParentExternalCollection As SkyCadDictionary = Child.GetSubWorkObjectCollection(Nothing)
+        Dim ParentExternalCollection As VeltaNoDictionary = Child.GetSubWorkObjectCollection(Nothing)
         ' This link list is used twice: to build the mapping and, later, to recreate the links on
         ' the clone.
-        Dim ParentObjectList As List(Of SkyCadRelationalLink) = Child.ListExternalLinks(ParentExternalCollection)
+        Dim ParentObjectList As List(Of VeltaNoRelationalLink) = Child.ListExternalLinks(ParentExternalCollection)
 
         ' If it is empty thants mean we are not coming from catalogue item search.
         If MappedObjects Is Nothing Then
             ' First-level call: the child maps to the clone, then each externally linked object
             ' adds its own pairs. A caller-supplied mapping is instead translated through this
             ' copy's cloning dictionary.
-            MappedObjects = New Dictionary(Of SkyCadWorkObject, SkyCadWorkObject)
+            MappedObjects = New Dictionary(Of VeltaNoWorkObject, VeltaNoWorkObject)
             MappedObjects.Add(Child, ClonedParentObject)
 
-            Dim ClonedExternalCollection As SkyCadDictionary = ClonedParentObject.GetSubWorkObjectCollection(Nothing)
+            Dim ClonedExternalCollection As VeltaNoDictionary = ClonedParentObject.GetSubWorkObjectCollection(Nothing)
 
-            For Each rl As SkyCadRelationalLink In ParentObjectList
-                Dim ExternalLinkedObject As SkyCadWorkObject = TryCast(rl.GetExternallyLinkedObject(ParentExternalCollection), SkyCadWorkObject)
-                Dim ParentObject As SkyCadWorkObject = TryCast(rl.GetLinkedObject(ExternalLinkedObject), SkyCadWorkObject)
+            For Each rl As VeltaNoRelationalLink In ParentObjectList
+                Dim ExternalLinkedObject As VeltaNoWorkObject = TryCast(rl.GetExternallyLinkedObject(ParentExternalCollection), VeltaNoWorkObject)
+                Dim ParentObject As VeltaNoWorkObject = TryCast(rl.GetLinkedObject(ExternalLinkedObject), VeltaNoWorkObject)
                 If ParentObject IsNot Nothing Then
                     MappedObjects = ParentObject.MapObjectWithCatalogueItem(ClonedExternalCollection, MappedObjects)
                 End If
@@ -644,7 +644,7 @@ Partial Public Class SkyCadWorkObject
         ' answer brings the prompt back for the next unmapped port.
         Dim UserAnswer = Session.OverrideCatalogueItemControl
         Dim TransferedControl As Boolean = False
-        For Each PortToMap As SkyCadConnectionPort In wsc.List
+        For Each PortToMap As VeltaNoConnectionPort In wsc.List
             If MappedObjects.ContainsKey(PortToMap) = False Then
 
                 If UserAnswer = False Then
@@ -653,7 +653,7 @@ Partial Public Class SkyCadWorkObject
 
                     Session.Prompts.Variables.Add("CatalogueItemID", CatalogueItem.CatalogueIDProperty.GetValue(CatalogueItem, True))
                     Session.Prompts.Variables.Add("CurrentItemID", Child(False))
-                    Dim rtv As String = Session.ShowMessage(Session.Messages.GetMessage("SkyCadWorkObject_ReplaceChildWithCatalogueItem"))
+                    Dim rtv As String = Session.ShowMessage(Session.Messages.GetMessage("VeltaNoWorkObject_ReplaceChildWithCatalogueItem"))
                     If rtv = "YES" Then
                         UserAnswer = True
                     End If
@@ -677,25 +677,25 @@ Partial Public Class SkyCadWorkObject
         Next PortToMap
 
         ' Duplicate external links
-        Dim NewLink As SkyCadRelationalLink = Nothing
+        Dim NewLink As VeltaNoRelationalLink = Nothing
         ' Links must be recreated before the child is deleted, since they are read from the
         ' child's list.
-        For Each rl As SkyCadRelationalLink In ParentObjectList
-            Dim ClonedLink As SkyCadRelationalLink = rl.CloneRelationOnMappedCatalogueItem(MappedObjects, NewLink)
+        For Each rl As VeltaNoRelationalLink In ParentObjectList
+            Dim ClonedLink As VeltaNoRelationalLink = rl.CloneRelationOnMappedCatalogueItem(MappedObjects, NewLink)
         Next rl
 
         ' 6/3/2021  Get all the Property id value that were put at context level by the user. We have to makes sure we will keep them.
-        Dim MyDictionary As Dictionary(Of SkyCadWorkObject, KeyValuePair(Of String, Boolean)) = TransfertContextPropertyValuesToSelectedCatalogueItem(MappedObjects)
+        Dim MyDictionary As Dictionary(Of VeltaNoWorkObject, KeyValuePair(Of String, Boolean)) = TransfertContextPropertyValuesToSelectedCatalogueItem(MappedObjects)
 
         ' Allow the clone object to declare is sibling if needed.
         Child.MakeClonedSibblingsWithCatalogueItem(ClonedParentObject, MappedObjects)
 
         ' Delete the object
-        SkyCadWorkBlock.DeleteForReplace = True ' 5/27/2020
+        VeltaNoWorkBlock.DeleteForReplace = True ' 5/27/2020
         ' DeleteForReplace is a shared flag, and it is raised only around this delete.
         Child.DeleteObject(False, False, False, False)
         ResetCashedValues(False, Nothing)
-        SkyCadWorkBlock.DeleteForReplace = False
+        VeltaNoWorkBlock.DeleteForReplace = False
 
         Child.RaiseEvent_ObjectValueChanged(Nothing)
 
@@ -705,16 +705,16 @@ Partial Public Class SkyCadWorkObject
             ClonedParentObject.WorkIDProperty.SetValue(ClonedParentObject, IDNumber, True, True)
         End If
         ' 6/3/2021
-        Dim kv As KeyValuePair(Of SkyCadWorkObject, KeyValuePair(Of String, Boolean))
+        Dim kv As KeyValuePair(Of VeltaNoWorkObject, KeyValuePair(Of String, Boolean))
         For Each kv In MyDictionary
 
-            Dim Wobj As SkyCadWorkObject = kv.Key
-            Dim WidProperty As SkyCadPropertyDefinition = TryCast(Wobj.WorkIDProperty, SkyCadPropertyDefinition)
+            Dim Wobj As VeltaNoWorkObject = kv.Key
+            Dim WidProperty As VeltaNoPropertyDefinition = TryCast(Wobj.WorkIDProperty, VeltaNoPropertyDefinition)
 
             If WidProperty IsNot Nothing Then
                 ' Only context-priority IDs on non-virtual parts are restored. The pair holds the
                 ' ID value and its frozen flag.
-                If WidProperty.Priority = SkyCadPropertyDefinition.Priorities.Context AndAlso Wobj.VirtualPart = False Then
+                If WidProperty.Priority = VeltaNoPropertyDefinition.Priorities.Context AndAlso Wobj.VirtualPart = False Then
                     Dim MyValueSet = kv.Value
                     Wobj.WorkIDProperty.SetValue(Wobj, MyValueSet.Key, True, True)
                     Wobj.WorkIDFrozen = MyValueSet.Value
@@ -731,12 +731,12 @@ Partial Public Class SkyCadWorkObject
 
         ' This loops over the property definitions of this object's class, not the clone's, and
         ' raises each one for the clone.
-        For Each Prop As SkyCadPropertyDefinition In [Class].AllPropertyDefinitions.List
+        For Each Prop As VeltaNoPropertyDefinition In [Class].AllPropertyDefinitions.List
             Prop.Raise_ValueHolderChanged(ClonedParentObject)
         Next Prop
 
         ' Load properties in Function scripts and fix wire length. 4/25/2019
-        For Each ClonedElement As SkyCadGraphicalElement In ClonedParentObject.NavigationObjects.List
+        For Each ClonedElement As VeltaNoGraphicalElement In ClonedParentObject.NavigationObjects.List
             ClonedElement.ResetCashedValues(True, Nothing)
         Next ClonedElement
 
@@ -746,12 +746,12 @@ Partial Public Class SkyCadWorkObject
         If Session.CurrentLibrary IsNot Nothing Then
 
             ' The last used rail or wire duct is recorded only while a library is current.
-            Dim ClonedRail As SkyCadRail = TryCast(ClonedParentObject, SkyCadRail)
+            Dim ClonedRail As VeltaNoRail = TryCast(ClonedParentObject, VeltaNoRail)
             If ClonedRail IsNot Nothing Then
                 Session.CurrentLibrary.LastUsedRail = ClonedRail
             End If
 
-            Dim RailDuct As SkyCadWireDuct = TryCast(ClonedParentObject, SkyCadWireDuct)
+            Dim RailDuct As VeltaNoWireDuct = TryCast(ClonedParentObject, VeltaNoWireDuct)
             If RailDuct IsNot Nothing Then
                 Session.CurrentLibrary.LastUsedWireDuct = RailDuct
             End If

@@ -7,8 +7,8 @@ Imports WW.Cad.Model.Entities
 Imports WW.Cad.Drawing
 
 <Serializable()>
-Partial Public Class SkyCadWorkObject
-    Inherits SkyCadObject
+Partial Public Class VeltaNoWorkObject
+    Inherits VeltaNoObject
 
 #Region " Properties "
 
@@ -17,14 +17,14 @@ Partial Public Class SkyCadWorkObject
     ''' This field is shared by every instance and is excluded from serialization.
     ''' </summary>
     <NonSerialized()>
-    Public Shared _LastUsedPartsQueriedObject As SkyCadWorkObject = Nothing
+    Public Shared _LastUsedPartsQueriedObject As VeltaNoWorkObject = Nothing
 #End Region
 
 #Region " ID Property "
     Protected _WorkIdPropertyCashed As Boolean = False
-    Protected _CashedWorkIdPropertyDefinition As SkyCadInterfaces.ISkyCadValueHolder
+    Protected _CashedWorkIdPropertyDefinition As VeltaNoInterfaces.IVeltaNoValueHolder
 
-    Public ReadOnly Property WorkIDProperty As SkyCadInterfaces.ISkyCadValueHolder
+    Public ReadOnly Property WorkIDProperty As VeltaNoInterfaces.IVeltaNoValueHolder
         Get
             ' The result is cached even when it is Nothing. If Class is Nothing, the method
             ' returns before the flag is set, so the lookup is retried on the next call.
@@ -36,7 +36,7 @@ Partial Public Class SkyCadWorkObject
 
                 ' The "Id Property" setting holds the name of a property definition. It is
                 ' used only if the class really defines that property.
-                Dim IDPropertySetting As SkyCadSetting = Me.Class.GetOverloadedSettingByName("Id Property")
+                Dim IDPropertySetting As VeltaNoSetting = Me.Class.GetOverloadedSettingByName("Id Property")
                 If IDPropertySetting Is Nothing = False Then
 
                     'Get Id Property
@@ -56,9 +56,9 @@ Partial Public Class SkyCadWorkObject
 
 #Region " CatalogueID Property "
     Protected _CatalogueIDPropertyCashed As Boolean = False
-    Protected _CashedCatalogueIDPropertyDefinition As SkyCadInterfaces.ISkyCadValueHolder
+    Protected _CashedCatalogueIDPropertyDefinition As VeltaNoInterfaces.IVeltaNoValueHolder
 
-    Public ReadOnly Property CatalogueIDProperty As SkyCadInterfaces.ISkyCadValueHolder
+    Public ReadOnly Property CatalogueIDProperty As VeltaNoInterfaces.IVeltaNoValueHolder
         Get
             Try
                 ' If the lookup throws, for example when Class is Nothing, the flag stays
@@ -81,7 +81,7 @@ Partial Public Class SkyCadWorkObject
 #End Region
 
 #Region " Constructor "
-    Public Sub New(ByVal BlankCreationFlag As SkyCadBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
     End Sub
 
@@ -90,7 +90,7 @@ Partial Public Class SkyCadWorkObject
     ''' everything. Then initial values are applied, root objects are made configurable, the
     ''' catalogue item is auto-assigned, and finally the parent is notified.
     ''' </summary>
-    Public Sub New(ByVal Parent As SkyCadObject, ByVal ClassName As String, Optional ByVal ReferenceWorkBlock As SkyCadWorkBlock = Nothing, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False, Optional ByVal GraphicalContext As SkyCadDictionary = Nothing, Optional ByVal OverwriteRevisionStatus As Boolean = False, Optional ByVal Currentenvironment As SkyCadEnvironment = Nothing)
+    Public Sub New(ByVal Parent As VeltaNoObject, ByVal ClassName As String, Optional ByVal ReferenceWorkBlock As VeltaNoWorkBlock = Nothing, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal FromDerivedClass As Boolean = False, Optional ByVal GraphicalContext As VeltaNoDictionary = Nothing, Optional ByVal OverwriteRevisionStatus As Boolean = False, Optional ByVal Currentenvironment As VeltaNoEnvironment = Nothing)
         MyBase.New(Parent, IsSystem, [ReadOnly], True, GraphicalContext, OverwriteRevisionStatus)
 
         If ReferenceWorkBlock Is Nothing Then
@@ -120,7 +120,7 @@ Partial Public Class SkyCadWorkObject
 
 
         'Raise EventChildAdded to parent object (if exit) -- only for external
-        'objects which are not created through a derivedclass like SkyCadcable
+        'objects which are not created through a derivedclass like VeltaNocable
         If FromDerivedClass = False Then
             ' When FromDerivedClass is True, the child-added event is not raised here. It is
             ' raised only after catalogue auto-assignment has run.
@@ -135,10 +135,10 @@ Partial Public Class SkyCadWorkObject
     ''' </summary>
     ''' <param name="ReferenceWorkBlock"></param>
     ''' <remarks></remarks>
-    Public Function MapWithWorkBlock(ByVal ReferenceWorkBlock As SkyCadWorkBlock, Optional ByVal NoRenumber As Boolean = False, Optional ByRef OverrideItemStructure As SkyCadWorkBlock.OverrideItemStructureStatuses = SkyCadWorkBlock.OverrideItemStructureStatuses.Undefined) As SkyCadRelationalLink
+    Public Function MapWithWorkBlock(ByVal ReferenceWorkBlock As VeltaNoWorkBlock, Optional ByVal NoRenumber As Boolean = False, Optional ByRef OverrideItemStructure As VeltaNoWorkBlock.OverrideItemStructureStatuses = VeltaNoWorkBlock.OverrideItemStructureStatuses.Undefined) As VeltaNoRelationalLink
 
         'Create Link between associated Object and WorkBLock
-        Dim Link As SkyCadRelationalLink = Nothing
+        Dim Link As VeltaNoRelationalLink = Nothing
         ' A block that represents another object is a cross-configuration block. This object
         ' is initialised from the block's class with renumbering deferred, and then linked to
         ' the block. Renumbering happens once at the end unless NoRenumber is set.
@@ -160,7 +160,7 @@ Partial Public Class SkyCadWorkObject
         Else
 
             'Get existing Link
-            Dim ExistingRELATIONALLINKS As SkyCadDictionary = Me.GetLinksWithObject(ReferenceWorkBlock)
+            Dim ExistingRELATIONALLINKS As VeltaNoDictionary = Me.GetLinksWithObject(ReferenceWorkBlock)
 
             ' Only the first existing link is used. If there is none, Link stays Nothing and
             ' is passed to port mapping, and a Nothing result from either port mapping stops
@@ -175,7 +175,7 @@ Partial Public Class SkyCadWorkObject
         If MapConnectionPorts(ReferenceWorkBlock, Link, OverrideItemStructure) = Nothing Then Return Nothing
 
         'Map with Sub Work blocks
-        For Each ChildWorkBlock As SkyCadWorkBlock In ReferenceWorkBlock.ChildrenWorkBlocks.List
+        For Each ChildWorkBlock As VeltaNoWorkBlock In ReferenceWorkBlock.ChildrenWorkBlocks.List
 
             'Apply only if sub work block is represented
             If ChildWorkBlock.RepresentedWorkObject Is Nothing Then Continue For
@@ -185,13 +185,13 @@ Partial Public Class SkyCadWorkObject
             If ChildWorkBlock.WorkObjectClass IsNot Nothing Then ChildClassName = ChildWorkBlock.WorkObjectClass.Name
 
             'Get ClassAccording to   Class Name
-            Dim SubClass As SkyCadClass = Environment.GetClassByName(ChildClassName)
+            Dim SubClass As VeltaNoClass = Environment.GetClassByName(ChildClassName)
             ' The child's constructor receives ChildWorkBlock and maps itself through
             ' MapWithWorkBlock, so the whole block tree is mapped recursively. Children whose
             ' class is not found in the environment are skipped silently.
             If SubClass Is Nothing = False Then
                 'Simply Create the object with class name (Mapping will be made in the certor)
-                Dim ChildWorkObject As New SkyCadWorkObject(Me, ChildClassName, ChildWorkBlock)
+                Dim ChildWorkObject As New VeltaNoWorkObject(Me, ChildClassName, ChildWorkBlock)
             End If
         Next
 
@@ -226,7 +226,7 @@ Partial Public Class SkyCadWorkObject
     ''' </summary>
     Protected Overridable Sub InitialisePropertiesIfRequired()
         'Being MultiThreading ready, see Initialisation of PArent class property for Reference
-        For Each CurrentPropertyDefinition As SkyCadPropertyDefinition In Me.Class.AllPropertyDefinitions.List
+        For Each CurrentPropertyDefinition As VeltaNoPropertyDefinition In Me.Class.AllPropertyDefinitions.List
             If CurrentPropertyDefinition.InitialValue.Trim <> "" Then
                 CurrentPropertyDefinition.SetValue(Me, CurrentPropertyDefinition.InitialValue, True)
             End If
@@ -234,7 +234,7 @@ Partial Public Class SkyCadWorkObject
 
     End Sub
 
-    Private Sub InitialiseWorkObject(ByVal ClassName As String, Optional ByVal NoRenumber As Boolean = False, Optional ByVal CurrentEnvironment As SkyCadEnvironment = Nothing)
+    Private Sub InitialiseWorkObject(ByVal ClassName As String, Optional ByVal NoRenumber As Boolean = False, Optional ByVal CurrentEnvironment As VeltaNoEnvironment = Nothing)
         Try
             'Assign Environment
             If CurrentEnvironment Is Nothing Then
@@ -258,7 +258,7 @@ Partial Public Class SkyCadWorkObject
             End If
 
             'Make This Object Configurable if it is an external object
-            If SkyCadTypeTest(Me.Parent, GetType(SkyCadSession)) = True Then Me.MakeConfigurable()
+            If VeltaNoTypeTest(Me.Parent, GetType(VeltaNoSession)) = True Then Me.MakeConfigurable()
 
             'Number The object (Renumby can not be afected on internal objects which have a parent objecct yet
             If Me.IsRootObject = True Then
@@ -304,7 +304,7 @@ Partial Public Class SkyCadWorkObject
             If CatalogueItemID = "" Then Exit Sub
 
             'If Catalogue Contention isn't loaded we don't want to load it by autoassigning Catalogue item.
-            Dim TemporaryWorkObjectFromCatalogue As SkyCadWorkObject = Nothing
+            Dim TemporaryWorkObjectFromCatalogue As VeltaNoWorkObject = Nothing
             ' When the catalogue content is loaded, the item is taken from it. Otherwise only
             ' the single item file is loaded, so the whole catalogue content is not loaded as
             ' a side effect.
@@ -314,11 +314,11 @@ Partial Public Class SkyCadWorkObject
 
                 Case False
                     'Create Temporary object and Replace
-                    Dim ObjectFullPath As String = Me.Class.Catalogue.Path & System.IO.Path.DirectorySeparatorChar & SkyCadFileSystem.ReplaceSystemCharactersWithUnderscore(CatalogueItemId) & SkyCadObject.cstSkyCadFileExtension
+                    Dim ObjectFullPath As String = Me.Class.Catalogue.Path & System.IO.Path.DirectorySeparatorChar & VeltaNoFileSystem.ReplaceSystemCharactersWithUnderscore(CatalogueItemId) & VeltaNoObject.cstVeltaNoFileExtension
                     ' The file path is the catalogue path, a directory separator, the ID
                     ' passed through ReplaceSystemCharactersWithUnderscore, and the object
                     ' file extension.
-                    TemporaryWorkObjectFromCatalogue = SkyCadIO.LoadObjectStructure(SkyCadIO.SkyCadIOTypes.File, Me.Class.Catalogue, ObjectFullPath)
+                    TemporaryWorkObjectFromCatalogue = VeltaNoIO.LoadObjectStructure(VeltaNoIO.VeltaNoIOTypes.File, Me.Class.Catalogue, ObjectFullPath)
 
             End Select
 
@@ -338,7 +338,7 @@ Partial Public Class SkyCadWorkObject
 
 #Region " Properties "
 
-    Public Overridable ReadOnly Property [Class]() As SkyCadClass
+    Public Overridable ReadOnly Property [Class]() As VeltaNoClass
         Get
             Return _Class
         End Get
@@ -346,7 +346,7 @@ Partial Public Class SkyCadWorkObject
 
 #Region "Base properties"
 
-    Public Overrides ReadOnly Property DefaultQuery() As SkyCadExplorerQuery
+    Public Overrides ReadOnly Property DefaultQuery() As VeltaNoExplorerQuery
         Get
             Return Me.Class.ClassInstanceDefaultQuery
         End Get
@@ -357,7 +357,7 @@ Partial Public Class SkyCadWorkObject
             ' An object that came from a file and is not resolved yet has its structure loaded
             ' before Class is read.
             If Me.FilePath.Trim <> "" And Me.LoadResolved = False Then
-                Dim TemporaryObject As SkyCadObject = SkyCadIO.LoadObjectStructure(SkyCadIO.SkyCadIOTypes.File, Me, Me.FilePath, False, "", False, True)
+                Dim TemporaryObject As VeltaNoObject = VeltaNoIO.LoadObjectStructure(VeltaNoIO.VeltaNoIOTypes.File, Me, Me.FilePath, False, "", False, True)
             End If
 
             Return Me.Class.IconName
@@ -377,7 +377,7 @@ Partial Public Class SkyCadWorkObject
                 Dim IsAccesoryClass As Boolean = Me.Class.IsSubClassOf("Accessory")
 
                 'Parent Object
-                Dim ParentObject As SkyCadWorkObject = Me.ParentWorkObject
+                Dim ParentObject As VeltaNoWorkObject = Me.ParentWorkObject
                 If ParentObject Is Nothing OrElse ParentObject.WorkIDProperty Is Nothing OrElse ParentObject.IsRootObject Then
                     ParentObject = Nothing
 
@@ -386,7 +386,7 @@ Partial Public Class SkyCadWorkObject
 
 
                 'Cast parent As terminal (for possible terminal strip cross-reference along with accessory class
-                Dim ParentTerminal As SkyCadTerminal = TryCast(Me.Parent, SkyCadTerminal)
+                Dim ParentTerminal As VeltaNoTerminal = TryCast(Me.Parent, VeltaNoTerminal)
 
                 ' An accessory under a terminal that sits on a strip is labelled with the
                 ' strip label and the terminal index, for example "X1 - 3".
@@ -397,16 +397,16 @@ Partial Public Class SkyCadWorkObject
                 End If
 
 
-                Dim DefaultIDProperty As SkyCadInterfaces.ISkyCadValueHolder = Nothing
+                Dim DefaultIDProperty As VeltaNoInterfaces.IVeltaNoValueHolder = Nothing
 
 
-                Dim ObjectToReadFrom As SkyCadWorkObject = Me
+                Dim ObjectToReadFrom As VeltaNoWorkObject = Me
 
 
-                Dim WorkObjectCable As SkyCadCable = TryCast(Me.Parent, SkyCadCable)
+                Dim WorkObjectCable As VeltaNoCable = TryCast(Me.Parent, VeltaNoCable)
                 ' The rules below apply only when the parent is a work object. Otherwise the
                 ' catalogue ID property of this object is used.
-                If SkyCadTypeTest(Me.Parent, GetType(SkyCadWorkObject)) = True Then
+                If VeltaNoTypeTest(Me.Parent, GetType(VeltaNoWorkObject)) = True Then
 
                     If True = (WorkObjectCable IsNot Nothing) Then
 
@@ -429,7 +429,7 @@ Partial Public Class SkyCadWorkObject
                         ' (K1)". This is returned directly, without any extended parent label.
                         ID = Me.Class.Name
                         'If there's no Obj id property, it means that object is a label or sticker, return directly here the tag name from standard. (see below + left side include tag name + right catalogue number on catalogue label)
-                        Dim ParentOfObjectToReadFrom As SkyCadWorkObject = Me.FirstWorkFieldObjectWithIDUp()
+                        Dim ParentOfObjectToReadFrom As VeltaNoWorkObject = Me.FirstWorkFieldObjectWithIDUp()
                         If ParentOfObjectToReadFrom IsNot Nothing Then ID &= " (" & ParentOfObjectToReadFrom.DisplayedLabel(False) & ")"
 
 
@@ -495,7 +495,7 @@ Partial Public Class SkyCadWorkObject
     ''' DisplayedParent. For example, it gives "A-B-C" with the default separator. The separator
     ''' is added only after a non-blank parent label.
     ''' </summary>
-    Public Overrides ReadOnly Property DisplayedLabelV2(Optional ByVal DisplayedParent As SkyCadObject = Nothing, Optional ByVal UseExtendedLabel As Boolean = True, Optional ByVal Separator As String = "-") As String
+    Public Overrides ReadOnly Property DisplayedLabelV2(Optional ByVal DisplayedParent As VeltaNoObject = Nothing, Optional ByVal UseExtendedLabel As Boolean = True, Optional ByVal Separator As String = "-") As String
         Get
             Dim FirstLevelLabel As String = GetFirstLevelDisplayedLabel()
             Dim ParentLabel As String = ""
@@ -515,7 +515,7 @@ Partial Public Class SkyCadWorkObject
             Dim UseToDisplay = Me.Class.DisplayedLabelValue
             If UseToDisplay.Trim <> "" Then
                 Dim ReturnedValue As String = ""
-                SkyCadSetting.SharedProcessQueriesForValue(Me, UseToDisplay, ReturnedValue, False)
+                VeltaNoSetting.SharedProcessQueriesForValue(Me, UseToDisplay, ReturnedValue, False)
                 'No need add (Me) in SharedProcessQueriesForValue because me is null in a part-->connection
 
 
@@ -558,7 +558,7 @@ Partial Public Class SkyCadWorkObject
     End Function
 
 
-    Public Overridable Function GetParentDisplayedLabel(Optional DisplayedParent As SkyCadObject = Nothing, Optional ByVal Separator As String = "-") As String
+    Public Overridable Function GetParentDisplayedLabel(Optional DisplayedParent As VeltaNoObject = Nothing, Optional ByVal Separator As String = "-") As String
         Dim ReturnedLabel As String = ""
 
         ' The cases are checked in order: Parent Is Nothing comes before Parent.IsRootObject,
@@ -577,13 +577,13 @@ Partial Public Class SkyCadWorkObject
         Return ReturnedLabel
     End Function
 
-    Public Overrides ReadOnly Property ExplorerQueries(Optional ByVal QueriesSoFar As Dictionary(Of String, SkyCadExplorerQuery) = Nothing) As Dictionary(Of String, SkyCadExplorerQuery)
+    Public Overrides ReadOnly Property ExplorerQueries(Optional ByVal QueriesSoFar As Dictionary(Of String, VeltaNoExplorerQuery) = Nothing) As Dictionary(Of String, VeltaNoExplorerQuery)
         Get
-            If QueriesSoFar Is Nothing Then QueriesSoFar = New Dictionary(Of String, SkyCadExplorerQuery)
+            If QueriesSoFar Is Nothing Then QueriesSoFar = New Dictionary(Of String, VeltaNoExplorerQuery)
 
             ' The base queries are collected first, and then the class adds its own queries to
             ' them.
-            Dim BaseQueries As Dictionary(Of String, SkyCadExplorerQuery) = MyBase.ExplorerQueries(QueriesSoFar)
+            Dim BaseQueries As Dictionary(Of String, VeltaNoExplorerQuery) = MyBase.ExplorerQueries(QueriesSoFar)
             Return Me.Class.AllClassQueries(BaseQueries)
         End Get
     End Property
@@ -593,12 +593,12 @@ Partial Public Class SkyCadWorkObject
     ''' FullFilePathOnLoad, the stored _EnvironmentName, and then the session default. The
     ''' result is then cached.
     ''' </summary>
-    Public Overrides ReadOnly Property Environment(Optional ByVal LoadIfEmpty As Boolean = True) As SkyCadEnvironment
+    Public Overrides ReadOnly Property Environment(Optional ByVal LoadIfEmpty As Boolean = True) As VeltaNoEnvironment
         Get
             If _Environment IsNot Nothing Then
                 Return _Environment
             Else
-                Dim PathEnvironmentName As String = SkyCadEnvironment.GetEnvironmentNameFromPath(FullFilePathOnLoad)
+                Dim PathEnvironmentName As String = VeltaNoEnvironment.GetEnvironmentNameFromPath(FullFilePathOnLoad)
 
                 Select Case True
                     Case PathEnvironmentName.Trim <> ""
@@ -620,12 +620,12 @@ Partial Public Class SkyCadWorkObject
     ''' </summary>
     <System.NonSerialized()>
     <System.Xml.Serialization.XmlIgnore()>
-    Protected _Class As SkyCadClass
+    Protected _Class As VeltaNoClass
 
 #End Region
 
 #Region " WorkIDFrozen Property "
-    Protected _CashedWorkIDFrozenPropertyDefinition As SkyCadInterfaces.ISkyCadValueHolder
+    Protected _CashedWorkIDFrozenPropertyDefinition As VeltaNoInterfaces.IVeltaNoValueHolder
 
     Public Property WorkIDFrozen() As Boolean
         Get
@@ -635,10 +635,10 @@ Partial Public Class SkyCadWorkObject
 
             If _CashedWorkIDFrozenPropertyDefinition Is Nothing Then Return False
 
-            ' Only the exact cstSkyCadTRUE value counts as frozen. Any other value, or a
+            ' Only the exact cstVeltaNoTRUE value counts as frozen. Any other value, or a
             ' missing property, reads as False.
             Select Case CType(_CashedWorkIDFrozenPropertyDefinition.GetValue(Me), String)
-                Case cstSkyCadTRUE
+                Case cstVeltaNoTRUE
                     Return True
             End Select
 
@@ -652,10 +652,10 @@ Partial Public Class SkyCadWorkObject
                 Case True
                     ' Unlike the getter, the setter reads "Tag frozen" without a Nothing
                     ' check, so the class must define that property.
-                    Me.Class("Tag frozen").SetValue(Me, cstSkyCadTRUE, True)
+                    Me.Class("Tag frozen").SetValue(Me, cstVeltaNoTRUE, True)
 
                 Case Else
-                    Me.Class("Tag frozen").SetValue(Me, cstSkyCadFalse, True)
+                    Me.Class("Tag frozen").SetValue(Me, cstVeltaNoFalse, True)
 
             End Select
         End Set
@@ -665,20 +665,20 @@ Partial Public Class SkyCadWorkObject
 
 #Region " LinkedWorkblocks Property "
     Protected _LinkedWorkBlocksCashed As Boolean = False
-    Protected _CashedLinkedWorkBlocks As SkyCadDictionary
+    Protected _CashedLinkedWorkBlocks As VeltaNoDictionary
 
-    Public ReadOnly Property LinkedWorkBlocks() As SkyCadDictionary
+    Public ReadOnly Property LinkedWorkBlocks() As VeltaNoDictionary
         Get
             'Check if we need to land the dictionary
             'Default dictionary never gets invalid
             If _LinkedWorkBlocksCashed = False Then
-                _CashedLinkedWorkBlocks = New SkyCadDictionary
+                _CashedLinkedWorkBlocks = New VeltaNoDictionary
 
                 'Browse the object's linkedobjects
-                For Each LinkedObject As SkyCadBaseObject In Me.LinkedObjects(SkyCadRelationalLink.LinkDirections.TO, "Represents").List
+                For Each LinkedObject As VeltaNoBaseObject In Me.LinkedObjects(VeltaNoRelationalLink.LinkDirections.TO, "Represents").List
 
                     'Try to cast them in workblocks
-                    Dim WorkBlock As SkyCadWorkBlock = TryCast(LinkedObject, SkyCadWorkBlock)
+                    Dim WorkBlock As VeltaNoWorkBlock = TryCast(LinkedObject, VeltaNoWorkBlock)
 
                     'Add the object if is is a workblock
                     If WorkBlock Is Nothing = False Then _CashedLinkedWorkBlocks.Add(LinkedObject)
@@ -696,29 +696,29 @@ Partial Public Class SkyCadWorkObject
 #End Region
 
 #Region " CrossReferenceWorkBlocks Property "
-    Protected _CashedCrossReferenceWorkBlocks As SkyCadDictionary
+    Protected _CashedCrossReferenceWorkBlocks As VeltaNoDictionary
 
-    Public ReadOnly Property CrossReferenceWorkBlocks() As SkyCadDictionary
+    Public ReadOnly Property CrossReferenceWorkBlocks() As VeltaNoDictionary
         Get
             ' The list holds the top component's own blocks plus the blocks of every accessory
             ' work object inside it. It stays cached until the field is set back to Nothing.
             If _CashedCrossReferenceWorkBlocks Is Nothing Then
                 If Me.TopMostComponent Is Nothing = True Then
-                    _CashedCrossReferenceWorkBlocks = New SkyCadDictionary
+                    _CashedCrossReferenceWorkBlocks = New VeltaNoDictionary
                 Else
-                    _CashedCrossReferenceWorkBlocks = New SkyCadDictionary(Me.TopMostComponent.LinkedWorkBlocks)
+                    _CashedCrossReferenceWorkBlocks = New VeltaNoDictionary(Me.TopMostComponent.LinkedWorkBlocks)
 
                     'Get all work objects of the top most component
-                    Dim AllWorkObjects As SkyCadDictionary = Me.TopMostComponent.AllWorkObjects
+                    Dim AllWorkObjects As VeltaNoDictionary = Me.TopMostComponent.AllWorkObjects
                     ' Every work object in the component must have a Class, because
                     ' IsSubClassOf is called on it.
-                    For Each WorkObject As SkyCadWorkObject In AllWorkObjects.List
+                    For Each WorkObject As VeltaNoWorkObject In AllWorkObjects.List
 
                         'Query cross reference only if it is an accessory work object
                         If WorkObject.Class.IsSubClassOf("Accessory") = True Then
 
                             'Add work blocks linked to this work object
-                            For Each WorkBlock As SkyCadWorkBlock In WorkObject.LinkedWorkBlocks.List
+                            For Each WorkBlock As VeltaNoWorkBlock In WorkObject.LinkedWorkBlocks.List
                                 _CashedCrossReferenceWorkBlocks.Add(WorkBlock)
                             Next
                         End If
@@ -736,18 +736,18 @@ Partial Public Class SkyCadWorkObject
 
 #Region " ListItemBlock Property "
     Protected _ListItemBlockCashed As Boolean = False
-    Protected _CashedListItemBlock As SkyCadListItem
+    Protected _CashedListItemBlock As VeltaNoListItem
 
-    Public ReadOnly Property ListItemBlock() As SkyCadListItem
+    Public ReadOnly Property ListItemBlock() As VeltaNoListItem
         Get
             ' The first list item child is cached. If there is none, Nothing is cached too,
             ' and the children are not scanned again.
             If _ListItemBlockCashed = False Then
-                'Check if pne of the children is a SkyCadListItem
-                For Each ChildObject As SkyCadObject In Children.List
+                'Check if pne of the children is a VeltaNoListItem
+                For Each ChildObject As VeltaNoObject In Children.List
 
                     'Try to cast them in workblocks
-                    Dim ListitemBlockObject As SkyCadListItem = TryCast(ChildObject, SkyCadListItem)
+                    Dim ListitemBlockObject As VeltaNoListItem = TryCast(ChildObject, VeltaNoListItem)
 
                     'Add the object if is is a workblock
                     If ListitemBlockObject Is Nothing = False Then
@@ -770,19 +770,19 @@ Partial Public Class SkyCadWorkObject
 #End Region
 
 #Region " Child Connection Ports Property "
-    Protected _CashedConnectionPorts As SkyCadDictionary
-    Public ReadOnly Property ConnectionPorts As SkyCadDictionary
+    Protected _CashedConnectionPorts As VeltaNoDictionary
+    Public ReadOnly Property ConnectionPorts As VeltaNoDictionary
         Get
             ' Caching depends on the field being Nothing, so setting it to Nothing forces a
             ' rebuild. Only direct children are scanned.
             If _CashedConnectionPorts Is Nothing Then
-                _CashedConnectionPorts = New SkyCadDictionary
+                _CashedConnectionPorts = New VeltaNoDictionary
 
-                'Check if pne of the children is a SkyCadListItem
-                For Each ChildObject As SkyCadObject In Children.List
+                'Check if pne of the children is a VeltaNoListItem
+                For Each ChildObject As VeltaNoObject In Children.List
 
                     'Try to cast them in workblocks
-                    Dim Port As SkyCadConnectionPort = TryCast(ChildObject, SkyCadConnectionPort)
+                    Dim Port As VeltaNoConnectionPort = TryCast(ChildObject, VeltaNoConnectionPort)
 
                     'Add the object if is is a workblock
                     If Port Is Nothing = False Then _CashedConnectionPorts.Add(Port)
@@ -798,19 +798,19 @@ Partial Public Class SkyCadWorkObject
 #End Region
 
 #Region " Child Connection Port Groups Property "
-    Protected _CashedConnectionPortGroups As SkyCadDictionary
-    Public ReadOnly Property ConnectionPortGroups As SkyCadDictionary
+    Protected _CashedConnectionPortGroups As VeltaNoDictionary
+    Public ReadOnly Property ConnectionPortGroups As VeltaNoDictionary
         Get
             ' Caching depends on the field being Nothing, so setting it to Nothing forces a
             ' rebuild. Only direct children are scanned.
             If _CashedConnectionPortGroups Is Nothing Then
-                _CashedConnectionPortGroups = New SkyCadDictionary
+                _CashedConnectionPortGroups = New VeltaNoDictionary
 
-                'Check if pne of the children is a SkyCadListItem
-                For Each ChildObject As SkyCadObject In Children.List
+                'Check if pne of the children is a VeltaNoListItem
+                For Each ChildObject As VeltaNoObject In Children.List
 
                     'Try to cast them in workblocks
-                    Dim PortGroup As SkyCadConnectionPortGroup = TryCast(ChildObject, SkyCadConnectionPortGroup)
+                    Dim PortGroup As VeltaNoConnectionPortGroup = TryCast(ChildObject, VeltaNoConnectionPortGroup)
 
                     'Add the object if is is a workblock
                     If PortGroup Is Nothing = False Then _CashedConnectionPortGroups.Add(PortGroup)
@@ -825,25 +825,25 @@ Partial Public Class SkyCadWorkObject
 
 #Region " ChildrenGraphicalObjects "
     Protected _ChildrenGraphicalObjectsCashed As Boolean = False
-    Protected _CashedChildrenGraphicalObjects As SkyCadDictionary
+    Protected _CashedChildrenGraphicalObjects As VeltaNoDictionary
 
     ''' <summary>
     ''' Reading this property has side effects on the first call. Graphical children with no
     ''' Position are deleted through DeleteFromLoad and also removed from _CashedChildren. Only
     ''' positioned ones are returned.
     ''' </summary>
-    Public ReadOnly Property ChildrenGraphicalObjects() As SkyCadDictionary
+    Public ReadOnly Property ChildrenGraphicalObjects() As VeltaNoDictionary
         Get
             If _ChildrenGraphicalObjectsCashed = False Then
-                _CashedChildrenGraphicalObjects = New SkyCadDictionary
+                _CashedChildrenGraphicalObjects = New VeltaNoDictionary
 
-                Dim UndefinedObjects As New SkyCadDictionary
+                Dim UndefinedObjects As New VeltaNoDictionary
 
-                'Check if pne of the children is a SkyCadListItem
-                For Each ChildObject As SkyCadObject In Children.List
+                'Check if pne of the children is a VeltaNoListItem
+                For Each ChildObject As VeltaNoObject In Children.List
 
                     'Try to cast them in workblocks
-                    Dim GraphicalObject As SkyCadGraphicalObject = TryCast(ChildObject, SkyCadGraphicalObject)
+                    Dim GraphicalObject As VeltaNoGraphicalObject = TryCast(ChildObject, VeltaNoGraphicalObject)
 
 
                     'Add the object if is is a workblock
@@ -860,7 +860,7 @@ Partial Public Class SkyCadWorkObject
                 Next
 
                 'Clean Undefined graphical Objects
-                For Each UndefinedGraphicalObject As SkyCadGraphicalObject In UndefinedObjects.List
+                For Each UndefinedGraphicalObject As VeltaNoGraphicalObject In UndefinedObjects.List
                     UndefinedGraphicalObject.DeleteFromLoad()
                     _CashedChildrenGraphicalObjects.Remove(UndefinedGraphicalObject)
 
@@ -872,7 +872,7 @@ Partial Public Class SkyCadWorkObject
                 _ChildrenGraphicalObjectsCashed = True
             End If
 
-            If _CashedChildrenGraphicalObjects Is Nothing Then _CashedChildrenGraphicalObjects = New SkyCadDictionary
+            If _CashedChildrenGraphicalObjects Is Nothing Then _CashedChildrenGraphicalObjects = New VeltaNoDictionary
 
             Return _CashedChildrenGraphicalObjects
         End Get
@@ -881,19 +881,19 @@ Partial Public Class SkyCadWorkObject
 #End Region
 
 #Region " ChildrenCables "
-    Protected _CashedChildrenCables As SkyCadDictionary
+    Protected _CashedChildrenCables As VeltaNoDictionary
 
-    Public ReadOnly Property ChildrenCables() As SkyCadDictionary
+    Public ReadOnly Property ChildrenCables() As VeltaNoDictionary
         Get
             ' Only cables among the direct child work objects are included.
             If _CashedChildrenCables Is Nothing Then
-                _CashedChildrenCables = New SkyCadDictionary
+                _CashedChildrenCables = New VeltaNoDictionary
 
-                'Check if pne of the children is a SkyCadListItem
-                For Each ChildObject As SkyCadWorkObject In ChildrenWorkObjects.List
+                'Check if pne of the children is a VeltaNoListItem
+                For Each ChildObject As VeltaNoWorkObject In ChildrenWorkObjects.List
 
                     'Try to cast them in workblocks
-                    Dim ChildCable As SkyCadCable = TryCast(ChildObject, SkyCadCable)
+                    Dim ChildCable As VeltaNoCable = TryCast(ChildObject, VeltaNoCable)
 
                     'Add the object if it is a cable instance
                     If ChildCable Is Nothing = False Then
@@ -918,27 +918,27 @@ Partial Public Class SkyCadWorkObject
     End Property
     Protected _ProcessingEquipotentials As Boolean = False
 
-    Private Property ProcessedEquipotentials() As SkyCadDictionary
+    Private Property ProcessedEquipotentials() As VeltaNoDictionary
         Get
             Return _ProcessedEquipotentials
 
         End Get
-        Set(ByVal value As SkyCadDictionary)
+        Set(ByVal value As VeltaNoDictionary)
             _ProcessedEquipotentials = value
         End Set
     End Property
-    Private _ProcessedEquipotentials As SkyCadDictionary
+    Private _ProcessedEquipotentials As VeltaNoDictionary
 #End Region
 
-    Public Overridable ReadOnly Property ParentWorkObject() As SkyCadWorkObject
+    Public Overridable ReadOnly Property ParentWorkObject() As VeltaNoWorkObject
         Get
-            Return TryCast(Me.Parent, SkyCadWorkObject)
+            Return TryCast(Me.Parent, VeltaNoWorkObject)
         End Get
     End Property
 
-    Public Overridable ReadOnly Property ParentSystem() As SkyCadSystem
+    Public Overridable ReadOnly Property ParentSystem() As VeltaNoSystem
         Get
-            Return TryCast(Me.Parent, SkyCadSystem)
+            Return TryCast(Me.Parent, VeltaNoSystem)
         End Get
     End Property
 
@@ -976,7 +976,7 @@ Partial Public Class SkyCadWorkObject
 
     Public Property UIStateWhenLastClosed() As String
         Get
-            Dim UIStateSetting As SkyCadSetting = Me.GetSettingByName(cstUIStateWhenLastClosedSettingName)
+            Dim UIStateSetting As VeltaNoSetting = Me.GetSettingByName(cstUIStateWhenLastClosedSettingName)
             If UIStateSetting Is Nothing = True Then
                 Return ""
             Else
@@ -989,7 +989,7 @@ Partial Public Class SkyCadWorkObject
             ' A Nothing value is ignored. The setting is created on the first write.
             If value Is Nothing = True Then Exit Property
 
-            Dim UIStateSetting As SkyCadSetting = Me.GetSettingByName(cstUIStateWhenLastClosedSettingName)
+            Dim UIStateSetting As VeltaNoSetting = Me.GetSettingByName(cstUIStateWhenLastClosedSettingName)
             If UIStateSetting Is Nothing = True Then UIStateSetting = Me.AddSetting(cstUIStateWhenLastClosedSettingName)
             UIStateSetting(True) = value
         End Set
@@ -1013,7 +1013,7 @@ Partial Public Class SkyCadWorkObject
 #Region " Located in / Location Tree "
 
     <NonSerialized()>
-    Protected _CashedLocatedIn As SkyCadLocation
+    Protected _CashedLocatedIn As VeltaNoLocation
 
     ''' <summary>
     ''' Gets the Location where the current object is currently located in a ghphically positioned manner.
@@ -1021,7 +1021,7 @@ Partial Public Class SkyCadWorkObject
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Overridable ReadOnly Property LocatedIn(Optional IncludeItself As Boolean = False) As SkyCadLocation
+    Public Overridable ReadOnly Property LocatedIn(Optional IncludeItself As Boolean = False) As VeltaNoLocation
         Get
             ' A Nothing result is not cached, so an object with no location is scanned again
             ' on every call.
@@ -1029,13 +1029,13 @@ Partial Public Class SkyCadWorkObject
 
 
                 'Browse All parents
-                Dim ObjectToScan As SkyCadWorkObject = Me
+                Dim ObjectToScan As VeltaNoWorkObject = Me
                 While True
                     'Check Current Object parent
-                    Dim ObjectParentLocation As SkyCadLocation = TryCast(ObjectToScan.Parent, SkyCadLocation)
+                    Dim ObjectParentLocation As VeltaNoLocation = TryCast(ObjectToScan.Parent, VeltaNoLocation)
 
                     'if Object has no patents then search a location linked trough a for relationallinks
-                    Dim LinkedLocations As List(Of SkyCadObject) = ObjectToScan.GetLinkedObjects(SkyCadRelationalLink.LinkDirections.FROM, "Locatedin")
+                    Dim LinkedLocations As List(Of VeltaNoObject) = ObjectToScan.GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.FROM, "Locatedin")
 
                     Select Case True
                         ' A direct parent location takes precedence over a "Locatedin" link.
@@ -1047,7 +1047,7 @@ Partial Public Class SkyCadWorkObject
                         Case LinkedLocations.Count > 0
                             ' Only the first linked location is used. If it is not a location,
                             ' the result stays Nothing.
-                            _CashedLocatedIn = TryCast(LinkedLocations(0), SkyCadLocation)
+                            _CashedLocatedIn = TryCast(LinkedLocations(0), VeltaNoLocation)
                             'Take First for now
 
                             Exit While
@@ -1082,10 +1082,10 @@ Partial Public Class SkyCadWorkObject
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Overridable ReadOnly Property TopMostLocation() As SkyCadLocation
+    Public Overridable ReadOnly Property TopMostLocation() As VeltaNoLocation
         Get
             'Return Nothing if not location
-            Dim CurrentLocation As SkyCadLocation = Me.LocatedIn()
+            Dim CurrentLocation As VeltaNoLocation = Me.LocatedIn()
             ' The method climbs LocatedIn until a location has no location above it.
             If CurrentLocation Is Nothing = True Then Return Nothing
 
@@ -1093,7 +1093,7 @@ Partial Public Class SkyCadWorkObject
             While True
 
                 'Get Location Above
-                Dim LocationAbove As SkyCadLocation = CurrentLocation.LocatedIn()
+                Dim LocationAbove As VeltaNoLocation = CurrentLocation.LocatedIn()
                 If LocationAbove Is Nothing = False Then
                     CurrentLocation = LocationAbove
 
@@ -1119,15 +1119,15 @@ Partial Public Class SkyCadWorkObject
 #End Region
 
 #Region " CurrentTerminalStrip "
-    Protected _CurrentTerminalStrip As SkyCadTerminalStrip
+    Protected _CurrentTerminalStrip As VeltaNoTerminalStrip
 
-    Public Property CurrentTerminalStrip() As SkyCadTerminalStrip
+    Public Property CurrentTerminalStrip() As VeltaNoTerminalStrip
         Get
             ' Each read replaces the stored strip with its refreshed object.
-            If _CurrentTerminalStrip Is Nothing = False Then _CurrentTerminalStrip = TryCast(_CurrentTerminalStrip.RefreshObject, SkyCadTerminalStrip)
+            If _CurrentTerminalStrip Is Nothing = False Then _CurrentTerminalStrip = TryCast(_CurrentTerminalStrip.RefreshObject, VeltaNoTerminalStrip)
             Return _CurrentTerminalStrip
         End Get
-        Set(ByVal value As SkyCadTerminalStrip)
+        Set(ByVal value As VeltaNoTerminalStrip)
             If value Is _CurrentTerminalStrip = True Then Exit Property
             If value Is Nothing = True Then Exit Property
             ' Nothing cannot clear the current strip. Strips from another root object are
@@ -1141,15 +1141,15 @@ Partial Public Class SkyCadWorkObject
 #End Region
 
 #Region " CurrentConnector "
-    Protected _CurrentConnector As SkyCadConnector
+    Protected _CurrentConnector As VeltaNoConnector
 
-    Public Property CurrentConnector() As SkyCadConnector
+    Public Property CurrentConnector() As VeltaNoConnector
         Get
             ' Each read replaces the stored connector with its refreshed object.
-            If _CurrentConnector Is Nothing = False Then _CurrentConnector = TryCast(_CurrentConnector.RefreshObject, SkyCadConnector)
+            If _CurrentConnector Is Nothing = False Then _CurrentConnector = TryCast(_CurrentConnector.RefreshObject, VeltaNoConnector)
             Return _CurrentConnector
         End Get
-        Set(ByVal value As SkyCadConnector)
+        Set(ByVal value As VeltaNoConnector)
             If value Is _CurrentConnector = True Then Exit Property
             If value Is Nothing = True Then Exit Property
             ' Nothing cannot clear the current connector. Connectors from another root object
@@ -1163,15 +1163,15 @@ Partial Public Class SkyCadWorkObject
 #End Region
 
 #Region " CurrentPLC "
-    Protected _CurrentPLC As SkyCadPLC
+    Protected _CurrentPLC As VeltaNoPLC
 
-    Public Property CurrentPLC() As SkyCadPLC
+    Public Property CurrentPLC() As VeltaNoPLC
         Get
             ' Each read replaces the stored PLC with its refreshed object.
-            If _CurrentPLC Is Nothing = False Then _CurrentPLC = TryCast(_CurrentPLC.RefreshObject, SkyCadPLC)
+            If _CurrentPLC Is Nothing = False Then _CurrentPLC = TryCast(_CurrentPLC.RefreshObject, VeltaNoPLC)
             Return _CurrentPLC
         End Get
-        Set(ByVal value As SkyCadPLC)
+        Set(ByVal value As VeltaNoPLC)
             If value Is _CurrentPLC = True Then Exit Property
             If value Is Nothing = True Then Exit Property
 

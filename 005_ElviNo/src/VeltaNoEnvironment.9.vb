@@ -401,7 +401,7 @@ Partial Public Class VeltaNoEnvironment
         SheetSizeQuery.AddQueryCell("Size", "GetSheetSize", "")
         CurrentFolder.GetOrCreateQuery("Time machine", "GetTimeMachine", "Displays environment's time machine.", "TimeMachineLarge", False, "Show", "General", False, False, False, "")
 
-        'SkyCadconfig templates
+        'VeltaNoconfig templates
         CurrentFolder = GetOrCreateSystemQueryFolder("ElviNo.VeltaNoConfigurationTools")
         Dim OptionsQuery As VeltaNoExplorerQuery = CurrentFolder.GetOrCreateQuery("Options tree",
                                                                                "GetOptions",
@@ -528,7 +528,7 @@ Partial Public Class VeltaNoEnvironment
         CurrentFolder = GetOrCreateSystemQueryFolder("ElviNo.VeltaNoTimeMachine")
         Dim StoredFilesQuery As VeltaNoExplorerQuery = CurrentFolder.GetOrCreateQuery("Stored files", "GetStoredFiles", "Show Time machine's stored files.", "TimeMachineStoredFile", True, "Show", "General", False, False, False, "")
 
-        'SkyCadoptionTreeView
+        'VeltaNooptionTreeView
 
         CurrentFolder = GetOrCreateSystemQueryFolder("ElviNo.VeltaNoOptionsTreeViewRootObject")
         Dim ConfigurationsQuery As VeltaNoExplorerQuery = CurrentFolder.GetOrCreateQuery("Configurations",

@@ -173,7 +173,7 @@ Partial Public Class VeltaNoObject
         Next
 
         'copy Overloaded Parents
-        For Each VeltaNoObject As SkyCadobject In OverloadedObjects.List
+        For Each VeltaNoObject As VeltaNoobject In OverloadedObjects.List
             ' The clone gets the source's overloaded objects themselves; they are not looked up in
             ' the cloning dictionary.
             MyClonedObject.OverloadedObjects.Add(VeltaNoObject, "")
@@ -599,7 +599,7 @@ Partial Public Class VeltaNoObject
                 RelationalLink.Upgrade()
             Next
             For i As Integer = _Children.Count - 1 To 0 Step -1
-                Dim MyChildLink As VeltaNoCompositionLink = DirectCast(_Children.List(i), Skycadcompositionlink)
+                Dim MyChildLink As VeltaNoCompositionLink = DirectCast(_Children.List(i), VeltaNocompositionlink)
                 MyChildLink.Upgrade()
             Next
         End If

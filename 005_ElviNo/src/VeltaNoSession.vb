@@ -99,7 +99,7 @@ Partial Public Class VeltaNoSession
 
         ' The offer is made only when the online version is not older than the one last declined.
         ' With the default "0.0.0" no version has been declined yet.
-        If Not SkyCADIO.VersionIsOlderThan(CurrentOnlineVersionNumber, LatestVersionDownloadDecline, True) Then
+        If Not VeltaNoIO.VersionIsOlderThan(CurrentOnlineVersionNumber, LatestVersionDownloadDecline, True) Then
 
             '###################################################
             ' Check if we have an newer version online, and
@@ -317,7 +317,7 @@ Partial Public Class VeltaNoSession
 
         AddSetting(cstVeltaNoSettingLastDrawingImportColorUsed, VeltaNoSetting.Types.Color, savedSettings.GetSettingValue(cstVeltaNoSettingLastDrawingImportColorUsed, System.Drawing.Color.FromArgb(255, 78, 78, 78).ToArgb.ToString), True, True, False, False)
 
-        AddSetting(cstVeltaNoSettingShowHiddenCatalogueParts, VeltaNoSetting.Types.Boolean, savedSettings.GetSettingValue(cstVeltaNoSettingShowHiddenCatalogueParts, cstSkyCADFALSE), False, True, True, False)
+        AddSetting(cstVeltaNoSettingShowHiddenCatalogueParts, VeltaNoSetting.Types.Boolean, savedSettings.GetSettingValue(cstVeltaNoSettingShowHiddenCatalogueParts, cstVeltaNoFALSE), False, True, True, False)
 
         AddSetting(cstVeltaNoSettingOpenLastOpenedItemsOnStartup, VeltaNoSetting.Types.Boolean, savedSettings.GetSettingValue(cstVeltaNoSettingOpenLastOpenedItemsOnStartup, cstVeltaNoTrue), False, True, True, False)
 

@@ -38,7 +38,7 @@ Namespace My
             If e.CommandLine.Count > 0 Then
                 If IO.File.Exists(e.CommandLine(0)) Then
                     ' The file is opened into the current session using the SCD I/O type.
-                    VeltaNoKernel.VeltaNoIO.LoadObjectStructure(VeltaNoKernel.VeltaNoIO.VeltaNoIOTypes.SCD,
+                    ElviNo.VeltaNoIO.LoadObjectStructure(ElviNo.VeltaNoIO.VeltaNoIOTypes.SCD,
                                                               My.Application.CurrentSession,
                                                               e.CommandLine(0),
                                                               False,
