@@ -26,6 +26,7 @@ Public Class VeltaNoEULAForm
 
     Private Sub FillEULA()
         WebBrowser1.DocumentText = My.Resources.EndUser_License_Agreement
+        If Not CanRender(WebBrowser1) Then ShowInPlaceOf(WebBrowser1, My.Resources.EndUser_License_Agreement)
     End Sub
 
     Private Sub CloseWindow()

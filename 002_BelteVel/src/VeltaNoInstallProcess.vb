@@ -369,11 +369,11 @@ Public Class VeltaNoInstallProcess
     Private Function SetInstallFolderValues() As Boolean
         Try
             'We set all the folder information we need
-            CommonDesktopFolderPath = Environment.GetFolderPath(SpecialFolder.CommonDesktopDirectory)
-            CommonStartMenuFolderPath = Environment.GetFolderPath(SpecialFolder.CommonStartMenu)
+            CommonDesktopFolderPath = GetHostFolderPath(SpecialFolder.CommonDesktopDirectory)
+            CommonStartMenuFolderPath = GetHostFolderPath(SpecialFolder.CommonStartMenu)
 
             MainDrive = GetMainDrive()
-            ProgramFilesFolderPath = Environment.GetFolderPath(SpecialFolder.ProgramFiles)
+            ProgramFilesFolderPath = GetHostFolderPath(SpecialFolder.ProgramFiles)
             ' Combined with the drive, for example "C:\VeltaNo Temp install folder".
             TempFolderPath = MainDrive & cstVeltaNoTempInstallFolderName
             AppDataFolderPath = Environment.GetFolderPath(SpecialFolder.ApplicationData)
@@ -775,9 +775,10 @@ Public Class VeltaNoInstallProcess
             File.Move(TempInstallationFolderPath & cstVeltaNoRestarterFileName, ProgramFilesVeltaNoFolderPath & cstVeltaNoRestarterFileName)
             File.Move(TempInstallationFolderPath & cstRenvaRenConfigFileName, ProgramFilesVeltaNoFolderPath & cstRenvaRenConfigFileName)
             File.Move(TempInstallationFolderPath & cstVeltaNoPDFGeneratorFileName, ProgramFilesVeltaNoFolderPath & cstVeltaNoPDFGeneratorFileName)
+            MoveOtherApplicationFiles(TempInstallationFolderPath, ProgramFilesVeltaNoFolderPath)
 
             Directory.CreateDirectory(CommonAppDataFolderPath)
-            Dim CurrentProcessPath As String = Process.GetCurrentProcess.MainModule.FileName
+            Dim CurrentProcessPath As String = GetType(VeltaNoInstallProcess).Assembly.Location
             ' The running installer is copied as the uninstaller, replacing any earlier copy. The
             ' UninstallString written in WriteRegistryValues points at this same path.
             File.Copy(CurrentProcessPath, CommonAppDataFolderPath & cstUninstallApplicationName, True)
@@ -1119,7 +1120,7 @@ Public Class VeltaNoInstallProcess
 
             ' SHCNE_ASSOCCHANGED tells the shell that file associations changed, so the new icons
             ' and open commands take effect without a restart.
-            SHChangeNotify(SHCNE_ASSOCCHANGED, SHCNF_IDLIST, Nothing, Nothing)
+            If Environment.OSVersion.Platform = PlatformID.Win32NT Then SHChangeNotify(SHCNE_ASSOCCHANGED, SHCNF_IDLIST, Nothing, Nothing)
         Catch ex As Exception
             InstallErrorOccured = True
             ErrorMessage = "An error occured trying to write to the windows registry." & vbNewLine & vbNewLine & "Error detail: " & ex.Message & vbNewLine & vbNewLine & "The application was installed correctly, but Windows might not be able to uninstall it through the control panel."
@@ -1160,7 +1161,7 @@ Public Class VeltaNoInstallProcess
 
     Function CheckIfRenvaRenProcessIsRunning() As Boolean
         ' The process name is matched without the .exe extension.
-        Dim VeltaNoProcess() As Process = Process.GetProcessesByName("RenvaRen", My.Computer.Name)
+        Dim VeltaNoProcess() As Process = GetRenvaRenProcesses()
 
         If VeltaNoProcess.Count > 0 Then
             MessageBox.Show("VeltaNo Electrical is currently running.  You will need to close i first before running the uninstall application.", "VeltaNo Electrical Uninstall", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)

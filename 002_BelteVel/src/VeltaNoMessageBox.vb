@@ -95,7 +95,7 @@ Public Class VeltaNoMessageBox
         LoadText(Message)
         Do
             Application.DoEvents()
-            If DocumentLoaded Then Exit Do
+            If DocumentLoaded OrElse ShowsPlainText(Message) Then Exit Do
         Loop
         SetMessageIcon()
         SizeWindow()
@@ -242,7 +242,7 @@ Public Class VeltaNoMessageBox
     Protected Overridable Sub SizeWindow(Optional ByVal FromDerivedClass As Boolean = False)
 
         TextDisplay.Refresh()
-        Dim NewRectangle As Rectangle = TextDisplay.Document.Body.ScrollRectangle
+        Dim NewRectangle As Rectangle = GetMessageContentArea()
         Dim NewSize As New Size(NewRectangle.Width, NewRectangle.Height)
         TextDisplay.Size = NewSize
         If TextDisplay.Height > 500 Then
@@ -310,7 +310,7 @@ Public Class VeltaNoMessageBox
     Private Sub UpdatePressedKeys()
         For KeyIndex = PressedKeys.Count - 1 To 0 Step -1
             Dim PressedKey = PressedKeys(KeyIndex)
-            Dim KeyState = GetKeyState(CShort(PressedKey))
+            Dim KeyState = GetHeldKeyState(PressedKey)
             If KeyState = 1 OrElse KeyState = 0 Then
                 PressedKeys.Remove(PressedKey)
             End If

@@ -60,8 +60,8 @@ Public Class VeltaNoVersionChecker
 
     Public Function GetIEVersion() As Single
         Try
-            ' An empty machine name opens the local machine's hive, not a remote one.
-            Using _mainKey As RegistryKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "").OpenSubKey("SOFTWARE\Microsoft\Internet Explorer")
+            ' The local machine's hive (OpenRemoteBaseKey with an empty machine name, which Mono lacks).
+            Using _mainKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Default).OpenSubKey("SOFTWARE\Microsoft\Internet Explorer")
                 If _mainKey Is Nothing Then
                     Return 0.0
                 End If

@@ -312,7 +312,12 @@ Public Class VeltaNoConfirmRequestThread
             Dim Request As HttpWebRequest = DirectCast(WebRequest.Create(SkURL), HttpWebRequest)
 
             Response = Request.GetResponse()
-            StreamWebResponse = Response.GetResponseStream()
+            'The reply is kept whole and the response closed, which frees the connection for the next request (Mono frees it only then)
+            Dim Reply As New IO.MemoryStream
+            Response.GetResponseStream().CopyTo(Reply)
+            Response.Close()
+            Reply.Position = 0
+            StreamWebResponse = Reply
         Catch ex As Exception
             _CurrentException = ex
         End Try

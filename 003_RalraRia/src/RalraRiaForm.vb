@@ -150,15 +150,18 @@ Public Class RalraRiaForm
         SkViewer.Navigate(SkURL)
         SkViewer.Refresh(WebBrowserRefreshOption.Completely)
         UserClosedWindow = False
+        Dim RequestStarted As Date = Now()
 
         While True
             Application.DoEvents()
-            If DocumentCompleted Then Exit While
+            If DocumentCompleted OrElse (Now() - RequestStarted).TotalSeconds > TimeOutTreshhold Then Exit While
         End While
+        'A browser that can't parse a page (Mono) never completes: the answer is read from the server's reply text
+        Dim ReplyDocument As Object = If(DocumentCompleted, Nothing, GetHtmlDocFromString(GetReplyText(SkURL)))
 
 
         While True
-            ReturnState = GetViewLevel(SkViewer.Document)
+            ReturnState = GetViewLevel(If(SkViewer.Document, ReplyDocument))
             If ReturnState.ViewLevel = -1 And Not (UserClosedWindow) Then
                 Me.ShowDialog()
             Else
@@ -189,7 +192,7 @@ Public Class RalraRiaForm
         Dim ResponseStr = reader.ReadToEnd()
 
         'Provider the response text to a HTMLDocument
-        Dim ResponseHTML As HtmlDocument = GetHtmlDocFromString(ResponseStr)
+        Dim ResponseHTML As Object = GetHtmlDocFromString(ResponseStr)
         Dim RequestStarted As Date = Now()
         While True
             ReturnState = GetViewLevel(ResponseHTML)
@@ -224,7 +227,7 @@ Public Class RalraRiaForm
 
             Dim reader As New IO.StreamReader(ConfirmThread.StreamWebResponse)
             Dim ResponseStr = reader.ReadToEnd()
-            Dim ResponseHTML As HtmlDocument = GetHtmlDocFromString(ResponseStr)
+            Dim ResponseHTML As Object = GetHtmlDocFromString(ResponseStr)
 
 
             Dim RequestStarted As Date = Now()
@@ -260,10 +263,10 @@ Public Class RalraRiaForm
         Dim reader As New StreamReader(DataStream)
 
         Dim ResponseStr = reader.ReadToEnd()
-        Dim ResponseeHTML As HtmlDocument = GetHtmlDocFromString(ResponseStr)
+        Dim ResponseeHTML As Object = GetHtmlDocFromString(ResponseStr)
         While True
             Application.DoEvents()
-            If DocumentCompleted Then Exit While
+            If DocumentCompleted OrElse TypeOf ResponseeHTML Is VeltaNoHtmlTextDocument Then Exit While
         End While
         ReturnState = GetViewLevel(ResponseeHTML)
         Return ReturnState
@@ -286,7 +289,7 @@ Public Class RalraRiaForm
             If CurrentView.LogEnabled Then CurrentView.LogInfo("Server status answer received", ResponseStr)
 
             'Provider the response text to a HTMLDocument
-            Dim ResponseHTML As HtmlDocument = GetHtmlDocFromString(ResponseStr)
+            Dim ResponseHTML As Object = GetHtmlDocFromString(ResponseStr)
             Dim RequestStarted As Date = Now()
 
             While True
@@ -324,7 +327,7 @@ Public Class RalraRiaForm
 
 #Region "Private methods"
 
-    Private Function GetViewLevel(ByVal Document As HtmlDocument) As VeltaNoViewState
+    Private Function GetViewLevel(ByVal Document As Object) As VeltaNoViewState
         If CurrentView.LatestViewState IsNot Nothing _
             AndAlso CurrentView.LatestViewState.LogginError = True Then
 
@@ -342,10 +345,10 @@ Public Class RalraRiaForm
         Dim _CommunityCatalogueLicense As String = ""
         Dim _LicenseId As String = ""
 
-        Dim Metas As HtmlElementCollection = Document.GetElementsByTagName("meta")
+        Dim Metas As Object = Document.GetElementsByTagName("meta")
         MetaFound = False
         Dim VeltaNoMetaFoundValue As String = ""
-        For Each Element As HtmlElement In Metas
+        For Each Element As Object In Metas
             VeltaNoMetaFoundValue = Element.OuterHtml
 
             If Element.GetAttribute("name") IsNot Nothing _
@@ -385,12 +388,12 @@ Public Class RalraRiaForm
         Return New VeltaNoViewState(_Token, CInt(_License), IsValidSignature, _UserName, _UserEmail, _UserFirstName, _UserLastName, _CommunityCatalogueLicense, _LicenseId)
     End Function
 
-    Private Function GetServerStatusAnswer(ByVal Document As HtmlDocument) As VeltaNoView.ServerStatuses
-        Dim Metas As HtmlElementCollection = Document.GetElementsByTagName("meta")
+    Private Function GetServerStatusAnswer(ByVal Document As Object) As VeltaNoView.ServerStatuses
+        Dim Metas As Object = Document.GetElementsByTagName("meta")
         Dim DataCheckValue As String = ""
 
         MetaFound = False
-        For Each Element As HtmlElement In Metas
+        For Each Element As Object In Metas
             Dim VeltaNoMetaFound As String = Element.GetAttribute("name")
 
             If Element.GetAttribute("name") IsNot Nothing _
@@ -426,17 +429,24 @@ Public Class RalraRiaForm
     End Sub
 
 
-    Private Function GetHtmlDocFromString(ByVal InputString As String) As HtmlDocument
+    Private Function GetHtmlDocFromString(ByVal InputString As String) As Object
 
 
         Dim wb As New WebBrowser
         wb.ScriptErrorsSuppressed = True
         wb.DocumentText = InputString
+        If wb.Document Is Nothing Then Return New VeltaNoHtmlTextDocument(InputString)
         wb.Document.OpenNew(True)
         wb.Document.Write(InputString)
         wb.Refresh()
         Return wb.Document
 
+    End Function
+
+    Private Function GetReplyText(ByVal SkURL As String) As String
+        Dim ReplyThread As New VeltaNoConfirmRequestThread(SkURL, "", Nothing)
+        If ReplyThread.StreamWebResponse Is Nothing Then Return ""
+        Return New IO.StreamReader(ReplyThread.StreamWebResponse).ReadToEnd()
     End Function
     Private Sub AutoSizeWindow(ByVal DialogSize As Size)
         MyBase.Height = DialogSize.Height + 50

@@ -10,14 +10,14 @@ Public Class VeltaNoView
     Private Const cstViewConnect As String = "/scan/"
     Private Const cstConfirmConnect As String = "/scan/verify_token"
     Private Const cstConfirmDisconnect As String = "/scan/logout"
-    Private Const cstVerifyServerStatus As String = "https://status.veltano.example/scan/verify_server_status/"
-    Private Const cstAltVerifyServerStatus As String = "https://veltano.example/scan/verify_server_status/"
+    Private Const cstVerifyServerStatus As String = "/scan/verify_server_status/"
+    Private Const cstAltVerifyServerStatus As String = cstVerifyServerStatus
     Private Const cstLogFileName As String = "VeltaNoLicenceControlLog.txt"
-    Private Const cstOnLineVersionURL As String = "https://veltano.example/CurrentVersion.htm"
+    Private Const cstOnLineVersionURL As String = "/CurrentVersion.htm"
 
     Public Const cstDownloadPageURL As String = "https://veltano.example/Download"
-    Private Const cstLogStackTraceURL As String = "http://veltano.example/ClientLogs/LogStackTrace.php"
-    Private Const cstLogFunctionCallsURL As String = "http://veltano.example/ClientLogs/LogFunctionCalls.php"
+    Private Const cstLogStackTraceURL As String = "/ClientLogs/LogStackTrace.php"
+    Private Const cstLogFunctionCallsURL As String = "/ClientLogs/LogFunctionCalls.php"
     Private Const cstTrialLicenseRequestURL As String = "http://veltano.example/SendContactForm.php"
 
     Private _FallOffViewState As VeltaNoViewState
@@ -28,7 +28,7 @@ Public Class VeltaNoView
     Private _ViewerForm As New RalraRiaForm(Me)
     Private _LatestViewState As VeltaNoViewState
     Private _CurrentMacAddress As String = ""
-    Private _InitialServeurAddress As String = "https://" & cstVeltaNoServerAddress
+    Private _InitialServeurAddress As String = My.MySettings.Default.LicenceServerAddress
     Private _LogEnabled As Boolean = False
     Private _InstallationID As String = ""
     Private _WebRequestThread As VeltaNoConfirmRequestThread
@@ -232,7 +232,7 @@ Public Class VeltaNoView
             Using UploadWebClient As New System.Net.WebClient
                 Dim Parameters As New System.Collections.Specialized.NameValueCollection()
                 Parameters("StackTrace") = StackTrace
-                Dim StackTraceURL As String = cstLogStackTraceURL & "?MAC=" & CurrentMacAddress & "&VERSION=V" & My.Application.Info.Version.ToString.Replace(".", "_")
+                Dim StackTraceURL As String = InitialServeurAddress & cstLogStackTraceURL & "?MAC=" & CurrentMacAddress & "&VERSION=V" & My.Application.Info.Version.ToString.Replace(".", "_")
                 UploadWebClient.UploadValues(StackTraceURL, Parameters)
             End Using
         Catch ex As Exception
@@ -246,7 +246,7 @@ Public Class VeltaNoView
             Using UploadWebClient1 As New System.Net.WebClient
                 Dim Parameters1 As New System.Collections.Specialized.NameValueCollection()
                 Parameters1("FunctionCallsToLog") = FunctionCallsToLog
-                Dim FunctionCallsURL As String = cstLogFunctionCallsURL & "?MAC=" & CurrentMacAddress
+                Dim FunctionCallsURL As String = InitialServeurAddress & cstLogFunctionCallsURL & "?MAC=" & CurrentMacAddress
                 UploadWebClient1.UploadValues(FunctionCallsURL, Parameters1)
             End Using
         Catch ex As Exception
@@ -260,7 +260,7 @@ Public Class VeltaNoView
 
             System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
 
-            Dim VersionWebReq As New VeltaNoConfirmRequestThread(cstOnLineVersionURL, "", Nothing)
+            Dim VersionWebReq As New VeltaNoConfirmRequestThread(InitialServeurAddress & cstOnLineVersionURL, "", Nothing)
 
             If VersionWebReq.StreamWebResponse Is Nothing Then Return CurrentOnLineVersion
 
@@ -450,7 +450,7 @@ Public Class VeltaNoView
 
         CurrentChallenge = System.Guid.NewGuid.ToString
         DocumentLoaded = False
-        Dim VerifyServerURL As String = cstVerifyServerStatus
+        Dim VerifyServerURL As String = InitialServeurAddress & cstVerifyServerStatus
         VerifyServerURL = CompleteURLWithSwitchesForVerifyServer(VerifyServerURL, CurrentChallenge, SessionID)
         If PassiveMode Then VerifyServerURL = VerifyServerURL & "&mod=p"
         If LogEnabled Then LogInfo("Verify_server_status attempt", VerifyServerURL)
@@ -463,7 +463,7 @@ Public Class VeltaNoView
             'May be a DNS resolution issue where the alternate address would work.  Verify this before throwing in the towell
             If LogEnabled Then LogInfo("Server status", "Server down, start Alt verification...")
 
-            VerifyServerURL = cstAltVerifyServerStatus
+            VerifyServerURL = InitialServeurAddress & cstAltVerifyServerStatus
             VerifyServerURL = CompleteURLWithSwitchesForVerifyServer(VerifyServerURL, CurrentChallenge, SessionID)
             If PassiveMode Then VerifyServerURL = VerifyServerURL & "&mod=p"
 
@@ -698,6 +698,11 @@ Public Class VeltaNoView
         LicenceControlDown
         ServerDown
         Undefined
+        ' The session's names for the same answers: status OK, licence control down (level 3), no answer.
+        Valid = ServerOK
+        NotRemotelyControllable = LicenceControlDown
+        SlavedMode = LicenceControlDown
+        Offline = Undefined
     End Enum
 
 #Region "IDisposable Support"

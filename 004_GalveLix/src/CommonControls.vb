@@ -106,6 +106,7 @@ Public Class VeltaNoQuickSetupMessageBox
 	Public ReadOnly Property Response As String = ""
 	Protected Property WindowSized As Boolean = False
 	Private Property DocumentLoaded As Boolean = False
+	Private _PlainTextDisplay As Label
 	Private ReadOnly Property MessageIcon As Image
 	Private _MessageIconArea As Rectangle = New Rectangle
 	Private ReadOnly Property MessageIconArea As Rectangle
@@ -143,14 +144,16 @@ Public Class VeltaNoQuickSetupMessageBox
 		Me._IconName = Message.IconName
 		MyClass.LoadText(Message)
 		' Pumps messages until DocumentCompleted sets DocumentLoaded. SizeWindow reads
-		' Document.Body.ScrollRectangle, which needs the loaded body. This method returns only
-		' after that event has fired.
+		' Document.Body.ScrollRectangle, which needs the loaded body. Where the event does not
+		' come in time (no HTML engine, as under Mono), the text is shown plain instead.
+		Dim WaitStart As Date = Date.Now
 		Do
 			Application.DoEvents()
-			If DocumentLoaded = True Then
+			If Not VeltaNoPlainTextDisplay.KeepWaiting(DocumentLoaded, WaitStart) Then
 				Exit Do
 			End If
 		Loop
+		If Not DocumentLoaded Then _PlainTextDisplay = VeltaNoPlainTextDisplay.Show(TextDisplay, _PlainTextDisplay, Message.GetText)
 		SetMessageIcon(Message.IconName)
 		SizeWindow()
 	End Sub
@@ -209,7 +212,7 @@ Public Class VeltaNoQuickSetupMessageBox
 	End Sub
 	Protected Overridable Sub SizeWindow(Optional ByVal FromDerivedClass As Boolean = False)
 		Me.TextDisplay.Refresh()
-		Dim ScrollRectangle As Rectangle = Me.TextDisplay.Document.Body.ScrollRectangle
+		Dim ScrollRectangle As Rectangle = If(Me.TextDisplay.Document Is Nothing, VeltaNoPlainTextDisplay.GetArea(Me.TextDisplay, _PlainTextDisplay), Me.TextDisplay.Document.Body.ScrollRectangle)
 		Dim MaxSize As New Size(ScrollRectangle.Width, ScrollRectangle.Height)
 		Me.TextDisplay.Size = MaxSize
 		' Caps the text area at 500 x 750 px and turns on scrolling only when the content

@@ -946,9 +946,12 @@ Public Class VeltaNoContainer
     ' <summary> 
     ' Signature:     Public Function GetActiveWindow() As Long Declare Function GetActiveWindow Lib 'user32' ()
     ' Description:   Returns a handle to the active window.
-    ' Counter Part:  There is no "Visual Basic" equivalent.
+    ' Counter Part:  Form.ActiveForm, which also runs where user32 does not exist (Mono on Linux).
     ' </summary> 
-    Private Declare Function GetActiveWindow Lib "user32" () As IntPtr
+    Private Shared Function GetActiveWindow() As IntPtr
+        If Form.ActiveForm Is Nothing Then Return IntPtr.Zero
+        Return Form.ActiveForm.Handle
+    End Function
 
 #End Region
 

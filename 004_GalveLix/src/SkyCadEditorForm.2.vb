@@ -553,7 +553,7 @@ Partial Public Class VeltaNoEditorForm
 
 		If AreSelectedObjectsCableWire() Then
 			Dim SwapCableWiresSection = HomeTab.GetOrCreateSection("Process functions")
-			SwapCableWiresSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Specific, True, "SwapCableWires", VeltaNoRibbonItem.Sizes.Large, "Swap wires", Me, cstSwapConductives)
+			SwapCableWiresSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Specific, True, "SwapCableWires", VeltaNoRibbonItem.Sizes.Large, "Swap wires", Me, "SwapCableWires")
 		End If
 
 		If AreSelectedObjectsThumbnails() Then

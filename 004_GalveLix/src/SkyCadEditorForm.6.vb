@@ -45,7 +45,7 @@ Partial Public Class VeltaNoEditorForm
 
 #End Region
 
-    Private Sub VeltaNoEditorForm_Disposed(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub VeltaNoEditorForm_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
         ' Drop this form from the session's list of open UIs before its views are disposed.
         If VeltaNoGlobalStuff.Session.OpenedUIs.Contains(Me) Then VeltaNoGlobalStuff.Session.OpenedUIs.Remove(Me)
         If MainView IsNot Nothing Then MainView.Dispose()
@@ -59,7 +59,7 @@ Partial Public Class VeltaNoEditorForm
         Next
     End Sub
 
-    Private Sub VeltaNoEditorForm_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs)
+    Private Sub VeltaNoEditorForm_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         ' Grid statuses are saved before quitting, so they are kept even if the close is then
         ' cancelled.
         If MainEditorContainer.ViewTray.ActiveView IsNot Nothing Then MainEditorContainer.ViewTray.ActiveView.SaveGridStatuses()
@@ -67,12 +67,12 @@ Partial Public Class VeltaNoEditorForm
         e.Cancel = Not VeltaNoGlobalStuff.Session.Quit(False, "")
     End Sub
 
-    Private Sub VeltaNoEditorForm_Load(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub VeltaNoEditorForm_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         MainEditorContainer.SetSizesOnFirstDisplay()
         MainEditorContainer.LibraryEditor.Initialise()
     End Sub
 
-    Private Sub VeltaNoEditorForm_Shown(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub VeltaNoEditorForm_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
         Try
             ' With a width of 1200 the splitter sits at 950, leaving 250 pixels to its right.
             MainEditorContainer.LowerSplitContainer.SplitterDistance = Me.Width - 250
@@ -83,7 +83,7 @@ Partial Public Class VeltaNoEditorForm
         End Try
     End Sub
 
-    Private Sub VeltaNoEditorForm_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub VeltaNoEditorForm_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.SizeChanged
         SetDarkScreenSizeAndTextIfNeeded()
     End Sub
 End Class

@@ -102,7 +102,7 @@ Partial Public Class VeltaNoEditorForm
     ''' </summary>
     Public ReadOnly Property DrawingObjectCreationPending As String
         Get
-            Dim ri As VeltaNoRibbonItem = FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateLineSegment)
+            Dim ri As VeltaNoRibbonItem = FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(VeltaNoObject.cstCreateLineSegment)
             If ri Is Nothing Then
                 Return Nothing
             Else
@@ -111,29 +111,29 @@ Partial Public Class VeltaNoEditorForm
                 Select Case True
                     Case ri.Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateLineSegment
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateRectangle).Status = VeltaNoRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(VeltaNoObject.cstCreateRectangle).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateRectangle
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateCircleDiameter).Status = VeltaNoRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(VeltaNoObject.cstCreateCircleDiameter).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateCircleDiameter
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateCircleRadius).Status = VeltaNoRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(VeltaNoObject.cstCreateCircleRadius).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateCircleRadius
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreatePolyline).Status = VeltaNoRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(VeltaNoObject.cstCreatePolyline).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreatePolyline
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateSpline).Status = VeltaNoRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(VeltaNoObject.cstCreateSpline).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateSpline
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateArc).Status = VeltaNoRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(VeltaNoObject.cstCreateArc).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateArc
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateEllipse).Status = VeltaNoRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(VeltaNoObject.cstCreateEllipse).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateEllipse
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateText).Status = VeltaNoRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(VeltaNoObject.cstCreateText).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateText
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateImage).Status = VeltaNoRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(VeltaNoObject.cstCreateImage).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateImage
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateLayoutRepresentation).Status = VeltaNoRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(VeltaNoObject.cstCreateLayoutRepresentation).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateLayoutRepresentation
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateDimension).Status = VeltaNoRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(VeltaNoObject.cstCreateDimension).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateDimension
-                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(Me.cstCreateRevisionCloud).Status = VeltaNoRibbonItem.Statuses.Checked
+                    Case FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(VeltaNoObject.cstCreateRevisionCloud).Status = VeltaNoRibbonItem.Statuses.Checked
                         Return cstCreateRevisionCloud
                     Case Else
                         Return Nothing

@@ -338,7 +338,7 @@ Partial Public MustInherit Class VeltaNoForm
     ''' Session-wide refresh stays suspended for as long as a selection area is in progress and
     ''' resumes when it is cleared.
     ''' </summary>
-    Public Property SelectionAreaInProcess As Boolean
+    Public Property SelectionAreaInProcess As Boolean Implements IVeltaNoUI.SelectionAreaInProcess
         Get
             Return _SelectionAreaInProcess
         End Get
@@ -587,7 +587,7 @@ Partial Public MustInherit Class VeltaNoForm
             Return Nothing
         End Get
     End Property
-    Private _Initialising As Boolean = False
+    Protected _Initialising As Boolean = False
 
     Public ReadOnly Property Initialising As Boolean
         Get
@@ -611,7 +611,7 @@ Partial Public MustInherit Class VeltaNoForm
     ''' <summary>
     ''' In case where an object is selected through double click action, subsequently displayed UIs should cancel selection with double click
     ''' </summary>
-    Public Property CancelSelectOnDoubleClick As Boolean
+    Public Property CancelSelectOnDoubleClick As Boolean Implements IVeltaNoUI.CancelSelectOnDoubleClick
         Get
             Return _CancelSelectionOnDoubleClick
         End Get
@@ -1643,7 +1643,7 @@ Partial Public MustInherit Class VeltaNoForm
     ''' active view adds its items first, then the common items follow, many of them only for a
     ''' matching selection.
     ''' </summary>
-    Public Overridable Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
+    Public Overridable Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate Implements IVeltaNoMenuCaller.GetRibbonTemplate
         If UIMenuAndRibbonTemplate Is Nothing Then
             'We then create a new template.
             UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
@@ -2316,7 +2316,7 @@ Partial Public MustInherit Class VeltaNoForm
     ''' Clears the view-activation and row-updating flags before the session decides whether the
     ''' call may start, and returns the session's answer unchanged.
     ''' </summary>
-    Public Overridable Function InitialiseUserFunctionCall(FunctionCall As String, Optional SuspendRefresh As Boolean = False) As Boolean Implements IVeltaNoUI.InitialiseUserFunctionCall
+    Public Overridable Function InitialiseUserFunctionCall(FunctionCall As String, Optional SuspendRefresh As Boolean = False) As Boolean Implements IVeltaNoUI.InitialiseUserFunctionCall, IVeltaNoMenuCaller.InitialiseUserFunctionCall
         ViewBeingActivated = False
         VeltaNoGridRowExecutedQuery.UpdatingRows = False
         Return VeltaNoSession.SharedInitialiseFunctionCall(FunctionCall, SuspendRefresh)
@@ -2719,7 +2719,7 @@ Partial Public MustInherit Class VeltaNoForm
     ''' the selection before the form repaints. The shortcut overlay is shown while the
     ''' keyboard-shortcut ribbon item is selected.
     ''' </summary>
-    Public Overrides Sub Refresh()
+    Public Overrides Sub Refresh() Implements IVeltaNoUI.Refresh
 
         If VeltaNoThreadingProcess.ThreadingInProcess Then Exit Sub
 
@@ -2883,7 +2883,7 @@ Partial Public MustInherit Class VeltaNoForm
     ''' Returns Nothing when the dialog ends with anything other than OK. CreateComponentClass
     ''' treats that the same as a blank name.
     ''' </summary>
-    Public Function GetUserInput_OLD(MessageText As String, DefaultResponse As String, Buttons As MessageBoxButtons, Icon As MessageBoxIcon) As String
+    Public Function GetUserInput_OLD(MessageText As String, DefaultResponse As String, Buttons As MessageBoxButtons, Optional Icon As MessageBoxIcon = MessageBoxIcon.None) As String
         Dim UserInputReturnValue As String = Nothing
         Dim FrmUserInput As New InputDialogLibrary.frmUserInput
 
@@ -3006,7 +3006,7 @@ Partial Public MustInherit Class VeltaNoForm
     ''' Function used to initialise view after explorer is closed and ensure all items are defined, and initialised accordingly
     ''' </summary>
     ''' <remarks></remarks>
-    Public Sub RefreshSelectedObjects()
+    Public Sub RefreshSelectedObjects() Implements IVeltaNoUI.RefreshSelectedObjects
 
 
         ' Walks backwards so that removals do not skip items. An item with no object is
@@ -3116,7 +3116,7 @@ Partial Public MustInherit Class VeltaNoForm
 
 #Region "Function related to form control"
 
-    Public Overridable Shadows Sub Close()
+    Public Overridable Shadows Sub Close() Implements IVeltaNoUI.Close
         MyBase.Close()
     End Sub
 
@@ -3569,7 +3569,7 @@ Partial Public MustInherit Class VeltaNoForm
     ''' followed by integer Keys codes, all split by "/". For example, "Undo/17/90" is
     ''' ControlKey (17) plus Z (90). Returns an empty set when no line matches.
     ''' </summary>
-    Public Function GetKeyBoardShortCutForFunctionCall(FunctionCall As String) As HashSet(Of Keys)
+    Public Function GetKeyBoardShortCutForFunctionCall(FunctionCall As String) As HashSet(Of Keys) Implements IVeltaNoUI.GetKeyBoardShortCutForFunctionCall
         Dim ReturnHashSet As New HashSet(Of Keys)
 
         Dim CurrentKeyBoardShortcuts As String = VeltaNoGlobalStuff.Session.KeyboardShortcuts
@@ -3597,7 +3597,7 @@ Partial Public MustInherit Class VeltaNoForm
         Return ReturnHashSet
     End Function
 
-    Public Overridable Function GetFunctionCallForKeyBoardShortCut(ShortcutKeys As HashSet(Of Integer)) As String
+    Public Overridable Function GetFunctionCallForKeyBoardShortCut(ShortcutKeys As HashSet(Of Integer)) As String Implements IVeltaNoUI.GetFunctionCallForKeyBoardShortCut
         Dim ReturnValue As String = ""
         Dim CurrentKeyBoardShortcuts As String = VeltaNoGlobalStuff.Session.KeyboardShortcuts
 

@@ -1,7 +1,6 @@
 #Region " Imports "
 
 Imports System.Drawing.Drawing2D
-Imports WW
 Imports System.Windows.Forms
 Imports ElviNo
 Imports ElviNo.VeltaNoInterfaces

@@ -129,7 +129,7 @@ Partial Public Class VeltaNoGraphicalDisplay
         ReDrawRectangle.Width = 40
         ReDrawRectangle.Height = 40
 
-        Me.Invalidate(ReDrawRectangle, False)
+        MyBase.Invalidate(ReDrawRectangle, False)
 
         ReDrawRectangle = New Rectangle
         ReDrawRectangle.X = Me.CurrentMousePosition.X - 20
@@ -137,7 +137,7 @@ Partial Public Class VeltaNoGraphicalDisplay
         ReDrawRectangle.Width = 40
         ReDrawRectangle.Height = 40
 
-        Me.Invalidate(ReDrawRectangle, False)
+        MyBase.Invalidate(ReDrawRectangle, False)
     End Sub
     Private Function GetAdjustedMouseLocation(ByVal UnscaledAndUnadjustedMousePosition As Point) As Point
         Try
@@ -157,7 +157,7 @@ Partial Public Class VeltaNoGraphicalDisplay
 
                     Dim TemporaryGraphicalObject As VeltaNoDictionary = Me.GetRelevantGraphicalContextForAdjustedMousePosition
 
-                    Select Case Me.GetView.ShowGrid
+                    Select Case Me.GetView.ParentVeltaNoUI.ShowGrid
 
                         Case True
 

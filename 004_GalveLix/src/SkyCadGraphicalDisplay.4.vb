@@ -96,7 +96,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                 Dim VeltaNoGraphicalObject As VeltaNoGraphicalObject = TryCast(VeltaNoObject, VeltaNoGraphicalObject)
                 If VeltaNoGraphicalObject IsNot Nothing AndAlso VeltaNoGraphicalObject.IsValid Then
                     ' Snapping is decided per object with the whole pasted set in view.
-                    VeltaNoGraphicalObject.Move(RootGraphicalEditorItem.GraphicalContext, ScaledPosition, ZoomRatio, VeltaNoGraphicalObject.GetPertinentSnapStatus(GetView.GridStatus, AssociationDictionary))
+                    VeltaNoGraphicalObject.Move(RootGraphicalEditorItem.GraphicalContext, ScaledPosition, ZoomRatio, VeltaNoGraphicalObject.GetPertinentSnapStatus(GetView.SnapToGrid(False), AssociationDictionary))
                 End If
             Next
             RootGraphicalEditorItem.SourceVeltaNoGraphicalElement.ResetCashedValues(True)
@@ -122,7 +122,7 @@ Partial Public Class VeltaNoGraphicalDisplay
     ''' <summary>
     ''' Clears the recorded clicks, so each new function starts with an empty click list.
     ''' </summary>
-    Private Sub ResetExpectedUserClicks(ByVal NumberOfExpectedClicks As Integer)
+    Private Sub ResetExpectedUserClicks(Optional ByVal NumberOfExpectedClicks As Integer = 0)
         _InitialExpectedUserClicks = NumberOfExpectedClicks
         _RemainingExpectedUserClicks = NumberOfExpectedClicks
         UserClicks.Clear()
@@ -138,7 +138,7 @@ Partial Public Class VeltaNoGraphicalDisplay
         If _RemainingExpectedUserClicks = 0 Then ProcessFunctionAfterRequiredClicks()
     End Sub
 
-    Private Function InsertPendingthumbnail(ByVal RelativePosition As Point, Optional ByVal ForConnection As Boolean = False, Optional ByVal FromMultiPhase As Boolean = False, Optional ByVal ForInsertionOnAxis As Boolean = False, Optional ByVal ForCableIndicatorInsertion As Boolean = False) As VeltaNoGraphicalObject
+    Private Function InsertPendingthumbnail(Optional ByVal RelativePosition As Point = Nothing, Optional ByVal ForConnection As Boolean = False, Optional ByVal FromMultiPhase As Boolean = False, Optional ByVal ForInsertionOnAxis As Boolean = False, Optional ByVal ForCableIndicatorInsertion As Boolean = False) As VeltaNoGraphicalObject
         If Not ThumbnailInsertPending Then Return Nothing
         Try
             InsertingThumbnail = True

@@ -9,6 +9,13 @@ Partial Public Class VeltaNoGraphicalDisplay
 
 
     Private Property UnscaledAndUnadjustedMouseDelta As Point
+        Get
+            Return _UnscaledAndUnadjustedMouseDelta
+        End Get
+        Set(value As Point)
+            _UnscaledAndUnadjustedMouseDelta = value
+        End Set
+    End Property
     Public ReadOnly Property ScaledAndUnadjustedMouseDelta As Point
         Get
             ' Screen-pixel delta converted to model units by dividing by ZoomRatio, with CInt
@@ -18,14 +25,50 @@ Partial Public Class VeltaNoGraphicalDisplay
         End Get
     End Property
     Public Property MouseOffSetWithMovedObjectPosition As Point
+        Get
+            Return _MouseOffSetWithMovedObjectPosition
+        End Get
+        Set(value As Point)
+            _MouseOffSetWithMovedObjectPosition = value
+        End Set
+    End Property
 
 
     Private Property PasteOffSet As Point
+        Get
+            Return _PasteOffSet
+        End Get
+        Set(value As Point)
+            _PasteOffSet = value
+        End Set
+    End Property
     Public Property PasteInitialised As Boolean
+        Get
+            Return _PasteInitialised
+        End Get
+        Set(value As Boolean)
+            _PasteInitialised = value
+        End Set
+    End Property
 
     Private ReadOnly Property RemainingExpectedUserClicks As Integer
+        Get
+            Return _RemainingExpectedUserClicks
+        End Get
+    End Property
     Private Property InitialExpectedUserClicks As Integer
+        Get
+            Return _InitialExpectedUserClicks
+        End Get
+        Set(value As Integer)
+            _InitialExpectedUserClicks = value
+        End Set
+    End Property
     Private ReadOnly Property UserClicks As List(Of Point)
+        Get
+            Return _UserClicks
+        End Get
+    End Property
 
 
     Public ReadOnly Property CurrentIdleFunction As String
@@ -55,10 +98,31 @@ Partial Public Class VeltaNoGraphicalDisplay
         End Get
     End Property
     Public Property InsertingThumbnail As Boolean
+        Get
+            Return _InsertingThumbnail
+        End Get
+        Set(value As Boolean)
+            _InsertingThumbnail = value
+        End Set
+    End Property
 
     Private Property PanOccured As Boolean
+        Get
+            Return _PanOccured
+        End Get
+        Set(value As Boolean)
+            _PanOccured = value
+        End Set
+    End Property
 
     Private Property MouseOverDisplay As Boolean
+        Get
+            Return _MouseOverDisplay
+        End Get
+        Set(value As Boolean)
+            _MouseOverDisplay = value
+        End Set
+    End Property
 
     Private Property DrawElastic As Boolean
         Get
@@ -85,7 +149,6 @@ Partial Public Class VeltaNoGraphicalDisplay
             _DrawElastic = value
         End Set
     End Property
-    Private _DrawElastic As Boolean
 
     Private _StandardElasticPen As Pen
     Private _DarkModeElasticPen As Pen
@@ -115,6 +178,13 @@ Partial Public Class VeltaNoGraphicalDisplay
     End Property
 
     Public Property AddConnectionPointItem As ElviNo.VeltaNoRibbonItem
+        Get
+            Return _AddConnectionPointItem
+        End Get
+        Set(value As ElviNo.VeltaNoRibbonItem)
+            _AddConnectionPointItem = value
+        End Set
+    End Property
     Public ReadOnly Property ConnectionPointInsertionPending As Boolean
         Get
             If Me.AddConnectionPointItem Is Nothing Then Return False
@@ -165,6 +235,10 @@ Partial Public Class VeltaNoGraphicalDisplay
     End Property
 
     Public ReadOnly Property ConnectionInsertionPoints As List(Of Point)
+        Get
+            Return _ConnectionInsertionPoints
+        End Get
+    End Property
     Public ReadOnly Property ConnectionMultiPhaseNumber As Integer
         Get
             ' Defaults to 1 when there is no multi-phase item, or when its function call is
@@ -187,6 +261,10 @@ Partial Public Class VeltaNoGraphicalDisplay
     End Property
 
     Private ReadOnly Property ConnectionNumberOnAxisPoints As List(Of Point)
+        Get
+            Return _ConnectionNumberOnAxisPoints
+        End Get
+    End Property
     Private ReadOnly Property ConnectionNumbersOnAxisPending As Boolean
         Get
             If Me.GetView Is Nothing Then Return False
@@ -259,8 +337,19 @@ Partial Public Class VeltaNoGraphicalDisplay
     End Property
 
     Public ReadOnly Property AssociationBlockInsertionPoints As List(Of Point)
+        Get
+            Return _AssociationBlockInsertionPoints
+        End Get
+    End Property
 
     Private Property FirstZoomWindowPoint As Point
+        Get
+            Return _FirstZoomWindowPoint
+        End Get
+        Set(value As Point)
+            _FirstZoomWindowPoint = value
+        End Set
+    End Property
 
     Public ReadOnly Property GridBrush As SolidBrush
         Get
@@ -287,6 +376,13 @@ Partial Public Class VeltaNoGraphicalDisplay
 
 
     Public Property ChamferCornersItem As ElviNo.VeltaNoRibbonItem
+        Get
+            Return _ChamferCornersItem
+        End Get
+        Set(value As ElviNo.VeltaNoRibbonItem)
+            _ChamferCornersItem = value
+        End Set
+    End Property
     Public ReadOnly Property ChamferRectangleCornersEnabled As Boolean
         Get
             If Me.ChamferCornersItem Is Nothing Then Return False
@@ -296,10 +392,38 @@ Partial Public Class VeltaNoGraphicalDisplay
     End Property
 
     Public Property ScalingItem As ElviNo.VeltaNoRibbonItem
+        Get
+            Return _ScalingItem
+        End Get
+        Set(value As ElviNo.VeltaNoRibbonItem)
+            _ScalingItem = value
+        End Set
+    End Property
     Public Property SetTextMaxWidthItem As ElviNo.VeltaNoRibbonItem
+        Get
+            Return _SetTextMaxWidthItem
+        End Get
+        Set(value As ElviNo.VeltaNoRibbonItem)
+            _SetTextMaxWidthItem = value
+        End Set
+    End Property
     Public Property ScalingFactorItem As ElviNo.VeltaNoRibbonItem
+        Get
+            Return _ScalingFactorItem
+        End Get
+        Set(value As ElviNo.VeltaNoRibbonItem)
+            _ScalingFactorItem = value
+        End Set
+    End Property
 
     Public Property FormatPainterItem As ElviNo.VeltaNoRibbonItem
+        Get
+            Return _FormatPainterItem
+        End Get
+        Set(value As ElviNo.VeltaNoRibbonItem)
+            _FormatPainterItem = value
+        End Set
+    End Property
 
     Public ReadOnly Property SetTextMaxWidthEnabled As Boolean
         Get
@@ -372,6 +496,13 @@ Partial Public Class VeltaNoGraphicalDisplay
     End Property
 
     Private Property ListBlockBeingInserted As ElviNo.VeltaNoListHeader
+        Get
+            Return _ListBlockBeingInserted
+        End Get
+        Set(value As ElviNo.VeltaNoListHeader)
+            _ListBlockBeingInserted = value
+        End Set
+    End Property
 
 
     Public Property TempDeltaMultiPhaseSpacing As Integer
@@ -426,6 +557,13 @@ Partial Public Class VeltaNoGraphicalDisplay
     End Property
 
     Private Property OrientableConnectionPointsWindow As VeltaNoOrientedConnectionWindow
+        Get
+            Return _OrientableConnectionPointsWindow
+        End Get
+        Set(value As VeltaNoOrientedConnectionWindow)
+            _OrientableConnectionPointsWindow = value
+        End Set
+    End Property
     Public ReadOnly Property OrientableConnectionPointsWindowDisplayed As Boolean
         Get
             If Me.OrientableConnectionPointsWindow Is Nothing = False Then
@@ -447,6 +585,13 @@ Partial Public Class VeltaNoGraphicalDisplay
         End Get
     End Property
     Private Property DecreasePendingLayoutsOnMouseUp As Boolean
+        Get
+            Return _DecreasePendingLayoutsOnMouseUp
+        End Get
+        Set(value As Boolean)
+            _DecreasePendingLayoutsOnMouseUp = value
+        End Set
+    End Property
     Private Property PendingLayouts As ElviNo.VeltaNoDictionary
         Get
             ' Never returns Nothing by itself. With no editor, or if anything throws, a fresh
@@ -484,6 +629,13 @@ Partial Public Class VeltaNoGraphicalDisplay
         End Get
     End Property
     Private Property MoveCancelled As Boolean
+        Get
+            Return _MoveCancelled
+        End Get
+        Set(value As Boolean)
+            _MoveCancelled = value
+        End Set
+    End Property
 
     Private ReadOnly Property InsertingRail As Boolean
         Get
@@ -508,6 +660,13 @@ Partial Public Class VeltaNoGraphicalDisplay
         End Get
     End Property
     Private Property StretchableLayoutItemBeingInserted As VeltaNoGraphicalEditorItem
+        Get
+            Return _StretchableLayoutItemBeingInserted
+        End Get
+        Set(value As VeltaNoGraphicalEditorItem)
+            _StretchableLayoutItemBeingInserted = value
+        End Set
+    End Property
     Public ReadOnly Property MainLayoutBlock As ElviNo.VeltaNoLayoutBlock
         Get
             Return TryCast(MainVeltaNoGraphicalElement, ElviNo.VeltaNoLayoutBlock)
@@ -529,15 +688,68 @@ Partial Public Class VeltaNoGraphicalDisplay
         End Get
     End Property
     Private Property ThumbnailGotInserted As Boolean
+        Get
+            Return _ThumbnailGotInserted
+        End Get
+        Set(value As Boolean)
+            _ThumbnailGotInserted = value
+        End Set
+    End Property
 
     Private Property SelectedLayoutInstanceAbsolutePosition As Point
+        Get
+            Return _SelectedLayoutInstanceAbsolutePosition
+        End Get
+        Set(value As Point)
+            _SelectedLayoutInstanceAbsolutePosition = value
+        End Set
+    End Property
 
     Private Property SelectedTextFromMaxWidthCorner As VeltaNoGraphicalEditorItem
+        Get
+            Return _SelectedTextFromMaxWidthCorner
+        End Get
+        Set(value As VeltaNoGraphicalEditorItem)
+            _SelectedTextFromMaxWidthCorner = value
+        End Set
+    End Property
     Private Property MousePositionOnSelectedTextFromMaxWidthCorner As Point
+        Get
+            Return _MousePositionOnSelectedTextFromMaxWidthCorner
+        End Get
+        Set(value As Point)
+            _MousePositionOnSelectedTextFromMaxWidthCorner = value
+        End Set
+    End Property
     Private Property CurrentSelectedMaxWidth As Integer
+        Get
+            Return _CurrentSelectedMaxWidth
+        End Get
+        Set(value As Integer)
+            _CurrentSelectedMaxWidth = value
+        End Set
+    End Property
     Public Property CurrentGdiGraphics3D As GDIGraphics3D
+        Get
+            Return _CurrentGdiGraphics3D
+        End Get
+        Set(value As GDIGraphics3D)
+            _CurrentGdiGraphics3D = value
+        End Set
+    End Property
     Public Property ModelBounds As Bounds3D
+        Get
+            Return _ModelBounds
+        End Get
+        Set(value As Bounds3D)
+            _ModelBounds = value
+        End Set
+    End Property
     Public ReadOnly Property ModelTransform As Matrix4D
+        Get
+            Return _ModelTransform
+        End Get
+    End Property
     Private ReadOnly Property ThumbnailLocked As Boolean
         Get
             Dim View As VeltaNoView = Me.GetView
@@ -551,9 +763,29 @@ Partial Public Class VeltaNoGraphicalDisplay
     End Property
 
     Private Property InitialCaptureMousePosition As Point
+        Get
+            Return _InitialCaptureMousePosition
+        End Get
+        Set(value As Point)
+            _InitialCaptureMousePosition = value
+        End Set
+    End Property
     Private Property CurrentAbsoluteMousePosition As Point
+        Get
+            Return _CurrentAbsoluteMousePosition
+        End Get
+        Set(value As Point)
+            _CurrentAbsoluteMousePosition = value
+        End Set
+    End Property
     Private Property AutoScrollDelta As Integer
-    Private WithEvents _ScrollTimer As Timer
+        Get
+            Return _AutoScrollDelta
+        End Get
+        Set(value As Integer)
+            _AutoScrollDelta = value
+        End Set
+    End Property
     Private ReadOnly Property ScrollTimer As Timer
         Get
             Return _ScrollTimer
@@ -561,9 +793,14 @@ Partial Public Class VeltaNoGraphicalDisplay
     End Property
 
     Private Property DragOccuring As Boolean
+        Get
+            Return _DragOccuring
+        End Get
+        Set(value As Boolean)
+            _DragOccuring = value
+        End Set
+    End Property
 
-    Private _StandardCursorCrossPen As Pen
-    Private _DarkModeCursorCrossPen As Pen
     Private ReadOnly Property CursorCrossPen As Pen
         Get
             ' Same lazy pair and dark-mode selection as ElasticPen. The returned pens are

@@ -123,7 +123,7 @@ Partial Public Class VeltaNoLibraryEditor
     ''' Nothing, every expanded folder without a viewer gets one. Afterwards all viewers are
     ''' repositioned.
     ''' </summary>
-    Public Sub SetThumbnailViewer(ByVal CurrentLibrary As VeltaNoLibraryFolder)
+    Public Sub SetThumbnailViewer(Optional ByVal CurrentLibrary As VeltaNoLibraryFolder = Nothing)
         Me.SuspendLayout()
         Try
             Dim ParentLibrarySelector As VeltaNoLibrarySelector = TryCast(Session.ActiveUI, VeltaNoLibrarySelector)

@@ -151,7 +151,7 @@ Public Class VeltaNoStatusBar
         Try
             DrawIdleFunctionName(StatusBarGraphics)
             DrawSelectedItemLabel(StatusBarGraphics)
-            Dim CurrentView = TryCast(ParentVeltaNoForm.GetDisplayedView, RalraRia.VeltaNoView)
+            Dim CurrentView = TryCast(ParentVeltaNoForm.GetDisplayedView, VeltaNoView)
             If CurrentView Is Nothing Then Exit Sub
             ' The idle function and selected item are already drawn. Coordinates and zoom follow
             ' only when a view with a shown, enabled graphical display exists.
@@ -174,7 +174,7 @@ Public Class VeltaNoStatusBar
         StatusBarGraphics.FillPath(FontBrush, XCoordinatesValuePath)
         StatusBarGraphics.FillPath(FontBrush, YCoordinatesValuePath)
     End Sub
-    Private Sub DrawZoomValue(StatusBarGraphics As Graphics, CurrentView As RalraRia.VeltaNoView)
+    Private Sub DrawZoomValue(StatusBarGraphics As Graphics, CurrentView As VeltaNoView)
         If ParentExplorer IsNot Nothing Then Exit Sub
         StatusBarGraphics.FillPath(FontBrush, ZoomValuePath)
     End Sub

@@ -349,6 +349,9 @@ Partial Public Class VeltaNoEditorForm
             Case "cstDrawSpaceVertically"
                 Me.SpaceLayoutObjects(ElviNo.VeltaNoLayoutBlock.SpacingOrientations.Vertically)
                 Exit Sub
+            Case cstOnLineCatalogueMassUpload
+                Me.MassOnLineCatalogueUpload()
+                Exit Sub
             Case cstCreateNewConnection
                 Me.CreateNewConnection()
                 Exit Sub

@@ -223,7 +223,7 @@ Partial Public Class VeltaNoGraphicalDisplay
             Next
             CloseGraphicalEditorUserFunctionCall("Paste graphical object")
         Else
-            Dim TopLeftMostCopiedItem As VeltaNoGraphicalObject = Session.ClipBoard.GetTopLeftMostCopiedGraphicalObjectPosition(GetView.ViewTray(False))
+            Dim TopLeftMostCopiedItem As VeltaNoGraphicalObject = Session.ClipBoard.GetTopLeftMostCopiedGraphicalObjectPosition(GetView.SnapToGrid(False))
             If TopLeftMostCopiedItem Is Nothing Then
                 Exit Sub
             End If
@@ -363,7 +363,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                     NewObjectInCreation.AddConstructionPoint(ScaledMouseContextPosition)
                     InitialObjectInCreationConstructionPointsCreated = True
                 Else
-                    VeltaNoConstructionPoint.MouseCapturedConstructionPoint.Move(RootGraphicalEditorItem.SourceVeltaNoGraphicalElement, VeltaNoConstructionPoint.ConstructionPointMouseDelta, ZoomRatio, GetView.ViewTray(False))
+                    VeltaNoConstructionPoint.MouseCapturedConstructionPoint.Move(RootGraphicalEditorItem.SourceVeltaNoGraphicalElement, VeltaNoConstructionPoint.ConstructionPointMouseDelta, ZoomRatio, GetView.SnapToGrid(False))
                 End If
                 VeltaNoConstructionPoint.MouseCapturedConstructionPoint = Nothing
                 InitialObjectInCreationConstructionPointsCreated = False
@@ -389,7 +389,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                     ' The drag delta starts from zero for a freshly placed point.
                     VeltaNoConstructionPoint.ConstructionPointMouseDelta = New Point
                 Else
-                    VeltaNoConstructionPoint.MouseCapturedConstructionPoint.Move(RootGraphicalEditorItem.GraphicalContext, VeltaNoConstructionPoint.ConstructionPointMouseDelta, GetView.ViewTray(False),,, ZoomRatio)
+                    VeltaNoConstructionPoint.MouseCapturedConstructionPoint.Move(RootGraphicalEditorItem.GraphicalContext, VeltaNoConstructionPoint.ConstructionPointMouseDelta, GetView.SnapToGrid(False),,, ZoomRatio)
                 End If
                 ' A new point is added straight away and captured, so the next mouse movement
                 ' drags it.
@@ -543,7 +543,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                 If SelectedGraphicalEditorItem.SourceVeltaNoObject IsNot Nothing AndAlso SelectedGraphicalEditorItem.SourceVeltaNoObject.IsValid Then
                     ' On a non-zero view tray, elements at angles that are not a multiple of
                     ' 90 are skipped.
-                    If Not (GetView.ViewTray(False) <> 0 And SelectedGraphicalEditorItem.SourceVeltaNoGraphicalElement.Angle Mod 90 <> 0) Then
+                    If Not (GetView.SnapToGrid(False) <> 0 And SelectedGraphicalEditorItem.SourceVeltaNoGraphicalElement.Angle Mod 90 <> 0) Then
                         ' The mouse position is not tested here. The first valid selected
                         ' construction point is returned.
                         Dim SelectedConstructionPoint As VeltaNoConstructionPoint = TryCast(SelectedGraphicalEditorItem.SourceVeltaNoGraphicalElement, VeltaNoConstructionPoint)

@@ -3,7 +3,6 @@ Imports ElviNo.VeltaNoGlobalStuff
 Imports ElviNo.VeltaNoConstants
 Imports ElviNo.VeltaNoLists
 Imports ElviNo.VeltaNoInterfaces
-Imports WW
 Imports ElviNo.VeltaNoBaseTypes
 
 Partial Public Class VeltaNoGraphicalDisplay
@@ -393,7 +392,7 @@ Partial Public Class VeltaNoGraphicalDisplay
             ' by SubGridDevider, rounded to an Integer, so 10 / 4 = 2.5 gives 2. With grid
             ' snapping it is GridStep itself.
             Dim MinimalIncrement As Integer = 10
-            Select Case GetView.GridSnap()
+            Select Case GetView.SnapToGrid(False)
                 Case VeltaNoGraphicalElement.GridSnapStatuses.SubGridSnap
                     MinimalIncrement = RootGraphicalEditorItem.SourceVeltaNoObject.
                                 Environment(True).GridStep / RootGraphicalEditorItem.SourceVeltaNoObject.Environment(True).SubGridDevider

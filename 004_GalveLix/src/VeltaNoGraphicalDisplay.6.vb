@@ -18,7 +18,7 @@ Partial Public Class VeltaNoGraphicalDisplay
 
     Private Sub VeltaNoGraphicalDisplay_MouseDown(sender As Object, e As MouseEventArgs) Handles Me.MouseDown
 
-        If _SourceVeltaNoDrawingImport IsNot Nothing Then
+        If SourceVeltaNoDrawingImport IsNot Nothing Then
             Exit Sub
         End If
 
@@ -76,7 +76,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                 If Not ZoomWindowEnabled AndAlso GetView.ParentVeltaNoEditorForm IsNot Nothing Then
 
 
-                    If _ListBlockBeingSplit Then
+                    If ListBlockBeingSplit Then
                         'No problem i can start the process 
                         Exit Sub
                     End If
@@ -84,7 +84,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                     ' Two-click insertion: the first click opens the "InsertWireDuct" call and
                     ' creates the duct, the second fixes it. If no construction point is captured
                     ' on the second click, it only repaints and the duct stays in creation.
-                    If _InsertingWireDuct Then
+                    If InsertingWireDuct Then
                         If _StretchableLayoutItemBeingInserted Is Nothing Then
 
                             ResetPreviousPositions(lAdjustedMousePosition)
@@ -131,7 +131,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                     End If
 
                     ' Same two-click flow as wire ducts, under the "InsertRail" call.
-                    If _InsertingRail Then
+                    If InsertingRail Then
                         If _StretchableLayoutItemBeingInserted Is Nothing Then
 
                             ResetPreviousPositions(lAdjustedMousePosition)
@@ -176,12 +176,12 @@ Partial Public Class VeltaNoGraphicalDisplay
                     End If
 
 
-                    If _LayoutPending = True Then
+                    If LayoutPending = True Then
                         Exit Sub
                     End If
 
                     ' Old clicks are cleared first so the new insertion point is the only one.
-                    If _ResetGraphicalBlockInsertionPointPending Then
+                    If ResetGraphicalBlockInsertionPointPending Then
                         UserClicks.Clear()
                         SetGraphicalBlockInsertionPoint(_RootGraphicalEditorItem.GetScaledMousePosition(lAdjustedMousePosition, True))
 
@@ -202,7 +202,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                         Exit Sub
                     End If
 
-                    If _AlignObjectsPending = True Then
+                    If AlignObjectsPending = True Then
                         'Setting an Align Object in process
 
                         Exit Sub
@@ -218,8 +218,8 @@ Partial Public Class VeltaNoGraphicalDisplay
                         Exit Sub
                     End If
 
-                    If _OrientingConnections Then
-                        If _OrientableConnectionPointsWindowDisplayed Then
+                    If OrientingConnections Then
+                        If OrientableConnectionPointsWindowDisplayed Then
                             ' The orientation window counts Y from the bottom, so the click is
                             ' flipped; with Height 600 a click at Y 100 arrives as Y 500. A False
                             ' return drops the window and the next click shows the possibilities
@@ -237,14 +237,14 @@ Partial Public Class VeltaNoGraphicalDisplay
 
                     End If
 
-                    If _OPRInsertionProcessEnabled = True Then
+                    If OPRInsertionProcessEnabled = True Then
                         SelectOrInsertOPR()
                         Invalidate()
 
                         Exit Sub
                     End If
 
-                    If _ChamferRectangleCornersEnabled = True Then
+                    If ChamferRectangleCornersEnabled = True Then
                         ' The chamfer start point lives on the parent form; the matching release
                         ' clears UserClicks and returns to idle.
                         ParentVeltaNoContainer.ParentVeltaNoForm.ElasticStartPoint = New VeltaNoElasticStartPoint(GetView, _RootGraphicalEditorItem.GetScaledMousePosition(e.Location, True))
@@ -255,25 +255,25 @@ Partial Public Class VeltaNoGraphicalDisplay
                         Exit Sub
                     End If
 
-                    If _AssociationBlockInsertionPending Then
+                    If AssociationBlockInsertionPending Then
                         ' Uses the snapped position from the last mouse move, not the press point.
                         AddAssociationBlockInsertionPoint(_LastScaledMousePosition)
                         Exit Sub
                     End If
 
-                    If _ConnectionNumbersOnAxisPending Then
+                    If ConnectionNumbersOnAxisPending Then
                         SetConnectionNumberOnAxis(_RootGraphicalEditorItem.GetScaledMousePosition(lAdjustedMousePosition, True))
 
                         Exit Sub
                     End If
 
-                    If _SymbolsOnAxisPending Then
+                    If SymbolsOnAxisPending Then
                         SetInsertSymbolsOnAxis(_RootGraphicalEditorItem.GetScaledMousePosition(lAdjustedMousePosition, True))
 
                         Exit Sub
 
                     End If
-                    If _ConnectionInsertionPending Then
+                    If ConnectionInsertionPending Then
 
                         AddConnectionInsertionPoint(_RootGraphicalEditorItem.GetScaledMousePosition(lAdjustedMousePosition, True))
                         _CurrentMousePosition = GetAdjustedMouseLocation(e.Location)
@@ -284,7 +284,7 @@ Partial Public Class VeltaNoGraphicalDisplay
 
                     End If
 
-                    If _ConnectionPointInsertionPending Then
+                    If ConnectionPointInsertionPending Then
 
 
                         AddConnectionPointToWorkBlock()
@@ -293,7 +293,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                         Exit Sub
                     End If
 
-                    If _RotateEnabled Then
+                    If RotateEnabled Then
                         _RotateFirstClickedPoint = lAdjustedMousePosition
                         SetInitialAngleValue()
 
@@ -314,7 +314,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                         Exit Sub
                     End If
 
-                    If _ThumbnailInsertPending = True Then   ' used for the left menu of the Graphical UI
+                    If ThumbnailInsertPending = True Then   ' used for the left menu of the Graphical UI
 
 
                         InsertPendingthumbnail(_RootGraphicalEditorItem.GetScaledMousePosition(lAdjustedMousePosition, True), False, False, False, False)
@@ -455,7 +455,7 @@ Partial Public Class VeltaNoGraphicalDisplay
             If VeltaNoThreadingProcess.ThreadingInProcess Then
                 Exit Sub
             End If
-            If _SourceVeltaNoDrawingImport IsNot Nothing Then
+            If SourceVeltaNoDrawingImport IsNot Nothing Then
                 Exit Sub
             End If
 
@@ -513,12 +513,12 @@ Partial Public Class VeltaNoGraphicalDisplay
                     _MousePositionBeforeMove = e.Location
                     Exit Sub
 
-                Case _ListBlockBeingSplit
+                Case ListBlockBeingSplit
 
                     Invalidate()
                     Exit Sub
 
-                Case _OrientableConnectionPointsWindowDisplayed
+                Case OrientableConnectionPointsWindowDisplayed
                     ' Same bottom-up Y flip as the click in MouseDown, so hover and click hit the
                     ' same button.
                     _OrientableConnectionPointsWindow.SetMouseOverButton(New Point(e.Location.X, Height - e.Location.Y))
@@ -526,7 +526,7 @@ Partial Public Class VeltaNoGraphicalDisplay
 
                     Exit Sub
 
-                Case _AssociationBlockInsertionPending
+                Case AssociationBlockInsertionPending
 
 
                     ' Before the first association point only the cross is drawn; after it the
@@ -573,10 +573,10 @@ Partial Public Class VeltaNoGraphicalDisplay
                 ' And binds before Or: the first group of flags only repaints while the mouse is
                 ' over the display, but OPR insertion, a pending list block or orienting
                 ' connections repaint on every move regardless.
-                If (_ThumbnailInsertPending Or _DrawElastic Or _DrawCross _
+                If (ThumbnailInsertPending Or _DrawElastic Or _DrawCross _
                     Or _PasteInitialised Or (GetView.ParentVeltaNoEditorForm IsNot Nothing AndAlso GetView.ParentVeltaNoEditorForm.GraphicalObjectsToImplement.Count > 0) _
-                    Or _LayoutPending) And MouseOverGraphicDisplay _
-                    Or _OPRInsertionProcessEnabled Or _ListBlockBeingInserted IsNot Nothing Or _OrientingConnections Then
+                    Or LayoutPending) And MouseOverGraphicDisplay _
+                    Or OPRInsertionProcessEnabled Or _ListBlockBeingInserted IsNot Nothing Or OrientingConnections Then
 
                     Me.Invalidate()
 
@@ -597,7 +597,7 @@ Partial Public Class VeltaNoGraphicalDisplay
             Exit Sub
         End If
 
-        If _SourceVeltaNoDrawingImport IsNot Nothing Then
+        If SourceVeltaNoDrawingImport IsNot Nothing Then
             Exit Sub
         End If
 
@@ -616,16 +616,16 @@ Partial Public Class VeltaNoGraphicalDisplay
         End If
 
 
-        If VeltaNoGlobalStuff.Session.SelectedListBlockColumnResizeHandle IsNot Nothing AndAlso ListBlockColumnMouseDelta.IsEmpty = False Then
+        If VeltaNoGlobalStuff.Session.SelectedListBlockColumnResizeHandle IsNot Nothing AndAlso VeltaNoGlobalStuff.ListBlockColumnMouseDelta.IsEmpty = False Then
 
             VeltaNoGlobalStuff.Session.InitialiseUserFunctionCall("ResizeListBlockColumnWidth", False)
 
             ' The mouse delta is in screen pixels and is divided by the list block scale to get
             ' column units; a 50 px drag at scale 2 adds 25 to the width, and CInt rounds halves
             ' to even, so 12.5 becomes 12.
-            VeltaNoGlobalStuff.Session.SelectedListBlockColumnResizeHandle.ParentColumn.Width += CInt(ListBlockColumnMouseDelta.X / VeltaNoGlobalStuff.Session.SelectedListBlockColumnResizeHandle.ParentColumn.ParentListBlock.Scale(1))
+            VeltaNoGlobalStuff.Session.SelectedListBlockColumnResizeHandle.ParentColumn.Width += CInt(VeltaNoGlobalStuff.ListBlockColumnMouseDelta.X / VeltaNoGlobalStuff.Session.SelectedListBlockColumnResizeHandle.ParentColumn.ParentListBlock.Scale(1))
 
-            ListBlockColumnMouseDelta = New Point
+            VeltaNoGlobalStuff.ListBlockColumnMouseDelta = New Point
 
             Invalidate()
 
@@ -654,14 +654,14 @@ Partial Public Class VeltaNoGraphicalDisplay
 
         ' Returns before the button switch, so no context menu or zoom runs while connections are
         ' inserted; _PanOccured is cleared here because the later reset is skipped.
-        If _ConnectionInsertionPending Then
+        If ConnectionInsertionPending Then
             _PanOccured = False
 
             Exit Sub
 
         End If
 
-        If _AssociationBlockInsertionPending Then
+        If AssociationBlockInsertionPending Then
 
             Exit Sub
         End If
@@ -676,7 +676,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                 Case MouseButtons.Left
 
 
-                    If _AlignObjectsPending = True Then
+                    If AlignObjectsPending = True Then
                         SetAlignObjects(_RootGraphicalEditorItem.GetScaledMousePosition(lAdjustedMousePosition, True))
                         Exit Sub
                     End If
@@ -695,7 +695,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                         Exit Sub
                     End If
 
-                    If _ListBlockBeingSplit Then
+                    If ListBlockBeingSplit Then
                         SplitListBlock()
 
 
@@ -708,7 +708,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                         _DecreasePendingLayoutsOnMouseUp = False
                     End If
 
-                    If _LayoutPending Then
+                    If LayoutPending Then
                         InsertPendingLayout(False)
                         Invalidate()
                         Exit Sub
@@ -728,7 +728,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                             Select Case True
 
 
-                                Case _ChamferRectangleCornersEnabled
+                                Case ChamferRectangleCornersEnabled
                                     UserClicks.Clear()
 
                                     _DrawElastic = False
@@ -840,7 +840,7 @@ Partial Public Class VeltaNoGraphicalDisplay
             Exit Sub
         End If
 
-        If _SourceVeltaNoDrawingImport IsNot Nothing Then
+        If SourceVeltaNoDrawingImport IsNot Nothing Then
             Exit Sub
         End If
 
@@ -878,7 +878,7 @@ Partial Public Class VeltaNoGraphicalDisplay
 
         End If
 
-        If _SourceVeltaNoDrawingImport IsNot Nothing Then
+        If SourceVeltaNoDrawingImport IsNot Nothing Then
             ' Only a drawing import needs its 2D transform recomputed for the new size.
             CalculateTo2DTransform()
         End If

@@ -795,12 +795,9 @@ Partial Public Class VeltaNoGraphicalDisplay
 
     Private _DrawElastic As Boolean = False
 
-    Private _StandardElasticPen As Pen
-    Private _DarkModeElasticPen As Pen
 
     Private _AddConnectionPointItem As VeltaNoRibbonItem
 
-    Private _BlockCreatingClass As VeltaNoClass
 
 #Region "Connection Insertion"
     Private _ConnectionInsertionPoints As New List(Of Point) 'contains index depending on _ConnectionInsertionPointIndex

@@ -702,7 +702,7 @@ Public Class VeltaNoGraphicalEditorItem
             If i = 0 Then
                 ParentVeltaNoUI.AddToSelectedItems(FirstGraphicalEditorItem, True)
             Else
-                ParentVeltaNoUI.AddToSelectedItems(FirstGraphicalEditorItem, True, Cumulative:=True)
+                ParentVeltaNoUI.AddToSelectedItems(FirstGraphicalEditorItem, True, DontClearSelection:=True)
             End If
         Next
 

@@ -527,7 +527,7 @@ Public Class VeltaNoGridCell
     End Get
   End Property
 
-  Default Public ReadOnly Property BackColor(Optional ByVal ForSelection As Boolean = False) As System.Drawing.Color Implements IVeltaNoTreeViewItem.BackColor
+  Public ReadOnly Property BackColor(Optional ByVal ForSelection As Boolean = False) As System.Drawing.Color Implements IVeltaNoTreeViewItem.BackColor
     Get
 
       ' The first match wins: selection colour, then the port highlight, then the expanded and
@@ -1982,7 +1982,7 @@ Public Class VeltaNoGridCell
     Graypen.Dispose()
   End Sub
 
-  Public Overloads Function HitTest(ByVal MousePosition As System.Drawing.Point, Optional ByVal SurfaceTest As Boolean = False) As VeltaNoInterfaces.IVeltaNoUIItem Implements IVeltaNoUIItem.HitTest, IVeltaNoTreeViewItem.HitTest
+  Public Overloads Function HitTest(ByVal MousePosition As System.Drawing.Point, Optional ByVal SurfaceTest As Boolean = False) As VeltaNoInterfaces.IVeltaNoUIItem Implements IVeltaNoUIItem.HitTest
     If Me.Displayed = False Then
       Return Nothing
     End If

@@ -10,7 +10,6 @@ Partial Public Class VeltaNoGridRow
     ''' itself, so changing one changes which command it matches.
     ''' </summary>
     Public Const cstCreateCataloguePart As String = "CreateCataloguePart"
-    Private Const cstCreateSubItem As String = "CreateSubItem"
 
     Private Const cstOpenProject As String = "OpenProject"
     Private Const cstOpenSavedObject As String = "OpenSavedObject"
@@ -88,7 +87,6 @@ Partial Public Class VeltaNoGridRow
         End If
     End Sub
 
-    Private WithEvents _SourceVeltaNoObject As VeltaNoObject
     Public ReadOnly Property SourceVeltaNoObject As VeltaNoObject Implements VeltaNoInterfaces.IVeltaNoGridRowItem.SourceVeltaNoObject
         Get
             Return _SourceVeltaNoObject
@@ -108,7 +106,6 @@ Partial Public Class VeltaNoGridRow
         End Get
     End Property
 
-    Private _WidthCalculated As Boolean = False
     Private _CalculatedWidth As Integer
     Private _Width As Integer
     Public Property Width As Integer Implements IVeltaNoGridRowItem.Width
@@ -146,7 +143,6 @@ Partial Public Class VeltaNoGridRow
         End Set
     End Property
 
-    Private _HeightCalculated As Boolean = False
     Private _CalculatedHeight As Integer
     Private _Height As Integer
     Public Property Height As Integer Implements IVeltaNoGridRowItem.Height
@@ -191,8 +187,6 @@ Partial Public Class VeltaNoGridRow
         End Set
     End Property
 
-    Private _TopCalculated As Boolean = False
-    Private _CalculatedTop As Integer
     Public ReadOnly Property Top As Integer Implements IVeltaNoGridRowItem.Top
         Get
             If _TopCalculated Then
@@ -250,7 +244,6 @@ Partial Public Class VeltaNoGridRow
         End Get
     End Property
 
-    Private _LeftCalculated As Boolean = False
     Private _CalculatedLeft As Integer
     Private _Left As Integer
     Public ReadOnly Property Left As Integer Implements IVeltaNoGridRowItem.Left
@@ -330,7 +323,6 @@ Partial Public Class VeltaNoGridRow
     End Property
 
     Private _CashedBackColor As Color
-    Private _BackColorCashed As Boolean = False
     Public ReadOnly Property BackColor As Color Implements IVeltaNoGridRowItem.BackColor
         Get
             ' The back colour is cached on first read, so the odd/even parity is taken at that
@@ -439,7 +431,6 @@ Partial Public Class VeltaNoGridRow
         End Set
     End Property
 
-    Private _ParentQuery As VeltaNoGridRowExecutedQuery
     Public ReadOnly Property ParentQuery As VeltaNoGridRowExecutedQuery
         Get
             Return _ParentQuery
@@ -453,7 +444,6 @@ Partial Public Class VeltaNoGridRow
         End Get
     End Property
 
-    Private _RowHeader As VeltaNoGridRowHeader
     Public Property RowHeader As VeltaNoGridRowHeader
         Get
             Return _RowHeader
@@ -596,14 +586,12 @@ Partial Public Class VeltaNoGridRow
         End Get
     End Property
 
-    Private _WidestTextCell As Integer
     Public ReadOnly Property WidestTextCell As Integer Implements IVeltaNoGridRowItem.WidestTextCell
         Get
             Return _WidestTextCell
         End Get
     End Property
 
-    Private _HighestTextCell As Integer
     Public ReadOnly Property HighestTextCell As Integer Implements IVeltaNoGridRowItem.HighestTextCell
         Get
             Return _HighestTextCell
@@ -770,7 +758,6 @@ Partial Public Class VeltaNoGridRow
             Return 1
         End Get
     End Property
-    Private _BeingRemoved As Boolean = False
 
     Private ReadOnly Property IsVisible() As Boolean
         Get

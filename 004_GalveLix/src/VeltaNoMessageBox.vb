@@ -45,6 +45,7 @@ Public Class VeltaNoMessageBox
     Private _PressedKeys As New List(Of Keys)
     Private _RibbonItem As VeltaNoRibbonItem = Nothing
     Private _KeyBoardShortcutInitialMessage As String = ""
+    Private _PlainTextDisplay As Label
 
     '------------------------------------------------------------------
     'constructors
@@ -291,6 +292,7 @@ Public Class VeltaNoMessageBox
 
         TextDisplay.DocumentText = cstHTMLHeader1 & MessageWidth & cstHTMLHeader2 & TextMessage & cstHTMLFooter
         TextDisplay.Invalidate()
+        If _PlainTextDisplay IsNot Nothing Then VeltaNoPlainTextDisplay.Show(TextDisplay, _PlainTextDisplay, TextMessage)
 
     End Sub
     Protected Overridable Sub InitialiseWindow(ByVal Session As VeltaNoSession, Optional ByVal UseWebButtons As Boolean = False)
@@ -345,7 +347,7 @@ Public Class VeltaNoMessageBox
         TextDisplay.Refresh()
         ' The browser is sized to its full content. It is capped at 500 high and 750 wide, with
         ' scroll bars switched on past those limits.
-        Dim SR As Rectangle = TextDisplay.Document.Body.ScrollRectangle
+        Dim SR As Rectangle = If(TextDisplay.Document Is Nothing, VeltaNoPlainTextDisplay.GetArea(TextDisplay, _PlainTextDisplay), TextDisplay.Document.Body.ScrollRectangle)
         Dim MessageBoxSize As New Size(SR.Width, SR.Height)
         TextDisplay.Size = MessageBoxSize
 
@@ -447,12 +449,14 @@ Public Class VeltaNoMessageBox
         LoadText(Message)
 
         ' Pumps the message loop until DocumentCompleted sets DocumentLoaded, because SizeWindow
-        ' reads the loaded body's scroll size. If the event never fires, the constructor never
-        ' returns. DocumentLoaded is never reset, so later reloads from the shortcut display do
-        ' not wait.
+        ' reads the loaded body's scroll size. Where the event does not come in time (no HTML
+        ' engine, as under Mono), the text is shown plain instead. DocumentLoaded is never
+        ' reset, so later reloads from the shortcut display do not wait.
+        Dim WaitStart As Date = Date.Now
         Do
             System.Windows.Forms.Application.DoEvents()
-        Loop Until DocumentLoaded = True 'Wait until embedded HTML page is loaded before sizing
+        Loop Until Not VeltaNoPlainTextDisplay.KeepWaiting(DocumentLoaded, WaitStart) 'Wait until embedded HTML page is loaded before sizing
+        If Not DocumentLoaded Then _PlainTextDisplay = VeltaNoPlainTextDisplay.Show(TextDisplay, _PlainTextDisplay, Message.GetText())
 
         SetMessageIcon(Message.IconName)
         SizeWindow()
@@ -462,7 +466,26 @@ Public Class VeltaNoMessageBox
     '================================================================================================================================================================
     ' Keyboard event handlers
     '================================================================================================================================================================
-    Private Declare Function GetKeyState Lib "user32" (ByVal nVirtKey As Short) As Integer
+    ''' <summary>
+    ''' Managed stand-in for user32 GetKeyState, which exists only on Windows: a Shift, Ctrl or Alt
+    ''' key that Control.ModifierKeys shows down gets the high-order bit; any other key reads as
+    ''' released (0).
+    ''' </summary>
+    Private Shared Function GetKeyState(ByVal nVirtKey As Short) As Integer
+        Dim Modifier As Keys
+        Select Case CType(nVirtKey, Keys)
+            Case Keys.ShiftKey, Keys.LShiftKey, Keys.RShiftKey
+                Modifier = Keys.Shift
+            Case Keys.ControlKey, Keys.LControlKey, Keys.RControlKey
+                Modifier = Keys.Control
+            Case Keys.Menu, Keys.LMenu, Keys.RMenu
+                Modifier = Keys.Alt
+            Case Else
+                Return 0
+        End Select
+        If (Control.ModifierKeys And Modifier) = Modifier Then Return &H8000
+        Return 0
+    End Function
 
     '================================================================================================================================================================
     ' Events handlers

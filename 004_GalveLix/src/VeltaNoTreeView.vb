@@ -1361,7 +1361,7 @@ Public Class VeltaNoTreeView
                   TargetCell.Selected = True
                 End If
             End Select
-          Case VeltaNoGridRowExecutedQuery.RowDisplayTypes.ColumnRow
+          Case VeltaNoGridRowExecutedQuery.RowDisplayTypes.TreeViewNode
             Select Case KeyCode
               Case Keys.Up
                 Dim TargetColIndex As Integer = MoveCell.ParentRow.ParentQuery.GetPreviousDisplayedColumnIndex(MoveCell.Column.Index)

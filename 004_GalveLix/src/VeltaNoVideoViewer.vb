@@ -155,14 +155,15 @@ Public Class VeltaNoVideoViewer
         Me.Browser.Navigate(VideoURL)
 
         ' Pumping messages lets DocumentCompleted fire while this call blocks. It gives up once
-        ' the seconds part of the elapsed time exceeds 10.
+        ' the seconds part of the elapsed time exceeds 10, or at once where a message box has
+        ' found that the browser renders nothing (no HTML engine, as under Mono).
         Do
             Application.DoEvents()
 
             If Me.BrowserDocumentCompleted Then
                 Exit Do
 
-            ElseIf (Now - lStartTime).Seconds > 10 Then
+            ElseIf (Now - lStartTime).Seconds > 10 OrElse VeltaNoPlainTextDisplay.BrowserRendersNothing Then
                 VeltaNoGlobalStuff.Session.ShowMessage("Error loading video.",
                                                       MessageBoxButtons.OK, MessageBoxIcon.Error)
 

@@ -1,4 +1,4 @@
-Imports RalraRia.VeltaNoIO
+Imports ElviNo.VeltaNoIO
 
 <Serializable()>
 Partial Public MustInherit Class VeltaNoBaseObject
@@ -471,7 +471,7 @@ Partial Public MustInherit Class VeltaNoBaseObject
     ''' </summary>
     Public Overridable Function LoadFromStream(ByVal FileVersion As Integer, ByRef Reader As System.IO.BinaryReader _
                                                    , ByVal CurrentInstanceID As String) As VeltaNoLoadedObjectStatuses
-        Dim Status As VeltaNoLoadedObjectStatuses = RalraRia.VeltaNoIO.VeltaNoLoadedObjectStatuses.IsStandardSubObject
+        Dim Status As VeltaNoLoadedObjectStatuses = VeltaNoIO.VeltaNoLoadedObjectStatuses.IsStandardSubObject
         _ObjectID = Reader.ReadString
         Dim LocalInstanceID = Reader.ReadString
         _InstanceID = AppendIDs(CurrentInstanceID, LocalInstanceID)

@@ -65,6 +65,7 @@ Public Class VeltaNoClassCatalogueContentLoadingProcess
 
     End Sub
 
+    Private _ClassCatalogue As VeltaNoClassCatalogue
     Private ReadOnly Property ClassCatalogue() As VeltaNoClassCatalogue
         Get
             Return _ClassCatalogue

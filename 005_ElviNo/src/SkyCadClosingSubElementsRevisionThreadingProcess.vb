@@ -67,6 +67,10 @@ Public Class VeltaNoClosingSubElementsRevisionThreadingProcess
     ' Description:
     '   - FilePaths: List of path of files for which the revision has to be closed on their sub elements.
     ' ************************************************************************************************
+    Private _FilePaths As Dictionary(Of String, String)
+    Private _CallingObject As VeltaNoWorkObject
+    Private _RevApprovedBy As String
+    Private _RevDescription As String
     Private ReadOnly Property FilePaths() As Dictionary(Of String, String)
         Get
             Return _FilePaths

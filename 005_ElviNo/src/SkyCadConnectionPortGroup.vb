@@ -116,7 +116,7 @@ Public Class VeltaNoConnectionPortGroup
     End Get
   End Property
   Private _GroupedConnectionPortsCashed As Boolean = False
-  Private _CashedGroupedConnectionPorts As VeltaNoDictionary
+  Protected _CashedGroupedConnectionPorts As VeltaNoDictionary
 
   Public Property FlowThrough() As Boolean
     Get

@@ -750,7 +750,18 @@ Public Class VeltaNoDWGTools
         Dim Filled As Boolean = False
         Dim ShowCenter As Boolean = False
         Dim LineWidth As Integer = 1
-        Dim EllipseObject As New VeltaNoEllipseObject(CurrentGraphicalBlock, PointF, MinorAxisRadius, Angle, LineColor, LineWidth, Filled, ShowCenter)
+        ' The ellipse object is drawn in its bounding box: its position is one corner and its
+        ' construction point the opposite corner, relative to it. The box follows the major axis
+        ' when that axis is nearer to horizontal, else it is turned by 90 degrees.
+        Dim SemiMajorAxis As Integer = CInt(MajorAxisRatio * Me.ScalingFactor(Purposes.Import))
+        Dim SemiMinorAxis As Integer = MinorAxisRadius.X
+        If Math.Abs(Math.Sin(MajorAxisDirectionAngle)) > Math.Abs(Math.Cos(MajorAxisDirectionAngle)) Then
+            Dim SwappedAxis As Integer = SemiMajorAxis
+            SemiMajorAxis = SemiMinorAxis
+            SemiMinorAxis = SwappedAxis
+        End If
+        Dim Corner As New Point(CInt(PointF.X) - SemiMajorAxis, CInt(PointF.Y) - SemiMinorAxis)
+        Dim EllipseObject As New VeltaNoEllipseObject(CurrentGraphicalBlock, Corner, New Point(2 * SemiMajorAxis, 2 * SemiMinorAxis), LineColor, , LineWidth)
     End Sub
     Public Sub ImportDxfText(CurrentGraphicalBlock As VeltaNoGraphicalBlock, CurrentEntity As WW.Cad.Model.Entities.DxfEntity)
         If CurrentEntity.Layer.Enabled = False Then Exit Sub

@@ -315,7 +315,7 @@ Public MustInherit Class VeltaNoDrawingObject
         End Get
     End Property
 
-    Private _CashedDrawingPath As GraphicsPath
+    Protected _CashedDrawingPath As GraphicsPath
     ''' <summary>
     ''' Built once at unit scale. Callers transform clones or fresh paths, so this instance stays
     ''' unchanged between resets.

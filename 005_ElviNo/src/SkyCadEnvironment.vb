@@ -2,7 +2,6 @@ Imports System.Drawing
 Imports System.IO
 Imports System.Windows.Forms
 
-<Serializable()> _
 Partial Public Class VeltaNoEnvironment : Inherits VeltaNoObject
 
     ''' <summary>

@@ -24,6 +24,7 @@ Partial Public Class VeltaNoEnvironmentStructureCleaner
 
     End Sub
 
+    Private _Environment As VeltaNoEnvironment
     Private ReadOnly Property Environment() As VeltaNoEnvironment
         Get
             Return _Environment

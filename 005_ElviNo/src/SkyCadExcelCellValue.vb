@@ -120,6 +120,11 @@ Public MustInherit Class VeltaNoDocumentExport
 
 #End Region
 
+    ''' <summary>
+    ''' Writes the document of the parent query's results for SourceObject (CSV file, Excel sheet).
+    ''' </summary>
+    Public MustOverride Sub GenerateExportDocument(ByVal SourceObject As VeltaNoObject)
+
     Public Overrides ReadOnly Property DisplayedLabel(Optional ByVal UseExtendedLabel As Boolean = False) As String
         Get
             Return ParentQuery.Name

@@ -43,6 +43,7 @@ Public Class VeltaNoGlobalResetCashedValuesThreadingProcess
     End Sub
 
 
+    Private _Session As VeltaNoSession
     Private ReadOnly Property Session() As VeltaNoSession
         Get
             Return _Session

@@ -209,7 +209,7 @@ Partial Public Class VeltaNoLibrary
             ' queries all follow this order.
             If _CashedLibraryFolders Is Nothing Then
                 _CashedLibraryFolders = New VeltaNoDictionary
-                For Each CurrentObject As IWWTreeObject In Children.List
+                For Each CurrentObject As VeltaNoBaseObject In Children.List
                     Dim CurrentVeltaNoObject As VeltaNoObject
                     CurrentVeltaNoObject = CurrentObject
 
@@ -246,7 +246,7 @@ Partial Public Class VeltaNoLibrary
             'Look for all children of library or library folder class that are library folders.
             If _CashedAllLibraryFolders Is Nothing Then
                 _CashedAllLibraryFolders = New VeltaNoDictionary
-                For Each CurrentObject As IWWTreeObject In Children.List
+                For Each CurrentObject As VeltaNoBaseObject In Children.List
                     Dim CurrentVeltaNoObject As VeltaNoObject
                     CurrentVeltaNoObject = CurrentObject
 
@@ -270,7 +270,7 @@ Partial Public Class VeltaNoLibrary
             ' Direct children only, in Children order and never sorted.
             If _CashedLibraryClassFolders Is Nothing Then
                 _CashedLibraryClassFolders = New VeltaNoDictionary
-                For Each CurrentObject As IWWTreeObject In Children.List
+                For Each CurrentObject As VeltaNoBaseObject In Children.List
                     Dim CurrentVeltaNoObject As VeltaNoObject
                     CurrentVeltaNoObject = CurrentObject
 
@@ -873,7 +873,7 @@ Partial Public Class VeltaNoLibrary
                 _CashedLowerPosition = HeaderHeight
                 ' Without folders, the lowest position is one header height. Otherwise it is the
                 ' last display-order folder's position.
-                If LibraryFolders.Count > 0 Then _CashedLowerPosition = CType(LibraryFolders.List.Item(LibraryFolders.Count - 1), VeltaNoLibraryFolder).PositionInBrowser(False)
+                If LibraryFolders.Count > 0 Then _CashedLowerPosition = CType(LibraryFolders.List.Item(LibraryFolders.Count - 1), VeltaNoLibraryFolder).LowestDecendentBottomValue(False)
             End If
             Return _CashedLowerPosition
         End Get

@@ -8,7 +8,7 @@ Public Class VeltaNoLibraryFolderLoadingThreadingProcess
     ''' <summary>
     ''' This is Shared, so the loading flag is common to every instance of this class.
     ''' </summary>
-    Private Shared _LibraryFolderContentLoading As Boolean = False
+    Friend Shared _LibraryFolderContentLoading As Boolean = False
     Public Property LibraryFolderContentLoading As Boolean
         Get
             SyncLock Me

@@ -117,7 +117,7 @@ Partial Public Class VeltaNoObject : Inherits VeltaNoBaseObject : Implements Vel
             Return TheProject
         End Get
     End Property
-    Default Public Overloads Overrides ReadOnly Property Environment(Optional ByVal LoadIfEmpty As Boolean = True) As VeltaNoEnvironment
+    Public Overloads Overrides ReadOnly Property Environment(Optional ByVal LoadIfEmpty As Boolean = True) As VeltaNoEnvironment
         Get
             ' Only a parent supplies the environment, so an object with no parent has Nothing.
             If Me.Parent IsNot Nothing Then
@@ -170,7 +170,7 @@ Partial Public Class VeltaNoObject : Inherits VeltaNoBaseObject : Implements Vel
 
 
 #Region "Linked objects related properties and functions"
-    Private _RelationalLinks As New VeltaNoDictionary
+    Protected _RelationalLinks As New VeltaNoDictionary
     ''' <summary>
     ''' This function will provide the list of objects linked to the current object. The query can be filered by specifying in which ditection the link should be attestes.
     ''' </summary>
@@ -728,8 +728,8 @@ Partial Public Class VeltaNoObject : Inherits VeltaNoBaseObject : Implements Vel
             Return _CashedHighlightedColor
         End Get
     End Property
-    Private _CashedHighlightedColor As Color
-    Private _HighlightedColorCashed As Boolean = False
+    Protected _CashedHighlightedColor As Color
+    Protected _HighlightedColorCashed As Boolean = False
     Public Overridable ReadOnly Property AllowAssembly() As Boolean
         Get
             Return False
@@ -916,11 +916,11 @@ Partial Public Class VeltaNoObject : Inherits VeltaNoBaseObject : Implements Vel
 #End Region
 
 #Region "Class Config free functions"
-    Private _Parents As New VeltaNoDictionary
+    Protected _Parents As New VeltaNoDictionary
     Private _CashedParent As VeltaNoObject = Nothing
     Private _ParentCashed As Boolean = False
 
-    Private _Children As New VeltaNoDictionary
+    Protected _Children As New VeltaNoDictionary
 
 
 #Region "VeltaNo static functions, constantes and variables"
@@ -929,8 +929,8 @@ Partial Public Class VeltaNoObject : Inherits VeltaNoBaseObject : Implements Vel
     Friend Shared QueryPropertyParameterSeperator As Char = ","c
     Friend Shared QueryListRowSeperator As String = vbNewLine
 
-    Protected Shared cstVeltaNoTRUE As String = "TRUE"
-    Protected Shared cstVeltaNoFALSE As String = "FALSE"
+    Public Const cstVeltaNoTRUE As String = "TRUE"
+    Public Const cstVeltaNoFALSE As String = "FALSE"
 #End Region
 
 #End Region

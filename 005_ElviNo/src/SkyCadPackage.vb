@@ -19,7 +19,7 @@ Public Class VeltaNoPackage
     End Sub
     Public Sub New(ByVal Name As String, _
                    Optional ByVal FromDerivedClass As Boolean = False)
-        MyBase.New(Session, Name, Session.CurrentEnvironmentsPath, False, False, True, FromDerivedClass)
+        MyBase.New(VeltaNoGlobalStuff.Session, Name, VeltaNoGlobalStuff.Session.CurrentEnvironmentsPath, False, False, True, FromDerivedClass)
 
         If FromDerivedClass = False Then
             'Raise child created event

@@ -1,4 +1,3 @@
-Imports ww
 Imports System.Drawing.Drawing2D
 Imports System.Drawing
 Imports WW.Cad.Model.Entities

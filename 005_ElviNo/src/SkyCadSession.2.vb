@@ -4,7 +4,6 @@ Imports System.Drawing.Imaging
 Imports System.IO
 Imports System.Windows.Forms
 
-<Serializable()>
 Partial Public Class VeltaNoSession
     Inherits VeltaNoObject
 

@@ -2,7 +2,6 @@ Imports WW.Cad.Drawing.GDI
 Imports ElviNo.TransferElviNoLayer
 Imports System.Windows.Forms.Application
 
-<Serializable>
 Partial Public Class VeltaNoSession
     Inherits VeltaNoObject
 
@@ -51,7 +50,7 @@ Partial Public Class VeltaNoSession
     ''' <param name="SourceObject">Object which value was changed, should always be a VeltaNoSession! if not -> Put a breakpoint in here to see why...</param>
     ''' <param name="ValueHolder">The value holder that provoked the event</param>
     ''' <remarks></remarks>
-    Private Sub VeltaNoSession_ObjectValueChanged(ByVal SourceObject As VeltaNoObject, ByVal ValueHolder As VeltaNoInterfaces.IVeltaNoValueHolder)
+    Private Sub VeltaNoSession_ObjectValueChanged(ByVal SourceObject As VeltaNoObject, ByVal ValueHolder As VeltaNoInterfaces.IVeltaNoValueHolder) Handles Me.ObjectValueChanged
         Dim ValueHolderAsSetting As VeltaNoSetting = TryCast(ValueHolder, VeltaNoSetting)
         If ValueHolderAsSetting IsNot Nothing Then
             ' Setting names are compared trimmed and upper-cased, so matching ignores case and
@@ -198,7 +197,7 @@ Partial Public Class VeltaNoSession
 #End Region
 
 #Region "Printing"
-    Private Sub _SessionPrintDocument_PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs)
+    Private Sub _SessionPrintDocument_PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs) Handles _CurrentPrintDocument.PrintPage
         Try
             ' With nothing queued the handler returns without drawing, and HasMorePages keeps its
             ' default of False, so printing ends.
@@ -254,7 +253,7 @@ Partial Public Class VeltaNoSession
     ''' Quits VeltaNo
     ''' </summary>
     ''' <remarks></remarks>
-    Private Sub _CurrentView_LogginErrorOccured()
+    Private Sub _CurrentView_LogginErrorOccured() Handles _CurrentView.LogginErrorOccured
         ' A failed licence check ends the session.
         Quit(False, "")
     End Sub
@@ -263,7 +262,7 @@ Partial Public Class VeltaNoSession
     ''' Updates the controls having to do with the currentview handling
     ''' </summary>
     ''' <remarks></remarks>
-    Private Sub _CurrentView_ViewControlled()
+    Private Sub _CurrentView_ViewControlled() Handles _CurrentView.ViewControlled
         For Each ui As VeltaNoInterfaces.IVeltaNoUI In OpenedUIs
             ui.UpdateLicenceIndication()
         Next
@@ -273,7 +272,7 @@ Partial Public Class VeltaNoSession
     End Sub
 #End Region
 
-    Private Sub _AutoSaveTimer_Tick(sender As Object, e As EventArgs)
+    Private Sub _AutoSaveTimer_Tick(sender As Object, e As EventArgs) Handles _AutoSaveTimer.Tick
         LaunchAutoSave(False)
     End Sub
 

@@ -25,6 +25,10 @@ Public MustInherit Class VeltaNoThreadingProcess
 
     Private Shared _SavingThreadOn As Boolean = False
 
+    ' The process that started the current worker thread; processes started while it runs are
+    ' nested in it.
+    Protected Shared _CurrentFirstThread As VeltaNoThreadingProcess
+
 #End Region
 
 #Region "Exposed properties"
@@ -40,9 +44,9 @@ Public MustInherit Class VeltaNoThreadingProcess
         Set(ByVal value As Boolean)
             Select Case True
                 Case value AndAlso Not _ThreadingInProcess
-                    Session.FreezeAllUIGalveLixDisplay()
+                    VeltaNoGlobalStuff.Session.FreezeAllUIGalveLixDisplay()
                 Case Not value AndAlso _ThreadingInProcess
-                    Session.ThawAllUIGalveLixDisplay()
+                    VeltaNoGlobalStuff.Session.ThawAllUIGalveLixDisplay()
             End Select
             _ThreadingInProcess = value
             If Not value Then

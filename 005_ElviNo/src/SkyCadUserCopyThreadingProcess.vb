@@ -45,6 +45,7 @@ Public Class VeltaNoUserCopyThreadingProcess
 
     End Sub
 
+    Private _InitiatingObject As VeltaNoObject
     Private ReadOnly Property InitiatingObject() As VeltaNoObject
         Get
             Return _InitiatingObject

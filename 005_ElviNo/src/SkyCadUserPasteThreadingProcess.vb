@@ -45,6 +45,7 @@ Public Class VeltaNoUserPasteThreadingProcess
 
     End Sub
 
+    Private _ParentObject As VeltaNoObject
     Private ReadOnly Property ParentObject() As VeltaNoObject
         Get
             Return _ParentObject

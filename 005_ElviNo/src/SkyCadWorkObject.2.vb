@@ -1,4 +1,3 @@
-#If Sky3DModeler Then
 Imports System.Math
 Imports WW.Math
 Imports WW.Math.Interpolation
@@ -116,7 +115,6 @@ Partial Public Class VeltaNoWorkObject
 
     'This property is a hack. It is used to pass on an object to be queried for the content of the parts list.
     'A global variable is used to have the user requested set of parts and not the part of the current objet.
-    Private Shared _LastUsedPartsQueriedObject As VeltaNoWorkObject
 
     ''' <summary>
     ''' Shared, so there is one value for all work objects, and readers get whatever was set last.
@@ -209,4 +207,3 @@ Partial Public Class VeltaNoWorkObject
     End Property
 
 End Class
-#End If

@@ -1,7 +1,6 @@
 Imports System.Xml
 Imports System.Drawing
 Imports WW
-Imports WW.Cad
 Imports WW.Cad.Model
 Imports WW.Cad.Model.Entities
 Imports WW.Cad.Drawing

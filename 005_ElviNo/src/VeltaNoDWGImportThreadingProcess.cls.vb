@@ -7,12 +7,20 @@ Partial Public Class VeltaNoDWGImportThreadingProcess
 
     Private _ImporType As VeltaNoDWGTools.ExportTypes
 
+    Private _DrawingImport As VeltaNoDrawingImport
+
+    Private _ImportedGraphicalBlock As ElviNo.VeltaNoGraphicalBlock
+
+    ' In silent mode the import shows no error message.
+    Private _SilentMode As Boolean
+
     ''' <summary>
     ''' An empty path opens a file dialog when a UI is active. A missing path, including a cancelled
     ''' dialog, ends construction silently.
     ''' </summary>
-    Sub New(Optional ByVal FilePath As String = "")
+    Sub New(Optional ByVal FilePath As String = "", Optional ByVal SilentMode As Boolean = False)
         MyBase.New("Importing...")
+        _SilentMode = SilentMode
 
         If FilePath.Trim = "" Then
 
@@ -30,7 +38,7 @@ Partial Public Class VeltaNoDWGImportThreadingProcess
 
         ' Construction does not stop here. It ends below only when GetImportType returns
         ' Undefined.
-        If IsValidDrawingFile(FilePath) = False Then
+        If IsValidDrawingFile(FilePath) = False AndAlso Not _SilentMode Then
             VeltaNoGlobalStuff.Session.ShowMessage("The selected file is not valid." +
                                         "<br><br>" +
                                         "Import process is compitible with DWG or DXF files only.",
@@ -91,7 +99,8 @@ Partial Public Class VeltaNoDWGImportThreadingProcess
                 ProgressBar.Dispose()
                 ' A worker exception is shown as a message, not rethrown. ErrorMessage is shown
                 ' only when no exception occurred.
-                If OccuredException IsNot Nothing Then
+                If _SilentMode Then
+                ElseIf OccuredException IsNot Nothing Then
                     VeltaNoGlobalStuff.Session.ShowMessage("An error occured while attempting to export to DWG/DXF." + "<br><br>" _
                                                               + "Error detail:" + OccuredException.Message,
                                                           System.Windows.Forms.MessageBoxButtons.OK,

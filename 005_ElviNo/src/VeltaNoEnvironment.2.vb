@@ -4,7 +4,6 @@ Imports System.Drawing
 Imports System.Windows.Forms
 Imports WW
 
-<Serializable>
 Partial Public Class VeltaNoEnvironment
     Inherits VeltaNoObject
 

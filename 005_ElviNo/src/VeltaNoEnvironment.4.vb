@@ -1,4 +1,4 @@
-<Serializable()>Partial Public Class VeltaNoEnvironment
+Partial Public Class VeltaNoEnvironment
     Inherits VeltaNoObject
 
     ''' <summary>

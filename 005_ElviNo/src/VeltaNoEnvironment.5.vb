@@ -1,4 +1,4 @@
-<Serializable()> Public Partial Class VeltaNoEnvironment
+Public Partial Class VeltaNoEnvironment
     Inherits VeltaNoObject
 
 #Region "All upgrades"

@@ -4,7 +4,6 @@ Imports WW
 
 
 
-<Serializable>
 Partial Public Class VeltaNoEnvironment
     Inherits VeltaNoObject
 

@@ -9,7 +9,6 @@ Imports WW.Math
 
 Imports System.Drawing
 Imports WW.Cad.Model.Tables
-<Serializable()> _
   Partial Public Class VeltaNoEnvironment
     Inherits VeltaNoObject
 
@@ -293,7 +292,7 @@ Imports WW.Cad.Model.Tables
         CardinalityRule.DestinationCardinality = DestinationCardinality
         Return CardinalityRule
       Else
-        Return New VeltaNoCardinalityRule(Me, Name, SourceCardinality, DestinationCardinality, IsSystem, CardinalityRuleID:=CardinalityRuleID)
+        Return New VeltaNoCardinalityRule(Me, Name, SourceCardinality, DestinationCardinality, IsSystem, ObjectID:=CardinalityRuleID)
       End If
     End Function
 #End Region

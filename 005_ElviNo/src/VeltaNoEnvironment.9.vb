@@ -4,7 +4,6 @@ Imports System.Drawing
 Imports System.IO.Compression
 Imports System.Windows.Forms
 
-<Serializable()> _
 Partial Public Class VeltaNoEnvironment
     Inherits VeltaNoObject
 

@@ -15,25 +15,17 @@ Imports System.IO
 
     Private _StandardIcons As New Dictionary(Of String, Image)
     Private _DarkModeIcons As New Dictionary(Of String, Image)
-    Private _CashedLibraries As List(Of VeltaNoLibrary) = Nothing
-    Private _EnvironmentElementsByID As Dictionary(Of ID, VeltaNoEnvironmentElement) = Nothing
+    Private _CashedLibraries As SortedDictionary(Of String, VeltaNoLibrary) = Nothing
+    Private _EnvironmentElementsByID As VeltaNoDictionary = Nothing
     Private _GridStepCashed As Boolean = False
     Private _SubGridDeviderCashed As Boolean = False
     Private _CashedMultiPhaseSpacing As Integer = 2
     Private _MultiPhaseSpacingCashed As Boolean = False
-    Private _CachedBackColorSetting As VeltaNoFormSetting = Nothing
     Private _CashedNativeQueries As New Dictionary(Of String, Dictionary(Of String, VeltaNoExplorerQuery))
-    Private _PhantomObjectsColorCashed As Boolean = False
     Private _ValidatingClassStructure As Boolean = False
-    Private _CashedCableClass As VeltaNoClass = Nothing
     Private _NumberingOrientationInSheetsCashed As Boolean = False
-    Private _TimeMachine As VeltaNoTimeMachine = Nothing
-    Private _IDCorrepdondencies As Dictionary(Of ID, ID) = Nothing
-    Private _TextSizeAdjustmentSetting As VeltaNoSetting = Nothing
-    Private _CashedTextSizeAdjustment As Double = 1
-    Private _InitialRevisionClass As VeltaNoClass = Nothing
-    Private _CachedWireCrossingLoopSetting As VeltaNoSetting = Nothing
-    Private _CashedClassList As List(Of VeltaNoAbstractClass) = Nothing
+    Private _IDCorrepdondencies As Dictionary(Of String, String) = Nothing
+    Private _CashedClassList As SortedList(Of String, VeltaNoClass) = Nothing
 
 #End Region
 

@@ -58,7 +58,7 @@ Public Class VeltaNoExcelApplication
 
         'If no instance of Excel was found, we create a new one.        
         Try
-            _ExcelApplication = CType(Activator.CreateInstance(System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(New Guid("00024500-0000-0000-C000-000000000046"))),  _
+            _ExcelApplication = CType(CreateObject("Excel.Application"),  _
             Microsoft.Office.Interop.Excel.Application)
 
             CreatedExcelApplication = _ExcelApplication
@@ -73,10 +73,10 @@ Public Class VeltaNoExcelApplication
     End Sub
 
     ''' <summary>
-    ''' Only checks that the ProgID is registered. It does not start Excel.
+    ''' Only checks that the Excel application class can be found. It does not start Excel.
     ''' </summary>
     Public Shared Function IsExcelInstalled() As Boolean
-        Dim ExcelType As Type = Type.GetTypeFromProgID("Excel.Application")
+        Dim ExcelType As Type = Type.GetType("Microsoft.Office.Interop.Excel.Application, Microsoft.Office.Interop.Excel")
         If ExcelType Is Nothing Then
             Return False
         End If

@@ -23,6 +23,19 @@ Public Class VeltaNoGlobalStuff
     Public Shared StartUpStatus As String = ""
 
     ''' <summary>
+    ''' The running session. VeltaNoSession.InitialiseSession sets it first, so that every object
+    ''' and view reaches the session through it.
+    ''' </summary>
+    Public Shared Session As VeltaNoSession
+
+    ''' <summary>
+    ''' Same as VeltaNoObject.RetrieveParsedQuotedValue, for callers that reach it from here.
+    ''' </summary>
+    Public Shared Function RetrieveParsedQuotedValue(ByVal Query As String) As String
+        Return VeltaNoObject.RetrieveParsedQuotedValue(Query)
+    End Function
+
+    ''' <summary>
     ''' Reading index 2 of an empty list always throws ArgumentOutOfRangeException. This gives a
     ''' real exception to test error handling with.
     ''' </summary>

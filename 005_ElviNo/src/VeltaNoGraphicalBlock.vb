@@ -103,7 +103,7 @@ Public Class VeltaNoGraphicalBlock
         End Get
     End Property
 
-    Public ReadOnly Property DisplayedArea(ByVal RootGraphicalElement As VeltaNoGraphicalElement) As Rectangle
+    Public Overloads ReadOnly Property DisplayedArea(ByVal RootGraphicalElement As VeltaNoGraphicalElement) As Rectangle
         Get
             ' A cleared cache is signalled by an empty rectangle. GetDisplayedArea never returns
             ' one because it widens zero sizes to 100, so a computed area is never mistaken for a
@@ -361,7 +361,7 @@ Public Class VeltaNoGraphicalBlock
         End Set
     End Property
 
-    Private _CashedContourPen As Pen
+    Protected _CashedContourPen As Pen
     ''' <summary>
     ''' The pen's colour, width and dash style are fixed when it is first built. Only the width is
     ''' recomputed on each call, from zoom and context scale, rounded to an integer and kept at 1 or
@@ -401,7 +401,7 @@ Public Class VeltaNoGraphicalBlock
         End Get
     End Property
 
-    Private _CashedSelectedContourPen As Pen
+    Protected _CashedSelectedContourPen As Pen
     ''' <summary>
     ''' Width here comes from the combined scales, not the context scale. BackColor only counts on
     ''' the first call, until the graphical caches are reset.
@@ -545,7 +545,7 @@ Public Class VeltaNoGraphicalBlock
         Return AdjustDisplayedAreaAccordingToConnectionPoints(GetDisplayedArea(Me))
     End Function
 
-    Protected Overridable Function GetDisplayedArea(ByVal RootGraphicalElement As VeltaNoGraphicalElement) As Rectangle
+    Protected Overridable Overloads Function GetDisplayedArea(ByVal RootGraphicalElement As VeltaNoGraphicalElement) As Rectangle
         Dim MinX As Integer
         Dim MaxX As Integer
         Dim MinY As Integer

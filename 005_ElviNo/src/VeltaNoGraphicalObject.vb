@@ -216,7 +216,7 @@ Public MustInherit Class VeltaNoGraphicalObject
         End Set
     End Property
 
-    Private _CashedStoredPosition As Point = Nothing
+    Protected _CashedStoredPosition As Point = Nothing
     Public Overrides Property StoredPosition As Point
         Get
             ' Because the empty Point doubles as "not cached", an object stored at exactly

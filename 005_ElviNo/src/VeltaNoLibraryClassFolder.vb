@@ -27,6 +27,9 @@ Public Class VeltaNoLibraryClassFolder
         If FromDerivedClass = False Then Parent.RaiseEvent_ObjectChildAdded(Me)
     End Sub
 
+    Private _CashedReferencedClass As VeltaNoClass
+    Private _CashedNumberingFormat As VeltaNoNumberingFormat
+    Private _CashedChildrenWorkBlocks As VeltaNoDictionary
     Public Property ReferencedClass() As VeltaNoClass
         Get
             ' The property stores a hierarchical path that is resolved here. A Nothing result (no

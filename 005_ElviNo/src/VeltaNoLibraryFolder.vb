@@ -185,6 +185,11 @@ Partial Public Class VeltaNoLibraryFolder
 #End Region
 
 #Region "Thumbnails"
+    Private _MediumThumbnails As VeltaNoLibraryThumnailSizeFolder
+    Private _LargeThumbnails As VeltaNoLibraryThumnailSizeFolder
+    ' The size folders' IDs read by LoadFromStream, until ProcessReferencesAfterLoad resolves them.
+    Private _MediumThumbnailsID As String
+    Private _LargeThumbnailsID As String
     Private ReadOnly Property MediumThumbnailsFolder As VeltaNoLibraryThumnailSizeFolder
         Get
             Return _MediumThumbnails
@@ -467,6 +472,7 @@ Partial Public Class VeltaNoLibraryFolder
         End Set
     End Property
     Private _CashedDisplayAsListSetting As VeltaNoSetting = Nothing
+    Private _CashedDisplayAsList As Boolean
     ''' <summary>
     ''' The setting object is cached along with its decoded value. The setter clears the setting
     ''' cache so the next read decodes the new text. The value is stored as cstVeltaNoTRUE or

@@ -45,6 +45,7 @@ Partial Public Class VeltaNoLibraryThumnailSizeFolder
 #End Region
 #Region "Properties Evaluated"
 
+    Private _CashedChildrenGraphicalObjects As VeltaNoDictionary
     Public ReadOnly Property ChildrenGraphicalObjects() As VeltaNoDictionary
         Get
             ' The list is built lazily and kept until ResetCashedValues clears it.

@@ -9,6 +9,9 @@ Public Class VeltaNoMenuAndRibbonTemplate
         MouseMove
         MouseHover
         MouseDown
+        Click = MouseDown
+        MouseOver = MouseMove
+        ShowTooltip = MouseHover
     End Enum
 
     Private _Tabs As New List(Of VeltaNoRibbonTab)

@@ -176,7 +176,7 @@ Partial Public Class VeltaNoObject
         For Each VeltaNoObject As VeltaNoobject In OverloadedObjects.List
             ' The clone gets the source's overloaded objects themselves; they are not looked up in
             ' the cloning dictionary.
-            MyClonedObject.OverloadedObjects.Add(VeltaNoObject, "")
+            DirectCast(MyClonedObject, VeltaNoObject).OverloadedObjects.Add(VeltaNoObject, "")
         Next
 
         'keeping the LoadedFile Statement
@@ -436,17 +436,17 @@ Partial Public Class VeltaNoObject
 #End Region
 
 #Region "Methods Children Cashes Control"
-    Public Overridable Sub AddToCashes(ByVal ParentObject As VeltaNoObject)
+    Public Overrides Sub AddToCashes(ByVal ParentObject As VeltaNoObject)
         If (ParentObject Is Nothing) Then Exit Sub
         ParentObject.AddObjectToChildrenCashes(Me)
     End Sub
 
-    Public Overridable Sub RemoveFromCashes(ByVal ParentObject As VeltaNoObject)
+    Public Overrides Sub RemoveFromCashes(ByVal ParentObject As VeltaNoObject)
         If (ParentObject Is Nothing) Then Exit Sub
         ParentObject.RemoveObjectFromChildrenCashes(Me)
     End Sub
 
-    Public Overridable Function UpdateInCashes(ByVal ParentObject As VeltaNoObject) As VeltaNoBaseObject
+    Public Overrides Function UpdateInCashes(ByVal ParentObject As VeltaNoObject) As VeltaNoBaseObject
         ' This clears a shared junction cache on every update, not one tied to this parent.
         VeltaNoTerminalJunction.CashedJunctionsConnectedTo.Clear()
         Return ParentObject.UpdateObjectInChildrenCashes(Me)

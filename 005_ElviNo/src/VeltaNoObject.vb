@@ -497,7 +497,7 @@ Partial Public Class VeltaNoObject
             For i As Integer = 0 To QueryResult.ResultList.Count - 1
                 Dim Obj As VeltaNoObject = QueryResult.ResultList(i)
 
-                If EvaluateEquation(QueryParameters.WhereClause, Obj) = VeltaNoGlobalStuff.cstVeltaNoFALSE Then
+                If EvaluateEquation(QueryParameters.WhereClause, Obj) = cstVeltaNoFALSE Then
                     ToDeleteIndexs.Add(i)
                 End If
 
@@ -520,7 +520,7 @@ Partial Public Class VeltaNoObject
     End Function
     Public Function EvaluateEquation(ByVal WhereClause As String, ByVal SourceObject As VeltaNoObject) As String
         ' An empty clause counts as TRUE, so no where clause keeps every object.
-        If WhereClause.Trim = "" Then Return VeltaNoGlobalStuff.cstVeltaNoTRUE
+        If WhereClause.Trim = "" Then Return cstVeltaNoTRUE
         Dim Elements As List(Of String) = SplitClause(WhereClause)
 
         ' A clause with no operator, or with the operator appearing more than once, gives
@@ -539,7 +539,7 @@ Partial Public Class VeltaNoObject
         TempQueryResult.Remove()
 
 
-        If TempParsedValue <> VeltaNoGlobalStuff.cstNoSuchQueryError Then
+        If TempParsedValue <> cstNoSuchQueryError Then
             leftExpression = TempParsedValue
         End If
         If RightExpression.Length > 0 Then
@@ -558,7 +558,7 @@ Partial Public Class VeltaNoObject
                     TempParsedValue = TempQueryResult(True)
                     TempQueryResult.Remove()
 
-                    If TempParsedValue <> VeltaNoGlobalStuff.cstNoSuchQueryError Then
+                    If TempParsedValue <> cstNoSuchQueryError Then
                         RightExpression = TempParsedValue
                     End If
 
@@ -583,41 +583,41 @@ Partial Public Class VeltaNoObject
         Select Case Equation
             Case "<>", "&dift&"
                 If leftExpression <> RightExpression Then
-                    Result = VeltaNoGlobalStuff.cstVeltaNoTRUE
+                    Result = cstVeltaNoTRUE
                 Else
-                    Result = VeltaNoGlobalStuff.cstVeltaNoFALSE
+                    Result = cstVeltaNoFALSE
             End If
             Case "<=", "&ltoret&"
                 ' These are string comparisons. Ordering depends on the zero padding above, not on
                 ' numeric parsing.
                 If leftExpression <= RightExpression Then
-                    Result = VeltaNoGlobalStuff.cstVeltaNoTRUE
+                    Result = cstVeltaNoTRUE
                 Else
-                    Result = VeltaNoGlobalStuff.cstVeltaNoFALSE
+                    Result = cstVeltaNoFALSE
             End If
             Case ">=", "&gtoret&"
                 If leftExpression >= RightExpression Then
-                    Result = VeltaNoGlobalStuff.cstVeltaNoTRUE
+                    Result = cstVeltaNoTRUE
                 Else
-                    Result = VeltaNoGlobalStuff.cstVeltaNoFALSE
+                    Result = cstVeltaNoFALSE
             End If
             Case "="
                 If leftExpression = RightExpression Then
-                    Result = VeltaNoGlobalStuff.cstVeltaNoTRUE
+                    Result = cstVeltaNoTRUE
                 Else
-                    Result = VeltaNoGlobalStuff.cstVeltaNoFALSE
+                    Result = cstVeltaNoFALSE
             End If
             Case "<", "&lt&"
                 If leftExpression < RightExpression Then
-                    Result = VeltaNoGlobalStuff.cstVeltaNoTRUE
+                    Result = cstVeltaNoTRUE
                 Else
-                    Result = VeltaNoGlobalStuff.cstVeltaNoFALSE
+                    Result = cstVeltaNoFALSE
             End If
             Case ">", "&gt&"
                 If leftExpression > RightExpression Then
-                    Result = VeltaNoGlobalStuff.cstVeltaNoTRUE
+                    Result = cstVeltaNoTRUE
                 Else
-                    Result = VeltaNoGlobalStuff.cstVeltaNoFALSE
+                    Result = cstVeltaNoFALSE
             End If
         End Select
 
@@ -714,7 +714,7 @@ Partial Public Class VeltaNoObject
     End Function
 #End Region
 #Region " Object properties "
-    Public Overridable Property Parent(Optional ByVal FullConf As Boolean = False) As ElviNo.VeltaNoObject
+    Public Overrides Property Parent(Optional ByVal FullConf As Boolean = False) As ElviNo.VeltaNoObject
         Get
             ' Only a non-null parent is served from the cache. A Nothing result is searched again
             ' on every read. A cached parent is returned whatever FullConf is passed.

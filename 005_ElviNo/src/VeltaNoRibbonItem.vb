@@ -71,11 +71,45 @@ Public Class VeltaNoRibbonItem
         [Small] = 15
         [Medium] = 25
         [Large] = 40
+        Normal = Medium
+        LargeTextAndIcon = Large
+        LargeIcon = Large
+        One = Small
+        ButtonOnly = Small
     End Enum
 
     Enum Statuses
         Inactive
         Active
+        Checked = Active
+        Selected = Active
+        Locked = Active
+        Clicked = Active
+        Toggled = Active
+        Activated = Active
+        Pressed = Active
+        DownState = Active
+        ContainedDown = Active
+        ItemClicked = Active
+        ActiveShortcut = Active
+        RibbonButtonChecked = Active
+        Enabled = Active
+        AwaitingExecution = Active
+        Unchecked = Inactive
+        NotChecked = Inactive
+        Unselected = Inactive
+        Unlocked = Inactive
+        Normal = Inactive
+        Idle = Inactive
+        Disable = Inactive
+        NotEnabled = Inactive
+        InactiveShortcut = Inactive
+        RibbonButtonNotChecked = Inactive
+        Deactivated = Inactive
+        ItemNotClicked = Inactive
+        NotContainedNoIcon = Inactive
+        Updated = Inactive
+        None = Inactive
     End Enum
 
     Private _Top As Integer = -1
@@ -245,6 +279,23 @@ Public Class VeltaNoRibbonItem
         Allowed
         Disallowed
         Compulsory
+        Specific = Disallowed
+        NonSpecific = Allowed
+        OnlyOneCaller = Disallowed
+        SingleMenuCaller = Disallowed
+        SingleCaller = Disallowed
+        SingleCall = Disallowed
+        OneCaller = Disallowed
+        MultipleControlClass = Allowed
+        None = Allowed
+        MultipleMenuCallers = Allowed
+        SingleItemOfManyAllowed = Allowed
+        AnySelection = Allowed
+        Multiple = Allowed
+        MultiItemsAllowed = Allowed
+        allow_one_or_more_callers = Allowed
+        MultiSelectionsOnly = Compulsory
+        allow_two_or_more_callers = Compulsory
     End Enum
 
     Private _MultipleCallerStatus As MulipleCallersStatuses = MulipleCallersStatuses.Disallowed

@@ -25,7 +25,6 @@ Imports System.ComponentModel
 
 #Region "VeltaNoObject"
 
-<Serializable()> _
 Partial Public Class VeltaNoSession
     Inherits VeltaNoObject
 
@@ -424,14 +423,14 @@ Partial Public Class VeltaNoSession
         End Get
     End Property
 
-    Private _Prompts As VeltaNoPrompts
+    Private _Prompts As New VeltaNoPrompts
     Public ReadOnly Property Prompts As VeltaNoPrompts
         Get
             Return _Prompts
         End Get
     End Property
 
-    Private _Messages As VeltaNoMessages
+    Private _Messages As New VeltaNoMessages
     Public ReadOnly Property Messages As VeltaNoMessages
         Get
             Return _Messages
@@ -641,7 +640,7 @@ Partial Public Class VeltaNoSession
     End Property
 
 
-    Private WithEvents _CurrentPrintDocument As PrintDocument
+    Private WithEvents _CurrentPrintDocument As New PrintDocument
     Public ReadOnly Property CurrentPrintDocument As PrintDocument
         Get
             Return _CurrentPrintDocument

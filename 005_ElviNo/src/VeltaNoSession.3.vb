@@ -1,7 +1,7 @@
 Imports System.Runtime.CompilerServices
 Imports System.Reflection
 
-<Serializable()> Partial Public Class VeltaNoSession
+Partial Public Class VeltaNoSession
     Inherits ElviNo.VeltaNoObject
 
 #Region "Definitions"
@@ -56,7 +56,7 @@ Imports System.Reflection
     <NonSerialized()> Private _CashedLastLevelCheckDateSetting As VeltaNoSetting
     <NonSerialized()> Private _CashedLastLevelCheckValueSetting As VeltaNoSetting
 
-    <NonSerialized()> Private _LoggedFunctionCalls As Dictionary(Of String, Integer)
+    <NonSerialized()> Private _LoggedFunctionCalls As New Dictionary(Of String, Integer)
 
     <NonSerialized()> Private _CashedShowHiddenCataloguePartsSetting As VeltaNoSetting
     <NonSerialized()> Private _CashedShowHiddenCatalogueParts As Boolean
@@ -68,7 +68,7 @@ Imports System.Reflection
 
     <NonSerialized()> Private Shared _Version As String
 
-    <NonSerialized()> Private WithEvents _AutoSaveTimer As Windows.Forms.Timer = Nothing
+    <NonSerialized()> Private WithEvents _AutoSaveTimer As New Windows.Forms.Timer
 
     <NonSerialized()> Private _TestDataExportAllowed As Boolean
     <NonSerialized()> Private _CashedTestDataExportAllowed As Boolean

@@ -4,14 +4,13 @@ Imports VeltaNoInterfaces
 Imports System.ComponentModel
 Imports System.Runtime.InteropServices
 
-<Serializable()>
 Partial Public Class VeltaNoSession
     Inherits VeltaNoObject
     Public Sub SaveSessionSettings()
         Try
             Dim LocalVeltaNoMessage As VeltaNoMessage
             Dim LocalApplicationDataFolder As String
-            LocalApplicationDataFolder = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
+            LocalApplicationDataFolder = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData)
             ' The list is rebuilt on every save. Each ID gets a leading ';', so IDs 4 and 7
             ' give ";4;7", and no clicked messages give "".
             GotItClicked = ""
@@ -42,7 +41,7 @@ Partial Public Class VeltaNoSession
     End Sub
     Private Function ReadSessionSettings() As VeltaNoSessionSettings
         Dim LocalApplicationDataFolder As String
-        LocalApplicationDataFolder = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
+        LocalApplicationDataFolder = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData)
         Dim SettingsFile As String = LocalApplicationDataFolder & Path.DirectorySeparatorChar & cstVeltaNoSettingsFolderName & Path.DirectorySeparatorChar & cstVeltaNoSettingsFileName
         ' Without a settings file the session starts from default settings.
         If Not File.Exists(SettingsFile) Then

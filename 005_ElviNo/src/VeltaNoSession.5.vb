@@ -3,7 +3,6 @@ Imports System.Windows.Forms
 Imports VeltaNoInterfaces
 Imports RalraRia
 
-<Serializable()> _
 Partial Public Class VeltaNoSession
     Inherits VeltaNoObject
 

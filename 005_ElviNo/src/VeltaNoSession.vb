@@ -1,7 +1,6 @@
 Imports VeltaNoInterfaces
 Imports System.IO
 
-<Serializable()>
 Partial Public Class VeltaNoSession
     Inherits VeltaNoObject
 
@@ -12,7 +11,6 @@ Partial Public Class VeltaNoSession
     Public Shared Property LastFunctionCallTime As DateTime
     Public Shared Property LastUpdateCallTime As DateTime
     Public Shared _LicenceMessageDisplayed As Boolean = False
-        Public Shared _DataStructureChanged As Boolean = False
 #Region "Internal management and views"
 
     Public Sub New(Optional IsSystem As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional StarterAppVersion As String = "")

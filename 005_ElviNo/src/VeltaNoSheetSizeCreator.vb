@@ -32,6 +32,15 @@ Public Class VeltaNoSheetSizeCreator
         Me.AddSetting("Height", VeltaNoSetting.Types.Measurement, "")
     End Sub
 
+    ''' <summary>
+    ''' The environment the new sheet size class is created in: the creator's parent.
+    ''' </summary>
+    Public ReadOnly Property ParentEnvironment(Optional ByVal LoadIfEmpty As Boolean = True) As VeltaNoEnvironment
+        Get
+            Return Me.Environment(LoadIfEmpty)
+        End Get
+    End Property
+
     Public Overrides Function ShouldBeSaved() As Boolean
         Return False
     End Function

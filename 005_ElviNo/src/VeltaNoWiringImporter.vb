@@ -21,7 +21,14 @@ Public Class VeltaNoWiringImporter
             Case ".XLS", ".XLSX"
                 Return False
             Case Else
-
+                ' The list is read into the PLC itself, or into the current PLC of the project.
+                Dim CurrentPLC As VeltaNoPLC = TryCast(CurrentProject, VeltaNoPLC)
+                If CurrentPLC Is Nothing Then
+                    Dim RootWorkObject As VeltaNoWorkObject = If(CurrentProject.RootWorkObject, CurrentProject)
+                    CurrentPLC = RootWorkObject.CurrentPLC
+                End If
+                If CurrentPLC Is Nothing Then Return False
+                Return ImportFromCSV(CurrentPLC, FilePath)
         End Select
 
     End Function

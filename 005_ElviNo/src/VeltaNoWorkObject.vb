@@ -7,7 +7,7 @@
     Private FeedOPRdefined As Boolean = False
     Private _FeedOPR As VeltaNoOPR = Nothing
 
-    Private _CashedNavigationObjects As VeltaNoDictionary = Nothing
+    Protected _CashedNavigationObjects As VeltaNoDictionary = Nothing
 
     Public Overrides Property CurrentLibrary() As VeltaNoLibrary
         Get
@@ -346,7 +346,7 @@
         End Get
     End Property
 
-    Private _CashedQuantity As Integer = -1
+    Protected _CashedQuantity As Integer = -1
     Public ReadOnly Property Quantity() As Integer
         Get
             ' -1 marks "not computed yet". A stored quantity of -1 is therefore read again on
@@ -750,7 +750,7 @@
         End Get
     End Property
 
-    Private _CashedSubElementsToLayout As VeltaNoDictionary = Nothing
+    Protected _CashedSubElementsToLayout As VeltaNoDictionary = Nothing
     Public Overridable ReadOnly Property SubElementsToLayout() As VeltaNoDictionary
         Get
             If _CashedSubElementsToLayout Is Nothing Then

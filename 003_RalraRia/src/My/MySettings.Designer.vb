@@ -15,5 +15,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        ' The licence server's address (no trailing slash). Default: this machine, where the
+        ' stand-in stubs/LicenceServer listens; the program's config file may set another.
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8765")> _
+        Public ReadOnly Property LicenceServerAddress() As String
+            Get
+                Return CType(Me("LicenceServerAddress"), String)
+            End Get
+        End Property
     End Class
 End Namespace

@@ -1,0 +1,87 @@
+Imports System.Drawing
+Imports System.Drawing.Drawing2D
+
+''' <summary>
+''' What every graphical element answers for drawing, hit testing, positioning and snapping. The
+''' element kinds (construction points, drawing objects, blocks, groupings, sheets, text, layouts)
+''' each draw and position themselves, so these are implemented by each of them.
+''' </summary>
+Partial Public MustInherit Class VeltaNoGraphicalElement
+
+#Region "Position"
+    ''' <summary>
+    ''' Position relative to the parent element, as stored in the data structure.
+    ''' </summary>
+    Public MustOverride Property StoredPosition As Point
+
+    ''' <summary>
+    ''' Position in the coordinates of RootGraphicalElement, after the scales and angles of every
+    ''' element between the root and this element.
+    ''' </summary>
+    Default Public MustOverride ReadOnly Property DisplayedPosition(ByVal RootGraphicalElement As VeltaNoGraphicalElement, Optional ByVal NoRotation As Boolean = False, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal SourceAngle As Integer = 0) As Point
+
+    ''' <summary>
+    ''' Position in the coordinates of the first element of GraphicalContext, the context running
+    ''' from that root down to this element.
+    ''' </summary>
+    Public MustOverride ReadOnly Property GetContextPosition(ByVal GraphicalContext As VeltaNoDictionary, Optional ByVal SkipFirstAngle As Boolean = False, Optional ByVal InducedAngle As Integer = 0) As Point
+
+    ''' <summary>
+    ''' Moves the element by InputRelativeDelta (drawing units of the context root).
+    ''' </summary>
+    Public MustOverride Sub Move(ByVal Context As VeltaNoDictionary, ByVal InputRelativeDelta As Point, ByVal ZoomRatio As Single, ByVal SnapStatus As GridSnapStatuses, Optional ByVal MovedObjects As VeltaNoDictionary = Nothing, Optional ByVal ParentMove As Boolean = False, Optional ByVal MustRaiserefresh As Boolean = True)
+
+    ''' <summary>
+    ''' SourcePosition snapped with SnapStatus in the element's natural context, with no mouse
+    ''' offset.
+    ''' </summary>
+    Public Function GetPointSnappedToGrid(ByVal SourcePosition As Point, ByVal SnapStatus As GridSnapStatuses) As Point
+        Return GetPointSnappedToGrid(SourcePosition, SnapStatus, GetNaturalGraphicalContext(), New Point(0, 0))
+    End Function
+#End Region
+
+#Region "Area and paths"
+    ''' <summary>
+    ''' Computes the area the element occupies; DisplayedArea caches it.
+    ''' </summary>
+    Protected MustOverride Function GetDisplayedArea() As Rectangle
+
+    ''' <summary>
+    ''' Outline of the element in the coordinates of RootGraphicalElement.
+    ''' </summary>
+    Public MustOverride ReadOnly Property ObjectPath(ByVal RootGraphicalElement As VeltaNoGraphicalElement) As GraphicsPath
+
+    ''' <summary>
+    ''' Builds the phantom path drawn while the element is moved, copied or created.
+    ''' </summary>
+    Public MustOverride Sub SetPositionedGraphicsPath(ByVal Purpose As VeltaNoPhantomDrawingObjects.Purposes)
+#End Region
+
+#Region "Drawing"
+    Public MustOverride Sub Draw(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean, ByVal BackColor As Color, Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal ForThumbnail As Boolean = False, Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+
+    Public MustOverride Sub DrawSelected(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal BackColor As Color, ByVal ForActiveView As Boolean, Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal DrawParentGrouping As Boolean = True, Optional ByVal DrawConstructionPoints As Boolean = True, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal SourceAngle As Integer = 0, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+
+    ''' <summary>Draws the element as hovered by the mouse.</summary>
+    Public MustOverride Sub DrawMouseOver(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal BackColor As Color, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal BrushForHighlight As SolidBrush = Nothing, Optional ByVal SourceAngle As Integer = 0, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+
+    ''' <summary>Draws the element highlighted (found, linked or pointed at by another view).</summary>
+    Public MustOverride Sub DrawHighlighted(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal BackColor As Color, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal BrushForHighlight As SolidBrush = Nothing, Optional ByVal SourceAngle As Integer = 0, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+#End Region
+
+#Region "Hit test"
+    ''' <summary>
+    ''' The element (this one or a sub-element) under AbsoluteMousePosition, or Nothing. On a hit of
+    ''' a sub-element Context is extended down to it.
+    ''' </summary>
+    Public MustOverride Function HitTest(ByRef Context As VeltaNoDictionary, ByVal AbsoluteMousePosition As Point, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal SelectedObjects As VeltaNoSelectedUIItemList, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal SurfaceTest As Boolean = False, Optional ByVal SourceScale As Single = 1, Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing) As VeltaNoGraphicalElement
+#End Region
+
+#Region "Snap axis"
+    ''' <summary>The snap axes this element offers in GraphicalContext.</summary>
+    Public MustOverride Function SetSnapAxis(ByVal GraphicalContext As VeltaNoDictionary) As List(Of VeltaNoSnapAxis)
+    ''' <summary>Adds the snap axes of this element (and its children) to SnapAxisCollector.</summary>
+    Public MustOverride Sub CollectSnapAxis(ByRef SnapAxisCollector As VeltaNoSnapAxisCollector, ByVal GraphicalContext As VeltaNoDictionary)
+#End Region
+
+End Class
