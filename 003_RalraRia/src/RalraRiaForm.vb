@@ -156,13 +156,14 @@ Public Class RalraRiaForm
             Application.DoEvents()
             If DocumentCompleted OrElse (Now() - RequestStarted).TotalSeconds > TimeOutTreshhold Then Exit While
         End While
-        'A browser that can't parse a page (Mono) never completes: the answer is read from the server's reply text
+        'A browser that can't parse a page (Mono) never completes: the answer is read from the server's reply text,
+        'and the login window, which would show nothing, isn't shown
         Dim ReplyDocument As Object = If(DocumentCompleted, Nothing, GetHtmlDocFromString(GetReplyText(SkURL)))
 
 
         While True
             ReturnState = GetViewLevel(If(SkViewer.Document, ReplyDocument))
-            If ReturnState.ViewLevel = -1 And Not (UserClosedWindow) Then
+            If ReturnState.ViewLevel = -1 And Not (UserClosedWindow Or TypeOf ReplyDocument Is VeltaNoHtmlTextDocument) Then
                 Me.ShowDialog()
             Else
                 Exit While
@@ -196,7 +197,7 @@ Public Class RalraRiaForm
         Dim RequestStarted As Date = Now()
         While True
             ReturnState = GetViewLevel(ResponseHTML)
-            If ReturnState.ViewLevel = -1 And Not (UserClosedWindow) Then
+            If ReturnState.ViewLevel = -1 And Not (UserClosedWindow Or TypeOf ResponseHTML Is VeltaNoHtmlTextDocument) Then
                 If CurrentView.LogEnabled Then CurrentView.LogInfo("Confim failed", "Initial 'Confirm' failed and login window will display.")
                 Me.ShowDialog()
             Else

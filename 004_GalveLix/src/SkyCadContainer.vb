@@ -944,9 +944,9 @@ Public Class VeltaNoContainer
     End Sub
 
     ' <summary> 
-    ' Signature:     Public Function GetActiveWindow() As Long Declare Function GetActiveWindow Lib 'user32' ()
-    ' Description:   Returns a handle to the active window.
-    ' Counter Part:  Form.ActiveForm, which also runs where user32 does not exist (Mono on Linux).
+    ' Signature:     Private Shared Function GetActiveWindow() As IntPtr
+    ' Description:   Returns a handle to the active window of this application (Zero when none is).
+    ' Counter Part:  The user32 function of the same name, which exists only on Windows.
     ' </summary> 
     Private Shared Function GetActiveWindow() As IntPtr
         If Form.ActiveForm Is Nothing Then Return IntPtr.Zero

@@ -60,7 +60,7 @@ Partial Public Class VeltaNoEditorForm
 			' only while a view tab is active.
 			If MainEditorContainer.ViewTray.ViewTabTray.ActiveTab IsNot Nothing Then
 				'Add reopen view on explorer
-				Dim SendToExplorerRibbonItem = HomeSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Specific, True, "NewExplorerView", VeltaNoRibbonItem.Sizes.Normal, "Send to Explorer view", MainEditorContainer.ViewTray.ViewTabTray.ActiveTab.View, cstSendToExplorer)
+				Dim SendToExplorerRibbonItem = HomeSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Specific, True, "NewExplorerView", VeltaNoRibbonItem.Sizes.Normal, "Send to Explorer view", MainEditorContainer.ViewTray.ViewTabTray.ActiveTab.View, VeltaNoView.cstSendToExplorer)
 			End If
 
 
@@ -606,7 +606,7 @@ Partial Public Class VeltaNoEditorForm
 					For Each ExecutedQuery As VeltaNoGridRowExecutedQuery In MainEditorContainer.ViewTray.ActiveView.TreeView.RootRow.ExecutedQueries
 						If ExecutedQuery.Rows.Count > 0 Then
 							Dim GridFunctionSection = HomeTab.GetOrCreateSection("Grid functions")
-							GridFunctionSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.NonSpecific, True, "InsertListBlock", VeltaNoRibbonItem.Sizes.Large, "Insert list block", Me, cstInsertListBlock)
+							GridFunctionSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.NonSpecific, True, "InsertListBlock", VeltaNoRibbonItem.Sizes.Large, "Insert list block", Me, VeltaNoGridRow.cstInsertListBlock)
 							Exit For
 						End If
 					Next

@@ -495,7 +495,7 @@ Partial Public MustInherit Class VeltaNoForm
     End Property
     Private _ElasticStartPoint As VeltaNoElasticStartPoint
 
-    Public Property ElasticStartPoint As VeltaNoElasticStartPoint Implements IVeltaNoUI.ElasticStartPoint
+    Public Property ElasticStartPoint As VeltaNoElasticStartPoint
         Get
             Return _ElasticStartPoint
         End Get
@@ -505,7 +505,7 @@ Partial Public MustInherit Class VeltaNoForm
     End Property
 
     Protected WithEvents _Statusbar As New VeltaNoStatusBar
-    Public Overridable ReadOnly Property Statusbar As VeltaNoStatusBar Implements IVeltaNoUI.Statusbar
+    Public Overridable ReadOnly Property Statusbar As VeltaNoStatusBar
         Get
             Return _Statusbar
         End Get
@@ -2657,7 +2657,7 @@ Partial Public MustInherit Class VeltaNoForm
     ''' its object. Walking backwards keeps the indexes still to be visited valid while items
     ''' are removed. Graphical editor items also get their own Remove call.
     ''' </summary>
-    Public Sub RemoveFromSelectedItems(SourceObject As VeltaNoObject, Optional FromMultiSelect As Boolean = False)
+    Public Sub RemoveFromSelectedItems(SourceObject As VeltaNoObject, Optional FromMultiSelect As Boolean = False) Implements IVeltaNoUI.RemoveFromSelectedItems
         Try
 
             For i = _SelectedVeltaNoIUItems.Count - 1 To 0 Step -1
@@ -2938,7 +2938,7 @@ Partial Public MustInherit Class VeltaNoForm
     ''' swapped for their parent objects unless AllowPropertySelection is set. Non-modal: the
     ''' form is shown and an empty list returns at once, with CancelClicked untouched.
     ''' </summary>
-    Public Function ShowExplorer(RootObject As VeltaNoObject, ViewSetup As VeltaNoInterfaces.VeltaNoViewSetups, Optional TreeViewSetup As VeltaNoInterfaces.TreeViewSetups = VeltaNoInterfaces.TreeViewSetups.SelectedItemAndChildren, Optional EditProperty As String = "", Optional DefaultQuery As VeltaNoExplorerQuery = Nothing, Optional ModalView As Boolean = False, Optional ActiveTab As String = "", Optional DefaultSelectAll As Boolean = False, Optional AllowPropertySelection As Boolean = False, Optional ByRef CancelClicked As Boolean = False, Optional CancelSelectOnDoubleClick As Boolean = False) As List(Of VeltaNoObject) Implements IVeltaNoUI.ShowExplorer
+    Public Function ShowExplorer(RootObject As VeltaNoObject, Optional ViewSetup As VeltaNoInterfaces.VeltaNoViewSetups = VeltaNoInterfaces.VeltaNoViewSetups.[Default], Optional TreeViewSetup As VeltaNoInterfaces.TreeViewSetups = VeltaNoInterfaces.TreeViewSetups.SelectedItemAndChildren, Optional EditProperty As String = "", Optional DefaultQuery As VeltaNoExplorerQuery = Nothing, Optional ModalView As Boolean = False, Optional ActiveTab As String = "", Optional DefaultSelectAll As Boolean = False, Optional AllowPropertySelection As Boolean = False, Optional ByRef CancelClicked As Boolean = False, Optional CancelSelectOnDoubleClick As Boolean = False) As List(Of VeltaNoObject) Implements IVeltaNoUI.ShowExplorer
         Dim ReferenceForm As VeltaNoExplorerForm
         Dim ReturnList As New List(Of VeltaNoObject)
 

@@ -76,7 +76,7 @@ Partial Public Class VeltaNoGraphicalDisplay
         VeltaNoThumbnailViewerItem.DrawSelected(Me, GraphicalDisplayGraphics, BackColor, UnInvertedMousePosition, Angle)
     End Sub
 
-    Public Sub PasteGraphicalObjects()
+    Public Sub PasteGraphicalObjects() Implements IVeltaNoGraphicalDisplay.PasteGraphicalObjects
         CType(VeltaNoGlobalStuff.Session, VeltaNoSession).InitialiseUserFunctionCall("PasteGraphicalObjects")
         Try
             Dim ScaledMousePosition As Point = RootGraphicalEditorItem.GetScaledMousePosition(CurrentMousePosition)

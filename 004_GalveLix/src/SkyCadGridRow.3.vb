@@ -9,7 +9,7 @@ Partial Public Class VeltaNoGridRow
     ''' returns it. The source object's own GetRibbonTemplate result replaces the variable partway
     ''' through, so callers must use the returned template rather than the one they passed in.
     ''' </summary>
-    Public Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As ElviNo.VeltaNoMenuAndRibbonTemplate = Nothing) As ElviNo.VeltaNoMenuAndRibbonTemplate
+    Public Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As ElviNo.VeltaNoMenuAndRibbonTemplate = Nothing) As ElviNo.VeltaNoMenuAndRibbonTemplate Implements IVeltaNoMenuCaller.GetRibbonTemplate
         If UIMenuAndRibbonTemplate Is Nothing Then
             UIMenuAndRibbonTemplate = New ElviNo.VeltaNoMenuAndRibbonTemplate
         End If

@@ -438,13 +438,13 @@ Partial Public Class VeltaNoGridRow
 
 #Region " Initialise / Close user function "
 
-    Public Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean Implements IVeltaNoGridRowItem.InitialiseUserFunctionCall
+    Public Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean Implements IVeltaNoGridRowItem.InitialiseUserFunctionCall, IVeltaNoMenuCaller.InitialiseUserFunctionCall
 
         Return VeltaNoSession.SharedInitialiseFunctionCall(FunctionCall, SuspendRefresh)
 
     End Function
 
-    Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements IVeltaNoGridRowItem.CloseUserFunctionCall
+    Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements IVeltaNoGridRowItem.CloseUserFunctionCall, IVeltaNoMenuCaller.CloseUserFunctionCall
 
         VeltaNoSession.SharedCloseFunctionCall(FunctionCall, False)
 

@@ -440,7 +440,7 @@ Partial Public Class VeltaNoGridRow
         Dim CalculatedWidth As Integer = CurrentCell.CellTextSize.Width + 20
 
         If CurrentCell.SourceVeltaNoValueHolder IsNot Nothing Then
-            If (CurrentCell.SourceVeltaNoValueHolder.ListType <> Colloquial.ListTypes.None) Then
+            If (CurrentCell.SourceVeltaNoValueHolder.ListType <> VeltaNoSetting.ListTypes.None) Then
                 NewWidth = CurrentCell.GetWidestListItem(CurrentCell.SourceVeltaNoValueHolder, CurrentCell.CellFont, Me.SourceVeltaNoObject)
                 If CalculatedWidth < NewWidth Then CalculatedWidth = NewWidth
             End If

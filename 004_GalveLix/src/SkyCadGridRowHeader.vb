@@ -870,7 +870,7 @@ Public Class VeltaNoGridRowHeader
         End Using
     End Sub
 
-    Public Sub DrawDraggedOver(GridGraphics As Graphics)
+    Public Sub DrawDraggedOver(GridGraphics As Graphics) Implements IVeltaNoTreeViewItem.DrawDraggedOver
         GridGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
         Using pth As System.Drawing.Drawing2D.GraphicsPath = RowBorderPath
             Using m As New Drawing2D.Matrix
@@ -1066,7 +1066,7 @@ Public Class VeltaNoGridRowHeader
     ''' <summary>
     ''' Taking tooltip ownership first stops repeated mouse moves from resetting the tooltip.
     ''' </summary>
-    Public Sub SetGridToolTip()
+    Public Sub SetGridToolTip() Implements IVeltaNoUIItem.SetGridToolTip
         If ParentRow.ParentQuery.ParentTreeView.GridToolTipOwnerGridItem IsNot Me Then
             ParentRow.ParentQuery.ParentTreeView.ResetToolTip(Me)
             If DisplayShortLabel Then
@@ -1078,7 +1078,7 @@ Public Class VeltaNoGridRowHeader
     ''' <summary>
     ''' Clears the position caches so the next read asks the row again. _DeltaVeltaNoIcon is kept.
     ''' </summary>
-    Public Sub ResetPositions()
+    Public Sub ResetPositions() Implements IVeltaNoTreeViewItem.ResetPositions
         _LeftCalculated = False
         _TopCalculated = False
         _WidthCalculated = False
@@ -1089,7 +1089,7 @@ Public Class VeltaNoGridRowHeader
     ''' <summary>
     ''' Only sets the flags. Any value not read before this call stays 0.
     ''' </summary>
-    Public Sub FreezeCalculatedPositions()
+    Public Sub FreezeCalculatedPositions() Implements IVeltaNoTreeViewItem.FreezeCalculatedPositions
         _LeftCalculated = True
         _TopCalculated = True
         _WidthCalculated = True
@@ -1112,7 +1112,7 @@ Public Class VeltaNoGridRowHeader
     ''' Disposes the icon and font, and unlinks the header from the row in both directions. Any
     ''' later member that goes through ParentRow cannot run afterwards.
     ''' </summary>
-    Public Sub Remove()
+    Public Sub Remove() Implements IVeltaNoTreeViewItem.Remove
         If _VeltaNoIcon IsNot Nothing Then
             _VeltaNoIcon.Dispose()
         End If
@@ -1125,7 +1125,7 @@ Public Class VeltaNoGridRowHeader
     ''' Does nothing while the session suspends refresh, or when there is no source object. Dropping
     ''' the icon makes the next VeltaNoIcon read rebuild it at the current row size.
     ''' </summary>
-    Public Sub Refresh(Optional ByVal Redraw As Boolean = True)
+    Public Sub Refresh(Optional ByVal Redraw As Boolean = True) Implements IVeltaNoUIItem.Refresh
         If VeltaNoGlobalStuff.Session.SuspendRefresh Then
             Exit Sub
         End If
@@ -1147,7 +1147,7 @@ Public Class VeltaNoGridRowHeader
         Return ParentObject
     End Function
 
-    Public Function CanPasteOn(GridItemToPasteOn As IVeltaNoUIItem) As Boolean
+    Public Function CanPasteOn(GridItemToPasteOn As IVeltaNoUIItem) As Boolean Implements IVeltaNoTreeViewItem.CanPasteOn
         ' Pasting onto the object's own parent is refused before the object's own rules are asked.
         If GridItemToPasteOn.SourceVeltaNoObject Is SourceVeltaNoObject.Parent(False) Then
             Return False
@@ -1155,15 +1155,15 @@ Public Class VeltaNoGridRowHeader
         Return SourceVeltaNoObject.CanPasteOn(GridItemToPasteOn.SourceVeltaNoObject) = VeltaNoObject.AllowAsChildStatuses.Allowed
     End Function
 
-    Public Function SetAlternativeSelectedItem() As IVeltaNoUIItem
+    Public Function SetAlternativeSelectedItem() As IVeltaNoUIItem Implements IVeltaNoTreeViewItem.SetAlternativeSelectedItem
         Return Nothing
     End Function
 
-    Public Sub DrawIndirectSelection(ControlGraphics As Graphics, MousePosition As Point)
+    Public Sub DrawIndirectSelection(ControlGraphics As Graphics, MousePosition As Point) Implements IVeltaNoUIItem.DrawIndirectSelection
 
     End Sub
 
-    Public Sub DrawMouseOver(ControlGraphics As Graphics)
+    Public Sub DrawMouseOver(ControlGraphics As Graphics) Implements IVeltaNoUIItem.DrawMouseOver
         Try
             If ParentRow Is Nothing Then Exit Sub
             ' Redraws the whole row, then draws bridge lines over it.
@@ -1187,17 +1187,17 @@ Public Class VeltaNoGridRowHeader
     ''' <summary>
     ''' Cut, Copy and Paste do nothing when the row has no source object.
     ''' </summary>
-    Public Sub Cut()
+    Public Sub Cut() Implements IVeltaNoTreeViewItem.Cut
         If SourceVeltaNoObject Is Nothing Then Exit Sub
         SourceVeltaNoObject.Cut(False, False, True)
     End Sub
 
-    Public Sub Copy()
+    Public Sub Copy() Implements IVeltaNoTreeViewItem.Copy
         If SourceVeltaNoObject Is Nothing Then Exit Sub
         SourceVeltaNoObject.Copy(False, False)
     End Sub
 
-    Public Sub Paste()
+    Public Sub Paste() Implements IVeltaNoTreeViewItem.Paste
         If SourceVeltaNoObject Is Nothing Then Exit Sub
         SourceVeltaNoObject.Paste(False, False, True, Nothing)
     End Sub

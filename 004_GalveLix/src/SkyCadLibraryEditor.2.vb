@@ -8,7 +8,7 @@ Partial Public Class VeltaNoLibraryEditor
     ''' When the library is selected, the Home/Edit section is reduced to its Paste item only. The
     ''' loop runs backwards because items are removed while it indexes into the list.
     ''' </summary>
-    Public Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate Implements VeltaNoInterfaces.IVeltaNoMenuCaller.GetRibbonTemplate
+    Public Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate Implements VeltaNoInterfaces.IVeltaNoMenuCaller.GetRibbonTemplate, IVeltaNoView.GetRibbonTemplate
         If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
         If CurrentLibrary.Selected Then
             Dim SelectedRibbonTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Home")
@@ -110,7 +110,7 @@ Partial Public Class VeltaNoLibraryEditor
     ''' A plain Invalidate does not repaint child controls, so each thumbnail viewer is invalidated
     ''' explicitly.
     ''' </summary>
-    Public Overloads Sub Invalidate() Implements IVeltaNoControl.Invalidate
+    Public Overloads Sub Invalidate() Implements IVeltaNoControl.Invalidate, IVeltaNoView.Invalidate
         MyBase.Invalidate()
         For Each ThumbnailViewer As VeltaNoThumbnailViewer In ThumbnailViewers.Values
             ThumbnailViewer.Invalidate()
@@ -234,7 +234,7 @@ Partial Public Class VeltaNoLibraryEditor
     ''' sides of SetThumbnailViewer, which reads folder bounds and resizes viewers, so keep both
     ''' calls in this order.
     ''' </summary>
-    Public Overrides Sub Refresh()
+    Public Overrides Sub Refresh() Implements IVeltaNoLibraryEditor.Refresh
         Try
             If Session.SuspendRefresh Then Exit Sub
             If SuspendRefresh Then Exit Sub
@@ -358,7 +358,7 @@ Partial Public Class VeltaNoLibraryEditor
     ''' <summary>
     ''' Places each viewer's container 1 px below its folder header.
     ''' </summary>
-    Public Sub SetThumbnailsPositions()
+    Public Sub SetThumbnailsPositions() Implements IVeltaNoLibraryEditor.SetThumbnailsPositions
         For Each KeyValuePair As KeyValuePair(Of VeltaNoLibraryFolder, VeltaNoThumbnailViewer) In ThumbnailViewers
             Dim ThumbnailContainer As VeltaNoContainer = KeyValuePair.Value.ParentVeltaNoContainer
             If Not ThumbnailContainer Is Nothing Then ThumbnailContainer.Top = KeyValuePair.Key.HeaderDisplayedArea.Bottom + 1
@@ -386,11 +386,11 @@ Partial Public Class VeltaNoLibraryEditor
     End Sub
 
 #Region "IGalveLix"
-    Public Sub FreezeControlDrawing() Implements IVeltaNoControl.FreezeControlDrawing
+    Public Sub FreezeControlDrawing() Implements IVeltaNoControl.FreezeControlDrawing, IVeltaNoScrollableControl.FreezeControlDrawing
 
     End Sub
 
-    Public Sub ThawControlDrawing() Implements IVeltaNoControl.ThawControlDrawing
+    Public Sub ThawControlDrawing() Implements IVeltaNoControl.ThawControlDrawing, IVeltaNoScrollableControl.ThawControlDrawing
         'do nothing
     End Sub
 #End Region

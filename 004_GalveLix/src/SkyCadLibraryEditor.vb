@@ -91,7 +91,7 @@ Partial Public Class VeltaNoLibraryEditor
         End Set
     End Property
 
-    Public Overrides Property Font As Font
+    Public Overrides Property Font As Font Implements IVeltaNoLibraryEditor.Font
         Get
             Return MyBase.Font
         End Get
@@ -166,7 +166,7 @@ Partial Public Class VeltaNoLibraryEditor
     ''' <summary>
     ''' Both pens are created together on first read and disposed when the editor is disposed.
     ''' </summary>
-    Public ReadOnly Property ContourPen As Pen
+    Public ReadOnly Property ContourPen As Pen Implements IVeltaNoLibraryEditor.ContourPen
         Get
             If _StandardContourPen Is Nothing OrElse _DarkModeContourPen Is Nothing Then
                 Using ContourBrush As New SolidBrush(Color.FromArgb(255, 120, 120, 120))
@@ -187,7 +187,7 @@ Partial Public Class VeltaNoLibraryEditor
     Private _StandardContourPen As Pen
     Private _DarkModeContourPen As Pen
 
-    Public ReadOnly Property FontBrush As SolidBrush
+    Public ReadOnly Property FontBrush As SolidBrush Implements IVeltaNoLibraryEditor.FontBrush
         Get
             If _StandardFontBrush Is Nothing OrElse _DarkModeFontBrush Is Nothing Then
                 _StandardFontBrush = New SolidBrush(Color.FromArgb(255, 78, 78, 78))
@@ -204,7 +204,7 @@ Partial Public Class VeltaNoLibraryEditor
     Private _StandardFontBrush As SolidBrush
     Private _DarkModeFontBrush As SolidBrush
 
-    Public ReadOnly Property ParentVeltaNoUI As IVeltaNoUI Implements IVeltaNoControl.ParentVeltaNoUI
+    Public ReadOnly Property ParentVeltaNoUI As IVeltaNoUI Implements IVeltaNoControl.ParentVeltaNoUI, IVeltaNoView.ParentVeltaNoUI
         Get
             Return ParentVeltaNoForm
         End Get
@@ -222,13 +222,13 @@ Partial Public Class VeltaNoLibraryEditor
         End Set
     End Property
 
-    Public ReadOnly Property CollapsedIcon As Image
+    Public ReadOnly Property CollapsedIcon As Image Implements IVeltaNoLibraryEditor.CollapsedIcon
         Get
             Return VeltaNoForm.UIIcons.Item("CollapsedRowArrow")
         End Get
     End Property
 
-    Public ReadOnly Property ExpendedIcon As Image
+    Public ReadOnly Property ExpendedIcon As Image Implements IVeltaNoLibraryEditor.ExpendedIcon
         Get
             Return VeltaNoForm.UIIcons.Item("ExpandedRowArrow")
         End Get

@@ -338,7 +338,7 @@ Public Class VeltaNoRibbon
     Public Sub RibbonInvalidate() Implements IVeltaNoRibbon.RibbonInvalidate
         Me.Invalidate()
     End Sub
-    Public Sub RibbonInvalidate(ByVal InvalidatedArea As Rectangle)
+    Public Sub RibbonInvalidate(ByVal InvalidatedArea As Rectangle) Implements IVeltaNoRibbon.RibbonInvalidate
         Me.Invalidate(InvalidatedArea)
     End Sub
 
@@ -435,7 +435,7 @@ Public Class VeltaNoRibbon
 
     End Sub
 
-    Public Function IsIdleItem(ByVal RibbonItem As VeltaNoRibbonItem) As Boolean
+    Public Function IsIdleItem(ByVal RibbonItem As VeltaNoRibbonItem) As Boolean Implements IVeltaNoRibbon.IsIdleItem
 
         If IdleItems.ContainsKey(RibbonItem.FunctionCall) Then
             Return True
@@ -444,7 +444,7 @@ Public Class VeltaNoRibbon
         Return False
 
     End Function
-    Public Sub ResetIdleFunctions()
+    Public Sub ResetIdleFunctions() Implements IVeltaNoRibbon.ResetIdleFunctions
 
         For Each CurrentIdleItemKeyPair As KeyValuePair(Of String, VeltaNoRibbonItem) In IdleItems
             CurrentIdleItemKeyPair.Value.Status = VeltaNoRibbonItem.Statuses.Inactive
@@ -455,14 +455,14 @@ Public Class VeltaNoRibbon
     ''' Idle items are keyed by FunctionCall. A later item with the same FunctionCall is ignored,
     ''' and the first one stays.
     ''' </summary>
-    Public Sub AddToIdleItems(ByVal RibbonItem As VeltaNoRibbonItem)
+    Public Sub AddToIdleItems(ByVal RibbonItem As VeltaNoRibbonItem) Implements IVeltaNoRibbon.AddToIdleItems
 
         If Not IdleItems.ContainsKey(RibbonItem.FunctionCall) Then
             IdleItems.Add(RibbonItem.FunctionCall, RibbonItem)
         End If
 
     End Sub
-    Public Function GetIdleItemByFunctionCall(ByVal FunctionCall As String) As VeltaNoRibbonItem
+    Public Function GetIdleItemByFunctionCall(ByVal FunctionCall As String) As VeltaNoRibbonItem Implements IVeltaNoRibbon.GetIdleItemByFunctionCall
 
         If IdleItems.ContainsKey(FunctionCall) Then
             Return IdleItems(FunctionCall)
@@ -471,7 +471,7 @@ Public Class VeltaNoRibbon
         Return Nothing
 
     End Function
-    Public Function GetCurrentIdleFunction() As String
+    Public Function GetCurrentIdleFunction() As String Implements IVeltaNoRibbon.GetCurrentIdleFunction
 
         For Each CurrentIdleItemKeyPair As KeyValuePair(Of String, VeltaNoRibbonItem) In IdleItems
             If CurrentIdleItemKeyPair.Value.Status = VeltaNoRibbonItem.Statuses.Active Then
@@ -534,7 +534,7 @@ Public Class VeltaNoRibbon
     ''' disposes it, so each freeze needs a thaw. A zero-sized control is skipped because a Bitmap
     ''' cannot have a zero dimension.
     ''' </summary>
-    Public Sub FreezeControlDrawing()
+    Public Sub FreezeControlDrawing() Implements IVeltaNoScrollableControl.FreezeControlDrawing
 
         Try
 
@@ -557,7 +557,7 @@ Public Class VeltaNoRibbon
 
     End Sub
 
-    Public Sub ThawControlDrawing()
+    Public Sub ThawControlDrawing() Implements IVeltaNoScrollableControl.ThawControlDrawing
         Dim ControlBitmap As Image = Me.BackgroundImage
         Me.BackgroundImage = Nothing
         If ControlBitmap Is Nothing = False Then

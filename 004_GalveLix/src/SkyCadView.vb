@@ -469,7 +469,7 @@ Public Class VeltaNoView
         VeltaNoSession.SharedCloseFunctionCall(FunctionCall)
     End Sub
 
-    Public Sub ExecuteFunctionCall(ByVal RibbonItem As VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False)
+    Public Sub ExecuteFunctionCall(ByVal RibbonItem As VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False) Implements IVeltaNoMenuCaller.ExecuteFunctionCall
         If RibbonItem Is Nothing Then Exit Sub
         Select Case RibbonItem.FunctionCall
             Case "ShowOrHideGraphicalDisplay"
@@ -701,7 +701,7 @@ Public Class VeltaNoView
         Return False
     End Function
 
-    Public Function IsActiveView() As Boolean
+    Public Function IsActiveView() As Boolean Implements IVeltaNoView.IsActiveView
         If Me.ViewInAction Is Me Then Return True
         Return False
     End Function

@@ -768,7 +768,7 @@ Public Class VeltaNoViewTabTray
         End If
     End Sub
 
-    Public Sub ReactToMouseScroll(ByVal e As MouseEventArgs)
+    Public Sub ReactToMouseScroll(ByVal e As MouseEventArgs) Implements IVeltaNoScrollableControl.ReactToMouseScroll
         'Called by the form to displace the horizontal position of the tab
         Try
             ' Moves one 30-pixel step in the wheel's direction whatever the magnitude: a Delta of

@@ -246,11 +246,11 @@ Public MustInherit Class VeltaNoDropDown : Inherits PictureBox : Implements IVel
 
 #Region "Freeze Control Drawing"
 
-    Public Sub FreezeControlDrawing()
+    Public Sub FreezeControlDrawing() Implements IVeltaNoScrollableControl.FreezeControlDrawing
 
     End Sub
 
-    Public Sub ThawControlDrawing()
+    Public Sub ThawControlDrawing() Implements IVeltaNoScrollableControl.ThawControlDrawing
 
     End Sub
 

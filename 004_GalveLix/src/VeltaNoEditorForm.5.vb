@@ -147,7 +147,7 @@ Partial Public Class VeltaNoEditorForm
         ' failure is ignored, including an absent logo or a missing folder, so the rest of the
         ' quick setup still counts as applied.
         Try
-            QuickSetupResultsToProcess.Logo.Save(CurrentEnvironment.EnvironmentPath & "\Images" & IO.Path.DirectorySeparatorChar & "Logo.png", Drawing.Imaging.ImageFormat.Png)
+            QuickSetupResultsToProcess.Logo.Save(IO.Path.Combine(CurrentEnvironment.EnvironmentPath, "Images", "Logo.png"), Drawing.Imaging.ImageFormat.Png)
         Catch ex As Exception
 
         End Try
@@ -239,7 +239,7 @@ Partial Public Class VeltaNoEditorForm
     ''' <summary>
     ''' Selects the current session in the main view tree view
     ''' </summary>
-    Public Sub SelectSession()
+    Public Sub SelectSession() Implements IVeltaNoMainEditor.SelectSession
         Try
             ' Failures are ignored, for example when the tree view or its root row does not
             ' exist yet.

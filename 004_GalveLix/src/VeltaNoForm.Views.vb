@@ -26,9 +26,9 @@ Partial Public Class VeltaNoForm
         If MainView IsNot Nothing Then MainView.Invalidate()
     End Sub
 
-    Public MustOverride Function OpenView(ByVal SourceObject As VeltaNoObject, Optional ByVal ApplyFullZoom As Boolean = False, Optional ByVal SkipRootSelection As Boolean = False) As IVeltaNoView
+    Public MustOverride Function OpenView(ByVal SourceObject As VeltaNoObject, Optional ByVal ApplyFullZoom As Boolean = False, Optional ByVal SkipRootSelection As Boolean = False) As IVeltaNoView Implements IVeltaNoUI.OpenView
 
-    Public MustOverride Function OpenView(ByVal SourceGraphicalElement As VeltaNoGraphicalElement) As IVeltaNoView
+    Public MustOverride Function OpenView(ByVal SourceGraphicalElement As VeltaNoGraphicalElement) As IVeltaNoView Implements IVeltaNoUI.OpenView
 
     Public MustOverride Function OpenView(ByVal FullFilePath As String) As IVeltaNoView Implements IVeltaNoUI.OpenView
 

@@ -381,7 +381,7 @@ Partial Class VeltaNoGraphicalDisplay
         End If
     End Sub
 
-    Public Sub FreezeControlDrawing()
+    Public Sub FreezeControlDrawing() Implements IVeltaNoScrollableControl.FreezeControlDrawing
         If Enabled = False Then Exit Sub ' just in case
 
         Dim CurrentBitMap As New Bitmap(Me.Width, Me.Height + 1)
@@ -397,7 +397,7 @@ Partial Class VeltaNoGraphicalDisplay
         Me.BackgroundImage = CurrentBitMap
     End Sub
 
-    Public Sub ThawControlDrawing()
+    Public Sub ThawControlDrawing() Implements IVeltaNoScrollableControl.ThawControlDrawing
         If Enabled = False Then Exit Sub  ' just in case
         Dim CurrentBitMap As Image
 

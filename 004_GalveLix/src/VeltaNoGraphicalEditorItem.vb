@@ -59,7 +59,7 @@ Public Class VeltaNoGraphicalEditorItem
         End Set
     End Property
     '########################################################################
-    Public Property IndirectMouseOver As Boolean
+    Public Property IndirectMouseOver As Boolean Implements IVeltaNoUIItem.IndirectMouseOver
         Get
             Return _IndirectMouseOver
         End Get
@@ -282,7 +282,7 @@ Public Class VeltaNoGraphicalEditorItem
         SourceVeltaNoGraphicalElement.DrawSelected(GraphicalContext, GraphicalDisplayGraphics, GraphicalDisplay.ZoomRatio, GraphicalDisplay.BackColor, GraphicalDisplay.GetView.IsActiveView(), Delta, , , , , , , ParentGraphicalDisplay.MainVeltaNoGraphicalElement.GetCurrentOffset(ParentGraphicalDisplay.ZoomRatio))
     End Sub
     '########################################################################
-    Public Function HitTest(ByVal MousePosition As Point, Optional ByVal SurfaceTest As Boolean = False) As VeltaNoInterfaces.IVeltaNoUIItem
+    Public Function HitTest(ByVal MousePosition As Point, Optional ByVal SurfaceTest As Boolean = False) As VeltaNoInterfaces.IVeltaNoUIItem Implements IVeltaNoUIItem.HitTest
         Try
             Dim ControlGraphics As Graphics = System.Drawing.Graphics.FromHwnd(ParentGraphicalDisplay.Handle)
 
@@ -309,7 +309,7 @@ Public Class VeltaNoGraphicalEditorItem
         End Try
     End Function
     '########################################################################
-    Public Sub Refresh(Optional ByVal Redraw As Boolean = True)
+    Public Sub Refresh(Optional ByVal Redraw As Boolean = True) Implements IVeltaNoUIItem.Refresh
         Dim OldGraphicalElement As VeltaNoGraphicalElement = _SourceVeltaNoGraphicalElement
         If _SourceVeltaNoGraphicalElement Is Nothing Then Exit Sub
         ' RefreshObject may return another instance. The context entry is replaced so it keeps
@@ -348,7 +348,7 @@ Public Class VeltaNoGraphicalEditorItem
             Dim Y As Integer = CInt(CSng(GraphicalDisplayPosition.Y / CorrectManipulationScaling)) - LocalOffSet.Y
             Dim PointSnappedToGrid As Point
             If WithSnapToGrid Then
-                PointSnappedToGrid = SourceVeltaNoGraphicalElement.GetPointSnappedToGrid(New Point(X, Y), ParentGraphicalDisplay.GetView(), ParentGraphicalDisplay.GetRelevantGraphicalContextForAdjustedMousePosition(), ParentGraphicalDisplay.AdjustedlMouseClickPositionBeforeMove)
+                PointSnappedToGrid = SourceVeltaNoGraphicalElement.GetPointSnappedToGrid(New Point(X, Y), ParentGraphicalDisplay.GetView.SnapToGrid(False), ParentGraphicalDisplay.GetRelevantGraphicalContextForAdjustedMousePosition(), ParentGraphicalDisplay.AdjustedlMouseClickPositionBeforeMove)
             Else
                 PointSnappedToGrid = New Point(X, Y)
             End If
@@ -389,7 +389,7 @@ Public Class VeltaNoGraphicalEditorItem
         End Using
     End Sub
     '########################################################################
-    Public Sub DrawMouseOver(ByVal ControlGraphics As Graphics)
+    Public Sub DrawMouseOver(ByVal ControlGraphics As Graphics) Implements IVeltaNoUIItem.DrawMouseOver
         Dim SourceConstructionPointLocalOffSet As Point = ParentGraphicalDisplay.OffSet
         ' While a construction point is being dragged, the highlight follows it by its delta
         ' scaled to pixels.
@@ -1367,7 +1367,7 @@ Public Class VeltaNoGraphicalEditorItem
         End If
     End Sub
     '########################################################################
-    Public Sub SetSelection()
+    Public Sub SetSelection() Implements IVeltaNoGraphicalEditorItem.SetSelection
         ' Ctrl-click on a selected item toggles it off, but only when more than one item is
         ' selected. A lone selection stays.
         If Selected AndAlso My.Computer.Keyboard.CtrlKeyDown AndAlso GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Count > 1 Then

@@ -1228,7 +1228,7 @@ Public Class VeltaNoGridCell
     Next
   End Sub
 
-  Public Sub Cut()
+  Public Sub Cut() Implements IVeltaNoTreeViewItem.Cut
     ' Copies before the read-only check, so cutting a read-only cell still copies it.
     Call Me.Copy()
 
@@ -1239,7 +1239,7 @@ Public Class VeltaNoGridCell
     Call Me.SourceVeltaNoValueHolder.SetValue(Me.ParentRow.SourceVeltaNoObject, "", True, False)
   End Sub
 
-  Public Sub Copy()
+  Public Sub Copy() Implements IVeltaNoTreeViewItem.Copy
     Try
       My.Computer.Clipboard.Clear()
 
@@ -1257,7 +1257,7 @@ Public Class VeltaNoGridCell
     End Try
   End Sub
 
-  Public Sub Paste()
+  Public Sub Paste() Implements IVeltaNoTreeViewItem.Paste
     If (Not Me.SourceVeltaNoObject Is Nothing) AndAlso (Not Me.SourceVeltaNoObject.RootObject Is Nothing) AndAlso (Me.SourceVeltaNoObject.RootObject.Environment(True).IsPackage) Then
       VeltaNoGlobalStuff.Session.ShowMessage(Me.SourceVeltaNoObject.RootObject.DisplayedLabel(False) & " is in read-only mode because it is part of a VeltaNo package.  You must import it within your standard environment to be able to modify it.", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Exclamation)
       Exit Sub
@@ -1422,7 +1422,7 @@ Public Class VeltaNoGridCell
     Call VeltaNoGlobalStuff.Session.CloseUserFunctionCall(cstProcessQueries, False)
   End Sub
 
-  Public Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
+  Public Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate Implements IVeltaNoMenuCaller.GetRibbonTemplate
     If UIMenuAndRibbonTemplate Is Nothing Then
       UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate()
     End If
@@ -1646,7 +1646,7 @@ Public Class VeltaNoGridCell
 #End Region
 
 #Region "DrawingCellItems"
-  Public Sub DrawDraggedOver(ByVal GridGraphics As System.Drawing.Graphics)
+  Public Sub DrawDraggedOver(ByVal GridGraphics As System.Drawing.Graphics) Implements IVeltaNoTreeViewItem.DrawDraggedOver
     GridGraphics.SmoothingMode = Drawing.Drawing2D.SmoothingMode.AntiAlias
 
     Dim NewLocation As New Drawing.Rectangle
@@ -2271,7 +2271,7 @@ Public Class VeltaNoGridCell
 #End Region
 
 #Region "ToolTips"
-  Public Sub SetGridToolTip()
+  Public Sub SetGridToolTip() Implements IVeltaNoUIItem.SetGridToolTip
     Call Me.ParentTreeView.ResetToolTip(Me)
   End Sub
 #End Region
@@ -2281,7 +2281,7 @@ Public Class VeltaNoGridCell
   ''' <summary>
   ''' Also drops the cached ReadOnly and back colour. CellTextSize is not reset here.
   ''' </summary>
-  Public Sub ResetPositions()
+  Public Sub ResetPositions() Implements IVeltaNoTreeViewItem.ResetPositions
     Me._LeftCalculated = False
     Me._TopCalculated = False
     Me._WidthCalculated = False
@@ -2294,7 +2294,7 @@ Public Class VeltaNoGridCell
   ''' Marks cached geometry as valid without computing it, so the caches must already hold real
   ''' values.
   ''' </summary>
-  Public Sub FreezeCalculatedPositions()
+  Public Sub FreezeCalculatedPositions() Implements IVeltaNoTreeViewItem.FreezeCalculatedPositions
     Me._LeftCalculated = True
     Me._TopCalculated = True
     Me._WidthCalculated = True
@@ -2314,7 +2314,7 @@ Public Class VeltaNoGridCell
 #End Region
 
 #Region "CellRemoval"
-  Public Sub Remove()
+  Public Sub Remove() Implements IVeltaNoTreeViewItem.Remove
     ' Deselects first, while ParentRow still leads to the view. After Remove, ParentTreeView
     ' returns Nothing and Column is Nothing.
     Selected = False

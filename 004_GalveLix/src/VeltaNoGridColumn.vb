@@ -5,7 +5,6 @@ Imports ElviNo.VeltaNoDevice
 Imports System.Math
 Imports ElviNo.VeltaNoCommonControlTools
 Imports ElviNo.VeltaNoSetting
-Imports ElviNo.VeltaNoSetting.Types
 Imports ElviNo.VeltaNoTerminal
 Imports ElviNo.VeltaNoRibbonItem
 Imports ElviNo.VeltaNoMenuAndRibbonTemplate
@@ -40,7 +39,7 @@ Public Class VeltaNoGridColumn
 
     Private _LeftCalculated As Boolean = False
     Private _CalculatedLeft As Integer
-    Public ReadOnly Property Left As Integer
+    Public ReadOnly Property Left As Integer Implements IVeltaNoTreeViewItem.Left
         Get
             Dim LeftValue As Integer
 
@@ -71,7 +70,7 @@ Public Class VeltaNoGridColumn
         End Get
     End Property
 
-    ReadOnly Property Right As Integer
+    ReadOnly Property Right As Integer Implements IVeltaNoTreeViewItem.Right
         Get
             Return Left + Width
         End Get
@@ -83,7 +82,7 @@ Public Class VeltaNoGridColumn
 
     Private _TopCalculated As Boolean = False
     Private _CalculatedTop As Integer
-    Public ReadOnly Property Top As Integer
+    Public ReadOnly Property Top As Integer Implements IVeltaNoTreeViewItem.Top
         Get
             Dim TopValue As Integer
 
@@ -140,7 +139,7 @@ Public Class VeltaNoGridColumn
 
     Private _HeightCalculated As Boolean = False
     Private _CalculatedHeight As Integer
-    Property Height As Integer
+    Property Height As Integer Implements IVeltaNoTreeViewItem.Height
         Get
             Dim FinalHeight As Integer = 0
 
@@ -177,7 +176,7 @@ Public Class VeltaNoGridColumn
     End Property
 
 
-    ReadOnly Property Bottom As Integer
+    ReadOnly Property Bottom As Integer Implements IVeltaNoTreeViewItem.Bottom
         Get
             Return Top + Height
         End Get
@@ -237,7 +236,7 @@ Public Class VeltaNoGridColumn
     End Property
 
     Protected _Width As Integer
-    Public Overridable Property Width As Integer
+    Public Overridable Property Width As Integer Implements IVeltaNoTreeViewItem.Width
         Get
             If ParentQuery Is Nothing Then Return 0
 
@@ -897,7 +896,7 @@ Public Class VeltaNoGridColumn
 
 #Region "Draw functions"
 
-    Sub DrawSelected(GridGraphics As Graphics, BackColor As Color, Optional Delta As Point = Nothing)
+    Sub DrawSelected(GridGraphics As Graphics, BackColor As Color, Optional Delta As Point = Nothing) Implements IVeltaNoUIItem.DrawSelected
         ' A half-transparent grey drawn over the column, then the cells are redrawn as selected.
         Dim SelectionColor As Color = Color.FromArgb(128, 128, 128, 128)
         Dim FillBrush As New SolidBrush(SelectionColor)
@@ -1097,7 +1096,7 @@ Public Class VeltaNoGridColumn
         GridGraphics.DrawImage(VeltaNoForm.UIIcons("HideIconPale"), HideIconArea)
     End Sub
 
-    Sub DrawDraggedOver(GridGraphics As Graphics)
+    Sub DrawDraggedOver(GridGraphics As Graphics) Implements IVeltaNoTreeViewItem.DrawDraggedOver
         GridGraphics.SmoothingMode = SmoothingMode.AntiAlias
         Dim FinalArea As Rectangle = Nothing
 
@@ -1123,7 +1122,7 @@ Public Class VeltaNoGridColumn
 
     End Sub
 
-    Overridable Sub ResetPositions()
+    Overridable Sub ResetPositions() Implements IVeltaNoTreeViewItem.ResetPositions
         _LeftCalculated = False
         _TopCalculated = False
         _WidthCalculated = False
@@ -1137,7 +1136,7 @@ Public Class VeltaNoGridColumn
     ''' <summary>
     ''' Marks positions as computed without computing them; values not read yet stay as they are.
     ''' </summary>
-    Sub FreezeCalculatedPositions()
+    Sub FreezeCalculatedPositions() Implements IVeltaNoTreeViewItem.FreezeCalculatedPositions
         _LeftCalculated = True
         _TopCalculated = True
         _WidthCalculated = True
@@ -1190,7 +1189,7 @@ Public Class VeltaNoGridColumn
 
     End Sub
 
-    Sub Remove()
+    Sub Remove() Implements IVeltaNoTreeViewItem.Remove
         If ParentQuery IsNot Nothing Then
             ' Columns are keyed by name, so removal uses the name.
             If ParentQuery.Columns.ContainsKey(Name) Then
@@ -1250,7 +1249,7 @@ Public Class VeltaNoGridColumn
     End Sub
 
 
-    Public Overridable Sub Refresh(Optional Redraw As Boolean = True)
+    Public Overridable Sub Refresh(Optional Redraw As Boolean = True) Implements IVeltaNoUIItem.Refresh
 
         _OrderedCells = Nothing
     End Sub
@@ -1639,7 +1638,7 @@ Public Class VeltaNoGridColumn
         If Cell.SourceVeltaNoValueHolder Is Nothing Then Return False
 
         Select Case Cell.SourceVeltaNoValueHolder.ValueType
-            Case StringSetting, Types.DateSetting, Types.TimeSetting, ListSetting, MultiLineTextSetting, IPAddressSetting
+            Case Types.StringSetting, Types.DateSetting, Types.TimeSetting, Types.ListSetting, Types.MultiLineTextSetting, Types.IPAddressSetting
                 Return True
 
         End Select

@@ -18,7 +18,7 @@ Partial Public Class VeltaNoGridRow
     ''' nothing. Where the InitialiseUserFunctionCall result is tested, a False return skips both
     ''' the action and the matching close. MultiItems is not read here.
     ''' </summary>
-    Public Sub ExecuteFunctionCall(RibbonItem As ElviNo.VeltaNoRibbonItem, Optional MultiItems As Boolean = False)
+    Public Sub ExecuteFunctionCall(RibbonItem As ElviNo.VeltaNoRibbonItem, Optional MultiItems As Boolean = False) Implements IVeltaNoMenuCaller.ExecuteFunctionCall
         Select Case RibbonItem.GetElementaryFunctionCall
             Case "ExecuteQuery"
                 ApplyQueryOnObject(RibbonItem)

@@ -563,7 +563,7 @@ Public Class VeltaNoGridRowExecutedQuery
         End Get
     End Property
 
-    Public Property SelectedBackColor() As System.Drawing.Color
+    Public Property SelectedBackColor() As System.Drawing.Color Implements IVeltaNoTreeViewItem.SelectedBackColor
         Get
             Return Color.Empty
         End Get
@@ -600,7 +600,7 @@ Public Class VeltaNoGridRowExecutedQuery
 
     Private _MouseOverBackColor As System.Drawing.Color = Color.LightGray
 
-    Public Property MouseOverBackColor() As System.Drawing.Color
+    Public Property MouseOverBackColor() As System.Drawing.Color Implements IVeltaNoTreeViewItem.MouseOverBackColor
         Get
             Return _MouseOverBackColor
         End Get
@@ -1050,7 +1050,7 @@ Public Class VeltaNoGridRowExecutedQuery
     End Property
 
     Private _QueryResults As New List(Of VeltaNoQueryResult)
-    Public ReadOnly Property QueryResults() As System.Collections.Generic.List(Of ElviNo.VeltaNoQueryResult)
+    Public ReadOnly Property QueryResults() As System.Collections.Generic.List(Of ElviNo.VeltaNoQueryResult) Implements IVeltaNoQueryResultCarrier.QueryResults
         Get
             Return _QueryResults
         End Get
@@ -1352,7 +1352,7 @@ Public Class VeltaNoGridRowExecutedQuery
 
 #Region "Drawing"
 
-    Public Sub DrawSelected(ByVal GridGraphics As System.Drawing.Graphics, BackColor As Color, Optional ByVal Delta As Point = Nothing)
+    Public Sub DrawSelected(ByVal GridGraphics As System.Drawing.Graphics, BackColor As Color, Optional ByVal Delta As Point = Nothing) Implements IVeltaNoUIItem.DrawSelected
 
     End Sub
 
@@ -1738,7 +1738,7 @@ Public Class VeltaNoGridRowExecutedQuery
     ''' Resets the tooltip only when its owner changes, so moving within the item keeps it. Any
     ''' exception is swallowed, including the one a root query without SourceQuery raises.
     ''' </summary>
-    Public Sub SetGridToolTip()
+    Public Sub SetGridToolTip() Implements IVeltaNoUIItem.SetGridToolTip
         Try
             If ParentTreeView.GridToolTipOwnerGridItem Is Me Then Exit Sub
             ParentTreeView.ResetToolTip(Me)
@@ -1805,7 +1805,7 @@ Public Class VeltaNoGridRowExecutedQuery
     ''' Marks all four caches valid without computing them. The stored values are used as they
     ''' are until ResetPositions.
     ''' </summary>
-    Public Sub FreezeCalculatedPositions()
+    Public Sub FreezeCalculatedPositions() Implements IVeltaNoTreeViewItem.FreezeCalculatedPositions
 
         _LeftCalculated = True
         _TopCalculated = True
@@ -2228,7 +2228,7 @@ ColumnIndexVerified:
 
 #Region "DrawIndirectSelection"
 
-    Public Sub DrawIndirectSelection(ByVal ControlGraphics As System.Drawing.Graphics, ByVal MousePosition As System.Drawing.Point)
+    Public Sub DrawIndirectSelection(ByVal ControlGraphics As System.Drawing.Graphics, ByVal MousePosition As System.Drawing.Point) Implements IVeltaNoUIItem.DrawIndirectSelection
 
         For Each Row As VeltaNoGridRow In Rows
             Row.DrawIndirectSelection(ControlGraphics, MousePosition)
@@ -2240,7 +2240,7 @@ ColumnIndexVerified:
 
 #Region "DrawMouseOver"
 
-    Public Sub DrawMouseOver(ByVal ControlGraphics As System.Drawing.Graphics)
+    Public Sub DrawMouseOver(ByVal ControlGraphics As System.Drawing.Graphics) Implements IVeltaNoUIItem.DrawMouseOver
         Me.Draw(ControlGraphics, True, False)
 
     End Sub
@@ -2508,15 +2508,15 @@ ColumnIndexVerified:
 
     End Function
 
-    Public Sub Cut()
+    Public Sub Cut() Implements IVeltaNoTreeViewItem.Cut
 
     End Sub
 
-    Public Sub Copy()
+    Public Sub Copy() Implements IVeltaNoTreeViewItem.Copy
 
     End Sub
 
-    Public Sub Paste()
+    Public Sub Paste() Implements IVeltaNoTreeViewItem.Paste
 
     End Sub
 
@@ -2567,7 +2567,7 @@ ColumnIndexVerified:
         Return RowsSoFar
     End Function
 
-    Public Sub RemoveOwnerView()
+    Public Sub RemoveOwnerView() Implements IVeltaNoGridRowExecutedQuery.RemoveOwnerView
         Dim _ThisView As VeltaNoView = TryCast(GetView, VeltaNoView)
         If _ThisView Is Nothing Then Exit Sub
         If _ThisView.ParentViewTab Is Nothing Then Exit Sub
@@ -2604,7 +2604,7 @@ ColumnIndexVerified:
     ''' Removes every other held result, then holds this one and registers Me as its carrier.
     ''' Passing a result that is already held does not duplicate it.
     ''' </summary>
-    Public Sub SetQueryResults(ByVal QueryResult As VeltaNoQueryResult)
+    Public Sub SetQueryResults(ByVal QueryResult As VeltaNoQueryResult) Implements IVeltaNoQueryResultCarrier.SetQueryResults
 
         RemoveQueryResults(QueryResult)
 
@@ -2616,7 +2616,7 @@ ColumnIndexVerified:
     ''' <summary>
     ''' Every current result is removed first, including any that also appear in the new list.
     ''' </summary>
-    Public Sub SetQueryResults(ByVal QueryResults As List(Of VeltaNoQueryResult))
+    Public Sub SetQueryResults(ByVal QueryResults As List(Of VeltaNoQueryResult)) Implements IVeltaNoQueryResultCarrier.SetQueryResults
 
         RemoveQueryResults()
         For Each QueryResult As VeltaNoQueryResult In QueryResults
@@ -2626,7 +2626,7 @@ ColumnIndexVerified:
 
     End Sub
 
-    Public Sub RemoveQueryResults(Optional ByVal NewQueryResult As VeltaNoQueryResult = Nothing)
+    Public Sub RemoveQueryResults(Optional ByVal NewQueryResult As VeltaNoQueryResult = Nothing) Implements IVeltaNoQueryResultCarrier.RemoveQueryResults
         For Each QueryResult As VeltaNoQueryResult In QueryResults
             Select Case True
                 Case QueryResult Is NewQueryResult

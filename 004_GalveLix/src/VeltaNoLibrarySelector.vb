@@ -39,7 +39,7 @@ Public Class VeltaNoLibrarySelector
         End Get
     End Property
 
-    Public Overrides Property BackColor As System.Drawing.Color
+    Public Overrides Property BackColor As System.Drawing.Color Implements IVeltaNoLibraryEditor.BackColor
         Get
             Return _BackColor
         End Get
@@ -233,7 +233,7 @@ Public Class VeltaNoLibrarySelector
 
     End Sub
 
-    Public Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
+    Public Overrides Function GetRibbonTemplate(Optional UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate Implements IVeltaNoView.GetRibbonTemplate
         ' When no template is passed in, a new one is created and attached to this form's ribbon.
         If UIMenuAndRibbonTemplate Is Nothing Then
             UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
@@ -309,12 +309,12 @@ Public Class VeltaNoLibrarySelector
     ''' <summary>
     ''' A refresh of the form also refreshes the embedded library editor.
     ''' </summary>
-    Public Overrides Sub Refresh()
+    Public Overrides Sub Refresh() Implements IVeltaNoLibraryEditor.Refresh
         MyBase.Refresh()
         LibraryEditor.Refresh()
     End Sub
 
-    Public Sub SetThumbnailsPositions()
+    Public Sub SetThumbnailsPositions() Implements IVeltaNoLibraryEditor.SetThumbnailsPositions
         _CurrentLibraryEditor.SetThumbnailsPositions()
     End Sub
 

@@ -334,7 +334,7 @@ Public Class VeltaNoToolTipViewer
 #End Region 'Private functions
 #Region " Protected functions "
 #Region " Public properties "
-    Public Sub SetToolTip(ToolTipID As VeltaNoTooTipsManager.ToolTipsIDs)
+    Public Sub SetToolTip(ToolTipID As VeltaNoTooTipsManager.ToolTipsIDs) Implements IVeltaNoToolTipForm.SetToolTip
         _CurrentToolTipID = ToolTipID
         ' The Boolean result is not checked. For an ID without an entry the fields keep their
         ' previous values, which are empty strings and Nothing on a new form.

@@ -1247,7 +1247,7 @@ Public Class VeltaNoTreeView
     End If
   End Sub
 
-  Public Sub ReactToMouseScroll(ByVal e As MouseEventArgs)
+  Public Sub ReactToMouseScroll(ByVal e As MouseEventArgs) Implements IVeltaNoScrollableControl.ReactToMouseScroll
     If ParentVeltaNoContainer IsNot Nothing Then
       ParentVeltaNoContainer.ReactToMouseScroll(e)
     End If
@@ -1434,14 +1434,14 @@ Public Class VeltaNoTreeView
   ''' Replaces the live drawing with a snapshot in the background image. ThawControlDrawing disposes
   ''' whichever background image is set at that moment.
   ''' </summary>
-  Public Sub FreezeControlDrawing()
+  Public Sub FreezeControlDrawing() Implements IVeltaNoScrollableControl.FreezeControlDrawing
     Dim NewImage As New Bitmap(Me.Width, Me.Height)
     Me.DrawToBitmap(NewImage, Me.DisplayRectangle)
     Me.BackgroundImageLayout = ImageLayout.None
     Me.BackgroundImage = NewImage
   End Sub
 
-  Public Sub ThawControlDrawing()
+  Public Sub ThawControlDrawing() Implements IVeltaNoScrollableControl.ThawControlDrawing
     Dim OldImage As Image = Me.BackgroundImage
     Me.BackgroundImage = Nothing
     If OldImage IsNot Nothing Then

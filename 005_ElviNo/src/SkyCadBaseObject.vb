@@ -1555,6 +1555,11 @@ Partial Public MustInherit Class VeltaNoBaseObject
         Editable
         MustCloneFirst
         Locked
+        CompletellyRevisionLocked = Locked
+        RevisionClosed = Locked
+        RevisionLocked = Locked
+        AffectedOnlyDuetoChildobjects = Locked
+        LockedObjectEdited = Locked
     End Enum
 
     ''' <summary>

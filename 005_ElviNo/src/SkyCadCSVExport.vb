@@ -43,7 +43,7 @@ Public Class VeltaNoCSVExport
         If SourceObject.RootWorkObject IsNot Nothing Then
             ' The proposed file name is the root work object's text followed by the query name in
             ' brackets, for example "Plant [Cables]".
-            InitialFilePath = SourceObject.RootWorkObject(False) & " [" & Me.ParentQuery.Name & "]"
+            InitialFilePath = SourceObject.RootWorkObject.DisplayedLabel(False) & " [" & Me.ParentQuery.Name & "]"
         End If
         Dim CSVFilePath = Session.ActiveUI.ShowSaveAsFileDialog("", InitialFilePath, "CSV Files (*.csv)|*.csv")
         ' A cancelled dialog, returning Nothing or a blank path, ends the export.

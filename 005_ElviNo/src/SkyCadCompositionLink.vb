@@ -554,7 +554,7 @@ Public Class VeltaNoCompositionLink
         ' changes.
         If ParentObject Is Nothing Then
             ClonedLink.Parent = Me(False)
-            _Parent.AddToChildrenLinks(ClonedLink, , Me)
+            _Parent.AddToChildrenLinks(ClonedLink, False, Me)
         Else
             ClonedLink.Parent = ParentObject
             ParentObject.AddToChildrenLinks(ClonedLink, False, Nothing)

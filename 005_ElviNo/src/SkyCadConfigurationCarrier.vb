@@ -168,7 +168,7 @@ Public Class VeltaNoConfigurationCarrier
         If Configurations.Count = 0 Then
             Return False
         End If
-        For Each configuration In Configurations
+        For Each configuration As List(Of String) In Configurations
             For Each CurrentOptionID In CurrentOptions
                 If Not configuration.Contains(CurrentOptionID) Then
                     Return False
@@ -179,7 +179,7 @@ Public Class VeltaNoConfigurationCarrier
     End Function
     Private Function IsCompatibleWithCurrentOptionsForOROperator(CurrentOptions As List(Of String)) As Boolean
         Dim TempCounter As Integer = 0
-        For Each configuration In Configurations
+        For Each configuration As List(Of String) In Configurations
 
             'when using or then this configuration should only contain a single option
             'and when this option is from the current list then okay
@@ -211,7 +211,7 @@ Public Class VeltaNoConfigurationCarrier
         End If
         Dim CurrentMatches As Integer
         For Each ContextualOptionID In ContextualConfigurationTools.ExcludedRootOptions
-            For Each configuration In Configurations
+            For Each configuration As List(Of String) In Configurations
                 If configuration.Contains(ContextualOptionID) Then
                     CurrentMatches += 1
                 End If
@@ -238,7 +238,7 @@ Public Class VeltaNoConfigurationCarrier
     ''' objects stay the same.
     ''' </summary>
     Public Sub UpdateOptionsID(ObjectsCorrespondenciesCollection As VeltaNoDictionary)
-        For Each configuration In Me.Configurations
+        For Each configuration As List(Of String) In Me.Configurations
             ' Built separately because the inner list cannot change while it is being enumerated.
             Dim NewConfiguration As New List(Of String)
             For Each OptionID In configuration
@@ -255,7 +255,7 @@ Public Class VeltaNoConfigurationCarrier
 
     Public Sub CleanOptionInfo(OptionID As String)
         Dim Deleted As Boolean = False
-        For Each configuration In Configurations
+        For Each configuration As List(Of String) In Configurations
             If configuration.Contains(OptionID) Then
                 Deleted = True
                 ' Called before the removal so the undo record holds the unchanged state.
@@ -280,7 +280,7 @@ Public Class VeltaNoConfigurationCarrier
     End Sub
 
     Public Function IsOptionUsed(CurrentOption As VeltaNoOption) As Boolean
-        For Each configuration In Configurations
+        For Each configuration As List(Of String) In Configurations
             If configuration.Contains(CurrentOption.ObjectID) Then
                 Return True
             End If
@@ -295,14 +295,14 @@ Public Class VeltaNoConfigurationCarrier
     ''' </summary>
     Public Sub SaveToFile(ByRef Writer As System.IO.BinaryWriter)
         Writer.Write(Me.Configurations.Count)
-        For Each configuration In Me.Configurations
+        For Each configuration As List(Of String) In Me.Configurations
             Writer.Write(configuration.Count)
             For Each Element In configuration
                 Writer.Write(Element)
             Next
         Next
         Writer.Write(Me.ExcludedConfigurations.Count)
-        For Each configuration In Me.ExcludedConfigurations
+        For Each configuration As List(Of String) In Me.ExcludedConfigurations
             Writer.Write(configuration.Count)
             For Each Element In configuration
                 Writer.Write(Element)
@@ -342,7 +342,7 @@ Public Class VeltaNoConfigurationCarrier
     ''' contains that ID.
     ''' </summary>
     Public Sub LoadFromConfigurationCarrier(SourceCarrier As VeltaNoConfigurationCarrier, Optional CopiedObjectsCollection As VeltaNoCloningDictionary = Nothing)
-        For Each Configuration In SourceCarrier._Configurations
+        For Each Configuration As List(Of String) In SourceCarrier._Configurations
             Dim NewConfigurationList As New List(Of String)
             Me.Configurations.Add(NewConfigurationList)
             For Each SourceOptionID In Configuration

@@ -299,7 +299,7 @@ Partial Public Class VeltaNoConnection
 
 #Region "points interation"
 
-    Public Function ConnectionPointOverlaps(ByVal RootGraphicalElement As VeltaNoGraphicalElement, ByVal ConnectionPoint As VeltaNoConnectionPoint, ByVal IncludeExtremities As Boolean) As Boolean
+    Public Function ConnectionPointOverlaps(ByVal RootGraphicalElement As VeltaNoGraphicalElement, ByVal ConnectionPoint As VeltaNoConnectionPoint, Optional ByVal IncludeExtremities As Boolean = True) As Boolean
         If ConnectionPoint Is Nothing Then Return False
         ' A point owned by this connection never counts as overlapping it.
         If ConnectionPoint.IsValid(False, False) = False Or ConnectionPoint.Parent(False) Is Me Then Return False

@@ -422,7 +422,7 @@ Partial Public Class VeltaNoConnection
     ''' <summary>
     ''' Adds a new connection point to the curernt connection line
     ''' </summary>
-    Public Sub AddConnectionPoint(ScaledMousePosition As Point)
+    Public Sub AddConnectionPoint(ScaledMousePosition As Point) Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.AddConnectionPoint
 
     End Sub
 

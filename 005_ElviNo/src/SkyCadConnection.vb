@@ -237,7 +237,7 @@ Partial Public Class VeltaNoConnection
     ''' The dictionary is keyed by the end points and its values are empty. Position is always
     ''' added; Point1 is added only when it exists. It is built once.
     ''' </summary>
-    Public ReadOnly Property ConnectionPoints() As VeltaNoDictionary
+    Public ReadOnly Property ConnectionPoints() As VeltaNoDictionary Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.ConnectionPoints
         Get
             If _CashedConnectionPoints Is Nothing Then
                 _CashedConnectionPoints = New VeltaNoDictionary

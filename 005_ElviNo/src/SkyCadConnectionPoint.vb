@@ -14,7 +14,7 @@ Public Class VeltaNoConnectionPoint
   Inherits VeltaNoConstructionPoint
 
 #Region "VSTOOLS"
-  Public Sub New(ByVal BlankCreationFlag As VeltaNoObject.VeltaNoBlankObjectCreationFlag)
+  Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
     MyBase.New(BlankCreationFlag)
   End Sub
 #End Region

@@ -623,7 +623,7 @@ Public Class VeltaNoDWGTools
         Dim BlockName As String = "Imported block"
         Try
             ' Falls back to the default name if the file name cannot be read.
-            BlockName = System.IO.Path.GetFileNameWithoutExtension(DrawingImport(False))
+            BlockName = System.IO.Path.GetFileNameWithoutExtension(DrawingImport.DisplayedLabel(False))
         Catch ex As Exception
             BlockName = "Imported block"
         End Try

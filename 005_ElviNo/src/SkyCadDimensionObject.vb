@@ -1003,7 +1003,7 @@ Public Class VeltaNoDimensionObject
                 Dim PointList As New List(Of Point)
                 PointList.Add(IPoint1)
                 PointList.Add(IPoint2)
-                AlreadyExportedObjects.Add(New VeltaNoExportedPolyLineObject(PointList, Me.LineColor(1, Nothing).Color,
+                AlreadyExportedObjects.Add(New VeltaNoExportedPolyLineObject(PointList, Me.LinePen(1, Nothing).Color,
                                                                             CSng(Me.LineWidth), Me.LineStyle,
                                                                             False, False, Color.Transparent))
             Next

@@ -97,6 +97,7 @@ Public MustInherit Class VeltaNoDrawingObject
         Dotted
         Axis
 
+        Solid = Plain
     End Enum
 
     Private _CashedLineStylePropertyDefinition As VeltaNoPropertyDefinition = Nothing

@@ -328,6 +328,7 @@ Partial Public Class VeltaNoEnvironment : Inherits VeltaNoObject
         Standard    'Shows wires as lines when cross (no break, no loop)
         ShowLoop    'Show a loop when wires cross
         ShowBreak   'show a break when wires cross
+        Linear = Standard
     End Enum
     Private _CachedWireCrossingLoopSetting As VeltaNoSetting
     Private _CachedWireCrossingLoops As WireCrossingDisplayTypes

@@ -18,11 +18,6 @@ Partial Public Class VeltaNoEquipotential
     'Default constructor
     Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
-        Me.Type = VeltaNoObjectType.Equipotential
-        ' A blank net still gets a fresh data key, but no class.
-        Me.DataKey = VeltaNoDataKey.GetNewDataKey
-        Me.ClassName = _CLASSNAME
-        Me.Class = Nothing
     End Sub
 
     Public Sub New(ByVal Parent As VeltaNoObject,
@@ -296,8 +291,8 @@ Partial Public Class VeltaNoEquipotential
     ''' Returns Nothing when the class is unknown or is "Cable shield". It also returns Nothing for
     ''' a harness class when the viewer status check does not give -1.
     ''' </summary>
-    Public Shared Function CreateNewEquipotential(ByVal Parent As VeltaNoObject, ByVal ConnectionGroup As List(Of VeltaNoConnection), Optional ByVal ClassName As String = _CLASSNAME, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal ReferenceWorkBlock As VeltaNoWorkBlock = Nothing, Optional ByVal FromDerivedClass As Boolean = False) As VeltaNoEquipotential
-        Dim NewClass = Parent.CurrentDrawing(True).GetClassByName(ClassName)
+    Public Shared Function CreateNewEquipotential(ByVal Parent As VeltaNoObject, Optional ByVal ConnectionGroup As List(Of VeltaNoConnection) = Nothing, Optional ByVal ClassName As String = _CLASSNAME, Optional ByVal IsSystem As Boolean = False, Optional ByVal [ReadOnly] As Boolean = False, Optional ByVal ReferenceWorkBlock As VeltaNoWorkBlock = Nothing, Optional ByVal FromDerivedClass As Boolean = False) As VeltaNoEquipotential
+        Dim NewClass = Parent.Environment(True).GetClassByName(ClassName)
         If NewClass Is Nothing Then Return Nothing
         If NewClass.Name = "Cable shield" Then Return Nothing
         Dim ReturnedValue As VeltaNoEquipotential = Nothing

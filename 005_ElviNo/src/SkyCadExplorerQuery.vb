@@ -514,6 +514,8 @@ Public Class VeltaNoExplorerQuery
     Public Enum ExportTypes
         CSV
         Excel
+        ExcelFile = Excel
+        CSVFile = CSV
     End Enum
 
 
@@ -799,7 +801,7 @@ Public Class VeltaNoExplorerQuery
         If IO.File.Exists(IconFile) Then
             ' A failed icon copy is swallowed so packaging still continues with the query cells.
             Try
-                PackagedParentVeltaNoClass(True).CopyIconFileToEnvironment(IconFile, True)
+                PackagedParentVeltaNoClass.Environment(True).CopyIconFileToEnvironment(IconFile, True)
             Catch ex As Exception
 
             End Try

@@ -49,7 +49,19 @@ Public Class VeltaNoExplorerQueryCell
         AddSetting("Query", VeltaNoSetting.Types.Text, "", False, False, True, False)
         AddSetting("Column Header Text", VeltaNoSetting.Types.Text, "", False, False, True, False)
         AddSetting("Allow edit", VeltaNoSetting.Types.Boolean, cstVeltaNoFALSE, False, False, True, False)
+        AddSetting("Source object query", VeltaNoSetting.Types.Text, "", False, False, True, False)
     End Sub
+    ''' <summary>
+    ''' The query run on a row's object to find the object the cell's custom ribbon items act on;
+    ''' "" means the row's object itself.
+    ''' </summary>
+    Public ReadOnly Property SourceObjectQuery As String
+        Get
+            Dim SourceObjectQuerySetting As VeltaNoSetting = GetSettingByName("Source object query")
+            If SourceObjectQuerySetting Is Nothing Then Return ""
+            Return SourceObjectQuerySetting.Value
+        End Get
+    End Property
     Public Property Name As String
         Get
             ' The cached value is read once and cleared only by ResetCashedValues.

@@ -11,7 +11,7 @@ Public Class VeltaNoIO
         End Get
     End Property
 
-    Public Shared Function SaveObjectStructure(ByVal ObjectToSave As VeltaNoObject, ByVal Type As VeltaNoIOTypes, Optional ByVal FilePath As String = "", Optional ByVal Overwrite As Boolean = False, Optional ByVal ShowDialog As Boolean = False, Optional ByVal CreatePath As Boolean = False, Optional ByRef MappedObjects As VeltaNoCloningDictionary = Nothing, Optional ByVal ForSaveAs As Boolean = False) As Boolean
+    Public Shared Function SaveObjectStructure(ByVal ObjectToSave As VeltaNoObject, Optional ByVal Type As VeltaNoIOTypes = VeltaNoIOTypes.File, Optional ByVal FilePath As String = "", Optional ByVal Overwrite As Boolean = False, Optional ByVal ShowDialog As Boolean = False, Optional ByVal CreatePath As Boolean = False, Optional ByRef MappedObjects As VeltaNoCloningDictionary = Nothing, Optional ByVal ForSaveAs As Boolean = False) As Boolean
         ' DataStructureChanged stays True for the whole save and is cleared afterwards.
         VeltaNoSession.DataStructureChanged = True
         Dim IsSaved As Boolean
@@ -158,6 +158,10 @@ Public Class VeltaNoIO
         MSAccess
         SqlServer
         Oracle
+        VeltaNoFile = File
+        SCD = File
+        Digest = File
+        Undefined = File
     End Enum
 
     Public Enum VeltaNoLoadedObjectStatuses

@@ -20,6 +20,62 @@ Public Module VeltaNoInterfaces
         TreeViewAndGraphicalDisplay = 1
         GraphicalDisplayOnly = 2
         ForOptionTreeView = 3
+        None
+        Experimental
+        ExplorerView
+        FlatView
+        [Default]
+        Integrated
+        Explorer
+        Classic
+        SelectObjects
+        Workflow
+        FollowInContextOfCurrentView
+        Equipment
+        MultipleItems
+        TreeView
+        Root
+        HOME
+        CreateNew
+        CurrentViewNoSubFolders
+        GridAndTabs
+        ShowAllWithTree
+        GraphicalObject
+        GraphicalImport
+        Sheets
+        AsTree
+        AsSplit
+        CreateObjects
+        FullControls
+        NoControls
+        NormalView
+        Standard
+        Schematics
+        VeltaNoObjectPropertySetup
+        Window
+        PartButtons
+        FullSelection
+        Explore
+        Insert
+        ShowProject
+        New_sheet_size_creator
+        Dialog
+        SingleSelectionMode
+        SELECT_FROM_SET
+        CurrentView
+        NormalVeltaNoViewWithExplorerOpenedToActiveSheet
+        SingleWorkFlow
+        AllModule
+        DetailView
+        CreateViewSetup
+        CatalogueTabSetup
+        Current_View
+        UseCurrentViewSetup
+        List
+        SETUP_UNDEFINED
+        Classes
+        ReadWriteView
+        [Structure]
     End Enum
 
     'This enum defines the setup for tree views.
@@ -32,6 +88,64 @@ Public Module VeltaNoInterfaces
         RootObjectWithQuery = 2
         RootObjectWithQueryAndWorkSheet = 3
         RootObjectWithQueryAndFields = 4
+        [Partial]
+        SingleSelect
+        ExploreAsUserListTreeView
+        Query
+        NoTree
+        ExecuteQuery
+        Hierarchy
+        OnlyCurrentQuery
+        RestrictDown
+        StandardVisibleTreeview
+        ExploreAsExplorer
+        [Default]
+        NewQuery
+        QueryExpanded
+        TreeView
+        ThreeView
+        NoTreeview
+        ImmediateFilterQuery
+        ShowFieldsAndExecuteQuery
+        FirstDirectSubRowsExpanded
+        Selection
+        ExplorerMode
+        MultipleSelection
+        [Single]
+        EXPAND_ALL
+        ShowClassExplorerQuery
+        icons
+        BrowserElement
+        Expanded
+        Grid
+        SelectedItemAndChildren
+        EmptyTree
+        Undefined
+        FieldsExpanded
+        SubRowsExpanded
+        MultiSelect
+        UsageComponent
+        NewTreeForm
+        SelectItems
+        Classes
+        NoRootStandardSetup
+        SingleSelection
+        None
+        No_TreeView
+        SimpleTreeView
+        DefaultTreeView
+        CableTypeContextView
+        ComboTreeView
+        FolderViewer
+        ClassesOnly
+        CreateTreeViewSetup
+        ExplorerTreeView
+        Show_All_System
+        FlatView
+        DisplayAllObjects
+        NewTV4
+        SETUP_UNDEFINED
+        NamesOnly
     End Enum
 
 #Region "VeltaNoUIObject"
@@ -204,6 +318,8 @@ Public Module VeltaNoInterfaces
         ''' <param name="FullFilePath">This string represents the full path of the file, library, KMX file, a module, etc.</param>
         ''' <returns>Returns the view.</returns>
         Function OpenView(ByVal FullFilePath As String) As IVeltaNoView
+        Function OpenView(ByVal SourceObject As VeltaNoObject, Optional ByVal ApplyFullZoom As Boolean = False, Optional ByVal SkipRootSelection As Boolean = False) As IVeltaNoView
+        Function OpenView(ByVal SourceGraphicalElement As VeltaNoGraphicalElement) As IVeltaNoView
 
 
         Sub SetHighlightPerOption()
@@ -297,7 +413,35 @@ Public Module VeltaNoInterfaces
         ''' This function shows a message on top of screen similar to the ShowMessage.
         ''' </summary>
         Function ShowMessage(ByVal MessageText As String, ByVal Buttons As List(Of String), ByVal Icon As System.Windows.Forms.MessageBoxIcon) As String
+        Function ShowMessage(ByVal GraphicalObject As VeltaNoGraphicalObject, ByVal ReferencedUI As IVeltaNoUI) As System.Windows.Forms.DialogResult
+        Function GetUserInput(ByVal RootObject As VeltaNoObject, ByVal DefaultQuery As VeltaNoExplorerQuery, Optional ByVal Prompt As String = "Enter value:", Optional ByVal DefaultValue As String = "") As String
 
+        ReadOnly Property ActiveView As IVeltaNoView
+        Function AreSelectedObjectsGraphicalElements() As Boolean
+        Function AskForLibraryFolder() As VeltaNoLibraryFolder
+        Function AskForThumbnail() As VeltaNoGraphicalObject
+        Default ReadOnly Property DefaultTitleBlocks(SheetClass As VeltaNoClass) As VeltaNoDictionary
+        ReadOnly Property DisplayLargeCursorCross As Boolean
+        Sub ExecuteFunctionCall(RibbonItem As VeltaNoRibbonItem, Optional MultiItems As Boolean = False)
+        Function GetDisplayedView() As IVeltaNoView
+        Function GetUIStatsForWorkObject(WorkObject As VeltaNoWorkObject) As String
+        Property GraphicalDisplayShowOrHideGridRibbonItem As VeltaNoRibbonItem
+        Property GraphicalDisplayZoomAllRibbonItem As VeltaNoRibbonItem
+        Property GraphicalDisplayZoomWindowRibbonItem As VeltaNoRibbonItem
+        Function InitialiseKeyboardShortcutSetting() As VeltaNoSetting
+        Function InitialiseUserFunctionCall(FunctionCall As String, Optional SuspendRefresh As Boolean = False) As Boolean
+        Function IsObjectGraphicallySelected(SourceObject As VeltaNoObject) As Boolean
+        Function MeasureText(InputText As String, ReferenceFont As Font) As Size
+        Sub SetActiveView(CurrentView As IVeltaNoView)
+        Sub SetShowGridRibbonItemStatus(ShouldInitialseGridDisplay As Boolean)
+        Sub SetUIStatsForWorkObject(WorkObject As VeltaNoWorkObject)
+        Property ShowConnectionPointRibbonItem As VeltaNoRibbonItem
+        Function ShowExplorer(RootObject As VeltaNoObject, Optional ViewSetup As VeltaNoInterfaces.VeltaNoViewSetups = VeltaNoInterfaces.VeltaNoViewSetups.[Default], Optional TreeViewSetup As VeltaNoInterfaces.TreeViewSetups = VeltaNoInterfaces.TreeViewSetups.SelectedItemAndChildren, Optional EditProperty As String = "", Optional DefaultQuery As VeltaNoExplorerQuery = Nothing, Optional ModalView As Boolean = False, Optional ActiveTab As String = "", Optional DefaultSelectAll As Boolean = False, Optional AllowPropertySelection As Boolean = False, Optional ByRef CancelClicked As Boolean = False, Optional CancelSelectOnDoubleClick As Boolean = False) As List(Of VeltaNoObject)
+        Function ShowPLCBlockPerModulesSelector() As VeltaNoPLCModule.BlocksPerModule
+        Property SourceNavigationObject As VeltaNoWorkObject
+        Sub UpdateAllWorkObjectPropertyDisplay(ModifiedClass As VeltaNoClass)
+        Property ZoomWindowEnabled As Boolean
+        Sub RemoveFromSelectedItems(SourceObject As VeltaNoObject, Optional FromMultiSelect As Boolean = False)
     End Interface
 
     ''' <summary>
@@ -309,6 +453,13 @@ Public Module VeltaNoInterfaces
         MouseDown = 2
         MouseUp = 3
         MouseMove = 4
+        MouseRightClick
+        MouseOver = MouseMove
+        MouseDoubleClick = DoubleClick
+        MouseClick = Click
+        LeftMouseButtonClick = Click
+        MouseButtonClick = Click
+        Move = MouseMove
     End Enum
 
     ''' <summary>
@@ -374,6 +525,7 @@ Public Module VeltaNoInterfaces
 
         ReadOnly Property InducedParenthoodLevel As Integer
 
+        ReadOnly Property SourceVeltaNoObject As VeltaNoObject
     End Interface
 
     Public Interface IVeltaNoSplashScreen
@@ -460,6 +612,7 @@ Public Module VeltaNoInterfaces
         Function ExecuteShortcutKeys(ByVal PressedKeys As HashSet(Of Integer)) As Boolean
 
 
+        Sub SetThumbnailViewer(Optional ByVal CurrentLibrary As VeltaNoLibraryFolder = Nothing)
     End Interface
 
     ''' <summary>
@@ -520,10 +673,45 @@ Public Module VeltaNoInterfaces
         Sub Remove()
         Sub SetSelection()
 
+        Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False)
+        Sub ExecuteFunctionCall(ByVal RibbonItem As ElviNo.VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False)
+        Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean
     End Interface
 
     Public Interface IVeltaNoGridRowExecutedQuery
         Sub RemoveOwnerView()
+        ReadOnly Property AllowMoveChildren() As Boolean
+        ReadOnly Property AreSubRowsSibblings() As Boolean
+        ReadOnly Property BelongsToHiddenGridView() As Boolean
+        ReadOnly Property Bottom() As Integer
+        ReadOnly Property DisplayedArea() As Rectangle
+        Function Draw(Optional ByVal GridGraphics As Graphics = Nothing, Optional ByVal MouseOver As Boolean = False, Optional ByVal RefreshObject As Boolean = False) As Graphics
+        Sub DrawDraggedOver(ByVal GridGraphics As System.Drawing.Graphics)
+        Function GetFartherestDimensions() As System.Drawing.Point
+        Property HasBeenDisplayed As Boolean
+        Property Height As Integer
+        ReadOnly Property HighlightedArea() As System.Drawing.Rectangle
+        Function HitTest(ByVal MousePosition As System.Drawing.Point, Optional ByVal SurfaceTest As Boolean = False) As VeltaNoInterfaces.IVeltaNoUIItem
+        ReadOnly Property IsDefaultQuery() As Boolean
+        ReadOnly Property IsRootQuery() As Boolean
+        Property LastRefreshTime As DateTime
+        Property LastUpdateRowTime As DateTime
+        ReadOnly Property Left() As Integer
+        ReadOnly Property QueryResult() As VeltaNoQueryResult
+        Sub Refresh(Optional ByVal ReDraw As Boolean = True)
+        Sub Remove()
+        Sub ResetPositions()
+        ReadOnly Property Right() As Integer
+        Property RowHeaderWidth As Integer
+        Property ShowHiddenColumns As Boolean
+        ReadOnly Property ShowIndexAsRowValue() As Boolean
+        ReadOnly Property SourceQuery() As ElviNo.VeltaNoExplorerQuery
+        ReadOnly Property SourceVeltaNoObject() As ElviNo.VeltaNoObject
+        ReadOnly Property SourceVeltaNoWorkObject() As VeltaNoWorkObject
+        ReadOnly Property Top() As Integer
+        ReadOnly Property WidestTextColumn() As Integer
+        Property Width As Integer
+        Function GetCorrespondingListBlock() As VeltaNoListBlock
     End Interface
 
 #End Region
@@ -580,6 +768,27 @@ Public Module VeltaNoInterfaces
         ''' This writable flag is separate from the ProcessQuery argument of RawList.
         ''' </summary>
         Property ProcessQueries As Boolean
+
+
+        Function GetValue(ByVal Parent As VeltaNoObject, Optional ByVal ProcessQuery As Boolean = True) As String
+        Function SetValue(ByVal ParentObject As VeltaNoObject, ByVal Value As String, Optional ByVal DisplayUniquenessControlMessage As Boolean = True, Optional ByVal SkipUniquenessControl As Boolean = False) As IVeltaNoValueHolder
+        ReadOnly Property ValueType As VeltaNoSetting.Types
+        Property ListType As VeltaNoSetting.ListTypes
+        ReadOnly Property List(ByVal ParentObject As VeltaNoObject) As List(Of String)
+        Function GetRawList() As String
+        ReadOnly Property DisplayedValue(ByVal ParentObject As VeltaNoObject, Optional ByVal InterpretValue As Boolean = True) As String
+        Property Priority As VeltaNoPropertyDefinition.Priorities
+        Property MappingOperation As VeltaNoPropertyDefinition.MappingOperations
+        ReadOnly Property IsWorkIDProperty(ByVal ParentWorkObject As VeltaNoWorkObject) As Boolean
+        ReadOnly Property IsCatalogueIDProperty(ByVal ParentWorkObject As VeltaNoWorkObject) As Boolean
+        ReadOnly Property Environment(Optional ByVal LoadIfEmpty As Boolean = True) As VeltaNoEnvironment
+        Property Displayed As Boolean
+        Sub ResetValueForRenumbering(ByVal ParentObject As VeltaNoObject)
+        Event ValueHolderChanged(ByVal ParentObject As VeltaNoObject)
+        ''' <summary>
+        ''' The value for the given parent object, queries evaluated (same as GetValue(ParentObject)).
+        ''' </summary>
+        Default ReadOnly Property Item(ByVal ParentObject As VeltaNoObject) As String
 
     End Interface
 
@@ -665,6 +874,27 @@ Public Module VeltaNoInterfaces
 
     Public Interface IVeltaNoMainEditor
         Sub SelectSession()
+        Sub ApplyQuickSetupResults(ByVal QuickSetupResultsToProcess As ElviNo.VeltaNoQuickSetupResults, Optional ByVal ShowFinalMessage As Boolean = True)
+        Property CableIndicatorInsertionItem As ElviNo.VeltaNoRibbonItem
+        Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False)
+        Property ElementsToLayout As ElviNo.VeltaNoDictionary
+        Sub ExploreListBlock(ByVal CurrentListBlock As ElviNo.VeltaNoListBlock)
+        Sub FreezeGalveLixDisplay()
+        Function GetDisplayedView() As ElviNo.VeltaNoInterfaces.IVeltaNoView
+        Sub HideOptionsView()
+        Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean
+        Property IsAutomaticallyOpeningViews As Boolean
+        ReadOnly Property LibraryEditor As IVeltaNoLibraryEditor
+        Property ListBlockToSplit As ElviNo.VeltaNoWorkBlock
+        Function OpenView(UItem As IVeltaNoUIItem) As IVeltaNoView
+        Property OrientedConnectionsProcessItem As ElviNo.VeltaNoRibbonItem
+        Sub ReloadCurrentLibrary()
+        Sub SetGridSnapRibbonItemStatus()
+        Sub ShowOptionsView()
+        Sub ShowOptionsViewIfNeeded()
+        Sub ShowWelcomeForm(Optional ByVal ForceDisplay As Boolean = False)
+        Sub ThawGalveLixDisplay()
+        Sub UpdateLicenceIndication()
     End Interface
 
     ''' <summary>
@@ -734,6 +964,9 @@ Public Module VeltaNoInterfaces
         ReadOnly Property IsRouted As Boolean
 
         ReadOnly Property DerivedLength As Integer
+        ReadOnly Property ID As String
+        ReadOnly Property RoutedThrough(ByVal Exclusive As Boolean) As VeltaNoDictionary
+        ReadOnly Property RoutedThroughConnections As VeltaNoDictionary
     End Interface
 
     Public Interface IVeltaNoRoutableElement
@@ -745,21 +978,103 @@ Public Module VeltaNoInterfaces
         Sub ResetLength()
 
 
+        ReadOnly Property ID As String
+        ReadOnly Property RoutedThrough(ByVal Exclusive As Boolean) As VeltaNoDictionary
     End Interface
 
     Public Interface IVeltaNoGraphicalDisplay
         Sub PasteGraphicalObjects()
+        Sub CancelClickAndDrag()
+        Sub CloseGraphicalEditorUserFunctionCall(FunctionCall As String)
+        Sub InitialiseAlignObjects(RibbonItem As VeltaNoRibbonItem)
+        Sub InitialiseConnectionNumberOnAxis(RibbonItem As VeltaNoRibbonItem)
+        Sub InitialiseListBlockInsertion(ByVal HeaderList As VeltaNoListHeader)
+        Sub InsertListBlock()
+        Sub ReactToKeyPress(ByVal KeyCode As Keys)
+        Sub ReactToMouseScroll(ByVal e As System.Windows.Forms.MouseEventArgs)
+        Sub ResetAllIdleFunctions()
+        ReadOnly Property SourceVeltaNoDrawingImport() As VeltaNoDrawingImport
+        ReadOnly Property SourceVeltaNoGraphicalElement() As VeltaNoGraphicalElement
+        Property SourceVeltaNoObject As VeltaNoObject
     End Interface
 
     Public Interface IVeltaNoBasicWire
         ReadOnly Property [ConnectedPorts] As VeltaNoDictionary
         ReadOnly Property ID As String
 
+        Sub ResetLength()
     End Interface
 
     Public Interface IVeltaNoRepresentativeObject
         Function GetSecondaryObjectsToCopy() As VeltaNoDictionary
     End Interface
 #End Region
+
+
+    Public Interface IVeltaNoTreeView
+        Property BeingUpdatedBy As IVeltaNoUIItem
+        ReadOnly Property CloseButtonFillBrush As SolidBrush
+        ReadOnly Property CloseXPen As System.Drawing.Pen
+        Sub Draw(Optional ByVal GridGraphics As Graphics = Nothing)
+        Property GridToolTipOwnerGridItem As IVeltaNoUIItem
+        Function HitTest(ByVal HitPoint As Point) As IVeltaNoUIItem
+        ReadOnly Property MouseOverCloseXPen As System.Drawing.Pen
+        Property MouseOverExpandeFieldsIcon As IVeltaNoTreeViewItem
+        Property MouseOverExpandeRowIcon As IVeltaNoTreeViewItem
+        Sub RefreshTreeView()
+        Sub ResetDisplay(Optional ByVal Initialising As Boolean = False)
+        Sub ResetPositions()
+        Sub ResetToolTip(ByVal GirdItem As IVeltaNoUIItem)
+        Sub ResizeAccordingToContent()
+        Sub SetRowHeightAndTopValues()
+        Property SuspendTreeViewRefresh As Boolean
+        ReadOnly Property TreeViewHeight As Integer
+        Property VerticalOffSet As Integer
+    End Interface
+
+    Public Interface IVeltaNoGridRowItem
+        Function AddExecutedQuery(ByVal SourceQuery As VeltaNoExplorerQuery)
+        ReadOnly Property BackColor As Color
+        ReadOnly Property Bottom As Integer
+        Function CanPasteOn(ByVal GridItemToPasteOn As IVeltaNoUIItem) As Boolean
+        Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False)
+        ReadOnly Property Displayed As Boolean
+        Sub DrawIndirectSelection(ByVal ControlGraphics As System.Drawing.Graphics, ByVal MousePosition As System.Drawing.Point)
+        Sub DrawMouseOver(ByVal ControlGraphics As Graphics)
+        Sub DrawPotentialBridgelinesPassingOver(ByVal ControlGraphics As Graphics)
+        Sub DrawSelected(GridGraphics As Graphics, BackColor As Color, Optional Delta As Point = Nothing)
+        ReadOnly Property ExtendedArea As Rectangle
+        Property FieldsExpanded As Boolean
+        ReadOnly Property ForeColor As Color
+        Function GetUIStateForGridRow() As String
+        Property Height As Integer
+        ReadOnly Property HighestTextCell As Integer
+        ReadOnly Property HighlightedArea As Rectangle
+        ReadOnly Property Index As Integer
+        Property IndirectMouseOver As Boolean
+        ReadOnly Property InducedParenthoodLevel As Integer
+        Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean
+        Function IsShownInContextOf(ByVal TreeViewQueryName As String) As Boolean
+        ReadOnly Property Left As Integer
+        Property MouseOver As Boolean
+        Property MouseOverBackColor As Color
+        Sub Refresh(Optional ByVal Redraw As Boolean = True)
+        Sub RefreshSourceObject()
+        Property Selected As Boolean
+        Property SelectedBackColor As Color
+        ReadOnly Property SelectedIndirect As Boolean
+        ReadOnly Property SourceVeltaNoObject As VeltaNoObject
+        ReadOnly Property Top As Integer
+        Sub UpdateCellsAccordingToClass(ByVal ModifiedClass As VeltaNoClass)
+        ReadOnly Property WidestTextCell As Integer
+        Property Width As Integer
+    End Interface
+
+    Public Interface IVeltaNoControl
+        Sub FreezeControlDrawing()
+        Sub Invalidate()
+        ReadOnly Property ParentVeltaNoUI As IVeltaNoUI
+        Sub ThawControlDrawing()
+    End Interface
 
 End Module

@@ -19,6 +19,8 @@ Partial Public Class VeltaNoLibrary
     Public Enum SymbolStandards
         IEEE
         IEC
+        Legacy
+        ANSI16_5_0
     End Enum
 
     ''' <summary>
@@ -29,6 +31,8 @@ Partial Public Class VeltaNoLibrary
         None
         Increasing
         Decreasing
+        AtoZ = Increasing
+        ZtoA = Decreasing
     End Enum
 
 #End Region
@@ -879,7 +883,7 @@ Partial Public Class VeltaNoLibrary
         End Get
     End Property
 
-    Public ReadOnly Property InducedParenthoodLevel() As Integer
+    Public ReadOnly Property InducedParenthoodLevel() As Integer Implements VeltaNoInterfaces.IVeltaNoUIItem.InducedParenthoodLevel
         Get
             Return 1
         End Get

@@ -439,7 +439,7 @@ Public Class VeltaNoListBlock
                         If ObjectIndex > Me.CurrentQueryResult.DisplayedObjects.Count - 1 Then
                             Exit For
                         End If
-                        _SpecificListedObjects.Add(Me.CurrentQueryResult.DisplayedObjects(ObjectIndex))
+                        _SpecificListedObjects.Add(Me.CurrentQueryResult.DisplayedObjects(False)(ObjectIndex))
                     Next
                 End If
             End If

@@ -29,8 +29,8 @@ Public Class VeltaNoListBlockColumn
 #End Region
 
     Protected Overrides Sub DefineSystemSettings()
-        Me.AddSetting("Header text", VeltaNoObject.VeltaNoSetting.Types.Text)   'Text to be displayed in the header row
-        Me.AddSetting("Query", VeltaNoObject.VeltaNoSetting.Types.Text)   'Query used to determine data to be displayed in the column
+        Me.AddSetting("Header text", VeltaNoSetting.Types.Text)   'Text to be displayed in the header row
+        Me.AddSetting("Query", VeltaNoSetting.Types.Text)   'Query used to determine data to be displayed in the column
         Me.AddSetting("Width", VeltaNoSetting.Types.Measurement)   'Width of this column
     End Sub
 
@@ -284,7 +284,7 @@ Public Class VeltaNoListBlockColumn
         ResultValue = ResultValue.Replace(cstNoSuchQueryError, "")
 
         ResultString = Me.GetWordWrappedValue(ResultValue)
-        TextValueGraphicsPath.AddString(ResultString, Me.ParentListBlock.Font, CType(Me.ParentListBlock.FontStyle, Integer), Me.ParentListBlock.FontSize, Nothing, Me.ParentListBlock.StringFormat)
+        TextValueGraphicsPath.AddString(ResultString, Me.ParentListBlock.Font, CType(Me.ParentListBlock.FontStyle, Integer), Me.ParentListBlock.FontSize, New Point(0, 0), Me.ParentListBlock.StringFormat)
 
         Return TextValueGraphicsPath
 
@@ -335,7 +335,7 @@ Public Class VeltaNoListBlockColumn
         Using DisplayFont As New Font(Me.ParentListBlock.Font, Me.ParentListBlock.FontSize)
 
             Using TextValueGraphicsPath = New GraphicsPath
-                TextValueGraphicsPath.AddString(StringValue, Me.ParentListBlock.Font, CType(Me.ParentListBlock.FontStyle, Integer), Me.ParentListBlock.FontSize, Nothing, Me.ParentListBlock.StringFormat)
+                TextValueGraphicsPath.AddString(StringValue, Me.ParentListBlock.Font, CType(Me.ParentListBlock.FontStyle, Integer), Me.ParentListBlock.FontSize, New Point(0, 0), Me.ParentListBlock.StringFormat)
                 Return CInt(TextValueGraphicsPath.GetBounds.Width + 2 * VeltaNoTextObject.ContourOffSet)
             End Using
         End Using

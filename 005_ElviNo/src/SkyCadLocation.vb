@@ -17,7 +17,7 @@ Public Class VeltaNoLocation
 #End Region
 
 #Region "Constructors & Destructors"
-    Public Sub New(ByVal BlankCreationFlag As ElviNo.VeltaNoObject.VeltaNoBlankObjectCreationFlag)
+    Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
 
         MyBase.New(BlankCreationFlag)
     End Sub

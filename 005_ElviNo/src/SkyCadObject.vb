@@ -6,7 +6,6 @@ Imports System.IO
 Imports System.Drawing
 Imports WW.Cad.Model
 #Region "My VeltaNo kernal object class"
-<Serializable>
 Partial Public Class VeltaNoObject : Inherits VeltaNoBaseObject : Implements VeltaNoInterfaces.IVeltaNoMenuCaller
 
 #Region "Constructors"

@@ -52,6 +52,9 @@ Public Class VeltaNoOrientableConnectionPoints
         HorizontalUp = 1101 ' #1101   
         HorizontalDown = 111 ' #0111      
         All = 1111  '1111
+        CrossPoint = All
+        NoData = None
+        Intersection = -1
     End Enum
     Private _OverlappingConnectionPoints As New List(Of VeltaNoConnectionPoint)
     Public ReadOnly Property OverlappingConnectionPoints() As List(Of VeltaNoConnectionPoint)

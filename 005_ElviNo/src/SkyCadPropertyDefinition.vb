@@ -124,7 +124,7 @@ Partial Public Class VeltaNoPropertyDefinition
       MyBase.GetSettingByName("ListType").ValueString(True) = Value.ToString
     End Set
   End Property
-  Default Public Property PropertyRawList(Optional ByVal ProcessQuery As Boolean = False, Optional ByVal ReferencedParent As VeltaNoObject = Nothing) As String
+  Public Property PropertyRawList(Optional ByVal ProcessQuery As Boolean = False, Optional ByVal ReferencedParent As VeltaNoObject = Nothing) As String
     Get
       Dim Res As String = ""
       ' With a ReferencedParent, the raw List text is evaluated against that object whatever

@@ -12,6 +12,8 @@ Public Class VeltaNoRelationalLink
         [TO]
         FROM
         NONE
+        Both = NONE
+        FirstObjectToSecondObject = FROM
     End Enum
 
     Private _CommonParentEvaluated As Boolean

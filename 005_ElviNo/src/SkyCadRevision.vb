@@ -13,6 +13,7 @@ Public Class VeltaNoRevision
     Public Enum RevisionStatus
         Closed
         Open
+        Draft = Open
     End Enum
 #End Region
 

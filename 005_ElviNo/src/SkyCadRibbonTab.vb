@@ -185,7 +185,7 @@ Public Class VeltaNoRibbonTab
     Private ReadOnly Property TextBrush() As SolidBrush
         Get
             Dim DefaultColorSchemeIsDark As Boolean = True
-            Dim myGlobals As VeltaNoGlobals = VeltaNoGlobalStuff.Session
+            Dim myGlobals As VeltaNoSession = VeltaNoGlobalStuff.Session
             ' The brushes are shared by all tabs and created once, on first use.
             If _StandardTextBrush Is Nothing OrElse _DarkModeTextBrush Is Nothing Then
                 _StandardTextBrush = New SolidBrush(Color.FromArgb(255, 78, 78, 78))

@@ -365,14 +365,14 @@ Public Class VeltaNoRibbonTabSection
     ''' <param name="CanToggle">True if the RibbonItem or the ContextualMenuItem can Toggle, false if not</param>
     ''' <param name="ShortCutKeys">The shortcut keys.</param>
     ''' <returns>A VeltaNoRibbonItem</returns>
-    Public Function GetorCreateRibbonItem(MultipleCallerStatus As MulipleCallersStatuses, ExecuteOnce As Boolean,
-                                          IconName As String, ItemSize As Sizes,
-                                          ItemText As String, CallerObject As VeltaNoInterfaces.IVeltaNoMenuCaller,
-                                          FunctionCall As String, InContextualMenu As Boolean,
+    Public Function GetorCreateRibbonItem(Optional MultipleCallerStatus As MulipleCallersStatuses = MulipleCallersStatuses.Disallowed, Optional ExecuteOnce As Boolean = False,
+                                          Optional IconName As String = "", Optional ItemSize As Sizes = Sizes.Large,
+                                          Optional ItemText As String = "", Optional CallerObject As VeltaNoInterfaces.IVeltaNoMenuCaller = Nothing,
+                                          Optional FunctionCall As String = "", Optional InContextualMenu As Boolean = False,
                                           Optional CanToggle As Boolean = False,
                                           Optional ShortCutKeys As HashSet(Of System.Windows.Forms.Keys) = Nothing,
                                           Optional IsIdleFunction As Boolean = False,
-                                          Optional ItemShortText As String = "") As VeltaNoRibbonItem
+                                          Optional DefaultImageTextName As String = "") As VeltaNoRibbonItem
         Dim returnItem As VeltaNoRibbonItem = Nothing
         If IsIdleFunction Then
             ' Idle items must be owned by the form. Any other caller stops here, before the
@@ -407,14 +407,14 @@ Public Class VeltaNoRibbonTabSection
         ParentRibbonTab.ParentRibbonTemplate.ParentRibbon.AddToIdleItems(returnItem)
         ' Always overwritten, so a caller that omits ItemShortText clears a short text set earlier
         ' for the same item.
-        returnItem.ItemShortText = ItemShortText
+        returnItem.ItemShortText = DefaultImageTextName
         Return returnItem
     End Function
 
     Public Function GetorCreateRibbonItem(MultipleCallerStatus As MulipleCallersStatuses, ExecuteOnce As Boolean,
                                           IconName As String, ItemSize As Sizes, CompositionRule As VeltaNoCompositionRule,
                                           CallerObject As VeltaNoInterfaces.IVeltaNoMenuCaller,
-                                          FunctionCall As String, InContextualMenu As Boolean,
+                                          FunctionCall As String, Optional InContextualMenu As Boolean = False,
                                           Optional CanToggle As Boolean = False,
                                           Optional ShortCutKeys As HashSet(Of System.Windows.Forms.Keys) = Nothing,
                                           Optional IsIdleFunction As Boolean = False) _
@@ -434,7 +434,7 @@ Public Class VeltaNoRibbonTabSection
     Public Function GetorCreateRibbonItem(MultipleCallerStatus As MulipleCallersStatuses, ExecuteOnce As Boolean,
                                           IconName As String, ItemSize As Sizes, ExplorerQuery As VeltaNoExplorerQuery,
                                           CallerObject As VeltaNoInterfaces.IVeltaNoMenuCaller,
-                                          FunctionCall As String, InContextualMenu As Boolean,
+                                          FunctionCall As String, Optional InContextualMenu As Boolean = False,
                                           Optional CanToggle As Boolean = False,
                                           Optional ShortCutKeys As HashSet(Of System.Windows.Forms.Keys) = Nothing,
                                           Optional IsIdleFunction As Boolean = False) _

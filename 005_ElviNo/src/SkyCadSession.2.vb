@@ -826,10 +826,14 @@ Partial Public Class VeltaNoSession
         Dim IsAClass As Boolean = False
 
 
+        ' Objects outside the copied structure that the clones refer to, as CloneObjectsStructure
+        ' collects them.
+        Dim ExternalObjects As New VeltaNoDictionary
+
         For Each OriginalObject As VeltaNoObject In ClipBoard.CopiedObjets.CopiedSourceObjects
             Dim NewObject As VeltaNoBaseObject = _
-            OriginalObject.CreateClonedObjects(Me, CommonIDS, CloningDictionary, VeltaNoClipBoard.CloningPurpose.Paste, PreviousParentPath, _
-                                               IsAClass, OriginalObject, False, WithOptions)
+            OriginalObject.CreateClonedObjects(Me, CommonIDS, CloningDictionary, VeltaNoClipBoard.CloningPurpose.ForCopy, PreviousParentPath, _
+                                               IsAClass, OriginalObject, False, WithOptions, ExternalObjects)
 
             If Not NewObject Is Nothing Then
                 NewObjects.Add(CType(NewObject, VeltaNoObject))

@@ -529,7 +529,7 @@ Public Class VeltaNoSession
         ' When the class has subclasses the user picks one. Cancelling, or picking something that
         ' is not a class, returns Nothing.
         If WorkObjectClass.SubClasses.Count > 0 Then
-            Dim EQ As VeltaNoExplorerQuery = WorkObjectClass(True).GetNativeQueryForObjet(WorkObjectClass, Nothing)("SubClassList")
+            Dim EQ As VeltaNoExplorerQuery = WorkObjectClass.Environment(True).GetNativeQueryForObjet(WorkObjectClass, Nothing)("SubClassList")
             Dim ObjectList As List(Of VeltaNoObject) = Session.ActiveUI.ShowExplorer(WorkObjectClass, , , , EQ)
             If ObjectList Is Nothing OrElse ObjectList.Count = 0 Then Return Nothing
             WorkObjectClass = TryCast(ObjectList(0), VeltaNoClass)

@@ -99,7 +99,7 @@ Public Class VeltaNoTerminationLug
         Dim ConnectedRef As String = ""
         Dim LugNumber As String
 
-        LugNumber = VeltaNoWorkObject.WorkIDProperty.GetValue(Me, True)
+        LugNumber = MyBase.WorkIDProperty.GetValue(Me, True)
 
         If Me.ConnectedConnectionPort IsNot Nothing Then
             ConnectedRef = Me.ConnectedConnectionPort.DisplayedLabelV2(Nothing, True, "-")

@@ -43,7 +43,7 @@ Public Class VeltaNoWireDuct
     End Property
 
 
-    Private _CashedLengthPropertyDefinition As VeltaNoInterfaces.IVeltaNoPropertyDefinition = Nothing
+    Private _CashedLengthPropertyDefinition As VeltaNoPropertyDefinition = Nothing
     Private _CashedLength As Integer
 
     ''' <summary>

@@ -3,7 +3,6 @@ Imports WW.Math
 Imports WW.Math.Interpolation
 Imports Microsoft.VisualBasic
 
-<Serializable()>
 Partial Public Class VeltaNoWorkObject
     Inherits VeltaNoObject
 

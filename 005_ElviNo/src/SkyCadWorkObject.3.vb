@@ -1,6 +1,5 @@
 Imports VeltaNoInterfaces
 
-<Serializable()>
 Partial Public Class VeltaNoWorkObject
     Inherits VeltaNoObject
 

@@ -1,6 +1,6 @@
 Imports System.Windows.Forms
 
-<Serializable()> Partial Public Class VeltaNoWorkObject
+Partial Public Class VeltaNoWorkObject
     Inherits VeltaNoObject
 
 #Region "Constants"

@@ -1,4 +1,3 @@
-<Serializable>
 Partial Public Class VeltaNoWorkObject
     Inherits VeltaNoObject
     ''' <summary>

@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Windows.Forms
 
-<Serializable>
 Partial Public Class VeltaNoWorkObject
     Inherits VeltaNoObject
 
@@ -103,14 +102,14 @@ Partial Public Class VeltaNoWorkObject
     ''' </summary>
     Public Sub AddAssemblySubPart()
         If IsAssembly = False Then Exit Sub
-        Dim Query As VeltaNoExplorerQuery = [Class].ExplorerQueries("Compatible classes")
+        Dim Query As VeltaNoExplorerQuery = [Class].ExplorerQueries()("Compatible classes")
         Dim ReturnedObjects As List(Of VeltaNoObject) = Session.ActiveUI.ShowExplorer([Class], 0, 2, , Query)
         If ReturnedObjects Is Nothing OrElse ReturnedObjects.Count = 0 Then Exit Sub
         Dim SelectedItem As VeltaNoWorkObject = TryCast(ReturnedObjects(0), VeltaNoWorkObject)
         If SelectedItem Is Nothing Then
             Dim CatalogueClass As VeltaNoClass = TryCast(ReturnedObjects(0), VeltaNoClass)
             If CatalogueClass Is Nothing Then Exit Sub
-            Dim CatalogueQuery As VeltaNoExplorerQuery = [Class].ExplorerQueries("Catalogue")
+            Dim CatalogueQuery As VeltaNoExplorerQuery = [Class].ExplorerQueries()("Catalogue")
             ReturnedObjects = Session.ActiveUI.ShowExplorer(CatalogueClass, 0, 2, , CatalogueQuery)
             If ReturnedObjects Is Nothing OrElse ReturnedObjects.Count = 0 Then Exit Sub
             SelectedItem = TryCast(ReturnedObjects(0), VeltaNoWorkObject)
@@ -155,7 +154,7 @@ Partial Public Class VeltaNoWorkObject
         ' The explorer is shown again until a location is picked. Cancelling or returning nothing
         ' gives Nothing.
         Do
-            Dim LocationQuery As VeltaNoExplorerQuery = [Class].AllClassQueries("All Locations")
+            Dim LocationQuery As VeltaNoExplorerQuery = [Class].AllClassQueries()("All Locations")
             Dim ReturnedObjects As List(Of VeltaNoObject) = Session.ActiveUI.ShowExplorer(Me, 1, 2, , LocationQuery)
             If ReturnedObjects Is Nothing OrElse ReturnedObjects.Count = 0 Then Return Nothing
             SelectedLocation = TryCast ( ReturnedObjects(0) , VeltaNoLocation)
@@ -174,7 +173,7 @@ Partial Public Class VeltaNoWorkObject
         Try
             ' The list is cleared first so pages from an earlier print are not printed again.
             Session.ObjectsToPrint.Clear()
-            Dim Query As VeltaNoExplorerQuery = [Class].AllClassQueries("Table of contents")
+            Dim Query As VeltaNoExplorerQuery = [Class].AllClassQueries()("Table of contents")
             Dim ReturnedObjects As List(Of VeltaNoObject) = Session.ActiveUI.ShowExplorer(Me,1,2,,Query,True,"",True)
             If ReturnedObjects Is Nothing OrElse ReturnedObjects.Count = 0 Then Exit Sub
             For Each ReturnedObject As VeltaNoObject In ReturnedObjects
@@ -219,7 +218,7 @@ Partial Public Class VeltaNoWorkObject
         ' opened.
         If Session.ActiveUI.Modal = True Then
             If ExplorerQueries.ContainsKey ("Show graphical representations") =True  Then
-                Dim Query As VeltaNoExplorerQuery = ExplorerQueries("Show graphical representations")
+                Dim Query As VeltaNoExplorerQuery = ExplorerQueries()("Show graphical representations")
                 VeltaNoGlobalStuff.Session.ActiveUI.ShowExplorer(Me,1,2,,Query,True,"",False,False)
             End If
             Exit Sub
@@ -232,7 +231,7 @@ Partial Public Class VeltaNoWorkObject
                 TheEditor.OpenView(NavigatedObject)
             Case Else
                 If ExplorerQueries.ContainsKey ("Show graphical representations") = True Then
-                Dim Query As VeltaNoExplorerQuery = ExplorerQueries("Show graphical representations")
+                Dim Query As VeltaNoExplorerQuery = ExplorerQueries()("Show graphical representations")
                 Dim Result As List(Of VeltaNoObject) = VeltaNoGlobalStuff.Session.ActiveUI.ShowExplorer(Me,1,2,,Query,True,"",False,False)
                     If  Not Result Is Nothing AndAlso Result.Count > 0 Then
                         Dim NavigatedObject As VeltaNoGraphicalElement = TryCast(Result(0), VeltaNoGraphicalElement)
@@ -411,7 +410,7 @@ Partial Public Class VeltaNoWorkObject
         
         ' A class that has subclasses needs the user to choose a concrete subclass first.
         If WorkClass.SubClasses(True).Count > 0 Then
-            Dim Query As VeltaNoExplorerQuery = WorkClass.Properties(True).GetNativeQueryForObjet(WorkClass, Nothing).Item("SubClassList")
+            Dim Query As VeltaNoExplorerQuery = WorkClass.Environment(True).GetNativeQueryForObjet(WorkClass, Nothing).Item("SubClassList")
             Dim ReturnedObjects As List(Of VeltaNoObject) = Session.ActiveUI.ShowExplorer(WorkClass,0,2,,Query)
             If ReturnedObjects Is Nothing OrElse ReturnedObjects.Count = 0 Then Return Nothing
             WorkClass = TryCast(ReturnedObjects(0), VeltaNoClass)

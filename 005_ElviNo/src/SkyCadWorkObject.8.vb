@@ -1,7 +1,7 @@
 Imports ElviNo.VeltaNoIO
 Imports VeltaNoInterfaces
 
-<Serializable()>Partial Public Class VeltaNoWorkObject
+Partial Public Class VeltaNoWorkObject
     Inherits VeltaNoObject
 
 

@@ -5,7 +5,6 @@ Imports WW.Cad.Model
 Imports WW.Cad.Model.Entities
 Imports WW.Cad.Drawing
 
-<Serializable()>
 Partial Public Class VeltaNoWorkObject
     Inherits VeltaNoObject
 
@@ -989,7 +988,7 @@ Partial Public Class VeltaNoWorkObject
             If value Is Nothing = True Then Exit Property
 
             Dim UIStateSetting As VeltaNoSetting = Me.GetSettingByName(cstUIStateWhenLastClosedSettingName)
-            If UIStateSetting Is Nothing = True Then UIStateSetting = Me.AddSetting(cstUIStateWhenLastClosedSettingName)
+            If UIStateSetting Is Nothing = True Then UIStateSetting = Me.AddSetting(cstUIStateWhenLastClosedSettingName, VeltaNoSetting.Types.Text, "", False, False, False)
             UIStateSetting(True) = value
         End Set
     End Property

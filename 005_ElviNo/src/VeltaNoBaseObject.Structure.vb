@@ -30,4 +30,9 @@ Partial Public MustInherit Class VeltaNoBaseObject
     ''' <summary>Refreshes the object's entries in the children caches of ParentObject.</summary>
     Public MustOverride Function UpdateInCashes(ByVal ParentObject As VeltaNoObject) As VeltaNoBaseObject
 
+    ''' <summary>Resets the cached values of the object and of its children.</summary>
+    Public Function ResetCashedValues() As Boolean
+        Return ResetCashedValues(True)
+    End Function
+
 End Class

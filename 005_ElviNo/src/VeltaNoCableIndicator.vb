@@ -627,7 +627,7 @@ Public Class VeltaNoCableIndicator
                 ' top-level element's coordinates.
                 If VeltaNoGraphicalElement.FindLinesIntersection(Point1.GetContextPosition(Point1.GetNaturalGraphicalContext(Nothing, Nothing), False, 0), _
                                                            GetContextPosition(GetNaturalGraphicalContext(Nothing, Nothing), False, 0), _
-                                                           Connection.Item(TopLevelParentGraphicalObject, False, True, 0), _
+                                                           Connection.DisplayedPosition(TopLevelParentGraphicalObject, False, True, 0), _
                                                            Connection.Point1.Item(TopLevelParentGraphicalObject, False, True, 0), _
                                                            tmp_IntersectionPoint) Then
                     ' A connection listed twice keeps its first intersection point but is passed
@@ -702,7 +702,7 @@ Public Class VeltaNoCableIndicator
             Dim tmp_IntersectionPoint As Point
             If VeltaNoGraphicalElement.FindLinesIntersection(Point1.GetContextPosition(Point1.GetNaturalGraphicalContext(Nothing, Nothing), False, 0), _
                                                        GetContextPosition(GetNaturalGraphicalContext(Nothing, Nothing), False, 0), _
-                                                       Connection.Item(TopLevelParentGraphicalObject, False, True, 0), _
+                                                       Connection.DisplayedPosition(TopLevelParentGraphicalObject, False, True, 0), _
                                                        Connection.Point1.Item(TopLevelParentGraphicalObject, False, True, 0), _
                                                        tmp_IntersectionPoint) Then
                 If Not IntersectionPoints.ContainsKey(Connection) Then IntersectionPoints.Add(Connection, tmp_IntersectionPoint)
@@ -987,7 +987,7 @@ Public Class VeltaNoCableIndicator
         Dim TmpCirclePosition2 As Point = VeltaNoGraphicalObject.GetRotatedPoint(TmpCirclePosition1, 180)
 
         'Make position absolute
-        Dim TmpZeroPoint As Point = Item(TopLevelParentGraphicalElement, False, True, 0)
+        Dim TmpZeroPoint As Point = DisplayedPosition(TopLevelParentGraphicalElement, False, True, 0)
         ' Crossings come in top-level coordinates. Subtracting the indicator's own position makes
         ' them relative to it, as the outline is.
         Dim TmpOffset As Point = New Point(-TmpZeroPoint.X, -TmpZeroPoint.Y)
@@ -1003,7 +1003,7 @@ Public Class VeltaNoCableIndicator
                     Dim TmpIntersection As Point
                     If VeltaNoGraphicalElement.FindLinesIntersection(Point1.GetContextPosition(Point1.GetNaturalGraphicalContext(Nothing, Nothing), False, 0), _
                                                                GetContextPosition(GetNaturalGraphicalContext(Nothing, Nothing), False, 0), _
-                                                               UniqueConnection.Item(TopLevelParentGraphicalObject, False, True, 0), _
+                                                               UniqueConnection.DisplayedPosition(TopLevelParentGraphicalObject, False, True, 0), _
                                                                UniqueConnection.Point1.Item(TopLevelParentGraphicalObject, False, True, 0), _
                                                                TmpIntersection) Then
                         If Not TmpIntersection.IsEmpty Then

@@ -213,10 +213,10 @@ Public Class VeltaNoCompositionRule
         PackagedObjects.Add(_PackagedCompositionRule, "")
         ' The icon file is read from the source class's icons folder. A missing file is skipped
         ' and copy errors are ignored.
-        Dim _SourceIconFilePath As String = _CurrentClass.IconsPath & IO.Path.DirectorySeparatorChar & _PackagedCompositionRule.IconName
+        Dim _SourceIconFilePath As String = _CurrentClass.Environment(True).IconsPath & IO.Path.DirectorySeparatorChar & _PackagedCompositionRule.IconName
         If IO.File.Exists(_SourceIconFilePath) Then
             Try
-                _PackagedClass.CopyIconFileToEnvironment(_SourceIconFilePath, True)
+                _PackagedClass.Environment(True).CopyIconFileToEnvironment(_SourceIconFilePath, True)
             Catch ex As Exception
             End Try
         End If

@@ -7,6 +7,10 @@ Public Class VeltaNoConfigurationTools
     Enum BooleanOperators
         [AND]
         [OR]
+        VeltaNoConfigurationTools_NotDefined = 2
+        VeltaNoConfigurationTools_AND = [AND]
+        VeltaNoConfigurationTools_OR = [OR]
+        Inclusive = [AND]
     End Enum
 
     Private _CurrentConfiguration As HashSet(Of String) = Nothing
@@ -566,7 +570,7 @@ Public Class VeltaNoConfigurationTools
         End If
 
         If RevisionClass.SubClasses(True).Count > 0 Then
-            Dim Query = RevisionClass(True).GetNativeQueryForObjet(RevisionClass, Nothing)("SubClassList")
+            Dim Query = RevisionClass.Environment(True).GetNativeQueryForObjet(RevisionClass, Nothing)("SubClassList")
             Dim Result = Session.ActiveUI.ShowExplorer(RevisionClass,, 2,, Query)
             If (Result Is Nothing) OrElse (Result.Count = 0) Then Return Nothing
             RevisionClass = TryCast(Result.Item(0), VeltaNoClass)

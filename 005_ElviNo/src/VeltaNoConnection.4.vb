@@ -82,14 +82,14 @@ Partial Public Class VeltaNoConnection
     ''' <summary>
     ''' The result is either empty or holds the single associated equipotential.
     ''' </summary>
-    Public Function GetEquipotential() As System.Collections.Generic.List(Of VeltaNoObject) Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.GetEquipotential
+    Public Function GetEquipotential() As System.Collections.Generic.List(Of VeltaNoObject)
         Dim Value As New System.Collections.Generic.List(Of VeltaNoObject)
         If AssociatedEquipotential IsNot Nothing Then
             Value.Add(AssociatedEquipotential)
         End If
         Return Value
     End Function
-    Public Overrides Sub SetPositionedGraphicsPath(ByVal Purpose As VeltaNoEnums.VeltaNoPhantomDrawingObjects.Purposes)
+    Public Overrides Sub SetPositionedGraphicsPath(ByVal Purpose As VeltaNoPhantomDrawingObjects.Purposes)
         ' The method works on a clone, so the path passed on for scaling and translation is a copy
         ' of what GetConnectionPath returned.
         Dim TemporaryConnectionPath As GraphicsPath = DirectCast(Me.GetConnectionPath(1.0F).Clone, GraphicsPath)

@@ -247,7 +247,7 @@ Partial Public Class VeltaNoConnection
             ' query exists, and the first selected item is used.
             Dim CEQRY As VeltaNoExplorerQuery = Nothing
             If Me.RootObject.ExplorerQueries.ContainsKey("All Cables") Then
-                CEQRY = Me.RootObject.ExplorerQueries("All Cables")
+                CEQRY = Me.RootObject.ExplorerQueries()("All Cables")
             End If
             Dim Lst = Me.Session.ActiveUI.ShowExplorer(Me.RootObject, VeltaNoInterfaces.VeltaNoViewSetups.NormalVeltaNoViewWithExplorerOpenedToActiveSheet, VeltaNoInterfaces.TreeViewSetups.CableTypeContextView, , CEQRY)
             If Lst Is Nothing Then Exit Sub

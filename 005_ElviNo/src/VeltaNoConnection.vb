@@ -64,7 +64,7 @@ Partial Public Class VeltaNoConnection
 
 #Region "Methods"
 
-	Public Overrides ReadOnly Property AllSubConnectionPoints As VeltaNoDictionary
+	Public Overrides ReadOnly Property AllSubConnectionPoints As VeltaNoDictionary Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.AllSubConnectionPoints
 		Get
 			Return Me.ConnectionPoints
 		End Get
@@ -592,7 +592,7 @@ Partial Public Class VeltaNoConnection
 		drawnPath = Me.GetPathOffSetted(drawnPath, ZoomRatio * contextElement.Scale(1), MarginOffSet)
 
 		Dim drawingPen As Pen = Me.ConnectionPen(ZoomRatio)
-		If Me.IsExtrenalWire AndAlso Me.ShowDottedWhenExternal AndAlso Session.ShowExternalWires Then drawingPen = Me(ZoomRatio)
+		If Me.IsExtrenalWire AndAlso Me.ShowDottedWhenExternal AndAlso Session.ShowExternalWires Then drawingPen = Me.ExternalWireLinePen(ZoomRatio)
 		GraphicalDisplayGraphics.DrawPath(drawingPen, drawnPath)
 		drawnPath.Dispose()
 

@@ -50,7 +50,7 @@ Public Class VeltaNoConnectionPointBlock
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks>Will probably always corresponds to this connection point's position</remarks>
-    Public ReadOnly Property ConnectionPoints() As VeltaNoDictionary
+    Public ReadOnly Property ConnectionPoints() As VeltaNoDictionary Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.ConnectionPoints
         Get
             ' The list is built lazily from the direct children that are connection points. It is
             ' only cleared in ResetCashedValues, so after children change the cache must be reset
@@ -71,7 +71,7 @@ Public Class VeltaNoConnectionPointBlock
 
 
     'Implemented Interface methods
-    Public Overrides ReadOnly Property AllSubConnectionPoints() As VeltaNoDictionary
+    Public Overrides ReadOnly Property AllSubConnectionPoints() As VeltaNoDictionary Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.AllSubConnectionPoints
         Get
             ' Only direct child connection points are returned; nested objects are not searched.
             Return ConnectionPoints
@@ -86,13 +86,13 @@ Public Class VeltaNoConnectionPointBlock
         End Get
     End Property
 
-    Public ReadOnly Property ParentGraphicalIO() As VeltaNoGraphicalIO Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.ParentGraphicalIO
+    Public ReadOnly Property ParentGraphicalIO() As VeltaNoGraphicalIO
         Get
             Return TryCast(Parent(False), VeltaNoGraphicalIO)
         End Get
     End Property
 
-    Public ReadOnly Property ChildConnectionPoint() As VeltaNoConnectionPoint Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.ChildConnectionPoint
+    Public ReadOnly Property ChildConnectionPoint() As VeltaNoConnectionPoint
         Get
             ' Nothing whenever Position is not a connection point, for example before the first
             ' SetPosition call has created one.
@@ -106,7 +106,7 @@ Public Class VeltaNoConnectionPointBlock
         End Get
     End Property
 
-    Public ReadOnly Property ParentWorkBlock() As VeltaNoWorkBlock Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.ParentWorkBlock
+    Public ReadOnly Property ParentWorkBlock() As VeltaNoWorkBlock
         Get
             Return TryCast(Parent(False), VeltaNoWorkBlock)
         End Get
@@ -139,8 +139,7 @@ Public Class VeltaNoConnectionPointBlock
     ''' </summary>
     ''' <value></value>
     ''' <returns></returns>
-    Public ReadOnly Property RepresentedWorkObject() As VeltaNoWorkObject _
-    Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.RepresentedWorkObject
+    Public ReadOnly Property RepresentedWorkObject() As VeltaNoWorkObject
         Get
             ' Each link in the chain from point to port to top-most component may be missing. The
             ' first gap returns Nothing instead of throwing.
@@ -343,7 +342,7 @@ Public Class VeltaNoConnectionPointBlock
     ''' </summary>
     ''' <param name="ScaledMousePosition"></param>
     ''' <remarks></remarks>
-    Public Sub AddConnectionPoint(ByVal ScaledMousePosition As Point)
+    Public Sub AddConnectionPoint(ByVal ScaledMousePosition As Point) Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.AddConnectionPoint
 
     End Sub
 

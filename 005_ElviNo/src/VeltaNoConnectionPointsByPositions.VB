@@ -12,7 +12,7 @@ Public Class VeltaNoConnectionPointsByPositions
         End Get
     End Property
 
-    Default Public ReadOnly Property Contains(ByVal ConnectionPoint As VeltaNoConnectionPoint, ByVal RootGraphicalObject As VeltaNoGraphicalObject) As Boolean
+    Public ReadOnly Property Contains(ByVal ConnectionPoint As VeltaNoConnectionPoint, ByVal RootGraphicalObject As VeltaNoGraphicalObject) As Boolean
         Get
             If Positions.ContainsKey(ConnectionPoint.Index(RootGraphicalObject)) Then
                 Dim PositionDictionary As VeltaNoDictionary = Positions(ConnectionPoint.Index(RootGraphicalObject))
@@ -30,7 +30,7 @@ Public Class VeltaNoConnectionPointsByPositions
         End Get
     End Property
 
-    Public ReadOnly Property Item(ByVal key As String) As VeltaNoDictionary
+    Default Public ReadOnly Property Item(ByVal key As String) As VeltaNoDictionary
         Get
             Item = Nothing
             If Positions.ContainsKey(key) Then Item = Positions(key)

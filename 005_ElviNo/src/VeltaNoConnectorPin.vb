@@ -198,7 +198,7 @@ Public Class VeltaNoConnectorPin
     ''' A root pin shows its catalogue ID, or its class name if that ID is blank. Any other pin
     ''' shows its Number, prefixed by the connector label when extended, for example "X1 - 3".
     ''' </summary>
-    Default Public Overrides ReadOnly Property DisplayedLabel(ByVal UseExtendedLabel As Boolean) As String
+    Public Overrides ReadOnly Property DisplayedLabel(Optional ByVal UseExtendedLabel As Boolean = False) As String
         Get
             If IsRootObject Then
                 If CatalogueIDProperty IsNot Nothing Then

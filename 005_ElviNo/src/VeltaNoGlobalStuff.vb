@@ -67,6 +67,25 @@ Public Class VeltaNoGlobalStuff
         BlockGenerator
         BlockGeneratorInContext
         CatalogueTools
+        TutorialStat
+        TutorialWatchedFirstTime
+        TutorialsCreatingSymbols
+        TutorialsUsingPLCs = UsingPLCs
+        TutorialsManagingTerminalStrips = ManagingTerminalStrip
+        TutorialsBlockGenerator = BlockGenerator
+        TutorialsBlockGeneratorCustomBlocks = BlockGeneratorInContext
+        TutorialsCatalogueTools = CatalogueTools
+        TutorialsAssigningPartNumbers = AssigningPartNumbers
+        TutorialsLinkSymbolsTogether = HowToLinkSymbolsTogether
+        TutorialsInsertingSymbols = InsertingSymbols
+        TutorialsProjectManagement = HowToCreateProject
+        TutorialsAutomaticNumbering = AutomaticNumbering
+        TutorialsInsertingAndLinkingOPRs = HowToInsertAndLinkOPRs
+        TutorialsInsertingConnections = HowToInsertConnections
+        TutorialsInsertingMulticoreCables = Multicorecables
+        QuickTourClicks = QuickTourViewed
+        DemoClicks = DemoViewed
+        FirstStepsClicks = FirstStepsClicked
     End Enum
 
     ''' <summary>

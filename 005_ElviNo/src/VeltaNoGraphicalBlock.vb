@@ -40,7 +40,7 @@ Public Class VeltaNoGraphicalBlock
     ''' Cached on the first call. A different BackColor on later calls has no effect until a cache
     ''' reset disposes the pen. The alpha is forced to opaque.
     ''' </summary>
-    Default Public ReadOnly Property DirectSelectionSolidPen(ByVal BackColor As Color) As Pen
+    Public ReadOnly Property DirectSelectionSolidPen(ByVal BackColor As Color) As Pen
         Get
             If _CashedDirectSelectionSolidPen Is Nothing Then
                 Dim CurrentColor As Color = GetInvertedColor(BackColor)
@@ -1128,7 +1128,7 @@ Public Class VeltaNoGraphicalBlock
 
         ' The first matching Case wins, so order matters. A class that derives from more than one
         ' of the listed names always gets the block type that is tested first here.
-        If GraphicalBlockClass Is Nothing Then GraphicalBlockClass = Parent.Class.GetClassByName("Graphical Block")
+        If GraphicalBlockClass Is Nothing Then GraphicalBlockClass = Parent.Environment(True).GetClassByName("Graphical Block")
         Select Case True
             Case GraphicalBlockClass.IsSubClassOf("Harness block", True)
                 Return New VeltaNoHarnessBlock(CurrentGraphicalElement, SubObjects, ContextGraphicalElement, GraphicalBlockClass.Name, False, False, False, "", ReferencePoint)

@@ -27,9 +27,43 @@ Partial Public MustInherit Class VeltaNoGraphicalElement
     Public MustOverride ReadOnly Property GetContextPosition(ByVal GraphicalContext As VeltaNoDictionary, Optional ByVal SkipFirstAngle As Boolean = False, Optional ByVal InducedAngle As Integer = 0) As Point
 
     ''' <summary>
+    ''' Position in the coordinates of RootGraphicalElement, as DisplayedPosition.
+    ''' </summary>
+    Public ReadOnly Property GetContextPosition(ByVal RootGraphicalElement As VeltaNoGraphicalElement, Optional ByVal NoRotation As Boolean = False, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal SourceAngle As Integer = 0) As Point
+        Get
+            Return DisplayedPosition(RootGraphicalElement, NoRotation, ConsiderScale, SourceAngle)
+        End Get
+    End Property
+
+    ''' <summary>Position in the coordinates of RootGraphicalElement, as DisplayedPosition.</summary>
+    Public ReadOnly Property AbsolutePosition(ByVal RootGraphicalElement As VeltaNoGraphicalElement) As Point
+        Get
+            Return DisplayedPosition(RootGraphicalElement, False, True, 0)
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Moves the element by InputRelativeDelta (drawing units of the context root).
     ''' </summary>
-    Public MustOverride Sub Move(ByVal Context As VeltaNoDictionary, ByVal InputRelativeDelta As Point, ByVal ZoomRatio As Single, ByVal SnapStatus As GridSnapStatuses, Optional ByVal MovedObjects As VeltaNoDictionary = Nothing, Optional ByVal ParentMove As Boolean = False, Optional ByVal MustRaiserefresh As Boolean = True)
+    Public MustOverride Overloads Sub Move(ByVal Context As VeltaNoDictionary, ByVal InputRelativeDelta As Point, ByVal ZoomRatio As Single, ByVal SnapStatus As GridSnapStatuses, Optional ByVal MovedObjects As VeltaNoDictionary = Nothing, Optional ByVal ParentMove As Boolean = False, Optional ByVal MustRaiserefresh As Boolean = True)
+
+    ''' <summary>
+    ''' Moves the element by InputRelativeDelta at ZoomRatio, without snapping (the delta is already
+    ''' in place, e.g. an inserted object dropped where the mouse is).
+    ''' </summary>
+    Public Overloads Sub Move(ByVal Context As VeltaNoDictionary, ByVal InputRelativeDelta As Point, ByVal ZoomRatio As Single)
+        Move(Context, InputRelativeDelta, ZoomRatio, GridSnapStatuses.NoSnap)
+    End Sub
+
+    ''' <summary>
+    ''' Moves the element by InputRelativeDelta, given in the coordinates of RootGraphicalElement,
+    ''' at zoom 1 and without snapping.
+    ''' </summary>
+    Public Overloads Sub Move(ByVal RootGraphicalElement As VeltaNoGraphicalElement, ByVal InputRelativeDelta As Point)
+        Dim Context As New VeltaNoDictionary
+        Context.Add(RootGraphicalElement, "")
+        Move(Context, InputRelativeDelta, 1, GridSnapStatuses.NoSnap)
+    End Sub
 
     ''' <summary>
     ''' SourcePosition snapped with SnapStatus in the element's natural context, with no mouse
@@ -41,6 +75,21 @@ Partial Public MustInherit Class VeltaNoGraphicalElement
 #End Region
 
 #Region "Area and paths"
+    ''' <summary>The angles combined along Context, this element included.</summary>
+    Public Function GetCombinedAngles(ByVal Context As VeltaNoDictionary) As Integer
+        Return GetCombinedAngles(Context, False)
+    End Function
+
+    ''' <summary>SourceGraphicsPath moved by the element's current display offset at zoom 1.</summary>
+    Public Function GetPathOffSetted(ByVal SourceGraphicsPath As GraphicsPath) As GraphicsPath
+        Return GetPathOffSetted(SourceGraphicsPath, 1, GetCurrentOffset(1))
+    End Function
+
+    ''' <summary>SourceGraphicsPath moved by the element's current display offset at ZoomRatio.</summary>
+    Public Function GetPathOffSetted(ByVal SourceGraphicsPath As GraphicsPath, ByVal ZoomRatio As Single) As GraphicsPath
+        Return GetPathOffSetted(SourceGraphicsPath, ZoomRatio, GetCurrentOffset(ZoomRatio))
+    End Function
+
     ''' <summary>
     ''' Computes the area the element occupies; DisplayedArea caches it.
     ''' </summary>
@@ -75,6 +124,14 @@ Partial Public MustInherit Class VeltaNoGraphicalElement
     ''' a sub-element Context is extended down to it.
     ''' </summary>
     Public MustOverride Function HitTest(ByRef Context As VeltaNoDictionary, ByVal AbsoluteMousePosition As Point, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal SelectedObjects As VeltaNoSelectedUIItemList, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal SurfaceTest As Boolean = False, Optional ByVal SourceScale As Single = 1, Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing) As VeltaNoGraphicalElement
+
+    ''' <summary>
+    ''' Whether AbsoluteMousePosition (coordinates of the context root, zoom 1) falls on the element's
+    ''' surface.
+    ''' </summary>
+    Public Function HitTest(ByRef Context As VeltaNoDictionary, ByVal AbsoluteMousePosition As Point) As VeltaNoGraphicalElement
+        Return HitTest(Context, AbsoluteMousePosition, Nothing, 1, Nothing, True, True)
+    End Function
 #End Region
 
 #Region "Snap axis"

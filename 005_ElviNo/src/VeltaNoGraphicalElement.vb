@@ -1214,11 +1214,11 @@ Partial Public MustInherit Class VeltaNoGraphicalElement
     ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
     Public Overridable Sub GetScaleFactors(ByVal GraphicalContext As VeltaNoDictionary, _
 ByVal ZoomRatio As Single, _
-ByRef CurrentGraphicsScale As Single, _
-ByVal ConsiderScale As Boolean)
+ByRef Scale As Single, _
+Optional ByVal ConsiderScale As Boolean = True)
 
         ' Context scale times zoom, so context 0.5 at zoom 2 gives 1.0.
-        CurrentGraphicsScale = GetContextScale(GraphicalContext) * ZoomRatio
+        Scale = GetContextScale(GraphicalContext) * ZoomRatio
     End Sub
 
     ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
@@ -1628,6 +1628,8 @@ Optional SkipExtendedAxisSnap As Boolean = False, Optional ByRef WasSnappedToExt
     Public Enum FlipOrientations
         Vertical = 1
         Horizontal = 0
+        FlippedHorizontally = Horizontal
+        FlippedVertically = Vertical
     End Enum
 
 
@@ -2085,7 +2087,7 @@ Optional SkipExtendedAxisSnap As Boolean = False, Optional ByRef WasSnappedToExt
         SourceObjects.Add(Me)
 
         Dim NewObjectList As List(Of VeltaNoObject) = _
-        VeltaNoClipBoard.CloneObjectsStructure(NewLayoutParent, SourceObjects)
+        VeltaNoClipBoard.CloneObjectsStructure(NewLayoutParent, SourceObjects, VeltaNoClipBoard.CloningPurpose.ForCopy)
 
         ' Only the first clone is returned. The result is Nothing when cloning yields nothing or
         ' the first clone is not a graphical element.

@@ -17,4 +17,12 @@ Partial Public MustInherit Class VeltaNoGraphicalObject
     ''' </summary>
     Public MustOverride Sub FormatPainterPaste(ByVal SourceGraphicalObject As VeltaNoGraphicalObject)
 
+    ''' <summary>
+    ''' Objects the clipboard copies along with this one (for example the terminal of a terminal
+    ''' symbol). A plain graphical object needs none.
+    ''' </summary>
+    Public Overridable Function GetSecondaryObjectsToCopy() As VeltaNoDictionary
+        Return New VeltaNoDictionary
+    End Function
+
 End Class

@@ -410,10 +410,10 @@ Partial Public Class VeltaNoGraphicalPLCModule
         ' command targets that module, not this symbol.
         If RepresentedPLCModule IsNot Nothing Then
             If RepresentedPLCModule.ParentPLC IsNot Nothing Then
-                Dim myHomeTab As VeltaNoInterfaces.VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Home")
-                Dim mySection As VeltaNoInterfaces.VeltaNoRibbonTabSection = myHomeTab.GetOrCreateSection("PLC section", "")
+                Dim myHomeTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Home")
+                Dim mySection As VeltaNoRibbonTabSection = myHomeTab.GetOrCreateSection("PLC section", "")
 
-                mySection.GetorCreateRibbonItem(VeltaNoInterfaces.VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, False, "AssignToPLC", VeltaNoInterfaces.VeltaNoRibbonItem.Sizes.Large, "Assign to PLC", RepresentedPLCModule, "AssignToPLC", True, False, Nothing, False, "")
+                mySection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, False, "AssignToPLC", VeltaNoRibbonItem.Sizes.Large, "Assign to PLC", RepresentedPLCModule, "AssignToPLC", True, False, Nothing, False, "")
 
             End If
         End If

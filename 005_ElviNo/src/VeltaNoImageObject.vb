@@ -10,7 +10,6 @@ Imports System.ComponentModel
 Imports VeltaNoInterfaces
 Imports System.Drawing.Imaging
 Imports System.Windows.Forms
-Imports System.Windows
 
 ''' <summary>
 ''' Picture element on a sheet. The file lives in the project's image store, and only its path

@@ -19,6 +19,12 @@ Public Class VeltaNoLayoutBlock
         BackGround
         MainView
         DrillHolePattern
+        Layout = MainView
+        ElectricalPlan = MainView
+        Graphical = MainView
+        Top = MainView
+        Ducting = BackGround
+        Undefined = -1
     End Enum
     Public Sub New(ByVal BlankCreationFlag As VeltaNoBlankObjectCreationFlag)
         MyBase.New(BlankCreationFlag)
@@ -2207,7 +2213,7 @@ Public Class VeltaNoLayoutBlock
         TransFormedPath = GetPathOffSetted(TransFormedPath, ZoomRatio * CurrentGraphicalElement.Scale, MarginOffSet)
         ' The outline is drawn first with the pen from Me(BackColor), then with the dashed
         ' selection pen over it.
-        GraphicalDisplayGraphics.DrawPath(Me(BackColor), TransFormedPath)
+        GraphicalDisplayGraphics.DrawPath(DirectSelectionSolidPen(BackColor), TransFormedPath)
         GraphicalDisplayGraphics.DrawPath(DirectSelectionDashPen(BackColor), TransFormedPath)
         TransFormedPath.Dispose()
     End Sub
@@ -2286,7 +2292,7 @@ Public Class VeltaNoLayoutBlock
         ' during a cut.
         If Not Session.ActiveUI Is Nothing And ConfirmationMessage And Not DeleteFromCutOperation Then
             Session.Prompts.Variables.Clear()
-            Session.Prompts.Variables.Add("ElementID", Me(False))
+            Session.Prompts.Variables.Add("ElementID", Me.DisplayedLabel(False))
             If Not Session.ShowMessage(VeltaNoGlobalStuff.Session.Messages.GetMessage("VeltaNoLayoutBlock_DeleteObject")) = "Yes" Then Exit Sub
         End If
 
@@ -2522,6 +2528,8 @@ Public Class VeltaNoLayoutBlock
     Public Enum SpacingOrientations
         Horizontal
         Vertical
+        Horizontally = Horizontal
+        Vertically = Vertical
     End Enum
     ''' <summary>
     ''' Lines up the objects of GraphicalContexts so that each one starts RequiredSpacing after the

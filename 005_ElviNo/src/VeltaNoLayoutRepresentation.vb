@@ -513,7 +513,7 @@ Public Class VeltaNoLayoutRepresentation
         Dim ScaledRectanglegraphicPath As Drawing2D.GraphicsPath = GetScaledAndTranslatedPath(RectangleGraphicsPath, res, ZoomRatio, ContextAngle, ContextPosition, ClipContextOffset)
         ScaledRectanglegraphicPath = GetPathOffSetted(ScaledRectanglegraphicPath, ZoomRatio * CurrentGraphicalElement.Scale(1), MarginOffSet)
 
-        GraphicalDisplayGraphics.DrawPath(RepresentationOf(BackColor), ScaledRectanglegraphicPath)
+        GraphicalDisplayGraphics.DrawPath(RepresentationOf.DirectSelectionSolidPen(BackColor), ScaledRectanglegraphicPath)
         GraphicalDisplayGraphics.DrawPath(RepresentationOf.DirectSelectionDashPen(BackColor), ScaledRectanglegraphicPath)
         ScaledRectanglegraphicPath.Dispose()
 

@@ -439,7 +439,7 @@ Partial Public Class VeltaNoListHeader
         If _CashedDisplayedArea.IsEmpty Then
             _CashedDisplayedArea = GetDisplayedArea()
         End If
-        Dim CurrentListedItemExplodedArea As Rectangle = CurrentListedItem(CurrentOffSet)
+        Dim CurrentListedItemExplodedArea As Rectangle = CurrentListedItem.OffSettedDisplayedArea(CurrentOffSet)
 
         Select Case True
 
@@ -585,7 +585,7 @@ Partial Public Class VeltaNoListHeader
         Return True
     End Function
 
-    Public Overrides Function HitTest(ByRef Context As VeltaNoDictionary, ByVal AbsoluteMousePosition As Point, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal SelectedObjects As RalraRia.VeltaNoSelectedUIItemList, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal SurfaceTest As Boolean = False, Optional ByVal SourceScale As Single = 1.0, Optional ShowEmptyAttributeNames As Boolean = False, Optional SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing) As VeltaNoGraphicalElement
+    Public Overrides Function HitTest(ByRef Context As VeltaNoDictionary, ByVal AbsoluteMousePosition As Point, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal SelectedObjects As VeltaNoSelectedUIItemList, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal SurfaceTest As Boolean = False, Optional ByVal SourceScale As Single = 1.0, Optional ShowEmptyAttributeNames As Boolean = False, Optional SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing) As VeltaNoGraphicalElement
         ' A surface test is never done for a list header, whatever the caller asks.
         Return MyBase.HitTest(Context, AbsoluteMousePosition, GraphicalDisplayGraphics, ZoomRatio, SelectedObjects, ConsiderScale, False, SourceScale, ShowEmptyAttributeNames, SourcePosition, MarginOffSet)
     End Function

@@ -97,7 +97,7 @@ Public Class VeltaNoMenuAndRibbonTemplate
         Try
 
             'Test the tabs
-            For Each Tab In Tabs
+            For Each Tab As VeltaNoRibbonTab In Tabs
                 If MouseAction = VeltaNoRibbonMouseActions.MouseUp Or MouseAction = VeltaNoRibbonMouseActions.MouseMove Then
                     If Tab.HitTest(MousePosition, MouseAction) = True Then
                         If MouseAction = VeltaNoRibbonMouseActions.MouseUp Then
@@ -125,7 +125,7 @@ Public Class VeltaNoMenuAndRibbonTemplate
     Public Sub InitialiseRibbonDisplay()
 
         'Initialise the tabs
-        For Each Tab In _Tabs
+        For Each Tab As VeltaNoRibbonTab In _Tabs
             ' Tabs are initialised before the active tab is chosen, because the ActiveTab setter
             ' depends on which tabs are displayed.
             Tab.InitialiseRibbonTabDisplay()
@@ -162,7 +162,7 @@ Public Class VeltaNoMenuAndRibbonTemplate
     ''' Tabs is empty or AllowNone is True.
     ''' </summary>
     Public Function GetRibbonTabByName(ByVal TabName As String, Optional ByVal AllowNone As Boolean = False) As VeltaNoRibbonTab
-        For Each Tab In Tabs
+        For Each Tab As VeltaNoRibbonTab In Tabs
             If Tab.Name.Trim.ToUpper = TabName.Trim.ToUpper AndAlso Tab.Sections.Count > 0 Then
                 Return Tab
             End If
@@ -182,7 +182,7 @@ Public Class VeltaNoMenuAndRibbonTemplate
         Dim ContextualMenu As New ContextMenuStrip
 
         'Proceed with tabs
-        For Each Tab In Tabs
+        For Each Tab As VeltaNoRibbonTab In Tabs
             AddMenuTab(Tab, ContextualMenu, Tabs.IndexOf(Tab))
         Next
 
@@ -334,7 +334,7 @@ Public Class VeltaNoMenuAndRibbonTemplate
     ''' tabs without sections.
     ''' </summary>
     Public Function GetOrCreateTab(ByVal TabName As String) As VeltaNoRibbonTab
-        For Each Tab In Tabs
+        For Each Tab As VeltaNoRibbonTab In Tabs
             If Tab.Name.Trim.ToUpper = TabName.Trim.ToUpper Then
                 Return Tab
             End If
@@ -362,7 +362,7 @@ Public Class VeltaNoMenuAndRibbonTemplate
     Public Sub ClearMouseOverItems()
         Try
             _ClearingMouseOver = True
-            For Each Tab In Tabs
+            For Each Tab As VeltaNoRibbonTab In Tabs
                 For Each Section In Tab.Sections
                     For Each RibbonItem In Section.RibbonItems
                         RibbonItem.MouseOver = False
@@ -379,7 +379,7 @@ Public Class VeltaNoMenuAndRibbonTemplate
     End Sub
 
     Public Function DoesAnItemHasMouseOver() As Boolean
-        For Each Tab In Tabs
+        For Each Tab As VeltaNoRibbonTab In Tabs
             For Each Section In Tab.Sections
                 For Each RibbonItem In Section.RibbonItems
                     If RibbonItem.MouseOver = True Then
@@ -394,7 +394,7 @@ Public Class VeltaNoMenuAndRibbonTemplate
 
     Public Sub RemovePasteItem()
 
-        For Each Tab In Tabs
+        For Each Tab As VeltaNoRibbonTab In Tabs
             For Each Section In Tab.Sections
                 Section.RemoveRibbonItemByFunctionCall("Paste")
             Next
@@ -403,7 +403,7 @@ Public Class VeltaNoMenuAndRibbonTemplate
 
     Public Function GetRibbonItemByKeysPressed(ByVal PressedKeys As HashSet(Of Integer)) As VeltaNoRibbonItem
         Try
-            For Each Tab In Tabs
+            For Each Tab As VeltaNoRibbonTab In Tabs
                 For Each Section In Tab.Sections
                     For Each RibbonItem In Section.RibbonItems
                         If RibbonItem.ShortCutKeys IsNot Nothing Then

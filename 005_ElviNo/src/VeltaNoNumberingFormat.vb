@@ -600,11 +600,11 @@ Public Class VeltaNoNumberingFormat
         Dim NewDuplicateNumber As Integer = 1
         Dim NewValue As String = ""
         ' The name always gets a suffix, even when the original name is free. The first unused key
-        ' among the root's numbering formats wins. For example, "Tag" becomes "Tag (1)", or "Tag
+        ' among the environment's numbering formats wins. For example, "Tag" becomes "Tag (1)", or "Tag
         ' (2)" if "Tag (1)" is taken.
         Do
             NewValue = Name & " (" & NewDuplicateNumber.ToString & ")"
-            If Not(Me.RootObject.NumberingFormats.ContainsKey(NewValue)) Then
+            If Not(Me.Environment(True).NumberingFormats.ContainsKey(NewValue)) Then
                 Name = NewValue
                 Exit Do
             End If

@@ -52,7 +52,7 @@ Public Class VeltaNoOPR
             Return _CashedLinkedOPRs
         End Get
     End Property
-    ReadOnly Property ConnectionPoint As VeltaNoConnectionPoint Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.ConnectionPoint
+    ReadOnly Property ConnectionPoint As VeltaNoConnectionPoint
         Get
             ' Returns Nothing when the position object is not a connection point.
             Return TryCast(Position, VeltaNoConnectionPoint)
@@ -110,15 +110,13 @@ Public Class VeltaNoOPR
             Exit Property
         End Set
     End Property
-    Overrides Property [DisplayedLabel](Optional UseExtendedLabel As Boolean = False) As String
+    Overrides ReadOnly Property [DisplayedLabel](Optional UseExtendedLabel As Boolean = False) As String
         Get
             ' UseExtendedLabel is ignored. The label is the base label, a space, then
             ' SheetPosition, so a base label of A and a sheet position of 3 give "A 3". Assigning
             ' a label has no effect.
             Return MyBase.DisplayedLabel(False) & " " & SheetPosition
         End Get
-        Set(value As String)
-        End Set
     End Property
     Public Overrides ReadOnly Property IsNavigationalObject() As Boolean
         Get
@@ -137,12 +135,12 @@ Public Class VeltaNoOPR
             Return List
         End Get
     End Property
-    Public Overrides ReadOnly Property AllSubConnectionPoints As VeltaNoDictionary
+    Public Overrides ReadOnly Property AllSubConnectionPoints As VeltaNoDictionary Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.AllSubConnectionPoints
         Get
             Return New VeltaNoDictionary(ConnectionPoints)
         End Get
     End Property
-    ReadOnly Property ParentConnectionPointCarrier As VeltaNoInterfaces.IVeltaNoConnectionPointCarrier Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.Parent
+    ReadOnly Property ParentConnectionPointCarrier As VeltaNoInterfaces.IVeltaNoConnectionPointCarrier Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.ParentConnectionPointCarrier
         Get
             ' Returns Nothing when the parent is not a connection point carrier.
             Return TryCast(Parent(False), VeltaNoInterfaces.IVeltaNoConnectionPointCarrier)
@@ -660,7 +658,7 @@ Public Class VeltaNoOPR
         Next
         MyBase.Explore(PropertyName)
     End Sub
-    Public Sub AddConnectionPoint(ByVal MousePosition As Point)
+    Public Sub AddConnectionPoint(ByVal MousePosition As Point) Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.AddConnectionPoint
         ' The new point is stored relative to the OPR's position. For example, a mouse at (120,
         ' 80) with the position at (100, 50) gives an offset of (20, 30).
         Dim CpXposition As Integer = MousePosition.X - Position.StoredPosition.X

@@ -3,7 +3,6 @@ Imports System.Windows.Forms
 Imports VeltaNoInterfaces
 Imports ElviNo.VeltaNoIO
 
-<Serializable()> _
 Partial Public Class VeltaNoObject
     Inherits VeltaNoBaseObject
     Implements VeltaNoInterfaces.IVeltaNoMenuCaller

@@ -1,7 +1,6 @@
 Imports System.Windows.Forms
 Imports WW.Cad.Model
 
-<Serializable()>
 Partial Public Class VeltaNoObject
     Inherits VeltaNoBaseObject
     Implements VeltaNoInterfaces.IVeltaNoMenuCaller
@@ -94,7 +93,7 @@ Partial Public Class VeltaNoObject
         ' Without an active UI, ShowID does nothing.
         If Session.ActiveUI Is Nothing Then Exit Sub
         ' Every "/" in the ID becomes a line break, so "a/b" is shown on two lines.
-        Session.ActiveUI.ShowMessage(ID.Replace("/", "<br>"))
+        Session.ActiveUI.ShowMessage(ID.Replace("/", "<br>"), MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
     Public Overridable Sub CreateOption()
         ' An option is created only for objects that have child configuration tools. Otherwise
@@ -109,7 +108,7 @@ Partial Public Class VeltaNoObject
     End Sub
     Public Overridable Function IsObjectEditableForUser(ByVal MessageToDisplay As String) As Boolean
         If [ReadOnly] Then
-            Session.ShowMessage(MessageToDisplay)
+            Session.ShowMessage(MessageToDisplay, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Return False
         Else
             Return True
@@ -440,13 +439,13 @@ Partial Public Class VeltaNoObject
         If Me.ObjectHasChanged = True Then
             If ForceSave Then
                 'Try to save the object.
-                Return Me.Save(FilePath)
+                Return Me.Save(FilePath, True)
             Else
                 Dim ReponseToSave As DialogResult = Session.ShowMessage("Save changes for " & DisplayedLabel & "?", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
                 Select Case ReponseToSave
                     Case DialogResult.Yes
                         'Try to save the object.
-                        Return Me.Save(FilePath)
+                        Return Me.Save(FilePath, True)
                     Case DialogResult.No
                         Return True
                     Case Else

@@ -7,7 +7,6 @@ Imports ElviNo.VeltaNoProperty
 Imports System.IO
 Imports System.Windows.Forms
 
-<Serializable()> _
 Partial Public Class VeltaNoObject
     Inherits VeltaNoBaseObject
     Implements IVeltaNoMenuCaller

@@ -3,7 +3,6 @@ Imports ElviNo.VeltaNoInterfaces
 
 
 
-<Serializable()>
 Partial Public Class VeltaNoObject
     Inherits VeltaNoBaseObject
     Implements IVeltaNoMenuCaller

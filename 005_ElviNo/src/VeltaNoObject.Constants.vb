@@ -233,7 +233,7 @@ Partial Public Class VeltaNoObject
     Public Const cstMoveConnectionTextOnAxis As String = "MoveConnectionTextOnAxis"
     Public Const cstMoveToPosition As String = "MoveToPosition"
     Public Const cstNavigate As String = "Navigate"
-    Public Const cstNoSuchQueryError As String = "#NO SUCH QUERY "
+    Public Const cstNoSuchQueryError As String = "#ERROR: No Such Query"
     Public Const cstNotConnectedFlag As String = "N/C"
     Public Const cstNumberingOrientationsPerPages As String = cstTopDownThenLeftRightOrientation & vbCrLf & cstLeftRightThenTopDownOrientation
     Public Const cstNumbersWireNumberingType As String = "Numbers"

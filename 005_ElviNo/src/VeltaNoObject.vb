@@ -5,7 +5,6 @@ Imports WW.Math
 Imports WW.Math.Geometry
 Imports System.IO
 
-<Serializable()>
 Partial Public Class VeltaNoObject
     Inherits ElviNo.VeltaNoBaseObject
     Implements VeltaNoInterfaces.IVeltaNoMenuCaller

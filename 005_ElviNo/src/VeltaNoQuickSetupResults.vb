@@ -32,17 +32,22 @@ Public Class VeltaNoQuickSetupResults
         ApplySettings
         UseDefaultSettings
         Cancelled
+        SetupSucceeded = ApplySettings
+        Completed = ApplySettings
+        EmptyResults = Cancelled
     End Enum
 
     Public Enum SymbolStandards
         IEEE
         IEC
         AUSTRALIAN
+        AUS = AUSTRALIAN
     End Enum
 
     Public Enum TitleBlockCoordinates
         Standard
         RungNumbering
+        ByRung = RungNumbering
     End Enum
 #End Region ' Public Enums...
 

@@ -11,7 +11,7 @@ Public Class VeltaNoRibbonItem
     Sub New(ByVal ParentSection As VeltaNoRibbonTabSection, ByVal MultipleCallerStatus As MulipleCallersStatuses,
             ByVal ExecuteOnce As Boolean, ByVal IconName As String, ByVal ItemSize As Sizes,
             ByVal ItemText As String, CallerObject As IVeltaNoMenuCaller, ByVal FunctionCall As String,
-            ByVal InContextualMenu As Boolean, ByVal ShortCutKeys As HashSet(Of Keys),
+            ByVal InContextualMenu As Boolean, Optional ByVal ShortCutKeys As HashSet(Of Keys) = Nothing,
             Optional ByVal CanToggle As Boolean = False, Optional ByVal ItemDescription As String = "")
 
         _ItemDescription = ItemDescription

@@ -13,6 +13,8 @@ Partial Public Class VeltaNoSession
         None
         ShowMainGrid
         ShowSubGrid
+        MainGridOnly = ShowMainGrid
+        SubGridOlny = ShowSubGrid
     End Enum
 #End Region
 

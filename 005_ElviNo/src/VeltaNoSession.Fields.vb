@@ -97,6 +97,20 @@ Partial Public Class VeltaNoSession
     End Sub
 
     ''' <summary>
+    ''' Asks for a value with OK and Cancel, as the other prompts for a name or a number do.
+    ''' </summary>
+    Public Function GetUserInput_OLD(ByVal MessageText As String, ByVal DefaultResponse As String) As String
+        Return GetUserInput_OLD(MessageText, DefaultResponse, MessageBoxButtons.OKCancel, MessageBoxIcon.Question)
+    End Function
+
+    ''' <summary>
+    ''' When set, copied configurations point at the copies of the options they name instead of
+    ''' the original options (VeltaNoConfigurationCarrier.LoadFromConfigurationCarrier). Nothing in
+    ''' the program sets it yet, so references are kept as they are.
+    ''' </summary>
+    Public Shared Property TargetsOptionReferenceAtContentLevel As Boolean
+
+    ''' <summary>
     ''' True while the start-up program explores the top objects right after the editor is built,
     ''' so that they are not explored twice.
     ''' </summary>

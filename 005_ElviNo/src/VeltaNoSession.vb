@@ -53,7 +53,12 @@ Partial Public Class VeltaNoSession
         End If
 
         _SavingFolder = New VeltaNoSessionSavingFolder(Me)
-        CurrentPrintDocument.DefaultPageSettings.Landscape = True
+        ' Without an installed printer the page settings cannot be read; the orientation is then
+        ' set when a printer is chosen.
+        Try
+            CurrentPrintDocument.DefaultPageSettings.Landscape = True
+        Catch ex As Drawing.Printing.InvalidPrinterException
+        End Try
 
         _UndoStack.Clear()
         _CurrentUndoDataStack.Clear()
@@ -463,9 +468,9 @@ Partial Public Class VeltaNoSession
                     ' path.
                     Dim ElementsToLoad() As String = OpenedElementsOnExit.Split({vbNewLine}, StringSplitOptions.None)
                     For Each relativeElementPath In ElementsToLoad
-                        ' The paths are joined by plain concatenation, so each saved entry must
-                        ' carry its own leading separator.
-                        LoadWorkObject(Environment(True).EnvironmentPath & relativeElementPath, False, Nothing)
+                        ' Entries inside the environment are saved relative to it ("\Catalogue\...");
+                        ' others are full paths.
+                        LoadWorkObject(GetFullFilePath(relativeElementPath), False, Nothing)
                     Next
                 Case Else
                     Exit Sub

@@ -12,4 +12,16 @@ Partial Public Class VeltaNoSetting
         End Set
     End Property
 
+    ''' <summary>
+    ''' The setting's processed value, readable and writable under the name ToString.
+    ''' </summary>
+    Public Shadows Property ToString As String
+        Get
+            Return Value(True)
+        End Get
+        Set(ByVal NewValue As String)
+            Value(True) = NewValue
+        End Set
+    End Property
+
 End Class

@@ -86,6 +86,22 @@ Imports VeltaNoInterfaces
         LibraryObject
         DxxHyperlink
 
+        Table
+        List
+        Document
+        Area
+        Volume
+        Colour = Color
+        RgbColor = Color
+        [String] = [Text]
+        Int = [Integer]
+        IntegerValue = [Integer]
+        Checkbox = [Boolean]
+        Numeric = [Decimal]
+        WebLink = Link
+        WebAddress = Link
+        FileNameSelect = [File]
+        ImageViewer = Image
     End Enum
 
     ''' <summary>
@@ -94,6 +110,9 @@ Imports VeltaNoInterfaces
     Public Enum ListTypes
         Forced
         [Clusive]
+        None = 2
+        PrefabPopup = 3
+        Proposed = [Clusive]
     End Enum
     ''' <summary>the type of the values, also might need to finetune the list of available values depending on the type</summary>
     ''' <remarks></remarks>
@@ -120,7 +139,7 @@ Imports VeltaNoInterfaces
     ''' FALSE means that application developer wants raw value and manually processes it when needed.</param>
     ''' <returns>Value. If QUERY is true then return the processed value (i.e. processing out potential &lt;r:&gt; query terms)</returns>
     ''' <remarks></remarks>
-    Public Overloads Property Value(Optional ProcessQuery As Boolean = True) As String Implements VeltaNoInterfaces.IVeltaNoValueHolder.Value
+    Public Overloads Property Value(Optional ProcessQuery As Boolean = True) As String
         Get
 
             ' Queries are resolved only when the caller asks for it and the setting's

@@ -318,7 +318,7 @@ Public Class VeltaNoSystem : Inherits VeltaNoWorkObject
             For Each LinkedWorkBlock As VeltaNoWorkBlock In MemorisedLinkedWorkBlocks.List
                 LinkedWorkBlock.RepresentedWorkObject = NewWorkObject
             Next
-            Session.ActiveUI.ShowMessage("The System <strong>" & ProjectCatalogueID & "</strong> was successfully converted to a Project.")
+            Session.ActiveUI.ShowMessage("The System <strong>" & ProjectCatalogueID & "</strong> was successfully converted to a Project.", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Catch ex As Exception
             'Nothing to do
         End Try

@@ -36,9 +36,9 @@ Public Class VeltaNoTerminal
                 Case ReferenceGraphicalTerminalJunction Is Nothing
                     WorkJunction = New VeltaNoTerminalJunction(Me, "Terminal junction", "Junction", True)
                 Case ReferenceGraphicalTerminalJunction.WorkObjectClass.IsSubClassOf("Ground terminal junction", True)
-                    WorkJunction = New VeltaNoGroundTerminalJunction(Me, "Ground terminal junction", True, WorkLinkedWorkBlock:=ReferenceGraphicalTerminalJunction)
+                    WorkJunction = New VeltaNoGroundTerminalJunction(Me, "Ground terminal junction", True, ReferenceWorkBlock:=ReferenceGraphicalTerminalJunction)
                 Case Else
-                    WorkJunction = New VeltaNoTerminalJunction(Me, "Terminal junction", "Junction", ReferenceGraphicalTerminalJunction.FlowThrough, WorkLinkedWorkBlock:=ReferenceGraphicalTerminalJunction)
+                    WorkJunction = New VeltaNoTerminalJunction(Me, "Terminal junction", "Junction", ReferenceGraphicalTerminalJunction.FlowThrough, ReferenceWorkBlock:=ReferenceGraphicalTerminalJunction)
             End Select
         End If
     End Sub

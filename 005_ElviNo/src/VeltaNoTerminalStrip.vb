@@ -1616,8 +1616,8 @@ Partial Public Class VeltaNoTerminalStrip
         ' setting is not blank. An empty query name goes to the base.
         If Me.CanRenumberTerminals Then
             Dim LocTreeViewOrderSetting As VeltaNoSetting = Me.GetSettingByName("TreeViewColumnOrderAndDisplay")
-            If LocTreeViewOrderSetting IsNot Nothing AndAlso LocTreeViewOrderSetting.GetValue(True).Trim <> "" Then
-                LocResult = VeltaNoObject.GenericGetTreeViewColumnOrderAndDisplay(LocTreeViewOrderSetting.GetValue(True), ExplorerQueryName)
+            If LocTreeViewOrderSetting IsNot Nothing AndAlso LocTreeViewOrderSetting.Value(True).Trim <> "" Then
+                LocResult = VeltaNoObject.GenericGetTreeViewColumnOrderAndDisplay(LocTreeViewOrderSetting.Value(True), ExplorerQueryName)
             End If
         End If
         Return LocResult

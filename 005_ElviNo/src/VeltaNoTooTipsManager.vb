@@ -24,6 +24,25 @@ Public Class VeltaNoTooTipsManager
         BlockGenerator
         CatalogueTools
         BlockGeneratorInContext
+        CreatingSymbols
+        BlockEditorNoteID
+        ResponsabilityID
+        DrawingID
+        LevelID
+        LocationID
+        LinkID
+        VeltanoMainAfterWelcomeFormLoad
+        Grid
+        CurrentlySelectedObjectHasName
+        ProjectSelection
+        ProjectManagement = HowToCreateProject
+        Introduction = UserInterfaceOverview
+        InsertingAndLinkingOPRs = HowToInsertAndLinkOPRs
+        InsertingConnections = HowToInsertConnections
+        LinkSymbolsTogether = HowToLinkSymbolsTogether
+        ManagingTerminalStrips = ManagingTerminalStrip
+        InsertingMulticoreCables = Multicorecables
+        BlockGeneratorCustomBlocks = BlockGeneratorInContext
     End Enum
 
 

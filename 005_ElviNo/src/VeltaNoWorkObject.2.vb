@@ -5,7 +5,6 @@ Imports ElviNo.VeltaNoMdiParent
 Imports System.Windows.Forms
 Imports System.Collections
 
-<Serializable()> _
 Partial Public Class VeltaNoWorkObject
     Inherits VeltaNoObject
 

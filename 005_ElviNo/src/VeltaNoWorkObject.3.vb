@@ -3,7 +3,6 @@ Imports WW.Cad.Model
 Imports WW.Cad.Model.Objects
 Imports System.Math
 Imports ElviNo.VeltaNoConstants
-<Serializable>
 Partial Public Class VeltaNoWorkObject
     Inherits VeltaNoObject
 

@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 Imports ElviNo.VeltaNoInterfaces
 
-<System.Serializable()> Partial Public Class VeltaNoWorkObject
+Partial Public Class VeltaNoWorkObject
     Inherits ElviNo.VeltaNoObject
 
     Private Sub ReplaceTerminalJunctionsConnectivityInfoAfterAssignFromCatalogue(ByVal MappedObjects As Dictionary(Of ElviNo.VeltaNoWorkObject, ElviNo.VeltaNoWorkObject))
@@ -490,7 +490,7 @@ Imports ElviNo.VeltaNoInterfaces
             For Each WorkBlockObject As VeltaNoWorkBlock In obj.LinkedWorkBlocks.List
                 ' Only top-level work blocks are deleted here. Blocks that have a parent work
                 ' block are not deleted on their own.
-                If WorkBlockObject.ParentWorkBlock Is Nothing Then WorkBlockObject.DeleteObject(RaiseRefresh, True)
+                If WorkBlockObject.ParentWorkBlock Is Nothing Then WorkBlockObject.DeleteFromRepresentedWorkObject(RaiseRefresh)
             Next WorkBlockObject
         Next obj
 

@@ -1,4 +1,4 @@
-<System.Serializable()> Partial Public Class VeltaNoWorkObject
+Partial Public Class VeltaNoWorkObject
     Inherits VeltaNoObject
 
 #Region " Cashes "

@@ -1,6 +1,5 @@
 Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
-<Serializable()>
 Public Class VeltaNoWorkObject
     Inherits VeltaNoObject
 

@@ -1,7 +1,6 @@
 Imports System.Windows.Forms
 Imports RalraRia.Graph3D
 
-<Serializable>
 Partial Public Class VeltaNoWorkObject
     Inherits VeltaNoObject
 

@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.IO.Compression.ZipFile
 
-<Serializable()> _
 Partial Public Class VeltaNoWorkObject
     Inherits VeltaNoObject
 

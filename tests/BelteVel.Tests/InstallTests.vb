@@ -75,8 +75,18 @@ Public Class InstallTests
         Assert.True(File.Exists(StandardEnvironmentPath & "\EnvironmentStructure.VeltaNoFile"), "no Standard Environment")
         Assert.True(IsRegistered(), "no uninstall entry")
 
+        ' A running RenvaRen makes the uninstall refuse in a message box (and end): close it.
+        Dim Watching As Boolean = True
+        Dim Watcher As New Threading.Thread(Sub()
+                                                While Watching
+                                                    Xdotool("search --name ""^VeltaNo Electrical Uninstall$"" windowfocus --sync key Return", False)
+                                                    Threading.Thread.Sleep(500)
+                                                End While
+                                            End Sub) With {.IsBackground = True}
+        Watcher.Start()
         Dim Uninstall As New VeltaNoInstallProcess(True) With {.WithEnvironmentAndSttings = True}
         Uninstall.StartUninstall()
+        Watching = False
 
         Assert.False(Directory.Exists(ProgramFolderPath), "the program folder is left")
         Assert.False(Directory.Exists(StandardEnvironmentPath), "the Standard Environment is left")
@@ -105,11 +115,11 @@ Public Class InstallTests
         Assert.Equal(WasRegistered, IsRegistered())
     End Sub
 
-    Private Shared Function Xdotool(ByVal Arguments As String) As String
+    Private Shared Function Xdotool(ByVal Arguments As String, Optional ByVal MustSucceed As Boolean = True) As String
         Using Tool As Process = Process.Start(New ProcessStartInfo("timeout", "30 xdotool " & Arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
             Dim Output As String = Tool.StandardOutput.ReadToEnd()
             Tool.WaitForExit()
-            Assert.True(Tool.ExitCode = 0, "xdotool " & Arguments & " failed")
+            If MustSucceed Then Assert.True(Tool.ExitCode = 0, "xdotool " & Arguments & " failed")
             Return Output.Trim
         End Using
     End Function

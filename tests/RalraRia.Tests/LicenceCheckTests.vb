@@ -5,7 +5,7 @@ Imports RalraRia
 
 Public Class LicenceCheckTests
 
-    ' Closes each modal window the check shows (the login window, a message box), so no test waits on one.
+    ' Closes each modal window the check may show (a message box, the login window), so no test waits on one.
     Private Shared Function StartDialogCloser() As Timer
         Dim Closer As New Timer With {.Interval = 500}
         AddHandler Closer.Tick, Sub()

@@ -1,0 +1,5 @@
+Partial Public Class VeltaNoTitleBlock
+
+    Private _CashedParentSheet As VeltaNoSheet
+
+End Class
