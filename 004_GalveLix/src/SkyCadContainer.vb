@@ -256,7 +256,7 @@ Public Class VeltaNoContainer
     ''' Starting at the parent, returns the nearest ancestor that implements
     ''' IVeltaNoScrollableControl, or Nothing when none does.
     ''' </summary>
-    Public ReadOnly Property NextVeltaNoScrollableControl As IVeltaNoScrollableControl Implements IVeltaNoScrollableControl.NextVeltaNoScrollableControl
+    Public ReadOnly Property NextVeltaNoScrollableControl As IVeltaNoScrollableControl
         Get
             Dim CurrentControl As Control = Me.Parent
             Do
@@ -273,7 +273,7 @@ Public Class VeltaNoContainer
         End Get
     End Property
 
-    Public ReadOnly Property GetView As VeltaNoView Implements ElviNo.VeltaNoInterfaces.IVeltaNoScrollableControl.GetView
+    Public ReadOnly Property GetView As VeltaNoView
         Get
             Return VeltaNoControlDisplayTools.GetViewForVeltaNoControl(Me)
         End Get

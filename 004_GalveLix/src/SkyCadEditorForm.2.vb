@@ -161,7 +161,7 @@ Partial Public Class VeltaNoEditorForm
 				' The item is bound to the session setting "Display connection points". When
 				' the returned item is not a VeltaNoValueHolderRibbonItem, TryCast stores
 				' Nothing and the next rebuild creates the item again.
-				VeltaNoGlobalStuff.Session.ShowOrHideConnectionPointsItem = TryCast(DisplaySettingsSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.NonSpecific, True, "DisplayConnectionPoints", VeltaNoRibbonItem.Sizes.Normal, "Show/Hide connection points", VeltaNoGlobalStuff.Session, cstShowOrHideConnectionPoints, , DisplayConnectionPointsSetting, VeltaNoGlobalStuff.Session, True, , , "Show connection points"), VeltaNoValueHolderRibbonItem)
+				VeltaNoGlobalStuff.Session.ShowOrHideConnectionPointsItem = TryCast(DisplaySettingsSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.NonSpecific, True, "DisplayConnectionPoints", VeltaNoRibbonItem.Sizes.Normal, "Show/Hide connection points", VeltaNoGlobalStuff.Session, cstShowOrHideConnectionPoints, False, DisplayConnectionPointsSetting, VeltaNoGlobalStuff.Session, True, , , "Show connection points"), VeltaNoValueHolderRibbonItem)
 			Else
 				DisplaySettingsSection.AddToRibbonItems(VeltaNoGlobalStuff.Session.ShowOrHideConnectionPointsItem)
 			End If

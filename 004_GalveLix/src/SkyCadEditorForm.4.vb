@@ -34,7 +34,7 @@ Partial Public Class VeltaNoEditorForm
         For Each obj As ElviNo.VeltaNoGraphicalObject In ActiveLayoutBlock.CurrentLayer.AssociatedGraphicalObjects.List
             obj.Cut(False, True, True)
         Next
-        Dim RootGraphicalObjects As List(Of ElviNo.VeltaNoGraphicalObject) = OtherLayoutBlock.Paste(True, False, False)
+        Dim RootGraphicalObjects As List(Of ElviNo.VeltaNoObject) = OtherLayoutBlock.Paste(True, False, False)
     End Sub
 #End Region
 

@@ -421,7 +421,7 @@ Partial Public Class VeltaNoGridRow
     End Sub
 
     Public Function ExecuteQuery(RibbonItem As VeltaNoRibbonItem,
-                                 Optional ByVal NoThreadingOnQuery As Boolean = False) As VeltaNoGridRowExecutedQuery Implements IVeltaNoGridRowItem.ExecuteQuery
+                                 Optional ByVal NoThreadingOnQuery As Boolean = False) As VeltaNoGridRowExecutedQuery
 
         Dim NewExecutedQuery As VeltaNoGridRowExecutedQuery = Nothing
 

@@ -87,7 +87,7 @@ Partial Public Class VeltaNoGridRow
                     Dim FunctionCall = ElviNo.VeltaNoRibbonItem.GetComplexeFunctionCall(cstCreateSubItem, "Project")
                     ' This button's caller is the session, not this row, so the create command
                     ' runs against the session.
-                    Dim AddProjectButton = OpenProjectSectionTemplate.GetorCreateRibbonItem(, , compositionRule.IconName, ElviNo.VeltaNoRibbonItem.Sizes.Large, compositionRule, VeltaNoGlobalStuff.Session, FunctionCall)
+                    Dim AddProjectButton = OpenProjectSectionTemplate.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, False, compositionRule.IconName, ElviNo.VeltaNoRibbonItem.Sizes.Large, compositionRule, VeltaNoGlobalStuff.Session, FunctionCall)
                 End If
                 Dim CreateProjectFromTemplate As ElviNo.VeltaNoRibbonItem = OpenProjectSectionTemplate.GetorCreateRibbonItem(, , "CreateProjectFromTemplate", , "Create project from template", VeltaNoGlobalStuff.Session, "CreateProjectFromTemplate")
 
@@ -98,7 +98,7 @@ Partial Public Class VeltaNoGridRow
                     Dim compositionRule As ElviNo.VeltaNoCompositionRule = VeltaNoGlobalStuff.Session.CompositionRules("System")
 
                     Dim FunctionCall = ElviNo.VeltaNoRibbonItem.GetComplexeFunctionCall(cstCreateSubItem, "System")
-                    Dim OpenSystemButton = OpenSystemSectionTemplate.GetorCreateRibbonItem(, , compositionRule.IconName, ElviNo.VeltaNoRibbonItem.Sizes.Large, compositionRule, VeltaNoGlobalStuff.Session, FunctionCall)
+                    Dim OpenSystemButton = OpenSystemSectionTemplate.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, False, compositionRule.IconName, ElviNo.VeltaNoRibbonItem.Sizes.Large, compositionRule, VeltaNoGlobalStuff.Session, FunctionCall)
                 End If
                 Dim CreateSystemFromTemplate As ElviNo.VeltaNoRibbonItem = OpenSystemSectionTemplate.GetorCreateRibbonItem(, , "CreateSystemFromTemplate", , "Create system from template", VeltaNoGlobalStuff.Session, "CreateSystemFromTemplate")
 
@@ -209,7 +209,7 @@ Partial Public Class VeltaNoGridRow
                         Dim FunctionCall = ElviNo.VeltaNoRibbonItem.GetComplexeFunctionCall(cstCreateSubItem, CompositionRule.ClassName)
                         ' The rule object itself is passed as the caption argument. The function
                         ' call encodes the class name, so one handler serves every rule.
-                        Dim AddButton = ItemCreationSection.GetorCreateRibbonItem(, , CompositionRule.IconName, , CompositionRule, Me, FunctionCall)
+                        Dim AddButton = ItemCreationSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, False, CompositionRule.IconName, VeltaNoRibbonItem.Sizes.Large, CompositionRule, Me, FunctionCall)
                     End If
                 Next
             End If

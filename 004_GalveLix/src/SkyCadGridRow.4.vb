@@ -365,7 +365,7 @@ Partial Public Class VeltaNoGridRow
 
     End Sub
 
-    Public Sub Refresh(Optional ByVal Redraw As Boolean = True) Implements IVeltaNoGridRowItem.Refresh
+    Public Sub Refresh(Optional ByVal Redraw As Boolean = True) Implements IVeltaNoGridRowItem.Refresh, IVeltaNoUIItem.Refresh
 
         Try
 
@@ -466,7 +466,7 @@ Partial Public Class VeltaNoGridRow
     ''' <summary>
     ''' Sets the alternative selected item in case the current one is going to be removed
     ''' </summary>
-    Public Function SetAlternativeSelectedItem() As IVeltaNoUIItem Implements IVeltaNoUIItem.SetAlternativeSelectedItem
+    Public Function SetAlternativeSelectedItem() As IVeltaNoUIItem
 
         Dim SelectedRow As VeltaNoGridRow
 
@@ -495,7 +495,7 @@ Partial Public Class VeltaNoGridRow
 
     End Function
 
-    Public Function GetRowBySourceObject(ByVal SourceObject As VeltaNoObject) As VeltaNoGridRow Implements IVeltaNoGridRowItem.GetRowBySourceObject
+    Public Function GetRowBySourceObject(ByVal SourceObject As VeltaNoObject) As VeltaNoGridRow
 
         ' Only expanded sub rows are searched. The row's own source object is never compared, so
         ' Nothing is returned for it.
@@ -514,7 +514,7 @@ Partial Public Class VeltaNoGridRow
 
 #Region " Draw indirect selection "
 
-    Public Sub DrawIndirectSelection(ByVal ControlGraphics As System.Drawing.Graphics, ByVal MousePosition As System.Drawing.Point) Implements IVeltaNoGridRowItem.DrawIndirectSelection
+    Public Sub DrawIndirectSelection(ByVal ControlGraphics As System.Drawing.Graphics, ByVal MousePosition As System.Drawing.Point) Implements IVeltaNoGridRowItem.DrawIndirectSelection, IVeltaNoUIItem.DrawIndirectSelection
 
         'Draw indirect selection if first row is selected indirectly (which means it is not the source object of the selection)
         If SelectedIndirect And Not SourceVeltaNoObject Is Session Then
@@ -591,7 +591,7 @@ Partial Public Class VeltaNoGridRow
 
 #Region " Draw mouse over "
 
-    Public Sub DrawMouseOver(ByVal ControlGraphics As Graphics) Implements IVeltaNoGridRowItem.DrawMouseOver
+    Public Sub DrawMouseOver(ByVal ControlGraphics As Graphics) Implements IVeltaNoGridRowItem.DrawMouseOver, IVeltaNoUIItem.DrawMouseOver
 
 
     End Sub
@@ -600,7 +600,7 @@ Partial Public Class VeltaNoGridRow
 
 #Region " Get cell from valueholder name "
 
-    Public Function GetCellFromValueHolderName(ByVal PropertyName As String) As VeltaNoGridCell Implements IVeltaNoGridRowItem.GetCellFromValueHolderName
+    Public Function GetCellFromValueHolderName(ByVal PropertyName As String) As VeltaNoGridCell
         ' Names are trimmed and compared without regard to case. Cells without a value holder are
         ' skipped and the first match wins.
         For Each Cell As VeltaNoGridCell In Cells
@@ -729,19 +729,19 @@ Partial Public Class VeltaNoGridRow
 
 #Region " IMenu caller Cut / Copy / Paste "
 
-    Public Sub Cut() Implements IVeltaNoMenuCaller.Cut
+    Public Sub Cut()
         If Not SourceVeltaNoObject Is Nothing Then
             SourceVeltaNoObject.Cut(False, False, True)
         End If
     End Sub
 
-    Public Sub Copy() Implements IVeltaNoMenuCaller.Copy
+    Public Sub Copy()
         If Not SourceVeltaNoObject Is Nothing Then
             SourceVeltaNoObject.Copy(False, False)
         End If
     End Sub
 
-    Public Sub Paste() Implements IVeltaNoMenuCaller.Paste
+    Public Sub Paste()
         ' The package check runs first, so a read-only package reports that reason even when the
         ' object is also revision locked.
         If Not SourceVeltaNoObject Is Nothing AndAlso SourceVeltaNoObject.RootObject.Environment(True).IsPackage Then
@@ -767,7 +767,7 @@ Partial Public Class VeltaNoGridRow
 
 #Region " Get all cells "
 
-    Public Function GetAllCells(Optional ByVal ExitingCells As List(Of VeltaNoGridCell) = Nothing) As List(Of VeltaNoGridCell) Implements IVeltaNoGridRowItem.GetAllCells
+    Public Function GetAllCells(Optional ByVal ExitingCells As List(Of VeltaNoGridCell) = Nothing) As List(Of VeltaNoGridCell)
         If ExitingCells Is Nothing Then
             ' The first call copies Cells into a new list, so the caller never gets the row's own
             ' collection. Deeper calls append this row's cells and then each query's cells,

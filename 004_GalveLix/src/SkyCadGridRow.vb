@@ -416,7 +416,7 @@ Partial Public Class VeltaNoGridRow
         End If
     End Function
 
-    Public Sub SetSelection() Implements VeltaNoInterfaces.IVeltaNoUIItem.SetSelection
+    Public Sub SetSelection()
         'Nothing happens when the cell is selected, as it is the whole object that's selected.
         'When the whole object is selected. Everything that is shown, gets activated.
         'The exception the collapsed cells.
@@ -494,7 +494,7 @@ Partial Public Class VeltaNoGridRow
 
 #End Region
 
-    Public Sub SetGridToolTip()
+    Public Sub SetGridToolTip() Implements IVeltaNoUIItem.SetGridToolTip
 
     End Sub
 

@@ -313,7 +313,7 @@ Public Class VeltaNoGridRowHeader
     End Property
 
     Private _SelectedBackColor As Color = Color.DarkGray
-    Public Property SelectedBackColor As Color Implements IVeltaNoUIItem.SelectedBackColor
+    Public Property SelectedBackColor As Color Implements IVeltaNoTreeViewItem.SelectedBackColor
         Get
             Return _SelectedBackColor
         End Get
@@ -348,7 +348,7 @@ Public Class VeltaNoGridRowHeader
     End Property
 
     Private _MouseOverBackColor As Color = Color.LightGray
-    Public Property MouseOverBackColor As Color Implements IVeltaNoUIItem.MouseOverBackColor
+    Public Property MouseOverBackColor As Color Implements IVeltaNoTreeViewItem.MouseOverBackColor
         Get
             Return _MouseOverBackColor
         End Get
@@ -380,14 +380,14 @@ Public Class VeltaNoGridRowHeader
         End Set
     End Property
 
-    Public ReadOnly Property ItemRegion As Region Implements IVeltaNoUIItem.ItemRegion
+    Public ReadOnly Property ItemRegion As Region Implements IVeltaNoTreeViewItem.ItemRegion
         Get
             If Not ParentRow.SourceVeltaNoObject.IsValid(False, False) Then Return New Region()
             Return VeltaNoControlDisplayTools.GetGridItemRegion(Me)
         End Get
     End Property
 
-    Public ReadOnly Property SelectableArea As Rectangle Implements IVeltaNoUIItem.SelectableArea
+    Public ReadOnly Property SelectableArea As Rectangle Implements IVeltaNoTreeViewItem.SelectableArea
         Get
             Return DisplayedArea
         End Get
@@ -495,7 +495,7 @@ Public Class VeltaNoGridRowHeader
         End Get
     End Property
 
-    Public ReadOnly Property DisplayedLabel(Optional ByVal UseExtendedLabel As Boolean = False) As String Implements IVeltaNoTreeViewItem.DisplayedLabel
+    Public ReadOnly Property DisplayedLabel(Optional ByVal UseExtendedLabel As Boolean = False) As String
         Get
 
 
@@ -599,7 +599,7 @@ Public Class VeltaNoGridRowHeader
     ''' Graphics and returns Nothing. A Graphics that the caller passes in is returned undisposed
     ''' and stays the caller's.
     ''' </summary>
-    Public Function Draw(GridGraphics As Graphics, Optional ByVal ForSelection As Boolean = False, Optional ByVal RefreshObject As Boolean = False) As Graphics Implements IVeltaNoUIItem.Draw
+    Public Function Draw(GridGraphics As Graphics, Optional ByVal ForSelection As Boolean = False, Optional ByVal RefreshObject As Boolean = False) As Graphics
         ' When the tree view reports no display reset, nothing is drawn and the argument is
         ' returned as is, which may be Nothing.
         If Not ParentRow.ParentQuery.ParentTreeView.ShouldResetDisplay(True) Then Return GridGraphics

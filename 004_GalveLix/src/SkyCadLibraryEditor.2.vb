@@ -123,7 +123,7 @@ Partial Public Class VeltaNoLibraryEditor
     ''' Nothing, every expanded folder without a viewer gets one. Afterwards all viewers are
     ''' repositioned.
     ''' </summary>
-    Public Sub SetThumbnailViewer(Optional ByVal CurrentLibrary As VeltaNoLibraryFolder = Nothing)
+    Public Sub SetThumbnailViewer(Optional ByVal CurrentLibrary As VeltaNoLibraryFolder = Nothing) Implements IVeltaNoLibraryEditor.SetThumbnailViewer
         Me.SuspendLayout()
         Try
             Dim ParentLibrarySelector As VeltaNoLibrarySelector = TryCast(Session.ActiveUI, VeltaNoLibrarySelector)
@@ -332,11 +332,11 @@ Partial Public Class VeltaNoLibraryEditor
 
     End Sub
 
-    Public Function IsActiveView() As Boolean Implements VeltaNoInterfaces.IVeltaNoScrollableControl.IsActiveView
+    Public Function IsActiveView() As Boolean Implements IVeltaNoView.IsActiveView
         Return False
     End Function
 
-    Public Sub ReactToKeyPress(ByVal KeyCode As System.Windows.Forms.Keys) Implements VeltaNoInterfaces.IVeltaNoScrollableControl.ReactToKeyPress
+    Public Sub ReactToKeyPress(ByVal KeyCode As System.Windows.Forms.Keys) Implements IVeltaNoView.ReactToKeyPress
         'do nothing
     End Sub
 
@@ -443,7 +443,7 @@ Partial Public Class VeltaNoLibraryEditor
     ''' False. Example: "Insert: Lamp" yields "Lamp". A symbol is selected only when its folder
     ''' already has a thumbnail viewer.
     ''' </summary>
-    Public Function ExecuteShortcutKeys(PressedKeys As HashSet(Of Integer)) As Boolean Implements IVeltaNoScrollableControl.ExecuteShortcutKeys
+    Public Function ExecuteShortcutKeys(PressedKeys As HashSet(Of Integer)) As Boolean Implements IVeltaNoLibraryEditor.ExecuteShortcutKeys
         If ParentVeltaNoEditorForm Is Nothing Then Return False
         Dim FunctionCall As String = ParentVeltaNoEditorForm.GetFunctionCallForKeyBoardShortCut(PressedKeys)
         Dim FunctionCallSegments() As String = FunctionCall.Split(":"c)

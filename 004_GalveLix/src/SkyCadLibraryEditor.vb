@@ -243,13 +243,13 @@ Partial Public Class VeltaNoLibraryEditor
 
 #Region "Multi-Phase Input Control"
 
-    Public Property MultiPhaseItem As VeltaNoRibbonItem Implements IVeltaNoMenuCaller.MultiPhaseItem
+    Public Property MultiPhaseItem As VeltaNoRibbonItem Implements IVeltaNoLibraryEditor.MultiPhaseItem
 
     ''' <summary>
     ''' As a scrollable control this editor reports no graphical display and no tree view, and
     ''' setting either has no effect.
     ''' </summary>
-    Public Property GraphicalDisplayShown As Boolean Implements IVeltaNoScrollableControl.GraphicalDisplayShown
+    Public Property GraphicalDisplayShown As Boolean Implements IVeltaNoView.GraphicalDisplayShown
         Get
             Return False
         End Get
@@ -257,7 +257,7 @@ Partial Public Class VeltaNoLibraryEditor
         End Set
     End Property
 
-    Public Property TreeViewShown As Boolean Implements IVeltaNoScrollableControl.TreeViewShown
+    Public Property TreeViewShown As Boolean Implements IVeltaNoView.TreeViewShown
         Get
             Return False
         End Get

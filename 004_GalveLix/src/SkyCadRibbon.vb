@@ -191,13 +191,13 @@ Public Class VeltaNoRibbon
         End Get
     End Property
 
-    Public ReadOnly Property ParentVeltaNoForm() As IVeltaNoUI Implements IVeltaNoScrollableControl.ParentVeltaNoForm
+    Public ReadOnly Property ParentVeltaNoForm() As IVeltaNoUI Implements IVeltaNoRibbon.ParentVeltaNoForm
         Get
             Return VeltaNoControlDisplayTools.GetParentVeltaNoForm(Me)
         End Get
     End Property
 
-    Public ReadOnly Property ParentFormIsModal() As Boolean Implements IVeltaNoScrollableControl.ParentFormIsModal
+    Public ReadOnly Property ParentFormIsModal() As Boolean Implements IVeltaNoRibbon.ParentFormIsModal
         Get
             Return ParentVeltaNoForm.Modal
         End Get

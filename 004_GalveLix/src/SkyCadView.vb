@@ -414,7 +414,7 @@ Public Class VeltaNoView
             End Select
         End Get
     End Property
-    Public Property HighlightUnrepresentedterminalJunctionPorts() As Boolean Implements VeltaNoInterfaces.IVeltaNoView.HighlightUnrepresentedterminalJunctionPorts
+    Public Property HighlightUnrepresentedterminalJunctionPorts() As Boolean
         Get
             Return VeltaNoTerminalStrip.HighlightUnrepresentedTerminalConnectionPorts
         End Get
@@ -428,7 +428,7 @@ Public Class VeltaNoView
 #Region "Methods"
 
 #Region "Public"
-    Public Sub HideOrShowGraphicalDisplay(ByVal ShowPreviewRibbonItem As VeltaNoRibbonItem, Optional ByVal FormInitialising As Boolean = False) Implements VeltaNoInterfaces.IVeltaNoView.HideOrShowGraphicalDisplay
+    Public Sub HideOrShowGraphicalDisplay(ByVal ShowPreviewRibbonItem As VeltaNoRibbonItem, Optional ByVal FormInitialising As Boolean = False)
         ' This toggles Panel2Collapsed directly and bypasses the GraphicalDisplayShown guard.
         ' It also records the choice in the shared status used by later GraphicalImport views.
         Select Case Me.Panel2Collapsed
@@ -445,7 +445,7 @@ Public Class VeltaNoView
         Me.CloseUserFunctionCall(ShowPreviewRibbonItem.FunctionCall)
     End Sub
 
-    Public Sub HideOrShowTreeView(ByVal ShowTreeViewRibbonItem As VeltaNoRibbonItem, Optional ByVal FormInitialising As Boolean = False) Implements VeltaNoInterfaces.IVeltaNoView.HideOrShowTreeView
+    Public Sub HideOrShowTreeView(ByVal ShowTreeViewRibbonItem As VeltaNoRibbonItem, Optional ByVal FormInitialising As Boolean = False)
         Select Case Me.Panel1Collapsed
             Case True
                 Me.Panel1Collapsed = False
@@ -455,7 +455,7 @@ Public Class VeltaNoView
         CloseUserFunctionCall(ShowTreeViewRibbonItem.FunctionCall)
     End Sub
 
-    Public Sub GraphicalDisplayZoomAll(Optional ByVal Gradual As Boolean = False) Implements VeltaNoInterfaces.IVeltaNoView.GraphicalDisplayZoomAll
+    Public Sub GraphicalDisplayZoomAll(Optional ByVal Gradual As Boolean = False)
         ' Zooming is skipped while the preview container is hidden.
         If Me.GraphicalDisplayContainer.Visible = True Then Me.GraphicalDisplayContainer.ZoomAll(Gradual)
     End Sub
@@ -465,7 +465,7 @@ Public Class VeltaNoView
         Me.GraphicalDisplay.Invalidate()
     End Sub
 
-    Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements VeltaNoInterfaces.IVeltaNoMenuCaller.CloseFunctionCall
+    Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements IVeltaNoMenuCaller.CloseUserFunctionCall
         VeltaNoSession.SharedCloseFunctionCall(FunctionCall)
     End Sub
 
@@ -491,7 +491,7 @@ Public Class VeltaNoView
         Me.GraphicalDisplay.Refresh()
     End Sub
 
-    Public Sub SendToExplorer() Implements VeltaNoInterfaces.IVeltaNoView.SendToExplorer
+    Public Sub SendToExplorer()
         ' Only a view that sits in a tab of an editor form can move out. Any other view stays
         ' where it is.
         If Me.ParentVeltaNoEditorForm Is Nothing Then Exit Sub
@@ -614,7 +614,7 @@ Public Class VeltaNoView
         Return False
     End Function
 
-    Public Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean Implements VeltaNoInterfaces.IVeltaNoMenuCaller.InitialiseFunctionCall
+    Public Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean Implements IVeltaNoMenuCaller.InitialiseUserFunctionCall
         Return VeltaNoSession.SharedInitialiseFunctionCall(FunctionCall, SuspendRefresh)
     End Function
 
@@ -715,7 +715,7 @@ Public Class VeltaNoView
         Return False
     End Function
 
-    Public Sub SetAsActiveView() Implements VeltaNoInterfaces.IVeltaNoView.SetAsActiveView
+    Public Sub SetAsActiveView()
         ViewInAction = Me
     End Sub
 

@@ -97,14 +97,14 @@ Partial Public Class VeltaNoGraphicalDisplay
     End Sub
 
 
-    Public Sub AdjustCurrentMousePositionAfterDisplayChange() Implements IVeltaNoScrollableControl.AdjustCurrentMousePositionAfterDisplayChange
+    Public Sub AdjustCurrentMousePositionAfterDisplayChange()
         ' The mapping from screen to drawing changed while the mouse stayed put, so the
         ' position is recomputed from the last raw mouse location.
         CurrentMousePosition = GetAdjustedMouseLocation(PreviousUnadjustedMousePosition)
     End Sub
 
 
-    Public Sub AdjustCurrentMousePositionAfterDisplayMove(ByVal DeltaX As Integer, ByVal DeltaY As Integer) Implements IVeltaNoScrollableControl.AdjustCurrentMousePositionAfterDisplayMove
+    Public Sub AdjustCurrentMousePositionAfterDisplayMove(ByVal DeltaX As Integer, ByVal DeltaY As Integer)
         ' A move is handled like any other display change, by the same recomputation.
         AdjustCurrentMousePositionAfterDisplayChange()
     End Sub
@@ -462,7 +462,7 @@ Partial Public Class VeltaNoGraphicalDisplay
     ''' the status bar, while calls through a PictureBox or Control reference reach only the
     ''' base repaint.
     ''' </summary>
-    Public Shadows Sub Invalidate() Implements IVeltaNoScrollableControl.Invalidate
+    Public Shadows Sub Invalidate()
         MyBase.Invalidate()
         Dim VeltaNoView As VeltaNoView = GetView
         If VeltaNoView Is Nothing Then Exit Sub

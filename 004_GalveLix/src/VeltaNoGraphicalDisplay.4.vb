@@ -598,7 +598,7 @@ Partial Public Class VeltaNoGraphicalDisplay
     End Function
 
 
-    Public Sub ReactToMouseScroll(ByVal e As System.Windows.Forms.MouseEventArgs) Implements IVeltaNoGraphicalDisplay.ReactToMouseScroll
+    Public Sub ReactToMouseScroll(ByVal e As System.Windows.Forms.MouseEventArgs) Implements IVeltaNoGraphicalDisplay.ReactToMouseScroll, IVeltaNoScrollableControl.ReactToMouseScroll
 
         If SetTextMaxWidthEnabled Then
             SetTextMaxWidthWithMouseWheel(e.Delta)

@@ -275,7 +275,7 @@ Partial Public Class VeltaNoGraphicalDisplay
     ''' Code holding the control as a Control or PictureBox reads and sets the base property
     ''' instead.
     ''' </summary>
-    Public Shadows Property Enabled() As Boolean Implements IVeltaNoScrollableControl.Enabled
+    Public Shadows Property Enabled() As Boolean
         Get
             Return _Enabled
         End Get
@@ -296,7 +296,7 @@ Partial Public Class VeltaNoGraphicalDisplay
     ''' <summary>
     ''' The container is resolved from the control tree on every read.
     ''' </summary>
-    Public ReadOnly Property ParentVeltaNoContainer() As VeltaNoContainer Implements IVeltaNoScrollableControl.ParentVeltaNoContainer
+    Public ReadOnly Property ParentVeltaNoContainer() As VeltaNoContainer
         Get
             Return GetVeltaNoContainer(Me)
         End Get
@@ -305,7 +305,7 @@ Partial Public Class VeltaNoGraphicalDisplay
 
 #Region "Zoom & Scrolling"
     Private _ZoomRatio As Single = 1.0
-    Public Property ZoomRatio As Single Implements IVeltaNoScrollableControl.ZoomRatio
+    Public Property ZoomRatio As Single
         Get
             Return _ZoomRatio
         End Get
@@ -321,7 +321,7 @@ Partial Public Class VeltaNoGraphicalDisplay
     End Property
 
     Private _OffSet As New Point
-    Public Property OffSet As Point Implements IVeltaNoScrollableControl.OffSet
+    Public Property OffSet As Point
         Get
             Return _OffSet
         End Get
@@ -336,7 +336,7 @@ Partial Public Class VeltaNoGraphicalDisplay
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property ScaledOffSet As Point Implements IVeltaNoScrollableControl.ScaledOffSet
+    Public ReadOnly Property ScaledOffSet As Point
         Get
             ' The offset in image coordinates. With OffSet (100, 50) and ZoomRatio 1.5, the result
             ' is (150, 75). CInt rounds halves to even, so 101 × 0.5 = 50.5 gives 50.
@@ -349,7 +349,7 @@ Partial Public Class VeltaNoGraphicalDisplay
     ''' The view is looked up on every read and not cached, and many getters here call it several
     ''' times.
     ''' </summary>
-    Public ReadOnly Property GetView As VeltaNoView Implements IVeltaNoScrollableControl.GetView
+    Public ReadOnly Property GetView As VeltaNoView
         Get
             Return GetViewForVeltaNoControl(Me)
         End Get
@@ -493,7 +493,7 @@ Partial Public Class VeltaNoGraphicalDisplay
     End Property
 
     Private _ZoomWindowEnabled As Boolean = False
-    Public Property ZoomWindowEnabled() As Boolean Implements IVeltaNoScrollableControl.ZoomWindowEnabled
+    Public Property ZoomWindowEnabled() As Boolean
         Get
             ' The zoom-window state lives on the parent form, not in the local field, and GetView
             ' is not checked for Nothing here.

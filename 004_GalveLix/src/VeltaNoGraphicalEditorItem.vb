@@ -43,7 +43,7 @@ Public Class VeltaNoGraphicalEditorItem
         End Get
     End Property
     '########################################################################
-    Public ReadOnly Property GetView As VeltaNoInterfaces.IVeltaNoView Implements VeltaNoInterfaces.IVeltaNoUIItem.View
+    Public ReadOnly Property GetView As VeltaNoInterfaces.IVeltaNoView Implements IVeltaNoUIItem.GetView
         Get
             If ParentGraphicalDisplay Is Nothing Then Return Nothing
             Return ParentGraphicalDisplay.GetView
@@ -736,11 +736,11 @@ Public Class VeltaNoGraphicalEditorItem
     End Function
     '########################################################################
     ''Added May 2011: currently only used from graphical objects in LibraryEditor.
-    Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements VeltaNoInterfaces.IVeltaNoGraphicalEditorItem.CloseUserFunctionCall
+    Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements VeltaNoInterfaces.IVeltaNoGraphicalEditorItem.CloseUserFunctionCall, IVeltaNoMenuCaller.CloseUserFunctionCall
         VeltaNoSession.SharedCloseFunctionCall(FunctionCall, False)
     End Sub
     '########################################################################
-    Public Sub ExecuteFunctionCall(ByVal RibbonItem As ElviNo.VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False) Implements VeltaNoInterfaces.IVeltaNoGraphicalEditorItem.ExecuteFunctionCall
+    Public Sub ExecuteFunctionCall(ByVal RibbonItem As ElviNo.VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False) Implements VeltaNoInterfaces.IVeltaNoGraphicalEditorItem.ExecuteFunctionCall, IVeltaNoMenuCaller.ExecuteFunctionCall
         'Note: MultiItems called is included in the case as well
         Select Case RibbonItem.FunctionCall
             Case "Save"
@@ -1348,11 +1348,11 @@ Public Class VeltaNoGraphicalEditorItem
         Return True
     End Function
     '########################################################################
-    Public Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean Implements VeltaNoInterfaces.IVeltaNoGraphicalEditorItem.InitialiseUserFunctionCall
+    Public Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean Implements VeltaNoInterfaces.IVeltaNoGraphicalEditorItem.InitialiseUserFunctionCall, IVeltaNoMenuCaller.InitialiseUserFunctionCall
         Return VeltaNoSession.SharedInitialiseFunctionCall(FunctionCall, SuspendRefresh)
     End Function
     '########################################################################
-    Public Sub Remove() Implements VeltaNoInterfaces.IVeltaNoUIItem.Remove
+    Public Sub Remove() Implements IVeltaNoGraphicalEditorItem.Remove
         ' The root item is never removed. Selected is read before the references are cleared,
         ' because it reaches the view through the display.
         If ParentGraphicalDisplay Is Nothing OrElse ParentGraphicalDisplay.RootGraphicalEditorItem Is Me Then
@@ -1384,7 +1384,7 @@ Public Class VeltaNoGraphicalEditorItem
         End If
     End Sub
     '########################################################################
-    Public Function IsPointWithinDisplayedArea(ByVal CurrentPoint As Point) As Boolean Implements VeltaNoInterfaces.IVeltaNoUIItem.IsPointWithinDisplayedArea
+    Public Function IsPointWithinDisplayedArea(ByVal CurrentPoint As Point) As Boolean
         ' The result is bottom-up, but the range test is symmetric over 0..Height, so no flip is
         ' needed. Both edges count as inside.
         Dim PositionRelativeToGraphicalDisplay As Point = GetPositionRelativeToGraphicalDisplay(CurrentPoint)

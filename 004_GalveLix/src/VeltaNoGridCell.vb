@@ -527,7 +527,7 @@ Public Class VeltaNoGridCell
     End Get
   End Property
 
-  Public ReadOnly Property BackColor(Optional ByVal ForSelection As Boolean = False) As System.Drawing.Color Implements IVeltaNoTreeViewItem.BackColor
+  Public ReadOnly Property BackColor(Optional ByVal ForSelection As Boolean = False) As System.Drawing.Color
     Get
 
       ' The first match wins: selection colour, then the port highlight, then the expanded and
@@ -1053,7 +1053,7 @@ Public Class VeltaNoGridCell
     End Get
   End Property
 
-  Public ReadOnly Property QueryResult() As VeltaNoQueryResult Implements IVeltaNoTreeViewItem.QueryResult
+  Public ReadOnly Property QueryResult() As VeltaNoQueryResult
     Get
       If Me.QueryResults.Count > 0 Then
         Return Me.QueryResults(0)
@@ -1063,7 +1063,7 @@ Public Class VeltaNoGridCell
     End Get
   End Property
 
-  Public ReadOnly Property QueryResults() As List(Of VeltaNoQueryResult) Implements IVeltaNoTreeViewItem.QueryResults
+  Public ReadOnly Property QueryResults() As List(Of VeltaNoQueryResult) Implements IVeltaNoQueryResultCarrier.QueryResults
     Get
       Return Me._QueryResults
     End Get
@@ -1662,7 +1662,7 @@ Public Class VeltaNoGridCell
     Me.Draw(GridGraphics, True, False)
   End Sub
 
-  Public Overloads Function Draw(Optional ByVal GridGraphics As System.Drawing.Graphics = Nothing, Optional ByVal ForSelection As Boolean = False, Optional ByVal RefreshObject As Boolean = False) As Drawing.Graphics Implements IVeltaNoTreeViewItem.Draw
+  Public Overloads Function Draw(Optional ByVal GridGraphics As System.Drawing.Graphics = Nothing, Optional ByVal ForSelection As Boolean = False, Optional ByVal RefreshObject As Boolean = False) As Drawing.Graphics
     If Me.ParentTreeView.ShouldResetDisplay(True) = False Then
       Return GridGraphics
     End If
@@ -2368,11 +2368,11 @@ Public Class VeltaNoGridCell
 #End Region
 
 #Region "TextEditing"
-  Public Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean Implements IVeltaNoTreeViewItem.InitialiseUserFunctionCall
+  Public Function InitialiseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal SuspendRefresh As Boolean = False) As Boolean Implements IVeltaNoMenuCaller.InitialiseUserFunctionCall
     Return VeltaNoSession.SharedInitialiseFunctionCall(FunctionCall, SuspendRefresh)
   End Function
 
-  Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements IVeltaNoTreeViewItem.CloseUserFunctionCall
+  Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements IVeltaNoMenuCaller.CloseUserFunctionCall
     VeltaNoSession.SharedCloseFunctionCall(FunctionCall, False)
   End Sub
 
@@ -2397,7 +2397,7 @@ Public Class VeltaNoGridCell
     Me.Draw(ControlGraphics, True, False)
   End Sub
 
-  Public Function GetPreviousCellBottom() As Integer Implements IVeltaNoTreeViewItem.GetPreviousCellBottom
+  Public Function GetPreviousCellBottom() As Integer
     Dim CurrentMasterVeltaNoObjectCell As Integer = Me.Column.Cells.IndexOf(Me)
 
     Select Case CurrentMasterVeltaNoObjectCell
@@ -2409,7 +2409,7 @@ Public Class VeltaNoGridCell
     End Select
   End Function
 
-  Public Function GetNextCellTop() As Integer Implements IVeltaNoTreeViewItem.GetNextCellTop
+  Public Function GetNextCellTop() As Integer
     Dim CurrentMasterVeltaNoObjectCell As Integer = Me.Column.Cells.IndexOf(Me)
 
     Select Case CurrentMasterVeltaNoObjectCell

@@ -515,7 +515,7 @@ Public Class VeltaNoGridColumn
     End Property
 
     Private _SelectedBackColor As Color = Color.DarkGray
-    Property SelectedBackColor As Color Implements IVeltaNoUIItem.SelectedBackColor
+    Property SelectedBackColor As Color Implements IVeltaNoTreeViewItem.SelectedBackColor
         Get
             Return _SelectedBackColor
         End Get
@@ -553,7 +553,7 @@ Public Class VeltaNoGridColumn
 
 
     Private _MouseOverBackColor As Color = Color.LightGray
-    Property MouseOverBackColor As Color Implements IVeltaNoUIItem.MouseOverBackColor
+    Property MouseOverBackColor As Color Implements IVeltaNoTreeViewItem.MouseOverBackColor
         Get
             Return _MouseOverBackColor
         End Get
@@ -644,20 +644,20 @@ Public Class VeltaNoGridColumn
 #End Region
 
 
-    Public ReadOnly Property ItemRegion As Region Implements IVeltaNoUIItem.ItemRegion
+    Public ReadOnly Property ItemRegion As Region Implements IVeltaNoTreeViewItem.ItemRegion
         Get
             Return GetGridItemRegion(Me.HeaderArea)
 
         End Get
     End Property
 
-    ReadOnly Property SelectableArea As Rectangle Implements IVeltaNoUIItem.SelectableArea
+    ReadOnly Property SelectableArea As Rectangle Implements IVeltaNoTreeViewItem.SelectableArea
         Get
             Return HeaderArea
         End Get
     End Property
 
-    Public ReadOnly Property HighlightedArea As Rectangle Implements IVeltaNoUIItem.HighlightedArea
+    Public ReadOnly Property HighlightedArea As Rectangle Implements IVeltaNoTreeViewItem.HighlightedArea
         Get
             Dim Area As Rectangle
             Area.X = Left
@@ -1256,7 +1256,7 @@ Public Class VeltaNoGridColumn
 
 
 #Region "Paste support"
-    Public Function CanPasteOn(GridItemToPasteOn As IVeltaNoUIItem) As Boolean Implements IVeltaNoUIItem.CanPasteOn
+    Public Function CanPasteOn(GridItemToPasteOn As IVeltaNoUIItem) As Boolean Implements IVeltaNoTreeViewItem.CanPasteOn
 
         Return True
 
@@ -1500,7 +1500,7 @@ Public Class VeltaNoGridColumn
 
 #End Region
 
-    Function SetAlternativeSelectedItem() As IVeltaNoUIItem Implements IVeltaNoUIItem.SetAlternativeSelectedItem
+    Function SetAlternativeSelectedItem() As IVeltaNoUIItem Implements IVeltaNoTreeViewItem.SetAlternativeSelectedItem
         Return Nothing
     End Function
 
@@ -1579,15 +1579,15 @@ Public Class VeltaNoGridColumn
 
 
 
-    Sub Cut() Implements IVeltaNoUIItem.Cut
+    Sub Cut() Implements IVeltaNoTreeViewItem.Cut
 
     End Sub
 
-    Sub Copy() Implements IVeltaNoUIItem.Copy
+    Sub Copy() Implements IVeltaNoTreeViewItem.Copy
 
     End Sub
 
-    Sub Paste() Implements IVeltaNoUIItem.Paste
+    Sub Paste() Implements IVeltaNoTreeViewItem.Paste
 
         ' Nothing is pasted into a column without cells.
         If Cells.Count = 0 Then

@@ -87,7 +87,7 @@ Partial Public Class VeltaNoGridRow
         End If
     End Sub
 
-    Public ReadOnly Property SourceVeltaNoObject As VeltaNoObject Implements VeltaNoInterfaces.IVeltaNoGridRowItem.SourceVeltaNoObject
+    Public ReadOnly Property SourceVeltaNoObject As VeltaNoObject Implements VeltaNoInterfaces.IVeltaNoGridRowItem.SourceVeltaNoObject, IVeltaNoUIItem.SourceVeltaNoObject
         Get
             Return _SourceVeltaNoObject
         End Get
@@ -453,7 +453,7 @@ Partial Public Class VeltaNoGridRow
         End Set
     End Property
 
-    Public Property Selected As Boolean Implements IVeltaNoGridRowItem.Selected, IVeltaNoMenuCaller.Selected
+    Public Property Selected As Boolean Implements IVeltaNoGridRowItem.Selected, IVeltaNoUIItem.Selected
         Get
             If GetView Is Nothing Then Return False
             If GetView.ParentVeltaNoUI Is Nothing Then Return False
@@ -482,7 +482,7 @@ Partial Public Class VeltaNoGridRow
         End Set
     End Property
 
-    Public ReadOnly Property SelectedIndirect As Boolean Implements IVeltaNoGridRowItem.SelectedIndirect
+    Public ReadOnly Property SelectedIndirect As Boolean Implements IVeltaNoGridRowItem.SelectedIndirect, IVeltaNoUIItem.SelectedIndirect
         Get
             If GetView Is Nothing Then Return False
             For Each SelectedItem In GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.InnerList
@@ -512,7 +512,7 @@ Partial Public Class VeltaNoGridRow
     End Property
 
     Private _MouseOver As Boolean
-    Public Property MouseOver As Boolean Implements IVeltaNoGridRowItem.MouseOver
+    Public Property MouseOver As Boolean Implements IVeltaNoGridRowItem.MouseOver, IVeltaNoUIItem.MouseOver
         Get
             Return _MouseOver
         End Get
@@ -521,7 +521,7 @@ Partial Public Class VeltaNoGridRow
         End Set
     End Property
     Private _IndirectMouseOver As Boolean
-    Public Property IndirectMouseOver As Boolean Implements IVeltaNoGridRowItem.IndirectMouseOver
+    Public Property IndirectMouseOver As Boolean Implements IVeltaNoGridRowItem.IndirectMouseOver, IVeltaNoUIItem.IndirectMouseOver
         Get
             Return _IndirectMouseOver
         End Get
@@ -561,7 +561,7 @@ Partial Public Class VeltaNoGridRow
         End Get
     End Property
 
-    Public ReadOnly Property SelectableArea As Rectangle Implements IVeltaNoGridItem.SelectabelArea
+    Public ReadOnly Property SelectableArea As Rectangle
         Get
             Return DisplayedArea
         End Get
@@ -695,7 +695,7 @@ Partial Public Class VeltaNoGridRow
         End Get
     End Property
 
-    Public ReadOnly Property GetView As VeltaNoInterfaces.IVeltaNoView Implements IVeltaNoMenuCaller.GetView
+    Public ReadOnly Property GetView As VeltaNoInterfaces.IVeltaNoView Implements IVeltaNoUIItem.GetView
 
         Get
             If Not ParentQuery Is Nothing Then
@@ -707,7 +707,7 @@ Partial Public Class VeltaNoGridRow
         End Get
     End Property
 
-    Public ReadOnly Property GraphicsOwnerControl As Control
+    Public ReadOnly Property GraphicsOwnerControl As Control Implements IVeltaNoUIItem.GraphicsOwnerControl
         Get
             If ParentQuery Is Nothing Then Return Nothing
             Return ParentQuery.ParentTreeView
@@ -745,7 +745,7 @@ Partial Public Class VeltaNoGridRow
         End Get
     End Property
 
-    Public ReadOnly Property InducedParenthoodLevel As Integer Implements IVeltaNoGridRowItem.InducedParenthoodLevel
+    Public ReadOnly Property InducedParenthoodLevel As Integer Implements IVeltaNoGridRowItem.InducedParenthoodLevel, IVeltaNoUIItem.InducedParenthoodLevel
         Get
             Dim JunctionObject As VeltaNoTerminalJunction = TryCast(SourceVeltaNoObject, VeltaNoTerminalJunction)
             If Not JunctionObject Is Nothing Then
@@ -780,7 +780,7 @@ Partial Public Class VeltaNoGridRow
         End Get
     End Property
 
-    Public Sub DrawSelected(GridGraphics As Graphics, BackColor As Color, Optional Delta As Point = Nothing) Implements IVeltaNoGridRowItem.DrawSelected
+    Public Sub DrawSelected(GridGraphics As Graphics, BackColor As Color, Optional Delta As Point = Nothing) Implements IVeltaNoGridRowItem.DrawSelected, IVeltaNoUIItem.DrawSelected
         ' The row is drawn first, then grid columns over it, then bridge lines last so they stay
         ' on top.
         Draw(GridGraphics, False, True, False)

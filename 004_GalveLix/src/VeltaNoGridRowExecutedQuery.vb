@@ -85,7 +85,7 @@ Public Class VeltaNoGridRowExecutedQuery
     ''' ParentRow.ParentQuery, and gets Nothing when a link is missing, for example after Remove
     ''' has cleared _ParentRow.
     ''' </summary>
-    Public ReadOnly Property ParentTreeView() As VeltaNoTreeView Implements IVeltaNoGridRowExecutedQuery.ParentTreeView
+    Public ReadOnly Property ParentTreeView() As VeltaNoTreeView
         Get
             If _ParentTreeView IsNot Nothing Then Return _ParentTreeView
 
@@ -100,7 +100,7 @@ Public Class VeltaNoGridRowExecutedQuery
 
 #Region "Source"
 
-    Public ReadOnly Property ParentRow() As VeltaNoGridRow Implements IVeltaNoGridRowExecutedQuery.ParentRow
+    Public ReadOnly Property ParentRow() As VeltaNoGridRow
         Get
             Return _ParentRow
         End Get
@@ -108,7 +108,7 @@ Public Class VeltaNoGridRowExecutedQuery
 
     Private _ParentRow As VeltaNoGridRow
 
-    Public ReadOnly Property SourceVeltaNoObject() As ElviNo.VeltaNoObject Implements IVeltaNoGridRowExecutedQuery.SourceVeltaNoObject
+    Public ReadOnly Property SourceVeltaNoObject() As ElviNo.VeltaNoObject Implements IVeltaNoGridRowExecutedQuery.SourceVeltaNoObject, IVeltaNoUIItem.SourceVeltaNoObject
         Get
             If ParentRow Is Nothing Then Return Nothing
             Return ParentRow.SourceVeltaNoObject
@@ -146,7 +146,7 @@ Public Class VeltaNoGridRowExecutedQuery
     ''' Cached until ResetPositions. When the parent row's query has an inclusive child column,
     ''' this query aligns with that column instead of the parent row.
     ''' </summary>
-    ReadOnly Property Left() As Integer Implements IVeltaNoGridRowExecutedQuery.Left
+    ReadOnly Property Left() As Integer Implements IVeltaNoGridRowExecutedQuery.Left, IVeltaNoTreeViewItem.Left
         Get
             If _LeftCalculated Then Return _CalculatedLeft
 
@@ -190,7 +190,7 @@ Public Class VeltaNoGridRowExecutedQuery
     ''' otherwise. Later queries start at the lowest descendant of the previous query's last
     ''' row, plus 15 in grid mode. An empty previous query gives its own Bottom instead.
     ''' </summary>
-    ReadOnly Property Top() As Integer Implements IVeltaNoGridRowExecutedQuery.Top
+    ReadOnly Property Top() As Integer Implements IVeltaNoGridRowExecutedQuery.Top, IVeltaNoTreeViewItem.Top
         Get
             If _TopCalculated Then Return _CalculatedTop
 
@@ -250,7 +250,7 @@ Public Class VeltaNoGridRowExecutedQuery
     ''' <summary>
     ''' Always the tree's row indent. Values assigned to Width are ignored.
     ''' </summary>
-    Property Width() As Integer Implements IVeltaNoGridRowExecutedQuery.Width
+    Property Width() As Integer Implements IVeltaNoGridRowExecutedQuery.Width, IVeltaNoTreeViewItem.Width
         Get
             If _WidthCalculated Then Return _CalculatedWidth
 
@@ -267,7 +267,7 @@ Public Class VeltaNoGridRowExecutedQuery
         End Set
     End Property
 
-    ReadOnly Property Right() As Integer Implements IVeltaNoGridRowExecutedQuery.Right
+    ReadOnly Property Right() As Integer Implements IVeltaNoGridRowExecutedQuery.Right, IVeltaNoTreeViewItem.Right
         Get
 
             Return Left + Width
@@ -285,7 +285,7 @@ Public Class VeltaNoGridRowExecutedQuery
     ''' Spans from Top to the last row's bottom plus 10. Example: Top 100 and a last row bottom
     ''' of 180 give 90. With no rows it returns 0 and is not flagged as cached.
     ''' </summary>
-    Property Height() As Integer Implements IVeltaNoGridRowExecutedQuery.Height
+    Property Height() As Integer Implements IVeltaNoGridRowExecutedQuery.Height, IVeltaNoTreeViewItem.Height
         Get
             If _HeightCalculated Then Return _CalculatedHeight
 
@@ -314,7 +314,7 @@ Public Class VeltaNoGridRowExecutedQuery
     Private _HeightCalculated As Boolean = False
     Private _CalculatedHeight As Integer
 
-    ReadOnly Property Bottom() As Integer Implements IVeltaNoGridRowExecutedQuery.Bottom
+    ReadOnly Property Bottom() As Integer Implements IVeltaNoGridRowExecutedQuery.Bottom, IVeltaNoTreeViewItem.Bottom
         Get
 
             Return Me.Top + Me.Height
@@ -478,7 +478,7 @@ Public Class VeltaNoGridRowExecutedQuery
     ''' A query inside a parent column always reports GridRow. The stored value is kept but
     ''' ignored while that column is set.
     ''' </summary>
-    Public Property RowDisplayType() As VeltaNoGridRowExecutedQuery.RowDisplayTypes Implements IVeltaNoGridRowExecutedQuery.RowDisplayType
+    Public Property RowDisplayType() As VeltaNoGridRowExecutedQuery.RowDisplayTypes
         Get
             Select Case True
                 Case AssociatedParentColumn IsNot Nothing : Return RowDisplayTypes.GridRow
@@ -508,7 +508,7 @@ Public Class VeltaNoGridRowExecutedQuery
 
     Private _LastCreatedColumn As VeltaNoGridColumn
 
-    Public ReadOnly Property Rows() As System.Collections.Generic.List(Of VeltaNoGridRow) Implements IVeltaNoGridRowExecutedQuery.Rows
+    Public ReadOnly Property Rows() As System.Collections.Generic.List(Of VeltaNoGridRow)
         Get
             Return _Rows
         End Get
@@ -516,7 +516,7 @@ Public Class VeltaNoGridRowExecutedQuery
 
     Private _Rows As New List(Of VeltaNoGridRow)
 
-    Public Property Columns() As System.Collections.Generic.Dictionary(Of String, VeltaNoGridColumn) Implements IVeltaNoGridRowExecutedQuery.Columns
+    Public Property Columns() As System.Collections.Generic.Dictionary(Of String, VeltaNoGridColumn)
         Get
             Return _Columns
         End Get
@@ -621,7 +621,7 @@ Public Class VeltaNoGridRowExecutedQuery
         End Get
     End Property
 
-    Public ReadOnly Property HighlightedArea() As System.Drawing.Rectangle Implements IVeltaNoGridRowExecutedQuery.HighlightedArea
+    Public ReadOnly Property HighlightedArea() As System.Drawing.Rectangle Implements IVeltaNoGridRowExecutedQuery.HighlightedArea, IVeltaNoTreeViewItem.HighlightedArea
         Get
             Return DisplayedArea
         End Get
@@ -744,7 +744,7 @@ Public Class VeltaNoGridRowExecutedQuery
     ''' dropped: the column is cleared, the result is refreshed and the unsorted order is
     ''' restored. Every assignment ends by saving the layout into the query.
     ''' </summary>
-    Public Property SortColumn() As VeltaNoGridColumn Implements IVeltaNoGridRowExecutedQuery.SortColumn
+    Public Property SortColumn() As VeltaNoGridColumn
         Get
             Return _SortColumn
         End Get
@@ -991,7 +991,7 @@ Public Class VeltaNoGridRowExecutedQuery
         End Get
     End Property
 
-    Public ReadOnly Property InducedParenthoodLevel() As Integer Implements IVeltaNoQueryResultCarrier.InducedParenthoodLevel
+    Public ReadOnly Property InducedParenthoodLevel() As Integer Implements IVeltaNoUIItem.InducedParenthoodLevel
         Get
             Return 1
         End Get
@@ -1003,7 +1003,7 @@ Public Class VeltaNoGridRowExecutedQuery
     ''' </summary>
     Private _GloballySortedRows As SortedList(Of Integer, VeltaNoGridRow)
 
-    Public ReadOnly Property GloballySortedRows() As System.Collections.Generic.SortedList(Of Integer, VeltaNoGridRow) Implements IVeltaNoGridRowExecutedQuery.GloballySortedRows
+    Public ReadOnly Property GloballySortedRows() As System.Collections.Generic.SortedList(Of Integer, VeltaNoGridRow)
         Get
             If _GloballySortedRows Is Nothing Then
                 _GloballySortedRows = New SortedList(Of Integer, VeltaNoGridRow)
@@ -1026,7 +1026,7 @@ Public Class VeltaNoGridRowExecutedQuery
     ''' </summary>
     Private _CellsByRowIndex As Dictionary(Of VeltaNoGridCell, Integer)
 
-    Public ReadOnly Property CellsByRowIndex() As System.Collections.Generic.Dictionary(Of VeltaNoGridCell, Integer) Implements IVeltaNoGridRowExecutedQuery.CellsByRowIndex
+    Public ReadOnly Property CellsByRowIndex() As System.Collections.Generic.Dictionary(Of VeltaNoGridCell, Integer)
         Get
             If _CellsByRowIndex Is Nothing Then
                 _CellsByRowIndex = New Dictionary(Of VeltaNoGridCell, Integer)
@@ -1157,7 +1157,7 @@ Public Class VeltaNoGridRowExecutedQuery
     ''' Skipped while the session suspends refresh or when no user function call has happened
     ''' since the last refresh.
     ''' </summary>
-    Public Sub Refresh(Optional ByVal ReDraw As Boolean = True) Implements IVeltaNoGridRowExecutedQuery.Refresh
+    Public Sub Refresh(Optional ByVal ReDraw As Boolean = True) Implements IVeltaNoGridRowExecutedQuery.Refresh, IVeltaNoUIItem.Refresh
 
         If VeltaNoGlobalStuff.Session.SuspendRefresh Then Exit Sub
         If VeltaNoSession.LastFunctionCallTime < LastRefreshTime Then Exit Sub
@@ -1611,7 +1611,7 @@ Public Class VeltaNoGridRowExecutedQuery
 
 #Region "Movement And HitTest"
 
-    Public Sub DrawDraggedOver(ByVal GridGraphics As System.Drawing.Graphics) Implements IVeltaNoGridRowExecutedQuery.DrawDraggedOver
+    Public Sub DrawDraggedOver(ByVal GridGraphics As System.Drawing.Graphics) Implements IVeltaNoGridRowExecutedQuery.DrawDraggedOver, IVeltaNoTreeViewItem.DrawDraggedOver
 
     End Sub
 
@@ -1619,7 +1619,7 @@ Public Class VeltaNoGridRowExecutedQuery
     ''' The item itself is hit only outside a parent column. Otherwise columns are tested first
     ''' (grid mode only), then rows. Nothing is returned when nothing is hit.
     ''' </summary>
-    Public Function HitTest(ByVal MousePosition As System.Drawing.Point, Optional ByVal SurfaceTest As Boolean = False) As VeltaNoInterfaces.IVeltaNoUIItem Implements IVeltaNoGridRowExecutedQuery.HitTest
+    Public Function HitTest(ByVal MousePosition As System.Drawing.Point, Optional ByVal SurfaceTest As Boolean = False) As VeltaNoInterfaces.IVeltaNoUIItem Implements IVeltaNoGridRowExecutedQuery.HitTest, IVeltaNoUIItem.HitTest
 
         Select Case True
 
@@ -1694,7 +1694,7 @@ Public Class VeltaNoGridRowExecutedQuery
     ''' Keeps the widest header width measured so far, plus 5 px. Here the value only ever
     ''' grows.
     ''' </summary>
-    Public Sub SetWidestTextColumn(ByVal CurrentColumn As VeltaNoGridColumn) Implements IVeltaNoGridRowExecutedQuery.SetWidestTextColumn
+    Public Sub SetWidestTextColumn(ByVal CurrentColumn As VeltaNoGridColumn)
 
         Dim CurrentTextLength As Integer
         If ParentTreeView.ParentVeltaNoContainer.ParentVeltaNoForm Is Nothing Then
@@ -1756,7 +1756,7 @@ Public Class VeltaNoGridRowExecutedQuery
     ''' and rows. Bridge lines are set last, after all rows have reset, so they see the new row
     ''' positions.
     ''' </summary>
-    Public Sub ResetPositions() Implements IVeltaNoGridRowExecutedQuery.ResetPositions
+    Public Sub ResetPositions() Implements IVeltaNoGridRowExecutedQuery.ResetPositions, IVeltaNoTreeViewItem.ResetPositions
 
         _LeftCalculated = False
         _TopCalculated = False
@@ -1833,7 +1833,7 @@ Public Class VeltaNoGridRowExecutedQuery
     ''' Removes the result and every row (backwards), detaches from the parent row and clears
     ''' it. After this, a non-root query can no longer find its tree view.
     ''' </summary>
-    Public Sub Remove() Implements IVeltaNoGridRowExecutedQuery.Remove
+    Public Sub Remove() Implements IVeltaNoGridRowExecutedQuery.Remove, IVeltaNoTreeViewItem.Remove
 
         If QueryResult IsNot Nothing Then QueryResult.Remove()
 
@@ -1851,7 +1851,7 @@ Public Class VeltaNoGridRowExecutedQuery
 
 #Region "Methods"
 
-    Public Function GetColumnByIndex(ByVal ColumnIndex As Integer) As VeltaNoGridColumn Implements IVeltaNoGridRowExecutedQuery.GetColumnByIndex
+    Public Function GetColumnByIndex(ByVal ColumnIndex As Integer) As VeltaNoGridColumn
 
         For Each Col As KeyValuePair(Of String, GalveLix.VeltaNoGridColumn) In Me.Columns
             Select Case True
@@ -1863,7 +1863,7 @@ Public Class VeltaNoGridRowExecutedQuery
 
     End Function
 
-    Public Function CanPasteOn(ByVal GridItemToPasteOn As ElviNo.VeltaNoInterfaces.IVeltaNoUIItem) As Boolean Implements ElviNo.VeltaNoInterfaces.IVeltaNoUIItem.CanPasteOn
+    Public Function CanPasteOn(ByVal GridItemToPasteOn As ElviNo.VeltaNoInterfaces.IVeltaNoUIItem) As Boolean Implements IVeltaNoTreeViewItem.CanPasteOn
 
         Return False
 
@@ -2195,7 +2195,7 @@ ColumnIndexVerified:
 
 #End Region
 
-    Public Function SetAlternativeSelectedItem() As VeltaNoInterfaces.IVeltaNoUIItem Implements IVeltaNoUIItem.SetAlternativeSelectedItem
+    Public Function SetAlternativeSelectedItem() As VeltaNoInterfaces.IVeltaNoUIItem Implements IVeltaNoTreeViewItem.SetAlternativeSelectedItem
 
         Return Nothing
 
@@ -2205,7 +2205,7 @@ ColumnIndexVerified:
     ''' Depth-first search. A matching row that is not Displayed is skipped, and its descendants
     ''' are not searched.
     ''' </summary>
-    Public Function GetRowBySourceObject(ByVal SourceObject As VeltaNoObject) As VeltaNoGridRow Implements VeltaNoInterfaces.IVeltaNoGridRowExecutedQuery.GetRowBySourceObject
+    Public Function GetRowBySourceObject(ByVal SourceObject As VeltaNoObject) As VeltaNoGridRow
 
         For Each SubRow As VeltaNoGridRow In Rows
             Select Case True
@@ -2254,7 +2254,7 @@ ColumnIndexVerified:
     ''' Nothing. Any other position resets the drag and returns False. Rows must not be empty
     ''' here.
     ''' </summary>
-    Public Function ExecuteRowMovingFunction(ByVal RowMovingPosition As VeltaNoRowMovingPosition) As Boolean Implements VeltaNoInterfaces.IVeltaNoGridRowExecutedQuery.ExecuteRowMovingFunction, IVeltaNoUIItem.ExecuteRowMovingFunction
+    Public Function ExecuteRowMovingFunction(ByVal RowMovingPosition As VeltaNoRowMovingPosition) As Boolean
 
         Dim Result As Boolean = False
 
@@ -2356,7 +2356,7 @@ ColumnIndexVerified:
     ''' copied, then pasted into a new helper "Project" work object. Its query, sort, title and
     ''' one column for each visible non-bridge column are then set.
     ''' </summary>
-    Public Function GetCorrespondingListBlock() As VeltaNoListBlock
+    Public Function GetCorrespondingListBlock() As VeltaNoListBlock Implements IVeltaNoGridRowExecutedQuery.GetCorrespondingListBlock
 
         Dim ParentObject As VeltaNoWorkObject = TryCast(ParentRow.SourceVeltaNoObject, VeltaNoWorkObject)
         If ParentObject Is Nothing Then Return Nothing

@@ -97,7 +97,7 @@ Public Class VeltaNoLibrarySelector
         End Get
     End Property
 
-    Public ReadOnly Property SelectedLibraryFolder As VeltaNoLibraryFolder Implements IVeltaNoLibraryEditor.SelectedLibraryFolder
+    Public ReadOnly Property SelectedLibraryFolder As VeltaNoLibraryFolder
         Get
             For Each LibraryFolder As VeltaNoLibraryFolder In CurrentLibrary.AllLibraryFolders.List
                 ' Returns the first expanded folder in list order, or Nothing when none is
@@ -217,7 +217,7 @@ Public Class VeltaNoLibrarySelector
 
     End Sub
 
-    Public Sub SetThumbnailViewer(CurrentLibrary As VeltaNoLibraryFolder) Implements IVeltaNoLibraryEditor.SetThumbnailViewer
+    Public Sub SetThumbnailViewer(Optional CurrentLibrary As VeltaNoLibraryFolder = Nothing) Implements IVeltaNoLibraryEditor.SetThumbnailViewer
 
     End Sub
 

@@ -234,7 +234,7 @@ Public Class VeltaNoThumbnailViewerItem
         'Do nothing
     End Sub
 
-    Public Sub DrawSelected(GraphicalDisplay As VeltaNoGraphicalDisplay, ByVal GridGraphics As System.Drawing.Graphics, ByVal BackColor As System.Drawing.Color, Optional ByVal Delta As System.Drawing.Point = Nothing, Optional ByVal InducedAngle As Integer = 0) Implements IVeltaNoUIItem.DrawSelected
+    Public Sub DrawSelected(GraphicalDisplay As VeltaNoGraphicalDisplay, ByVal GridGraphics As System.Drawing.Graphics, ByVal BackColor As System.Drawing.Color, Optional ByVal Delta As System.Drawing.Point = Nothing, Optional ByVal InducedAngle As Integer = 0)
         ' The keys are the display's root element and this thumbnail. They form the induced set
         ' passed to DrawSelected.
         Dim InducedDictionary As New VeltaNoDictionary

@@ -867,7 +867,7 @@ Public Class VeltaNoTreeView
     End Get
   End Property
 
-  Public ReadOnly Property BridgeCellsToDraw As List(Of VeltaNoGridCell) Implements IVeltaNoTreeView.BridgeCellsToDraw
+  Public ReadOnly Property BridgeCellsToDraw As List(Of VeltaNoGridCell)
     Get
       Return _BridgeCellsToDraw
     End Get
@@ -1072,7 +1072,7 @@ Public Class VeltaNoTreeView
     TreeViewGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
     ' The selection list belongs to the whole form, so only items drawn by this control are
     ' painted here.
-    Dim ItemsList As ElviNo.VeltaNoList = ParentVeltaNoContainer.ParentVeltaNoForm.SelectedVeltaNoUIItems
+    Dim ItemsList As VeltaNoSelectedUIItemList = ParentVeltaNoContainer.ParentVeltaNoForm.SelectedVeltaNoUIItems
     If ItemsList.Count = 0 Then
       Exit Sub
     End If

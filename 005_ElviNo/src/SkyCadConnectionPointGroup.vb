@@ -80,7 +80,7 @@ Public Class VeltaNoConnectionPointGroup
             ' The setting is read once and cached; only cstVeltaNoTRUE counts as True, and any
             ' other stored text reads as False.
             If Me._FlowThroughCashed = False Then
-                Dim Temp As String = Me.Class.GetSettingByName("Flow Through", True).GetValue(Me, True)
+                Dim Temp As String = Me.Class.PropertyDefinition("Flow Through", True).GetValue(Me, True)
                 If Temp = VeltaNoObject.cstVeltaNoTRUE Then
                     Me._CashedFlowThrough = True
                 Else
@@ -98,9 +98,9 @@ Public Class VeltaNoConnectionPointGroup
             End If
             Select Case value
                 Case True
-                    Me.Class.GetSettingByName("Flow Through", True).SetValue(Me, VeltaNoObject.cstVeltaNoTRUE, True, False)
+                    Me.Class.PropertyDefinition("Flow Through", True).SetValue(Me, VeltaNoObject.cstVeltaNoTRUE, True, False)
                 Case False
-                    Me.Class.GetSettingByName("Flow Through", True).SetValue(Me, VeltaNoObject.cstVeltaNoFALSE, True, False)
+                    Me.Class.PropertyDefinition("Flow Through", True).SetValue(Me, VeltaNoObject.cstVeltaNoFALSE, True, False)
             End Select
             ' The cache is cleared rather than set, so the next read returns what the setting
             ' actually stored.

@@ -345,7 +345,7 @@ Partial Public Class VeltaNoSession
     End Function
 
     Public Function GetUserInput_OLD(ByVal MessageText As String, ByVal DefaultResponse As String, _
-                                     ByVal Buttons As MessageBoxButtons, ByVal Icon As MessageBoxIcon) _
+                                     Optional ByVal Buttons As MessageBoxButtons = MessageBoxButtons.OKCancel, Optional ByVal Icon As MessageBoxIcon = MessageBoxIcon.Question) _
                                     As String
         Dim Answer As String = ""
 

@@ -1,5 +1,3 @@
-Imports System.Drawing.Drawing2D
-
 ''' <summary>
 ''' Cached values of VeltaNoConnection read from its class properties or computed from the
 ''' drawing. Each is valid while its property definition (or flag) is set, and ResetCashedValues
@@ -18,7 +16,7 @@ Partial Public Class VeltaNoConnection
     Private _CashedTextOffSet As Integer
     Private _CashedWidth As Integer
 
-    Private _CashedSelectionArea As GraphicsPath
+    Private _CashedSelectionArea As Drawing2D.GraphicsPath
 
     Private _CashedAssociatedWires As VeltaNoDictionary
     Private _CashedLinkedWires As VeltaNoDictionary

@@ -542,7 +542,7 @@ Partial Public Class VeltaNoConnection
 				' reverse pair of IsOrientedForRotation. IEC uses 0 or 180, and other standards
 				' use 90 or 270. With no library, or with WireCrossingDisplay set to None, the
 				' result is always False.
-				If Me.Environment(True).WireCrossingDisplay <> VeltaNoEnvironment.WireCrossingDisplays.None AndAlso Me.CurrentLibrary IsNot Nothing Then
+				If Me.Environment(True).WireCrossingDisplay <> VeltaNoEnvironment.WireCrossingDisplayTypes.Standard AndAlso Me.CurrentLibrary IsNot Nothing Then
 					Dim objectOrientation As Single = Me.Orientation(Me.TopLevelParentGraphicalElement, Nothing)
 					Select Case Me.CurrentLibrary.SymbolStandard
 						Case VeltaNoLibrary.SymbolStandards.IEC

@@ -1,6 +1,3 @@
-Imports System.Drawing
-Imports System.Drawing.Drawing2D
-
 ''' <summary>
 ''' What every graphical element answers for drawing, hit testing, positioning and snapping. The
 ''' element kinds (construction points, drawing objects, blocks, groupings, sheets, text, layouts)
@@ -80,13 +77,21 @@ Partial Public MustInherit Class VeltaNoGraphicalElement
         Return GetCombinedAngles(Context, False)
     End Function
 
+    ''' <summary>
+    ''' SourceGraphicsPath scaled by CurrentGraphicsScale, without rotation, then moved by
+    ''' OffsetPoint * CurrentPositionningScale (the path itself is transformed and returned).
+    ''' </summary>
+    Public Function GetScaledAndTranslatedPath(ByVal SourceGraphicsPath As Drawing2D.GraphicsPath, ByVal CurrentGraphicsScale As Single, ByVal CurrentPositionningScale As Single, ByVal OffsetPoint As Point) As Drawing2D.GraphicsPath
+        Return GetScaledAndTranslatedPath(SourceGraphicsPath, CurrentGraphicsScale, CurrentPositionningScale, 0, OffsetPoint)
+    End Function
+
     ''' <summary>SourceGraphicsPath moved by the element's current display offset at zoom 1.</summary>
-    Public Function GetPathOffSetted(ByVal SourceGraphicsPath As GraphicsPath) As GraphicsPath
+    Public Function GetPathOffSetted(ByVal SourceGraphicsPath As Drawing2D.GraphicsPath) As Drawing2D.GraphicsPath
         Return GetPathOffSetted(SourceGraphicsPath, 1, GetCurrentOffset(1))
     End Function
 
     ''' <summary>SourceGraphicsPath moved by the element's current display offset at ZoomRatio.</summary>
-    Public Function GetPathOffSetted(ByVal SourceGraphicsPath As GraphicsPath, ByVal ZoomRatio As Single) As GraphicsPath
+    Public Function GetPathOffSetted(ByVal SourceGraphicsPath As Drawing2D.GraphicsPath, ByVal ZoomRatio As Single) As Drawing2D.GraphicsPath
         Return GetPathOffSetted(SourceGraphicsPath, ZoomRatio, GetCurrentOffset(ZoomRatio))
     End Function
 
@@ -98,7 +103,7 @@ Partial Public MustInherit Class VeltaNoGraphicalElement
     ''' <summary>
     ''' Outline of the element in the coordinates of RootGraphicalElement.
     ''' </summary>
-    Public MustOverride ReadOnly Property ObjectPath(ByVal RootGraphicalElement As VeltaNoGraphicalElement) As GraphicsPath
+    Public MustOverride ReadOnly Property ObjectPath(ByVal RootGraphicalElement As VeltaNoGraphicalElement) As Drawing2D.GraphicsPath
 
     ''' <summary>
     ''' Builds the phantom path drawn while the element is moved, copied or created.

@@ -1225,8 +1225,8 @@ Optional ByVal ConsiderScale As Boolean = True)
     ''
     ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
     Public Function GetPathOffSetted(ByVal SourceGraphicsPath As System.Drawing.Drawing2D.GraphicsPath, _
-                                     ByVal ZoomRatio As Single, _
-                                     ByVal CurrentOffSet As Point) As System.Drawing.Drawing2D.GraphicsPath
+                                     Optional ByVal ZoomRatio As Single = 1, _
+                                     Optional ByVal CurrentOffSet As Point = Nothing) As System.Drawing.Drawing2D.GraphicsPath
 
         ' The path passed in is moved in place and returned; an empty offset leaves it untouched.
         Dim TempGraphicsPath As System.Drawing.Drawing2D.GraphicsPath = SourceGraphicsPath

@@ -1,5 +1,3 @@
-Imports System.Drawing
-
 ''' <summary>
 ''' Selection by area and format painting, which every kind of graphical object implements for
 ''' its own geometry and properties.

@@ -2121,7 +2121,7 @@ Public MustInherit Class VeltaNoGraphicalObject
         Session.ClipBoard.InternallyCopiedObjets.Add(SourceConnection)
 
         Dim ClonedObjects As List(Of VeltaNoObject) = VeltaNoClipBoard.CloneObjectsStructure(Me, _
-                        ConnectionList, VeltaNoClipBoard.CloningPurpose.Pasting, Nothing)
+                        ConnectionList, VeltaNoClipBoard.CloningPurpose.ForCopy, Nothing)
 
         If ClonedObjects.Count = 0 Then Return Nothing
 

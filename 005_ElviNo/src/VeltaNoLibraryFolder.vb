@@ -339,7 +339,7 @@ Partial Public Class VeltaNoLibraryFolder
         End Set
     End Property
 
-    ReadOnly Property SelectedThumbnail As VeltaNoGraphicalObject Implements VeltaNoInterfaces.IVeltaNoUIItem.SelectedThumbnail
+    ReadOnly Property SelectedThumbnail As VeltaNoGraphicalObject
         Get
             ' Searches the thumbnails of all three sizes.
             Dim AllThumnails As VeltaNoDictionary = Me.GetAllThumbnails

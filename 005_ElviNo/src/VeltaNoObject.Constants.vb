@@ -166,7 +166,7 @@ Partial Public Class VeltaNoObject
     Public Const cstExportWorkObjectToDWG As String = "ExportWorkObjectToDWG"
     Public Const cstExportWorkObjectToDXF As String = "ExportWorkObjectToDXF"
     Public Const cstFilesInfoDocumentElementName As String = "Files_stored"
-    Public Shared ReadOnly cstFilesInfoFilePath As String = System.IO.Path.DirectorySeparatorChar & "FilesInfo.xml"
+    Public Shared ReadOnly cstFilesInfoFilePath As String = System.IO.Path.DirectorySeparatorChar & "FilesInfo.config"
     Public Const cstFilterOnLocations As String = "FilterOnLocations"
     Public Const cstFlip As String = "Flip"
     Public Const cstFlipCable As String = "FlipCable"
@@ -384,7 +384,7 @@ Partial Public Class VeltaNoObject
     Public Const cstTextXOffSet As Integer = 50
     Public Const cstTextYOffSet As Integer = 50
     Public Const cstThreePhaseConnection As String = "ThreePhaseConnection"
-    Public Shared ReadOnly cstTimeMachinePath As String = System.IO.Path.DirectorySeparatorChar & "Time machine"
+    Public Shared ReadOnly cstTimeMachinePath As String = System.IO.Path.DirectorySeparatorChar & "TimeMachine"
     Public Const cstTitleBlockPositionLowerLeft As String = "Lower left"
     Public Const cstTitleBlockPositionLowerRight As String = "Lower right"
     Public Const cstTitleBlockPositionTopLeft As String = "Top left"

@@ -1,8 +1,6 @@
-Imports System.Drawing.Drawing2D
-
 Partial Public Class VeltaNoRevisionCloud
 
-    Private _OuterDrawingPath As GraphicsPath
-    Private _CashedClipPath As GraphicsPath
+    Private _OuterDrawingPath As Drawing2D.GraphicsPath
+    Private _CashedClipPath As Drawing2D.GraphicsPath
 
 End Class

@@ -84,7 +84,7 @@ Partial Public Class VeltaNoSession
 #End Region
 
 #Region "Properties"
-    Public ReadOnly Property PrivateFonts As System.Drawing.Text.PrivateFontCollection
+    Public ReadOnly Property PrivateFonts As VeltaNoPrivateFonts
         Get
             ' The fonts are loaded once, and the same collection is returned on every later
             ' call.
@@ -108,7 +108,7 @@ Partial Public Class VeltaNoSession
 
                     Call Raise_SessionExit(False, "")
                 End If
-                _PrivateFonts = New System.Drawing.Text.PrivateFontCollection()
+                _PrivateFonts = New VeltaNoPrivateFonts()
                 _PrivateFonts.AddFontFile(My.Application.Info.DirectoryPath + IO.Path.DirectorySeparatorChar + "Eurosti.ttf")
                 _PrivateFonts.AddFontFile(My.Application.Info.DirectoryPath + IO.Path.DirectorySeparatorChar + "Eurostib.ttf")
             End If

@@ -456,13 +456,13 @@ Partial Public Class VeltaNoSession
             OpenedElementsOnExit = OpennedDocumentPath
         End If
 
-        ' Save session settings
-        SaveSessionSettings()
-
         ' Disconnect from server if connected
         If CurrentView IsNot Nothing Then CurrentView.Disconnect(SessionID, Nothing, "")
 
         SaveBeforeAfterValues()
+
+        ' Save session settings, the date and level of the last licence check included
+        SaveSessionSettings()
 
         LogFunctionCallsUsed(GetLoggedFunctionCallsString())
 

@@ -17,7 +17,7 @@ Partial Public Class VeltaNoSession
     <NonSerialized()> Private _OpenedUIs As New List(Of IVeltaNoUI)
     <NonSerialized()> Private _ToolTipsManager As VeltaNoTooTipsManager = New VeltaNoTooTipsManager(Me)
     <NonSerialized()> Private _ToolTipForm As IVeltaNoToolTipForm
-    <NonSerialized()> Private _PrivateFonts As System.Drawing.Text.PrivateFontCollection
+    <NonSerialized()> Private _PrivateFonts As VeltaNoPrivateFonts
     <NonSerialized()> Private _SystemIcons As Dictionary(Of String, Image)
     <NonSerialized()> Private _DarkModeSystemIcons As Dictionary(Of String, Image)
     <NonSerialized()> Private _CashedEnvironments As Dictionary(Of String, VeltaNoEnvironment)
@@ -95,13 +95,6 @@ Partial Public Class VeltaNoSession
     Public Sub RefreshCollaborativeInfo()
         If CollaborativeWorkManager IsNot Nothing Then CollaborativeWorkManager.Refresh()
     End Sub
-
-    ''' <summary>
-    ''' Asks for a value with OK and Cancel, as the other prompts for a name or a number do.
-    ''' </summary>
-    Public Function GetUserInput_OLD(ByVal MessageText As String, ByVal DefaultResponse As String) As String
-        Return GetUserInput_OLD(MessageText, DefaultResponse, MessageBoxButtons.OKCancel, MessageBoxIcon.Question)
-    End Function
 
     ''' <summary>
     ''' When set, copied configurations point at the copies of the options they name instead of

@@ -1,8 +1,6 @@
-Imports System.Drawing.Drawing2D
-
 Partial Public Class VeltaNoSizingHandle
 
-    Private Shared _SizingHandlePath As GraphicsPath
-    Private Shared _HighlightedSizingHandlePath As GraphicsPath
+    Private Shared _SizingHandlePath As Drawing2D.GraphicsPath
+    Private Shared _HighlightedSizingHandlePath As Drawing2D.GraphicsPath
 
 End Class

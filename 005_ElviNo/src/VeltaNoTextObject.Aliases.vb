@@ -1,5 +1,3 @@
-Imports System.Drawing.Drawing2D
-
 ''' <summary>
 ''' Names under which callers read the outline and the position of a text.
 ''' </summary>
@@ -9,14 +7,14 @@ Partial Public Class VeltaNoTextObject
     ''' Indexing a text with (ListItemCash, ShowEmptyAttributesNames) gives its outline, as
     ''' TextGraphicsPath; with a root element it still gives the displayed position.
     ''' </summary>
-    Default Public Overloads ReadOnly Property DisplayedPosition(ByVal ListItemCash As Boolean, ByVal ShowEmptyAttributesNames As Boolean) As GraphicsPath
+    Default Public Overloads ReadOnly Property DisplayedPosition(ByVal ListItemCash As Boolean, ByVal ShowEmptyAttributesNames As Boolean) As Drawing2D.GraphicsPath
         Get
             Return TextGraphicsPath(ListItemCash, ShowEmptyAttributesNames)
         End Get
     End Property
 
     ''' <summary>The outline of the text, as TextGraphicsPath.</summary>
-    Public ReadOnly Property GeneratedGraphicsPath(Optional ByVal ListItemCash As Boolean = False, Optional ByVal ShowEmptyAttributesNames As Boolean = False) As GraphicsPath
+    Public ReadOnly Property GeneratedGraphicsPath(Optional ByVal ListItemCash As Boolean = False, Optional ByVal ShowEmptyAttributesNames As Boolean = False) As Drawing2D.GraphicsPath
         Get
             Return TextGraphicsPath(ListItemCash, ShowEmptyAttributesNames)
         End Get

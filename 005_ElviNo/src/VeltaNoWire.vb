@@ -633,7 +633,7 @@ Public Class VeltaNoWire
             Case cstFlip
                 ' Packaged items and revision-locked items cannot be flipped; the user gets a
                 ' message instead.
-                If RootObject IsNot Nothing AndAlso RootObject.IsPackage Then
+                If RootObject IsNot Nothing AndAlso RootObject(True).IsPackage Then
 
                     VeltaNoGlobalStuff.Session.ShowMessage(RootObject.DisplayedLabel(False) & " is in read-only mode because it is part of a VeltaNo package.  You must import it within your standard environment to be able to modify it.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                     Exit Sub

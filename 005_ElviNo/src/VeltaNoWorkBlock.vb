@@ -1,5 +1,3 @@
-Imports VeltaNoInterfaces
-
 ''' <summary>
 ''' A graphical block that represents a work object (a component, a junction, a pin, a PLC
 ''' module...). The block is linked FROM itself TO the work object under "Represents"; its
@@ -100,7 +98,7 @@ Public Class VeltaNoWorkBlock
     Public Overridable Function LinkWithWorkObject(Optional ByVal WorkObjectToLinkTo As VeltaNoWorkObject = Nothing, Optional ByVal RaiseRefresh As Boolean = True, Optional ByVal TopMostWorkObjectOnly As Boolean = False, Optional ByVal SkipWorkObjectDeletion As Boolean = False) As VeltaNoRelationalLink
         If WorkObjectToLinkTo Is Nothing Then
             If RootWorkObject Is Nothing Then Return Nothing
-            Dim SelectedObjects As List(Of VeltaNoObject) = Session.ActiveUI.ShowExplorer(RootWorkObject, VeltaNoViewSetups.SingleSelectionMode, TreeViewSetups.SimpleTreeView, "", Nothing, True, "", False, False, False, False)
+            Dim SelectedObjects As List(Of VeltaNoObject) = Session.ActiveUI.ShowExplorer(RootWorkObject, VeltaNoInterfaces.VeltaNoViewSetups.SingleSelectionMode, VeltaNoInterfaces.TreeViewSetups.SimpleTreeView, "", Nothing, True, "", False, False, False, False)
             If SelectedObjects Is Nothing OrElse SelectedObjects.Count = 0 Then
                 If RepresentedWorkObject Is Nothing Then DeleteObject(True, True, False, False)
                 Return Nothing
@@ -413,7 +411,7 @@ Public Class VeltaNoWorkBlock
             For Each ChildGraphicalObject As VeltaNoGraphicalObject In ChildrenGraphicalObjects.List
                 If TypeOf ChildGraphicalObject Is VeltaNoWorkBlock Then Continue For
                 Dim ChildGrouping As VeltaNoGraphicalGrouping = TryCast(ChildGraphicalObject, VeltaNoGraphicalGrouping)
-                Dim ChildCarrier As IVeltaNoConnectionPointCarrier = TryCast(ChildGraphicalObject, IVeltaNoConnectionPointCarrier)
+                Dim ChildCarrier As VeltaNoInterfaces.IVeltaNoConnectionPointCarrier = TryCast(ChildGraphicalObject, VeltaNoInterfaces.IVeltaNoConnectionPointCarrier)
                 Dim SubConnectionPoints As VeltaNoDictionary = Nothing
                 Select Case True
                     Case ChildGrouping IsNot Nothing

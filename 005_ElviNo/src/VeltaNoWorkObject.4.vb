@@ -370,7 +370,7 @@ Partial Public Class VeltaNoWorkObject
             Return Save(True, True)
         Else
             If ObjectHasChanged Then
-                Select Case Session.ShowMessage("Save changes for " & Me.Item(False) & "?", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
+                Select Case Session.ShowMessage("Save changes for " & Me.DisplayedLabel(False) & "?", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
                     Case DialogResult.Yes
                         ' The UI state is saved only on Yes, before the object itself is saved.
                         Session.SaveUIStateOnClosing(Me)

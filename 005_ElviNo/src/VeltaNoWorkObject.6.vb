@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
-Public Class VeltaNoWorkObject
+Partial Public Class VeltaNoWorkObject
     Inherits VeltaNoObject
 
 #Region "INITIAL SHEET CREATION"

@@ -1,5 +1,3 @@
-Imports System.Drawing
-
 ''' <summary>
 ''' Backing fields of VeltaNoWorkObject read and written by its pieces. _EnvironmentName and
 ''' _ClassID are saved and loaded with the object (SaveToFile/LoadFromStream); the others are

@@ -61,7 +61,7 @@ Partial Public Class VeltaNoWorkObject
             Dim cstIOselectionQuery As VeltaNoExplorerQuery
             Dim bzTmpSelectedObjects As List(Of VeltaNoObject)
             Dim blnExplorerExit As Boolean
-            If .GetViewerStatusForFunctionCall(cstFunctionName, blnQuiet, varTimeOut) > RalraRiaStatus.svOK Then Return False
+            If .GetViewerStatusForFunctionCall(cstFunctionName, blnQuiet, varTimeOut) > -1 Then Return False
             If Me.RootWorkObject Is Nothing Then Return False
             If ExistingIOs Is Nothing Then
                 'if the list of existing IOs has not been created yet -> show an explorer the list of IOs.
@@ -511,11 +511,11 @@ Partial Public Class VeltaNoWorkObject
         ' the list is shown and False is returned.
         Dim OpenRevisionsSubModules As VeltaNoDictionary = Me.ListOpenRevisionSubSystems
         If OpenRevisionsSubModules.Count > 0 Then
-            Dim cstMessage As String = "The <strong>" & Me.Item(False) & "</strong>" & Me.Class.Name & " is using open revisions of the following sub-systems:<br><br>"
+            Dim cstMessage As String = "The <strong>" & Me.DisplayedLabel(False) & "</strong>" & Me.Class.Name & " is using open revisions of the following sub-systems:<br><br>"
             Dim cstModulesList As String = ""
             For Each varSystem As VeltaNoSystem In OpenRevisionsSubModules.List
                 If cstModulesList <> "" Then cstModulesList += "<br>"
-                cstModulesList += "- " & varSystem.Item(False)
+                cstModulesList += "- " & varSystem.DisplayedLabel(False)
                 Dim strCatalogueID As String = ""
                 ' The catalogue ID is added in parentheses only when present and non-blank.
                 If varSystem.CatalogueIDProperty IsNot Nothing Then
@@ -527,7 +527,7 @@ Partial Public Class VeltaNoWorkObject
                 End If
             Next
             cstMessage += "<br><br>" & cstModulesList
-            cstMessage += "<br><br>To be able to close the revision of the <strong>" & Me.Item(False) & "</strong> " & Me.Class.Name & ", close it, then close the revision of each sub-system listed above.<br><br>Once all sub-systems' revisions are closed, you will be able to open the <strong>" & Me.Item(False) & "</strong>" & Me.Class.Name & " again and close its revision."
+            cstMessage += "<br><br>To be able to close the revision of the <strong>" & Me.DisplayedLabel(False) & "</strong> " & Me.Class.Name & ", close it, then close the revision of each sub-system listed above.<br><br>Once all sub-systems' revisions are closed, you will be able to open the <strong>" & Me.DisplayedLabel(False) & "</strong>" & Me.Class.Name & " again and close its revision."
             Me.Session.ShowMessage(cstMessage, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return False
         End If

@@ -5,6 +5,7 @@ Imports ElviNo
 ''' The message and prompt lists the program shows come from the MessageIDs and Prompts text
 ''' resources of ElviNo; these tests read the real resources through the program's own parsers.
 ''' </summary>
+<Collection("VeltaNoGlobalStuff.Session")>
 Public Class MessagesAndPromptsTests
 
     ' A prompt is shown in the session's language; the session here is only that language, set in
@@ -52,7 +53,9 @@ Public Class MessagesAndPromptsTests
     Public Sub EveryMessageAndButtonHasItsTextInBothLanguages(Language As String)
         UseLanguage(Language)
         Dim Prompts As New VeltaNoPrompts
-        For Each Message As VeltaNoMessage In New VeltaNoMessages().MessagesList.Values
+        Dim Messages As Dictionary(Of String, VeltaNoMessage).ValueCollection = New VeltaNoMessages().MessagesList.Values
+        Assert.NotEmpty(Messages)
+        For Each Message As VeltaNoMessage In Messages
             Dim Text As String = Prompts.GetPrompt(Message.PromptID)
             Assert.NotEqual(Message.PromptID, Text)
             Assert.False(Text.Contains(VeltaNoPrompts.cstSubPromptPrefix), Message.ID)

@@ -21,8 +21,10 @@ Public Class VersionTests
 
     <Fact>
     Public Sub UnreadableVersionsAreNeverOlder()
-        Assert.False(VeltaNoIO.VersionIsOlderThan("1.2", "1.3"))
-        Assert.False(VeltaNoIO.VersionIsOlderThan("1.x.0", "2.0.0"))
+        ' The parts are read only until they differ: a missing or non-numeric part that has to be
+        ' read makes the versions incomparable.
+        Assert.False(VeltaNoIO.VersionIsOlderThan("1.2", "1.2", True))
+        Assert.False(VeltaNoIO.VersionIsOlderThan("1.x.0", "1.5.0"))
         Assert.False(VeltaNoIO.VersionIsOlderThan(Nothing, "1.0.0"))
     End Sub
 
