@@ -17,7 +17,7 @@ Partial Public Class VeltaNoEditorForm
         If MainEditorContainer.ViewTray.ActiveView Is Nothing Then Exit Sub
         Dim ActiveLayoutBlock As ElviNo.VeltaNoLayoutBlock = TryCast(MainEditorContainer.ViewTray.ActiveView.RootObject, ElviNo.VeltaNoLayoutBlock)
         If ActiveLayoutBlock Is Nothing Then Exit Sub
-        Dim QueryToUse As ElviNo.VeltaNoExplorerQuery = ActiveLayoutBlock.RootWorkObject.Class.AllClassQueries("Location layouts")
+        Dim QueryToUse As ElviNo.VeltaNoExplorerQuery = ActiveLayoutBlock.RootWorkObject.Class.AllClassQueries()("Location layouts")
         ' The explorer is limited to the "Location layouts" query of the root work object's
         ' class.
         Dim ListOfSelectedVeltaNoObjects As List(Of ElviNo.VeltaNoObject) = ShowExplorer(ActiveLayoutBlock.RootWorkObject, ElviNo.VeltaNoInterfaces.VeltaNoViewSetups.Integrated, ElviNo.VeltaNoInterfaces.TreeViewSetups.OnlyCurrentQuery, , QueryToUse, True, , , )
@@ -94,7 +94,7 @@ Partial Public Class VeltaNoEditorForm
                 Next
                 Connector = GraphicalConnectorPin.RepresentedPin.ParentConnector
                 If Connector Is Nothing Then Exit Sub
-                Dim QueryToUse As ElviNo.VeltaNoExplorerQuery = Connector.ExplorerQueries("Connector table")
+                Dim QueryToUse As ElviNo.VeltaNoExplorerQuery = Connector.ExplorerQueries()("Connector table")
                 Dim view As GalveLix.VeltaNoView = MainEditorContainer.ViewTray.AddView(Connector, QueryToUse, True, False)
                 view.TreeView.MakeSureObjectsAreSelected(Pins)
             ' A work block opens a connector table only when the object it represents is a
@@ -103,11 +103,11 @@ Partial Public Class VeltaNoEditorForm
                 If WorkBlock.RepresentedWorkObject Is Nothing Then Exit Sub
                 Connector = TryCast(WorkBlock.RepresentedWorkObject, ElviNo.VeltaNoConnector)
                 If Connector IsNot Nothing Then
-                    Dim QueryToUse2 As ElviNo.VeltaNoExplorerQuery = Connector.ExplorerQueries("Connector table")
+                    Dim QueryToUse2 As ElviNo.VeltaNoExplorerQuery = Connector.ExplorerQueries()("Connector table")
                     Dim view2 As GalveLix.VeltaNoView = MainEditorContainer.ViewTray.AddView(Connector, QueryToUse2, True, False)
                 End If
             Case Connector Is Nothing = False
-                Dim QueryToUse2 As ElviNo.VeltaNoExplorerQuery = Connector.ExplorerQueries("Connector table")
+                Dim QueryToUse2 As ElviNo.VeltaNoExplorerQuery = Connector.ExplorerQueries()("Connector table")
                 Dim view2 As GalveLix.VeltaNoView = MainEditorContainer.ViewTray.AddView(Connector, QueryToUse2, True, False)
         End Select
     End Sub
@@ -125,9 +125,9 @@ Partial Public Class VeltaNoEditorForm
                 Dim TerminalQuery As ElviNo.VeltaNoExplorerQuery = Nothing
                 Select Case True
                     Case SourceTerminalStrip.HasStackedTerminals = True
-                        TerminalQuery = SourceTerminalStrip.ExplorerQueries("Stacked terminal view")
+                        TerminalQuery = SourceTerminalStrip.ExplorerQueries()("Stacked terminal view")
                     Case Else
-                        TerminalQuery = SourceTerminalStrip.ExplorerQueries("Single level view")
+                        TerminalQuery = SourceTerminalStrip.ExplorerQueries()("Single level view")
                 End Select
                 Dim view As GalveLix.VeltaNoView = MainEditorContainer.ViewTray.AddView(SourceTerminalStrip, TerminalQuery, True, False)
             Case GraphicalTerminalJunction Is Nothing = False
@@ -157,10 +157,10 @@ Partial Public Class VeltaNoEditorForm
                 ' Otherwise one row per terminal, so terminals are selected.
                 Select Case True
                     Case TerminalStripToUse.HasStackedTerminals = True
-                        Query = TerminalStripToUse.ExplorerQueries("Stacked terminal view")
+                        Query = TerminalStripToUse.ExplorerQueries()("Stacked terminal view")
                         JunctionsAndTerminalsToSelect = Junctions
                     Case Else
-                        Query = TerminalStripToUse.ExplorerQueries("Single level view")
+                        Query = TerminalStripToUse.ExplorerQueries()("Single level view")
                         JunctionsAndTerminalsToSelect = TerminalStrips
                 End Select
                 Dim view As GalveLix.VeltaNoView = MainEditorContainer.ViewTray.AddView(TerminalStripToUse, Query, True, False, True)
@@ -182,9 +182,9 @@ Partial Public Class VeltaNoEditorForm
                     Dim Query As ElviNo.VeltaNoExplorerQuery = Nothing
                     Select Case True
                         Case TerminalStripToUse.HasStackedTerminals = True
-                            Query = TerminalStripToUse.ExplorerQueries("Stacked terminal view")
+                            Query = TerminalStripToUse.ExplorerQueries()("Stacked terminal view")
                         Case Else
-                            Query = TerminalStripToUse.ExplorerQueries("Single level view")
+                            Query = TerminalStripToUse.ExplorerQueries()("Single level view")
                     End Select
                     Dim view As GalveLix.VeltaNoView = MainEditorContainer.ViewTray.AddView(TerminalStripToUse, Query, True, False)
                 Next
@@ -212,10 +212,10 @@ Partial Public Class VeltaNoEditorForm
                 Dim JunctionsAndTerminalsToSelect As ElviNo.VeltaNoDictionary = Nothing
                 Select Case True
                     Case TerminalStripToUse.HasStackedTerminals = True
-                        Query = TerminalStripToUse.ExplorerQueries("Stacked terminal view")
+                        Query = TerminalStripToUse.ExplorerQueries()("Stacked terminal view")
                         JunctionsAndTerminalsToSelect = Junctions
                     Case Else
-                        Query = TerminalStripToUse.ExplorerQueries("Single level view")
+                        Query = TerminalStripToUse.ExplorerQueries()("Single level view")
                         JunctionsAndTerminalsToSelect = TerminalStrips
                 End Select
                 Dim view As GalveLix.VeltaNoView = MainEditorContainer.ViewTray.AddView(TerminalStripToUse, Query, True, False, True)
@@ -229,7 +229,7 @@ Partial Public Class VeltaNoEditorForm
     Private Sub OpenWireListView()
         Dim SelectedCable As ElviNo.VeltaNoCable = GetSelectedCable()
         If SelectedCable Is Nothing Then Exit Sub
-        Dim QueryToShow As ElviNo.VeltaNoExplorerQuery = SelectedCable.ExplorerQueries("Wires")
+        Dim QueryToShow As ElviNo.VeltaNoExplorerQuery = SelectedCable.ExplorerQueries()("Wires")
         Dim view As GalveLix.VeltaNoView = MainEditorContainer.ViewTray.AddView(SelectedCable, QueryToShow, True, False)
     End Sub
     ''' <summary>
@@ -251,7 +251,7 @@ Partial Public Class VeltaNoEditorForm
             Case 1
                 MainEditorContainer.ViewTray.AddView(DirectCast(workobject.ChildrenLayouts.List(0), ElviNo.VeltaNoLayoutBlock), True)
             Case Else
-                Dim QueryToUse As ElviNo.VeltaNoExplorerQuery = workobject.ExplorerQueries("Layout")
+                Dim QueryToUse As ElviNo.VeltaNoExplorerQuery = workobject.ExplorerQueries()("Layout")
                 Dim ListOfSelectedVeltaNoObjects As List(Of ElviNo.VeltaNoObject) = ShowExplorer(workobject, ElviNo.VeltaNoInterfaces.VeltaNoViewSetups.Integrated, ElviNo.VeltaNoInterfaces.TreeViewSetups.OnlyCurrentQuery, , QueryToUse, True, , , )
                 If ListOfSelectedVeltaNoObjects Is Nothing OrElse ListOfSelectedVeltaNoObjects.Count = 0 Then Exit Sub
                 Dim qblock As ElviNo.VeltaNoLayoutBlock = TryCast(ListOfSelectedVeltaNoObjects(0), ElviNo.VeltaNoLayoutBlock)
@@ -320,7 +320,7 @@ Partial Public Class VeltaNoEditorForm
         ' Nothing. If the explorer is cancelled or nothing is picked, it stays Nothing and the
         ' next call asks again.
         If Me.ElementsToLayout Is Nothing Then
-            Dim QueryToUse As ElviNo.VeltaNoExplorerQuery = Element.Class.AllClassQueries("Elements to layout")
+            Dim QueryToUse As ElviNo.VeltaNoExplorerQuery = Element.Class.AllClassQueries()("Elements to layout")
             Dim ListOfSelectedVeltaNoObjects As List(Of ElviNo.VeltaNoObject) = ShowExplorer(Element, ElviNo.VeltaNoInterfaces.VeltaNoViewSetups.Integrated, ElviNo.VeltaNoInterfaces.TreeViewSetups.OnlyCurrentQuery, , QueryToUse, True,, , , )
             If ListOfSelectedVeltaNoObjects Is Nothing OrElse ListOfSelectedVeltaNoObjects.Count = 0 Then Exit Sub
             Me.ElementsToLayout = New ElviNo.VeltaNoDictionary
@@ -352,7 +352,7 @@ Partial Public Class VeltaNoEditorForm
         Me.SetToIdle(True)
         LayoutView.TreeView.RootRow.Selected = True
         If Me.ElementsToLayout Is Nothing Then
-            Dim QueryToUse As ElviNo.VeltaNoExplorerQuery = Element.Class.AllClassQueries("Elements to layout")
+            Dim QueryToUse As ElviNo.VeltaNoExplorerQuery = Element.Class.AllClassQueries()("Elements to layout")
             Dim ListOfSelectedVeltaNoObjects As List(Of ElviNo.VeltaNoObject) = ShowExplorer(Element, ElviNo.VeltaNoInterfaces.VeltaNoViewSetups.Integrated, ElviNo.VeltaNoInterfaces.TreeViewSetups.OnlyCurrentQuery, , QueryToUse, True,, , , )
             If ListOfSelectedVeltaNoObjects Is Nothing OrElse ListOfSelectedVeltaNoObjects.Count = 0 Then Exit Sub
             Me.ElementsToLayout = New ElviNo.VeltaNoDictionary

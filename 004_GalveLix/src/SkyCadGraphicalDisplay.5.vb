@@ -87,7 +87,7 @@ Partial Public Class VeltaNoGraphicalDisplay : Inherits PictureBox : Implements 
             Dim MainGraphicalObject = RootGraphicalEditorItem.SourceVeltaNoGraphicalObject
 
             ' Any hit that is not a connection, and any exception, yields Nothing.
-            ResultConnection = TryCast(MainGraphicalObject.HitTest(MainGraphicalObject.GetNaturalGraphicalContext, CurrentPosition, Nothing,, GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems), VeltaNoConnection)
+            ResultConnection = TryCast(MainGraphicalObject.HitTest(MainGraphicalObject.GetNaturalGraphicalContext, CurrentPosition, Nothing, ZoomRatio, GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems), VeltaNoConnection)
         Catch ex As Exception
             ResultConnection = Nothing
         End Try
@@ -360,7 +360,7 @@ Partial Public Class VeltaNoGraphicalDisplay : Inherits PictureBox : Implements 
                                 ' with the axis at X 100, the delta is 30 and the move is (-30,
                                 ' 0).
                                 Dim MovingDelta = CurrentGraphicalEditorItem.SourceVeltaNoGraphicalElement.DisplayedPosition(RootGraphicalEditorItem.SourceVeltaNoGraphicalElement).X - StartPoint.X
-                                CurrentGraphicalEditorItem.SourceVeltaNoGraphicalObject.Move(CurrentGraphicalEditorItem.GraphicalContext, New Point(0 - MovingDelta, 0), , GetView(False))
+                                CurrentGraphicalEditorItem.SourceVeltaNoGraphicalObject.Move(CurrentGraphicalEditorItem.GraphicalContext, New Point(0 - MovingDelta, 0), 1, GetView(False))
                             End If
                         Next
                     Case StartPoint.Y = EndPoint.Y
@@ -368,7 +368,7 @@ Partial Public Class VeltaNoGraphicalDisplay : Inherits PictureBox : Implements 
                             Dim CurrentGraphicalEditorItem = TryCast(ItemToAlign, VeltaNoGraphicalEditorItem)
                             If CurrentGraphicalEditorItem IsNot Nothing Then
                                 Dim MovingDelta = CurrentGraphicalEditorItem.SourceVeltaNoGraphicalElement.DisplayedPosition(RootGraphicalEditorItem.SourceVeltaNoGraphicalElement).Y - StartPoint.Y
-                                CurrentGraphicalEditorItem.SourceVeltaNoGraphicalObject.Move(CurrentGraphicalEditorItem.GraphicalContext, New Point(0, 0 - MovingDelta), , GetView(False))
+                                CurrentGraphicalEditorItem.SourceVeltaNoGraphicalObject.Move(CurrentGraphicalEditorItem.GraphicalContext, New Point(0, 0 - MovingDelta), 1, GetView(False))
                             End If
                         Next
                     Case Else

@@ -123,7 +123,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                 ' While inserting a rail or wire duct, the captured point is not moved.
                 If Not (InsertingRail Or InsertingWireDuct) Then
                     ' It uses ConstructionPointMouseDelta instead of MouseDelta, without snapping.
-                    VeltaNoConstructionPoint.MouseCapturedConstructionPoint.Move(VeltaNoConstructionPoint.MouseCapturedConstructionPoint.GetNaturalGraphicalContext(), VeltaNoConstructionPoint.ConstructionPointMouseDelta, ZoomRatio, Me.GetView(), snapStatusResult:=False, FastMove:=True)
+                    VeltaNoConstructionPoint.MouseCapturedConstructionPoint.Move(VeltaNoConstructionPoint.MouseCapturedConstructionPoint.GetNaturalGraphicalContext(), VeltaNoConstructionPoint.ConstructionPointMouseDelta, ZoomRatio, VeltaNoGraphicalElement.GridSnapStatuses.NoSnap)
                     Dim GraphicalContext As VeltaNoDictionary = RootGraphicalEditorItem.SourceVeltaNoGraphicalObject.GetGraphicalContextForSubElement(VeltaNoConstructionPoint.MouseCapturedConstructionPoint.ParentGraphicalObject)
                     Dim NewItem As VeltaNoGraphicalEditorItem = New VeltaNoGraphicalEditorItem(VeltaNoConstructionPoint.MouseCapturedConstructionPoint.ParentGraphicalObject, Me, GraphicalContext)
                     NewItem.Selected = True
@@ -339,7 +339,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                 ' The element is cut and pasted into the new block. Only the first pasted object
                 ' is wrapped in a new editor item.
                 Element.Cut() 'The Cut operation updates the absolute positioning of Element
-                Dim PastedItems As List(Of VeltaNoObject) = NewParentLayoutBlock.Paste(pasteParentFigure:=True)
+                Dim PastedItems As List(Of VeltaNoObject) = NewParentLayoutBlock.Paste()
                 If PastedItems IsNot Nothing AndAlso PastedItems.Count > 0 Then
                     Dim NewVeltaNoGraphicalElement As VeltaNoGraphicalElement = TryCast(PastedItems(0), VeltaNoGraphicalElement)
                     If NewVeltaNoGraphicalElement IsNot Nothing Then
@@ -436,9 +436,9 @@ Partial Public Class VeltaNoGraphicalDisplay
                 'Then, paste the copied objects, into current clipBoard, in the selected window
                 Dim CopiedObjects As List(Of VeltaNoObject)
                 If ParentGraphicalElement IsNot Nothing Then
-                    CopiedObjects = ParentGraphicalElement.Paste(pasteParentFigure:=True)
+                    CopiedObjects = ParentGraphicalElement.Paste()
                 Else
-                    CopiedObjects = RootGraphicalEditorItem.SourceVeltaNoObject.Paste(pasteParentFigure:=True)
+                    CopiedObjects = RootGraphicalEditorItem.SourceVeltaNoObject.Paste()
                 End If
 
                 ' Early returns leave UserActionInProcess set to True.
@@ -453,7 +453,7 @@ Partial Public Class VeltaNoGraphicalDisplay
 
                         'Position the pasted object
                         LVeltaNoGraphicalObjects.Add(CopiedGraphicalObject)
-                        CopiedGraphicalObject.Move(RootGraphicalEditorItem.GraphicalContext, MouseDelta, ZoomRatio, VeltaNoGraphicalElement.GridSnapStatuses.NoSnap, FastMove:=True)
+                        CopiedGraphicalObject.Move(RootGraphicalEditorItem.GraphicalContext, MouseDelta, ZoomRatio, VeltaNoGraphicalElement.GridSnapStatuses.NoSnap)
                     End If
                 Next
                 VeltaNoGraphicalObject.CopyInProcess = False

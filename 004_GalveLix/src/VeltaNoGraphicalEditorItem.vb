@@ -227,7 +227,7 @@ Public Class VeltaNoGraphicalEditorItem
         ' Drawing uses a fresh context holding only the display's main element, not this item's
         ' stored context.
         GraphicalContext.Add(ParentGraphicalDisplay.MainVeltaNoGraphicalElement)
-        SourceVeltaNoGraphicalElement.Draw(GraphicalContext, GraphicalDisplayGraphics, ParentGraphicalDisplay.ZoomRatio, GetView.ParentVeltaNoUI.ShowGrid, ParentGraphicalDisplay.BackColor, ParentGraphicalDisplay.OffSet, Showframe:=True, ShowTerminalJunctionAsSelected:=False, ShowEmptyAttributeNames:=ParentGraphicalDisplay.GetView.ShowEmptyAttributeNames, OffSetVeltaNoGraphicalObject:=SourceVeltaNoGraphicalElement.GetCurrentOffset(ParentGraphicalDisplay.ZoomRatio))
+        SourceVeltaNoGraphicalElement.Draw(GraphicalContext, GraphicalDisplayGraphics, ParentGraphicalDisplay.ZoomRatio, GetView.ParentVeltaNoUI.ShowGrid, ParentGraphicalDisplay.BackColor, ParentGraphicalDisplay.OffSet, ShowEmptyAttributeNames:=ParentGraphicalDisplay.GetView.ShowEmptyAttributeNames, MarginOffSet:=SourceVeltaNoGraphicalElement.GetCurrentOffset(ParentGraphicalDisplay.ZoomRatio))
     End Sub
     '########################################################################
     Protected Sub DrawFrameIfNeeded(ByVal GraphicalDisplayGraphics As Graphics)
@@ -295,7 +295,7 @@ Public Class VeltaNoGraphicalEditorItem
             ' The hit context starts at the root item's element. The returned item keeps this same
             ' context.
             GraphicalContext.Add(ParentGraphicalDisplay.RootGraphicalEditorItem.SourceVeltaNoGraphicalElement)
-            Dim HitTestedVeltaNoGraphicalElement As VeltaNoGraphicalElement = SourceVeltaNoGraphicalElement.HitTest(GraphicalContext, NewMousePosition, ControlGraphics, ParentGraphicalDisplay.ZoomRatio, GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems, , SurfaceTest, , ParentGraphicalDisplay.GetView.ShowEmptyAttributeNames, , OffSetVeltaNoGraphicalObject:=SourceVeltaNoGraphicalElement.GetCurrentOffset(ParentGraphicalDisplay.ZoomRatio))
+            Dim HitTestedVeltaNoGraphicalElement As VeltaNoGraphicalElement = SourceVeltaNoGraphicalElement.HitTest(GraphicalContext, NewMousePosition, ControlGraphics, ParentGraphicalDisplay.ZoomRatio, GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems, , SurfaceTest, , ParentGraphicalDisplay.GetView.ShowEmptyAttributeNames, , MarginOffSet:=SourceVeltaNoGraphicalElement.GetCurrentOffset(ParentGraphicalDisplay.ZoomRatio))
             ControlGraphics.Dispose()
             If Not HitTestedVeltaNoGraphicalElement Is Nothing Then
                 Return New VeltaNoGraphicalEditorItem(HitTestedVeltaNoGraphicalElement, ParentGraphicalDisplay, GraphicalContext)
@@ -385,7 +385,7 @@ Public Class VeltaNoGraphicalEditorItem
         ' The brush is yellow with alpha 128, so what lies under the highlight stays visible.
         ' Using disposes it after the draw.
         Using BrushUsedForMouseOver As New System.Drawing.SolidBrush(Color.FromArgb(128, Color.Yellow))
-            SourceVeltaNoGraphicalElement.DrawMouseOver(GraphicalContext, ControlGraphics, ParentGraphicalDisplay.ZoomRatio, ParentGraphicalDisplay.BackColor, ParentGraphicalDisplay.GetView.IsActiveView(), ParentGraphicalDisplay.OffSet, BrushUsedForMouseOver, OffSetVeltaNoGraphicalObject:=ParentGraphicalDisplay.MainVeltaNoGraphicalElement.GetCurrentOffset(ParentGraphicalDisplay.ZoomRatio))
+            SourceVeltaNoGraphicalElement.DrawMouseOver(GraphicalContext, ControlGraphics, ParentGraphicalDisplay.ZoomRatio, ParentGraphicalDisplay.BackColor, ParentGraphicalDisplay.GetView.IsActiveView(), ParentGraphicalDisplay.OffSet, BrushUsedForMouseOver, MarginOffSet:=ParentGraphicalDisplay.MainVeltaNoGraphicalElement.GetCurrentOffset(ParentGraphicalDisplay.ZoomRatio))
         End Using
     End Sub
     '########################################################################
@@ -398,7 +398,7 @@ Public Class VeltaNoGraphicalEditorItem
             SourceConstructionPointLocalOffSet.Offset(New Point(CInt(VeltaNoConstructionPoint.ConstructionPointMouseDelta.X * CumulativeScales), CInt(VeltaNoConstructionPoint.ConstructionPointMouseDelta.Y * CumulativeScales)))
         End If
 
-        SourceVeltaNoGraphicalElement.DrawMouseOver(GraphicalContext, ControlGraphics, ParentGraphicalDisplay.ZoomRatio, ParentGraphicalDisplay.BackColor, Drawing:=True, OffSet:=SourceConstructionPointLocalOffSet, OffSetVeltaNoGraphicalObject:=ParentGraphicalDisplay.MainVeltaNoGraphicalElement.GetCurrentOffset(ParentGraphicalDisplay.ZoomRatio))
+        SourceVeltaNoGraphicalElement.DrawMouseOver(GraphicalContext, ControlGraphics, ParentGraphicalDisplay.ZoomRatio, ParentGraphicalDisplay.BackColor, DrawingAreaOffSet:=SourceConstructionPointLocalOffSet, MarginOffSet:=ParentGraphicalDisplay.MainVeltaNoGraphicalElement.GetCurrentOffset(ParentGraphicalDisplay.ZoomRatio))
     End Sub
     '########################################################################
     Public Sub DrawElastic(ByVal GraphicalDisplayGraphics As Graphics, ByVal ElasticStartPoint As VeltaNoElasticStartPoint, ByVal RelativeEndPoint As Point)
@@ -1020,7 +1020,7 @@ Public Class VeltaNoGraphicalEditorItem
         End Select
 
         If SourceVeltaNoWorkObject Is Nothing Then Exit Sub
-        Dim Query As VeltaNoExplorerQuery = SourceVeltaNoWorkObject.Class.ExplorerQueries("Catalogue")
+        Dim Query As VeltaNoExplorerQuery = SourceVeltaNoWorkObject.Class.ExplorerQueries()("Catalogue")
         Dim SelectedCatalogObject As List(Of VeltaNoObject) = SourceVeltaNoObject.Session.ActiveUI.ShowExplorer(SourceVeltaNoWorkObject.Class, , , , Query)
         If SelectedCatalogObject Is Nothing OrElse SelectedCatalogObject.Count = 0 Then Exit Sub
         ' Only the first object chosen in the explorer is used.
@@ -1073,7 +1073,7 @@ Public Class VeltaNoGraphicalEditorItem
         ' the template of every selected layout instance.
         Dim SourceVeltaNoWorkObject As VeltaNoWorkObject = SourceVeltaNoLayoutInstance.InstanceOf.ParentWorkObject
         If SourceVeltaNoWorkObject Is Nothing Then Exit Sub
-        Dim Query As VeltaNoExplorerQuery = SourceVeltaNoWorkObject.Class.ExplorerQueries("Catalogue")
+        Dim Query As VeltaNoExplorerQuery = SourceVeltaNoWorkObject.Class.ExplorerQueries()("Catalogue")
         Dim SelectedCatalogObjects As List(Of VeltaNoObject) = SourceVeltaNoObject.Session.ActiveUI.ShowExplorer(SourceVeltaNoWorkObject.Class, , , , Query)
         If SelectedCatalogObjects Is Nothing OrElse SelectedCatalogObjects.Count = 0 Then Exit Sub
         Dim CatalogueObject As VeltaNoWorkObject = TryCast(SelectedCatalogObjects(0), VeltaNoWorkObject)
@@ -1099,7 +1099,7 @@ Public Class VeltaNoGraphicalEditorItem
     End Sub
     '########################################################################
     Private Sub AssignFunctionToWorkObject()
-        Dim Query As VeltaNoExplorerQuery = SourceVeltaNoObject.RootObject.ExplorerQueries("Functions")
+        Dim Query As VeltaNoExplorerQuery = SourceVeltaNoObject.RootObject.ExplorerQueries()("Functions")
         Dim SelectedCatalogObject As List(Of ElviNo.VeltaNoObject) = SourceVeltaNoObject.Session.ActiveUI.ShowExplorer(SourceVeltaNoObject.RootObject, , , , Query)
         If SelectedCatalogObject Is Nothing OrElse SelectedCatalogObject.Count = 0 Then Exit Sub
         Dim FunctionToAssign As VeltaNoWorkObject = TryCast(SelectedCatalogObject(0), VeltaNoWorkObject)
@@ -1136,7 +1136,7 @@ Public Class VeltaNoGraphicalEditorItem
         End If
         ' The lock checks above apply to this item only. The chosen location is then applied to
         ' every selected block that represents a work object.
-        Dim Query As VeltaNoExplorerQuery = SourceVeltaNoObject.RootObject.ExplorerQueries("All Locations")
+        Dim Query As VeltaNoExplorerQuery = SourceVeltaNoObject.RootObject.ExplorerQueries()("All Locations")
         Dim SelectedLocations As List(Of ElviNo.VeltaNoObject) = SourceVeltaNoObject.Session.ActiveUI.ShowExplorer(SourceVeltaNoObject.RootObject, , , , Query)
         If SelectedLocations Is Nothing OrElse SelectedLocations.Count = 0 Then Exit Sub
         Dim LocationItem As VeltaNoLocation = Nothing

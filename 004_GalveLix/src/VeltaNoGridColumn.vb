@@ -1638,7 +1638,7 @@ Public Class VeltaNoGridColumn
         If Cell.SourceVeltaNoValueHolder Is Nothing Then Return False
 
         Select Case Cell.SourceVeltaNoValueHolder.ValueType
-            Case Types.StringSetting, Types.DateSetting, Types.TimeSetting, Types.ListSetting, Types.MultiLineTextSetting, Types.IPAddressSetting
+            Case Types.Text, Types.Date, Types.DateTime, Types.List
                 Return True
 
         End Select
