@@ -129,7 +129,7 @@ Public Class VeltaNoQuickSetupForm
         ' Item(0) requires Session.PrivateFonts to hold at least one family before this form is
         ' created.
         Dim TextColor As Color = Color.FromArgb(255, 78, 78, 78),
-            TextFont As New Font(ElviNo.VeltaNoGlobalStuff.Session.PrivateFonts.Families.Item(0), 18, FontStyle.Bold),
+            TextFont As New Font(ElviNo.VeltaNoGlobalStuff.Session.PrivateFonts.Families(0), 18, FontStyle.Bold),
             TextVerticalPosition As Integer = 40,
             FrameInstance As PictureBox
 
@@ -207,8 +207,8 @@ Public Class VeltaNoQuickSetupForm
 
         ' Each button of a pair names the other as CounterButton. ClickedOn of both is read when
         ' anchoring and saving.
-        Me.IEEEButton.CounterButton = Me.IECButton
-        Me.IECButton.CounterButton = Me.IEEEButton
+        Me.IEEEButton.CounterButtons.Add(Me.IECButton)
+        Me.IECButton.CounterButtons.Add(Me.IEEEButton)
 
         Dim FrameObjectIEEE_lbl As New Label
         FrameInstance.Controls.Add(FrameObjectIEEE_lbl)
@@ -264,8 +264,8 @@ Public Class VeltaNoQuickSetupForm
         Me._RungNumberingButton = New VeltaNoQuickSetupSelectionButton(NumberingFrame, My.Resources.RungNbTBCoordinates)
         Me.RungNumberingButton.Left = 400
         Me.RungNumberingButton.Top = 80
-        Me.StandardCoordinatesButton.CounterButton = Me.RungNumberingButton
-        Me.RungNumberingButton.CounterButton = Me.StandardCoordinatesButton
+        Me.StandardCoordinatesButton.CounterButtons.Add(Me.RungNumberingButton)
+        Me.RungNumberingButton.CounterButtons.Add(Me.StandardCoordinatesButton)
 
         Dim FrameObjectStandard_lbl As New Label
         FrameInstance.Controls.Add(FrameObjectStandard_lbl)

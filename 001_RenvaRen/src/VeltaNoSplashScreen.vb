@@ -415,9 +415,9 @@ Public Class VeltaNoSplashScreen
     End Sub
 
     ''' <summary>
-    ''' Checks only that the files exist among the top-level files of the install folder. All paths
-    ''' are upper-cased and joined into one string, and each name is searched with its leading
-    ''' backslash so it matches from a folder separator: "C:\APP\WW.DLL" contains "\WW.DLL". An
+    ''' Checks only that the files exist among the top-level files of the install folder. All file
+    ''' names are upper-cased and joined into one string, each after a backslash, and each name is
+    ''' searched with its leading backslash: "\RENVAREN.EXE\WW.DLL" contains "\WW.DLL". An
     ''' empty folder gives an empty string and returns False.
     ''' </summary>
     Private Function AreAllApplicationFilesPresent() As Boolean
@@ -427,7 +427,7 @@ Public Class VeltaNoSplashScreen
         'Extract the list of all files in a single variable
         Dim CurrentVeltaNoProgramFile As String = ""
         For Each File As String In CurrentProgramFileList
-            CurrentVeltaNoProgramFile &= File.ToUpper.Trim
+            CurrentVeltaNoProgramFile &= "\" & Path.GetFileName(File).ToUpper.Trim
         Next
 
         'Check for all VeltaNo application files

@@ -465,12 +465,13 @@ Public Class VeltaNoExplorerQuery
         Dim Tab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab(RibbonTab)
         Dim Section As VeltaNoRibbonTabSection = Tab.GetOrCreateSection(RibbonTabSection, "")
         ' The function call embeds the query Name, so renaming the query changes the command that
-        ' the ribbon item runs.
+        ' the ribbon item runs. The item toggles: a click shows the query's rows, the next one
+        ' removes them (VeltaNoGridRow.ExecuteQuery reads the status).
         Dim FunctionCall As String = VeltaNoRibbonItem.GetComplexeFunctionCall(cstExecuteQuery, Name)
 
         Dim ExportToExcelItem As VeltaNoRibbonItem = Section.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed,
                                                                                        False, IconName, VeltaNoRibbonItem.Sizes.Large,
-                                                                                       Me, MenuCaller, FunctionCall)
+                                                                                       Me, MenuCaller, FunctionCall, False, True)
         ' A hidden query still gets its ribbon item. The item is only marked not displayed.
         If Hidden = True Then
             ExportToExcelItem.Displayed = False

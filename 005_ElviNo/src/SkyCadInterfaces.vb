@@ -91,7 +91,6 @@ Public Module VeltaNoInterfaces
         [Partial]
         SingleSelect
         ExploreAsUserListTreeView
-        Query
         NoTree
         ExecuteQuery
         Hierarchy
@@ -99,9 +98,6 @@ Public Module VeltaNoInterfaces
         RestrictDown
         StandardVisibleTreeview
         ExploreAsExplorer
-        [Default]
-        NewQuery
-        QueryExpanded
         TreeView
         ThreeView
         NoTreeview
@@ -116,7 +112,6 @@ Public Module VeltaNoInterfaces
         ShowClassExplorerQuery
         icons
         BrowserElement
-        Expanded
         Grid
         SelectedItemAndChildren
         EmptyTree
@@ -146,6 +141,13 @@ Public Module VeltaNoInterfaces
         NewTV4
         SETUP_UNDEFINED
         NamesOnly
+        ' The explorer form's names for the first setups (kernel callers pass 0, 1, 2: root only,
+        ' fields expanded, query run).
+        Query = RootObjectWithQuery
+        [Default] = RootObjectOnly
+        NewQuery = RootObjectWithQueryAndWorkSheet
+        QueryExpanded = RootObjectWithQueryAndFields
+        Expanded = RootObjectWithFields
     End Enum
 
 #Region "VeltaNoUIObject"
@@ -436,7 +438,9 @@ Public Module VeltaNoInterfaces
         Sub SetShowGridRibbonItemStatus(ShouldInitialseGridDisplay As Boolean)
         Sub SetUIStatsForWorkObject(WorkObject As VeltaNoWorkObject)
         Property ShowConnectionPointRibbonItem As VeltaNoRibbonItem
-        Function ShowExplorer(RootObject As VeltaNoObject, Optional ViewSetup As VeltaNoInterfaces.VeltaNoViewSetups = VeltaNoInterfaces.VeltaNoViewSetups.[Default], Optional TreeViewSetup As VeltaNoInterfaces.TreeViewSetups = VeltaNoInterfaces.TreeViewSetups.SelectedItemAndChildren, Optional EditProperty As String = "", Optional DefaultQuery As VeltaNoExplorerQuery = Nothing, Optional ModalView As Boolean = False, Optional ActiveTab As String = "", Optional DefaultSelectAll As Boolean = False, Optional AllowPropertySelection As Boolean = False, Optional ByRef CancelClicked As Boolean = False, Optional CancelSelectOnDoubleClick As Boolean = False) As List(Of VeltaNoObject)
+        ' Kernel callers that leave ModalView out use the picked objects (e.g. CreateTerminalStrip,
+        ' AddWorkObject, ChangeSheetSize): through this interface the explorer is modal by default.
+        Function ShowExplorer(RootObject As VeltaNoObject, Optional ViewSetup As VeltaNoInterfaces.VeltaNoViewSetups = VeltaNoInterfaces.VeltaNoViewSetups.[Default], Optional TreeViewSetup As VeltaNoInterfaces.TreeViewSetups = VeltaNoInterfaces.TreeViewSetups.SelectedItemAndChildren, Optional EditProperty As String = "", Optional DefaultQuery As VeltaNoExplorerQuery = Nothing, Optional ModalView As Boolean = True, Optional ActiveTab As String = "", Optional DefaultSelectAll As Boolean = False, Optional AllowPropertySelection As Boolean = False, Optional ByRef CancelClicked As Boolean = False, Optional CancelSelectOnDoubleClick As Boolean = False) As List(Of VeltaNoObject)
         Function ShowPLCBlockPerModulesSelector() As VeltaNoPLCModule.BlocksPerModule
         Property SourceNavigationObject As VeltaNoWorkObject
         Sub UpdateAllWorkObjectPropertyDisplay(ModifiedClass As VeltaNoClass)

@@ -641,6 +641,10 @@ Partial Public Class VeltaNoEnvironment
 
         RibbonItem = TabSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, "NewSheetSize", VeltaNoRibbonItem.Sizes.Large, "Create new sheet size", Me, cstCreateSheetSize, True, False, Nothing, False, "")
         RibbonItem.AssociatedQueryName = "Sheet sizes"
+        ' The dispatcher's other two commands (ExecuteFunctionCall) get their items here too.
+        RibbonItem = TabSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, cstCreateCardinalityRule, VeltaNoRibbonItem.Sizes.Large, "Create cardinality rule", Me, cstCreateCardinalityRule, True, False, Nothing, False, "")
+        RibbonItem.AssociatedQueryName = "Cardinality rules"
+        TabSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, cstImportCatalogueFromExcel, VeltaNoRibbonItem.Sizes.Large, "Import catalogue parts from Excel", Me, cstImportCatalogueFromExcel, True, False, Nothing, False, "")
 
 
         Return UIMenuAndRibbonTemplate

@@ -167,7 +167,8 @@ Partial Public Class VeltaNoObject
         If EditSection.RibbonItems.Count = 0 Then EditTab.Sections.Remove(EditSection)
 
         If Not (RootObject Is Nothing) Then
-            If ShouldConfigurationManagementTabsBeShown() Then
+            ' A root that can receive configuration but carries no tools yet has no tabs to add.
+            If ShouldConfigurationManagementTabsBeShown() AndAlso RootObject.ChildConfigurationTools IsNot Nothing Then
                 SearchableRibbonTemplate = RootObject.ChildConfigurationTools.GetRibbonTemplate(SearchableRibbonTemplate)
             End If
         End If

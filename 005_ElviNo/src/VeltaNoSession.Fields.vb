@@ -38,7 +38,8 @@ Partial Public Class VeltaNoSession
     ' Undo and redo: one VeltaNoStack of snapshots per user action, one queue per undone action.
     <NonSerialized()> Private _UndoStack As New Stack(Of VeltaNoStack)
     <NonSerialized()> Private _RedoStack As New Stack(Of Queue(Of VeltaNoSnapShot))
-    <NonSerialized()> Private _CurrentUndoDataStack As VeltaNoStack
+    ' Exists from the start: InitialiseSession clears it before the first one is pushed.
+    <NonSerialized()> Private _CurrentUndoDataStack As New VeltaNoStack
     <NonSerialized()> Private _CurrentRedoDataQueue As Queue(Of VeltaNoSnapShot)
     <NonSerialized()> Private _UndoClicked As Boolean
     <NonSerialized()> Private _RedoClicked As Boolean

@@ -75,7 +75,7 @@ Namespace My
         Private Sub MyApplication_UnhandledException(sender As Object, e As ApplicationServices.UnhandledExceptionEventArgs) Handles Me.UnhandledException
             Dim DllIssue As Boolean = IsErrorCausedByMissingSystemFile(e.Exception)
 
-            If CurrentSession.ViewLevel > -1 Then
+            If CurrentSession IsNot Nothing AndAlso CurrentSession.ViewLevel > -1 Then
                 Dim ExceptionMessage As String = ""
 
                 If DllIssue Then
@@ -89,6 +89,12 @@ Namespace My
                 If Not DllIssue Then
                     CurrentSession.LogStackTrace(GetFormatedStackTrace(e.Exception))
                 End If
+            End If
+
+            ' Before the splash has made the session there is no session to show the message.
+            If CurrentSession Is Nothing Then
+                MessageBox.Show("VeltaNo Electrical seems to have encountered an error, and will need to close." & vbNewLine & vbNewLine & e.Exception.Message, "VeltaNo Electrical", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                End
             End If
 
             If Not DllIssue Then

@@ -1,0 +1,240 @@
+Imports ElviNo
+Imports GalveLix
+
+' WinForms dialogs run on the test's thread, the session is global and the licence stand-in has one
+' port: one test at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Shared test fixture: a session started behind the licence check, as the program starts it.
+''' Each instance has its own temporary folder holding the settings folder (XDG_CONFIG_HOME, which
+''' Mono's ApplicationData follows) and an environments folder with one environment made by the
+''' kernel's own creation code. Start runs what RenvaRen does (the session's constructor, whose
+''' licence check the stand-in refuses, then the start's steps); OpenEditor what its ShowEditor does.
+''' </summary>
+Public Class VeltaNoTestSession
+    Implements IDisposable
+
+    Public Const EnvironmentName As String = "Standard Environment"
+    Private Shared _LicenceServer As LicenceServer.LicenceStandIn
+
+    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "VeltaNoTests-" & Guid.NewGuid.ToString("N"))
+    Public Session As VeltaNoSession
+    Public Editor As VeltaNoEditorForm
+    ''' <summary>Called first for each modal window found open; True when it dealt with the window.</summary>
+    Public DialogHandler As Func(Of Form, Boolean)
+    ''' <summary>Texts of the windows the closer closed, in order.</summary>
+    Public ReadOnly ClosedWindows As New List(Of String)
+    '''<summary>Answers the next text questions (frmUserInput) with OK, in order; others are cancelled.</summary>
+    Public ReadOnly Answers As New Queue(Of String)
+    '''<summary>Answers the next file dialogs (open, save as) with these paths, in order.</summary>
+    Public ReadOnly FileAnswers As New Queue(Of String)
+    '''<summary>Answers the next explorer dialogs: selects the row showing the object with this label, then OK.</summary>
+    Public ReadOnly ExplorerAnswers As New Queue(Of String)
+    Private ReadOnly _Closer As New Timer With {.Interval = 300}
+    Private _Waits As Integer
+
+    Public ReadOnly Property EnvironmentsPath As String
+        Get
+            Return Path.Combine(Folder, "Environments")
+        End Get
+    End Property
+
+    Public ReadOnly Property SettingsFile As String
+        Get
+            Return Path.Combine(Folder, "config", VeltaNoObject.cstVeltaNoSettingsFolderName, VeltaNoObject.cstVeltaNoSettingsFileName)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' FirstStart leaves the settings file as the installer does (environments path only);
+    ''' otherwise it is the file of a user who started before.
+    ''' </summary>
+    Public Sub New(Optional FirstStart As Boolean = False)
+        If _LicenceServer Is Nothing Then
+            _LicenceServer = New LicenceServer.LicenceStandIn
+            Try
+                _LicenceServer.Start()
+            Catch ex As Exception
+                ' Already listening (started by the README's command).
+            End Try
+        End If
+        System.Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Folder, "config"))
+        Directory.CreateDirectory(EnvironmentsPath)
+        AddHandler _Closer.Tick, AddressOf CloseModalWindows
+        _Closer.Start()
+
+        Dim Settings As New VeltaNoSessionSettings
+        Settings.Add(VeltaNoObject.cstVeltaNoSettingsDefaultEnvironmentPathName, EnvironmentsPath)
+        Settings.Add(VeltaNoObject.cstVeltaNoSettingsDefaultEnvironmentName, EnvironmentName)
+        If Not FirstStart Then
+            Settings.Add(VeltaNoObject.cstVeltaNoSettingFirstStartUp, VeltaNoObject.cstVeltaNoFALSE)
+            Settings.Add(VeltaNoObject.cstVeltaNoSettingShowWelcomeForm, VeltaNoObject.cstVeltaNoFALSE)
+        End If
+        VeltaNoFileSystem.SaveToXML(Settings, SettingsFile)
+
+        ' The environment: a session started on the empty environments folder stops after its
+        ' warning and folder dialog (both closed, the choice cancelled); its CreateEnvironment
+        ' then makes the environment with the kernel's own creation code.
+        Dim FirstSession As New VeltaNoSession(False, False, GetType(VeltaNoSession).Assembly.GetName.Version.ToString)
+        FirstSession.CurrentEnvironmentsPath = EnvironmentsPath
+        VeltaNoStandardEnvironment.Fill(FirstSession.CreateEnvironment(EnvironmentName, True))
+        ClosedWindows.Clear()
+    End Sub
+
+    ''' <summary>
+    ''' Starts a session as RenvaRen does: its constructor (the stand-in refuses the licence, the
+    ''' refusal message is closed and Quit runs), then, behind the check, the test's own view state
+    ''' (level 3, no function restricted) and the start's steps (StartUpClass.StartSession).
+    ''' </summary>
+    Public Function Start(Optional RequiredElementToOpen As String = Nothing) As VeltaNoSession
+        Session = New VeltaNoSession(False, False, GetType(VeltaNoSession).Assembly.GetName.Version.ToString)
+        Session.CurrentView.LatestViewState = New RalraRia.VeltaNoViewState("", 3, True, "Test user", "", "", "", "", "")
+        ' The refusal's Quit left the session exiting; behind the check it runs on.
+        Session.SessionExiting = False
+
+        VeltaNoThreadingProcess.ThreadingInProcess = True
+        Dim CurrentEnvironment As VeltaNoEnvironment = Session.Environment(True)
+        Session.OpenLastOpenedElements(RequiredElementToOpen)
+        VeltaNoThreadingProcess.ThreadingInProcess = False
+        Return Session
+    End Function
+
+    ''' <summary>Opens the editor form as RenvaRen's ShowEditor does.</summary>
+    Public Function OpenEditor() As VeltaNoEditorForm
+        Session.Addon = New RenvaRenAddon.AddOn()
+        Editor = New VeltaNoEditorForm(Session)
+        VeltaNoSession.ApplicationInitialising = True
+        For Each TopObject As VeltaNoWorkObject In CType(Session, VeltaNoObject).ChildrenWorkObjects.List
+            If TypeOf TopObject Is VeltaNoLibrary = False Then Editor.SetUIStatsForWorkObject(TopObject)
+            TopObject.ResetCashedValues(True, Nothing)
+        Next
+        VeltaNoSession.ApplicationInitialising = False
+        If Session.CollaborativeWorkManager IsNot Nothing Then Session.CollaborativeWorkManager.ResetTimer()
+        Editor.Show()
+        Editor.InitaliseZoomAllForAllViews()
+        Editor.Refresh()
+        Editor.ShowWelcomeForm(False)
+        Application.DoEvents()
+        Return Editor
+    End Function
+
+    ''' <summary>Quits the session (as closing the editor does) and starts the next one on the same folder.</summary>
+    Public Function Restart() As VeltaNoSession
+        CloseEditor()
+        Session.Quit()
+        Return Start()
+    End Function
+
+    Public Sub CloseEditor()
+        If Editor Is Nothing Then Exit Sub
+        Editor.Dispose()
+        Editor = Nothing
+    End Sub
+
+    ''' <summary>Clicks the ribbon item of a function call as the ribbon does on mouse up.</summary>
+    Public Shared Sub RunRibbonFunction(Form As VeltaNoForm, FunctionCall As String)
+        Dim Item As VeltaNoRibbonItem = Form.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(FunctionCall)
+        If Item Is Nothing Then Throw New InvalidOperationException("No ribbon item for " & FunctionCall)
+        Item.IconOrMenuClicked()
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>Selects an object's row in the editor's tree, as a click on the row does.</summary>
+    Public Sub SelectInTree(SourceObject As VeltaNoObject)
+        Dim Row As VeltaNoGridRow = FindRow(Editor.MainEditorContainer.MainView.TreeView.RootRow, Function(Shown) Shown Is SourceObject)
+        If Row Is Nothing Then Throw New InvalidOperationException("No row shows " & SourceObject.DisplayedLabel)
+        Row.Selected = True
+        Application.DoEvents()
+    End Sub
+
+    Private Shared Function FindRow(Row As VeltaNoGridRow, Shows As Func(Of VeltaNoObject, Boolean)) As VeltaNoGridRow
+        If Row.SourceVeltaNoObject IsNot Nothing AndAlso Shows(Row.SourceVeltaNoObject) Then Return Row
+        ' As a click on the row's arrow: its query rows are built when first shown.
+        If Row.ExecutedQueries.Count > 0 Then Row.SubRowsExpanded = True
+        For Each Query As VeltaNoGridRowExecutedQuery In Row.ExecutedQueries
+            For Each SubRow As VeltaNoGridRow In Query.Rows
+                Dim Found As VeltaNoGridRow = FindRow(SubRow, Shows)
+                If Found IsNot Nothing Then Return Found
+            Next
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>The graphical display of the editor's active view.</summary>
+    Public Function Display() As VeltaNoGraphicalDisplay
+        Return CType(Editor.GetDisplayedView(), VeltaNoView).GraphicalDisplay
+    End Function
+
+    ''' <summary>A left click on the display at a pixel position, raised as WinForms raises it.</summary>
+    Public Shared Sub Click(Target As Control, Position As Point, Optional Button As MouseButtons = MouseButtons.Left)
+        Dim Args As New MouseEventArgs(Button, 1, Position.X, Position.Y, 0)
+        Raise(Target, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, Position.X, Position.Y, 0))
+        Raise(Target, "OnMouseDown", Args)
+        Raise(Target, "OnClick", Args)
+        Raise(Target, "OnMouseClick", Args)
+        Raise(Target, "OnMouseUp", Args)
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>Raises a control's protected On* method (its event and the handlers joined to it).</summary>
+    Public Shared Sub Raise(Target As Control, OnMethod As String, Args As EventArgs)
+        GetType(Control).GetMethod(OnMethod, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, {Args.GetType}, Nothing).Invoke(Target, {Args})
+    End Sub
+
+    ''' <summary>Saves what the screen shows (Xvfb) as a PNG, to look at under a test.</summary>
+    Public Shared Sub Screenshot(FilePath As String)
+        Application.DoEvents()
+        Using Import As Process = Process.Start("import", "-window root """ & FilePath & """")
+            Import.WaitForExit(20000)
+        End Using
+    End Sub
+
+    Private Sub CloseModalWindows(sender As Object, e As EventArgs)
+        For Each OpenForm As Form In Application.OpenForms.Cast(Of Form).ToList()
+            If Not OpenForm.Modal Then Continue For
+            If DialogHandler IsNot Nothing AndAlso DialogHandler(OpenForm) Then Continue For
+            Dim Question As InputDialogLibrary.frmUserInput = TryCast(OpenForm, InputDialogLibrary.frmUserInput)
+            If Question IsNot Nothing AndAlso Answers.Count > 0 Then
+                ClosedWindows.Add("frmUserInput: " & Question.lblQuestion.Text)
+                Question.txtStringInput.Text = Answers.Dequeue()
+                Question.AcceptButton.PerformClick()
+                Continue For
+            End If
+            Dim Explorer As VeltaNoExplorerForm = TryCast(OpenForm, VeltaNoExplorerForm)
+            If Explorer IsNot Nothing AndAlso ExplorerAnswers.Count > 0 Then
+                ' The rows may come a few ticks after the dialog opens.
+                Dim Label As String = ExplorerAnswers.Peek()
+                Dim Row As VeltaNoGridRow = FindRow(Explorer.MainView.TreeView.RootRow, Function(Shown) Shown.DisplayedLabel = Label)
+                If Row Is Nothing AndAlso _Waits < 10 Then _Waits += 1 : Continue For
+                _Waits = 0
+                ClosedWindows.Add("VeltaNoExplorerForm: " & ExplorerAnswers.Dequeue())
+                If Row IsNot Nothing Then
+                    Row.Selected = True
+                    If DialogHandler IsNot Nothing Then DialogHandler(Explorer)
+                    RunRibbonFunction(Explorer, "ValidateSelection")
+                    Continue For
+                End If
+            End If
+            If OpenForm.GetType.FullName = "System.Windows.Forms.CommonDialog+DialogForm" AndAlso FileAnswers.Count > 0 Then
+                Dim FileNameBox As ComboBox = OpenForm.Controls.OfType(Of ComboBox).First(Function(Box) Box.DropDownStyle = ComboBoxStyle.DropDown AndAlso Box.GetType Is GetType(ComboBox))
+                ClosedWindows.Add("DialogForm: " & OpenForm.Text & ": " & FileAnswers.Peek)
+                FileNameBox.Text = FileAnswers.Dequeue()
+                OpenForm.Controls.OfType(Of Button).First(Function(B) B.Text = "Save" OrElse B.Text = "Open").PerformClick()
+                Continue For
+            End If
+            ClosedWindows.Add(OpenForm.GetType.Name & ": " & OpenForm.Text)
+            OpenForm.Close()
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _Closer.Stop()
+        CloseEditor()
+        Try
+            Directory.Delete(Folder, True)
+        Catch ex As Exception
+        End Try
+    End Sub
+
+End Class
