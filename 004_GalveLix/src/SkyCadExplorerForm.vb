@@ -547,6 +547,14 @@ Public Class VeltaNoExplorerForm
                 End If
                 If TreeViewSetup = TreeViewSetups.QueryExpanded Then View.TreeView.RootRow.FieldsExpanded = True
 
+            Case Else
+                ' The other setups callers name (Single, Partial, RestrictDown, ...) show the query
+                ' they are given, as Query does.
+                If QueryToExecute IsNot Nothing Then
+                    SetPopupDisplay(TreeViewSetups.Query, InitialViewSetup, EditPropertyName, QueryToExecute, DefaultSelectAll, NoThreadingOnQuery)
+                    Exit Sub
+                End If
+
         End Select
 
         If MainView.Panel2Collapsed = False Then

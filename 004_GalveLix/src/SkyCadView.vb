@@ -578,6 +578,8 @@ Public Class VeltaNoView
     End Sub
 
     Public Function IsMainView() As Boolean
+        ' A view whose tab was just removed is detached from its form but may still get a paint.
+        If Me.ParentVeltaNoForm Is Nothing Then Return False
         If Me.ParentVeltaNoForm.MainView Is Me Then Return True
         Return False
     End Function

@@ -219,8 +219,8 @@ Public Class VeltaNoConfigurationCarrier
         Next
         ' Counts each pair of an excluded root option and a configuration that contains it. For
         ' example, excluded X and Y with configurations [X] and [Y] give 2 >= 2, so the result is
-        ' False. With no excluded root options, 0 >= 0 also gives False.
-        If CurrentMatches >= ContextualConfigurationTools.ExcludedRootOptions.Count Then
+        ' False. With no excluded root options nothing is excluded, so the result is True.
+        If CurrentMatches > 0 AndAlso CurrentMatches >= ContextualConfigurationTools.ExcludedRootOptions.Count Then
             Return False
         Else
             Return True

@@ -3,30 +3,56 @@
 ''' are written by these kernel calls at build time; the program itself only reads them): the class
 ''' tree the kernel and the editor look up by name, the properties and class settings they read, and
 ''' the default symbol libraries. Plainest working form: only what the program's code asks for.
-''' Lines of Content: "Parent > Class" adds a class ("> Class" at the root), "Class : A, B" adds
-''' text properties, "Class ! Setting = Value" sets a class setting, "Class ? Query = Text" adds an
-''' explorer query (its query text) to a class.
+''' Lines of Content: "Parent > Class" adds a class ("> Class" at the root), "Class : A, B=Value" adds
+''' text properties (B with a default value), "Class ! Setting = Value" sets a class setting, "Class ? Query = Text" adds an
+''' explorer query (its query text) to a class, "Numbering format Name = Value ; Scope" adds a
+''' numbering format and "Class ! Numbering format = Name" numbers the class with it, "Cardinality
+''' rules A, B" adds the link rules the code links objects under, "Class + SubClass" lets the user
+''' create SubClass objects under Class objects (a composition rule).
 ''' </summary>
 Public Class VeltaNoStandardEnvironment
 
     Private Const Content As String =
-"> Root class
-Root class : Name, Description
+"Cardinality rules Represents, GroupedIn, ImplementedBy, WiredWith, SplitWith, RoutedThrough, Locatedin, ConnectedTo, ProcessRenumberingWith, LayoutInstanceOf, IsIncludedIn, LugConnection, LaysOn, LayoutReprentationOf, IsReferenceOf, CorrespondsTo
+> Root class
+Root class : Name, Description, Stored order number, Modify built system, Tag frozen
 Root class ! Catalogue Index Property = Name
 Root class ! Open new tab on creation = FALSE
 Root class ! Control uniqueness = FALSE
 Root class > Project
 Project ! Allow save = TRUE
+Project ? Sheets = GetFoldersAndSheets
+Project ! Default Query = Sheets
 Root class > System
 System ! Allow save = TRUE
+System ? Sheets = GetFoldersAndSheets
+System ! Default Query = Sheets
 Root class > Graphical element
-Graphical element : Angle, Printable, Priority block, Scale, Sheet position
+Graphical element : Angle=0, Printable=TRUE, Priority block, Scale=1, Sheet position
 Graphical element > Construction Point
 Construction Point : X, Y
 Graphical element > Graphical object
-Graphical object : Line color, Line width, Drawing color
+Graphical object : Line color, Line width=1, Drawing color
 Graphical object > Sheet
 Sheet : Number, Title
+Numbering format Sheet numbering format = <#> ; Global
+Sheet ! ID Property = Number
+Sheet ! Numbering format = Sheet numbering format
+Graphical object : Displayed=TRUE, Sub-selectable, Background object, Line Style, Fill, Fill color
+Graphical object > Line Segment
+Graphical object > Rectangle object
+Rectangle object > Image object
+Graphical object > Circle (diameter)
+Graphical object > Circle (radius)
+Graphical object > Polyline
+Polyline > Revision cloud
+Graphical object > Spline
+Graphical object > Arc
+Graphical object > Ellipse
+Graphical object > Text
+Text : Value, Size, Font, Color, Alignment, Bold, Italic, Underlined, Strikeout, Word wrap, Max width, Opaque background, Draw contour, Contour color, Contour width, Contour line style
+Graphical object > Dimension
+Dimension : Arrow length, Arrow width, Arrow display type, Orthogonality
 Root class > Library
 Root class > Revision
 Revision : Approved by, Date, Number, Status
@@ -50,12 +76,21 @@ Terminal strip element > Terminal
 Terminal strip element > End stop
 Terminal strip element > Separator
 Terminal strip element > Group marker
-Work field classes > Terminal junction
+Root class > Connection port group
+Connection port group : Type, Flow Through
+Connection port group > Terminal junction
+Terminal junction : Label, ConnectedSideA, ConnectedSideB
+Terminal junction ! ID Property = Name
 Terminal junction > Ground terminal junction
+Root class > Connection port
+Connection port ! ID Property = Name
+Connection port > Bridge Connection Port
 Graphical object > Graphical block
 Graphical block > Layout block
 Graphical block > Work block
-Work block > Graphical terminal junction"
+Work block > Graphical terminal junction
+Project + Location
+Terminal Strip + Terminal"
 
     '''<summary>Sheet sizes (subclasses of Sheet) with their width and height in mm.</summary>
     Private Shared ReadOnly SheetSizes As Object()() = {New Object() {"A4", 297, 210}, New Object() {"A3", 420, 297}, New Object() {"A2", 594, 420}}
@@ -63,6 +98,8 @@ Work block > Graphical terminal junction"
     Public Shared ReadOnly LibraryNames As String() = {"Symbol library", "IEC Symbol library", "Aus Symbol library"}
 
     Public Shared Sub Fill(ByVal Environment As VeltaNoEnvironment)
+        ' The structure is being built, as by ValidateClassStructure: no library is asked for yet.
+        Environment.ValidatingClassStructure = True
         For Each Line As String In Content.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
             Select Case True
                 Case Line.Contains(" > "), Line.StartsWith("> ")
@@ -73,16 +110,34 @@ Work block > Graphical terminal junction"
                 Case Line.Contains(" : ")
                     Dim Parts As String() = Line.Split({" : "}, StringSplitOptions.None)
                     For Each PropertyName As String In Parts(1).Split(","c)
-                        Environment.GetClassByName(Parts(0)).AddPropertyDefinition(PropertyName.Trim, VeltaNoSetting.Types.Text, "", True)
+                        Dim NameAndDefault As String() = (PropertyName & "=").Split("="c)
+                        Environment.GetClassByName(Parts(0)).AddPropertyDefinition(NameAndDefault(0).Trim, VeltaNoSetting.Types.Text, NameAndDefault(1).Trim, True)
                     Next
+                Case Line.Contains(" ? ")
+                    Dim Parts As String() = Line.Split({" ? ", " = "}, StringSplitOptions.None)
+                    Dim NewQuery As New VeltaNoExplorerQuery(Environment.GetClassByName(Parts(0)), Parts(1), Parts(2), "", Parts(1), False, "Show", "General", True)
+                Case Line.StartsWith("Cardinality rules ")
+                    For Each RuleName As String In Line.Substring("Cardinality rules ".Length).Split(","c)
+                        Dim NewRule As New VeltaNoCardinalityRule(Environment, RuleName.Trim, "N", "N", True)
+                    Next
+                Case Line.StartsWith("Numbering format ")
+                    Dim Parts As String() = Line.Substring("Numbering format ".Length).Split({" = ", " ; "}, StringSplitOptions.None)
+                    Dim NewNumberingFormat As New VeltaNoNumberingFormat(Environment, True)
+                    NewNumberingFormat.Name = Parts(0)
+                    NewNumberingFormat.Value = Parts(1)
+                    If Parts.Length > 2 Then NewNumberingFormat.UniquenessScope = CType([Enum].Parse(GetType(VeltaNoNumberingFormat.UniquenessScopes), Parts(2)), VeltaNoNumberingFormat.UniquenessScopes)
+                Case Line.Contains(" + ")
+                    Dim Parts As String() = Line.Split({" + "}, StringSplitOptions.None)
+                    Environment.GetClassByName(Parts(0)).GetOrCreateCompositionRule(Parts(1), True)
+                Case Line.Contains(" ! Numbering format = ")
+                    Dim Parts As String() = Line.Split({" ! Numbering format = "}, StringSplitOptions.None)
+                    Environment.GetClassByName(Parts(0)).SetNumberingFormat(Environment.GetNumberingFormatByName(Parts(1)), True)
                 Case Line.Contains(" ! ")
                     Dim Parts As String() = Line.Split({" ! ", " = "}, StringSplitOptions.None)
                     Environment.GetClassByName(Parts(0)).AddSetting(Parts(1), VeltaNoSetting.Types.Text, Parts(2))
-                Case Line.Contains(" ? ")
-                    Dim Parts As String() = Line.Split({" ? ", " = "}, StringSplitOptions.None)
-                    Dim NewQuery As New VeltaNoExplorerQuery(Environment.GetClassByName(Parts(0)), Parts(1), Parts(2))
             End Select
         Next
+        Environment.ValidatingClassStructure = False
 
         ' As the sheet size creator makes them (VeltaNoSheetSizeCreator.CreateSheetSize).
         For Each Size As Object() In SheetSizes

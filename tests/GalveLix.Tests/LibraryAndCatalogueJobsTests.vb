@@ -68,12 +68,131 @@ Public Class LibraryAndCatalogueJobsTests
             VeltaNoTestSession.RunRibbonFunction(Editor, "ExecuteQuery|Environments")
             Fixture.SelectInTree(Env)
             Fixture.FileAnswers.Enqueue(Xlsx)
+            Fixture.DialogHandler = Function(F As Form)
+                                        File.AppendAllText("/tmp/j13/forms.txt", F.GetType.FullName & " " & F.Text & " modal=" & F.Modal & vbLf)
+                                        For Each C As Control In F.Controls
+                                            File.AppendAllText("/tmp/j13/forms.txt", "  " & C.GetType.FullName & " " & C.Text & vbLf)
+                                        Next
+                                        Return False
+                                    End Function
             VeltaNoTestSession.RunRibbonFunction(Editor, "ImportCatalogueFromExcel")
             Console.Error.WriteLine("closed: " & String.Join(" | ", Fixture.ClosedWindows))
             For Each F In Directory.GetFiles(Env.EnvironmentPath, "*", SearchOption.AllDirectories)
                 Console.Error.WriteLine("F " & F)
             Next
             VeltaNoTestSession.Screenshot("/tmp/j13/class.png")
+        End Using
+    End Sub
+    '''<summary>Clicks a button of the program's message box (VeltaNoMessageBox) where it is drawn.</summary>
+    Private Shared Function ClickMessageButton(Box As Form, PromptID As String) As Boolean
+        Dim Tray As Object = Box.GetType.GetProperty("ButtonsTray", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Box)
+        For Each Button As GalveLix.VeltaNoButton In Tray.Buttons
+            If Button.PromptID = PromptID Then
+                Dim Centre As New Point(Button.DisplayedArea.X + Button.DisplayedArea.Width \ 2, Button.DisplayedArea.Y + Button.DisplayedArea.Height \ 2)
+                VeltaNoTestSession.Click(Box, Centre)
+                Return True
+            End If
+        Next
+        Return False
+    End Function
+
+    Shared Sub DumpRow(R As GalveLix.VeltaNoGridRow, Indent As String)
+        Console.Error.WriteLine(Indent & "row " & If(R.SourceVeltaNoObject Is Nothing, "-", R.SourceVeltaNoObject.GetType.Name & " " & R.SourceVeltaNoObject.DisplayedLabel) & " q=" & R.ExecutedQueries.Count)
+        For Each EQ In R.ExecutedQueries
+            Console.Error.WriteLine(Indent & " query rows=" & EQ.Rows.Count & " res=" & If(EQ.QueryResult Is Nothing, -1, EQ.QueryResult.ResultList.Count) & " shown=" & EQ.HasBeenDisplayed & " " & EQ.SourceQuery.DisplayedLabel & " exp=" & R.SubRowsExpanded)
+            For Each SR In EQ.Rows : DumpRow(SR, Indent & "  ") : Next
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ProbeCatalogue()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Env = Session.Environment(True)
+            Fixture.Answers.Enqueue("Motor")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateComponentClass")
+            Fixture.Answers.Enqueue("Relay")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateComponentClass")
+            Fixture.ExplorerAnswers.Enqueue("Motor")
+            Dim N1 As Integer = 0
+            Fixture.DialogHandler = Function(F As Form)
+                                        If TypeOf F Is GalveLix.VeltaNoExplorerForm Then
+                                            N1 += 1
+                                            If N1 = 5 Then
+                                                VeltaNoTestSession.Screenshot("/tmp/j13/openclass.png")
+                                                DumpRow(CType(F, GalveLix.VeltaNoExplorerForm).MainView.TreeView.RootRow, "")
+                                            End If
+                                        End If
+                                        Return False
+                                    End Function
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenClass")
+            Fixture.DialogHandler = Nothing
+            Console.Error.WriteLine("active view root " & Editor.MainEditorContainer.ViewTray.ActiveView.RootObject.DisplayedLabel)
+            Fixture.Answers.Enqueue("Power")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreatePropertyDefinition")
+            Dim Motor = Env.GetClassByName("Motor")
+            Console.Error.WriteLine("Motor props " & String.Join(",", Motor.SpecificPropertyDefinitions.List.Cast(Of VeltaNoObject).Select(Function(D) D.DisplayedLabel)))
+            Dim Xlsx = Path.Combine(Fixture.Folder, "parts.xlsx")
+            Using Book As New ClosedXML.Excel.XLWorkbook
+                Dim Sheet = Book.Worksheets.Add("Parts")
+                Sheet.Cell("A1").Value = "Class" : Sheet.Cell("B1").Value = "ID" : Sheet.Cell("C1").Value = "Description" : Sheet.Cell("D1").Value = "Power"
+                Sheet.Cell("A2").Value = "Motor" : Sheet.Cell("B2").Value = "M-100" : Sheet.Cell("C2").Value = "Small motor" : Sheet.Cell("D2").Value = "5 kW"
+                Sheet.Cell("A3").Value = "Relay" : Sheet.Cell("B3").Value = "R-24" : Sheet.Cell("C3").Value = "24 V relay"
+                Book.SaveAs(Xlsx)
+            End Using
+            Fixture.SelectInTree(Session)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ExecuteQuery|Environments")
+            Fixture.SelectInTree(Env)
+            Fixture.FileAnswers.Enqueue(Xlsx)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ImportCatalogueFromExcel")
+            Fixture.ExplorerAnswers.Enqueue("Motor")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenClass")
+            Fixture.ExplorerAnswers.Enqueue("Relay")
+            Fixture.DialogHandler = Function(F As Form) TypeOf F Is GalveLix.VeltaNoMessageBox AndAlso F.Visible AndAlso ClickMessageButton(F, "Yes")
+            For Each T In Editor.MainEditorContainer.ViewTray.ViewTabTray.Tabs
+                Console.Error.WriteLine("BEFORE TAB " & T.RootObject.DisplayedLabel & " active " & T.IsActiveTab)
+                Dim L = T.RootObject.DisplayedLabel
+                AddHandler T.View.Disposed, Sub() Console.Error.WriteLine("DISPOSED " & L & System.Environment.StackTrace)
+            Next
+            VeltaNoTestSession.RunRibbonFunction(Editor, "MergeClasses")
+            Fixture.DialogHandler = Nothing
+            For Each T In Editor.MainEditorContainer.ViewTray.ViewTabTray.Tabs
+                Console.Error.WriteLine("TAB view " & If(T.RootObject Is Nothing, "-", T.RootObject.DisplayedLabel) & T.IsActiveTab & (T.View IsNot Nothing) & " tree " & (T.View IsNot Nothing AndAlso T.View.TreeView IsNot Nothing) & " root " & (T.View IsNot Nothing AndAlso T.View.TreeView IsNot Nothing AndAlso T.View.TreeView.RootRow IsNot Nothing) & " src " & (T.View IsNot Nothing AndAlso T.View.TreeView IsNot Nothing AndAlso T.View.TreeView.RootRow IsNot Nothing AndAlso T.View.TreeView.RootRow.SourceVeltaNoObject IsNot Nothing) & " ui " & (T.View IsNot Nothing AndAlso T.View.ParentVeltaNoUI IsNot Nothing))
+            Next
+            Console.Error.WriteLine("closed: " & String.Join(" | ", Fixture.ClosedWindows))
+            Console.Error.WriteLine("classes: " & String.Join(",", Env.ClassList.Keys))
+            For Each F In Directory.GetFiles(Env.EnvironmentPath & "/Catalogue", "*", SearchOption.AllDirectories)
+                Console.Error.WriteLine("F " & F)
+            Next
+            Fixture.ClosedWindows.Clear()
+            Fixture.ExplorerAnswers.Enqueue("Motor")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "BrowseClassCatalogue")
+            Console.Error.WriteLine("active view root " & Editor.MainEditorContainer.ViewTray.ActiveView.RootObject.DisplayedLabel)
+            VeltaNoTestSession.Screenshot("/tmp/j13/browse.png")
+            Fixture.ExplorerAnswers.Enqueue("Motor")
+            Dim QR = Motor.ExecuteQuery("GetCatalogueContent", New VeltaNoQueryResult)
+            Console.Error.WriteLine("CAT " & String.Join(",", QR.ResultList.Cast(Of VeltaNoObject).Select(Function(O) O.GetType.Name & ":" & O.DisplayedLabel & ":" & O.Displayed)))
+            Fixture.ExplorerAnswers.Enqueue("M-100")
+            Dim Shots As Integer = 0
+            Fixture.DialogHandler = Function(F As Form)
+                                        If TypeOf F Is GalveLix.VeltaNoExplorerForm Then
+                                            Shots += 1
+                                            If Shots = 12 Then
+                                                VeltaNoTestSession.Screenshot("/tmp/j13/catexp.png")
+                                                DumpRow(CType(F, GalveLix.VeltaNoExplorerForm).MainView.TreeView.RootRow, "")
+                                                CType(F, GalveLix.VeltaNoExplorerForm).MainView.TreeView.RootRow.SubRowsExpanded = True
+                                                DumpRow(CType(F, GalveLix.VeltaNoExplorerForm).MainView.TreeView.RootRow, "")
+                                            End If
+                                        End If
+                                        Return False
+                                    End Function
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenCataloguePart")
+            Console.Error.WriteLine("active view root " & Editor.MainEditorContainer.ViewTray.ActiveView.RootObject.DisplayedLabel)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "EditManufacturersList")
+            Console.Error.WriteLine("active view root " & Editor.MainEditorContainer.ViewTray.ActiveView.RootObject.DisplayedLabel)
+            Console.Error.WriteLine("closed: " & String.Join(" | ", Fixture.ClosedWindows))
+            VeltaNoTestSession.Screenshot("/tmp/j13/part.png")
         End Using
     End Sub
 End Class

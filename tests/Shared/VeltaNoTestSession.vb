@@ -33,6 +33,7 @@ Public Class VeltaNoTestSession
     Public ReadOnly ExplorerAnswers As New Queue(Of String)
     Private ReadOnly _Closer As New Timer With {.Interval = 300}
     Private _Waits As Integer
+    Private ReadOnly _Handling As New HashSet(Of Form)
 
     Public ReadOnly Property EnvironmentsPath As String
         Get
@@ -88,10 +89,16 @@ Public Class VeltaNoTestSession
     ''' (level 3, no function restricted) and the start's steps (StartUpClass.StartSession).
     ''' </summary>
     Public Function Start(Optional RequiredElementToOpen As String = Nothing) As VeltaNoSession
+        Dim UsersSettings As String = File.ReadAllText(SettingsFile)
         Session = New VeltaNoSession(False, False, GetType(VeltaNoSession).Assembly.GetName.Version.ToString)
         Session.CurrentView.LatestViewState = New RalraRia.VeltaNoViewState("", 3, True, "Test user", "", "", "", "", "")
-        ' The refusal's Quit left the session exiting; behind the check it runs on.
+        ' Behind the check the refusal's Quit did not happen: the session runs on, and the two
+        ' settings that Quit rewrote (the opened elements, the first start-up) are the user's again.
         Session.SessionExiting = False
+        File.WriteAllText(SettingsFile, UsersSettings)
+        Dim Saved As New VeltaNoSessionSettings(SettingsFile)
+        Session.GetSettingByName(VeltaNoObject.cstVeltaNoSettingOpenedElements)(True) = Saved.GetSettingValue(VeltaNoObject.cstVeltaNoSettingOpenedElements, "")
+        Session.GetSettingByName(VeltaNoObject.cstVeltaNoSettingFirstStartUp)(True) = Saved.GetSettingValue(VeltaNoObject.cstVeltaNoSettingFirstStartUp, VeltaNoObject.cstVeltaNoTRUE)
 
         VeltaNoThreadingProcess.ThreadingInProcess = True
         Dim CurrentEnvironment As VeltaNoEnvironment = Session.Environment(True)
@@ -139,6 +146,23 @@ Public Class VeltaNoTestSession
         Item.IconOrMenuClicked()
         Application.DoEvents()
     End Sub
+
+    ''' <summary>A new project, made from the ribbon with the session selected (Create/Add, Project).</summary>
+    Public Function CreateProject() As VeltaNoWorkObject
+        SelectInTree(Session)
+        Dim Before As List(Of VeltaNoObject) = Session.GetProjects()
+        RunRibbonFunction(Editor, "CreateSubItem|Project")
+        Return Session.GetProjects().Cast(Of VeltaNoWorkObject).Single(Function(Project) Not Before.Contains(Project))
+    End Function
+
+    ''' <summary>A new sheet of the size named (A4, A3, A2) in a project or system, from the ribbon with it selected; its view opens.</summary>
+    Public Function CreateSheet(Owner As VeltaNoWorkObject, Optional SheetSize As String = "A3") As VeltaNoSheet
+        SelectInTree(Owner)
+        Dim Before As New List(Of VeltaNoObject)(Owner.ChildrenWorkObjects.List.Cast(Of VeltaNoObject))
+        ExplorerAnswers.Enqueue(SheetSize)
+        RunRibbonFunction(Editor, "CreateSheet")
+        Return Owner.ChildrenWorkObjects.List.OfType(Of VeltaNoSheet).Single(Function(Sheet) Not Before.Contains(Sheet))
+    End Function
 
     ''' <summary>Selects an object's row in the editor's tree, as a click on the row does.</summary>
     Public Sub SelectInTree(SourceObject As VeltaNoObject)
@@ -192,40 +216,52 @@ Public Class VeltaNoTestSession
 
     Private Sub CloseModalWindows(sender As Object, e As EventArgs)
         For Each OpenForm As Form In Application.OpenForms.Cast(Of Form).ToList()
-            If Not OpenForm.Modal Then Continue For
-            If DialogHandler IsNot Nothing AndAlso DialogHandler(OpenForm) Then Continue For
-            Dim Question As InputDialogLibrary.frmUserInput = TryCast(OpenForm, InputDialogLibrary.frmUserInput)
-            If Question IsNot Nothing AndAlso Answers.Count > 0 Then
-                ClosedWindows.Add("frmUserInput: " & Question.lblQuestion.Text)
-                Question.txtStringInput.Text = Answers.Dequeue()
-                Question.AcceptButton.PerformClick()
-                Continue For
-            End If
-            Dim Explorer As VeltaNoExplorerForm = TryCast(OpenForm, VeltaNoExplorerForm)
-            If Explorer IsNot Nothing AndAlso ExplorerAnswers.Count > 0 Then
-                ' The rows may come a few ticks after the dialog opens.
-                Dim Label As String = ExplorerAnswers.Peek()
-                Dim Row As VeltaNoGridRow = FindRow(Explorer.MainView.TreeView.RootRow, Function(Shown) Shown.DisplayedLabel = Label)
-                If Row Is Nothing AndAlso _Waits < 10 Then _Waits += 1 : Continue For
-                _Waits = 0
-                ClosedWindows.Add("VeltaNoExplorerForm: " & ExplorerAnswers.Dequeue())
-                If Row IsNot Nothing Then
-                    Row.Selected = True
-                    If DialogHandler IsNot Nothing Then DialogHandler(Explorer)
-                    RunRibbonFunction(Explorer, "ValidateSelection")
-                    Continue For
-                End If
-            End If
-            If OpenForm.GetType.FullName = "System.Windows.Forms.CommonDialog+DialogForm" AndAlso FileAnswers.Count > 0 Then
-                Dim FileNameBox As ComboBox = OpenForm.Controls.OfType(Of ComboBox).First(Function(Box) Box.DropDownStyle = ComboBoxStyle.DropDown AndAlso Box.GetType Is GetType(ComboBox))
-                ClosedWindows.Add("DialogForm: " & OpenForm.Text & ": " & FileAnswers.Peek)
-                FileNameBox.Text = FileAnswers.Dequeue()
-                OpenForm.Controls.OfType(Of Button).First(Function(B) B.Text = "Save" OrElse B.Text = "Open").PerformClick()
-                Continue For
-            End If
-            ClosedWindows.Add(OpenForm.GetType.Name & ": " & OpenForm.Text)
-            OpenForm.Close()
+            ' Answering a window runs the program's code, which may pump this timer again: a
+            ' window being answered is left alone, a window it opens is handled.
+            If Not OpenForm.Modal OrElse _Handling.Contains(OpenForm) Then Continue For
+            _Handling.Add(OpenForm)
+            Try
+                HandleModalWindow(OpenForm)
+            Finally
+                _Handling.Remove(OpenForm)
+            End Try
         Next
+    End Sub
+
+    Private Sub HandleModalWindow(OpenForm As Form)
+        If DialogHandler IsNot Nothing AndAlso DialogHandler(OpenForm) Then Exit Sub
+        Dim Question As InputDialogLibrary.frmUserInput = TryCast(OpenForm, InputDialogLibrary.frmUserInput)
+        If Question IsNot Nothing AndAlso Answers.Count > 0 Then
+            ClosedWindows.Add("frmUserInput: " & Question.lblQuestion.Text)
+            Question.txtStringInput.Text = Answers.Dequeue()
+            Question.AcceptButton.PerformClick()
+            Exit Sub
+        End If
+        Dim Explorer As VeltaNoExplorerForm = TryCast(OpenForm, VeltaNoExplorerForm)
+        If Explorer IsNot Nothing AndAlso ExplorerAnswers.Count > 0 Then
+            ' The rows may come a few ticks after the dialog opens.
+            Dim Label As String = ExplorerAnswers.Peek()
+            Dim Row As VeltaNoGridRow = FindRow(Explorer.MainView.TreeView.RootRow, Function(Shown) Shown.DisplayedLabel = Label)
+            If Row Is Nothing AndAlso _Waits < 10 Then _Waits += 1 : Exit Sub
+            _Waits = 0
+            ClosedWindows.Add("VeltaNoExplorerForm: " & ExplorerAnswers.Dequeue())
+            If Row IsNot Nothing Then
+                Row.Selected = True
+                RunRibbonFunction(Explorer, "ValidateSelection")
+                Exit Sub
+            End If
+        End If
+        If OpenForm.GetType.FullName = "System.Windows.Forms.CommonDialog+DialogForm" AndAlso FileAnswers.Count > 0 Then
+            Dim FileNameBox As ComboBox = OpenForm.Controls.OfType(Of ComboBox).FirstOrDefault(Function(Box) Box.DropDownStyle = ComboBoxStyle.DropDown AndAlso Box.GetType Is GetType(ComboBox))
+            ' Mono fills the dialog's controls a little after the form appears: answer on a later tick.
+            If FileNameBox Is Nothing Then Exit Sub
+            ClosedWindows.Add("DialogForm: " & OpenForm.Text & ": " & FileAnswers.Peek)
+            FileNameBox.Text = FileAnswers.Dequeue()
+            OpenForm.Controls.OfType(Of Button).First(Function(B) B.Text = "Save" OrElse B.Text = "Open").PerformClick()
+            Exit Sub
+        End If
+        ClosedWindows.Add(OpenForm.GetType.Name & ": " & OpenForm.Text)
+        OpenForm.Close()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
