@@ -774,7 +774,6 @@ Public Class VeltaNoInstallProcess
             File.Move(TempInstallationFolderPath & cstWWLicenseLibraryFileName, ProgramFilesVeltaNoFolderPath & cstWWLicenseLibraryFileName)
             File.Move(TempInstallationFolderPath & cstVeltaNoRestarterFileName, ProgramFilesVeltaNoFolderPath & cstVeltaNoRestarterFileName)
             File.Move(TempInstallationFolderPath & cstRenvaRenConfigFileName, ProgramFilesVeltaNoFolderPath & cstRenvaRenConfigFileName)
-            File.Move(TempInstallationFolderPath & cstVeltaNoPDFGeneratorFileName, ProgramFilesVeltaNoFolderPath & cstVeltaNoPDFGeneratorFileName)
             MoveOtherApplicationFiles(TempInstallationFolderPath, ProgramFilesVeltaNoFolderPath)
 
             Directory.CreateDirectory(CommonAppDataFolderPath)

@@ -229,8 +229,8 @@ Partial Public Class VeltaNoGraphicalDisplay
                 If CurrentGraphicalItem.SourceVeltaNoGraphicalElement Is CurrentGraphicalItem.SourceVeltaNoGraphicalElement.TopLevelParentGraphicalElement Then Continue For
                 If CurrentGraphicalItem.ParentGraphicalDisplay IsNot Me Then Continue For
                 ' The item is refreshed before its source object is checked, so the check sees the
-                ' refreshed state.
-                CurrentGraphicalItem.Refresh()
+                ' refreshed state. This runs while painting: no new repaint is asked for.
+                CurrentGraphicalItem.Refresh(False)
                 If CurrentGraphicalItem.SourceVeltaNoObject Is Nothing Then Continue For
                 CurrentGraphicalItem.DrawSelected(Me, GraphicaldisplayGraphics)
                 Continue For

@@ -87,10 +87,10 @@ Public Class VeltaNoRevisionProperty
     Public Overrides Function SetValue(ByVal ParentObject As VeltaNoObject, ByVal Value As String, Optional ByVal DisplayUniquenessControlMessage As Boolean = True, Optional ByVal SkipUniquenessControl As Boolean = False) As VeltaNoInterfaces.IVeltaNoValueHolder
         If _Value = Value Then Return Me
 
-        ' This check only applies when the revision class defines Status. A nonzero status
-        ' silently rejects the write, unless a revision is being closed, so writes made during
-        ' closing still go through.
-        If ParentRevision.Class.AllPropertyDefinitions.ContainsKey("Status") AndAlso ParentRevision.Status <> 0 AndAlso Not VeltaNoRevision.RevisionBeingClosed Then Return Me
+        ' This check only applies when the revision class defines Status. A closed revision
+        ' silently rejects the write, unless it is being closed, so writes made during closing
+        ' still go through. (Closed is the enum's 0: comparing with 0 locked the open ones.)
+        If ParentRevision.Class.AllPropertyDefinitions.ContainsKey("Status") AndAlso ParentRevision.Status = VeltaNoRevision.RevisionStatus.Closed AndAlso Not VeltaNoRevision.RevisionBeingClosed Then Return Me
 
         'update current revision and save this for undo 
         SaveObjectForUndo(False)

@@ -326,6 +326,21 @@ Partial Public Class VeltaNoEnvironment
         End Try
     End Function
 
+    ''' <summary>
+    ''' Starts a package: a new package environment, in a temporary folder under the environments
+    ''' path (InitiatePackage zips it into the package file and deletes it), becomes the first entry
+    ''' of PackagedObjects, where the classes, lists and work objects packaged after it look for
+    ''' it. A dictionary already started keeps its package.
+    ''' </summary>
+    Public Overrides Function Package(ByVal SourceObjectToPackage As VeltaNoWorkObject, Optional ByVal PackagedObjects As VeltaNoDictionary = Nothing) As VeltaNoDictionary
+        If PackagedObjects Is Nothing Then PackagedObjects = New VeltaNoDictionary
+        If PackagedObjects.Count > 0 AndAlso TypeOf PackagedObjects.List(0) Is VeltaNoPackage Then Return PackagedObjects
+        Dim NewPackage As New VeltaNoPackage(Guid.NewGuid.ToString)
+        If NewPackage.CreationError Then Return PackagedObjects
+        PackagedObjects.Add(NewPackage, "")
+        Return PackagedObjects
+    End Function
+
     Public Function PackageWorkObject(ByVal WorkObject As VeltaNoWorkObject, ByVal PackageFilePath As String, ByVal PackagingProcess As VeltaNoThreadingProcess) As Boolean
         If WorkObject Is Nothing Then Return False
         Return WorkObject.InitiatePackage(Nothing, PackageFilePath, PackagingProcess)

@@ -230,7 +230,7 @@ Partial Public Class VeltaNoSession
 
         AddSetting("Current symbol library", VeltaNoSetting.Types.Text, "Symbol library", False, False, False, False)
 
-        AddSetting("Current Environment", VeltaNoSetting.Types.Directory, savedSettings.GetSettingValue(cstVeltaNoSettingsDefaultEnvironmentName, "Standard environment"), False, False, False, False)
+        AddSetting("Current Environment", VeltaNoSetting.Types.Directory, savedSettings.GetSettingValue(cstVeltaNoSettingsDefaultEnvironmentName, "Standard Environment"), False, False, False, False)
 
         AddSetting(cstVeltaNoSettingsUnits, VeltaNoSetting.Types.Text, VeltaNoSetting.ListTypes.Forced, cstAvailableUnitsOfMeasure, savedSettings.GetSettingValue(cstVeltaNoSettingsUnits, "mm"), False, False, True, False)
 

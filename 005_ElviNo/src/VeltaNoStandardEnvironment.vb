@@ -8,7 +8,8 @@
 ''' explorer query (its query text) to a class, "Numbering format Name = Value ; Scope" adds a
 ''' numbering format and "Class ! Numbering format = Name" numbers the class with it, "Cardinality
 ''' rules A, B" adds the link rules the code links objects under, "Class + SubClass" lets the user
-''' create SubClass objects under Class objects (a composition rule).
+''' create SubClass objects under Class objects (a composition rule), "Class < SubClass" lets Class
+''' objects hold SubClass objects that the program creates or moves there (not the user).
 ''' </summary>
 Public Class VeltaNoStandardEnvironment
 
@@ -38,9 +39,11 @@ Sheet : Number, Title
 Numbering format Sheet numbering format = <#> ; Global
 Sheet ! ID Property = Number
 Sheet ! Numbering format = Sheet numbering format
-Graphical object : Displayed=TRUE, Sub-selectable, Background object, Line Style, Fill, Fill color
+Graphical object : Displayed=TRUE, Sub-selectable, Background object, Line Style, Draw line=TRUE, Fill, Fill color
+Graphical object ! Allow rotate = TRUE
 Graphical object > Line Segment
 Graphical object > Rectangle object
+Rectangle object : Chamfered Corner Radius=0
 Rectangle object > Image object
 Graphical object > Circle (diameter)
 Graphical object > Circle (radius)
@@ -55,7 +58,7 @@ Graphical object > Dimension
 Dimension : Arrow length, Arrow width, Arrow display type, Orthogonality
 Root class > Library
 Root class > Revision
-Revision : Approved by, Date, Number, Status
+Revision : Approved by, Date, Number, Status=Open
 Revision > Revision branch
 Root class > Option
 Option : Option family
@@ -63,6 +66,8 @@ Root class > Stored configuration
 Stored configuration : Boolean operator
 Root class > Work field classes
 Work field classes > Component
+Component : Quantity=1
+Component ! Quantity property = Quantity
 Work field classes > Control
 Work field classes > Location
 Location : Requires junctions, Try merge on System use
@@ -71,6 +76,9 @@ Project ? All Locations = GetAllLocations
 Project ? Terminal Strips = GetAllTerminalStrips
 Work field classes > Terminal Strip
 Terminal Strip : Side A label, Side B label, Invert sides, Filter by locations, Show unresolved connectivity info, Show '(N/C)' for not connected, Allow terminal numbering
+Terminal Strip ? Single level view = GetWorkObjects(Class:""Terminal strip element"")
+Terminal Strip ? Stacked terminal view = GetStackedViewElements
+Terminal Strip ! Default Query = Single level view
 Work field classes > Terminal strip element
 Terminal strip element > Terminal
 Terminal strip element > End stop
@@ -90,10 +98,12 @@ Graphical block > Layout block
 Graphical block > Work block
 Work block > Graphical terminal junction
 Project + Location
-Terminal Strip + Terminal"
+Terminal Strip + Terminal
+Terminal < Terminal junction"
 
-    '''<summary>Sheet sizes (subclasses of Sheet) with their width and height in mm.</summary>
-    Private Shared ReadOnly SheetSizes As Object()() = {New Object() {"A4", 297, 210}, New Object() {"A3", 420, 297}, New Object() {"A2", 594, 420}}
+    '''<summary>Sheet sizes (subclasses of Sheet) with their width and height in drawing units
+    '''(hundredths of a mm, as the environment's ANSI Legal sheet: 35600 x 21600).</summary>
+    Private Shared ReadOnly SheetSizes As Object()() = {New Object() {"A4", 29700, 21000}, New Object() {"A3", 42000, 29700}, New Object() {"A2", 59400, 42000}}
 
     Public Shared ReadOnly LibraryNames As String() = {"Symbol library", "IEC Symbol library", "Aus Symbol library"}
 
@@ -126,9 +136,9 @@ Terminal Strip + Terminal"
                     NewNumberingFormat.Name = Parts(0)
                     NewNumberingFormat.Value = Parts(1)
                     If Parts.Length > 2 Then NewNumberingFormat.UniquenessScope = CType([Enum].Parse(GetType(VeltaNoNumberingFormat.UniquenessScopes), Parts(2)), VeltaNoNumberingFormat.UniquenessScopes)
-                Case Line.Contains(" + ")
-                    Dim Parts As String() = Line.Split({" + "}, StringSplitOptions.None)
-                    Environment.GetClassByName(Parts(0)).GetOrCreateCompositionRule(Parts(1), True)
+                Case Line.Contains(" + "), Line.Contains(" < ")
+                    Dim Parts As String() = Line.Split({" + ", " < "}, StringSplitOptions.None)
+                    Environment.GetClassByName(Parts(0)).GetOrCreateCompositionRule(Parts(1), True, Line.Contains(" + "))
                 Case Line.Contains(" ! Numbering format = ")
                     Dim Parts As String() = Line.Split({" ! Numbering format = "}, StringSplitOptions.None)
                     Environment.GetClassByName(Parts(0)).SetNumberingFormat(Environment.GetNumberingFormatByName(Parts(1)), True)

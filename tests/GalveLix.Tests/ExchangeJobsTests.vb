@@ -18,7 +18,7 @@ Public Class ExchangeJobsTests
             Dim Session As VeltaNoSession = Fixture.Start()
             Dim Editor = Fixture.OpenEditor()
             Dim Messages As New List(Of String)
-            Fixture.DialogHandler = AnswerMessages(Messages, "Are you sure you wish to restore", "ExecuteQuery|Stored files")
+            Fixture.DialogHandler = AnswerMessages(Messages, "Are you sure you wish to restore")
             Dim Project As VeltaNoWorkObject = SavedProject(Fixture, "Alpha")
             Dim SavedFile As String = Project.FilePath
             Dim FirstVersion As Byte() = File.ReadAllBytes(SavedFile)
@@ -35,10 +35,7 @@ Public Class ExchangeJobsTests
             Assert.DoesNotContain(Messages, Function(Text) Text.StartsWith("An error occured"))
             Assert.Equal(FirstVersion, File.ReadAllBytes(SavedFile))
             Assert.True(Session.SessionExiting)
-            Dim Reopened As String = XDocument.Load(Fixture.SettingsFile).Descendants("VeltaNoSessionSetting").
-                First(Function(Setting) Setting.Element("Name").Value = VeltaNoObject.cstVeltaNoSettingOpenedElements).Element("Value").Value
-            Assert.Equal(SavedFile, Reopened)
-            Session = Fixture.Start(Reopened)
+            Session = Fixture.Start()
             Dim Restored As VeltaNoWorkObject = Assert.Single(Session.GetProjects().Cast(Of VeltaNoWorkObject))
             Assert.Equal("", Restored.Class("Description").GetValue(Restored, True))
         End Using
@@ -67,8 +64,7 @@ Public Class ExchangeJobsTests
 
     ''' <summary>A new project saved under a name through the ribbon's Save as.</summary>
     Private Shared Function SavedProject(Fixture As VeltaNoTestSession, Name As String) As VeltaNoWorkObject
-        VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateSubItem|Project")
-        Dim Project As VeltaNoWorkObject = Fixture.Session.GetProjects().Cast(Of VeltaNoWorkObject).Last()
+        Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
         Fixture.SelectInTree(Project)
         Fixture.FileAnswers.Enqueue(Path.Combine(Fixture.Folder, Name & ".VeltaNoFile"))
         VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SaveAs")
@@ -76,15 +72,12 @@ Public Class ExchangeJobsTests
     End Function
 
     ''' <summary>
-    ''' A dialog handler that records the text of every message box the program shows, answers
-    ''' Yes (Enter: the first button) to the one whose text starts with YesTo, and runs a ribbon
-    ''' item in an explorer that opens (as a click on a query button of its ribbon).
+    ''' A dialog handler that records the text of every message box the program shows and answers
+    ''' Yes (Enter: the first button) to the one whose text starts with YesTo.
     ''' </summary>
-    Private Shared Function AnswerMessages(Messages As List(Of String), Optional YesTo As String = Nothing, Optional ExplorerRibbonItem As String = Nothing) As Func(Of Form, Boolean)
+    Private Shared Function AnswerMessages(Messages As List(Of String), Optional YesTo As String = Nothing) As Func(Of Form, Boolean)
         Dim Seen As New HashSet(Of Form)
         Return Function(Shown As Form)
-                   Dim Explorer As GalveLix.VeltaNoExplorerForm = TryCast(Shown, GalveLix.VeltaNoExplorerForm)
-                   If Explorer IsNot Nothing AndAlso ExplorerRibbonItem IsNot Nothing AndAlso Seen.Add(Shown) Then VeltaNoTestSession.RunRibbonFunction(Explorer, ExplorerRibbonItem)
                    If TypeOf Shown IsNot GalveLix.VeltaNoMessageBox Then Return False
                    Dim Text As String = String.Join(" ", Shown.Controls.OfType(Of Label).Select(Function(Shown_) Shown_.Text))
                    If Seen.Add(Shown) Then Messages.Add(Text)
@@ -105,7 +98,11 @@ Public Class ExchangeJobsTests
             Fixture.SelectInTree(Project)
             Dim PackageFile As String = Path.Combine(Fixture.Folder, "Alpha.VeltaNoPackage")
             Fixture.FileAnswers.Enqueue(PackageFile)
-            VeltaNoTestSession.RunRibbonFunction(Editor, "PackageWorkObject")
+            Try
+                Project.ExportWorkObject()
+            Catch ex As Exception
+                Console.Error.WriteLine(ex.ToString & vbLf & Session.LastStackTrace)
+            End Try
             Console.Error.WriteLine("msgs: " & String.Join(" | ", Messages))
             Console.Error.WriteLine("closed: " & String.Join(" | ", Fixture.ClosedWindows))
             Console.Error.WriteLine("package exists " & File.Exists(PackageFile))

@@ -195,4 +195,107 @@ Public Class LibraryAndCatalogueJobsTests
             VeltaNoTestSession.Screenshot("/tmp/j13/part.png")
         End Using
     End Sub
+    Private Shared Sub ClickOptionCheckBox(Editor As GalveLix.VeltaNoEditorForm, TheOption As VeltaNoOption)
+        Dim Tree = Editor.MainEditorContainer.OptionsView.TreeView
+        Dim Row = FindRowOf(Tree.RootRow, TheOption)
+        Dim Area As Rectangle = GetType(GalveLix.VeltaNoGridRowHeader).GetProperty("CheckBoxIconArea", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Row.RowHeader)
+        Console.Error.WriteLine("checkbox " & Area.ToString)
+        VeltaNoTestSession.Click(Tree, New Point(Area.X + Area.Width \ 2, Area.Y + Area.Height \ 2))
+    End Sub
+
+    Private Shared Function FindRowOf(Row As GalveLix.VeltaNoGridRow, Source As VeltaNoObject) As GalveLix.VeltaNoGridRow
+        If Row.SourceVeltaNoObject Is Source Then Return Row
+        If Row.ExecutedQueries.Count > 0 Then Row.SubRowsExpanded = True
+        For Each Query In Row.ExecutedQueries
+            For Each SubRow In Query.Rows
+                Dim Found = FindRowOf(SubRow, Source)
+                If Found IsNot Nothing Then Return Found
+            Next
+        Next
+        Return Nothing
+    End Function
+
+    <Fact>
+    Public Sub ProbeOptions()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            Fixture.SelectInTree(Project)
+            Console.Error.WriteLine("ITEMS " & String.Join(",", Editor.FormRibbon.RibbonTemplate.AllRibbonItemsByFunctionCall.Keys))
+            Dim Tools = Project.ChildConfigurationTools
+            Console.Error.WriteLine("tools " & (Tools IsNot Nothing) & " rev " & If(Tools Is Nothing OrElse Tools.CurrentRevision Is Nothing, "-", Tools.CurrentRevision.DisplayedLabel & " " & Tools.CurrentRevision.Status.ToString))
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateOption")
+            Fixture.SelectInTree(Project)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateOption")
+            Dim Options = Tools.BaseLineOption.SubOptions.List.Cast(Of VeltaNoOption).ToList
+            Console.Error.WriteLine("options " & String.Join(",", Options.Select(Function(O) O.DisplayedLabel & ":" & O.IsActive)))
+            ClickOptionCheckBox(Editor, Options(0))
+            Console.Error.WriteLine("options " & String.Join(",", Options.Select(Function(O) O.DisplayedLabel & ":" & O.IsActive)))
+            Fixture.SelectInTree(Project)
+            Fixture.DialogHandler = Function(F As Form)
+                                        If TypeOf F Is GalveLix.VeltaNoExplorerForm Then VeltaNoTestSession.RunRibbonFunction(CType(F, GalveLix.VeltaNoForm), "ValidateSelection") : Return True
+                                        Return False
+                                    End Function
+            VeltaNoTestSession.RunRibbonFunction(Editor, "StoreConfiguration")
+            Fixture.DialogHandler = Nothing
+            Dim Stored = Tools.Children.List.OfType(Of VeltaNoStoredConfiguration).ToList
+            Console.Error.WriteLine("stored " & Stored.Count & " " & String.Join(",", Stored.Select(Function(O) O.DisplayedLabel)))
+            ClickOptionCheckBox(Editor, Options(0))
+            ClickOptionCheckBox(Editor, Options(1))
+            Console.Error.WriteLine("options " & String.Join(",", Options.Select(Function(O) O.DisplayedLabel & ":" & O.IsActive)))
+            If Stored.Count > 0 Then
+                Fixture.SelectInTree(Project)
+                VeltaNoTestSession.RunRibbonFunction(Editor, "ExecuteQuery|Stored configurations")
+                Fixture.SelectInTree(Stored(0))
+                VeltaNoTestSession.RunRibbonFunction(Editor, "LoadConfiguration")
+                Console.Error.WriteLine("options " & String.Join(",", Options.Select(Function(O) O.DisplayedLabel & ":" & O.IsActive)))
+            End If
+            Console.Error.WriteLine("closed: " & String.Join(" | ", Fixture.ClosedWindows))
+            VeltaNoTestSession.Screenshot("/tmp/j13/options.png")
+        End Using
+    End Sub
+    <Fact>
+    Public Sub ProbeRevisions()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            Dim Tools = Project.ChildConfigurationTools
+            Fixture.SelectInTree(Project)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ExecuteQuery|Revisions")
+            Dim First = Tools.CurrentRevision
+            Console.Error.WriteLine("rev " & First.DisplayedLabel & " closed " & String.Join("|", Fixture.ClosedWindows))
+            Tools = Project.ChildConfigurationTools
+            First = Tools.CurrentRevision
+            EditCell(Editor, First, "Approved by", "J. Smith")
+            EditCell(Editor, First, "Description", "First issue")
+            EditCell(Editor, First, "Status", "Closed")
+            Console.Error.WriteLine("rev " & First.DisplayedLabel & " lock " & First.IsObjectRevisionLocked(Tools, False).ToString)
+            Console.Error.WriteLine("rev " & First.DisplayedLabel & " can " & Project.CanAddRevision & " last " & If(Tools.LastRevision Is Nothing, "-", Tools.LastRevision.DisplayedLabel) & " same " & (Tools.LastRevision Is First) & " kids " & Tools.Children.Count)
+            Fixture.SelectInTree(Project)
+            Console.Error.WriteLine("ITEMS " & String.Join(",", Editor.FormRibbon.RibbonTemplate.AllRibbonItemsByFunctionCall.Keys))
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateRevision")
+            Console.Error.WriteLine("revs " & String.Join(",", Tools.AllRevisions.List.Cast(Of VeltaNoObject).Select(Function(R) R.DisplayedLabel)) & " current " & Tools.CurrentRevision.DisplayedLabel)
+            Fixture.SelectInTree(Project)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ResetRevisions")
+            Console.Error.WriteLine("revs " & String.Join(",", Tools.AllRevisions.List.Cast(Of VeltaNoObject).Select(Function(R) R.DisplayedLabel)) & " current " & Tools.CurrentRevision.DisplayedLabel)
+            Console.Error.WriteLine("closed: " & String.Join(" | ", Fixture.ClosedWindows))
+        End Using
+    End Sub
+
+    ''' <summary>Types a value into an object's property cell in the editor's tree, as the user does.</summary>
+    Private Shared Sub EditCell(Editor As GalveLix.VeltaNoEditorForm, Source As VeltaNoObject, PropertyName As String, Value As String)
+        Dim Row = FindRowOf(Editor.MainEditorContainer.MainView.TreeView.RootRow, Source)
+        Row.FieldsExpanded = True
+        Dim Cell = Row.GetCellFromValueHolderName(PropertyName)
+        Console.Error.WriteLine("cell " & (Cell IsNot Nothing) & " ro " & (Cell IsNot Nothing AndAlso Cell.ReadOnly) & " cells " & String.Join(",", Row.Cells.Select(Function(C) C.SourceVeltaNoValueHolder.Name)))
+        Cell.ShowTextValueEditor()
+        Dim ValueEditor = Editor.MainEditorContainer.MainView.TreeView.TextValueEditor
+        Console.Error.WriteLine("vis " & ValueEditor.Visible & " text " & ValueEditor.TextBox.Text)
+        ValueEditor.TextBox.Text = Value
+        ValueEditor.Hide()
+        Application.DoEvents()
+        Console.Error.WriteLine("after vis " & ValueEditor.Visible & " cancel " & ValueEditor.Cancel & " val " & Cell.SourceVeltaNoValueHolder.GetValue(Source, True))
+    End Sub
 End Class

@@ -152,7 +152,9 @@ Public Class VeltaNoTestSession
         SelectInTree(Session)
         Dim Before As List(Of VeltaNoObject) = Session.GetProjects()
         RunRibbonFunction(Editor, "CreateSubItem|Project")
-        Return Session.GetProjects().Cast(Of VeltaNoWorkObject).Single(Function(Project) Not Before.Contains(Project))
+        Dim Created As VeltaNoWorkObject = Session.GetProjects().Cast(Of VeltaNoWorkObject).SingleOrDefault(Function(Project) Not Before.Contains(Project))
+        If Created Is Nothing Then Throw New InvalidOperationException("No project created; windows closed: " & String.Join(" | ", ClosedWindows))
+        Return Created
     End Function
 
     ''' <summary>A new sheet of the size named (A4, A3, A2) in a project or system, from the ribbon with it selected; its view opens.</summary>
@@ -169,6 +171,28 @@ Public Class VeltaNoTestSession
         Dim Row As VeltaNoGridRow = FindRow(Editor.MainEditorContainer.MainView.TreeView.RootRow, Function(Shown) Shown Is SourceObject)
         If Row Is Nothing Then Throw New InvalidOperationException("No row shows " & SourceObject.DisplayedLabel)
         Row.Selected = True
+        Application.DoEvents()
+    End Sub
+
+    '''<summary>
+    ''' Selects the rows of several objects in the tree of a view (the editor's displayed view when
+    ''' none is given), as a click then clicks with Ctrl held do.
+    '''</summary>
+    Public Sub SelectRows(View As VeltaNoView, ParamArray SourceObjects As VeltaNoObject())
+        If View Is Nothing Then View = CType(Editor.GetDisplayedView(), VeltaNoView)
+        For Each SourceObject As VeltaNoObject In SourceObjects
+            Dim Row As VeltaNoGridRow = FindRow(View.TreeView.RootRow, Function(Shown) Shown Is SourceObject)
+            ' Rows of objects just added come with the view's next refresh.
+            For Waits As Integer = 1 To 20
+                If Row IsNot Nothing Then Exit For
+                Application.DoEvents()
+                Threading.Thread.Sleep(100)
+                Row = FindRow(View.TreeView.RootRow, Function(Shown) Shown Is SourceObject)
+            Next
+            If Row Is Nothing Then Throw New InvalidOperationException("No row shows " & SourceObject.DisplayedLabel)
+            If SourceObject Is SourceObjects(0) Then Row.Selected = True Else Editor.AddToSelectedItems(Row, True, True)
+        Next
+        Editor.SetRibbon()
         Application.DoEvents()
     End Sub
 
@@ -201,9 +225,9 @@ Public Class VeltaNoTestSession
         Application.DoEvents()
     End Sub
 
-    ''' <summary>Raises a control's protected On* method (its event and the handlers joined to it).</summary>
-    Public Shared Sub Raise(Target As Control, OnMethod As String, Args As EventArgs)
-        GetType(Control).GetMethod(OnMethod, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, {Args.GetType}, Nothing).Invoke(Target, {Args})
+    ''' <summary>Raises a control's (or timer's) protected On* method: its event and the handlers joined to it.</summary>
+    Public Shared Sub Raise(Target As Object, OnMethod As String, Args As EventArgs)
+        Target.GetType.GetMethod(OnMethod, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, {Args.GetType}, Nothing).Invoke(Target, {Args})
     End Sub
 
     ''' <summary>Saves what the screen shows (Xvfb) as a PNG, to look at under a test.</summary>
