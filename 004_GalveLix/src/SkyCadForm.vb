@@ -1842,6 +1842,13 @@ Partial Public MustInherit Class VeltaNoForm
 
         End If
 
+        ' An I/O of the I/O list is given to a channel of the device the user picks.
+        If GetSelectedUnassignedIOs().Count > 0 Then
+            Dim IoTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("I/O management")
+            IoTab.MaxLargeItemsPerColumn = 1
+            IoTab.GetOrCreateSection("I/O management").GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.SingleMenuCaller, True, "AssignIOsToPLCModule", VeltaNoRibbonItem.Sizes.Large, "Assign I/O to device", Me, "cstAssignExistingIOs")
+        End If
+
         Return UIMenuAndRibbonTemplate
     End Function
 

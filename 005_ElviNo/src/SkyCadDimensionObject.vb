@@ -689,7 +689,8 @@ Public Class VeltaNoDimensionObject
             'No dimension text template has been found in the class
             NewDimensionText = New VeltaNoTextObject(Me)
             NewDimensionText.IsSystem = True
-            NewDimensionText.Position.StoredPosition = New Point(X:=0, Y:=0)
+            ' A new text has no construction point yet: its position is created here.
+            NewDimensionText.SetPosition(New Point(X:=0, Y:=0))
             NewDimensionText.Color = Color.FromArgb(255, 78, 78, 78)
             NewDimensionText.FontSize = 200
             NewDimensionText.Alignment = VeltaNoTextObject.TextAlignments.Center

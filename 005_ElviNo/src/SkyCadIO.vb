@@ -239,9 +239,9 @@ Public Class VeltaNoIO
         Try
             Dim Path1 As String = System.Guid.NewGuid.ToString
 
-            ' A new GUID folder at the root of the system drive keeps separate extractions from
-            ' colliding.
-            Dim TemporaryExtractPath As String = Path.GetPathRoot(Environment.GetFolderPath(Environment.SpecialFolder.System)) & Path1
+            ' A new GUID folder in the temporary folder keeps separate extractions from colliding
+            ' (the system folder, whose drive root was used, has no path under Mono).
+            Dim TemporaryExtractPath As String = Path.GetTempPath() & Path1
             Directory.CreateDirectory(TemporaryExtractPath)
             ZipFile.ExtractToDirectory(PackageFilePath, TemporaryExtractPath)
             Dim SubDirectories() As String = IO.Directory.GetDirectories(TemporaryExtractPath)

@@ -513,6 +513,8 @@ Public Class VeltaNoSession
         ' This item issues cstDisplayeTimeMachine, which ExecuteFunctionCall routes to
         ' RestoreFileFromTimeMachine.
         TimeMachineHomeTabSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, True, "TimeMachineLarge", VeltaNoRibbonItem.Sizes.Large, "Restore file from Time Machine.", Me, cstDisplayeTimeMachine, True, False, Nothing, False, "Time machine")
+        ' cstOpenEnvironment, which ExecuteFunctionCall routes to OpenEnvironment.
+        CreateAddTab.GetOrCreateSection("Open section", "").GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Disallowed, True, "OpenEnvironment", VeltaNoRibbonItem.Sizes.Large, "Open environment", Me, cstOpenEnvironment, True, False, Nothing, False, "")
 
         Return MenuAndRibbonTemplate
     End Function

@@ -241,15 +241,16 @@ Partial Public Class VeltaNoEnvironment
     End Function
 
     ''' <summary>
-    ''' The result is upper-cased. For example, with ImagesPath "C:\Env\Images",
-    ''' "C:\Env\Images\pump.png" becomes "\PUMP.PNG". Paths outside ImagesPath come back unchanged,
-    ''' with their original case.
+    ''' ImagesPath is found whatever its case and removed; the rest keeps its case, which a
+    ''' case-sensitive file system (Mono) needs to find the file again. For example, with ImagesPath
+    ''' "C:\Env\Images", "C:\Env\Images\pump.png" becomes "\pump.png". Paths outside ImagesPath come
+    ''' back unchanged.
     ''' </summary>
     Public Function TruncateImageEnvPathFromFilePath(ByVal FilePath As String) As String
         'Removes the catalogue path if it exists in the <FilePath>, meaning that the file is in the catalogue's folder
         '------------------------------------------------------------------------------------------------------
         If Not FilePath.Trim.ToUpper.Contains(Environment(True).ImagesPath.Trim.ToUpper) Then Return FilePath
-        Return FilePath.Trim.ToUpper.Replace(Environment(True).ImagesPath.Trim.ToUpper, "")
+        Return System.Text.RegularExpressions.Regex.Replace(FilePath.Trim, System.Text.RegularExpressions.Regex.Escape(Environment(True).ImagesPath.Trim), "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
     End Function
 
     ''' <summary>

@@ -207,7 +207,7 @@ Partial Public Class VeltaNoObject
     Public Const cstInsertPinOutTable As String = "InsertPinOutTable"
     Public Const cstInsertSymbolsOnAxis As String = "InsertSymbolsOnAxis"
     Public Const cstInsertSystemSubSchematic As String = "InsertSystemSubSchematic"
-    Public Const cstKeyBoardShortcutsSetting As String = "Keyboard shortcuts"
+    Public Const cstKeyBoardShortcutsSetting As String = "KeyBoardShortcutsSetting" ' the name the editor registers it under (VeltaNoForm.InitialiseKeyboardShortcutSetting)
     Public Const cstLarge As String = "Large"
     Public Const cstLayoutElement As String = "LayoutElement"
     Public Const cstLayoutReference As String = "LayoutReference"

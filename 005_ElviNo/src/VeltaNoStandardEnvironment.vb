@@ -30,6 +30,7 @@ System ? Sheets = GetFoldersAndSheets
 System ! Default Query = Sheets
 Root class > Graphical element
 Graphical element : Angle=0, Printable=TRUE, Priority block, Scale=1, Sheet position
+Graphical element ! Forced to grid = FALSE
 Graphical element > Construction Point
 Construction Point : X, Y
 Graphical element > Graphical object
@@ -41,22 +42,26 @@ Sheet ! ID Property = Number
 Sheet ! Numbering format = Sheet numbering format
 Graphical object : Displayed=TRUE, Sub-selectable, Background object, Line Style, Draw line=TRUE, Fill, Fill color
 Graphical object ! Allow rotate = TRUE
+Sheet + Graphical object
 Graphical object > Line Segment
 Graphical object > Rectangle object
 Rectangle object : Chamfered Corner Radius=0
 Rectangle object > Image object
+Image object : ImagePath
 Graphical object > Circle (diameter)
 Graphical object > Circle (radius)
 Graphical object > Polyline
 Polyline > Revision cloud
+Revision cloud : Max border arcs radius=500
 Graphical object > Spline
 Graphical object > Arc
 Graphical object > Ellipse
 Graphical object > Text
-Text : Value, Size, Font, Color, Alignment, Bold, Italic, Underlined, Strikeout, Word wrap, Max width, Opaque background, Draw contour, Contour color, Contour width, Contour line style
+Text : Value, Size=20, Font, Color, Alignment, Bold, Italic, Underlined, Strikeout, Word wrap, Max width, Opaque background, Draw contour, Contour color, Contour width, Contour line style
 Graphical object > Dimension
-Dimension : Arrow length, Arrow width, Arrow display type, Orthogonality
+Dimension : Arrow length=300, Arrow width=100, Arrow display type, Orthogonality
 Root class > Library
+Library : Symbol standard, Folder alphabetical sort
 Root class > Revision
 Revision : Approved by, Date, Number, Status=Open
 Revision > Revision branch
@@ -99,7 +104,36 @@ Graphical block > Work block
 Work block > Graphical terminal junction
 Project + Location
 Terminal Strip + Terminal
-Terminal < Terminal junction"
+Terminal < Terminal junction
+Root class > Connection point group
+Connection point group > PLC IO
+PLC IO > Digital Input
+PLC IO > Digital Output
+PLC IO > Analog Input
+PLC IO > Analog Output
+PLC IO > Relay Output
+Connection point group > Feed common
+Connection point group > Return common
+Connection point group > Generic terminal (Left)
+Connection point group > Generic terminal (Right)
+Connection point group > Communication port (Left)
+Connection point group > Communication port (Right)
+Connection port group > I-O
+I-O : Description, Name, Address, Requires terminals, Connected to, Module block, Required item tag, Required wire numbers, Required Location, Required Owner PLC, Required Module, Required Junction Box, Required Terminals, Required location for connected item
+I-O ! ID Property = Name
+Work field classes > PLC
+Work field classes > PLC Module
+PLC Module > DI Module
+PLC Module > DO Module
+PLC Module > AI Module
+PLC Module > AO Module
+Project + PLC
+PLC < PLC Module
+Project ? All PLCs = GetAllPLCs
+Project ? UnassignedIOs = GetAllUnassignedIOs
+PLC ? Modules = GetModules
+PLC ! Default Query = Modules
+PLC Module ? IOs = GetChildrenIOs"
 
     '''<summary>Sheet sizes (subclasses of Sheet) with their width and height in drawing units
     '''(hundredths of a mm, as the environment's ANSI Legal sheet: 35600 x 21600).</summary>

@@ -1753,7 +1753,8 @@ Partial Public Class VeltaNoTextObject
             tmpList = UI.ShowExplorer(Me, 0, 1, "Value", Nothing, True, "Text style", False, False, False, False)
         End If
 
-        If tmpList.Count = 0 Then
+        ' A cancelled explorer returns Nothing: the text is removed as for an empty selection.
+        If tmpList Is Nothing OrElse tmpList.Count = 0 Then
             Me.DeleteObject(True, True, False, False)
             If UI IsNot Nothing Then
                 UI.RemoveFromSelectedItems(Me, False)

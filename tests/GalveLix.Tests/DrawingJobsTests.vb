@@ -1,56 +1,308 @@
 Imports ElviNo
 Imports GalveLix
 
+''' <summary>
+''' Issue 10: drawing and editing on a sheet, run from the editor behind the licence check through
+''' the ribbon and the graphical display's mouse and key handlers.
+''' </summary>
 Public Class DrawingJobsTests
 
+    ''' <summary>A project with an A3 sheet opened in a tab, as the grid's "New sheet" opens it.</summary>
+    Private Shared Function OpenSheet(Fixture As VeltaNoTestSession, Optional SizeName As String = "A3") As VeltaNoSheet
+        If Fixture.Session.GetProjects().Count = 0 Then VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateSubItem|Project")
+        Dim Sheet As New VeltaNoSheet(Fixture.Session.GetProjects().Cast(Of VeltaNoWorkObject).First, SizeName)
+        Fixture.Editor.MainEditorContainer.ViewTray.AddView(Sheet, False).GraphicalDisplay.RootGraphicalEditorItem.Selected = True
+        Application.DoEvents()
+        Return Sheet
+    End Function
+
+    Private Shared Sub Move(Display As Control, P As Point, Optional Button As MouseButtons = MouseButtons.None)
+        VeltaNoTestSession.Raise(Display, "OnMouseMove", New MouseEventArgs(Button, 0, P.X, P.Y, 0))
+    End Sub
+
+    ''' <summary>Press, drag (the control captures the mouse as WinForms does) and release.</summary>
+    Private Shared Sub Drag(Display As Control, P0 As Point, P1 As Point)
+        Move(Display, P0)
+        VeltaNoTestSession.Raise(Display, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, P0.X, P0.Y, 0))
+        Display.Capture = True
+        For i = 1 To 4
+            Move(Display, New Point(P0.X + (P1.X - P0.X) * i \ 4, P0.Y + (P1.Y - P0.Y) * i \ 4), MouseButtons.Left)
+        Next
+        Display.Capture = False
+        VeltaNoTestSession.Raise(Display, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, P1.X, P1.Y, 0))
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>Selection mode, the mouse comes from elsewhere and clicks an object.</summary>
+    Private Shared Sub SelectAt(Fixture As VeltaNoTestSession, P As Point)
+        VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SelectionMode")
+        Move(Fixture.Display(), New Point(2, 2))
+        VeltaNoTestSession.Click(Fixture.Display(), P)
+    End Sub
+
+    Private Shared Sub Key(Target As Form, KeyCode As Keys)
+        VeltaNoTestSession.Raise(Target, "OnKeyDown", New KeyEventArgs(KeyCode))
+        VeltaNoTestSession.Raise(Target, "OnKeyUp", New KeyEventArgs(KeyCode))
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>The sheet position a click at a display pixel stands for.</summary>
+    Private Shared Function Model(Display As VeltaNoGraphicalDisplay, P As Point) As Point
+        Return Display.RootGraphicalEditorItem.GetScaledMousePosition(P, True)
+    End Function
+
+    Private Shared Function Points(Shape As VeltaNoGraphicalObject) As List(Of Point)
+        Return Shape.ConstructionPoints.List.Cast(Of VeltaNoConstructionPoint).Select(Function(Point) Point.StoredPosition).ToList
+    End Function
+
+    Private Shared Function Added(Sheet As VeltaNoSheet, Before As List(Of VeltaNoObject)) As VeltaNoGraphicalObject
+        Return Assert.Single(Sheet.Children.List.Cast(Of VeltaNoObject).Except(Before).OfType(Of VeltaNoGraphicalObject))
+    End Function
+
+    ''' <summary>Answers the text dialog (explorer on the new text) by typing a value in its cell.</summary>
+    Private Shared Function TypeTextValue(Value As String) As Func(Of Form, Boolean)
+        Return Function(Dialog As Form)
+                   Dim Explorer = TryCast(Dialog, VeltaNoExplorerForm)
+                   If Explorer Is Nothing OrElse TypeOf Explorer.MainView.TreeView.RootRow.SourceVeltaNoObject IsNot VeltaNoTextObject Then Return False
+                   Try
+                       Dim Row = Explorer.MainView.TreeView.RootRow
+                       Row.FieldsExpanded = True
+                       Row.GetCellFromValueHolderName("Value").ShowTextValueEditor()
+                       Explorer.MainView.TreeView.TextValueEditor.TextBox.Text = Value
+                       Explorer.MainView.TreeView.TextValueEditor.Hide()
+                       Row.Selected = True
+                   Catch ex As Exception
+                       Return True ' the rows come a few ticks after the dialog opens
+                   End Try
+                   VeltaNoTestSession.RunRibbonFunction(Explorer, "ValidateSelection")
+                   Return True
+               End Function
+    End Function
+
     <Fact>
-    Public Sub Explore()
+    Public Sub PrimitivesLandOnTheSheetWithTheClickedPoints()
         Using Fixture As New VeltaNoTestSession
-            Dim Session As VeltaNoSession = Fixture.Start()
-            Dim Editor = Fixture.OpenEditor()
-            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|Project")
-            Dim Project As VeltaNoWorkObject = Session.GetProjects().Cast(Of VeltaNoWorkObject).First
-            Dim Sheet As New VeltaNoSheet(Project, "A3")
-            Dim View = Editor.MainEditorContainer.ViewTray.AddView(Sheet, False)
-            Application.DoEvents()
-            Dim D = Fixture.Display()
-            D.RootGraphicalEditorItem.Selected = True
-            Application.DoEvents()
-            For Each Test In {New Object() {"CreateLineSegment", 2}, New Object() {"CreateRectangle", 2}, New Object() {"CreateCircleDiameter", 2}, New Object() {"CreateCircleRadius", 2}, New Object() {"CreatePolyline", -3}, New Object() {"CreateSpline", -3}, New Object() {"CreateArc", 3}, New Object() {"CreateEllipse", 2}, New Object() {"CreateText", 1}, New Object() {"CreateDimension", 3}, New Object() {"CreateRevisionCloud", -3}}
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Sheet = OpenSheet(Fixture)
+            Dim Display = Fixture.Display()
+            Dim ImageFile = Path.Combine(Fixture.Folder, "Logo.png")
+            Using Picture As New Bitmap(40, 20)
+                Picture.Save(ImageFile)
+            End Using
+            Fixture.FileAnswers.Enqueue(ImageFile)
+            Fixture.DialogHandler = TypeTextValue("Pump 1")
+            ' Function call, clicks, class, type; a negative count ends with a double-click.
+            Dim Primitives = {Tuple.Create("CreateLineSegment", 2, "Line Segment", GetType(VeltaNoLineSegmentObject)),
+                              Tuple.Create("CreateRectangle", 2, "Rectangle object", GetType(VeltaNoRectangleObject)),
+                              Tuple.Create("CreateCircleDiameter", 2, "Circle (diameter)", GetType(VeltaNoCircleDiameterObject)),
+                              Tuple.Create("CreateCircleRadius", 2, "Circle (radius)", GetType(VeltaNoCircleRadiusObject)),
+                              Tuple.Create("CreatePolyline", -3, "Polyline", GetType(VeltaNoPolylineObject)),
+                              Tuple.Create("CreateSpline", -3, "Spline", GetType(VeltaNoSplineObject)),
+                              Tuple.Create("CreateArc", 3, "Arc", GetType(VeltaNoArcObject)),
+                              Tuple.Create("CreateEllipse", 2, "Ellipse", GetType(VeltaNoEllipseObject)),
+                              Tuple.Create("CreateText", 1, "Text", GetType(VeltaNoTextObject)),
+                              Tuple.Create("CreateImage", 2, "Image object", GetType(VeltaNoImageObject)),
+                              Tuple.Create("CreateDimension", 3, "Dimension", GetType(VeltaNoDimensionObject)),
+                              Tuple.Create("CreateRevisionCloud", -3, "Revision cloud", GetType(VeltaNoRevisionCloud))}
+            For Index = 0 To Primitives.Length - 1
+                Dim Primitive = Primitives(Index)
                 Dim Before = Sheet.Children.List.Cast(Of VeltaNoObject).ToList
-                Try
-                    VeltaNoTestSession.RunRibbonFunction(Editor, CStr(Test(0)))
-                    Dim N As Integer = Math.Abs(CInt(Test(1)))
-                    For i = 0 To N - 1
-                        VeltaNoTestSession.Click(D, New Point(100 + 60 * i, 100 + 25 * i * i))
-                    Next
-                    If CInt(Test(1)) < 0 Then
-                        VeltaNoTestSession.Raise(D, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, 400, 300, 0))
-                        VeltaNoTestSession.Raise(D, "OnMouseDoubleClick", New MouseEventArgs(MouseButtons.Left, 2, 400, 300, 0))
-                    End If
-                Catch ex As Exception
-                    Console.Error.WriteLine(ex.ToString)
-                End Try
-                Console.Error.WriteLine("== " & CStr(Test(0)) & " idle=" & Editor.FormRibbon.GetCurrentIdleFunction & " increation=" & (D.ObjectInCreation IsNot Nothing))
-                For Each C In Sheet.Children.List.Cast(Of VeltaNoObject).Except(Before)
-                    Describe(C, "  ")
+                Dim Origin As New Point(20 + (Index Mod 4) * 130, 20 + (Index \ 4) * 130)
+                Dim Clicks = {New Point(Origin.X, Origin.Y), New Point(Origin.X + 90, Origin.Y + 30), New Point(Origin.X + 40, Origin.Y + 100)}.Take(Math.Abs(Primitive.Item2)).ToList
+                VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, Primitive.Item1)
+                For Each Click In Clicks
+                    VeltaNoTestSession.Click(Display, Click)
                 Next
+                If Primitive.Item2 < 0 Then
+                    Move(Display, New Point(Origin.X + 100, Origin.Y + 110))
+                    VeltaNoTestSession.Raise(Display, "OnMouseDoubleClick", New MouseEventArgs(MouseButtons.Left, 2, Origin.X + 100, Origin.Y + 110, 0))
+                End If
+
+                Dim Shape = Added(Sheet, Before)
+                Assert.IsType(Primitive.Item4, Shape)
+                Assert.Equal(Primitive.Item3, Shape.Class.Name)
+                Assert.False(Shape.InCreation)
+                ' The first point is on the sheet, the others relative to it.
+                Dim Expected = Clicks.Select(Function(Click, i) If(i = 0, Model(Display, Click), New Point(Model(Display, Click).X - Model(Display, Clicks(0)).X, Model(Display, Click).Y - Model(Display, Clicks(0)).Y))).ToList
+                Select Case Primitive.Item1
+                    Case "CreateDimension"
+                        ' The third click places the measured length text.
+                        Assert.Equal(Expected.Take(2), Points(Shape))
+                        Dim Text = Assert.Single(Shape.Children.List.OfType(Of VeltaNoTextObject))
+                        Assert.Equal(Expected(2), Text.StoredPosition)
+                        Assert.EndsWith(" mm", Text.Value)
+                    Case "CreateImage"
+                        ' The second corner follows the picture's 2:1 ratio.
+                        Assert.Equal(Expected(0), Points(Shape)(0))
+                        Assert.Equal(Expected(1).X, Points(Shape)(1).X)
+                        Assert.Equal("/Logo.png", CType(Shape, VeltaNoImageObject).ImagePath)
+                        Assert.True(File.Exists(Sheet.Environment(True).ImagesPath & "/Logo.png"))
+                    Case Else
+                        Assert.Equal(Expected, Points(Shape))
+                End Select
+                If Primitive.Item1 = "CreateText" Then Assert.Equal("Pump 1", CType(Shape, VeltaNoTextObject).Value)
             Next
-            Console.Error.WriteLine("expected " & D.RootGraphicalEditorItem.GetScaledMousePosition(New Point(100, 100), True).ToString & D.RootGraphicalEditorItem.GetScaledMousePosition(New Point(160, 125), True).ToString)
-            VeltaNoTestSession.Screenshot("/tmp/j10/a.png")
-            Console.Error.WriteLine("closed: " & String.Join(" | ", Fixture.ClosedWindows))
+            VeltaNoTestSession.Screenshot(Path.Combine(Path.GetTempPath(), "DrawingJobs-primitives.png"))
         End Using
     End Sub
 
-    Sub Describe(O As VeltaNoObject, Indent As String)
-        Dim Txt = Indent & O.GetType.Name & " class=" & If(TryCast(O, VeltaNoWorkObject)?.Class Is Nothing, "-", CType(O, VeltaNoWorkObject).Class.Name)
-        Dim CP = TryCast(O, VeltaNoConstructionPoint)
-        If CP IsNot Nothing Then Txt &= " stored=" & CP.StoredPosition.ToString
-        Dim GE = TryCast(O, VeltaNoGraphicalElement)
-        If GE IsNot Nothing AndAlso CP Is Nothing Then Txt &= " increation=" & GE.InCreation
-        Console.Error.WriteLine(Txt)
-        For Each C As VeltaNoObject In O.Children.List
-            If TypeOf C Is VeltaNoGraphicalElement Then Describe(C, Indent & "  ")
+    ''' <summary>Draws two rectangles by their corners (display pixels).</summary>
+    Private Shared Function TwoRectangles(Fixture As VeltaNoTestSession, Sheet As VeltaNoSheet) As VeltaNoRectangleObject()
+        VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateRectangle")
+        For Each Corner In {New Point(100, 100), New Point(160, 140), New Point(250, 100), New Point(300, 160)}
+            VeltaNoTestSession.Click(Fixture.Display(), Corner)
         Next
+        VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SelectionMode")
+        Return Sheet.Children.List.OfType(Of VeltaNoRectangleObject).ToArray
+    End Function
+
+    ''' <summary>Undo gives back the state before the command, redo the state after it.</summary>
+    Private Shared Sub AssertUndoRedo(Fixture As VeltaNoTestSession, Before As Object, After As Func(Of Object))
+        Dim Done = After()
+        Assert.NotEqual(Before, Done)
+        VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Undo")
+        Assert.Equal(Before, After())
+        VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Redo")
+        Assert.Equal(Done, After())
+        VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Undo")
     End Sub
+
+    Private Shared Function Selected(Fixture As VeltaNoTestSession) As List(Of VeltaNoObject)
+        Return Fixture.Editor.SelectedVeltaNoUIItems.InnerList.Cast(Of ElviNo.VeltaNoInterfaces.IVeltaNoUIItem).Select(Function(Item) Item.SourceVeltaNoObject).ToList
+    End Function
+
+    <Fact>
+    Public Sub ObjectsAreSelectedAndMovedWithMouseAndKeys()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Sheet = OpenSheet(Fixture)
+            Dim Display = Fixture.Display()
+            Dim Rectangles = TwoRectangles(Fixture, Sheet)
+            Dim First = Rectangles(0)
+            Dim Start = First.StoredPosition
+
+            ' A click on its edge selects one; a drag moves it.
+            SelectAt(Fixture, New Point(100, 120))
+            Assert.Same(First, Assert.Single(Selected(Fixture)))
+            Drag(Display, New Point(100, 120), New Point(140, 160))
+            Assert.True(First.StoredPosition.X > Start.X AndAlso First.StoredPosition.Y < Start.Y)
+            AssertUndoRedo(Fixture, Start, Function() First.StoredPosition)
+
+            ' The arrow keys move the selection by the smallest step.
+            SelectAt(Fixture, New Point(100, 120))
+            Key(Fixture.Editor, Keys.Right)
+            Assert.True(First.StoredPosition.X > Start.X)
+            Assert.Equal(Start.Y, First.StoredPosition.Y)
+            AssertUndoRedo(Fixture, Start, Function() First.StoredPosition)
+
+            ' A rubber band over both selects both.
+            Drag(Display, New Point(60, 60), New Point(400, 300))
+            Assert.Equal(Rectangles.Cast(Of VeltaNoObject).OrderBy(Function(R) R.ID), Selected(Fixture).OrderBy(Function(R) R.ID))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EditionCommandsAreUndoneAndRedone()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Sheet = OpenSheet(Fixture)
+            Dim Display = Fixture.Display()
+            Dim Rectangles = TwoRectangles(Fixture, Sheet)
+            Dim First = Rectangles(0), Second = Rectangles(1)
+            Dim Run = Sub(FunctionCall As String)
+                          SelectAt(Fixture, New Point(250, 130))
+                          VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, FunctionCall)
+                      End Sub
+
+            Run("Rotate90Left")
+            AssertUndoRedo(Fixture, 0, Function() Second.Angle(Nothing))
+            Dim Corners = Points(Second)
+            Run("FlipHorizontally")
+            Assert.Equal(-Corners(1).X, Points(Second)(1).X)
+            AssertUndoRedo(Fixture, String.Join(";", Corners), Function() String.Join(";", Points(Second)))
+            Run("Delete")
+            AssertUndoRedo(Fixture, True, Function() Second.IsValid)
+
+            ' Copy, then paste where the next click lands: a new rectangle of the same size.
+            Dim Count = Sheet.Children.List.OfType(Of VeltaNoRectangleObject).Count
+            Run("Copy")
+            Display.RootGraphicalEditorItem.Selected = True
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Paste")
+            VeltaNoTestSession.Click(Display, New Point(420, 320))
+            Dim Pasted = Sheet.Children.List.OfType(Of VeltaNoRectangleObject).Except(Rectangles).Single
+            Assert.Equal(Points(Second)(1), Points(Pasted)(1))
+            Assert.True(Pasted.StoredPosition.X > Second.StoredPosition.X)
+            AssertUndoRedo(Fixture, Count, Function() Sheet.Children.List.OfType(Of VeltaNoRectangleObject).Count(Function(R) R.IsValid))
+
+            ' Cut and paste moves it.
+            Run("Cut")
+            Display.RootGraphicalEditorItem.Selected = True
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Paste")
+            VeltaNoTestSession.Click(Display, New Point(420, 320))
+            Assert.False(Second.IsValid)
+            Assert.Equal(Count, Sheet.Children.List.OfType(Of VeltaNoRectangleObject).Count(Function(R) R.IsValid))
+            AssertUndoRedo(Fixture, True, Function() Second.IsValid)
+
+            ' The format painter takes the line width of the selection to the clicked object.
+            Second.LineWidth = 5
+            Dim Width = First.LineWidth
+            Run("FormatPainter")
+            VeltaNoTestSession.Click(Display, New Point(100, 120))
+            Assert.Equal(5, First.LineWidth)
+            AssertUndoRedo(Fixture, Width, Function() First.LineWidth)
+
+            ' Align: both selected, two clicks on one vertical axis.
+            Drag(Display, New Point(60, 60), New Point(400, 300))
+            Dim Lefts = {First.StoredPosition.X, Second.StoredPosition.X}
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "AlignObjects")
+            VeltaNoTestSession.Click(Display, New Point(200, 100))
+            VeltaNoTestSession.Click(Display, New Point(200, 200))
+            Assert.Equal(First.StoredPosition.X, Second.StoredPosition.X)
+            AssertUndoRedo(Fixture, String.Join(";", Lefts), Function() First.StoredPosition.X & ";" & Second.StoredPosition.X)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TextIsScaledByFactorAndWheel()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Sheet = OpenSheet(Fixture)
+            Fixture.DialogHandler = TypeTextValue("Pump 1")
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateText")
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(120, 120))
+            Dim Text = Assert.Single(Sheet.Children.List.OfType(Of VeltaNoTextObject))
+            Dim Area = Text.DisplayedArea
+            ' Selected by a rubber band around it.
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SelectionMode")
+            Drag(Fixture.Display(), New Point(100, 100), New Point(200, 140))
+            Assert.Same(Text, Assert.Single(Selected(Fixture)))
+            Fixture.Answers.Enqueue("2")
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ScaleFactor")
+            AssertUndoRedo(Fixture, 1.0F, Function() Text.Scale(1))
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Scale")
+            Move(Fixture.Display(), New Point(150, 120))
+            VeltaNoTestSession.Raise(Fixture.Editor, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 150, 120, 1200))
+            Assert.Equal(1.1F, Text.Scale(1), 3)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TextWhoseDialogIsCancelledIsRemoved()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Sheet = OpenSheet(Fixture)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateText")
+            ' The fixture closes the text dialog without an answer.
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(120, 120))
+            Assert.Contains(Fixture.ClosedWindows, Function(Closed) Closed.StartsWith("VeltaNoExplorerForm"))
+            Assert.Empty(Sheet.Children.List.OfType(Of VeltaNoTextObject))
+            Assert.Null(Fixture.Display().ObjectInCreation)
+        End Using
+    End Sub
+
 End Class

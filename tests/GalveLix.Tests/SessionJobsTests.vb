@@ -57,7 +57,8 @@ Public Class SessionJobsTests
             VeltaNoTestSession.RunRibbonFunction(Editor, "OpenProject")
             Dim Opened As VeltaNoWorkObject = Assert.Single(Session.GetProjects().Cast(Of VeltaNoWorkObject))
             Assert.Equal("Alpha", Opened.DisplayedLabel)
-            Assert.Equal({"1:A3:420x297", "2:A4:297x210"}, Sheets(Opened).Select(Function(Sheet) Sheet.WorkIDProperty.GetValue(Sheet, True) & ":" & Sheet.Class.Name & ":" & Sheet.Width & "x" & Sheet.Height))
+            ' Sizes in the model's unit, hundredths of a millimetre.
+            Assert.Equal({"1:A3:42000x29700", "2:A4:29700x21000"}, Sheets(Opened).Select(Function(Sheet) Sheet.WorkIDProperty.GetValue(Sheet, True) & ":" & Sheet.Class.Name & ":" & Sheet.Width & "x" & Sheet.Height))
             Assert.Single(Opened.ChildrenWorkObjects.List.OfType(Of VeltaNoSystem))
         End Using
     End Sub
@@ -132,6 +133,56 @@ Public Class SessionJobsTests
         End Using
     End Sub
 
+    Private Shared Function EnvironmentNames(Session As VeltaNoSession) As String()
+        Return Session.GetEnvironments().Select(Function(Environment) Environment.DisplayedLabel).OrderBy(Function(Name) Name).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub EnvironmentsAreCreatedListedClosedOpenedAndDeleted()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            ' The kernel's creation, as the installer's build makes the Standard Environment.
+            Dim Second As VeltaNoEnvironment = Session.CreateEnvironment("Second environment")
+            Assert.True(VeltaNoEnvironment.IsEnvironmentFolder(Path.Combine(Fixture.EnvironmentsPath, "Second environment"), False))
+            Fixture.SelectInTree(Session)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ExecuteQuery|Environments")
+            Fixture.SelectInTree(Second)
+            Assert.Equal({"Second environment", VeltaNoTestSession.EnvironmentName}, EnvironmentNames(Session))
+
+            Second.Close()
+            Assert.Equal({VeltaNoTestSession.EnvironmentName}, EnvironmentNames(Session))
+            Fixture.SelectInTree(Session)
+            Fixture.FileAnswers.Enqueue(Path.Combine(Fixture.EnvironmentsPath, "Second environment"))
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenEnvironment")
+            Dim Opened As VeltaNoEnvironment = Session.GetEnvironments().Cast(Of VeltaNoEnvironment).Single(Function(Environment) Environment.DisplayedLabel = "Second environment")
+            Assert.Equal(Path.Combine(Fixture.EnvironmentsPath, "Second environment"), Opened.EnvironmentPath)
+
+            Assert.True(Opened.Delete(False))
+            Assert.False(Directory.Exists(Path.Combine(Fixture.EnvironmentsPath, "Second environment")))
+            Assert.Equal({VeltaNoTestSession.EnvironmentName}, EnvironmentNames(Session))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FoldersThatAreNoEnvironmentAreRefused()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim NotAnEnvironment As String = Directory.CreateDirectory(Path.Combine(Fixture.Folder, "Not an environment")).FullName
+            Fixture.SelectInTree(Session)
+            Fixture.FileAnswers.Enqueue(NotAnEnvironment)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenEnvironment")
+            Assert.Equal({VeltaNoTestSession.EnvironmentName}, EnvironmentNames(Session))
+            Assert.Contains(Fixture.ClosedWindows, Function(Window) Window.StartsWith("VeltaNoMessageBox"))
+
+            ' An environments folder that is gone: the environment is not created.
+            Session.CurrentEnvironmentsPath = Path.Combine(Fixture.Folder, "Missing")
+            Assert.True(Session.CreateEnvironment("Third environment").CreationError)
+            Assert.False(Directory.Exists(Path.Combine(Fixture.Folder, "Missing")))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub SheetCreationIsUndoneAndRedone()
         Using Fixture As New VeltaNoTestSession
@@ -162,7 +213,8 @@ Public Class SessionJobsTests
             Assert.True(Project.ObjectHasChanged)
 
             ' The session's auto-save timer ticks, as every ten minutes.
-            Dim AutoSaveTimer As Timer = CType(GetType(VeltaNoSession).GetProperty("AutoSaveTimer", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Session), Timer)
+            Dim TimerProperty As Reflection.PropertyInfo = GetType(VeltaNoSession).GetProperty("AutoSaveTimer", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+            Dim AutoSaveTimer As Timer = CType(TimerProperty.GetValue(Session, Nothing), Timer)
             VeltaNoTestSession.Raise(AutoSaveTimer, "OnTick", EventArgs.Empty)
             Assert.False(Project.ObjectHasChanged)
             Assert.True(New FileInfo(SavedFile).Length > SizeBefore)

@@ -61,6 +61,10 @@ Public Class VeltaNoTestSession
             End Try
         End If
         System.Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Folder, "config"))
+        ' A file dialog opened without a folder starts on the desktop, which Mono's dialog needs to
+        ' exist before it takes a typed path (a user has one).
+        System.Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", Path.Combine(Folder, "Desktop"))
+        Directory.CreateDirectory(Path.Combine(Folder, "Desktop"))
         Directory.CreateDirectory(EnvironmentsPath)
         AddHandler _Closer.Tick, AddressOf CloseModalWindows
         _Closer.Start()
@@ -275,13 +279,22 @@ Public Class VeltaNoTestSession
                 Exit Sub
             End If
         End If
+        Dim Owner As Object = OpenForm.GetType.GetField("owner", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)?.GetValue(OpenForm)
+        If TypeOf Owner Is FolderBrowserDialog AndAlso FileAnswers.Count > 0 Then
+            ClosedWindows.Add("FolderBrowserDialog: " & FileAnswers.Peek)
+            CType(Owner, FolderBrowserDialog).SelectedPath = FileAnswers.Dequeue()
+            OpenForm.Controls.OfType(Of Button).First(Function(B) B.Text = "OK").PerformClick()
+            Exit Sub
+        End If
         If OpenForm.GetType.FullName = "System.Windows.Forms.CommonDialog+DialogForm" AndAlso FileAnswers.Count > 0 Then
             Dim FileNameBox As ComboBox = OpenForm.Controls.OfType(Of ComboBox).FirstOrDefault(Function(Box) Box.DropDownStyle = ComboBoxStyle.DropDown AndAlso Box.GetType Is GetType(ComboBox))
             ' Mono fills the dialog's controls a little after the form appears: answer on a later tick.
             If FileNameBox Is Nothing Then Exit Sub
             ClosedWindows.Add("DialogForm: " & OpenForm.Text & ": " & FileAnswers.Peek)
             FileNameBox.Text = FileAnswers.Dequeue()
-            OpenForm.Controls.OfType(Of Button).First(Function(B) B.Text = "Save" OrElse B.Text = "Open").PerformClick()
+            Dim OpenButton As Button = OpenForm.Controls.OfType(Of Button).First(Function(B) B.Text = "Save" OrElse B.Text = "Open")
+            ' Clicked after this tick, so that a window the click opens is answered on a later tick.
+            OpenForm.BeginInvoke(New Action(AddressOf OpenButton.PerformClick))
             Exit Sub
         End If
         ClosedWindows.Add(OpenForm.GetType.Name & ": " & OpenForm.Text)

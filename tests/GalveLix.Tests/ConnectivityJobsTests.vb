@@ -1,0 +1,168 @@
+Imports ElviNo
+
+''' <summary>
+''' Issue 11: terminal strips, cables and harnesses, PLC and I/O, cross-references, renumbering,
+''' run from the editor behind the licence check as a user runs them (ribbon items, dialogs
+''' answered).
+''' </summary>
+Public Class ConnectivityJobsTests
+
+    ''' <summary>Runs a ribbon item that the selection offers, failing when it is not offered.</summary>
+    Private Shared Sub Run(Fixture As VeltaNoTestSession, FunctionCall As String)
+        VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, FunctionCall)
+    End Sub
+
+    Private Shared Function Levels(Strip As VeltaNoTerminalStrip) As String
+        Return String.Join(",", Strip.ChildrenTerminals.List.Cast(Of VeltaNoTerminal).Select(Function(Terminal) Terminal.Junctions.Count))
+    End Function
+
+    ''' <summary>
+    ''' A project with the locations Cabinet and Field (created from the ribbon, named in the
+    ''' grid) and a terminal strip in Cabinet holding three terminals, shown in its own view.
+    ''' </summary>
+    Private Shared Function StripWithTerminals(Fixture As VeltaNoTestSession) As VeltaNoTerminalStrip
+        Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+        Fixture.SelectInTree(Project)
+        Run(Fixture, "CreateSubItem|Location")
+        Run(Fixture, "CreateSubItem|Location")
+        Dim Locations As List(Of VeltaNoLocation) = Project.ChildrenWorkObjects.List.OfType(Of VeltaNoLocation).ToList()
+        Locations(0).Name = "Cabinet"
+        Locations(1).Name = "Field"
+        Fixture.SelectInTree(Project)
+        Fixture.ExplorerAnswers.Enqueue("Location (Cabinet)")
+        Run(Fixture, "CreateTerminalStrip")
+        Dim Strip As VeltaNoTerminalStrip = Assert.Single(Locations(0).ChildrenWorkObjects.List.OfType(Of VeltaNoTerminalStrip))
+        Run(Fixture, "ExecuteQuery|Terminal Strips")
+        Fixture.SelectInTree(Strip)
+        For Count As Integer = 1 To 3
+            Run(Fixture, "CreateSubItem|Terminal")
+        Next
+        Run(Fixture, "OpenView")
+        Run(Fixture, "ExecuteQuery|Single level view")
+        Return Strip
+    End Function
+
+    <Fact>
+    Public Sub TerminalStripIsFilledStackedUnstackedAndGroupStacked()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Strip As VeltaNoTerminalStrip = StripWithTerminals(Fixture)
+            Assert.Equal("1,1,1", Levels(Strip))
+
+            ' Each insertion goes in front of the selected terminal row.
+            Dim First As VeltaNoTerminal = Strip.ChildrenTerminals.List(0)
+            For Each Insertion As String In {"InsertTerminal", "InsertEndStop", "InsertSeparator", "InsertGroudTerminal", "InsertGroupMarker"}
+                Fixture.SelectRows(Nothing, First)
+                Run(Fixture, Insertion)
+            Next
+            Dim Elements As List(Of String) = Strip.ChildrenWorkObjects.List.OfType(Of VeltaNoWorkObject).Where(Function(Element) Element.Class.IsSubClassOf("Terminal strip element")).Select(Function(Element) Element.Class.Name).ToList()
+            Assert.Equal({"Terminal", "End stop", "Separator", "Terminal", "Group marker", "Terminal", "Terminal", "Terminal"}, Elements)
+            Assert.Equal(1, Strip.ChildrenTerminals.List.Cast(Of VeltaNoTerminal).Count(Function(Terminal) TypeOf Terminal.Junctions.List(0) Is VeltaNoGroundTerminalJunction))
+
+            Dim Terminals As List(Of VeltaNoTerminal) = Strip.ChildrenTerminals.List.Cast(Of VeltaNoTerminal).ToList()
+            Fixture.SelectRows(Nothing, Terminals(0), Terminals(1))
+            Run(Fixture, "MergeTerminals")
+            Assert.Equal("2,1,1,1", Levels(Strip))
+
+            Fixture.SelectRows(Nothing, Strip.ChildrenTerminals.List(0))
+            Run(Fixture, "UnstackTerminals")
+            Assert.Equal("1,1,1,1,1", Levels(Strip))
+
+            ' The stack form: three levels, split order (the user clicks both pictures, then Enter).
+            Fixture.DialogHandler = Function(Window As Form)
+                                        If TypeOf Window IsNot GalveLix.VeltaNoTerminalStripStackForm Then Return False
+                                        For Each Picture As PictureBox In Window.Controls.OfType(Of PictureBox)
+                                            If Picture.Location = New Point(325, 150) OrElse Picture.Location = New Point(400, 265) Then VeltaNoTestSession.Raise(Picture, "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+                                        Next
+                                        VeltaNoTestSession.Raise(Window, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+                                        Return True
+                                    End Function
+            Fixture.SelectRows(Nothing, Strip.ChildrenTerminals.List.Cast(Of VeltaNoObject).ToArray())
+            Run(Fixture, "GroupStackTerminals")
+            Assert.Equal("3,3", Levels(Strip))
+        End Using
+    End Sub
+
+    Private Shared Function IOList(Owner As VeltaNoWorkObject) As String
+        Return String.Join(",", Owner.ChildrenWorkObjects.List.OfType(Of VeltaNoPLCIO).Select(Function(IO) IO.Type & ":" & IO.Tag(True)))
+    End Function
+
+    ''' <summary>Answers "Import I/O list" with a file, as the file dialog is answered.</summary>
+    Private Shared Sub ImportIOList(Fixture As VeltaNoTestSession, Project As VeltaNoWorkObject, FilePath As String)
+        Fixture.SelectInTree(Project)
+        Fixture.FileAnswers.Enqueue(FilePath)
+        Run(Fixture, "ImportIOList")
+    End Sub
+
+    <Fact>
+    Public Sub PlcModulesChannelsAndImportedIOsAreAssignedAndUnassigned()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            Fixture.SelectInTree(Project)
+            Run(Fixture, "CreateSubItem|PLC")
+            Run(Fixture, "ExecuteQuery|All PLCs")
+            Dim Plc As VeltaNoPLC = Assert.Single(Project.ChildrenWorkObjects.List.OfType(Of VeltaNoPLC))
+            For Each AddModule As String In {"AddDIModule", "AddDOModule", "AddAIModule", "AddAOModule"}
+                Fixture.SelectInTree(Plc)
+                Run(Fixture, AddModule)
+            Next
+            Assert.Equal({"DI Module", "DO Module", "AI Module", "AO Module"}, Plc.ChildrenModules.List.Cast(Of VeltaNoPLCModule).Select(Function(PlcModule) PlcModule.Class.Name))
+
+            ' Two input channels, added in the DI module's own view (block generator tools).
+            Dim InputModule As VeltaNoPLCModule = Plc.ChildrenModules.List(0)
+            Fixture.SelectInTree(InputModule)
+            Run(Fixture, "OpenView")
+            Run(Fixture, "AddDIChannel")
+            Run(Fixture, "AddDIChannel")
+            Assert.Equal({"Digital Input", "Digital Input"}, InputModule.ChildrenIOs.List.Cast(Of VeltaNoPLCIO).Select(Function(Channel) Channel.Type))
+
+            ' The I/O list, as an .xlsx made here and as an .xls (Data/IOList.xls).
+            Dim Workbook As String = Path.Combine(Fixture.Folder, "IO list.xlsx")
+            Using Book As New ClosedXML.Excel.XLWorkbook()
+                Dim Sheet As ClosedXML.Excel.IXLWorksheet = Book.Worksheets.Add("IO list")
+                Dim Cells As String(,) = {{"I/O Type", "Description"}, {"Digital Input", "Pump running"}, {"Digital Input", "Tank full"}, {"Analog Input", "Tank level"}}
+                For Row As Integer = 0 To Cells.GetUpperBound(0)
+                    Sheet.Cell(Row + 1, 1).Value = Cells(Row, 0)
+                    Sheet.Cell(Row + 1, 2).Value = Cells(Row, 1)
+                Next
+                Book.SaveAs(Workbook)
+            End Using
+            ImportIOList(Fixture, Project, Workbook)
+            ImportIOList(Fixture, Project, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "IOList.xls"))
+            Assert.Equal("Digital Input:Pump running,Digital Input:Tank full,Analog Input:Tank level,Digital Output:Open valve,Digital Output:Close valve,Analog Output:Valve position", IOList(Project))
+
+            ' The first I/O of the list goes to the DI module the user picks among the PLCs.
+            Run(Fixture, "ExecuteQuery|UnassignedIOs")
+            Fixture.SelectInTree(Project.ChildrenWorkObjects.List.OfType(Of VeltaNoPLCIO).First())
+            Fixture.DialogHandler = Function(Window As Form)
+                                        Dim Explorer As GalveLix.VeltaNoExplorerForm = TryCast(Window, GalveLix.VeltaNoExplorerForm)
+                                        ' The picker opens on the project: the user shows its PLCs first.
+                                        If Explorer IsNot Nothing AndAlso Explorer.MainView.TreeView.RootRow.ExecutedQueries.Count = 0 Then
+                                            VeltaNoTestSession.RunRibbonFunction(Explorer, "ExecuteQuery|All PLCs")
+                                            If Explorer.MainView.TreeView.RootRow.ExecutedQueries.Count = 0 Then VeltaNoTestSession.RunRibbonFunction(Explorer, "ExecuteQuery|All PLCs")
+                                        End If
+                                        Return False
+                                    End Function
+            Fixture.ExplorerAnswers.Enqueue("DI Module")
+            Run(Fixture, "cstAssignExistingIOs")
+            Fixture.DialogHandler = Nothing
+            Assert.Equal("Pump running,", String.Join(",", InputModule.ChildrenIOs.List.Cast(Of VeltaNoPLCIO).Select(Function(Channel) Channel.Tag(True))))
+            Assert.DoesNotContain("Pump running", IOList(Project))
+
+            ' Unassigned again, from the channel's row in the module's view.
+            Fixture.SelectInTree(Project)
+            Run(Fixture, "ExecuteQuery|All PLCs")
+            Fixture.SelectInTree(InputModule)
+            Run(Fixture, "OpenView")
+            Run(Fixture, "ExecuteQuery|IOs")
+            Fixture.SelectRows(Nothing, InputModule.ChildrenIOs.List(0))
+            Run(Fixture, "UnassignIOsFromDevice")
+            Assert.Equal(",", String.Join(",", InputModule.ChildrenIOs.List.Cast(Of VeltaNoPLCIO).Select(Function(Channel) Channel.Tag(True))))
+            Assert.EndsWith("Digital Input:Pump running", IOList(Project))
+        End Using
+    End Sub
+
+End Class
