@@ -40,7 +40,8 @@ Partial Public Class VeltaNoLibraryEditor
     Public Property CurrentLibrary As VeltaNoLibrary
         Get
             If _CurrentLibrary Is Nothing Then
-                CurrentLibrary = Session.Environment(True).GetDefaultLibrary
+                ' Me. reaches the setter (inside its own getter the bare name is the return value).
+                Me.CurrentLibrary = Session.Environment(True).GetDefaultLibrary
             End If
             Return _CurrentLibrary
         End Get

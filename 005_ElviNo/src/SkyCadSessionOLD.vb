@@ -218,6 +218,11 @@ Partial Public Class VeltaNoSession
                 _PrintablePagePrintArea.Width = e.PageSettings.PrintableArea.Height
                 _PrintablePagePrintArea.Height = e.PageSettings.PrintableArea.Width
             End If
+            ' Mono reports an empty printable area: the paper, turned as the page is, stands for it.
+            If e.PageSettings.PrintableArea.IsEmpty Then
+                _PrintablePagePrintArea = New RectangleF(0, 0, e.PageSettings.PaperSize.Width, e.PageSettings.PaperSize.Height)
+                If e.PageSettings.Landscape Then _PrintablePagePrintArea = New RectangleF(0, 0, e.PageSettings.PaperSize.Height, e.PageSettings.PaperSize.Width)
+            End If
 
             ' The Single values are converted to whole numbers for Rectangle.
             Dim _PrintablePagePrintBounds As New Rectangle(_PrintablePagePrintArea.X, _PrintablePagePrintArea.Y, _PrintablePagePrintArea.Width, _PrintablePagePrintArea.Height)

@@ -30,10 +30,12 @@ Partial Public Class VeltaNoEnvironment
             EnvironmentLoading = False
         End Try
         If LoadedEnvironment Is Nothing Then Return Nothing
-        ' Old catalogue folders are flattened before anything reads the catalogues.
-        LoadedEnvironment.UpgradeEnvironmentFolderStructure()
         LoadedEnvironment.LoadIcons()
+        ' The structure steps of versions before 1.3.22 (such as the catalogue upgrade of 1.1.6)
+        ' work on the catalogue folders nested as those versions wrote them, so the folders are
+        ' flattened after them.
         LoadedEnvironment.ValidateClassStructure()
+        LoadedEnvironment.UpgradeEnvironmentFolderStructure()
         Return LoadedEnvironment
     End Function
 

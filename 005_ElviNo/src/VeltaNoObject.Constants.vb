@@ -329,7 +329,7 @@ Partial Public Class VeltaNoObject
     Public Const cstSetNumberingFormat As String = "SetNumberingFormat"
     Public Const cstSetPortraitOrientation As String = "SetPortraitOrientation"
     Public Const cstSetPrinter As String = "SetPrinter"
-    Public Const cstSetPrintToMonochrome As String = "SetPrintToMonochrome"
+    Public Const cstSetPrintToMonochrome As String = "PrintToMonochrome"
     Public Const cstSetRailJustifyLeft As String = "SetRailJustifyLeft"
     Public Const cstSetRailJustifyRight As String = "SetRailJustifyRight"
     Public Const cstSetTextMaxWidth As String = "SetTextMaxWidth"

@@ -947,11 +947,14 @@ Partial Public Class VeltaNoSheet
             Session.CurrentPrintDocument.DefaultPageSettings.Landscape = False
         End If
 
+        ' Mono's preview leaves its own print controller on the document: the printer's is put back.
+        Dim PrinterController As System.Drawing.Printing.PrintController = Session.CurrentPrintDocument.PrintController
         Try
             PrintPreviewDialog1.ShowDialog()
         Catch ex As Exception
 
         End Try
+        Session.CurrentPrintDocument.PrintController = PrinterController
         Session.ObjectsToPrint.Clear()
     End Sub
 

@@ -23,16 +23,20 @@ Root class ! Control uniqueness = FALSE
 Root class > Project
 Project ! Allow save = TRUE
 Project ? Sheets = GetFoldersAndSheets
+Project ? Table of contents = GetAllSheets
 Project ! Default Query = Sheets
 Root class > System
 System ! Allow save = TRUE
 System ? Sheets = GetFoldersAndSheets
+System ? Table of contents = GetAllSheets
 System ! Default Query = Sheets
 Root class > Graphical element
 Graphical element : Angle=0, Printable=TRUE, Priority block, Scale=1, Sheet position
 Graphical element ! Forced to grid = FALSE
 Graphical element > Construction Point
 Construction Point : X, Y
+Construction Point > Connection Point
+Connection Point : Allow autoconnect=TRUE, Connected wire numbering format, Default Label, Implements connection port=TRUE, Linked Port ObjectID, Type
 Graphical element > Graphical object
 Graphical object : Line color, Line width=1, Drawing color
 Graphical object > Sheet
@@ -40,7 +44,7 @@ Sheet : Number, Title
 Numbering format Sheet numbering format = <#> ; Global
 Sheet ! ID Property = Number
 Sheet ! Numbering format = Sheet numbering format
-Graphical object : Displayed=TRUE, Sub-selectable, Background object, Line Style, Draw line=TRUE, Fill, Fill color
+Graphical object : Displayed=TRUE, Sub-selectable, Background object, Line Style, Draw line=TRUE, Fill, Fill color=-11645362, Fill color transparency=255
 Graphical object ! Allow rotate = TRUE
 Sheet + Graphical object
 Graphical object > Line Segment
@@ -61,6 +65,8 @@ Text : Value, Size=20, Font, Color, Alignment, Bold, Italic, Underlined, Strikeo
 Graphical object > Dimension
 Dimension : Arrow length=300, Arrow width=100, Arrow display type, Orthogonality
 Root class > Library
+Root class > Library class folder
+Library class folder : Referenced class, Numbering format
 Library : Symbol standard, Folder alphabetical sort
 Root class > Revision
 Revision : Approved by, Date, Number, Status=Open
@@ -70,9 +76,12 @@ Option : Option family
 Root class > Stored configuration
 Stored configuration : Boolean operator
 Root class > Work field classes
+Numbering format Component by rung numbering format = <r:GetSheetNumber><r:GetRowNumber><r:Class.Prefix><#> ; Global
+Numbering format Wire by rung numbering format = <r:GetSheetNumber><r:GetRowNumber><#>
 Work field classes > Component
 Component : Quantity=1
 Component ! Quantity property = Quantity
+Component ! Allow save = TRUE
 Work field classes > Control
 Work field classes > Location
 Location : Requires junctions, Try merge on System use
@@ -101,6 +110,7 @@ Connection port > Bridge Connection Port
 Graphical object > Graphical block
 Graphical block > Layout block
 Graphical block > Work block
+Work block : Work object class
 Work block > Graphical terminal junction
 Project + Location
 Terminal Strip + Terminal
@@ -133,7 +143,48 @@ Project ? All PLCs = GetAllPLCs
 Project ? UnassignedIOs = GetAllUnassignedIOs
 PLC ? Modules = GetModules
 PLC ! Default Query = Modules
-PLC Module ? IOs = GetChildrenIOs"
+PLC Module ? IOs = GetChildrenIOs
+Work field classes : Tag, Tag frozen
+Numbering format Standard basic numbering format = <r:Class.Prefix><#> ; Global
+Component ! Id Property = Tag
+Component ! Prefix = -K
+Component ! Numbering format = Standard basic numbering format
+Project + Component
+Project ? Components = GetAllComponents
+Work field classes > Net
+Net > Cable
+Cable : Wire numbering type, Flip, List of values for wire numbering, Twisted group, Length
+Cable ! Id Property = Tag
+Numbering format Cable numbering format = -W<#> ; Global
+Cable ! Numbering format = Cable numbering format
+Cable > Control cable
+Cable > Twisted group
+Twisted group : Twisted group=TRUE
+Project + Cable
+Cable + Wire
+Cable < Twisted group
+Project ? Cables = GetAllCables
+Cable ? Wires = GetWires
+Cable ! Default Query = Wires
+Work field classes > Wire
+Wire : Number
+Wire ! Id Property = Number
+Numbering format Cable wire numbering format = <#> ; Local
+Wire ! Numbering format = Cable wire numbering format
+Work field classes > Connector
+Connector : Gender, List of values for pin numbering
+Connector ! Id Property = Tag
+Numbering format Connector numbering format = -X<#> ; Global
+Connector ! Numbering format = Connector numbering format
+Connection port group > Connector pin
+Connector pin : Number
+Connector pin ! Id Property = Number
+Connector pin ! Numbering format = Cable wire numbering format
+Project + Connector
+Connector + Connector pin
+Project ? All Connectors = GetAllConnectors
+Connector ? Connector pins = GetWorkObjects(Class:""Connector pin"")
+Connector ! Default Query = Connector pins"
 
     '''<summary>Sheet sizes (subclasses of Sheet) with their width and height in drawing units
     '''(hundredths of a mm, as the environment's ANSI Legal sheet: 35600 x 21600).</summary>

@@ -84,6 +84,140 @@ Public Class ConnectivityJobsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub StackedStripIsNotSortedAndAnIOListWithoutDescriptionsIsRefused()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Strip As VeltaNoTerminalStrip = StripWithTerminals(Fixture)
+            Dim Terminals As List(Of VeltaNoTerminal) = Strip.ChildrenTerminals.List.Cast(Of VeltaNoTerminal).ToList()
+            Fixture.SelectRows(Nothing, Terminals(0), Terminals(1))
+            Run(Fixture, "MergeTerminals")
+            ' A strip with a stacked terminal is not sorted by wire number: a message, no move.
+            Dim Order As List(Of VeltaNoTerminal) = Strip.ChildrenTerminals.List.Cast(Of VeltaNoTerminal).ToList()
+            Dim Closed As Integer = Fixture.ClosedWindows.Count
+            Fixture.SelectRows(Nothing, Strip)
+            Run(Fixture, "cstSortTerminalsByWireNumber")
+            Assert.Equal(Order, Strip.ChildrenTerminals.List.Cast(Of VeltaNoTerminal).ToList())
+            Assert.Contains(Fixture.ClosedWindows.Skip(Closed), Function(Window) Window.StartsWith("VeltaNoMessageBox"))
+
+            ' An I/O list whose descriptions are in a column not named "Description".
+            Dim Project As VeltaNoWorkObject = Strip.RootWorkObject
+            Dim Workbook As String = Path.Combine(Fixture.Folder, "Comments.xlsx")
+            Using Book As New ClosedXML.Excel.XLWorkbook()
+                Dim Sheet As ClosedXML.Excel.IXLWorksheet = Book.Worksheets.Add("IO list")
+                Sheet.Cell(1, 1).Value = "I/O Type" : Sheet.Cell(1, 2).Value = "Comment"
+                Sheet.Cell(2, 1).Value = "Digital Input" : Sheet.Cell(2, 2).Value = "Pump running"
+                Book.SaveAs(Workbook)
+            End Using
+            Closed = Fixture.ClosedWindows.Count
+            Fixture.SelectInTree(Project)
+            Fixture.FileAnswers.Enqueue(Workbook)
+            Run(Fixture, "ImportIOList")
+            Assert.Empty(Project.ChildrenWorkObjects.List.OfType(Of VeltaNoPLCIO))
+            ' The error, then the end of the import.
+            Assert.Equal(2, Fixture.ClosedWindows.Skip(Closed).Count(Function(Window) Window.StartsWith("MessageBoxForm") OrElse Window.StartsWith("VeltaNoMessageBox")))
+        End Using
+    End Sub
+
+    Private Shared Function Offered(Fixture As VeltaNoTestSession, FunctionCall As String) As Boolean
+        Return Fixture.Editor.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall(FunctionCall) IsNot Nothing
+    End Function
+
+    Private Shared Function Labels(Owner As VeltaNoWorkObject) As String
+        Return String.Join(",", Owner.ChildrenWorkObjects.List.OfType(Of VeltaNoWorkObject).Select(Function(Child) Child.DisplayedLabel))
+    End Function
+
+    <Fact>
+    Public Sub CableWiresAreTwistedAndConnectorPinsAssignedEachSwapFromItsOwnItem()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            Fixture.SelectInTree(Project)
+            Fixture.ExplorerAnswers.Enqueue("Control cable")
+            Run(Fixture, "CreateSubItem|Cable")
+            Dim Cable As VeltaNoCable = Assert.Single(Project.ChildrenWorkObjects.List.OfType(Of VeltaNoCable))
+            Run(Fixture, "ExecuteQuery|Cables")
+            For Count As Integer = 1 To 4
+                Fixture.SelectInTree(Cable)
+                Run(Fixture, "CreateSubItem|Wire")
+            Next
+            Assert.Equal("-W1:1,2,3,4", Cable.DisplayedLabel & ":" & Labels(Cable))
+
+            Dim Wires As List(Of VeltaNoWire) = Cable.ChildrenWires.List.Cast(Of VeltaNoWire).ToList()
+            Fixture.SelectRows(Nothing, Wires(0), Wires(1))
+            Assert.True(Offered(Fixture, "SwapCableWires"))
+            Assert.False(Offered(Fixture, "SwapConnectorPins"))
+            Run(Fixture, "TransferInTwistedGroup")
+            Dim Twisted As VeltaNoCable = Assert.Single(Cable.ChildrenWorkObjects.List.OfType(Of VeltaNoCable))
+            Assert.Equal("Twisted group", Twisted.Class.Name)
+            ' The wires are cut and pasted in the group, their numbers frozen meanwhile.
+            Assert.Equal("1,2", String.Join(",", Twisted.ChildrenWires.List.Cast(Of VeltaNoWire).Select(Function(Wire) Wire.Number)))
+            Assert.Equal("3,4", String.Join(",", Cable.ChildrenWires.List.Cast(Of VeltaNoWire).Select(Function(Wire) Wire.Number)))
+
+            Fixture.SelectInTree(Project)
+            Run(Fixture, "CreateSubItem|Connector")
+            Run(Fixture, "CreateSubItem|Connector")
+            Run(Fixture, "ExecuteQuery|All Connectors")
+            Dim Connectors As List(Of VeltaNoConnector) = Project.ChildrenWorkObjects.List.OfType(Of VeltaNoConnector).ToList()
+            For Count As Integer = 1 To 3
+                Fixture.SelectInTree(Connectors(0))
+                Run(Fixture, "CreateSubItem|Connector pin")
+            Next
+            Dim Pins As List(Of VeltaNoConnectorPin) = Connectors(0).ChildrenWorkObjects.List.OfType(Of VeltaNoConnectorPin).ToList()
+            Assert.Equal("-X1:1,2,3", Connectors(0).DisplayedLabel & ":" & Labels(Connectors(0)))
+            Fixture.SelectRows(Nothing, Pins(0), Pins(1))
+            Assert.True(Offered(Fixture, "SwapConnectorPins"))
+            Assert.False(Offered(Fixture, "SwapCableWires"))
+
+            ' The third pin is given to the other connector, picked in the explorer.
+            Fixture.SelectInTree(Pins(2))
+            Fixture.ExplorerAnswers.Enqueue("-X2")
+            Run(Fixture, "AssignToConnector")
+            Assert.Equal("1", Labels(Connectors(1)))
+        End Using
+    End Sub
+
+    Private Shared Function Tags(Components As List(Of VeltaNoWorkObject)) As String
+        Return String.Join(",", Components.Select(Function(Component) Component.WorkIDProperty.GetValue(Component, True) & If(Component.WorkIDFrozen, "*", "")))
+    End Function
+
+    <Fact>
+    Public Sub ComponentsAreRenumberedByTheirFormatExceptFrozenOnes()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            For Count As Integer = 1 To 3
+                Fixture.SelectInTree(Project)
+                Run(Fixture, "CreateSubItem|Component")
+            Next
+            Dim Components As List(Of VeltaNoWorkObject) = Project.ChildrenWorkObjects.List.OfType(Of VeltaNoWorkObject).Where(Function(Child) Child.Class.Name = "Component").ToList()
+            ' Tags typed by hand, out of the format's order.
+            For Each Component As VeltaNoWorkObject In Components
+                Component.WorkIDProperty.SetValue(Component, "Pump " & Components.IndexOf(Component), True)
+            Next
+            Fixture.SelectInTree(Project)
+            Run(Fixture, "RenumberComponents")
+            Assert.Equal("-K1,-K2,-K3", Tags(Components))
+
+            Run(Fixture, "ExecuteQuery|Components")
+            Fixture.SelectInTree(Components(1))
+            Run(Fixture, "FreezeTasg")
+            Components(1).WorkIDProperty.SetValue(Components(1), "-K7", True)
+            Fixture.SelectInTree(Project)
+            Run(Fixture, "RenumberComponents")
+            Assert.Equal("-K1,-K7*,-K2", Tags(Components))
+
+            Fixture.SelectInTree(Components(1))
+            Run(Fixture, "ThawTags")
+            Fixture.SelectInTree(Project)
+            Run(Fixture, "RenumberComponents")
+            Assert.Equal("-K1,-K2,-K3", Tags(Components))
+        End Using
+    End Sub
+
     Private Shared Function IOList(Owner As VeltaNoWorkObject) As String
         Return String.Join(",", Owner.ChildrenWorkObjects.List.OfType(Of VeltaNoPLCIO).Select(Function(IO) IO.Type & ":" & IO.Tag(True)))
     End Function

@@ -255,6 +255,7 @@ Public Class DrawingJobsTests
             AssertUndoRedo(Fixture, Width, Function() First.LineWidth)
 
             ' Align: both selected, two clicks on one vertical axis.
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SelectionMode")
             Drag(Display, New Point(60, 60), New Point(400, 300))
             Dim Lefts = {First.StoredPosition.X, Second.StoredPosition.X}
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "AlignObjects")
@@ -287,6 +288,142 @@ Public Class DrawingJobsTests
             Move(Fixture.Display(), New Point(150, 120))
             VeltaNoTestSession.Raise(Fixture.Editor, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 150, 120, 1200))
             Assert.Equal(1.1F, Text.Scale(1), 3)
+        End Using
+    End Sub
+
+    ''' <summary>The context menu on screen (Mono's ToolStripManager lists every tool strip).</summary>
+    Private Shared Function ShownContextMenu() As ContextMenuStrip
+        Dim Strips = CType(GetType(ToolStripManager).GetField("toolstrips", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), IEnumerable)
+        Return Strips.Cast(Of WeakReference).Select(Function(Reference) TryCast(Reference.Target, ContextMenuStrip)).Last(Function(Menu) Menu IsNot Nothing AndAlso Menu.Visible)
+    End Function
+
+    <Fact>
+    Public Sub ContextMenuAndDoubleClickActOnTheObjectUnderTheMouse()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Sheet = OpenSheet(Fixture)
+            Dim Display = Fixture.Display()
+            Dim Second = TwoRectangles(Fixture, Sheet)(1)
+            ' Right click on the second rectangle: it is selected and the menu of its commands shows.
+            Move(Display, New Point(2, 2))
+            Move(Display, New Point(250, 130))
+            VeltaNoTestSession.Raise(Display, "OnMouseDown", New MouseEventArgs(MouseButtons.Right, 1, 250, 130, 0))
+            VeltaNoTestSession.Raise(Display, "OnMouseUp", New MouseEventArgs(MouseButtons.Right, 1, 250, 130, 0))
+            Application.DoEvents()
+            Assert.Same(Second, Assert.Single(Selected(Fixture)))
+            Dim Menu = ShownContextMenu()
+            VeltaNoTestSession.Screenshot(Path.Combine(Path.GetTempPath(), "DrawingJobs-contextmenu.png"))
+            Dim DrawingMenu = Menu.Items.OfType(Of ToolStripMenuItem).Single(Function(Item) Item.Text = "Drawing")
+            Dim Rotate = DrawingMenu.DropDownItems.OfType(Of ToolStripMenuItem).Single(Function(Item) CType(Item.Tag, VeltaNoRibbonItem).FunctionCall = "Rotate90Left")
+            Rotate.PerformClick()
+            Application.DoEvents()
+            Assert.Equal(90, Second.Angle(Nothing))
+
+            ' A double-click explores the object under the mouse.
+            Dim Explored As VeltaNoObject = Nothing
+            Fixture.DialogHandler = Function(Dialog As Form)
+                                        Dim Explorer = TryCast(Dialog, VeltaNoExplorerForm)
+                                        If Explorer IsNot Nothing Then Explored = Explorer.MainView.TreeView.RootRow.SourceVeltaNoObject
+                                        Return False
+                                    End Function
+            SelectAt(Fixture, New Point(100, 120))
+            VeltaNoTestSession.Raise(Display, "OnMouseDoubleClick", New MouseEventArgs(MouseButtons.Left, 2, 100, 120, 0))
+            Application.DoEvents()
+            Assert.IsType(Of VeltaNoRectangleObject)(Explored)
+            Assert.NotSame(Second, Explored)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SheetsOpenInTabsWithZoomGridSnapAndLargeCursor()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim A3 = OpenSheet(Fixture)
+            Dim A4 = OpenSheet(Fixture, "A4")
+            Dim Tray = Fixture.Editor.MainEditorContainer.ViewTray
+            Assert.Equal(2, Tray.ViewTabTray.Tabs.Count)
+            Assert.Same(A4, Tray.ActiveView.RootObject)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "DisplayPreviousTab")
+            Assert.Same(A3, Tray.ActiveView.RootObject)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "DisplayNextTab")
+            Assert.Same(A4, Tray.ActiveView.RootObject)
+
+            ' The wheel over the sheet zooms in; zoom all shows the whole sheet again; a zoom
+            ' window fills the view with the dragged area.
+            Dim Display = Fixture.Display()
+            Dim Whole = Display.ZoomRatio
+            Move(Display, New Point(200, 200))
+            VeltaNoTestSession.Raise(Fixture.Editor, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 200, 200, 120))
+            Assert.True(Display.ZoomRatio > Whole)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ZoomAll")
+            Assert.Equal(Whole, Display.ZoomRatio)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ZoomWindow")
+            Drag(Display, New Point(100, 100), New Point(200, 180))
+            Assert.True(Display.ZoomRatio > 3 * Whole)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ZoomAll")
+
+            ' Grid shown, axis snap off, then grid snap on: clicked points land on the grid.
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "EnableExtensionAxisSnap")
+            Assert.False(Fixture.Session.ExtensionAxisSnap)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ShowOrHideGrid")
+            Assert.True(Fixture.Editor.ShowGrid)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateLineSegment")
+            VeltaNoTestSession.Click(Display, New Point(103, 101))
+            VeltaNoTestSession.Click(Display, New Point(187, 163))
+            Dim Free = Points(A4.Children.List.OfType(Of VeltaNoLineSegmentObject).Last)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SnapOrUnsnapToGrid")
+            Assert.Equal(VeltaNoGraphicalElement.GridSnapStatuses.Standard, Display.GetView.SnapToGrid(False))
+            ' The line tool is still on: two more clicks draw the next segment.
+            VeltaNoTestSession.Click(Display, New Point(103, 101))
+            VeltaNoTestSession.Click(Display, New Point(187, 163))
+            Dim Snapped = Points(A4.Children.List.OfType(Of VeltaNoLineSegmentObject).Last)
+            Dim Grid = CInt(A4.Environment(True).GridStep)
+            Assert.True(Free.Any(Function(P) P.X Mod Grid <> 0 OrElse P.Y Mod Grid <> 0))
+            Assert.All(Snapped, Sub(P) Assert.Equal(0, P.X Mod Grid + P.Y Mod Grid))
+
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "DisplayLargeCursorCross")
+            Assert.True(Fixture.Editor.DisplayLargeCursorCross)
+            Move(Display, New Point(250, 150))
+            VeltaNoTestSession.Screenshot(Path.Combine(Path.GetTempPath(), "DrawingJobs-views.png"))
+        End Using
+    End Sub
+
+    ''' <summary>Answers the shortcut dialog by holding a key and clicking OK.</summary>
+    Private Shared Function PressShortcut(ShortcutKey As Keys) As Func(Of Form, Boolean)
+        Return Function(Dialog As Form)
+                   If TypeOf Dialog IsNot VeltaNoMessageBox Then Return False
+                   VeltaNoTestSession.Raise(Dialog, "OnKeyDown", New KeyEventArgs(ShortcutKey))
+                   Dim Tray = Dialog.GetType.GetField("_ButtonsTray", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Dialog)
+                   Dim OK = CType(Tray, VeltaNoButtonsTray).Buttons.Single(Function(Button) Button.PromptID = "OK").DisplayedArea
+                   Dim Centre As New Point(OK.X + OK.Width \ 2, OK.Y + OK.Height \ 2)
+                   VeltaNoTestSession.Raise(Dialog, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, Centre.X, Centre.Y, 0))
+                   VeltaNoTestSession.Raise(Dialog, "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, Centre.X, Centre.Y, 0))
+                   Return True
+               End Function
+    End Function
+
+    <Fact>
+    Public Sub ShortcutDefinedByTheUserRunsItsFunction()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Sheet = OpenSheet(Fixture)
+            ' Define: the shortcut item, then the command's button, then the key.
+            Fixture.DialogHandler = PressShortcut(Keys.F12)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "DefineKeyBoardShortCut")
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateRectangle")
+            Assert.Equal("", Fixture.Editor.FormRibbon.GetCurrentIdleFunction)
+            Fixture.DialogHandler = Nothing
+
+            Key(Fixture.Editor, Keys.F13) ' a key no command has
+            Assert.Equal("", Fixture.Editor.FormRibbon.GetCurrentIdleFunction)
+            Key(Fixture.Editor, Keys.F12)
+            Assert.Equal("CreateRectangle", Fixture.Editor.FormRibbon.GetCurrentIdleFunction)
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(100, 100))
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(160, 140))
+            Assert.Single(Sheet.Children.List.OfType(Of VeltaNoRectangleObject))
         End Using
     End Sub
 

@@ -7,195 +7,63 @@ Imports ElviNo
 Public Class ExchangeJobsTests
 
     ''' <summary>
-    ''' Job 5: a saved project's previous file goes to the time machine; the Time machine ribbon
-    ''' item lists the stored copies in the explorer (its "Stored files" query), the chosen copy is
-    ''' restored over the file, and the session quits after starting VeltaNoRestarter.exe, leaving
-    ''' the project to be reopened by the next start.
+    ''' Job 1: a saved project's ribbon exports its sheets, one DXF file per sheet named after the
+    ''' project's ID and the sheet, into "&lt;project&gt; DXF exported files" beside the project file: each
+    ''' file is ASCII DXF holding its sheet's drawing (a line and a polyline as 2D polylines, a
+    ''' filled polyline with its hatch, a circle, an arc, an ellipse, a text as MTEXT and an image,
+    ''' whose picture is copied into "Referenced images"). The DWG export writes the same sheets
+    ''' through the DWG writer (the stand-in writes DXF text under the .dwg name). Exporting again
+    ''' asks before overwriting; without a Yes the files stay as they were.
     ''' </summary>
     <Fact>
-    Public Sub StoredCopyIsRestoredAndTheProgramRestarts()
+    Public Sub SheetsAreExportedToOneDxfAndOneDwgFilePerSheet()
         Using Fixture As New VeltaNoTestSession
             Dim Session As VeltaNoSession = Fixture.Start()
             Dim Editor = Fixture.OpenEditor()
             Dim Messages As New List(Of String)
-            Fixture.DialogHandler = AnswerMessages(Messages, "Are you sure you wish to restore")
-            Dim Project As VeltaNoWorkObject = SavedProject(Fixture, "Alpha")
-            Dim SavedFile As String = Project.FilePath
-            Dim FirstVersion As Byte() = File.ReadAllBytes(SavedFile)
-            Project.Class("Description").SetValue(Project, "Second version")
-            Fixture.SelectInTree(Project)
-            VeltaNoTestSession.RunRibbonFunction(Editor, "Save")
-            Assert.False(File.ReadAllBytes(SavedFile).SequenceEqual(FirstVersion))
-
-            Fixture.SelectInTree(Session)
-            Fixture.ExplorerAnswers.Enqueue("Alpha")
-            VeltaNoTestSession.RunRibbonFunction(Editor, "DisplayeTimeMachine")
-
-            Assert.Contains(Messages, Function(Text) Text.StartsWith("The file is restored."))
-            Assert.DoesNotContain(Messages, Function(Text) Text.StartsWith("An error occured"))
-            Assert.Equal(FirstVersion, File.ReadAllBytes(SavedFile))
-            Assert.True(Session.SessionExiting)
-            Session = Fixture.Start()
-            Dim Restored As VeltaNoWorkObject = Assert.Single(Session.GetProjects().Cast(Of VeltaNoWorkObject))
-            Assert.Equal("", Restored.Class("Description").GetValue(Restored, True))
-        End Using
-    End Sub
-
-    ''' <summary>
-    ''' The time machine keeps a new copy of a file only when its latest copy is more than 8
-    ''' minutes old: of three saves in a row, the first (whose stored version was written ten
-    ''' minutes before) and the second store a copy, the third none.
-    ''' </summary>
-    <Fact>
-    Public Sub TimeMachineStoresOneCopyPerEightMinutes()
-        Using Fixture As New VeltaNoTestSession
-            Dim Session As VeltaNoSession = Fixture.Start()
-            Dim Editor = Fixture.OpenEditor()
-            Dim Project As VeltaNoWorkObject = SavedProject(Fixture, "Alpha")
-            File.SetLastWriteTime(Project.FilePath, Date.Now.AddMinutes(-10))
-            For Saves As Integer = 1 To 3
-                Fixture.SelectInTree(Project)
-                VeltaNoTestSession.RunRibbonFunction(Editor, "Save")
-            Next
-            Dim StoredFiles = Session.Environment(True).TimeMachine.ExecuteQuery("GetStoredFiles", New VeltaNoQueryResult).ResultList
-            Assert.Equal(2, StoredFiles.Cast(Of VeltaNoTimeMachineStoredFile).Count(Function(Copy) Copy.StoredFilePath = Project.FilePath))
-        End Using
-    End Sub
-
-    ''' <summary>A new project, with sheets (A3) if asked, saved under a name through the ribbon's Save as.</summary>
-    Private Shared Function SavedProject(Fixture As VeltaNoTestSession, Name As String, Optional Sheets As Integer = 0) As VeltaNoWorkObject
-        Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
-        For Sheet As Integer = 1 To Sheets
-            Fixture.CreateSheet(Project)
-        Next
-        Fixture.SelectInTree(Project)
-        Fixture.FileAnswers.Enqueue(Path.Combine(Fixture.Folder, Name & ".VeltaNoFile"))
-        VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SaveAs")
-        ' Selected again later, the project's row shows the ribbon of a saved project.
-        Fixture.SelectInTree(Fixture.Session)
-        Return Project
-    End Function
-
-    ''' <summary>
-    ''' A dialog handler that records the text of every message box the program shows and answers
-    ''' Yes (a click on its Yes button) to the one whose text starts with YesTo.
-    ''' </summary>
-    Private Shared Function AnswerMessages(Messages As List(Of String), Optional YesTo As String = Nothing) As Func(Of Form, Boolean)
-        Dim Seen As New HashSet(Of Form)
-        Return Function(Shown As Form)
-                   If TypeOf Shown IsNot GalveLix.VeltaNoMessageBox Then Return False
-                   Dim Text As String = String.Join(" ", Shown.Controls.OfType(Of Label).Select(Function(Shown_) Shown_.Text))
-                   If Seen.Add(Shown) Then Messages.Add(Text)
-                   If YesTo Is Nothing OrElse Not Text.StartsWith(YesTo) Then Return False
-                   ' A click on the box's Yes button, where its button tray draws it.
-                   Dim Tray As GalveLix.VeltaNoButtonsTray = CType(GetType(GalveLix.VeltaNoMessageBox).GetField("_ButtonsTray", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Shown), GalveLix.VeltaNoButtonsTray)
-                   Dim YesArea As Rectangle = Tray.Buttons.Single(Function(Button) Button.PromptID = "Yes").DisplayedArea
-                   Dim Center As New Point(YesArea.X + YesArea.Width \ 2, YesArea.Y + YesArea.Height \ 2)
-                   VeltaNoTestSession.Raise(Shown, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, Center.X, Center.Y, 0))
-                   VeltaNoTestSession.Raise(Shown, "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, Center.X, Center.Y, 0))
-                   Return True
-               End Function
-    End Function
-
-    ''' <summary>
-    ''' Job 4: a saved project is packaged from its ribbon into a .VeltaNoPackage (the zipped
-    ''' package environment with PackageInfo.txt and the project in its catalogue); opened, the
-    ''' package becomes an environment of its own whose project is read-only (a paste into it is
-    ''' refused with the code's message) until its ribbon imports it into the standard environment.
-    ''' </summary>
-    <Fact>
-    Public Sub PackagedProjectIsReadOnlyUntilImportedIntoTheStandardEnvironment()
-        Using Fixture As New VeltaNoTestSession
-            Dim Session As VeltaNoSession = Fixture.Start()
-            Dim Editor = Fixture.OpenEditor()
-            Dim Messages As New List(Of String)
-            Fixture.DialogHandler = AnswerMessages(Messages, "Delete sheet")
-            Dim Project As VeltaNoWorkObject = SavedProject(Fixture, "Alpha", Sheets:=1)
-            Dim PackageFile As String = Path.Combine(Fixture.Folder, "Alpha.VeltaNoPackage")
-            Fixture.SelectInTree(Project)
-            Fixture.FileAnswers.Enqueue(PackageFile)
-            VeltaNoTestSession.RunRibbonFunction(Editor, "PackageWorkObject")
-            Assert.Contains("Export file " & PackageFile & " successfully created.", Messages)
-            Using Zip As IO.Compression.ZipArchive = IO.Compression.ZipFile.OpenRead(PackageFile)
-                Dim Entries As List(Of String) = Zip.Entries.Select(Function(Entry) Entry.FullName.Substring(Entry.FullName.IndexOf("/"c) + 1)).ToList()
-                Assert.Contains("PackageInfo.txt", Entries)
-                Assert.Contains("EnvironmentStructure.VeltaNoFile", Entries)
-                Assert.Contains("Catalogue/Project/Alpha.VeltaNoFile", Entries)
+            Fixture.DialogHandler = AnswerMessages(Messages)
+            Dim Logo As String = Path.Combine(Fixture.Folder, "Logo.png")
+            Using Picture As New Bitmap(40, 20)
+                Picture.Save(Logo)
             End Using
-
-            Fixture.SelectInTree(Session)
-            Fixture.FileAnswers.Enqueue(PackageFile)
-            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenProject")
-            Dim Packaged As VeltaNoWorkObject = Session.GetProjects().Cast(Of VeltaNoWorkObject).Single(Function(Opened) Opened.Environment(True).IsPackage)
-            Assert.Equal("Alpha_Package", Packaged.Environment(True).Name)
-            Fixture.SelectInTree(Packaged.ChildrenWorkObjects.List.OfType(Of VeltaNoSheet).Single())
-            VeltaNoTestSession.RunRibbonFunction(Editor, "Delete")
-            Assert.Contains("Alpha is in read-only mode because it is part of a VeltaNo package.  You must import it within your standard environment to be able to modify it.", Messages)
-
-            Fixture.SelectInTree(Packaged)
-            VeltaNoTestSession.RunRibbonFunction(Editor, "ImportPackage")
-            Assert.Contains("Package successfully imported.", Messages)
-            Assert.True(File.Exists(Path.Combine(Session.Environment(True).EnvironmentPath, "Catalogue", "Project", "Alpha.VeltaNoFile")))
-        End Using
-    End Sub
-
-    ''' <summary>The editor's package import refuses a file that is no package, with its message.</summary>
-    <Fact>
-    Public Sub PackageImportRefusesAFileThatIsNoPackage()
-        Using Fixture As New VeltaNoTestSession
-            Dim Session As VeltaNoSession = Fixture.Start()
-            Dim Editor = Fixture.OpenEditor()
-            Dim Messages As New List(Of String)
-            Fixture.DialogHandler = AnswerMessages(Messages)
             Dim Project As VeltaNoWorkObject = SavedProject(Fixture, "Alpha")
-            Fixture.FileAnswers.Enqueue(Project.FilePath)
-            VeltaNoTestSession.RunRibbonFunction(Editor, "ImportPackagedPartToCatalogue")
-            Assert.Contains("The file selected is not a VeltaNo Package file.", Messages)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub ScratchExport()
-        Using Fixture As New VeltaNoTestSession
-            Dim Session As VeltaNoSession = Fixture.Start()
-            Dim Editor = Fixture.OpenEditor()
-            Dim Messages As New List(Of String)
-            Fixture.DialogHandler = AnswerMessages(Messages)
-            Dim Project As VeltaNoWorkObject = SavedProject(Fixture, "Alpha", Sheets:=2)
-            Dim Sheets = Project.ChildrenWorkObjects.List.OfType(Of VeltaNoSheet).ToList()
-            Try
-                Dim Sheet = Sheets(0)
-                Dim P As New VeltaNoPolylineObject(Sheet, "Polyline", New List(Of Point) From {New Point(2000, 2000), New Point(3000, 0), New Point(3000, 2000)})
-                Console.Error.WriteLine("after poly: " & Sheet.Children.Count & " deleted=" & P.IsDeleted & " removed=" & P.IsRemoved & " links=" & P.Parents.Count)
-                Dim L As New VeltaNoLineSegmentObject(Sheet, New Point(1000, 1000), New Point(5000, 0))
-                Console.Error.WriteLine("after line: " & Sheet.Children.Count & " deleted=" & L.IsDeleted)
-                Dim L3 As New VeltaNoLineSegmentObject(Sheet, New Point(1000, 1000), New Point(5000, 0))
-                Console.Error.WriteLine("after line: " & Sheet.Children.Count & " deleted=" & L3.IsDeleted)
-                Dim C As New VeltaNoCircleRadiusObject(Sheet, New Point(8000, 8000), New Point(1000, 0))
-                Dim A As New VeltaNoArcObject(Sheet, New Point(12000, 8000), New Point(1000, 1000), New Point(2000, 0))
-                Dim E As New VeltaNoEllipseObject(Sheet, New Point(15000, 8000), New Point(4000, 2000))
-                Dim T As New VeltaNoTextObject(Sheet, "Hello DXF", New Point(2000, 12000))
-                Dim F As New VeltaNoPolylineObject(Sheet, "Polyline", New List(Of Point) From {New Point(20000, 2000), New Point(3000, 0), New Point(0, 3000)})
-                F.Closed = True
-                Console.Error.WriteLine("objects: " & Sheet.ChildrenGraphicalObjects.Count)
-                For Each O As VeltaNoObject In New VeltaNoObject() {L, P, C, A, E, T, F}
-                    Console.Error.WriteLine(O.GetType.Name & " err=" & O.CreationError & " parent=" & If(O.Parent Is Nothing, "-", O.Parent.GetType.Name))
-                Next
-                Console.Error.WriteLine("children: " & String.Join(",", Sheet.Children.List.Cast(Of Object).Select(Function(X) X.GetType.Name)))
-                Dim L2 As New VeltaNoLineSegmentObject(Sheets(1), New Point(500, 500), New Point(2000, 2000))
-            Catch ex As Exception
-                Console.Error.WriteLine(ex.ToString)
-            End Try
-            Fixture.SelectInTree(Session)
+            ' One kind of drawing on each sheet.
+            Dim Drawings As New List(Of Func(Of VeltaNoSheet, VeltaNoObject)) From {
+                Function(Sheet) New VeltaNoLineSegmentObject(Sheet, New Point(1000, 1000), New Point(5000, 0)),
+                Function(Sheet)
+                    Dim Outline As New VeltaNoPolylineObject(Sheet, "Polyline", New List(Of Point) From {New Point(2000, 2000), New Point(3000, 0), New Point(0, 3000)})
+                    Outline.Closed = True
+                    Outline.Fill = True
+                    Return Outline
+                End Function,
+                Function(Sheet) New VeltaNoCircleRadiusObject(Sheet, New Point(8000, 8000), New Point(1000, 0)),
+                Function(Sheet) New VeltaNoArcObject(Sheet, New Point(12000, 8000), New Point(1000, 1000), New Point(2000, 0)),
+                Function(Sheet) New VeltaNoEllipseObject(Sheet, New Point(15000, 8000), New Point(4000, 2000)),
+                Function(Sheet) New VeltaNoTextObject(Sheet, "Pump 1", New Point(2000, 12000)),
+                Function(Sheet) New VeltaNoImageObject(Sheet, New Point(3000, 3000), New Point(4000, 2000), "Image object", Logo)}
+            For Each Drawing As Func(Of VeltaNoSheet, VeltaNoObject) In Drawings
+                Drawing(Fixture.CreateSheet(Project))
+            Next
             Fixture.SelectInTree(Project)
             VeltaNoTestSession.RunRibbonFunction(Editor, "ExportWorkObjectToDXF")
-            Console.Error.WriteLine("msgs: " & String.Join(" | ", Messages))
-            Console.Error.WriteLine("closed: " & String.Join(" | ", Fixture.ClosedWindows))
-            For Each D In Directory.GetFileSystemEntries(Fixture.Folder, "*", SearchOption.AllDirectories)
-                If D.Contains("Environments") Then Continue For
-                Console.Error.WriteLine("F " & D)
-                If D.EndsWith("Alpha_1 - .dxf") Then File.Copy(D, "/tmp/j14/sheet1.dxf", True)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ExportWorkObjectToDWG")
+
+            Assert.Equal(2, Messages.Where(Function(Text) Text = "Export done!").Count)
+            Dim DxfFolder As String = Path.Combine(Fixture.Folder, "Alpha DXF exported files")
+            Dim Expected As String()() = {New String() {"POLYLINE"}, New String() {"HATCH", "POLYLINE"}, New String() {"CIRCLE"}, New String() {"ARC"},
+                                          New String() {"ELLIPSE"}, New String() {"MTEXT"}, New String() {"IMAGE", "POLYLINE"}}
+            For SheetNumber As Integer = 1 To Expected.Length
+                Assert.Equal(Expected(SheetNumber - 1), DxfEntities(Path.Combine(DxfFolder, "Alpha_" & SheetNumber & " - .dxf")))
+                Assert.Equal(Expected(SheetNumber - 1), DxfEntities(Path.Combine(Fixture.Folder, "Alpha DWG exported files", "Alpha_" & SheetNumber & " - .dwg")))
             Next
+            Assert.True(File.Exists(Path.Combine(DxfFolder, "Referenced images", "Logo.png")))
+            Assert.Contains("MTEXT", File.ReadAllText(Path.Combine(DxfFolder, "Alpha_6 - .dxf")))
+            Assert.Contains("Pump 1", File.ReadAllText(Path.Combine(DxfFolder, "Alpha_6 - .dxf")))
+
+            Dim Exported As Date = File.GetLastWriteTime(Path.Combine(DxfFolder, "Alpha_1 - .dxf"))
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ExportWorkObjectToDXF")
+            Assert.Equal("Previously exported files will be overwritten.  Do you wish to continue?", Messages.Last())
+            Assert.Equal(Exported, File.GetLastWriteTime(Path.Combine(DxfFolder, "Alpha_1 - .dxf")))
         End Using
     End Sub
 
@@ -268,6 +136,273 @@ Public Class ExchangeJobsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Job 3: the wiring import of a PLC's row (its "ImportConnectivity" function call, which the
+    ''' row dispatches to VeltaNoWiringImporter.ImportWiringFromFile and on to ImportFromCSV) reads
+    ''' a semicolon list chosen in the open dialog: after the header, each row whose type is a class
+    ''' of the environment becomes an I-O of the PLC with that ID; a row of another type is skipped.
+    ''' </summary>
+    <Fact>
+    Public Sub WiringListIsImportedIntoThePLC()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Messages As New List(Of String)
+            Fixture.DialogHandler = AnswerMessages(Messages)
+            Dim PLC As VeltaNoPLC = ProjectPLC(Fixture)
+            ImportWiring(Fixture, PLC, "Type;ID", "Digital Input;I0.0", "Digital Output;Q0.1", "Valve;V1", "Analog Input;IW64")
+            Assert.Equal({"Digital Input:I0.0", "Digital Output:Q0.1", "Analog Input:IW64"}, ImportedIOs(PLC))
+            Assert.Empty(Messages)
+        End Using
+    End Sub
+
+    ''' <summary>A row with a single field stops the reading with the code's message; the rows before it stay imported.</summary>
+    <Fact>
+    Public Sub WiringImportStopsAtARowWithoutID()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Messages As New List(Of String)
+            Fixture.DialogHandler = AnswerMessages(Messages)
+            Dim PLC As VeltaNoPLC = ProjectPLC(Fixture)
+            ImportWiring(Fixture, PLC, "Type;ID", "Digital Input;I0.0", "Digital Output", "Digital Output;Q0.1")
+            Assert.Equal({"Digital Input:I0.0"}, ImportedIOs(PLC))
+            Assert.Equal({"An error occured trying to read IO list."}, Messages)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Job 4: a saved project is packaged from its ribbon into a .VeltaNoPackage (the zipped
+    ''' package environment with PackageInfo.txt and the project in its catalogue); opened, the
+    ''' package becomes an environment of its own whose project is read-only (a paste into it is
+    ''' refused with the code's message) until its ribbon imports it into the standard environment.
+    ''' </summary>
+    <Fact>
+    Public Sub PackagedProjectIsReadOnlyUntilImportedIntoTheStandardEnvironment()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Messages As New List(Of String)
+            Fixture.DialogHandler = AnswerMessages(Messages, "Delete sheet")
+            Dim Project As VeltaNoWorkObject = SavedProject(Fixture, "Alpha", Sheets:=1)
+            Dim PackageFile As String = Path.Combine(Fixture.Folder, "Alpha.VeltaNoPackage")
+            Fixture.SelectInTree(Project)
+            Fixture.FileAnswers.Enqueue(PackageFile)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "PackageWorkObject")
+            Assert.Contains("Export file " & PackageFile & " successfully created.", Messages)
+            Using Zip As IO.Compression.ZipArchive = IO.Compression.ZipFile.OpenRead(PackageFile)
+                Dim Entries As List(Of String) = Zip.Entries.Select(Function(Entry) Entry.FullName.Substring(Entry.FullName.IndexOf("/"c) + 1)).ToList()
+                Assert.Contains("PackageInfo.txt", Entries)
+                Assert.Contains("EnvironmentStructure.VeltaNoFile", Entries)
+                Assert.Contains("Catalogue/Project/Alpha.VeltaNoFile", Entries)
+            End Using
+
+            Fixture.SelectInTree(Session)
+            Fixture.FileAnswers.Enqueue(PackageFile)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenProject")
+            Dim Packaged As VeltaNoWorkObject = Session.GetProjects().Cast(Of VeltaNoWorkObject).Single(Function(Opened) Opened.Environment(True).IsPackage)
+            Assert.Equal("Alpha_Package", Packaged.Environment(True).Name)
+            Fixture.SelectInTree(Packaged.ChildrenWorkObjects.List.OfType(Of VeltaNoSheet).Single())
+            VeltaNoTestSession.RunRibbonFunction(Editor, "Delete")
+            Assert.Contains("Alpha is in read-only mode because it is part of a VeltaNo package.  You must import it within your standard environment to be able to modify it.", Messages)
+
+            Fixture.SelectInTree(Packaged)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ImportPackage")
+            Assert.Contains("Package successfully imported.", Messages)
+            Assert.True(File.Exists(Path.Combine(Session.Environment(True).EnvironmentPath, "Catalogue", "Project", "Alpha.VeltaNoFile")))
+        End Using
+    End Sub
+
+    ''' <summary>The editor's package import refuses a file that is no package, with its message.</summary>
+    <Fact>
+    Public Sub PackageImportRefusesAFileThatIsNoPackage()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Messages As New List(Of String)
+            Fixture.DialogHandler = AnswerMessages(Messages)
+            Dim Project As VeltaNoWorkObject = SavedProject(Fixture, "Alpha")
+            Fixture.FileAnswers.Enqueue(Project.FilePath)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ImportPackagedPartToCatalogue")
+            Assert.Contains("The file selected is not a VeltaNo Package file.", Messages)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Job 5: a saved project's previous file goes to the time machine; the Time machine ribbon
+    ''' item lists the stored copies in the explorer (its "Stored files" query), the chosen copy is
+    ''' restored over the file, and the session quits after starting VeltaNoRestarter.exe, leaving
+    ''' the project to be reopened by the next start.
+    ''' </summary>
+    <Fact>
+    Public Sub StoredCopyIsRestoredAndTheProgramRestarts()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Messages As New List(Of String)
+            Fixture.DialogHandler = AnswerMessages(Messages, "Are you sure you wish to restore")
+            Dim Project As VeltaNoWorkObject = SavedProject(Fixture, "Alpha")
+            Dim SavedFile As String = Project.FilePath
+            Dim FirstVersion As Byte() = File.ReadAllBytes(SavedFile)
+            Project.Class("Description").SetValue(Project, "Second version")
+            Fixture.SelectInTree(Project)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "Save")
+            Assert.False(File.ReadAllBytes(SavedFile).SequenceEqual(FirstVersion))
+
+            Fixture.SelectInTree(Session)
+            Fixture.ExplorerAnswers.Enqueue("Alpha")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "DisplayeTimeMachine")
+
+            Assert.Contains(Messages, Function(Text) Text.StartsWith("The file is restored."))
+            Assert.DoesNotContain(Messages, Function(Text) Text.StartsWith("An error occured"))
+            Assert.Equal(FirstVersion, File.ReadAllBytes(SavedFile))
+            Assert.True(Session.SessionExiting)
+            Session = Fixture.Start()
+            Dim Restored As VeltaNoWorkObject = Assert.Single(Session.GetProjects().Cast(Of VeltaNoWorkObject))
+            Assert.Equal("", Restored.Class("Description").GetValue(Restored, True))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The time machine keeps a new copy of a file only when its latest copy is more than 8
+    ''' minutes old: of three saves in a row, the first (whose stored version was written ten
+    ''' minutes before) and the second store a copy, the third none.
+    ''' </summary>
+    <Fact>
+    Public Sub TimeMachineStoresOneCopyPerEightMinutes()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = SavedProject(Fixture, "Alpha")
+            File.SetLastWriteTime(Project.FilePath, Date.Now.AddMinutes(-10))
+            For Saves As Integer = 1 To 3
+                Fixture.SelectInTree(Project)
+                VeltaNoTestSession.RunRibbonFunction(Editor, "Save")
+            Next
+            Dim StoredFiles = Session.Environment(True).TimeMachine.ExecuteQuery("GetStoredFiles", New VeltaNoQueryResult).ResultList
+            Assert.Equal(2, StoredFiles.Cast(Of VeltaNoTimeMachineStoredFile).Count(Function(Copy) Copy.StoredFilePath = Project.FilePath))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Job 5, catalogue upgrade: an environment last upgraded by a version older than 1.1.6, its
+    ''' catalogue in the nested folders of those versions, has the 1.1.6 structure step re-save
+    ''' every catalogue part (here a component made and saved from the ribbon) through the
+    ''' catalogue upgrade process; the project, system and library catalogues are left alone.
+    ''' (Loading a whole 1.1 environment runs every later step too, which needs classes this
+    ''' environment has not, so the step is run on the loaded environment.)
+    ''' </summary>
+    <Fact>
+    Public Sub CatalogueUpgradeResavesThePartsOfAnOlderEnvironment()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Fixture.ExplorerAnswers.Enqueue("Component")
+            Fixture.Answers.Enqueue("M-100")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateNewComponent")
+            Dim Part As VeltaNoWorkObject = Session.Children.List.OfType(Of VeltaNoWorkObject).Single(Function(Created) Created.DisplayedLabel = "M-100")
+            Fixture.SelectInTree(Part)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "Save")
+
+            Dim Environment As VeltaNoEnvironment = Session.Environment(True)
+            Dim Catalogue As String = Path.Combine(Environment.EnvironmentPath, "Catalogue")
+            Directory.CreateDirectory(Path.Combine(Catalogue, "Root class", "Work field classes"))
+            Directory.Move(Path.Combine(Catalogue, "Component"), Path.Combine(Catalogue, "Root class", "Work field classes", "Component"))
+            Directory.Move(Path.Combine(Catalogue, "Library"), Path.Combine(Catalogue, "Root class", "Library"))
+            Dim Written As Date = Date.Now.AddDays(-1)
+            For Each CatalogueFile As String In Directory.GetFiles(Catalogue, "*", SearchOption.AllDirectories)
+                File.SetLastWriteTime(CatalogueFile, Written)
+            Next
+            Environment.GetSettingByName("Last version upgrade").Value(True) = "1.1.0"
+            Environment.V1_1_6_Upgrade()
+
+            Assert.True(File.GetLastWriteTime(Path.Combine(Catalogue, "Root class", "Work field classes", "Component", "M-100.VeltaNoFile")) > Written)
+            Assert.Equal(Written, File.GetLastWriteTime(Path.Combine(Catalogue, "Root class", "Library", "Symbol library.VeltaNoFile")))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Job 6, the kernel side of the enhanced multi-user check: an environment in enhanced
+    ''' multi-user mode whose collaboration folder cannot be written reports the sharing error; the
+    ''' start-up's "Change environments path" asks for the folder (the session's folder dialog),
+    ''' saves the session settings, and the next start loads the environment from the new folder,
+    ''' where it is properly shared. (Starting VeltaNoRestarter.exe and ending the process are the
+    ''' start-up program's own lines.)
+    ''' </summary>
+    <Fact>
+    Public Sub ChangedEnvironmentsPathIsSavedForTheNextStart()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Environment As VeltaNoEnvironment = Session.Environment(True)
+            Environment.AddSetting("Enhanced multi-user", VeltaNoSetting.Types.Boolean, VeltaNoObject.cstVeltaNoTRUE)
+            Environment.Save()
+            Dim SharedPath As String = Path.Combine(Fixture.Folder, "Shared environments")
+            My.Computer.FileSystem.CopyDirectory(Environment.EnvironmentPath, Path.Combine(SharedPath, VeltaNoTestSession.EnvironmentName))
+            ' A file where the collaboration folder must be: the environment is not shared properly.
+            File.WriteAllText(Environment.CollaborationFolderPath, "")
+            Assert.True(Environment.EnhancedMultiUserEnvSharingError)
+
+            Fixture.FileAnswers.Enqueue(SharedPath)
+            Session.AskForDefaultEnvironmentsPath(False)
+            Session.SaveSessionSettings()
+            Assert.Equal(SharedPath, New VeltaNoSessionSettings(Fixture.SettingsFile).GetSettingValue(VeltaNoObject.cstVeltaNoSettingsDefaultEnvironmentPathName, ""))
+
+            Dim NextEnvironment As VeltaNoEnvironment = Fixture.Restart().Environment(True)
+            Assert.Equal(Path.Combine(SharedPath, VeltaNoTestSession.EnvironmentName), NextEnvironment.EnvironmentPath)
+            Assert.False(NextEnvironment.EnhancedMultiUserEnvSharingError)
+        End Using
+    End Sub
+
+    ''' <summary>A new project, with sheets (A3) if asked, saved under a name through the ribbon's Save as.</summary>
+    Private Shared Function SavedProject(Fixture As VeltaNoTestSession, Name As String, Optional Sheets As Integer = 0) As VeltaNoWorkObject
+        Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+        For Sheet As Integer = 1 To Sheets
+            Fixture.CreateSheet(Project)
+        Next
+        Fixture.SelectInTree(Project)
+        Fixture.FileAnswers.Enqueue(Path.Combine(Fixture.Folder, Name & ".VeltaNoFile"))
+        VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SaveAs")
+        ' Selected again later, the project's row shows the ribbon of a saved project.
+        Fixture.SelectInTree(Fixture.Session)
+        Return Project
+    End Function
+
+    ''' <summary>
+    ''' A dialog handler that records the text of every message box the program shows and answers
+    ''' Yes (a click on its Yes button) to the one whose text starts with YesTo.
+    ''' </summary>
+    Private Shared Function AnswerMessages(Messages As List(Of String), Optional YesTo As String = Nothing) As Func(Of Form, Boolean)
+        Dim Seen As New HashSet(Of Form)
+        Return Function(Shown As Form)
+                   If TypeOf Shown IsNot GalveLix.VeltaNoMessageBox Then Return False
+                   Dim Text As String = String.Join(" ", Shown.Controls.OfType(Of Label).Select(Function(Shown_) Shown_.Text))
+                   If Seen.Add(Shown) Then Messages.Add(Text)
+                   If YesTo Is Nothing OrElse Not Text.StartsWith(YesTo) Then Return False
+                   ' A click on the box's Yes button, where its button tray draws it.
+                   Dim Tray As GalveLix.VeltaNoButtonsTray = CType(GetType(GalveLix.VeltaNoMessageBox).GetField("_ButtonsTray", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Shown), GalveLix.VeltaNoButtonsTray)
+                   Dim YesArea As Rectangle = Tray.Buttons.Single(Function(Button) Button.PromptID = "Yes").DisplayedArea
+                   Dim Center As New Point(YesArea.X + YesArea.Width \ 2, YesArea.Y + YesArea.Height \ 2)
+                   VeltaNoTestSession.Raise(Shown, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, Center.X, Center.Y, 0))
+                   VeltaNoTestSession.Raise(Shown, "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, Center.X, Center.Y, 0))
+                   Return True
+               End Function
+    End Function
+
+    ''' <summary>The types of the entities of an ASCII DXF file's ENTITIES section (vertices and sequence ends left out).</summary>
+    Private Shared Function DxfEntities(DxfFile As String) As String()
+        Dim Lines As String() = File.ReadAllLines(DxfFile)
+        Assert.Equal({"0", "SECTION"}, Lines.Take(2).Select(Function(Line) Line.Trim))
+        Assert.Equal("EOF", Lines.Last().Trim)
+        Dim Start As Integer = Array.IndexOf(Lines, "ENTITIES")
+        Dim Entities As New List(Of String)
+        For Index As Integer = Start + 1 To Lines.Length - 2 Step 2
+            If Lines(Index).Trim <> "0" Then Continue For
+            If Lines(Index + 1) = "ENDSEC" Then Exit For
+            If Lines(Index + 1) <> "VERTEX" AndAlso Lines(Index + 1) <> "SEQEND" Then Entities.Add(Lines(Index + 1))
+        Next
+        Return Entities.ToArray()
+    End Function
+
     ''' <summary>Clicks the check box of a row of the explorer's tree, as the mouse does.</summary>
     Private Shared Sub ClickCheckBox(Row As GalveLix.VeltaNoGridRow)
         Dim Area As Rectangle = CType(GetType(GalveLix.VeltaNoGridRowHeader).GetProperty("CheckBoxIconArea", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Row.RowHeader), Rectangle)
@@ -293,38 +428,34 @@ Public Class ExchangeJobsTests
         "0", "TEXT", "8", "Walls", "10", "10", "20", "40", "40", "3", "1", "Room A",
         "0", "ENDSEC", "0", "EOF"}
 
-    Shared Sub Dump(R As GalveLix.VeltaNoGridRow, Indent As String)
-        Console.Error.WriteLine(Indent & "row " & If(R.SourceVeltaNoObject Is Nothing, "-", R.SourceVeltaNoObject.GetType.Name & " " & R.SourceVeltaNoObject.DisplayedLabel) & " q=" & R.ExecutedQueries.Count)
-        If R.ExecutedQueries.Count > 0 Then R.SubRowsExpanded = True
-        For Each EQ In R.ExecutedQueries
-            Console.Error.WriteLine(Indent & " query rows=" & EQ.Rows.Count)
-            For Each SR In EQ.Rows : Dump(SR, Indent & "  ") : Next
-        Next
+    ''' <summary>A project with a PLC made from its ribbon, shown in the tree by the project's "All PLCs" query.</summary>
+    Private Shared Function ProjectPLC(Fixture As VeltaNoTestSession) As VeltaNoPLC
+        Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+        Fixture.SelectInTree(Project)
+        VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateSubItem|PLC")
+        Fixture.SelectInTree(Fixture.Session)
+        Fixture.SelectInTree(Project)
+        VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ExecuteQuery|All PLCs")
+        Return Project.ChildrenWorkObjects.List.OfType(Of VeltaNoPLC).Single()
+    End Function
+
+    ''' <summary>
+    ''' Writes the lines as Wiring.csv and makes the PLC row's "ImportConnectivity" function call
+    ''' (the program offers it on no ribbon, so the test adds the item the row's dispatcher answers).
+    ''' </summary>
+    Private Shared Sub ImportWiring(Fixture As VeltaNoTestSession, PLC As VeltaNoPLC, ParamArray Lines As String())
+        Dim Csv As String = Path.Combine(Fixture.Folder, "Wiring.csv")
+        File.WriteAllLines(Csv, Lines)
+        Fixture.SelectInTree(PLC)
+        Dim Row As VeltaNoInterfaces.IVeltaNoMenuCaller = CType(Fixture.Editor.SelectedVeltaNoUIItems.InnerList(0), VeltaNoInterfaces.IVeltaNoMenuCaller)
+        Fixture.Editor.FormRibbon.RibbonTemplate.GetOrCreateTab("Import/Export").GetOrCreateSection("Wiring").GetorCreateRibbonItem(, , "ImportConnectivity", , "Import wiring", Row, "ImportConnectivity")
+        Fixture.FileAnswers.Enqueue(Csv)
+        VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ImportConnectivity")
     End Sub
-    Shared Seen As New HashSet(Of Form)
-    Shared Function ShowText(F As Form) As Boolean
-        Dim Text = String.Join(" / ", F.Controls.OfType(Of Label).Select(Function(L) L.Text))
-        If Seen.Add(F) Then Console.Error.WriteLine("form " & F.GetType.Name & ": " & Text)
-        If Text.Contains("Are you sure you wish to restore") Then
-            VeltaNoTestSession.Raise(F, "OnKeyDown", New KeyEventArgs(Keys.Enter))
-            Return True
-        End If
-        Dim X = TryCast(F, GalveLix.VeltaNoExplorerForm)
-        If X IsNot Nothing AndAlso X.MainView.TreeView.RootRow.ExecutedQueries.Count = 0 Then VeltaNoTestSession.RunRibbonFunction(X, "ExecuteQuery|Stored files")
-        If X IsNot Nothing Then Dump(X.MainView.TreeView.RootRow, "")
-        If X IsNot Nothing Then Console.Error.WriteLine("sel: " & String.Join(",", X.SelectedVeltaNoUIItems.InnerList.Cast(Of Object).Select(Function(I) I.GetType.Name & ":" & If(I.SourceVeltaNoObject Is Nothing, "-", I.SourceVeltaNoObject.GetType.Name))))
-        If X IsNot Nothing AndAlso X.SelectedVeltaNoUIItems.Count > 0 AndAlso TypeOf X.SelectedVeltaNoUIItems.InnerList(0).SourceVeltaNoObject Is VeltaNoTimeMachineStoredFile Then
-            Try
-                Dim T = X.GetRibbonTemplate()
-                Console.Error.WriteLine("template ok " & (T.GetRibbonItemByFunctionCall("ValidateSelection") IsNot Nothing))
-                Dim I = X.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("ValidateSelection")
-                Console.Error.WriteLine("form ribbon has it " & (I IsNot Nothing))
-                If I IsNot Nothing Then I.IconOrMenuClicked()
-            Catch ex As Exception
-                Console.Error.WriteLine(ex.ToString)
-            End Try
-        End If
-        Return False
+
+    ''' <summary>The I-Os of the PLC as "type:ID".</summary>
+    Private Shared Function ImportedIOs(PLC As VeltaNoPLC) As String()
+        Return PLC.Children.List.OfType(Of VeltaNoPLCIO).Select(Function(IO) IO.Type & ":" & IO.IdentificationCode.Value).ToArray()
     End Function
 
 End Class

@@ -90,16 +90,90 @@ Public Class ExplorerGridExportJobsTests
             Dim Native As VeltaNoGridRowExecutedQuery = ProjectRow.ExecutedQueries.Single
             Assert.Equal("All Locations", Native.SourceQuery.Name)
             Assert.Equal(2, Native.Rows.Count)
-            Assert.All(Native.Rows, Sub(Row) Assert.IsType(Of VeltaNoLocation)(Row.SourceVeltaNoObject))
+            Assert.True(Native.Rows.All(Function(Row) TypeOf Row.SourceVeltaNoObject Is VeltaNoLocation))
             ' A second click on the lit item takes the query's rows away again.
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ExecuteQuery|All Locations")
             Assert.Empty(ProjectRow.ExecutedQueries)
 
             Dim Custom As VeltaNoGridRowExecutedQuery = OpenLocationList(Fixture, Project)
-            Assert.NotSame(MainView, Fixture.Editor.MainEditorContainer.ViewTray.ActiveView)
-            Assert.Same(Project, Custom.ParentRow.SourceVeltaNoObject)
+            Assert.False(MainView Is Fixture.Editor.MainEditorContainer.ViewTray.ActiveView)
+            Assert.True(Project Is Custom.ParentRow.SourceVeltaNoObject)
             Assert.Equal(VeltaNoGridRowExecutedQuery.RowDisplayTypes.GridRow, Custom.RowDisplayType)
-            Assert.Equal(Project.ChildrenWorkObjects.List.Cast(Of VeltaNoObject), Custom.Rows.Select(Function(Row) Row.SourceVeltaNoObject))
+            Assert.True(Project.ChildrenWorkObjects.List.Cast(Of VeltaNoObject).SequenceEqual(Custom.Rows.Select(Function(Row) Row.SourceVeltaNoObject)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClassPickedInTheExplorerOpensOnOkAndNothingOpensOnCancel()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Dim Editor As VeltaNoEditorForm = Fixture.OpenEditor()
+            Dim Tabs As List(Of VeltaNoViewTab) = Editor.MainEditorContainer.ViewTray.ViewTabTray.Tabs
+
+            ' The environment's work field classes, in a modal explorer: the user picks Component, OK.
+            Fixture.ExplorerAnswers.Enqueue("Component")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenClass")
+            Assert.Contains("VeltaNoExplorerForm: Component", Fixture.ClosedWindows)
+            Dim Opened As VeltaNoObject = Editor.MainEditorContainer.ViewTray.ActiveView.RootObject
+            Assert.True(Opened Is Fixture.Session.Environment(True).GetClassByName("Component"), Opened.GetType.Name & " " & Opened.DisplayedLabel)
+
+            Dim TabCount As Integer = Tabs.Count
+            Fixture.DialogHandler = Function(Window As Form)
+                                        If TypeOf Window Is VeltaNoExplorerForm Then VeltaNoTestSession.RunRibbonFunction(CType(Window, VeltaNoForm), "CancelSelection")
+                                        Return TypeOf Window Is VeltaNoExplorerForm
+                                    End Function
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenClass")
+            Assert.Equal(TabCount, Tabs.Count)
+            Assert.Empty(Application.OpenForms.OfType(Of VeltaNoExplorerForm))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExploredProjectOpensInANewEditorTabFromTheExplorer()
+        Using Fixture As New VeltaNoTestSession
+            Dim Project As VeltaNoWorkObject = StartOnProjectWithTwoLocations(Fixture)
+            Dim Explored As VeltaNoObject = Nothing
+            Fixture.DialogHandler = Function(Window As Form)
+                                        Dim Explorer As VeltaNoExplorerForm = TryCast(Window, VeltaNoExplorerForm)
+                                        If Explorer Is Nothing Then Return False
+                                        Explored = Explorer.MainView.TreeView.RootRow.SourceVeltaNoObject
+                                        VeltaNoTestSession.RunRibbonFunction(Explorer, "OpenView")
+                                        Return True
+                                    End Function
+            Fixture.SelectInTree(Project)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Explore")
+            Assert.True(Project Is Explored)
+            Assert.Empty(Application.OpenForms.OfType(Of VeltaNoExplorerForm))
+            Dim Opened As VeltaNoView = Fixture.Editor.MainEditorContainer.ViewTray.ActiveView
+            Assert.False(Opened Is Fixture.Editor.MainEditorContainer.MainView)
+            Assert.True(Opened.RootObject Is Project)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub QueryCellTakesTheNameTheUserTypesAndATakenNameIsAskedAgain()
+        Using Fixture As New VeltaNoTestSession
+            Dim Project As VeltaNoWorkObject = StartOnProjectWithTwoLocations(Fixture)
+            ' The project's class in a tab, its native query "Explorer queries" run on it.
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ExploreClass")
+            Dim ClassTree As VeltaNoTreeView = Fixture.Editor.MainEditorContainer.ViewTray.ActiveView.TreeView
+            Assert.True(ClassTree.RootRow.SourceVeltaNoObject Is Project.Class)
+            ClickOn(ClassTree.RootRow.RowHeader, ClassTree)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ExecuteQuery|Explorer queries")
+            Dim QueryRow As VeltaNoGridRow = ClassTree.RootRow.ExecutedQueries.Single.Rows.Single(Function(Row) Row.SourceVeltaNoObject.DisplayedLabel = "Location list")
+            ClickOn(QueryRow.RowHeader, ClassTree)
+            Dim LocationList As VeltaNoExplorerQuery = CType(QueryRow.SourceVeltaNoObject, VeltaNoExplorerQuery)
+
+            Fixture.Answers.Enqueue("Summary")
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateQueryCell")
+            Assert.Equal({"Summary"}, LocationList.QueryCells.List.Cast(Of VeltaNoExplorerQueryCell).Select(Function(Cell) Cell.Name))
+
+            ' The same name again: a warning, the question again (cancelled), no second cell.
+            Fixture.ClosedWindows.Clear()
+            Fixture.Answers.Enqueue("Summary")
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateQueryCell")
+            Assert.Equal({"frmUserInput: Enter name for new Query cell:", "VeltaNoMessageBox: VeltaNo Electrical", "frmUserInput: VeltaNo Electrical"}, Fixture.ClosedWindows)
+            Assert.Single(LocationList.QueryCells.List)
         End Using
     End Sub
 
@@ -177,7 +251,7 @@ Public Class ExplorerGridExportJobsTests
                 Using Book As New XLWorkbook(Written)
                     Dim Sheet As IXLWorksheet = Book.Worksheet("Report")
                     Assert.Equal("Location report", Sheet.Cell("A1").GetString)
-                    Assert.Equal(ValueOf(Project, "GetAllLocations.Description"), Sheet.Cell("A2").GetString)
+                    Assert.Equal(ValueOf(Project, "GetAllLocations.Description").Replace(vbCr, ""), Sheet.Cell("A2").GetString)
                     Dim DescriptionColumn As Integer = 2 + Grid.Columns("Description").Index
                     Assert.Equal("Description", Sheet.Cell(4, DescriptionColumn).GetString)
                     Assert.Equal("Control room", Sheet.Cell(5, DescriptionColumn).GetString)
@@ -187,6 +261,109 @@ Public Class ExplorerGridExportJobsTests
             Finally
                 File.Delete(Written)
             End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A project with an A4 sheet holding a red rectangle (drawn with the mouse) and an A3 sheet,
+    ''' both made with "CreateSheet" and its size explorer; the A4 sheet's tab is left active.
+    ''' </summary>
+    Private Shared Function StartOnProjectWithTwoSheets(Fixture As VeltaNoTestSession) As VeltaNoWorkObject
+        Fixture.Start()
+        VeltaNoTestSession.RunRibbonFunction(Fixture.OpenEditor(), "CreateSubItem|Project")
+        Dim Project As VeltaNoWorkObject = Fixture.Session.GetProjects().Cast(Of VeltaNoWorkObject).Single
+        For Each Size As String In {"A3", "A4"}
+            Fixture.SelectInTree(Project)
+            Fixture.ExplorerAnswers.Enqueue(Size)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateSheet")
+        Next
+        VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateRectangle")
+        VeltaNoTestSession.Click(Fixture.Display(), New Point(100, 100))
+        VeltaNoTestSession.Click(Fixture.Display(), New Point(300, 200))
+        VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SelectionMode")
+        Dim Sheet As VeltaNoSheet = CType(Fixture.Display().SourceVeltaNoObject, VeltaNoSheet)
+        Sheet.Children.List.OfType(Of VeltaNoRectangleObject).Single.DrawingLineColor = Color.Red
+        Return Project
+    End Function
+
+    Private Shared ReadOnly Red As Func(Of Color, Boolean) = Function(Pixel) Pixel.R - Pixel.G > 15 AndAlso Pixel.R - Pixel.B > 15
+    Private Shared ReadOnly Grey As Func(Of Color, Boolean) = Function(Pixel) Pixel.R < 230 AndAlso Math.Abs(Pixel.R - Pixel.G) < 10 AndAlso Math.Abs(Pixel.R - Pixel.B) < 10
+
+    Private Shared Function Pixels(Image As Bitmap, Kind As Func(Of Color, Boolean), Optional Area As Rectangle = Nothing) As Integer
+        If Area.IsEmpty Then Area = New Rectangle(Point.Empty, Image.Size)
+        Dim Count As Integer = 0
+        For X As Integer = Area.Left To Area.Right - 1
+            For Y As Integer = Area.Top To Area.Bottom - 1
+                If Kind(Image.GetPixel(X, Y)) Then Count += 1
+            Next
+        Next
+        Return Count
+    End Function
+
+    ''' <summary>
+    ''' The pages of the next document the machine's file printer (CUPS-PDF, writing to ~/PDF)
+    ''' writes, rendered with ghostscript. The PDF is deleted afterwards.
+    ''' </summary>
+    Private Shared Function NextPrintedPages(Printed As Action, Work As String) As List(Of Bitmap)
+        Dim Folder As String = Path.Combine(System.Environment.GetEnvironmentVariable("HOME"), "PDF")
+        Dim Before As String() = If(Directory.Exists(Folder), Directory.GetFiles(Folder), {})
+        Printed()
+        Dim Pdf As String = Nothing
+        For Wait As Integer = 1 To 600
+            Threading.Thread.Sleep(100)
+            If Directory.Exists(Folder) Then Pdf = Directory.GetFiles(Folder, "*.pdf").Except(Before).FirstOrDefault
+            If Pdf IsNot Nothing AndAlso Wait > 10 AndAlso File.ReadAllText(Pdf).Contains("%%EOF") Then Exit For
+        Next
+        Assert.NotNull(Pdf)
+        Directory.CreateDirectory(Work)
+        Using Ghostscript As Process = Process.Start("gs", "-q -dBATCH -dNOPAUSE -sDEVICE=png16m -r40 -o """ & Path.Combine(Work, "page%d.png") & """ """ & Pdf & """")
+            Ghostscript.WaitForExit(60000)
+        End Using
+        File.Delete(Pdf)
+        Return Directory.GetFiles(Work, "page*.png").OrderBy(Function(Name) Name).Select(Function(Name) New Bitmap(Name)).ToList
+    End Function
+
+    <Fact>
+    Public Sub PreviewShowsTheSheetAndPrintingWritesEverySheetInColourThenMonochrome()
+        Using Fixture As New VeltaNoTestSession
+            Dim Project As VeltaNoWorkObject = StartOnProjectWithTwoSheets(Fixture)
+
+            ' The sheet's own "Print preview": the preview dialog on the screen shows the red rectangle.
+            Dim Shown As Integer = -1
+            Fixture.DialogHandler = Function(Window As Form)
+                                        If Not TypeOf Window Is PrintPreviewDialog OrElse Shown >= 0 Then Return False
+                                        Dim Screen As String = Path.Combine(Fixture.Folder, "preview.png")
+                                        VeltaNoTestSession.Screenshot(Screen)
+                                        Using Image As New Bitmap(Screen)
+                                            Shown = Pixels(Image, Red, Window.RectangleToScreen(Window.Controls.OfType(Of PrintPreviewControl).Single.Bounds))
+                                        End Using
+                                        Return False
+                                    End Function
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "PrintPreview")
+            Assert.True(Shown > 0)
+
+            ' "Print document" of the project: the explorer offers every sheet selected, OK prints them.
+            Dim Offered As New List(Of String)
+            Fixture.DialogHandler = Function(Window As Form)
+                                        Dim Explorer As VeltaNoExplorerForm = TryCast(Window, VeltaNoExplorerForm)
+                                        If Explorer Is Nothing Then Return False
+                                        Offered.AddRange(Explorer.GetSelectedVeltaNoObjects.Select(Function(Picked) Picked.DisplayedLabel))
+                                        VeltaNoTestSession.RunRibbonFunction(Explorer, "ValidateSelection")
+                                        Return True
+                                    End Function
+            Fixture.SelectInTree(Project)
+            Dim Colour As List(Of Bitmap) = NextPrintedPages(Sub() VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "PrintDocument"), Path.Combine(Fixture.Folder, "Colour"))
+            Assert.Equal(2, Offered.Count)
+            Assert.Equal(2, Colour.Count)
+            Assert.True(Colour.All(Function(Page) Page.Width > Page.Height))
+            Assert.True(Pixels(Colour(0), Red) > 0)
+
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "PrintToMonochrome")
+            Assert.True(Fixture.Session.PrintToMonochrome)
+            Dim Monochrome As List(Of Bitmap) = NextPrintedPages(Sub() VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "PrintDocument"), Path.Combine(Fixture.Folder, "Monochrome"))
+            Assert.Equal(2, Monochrome.Count)
+            Assert.Equal(0, Pixels(Monochrome(0), Red))
+            Assert.True(Pixels(Monochrome(0), Grey) > Pixels(Colour(0), Grey))
         End Using
     End Sub
 

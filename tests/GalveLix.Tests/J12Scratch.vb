@@ -10,37 +10,37 @@ Public Class J12Scratch
     Public Sub Explore()
         Using Fixture As New VeltaNoTestSession
             Fixture.Start()
-            Fixture.Session.Environment(True).GetClassByName("Project").AddExplorerQuery("Location list", "GetAllLocations", "Locations of the project", "", True)
-            Dim Editor As VeltaNoEditorForm = Fixture.OpenEditor()
-            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|Project")
+            VeltaNoTestSession.RunRibbonFunction(Fixture.OpenEditor(), "CreateSubItem|Project")
             Dim Project As VeltaNoWorkObject = Fixture.Session.GetProjects().Cast(Of VeltaNoWorkObject).Single
-            For Each Location As Integer In {1, 2}
+            For Each Size As String In {"A3", "A4"}
                 Fixture.SelectInTree(Project)
-                VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|Location")
+                Fixture.ExplorerAnswers.Enqueue(Size)
+                VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateSheet")
             Next
+            Dim Editor = Fixture.Editor
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateRectangle")
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(100, 100))
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(300, 200))
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SelectionMode")
+            Dim Sheet As VeltaNoSheet = CType(Fixture.Display().SourceVeltaNoObject, VeltaNoSheet)
+            Sheet.Children.List.OfType(Of VeltaNoRectangleObject).Single.DrawingLineColor = Color.Red
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "PrintPreview")
+            Log("preview flag " & Fixture.Session.PrintForPrintPreview & " controller " & Fixture.Session.CurrentPrintDocument.PrintController.GetType.FullName)
+            Fixture.DialogHandler = Function(Window As Form)
+                                        Log("dialog " & Window.GetType.Name)
+                                        Dim Explorer As VeltaNoExplorerForm = TryCast(Window, VeltaNoExplorerForm)
+                                        If Explorer Is Nothing Then Return False
+                                        Log("offered " & Explorer.GetSelectedVeltaNoObjects.Count)
+                                        VeltaNoTestSession.RunRibbonFunction(Explorer, "ValidateSelection")
+                                        Return True
+                                    End Function
             Fixture.SelectInTree(Project)
-            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ExecuteQuery|Location list")
-            Dim Tab As VeltaNoView = Fixture.Editor.MainEditorContainer.ViewTray.ActiveView
-            Tab.TreeView.RootRow.SubRowsExpanded = True
-            Application.DoEvents()
-            Dim Grid = Tab.TreeView.RootRow.ExecutedQueries.Single
-            For Each Col In Grid.Columns.Values
-                Log("col " & Col.Name & " " & Col.Left & "," & Col.Top & " " & Col.Width & "x" & Col.Height & " idx " & Col.Index)
-            Next
-            Dim C = Grid.Columns.Values.First
-            Click(C, Tab.TreeView)
-            Log("over " & If(Tab.TreeView.MouseOverItem Is Nothing, "none", Tab.TreeView.MouseOverItem.GetType.Name))
-            Log("selected " & String.Join(",", Editor.SelectedVeltaNoUIItems.InnerList.Select(Function(I) I.GetType.Name)))
-            VeltaNoTestSession.Screenshot("/tmp/j12/cols.png")
+            Log("sel " & String.Join(",", Editor.SelectedVeltaNoUIItems.InnerList.Select(Function(I) I.SourceVeltaNoObject.GetType.Name)))
+            Dim Ri = Editor.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("PrintDocument")
+            Log("callers " & String.Join(",", Ri.CallerObjects.Select(Function(C) C.GetType.Name)) & " enabled " & Ri.Enabled & " threading " & VeltaNoThreadingProcess.ThreadingInProcess)
+            AddHandler Fixture.Session.CurrentPrintDocument.PrintPage, Sub(s, e) Log("page " & e.PageSettings.Landscape)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "PrintDocument")
+            Log("closed " & String.Join("|", Fixture.ClosedWindows))
         End Using
-    End Sub
-
-    Shared Sub Click(Item As IVeltaNoTreeViewItem, TreeView As VeltaNoTreeView)
-        Dim Middle As New Point(Item.Left + Item.Width \ 2, Item.Top + Item.Height \ 2 - TreeView.VerticalOffSet)
-        VeltaNoTestSession.Raise(TreeView, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, Middle.X, Middle.Y, 0))
-        VeltaNoTestSession.Raise(TreeView, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, Middle.X, Middle.Y, 0))
-        VeltaNoTestSession.Raise(TreeView, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, Middle.X, Middle.Y, 0))
-        VeltaNoTestSession.Raise(TreeView, "OnDoubleClick", EventArgs.Empty)
-        Application.DoEvents()
     End Sub
 End Class

@@ -133,6 +133,81 @@ Public Class SessionJobsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Answers the quick setup as a user clicks through it: Australian/NZ symbols, rung numbering,
+    ''' the company details typed in and a logo picked by double-clicking the logo box.
+    ''' </summary>
+    Private Shared Function FillQuickSetup(Fixture As VeltaNoTestSession, Form As GalveLix.VeltaNoQuickSetupForm, LogoFile As String) As Boolean
+        ' The form's parts: its fields, or the properties VB makes of its WithEvents fields.
+        Dim Part = Function(Name As String) As Object
+                       Dim Flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+                       Dim Field As Reflection.FieldInfo = Form.GetType.GetField(Name, Flags)
+                       If Field IsNot Nothing Then Return Field.GetValue(Form)
+                       Return Form.GetType.GetProperty(Name, Flags).GetValue(Form, Nothing)
+                   End Function
+        Dim Press = Sub(Target As Object) VeltaNoTestSession.Raise(Target, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+        Press(Part("_NextButton"))
+        Press(Part("_AusButton"))
+        Press(Part("_NextButton"))
+        Press(Part("_RungNumberingButton"))
+        Press(Part("_NextButton"))
+        CType(Part("_CompanyNameTextBox"), GalveLix.VeltaNoQuickSetupTextBox).Text = "Acme Controls"
+        CType(Part("_StreetAddressTextBox"), GalveLix.VeltaNoQuickSetupTextBox).Text = "12 Relay Road"
+        CType(Part("_CityTextBox"), GalveLix.VeltaNoQuickSetupTextBox).Text = "Perth"
+        CType(Part("_EmailTextBox"), GalveLix.VeltaNoQuickSetupTextBox).Text = "office@acme.example"
+        CType(Part("_PhoneNumberTextBox"), GalveLix.VeltaNoQuickSetupTextBox).Text = "555 0100"
+        Fixture.FileAnswers.Enqueue(LogoFile)
+        VeltaNoTestSession.Raise(Part("_LogoSelector"), "OnDoubleClick", EventArgs.Empty)
+        Press(Part("_NextButton"))
+        Press(Part("_NextButton"))
+        Return True
+    End Function
+
+    <Fact>
+    Public Sub FirstStartShowsTheQuickSetupWhoseChoicesGoIntoTheEnvironment()
+        Using Fixture As New VeltaNoTestSession(FirstStart:=True)
+            Dim LogoFile As String = Path.Combine(Fixture.Folder, "Acme.png")
+            Using Logo As New Bitmap(64, 32)
+                Graphics.FromImage(Logo).Clear(Color.Red)
+                Logo.Save(LogoFile, Imaging.ImageFormat.Png)
+            End Using
+            Dim Answered As Boolean = False
+            Fixture.DialogHandler = Function(Form)
+                                        If Answered OrElse TypeOf Form IsNot GalveLix.VeltaNoQuickSetupForm Then Return False
+                                        Answered = True
+                                        Return FillQuickSetup(Fixture, CType(Form, GalveLix.VeltaNoQuickSetupForm), LogoFile)
+                                    End Function
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Assert.True(Session.FirstStartUp)
+            Dim Editor = Fixture.OpenEditor()
+
+            Assert.True(Answered)
+            Dim Environment As VeltaNoEnvironment = Session.Environment(True)
+            Assert.Equal("Aus Symbol library", Session.DefaultLibrary)
+            Assert.Equal({"Acme Controls", "12 Relay Road", "Perth", "office@acme.example", "555 0100"}, {Environment.CompanyName, Environment.StreetAddress, Environment.City, Environment.EmailAddress, Environment.PhoneNumber})
+            Dim Library As VeltaNoLibrary = Environment.GetDefaultLibrary()
+            Assert.Equal("Component by rung numbering format", Library.GetNumberingFormatForClass(Environment.GetClassByName("Component")).Name)
+            Assert.Equal("Wire by rung numbering format", Library.GetNumberingFormatForClass(Environment.GetClassByName("Control")).Name)
+            Using SavedLogo As New Bitmap(Path.Combine(Environment.EnvironmentPath, "Images", "Logo.png"))
+                ' Scaled into a 300 x 300 square, centred: the 64 x 32 logo takes its middle band.
+                Assert.Equal(New Size(300, 300), SavedLogo.Size)
+                Assert.Equal(Color.Red.ToArgb, SavedLogo.GetPixel(150, 150).ToArgb)
+                Assert.Equal(0, SavedLogo.GetPixel(150, 10).A)
+            End Using
+            ' Then the welcome form, as at every start while it is asked for.
+            Assert.Contains(Fixture.ClosedWindows, Function(Window) Window.StartsWith("VeltaNoWelcomeForm"))
+
+            ' Run again from the ribbon and cancelled: nothing changes.
+            Fixture.DialogHandler = Nothing
+            Fixture.MessageAnswers.Enqueue("Run VeltaNo using current settings")
+            Fixture.SelectInTree(Session)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "RunQuickSetup")
+            Assert.Contains(Fixture.ClosedWindows, Function(Window) Window.StartsWith("VeltaNoQuickSetupForm"))
+            Assert.Equal("Aus Symbol library", Session.DefaultLibrary)
+            Assert.Equal("Acme Controls", Environment.CompanyName)
+        End Using
+    End Sub
+
     Private Shared Function EnvironmentNames(Session As VeltaNoSession) As String()
         Return Session.GetEnvironments().Select(Function(Environment) Environment.DisplayedLabel).OrderBy(Function(Name) Name).ToArray()
     End Function

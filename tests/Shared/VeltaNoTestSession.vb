@@ -29,6 +29,8 @@ Public Class VeltaNoTestSession
     Public ReadOnly Answers As New Queue(Of String)
     '''<summary>Answers the next file dialogs (open, save as) with these paths, in order.</summary>
     Public ReadOnly FileAnswers As New Queue(Of String)
+    '''<summary>Answers the next program message boxes (buttons painted in a tray) with the button of this text.</summary>
+    Public ReadOnly MessageAnswers As New Queue(Of String)
     '''<summary>Answers the next explorer dialogs: selects the row showing the object with this label, then OK.</summary>
     Public ReadOnly ExplorerAnswers As New Queue(Of String)
     Private ReadOnly _Closer As New Timer With {.Interval = 300}
@@ -246,13 +248,17 @@ Public Class VeltaNoTestSession
         For Each OpenForm As Form In Application.OpenForms.Cast(Of Form).ToList()
             ' Answering a window runs the program's code, which may pump this timer again: a
             ' window being answered is left alone, a window it opens is handled.
+            ' It runs from the message loop, not in this tick: a window it opens gets its own ticks.
             If Not OpenForm.Modal OrElse _Handling.Contains(OpenForm) Then Continue For
             _Handling.Add(OpenForm)
-            Try
-                HandleModalWindow(OpenForm)
-            Finally
-                _Handling.Remove(OpenForm)
-            End Try
+            Dim Handled As Form = OpenForm
+            OpenForm.BeginInvoke(New MethodInvoker(Sub()
+                                                       Try
+                                                           HandleModalWindow(Handled)
+                                                       Finally
+                                                           _Handling.Remove(Handled)
+                                                       End Try
+                                                   End Sub))
         Next
     End Sub
 
@@ -278,6 +284,19 @@ Public Class VeltaNoTestSession
                 RunRibbonFunction(Explorer, "ValidateSelection")
                 Exit Sub
             End If
+        End If
+        ' The program's message boxes paint their buttons: the mouse goes to the one answered and clicks.
+        Dim Tray As Reflection.PropertyInfo = OpenForm.GetType.GetProperty("ButtonsTray", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        If Tray IsNot Nothing AndAlso MessageAnswers.Count > 0 Then
+            Dim Answer As String = MessageAnswers.Peek()
+            For Each Button As Object In Tray.GetValue(OpenForm, Nothing).Buttons
+                If Button.Prompt <> Answer AndAlso Button.PromptID <> Answer Then Continue For
+                ClosedWindows.Add(OpenForm.GetType.Name & ": " & MessageAnswers.Dequeue())
+                Dim Centre As Point = Button.DisplayedArea.Location + New Size(Button.DisplayedArea.Width \ 2, Button.DisplayedArea.Height \ 2)
+                Raise(OpenForm, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, Centre.X, Centre.Y, 0))
+                Raise(OpenForm, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, Centre.X, Centre.Y, 0))
+                Exit Sub
+            Next
         End If
         Dim Owner As Object = OpenForm.GetType.GetField("owner", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)?.GetValue(OpenForm)
         If TypeOf Owner Is FolderBrowserDialog AndAlso FileAnswers.Count > 0 Then
