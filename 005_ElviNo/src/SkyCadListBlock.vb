@@ -460,6 +460,8 @@ Public Class VeltaNoListBlock
     Private _ListBlockGroup As VeltaNoDictionary
     Public ReadOnly Property QueryResults As List(Of VeltaNoQueryResult) Implements VeltaNoInterfaces.IVeltaNoQueryResultCarrier.QueryResults
         Get
+            ' Also read while the base constructor runs, before the field initialiser below.
+            If _QueryResults Is Nothing Then _QueryResults = New List(Of VeltaNoQueryResult)
             Return _QueryResults
         End Get
     End Property

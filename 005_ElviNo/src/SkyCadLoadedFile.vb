@@ -554,6 +554,9 @@ AfterClone:
                 ' ShouldResolveDuringLoad check is measured against.
                 If RootConfigurationObject Is Nothing Then
                     RootConfigurationObject = CurrentObject
+                    ' Objects of an environment's own file (its text templates) belong to it: it
+                    ' isn't in the session yet, so looking it up by name would load it again.
+                    CurrentConfiguration = TryCast(CurrentObject, VeltaNoEnvironment)
                 End If
                 If CurrentObject.ShouldResolveDuringLoad(RootConfigurationObject) Then
                     CurrentObject.ProcessReferencesAfterLoad(SubObjects, ParentObject, CurrentConfiguration)

@@ -65,8 +65,8 @@ Partial Public Class VeltaNoEnvironment
         Dim DefaultLibrary As String = ClassLibraries.Catalogue.Path & System.IO.Path.DirectorySeparatorChar & LibraryName.Trim() & cstVeltaNoFileExtension
         ' When no file for the name exists in the Library class catalogue folder, the session's
         ' default library is looked up instead. Libraries is keyed by the trimmed, upper-cased
-        ' name.
-        If Not File.Exists(DefaultLibrary) Then LibraryName = Session.DefaultLibrary
+        ' name, so the file is matched by its name in any case, as on Windows.
+        If Not (Directory.Exists(ClassLibraries.Catalogue.Path) AndAlso Directory.GetFiles(ClassLibraries.Catalogue.Path).Any(Function(Found) String.Equals(System.IO.Path.GetFileName(Found), System.IO.Path.GetFileName(DefaultLibrary), StringComparison.OrdinalIgnoreCase))) Then LibraryName = Session.DefaultLibrary
 
 
         If Libraries.ContainsKey(LibraryName.Trim().ToUpper()) Then Element = Libraries.Item(LibraryName.Trim.ToUpper())

@@ -166,7 +166,8 @@ Partial Public Class VeltaNoPLCModule
             If localIO IsNot Nothing Then
                 BlockCounter += 1
                 If BlockCounter = NumberOfGroups + 1 Then
-                    BlockCounter = 0
+                    ' The IO that opens the new group is its first one.
+                    BlockCounter = 1
                     CurrentIOGroup = New VeltaNoDictionary
                     IOGroupList.Add(CurrentIOGroup)
                 End If

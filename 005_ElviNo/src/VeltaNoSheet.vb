@@ -685,7 +685,8 @@ Partial Public Class VeltaNoSheet
 
 #Region "Get the title block object"
     Private Function GetTitleBlock() As VeltaNoTitleBlock
-        For Each xObject As VeltaNoGraphicalObject In ChildrenGraphicalObjects.List
+        ' Children, not ChildrenGraphicalObjects: that scan deletes a child still in its constructor.
+        For Each xObject As VeltaNoObject In Children.List
             Dim xTitleBlockObject As VeltaNoTitleBlock = TryCast(xObject, VeltaNoTitleBlock)
             If xTitleBlockObject IsNot Nothing Then Return xTitleBlockObject
         Next

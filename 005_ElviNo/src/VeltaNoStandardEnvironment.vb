@@ -62,12 +62,15 @@ Graphical object > Arc
 Graphical object > Ellipse
 Graphical object > Text
 Text : Value, Size=20, Font, Color, Alignment, Bold, Italic, Underlined, Strikeout, Word wrap, Max width, Opaque background, Draw contour, Contour color, Contour width, Contour line style
+Text > Text template
+Text template : AddAtCreation, Description
 Graphical object > Dimension
 Dimension : Arrow length=300, Arrow width=100, Arrow display type, Orthogonality
 Root class > Library
 Root class > Library class folder
 Library class folder : Referenced class, Numbering format
 Library : Symbol standard, Folder alphabetical sort
+Library ! Allow save = TRUE
 Root class > Revision
 Revision : Approved by, Date, Number, Status=Open
 Revision > Revision branch
@@ -106,12 +109,28 @@ Terminal junction ! ID Property = Name
 Terminal junction > Ground terminal junction
 Root class > Connection port
 Connection port ! ID Property = Name
+Connection port : Type
 Connection port > Bridge Connection Port
 Graphical object > Graphical block
 Graphical block > Layout block
+Graphical block : Draw contour, Contour color, Contour line Style, Contour offset=0, Contour width=1, Use drawing color
+Graphical block > Connection
+Connection : Net class, Net branch class, Width=40, Connection dot size=60, Text offset=0, Text position=50, Wire text position=50, Minimal length to show number=0, Orthogonal, Priority connection, Hide arrow, Hide cabling info, Hide number, Show dotted when external
 Graphical block > Work block
-Work block : Work object class
+Work block : Work object class, Default part number
+Work block ! Required points for creation = 1
+Graphical block > Title Block
+Title Block ! Required points for creation = 0
+Title Block : Show coordinates=FALSE, Title block position=Lower right, Use line numbers=FALSE, Isolate numbering by rung number section=FALSE, Cross reference format, Coordinates width=500, Coordinates font=Arial, Coordinates font size=200, Coordinates font Bold=FALSE, Coordinates font Italic=FALSE, Coordinates font Strikeout=FALSE, Coordinates font Underlined=FALSE, Coordinates inside line=FALSE, Coordinates separators=TRUE, Overlap coordinates=FALSE
+Title Block : Row separation method=Number of rows, Row fixed number=6, Row fixed height=5000, Row numbering type=Alphabetical, Row display order=Ascending, Row number start value=1, Row normalising character, Row top offset=0, Row bottom offset=0
+Title Block : Column separation method=Number of columns, Column fixed number=8, Column fixed width=5000, Column numbering type=Numerical, Column display order=Left to right, Column number start value=1
+Text > Title block coordinates settings
+Title block coordinates settings : Row top offset=0, Row bottom offset=0
+Graphical object > Graphical grouping
+Graphical grouping ! Required points for creation = 1
 Work block > Graphical terminal junction
+Work block > List block
+List block : Query, Sort ascending=TRUE, Sorting query, Source object query, Font name=Arial, Font size=25, Font color=-16777216
 Project + Location
 Terminal Strip + Terminal
 Terminal < Terminal junction
@@ -244,9 +263,20 @@ Connector ! Default Query = Connector pins"
             Next
         Next
 
+        ' The text each new wire carries (the one a named connection writes its net into), empty.
+        Dim ConnectionText As New VeltaNoTextTemplate(Environment.GetClassByName("Connection"), "Connection text")
+        ConnectionText.Value = ""
+        ConnectionText.AddAtCreation = True
+
         Dim LibraryClass As VeltaNoClass = Environment.GetClassByName("Library")
         For Each LibraryName As String In LibraryNames
             Dim NewLibrary As New VeltaNoLibrary(LibraryClass.Catalogue, LibraryName, False, False, False, Environment)
+            ' Its default list block, which grid queries are placed on sheets with: a titled table.
+            Dim ListBlockFolder As VeltaNoLibraryClassFolder = NewLibrary.GetOrCreateSpecificLibraryClass(Environment.GetClassByName("List block"))
+            Dim ListTitle As New VeltaNoTextObject(ListBlockFolder, "Title", New Point(0, 0))
+            ListTitle.Name = "Title"
+            Dim MainListBlock As New VeltaNoListBlock(ListBlockFolder, New List(Of VeltaNoGraphicalObject) From {ListTitle}, Nothing, "List block")
+            ListTitle.DeleteObject(False, False) ' the block holds its copy
             NewLibrary.Save(True, False, False)
         Next
         Environment.Save()

@@ -7,6 +7,7 @@
 ''' </summary>
 Public Class VeltaNoWorkBlock
     Inherits VeltaNoGraphicalBlock
+    Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier
 
     ''' <summary>
     ''' How a block's item structure is applied to a work object whose item structure differs
@@ -370,9 +371,31 @@ Public Class VeltaNoWorkBlock
         End Get
     End Property
 
+    ''' <summary>The work block or other carrier this block is nested in, if any.</summary>
+    Public ReadOnly Property ParentConnectionPointCarrier As VeltaNoInterfaces.IVeltaNoConnectionPointCarrier Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.ParentConnectionPointCarrier
+        Get
+            Return TryCast(Parent(False), VeltaNoInterfaces.IVeltaNoConnectionPointCarrier)
+        End Get
+    End Property
+
+    ''' <summary>The user adds connection points to a block (symbol authoring).</summary>
+    Public Overrides ReadOnly Property CanAddConnectionPoint As Boolean
+        Get
+            Return True
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' A new connection point of the block where the user clicked (ScaledMousePosition is in the
+    ''' block's own coordinates).
+    ''' </summary>
+    Public Sub AddConnectionPoint(ByVal ScaledMousePosition As Point) Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.AddConnectionPoint
+        Dim NewConnectionPoint As New VeltaNoConnectionPoint(Me, ScaledMousePosition.X, ScaledMousePosition.Y, False, False, False, True)
+    End Sub
+
     Private _CashedConnectionPoints As VeltaNoDictionary
     ''' <summary>The connection points that are direct children of the block.</summary>
-    Public ReadOnly Property ConnectionPoints As VeltaNoDictionary
+    Public ReadOnly Property ConnectionPoints As VeltaNoDictionary Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.ConnectionPoints
         Get
             If _CashedConnectionPoints Is Nothing Then
                 _CashedConnectionPoints = New VeltaNoDictionary
@@ -405,7 +428,7 @@ Public Class VeltaNoWorkBlock
     ''' carriers it holds. Points of child work blocks belong to those blocks (and to the child work
     ''' objects they represent), so they are not included.
     ''' </summary>
-    Public Overrides ReadOnly Property AllSubConnectionPoints As VeltaNoDictionary
+    Public Overrides ReadOnly Property AllSubConnectionPoints As VeltaNoDictionary Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.AllSubConnectionPoints
         Get
             Dim Result As New VeltaNoDictionary(ConnectionPoints)
             For Each ChildGraphicalObject As VeltaNoGraphicalObject In ChildrenGraphicalObjects.List
@@ -488,8 +511,9 @@ Public Class VeltaNoWorkBlock
 #Region "Paste"
     ''' <summary>
     ''' A block pasted outside a library gets the work object it represents: a new one of its work
-    ''' object class under the parent work object when it represents none. An instantiated paste
-    ''' then takes the default catalogue part.
+    ''' object class when it represents none, under the parent work object, or under the root work
+    ''' object (project, system) when that parent is a drawing such as a sheet. An instantiated
+    ''' paste then takes the default catalogue part.
     ''' </summary>
     Public Overrides Sub JustGotPasted(ByVal PastedObjects As List(Of VeltaNoObject), Optional ByVal Instanciated As Boolean = False, Optional ByVal FromCut As Boolean = False)
         MyBase.JustGotPasted(PastedObjects, Instanciated, FromCut)
@@ -502,7 +526,7 @@ Public Class VeltaNoWorkBlock
 
         If RepresentedWorkObject Is Nothing AndAlso WorkObjectClass IsNot Nothing Then
             Dim ParentObject As VeltaNoWorkObject = ParentWorkObject
-            If ParentObject Is Nothing Then ParentObject = RootWorkObject
+            If ParentObject Is Nothing OrElse TypeOf ParentObject Is VeltaNoGraphicalElement Then ParentObject = RootWorkObject
             CreateWorkObjectIfNeeded(ParentObject, False)
         End If
 

@@ -427,6 +427,192 @@ Public Class DrawingJobsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A library folder of the editor's current library holding a component symbol (a 30 mm line
+    ''' with a connection point at each end) and a wire, shown in the library editor.
+    ''' </summary>
+    Private Shared Function LibrarySymbols(Fixture As VeltaNoTestSession) As VeltaNoGraphicalObject()
+        Dim LibraryEditor = Fixture.Editor.MainEditorContainer.LibraryEditor
+        Dim Folder As New VeltaNoLibraryFolder(LibraryEditor.CurrentLibrary, "Motors")
+        Dim Symbol As New VeltaNoWorkBlock(Folder, Nothing, Nothing, "Work block", WorkFieldClassName:="Component")
+        Dim Line As New VeltaNoLineSegmentObject(Symbol, New Point(0, 0), New Point(3000, 0))
+        Dim Left As New VeltaNoConnectionPoint(Symbol, 0, 0)
+        Dim Right As New VeltaNoConnectionPoint(Symbol, 3000, 0)
+        Dim Wire As New VeltaNoConnection(Folder)
+        Wire.EquipotentialClass = Fixture.Session.Environment(True).GetClassByName("Net")
+        Folder.Expanded = True
+        LibraryEditor.SetThumbnailViewer(Nothing)
+        Application.DoEvents()
+        Return {Symbol, Wire}
+    End Function
+
+    ''' <summary>A click on a thumbnail of the library editor.</summary>
+    Private Shared Sub Pick(Fixture As VeltaNoTestSession, Thumbnail As VeltaNoGraphicalObject)
+        Dim Viewer = Fixture.Editor.MainEditorContainer.LibraryEditor.ThumbnailViewers(CType(Thumbnail.Parent, VeltaNoLibraryFolder))
+        Dim Area = Viewer.GetThumnailArea(Thumbnail)
+        VeltaNoTestSession.Click(Viewer, New Point(Area.X + Area.Width \ 2, Area.Y + Area.Height \ 2))
+    End Sub
+
+    ''' <summary>Holds Shift on the X display (xdotool) while an action runs.</summary>
+    Private Shared Sub WithShift(Action As Action)
+        Process.Start("xdotool", "keydown shift").WaitForExit()
+        Application.DoEvents() : Threading.Thread.Sleep(300) : Application.DoEvents()
+        Try
+            Action()
+        Finally
+            Process.Start("xdotool", "keyup shift").WaitForExit()
+            Application.DoEvents() : Threading.Thread.Sleep(300) : Application.DoEvents()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SymbolPlacedFromTheLibraryCreatesOrLinksItsComponent()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Sheet = OpenSheet(Fixture)
+            Dim Project = CType(Sheet.Parent, VeltaNoWorkObject)
+            Dim Symbol = LibrarySymbols(Fixture)(0)
+            Pick(Fixture, Symbol)
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(150, 150))
+            Dim First = Assert.Single(Sheet.Children.List.OfType(Of VeltaNoWorkBlock))
+            Assert.Equal(Model(Fixture.Display(), New Point(150, 150)), First.StoredPosition)
+            Dim Component = First.RepresentedWorkObject
+            Assert.Equal("Component", Component.Class.Name)
+            Assert.Same(Project, Component.Parent)
+
+            ' With Shift held, the placed symbol is linked with a component the user picks.
+            Fixture.DialogHandler = Function(Dialog As Form)
+                                        Dim Explorer = TryCast(Dialog, VeltaNoExplorerForm)
+                                        If Explorer Is Nothing Then Return False
+                                        Dim Root = Explorer.MainView.TreeView.RootRow
+                                        Root.Selected = True
+                                        VeltaNoTestSession.RunRibbonFunction(Explorer, "ExecuteQuery|Components")
+                                        Root.ExecutedQueries.SelectMany(Function(Query) Query.Rows).Single(Function(Row) Row.SourceVeltaNoObject Is Component).Selected = True
+                                        VeltaNoTestSession.RunRibbonFunction(Explorer, "ValidateSelection")
+                                        Return True
+                                    End Function
+            Pick(Fixture, Symbol)
+            WithShift(Sub() VeltaNoTestSession.Click(Fixture.Display(), New Point(150, 300)))
+            Dim Second = Sheet.Children.List.OfType(Of VeltaNoWorkBlock).Single(Function(Block) Block IsNot First)
+            Assert.Same(Component, Second.RepresentedWorkObject)
+            ' The component made for the second symbol before the link is gone again.
+            Assert.Single(Project.ChildrenWorkObjects.List.OfType(Of VeltaNoWorkObject).Where(Function(Child) Child.Class.Name = "Component"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WiresJoinConnectionPointsAndShareTheirEquipotential()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Sheet = OpenSheet(Fixture)
+            Dim Display = Fixture.Display()
+            Dim Thumbnails = LibrarySymbols(Fixture)
+            ' Points on the grid so that wire ends meet connection points exactly.
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "EnableExtensionAxisSnap")
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SnapOrUnsnapToGrid")
+            For Each Place In {New Point(150, 150), New Point(150, 300)}
+                Pick(Fixture, Thumbnails(0))
+                VeltaNoTestSession.Click(Display, Place)
+            Next
+            Dim Ends = Sheet.Children.List.OfType(Of VeltaNoWorkBlock).Select(Function(Block) Display.RootGraphicalEditorItem.GetPositionRelativeToGraphicalDisplay(CType(Block.ConnectionPoints.List(1), VeltaNoConstructionPoint).DisplayedPosition(Sheet), True)).ToList
+
+            ' One phase: from the first symbol's right point to a corner; a second wire from there
+            ' to the other symbol.
+            Pick(Fixture, Thumbnails(1))
+            Dim Corner As New Point(Ends(0).X + 60, (Ends(0).Y + Ends(1).Y) \ 2)
+            Move(Display, New Point(2, 2))
+            VeltaNoTestSession.Click(Display, Ends(0))
+            VeltaNoTestSession.Click(Display, Corner)
+            Pick(Fixture, Thumbnails(1))
+            VeltaNoTestSession.Click(Display, Corner)
+            VeltaNoTestSession.Click(Display, Ends(1))
+            Dim Joined = Sheet.Children.List.OfType(Of VeltaNoConnection).ToList
+            Assert.Equal(2, Joined.Count)
+            Assert.Equal(Model(Display, Ends(0)), Joined(0).StoredPosition)
+            Assert.True(Joined(0).IsPoint1Connected)
+            ' A wire of its own elsewhere.
+            Pick(Fixture, Thumbnails(1))
+            VeltaNoTestSession.Click(Display, New Point(100, 400))
+            VeltaNoTestSession.Click(Display, New Point(200, 400))
+            Dim Alone = Sheet.Children.List.OfType(Of VeltaNoConnection).Except(Joined).Single
+
+            ' The nets are built when the project is renumbered.
+            Fixture.SelectInTree(CType(Sheet.Parent, VeltaNoObject))
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Renumber")
+            Assert.NotNull(Joined(0).AssociatedEquipotential)
+            Assert.Same(Joined(0).AssociatedEquipotential, Joined(1).AssociatedEquipotential)
+            Assert.NotSame(Joined(0).AssociatedEquipotential, Alone.AssociatedEquipotential)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TwoPhaseWiresTakeTheSpacingSetWithTheWheel()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Sheet = OpenSheet(Fixture)
+            Dim Display = Fixture.Display()
+            Dim Wire = LibrarySymbols(Fixture)(1)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "EnableExtensionAxisSnap")
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SnapOrUnsnapToGrid")
+            Dim Widths As New List(Of Integer)
+            For Each Notch In {0, -120}
+                Dim Before = Sheet.Children.List.OfType(Of VeltaNoConnection).ToList
+                Pick(Fixture, Wire)
+                VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "TwoPhaseConnection")
+                Dim Left = If(Notch = 0, 100, 300)
+                ' Start, direction of the phases, end.
+                For Each Click In {New Point(Left, 100), New Point(Left, 110), New Point(Left + 60, 200)}
+                    VeltaNoTestSession.Click(Display, Click)
+                Next
+                ' A right click takes back the last point; it is clicked again.
+                VeltaNoTestSession.Click(Display, New Point(Left + 60, 200), MouseButtons.Right)
+                Assert.Equal(2, Display.ConnectionInsertionPoints.Count)
+                VeltaNoTestSession.Click(Display, New Point(Left + 60, 200))
+                ' Shift and the wheel widen the spacing between the phases.
+                If Notch <> 0 Then WithShift(Sub() VeltaNoTestSession.Raise(Fixture.Editor, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, Left + 60, 250, Notch)))
+                VeltaNoTestSession.Click(Display, New Point(Left + 60, 300))
+                Dim Phases = Sheet.Children.List.OfType(Of VeltaNoConnection).Except(Before).ToList
+                Assert.True(Phases.Count >= 2)
+                Dim Xs = Phases.SelectMany(Function(Phase) {Phase.StoredPosition.X, Phase.StoredPosition.X + Phase.Point1.StoredPosition.X}).ToList
+                Widths.Add(Xs.Max - Xs.Min)
+                VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "OnePhaseConnection")
+            Next
+            Assert.True(Widths(0) > 0)
+            Assert.True(Widths(1) > Widths(0))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NamedConnectionIsCreatedOnceByItsName()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            OpenSheet(Fixture)
+            Dim Environment = Fixture.Session.Environment(True)
+            ' The wire picked in the library brings the connection tools. The name asked first,
+            ' then the same name again: refused with a message, then a blank answer cancels.
+            Dim Wire = LibrarySymbols(Fixture)(1)
+            Pick(Fixture, Wire)
+            Fixture.Answers.Enqueue("Mains")
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateNewConnection")
+            Dim Mains = Environment.GetClassByName("Mains")
+            Assert.True(Mains.IsSubClassOf("Net"))
+            Dim Connection = CType(Fixture.Editor.MainEditorContainer.ViewTray.ActiveView.RootObject, VeltaNoConnection)
+            Assert.Equal("Mains", Connection.Name)
+            Assert.Same(Mains, Connection.EquipotentialClass)
+
+            Fixture.Answers.Enqueue("Mains")
+            Fixture.Answers.Enqueue(" ")
+            Pick(Fixture, Wire)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateNewConnection")
+            Assert.Contains(Fixture.ClosedWindows, Function(Closed) Closed.StartsWith("VeltaNoMessageBox"))
+            Assert.Single(Environment.GetClassByName("Net").Children.List.OfType(Of VeltaNoClass).Where(Function(NetClass) NetClass.Name = "Mains"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub TextWhoseDialogIsCancelledIsRemoved()
         Using Fixture As New VeltaNoTestSession

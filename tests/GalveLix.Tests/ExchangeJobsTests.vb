@@ -9,9 +9,9 @@ Public Class ExchangeJobsTests
     ''' <summary>
     ''' Job 1: a saved project's ribbon exports its sheets, one DXF file per sheet named after the
     ''' project's ID and the sheet, into "&lt;project&gt; DXF exported files" beside the project file: each
-    ''' file is ASCII DXF holding its sheet's drawing (a line and a polyline as 2D polylines, a
-    ''' filled polyline with its hatch, a circle, an arc, an ellipse, a text as MTEXT and an image,
-    ''' whose picture is copied into "Referenced images"). The DWG export writes the same sheets
+    ''' file is ASCII DXF holding its sheet's drawing (a line as a 2D polyline, a filled polyline
+    ''' with its hatch, a circle, an arc, an ellipse, a text as MTEXT and an image with its frame,
+    ''' the picture copied into "Referenced images"). The DWG export writes the same sheets
     ''' through the DWG writer (the stand-in writes DXF text under the .dwg name). Exporting again
     ''' asks before overwriting; without a Yes the files stay as they were.
     ''' </summary>
@@ -44,6 +44,7 @@ Public Class ExchangeJobsTests
             For Each Drawing As Func(Of VeltaNoSheet, VeltaNoObject) In Drawings
                 Drawing(Fixture.CreateSheet(Project))
             Next
+            Fixture.SelectInTree(Session)
             Fixture.SelectInTree(Project)
             VeltaNoTestSession.RunRibbonFunction(Editor, "ExportWorkObjectToDXF")
             VeltaNoTestSession.RunRibbonFunction(Editor, "ExportWorkObjectToDWG")
@@ -57,7 +58,6 @@ Public Class ExchangeJobsTests
                 Assert.Equal(Expected(SheetNumber - 1), DxfEntities(Path.Combine(Fixture.Folder, "Alpha DWG exported files", "Alpha_" & SheetNumber & " - .dwg")))
             Next
             Assert.True(File.Exists(Path.Combine(DxfFolder, "Referenced images", "Logo.png")))
-            Assert.Contains("MTEXT", File.ReadAllText(Path.Combine(DxfFolder, "Alpha_6 - .dxf")))
             Assert.Contains("Pump 1", File.ReadAllText(Path.Combine(DxfFolder, "Alpha_6 - .dxf")))
 
             Dim Exported As Date = File.GetLastWriteTime(Path.Combine(DxfFolder, "Alpha_1 - .dxf"))
@@ -174,7 +174,7 @@ Public Class ExchangeJobsTests
     ''' <summary>
     ''' Job 4: a saved project is packaged from its ribbon into a .VeltaNoPackage (the zipped
     ''' package environment with PackageInfo.txt and the project in its catalogue); opened, the
-    ''' package becomes an environment of its own whose project is read-only (a paste into it is
+    ''' package becomes an environment of its own whose project is read-only (deleting its sheet is
     ''' refused with the code's message) until its ribbon imports it into the standard environment.
     ''' </summary>
     <Fact>

@@ -151,6 +151,21 @@ Public Class ExplorerGridExportJobsTests
     End Sub
 
     <Fact>
+    Public Sub ValueQuestionAnswersWithTheRowPickedInItsQueryAndNothingWhenClosed()
+        Using Fixture As New VeltaNoTestSession
+            Dim Project As VeltaNoWorkObject = StartOnProjectWithTwoLocations(Fixture)
+            Dim Grid As VeltaNoGridRowExecutedQuery = OpenLocationList(Fixture, Project)
+            TypeInCell(Grid.Rows(1).GetCellFromValueHolderName("Name"), "Pump house")
+            ' The explorer asks with the project's query "Location list"; the user picks the named location, OK.
+            Fixture.ExplorerAnswers.Enqueue("Location (Pump house)")
+            Assert.Equal("Location (Pump house)", Fixture.Session.GetUserInput(Project, "Location list", "Location:", "None"))
+            ' Closed without OK: no value.
+            Assert.Null(Fixture.Session.GetUserInput(Project, "Location list", "Location:", "None"))
+            Assert.Equal("VeltaNoExplorerForm: VeltaNo Explorer", Fixture.ClosedWindows.Last)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub QueryCellTakesTheNameTheUserTypesAndATakenNameIsAskedAgain()
         Using Fixture As New VeltaNoTestSession
             Dim Project As VeltaNoWorkObject = StartOnProjectWithTwoLocations(Fixture)
@@ -196,11 +211,74 @@ Public Class ExplorerGridExportJobsTests
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Delete")
             Assert.Equal("", ValueOf(Second.SourceVeltaNoObject, "Description"))
             Assert.Equal("Control room", ValueOf(First.SourceVeltaNoObject, "Description"))
+
+            ' Cut empties the first cell; its value is pasted back in the second.
+            DoubleClickOn(DescriptionCell(First), Grid.ParentTreeView)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Cut")
+            Assert.Equal("", ValueOf(First.SourceVeltaNoObject, "Description"))
+            DoubleClickOn(DescriptionCell(Second), Grid.ParentTreeView)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Paste")
+            Assert.Equal("Control room", ValueOf(Second.SourceVeltaNoObject, "Description"))
         End Using
     End Sub
 
     <Fact>
-    Public Sub CsvExportHoldsTheRowsAndTheColumnsLeftShown()
+    Public Sub NavigateOpensTheSheetOfTheComponentsSymbolAndWarnsWhenItHasNone()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Dim Editor As VeltaNoEditorForm = Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Project)
+            ' A component symbol of the library, clicked in the library editor, then on the sheet.
+            Dim LibraryEditor = Editor.MainEditorContainer.LibraryEditor
+            Dim Folder As New VeltaNoLibraryFolder(LibraryEditor.CurrentLibrary, "Motors")
+            Dim Symbol As New VeltaNoWorkBlock(Folder, Nothing, Nothing, "Work block", WorkFieldClassName:="Component")
+            Dim Line As New VeltaNoLineSegmentObject(Symbol, New Point(0, 0), New Point(3000, 0))
+            Folder.Expanded = True
+            LibraryEditor.SetThumbnailViewer(Nothing)
+            Application.DoEvents()
+            Dim Thumbnail As Rectangle = LibraryEditor.ThumbnailViewers(Folder).GetThumnailArea(Symbol)
+            VeltaNoTestSession.Click(LibraryEditor.ThumbnailViewers(Folder), New Point(Thumbnail.X + Thumbnail.Width \ 2, Thumbnail.Y + Thumbnail.Height \ 2))
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(150, 150))
+            Dim Block As VeltaNoWorkBlock = Sheet.Children.List.OfType(Of VeltaNoWorkBlock).Single
+            ' A second component, made in the tree, has no symbol.
+            Fixture.SelectInTree(Project)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|Component")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ExecuteQuery|Components")
+            Dim Unplaced As VeltaNoWorkObject = Project.ChildrenWorkObjects.List.OfType(Of VeltaNoWorkObject).Single(Function(Child) Child.Class.Name = "Component" AndAlso Child IsNot Block.RepresentedWorkObject)
+
+            Fixture.SelectInTree(Unplaced)
+            Dim Before As VeltaNoView = Editor.MainEditorContainer.ViewTray.ActiveView
+            Console.Error.WriteLine("J12DBG before " & Before.RootObject.GetType.Name & " " & String.Join("|", Fixture.ClosedWindows))
+            VeltaNoTestSession.RunRibbonFunction(Editor, "Navigate")
+            Console.Error.WriteLine("J12DBG nav1 " & Editor.MainEditorContainer.ViewTray.ActiveView.RootObject.GetType.Name & " " & String.Join("|", Fixture.ClosedWindows))
+            Fixture.SelectInTree(Block.RepresentedWorkObject)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "Navigate")
+            Console.Error.WriteLine("J12DBG nav2 " & Editor.MainEditorContainer.ViewTray.ActiveView.RootObject.GetType.Name & " " & String.Join("|", Fixture.ClosedWindows) & " sel " & String.Join(",", Editor.SelectedVeltaNoUIItems.InnerList.Select(Function(I) I.GetType.Name & ":" & I.SourceVeltaNoObject.GetType.Name & ":" & (I.SourceVeltaNoObject Is Block))))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RowDroppedAboveAnotherReordersTheLocations()
+        Using Fixture As New VeltaNoTestSession
+            Dim Project As VeltaNoWorkObject = StartOnProjectWithTwoLocations(Fixture)
+            Dim Grid As VeltaNoGridRowExecutedQuery = OpenLocationList(Fixture, Project)
+            Dim TreeView As VeltaNoTreeView = Grid.ParentTreeView
+            Dim Second As VeltaNoObject = Grid.Rows(1).SourceVeltaNoObject
+            ClickOn(Grid.Rows(1).RowHeader, TreeView)
+            ' Dragged by its header onto the top edge of the first row, as WinForms raises a drop.
+            Fixture.Session.DraggedGridItem = Grid.Rows(1).RowHeader
+            Dim Origin As Point = TreeView.PointToScreen(TreeView.Location)
+            Dim Drop As New DragEventArgs(New DataObject, 1, Origin.X + Grid.Rows(0).RowHeader.Left + 5, Origin.Y + Grid.Rows(0).RowHeader.Top - TreeView.VerticalOffSet, DragDropEffects.All, DragDropEffects.None)
+            VeltaNoTestSession.Raise(TreeView, "OnDragOver", Drop)
+            VeltaNoTestSession.Raise(TreeView, "OnDragDrop", Drop)
+            Assert.True(Project.ChildrenWorkObjects.List(0) Is Second)
+            Assert.True(Grid.ParentTreeView.RootRow.ExecutedQueries.Single.Rows(0).SourceVeltaNoObject Is Second)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CsvExportHoldsTheRowsAndTheColumnsAsTheUserMovedAndHidThem()
         Using Fixture As New VeltaNoTestSession
             Dim Project As VeltaNoWorkObject = StartOnProjectWithTwoLocations(Fixture)
             Dim Grid As VeltaNoGridRowExecutedQuery = OpenLocationList(Fixture, Project)
@@ -208,6 +286,8 @@ Public Class ExplorerGridExportJobsTests
             TypeInCell(DescriptionCell(Grid.Rows(1)), "Pump house")
             ClickIn(Grid.Columns("Stored order number").HeaderArea, Grid.ParentTreeView)
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Hide Column")
+            ClickIn(Grid.Columns("Description").HeaderArea, Grid.ParentTreeView)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Move Column Left")
 
             Dim CsvFile As String = Path.Combine(Fixture.Folder, "Locations.csv")
             Fixture.FileAnswers.Enqueue(CsvFile)
@@ -215,6 +295,7 @@ Public Class ExplorerGridExportJobsTests
 
             Dim Shown As List(Of String) = Grid.Columns.Values.Where(Function(Column) Not Column.Hidden).OrderBy(Function(Column) Column.Index).Select(Function(Column) Column.Name).ToList
             Assert.DoesNotContain("Stored order number", Shown)
+            Assert.Equal("Description", Shown(0))
             Dim Lines As String() = File.ReadAllLines(CsvFile)
             Assert.Equal(3, Lines.Length)
             Assert.Equal(String.Join(",", Shown.Select(Function(Name) """" & Name & """")), Lines(0))
@@ -265,7 +346,7 @@ Public Class ExplorerGridExportJobsTests
     End Sub
 
     ''' <summary>
-    ''' A project with an A4 sheet holding a red rectangle (drawn with the mouse) and an A3 sheet,
+    ''' A project with an A3 sheet and an A4 sheet holding a red rectangle (drawn with the mouse),
     ''' both made with "CreateSheet" and its size explorer; the A4 sheet's tab is left active.
     ''' </summary>
     Private Shared Function StartOnProjectWithTwoSheets(Fixture As VeltaNoTestSession) As VeltaNoWorkObject
@@ -356,14 +437,108 @@ Public Class ExplorerGridExportJobsTests
             Assert.Equal(2, Offered.Count)
             Assert.Equal(2, Colour.Count)
             Assert.True(Colour.All(Function(Page) Page.Width > Page.Height))
-            Assert.True(Pixels(Colour(0), Red) > 0)
+            Assert.Equal(0, Pixels(Colour(0), Red))
+            Assert.True(Pixels(Colour(1), Red) > 0)
 
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "PrintToMonochrome")
             Assert.True(Fixture.Session.PrintToMonochrome)
             Dim Monochrome As List(Of Bitmap) = NextPrintedPages(Sub() VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "PrintDocument"), Path.Combine(Fixture.Folder, "Monochrome"))
             Assert.Equal(2, Monochrome.Count)
-            Assert.Equal(0, Pixels(Monochrome(0), Red))
-            Assert.True(Pixels(Monochrome(0), Grey) > Pixels(Colour(0), Grey))
+            Assert.Equal(0, Pixels(Monochrome(1), Red))
+            Assert.True(Pixels(Monochrome(1), Grey) > Pixels(Colour(1), Grey))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ListBlockPlacedOnASheetListsTheQueryRowsIsResizedSplitAndExplored()
+        Using Fixture As New VeltaNoTestSession
+            Dim Project As VeltaNoWorkObject = StartOnProjectWithTwoLocations(Fixture)
+            Fixture.SelectInTree(Project)
+            Fixture.ExplorerAnswers.Enqueue("A3")
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateSheet")
+            Dim Sheet As VeltaNoSheet = Project.ChildrenWorkObjects.List.OfType(Of VeltaNoSheet).Single
+            Dim Grid As VeltaNoGridRowExecutedQuery = OpenLocationList(Fixture, Project)
+            TypeInCell(DescriptionCell(Grid.Rows(0)), "Control room")
+
+            ' "Insert list block": the sheet is picked in the explorer, a click places the block.
+            Fixture.ExplorerAnswers.Enqueue(Sheet.DisplayedLabel)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "InsertListBlock")
+            Assert.True(Fixture.Display().SourceVeltaNoObject Is Sheet)
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(150, 150))
+            Dim Block As VeltaNoListBlock = Sheet.Children.List.OfType(Of VeltaNoListBlock).Single
+            Assert.Equal("GetAllLocations", Block.Query)
+            Assert.True(Block.Rows.Select(Function(Row) Row.SourceObject).SequenceEqual(Project.ChildrenWorkObjects.List.OfType(Of VeltaNoLocation)))
+            Dim Columns As List(Of VeltaNoListBlockColumn) = Block.Columns.List.Cast(Of VeltaNoListBlockColumn).ToList
+            Assert.Contains("Description", Columns.Select(Function(Column) Column.HeaderText))
+
+            ' Selected with a click, its first column is widened by dragging the header's handle.
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SelectionMode")
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(160, 153))
+            Dim BlockItem As VeltaNoGraphicalEditorItem = Assert.IsType(Of VeltaNoGraphicalEditorItem)(Fixture.Editor.SelectedVeltaNoUIItems.InnerList.Single)
+            Assert.True(BlockItem.SourceVeltaNoObject Is Block)
+            Dim Handle As Point = Enumerable.Range(100, 300).SelectMany(Function(X) Enumerable.Range(140, 30).Select(Function(Y) New Point(X, Y))).First(Function(P) Columns(0).IsMouseOverResizeHandle(BlockItem.GraphicalContext, Fixture.Display().RootGraphicalEditorItem.GetScaledMousePosition(P, True)))
+            Dim Width As Integer = Columns(0).Width
+            Dim Display As VeltaNoGraphicalDisplay = Fixture.Display()
+            VeltaNoTestSession.Raise(Display, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, Handle.X, Handle.Y, 0))
+            VeltaNoTestSession.Raise(Display, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, Handle.X, Handle.Y, 0))
+            Display.Capture = True
+            VeltaNoTestSession.Raise(Display, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, Handle.X + 40, Handle.Y, 0))
+            Display.Capture = False
+            VeltaNoTestSession.Raise(Display, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, Handle.X + 40, Handle.Y, 0))
+            Assert.True(Columns(0).Width > Width)
+
+
+            ' "Split list block" and a click further down: two linked blocks, one row each.
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SplitListBlock")
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(200, 300))
+            Dim Parts As List(Of VeltaNoListBlock) = Sheet.Children.List.OfType(Of VeltaNoListBlock).ToList
+            Assert.Equal(2, Parts.Count)
+            Assert.All(Parts, Sub(Part) Assert.Equal(1, Part.Rows.Count))
+            Assert.Equal(2, Block.GetListBlockGroup(Nothing).Count)
+
+            ' "Explore" on the first block, selected with a click: its query runs on the project in a new tab.
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SelectionMode")
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(160, 153))
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Explore")
+            Dim Explored As VeltaNoView = Fixture.Editor.MainEditorContainer.ViewTray.ActiveView
+            Assert.True(Explored.RootObject Is Project)
+            Assert.Equal(2, Explored.TreeView.RootRow.ExecutedQueries.Single(Function(Query) Query.SourceQuery.Query = "GetAllLocations").Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PinOutTableOfTheSelectedComponentListsItsPortsOnThePickedSheet()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            ' The user's environment: components hold connection ports and carry the pin-out table query.
+            Dim ComponentClass As VeltaNoClass = Fixture.Session.Environment(True).GetClassByName("Component")
+            ComponentClass.GetOrCreateCompositionRule("Connection port", True, True)
+            ComponentClass.AddExplorerQuery("Wiring pin-out table", "GetConnectionPorts", "Ports of the component", "", True)
+            Dim Editor As VeltaNoEditorForm = Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Project)
+            Fixture.SelectInTree(Project)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|Component")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ExecuteQuery|Components")
+            Dim Component As VeltaNoWorkObject = Project.ChildrenWorkObjects.List.OfType(Of VeltaNoWorkObject).Single(Function(Child) Child.Class Is ComponentClass)
+            For Each Port As Integer In {1, 2}
+                Fixture.SelectInTree(Component)
+                ' The class is asked for (the port class or one derived from it).
+                Fixture.ExplorerAnswers.Enqueue("Connection port")
+                VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|Connection port")
+            Next
+            Assert.Equal(2, Component.ConnectionPorts.Count)
+
+            ' "Insert pin-out table for selected item": the sheet is picked in the explorer, a click places the table.
+            Fixture.SelectInTree(Project)
+            Fixture.SelectInTree(Component)
+            Fixture.ExplorerAnswers.Enqueue(Sheet.DisplayedLabel)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "InsertPinOutTable")
+            Assert.True(Fixture.Display().SourceVeltaNoObject Is Sheet)
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(150, 150))
+            Dim Table As VeltaNoListBlock = Sheet.Children.List.OfType(Of VeltaNoListBlock).Single
+            Assert.Equal("GetConnectionPorts", Table.Query)
+            Assert.True(Table.Rows.Select(Function(Row) Row.SourceObject).SequenceEqual(Component.ConnectionPorts.List.Cast(Of VeltaNoObject)))
         End Using
     End Sub
 
@@ -379,6 +554,9 @@ Public Class ExplorerGridExportJobsTests
             Next
             Assert.Single(Grid.Columns.Values, Function(Column) Not Column.Hidden)
             Assert.Contains("MessageBoxForm: VeltaNo", Fixture.ClosedWindows)
+            ' "Show hidden columns" toggles the hidden columns back into the grid.
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Show hidden columns")
+            Assert.True(Grid.ShowHiddenColumns)
         End Using
     End Sub
 

@@ -250,4 +250,82 @@ Public Class LibraryAndCatalogueJobsTests
         End Using
     End Sub
 
+    ''' <summary>A click on the library's header in the editor's library panel.</summary>
+    Private Shared Sub ClickLibraryHeader(Editor As GalveLix.VeltaNoEditorForm)
+        Dim Panel As GalveLix.VeltaNoLibraryEditor = Editor.MainEditorContainer.LibraryEditor
+        VeltaNoTestSession.Raise(Panel, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, 40, 8, 0))
+        VeltaNoTestSession.Raise(Panel, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 40, 8, 0))
+        Editor.SetRibbon()
+        Application.DoEvents()
+    End Sub
+
+    <Fact>
+    Public Sub LibraryGetsFoldersAndAnotherLibraryOpensAsTheDefault()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Panel As GalveLix.VeltaNoLibraryEditor = Editor.MainEditorContainer.LibraryEditor
+            Dim Symbols As VeltaNoLibrary = Panel.CurrentLibrary
+            Assert.Equal("Symbol library", Symbols.Name)
+
+            ClickLibraryHeader(Editor)
+            ' An empty name makes no folder.
+            For Each Name As String In {"Motors", "", "Relays"}
+                Fixture.Answers.Enqueue(Name)
+                VeltaNoTestSession.RunRibbonFunction(Editor, "CreateLibraryFolder")
+            Next
+            Assert.Equal({"Motors", "Relays"}, Symbols.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).Select(Function(Folder) Folder.Name).Where(Function(Name) Name <> "List block").OrderBy(Function(Name) Name))
+
+            ClickLibraryHeader(Editor)
+            Fixture.ExplorerAnswers.Enqueue("IEC Symbol library")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenLibrary")
+            Assert.Equal("IEC Symbol library", Panel.CurrentLibrary.Name)
+            ' The library opened is the environment's default from now on.
+            Assert.Equal("IEC Symbol library", Session.CurrentLibrary.Name)
+            Assert.Equal("IEC Symbol library", Session.Environment(True).GetDefaultLibrary().Name)
+        End Using
+    End Sub
+
+    '''<summary>Press, drag (the display captures the mouse as WinForms does) and release.</summary>
+    Private Shared Sub Drag(Display As Control, P0 As Point, P1 As Point)
+        VeltaNoTestSession.Raise(Display, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, P0.X, P0.Y, 0))
+        VeltaNoTestSession.Raise(Display, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, P0.X, P0.Y, 0))
+        Display.Capture = True
+        VeltaNoTestSession.Raise(Display, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, P1.X, P1.Y, 0))
+        Display.Capture = False
+        VeltaNoTestSession.Raise(Display, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, P1.X, P1.Y, 0))
+        Application.DoEvents()
+    End Sub
+
+    <Fact>
+    Public Sub DrawnObjectsAreGroupedIntoABlock()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Fixture.CreateProject())
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateRectangle")
+            For Each Corner In {New Point(100, 100), New Point(160, 140), New Point(250, 100), New Point(300, 160)}
+                VeltaNoTestSession.Click(Fixture.Display(), Corner)
+            Next
+            VeltaNoTestSession.RunRibbonFunction(Editor, "SelectionMode")
+            Dim Rectangles As VeltaNoRectangleObject() = Sheet.Children.List.OfType(Of VeltaNoRectangleObject).ToArray
+            Assert.Equal(2, Rectangles.Length)
+            Drag(Fixture.Display(), New Point(60, 60), New Point(400, 300))
+            Console.WriteLine("PROBE sel=" & Editor.SelectedVeltaNoUIItems.Count & " closed=" & String.Join("|", Fixture.ClosedWindows))
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateGraphicalBlock")
+            Console.WriteLine("PROBE closed=" & String.Join("|", Fixture.ClosedWindows))
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(200, 200))
+            Console.WriteLine("PROBE children=" & String.Join("|", Sheet.Children.List.Cast(Of Object).Select(Function(O) O.GetType.Name)))
+            Dim Block As VeltaNoWorkBlock = Assert.Single(Sheet.Children.List.OfType(Of VeltaNoWorkBlock))
+            Console.WriteLine("PROBE block children=" & String.Join("|", Block.Children.List.Cast(Of Object).Select(Function(O) O.GetType.Name)) & " path=" & Block.FilePath)
+            Console.WriteLine("PROBE pos=" & Block.StoredPosition.ToString & " model=" & Fixture.Display().RootGraphicalEditorItem.GetScaledMousePosition(New Point(200, 200), True).ToString & " sel=" & Editor.SelectedVeltaNoUIItems.Count)
+            Editor.SetRibbon()
+            For Each P In {New Point(100, 120), New Point(300, 130)}
+                VeltaNoTestSession.RunRibbonFunction(Editor, "AddConnectionPoint")
+                VeltaNoTestSession.Click(Fixture.Display(), P)
+            Next
+            Console.WriteLine("PROBE cps=" & Block.ConnectionPoints.Count & " " & String.Join("|", Block.ConnectionPoints.List.Cast(Of VeltaNoConnectionPoint).Select(Function(C) C.StoredPosition.ToString)) & " closed=" & String.Join("|", Fixture.ClosedWindows))
+        End Using
+    End Sub
+
 End Class

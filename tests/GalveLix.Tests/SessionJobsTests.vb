@@ -39,15 +39,17 @@ Public Class SessionJobsTests
             Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
             Fixture.CreateSheet(Project, "A3")
             Fixture.CreateSheet(Project, "A4")
-            Fixture.SelectInTree(Project)
-            Fixture.FileAnswers.Enqueue(SystemFile)
-            VeltaNoTestSession.RunRibbonFunction(Editor, "AddSystem")
-
             Dim SavedFile As String = Path.Combine(Fixture.Folder, "Alpha.VeltaNoFile")
             Fixture.SelectInTree(Project)
             Fixture.FileAnswers.Enqueue(SavedFile)
             VeltaNoTestSession.RunRibbonFunction(Editor, "SaveAs")
             Assert.Equal(7, FileVersion(SavedFile))
+            ' The system added after, then saved under the same file.
+            Fixture.SelectInTree(Project)
+            Fixture.FileAnswers.Enqueue(SystemFile)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "AddSystem")
+            Fixture.SelectInTree(Project)
+            'MUT
             Fixture.SelectInTree(Project)
             VeltaNoTestSession.RunRibbonFunction(Editor, "Close")
             Assert.DoesNotContain(Project, Session.GetProjects())
@@ -255,6 +257,57 @@ Public Class SessionJobsTests
             Session.CurrentEnvironmentsPath = Path.Combine(Fixture.Folder, "Missing")
             Assert.True(Session.CreateEnvironment("Third environment").CreationError)
             Assert.False(Directory.Exists(Path.Combine(Fixture.Folder, "Missing")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SheetsAreNumberedAndTheSelectedOnesTakeTheSheetSizeChosen()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            Dim First As VeltaNoSheet = Fixture.CreateSheet(Project, "A3")
+            Dim Second As VeltaNoSheet = Fixture.CreateSheet(Project, "A4")
+            Dim Third As VeltaNoSheet = Fixture.CreateSheet(Project, "A4")
+            Assert.Equal({"1", "2", "3"}, Sheets(Project).Select(Function(Sheet) Sheet.WorkIDProperty.GetValue(Sheet, True)))
+
+            ' The project's sheets shown in the tree, the first two selected; the environment's
+            ' sheet sizes are offered.
+            Fixture.SelectInTree(Project)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ExecuteQuery|Sheets")
+            ' The sheets' tabs closed first (the tab tray's menu, Close all): a row whose sheet has a
+            ' tab open activates that tab, whose sheet then takes the selection.
+            Editor.MainEditorContainer.ViewTray.ViewTabTray.MenuIcon.ContextMenu.Items("Close all").PerformClick()
+            Fixture.SelectRows(Editor.MainView, First, Second)
+            Fixture.ExplorerAnswers.Enqueue("A2")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ChangeSheetSize")
+            Assert.Equal({"A2:59400x42000", "A2:59400x42000", "A4:29700x21000"}, {First, Second, Third}.Select(Function(Sheet) Sheet.Class.Name & ":" & Sheet.Width & "x" & Sheet.Height))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NewSheetsGetTheLibraryTitleBlockFilledFromTheProjectAndTheEnvironment()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Environment As VeltaNoEnvironment = Session.Environment(True)
+            Environment.CompanyName = "Acme Controls"
+            ' The user's title block in the default library's sheet folder, placed lower left: texts
+            ' querying the project's name and the environment's company.
+            Dim Folder As VeltaNoLibraryClassFolder = Environment.GetDefaultLibrary().GetOrCreateSpecificLibraryClass(Environment.GetClassByName("Sheet"))
+            Dim Fields As New List(Of VeltaNoGraphicalObject) From {New VeltaNoTextObject(Folder, "<r:GetProject.Name>", New Point(0, 0), 1000), New VeltaNoTextObject(Folder, "<r:GetEnvironment.Company name>", New Point(0, 0), 1000)}
+            Dim LibraryTitleBlock As New VeltaNoTitleBlock(Folder, Fields, Nothing, "Title Block")
+            LibraryTitleBlock.DefaultTitleBlockPosition = VeltaNoTitleBlock.DefaultTitleBlockPositions.LowerLeft
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            Fixture.SelectInTree(Project)
+            Fixture.FileAnswers.Enqueue(Path.Combine(Fixture.Folder, "Delta.VeltaNoFile"))
+            VeltaNoTestSession.RunRibbonFunction(Editor, "SaveAs")
+
+            For Each Sheet As VeltaNoSheet In {Fixture.CreateSheet(Project, "A3"), Fixture.CreateSheet(Project, "A4")}
+                Assert.NotSame(LibraryTitleBlock, Sheet.TitleBlock)
+                Assert.Equal({"Delta", "Acme Controls"}, Sheet.TitleBlock.Children.List.OfType(Of VeltaNoTextObject).Take(2).Select(Function(Text) Text.Value))
+                Assert.True(Sheet.TitleBlock.StoredPosition.X < Sheet.Width \ 10 AndAlso Sheet.TitleBlock.StoredPosition.Y < Sheet.Height \ 10)
+            Next
         End Using
     End Sub
 

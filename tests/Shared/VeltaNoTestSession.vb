@@ -36,6 +36,7 @@ Public Class VeltaNoTestSession
     Private ReadOnly _Closer As New Timer With {.Interval = 300}
     Private _Waits As Integer
     Private ReadOnly _Handling As New HashSet(Of Form)
+    Private ReadOnly _Sessions As New List(Of VeltaNoSession)
 
     Public ReadOnly Property EnvironmentsPath As String
         Get
@@ -84,6 +85,7 @@ Public Class VeltaNoTestSession
         ' warning and folder dialog (both closed, the choice cancelled); its CreateEnvironment
         ' then makes the environment with the kernel's own creation code.
         Dim FirstSession As New VeltaNoSession(False, False, GetType(VeltaNoSession).Assembly.GetName.Version.ToString)
+        _Sessions.Add(FirstSession)
         FirstSession.CurrentEnvironmentsPath = EnvironmentsPath
         VeltaNoStandardEnvironment.Fill(FirstSession.CreateEnvironment(EnvironmentName, True))
         ClosedWindows.Clear()
@@ -97,6 +99,7 @@ Public Class VeltaNoTestSession
     Public Function Start(Optional RequiredElementToOpen As String = Nothing) As VeltaNoSession
         Dim UsersSettings As String = File.ReadAllText(SettingsFile)
         Session = New VeltaNoSession(False, False, GetType(VeltaNoSession).Assembly.GetName.Version.ToString)
+        _Sessions.Add(Session)
         Session.CurrentView.LatestViewState = New RalraRia.VeltaNoViewState("", 3, True, "Test user", "", "", "", "", "")
         ' Behind the check the refusal's Quit did not happen: the session runs on, and the two
         ' settings that Quit rewrote (the opened elements, the first start-up) are the user's again.
@@ -249,7 +252,7 @@ Public Class VeltaNoTestSession
             ' Answering a window runs the program's code, which may pump this timer again: a
             ' window being answered is left alone, a window it opens is handled.
             ' It runs from the message loop, not in this tick: a window it opens gets its own ticks.
-            If Not OpenForm.Modal OrElse _Handling.Contains(OpenForm) Then Continue For
+            If Not OpenForm.Modal OrElse Not OpenForm.Visible OrElse _Handling.Contains(OpenForm) Then Continue For
             _Handling.Add(OpenForm)
             Dim Handled As Form = OpenForm
             OpenForm.BeginInvoke(New MethodInvoker(Sub()
@@ -263,6 +266,8 @@ Public Class VeltaNoTestSession
     End Sub
 
     Private Sub HandleModalWindow(OpenForm As Form)
+        ' Answered or closed meanwhile (a box hides itself once a button is clicked).
+        If OpenForm.IsDisposed OrElse Not OpenForm.Visible Then Exit Sub
         If DialogHandler IsNot Nothing AndAlso DialogHandler(OpenForm) Then Exit Sub
         Dim Question As InputDialogLibrary.frmUserInput = TryCast(OpenForm, InputDialogLibrary.frmUserInput)
         If Question IsNot Nothing AndAlso Answers.Count > 0 Then
@@ -292,7 +297,8 @@ Public Class VeltaNoTestSession
             For Each Button As Object In Tray.GetValue(OpenForm, Nothing).Buttons
                 If Button.Prompt <> Answer AndAlso Button.PromptID <> Answer Then Continue For
                 ClosedWindows.Add(OpenForm.GetType.Name & ": " & MessageAnswers.Dequeue())
-                Dim Centre As Point = Button.DisplayedArea.Location + New Size(Button.DisplayedArea.Width \ 2, Button.DisplayedArea.Height \ 2)
+                Dim Area As Rectangle = CType(Button.DisplayedArea, Rectangle)
+                Dim Centre As New Point(Area.X + Area.Width \ 2, Area.Y + Area.Height \ 2)
                 Raise(OpenForm, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, Centre.X, Centre.Y, 0))
                 Raise(OpenForm, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, Centre.X, Centre.Y, 0))
                 Exit Sub
@@ -323,6 +329,11 @@ Public Class VeltaNoTestSession
     Public Sub Dispose() Implements IDisposable.Dispose
         _Closer.Stop()
         CloseEditor()
+        ' A session ends with its process in the program; here the next tests run on, so the
+        ' auto-save timers of this test's sessions must not fire in them.
+        For Each Ended As VeltaNoSession In _Sessions
+            CType(GetType(VeltaNoSession).GetProperty("AutoSaveTimer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Ended), Timer).Stop()
+        Next
         Try
             Directory.Delete(Folder, True)
         Catch ex As Exception
