@@ -614,6 +614,19 @@ Public Class DrawingJobsTests
     End Sub
 
     <Fact>
+    Public Sub ObjectsMadeOneAfterAnotherWithoutRepaintAllStay()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Sheet = OpenSheet(Fixture)
+            ' As an import makes them: a sheet without title block once kept only the first.
+            Dim Lines = {0, 1000, 2000}.Select(Function(Y) New VeltaNoLineSegmentObject(Sheet, New Point(0, Y), New Point(3000, Y))).ToList
+            Assert.All(Lines, Sub(Line) Assert.True(Line.IsValid))
+            Assert.Equal(3, Sheet.Children.List.OfType(Of VeltaNoLineSegmentObject).Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TextWhoseDialogIsCancelledIsRemoved()
         Using Fixture As New VeltaNoTestSession
             Fixture.Start()

@@ -247,14 +247,22 @@ Public Class ExplorerGridExportJobsTests
             VeltaNoTestSession.RunRibbonFunction(Editor, "ExecuteQuery|Components")
             Dim Unplaced As VeltaNoWorkObject = Project.ChildrenWorkObjects.List.OfType(Of VeltaNoWorkObject).Single(Function(Child) Child.Class.Name = "Component" AndAlso Child IsNot Block.RepresentedWorkObject)
 
+            ' The component class in a tab of its own hides the sheet.
             Fixture.SelectInTree(Unplaced)
-            Dim Before As VeltaNoView = Editor.MainEditorContainer.ViewTray.ActiveView
-            Console.Error.WriteLine("J12DBG before " & Before.RootObject.GetType.Name & " " & String.Join("|", Fixture.ClosedWindows))
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ExploreClass")
+            Dim ClassView As VeltaNoView = Editor.MainEditorContainer.ViewTray.ActiveView
+            Assert.False(ClassView.RootObject Is Sheet)
+
+            ' No symbol to go to: a warning, the view stays.
+            Fixture.ClosedWindows.Clear()
+            Fixture.SelectInTree(Unplaced)
             VeltaNoTestSession.RunRibbonFunction(Editor, "Navigate")
-            Console.Error.WriteLine("J12DBG nav1 " & Editor.MainEditorContainer.ViewTray.ActiveView.RootObject.GetType.Name & " " & String.Join("|", Fixture.ClosedWindows))
+            Assert.Equal({"VeltaNoMessageBox: VeltaNo Electrical"}, Fixture.ClosedWindows)
+            Assert.True(Editor.MainEditorContainer.ViewTray.ActiveView Is ClassView)
+            ' The placed component: its sheet comes to the front.
             Fixture.SelectInTree(Block.RepresentedWorkObject)
             VeltaNoTestSession.RunRibbonFunction(Editor, "Navigate")
-            Console.Error.WriteLine("J12DBG nav2 " & Editor.MainEditorContainer.ViewTray.ActiveView.RootObject.GetType.Name & " " & String.Join("|", Fixture.ClosedWindows) & " sel " & String.Join(",", Editor.SelectedVeltaNoUIItems.InnerList.Select(Function(I) I.GetType.Name & ":" & I.SourceVeltaNoObject.GetType.Name & ":" & (I.SourceVeltaNoObject Is Block))))
+            Assert.True(Editor.MainEditorContainer.ViewTray.ActiveView.RootObject Is Sheet)
         End Using
     End Sub
 

@@ -1,8 +1,8 @@
 Imports ElviNo
 
 ''' <summary>
-''' Issue 13: classes and catalogue, environment commands, options and stored configurations,
-''' revisions; run from the editor behind the licence check as a user runs them.
+''' Issue 13: library, symbol authoring, classes and catalogue, environment commands, options and
+''' stored configurations, revisions; run from the editor behind the licence check as a user runs them.
 ''' </summary>
 Public Class LibraryAndCatalogueJobsTests
 
@@ -274,7 +274,26 @@ Public Class LibraryAndCatalogueJobsTests
                 Fixture.Answers.Enqueue(Name)
                 VeltaNoTestSession.RunRibbonFunction(Editor, "CreateLibraryFolder")
             Next
-            Assert.Equal({"Motors", "Relays"}, Symbols.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).Select(Function(Folder) Folder.Name).Where(Function(Name) Name <> "List block").OrderBy(Function(Name) Name))
+            Assert.Equal({"Motors", "Relays"}, Symbols.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).Select(Function(Folder) Folder.Name).OrderBy(Function(Name) Name))
+
+            ' The top folder's header dragged below the last folder moves it to the end.
+            Panel.Refresh()
+            Dim Tray As PictureBox = GetType(GalveLix.VeltaNoLibraryEditor).GetProperty("LibraryFolderTray", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Panel)
+            Dim Folders As List(Of VeltaNoLibraryFolder) = Symbols.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).ToList
+            Drag(Tray, New Point(Folders.First.Left + 20, Folders.First.Top + 5), New Point(Folders.Last.Left + 20, Folders.Last.Bottom + 3))
+            Assert.Equal(Folders.First.Name, Symbols.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).Last.Name)
+
+            ' A symbol in a folder; its thumbnail, clicked, is made large.
+            Dim Motors As VeltaNoLibraryFolder = Symbols.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).Single(Function(Folder) Folder.Name = "Motors")
+            Dim Symbol As New VeltaNoWorkBlock(Motors, Nothing, Nothing, "Work block", WorkFieldClassName:="Component")
+            Dim Line As New VeltaNoLineSegmentObject(Symbol, New Point(0, 0), New Point(3000, 0))
+            Motors.Expanded = True
+            Panel.SetThumbnailViewer(Nothing)
+            Application.DoEvents()
+            Dim Area As Rectangle = Panel.ThumbnailViewers(Motors).GetThumnailArea(Symbol)
+            VeltaNoTestSession.Click(Panel.ThumbnailViewers(Motors), New Point(Area.X + Area.Width \ 2, Area.Y + Area.Height \ 2))
+            VeltaNoTestSession.RunRibbonFunction(Editor, "MakeLargeThumbnail")
+            Assert.Equal(VeltaNoLibraryFolder.ThumbnailSizes.Large, Motors.GetThumbnailSize(Assert.Single(Motors.GetAllThumbnails.List.Cast(Of VeltaNoGraphicalObject))))
 
             ClickLibraryHeader(Editor)
             Fixture.ExplorerAnswers.Enqueue("IEC Symbol library")
@@ -308,23 +327,26 @@ Public Class LibraryAndCatalogueJobsTests
                 VeltaNoTestSession.Click(Fixture.Display(), Corner)
             Next
             VeltaNoTestSession.RunRibbonFunction(Editor, "SelectionMode")
-            Dim Rectangles As VeltaNoRectangleObject() = Sheet.Children.List.OfType(Of VeltaNoRectangleObject).ToArray
-            Assert.Equal(2, Rectangles.Length)
+            Assert.Equal(2, Sheet.Children.List.OfType(Of VeltaNoRectangleObject).Count())
             Drag(Fixture.Display(), New Point(60, 60), New Point(400, 300))
-            Console.WriteLine("PROBE sel=" & Editor.SelectedVeltaNoUIItems.Count & " closed=" & String.Join("|", Fixture.ClosedWindows))
             VeltaNoTestSession.RunRibbonFunction(Editor, "CreateGraphicalBlock")
-            Console.WriteLine("PROBE closed=" & String.Join("|", Fixture.ClosedWindows))
+            ' The click after the command sets the block's insertion point (on the grid).
             VeltaNoTestSession.Click(Fixture.Display(), New Point(200, 200))
-            Console.WriteLine("PROBE children=" & String.Join("|", Sheet.Children.List.Cast(Of Object).Select(Function(O) O.GetType.Name)))
             Dim Block As VeltaNoWorkBlock = Assert.Single(Sheet.Children.List.OfType(Of VeltaNoWorkBlock))
-            Console.WriteLine("PROBE block children=" & String.Join("|", Block.Children.List.Cast(Of Object).Select(Function(O) O.GetType.Name)) & " path=" & Block.FilePath)
-            Console.WriteLine("PROBE pos=" & Block.StoredPosition.ToString & " model=" & Fixture.Display().RootGraphicalEditorItem.GetScaledMousePosition(New Point(200, 200), True).ToString & " sel=" & Editor.SelectedVeltaNoUIItems.Count)
+            ' The block holds the two drawn rectangles; the sheet holds them no more.
+            Assert.Equal(2, Block.Children.List.OfType(Of VeltaNoRectangleObject).Count())
+            Assert.Empty(Sheet.Children.List.OfType(Of VeltaNoRectangleObject))
+            Dim Clicked As Point = Fixture.Display().RootGraphicalEditorItem.GetScaledMousePosition(New Point(200, 200), True)
+            Assert.InRange(Block.StoredPosition.X, Clicked.X - 300, Clicked.X + 300)
+            Assert.InRange(Block.StoredPosition.Y, Clicked.Y - 300, Clicked.Y + 300)
+
+            ' With the new block selected, each click adds a connection point where it lands.
             Editor.SetRibbon()
+            VeltaNoTestSession.RunRibbonFunction(Editor, "AddConnectionPoint")
             For Each P In {New Point(100, 120), New Point(300, 130)}
-                VeltaNoTestSession.RunRibbonFunction(Editor, "AddConnectionPoint")
                 VeltaNoTestSession.Click(Fixture.Display(), P)
             Next
-            Console.WriteLine("PROBE cps=" & Block.ConnectionPoints.Count & " " & String.Join("|", Block.ConnectionPoints.List.Cast(Of VeltaNoConnectionPoint).Select(Function(C) C.StoredPosition.ToString)) & " closed=" & String.Join("|", Fixture.ClosedWindows))
+            Assert.Equal(2, Block.ConnectionPoints.Count)
         End Using
     End Sub
 

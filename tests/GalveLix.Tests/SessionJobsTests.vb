@@ -49,7 +49,7 @@ Public Class SessionJobsTests
             Fixture.FileAnswers.Enqueue(SystemFile)
             VeltaNoTestSession.RunRibbonFunction(Editor, "AddSystem")
             Fixture.SelectInTree(Project)
-            'MUT
+            VeltaNoTestSession.RunRibbonFunction(Editor, "Save")
             Fixture.SelectInTree(Project)
             VeltaNoTestSession.RunRibbonFunction(Editor, "Close")
             Assert.DoesNotContain(Project, Session.GetProjects())
@@ -181,6 +181,10 @@ Public Class SessionJobsTests
                                     End Function
             Dim Session As VeltaNoSession = Fixture.Start()
             Assert.True(Session.FirstStartUp)
+            ' A title block in the library to be picked, whose coordinates the numbering sets.
+            Dim AusLibrary As VeltaNoLibrary = Session.Environment(True).GetLibraryByName("Aus Symbol library")
+            Dim SheetFolder As VeltaNoLibraryClassFolder = AusLibrary.GetOrCreateSpecificLibraryClass(Session.Environment(True).GetClassByName("Sheet"))
+            Dim LibraryTitleBlock As New VeltaNoTitleBlock(SheetFolder, New List(Of VeltaNoGraphicalObject) From {New VeltaNoTextObject(SheetFolder, "Title", New Point(0, 0))}, Nothing, "Title Block")
             Dim Editor = Fixture.OpenEditor()
 
             Assert.True(Answered)
@@ -190,6 +194,7 @@ Public Class SessionJobsTests
             Dim Library As VeltaNoLibrary = Environment.GetDefaultLibrary()
             Assert.Equal("Component by rung numbering format", Library.GetNumberingFormatForClass(Environment.GetClassByName("Component")).Name)
             Assert.Equal("Wire by rung numbering format", Library.GetNumberingFormatForClass(Environment.GetClassByName("Control")).Name)
+            Assert.True(Assert.Single(Library.DefaultTitleBlocks(Environment.GetClassByName("A3")).List.Cast(Of VeltaNoTitleBlock)).UseLineNumbers)
             Using SavedLogo As New Bitmap(Path.Combine(Environment.EnvironmentPath, "Images", "Logo.png"))
                 ' Scaled into a 300 x 300 square, centred: the 64 x 32 logo takes its middle band.
                 Assert.Equal(New Size(300, 300), SavedLogo.Size)
