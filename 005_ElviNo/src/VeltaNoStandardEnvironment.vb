@@ -65,6 +65,8 @@ Text : Value, Size=20, Font, Color, Alignment, Bold, Italic, Underlined, Strikeo
 Text > Text template
 Text template : AddAtCreation, Description
 Graphical object > Dimension
+Graphical object > Layout representation
+Layout representation : Show drillhole pattern=FALSE, Show dimensions=FALSE, Partial layout view=FALSE
 Dimension : Arrow length=300, Arrow width=100, Arrow display type, Orthogonality
 Root class > Library
 Root class > Library class folder
@@ -113,9 +115,17 @@ Connection port : Type
 Connection port > Bridge Connection Port
 Graphical object > Graphical block
 Graphical block > Layout block
+Layout block : Width, Height, Insertion point X offset=0, Insertion point Y offset=0, Active layer, Left clearance=0, Right clearance=0, Top clearance=0, Bottom clearance=0, Expand query, Direction, Show dimensions, Pin-out block=FALSE
 Graphical block : Draw contour, Contour color, Contour line Style, Contour offset=0, Contour width=1, Use drawing color
+Graphical block ! Allow save = TRUE
 Graphical block > Connection
 Connection : Net class, Net branch class, Width=40, Connection dot size=60, Text offset=0, Text position=50, Wire text position=50, Minimal length to show number=0, Orthogonal, Priority connection, Hide arrow, Hide cabling info, Hide number, Show dotted when external
+Graphical block > OPR
+OPR : Allow multi-links=FALSE
+OPR > Horizontal-Left OPR
+OPR > Horizontal-Right OPR
+OPR > Vertical-Top OPR
+OPR > Vertical-Bottom OPR
 Graphical block > Work block
 Work block : Work object class, Default part number
 Work block ! Required points for creation = 1
@@ -169,6 +179,8 @@ Component ! Id Property = Tag
 Component ! Prefix = -K
 Component ! Numbering format = Standard basic numbering format
 Project + Component
+Component + Layout block
+Component ? Layout = GetWorkObjects(Class:""Layout block"")
 Project ? Components = GetAllComponents
 Work field classes > Net
 Net > Cable
@@ -277,6 +289,13 @@ Connector ! Default Query = Connector pins"
             ListTitle.Name = "Title"
             Dim MainListBlock As New VeltaNoListBlock(ListBlockFolder, New List(Of VeltaNoGraphicalObject) From {ListTitle}, Nothing, "List block")
             ListTitle.DeleteObject(False, False) ' the block holds its copy
+            ' Its default OPR of each orientation (Library.DefaultOPR): a frame on its connection point.
+            For Each OPRClassName As String In {"Horizontal-Left OPR", "Horizontal-Right OPR", "Vertical-Top OPR", "Vertical-Bottom OPR"}
+                Dim OPRFolder As VeltaNoLibraryClassFolder = NewLibrary.GetOrCreateSpecificLibraryClass(Environment.GetClassByName(OPRClassName))
+                Dim DefaultOPR As New VeltaNoOPR(OPRFolder, Nothing, Nothing, OPRClassName)
+                DefaultOPR.SetPosition(New Point(0, 0), False)
+                Dim Frame As New VeltaNoRectangleObject(DefaultOPR, New Point(-500, -250), New Point(500, 250))
+            Next
             NewLibrary.Save(True, False, False)
         Next
         Environment.Save()

@@ -49,6 +49,8 @@ Partial Public Class VeltaNoWorkObject
             Dim WireIO As VeltaNoPLCIO = TryCast(AddedObject, VeltaNoPLCIO)
             If WireIO IsNot Nothing AndAlso (Not _CashedChildrenIOs.ContainsKey(WireIO.ID)) Then _CashedChildrenIOs.Add(WireIO, "")
         End If
+        Dim AddedLayout As VeltaNoLayoutBlock = TryCast(AddedObject, VeltaNoLayoutBlock)
+        If AddedLayout IsNot Nothing AndAlso _ChildrenLayouts IsNot Nothing AndAlso (Not _ChildrenLayouts.ContainsKey(AddedLayout.ID)) Then _ChildrenLayouts.Add(AddedLayout, "")
         ' Layout instances and sub-elements-to-layout are reset for every added object, whatever
         ' its type.
         For Each Layout As VeltaNoLayoutBlock In ChildrenLayouts.List

@@ -353,4 +353,82 @@ Public Class ConnectivityJobsTests
         End Using
     End Sub
 
+    ''' <summary>Moves the mouse over the display, lets it paint (as the screen's next frame), then clicks there.</summary>
+    Private Shared Sub PointAndClick(Display As Control, Position As Point)
+        VeltaNoTestSession.Raise(Display, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, Position.X, Position.Y, 0))
+        Using Frame As New Bitmap(Display.Width, Display.Height), Painter As Graphics = Graphics.FromImage(Frame)
+            VeltaNoTestSession.Raise(Display, "OnPaint", New PaintEventArgs(Painter, Display.ClientRectangle))
+        End Using
+        VeltaNoTestSession.Click(Display, Position)
+    End Sub
+
+    <Fact>
+    Public Sub OffPageReferencesAreInsertedOnWireEndsLinkedAcrossSheetsAndUnlinked()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            ' The wire the user draws with, in a folder of the library.
+            Dim LibraryEditor As GalveLix.VeltaNoLibraryEditor = Fixture.Editor.MainEditorContainer.LibraryEditor
+            Dim Folder As New VeltaNoLibraryFolder(LibraryEditor.CurrentLibrary, "Wires")
+            Dim Wire As New VeltaNoConnection(Folder)
+            Wire.EquipotentialClass = Fixture.Session.Environment(True).GetClassByName("Net")
+            Folder.Expanded = True
+            LibraryEditor.SetThumbnailViewer(Nothing)
+            Application.DoEvents()
+            Dim Viewer As GalveLix.VeltaNoThumbnailViewer = LibraryEditor.ThumbnailViewers(Folder)
+            Dim Area As Rectangle = Viewer.GetThumnailArea(Wire)
+
+            ' Two sheets, each with a horizontal wire.
+            Dim Sheets As New List(Of VeltaNoSheet)
+            For Count As Integer = 1 To 2
+                Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Project)
+                VeltaNoTestSession.Click(Viewer, New Point(Area.X + Area.Width \ 2, Area.Y + Area.Height \ 2))
+                VeltaNoTestSession.Click(Fixture.Display(), New Point(100, 200))
+                VeltaNoTestSession.Click(Fixture.Display(), New Point(300, 200))
+                Assert.Single(Sheet.Children.List.OfType(Of VeltaNoConnection))
+                Fixture.Display().RootGraphicalEditorItem.Selected = True
+                Application.DoEvents()
+                Sheets.Add(Sheet)
+            Next
+
+            ' "Insert and link OPRs": a click at the first sheet's wire end, then (its tab shown) at the second's.
+            Run(Fixture, "LinkOPRs")
+            Dim OPRs As New List(Of VeltaNoOPR)
+            For Each Sheet As VeltaNoSheet In Sheets
+                Fixture.Editor.MainEditorContainer.ViewTray.AddView(CType(Sheet, VeltaNoGraphicalElement))
+                PointAndClick(Fixture.Display(), New Point(300, 200))
+                Dim Inserted As VeltaNoOPR = Assert.Single(Sheet.Children.List.OfType(Of VeltaNoOPR))
+                Assert.Equal("Horizontal-Right OPR", Inserted.Class.Name)
+                OPRs.Add(Inserted)
+            Next
+            Assert.True(OPRs(0).LinkedOPRs.List.Contains(OPRs(1)))
+            Assert.True(OPRs(1).LinkedOPRs.List.Contains(OPRs(0)))
+
+            ' A rubber band around the OPR selects it: "Navigate" shows the linked OPR's sheet, where that OPR is unlinked.
+            Run(Fixture, "LinkOPRs")
+            SelectAround(Fixture, New Point(300, 200))
+            Run(Fixture, "Navigate")
+            Assert.Same(Sheets(0), Fixture.Display().RootGraphicalEditorItem.SourceVeltaNoGraphicalElement)
+            SelectAround(Fixture, New Point(300, 200))
+            Run(Fixture, "UnlinkOPRs")
+            Assert.Equal(0, OPRs(0).LinkedOPRs.Count + OPRs(1).LinkedOPRs.Count)
+        End Using
+    End Sub
+
+    ''' <summary>A rubber band drawn on the display around a point (15 pixels each way).</summary>
+    Private Shared Sub SelectAround(Fixture As VeltaNoTestSession, Centre As Point)
+        Dim Display As GalveLix.VeltaNoGraphicalDisplay = Fixture.Display()
+        VeltaNoTestSession.Raise(Display, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, Centre.X - 15, Centre.Y - 15, 0))
+        VeltaNoTestSession.Raise(Display, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, Centre.X - 15, Centre.Y - 15, 0))
+        Display.Capture = True
+        For Each Corner As Point In {Centre, New Point(Centre.X + 15, Centre.Y + 15)}
+            VeltaNoTestSession.Raise(Display, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, Corner.X, Corner.Y, 0))
+        Next
+        Display.Capture = False
+        VeltaNoTestSession.Raise(Display, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, Centre.X + 15, Centre.Y + 15, 0))
+        Application.DoEvents()
+        Fixture.Editor.SetRibbon()
+    End Sub
+
 End Class

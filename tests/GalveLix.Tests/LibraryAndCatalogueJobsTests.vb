@@ -316,23 +316,29 @@ Public Class LibraryAndCatalogueJobsTests
         Application.DoEvents()
     End Sub
 
+    '''<summary>Two rectangles drawn on a new sheet, selected by a window and grouped into a block.</summary>
+    Private Shared Function DrawBlock(Fixture As VeltaNoTestSession, Sheet As VeltaNoSheet) As VeltaNoWorkBlock
+        Dim Editor = Fixture.Editor
+        VeltaNoTestSession.RunRibbonFunction(Editor, "CreateRectangle")
+        For Each Corner In {New Point(100, 100), New Point(160, 140), New Point(250, 100), New Point(300, 160)}
+            VeltaNoTestSession.Click(Fixture.Display(), Corner)
+        Next
+        VeltaNoTestSession.RunRibbonFunction(Editor, "SelectionMode")
+        Assert.Equal(2, Sheet.Children.List.OfType(Of VeltaNoRectangleObject).Count())
+        Drag(Fixture.Display(), New Point(60, 60), New Point(400, 300))
+        VeltaNoTestSession.RunRibbonFunction(Editor, "CreateGraphicalBlock")
+        ' The click after the command sets the block's insertion point (on the grid).
+        VeltaNoTestSession.Click(Fixture.Display(), New Point(200, 200))
+        Return Assert.Single(Sheet.Children.List.OfType(Of VeltaNoWorkBlock))
+    End Function
+
     <Fact>
     Public Sub DrawnObjectsAreGroupedIntoABlock()
         Using Fixture As New VeltaNoTestSession
             Fixture.Start()
             Dim Editor = Fixture.OpenEditor()
             Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Fixture.CreateProject())
-            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateRectangle")
-            For Each Corner In {New Point(100, 100), New Point(160, 140), New Point(250, 100), New Point(300, 160)}
-                VeltaNoTestSession.Click(Fixture.Display(), Corner)
-            Next
-            VeltaNoTestSession.RunRibbonFunction(Editor, "SelectionMode")
-            Assert.Equal(2, Sheet.Children.List.OfType(Of VeltaNoRectangleObject).Count())
-            Drag(Fixture.Display(), New Point(60, 60), New Point(400, 300))
-            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateGraphicalBlock")
-            ' The click after the command sets the block's insertion point (on the grid).
-            VeltaNoTestSession.Click(Fixture.Display(), New Point(200, 200))
-            Dim Block As VeltaNoWorkBlock = Assert.Single(Sheet.Children.List.OfType(Of VeltaNoWorkBlock))
+            Dim Block As VeltaNoWorkBlock = DrawBlock(Fixture, Sheet)
             ' The block holds the two drawn rectangles; the sheet holds them no more.
             Assert.Equal(2, Block.Children.List.OfType(Of VeltaNoRectangleObject).Count())
             Assert.Empty(Sheet.Children.List.OfType(Of VeltaNoRectangleObject))
@@ -349,5 +355,89 @@ Public Class LibraryAndCatalogueJobsTests
             Assert.Equal(2, Block.ConnectionPoints.Count)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ComponentGetsALayoutThatOpensInTheLayoutView()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            For Count As Integer = 1 To 2
+                Fixture.SelectInTree(Project)
+                VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|Component")
+            Next
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ExecuteQuery|Components")
+            Dim Motor As VeltaNoWorkObject = Project.ChildrenWorkObjects.List.OfType(Of VeltaNoWorkObject).First(Function(Child) Child.Class.Name = "Component")
+            Fixture.SelectInTree(Motor)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|Layout block")
+            Dim Layout As VeltaNoLayoutBlock = Assert.Single(Motor.ChildrenLayouts.List.Cast(Of VeltaNoLayoutBlock))
+            Assert.Equal({4000, 4000}, {Layout.Width, Layout.Height})
+
+            Fixture.SelectInTree(Project)
+            Fixture.SelectInTree(Motor)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenLayoutView")
+            Assert.Same(Layout, Editor.MainEditorContainer.ViewTray.ActiveView.RootObject)
+
+            ' The layout placed on a sheet: the click after the command inserts its representation.
+            Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Project)
+            Fixture.SelectInTree(Motor)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ExecuteQuery|Layout")
+            Fixture.SelectInTree(Layout)
+            ' The sheet is picked in the explorer the command shows.
+            Fixture.ExplorerAnswers.Enqueue(Sheet.DisplayedLabel)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "InsertLayoutRepresentation")
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(200, 150))
+            Dim Representation As VeltaNoLayoutRepresentation = Assert.Single(Sheet.Children.List.OfType(Of VeltaNoLayoutRepresentation))
+            Assert.Same(Layout, Representation.RepresentationOf)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BlockIsSavedIntoTheLibraryFolderPickedInTheSelector()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            ClickLibraryHeader(Editor)
+            For Each Name As String In {"Motors", "Relays"}
+                Fixture.Answers.Enqueue(Name)
+                VeltaNoTestSession.RunRibbonFunction(Editor, "CreateLibraryFolder")
+            Next
+            Dim Folders As List(Of VeltaNoLibraryFolder) = Editor.MainEditorContainer.LibraryEditor.CurrentLibrary.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).ToList
+            Dim Relays As VeltaNoLibraryFolder = Folders.Single(Function(Folder) Folder.Name = "Relays")
+            Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Fixture.CreateProject())
+            Dim Block As VeltaNoWorkBlock = DrawBlock(Fixture, Sheet)
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(100, 120))
+            Editor.SetRibbon()
+
+            ' The selector: first confirmed with no folder expanded (refused), then with Relays expanded.
+            Dim Refused As Boolean = False
+            Fixture.DialogHandler = Function(Dialog)
+                                        Dim Selector As GalveLix.VeltaNoLibrarySelector = TryCast(Dialog, GalveLix.VeltaNoLibrarySelector)
+                                        If Selector Is Nothing OrElse Not Selector.Visible Then Return False
+                                        If Not Refused Then
+                                            Refused = True
+                                            Fixture.DialogHandler = Nothing
+                                            Selector.ValidateSelection()
+                                            Fixture.DialogHandler = Function(Again) Again Is Selector AndAlso ExpandAndValidate(Selector, Relays)
+                                            Return True
+                                        End If
+                                        Return False
+                                    End Function
+            Dim CataloguePath As String = Path.Combine(Block.Class.Catalogue.Path, "Starter.VeltaNoFile")
+            Fixture.FileAnswers.Enqueue(CataloguePath)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "SaveAs")
+            Fixture.DialogHandler = Nothing
+            Assert.True(File.Exists(CataloguePath))
+            Dim Saved As VeltaNoGraphicalObject = Assert.Single(Relays.GetAllThumbnails.List.Cast(Of VeltaNoGraphicalObject))
+            Assert.Equal("Starter", Saved.CatalogueIDProperty.GetValue(Saved, True))
+            Assert.Empty(Folders.Single(Function(Folder) Folder.Name = "Motors").GetAllThumbnails.List)
+        End Using
+    End Sub
+
+    Private Shared Function ExpandAndValidate(Selector As GalveLix.VeltaNoLibrarySelector, Folder As VeltaNoLibraryFolder) As Boolean
+        Folder.Expanded = True
+        Selector.ValidateSelection()
+        Return True
+    End Function
 
 End Class

@@ -50,9 +50,14 @@ Public Class SessionJobsTests
             VeltaNoTestSession.RunRibbonFunction(Editor, "AddSystem")
             Fixture.SelectInTree(Project)
             VeltaNoTestSession.RunRibbonFunction(Editor, "Save")
+            ' Then changed, and closed answering No to saving: the change is not in the file.
+            Fixture.CreateSheet(Project, "A2")
+            Fixture.MessageAnswers.Enqueue("No")
             Fixture.SelectInTree(Project)
             VeltaNoTestSession.RunRibbonFunction(Editor, "Close")
-            Assert.DoesNotContain(Project, Session.GetProjects())
+            Assert.Contains("VeltaNoMessageBox: No", Fixture.ClosedWindows)
+            ' (Not Assert.DoesNotContain: xunit's report of a project's properties overflows the stack.)
+            Assert.False(Session.GetProjects().Contains(Project))
 
             Fixture.SelectInTree(Session)
             Fixture.FileAnswers.Enqueue(SavedFile)
@@ -297,20 +302,24 @@ Public Class SessionJobsTests
             Dim Editor = Fixture.OpenEditor()
             Dim Environment As VeltaNoEnvironment = Session.Environment(True)
             Environment.CompanyName = "Acme Controls"
-            ' The user's title block in the default library's sheet folder, placed lower left: texts
-            ' querying the project's name and the environment's company.
-            Dim Folder As VeltaNoLibraryClassFolder = Environment.GetDefaultLibrary().GetOrCreateSpecificLibraryClass(Environment.GetClassByName("Sheet"))
-            Dim Fields As New List(Of VeltaNoGraphicalObject) From {New VeltaNoTextObject(Folder, "<r:GetProject.Name>", New Point(0, 0), 1000), New VeltaNoTextObject(Folder, "<r:GetEnvironment.Company name>", New Point(0, 0), 1000)}
-            Dim LibraryTitleBlock As New VeltaNoTitleBlock(Folder, Fields, Nothing, "Title Block")
-            LibraryTitleBlock.DefaultTitleBlockPosition = VeltaNoTitleBlock.DefaultTitleBlockPositions.LowerLeft
             Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
             Fixture.SelectInTree(Project)
             Fixture.FileAnswers.Enqueue(Path.Combine(Fixture.Folder, "Delta.VeltaNoFile"))
             VeltaNoTestSession.RunRibbonFunction(Editor, "SaveAs")
+            ' The user's title block, drawn on a sheet as a block of texts at two points querying the
+            ' project's name and the environment's company, then pasted into the default library's
+            ' sheet folder and placed lower left.
+            Dim Draft As VeltaNoSheet = Fixture.CreateSheet(Project, "A3")
+            Dim Fields As New List(Of VeltaNoGraphicalObject) From {New VeltaNoTextObject(Draft, "<r:GetProject.Name>", New Point(1000, 2000), 1000), New VeltaNoTextObject(Draft, "<r:GetEnvironment.Company name>", New Point(8000, 500), 1000)}
+            VeltaNoGraphicalBlock.CreateBlock(Draft, Fields, Draft, Environment.GetClassByName("Title Block")).Copy(True, False)
+            Dim Folder As VeltaNoLibraryClassFolder = Environment.GetDefaultLibrary().GetOrCreateSpecificLibraryClass(Environment.GetClassByName("Sheet"))
+            Dim LibraryTitleBlock As VeltaNoTitleBlock = CType(Folder.Paste()(0), VeltaNoTitleBlock)
+            LibraryTitleBlock.DefaultTitleBlockPosition = VeltaNoTitleBlock.DefaultTitleBlockPositions.LowerLeft
 
             For Each Sheet As VeltaNoSheet In {Fixture.CreateSheet(Project, "A3"), Fixture.CreateSheet(Project, "A4")}
                 Assert.NotSame(LibraryTitleBlock, Sheet.TitleBlock)
-                Assert.Equal({"Delta", "Acme Controls"}, Sheet.TitleBlock.Children.List.OfType(Of VeltaNoTextObject).Take(2).Select(Function(Text) Text.Value))
+                ' Filled, and where they were drawn relative to the first text.
+                Assert.Equal({"Delta@0,0", "Acme Controls@7000,-1500"}, Sheet.TitleBlock.Children.List.OfType(Of VeltaNoTextObject).Take(2).Select(Function(Text) Text.Value & "@" & Text.StoredPosition.X & "," & Text.StoredPosition.Y))
                 Assert.True(Sheet.TitleBlock.StoredPosition.X < Sheet.Width \ 10 AndAlso Sheet.TitleBlock.StoredPosition.Y < Sheet.Height \ 10)
             Next
         End Using

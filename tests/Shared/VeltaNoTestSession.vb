@@ -301,6 +301,8 @@ Public Class VeltaNoTestSession
                 Dim Centre As New Point(Area.X + Area.Width \ 2, Area.Y + Area.Height \ 2)
                 Raise(OpenForm, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, Centre.X, Centre.Y, 0))
                 Raise(OpenForm, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, Centre.X, Centre.Y, 0))
+                ' Some boxes answer on the click that follows, while they still show.
+                If OpenForm.Visible Then Raise(OpenForm, "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, Centre.X, Centre.Y, 0))
                 Exit Sub
             Next
         End If
