@@ -321,38 +321,6 @@ Public Class ExchangeJobsTests
         End Using
     End Sub
 
-    ''' <summary>
-    ''' Job 6, the kernel side of the enhanced multi-user check: an environment in enhanced
-    ''' multi-user mode whose collaboration folder cannot be written reports the sharing error; the
-    ''' start-up's "Change environments path" asks for the folder (the session's folder dialog),
-    ''' saves the session settings, and the next start loads the environment from the new folder,
-    ''' where it is properly shared. (Starting VeltaNoRestarter.exe and ending the process are the
-    ''' start-up program's own lines.)
-    ''' </summary>
-    <Fact>
-    Public Sub ChangedEnvironmentsPathIsSavedForTheNextStart()
-        Using Fixture As New VeltaNoTestSession
-            Dim Session As VeltaNoSession = Fixture.Start()
-            Dim Environment As VeltaNoEnvironment = Session.Environment(True)
-            Environment.AddSetting("Enhanced multi-user", VeltaNoSetting.Types.Boolean, VeltaNoObject.cstVeltaNoTRUE)
-            Environment.Save()
-            Dim SharedPath As String = Path.Combine(Fixture.Folder, "Shared environments")
-            My.Computer.FileSystem.CopyDirectory(Environment.EnvironmentPath, Path.Combine(SharedPath, VeltaNoTestSession.EnvironmentName))
-            ' A file where the collaboration folder must be: the environment is not shared properly.
-            File.WriteAllText(Environment.CollaborationFolderPath, "")
-            Assert.True(Environment.EnhancedMultiUserEnvSharingError)
-
-            Fixture.FileAnswers.Enqueue(SharedPath)
-            Session.AskForDefaultEnvironmentsPath(False)
-            Session.SaveSessionSettings()
-            Assert.Equal(SharedPath, New VeltaNoSessionSettings(Fixture.SettingsFile).GetSettingValue(VeltaNoObject.cstVeltaNoSettingsDefaultEnvironmentPathName, ""))
-
-            Dim NextEnvironment As VeltaNoEnvironment = Fixture.Restart().Environment(True)
-            Assert.Equal(Path.Combine(SharedPath, VeltaNoTestSession.EnvironmentName), NextEnvironment.EnvironmentPath)
-            Assert.False(NextEnvironment.EnhancedMultiUserEnvSharingError)
-        End Using
-    End Sub
-
     ''' <summary>A new project, with sheets (A3) if asked, saved under a name through the ribbon's Save as.</summary>
     Private Shared Function SavedProject(Fixture As VeltaNoTestSession, Name As String, Optional Sheets As Integer = 0) As VeltaNoWorkObject
         Dim Project As VeltaNoWorkObject = Fixture.CreateProject()

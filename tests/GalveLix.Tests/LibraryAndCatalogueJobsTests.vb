@@ -317,7 +317,7 @@ Public Class LibraryAndCatalogueJobsTests
     End Sub
 
     '''<summary>Two rectangles drawn on a new sheet, selected by a window and grouped into a block.</summary>
-    Private Shared Function DrawBlock(Fixture As VeltaNoTestSession, Sheet As VeltaNoSheet) As VeltaNoWorkBlock
+    Private Shared Function DrawBlock(Fixture As VeltaNoTestSession, Sheet As VeltaNoSheet, Optional Command As String = "CreateGraphicalBlock") As VeltaNoWorkBlock
         Dim Editor = Fixture.Editor
         VeltaNoTestSession.RunRibbonFunction(Editor, "CreateRectangle")
         For Each Corner In {New Point(100, 100), New Point(160, 140), New Point(250, 100), New Point(300, 160)}
@@ -326,7 +326,9 @@ Public Class LibraryAndCatalogueJobsTests
         VeltaNoTestSession.RunRibbonFunction(Editor, "SelectionMode")
         Assert.Equal(2, Sheet.Children.List.OfType(Of VeltaNoRectangleObject).Count())
         Drag(Fixture.Display(), New Point(60, 60), New Point(400, 300))
-        VeltaNoTestSession.RunRibbonFunction(Editor, "CreateGraphicalBlock")
+        VeltaNoTestSession.RunRibbonFunction(Editor, Command)
+        ' A title block is made at once, with no click.
+        If Command = "CreateTitleBlock" Then Return Nothing
         ' The click after the command sets the block's insertion point (on the grid).
         VeltaNoTestSession.Click(Fixture.Display(), New Point(200, 200))
         Return Assert.Single(Sheet.Children.List.OfType(Of VeltaNoWorkBlock))
@@ -439,5 +441,19 @@ Public Class LibraryAndCatalogueJobsTests
         Selector.ValidateSelection()
         Return True
     End Function
+
+    <Fact>
+    Public Sub DrawnObjectsBecomeATitleBlock()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Fixture.CreateProject())
+            DrawBlock(Fixture, Sheet, "CreateTitleBlock")
+            Dim TitleBlock As VeltaNoTitleBlock = Assert.Single(Sheet.Children.List.OfType(Of VeltaNoTitleBlock))
+            Assert.Equal(2, TitleBlock.Children.List.OfType(Of VeltaNoRectangleObject).Count())
+            Assert.Empty(Sheet.Children.List.OfType(Of VeltaNoRectangleObject))
+            Assert.True(TitleBlock.DrawContour)
+        End Using
+    End Sub
 
 End Class

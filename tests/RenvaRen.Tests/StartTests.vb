@@ -79,4 +79,59 @@ Public Class StartTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Issue 14, job 6: behind the check, an environment in enhanced multi-user mode whose
+    ''' collaboration folder is a file reports the sharing error; the splash's own
+    ''' ManageEnhancedMultiUserEnvSharingError is answered with "Change environments path" and the
+    ''' new folder, its restart message is closed; the settings file then holds the new path and
+    ''' VeltaNoRestarter.exe, started beside the program, starts RenvaRen.exe from that folder.
+    ''' </summary>
+    <Fact>
+    Public Sub ChangedEnvironmentsPathIsSavedAndTheProgramRestarts()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = StartBehindTheCheck(Fixture)
+            Dim Environment As VeltaNoEnvironment = Session.Environment(True)
+            Environment.AddSetting("Enhanced multi-user", VeltaNoSetting.Types.Boolean, VeltaNoObject.cstVeltaNoTRUE)
+            Environment.Save()
+            Dim SharedPath As String = Path.Combine(Fixture.Folder, "Shared environments")
+            My.Computer.FileSystem.CopyDirectory(Environment.EnvironmentPath, Path.Combine(SharedPath, VeltaNoTestSession.EnvironmentName))
+            ' A file where the collaboration folder must be: the environment is not shared properly.
+            File.WriteAllText(Environment.CollaborationFolderPath, "")
+            Assert.True(Environment.EnhancedMultiUserEnvSharingError)
+
+            Dim RunningApplication As Object = GetType(VeltaNoStartUpClass).Assembly.GetType("RenvaRen.My.MyProject").GetProperty("Application", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing)
+            RunningApplication.CurrentSession = Session
+            ' The splash's constructor runs the licence check and ends the process; the method
+            ' uses nothing that it sets.
+            Dim Splash As Object = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(VeltaNoSplashScreen))
+            Dim RestartedProgram As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RenvaRen.exe")
+            Dim Before As New HashSet(Of Integer)(Process.GetProcesses().Select(Function(Running) Running.Id))
+            Fixture.MessageAnswers.Enqueue("Change environments path")
+            Fixture.FileAnswers.Enqueue(SharedPath)
+            GetType(VeltaNoSplashScreen).GetMethod("ManageEnhancedMultiUserEnvSharingError", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Splash, Nothing)
+
+            Assert.Empty(Fixture.MessageAnswers)
+            Assert.Empty(Fixture.FileAnswers)
+            Assert.Equal(SharedPath, New VeltaNoSessionSettings(Fixture.SettingsFile).GetSettingValue(VeltaNoObject.cstVeltaNoSettingsDefaultEnvironmentPathName, ""))
+            ' Only the restarter starts RenvaRen.exe from this folder; the started program is ended here.
+            Dim Restarted As Process = Nothing
+            Dim Waited As Stopwatch = Stopwatch.StartNew()
+            While Restarted Is Nothing AndAlso Waited.Elapsed.TotalSeconds < 30
+                Threading.Thread.Sleep(200)
+                Restarted = Process.GetProcesses().FirstOrDefault(Function(Running) Not Before.Contains(Running.Id) AndAlso CommandLine(Running).Contains(RestartedProgram))
+            End While
+            Assert.NotNull(Restarted)
+            Restarted.Kill()
+        End Using
+    End Sub
+
+    ''' <summary>The arguments of a process's command line (Linux), none when it has ended.</summary>
+    Private Shared Function CommandLine(Running As Process) As String()
+        Try
+            Return File.ReadAllText("/proc/" & Running.Id & "/cmdline").Split(ChrW(0))
+        Catch ex As Exception
+            Return {}
+        End Try
+    End Function
+
 End Class
