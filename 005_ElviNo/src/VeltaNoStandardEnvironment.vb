@@ -157,6 +157,8 @@ Connection point group > Generic terminal (Left)
 Connection point group > Generic terminal (Right)
 Connection point group > Communication port (Left)
 Connection point group > Communication port (Right)
+Connection point group > NO
+Connection point group > NC
 Connection port group > I-O
 I-O : Description, Name, Address, Requires terminals, Connected to, Module block, Required item tag, Required wire numbers, Required Location, Required Owner PLC, Required Module, Required Junction Box, Required Terminals, Required location for connected item
 I-O ! ID Property = Name

@@ -436,6 +436,60 @@ Public Class LibraryAndCatalogueJobsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TwoConnectionPointsOfABlockOpenedFromTheLibraryBecomeANOContact()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            ClickLibraryHeader(Editor)
+            Fixture.Answers.Enqueue("Relays")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateLibraryFolder")
+            Dim Relays As VeltaNoLibraryFolder = Editor.MainEditorContainer.LibraryEditor.CurrentLibrary.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).Single()
+            Dim Block As VeltaNoWorkBlock = DrawBlock(Fixture, Fixture.CreateSheet(Fixture.CreateProject()))
+            Editor.SetRibbon()
+            VeltaNoTestSession.RunRibbonFunction(Editor, "AddConnectionPoint")
+            For Each P In {New Point(100, 120), New Point(300, 130)}
+                VeltaNoTestSession.Click(Fixture.Display(), P)
+            Next
+            ' The block saved into the library, then opened in its own view.
+            VeltaNoTestSession.RunRibbonFunction(Editor, "SelectionMode")
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(100, 120))
+            Editor.SetRibbon()
+            Fixture.DialogHandler = Function(Dialog) TypeOf Dialog Is GalveLix.VeltaNoLibrarySelector AndAlso Dialog.Visible AndAlso ExpandAndValidate(Dialog, Relays)
+            Fixture.FileAnswers.Enqueue(Path.Combine(Block.Class.Catalogue.Path, "Relay.VeltaNoFile"))
+            VeltaNoTestSession.RunRibbonFunction(Editor, "SaveAs")
+            Editor.SetRibbon()
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenEditableGraphicalObject")
+            Dim Opened As VeltaNoWorkBlock = Editor.MainEditorContainer.ViewTray.ActiveView.RootObject
+
+            ' With connection points shown, each is clicked where the display shows it; the first is
+            ' added back as a click with Ctrl held adds it.
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ShowOrHideConnectionPoints")
+            Dim Root = Fixture.Display().RootGraphicalEditorItem
+            Dim O As Point = Root.GetScaledMousePosition(New Point(0, 0), False), U As Point = Root.GetScaledMousePosition(New Point(1000, 1000), False)
+            Dim First As IVeltaNoUIItem = Nothing
+            For Each Point As VeltaNoConnectionPoint In Opened.ConnectionPoints.List
+                Dim At As Point = Point.Position(Opened)
+                VeltaNoTestSession.Click(Fixture.Display(), New Point(CInt((At.X - O.X) * 1000 / (U.X - O.X)), CInt((At.Y - O.Y) * 1000 / (U.Y - O.Y))))
+                Assert.Same(Point, Editor.SelectedVeltaNoUIItems.InnerList(0).SourceVeltaNoObject)
+                If First Is Nothing Then First = Editor.SelectedVeltaNoUIItems.InnerList(0) Else Editor.AddToSelectedItems(First, True, True)
+            Next
+            Editor.SetRibbon()
+            Fixture.DialogHandler = Function(Dialog) TypeOf Dialog Is GalveLix.VeltaNoExplorerForm AndAlso Dialog.Visible AndAlso ExplorerOK(Dialog)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateNOContact")
+            Fixture.DialogHandler = Nothing
+            Dim Contact As VeltaNoConnectionPointGroup = Assert.Single(Opened.Children.List.OfType(Of VeltaNoConnectionPointGroup))
+            Assert.Equal("NO", Contact.Class.Name)
+            Assert.Equal(2, Contact.GroupedConnectionPoints.Count)
+            Assert.True(Opened.ConnectionPoints.List.Cast(Of Object).All(Function(Point) Contact.GroupedConnectionPoints.List.Contains(Point)))
+        End Using
+    End Sub
+
+    Private Shared Function ExplorerOK(Dialog As GalveLix.VeltaNoExplorerForm) As Boolean
+        Dialog.ValidateSelection()
+        Return True
+    End Function
+
     Private Shared Function ExpandAndValidate(Selector As GalveLix.VeltaNoLibrarySelector, Folder As VeltaNoLibraryFolder) As Boolean
         Folder.Expanded = True
         Selector.ValidateSelection()
