@@ -376,14 +376,12 @@ Public Class ConnectivityJobsTests
             Folder.Expanded = True
             LibraryEditor.SetThumbnailViewer(Nothing)
             Application.DoEvents()
-            Dim Viewer As GalveLix.VeltaNoThumbnailViewer = LibraryEditor.ThumbnailViewers(Folder)
-            Dim Area As Rectangle = Viewer.GetThumnailArea(Wire)
 
             ' Two sheets, each with a horizontal wire.
             Dim Sheets As New List(Of VeltaNoSheet)
             For Count As Integer = 1 To 2
                 Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Project)
-                VeltaNoTestSession.Click(Viewer, New Point(Area.X + Area.Width \ 2, Area.Y + Area.Height \ 2))
+                Fixture.PickThumbnail(Wire)
                 VeltaNoTestSession.Click(Fixture.Display(), New Point(100, 200))
                 VeltaNoTestSession.Click(Fixture.Display(), New Point(300, 200))
                 Assert.Single(Sheet.Children.List.OfType(Of VeltaNoConnection))

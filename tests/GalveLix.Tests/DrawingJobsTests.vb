@@ -446,13 +446,6 @@ Public Class DrawingJobsTests
         Return {Symbol, Wire}
     End Function
 
-    ''' <summary>A click on a thumbnail of the library editor.</summary>
-    Private Shared Sub Pick(Fixture As VeltaNoTestSession, Thumbnail As VeltaNoGraphicalObject)
-        Dim Viewer = Fixture.Editor.MainEditorContainer.LibraryEditor.ThumbnailViewers(CType(Thumbnail.Parent, VeltaNoLibraryFolder))
-        Dim Area = Viewer.GetThumnailArea(Thumbnail)
-        VeltaNoTestSession.Click(Viewer, New Point(Area.X + Area.Width \ 2, Area.Y + Area.Height \ 2))
-    End Sub
-
     ''' <summary>Holds Shift on the X display (xdotool) while an action runs.</summary>
     Private Shared Sub WithShift(Action As Action)
         Process.Start("xdotool", "keydown shift").WaitForExit()
@@ -473,7 +466,7 @@ Public Class DrawingJobsTests
             Dim Sheet = OpenSheet(Fixture)
             Dim Project = CType(Sheet.Parent, VeltaNoWorkObject)
             Dim Symbol = LibrarySymbols(Fixture)(0)
-            Pick(Fixture, Symbol)
+            Fixture.PickThumbnail(Symbol)
             VeltaNoTestSession.Click(Fixture.Display(), New Point(150, 150))
             Dim First = Assert.Single(Sheet.Children.List.OfType(Of VeltaNoWorkBlock))
             Assert.Equal(Model(Fixture.Display(), New Point(150, 150)), First.StoredPosition)
@@ -492,7 +485,7 @@ Public Class DrawingJobsTests
                                         VeltaNoTestSession.RunRibbonFunction(Explorer, "ValidateSelection")
                                         Return True
                                     End Function
-            Pick(Fixture, Symbol)
+            Fixture.PickThumbnail(Symbol)
             WithShift(Sub() VeltaNoTestSession.Click(Fixture.Display(), New Point(150, 300)))
             Dim Second = Sheet.Children.List.OfType(Of VeltaNoWorkBlock).Single(Function(Block) Block IsNot First)
             Assert.Same(Component, Second.RepresentedWorkObject)
@@ -513,19 +506,19 @@ Public Class DrawingJobsTests
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "EnableExtensionAxisSnap")
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SnapOrUnsnapToGrid")
             For Each Place In {New Point(150, 150), New Point(150, 300)}
-                Pick(Fixture, Thumbnails(0))
+                Fixture.PickThumbnail(Thumbnails(0))
                 VeltaNoTestSession.Click(Display, Place)
             Next
             Dim Ends = Sheet.Children.List.OfType(Of VeltaNoWorkBlock).Select(Function(Block) Display.RootGraphicalEditorItem.GetPositionRelativeToGraphicalDisplay(CType(Block.ConnectionPoints.List(1), VeltaNoConstructionPoint).DisplayedPosition(Sheet), True)).ToList
 
             ' One phase: from the first symbol's right point to a corner; a second wire from there
             ' to the other symbol.
-            Pick(Fixture, Thumbnails(1))
+            Fixture.PickThumbnail(Thumbnails(1))
             Dim Corner As New Point(Ends(0).X + 60, (Ends(0).Y + Ends(1).Y) \ 2)
             Move(Display, New Point(2, 2))
             VeltaNoTestSession.Click(Display, Ends(0))
             VeltaNoTestSession.Click(Display, Corner)
-            Pick(Fixture, Thumbnails(1))
+            Fixture.PickThumbnail(Thumbnails(1))
             VeltaNoTestSession.Click(Display, Corner)
             VeltaNoTestSession.Click(Display, Ends(1))
             Dim Joined = Sheet.Children.List.OfType(Of VeltaNoConnection).ToList
@@ -533,7 +526,7 @@ Public Class DrawingJobsTests
             Assert.Equal(Model(Display, Ends(0)), Joined(0).StoredPosition)
             Assert.True(Joined(0).IsPoint1Connected)
             ' A wire of its own elsewhere.
-            Pick(Fixture, Thumbnails(1))
+            Fixture.PickThumbnail(Thumbnails(1))
             VeltaNoTestSession.Click(Display, New Point(100, 400))
             VeltaNoTestSession.Click(Display, New Point(200, 400))
             Dim Alone = Sheet.Children.List.OfType(Of VeltaNoConnection).Except(Joined).Single
@@ -560,7 +553,7 @@ Public Class DrawingJobsTests
             Dim Widths As New List(Of Integer)
             For Each Notch In {0, -120}
                 Dim Before = Sheet.Children.List.OfType(Of VeltaNoConnection).ToList
-                Pick(Fixture, Wire)
+                Fixture.PickThumbnail(Wire)
                 VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "TwoPhaseConnection")
                 Dim Left = If(Notch = 0, 100, 300)
                 ' Start, direction of the phases, end.
@@ -595,7 +588,7 @@ Public Class DrawingJobsTests
             ' The wire picked in the library brings the connection tools. The name asked first,
             ' then the same name again: refused with a message, then a blank answer cancels.
             Dim Wire = LibrarySymbols(Fixture)(1)
-            Pick(Fixture, Wire)
+            Fixture.PickThumbnail(Wire)
             Fixture.Answers.Enqueue("Mains")
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateNewConnection")
             Dim Mains = Environment.GetClassByName("Mains")
@@ -606,7 +599,7 @@ Public Class DrawingJobsTests
 
             Fixture.Answers.Enqueue("Mains")
             Fixture.Answers.Enqueue(" ")
-            Pick(Fixture, Wire)
+            Fixture.PickThumbnail(Wire)
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateNewConnection")
             Assert.Contains(Fixture.ClosedWindows, Function(Closed) Closed.StartsWith("VeltaNoMessageBox"))
             Assert.Single(Environment.GetClassByName("Net").Children.List.OfType(Of VeltaNoClass).Where(Function(NetClass) NetClass.Name = "Mains"))

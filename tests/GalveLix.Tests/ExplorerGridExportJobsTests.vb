@@ -237,8 +237,7 @@ Public Class ExplorerGridExportJobsTests
             Folder.Expanded = True
             LibraryEditor.SetThumbnailViewer(Nothing)
             Application.DoEvents()
-            Dim Thumbnail As Rectangle = LibraryEditor.ThumbnailViewers(Folder).GetThumnailArea(Symbol)
-            VeltaNoTestSession.Click(LibraryEditor.ThumbnailViewers(Folder), New Point(Thumbnail.X + Thumbnail.Width \ 2, Thumbnail.Y + Thumbnail.Height \ 2))
+            Fixture.PickThumbnail(Symbol)
             VeltaNoTestSession.Click(Fixture.Display(), New Point(150, 150))
             Dim Block As VeltaNoWorkBlock = Sheet.Children.List.OfType(Of VeltaNoWorkBlock).Single
             ' A second component, made in the tree, has no symbol.

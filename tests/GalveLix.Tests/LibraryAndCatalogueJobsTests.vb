@@ -290,8 +290,7 @@ Public Class LibraryAndCatalogueJobsTests
             Motors.Expanded = True
             Panel.SetThumbnailViewer(Nothing)
             Application.DoEvents()
-            Dim Area As Rectangle = Panel.ThumbnailViewers(Motors).GetThumnailArea(Symbol)
-            VeltaNoTestSession.Click(Panel.ThumbnailViewers(Motors), New Point(Area.X + Area.Width \ 2, Area.Y + Area.Height \ 2))
+            Fixture.PickThumbnail(Symbol)
             VeltaNoTestSession.RunRibbonFunction(Editor, "MakeLargeThumbnail")
             Assert.Equal(VeltaNoLibraryFolder.ThumbnailSizes.Large, Motors.GetThumbnailSize(Assert.Single(Motors.GetAllThumbnails.List.Cast(Of VeltaNoGraphicalObject))))
 

@@ -223,6 +223,13 @@ Public Class VeltaNoTestSession
         Return CType(Editor.GetDisplayedView(), VeltaNoView).GraphicalDisplay
     End Function
 
+    ''' <summary>A click on a thumbnail of the editor's library panel, as a user picks what to place.</summary>
+    Public Sub PickThumbnail(Thumbnail As VeltaNoGraphicalObject)
+        Dim Viewer As VeltaNoThumbnailViewer = Editor.MainEditorContainer.LibraryEditor.ThumbnailViewers(CType(Thumbnail.Parent, VeltaNoLibraryFolder))
+        Dim Area As Rectangle = Viewer.GetThumnailArea(Thumbnail)
+        Click(Viewer, New Point(Area.X + Area.Width \ 2, Area.Y + Area.Height \ 2))
+    End Sub
+
     ''' <summary>A left click on the display at a pixel position, raised as WinForms raises it.</summary>
     Public Shared Sub Click(Target As Control, Position As Point, Optional Button As MouseButtons = MouseButtons.Left)
         Dim Args As New MouseEventArgs(Button, 1, Position.X, Position.Y, 0)
