@@ -103,7 +103,7 @@ Public Class InstallTests
 
         Using Installer As Process = Process.Start(New ProcessStartInfo("mono", """" & GetType(VeltaNoInstallProcess).Assembly.Location & """") With {.UseShellExecute = False})
             Try
-                Dim Window As String = Xdotool("search --sync --name ""^VeltaNo Electrical End user licence agreement$""").Split(ChrW(10))(0)
+                Dim Window As String = Xdotool("search --sync --onlyvisible --name ""^VeltaNo Electrical End user licence agreement$""").Split(ChrW(10))(0)
                 Xdotool("windowfocus --sync " & Window & " key Escape")
                 Assert.True(Installer.WaitForExit(30000), "the installer did not end")
             Finally
