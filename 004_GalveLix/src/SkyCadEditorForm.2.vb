@@ -556,6 +556,11 @@ Partial Public Class VeltaNoEditorForm
 			SwapCableWiresSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Specific, True, "SwapCableWires", VeltaNoRibbonItem.Sizes.Large, "Swap wires", Me, "SwapCableWires")
 		End If
 
+		' I/Os of the I/O list that no PLC holds yet: their schematics are generated.
+		If SelectedVeltaNoUIItems.Count > 0 AndAlso AreSelectedItemsPendingIOs() Then
+			UIMenuAndRibbonTemplate.GetOrCreateTab("I/O management").GetOrCreateSection("I/O generation").GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Allowed, True, "GeneratePLCSchematics", VeltaNoRibbonItem.Sizes.Large, "Generate PLC schematics", Me, cstGeneratePLCSchematics)
+		End If
+
 		If AreSelectedObjectsThumbnails() Then
 			Dim SelectedConnectionPointHolderSection = HomeTab.GetOrCreateSection("Insert symbols on axis")
 			If SymbolsOnAxisItem Is Nothing Then
@@ -771,6 +776,7 @@ Partial Public Class VeltaNoEditorForm
 		If IsSelectedObjectLibrary() Then
 			Dim OpenEditabledSection = HomeTab.GetOrCreateSection("Open library")
 			Dim OpenEditableLibrary = OpenEditabledSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.NonSpecific, True, cstOpenLibrary, VeltaNoRibbonItem.Sizes.Large, "Open library", Me, cstOpenLibrary)
+			OpenEditabledSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.NonSpecific, True, "DeleteIcon", VeltaNoRibbonItem.Sizes.Large, "Clean unused blocks", Me, cstCleanUnusedBlocks)
 		End If
 
 		If Not IsSelectedObjectRootObject() Then

@@ -378,7 +378,7 @@ Partial Public Class VeltaNoEditorForm
         Dim SelectedWorkBlock = TryCast(SelectedBlock, ElviNo.VeltaNoWorkBlock)
         Dim SelectedOPR = TryCast(SelectedBlock, ElviNo.VeltaNoOPR)
         If SelectedWorkBlock Is Nothing AndAlso SelectedOPR Is Nothing Then Exit Sub
-        Dim CrossRef As New ElviNo.VeltaNoCrossReference(SelectedBlock)
+        Dim CrossRef As New ElviNo.VeltaNoCrossReference(SelectedBlock, False)
         CrossRef.AddConstructionPoint(New Point(300, -300))
         ' Is Nothing = False is the same as IsNot Nothing.
         If MainEditorContainer.ViewTray.ActiveView Is Nothing = False Then

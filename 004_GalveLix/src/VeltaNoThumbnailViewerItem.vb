@@ -299,8 +299,7 @@ Public Class VeltaNoThumbnailViewerItem
                 SetCableindicatorAsDefault()
             Case cstSetTerminalSymbolAsDefault
                 SetTerminalSymbolAsDefault()
-            ' GetRibbonTemplate in this class creates no item with this function call or with the
-            ' rotate calls below.
+            ' GetRibbonTemplate in this class creates no item with this function call.
             Case "OpenEditableGraphicalObject"
                 OpenSelectedThumbnail()
                 OpeningObject = True
@@ -529,6 +528,11 @@ Public Class VeltaNoThumbnailViewerItem
                                                                   False, _
                                                                   "")
         SetCurrentSizeItem(ParentLibraryFolder, Thumbnail, SmallThumbnailItem, MediumThumbnailItem, LargeThumbnailItem)
+
+        ' The thumbnail's own rotate calls (see ExecuteFunctionCall).
+        Dim ThumbnailRotateSection As VeltaNoRibbonTabSection = CategoryTab.GetOrCreateSection("Rotate thumbnail", "")
+        ThumbnailRotateSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.MultipleControlClass, True, "Flip90Left", VeltaNoRibbonItem.Sizes.Normal, "Rotate 90 left", Me, "Rotate90Left", True)
+        ThumbnailRotateSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.MultipleControlClass, True, "Flip90Right", VeltaNoRibbonItem.Sizes.Normal, "Rotate 90 right", Me, "Rotate90Right", True)
 
         ' The connection tools tab depends on the class name hierarchy. The multi-phase section
         ' below depends on the object being a VeltaNoConnection. The two tests are separate.

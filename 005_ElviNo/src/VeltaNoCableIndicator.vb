@@ -897,12 +897,12 @@ Public Class VeltaNoCableIndicator
 
 #Region "Link"
     ''' <summary>
-    ''' Holding Shift skips the free-wire check. When the check fails, a warning is shown and
+    ''' Holding Shift, or giving no cable (the user picks one), skips the free-wire check. When the check fails, a warning is shown and
     ''' Nothing is returned without linking.
     ''' </summary>
     Public Overrides Function LinkWithWorkObject(Optional ByVal WorkObjectToLinkTo As VeltaNoWorkObject = Nothing, Optional ByVal RaiseRefresh As Boolean = True, Optional ByVal TopMostWorkObjectOnly As Boolean = False, Optional ByVal SkipWorkObjectDeletion As Boolean = False) As VeltaNoRelationalLink
         'check that the cable has enough free wires
-        If Not My.Computer.Keyboard.ShiftKeyDown AndAlso Not IsCableToLinkedToSufficient(WorkObjectToLinkTo) Then
+        If WorkObjectToLinkTo IsNot Nothing AndAlso Not My.Computer.Keyboard.ShiftKeyDown AndAlso Not IsCableToLinkedToSufficient(WorkObjectToLinkTo) Then
             Session.ShowMessage("The cable you selected does not have enough available wires.", MessageBoxButtons.OK, MessageBoxIcon.Warning) : Return Nothing
         End If
 

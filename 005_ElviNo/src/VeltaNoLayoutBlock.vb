@@ -2476,8 +2476,8 @@ Public Class VeltaNoLayoutBlock
             End If
 
         Next
-        Height = UpMostMostBorder + DownMostBorder
-        Width = RightMostMostBorder + LeftMostBorder
+        Height = UpMostMostBorder - DownMostBorder
+        Width = RightMostMostBorder - LeftMostBorder
         DrawContour = True
     End Sub
 

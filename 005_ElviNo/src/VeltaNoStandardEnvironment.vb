@@ -22,8 +22,10 @@ Root class ! Open new tab on creation = FALSE
 Root class ! Control uniqueness = FALSE
 Root class > Project
 Project ! Allow save = TRUE
+Project : Default sheet size
 Project ? Sheets = GetFoldersAndSheets
 Project ? Table of contents = GetAllSheets
+Project ? Unrepresented pin-out blocks = GetUnrepresentedLayoutViews
 Project ! Default Query = Sheets
 Root class > System
 System ! Allow save = TRUE
@@ -61,8 +63,10 @@ Graphical object > Spline
 Graphical object > Arc
 Graphical object > Ellipse
 Graphical object > Text
-Text : Value, Size=20, Font, Color, Alignment, Bold, Italic, Underlined, Strikeout, Word wrap, Max width, Opaque background, Draw contour, Contour color, Contour width, Contour line style
+Text : Value, Size=20, Font, Color, Alignment, Bold, Italic, Underlined, Strikeout, Word wrap, Max width, Opaque background, Draw contour, Contour color=-16777216, Contour width=1, Contour line style
 Text > Text template
+Text > Cross Reference
+Cross Reference : Type, Sub-selectable=TRUE
 Text template : AddAtCreation, Description
 Graphical object > Dimension
 Graphical object > Layout representation
@@ -116,6 +120,8 @@ Connection port > Bridge Connection Port
 Graphical object > Graphical block
 Graphical block > Layout block
 Layout block : Width, Height, Insertion point X offset=0, Insertion point Y offset=0, Active layer, Left clearance=0, Right clearance=0, Top clearance=0, Bottom clearance=0, Expand query, Direction, Show dimensions, Pin-out block=FALSE
+Root class > Layout layer
+Layout block < Layout layer
 Graphical block : Draw contour, Contour color, Contour line Style, Contour offset=0, Contour width=1, Use drawing color
 Graphical block ! Allow save = TRUE
 Graphical block > Connection
@@ -131,7 +137,7 @@ Work block : Work object class, Default part number
 Work block ! Required points for creation = 1
 Graphical block > Title Block
 Title Block ! Required points for creation = 0
-Title Block : Show coordinates=FALSE, Title block position=Lower right, Use line numbers=FALSE, Isolate numbering by rung number section=FALSE, Cross reference format, Coordinates width=500, Coordinates font=Arial, Coordinates font size=200, Coordinates font Bold=FALSE, Coordinates font Italic=FALSE, Coordinates font Strikeout=FALSE, Coordinates font Underlined=FALSE, Coordinates inside line=FALSE, Coordinates separators=TRUE, Overlap coordinates=FALSE
+Title Block : Show coordinates=FALSE, Title block position=Lower right, Use line numbers=FALSE, Isolate numbering by rung number section=FALSE, Cross reference format=<r:GetSheetNumber>.<r:GetColumnNumber>, Coordinates width=500, Coordinates font=Arial, Coordinates font size=200, Coordinates font Bold=FALSE, Coordinates font Italic=FALSE, Coordinates font Strikeout=FALSE, Coordinates font Underlined=FALSE, Coordinates inside line=FALSE, Coordinates separators=TRUE, Overlap coordinates=FALSE
 Title Block : Row separation method=Number of rows, Row fixed number=6, Row fixed height=5000, Row numbering type=Alphabetical, Row display order=Ascending, Row number start value=1, Row normalising character, Row top offset=0, Row bottom offset=0
 Title Block : Column separation method=Number of columns, Column fixed number=8, Column fixed width=5000, Column numbering type=Numerical, Column display order=Left to right, Column number start value=1
 Text > Title block coordinates settings
@@ -139,12 +145,20 @@ Title block coordinates settings : Row top offset=0, Row bottom offset=0
 Graphical object > Graphical grouping
 Graphical grouping ! Required points for creation = 1
 Work block > Graphical terminal junction
+Graphical block > Connection point block
+Work block > Graphical PLC Module
+Graphical PLC Module : Orientation, AutoDraw Connection
+Work block > Graphical I-O
+Work block > Cable indicator
+Work block > Graphical connector pin
+Cable indicator : Width=40
 Work block > List block
 List block : Query, Sort ascending=TRUE, Sorting query, Source object query, Font name=Arial, Font size=25, Font color=-16777216
 Project + Location
 Terminal Strip + Terminal
 Terminal < Terminal junction
 Root class > Connection point group
+Connection point group : Flow Through
 Connection point group > PLC IO
 PLC IO > Digital Input
 PLC IO > Digital Output
@@ -157,7 +171,9 @@ Connection point group > Generic terminal (Left)
 Connection point group > Generic terminal (Right)
 Connection point group > Communication port (Left)
 Connection point group > Communication port (Right)
+Connection point group > Pin
 Connection point group > NO
+NO ! Text prefix = NO
 Connection point group > NC
 Connection port group > I-O
 I-O : Description, Name, Address, Requires terminals, Connected to, Module block, Required item tag, Required wire numbers, Required Location, Required Owner PLC, Required Module, Required Junction Box, Required Terminals, Required location for connected item
@@ -183,7 +199,22 @@ Component ! Numbering format = Standard basic numbering format
 Project + Component
 Component + Layout block
 Component ? Layout = GetWorkObjects(Class:""Layout block"")
+Component ? Connection ports = GetConnectionPorts
 Project ? Components = GetAllComponents
+Location + Layout block
+Location ? Layout = GetWorkObjects(Class:""Layout block"")
+Layout block ? Elements to layout = GetElementsToLayout
+Layout block : Opaque background=FALSE, Use background color=FALSE, Background color=-1
+Graphical object > Layout instance
+Layout instance > Stretchable Layout instance
+Work field classes > Rail
+Rail : Length=1000, Justification
+Rail ! Stretchable = TRUE
+Work field classes > Wire duct
+Wire duct : Length=1000
+Wire duct ! Stretchable = TRUE
+Location < Rail
+Location < Wire duct
 Work field classes > Net
 Net > Cable
 Cable : Wire numbering type, Flip, List of values for wire numbering, Twisted group, Length
@@ -298,7 +329,24 @@ Connector ! Default Query = Connector pins"
                 DefaultOPR.SetPosition(New Point(0, 0), False)
                 Dim Frame As New VeltaNoRectangleObject(DefaultOPR, New Point(-500, -250), New Point(500, 250))
             Next
+            ' Its default wire (Library.DefaultConnection) and the channel symbol of every kind of PLC
+            ' channel (one connection point) that the block generator places on module blocks.
+            Dim DefaultWire As New VeltaNoConnection(NewLibrary.GetOrCreateSpecificLibraryClass(Environment.GetClassByName("Connection")))
+            DefaultWire.EquipotentialClass = Environment.GetClassByName("Net")
+            Dim ChannelSymbol As New VeltaNoGraphicalIO(NewLibrary.GetOrCreateSpecificLibraryClass(Environment.GetClassByName("Connection point group")), Nothing, Nothing)
+            Dim ChannelPoint As New VeltaNoConnectionPointBlock(ChannelSymbol, Nothing, Nothing)
+            ChannelPoint.SetPosition(New Point(0, 0), False)
             NewLibrary.Save(True, False, False)
+        Next
+        ' A rail and a wire duct in their class catalogues, each with its layout (a 35 mm rail, a
+        ' 60 mm duct), as the catalogue import saves parts: what Add rail / Add wire duct place.
+        For Each Part As String() In {New String() {"Rail", "Rail 35 mm", "3500"}, New String() {"Wire duct", "Wire duct 60 mm", "6000"}}
+            Dim CataloguePart As VeltaNoWorkObject = If(Part(0) = "Rail", New VeltaNoRail(Environment.Session), CType(New VeltaNoWireDuct(Environment.Session), VeltaNoWorkObject))
+            CataloguePart.CatalogueIDProperty.SetValue(CataloguePart, Part(1), True)
+            Dim PartLayout As New VeltaNoLayoutBlock(CataloguePart, 10000, CInt(Part(2)))
+            PartLayout.DrawContour = True
+            CataloguePart.Save(True, True, False, False, False)
+            Environment.Session.RemoveChild(CataloguePart, True)
         Next
         Environment.Save()
     End Sub

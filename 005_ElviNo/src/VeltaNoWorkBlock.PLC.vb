@@ -141,12 +141,14 @@ Partial Public Class VeltaNoWorkBlock
         If DefaultConnection Is Nothing Then Exit Sub
         Dim DefaultTerminalSymbol As VeltaNoGraphicalTerminalJunction = CurrentLibrary.DefaultTerminalSymbol
 
-        For Each ChannelBlock As VeltaNoGraphicalIO In GetChannelBlocks()
-            Dim ChannelGroup As VeltaNoConnectionPointGroup = ChannelBlock.IOConnectionPointGroup
-            If ChannelGroup Is Nothing OrElse ChannelGroup.Class Is Nothing Then Continue For
-            If ChannelGroup.Class.IsSubClassOf("Feed common", True) OrElse ChannelGroup.Class.IsSubClassOf("Return common", True) Then
-                GenerateRungForConnectionPoint(ChannelGroup.GetHighestConnectionPoint(), DefaultConnection, DefaultTerminalSymbol)
-            End If
+        ' Commons are no "PLC IO" channels: every connection point group of the channel symbols is looked at.
+        For Each ChannelBlock As VeltaNoGraphicalIO In ChildrenWorkBlocks.List.OfType(Of VeltaNoGraphicalIO)().ToList()
+            For Each ChannelGroup As VeltaNoConnectionPointGroup In ChannelBlock.ConnectionPointGroups.List
+                If ChannelGroup.Class Is Nothing Then Continue For
+                If ChannelGroup.Class.IsSubClassOf("Feed common", True) OrElse ChannelGroup.Class.IsSubClassOf("Return common", True) Then
+                    GenerateRungForConnectionPoint(ChannelGroup.GetHighestConnectionPoint(), DefaultConnection, DefaultTerminalSymbol)
+                End If
+            Next
         Next
     End Sub
 

@@ -246,6 +246,28 @@ Public Class VeltaNoWorkBlock
     Public Sub CopyForGroupingCreation()
         Session.ClipBoard.Cut(Me, True, False, False)
     End Sub
+
+    ''' <summary>
+    ''' The click on another block that ends "Link with": this block then represents the work
+    ''' object that block represents (a contact its coil's component).
+    ''' </summary>
+    Public Overrides Sub LinkWithGraphicalBlock(ByVal GraphicalBlockBlockToLinkWith As VeltaNoGraphicalBlock)
+        Dim OtherWorkBlock As VeltaNoWorkBlock = TryCast(GraphicalBlockBlockToLinkWith, VeltaNoWorkBlock)
+        If OtherWorkBlock Is Nothing OrElse OtherWorkBlock Is Me OrElse OtherWorkBlock.RepresentedWorkObject Is Nothing Then Exit Sub
+        LinkWithWorkObject(OtherWorkBlock.RepresentedWorkObject)
+    End Sub
+
+    ''' <summary>
+    ''' Navigating from the block (or its cross references) goes to the other blocks representing
+    ''' the same work object, as a connection navigates through its cable.
+    ''' </summary>
+    Public Overrides Sub Navigate(Optional ByVal SourceBlock As VeltaNoGraphicalElement = Nothing)
+        If RepresentedWorkObject Is Nothing Then
+            MyBase.Navigate(SourceBlock)
+        Else
+            RepresentedWorkObject.Navigate(Me)
+        End If
+    End Sub
 #End Region
 
 #Region "Work object class"
@@ -386,11 +408,11 @@ Public Class VeltaNoWorkBlock
     End Property
 
     ''' <summary>
-    ''' A new connection point of the block where the user clicked (ScaledMousePosition is in the
-    ''' block's own coordinates).
+    ''' A new connection point of the block where the user clicked, stored relative to the block's
+    ''' position as an OPR stores its points (ScaledMousePosition is in the sheet's coordinates).
     ''' </summary>
     Public Sub AddConnectionPoint(ByVal ScaledMousePosition As Point) Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.AddConnectionPoint
-        Dim NewConnectionPoint As New VeltaNoConnectionPoint(Me, ScaledMousePosition.X, ScaledMousePosition.Y, False, False, False, True)
+        Dim NewConnectionPoint As New VeltaNoConnectionPoint(Me, ScaledMousePosition.X - Position.StoredPosition.X, ScaledMousePosition.Y - Position.StoredPosition.Y, False, False, False, True)
     End Sub
 
     Private _CashedConnectionPoints As VeltaNoDictionary
@@ -426,13 +448,14 @@ Public Class VeltaNoWorkBlock
     ''' <summary>
     ''' The connection points of the block, its own and those of the groupings and connection point
     ''' carriers it holds. Points of child work blocks belong to those blocks (and to the child work
-    ''' objects they represent), so they are not included.
+    ''' objects they represent), so they are not included; channel symbols (VeltaNoGraphicalIO) are
+    ''' the block's own channels and are.
     ''' </summary>
     Public Overrides ReadOnly Property AllSubConnectionPoints As VeltaNoDictionary Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier.AllSubConnectionPoints
         Get
             Dim Result As New VeltaNoDictionary(ConnectionPoints)
             For Each ChildGraphicalObject As VeltaNoGraphicalObject In ChildrenGraphicalObjects.List
-                If TypeOf ChildGraphicalObject Is VeltaNoWorkBlock Then Continue For
+                If TypeOf ChildGraphicalObject Is VeltaNoWorkBlock AndAlso TypeOf ChildGraphicalObject IsNot VeltaNoGraphicalIO Then Continue For
                 Dim ChildGrouping As VeltaNoGraphicalGrouping = TryCast(ChildGraphicalObject, VeltaNoGraphicalGrouping)
                 Dim ChildCarrier As VeltaNoInterfaces.IVeltaNoConnectionPointCarrier = TryCast(ChildGraphicalObject, VeltaNoInterfaces.IVeltaNoConnectionPointCarrier)
                 Dim SubConnectionPoints As VeltaNoDictionary = Nothing

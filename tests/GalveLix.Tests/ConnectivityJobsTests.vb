@@ -179,6 +179,213 @@ Public Class ConnectivityJobsTests
         End Using
     End Sub
 
+    ''' <summary>Numbers of the cable wires each wire of a sheet runs in, top to bottom.</summary>
+    Private Shared Function WiresOf(Connections As List(Of VeltaNoConnection)) As String
+        Return String.Join(",", Connections.Select(Function(Connection) String.Join("+", Connection.AssociatedWires().List.Cast(Of VeltaNoWire).Select(Function(Wire) Wire.Number))))
+    End Function
+
+    <Fact>
+    Public Sub WiresUnderACableIndicatorAreSwappedAndRenumberedAndThePinsAtTheirEndsSwapped()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            Fixture.SelectInTree(Project)
+            Fixture.ExplorerAnswers.Enqueue("Control cable")
+            Run(Fixture, "CreateSubItem|Cable")
+            Dim Cable As VeltaNoCable = Assert.Single(Project.ChildrenWorkObjects.List.OfType(Of VeltaNoCable))
+            Run(Fixture, "ExecuteQuery|Cables")
+            For Count As Integer = 1 To 3
+                Fixture.SelectInTree(Cable)
+                Run(Fixture, "CreateSubItem|Wire")
+            Next
+            ' The library's wire and cable indicator (a line segment drawn on a draft sheet of the saved project), in a folder.
+            Dim LibraryEditor As GalveLix.VeltaNoLibraryEditor = Fixture.Editor.MainEditorContainer.LibraryEditor
+            Dim Folder As New VeltaNoLibraryFolder(LibraryEditor.CurrentLibrary, "Cabling")
+            Dim Wire As New VeltaNoConnection(Folder)
+            Wire.EquipotentialClass = Fixture.Session.Environment(True).GetClassByName("Net")
+            Fixture.SelectInTree(Project)
+            Fixture.FileAnswers.Enqueue(Path.Combine(Fixture.Folder, "Cabling.VeltaNoFile"))
+            Run(Fixture, "SaveAs")
+            Dim Draft As VeltaNoSheet = Fixture.CreateSheet(Project)
+            Dim Stroke As New VeltaNoLineSegmentObject(Draft, New Point(0, 0), New Point(0, 1000))
+            Dim Block As VeltaNoGraphicalBlock = VeltaNoGraphicalBlock.CreateBlock(Draft, New List(Of VeltaNoGraphicalObject) From {Stroke}, Draft, Fixture.Session.Environment(True).GetClassByName("Cable indicator"))
+            ' Saved in the environment (named), then copied to the folder.
+            Fixture.Answers.Enqueue("Cable mark")
+            Block.Save(True, False, False)
+            Block.Copy(True, False)
+            Dim Indicator As VeltaNoCableIndicator = CType(Folder.Paste()(0), VeltaNoCableIndicator)
+            Folder.Expanded = True
+            LibraryEditor.SetThumbnailViewer(Nothing)
+            Application.DoEvents()
+
+            ' Three horizontal wires on a sheet, then the indicator drawn down across them.
+            Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Project)
+            For Each Y As Integer In {200, 260, 320}
+                Fixture.PickThumbnail(Wire)
+                VeltaNoTestSession.Click(Fixture.Display(), New Point(100, Y))
+                VeltaNoTestSession.Click(Fixture.Display(), New Point(300, Y))
+            Next
+            Dim Connections As List(Of VeltaNoConnection) = Sheet.Children.List.OfType(Of VeltaNoConnection).OrderByDescending(Function(Connection) Connection.DisplayedPosition(Sheet, False, True, 0).Y).ToList()
+            Assert.Equal(3, Connections.Count)
+            Fixture.DialogHandler = Function(Window As Form)
+                                        Dim Explorer As GalveLix.VeltaNoExplorerForm = TryCast(Window, GalveLix.VeltaNoExplorerForm)
+                                        If Explorer IsNot Nothing AndAlso Explorer.MainView.TreeView.RootRow.ExecutedQueries.Count < 2 Then VeltaNoTestSession.RunRibbonFunction(Explorer, "ExecuteQuery|Cables")
+                                        Return False
+                                    End Function
+            Fixture.ExplorerAnswers.Enqueue("-W1")
+            Fixture.PickThumbnail(Indicator)
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(200, 150))
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(200, 370))
+            Fixture.DialogHandler = Nothing
+            Dim Placed As VeltaNoCableIndicator = Assert.Single(Sheet.Children.List.OfType(Of VeltaNoCableIndicator))
+            Assert.Same(Cable, Placed.RepresentedCable)
+            Assert.Equal("1,2,3", WiresOf(Connections))
+
+            ' Wires 1 and 3 swapped from their rows under the cable.
+            Dim Wires As List(Of VeltaNoWire) = Cable.ChildrenWires.List.Cast(Of VeltaNoWire).ToList()
+            Fixture.SelectRows(Fixture.Editor.MainEditorContainer.MainView, Wires(0), Wires(2))
+            Run(Fixture, "SwapCableWires")
+            Assert.Equal("3,2,1", WiresOf(Connections))
+
+            ' Numbers typed by hand, then renumbered by the cable's wire format, in the order the wires are drawn.
+            For Each CableWire As VeltaNoWire In Wires
+                CableWire.WorkIDProperty.SetValue(CableWire, "W" & Wires.IndexOf(CableWire), True)
+            Next
+            Fixture.SelectInTree(Cable)
+            Run(Fixture, "RenumberCableWires")
+            Assert.Equal("1,2,3", WiresOf(Connections))
+            Assert.Equal("3,2,1", String.Join(",", Wires.Select(Function(CableWire) CableWire.Number)))
+
+            ' The connector -X1 with two pins; a pin symbol (its "Pin" group of two points) placed at the two upper wires' left ends takes them in turn.
+            Fixture.SelectInTree(Project)
+            Run(Fixture, "CreateSubItem|Connector")
+            Run(Fixture, "ExecuteQuery|All Connectors")
+            Dim Connector As VeltaNoConnector = Assert.Single(Project.ChildrenWorkObjects.List.OfType(Of VeltaNoConnector))
+            For Count As Integer = 1 To 2
+                Fixture.SelectInTree(Connector)
+                Run(Fixture, "CreateSubItem|Connector pin")
+            Next
+            Dim PinSymbol As New VeltaNoGraphicalConnectorPin(Folder, Nothing, Nothing)
+            Dim PinLine As New VeltaNoLineSegmentObject(PinSymbol, New Point(0, 0), New Point(500, 0))
+            Dim PinGroup As New VeltaNoConnectionPointGroup(PinSymbol, "Pin")
+            For Each X As Integer In {0, 500}
+                Dim PinPoint As New VeltaNoConnectionPoint(PinSymbol, X, 0)
+                PinPoint.LinkWith(PinGroup, "GroupedIn")
+            Next
+            LibraryEditor.SetThumbnailViewer(Nothing)
+            Fixture.ExplorerAnswers.Enqueue("-X1")
+            For Each Y As Integer In {200, 260}
+                Fixture.PickThumbnail(PinSymbol)
+                VeltaNoTestSession.Click(Fixture.Display(), New Point(100, Y))
+            Next
+            Dim PinBlocks As List(Of VeltaNoGraphicalConnectorPin) = Sheet.Children.List.OfType(Of VeltaNoGraphicalConnectorPin).ToList()
+            Dim Pins As List(Of VeltaNoConnectorPin) = Connector.ChildrenWorkObjects.List.OfType(Of VeltaNoConnectorPin).ToList()
+            Assert.Equal({Pins(0), Pins(1)}, PinBlocks.Select(Function(PinBlock) PinBlock.RepresentedPin))
+            Fixture.SelectRows(Fixture.Editor.MainEditorContainer.MainView, Pins(0), Pins(1))
+            Run(Fixture, "SwapConnectorPins")
+            Assert.Equal({Pins(1), Pins(0)}, PinBlocks.Select(Function(PinBlock) PinBlock.RepresentedPin))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CableIndicatorNeedsALineSegment()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Draft As VeltaNoSheet = Fixture.CreateSheet(Fixture.CreateProject())
+            Dim Frame As New VeltaNoRectangleObject(Draft, New Point(0, 0), New Point(1000, 1000))
+            Dim Closed As Integer = Fixture.ClosedWindows.Count
+            Dim Block As VeltaNoGraphicalBlock = VeltaNoGraphicalBlock.CreateBlock(Draft, New List(Of VeltaNoGraphicalObject) From {Frame}, Draft, Fixture.Session.Environment(True).GetClassByName("Cable indicator"))
+            Assert.True(Block.CreationError)
+            Assert.Contains(Fixture.ClosedWindows.Skip(Closed), Function(Window) Window.StartsWith("VeltaNoMessageBox"))
+        End Using
+    End Sub
+
+    ''' <summary>The texts a block on a sheet shows, as the sheet exports them (DXF, print).</summary>
+    Private Shared Function ShownTexts(Block As VeltaNoGraphicalBlock) As IEnumerable(Of String)
+        Dim Context As New VeltaNoDictionary
+        Context.Add(Block.TopLevelParentGraphicalElement)
+        Context.Add(Block)
+        Return Block.GetExportedObjects(Context).OfType(Of VeltaNoExportedTextObject).Select(Function(Text) Text.Value)
+    End Function
+
+    <Fact>
+    Public Sub BlocksOfOneComponentOnTwoSheetsAreLinkedCrossReferencedNavigatedAndUnlinked()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            ' The library's component symbols, 30 mm lines: a coil, and a contact whose two connection points make a NO contact.
+            Dim LibraryEditor As GalveLix.VeltaNoLibraryEditor = Fixture.Editor.MainEditorContainer.LibraryEditor
+            Dim Folder As New VeltaNoLibraryFolder(LibraryEditor.CurrentLibrary, "Relays")
+            Dim Symbols As New List(Of VeltaNoWorkBlock)
+            For Count As Integer = 1 To 2
+                Symbols.Add(New VeltaNoWorkBlock(Folder, Nothing, Nothing, "Work block", WorkFieldClassName:="Component"))
+                Dim Line As New VeltaNoLineSegmentObject(Symbols.Last, New Point(0, 0), New Point(3000, 0))
+            Next
+            Dim NO As New VeltaNoConnectionPointGroup(Symbols(1), "NO")
+            For Each X As Integer In {0, 3000}
+                Dim Point As New VeltaNoConnectionPoint(Symbols(1), X, 0)
+                Point.LinkWith(NO, "GroupedIn")
+            Next
+            Folder.Expanded = True
+            LibraryEditor.SetThumbnailViewer(Nothing)
+            Application.DoEvents()
+
+            ' The sheets' title block (a text drawn on a draft sheet as a block, pasted into the library's sheet folder).
+            Dim Draft As VeltaNoSheet = Fixture.CreateSheet(Project)
+            Dim Environment As VeltaNoEnvironment = Fixture.Session.Environment(True)
+            VeltaNoGraphicalBlock.CreateBlock(Draft, New List(Of VeltaNoGraphicalObject) From {New VeltaNoTextObject(Draft, "Relays", New Point(1000, 1000), 500)}, Draft, Environment.GetClassByName("Title Block")).Copy(True, False)
+            Environment.GetDefaultLibrary().GetOrCreateSpecificLibraryClass(Environment.GetClassByName("Sheet")).Paste()
+
+            ' The coil on the first sheet, a contact on the second: each of its own component.
+            Dim Sheets As New List(Of VeltaNoSheet)
+            Dim Blocks As New List(Of VeltaNoWorkBlock)
+            For Count As Integer = 1 To 2
+                Sheets.Add(Fixture.CreateSheet(Project))
+                Fixture.PickThumbnail(Symbols(Count - 1))
+                VeltaNoTestSession.Click(Fixture.Display(), New Point(150, 150))
+                Blocks.Add(Assert.Single(Sheets.Last.Children.List.OfType(Of VeltaNoWorkBlock)))
+            Next
+            Dim Coil As VeltaNoWorkObject = Blocks(0).RepresentedWorkObject
+            Assert.NotSame(Coil, Blocks(1).RepresentedWorkObject)
+
+            ' "Link with" on the contact (just placed, selected), then a click on the coil on the first sheet's tab.
+            Fixture.Editor.SetRibbon()
+            Run(Fixture, "LinkWith")
+            Fixture.Editor.MainEditorContainer.ViewTray.AddView(CType(Sheets(0), VeltaNoGraphicalElement))
+            PointAndClick(Fixture.Display(), New Point(150, 150))
+            Assert.Same(Coil, Blocks(1).RepresentedWorkObject)
+            Assert.Single(Project.ChildrenWorkObjects.List.OfType(Of VeltaNoWorkObject).Where(Function(Child) Child.Class.Name = "Component"))
+
+            ' A cross reference added to the coil; selected, "Navigate" shows the contact's sheet.
+            Fixture.Editor.SetToIdle()
+            PointAndClick(Fixture.Display(), New Point(150, 150))
+            Fixture.Editor.SetRibbon()
+            Run(Fixture, "AddCrossRef")
+            Dim CrossReference As VeltaNoCrossReference = Assert.Single(Blocks(0).Children.List.OfType(Of VeltaNoCrossReference))
+            ' Shown as icons (the default), then as texts: the contact's sheet position, then with its class's prefix.
+            Assert.Equal({"3.3"}, ShownTexts(Blocks(0)))
+            Fixture.Session.CrossReferenceDisplayMode = VeltaNoSession.CrossReferenceDisplayModes.Text
+            Assert.Equal({"NO  3.3"}, ShownTexts(Blocks(0)))
+            PointAndClick(Fixture.Display(), New Point(154, 154))
+            Run(Fixture, "Navigate")
+            Assert.Same(Sheets(1), Fixture.Display().RootGraphicalEditorItem.SourceVeltaNoGraphicalElement)
+
+            ' "Reset link" on the contact: the coil's cross reference shows nothing, and the coil, alone, offers no reset.
+            PointAndClick(Fixture.Display(), New Point(150, 150))
+            Fixture.Editor.SetRibbon()
+            Run(Fixture, "ResetLink")
+            Assert.Null(Blocks(1).RepresentedWorkObject)
+            Assert.Empty(ShownTexts(Blocks(0)))
+            Fixture.Editor.MainEditorContainer.ViewTray.AddView(CType(Sheets(0), VeltaNoGraphicalElement))
+            PointAndClick(Fixture.Display(), New Point(150, 150))
+            Fixture.Editor.SetRibbon()
+            Assert.False(Offered(Fixture, "ResetLink"))
+        End Using
+    End Sub
+
     Private Shared Function Tags(Components As List(Of VeltaNoWorkObject)) As String
         Return String.Join(",", Components.Select(Function(Component) Component.WorkIDProperty.GetValue(Component, True) & If(Component.WorkIDFrozen, "*", "")))
     End Function

@@ -550,6 +550,86 @@ Public Class ExplorerGridExportJobsTests
     End Sub
 
     <Fact>
+    Public Sub PinOutBlockPickedAmongTheUnrepresentedLayoutsIsPlacedOnTheSheetAtTheClick()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.Session.Environment(True).GetClassByName("Component").GetOrCreateCompositionRule("Connection port", True, True)
+            Dim Editor = Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            For Count As Integer = 1 To 2
+                Fixture.SelectInTree(Project)
+                VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|Component")
+            Next
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ExecuteQuery|Components")
+            Dim Layouts As New List(Of VeltaNoLayoutBlock)
+            For Each Component In Project.ChildrenWorkObjects.List.OfType(Of VeltaNoWorkObject).Where(Function(Child) Child.Class.Name = "Component").ToList
+                Fixture.SelectInTree(Component)
+                VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|Layout block")
+                Layouts.Add(Component.ChildrenLayouts.List.Cast(Of VeltaNoLayoutBlock).Single)
+            Next
+            ' The user marks the second layout as a pin-out block (its "Pin-out block" property); its component has a port.
+            Layouts(1).Class("Pin-out block", True).SetValue(Layouts(1), "TRUE")
+            Fixture.SelectInTree(Layouts(1).ParentWorkObject)
+            Fixture.ExplorerAnswers.Enqueue("Connection port")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|Connection port")
+            Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Project)
+            ' Both layouts are offered ("Unrepresented pin-out blocks"); one that is no pin-out block is not placed.
+            For Each Picked As VeltaNoLayoutBlock In Layouts
+                Fixture.SelectInTree(Layouts(1).ParentWorkObject)
+                Fixture.ExplorerAnswers.Enqueue(Picked.DisplayedLabel)
+                VeltaNoTestSession.RunRibbonFunction(Editor, "InsertInsertPinOutBlock")
+                VeltaNoTestSession.Click(Fixture.Display(), New Point(200, 150))
+            Next
+            Dim Representation As VeltaNoLayoutRepresentation = Assert.Single(Sheet.Children.List.OfType(Of VeltaNoLayoutRepresentation))
+            Assert.Same(Layouts(1), Representation.RepresentationOf)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PinOutAttributeAddedInTheLayoutViewIsTheTextOfTheTemplatePickedForThePickedPort()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            ' The user's environment: components hold connection ports, whose class has two text templates.
+            Dim Environment As VeltaNoEnvironment = Fixture.Session.Environment(True)
+            Environment.GetClassByName("Component").GetOrCreateCompositionRule("Connection port", True, True)
+            For Each TemplateName As String In {"Pin name", "Pin function"}
+                Dim Template As New VeltaNoTextTemplate(Environment.GetClassByName("Connection port"), TemplateName)
+            Next
+            Dim Editor = Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            Fixture.SelectInTree(Project)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|Component")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ExecuteQuery|Components")
+            Dim Component As VeltaNoWorkObject = Project.ChildrenWorkObjects.List.OfType(Of VeltaNoWorkObject).Single(Function(Child) Child.Class.Name = "Component")
+            Fixture.SelectInTree(Component)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|Layout block")
+            For Each Port As Integer In {1, 2}
+                Fixture.SelectInTree(Component)
+                Fixture.ExplorerAnswers.Enqueue("Connection port")
+                VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|Connection port")
+            Next
+            Dim Layout As VeltaNoLayoutBlock = Component.ChildrenLayouts.List.Cast(Of VeltaNoLayoutBlock).Single
+            ' The user names the ports (their "Name" property).
+            For Each Port As VeltaNoConnectionPort In Component.ConnectionPorts.List
+                Port.Class("Name", True).SetValue(Port, "Pin " & Component.ConnectionPorts.List.IndexOf(Port) + 1)
+            Next
+            Dim SecondPort As VeltaNoConnectionPort = Component.ConnectionPorts.List.Cast(Of VeltaNoConnectionPort).ElementAt(1)
+            Fixture.SelectInTree(Project)
+            Fixture.SelectInTree(Component)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenLayoutView")
+            ' The explorer closed without a pick adds nothing.
+            VeltaNoTestSession.RunRibbonFunction(Editor, "AddPinOutAttribute")
+            Assert.Empty(Layout.Children.List.OfType(Of VeltaNoTextObject))
+            Fixture.ExplorerAnswers.Enqueue(SecondPort.DisplayedLabel)
+            Fixture.ExplorerAnswers.Enqueue("Pin function")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "AddPinOutAttribute")
+            Dim Text As VeltaNoTextObject = Assert.Single(Layout.Children.List.OfType(Of VeltaNoTextObject))
+            Assert.Same(SecondPort, Assert.Single(Text.LinkedObjects(VeltaNoRelationalLink.LinkDirections.FROM, "IsReferenceOf").List))
+            Assert.Equal("Pin function", Text.Class("Value", True).GetValue(Text, False))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub LastShownColumnStaysWhenTheUserTriesToHideIt()
         Using Fixture As New VeltaNoTestSession
             Dim Project As VeltaNoWorkObject = StartOnProjectWithTwoLocations(Fixture)

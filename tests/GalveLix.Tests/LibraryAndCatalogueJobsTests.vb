@@ -330,6 +330,7 @@ Public Class LibraryAndCatalogueJobsTests
         If Command = "CreateTitleBlock" Then Return Nothing
         ' The click after the command sets the block's insertion point (on the grid).
         VeltaNoTestSession.Click(Fixture.Display(), New Point(200, 200))
+        If Command = "CreateGraphicalGrouping" Then Return Nothing
         Return Assert.Single(Sheet.Children.List.OfType(Of VeltaNoWorkBlock))
     End Function
 
@@ -350,10 +351,14 @@ Public Class LibraryAndCatalogueJobsTests
             ' With the new block selected, each click adds a connection point where it lands.
             Editor.SetRibbon()
             VeltaNoTestSession.RunRibbonFunction(Editor, "AddConnectionPoint")
+            Dim ClickedPoints As New List(Of Point)
             For Each P In {New Point(100, 120), New Point(300, 130)}
                 VeltaNoTestSession.Click(Fixture.Display(), P)
+                ClickedPoints.Add(Fixture.Display().RootGraphicalEditorItem.GetScaledMousePosition(P, True))
             Next
             Assert.Equal(2, Block.ConnectionPoints.Count)
+            ' Stored in the block, each point stays where it was clicked on the sheet.
+            Assert.Equal(ClickedPoints, Block.ConnectionPoints.List.Cast(Of VeltaNoConnectionPoint).Select(Function(Point) Point.AbsolutePosition(Sheet)))
         End Using
     End Sub
 
@@ -494,6 +499,82 @@ Public Class LibraryAndCatalogueJobsTests
         Selector.ValidateSelection()
         Return True
     End Function
+
+    <Fact>
+    Public Sub DrawnObjectsBecomeASubSchematicSavedIntoTheLibraryFolderPicked()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            ClickLibraryHeader(Editor)
+            For Each Name As String In {"Motors", "Circuits"}
+                Fixture.Answers.Enqueue(Name)
+                VeltaNoTestSession.RunRibbonFunction(Editor, "CreateLibraryFolder")
+            Next
+            Dim Circuits As VeltaNoLibraryFolder = Editor.MainEditorContainer.LibraryEditor.CurrentLibrary.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).Single(Function(Folder) Folder.Name = "Circuits")
+            Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Fixture.CreateProject())
+            Dim CataloguePath As String = Path.Combine(Fixture.Session.Environment(True).GetClassByName("Graphical grouping").Catalogue.Path, "Starter circuit.VeltaNoFile")
+            Fixture.FileAnswers.Enqueue(CataloguePath)
+            Fixture.DialogHandler = Function(Dialog) TypeOf Dialog Is GalveLix.VeltaNoLibrarySelector AndAlso Dialog.Visible AndAlso ExpandAndValidate(Dialog, Circuits)
+            ' The click after the command sets the insertion point; the file is named in the save dialog.
+            DrawBlock(Fixture, Sheet, "CreateGraphicalGrouping")
+            Fixture.DialogHandler = Nothing
+            Assert.True(File.Exists(CataloguePath))
+            Dim Saved As VeltaNoGraphicalGrouping = Assert.Single(Circuits.GetAllThumbnails.List.OfType(Of VeltaNoGraphicalGrouping))
+            Assert.Equal("Starter circuit", Saved.CatalogueIDProperty.GetValue(Saved, True))
+            Assert.Equal(2, Saved.Children.List.OfType(Of VeltaNoRectangleObject).Count())
+            ' The drawn objects stay on the sheet; grouped again with the save dialog cancelled, nothing more is saved.
+            Drag(Fixture.Display(), New Point(60, 60), New Point(400, 300))
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateGraphicalGrouping")
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(200, 200))
+            Assert.Contains("DialogForm: Save As", Fixture.ClosedWindows)
+            Assert.Single(Circuits.GetAllThumbnails.List)
+            Assert.Single(Directory.GetFiles(Path.GetDirectoryName(CataloguePath)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ThumbnailOfASavedBlockIsResizedRotatedAndOpenedAndUnusedFilesAreCleaned()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            ClickLibraryHeader(Editor)
+            Fixture.Answers.Enqueue("Relays")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateLibraryFolder")
+            Dim Relays As VeltaNoLibraryFolder = Editor.MainEditorContainer.LibraryEditor.CurrentLibrary.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).Single()
+            Dim Block As VeltaNoWorkBlock = DrawBlock(Fixture, Fixture.CreateSheet(Fixture.CreateProject()))
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(100, 120))
+            Editor.SetRibbon()
+            Fixture.DialogHandler = Function(Dialog) TypeOf Dialog Is GalveLix.VeltaNoLibrarySelector AndAlso Dialog.Visible AndAlso ExpandAndValidate(Dialog, Relays)
+            Fixture.FileAnswers.Enqueue(Path.Combine(Block.Class.Catalogue.Path, "Relay.VeltaNoFile"))
+            VeltaNoTestSession.RunRibbonFunction(Editor, "SaveAs")
+            Fixture.DialogHandler = Nothing
+            Fixture.PickThumbnail(Assert.Single(Relays.GetAllThumbnails.List.Cast(Of VeltaNoGraphicalObject)))
+            For Each Size In {"Large", "Small"}
+                VeltaNoTestSession.RunRibbonFunction(Editor, "Make" & Size & "Thumbnail")
+            Next
+            Dim Thumbnail As VeltaNoGraphicalObject = Assert.Single(Relays.GetAllThumbnails.List.Cast(Of VeltaNoGraphicalObject))
+            Assert.Equal(VeltaNoLibraryFolder.ThumbnailSizes.Small, Relays.GetThumbnailSize(Thumbnail))
+            For Each Rotation In {"Rotate90Left", "Rotate90Left", "Rotate90Right"}
+                VeltaNoTestSession.RunRibbonFunction(Editor, Rotation)
+            Next
+            Assert.Equal(90, CInt(Thumbnail.Angle(Nothing)))
+
+            ' "Open block" with the thumbnail picked opens the saved block in its own view.
+            Assert.IsType(Of GalveLix.VeltaNoThumbnailViewerItem)(Assert.Single(Editor.SelectedVeltaNoUIItems.InnerList))
+            Editor.SetRibbon()
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenEditableGraphicalObject")
+            Dim Opened As VeltaNoWorkBlock = Editor.MainEditorContainer.ViewTray.ActiveView.RootObject
+            Assert.Equal(Thumbnail.FilePath, Opened.FilePath)
+            Assert.Equal(2, Opened.Children.List.OfType(Of VeltaNoRectangleObject).Count())
+
+            ' With the library picked, files of the symbol catalogue that no library object holds are deleted.
+            Dim Stray As String = Path.Combine(Directory.CreateDirectory(Fixture.Session.Environment.GetClassByName("Graphical object").Catalogue.Path).FullName, "Stray.VeltaNoFile")
+            File.WriteAllText(Stray, "")
+            ClickLibraryHeader(Editor)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CleanUnusedBlocks")
+            Assert.False(File.Exists(Stray))
+        End Using
+    End Sub
 
     <Fact>
     Public Sub DrawnObjectsBecomeATitleBlock()
