@@ -298,7 +298,7 @@ Partial Public Class VeltaNoEditorForm
             ExistingTemplateBlock.InternalCopy()
             ' Paste returns what InternalCopy just copied, so these two calls must stay in this
             ' order.
-            Dim ColNewObject As List(Of ElviNo.VeltaNoObject) = ClassToCreateTemplateFor.Session.SavingFolder.Paste()
+            Dim ColNewObject As List(Of ElviNo.VeltaNoObject) = ClassToCreateTemplateFor.Session.SavingFolder.Paste(False, True)
             If ColNewObject Is Nothing OrElse ColNewObject.Count = 0 Then Exit Sub
             NewTemplateBlock = TryCast(ColNewObject.Item(0), ElviNo.VeltaNoGraphicalBlock)
             If NewTemplateBlock Is Nothing Then Exit Sub
@@ -315,7 +315,7 @@ Partial Public Class VeltaNoEditorForm
                 ' The reloaded block is copied again and pasted into the class's own library
                 ' folder.
                 NewTemplateBlock.InternalCopy()
-                NewLibraryClassFolder.Paste()
+                NewLibraryClassFolder.Paste(False, True)
             End If
         Else
             'Use existing path as file path to read data from!

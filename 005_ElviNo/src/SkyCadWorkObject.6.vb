@@ -297,7 +297,7 @@ Partial Public Class VeltaNoWorkObject
             If NewFileName Is Nothing Then
                 Return False
             Else
-                SetCatalogueIDValueFromFileName(NewIDValue)
+                SetCatalogueIDValueFromFileName(NewFileName)
             End If
         End If
         Dim FilePath As String = GetFullFilePath

@@ -193,6 +193,8 @@ Partial Public Class VeltaNoSequence
 
         'Set the new order
         _Order = New VeltaNoDictionary(OrderedChildren)
+        ' As after MoveChild, the owner's cached children follow the new order.
+        Parent.ResetCashedValues(True)
 
         Return True
     End Function

@@ -144,6 +144,7 @@ Text > Title block coordinates settings
 Title block coordinates settings : Row top offset=0, Row bottom offset=0
 Graphical object > Graphical grouping
 Graphical grouping ! Required points for creation = 1
+System + Graphical grouping
 Work block > Graphical terminal junction
 Graphical block > Connection point block
 Work block > Graphical PLC Module
@@ -153,12 +154,22 @@ Work block > Cable indicator
 Work block > Graphical connector pin
 Cable indicator : Width=40
 Work block > List block
+Work block > List header
+List header : Query, Direction=Down, Use List item block from work object=FALSE, Source object query
+List header > Terminal strip list header
+Terminal strip list header : Bridge line color=-16777216, Bridge line width=10, Bridge dot diameter=60, Bridge overlapping offset=20
+Terminal strip list header > TS Header
+Graphical block > List item
+List item : Listed object class
+List item > Terminal list item
+Terminal list item : Levels=1
 List block : Query, Sort ascending=TRUE, Sorting query, Source object query, Font name=Arial, Font size=25, Font color=-16777216
 Project + Location
 Terminal Strip + Terminal
 Terminal < Terminal junction
 Root class > Connection point group
 Connection point group : Flow Through
+Connection point group > Junction
 Connection point group > PLC IO
 PLC IO > Digital Input
 PLC IO > Digital Output
@@ -216,6 +227,7 @@ Wire duct ! Stretchable = TRUE
 Location < Rail
 Location < Wire duct
 Work field classes > Net
+Net ! ID Property = Name
 Net > Cable
 Cable : Wire numbering type, Flip, List of values for wire numbering, Twisted group, Length
 Cable ! Id Property = Tag
@@ -329,6 +341,9 @@ Connector ! Default Query = Connector pins"
                 DefaultOPR.SetPosition(New Point(0, 0), False)
                 Dim Frame As New VeltaNoRectangleObject(DefaultOPR, New Point(-500, -250), New Point(500, 250))
             Next
+            ' Its component symbol, the template block a component class's own block starts from (Open template block for class): a frame.
+            Dim ComponentSymbol As New VeltaNoWorkBlock(NewLibrary.GetOrCreateSpecificLibraryClass(Environment.GetClassByName("Component")), Nothing, Nothing, "Work block", False, False, False, "Component")
+            Dim ComponentFrame As New VeltaNoRectangleObject(ComponentSymbol, New Point(-500, -500), New Point(500, 500))
             ' Its default wire (Library.DefaultConnection) and the channel symbol of every kind of PLC
             ' channel (one connection point) that the block generator places on module blocks.
             Dim DefaultWire As New VeltaNoConnection(NewLibrary.GetOrCreateSpecificLibraryClass(Environment.GetClassByName("Connection")))

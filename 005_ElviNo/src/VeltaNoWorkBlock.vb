@@ -430,6 +430,13 @@ Public Class VeltaNoWorkBlock
         End Get
     End Property
 
+    ''' <summary>The block's own connection points join those of what it holds (the sheet lists them by position).</summary>
+    Public Overrides Function ListAllConnectionPoints(Optional ByVal CurrentList As List(Of VeltaNoConnectionPoint) = Nothing) As List(Of VeltaNoConnectionPoint)
+        CurrentList = MyBase.ListAllConnectionPoints(CurrentList)
+        CurrentList.AddRange(ConnectionPoints.List.Cast(Of VeltaNoConnectionPoint))
+        Return CurrentList
+    End Function
+
     Private _CashedConnectionPointGroups As VeltaNoDictionary
     ''' <summary>The connection point groups that are direct children of the block.</summary>
     Public ReadOnly Property ConnectionPointGroups As VeltaNoDictionary

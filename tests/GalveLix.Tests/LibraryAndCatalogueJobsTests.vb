@@ -590,4 +590,100 @@ Public Class LibraryAndCatalogueJobsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SubSchematicUnderASystemIsImplementedOnItsSheetAtTheClick()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            ClickLibraryHeader(Editor)
+            Fixture.Answers.Enqueue("Circuits")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateLibraryFolder")
+            Dim Circuits As VeltaNoLibraryFolder = Editor.MainEditorContainer.LibraryEditor.CurrentLibrary.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).Single()
+            Fixture.SelectInTree(Session)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|System")
+            Dim Pump As VeltaNoSystem = Session.GetWorkObjects().OfType(Of VeltaNoSystem).Single()
+            Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Pump, "A4")
+            Fixture.DialogHandler = Function(Dialog) TypeOf Dialog Is GalveLix.VeltaNoLibrarySelector AndAlso Dialog.Visible AndAlso ExpandAndValidate(Dialog, Circuits)
+            Fixture.FileAnswers.Enqueue(Path.Combine(Session.Environment(True).GetClassByName("Graphical grouping").Catalogue.Path, "Starter circuit.VeltaNoFile"))
+            DrawBlock(Fixture, Sheet, "CreateGraphicalGrouping")
+            ' The drawn objects left on the sheet become a block, saved and opened in its own view.
+            Drag(Fixture.Display(), New Point(60, 60), New Point(400, 300))
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateGraphicalBlock")
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(200, 200))
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(100, 120))
+            Editor.SetRibbon()
+            Fixture.FileAnswers.Enqueue(Path.Combine(Session.Environment(True).GetClassByName("Work block").Catalogue.Path, "Relay.VeltaNoFile"))
+            VeltaNoTestSession.RunRibbonFunction(Editor, "SaveAs")
+            Fixture.DialogHandler = Nothing
+            Editor.SetRibbon()
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenEditableGraphicalObject")
+            Dim Block As VeltaNoWorkBlock = Editor.MainEditorContainer.ViewTray.ActiveView.RootObject
+
+            ' The sub-schematic opened from the library, copied, and pasted on the system.
+            Fixture.PickThumbnail(Circuits.GetAllThumbnails.List.OfType(Of VeltaNoGraphicalGrouping).Single())
+            Editor.SetRibbon()
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenEditableGraphicalObject")
+            Fixture.SelectRows(Nothing, Editor.MainEditorContainer.ViewTray.ActiveView.RootObject)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "Copy")
+            Fixture.SelectInTree(Pump)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "Paste")
+            Dim SubSchematic As VeltaNoGraphicalGrouping = Pump.Children.List.OfType(Of VeltaNoGraphicalGrouping).Single()
+
+            ' The system's tab shows its sub-schematic: picked, "Insert system's sub-schematic", then a click in a view.
+            Fixture.SelectRows(Editor.MainEditorContainer.ViewTray.AddView(Pump), SubSchematic)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "InsertSystemSubSchematic")
+            Dim Tabs = Editor.MainEditorContainer.ViewTray.ViewTabTray.Tabs.Cast(Of GalveLix.VeltaNoViewTab)
+            ' In the block's view it is refused with a message; it stays under the system, still to be placed.
+            Tabs.Single(Function(Tab) Tab.View.RootObject Is Block).Activate()
+            Dim Boxes As Integer = Fixture.ClosedWindows.Where(Function(Closed) Closed.StartsWith("VeltaNoMessageBox")).Count()
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(500, 400))
+            Assert.Equal(Boxes + 1, Fixture.ClosedWindows.Where(Function(Closed) Closed.StartsWith("VeltaNoMessageBox")).Count())
+            Assert.Same(Pump, SubSchematic.Parent)
+            Assert.Empty(Block.Children.List.OfType(Of VeltaNoGraphicalGrouping))
+            ' On the sheet it is placed at the click, with its content, still owned by the system.
+            Tabs.Single(Function(Tab) Tab.View.RootObject Is Sheet).Activate()
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(500, 400))
+            Dim Placed As VeltaNoGraphicalGrouping = Assert.Single(Sheet.Children.List.OfType(Of VeltaNoGraphicalGrouping))
+            Assert.Equal(2, Placed.Children.List.OfType(Of VeltaNoRectangleObject).Count())
+            ' At the clicked point, snapped to the grid (1 mm).
+            Dim At As Point = Fixture.Display().RootGraphicalEditorItem.GetScaledMousePosition(New Point(500, 400), False)
+            Assert.Equal(New Point(CInt(Math.Round(At.X / 100) * 100), CInt(Math.Round(At.Y / 100) * 100)), Placed.Position(Sheet))
+            Assert.Same(Pump, Placed.SystemOwner)
+            Assert.Empty(Pump.Children.List.OfType(Of VeltaNoGraphicalGrouping))
+            Assert.Equal(0, Editor.GraphicalObjectsToImplement.Count)
+            Assert.Equal("", Fixture.Display().CurrentIdleFunction)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ComponentClassGetsItsTemplateBlockFromTheLibrarySymbol()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            CreateClass(Fixture, "Motor")
+            Dim Motor As VeltaNoClass = Session.Environment(True).GetClassByName("Motor")
+            Dim Library As VeltaNoLibrary = Session.CurrentLibrary
+            ' The class list closed without a pick: nothing is made.
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenTemplateBlockForClass")
+            Assert.Contains(Fixture.ClosedWindows, Function(Closed) Closed.StartsWith("VeltaNoExplorerForm"))
+            Assert.Empty(Library.LibraryClassFolders.List.Cast(Of VeltaNoLibraryClassFolder).Where(Function(Folder) Folder.ReferencedClass Is Motor))
+            ' Motor picked: the component symbol is copied into Motor's own class folder, saved, and opened.
+            Fixture.ExplorerAnswers.Enqueue("Motor")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenTemplateBlockForClass")
+            Dim MotorFolder As VeltaNoLibraryClassFolder = Library.GetLibraryClassFolderForClass(Motor)
+            Assert.Same(Motor, MotorFolder.ReferencedClass)
+            Dim Template As VeltaNoWorkBlock = Assert.Single(MotorFolder.ChildrenGraphicalObjects.List.Cast(Of VeltaNoWorkBlock))
+            Assert.Equal("TemplateBlockForMotor", Template.Name)
+            Assert.True(File.Exists(Template.GetFullFilePath()))
+            Dim Opened As VeltaNoWorkBlock = Editor.MainEditorContainer.ViewTray.ActiveView.RootObject
+            Assert.Equal(Template.FilePath, Opened.FilePath)
+            Assert.Single(Opened.Children.List.OfType(Of VeltaNoRectangleObject))
+            ' Asked again, Motor's own block is opened; no other is made.
+            Fixture.ExplorerAnswers.Enqueue("Motor")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenTemplateBlockForClass")
+            Assert.Single(MotorFolder.ChildrenGraphicalObjects.List)
+            Assert.Equal(Template.FilePath, CType(Editor.MainEditorContainer.ViewTray.ActiveView.RootObject, VeltaNoWorkBlock).FilePath)
+        End Using
+    End Sub
+
 End Class
