@@ -16,21 +16,9 @@ Public Class LibraryAndCatalogueJobsTests
         Return True
     End Function
 
-    Private Shared Function FindRowOf(Row As GalveLix.VeltaNoGridRow, Source As VeltaNoObject) As GalveLix.VeltaNoGridRow
-        If Row.SourceVeltaNoObject Is Source Then Return Row
-        If Row.ExecutedQueries.Count > 0 Then Row.SubRowsExpanded = True
-        For Each Query As GalveLix.VeltaNoGridRowExecutedQuery In Row.ExecutedQueries
-            For Each SubRow As GalveLix.VeltaNoGridRow In Query.Rows
-                Dim Found As GalveLix.VeltaNoGridRow = FindRowOf(SubRow, Source)
-                If Found IsNot Nothing Then Return Found
-            Next
-        Next
-        Return Nothing
-    End Function
-
     ''' <summary>Types a value into a property cell of an object's row in the editor's tree.</summary>
     Private Shared Sub EditCell(Editor As GalveLix.VeltaNoEditorForm, Source As VeltaNoObject, PropertyName As String, Value As String)
-        Dim Row As GalveLix.VeltaNoGridRow = FindRowOf(Editor.MainEditorContainer.MainView.TreeView.RootRow, Source)
+        Dim Row As GalveLix.VeltaNoGridRow = VeltaNoTestSession.FindRow(Editor.MainEditorContainer.MainView.TreeView.RootRow, Source)
         Row.FieldsExpanded = True
         Row.GetCellFromValueHolderName(PropertyName).ShowTextValueEditor()
         Dim ValueEditor As GalveLix.VeltaNoTextValueEditor = Editor.MainEditorContainer.MainView.TreeView.TextValueEditor
@@ -43,7 +31,7 @@ Public Class LibraryAndCatalogueJobsTests
     ''' <summary>Clicks an option's check box in the editor's options view.</summary>
     Private Shared Sub ClickOptionCheckBox(Editor As GalveLix.VeltaNoEditorForm, TheOption As VeltaNoOption)
         Dim Tree As GalveLix.VeltaNoTreeView = Editor.MainEditorContainer.OptionsView.TreeView
-        Dim Header As GalveLix.VeltaNoGridRowHeader = FindRowOf(Tree.RootRow, TheOption).RowHeader
+        Dim Header As GalveLix.VeltaNoGridRowHeader = VeltaNoTestSession.FindRow(Tree.RootRow, TheOption).RowHeader
         Dim Area As Rectangle = GetType(GalveLix.VeltaNoGridRowHeader).GetProperty("CheckBoxIconArea", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Header)
         VeltaNoTestSession.Click(Tree, New Point(Area.X + Area.Width \ 2, Area.Y + Area.Height \ 2))
     End Sub

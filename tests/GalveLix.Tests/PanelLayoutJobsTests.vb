@@ -6,24 +6,12 @@ Imports ElviNo
 ''' </summary>
 Public Class PanelLayoutJobsTests
 
-    Private Shared Function FindRowOf(Row As GalveLix.VeltaNoGridRow, Source As VeltaNoObject) As GalveLix.VeltaNoGridRow
-        If Row.SourceVeltaNoObject Is Source Then Return Row
-        If Row.ExecutedQueries.Count > 0 Then Row.SubRowsExpanded = True
-        For Each Query As GalveLix.VeltaNoGridRowExecutedQuery In Row.ExecutedQueries
-            For Each SubRow As GalveLix.VeltaNoGridRow In Query.Rows
-                Dim Found As GalveLix.VeltaNoGridRow = FindRowOf(SubRow, Source)
-                If Found IsNot Nothing Then Return Found
-            Next
-        Next
-        Return Nothing
-    End Function
-
     '''<summary>Answers the next explorer: its rows of these objects selected (Ctrl held from the second), then OK.</summary>
     Private Shared Sub PickInNextExplorer(Fixture As VeltaNoTestSession, ParamArray Sources As VeltaNoObject())
         Fixture.DialogHandler = Function(Dialog)
                                     Dim Explorer As GalveLix.VeltaNoExplorerForm = TryCast(Dialog, GalveLix.VeltaNoExplorerForm)
                                     If Explorer Is Nothing Then Return False
-                                    Dim Rows = Sources.Select(Function(Source) FindRowOf(Explorer.MainView.TreeView.RootRow, Source)).ToList
+                                    Dim Rows = Sources.Select(Function(Source) VeltaNoTestSession.FindRow(Explorer.MainView.TreeView.RootRow, Source)).ToList
                                     If Rows.Contains(Nothing) Then Return False
                                     Fixture.DialogHandler = Nothing
                                     Rows(0).Selected = True
@@ -165,7 +153,7 @@ Public Class PanelLayoutJobsTests
             Fixture.DialogHandler = Function(Dialog)
                                         Dim Explorer As GalveLix.VeltaNoExplorerForm = TryCast(Dialog, GalveLix.VeltaNoExplorerForm)
                                         If Explorer Is Nothing Then Return False
-                                        Dim Row As GalveLix.VeltaNoGridRow = FindRowOf(Explorer.MainView.TreeView.RootRow, Instances(0).Position)
+                                        Dim Row As GalveLix.VeltaNoGridRow = VeltaNoTestSession.FindRow(Explorer.MainView.TreeView.RootRow, Instances(0).Position)
                                         If Row Is Nothing Then Return False
                                         Fixture.DialogHandler = Nothing
                                         Row.FieldsExpanded = True

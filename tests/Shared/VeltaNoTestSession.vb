@@ -205,6 +205,11 @@ Public Class VeltaNoTestSession
         Application.DoEvents()
     End Sub
 
+    '''<summary>The row showing this object under a row, its query rows built as they are shown.</summary>
+    Public Shared Function FindRow(Row As VeltaNoGridRow, Source As VeltaNoObject) As VeltaNoGridRow
+        Return FindRow(Row, Function(Shown) Shown Is Source)
+    End Function
+
     Private Shared Function FindRow(Row As VeltaNoGridRow, Shows As Func(Of VeltaNoObject, Boolean)) As VeltaNoGridRow
         If Row.SourceVeltaNoObject IsNot Nothing AndAlso Shows(Row.SourceVeltaNoObject) Then Return Row
         ' As a click on the row's arrow: its query rows are built when first shown.
