@@ -643,8 +643,11 @@ Public Class VeltaNoRevision
             ' Verify that the property has been defined
             If Not WorkObjectProperty Is Nothing AndAlso WorkObjectProperty.Name = "Status" Then
                 If Not Me.CanRevisionByClosed Then
-                    ' The refused change is undone, and the event is not passed to the base class.
+                    ' The refused change is undone. The base event, raised without the undone
+                    ' holder, has the rows read the open revision again: what they read while the
+                    ' refusal was shown was the closed one.
                     Session.Undo(True)
+                    MyBase.RaiseEvent_ObjectValueChanged(Nothing)
                     Exit Sub
                 End If
                 ' Modify the closing date only if it is not defined

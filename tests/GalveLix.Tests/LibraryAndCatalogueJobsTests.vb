@@ -235,6 +235,11 @@ Public Class LibraryAndCatalogueJobsTests
             EditCell(Editor, First, "Status", "Closed")
             Assert.Equal(VeltaNoRevision.RevisionStatus.Open, Project.ChildConfigurationTools.CurrentRevision.Status)
             Assert.Contains(Fixture.ClosedWindows, Function(Closed) Closed.StartsWith("VeltaNoMessageBox"))
+            ' Typed in the same row after the refusal, the approver and description let it close.
+            EditCell(Editor, First, "Approved by", "J. Smith")
+            EditCell(Editor, First, "Description", "First issue")
+            EditCell(Editor, First, "Status", "Closed")
+            Assert.Equal(VeltaNoRevision.RevisionStatus.Closed, First.Status)
         End Using
     End Sub
 
