@@ -364,6 +364,12 @@ Partial Public Class VeltaNoGridRow
             Dim ImportIOList As ElviNo.VeltaNoRibbonItem = PLCProcessSection.GetorCreateRibbonItem(, , "ImportIOLarge", , "Import I/O list", Me, "ImportIOList", False)
         End If
 
+        ' The wiring list is imported into the selected PLC.
+        If IsSelectedObjectPLC() Then
+            Dim PLCProcessSection As ElviNo.VeltaNoRibbonTabSection = UIMenuAndRibbonTemplate.GetOrCreateTab("Import/Export").GetOrCreateSection("PLC Process")
+            Dim ImportConnectivity As ElviNo.VeltaNoRibbonItem = PLCProcessSection.GetorCreateRibbonItem(, , "ImportConnectivity", , "Import wiring", Me, "ImportConnectivity", False)
+        End If
+
         If IsSystemFolder Then
             Dim CreateAddTab As ElviNo.VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Create/Add")
             Dim ItemCreationSection As ElviNo.VeltaNoRibbonTabSection = CreateAddTab.GetOrCreateSection("Item creation")

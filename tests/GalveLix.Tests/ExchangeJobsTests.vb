@@ -137,7 +137,7 @@ Public Class ExchangeJobsTests
     End Sub
 
     ''' <summary>
-    ''' Job 3: the wiring import of a PLC's row (its "ImportConnectivity" function call, which the
+    ''' Job 3: the wiring import of a PLC's row (its "Import wiring" ribbon item, which the
     ''' row dispatches to VeltaNoWiringImporter.ImportWiringFromFile and on to ImportFromCSV) reads
     ''' a semicolon list chosen in the open dialog: after the header, each row whose type is a class
     ''' of the environment becomes an I-O of the PLC with that ID; a row of another type is skipped.
@@ -407,16 +407,11 @@ Public Class ExchangeJobsTests
         Return Project.ChildrenWorkObjects.List.OfType(Of VeltaNoPLC).Single()
     End Function
 
-    ''' <summary>
-    ''' Writes the lines as Wiring.csv and makes the PLC row's "ImportConnectivity" function call
-    ''' (the program offers it on no ribbon, so the test adds the item the row's dispatcher answers).
-    ''' </summary>
+    ''' <summary>Writes the lines as Wiring.csv and clicks the PLC row's own "Import wiring" ribbon item.</summary>
     Private Shared Sub ImportWiring(Fixture As VeltaNoTestSession, PLC As VeltaNoPLC, ParamArray Lines As String())
         Dim Csv As String = Path.Combine(Fixture.Folder, "Wiring.csv")
         File.WriteAllLines(Csv, Lines)
         Fixture.SelectInTree(PLC)
-        Dim Row As VeltaNoInterfaces.IVeltaNoMenuCaller = CType(Fixture.Editor.SelectedVeltaNoUIItems.InnerList(0), VeltaNoInterfaces.IVeltaNoMenuCaller)
-        Fixture.Editor.FormRibbon.RibbonTemplate.GetOrCreateTab("Import/Export").GetOrCreateSection("Wiring").GetorCreateRibbonItem(, , "ImportConnectivity", , "Import wiring", Row, "ImportConnectivity")
         Fixture.FileAnswers.Enqueue(Csv)
         VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ImportConnectivity")
     End Sub
