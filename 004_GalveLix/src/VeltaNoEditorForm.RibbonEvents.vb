@@ -326,8 +326,9 @@ Partial Public Class VeltaNoEditorForm
     End Sub
 
     ''' <summary>
-    ''' Deletes from disk every file under the graphical object catalogue folder, in all subfolders
-    ''' and of any extension, whose path does not belong to an object of the current library.
+    ''' Deletes from disk every file under the catalogue folders of the graphical object class and
+    ''' of its sub-classes, in all subfolders and of any extension, whose path does not belong to an
+    ''' object of the current library.
     ''' Nothing is confirmed with the user before deleting.
     ''' </summary>
     Private Sub CleanUnusedBlocks()
@@ -340,12 +341,16 @@ Partial Public Class VeltaNoEditorForm
             Dim CurrentWorkObject = TryCast(CurrentObject, ElviNo.VeltaNoWorkObject)
             ' The library itself and objects with a blank file path are left out of the keep set.
             If CurrentWorkObject IsNot Nothing AndAlso CurrentWorkObject IsNot ElviNo.VeltaNoGlobalStuff.Session.CurrentLibrary AndAlso CurrentWorkObject.FilePath.Trim <> "" Then
-                ColLibFiles.Add(CurrentWorkObject.GetFullFilePath().Trim.ToUpper)
+                ColLibFiles.Add(CurrentWorkObject.GetFullFilePath().Replace("\", Path.DirectorySeparatorChar).Trim.ToUpper)
             End If
         Next
         'deleting all graphical object files that are not present in the library (that may be discarded from the library!)
         Dim GraphicalObjectClass As ElviNo.VeltaNoClass = ElviNo.VeltaNoGlobalStuff.Session.Environment.GetClassByName("Graphical object")
-        Dim GraphicalFiles() As String = Directory.GetFiles(GraphicalObjectClass.Catalogue.Path, "*", SearchOption.AllDirectories)
+        ' Each class keeps its catalogue in its own folder under Catalogue (a saved block in that of
+        ' Work block): the existing folders of the class and of its sub-classes are scanned.
+        Dim GraphicalFiles() As String = (From CurrentClass In ElviNo.VeltaNoGlobalStuff.Session.Environment.GetClassList().Cast(Of ElviNo.VeltaNoClass)()
+                                          Where CurrentClass.IsSubClassOf(GraphicalObjectClass.Name) AndAlso Directory.Exists(CurrentClass.Catalogue.Path)
+                                          From CurrentFile In Directory.GetFiles(CurrentClass.Catalogue.Path, "*", SearchOption.AllDirectories) Select CurrentFile Distinct).ToArray()
         If GraphicalFiles.Count = 0 Then Exit Sub
         For Each CurrentFile In GraphicalFiles
             If Not ColLibFiles.Contains(CurrentFile.Trim.ToUpper) Then

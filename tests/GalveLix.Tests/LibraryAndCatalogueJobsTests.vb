@@ -555,12 +555,19 @@ Public Class LibraryAndCatalogueJobsTests
             Assert.Equal(Thumbnail.FilePath, Opened.FilePath)
             Assert.Equal(2, Opened.Children.List.OfType(Of VeltaNoRectangleObject).Count())
 
-            ' With the library picked, files of the symbol catalogue that no library object holds are deleted.
-            Dim Stray As String = Path.Combine(Directory.CreateDirectory(Fixture.Session.Environment.GetClassByName("Graphical object").Catalogue.Path).FullName, "Stray.VeltaNoFile")
-            File.WriteAllText(Stray, "")
-            ClickLibraryHeader(Editor)
-            VeltaNoTestSession.RunRibbonFunction(Editor, "CleanUnusedBlocks")
-            Assert.False(File.Exists(Stray))
+            ' With the library picked, "Clean unused blocks" keeps the saved block's file while the
+            ' library holds it, and deletes it once the block is removed from the library.
+            Dim Saved As String = Path.Combine(Block.Class.Catalogue.Path, "Relay.VeltaNoFile")
+            For Each InLibrary In {True, False}
+                If Not InLibrary Then
+                    Fixture.PickThumbnail(Thumbnail)
+                    Fixture.MessageAnswers.Enqueue("Yes")
+                    VeltaNoTestSession.RunRibbonFunction(Editor, "Delete")
+                End If
+                ClickLibraryHeader(Editor)
+                VeltaNoTestSession.RunRibbonFunction(Editor, "CleanUnusedBlocks")
+                Assert.Equal(InLibrary, File.Exists(Saved))
+            Next
         End Using
     End Sub
 
