@@ -142,7 +142,9 @@ Public Class VeltaNoQuickSetupMessageBox
 		Me._DefaultResponse = Message.DefaultResponse
 		Me._MessageWidth = Message.Width
 		Me._IconName = Message.IconName
-		MyClass.LoadText(Message)
+		' A prompt's text is got once: getting it clears the prompt variables it fills.
+		Dim MessageText As String = Message.GetText
+		MyClass.LoadText(MessageText)
 		' Pumps messages until DocumentCompleted sets DocumentLoaded. SizeWindow reads
 		' Document.Body.ScrollRectangle, which needs the loaded body. Where the event does not
 		' come in time (no HTML engine, as under Mono), the text is shown plain instead.
@@ -153,7 +155,7 @@ Public Class VeltaNoQuickSetupMessageBox
 				Exit Do
 			End If
 		Loop
-		If Not DocumentLoaded Then _PlainTextDisplay = VeltaNoPlainTextDisplay.Show(TextDisplay, _PlainTextDisplay, Message.GetText)
+		If Not DocumentLoaded Then _PlainTextDisplay = VeltaNoPlainTextDisplay.Show(TextDisplay, _PlainTextDisplay, MessageText)
 		SetMessageIcon(Message.IconName)
 		SizeWindow()
 	End Sub
@@ -181,10 +183,10 @@ Public Class VeltaNoQuickSetupMessageBox
 		End Select
 	End Sub
 
-	Private Sub LoadText(Message As VeltaNoMessage)
+	Private Sub LoadText(MessageText As String)
 		' MessageWidth becomes the table width attribute. Message text goes in unescaped, so
 		' any markup in it is rendered as HTML.
-		Me.TextDisplay.DocumentText = cstHTMLHeader1 & Me.MessageWidth & cstHTMLHeader2 & Message.GetText & cstHTMLFooter
+		Me.TextDisplay.DocumentText = cstHTMLHeader1 & Me.MessageWidth & cstHTMLHeader2 & MessageText & cstHTMLFooter
 	End Sub
 #End Region
 

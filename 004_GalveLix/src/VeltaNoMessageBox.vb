@@ -55,9 +55,12 @@ Public Class VeltaNoMessageBox
         ' This call is required by the designer.
         InitializeComponent()
 
+        ' A prompt's text is got once, first: getting the prompts of the title and the buttons
+        ' clears the prompt variables that it fills.
+        Dim MessageText As String = Message.GetText()
         ' Add any initialization after the InitializeComponent() call.
         InitialiseWindow(VeltaNoGlobalStuff.Session)
-        InitialiseMessageDisplay(Message)
+        InitialiseMessageDisplay(Message, MessageText)
 
     End Sub
     Public Sub New(ByVal MessageText As String, ByVal Buttons As MessageBoxButtons, ByVal Icon As MessageBoxIcon)
@@ -281,15 +284,10 @@ Public Class VeltaNoMessageBox
 
         End Select
     End Sub
-    Private Sub LoadText(ByVal Message As VeltaNoMessage)
+    Private Sub LoadText(ByVal TextMessage As String)
 
         ' MessageWidth becomes the table's width attribute. Message text is inserted without
         ' escaping, so any markup in it is rendered.
-        TextDisplay.DocumentText = cstHTMLHeader1 & MessageWidth & cstHTMLHeader2 & Message.GetText() & cstHTMLFooter
-
-    End Sub
-    Private Sub LoadText(ByVal TextMessage As String)
-
         TextDisplay.DocumentText = cstHTMLHeader1 & MessageWidth & cstHTMLHeader2 & TextMessage & cstHTMLFooter
         TextDisplay.Invalidate()
         If _PlainTextDisplay IsNot Nothing Then VeltaNoPlainTextDisplay.Show(TextDisplay, _PlainTextDisplay, TextMessage)
@@ -438,6 +436,9 @@ Public Class VeltaNoMessageBox
     ' Constructors and initialisation methods
     '================================================================================================================================================================
     Protected Sub InitialiseMessageDisplay(ByVal Message As VeltaNoMessage)
+        InitialiseMessageDisplay(Message, Message.GetText())
+    End Sub
+    Protected Sub InitialiseMessageDisplay(ByVal Message As VeltaNoMessage, ByVal MessageText As String)
 
         ' The tray is created before the DoEvents loop below, because Paint and MouseMove can run
         ' during that loop and both use ButtonsTray.
@@ -446,7 +447,7 @@ Public Class VeltaNoMessageBox
         _DefaultResponse = Message.DefaultResponse
         _MessageWidth = Message.Width
         _IconName = Message.IconName
-        LoadText(Message)
+        LoadText(MessageText)
 
         ' Pumps the message loop until DocumentCompleted sets DocumentLoaded, because SizeWindow
         ' reads the loaded body's scroll size. Where the event does not come in time (no HTML
@@ -456,7 +457,7 @@ Public Class VeltaNoMessageBox
         Do
             System.Windows.Forms.Application.DoEvents()
         Loop Until Not VeltaNoPlainTextDisplay.KeepWaiting(DocumentLoaded, WaitStart) 'Wait until embedded HTML page is loaded before sizing
-        If Not DocumentLoaded Then _PlainTextDisplay = VeltaNoPlainTextDisplay.Show(TextDisplay, _PlainTextDisplay, Message.GetText())
+        If Not DocumentLoaded Then _PlainTextDisplay = VeltaNoPlainTextDisplay.Show(TextDisplay, _PlainTextDisplay, MessageText)
 
         SetMessageIcon(Message.IconName)
         SizeWindow()

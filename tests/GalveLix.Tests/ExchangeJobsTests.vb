@@ -202,8 +202,10 @@ Public Class ExchangeJobsTests
             VeltaNoTestSession.RunRibbonFunction(Editor, "OpenProject")
             Dim Packaged As VeltaNoWorkObject = Session.GetProjects().Cast(Of VeltaNoWorkObject).Single(Function(Opened) Opened.Environment(True).IsPackage)
             Assert.Equal("Alpha_Package", Packaged.Environment(True).Name)
-            Fixture.SelectInTree(Packaged.ChildrenWorkObjects.List.OfType(Of VeltaNoSheet).Single())
+            Dim Sheet As VeltaNoSheet = Packaged.ChildrenWorkObjects.List.OfType(Of VeltaNoSheet).Single()
+            Fixture.SelectInTree(Sheet)
             VeltaNoTestSession.RunRibbonFunction(Editor, "Delete")
+            Assert.Contains("Delete sheet " & Sheet.DisplayedLabel & " and everything it holds?", Messages)
             Assert.Contains("Alpha is in read-only mode because it is part of a VeltaNo package.  You must import it within your standard environment to be able to modify it.", Messages)
 
             Fixture.SelectInTree(Packaged)
