@@ -1236,6 +1236,9 @@ Public Class VeltaNoQuickSetupForm
         Box.ShowDialog()
         Box.TopMost = False
         Me.TopMost = True
+        ' Mono leaves the form disabled under a box that hides itself instead of closing, and a
+        ' disabled form does not close: the setup could neither finish nor be cancelled after.
+        Me.Enabled = True
 
         ' The response is the text of the chosen option and is compared against
         ' MessageBoxOptionsNames.

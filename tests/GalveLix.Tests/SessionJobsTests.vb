@@ -209,11 +209,19 @@ Public Class SessionJobsTests
             ' Then the welcome form, as at every start while it is asked for.
             Assert.Contains(Fixture.ClosedWindows, Function(Window) Window.StartsWith("VeltaNoWelcomeForm"))
 
-            ' Run again from the ribbon and cancelled: nothing changes.
-            Fixture.DialogHandler = Nothing
+            ' Run again from the ribbon and closed: the setup goes on when asked to, then is cancelled
+            ' and nothing changes. A setup left disabled (it would not close) is noted, then enabled.
+            Dim LeftDisabled As Boolean = False
+            Fixture.DialogHandler = Function(Form)
+                                        If TypeOf Form Is GalveLix.VeltaNoQuickSetupForm AndAlso Not Form.Enabled Then LeftDisabled = True : Form.Enabled = True
+                                        Return False
+                                    End Function
+            Fixture.MessageAnswers.Enqueue("Continue setup")
             Fixture.MessageAnswers.Enqueue("Run VeltaNo using current settings")
             Fixture.SelectInTree(Session)
             VeltaNoTestSession.RunRibbonFunction(Editor, "RunQuickSetup")
+            Assert.Contains("VeltaNoQuickSetupMessageBox: Continue setup", Fixture.ClosedWindows)
+            Assert.False(LeftDisabled)
             Assert.Contains(Fixture.ClosedWindows, Function(Window) Window.StartsWith("VeltaNoQuickSetupForm"))
             Assert.Equal("Aus Symbol library", Session.DefaultLibrary)
             Assert.Equal("Acme Controls", Environment.CompanyName)
