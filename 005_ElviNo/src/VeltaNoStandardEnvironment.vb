@@ -211,6 +211,8 @@ Project + Component
 Component + Layout block
 Component ? Layout = GetWorkObjects(Class:""Layout block"")
 Component ? Connection ports = GetConnectionPorts
+Component ? Wiring pin-out table = GetConnectionPorts
+Component + Connection port
 Project ? Components = GetAllComponents
 Location + Layout block
 Location ? Layout = GetWorkObjects(Class:""Layout block"")

@@ -517,10 +517,7 @@ Public Class ExplorerGridExportJobsTests
     Public Sub PinOutTableOfTheSelectedComponentListsItsPortsOnThePickedSheet()
         Using Fixture As New VeltaNoTestSession
             Fixture.Start()
-            ' The user's environment: components hold connection ports and carry the pin-out table query.
             Dim ComponentClass As VeltaNoClass = Fixture.Session.Environment(True).GetClassByName("Component")
-            ComponentClass.GetOrCreateCompositionRule("Connection port", True, True)
-            ComponentClass.AddExplorerQuery("Wiring pin-out table", "GetConnectionPorts", "Ports of the component", "", True)
             Dim Editor As VeltaNoEditorForm = Fixture.OpenEditor()
             Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
             Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Project)
@@ -553,7 +550,6 @@ Public Class ExplorerGridExportJobsTests
     Public Sub PinOutBlockPickedAmongTheUnrepresentedLayoutsIsPlacedOnTheSheetAtTheClick()
         Using Fixture As New VeltaNoTestSession
             Fixture.Start()
-            Fixture.Session.Environment(True).GetClassByName("Component").GetOrCreateCompositionRule("Connection port", True, True)
             Dim Editor = Fixture.OpenEditor()
             Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
             For Count As Integer = 1 To 2
@@ -589,9 +585,8 @@ Public Class ExplorerGridExportJobsTests
     Public Sub PinOutAttributeAddedInTheLayoutViewIsTheTextOfTheTemplatePickedForThePickedPort()
         Using Fixture As New VeltaNoTestSession
             Fixture.Start()
-            ' The user's environment: components hold connection ports, whose class has two text templates.
+            ' The user's environment: the connection port class has two text templates.
             Dim Environment As VeltaNoEnvironment = Fixture.Session.Environment(True)
-            Environment.GetClassByName("Component").GetOrCreateCompositionRule("Connection port", True, True)
             For Each TemplateName As String In {"Pin name", "Pin function"}
                 Dim Template As New VeltaNoTextTemplate(Environment.GetClassByName("Connection port"), TemplateName)
             Next
