@@ -735,7 +735,8 @@ Partial Public Class VeltaNoLibraryFolder
         ' Right-button presses never toggle the folder.
         If MouseButton = MouseButtons.Right Then Exit Sub
         Select Case MouseAction
-            Case VeltaNoInterfaces.MouseActions.MouseDown
+            ' The library panel passes the click on a header as a click (on mouse up).
+            Case VeltaNoInterfaces.MouseActions.MouseDown, VeltaNoInterfaces.MouseActions.MouseButtonClick
                 'Open or close header
                 Me.Expanded = Not Me.Expanded
 

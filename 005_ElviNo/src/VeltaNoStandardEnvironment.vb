@@ -343,13 +343,23 @@ Connector ! Default Query = Connector pins"
                 DefaultOPR.SetPosition(New Point(0, 0), False)
                 Dim Frame As New VeltaNoRectangleObject(DefaultOPR, New Point(-500, -250), New Point(500, 250))
             Next
-            ' Its component symbol, the template block a component class's own block starts from (Open template block for class): a frame.
-            Dim ComponentSymbol As New VeltaNoWorkBlock(NewLibrary.GetOrCreateSpecificLibraryClass(Environment.GetClassByName("Component")), Nothing, Nothing, "Work block", False, False, False, "Component")
-            Dim ComponentFrame As New VeltaNoRectangleObject(ComponentSymbol, New Point(-500, -500), New Point(500, 500))
-            ' Its default wire (Library.DefaultConnection) and the channel symbol of every kind of PLC
-            ' channel (one connection point) that the block generator places on module blocks.
-            Dim DefaultWire As New VeltaNoConnection(NewLibrary.GetOrCreateSpecificLibraryClass(Environment.GetClassByName("Connection")))
-            DefaultWire.EquipotentialClass = Environment.GetClassByName("Net")
+            ' Its component symbol, the template block a component class's own block starts from (Open
+            ' template block for class): a frame with a connection point on each side that wires end on
+            ' (on the grid, 300). And its default wire (Library.DefaultConnection). Both in their class
+            ' folders, where the code looks them up, and in a folder the library panel shows (it shows
+            ' no class folder), where the user picks them to place a symbol and to draw wires.
+            Dim SymbolsFolder As New VeltaNoLibraryFolder(NewLibrary, "Symbols")
+            For Each Folders As VeltaNoObject() In {New VeltaNoObject() {NewLibrary.GetOrCreateSpecificLibraryClass(Environment.GetClassByName("Component")), NewLibrary.GetOrCreateSpecificLibraryClass(Environment.GetClassByName("Connection"))}, New VeltaNoObject() {SymbolsFolder, SymbolsFolder}}
+                Dim ComponentSymbol As New VeltaNoWorkBlock(Folders(0), Nothing, Nothing, "Work block", False, False, False, "Component")
+                Dim ComponentFrame As New VeltaNoRectangleObject(ComponentSymbol, New Point(-600, -600), New Point(600, 600))
+                For Each X As Integer In {-600, 600}
+                    Dim SymbolPoint As New VeltaNoConnectionPoint(ComponentSymbol, X, 0)
+                Next
+                Dim DefaultWire As New VeltaNoConnection(Folders(1))
+                DefaultWire.EquipotentialClass = Environment.GetClassByName("Net")
+            Next
+            ' The channel symbol of every kind of PLC channel (one connection point) that the block
+            ' generator places on module blocks.
             Dim ChannelSymbol As New VeltaNoGraphicalIO(NewLibrary.GetOrCreateSpecificLibraryClass(Environment.GetClassByName("Connection point group")), Nothing, Nothing)
             Dim ChannelPoint As New VeltaNoConnectionPointBlock(ChannelSymbol, Nothing, Nothing)
             ChannelPoint.SetPosition(New Point(0, 0), False)

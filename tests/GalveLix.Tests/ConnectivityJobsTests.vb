@@ -199,11 +199,10 @@ Public Class ConnectivityJobsTests
                 Fixture.SelectInTree(Cable)
                 Run(Fixture, "CreateSubItem|Wire")
             Next
-            ' The library's wire and cable indicator (a line segment drawn on a draft sheet of the saved project), in a folder.
+            ' The library's wire, and a cable indicator (a line segment drawn on a draft sheet of the saved project) added to its folder.
             Dim LibraryEditor As GalveLix.VeltaNoLibraryEditor = Fixture.Editor.MainEditorContainer.LibraryEditor
-            Dim Folder As New VeltaNoLibraryFolder(LibraryEditor.CurrentLibrary, "Cabling")
-            Dim Wire As New VeltaNoConnection(Folder)
-            Wire.EquipotentialClass = Fixture.Session.Environment(True).GetClassByName("Net")
+            Dim Wire As VeltaNoGraphicalObject = Fixture.LibrarySymbols()(1)
+            Dim Folder As VeltaNoLibraryFolder = CType(Wire.Parent, VeltaNoLibraryFolder)
             Fixture.SelectInTree(Project)
             Fixture.FileAnswers.Enqueue(Path.Combine(Fixture.Folder, "Cabling.VeltaNoFile"))
             Run(Fixture, "SaveAs")
@@ -215,7 +214,6 @@ Public Class ConnectivityJobsTests
             Block.Save(True, False, False)
             Block.Copy(True, False)
             Dim Indicator As VeltaNoCableIndicator = CType(Folder.Paste()(0), VeltaNoCableIndicator)
-            Folder.Expanded = True
             LibraryEditor.SetThumbnailViewer(Nothing)
             Application.DoEvents()
 
@@ -576,13 +574,7 @@ Public Class ConnectivityJobsTests
             Fixture.OpenEditor()
             Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
             ' The wire the user draws with, in a folder of the library.
-            Dim LibraryEditor As GalveLix.VeltaNoLibraryEditor = Fixture.Editor.MainEditorContainer.LibraryEditor
-            Dim Folder As New VeltaNoLibraryFolder(LibraryEditor.CurrentLibrary, "Wires")
-            Dim Wire As New VeltaNoConnection(Folder)
-            Wire.EquipotentialClass = Fixture.Session.Environment(True).GetClassByName("Net")
-            Folder.Expanded = True
-            LibraryEditor.SetThumbnailViewer(Nothing)
-            Application.DoEvents()
+            Dim Wire As VeltaNoGraphicalObject = Fixture.LibrarySymbols()(1)
 
             ' Two sheets, each with a horizontal wire.
             Dim Sheets As New List(Of VeltaNoSheet)

@@ -427,25 +427,6 @@ Public Class DrawingJobsTests
         End Using
     End Sub
 
-    ''' <summary>
-    ''' A library folder of the editor's current library holding a component symbol (a 30 mm line
-    ''' with a connection point at each end) and a wire, shown in the library editor.
-    ''' </summary>
-    Private Shared Function LibrarySymbols(Fixture As VeltaNoTestSession) As VeltaNoGraphicalObject()
-        Dim LibraryEditor = Fixture.Editor.MainEditorContainer.LibraryEditor
-        Dim Folder As New VeltaNoLibraryFolder(LibraryEditor.CurrentLibrary, "Motors")
-        Dim Symbol As New VeltaNoWorkBlock(Folder, Nothing, Nothing, "Work block", WorkFieldClassName:="Component")
-        Dim Line As New VeltaNoLineSegmentObject(Symbol, New Point(0, 0), New Point(3000, 0))
-        Dim Left As New VeltaNoConnectionPoint(Symbol, 0, 0)
-        Dim Right As New VeltaNoConnectionPoint(Symbol, 3000, 0)
-        Dim Wire As New VeltaNoConnection(Folder)
-        Wire.EquipotentialClass = Fixture.Session.Environment(True).GetClassByName("Net")
-        Folder.Expanded = True
-        LibraryEditor.SetThumbnailViewer(Nothing)
-        Application.DoEvents()
-        Return {Symbol, Wire}
-    End Function
-
     ''' <summary>Holds Shift on the X display (xdotool) while an action runs.</summary>
     Private Shared Sub WithShift(Action As Action)
         Process.Start("xdotool", "keydown shift").WaitForExit()
@@ -465,7 +446,7 @@ Public Class DrawingJobsTests
             Fixture.OpenEditor()
             Dim Sheet = OpenSheet(Fixture)
             Dim Project = CType(Sheet.Parent, VeltaNoWorkObject)
-            Dim Symbol = LibrarySymbols(Fixture)(0)
+            Dim Symbol = Fixture.LibrarySymbols()(0)
             Fixture.PickThumbnail(Symbol)
             VeltaNoTestSession.Click(Fixture.Display(), New Point(150, 150))
             Dim First = Assert.Single(Sheet.Children.List.OfType(Of VeltaNoWorkBlock))
@@ -501,7 +482,7 @@ Public Class DrawingJobsTests
             Fixture.OpenEditor()
             Dim Sheet = OpenSheet(Fixture)
             Dim Display = Fixture.Display()
-            Dim Thumbnails = LibrarySymbols(Fixture)
+            Dim Thumbnails = Fixture.LibrarySymbols()
             ' Points on the grid so that wire ends meet connection points exactly.
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "EnableExtensionAxisSnap")
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SnapOrUnsnapToGrid")
@@ -547,7 +528,7 @@ Public Class DrawingJobsTests
             Fixture.OpenEditor()
             Dim Sheet = OpenSheet(Fixture)
             Dim Display = Fixture.Display()
-            Dim Wire = LibrarySymbols(Fixture)(1)
+            Dim Wire = Fixture.LibrarySymbols()(1)
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "EnableExtensionAxisSnap")
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SnapOrUnsnapToGrid")
             Dim Widths As New List(Of Integer)
@@ -587,7 +568,7 @@ Public Class DrawingJobsTests
             Dim Environment = Fixture.Session.Environment(True)
             ' The wire picked in the library brings the connection tools. The name asked first,
             ' then the same name again: refused with a message, then a blank answer cancels.
-            Dim Wire = LibrarySymbols(Fixture)(1)
+            Dim Wire = Fixture.LibrarySymbols()(1)
             Fixture.PickThumbnail(Wire)
             Fixture.Answers.Enqueue("Mains")
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateNewConnection")

@@ -229,15 +229,8 @@ Public Class ExplorerGridExportJobsTests
             Dim Editor As VeltaNoEditorForm = Fixture.OpenEditor()
             Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
             Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Project)
-            ' A component symbol of the library, clicked in the library editor, then on the sheet.
-            Dim LibraryEditor = Editor.MainEditorContainer.LibraryEditor
-            Dim Folder As New VeltaNoLibraryFolder(LibraryEditor.CurrentLibrary, "Motors")
-            Dim Symbol As New VeltaNoWorkBlock(Folder, Nothing, Nothing, "Work block", WorkFieldClassName:="Component")
-            Dim Line As New VeltaNoLineSegmentObject(Symbol, New Point(0, 0), New Point(3000, 0))
-            Folder.Expanded = True
-            LibraryEditor.SetThumbnailViewer(Nothing)
-            Application.DoEvents()
-            Fixture.PickThumbnail(Symbol)
+            ' The component symbol of the library, clicked in the library editor, then on the sheet.
+            Fixture.PickThumbnail(Fixture.LibrarySymbols()(0))
             VeltaNoTestSession.Click(Fixture.Display(), New Point(150, 150))
             Dim Block As VeltaNoWorkBlock = Sheet.Children.List.OfType(Of VeltaNoWorkBlock).Single
             ' A second component, made in the tree, has no symbol.

@@ -262,7 +262,7 @@ Public Class LibraryAndCatalogueJobsTests
                 Fixture.Answers.Enqueue(Name)
                 VeltaNoTestSession.RunRibbonFunction(Editor, "CreateLibraryFolder")
             Next
-            Assert.Equal({"Motors", "Relays"}, Symbols.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).Select(Function(Folder) Folder.Name).OrderBy(Function(Name) Name))
+            Assert.Equal({"Motors", "Relays", "Symbols"}, Symbols.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).Select(Function(Folder) Folder.Name).OrderBy(Function(Name) Name))
 
             ' The top folder's header dragged below the last folder moves it to the end.
             Panel.Refresh()
@@ -436,7 +436,7 @@ Public Class LibraryAndCatalogueJobsTests
             ClickLibraryHeader(Editor)
             Fixture.Answers.Enqueue("Relays")
             VeltaNoTestSession.RunRibbonFunction(Editor, "CreateLibraryFolder")
-            Dim Relays As VeltaNoLibraryFolder = Editor.MainEditorContainer.LibraryEditor.CurrentLibrary.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).Single()
+            Dim Relays As VeltaNoLibraryFolder = Editor.MainEditorContainer.LibraryEditor.CurrentLibrary.GetLibraryFolderByName("Relays")
             Dim Block As VeltaNoWorkBlock = DrawBlock(Fixture, Fixture.CreateSheet(Fixture.CreateProject()))
             Editor.SetRibbon()
             VeltaNoTestSession.RunRibbonFunction(Editor, "AddConnectionPoint")
@@ -528,7 +528,7 @@ Public Class LibraryAndCatalogueJobsTests
             ClickLibraryHeader(Editor)
             Fixture.Answers.Enqueue("Relays")
             VeltaNoTestSession.RunRibbonFunction(Editor, "CreateLibraryFolder")
-            Dim Relays As VeltaNoLibraryFolder = Editor.MainEditorContainer.LibraryEditor.CurrentLibrary.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).Single()
+            Dim Relays As VeltaNoLibraryFolder = Editor.MainEditorContainer.LibraryEditor.CurrentLibrary.GetLibraryFolderByName("Relays")
             Dim Block As VeltaNoWorkBlock = DrawBlock(Fixture, Fixture.CreateSheet(Fixture.CreateProject()))
             VeltaNoTestSession.Click(Fixture.Display(), New Point(100, 120))
             Editor.SetRibbon()
@@ -586,7 +586,7 @@ Public Class LibraryAndCatalogueJobsTests
             ClickLibraryHeader(Editor)
             Fixture.Answers.Enqueue("Circuits")
             VeltaNoTestSession.RunRibbonFunction(Editor, "CreateLibraryFolder")
-            Dim Circuits As VeltaNoLibraryFolder = Editor.MainEditorContainer.LibraryEditor.CurrentLibrary.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).Single()
+            Dim Circuits As VeltaNoLibraryFolder = Editor.MainEditorContainer.LibraryEditor.CurrentLibrary.GetLibraryFolderByName("Circuits")
             Fixture.SelectInTree(Session)
             VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|System")
             Dim Pump As VeltaNoSystem = Session.GetWorkObjects().OfType(Of VeltaNoSystem).Single()

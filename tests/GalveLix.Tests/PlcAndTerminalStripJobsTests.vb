@@ -182,12 +182,9 @@ Public Class PlcAndTerminalStripJobsTests
             Dim Point As New VeltaNoConnectionPoint(Symbol, X, 0)
             Point.LinkWith(Group, "GroupedIn")
         Next
-        Dim Motor As New VeltaNoWorkBlock(Folder, Nothing, Nothing, "Work block", WorkFieldClassName:="Component")
-        Dim Line As New VeltaNoLineSegmentObject(Motor, New Point(0, 0), New Point(3000, 0))
-        Dim Left As New VeltaNoConnectionPoint(Motor, 0, 0)
-        Dim Right As New VeltaNoConnectionPoint(Motor, 3000, 0)
-        Dim Wire As New VeltaNoConnection(Folder)
-        Wire.EquipotentialClass = Environment.GetClassByName("Net")
+        Dim MotorAndWire As VeltaNoGraphicalObject() = Fixture.LibrarySymbols()
+        Dim Motor As VeltaNoGraphicalObject = MotorAndWire(0)
+        Dim Wire As VeltaNoGraphicalObject = MotorAndWire(1)
         Folder.Expanded = True
         LibraryEditor.SetThumbnailViewer(Nothing)
         Application.DoEvents()

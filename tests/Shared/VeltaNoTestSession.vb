@@ -235,6 +235,19 @@ Public Class VeltaNoTestSession
         Click(Viewer, New Point(Area.X + Area.Width \ 2, Area.Y + Area.Height \ 2))
     End Sub
 
+    ''' <summary>
+    ''' The environment's component symbol and wire as a user finds them: the "Symbols" folder of
+    ''' the editor's library panel, opened with a click on its header.
+    ''' </summary>
+    Public Function LibrarySymbols() As VeltaNoGraphicalObject()
+        Dim Panel As VeltaNoLibraryEditor = Editor.MainEditorContainer.LibraryEditor
+        Dim Folder As VeltaNoLibraryFolder = Panel.CurrentLibrary.GetLibraryFolderByName("Symbols")
+        Dim Header As Rectangle = Folder.HeaderDisplayedArea
+        Click(CType(GetType(VeltaNoLibraryEditor).GetProperty("LibraryFolderTray", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Panel), Control), New Point(Header.X + 20, Header.Y + Header.Height \ 2))
+        Dim Thumbnails As List(Of VeltaNoGraphicalObject) = Folder.GetAllThumbnails.List.Cast(Of VeltaNoGraphicalObject).ToList
+        Return {Thumbnails.OfType(Of VeltaNoWorkBlock).Single, Thumbnails.OfType(Of VeltaNoConnection).Single}
+    End Function
+
     ''' <summary>A left click on the display at a pixel position, raised as WinForms raises it.</summary>
     Public Shared Sub Click(Target As Control, Position As Point, Optional Button As MouseButtons = MouseButtons.Left)
         Dim Args As New MouseEventArgs(Button, 1, Position.X, Position.Y, 0)
