@@ -351,7 +351,7 @@ Connector ! Default Query = Connector pins"
             Dim SymbolsFolder As New VeltaNoLibraryFolder(NewLibrary, "Symbols")
             For Each Folders As VeltaNoObject() In {New VeltaNoObject() {NewLibrary.GetOrCreateSpecificLibraryClass(Environment.GetClassByName("Component")), NewLibrary.GetOrCreateSpecificLibraryClass(Environment.GetClassByName("Connection"))}, New VeltaNoObject() {SymbolsFolder, SymbolsFolder}}
                 Dim ComponentSymbol As New VeltaNoWorkBlock(Folders(0), Nothing, Nothing, "Work block", False, False, False, "Component")
-                Dim ComponentFrame As New VeltaNoRectangleObject(ComponentSymbol, New Point(-600, -600), New Point(600, 600))
+                Dim ComponentFrame As New VeltaNoRectangleObject(ComponentSymbol, New Point(-600, -600), New Point(1200, 1200))
                 For Each X As Integer In {-600, 600}
                     Dim SymbolPoint As New VeltaNoConnectionPoint(ComponentSymbol, X, 0)
                 Next
