@@ -229,15 +229,8 @@ Public Class ExplorerGridExportJobsTests
             Dim Editor As VeltaNoEditorForm = Fixture.OpenEditor()
             Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
             Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Project)
-            ' A component symbol of the library, clicked in the library editor, then on the sheet.
-            Dim LibraryEditor = Editor.MainEditorContainer.LibraryEditor
-            Dim Folder As New VeltaNoLibraryFolder(LibraryEditor.CurrentLibrary, "Motors")
-            Dim Symbol As New VeltaNoWorkBlock(Folder, Nothing, Nothing, "Work block", WorkFieldClassName:="Component")
-            Dim Line As New VeltaNoLineSegmentObject(Symbol, New Point(0, 0), New Point(3000, 0))
-            Folder.Expanded = True
-            LibraryEditor.SetThumbnailViewer(Nothing)
-            Application.DoEvents()
-            Fixture.PickThumbnail(Symbol)
+            ' The component symbol of the library, clicked in the library editor, then on the sheet.
+            Fixture.PickThumbnail(Fixture.LibrarySymbols()(0))
             VeltaNoTestSession.Click(Fixture.Display(), New Point(150, 150))
             Dim Block As VeltaNoWorkBlock = Sheet.Children.List.OfType(Of VeltaNoWorkBlock).Single
             ' A second component, made in the tree, has no symbol.
@@ -517,10 +510,7 @@ Public Class ExplorerGridExportJobsTests
     Public Sub PinOutTableOfTheSelectedComponentListsItsPortsOnThePickedSheet()
         Using Fixture As New VeltaNoTestSession
             Fixture.Start()
-            ' The user's environment: components hold connection ports and carry the pin-out table query.
             Dim ComponentClass As VeltaNoClass = Fixture.Session.Environment(True).GetClassByName("Component")
-            ComponentClass.GetOrCreateCompositionRule("Connection port", True, True)
-            ComponentClass.AddExplorerQuery("Wiring pin-out table", "GetConnectionPorts", "Ports of the component", "", True)
             Dim Editor As VeltaNoEditorForm = Fixture.OpenEditor()
             Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
             Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Project)
@@ -553,7 +543,6 @@ Public Class ExplorerGridExportJobsTests
     Public Sub PinOutBlockPickedAmongTheUnrepresentedLayoutsIsPlacedOnTheSheetAtTheClick()
         Using Fixture As New VeltaNoTestSession
             Fixture.Start()
-            Fixture.Session.Environment(True).GetClassByName("Component").GetOrCreateCompositionRule("Connection port", True, True)
             Dim Editor = Fixture.OpenEditor()
             Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
             For Count As Integer = 1 To 2
@@ -589,9 +578,8 @@ Public Class ExplorerGridExportJobsTests
     Public Sub PinOutAttributeAddedInTheLayoutViewIsTheTextOfTheTemplatePickedForThePickedPort()
         Using Fixture As New VeltaNoTestSession
             Fixture.Start()
-            ' The user's environment: components hold connection ports, whose class has two text templates.
+            ' The user's environment: the connection port class has two text templates.
             Dim Environment As VeltaNoEnvironment = Fixture.Session.Environment(True)
-            Environment.GetClassByName("Component").GetOrCreateCompositionRule("Connection port", True, True)
             For Each TemplateName As String In {"Pin name", "Pin function"}
                 Dim Template As New VeltaNoTextTemplate(Environment.GetClassByName("Connection port"), TemplateName)
             Next
