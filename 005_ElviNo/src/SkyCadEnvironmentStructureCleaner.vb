@@ -33,10 +33,10 @@ Partial Public Class VeltaNoEnvironmentStructureCleaner
 
 
     'Lista de directorios a desplazar con su profundidad
-    Private _CatalogueSubDirectories As New Dictionary(Of String, Integer)
+    Private _CatalogueSubDirectories As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
 
     ''' <summary>
-    ''' Keys are upper-cased folder paths below the catalogue root. Values are the depth of a
+    ''' Keys are folder paths below the catalogue root, compared without case. Values are the depth of a
     ''' catalogue file inside them, one more than the folder's own depth.
     ''' </summary>
     Private ReadOnly Property CatalogueSubDirectories() As Dictionary(Of String, Integer)
@@ -69,9 +69,8 @@ Partial Public Class VeltaNoEnvironmentStructureCleaner
 
         Get
             If Environment Is Nothing Then Return ""
-            ' Trimmed and upper-cased like the paths collected in ListEnvDirectories. Windows
-            ' paths are case-insensitive, so the folder is still found.
-            EnvironmentCatalogueFolder = String.Concat(Environment.EnvironmentPath, "\Catalogue").Trim().ToUpper()
+            ' Trimmed like the paths collected in ListEnvDirectories, its case kept to read the disk.
+            EnvironmentCatalogueFolder = String.Concat(Environment.EnvironmentPath, "\Catalogue").Trim()
         End Get
 
     End Property
@@ -122,7 +121,7 @@ Partial Public Class VeltaNoEnvironmentStructureCleaner
         ' level and is left in place.
         For Each s In IO.Directory.GetFiles(EnvironmentCatalogueFolder, "*.VeltaNoFile", IO.SearchOption.AllDirectories)
 
-            s = s.Trim().ToUpper()
+            s = s.Trim()
             Dim t As String = IO.Directory.GetParent(s).FullName
 
             'Calcular profundidad - si es mas profunda que la raiz del catalogo se incluye como directorio a evacuar ...

@@ -290,7 +290,8 @@ Public Class ExchangeJobsTests
     ''' every catalogue part (here a component made and saved from the ribbon) through the
     ''' catalogue upgrade process; the project, system and library catalogues are left alone.
     ''' (Loading a whole 1.1 environment runs every later step too, which needs classes this
-    ''' environment has not, so the step is run on the loaded environment.)
+    ''' environment has not, so the step is run on the loaded environment.) The next start loads
+    ''' the nested environment, flattens its folders and offers the part in its class catalogue.
     ''' </summary>
     <Fact>
     Public Sub CatalogueUpgradeResavesThePartsOfAnOlderEnvironment()
@@ -318,6 +319,11 @@ Public Class ExchangeJobsTests
 
             Assert.True(File.GetLastWriteTime(Path.Combine(Catalogue, "Root class", "Work field classes", "Component", "M-100.VeltaNoFile")) > Written)
             Assert.Equal(Written, File.GetLastWriteTime(Path.Combine(Catalogue, "Root class", "Library", "Symbol library.VeltaNoFile")))
+
+            ' The next start loads the nested environment and moves each catalogue folder up under Catalogue.
+            Dim Component As VeltaNoClass = Fixture.Restart().Environment(True).GetClassByName("Component")
+            Assert.Equal(Path.Combine(Catalogue, "Component"), Component.Catalogue.Path)
+            Assert.Contains("M-100", Component.Catalogue.ChildrenWorkObject.List.Cast(Of VeltaNoObject).Select(Function(Item) Item.DisplayedLabel))
         End Using
     End Sub
 
