@@ -476,6 +476,8 @@ Public Class VeltaNoClassCatalogue
             Directory.Delete(CatalogueToMerge.Path, True)
         Catch ex As Exception
         End Try
+        ' A loaded catalogue reads its folder again, so the moved items are listed at once.
+        If ContentLoaded Then ResetContentLoaded()
 
     End Sub
 

@@ -108,20 +108,24 @@ Public Class LibraryAndCatalogueJobsTests
 
             ImportFromExcel(Fixture, MakeWorkbook(Fixture, {"Class", "ID", "Power"}, {"Motor", "M-100", "5 kW"}, {"Relay", "R-24", ""}))
             Fixture.ExplorerAnswers.Enqueue("Motor")
+            Fixture.ExplorerAnswers.Enqueue("M-100")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenCataloguePart")
+            Dim Part As VeltaNoWorkObject = Editor.MainEditorContainer.ViewTray.ActiveView.RootObject
+            Assert.Equal("M-100", Part.DisplayedLabel)
+            Assert.Equal("5 kW", Motor.GetPropertyDefinitionByName("Power", False).GetValue(Part, True))
+
+            ' Motor's catalogue, listed above, offers the merged part at once.
+            Fixture.ExplorerAnswers.Enqueue("Motor")
             VeltaNoTestSession.RunRibbonFunction(Editor, "OpenClass")
             Fixture.ExplorerAnswers.Enqueue("Relay")
             Fixture.DialogHandler = Function(Box) ClickMessageButton(Box, "Yes")
             VeltaNoTestSession.RunRibbonFunction(Editor, "MergeClasses")
             Fixture.DialogHandler = Nothing
             Assert.Null(Environment.GetClassByName("Relay"))
-            Assert.Equal({"M-100", "R-24"}, Motor.GetCatalogueContent().Select(Function(Content) Content.DisplayedLabel).OrderBy(Function(Label) Label))
-
             Fixture.ExplorerAnswers.Enqueue("Motor")
-            Fixture.ExplorerAnswers.Enqueue("M-100")
+            Fixture.ExplorerAnswers.Enqueue("R-24")
             VeltaNoTestSession.RunRibbonFunction(Editor, "OpenCataloguePart")
-            Dim Part As VeltaNoWorkObject = Editor.MainEditorContainer.ViewTray.ActiveView.RootObject
-            Assert.Equal("M-100", Part.DisplayedLabel)
-            Assert.Equal("5 kW", Motor.GetPropertyDefinitionByName("Power", False).GetValue(Part, True))
+            Assert.Equal("R-24", Editor.MainEditorContainer.ViewTray.ActiveView.RootObject.DisplayedLabel)
         End Using
     End Sub
 
