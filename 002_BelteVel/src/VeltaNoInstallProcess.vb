@@ -1245,7 +1245,7 @@ Public Class VeltaNoInstallProcess
     End Sub
 
     Sub StartRenvaRen(ByVal ProgaramFilesVeltaNoFolderPath As String)
-        System.Diagnostics.Process.Start(ProgaramFilesVeltaNoFolderPath & cstRenvaRenExecutableFileName)
+        System.Diagnostics.Process.Start((ProgaramFilesVeltaNoFolderPath & cstRenvaRenExecutableFileName).Replace("\"c, IO.Path.DirectorySeparatorChar))
     End Sub
 
     ''' <summary>
