@@ -115,6 +115,36 @@ Public Class InstallTests
         Assert.Equal(WasRegistered, IsRegistered())
     End Sub
 
+    ''' <summary>
+    ''' A user whose settings name an environments folder agrees and installs; Yes to starting the
+    ''' application starts the installed program, which ends in its licence refusal.
+    ''' </summary>
+    <Fact>
+    Public Sub YesAfterInstallStartsTheInstalledProgram()
+        Dim UserFolder As String = Path.Combine(Path.GetTempPath(), "BelteVel.Tests-" & Guid.NewGuid.ToString)
+        Directory.CreateDirectory(Path.Combine(UserFolder, "Environments"))
+        Directory.CreateDirectory(Path.Combine(UserFolder, "VeltaNo"))
+        File.WriteAllText(Path.Combine(UserFolder, "VeltaNo", "VeltaNo Electrical.config"), "<Settings><Setting><Name>Current Environments Path</Name><Value>" & Path.Combine(UserFolder, "Environments") & "</Value></Setting></Settings>")
+        Dim StartInfo As New ProcessStartInfo("mono", """" & GetType(VeltaNoInstallProcess).Assembly.Location & """") With {.UseShellExecute = False}
+        StartInfo.EnvironmentVariables("XDG_CONFIG_HOME") = UserFolder
+
+        Using Installer As Process = Process.Start(StartInfo)
+            Try
+                ' Agree, Yes, then the installed program's licence refusal, answered: the program quits.
+                ' The key goes on its own to the focused window: aimed at a window that closes on
+                ' the press, its release is lost and the key repeats into the next window.
+                For Each Title As String In {"VeltaNo Electrical End user licence agreement", "VeltaNo Electrical install", "VeltaNo"}
+                    Xdotool("search --sync --onlyvisible --name ""^" & Title & "$"" windowfocus --sync")
+                    Xdotool("key Return")
+                Next
+                Assert.True(Installer.WaitForExit(30000), "the installer did not end")
+            Finally
+                If Not Installer.HasExited Then Installer.Kill()
+                Directory.Delete(UserFolder, True)
+            End Try
+        End Using
+    End Sub
+
     Private Shared Function Xdotool(ByVal Arguments As String, Optional ByVal MustSucceed As Boolean = True) As String
         Using Tool As Process = Process.Start(New ProcessStartInfo("timeout", "30 xdotool " & Arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
             Dim Output As String = Tool.StandardOutput.ReadToEnd()
