@@ -509,49 +509,8 @@ Public Class ConnectivityJobsTests
         Using Fixture As New VeltaNoTestSession
             Fixture.Start()
             Fixture.OpenEditor()
-            ' The library's block for PLC modules, drawn by the user: a rectangle.
-            Dim Library As VeltaNoLibrary = Fixture.Editor.MainEditorContainer.LibraryEditor.CurrentLibrary
-            Dim ModuleBlock As New VeltaNoWorkBlock(Library.GetOrCreateSpecificLibraryClass(Fixture.Session.Environment(True).GetClassByName("PLC Module")), Nothing, Nothing, "Work block", WorkFieldClassName:="PLC Module")
-            Dim Contour As New VeltaNoRectangleObject(ModuleBlock, New Point(0, 0), New Point(2000, 4000))
-            Fixture.Answers.Enqueue("DI base")
-            ModuleBlock.Save(True, False, False)
-
-            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
-            Fixture.SelectInTree(Project)
-            Run(Fixture, "CreateSubItem|PLC")
-            Run(Fixture, "ExecuteQuery|All PLCs")
-            Dim Plc As VeltaNoPLC = Assert.Single(Project.ChildrenWorkObjects.List.OfType(Of VeltaNoPLC))
-            Fixture.SelectInTree(Plc)
-            Run(Fixture, "AddDIModule")
-            Dim InputModule As VeltaNoPLCModule = Plc.ChildrenModules.List(0)
-            Fixture.SelectInTree(InputModule)
-            Run(Fixture, "OpenView")
-            For Count As Integer = 1 To 4
-                Run(Fixture, "AddDIChannel")
-            Next
-            Dim Target As New VeltaNoLibraryFolder(Library, "PLC blocks")
-
-            ' Four blocks per module, picked in the selector; the folder, expanded in the library selector.
-            Fixture.Answers.Enqueue("Inputs")
-            Fixture.DialogHandler = Function(Window As Form)
-                                        If TypeOf Window Is GalveLix.VeltaNoPLCBlocksPerModuleSelector Then
-                                            Dim Picture As PictureBox = Window.Controls.Find("FourBlocksPictureBox", True).OfType(Of PictureBox).Single
-                                            VeltaNoTestSession.Raise(Picture, "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
-                                            Window.Controls.Find("OKButton", True).OfType(Of Button).Single.PerformClick()
-                                            Return True
-                                        End If
-                                        If TypeOf Window Is GalveLix.VeltaNoLibrarySelector Then
-                                            For Each Folder As VeltaNoLibraryFolder In Library.AllLibraryFolders.List
-                                                Folder.Expanded = Folder Is Target
-                                            Next
-                                            VeltaNoTestSession.RunRibbonFunction(Window, "ValidateSelection")
-                                            Return True
-                                        End If
-                                        Return False
-                                    End Function
-            Fixture.Editor.MainEditorContainer.ViewTray.ActiveView.TreeView.RootRow.Selected = True
-            Run(Fixture, "CreatePLCModuleGraphicalBlock")
-            Dim Blocks As List(Of VeltaNoWorkBlock) = Target.ChildrenGraphicalObjects.List.OfType(Of VeltaNoWorkBlock).ToList()
+            ' A PLC's DI module with four channels; four blocks per module, picked in the selector.
+            Dim Blocks As List(Of VeltaNoWorkBlock) = PlcAndTerminalStripJobsTests.ModuleBlocks(Fixture, Fixture.CreateProject(), "FourBlocksPictureBox", "Inputs", "AddDIChannel", "AddDIChannel", "AddDIChannel", "AddDIChannel")
             Assert.Equal({"Inputs (1 of 4)", "Inputs (2 of 4)", "Inputs (3 of 4)", "Inputs (4 of 4)"}, Blocks.Select(Function(Block) Block.Name))
             ' Each saved in the library, for the DI module class.
             Assert.All(Blocks, Sub(Block) Assert.True(File.Exists(Block.GetFullFilePath(Nothing)) AndAlso Block.WorkObjectClass.Name = "DI Module"))

@@ -17,6 +17,15 @@ Public Class PlcAndTerminalStripJobsTests
     ''' the module's graphical block generated from it (one block per module) in a library folder.
     ''' </summary>
     Private Shared Function ModuleBlock(Fixture As VeltaNoTestSession, Project As VeltaNoWorkObject, ParamArray Channels As String()) As VeltaNoGraphicalPLCModule
+        Return Assert.Single(ModuleBlocks(Fixture, Project, "OneBlockPictureBox", "DI base", Channels).OfType(Of VeltaNoGraphicalPLCModule))
+    End Function
+
+    ''' <summary>
+    ''' The same PLC and DI module, and the graphical blocks generated from the library's module
+    ''' block into a new library folder: as many per module as the selector's picture picked, named
+    ''' after the name the user types.
+    ''' </summary>
+    Friend Shared Function ModuleBlocks(Fixture As VeltaNoTestSession, Project As VeltaNoWorkObject, Picture As String, BlockName As String, ParamArray Channels As String()) As List(Of VeltaNoWorkBlock)
         Fixture.SelectInTree(Project)
         Run(Fixture, "CreateSubItem|PLC")
         Run(Fixture, "ExecuteQuery|All PLCs")
@@ -36,10 +45,10 @@ Public Class PlcAndTerminalStripJobsTests
         Fixture.Answers.Enqueue("PLC module")
         Base.Save(True, False, False)
         Dim Target As New VeltaNoLibraryFolder(Library, "PLC blocks")
-        Fixture.Answers.Enqueue("DI base")
+        Fixture.Answers.Enqueue(BlockName)
         Fixture.DialogHandler = Function(Window As Form)
                                     If TypeOf Window Is GalveLix.VeltaNoPLCBlocksPerModuleSelector Then
-                                        VeltaNoTestSession.Raise(Window.Controls.Find("OneBlockPictureBox", True).Single, "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+                                        VeltaNoTestSession.Raise(Window.Controls.Find(Picture, True).Single, "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
                                         Window.Controls.Find("OKButton", True).OfType(Of Button).Single.PerformClick()
                                         Return True
                                     End If
@@ -55,7 +64,7 @@ Public Class PlcAndTerminalStripJobsTests
         Fixture.Editor.MainEditorContainer.ViewTray.ActiveView.TreeView.RootRow.Selected = True
         Run(Fixture, "CreatePLCModuleGraphicalBlock")
         Fixture.DialogHandler = Nothing
-        Return Assert.Single(Target.ChildrenGraphicalObjects.List.OfType(Of VeltaNoGraphicalPLCModule))
+        Return Target.ChildrenGraphicalObjects.List.OfType(Of VeltaNoWorkBlock).ToList()
     End Function
 
     ''' <summary>A rubber band drawn on the display from one corner to the other.</summary>
