@@ -33,12 +33,11 @@ Friend NotInheritable Class VeltaNoPlainTextDisplay
     ''' <summary>
     ''' Hides the browser and shows the text, its markup removed, in a label at its place, made on
     ''' the first call and reused after. The label wraps at the 750-pixel width the boxes allow
-    ''' the browser.
+    ''' the browser, and takes its wrapped size (AutoSize, under Mono, gives a paragraph one line).
     ''' </summary>
     Public Shared Function Show(ByVal Browser As WebBrowser, ByVal PlainTextLabel As Label, ByVal HtmlText As String) As Label
         If PlainTextLabel Is Nothing Then
             PlainTextLabel = New Label()
-            PlainTextLabel.AutoSize = True
             PlainTextLabel.UseMnemonic = False
             PlainTextLabel.MaximumSize = New Size(750, 0)
             PlainTextLabel.Location = Browser.Location
@@ -49,6 +48,7 @@ Friend NotInheritable Class VeltaNoPlainTextDisplay
             BrowserRendersNothing = True
         End If
         PlainTextLabel.Text = GetPlainText(HtmlText)
+        PlainTextLabel.Size = PlainTextLabel.GetPreferredSize(PlainTextLabel.MaximumSize)
         Return PlainTextLabel
     End Function
 
@@ -58,7 +58,7 @@ Friend NotInheritable Class VeltaNoPlainTextDisplay
     ''' </summary>
     Public Shared Function GetArea(ByVal Browser As WebBrowser, ByVal PlainTextLabel As Label) As Rectangle
         If PlainTextLabel Is Nothing Then Return New Rectangle(Point.Empty, Browser.Size)
-        Return New Rectangle(Point.Empty, PlainTextLabel.PreferredSize)
+        Return New Rectangle(Point.Empty, PlainTextLabel.Size)
     End Function
 
     ''' <summary>

@@ -212,8 +212,10 @@ Public Class SessionJobsTests
             ' Run again from the ribbon and closed: the setup goes on when asked to, then is cancelled
             ' and nothing changes. A setup left disabled (it would not close) is noted, then enabled.
             Dim LeftDisabled As Boolean = False
+            Dim Question As Label = Nothing
             Fixture.DialogHandler = Function(Form)
                                         If TypeOf Form Is GalveLix.VeltaNoQuickSetupForm AndAlso Not Form.Enabled Then LeftDisabled = True : Form.Enabled = True
+                                        If TypeOf Form Is GalveLix.VeltaNoQuickSetupMessageBox Then Question = Form.Controls.OfType(Of Label).Single()
                                         Return False
                                     End Function
             Fixture.MessageAnswers.Enqueue("Continue setup")
@@ -222,6 +224,8 @@ Public Class SessionJobsTests
             VeltaNoTestSession.RunRibbonFunction(Editor, "RunQuickSetup")
             Assert.Contains("VeltaNoQuickSetupMessageBox: Continue setup", Fixture.ClosedWindows)
             Assert.False(LeftDisabled)
+            ' Its question shows every line: the label holds its text wrapped at the label's width.
+            Assert.InRange(Question.Height, TextRenderer.MeasureText(Question.Text, Question.Font, New Size(Question.Width, 0), TextFormatFlags.WordBreak).Height, 500)
             Assert.Contains(Fixture.ClosedWindows, Function(Window) Window.StartsWith("VeltaNoQuickSetupForm"))
             Assert.Equal("Aus Symbol library", Session.DefaultLibrary)
             Assert.Equal("Acme Controls", Environment.CompanyName)
