@@ -2819,6 +2819,7 @@ TryAgain:
                 ' paste below adds exactly one definition to this class.
                 CurrentPropertyDefinition.Copy(False, False)
                 Me.Paste(False, False, True, Nothing)
+                Me.Environment.AddIDCorrespondency(CurrentPropertyDefinition.ObjectID, Me.SpecificPropertyDefinitions(CurrentPropertyDefinition.CleanName).ObjectID)
             End If
         Next
         'Merge the catalogue of the merged class into this one.

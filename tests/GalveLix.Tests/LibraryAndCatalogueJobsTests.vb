@@ -105,8 +105,13 @@ Public Class LibraryAndCatalogueJobsTests
             VeltaNoTestSession.RunRibbonFunction(Editor, "CreatePropertyDefinition")
             Dim Motor As VeltaNoClass = Environment.GetClassByName("Motor")
             Assert.NotNull(Motor.GetPropertyDefinitionByName("Power", False))
+            ' A property only the class merged below has.
+            Fixture.ExplorerAnswers.Enqueue("Relay")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenClass")
+            Fixture.Answers.Enqueue("Coil")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreatePropertyDefinition")
 
-            ImportFromExcel(Fixture, MakeWorkbook(Fixture, {"Class", "ID", "Power"}, {"Motor", "M-100", "5 kW"}, {"Relay", "R-24", ""}))
+            ImportFromExcel(Fixture, MakeWorkbook(Fixture, {"Class", "ID", "Power", "Coil"}, {"Motor", "M-100", "5 kW", ""}, {"Relay", "R-24", "", "24 V"}))
             Fixture.ExplorerAnswers.Enqueue("Motor")
             Fixture.ExplorerAnswers.Enqueue("M-100")
             VeltaNoTestSession.RunRibbonFunction(Editor, "OpenCataloguePart")
@@ -125,7 +130,9 @@ Public Class LibraryAndCatalogueJobsTests
             Fixture.ExplorerAnswers.Enqueue("Motor")
             Fixture.ExplorerAnswers.Enqueue("R-24")
             VeltaNoTestSession.RunRibbonFunction(Editor, "OpenCataloguePart")
-            Assert.Equal("R-24", Editor.MainEditorContainer.ViewTray.ActiveView.RootObject.DisplayedLabel)
+            Dim Merged As VeltaNoWorkObject = Editor.MainEditorContainer.ViewTray.ActiveView.RootObject
+            Assert.Equal("R-24", Merged.DisplayedLabel)
+            Assert.Equal("24 V", Motor.GetPropertyDefinitionByName("Coil", False).GetValue(Merged, True))
         End Using
     End Sub
 
