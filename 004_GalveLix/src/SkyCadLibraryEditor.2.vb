@@ -221,7 +221,7 @@ Partial Public Class VeltaNoLibraryEditor
         For Each KeyValuePair As KeyValuePair(Of VeltaNoLibraryFolder, VeltaNoThumbnailViewer) In ThumbnailViewers
             If Not KeyValuePair.Key.IsValid(False, False) Then
                 ObjectsToRemove.Add(KeyValuePair.Key, "")
-                KeyValuePair.Value.ParentVeltaNoContainer.Parent.Controls.Remove(KeyValuePair.Value.ParentVeltaNoContainer)
+                KeyValuePair.Value.ParentVeltaNoContainer.Dispose()
             End If
         Next
         For Each CurrentLibraryFolder As VeltaNoLibraryFolder In ObjectsToRemove.List

@@ -441,6 +441,22 @@ Public Class LibraryAndCatalogueJobsTests
             Dim Saved As VeltaNoGraphicalObject = Assert.Single(Relays.GetAllThumbnails.List.Cast(Of VeltaNoGraphicalObject))
             Assert.Equal("Starter", Saved.CatalogueIDProperty.GetValue(Saved, True))
             Assert.Empty(Folders.Single(Function(Folder) Folder.Name = "Motors").GetAllThumbnails.List)
+
+            ' Relays deleted from the panel (a right click on its header, Delete, Yes): no exception
+            ' comes to the handler the program's start joins, and no other question follows.
+            Dim Errors As New List(Of Exception)
+            Dim Watch As New Threading.ThreadExceptionEventHandler(Sub(Sender, Args) Errors.Add(Args.Exception))
+            AddHandler Application.ThreadException, Watch
+            Dim Tray As Control = GetType(GalveLix.VeltaNoLibraryEditor).GetProperty("LibraryFolderTray", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Editor.MainEditorContainer.LibraryEditor)
+            VeltaNoTestSession.Click(Tray, New Point(Relays.HeaderDisplayedArea.X + 20, Relays.HeaderDisplayedArea.Y + 5), MouseButtons.Right)
+            Fixture.ClosedWindows.Clear()
+            Fixture.MessageAnswers.Enqueue("Yes")
+            Editor.SetRibbon()
+            VeltaNoTestSession.RunRibbonFunction(Editor, "Delete")
+            RemoveHandler Application.ThreadException, Watch
+            Assert.Empty(Errors)
+            Assert.Equal({"VeltaNoMessageBox: Yes"}, Fixture.ClosedWindows)
+            Assert.Equal({"Motors", "Symbols"}, Editor.MainEditorContainer.LibraryEditor.CurrentLibrary.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).Select(Function(Folder) Folder.Name).OrderBy(Function(Name) Name))
         End Using
     End Sub
 
