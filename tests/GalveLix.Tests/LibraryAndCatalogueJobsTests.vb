@@ -105,8 +105,13 @@ Public Class LibraryAndCatalogueJobsTests
             VeltaNoTestSession.RunRibbonFunction(Editor, "CreatePropertyDefinition")
             Dim Motor As VeltaNoClass = Environment.GetClassByName("Motor")
             Assert.NotNull(Motor.GetPropertyDefinitionByName("Power", False))
+            ' A property only the class merged below has.
+            Fixture.ExplorerAnswers.Enqueue("Relay")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenClass")
+            Fixture.Answers.Enqueue("Coil")
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreatePropertyDefinition")
 
-            ImportFromExcel(Fixture, MakeWorkbook(Fixture, {"Class", "ID", "Power"}, {"Motor", "M-100", "5 kW"}, {"Relay", "R-24", ""}))
+            ImportFromExcel(Fixture, MakeWorkbook(Fixture, {"Class", "ID", "Power", "Coil"}, {"Motor", "M-100", "5 kW", ""}, {"Relay", "R-24", "", "24 V"}))
             Fixture.ExplorerAnswers.Enqueue("Motor")
             Fixture.ExplorerAnswers.Enqueue("M-100")
             VeltaNoTestSession.RunRibbonFunction(Editor, "OpenCataloguePart")
@@ -125,7 +130,9 @@ Public Class LibraryAndCatalogueJobsTests
             Fixture.ExplorerAnswers.Enqueue("Motor")
             Fixture.ExplorerAnswers.Enqueue("R-24")
             VeltaNoTestSession.RunRibbonFunction(Editor, "OpenCataloguePart")
-            Assert.Equal("R-24", Editor.MainEditorContainer.ViewTray.ActiveView.RootObject.DisplayedLabel)
+            Dim Merged As VeltaNoWorkObject = Editor.MainEditorContainer.ViewTray.ActiveView.RootObject
+            Assert.Equal("R-24", Merged.DisplayedLabel)
+            Assert.Equal("24 V", Motor.GetPropertyDefinitionByName("Coil", False).GetValue(Merged, True))
         End Using
     End Sub
 
@@ -434,6 +441,22 @@ Public Class LibraryAndCatalogueJobsTests
             Dim Saved As VeltaNoGraphicalObject = Assert.Single(Relays.GetAllThumbnails.List.Cast(Of VeltaNoGraphicalObject))
             Assert.Equal("Starter", Saved.CatalogueIDProperty.GetValue(Saved, True))
             Assert.Empty(Folders.Single(Function(Folder) Folder.Name = "Motors").GetAllThumbnails.List)
+
+            ' Relays deleted from the panel (a right click on its header, Delete, Yes): no exception
+            ' comes to the handler the program's start joins, and no other question follows.
+            Dim Errors As New List(Of Exception)
+            Dim Watch As New Threading.ThreadExceptionEventHandler(Sub(Sender, Args) Errors.Add(Args.Exception))
+            AddHandler Application.ThreadException, Watch
+            Dim Tray As Control = GetType(GalveLix.VeltaNoLibraryEditor).GetProperty("LibraryFolderTray", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Editor.MainEditorContainer.LibraryEditor)
+            VeltaNoTestSession.Click(Tray, New Point(Relays.HeaderDisplayedArea.X + 20, Relays.HeaderDisplayedArea.Y + 5), MouseButtons.Right)
+            Fixture.ClosedWindows.Clear()
+            Fixture.MessageAnswers.Enqueue("Yes")
+            Editor.SetRibbon()
+            VeltaNoTestSession.RunRibbonFunction(Editor, "Delete")
+            RemoveHandler Application.ThreadException, Watch
+            Assert.Empty(Errors)
+            Assert.Equal({"VeltaNoMessageBox: Yes"}, Fixture.ClosedWindows)
+            Assert.Equal({"Motors", "Symbols"}, Editor.MainEditorContainer.LibraryEditor.CurrentLibrary.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).Select(Function(Folder) Folder.Name).OrderBy(Function(Name) Name))
         End Using
     End Sub
 
