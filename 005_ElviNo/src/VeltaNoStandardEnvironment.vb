@@ -5,7 +5,7 @@
 ''' the default symbol libraries. Plainest working form: only what the program's code asks for.
 ''' Lines of Content: "Parent > Class" adds a class ("> Class" at the root), "Class : A, B=Value" adds
 ''' text properties (B with a default value), "Class ! Setting = Value" sets a class setting, "Class ? Query = Text" adds an
-''' explorer query (its query text) to a class, "Numbering format Name = Value ; Scope" adds a
+''' explorer query (its query text) to a class ("Class ? Query = Text ; Grid" one shown as a grid), "Numbering format Name = Value ; Scope" adds a
 ''' numbering format and "Class ! Numbering format = Name" numbers the class with it, "Cardinality
 ''' rules A, B" adds the link rules the code links objects under, "Class + SubClass" lets the user
 ''' create SubClass objects under Class objects (a composition rule), "Class < SubClass" lets Class
@@ -200,6 +200,7 @@ PLC < PLC Module
 Project ? All PLCs = GetAllPLCs
 Project ? UnassignedIOs = GetAllUnassignedIOs
 PLC ? Modules = GetModules
+PLC ? Wiring list = GetAllIOs ; Grid
 PLC ! Default Query = Modules
 PLC Module ? IOs = GetChildrenIOs
 Work field classes : Tag, Tag frozen
@@ -287,8 +288,8 @@ Connector ! Default Query = Connector pins"
                         Environment.GetClassByName(Parts(0)).AddPropertyDefinition(NameAndDefault(0).Trim, VeltaNoSetting.Types.Text, NameAndDefault(1).Trim, True)
                     Next
                 Case Line.Contains(" ? ")
-                    Dim Parts As String() = Line.Split({" ? ", " = "}, StringSplitOptions.None)
-                    Dim NewQuery As New VeltaNoExplorerQuery(Environment.GetClassByName(Parts(0)), Parts(1), Parts(2), "", Parts(1), False, "Show", "General", True)
+                    Dim Parts As String() = Line.Split({" ? ", " = ", " ; "}, StringSplitOptions.None)
+                    Dim NewQuery As New VeltaNoExplorerQuery(Environment.GetClassByName(Parts(0)), Parts(1), Parts(2), "", Parts(1), Parts.Length > 3, "Show", "General", True)
                 Case Line.StartsWith("Cardinality rules ")
                     For Each RuleName As String In Line.Substring("Cardinality rules ".Length).Split(","c)
                         Dim NewRule As New VeltaNoCardinalityRule(Environment, RuleName.Trim, "N", "N", True)

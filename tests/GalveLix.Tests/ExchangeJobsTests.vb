@@ -140,7 +140,8 @@ Public Class ExchangeJobsTests
     ''' Job 3: the wiring import of a PLC's row (its "Import wiring" ribbon item, which the
     ''' row dispatches to VeltaNoWiringImporter.ImportWiringFromFile and on to ImportFromCSV) reads
     ''' a semicolon list chosen in the open dialog: after the header, each row whose type is a class
-    ''' of the environment becomes an I-O of the PLC with that ID; a row of another type is skipped.
+    ''' of the environment becomes an I-O of the PLC with that ID, shown in the PLC's "Wiring list"
+    ''' the import then opens; a row of another type is skipped.
     ''' </summary>
     <Fact>
     Public Sub WiringListIsImportedIntoThePLC()
@@ -151,7 +152,7 @@ Public Class ExchangeJobsTests
             Fixture.DialogHandler = AnswerMessages(Messages)
             Dim PLC As VeltaNoPLC = ProjectPLC(Fixture)
             ImportWiring(Fixture, PLC, "Type;ID", "Digital Input;I0.0", "Digital Output;Q0.1", "Valve;V1", "Analog Input;IW64")
-            Assert.Equal({"Digital Input:I0.0", "Digital Output:Q0.1", "Analog Input:IW64"}, ImportedIOs(PLC))
+            Assert.Equal({"Digital Input:I0.0", "Digital Output:Q0.1", "Analog Input:IW64"}, ImportedIOs(Fixture))
             Assert.Empty(Messages)
         End Using
     End Sub
@@ -166,7 +167,7 @@ Public Class ExchangeJobsTests
             Fixture.DialogHandler = AnswerMessages(Messages)
             Dim PLC As VeltaNoPLC = ProjectPLC(Fixture)
             ImportWiring(Fixture, PLC, "Type;ID", "Digital Input;I0.0", "Digital Output", "Digital Output;Q0.1")
-            Assert.Equal({"Digital Input:I0.0"}, ImportedIOs(PLC))
+            Assert.Equal({"Digital Input:I0.0"}, ImportedIOs(Fixture))
             Assert.Equal({"An error occured trying to read IO list."}, Messages)
         End Using
     End Sub
@@ -424,9 +425,15 @@ Public Class ExchangeJobsTests
         VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ImportConnectivity")
     End Sub
 
-    ''' <summary>The I-Os of the PLC as "type:ID".</summary>
-    Private Shared Function ImportedIOs(PLC As VeltaNoPLC) As String()
-        Return PLC.Children.List.OfType(Of VeltaNoPLCIO).Select(Function(IO) IO.Type & ":" & IO.IdentificationCode.Value).ToArray()
+    ''' <summary>
+    ''' The rows of the PLC's "Wiring list" that the import shows (a grid, in a tab of its own whose
+    ''' PLC row the user expands), as the "type:ID" their cells read.
+    ''' </summary>
+    Private Shared Function ImportedIOs(Fixture As VeltaNoTestSession) As String()
+        Dim PLCRow As VeltaNoGridRow = Fixture.Editor.MainEditorContainer.ViewTray.ActiveView.TreeView.RootRow
+        PLCRow.SubRowsExpanded = True
+        Dim WiringList As VeltaNoGridRowExecutedQuery = PLCRow.ExecutedQueries.Single(Function(Query) Query.SourceQuery.Name = "Wiring list")
+        Return WiringList.Rows.Select(Function(Row) Row.GetCellFromValueHolderName("Type").Value & ":" & Row.GetCellFromValueHolderName("Name").Value).ToArray()
     End Function
 
 End Class
