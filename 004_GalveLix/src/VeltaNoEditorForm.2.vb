@@ -232,11 +232,16 @@ Partial Public Class VeltaNoEditorForm
             End If
             Dim WiresPinOutTableQuery As VeltaNoExplorerQuery = ObjectToApply.ExplorerQueries(Nothing)("Wiring pin-out table")
             Dim oView As VeltaNoView = Me.MainEditorContainer.ViewTray.AddView(ObjectToApply, WiresPinOutTableQuery, True, False, True)
+            ' The table's own view shows no drawing, so that the sheet (which may hold the
+            ' component's symbol) opens in a view of its own: this one is closed when the table is pasted.
+            oView.GraphicalDisplayShown = False
 
             Dim oListBlock As VeltaNoGridRowExecutedQuery = Nothing
             ' When the new view has executed no queries, the list block stays Nothing and is still
             ' passed on.
             If oView.TreeView.RootRow.ExecutedQueries.Count > 0 Then
+                ' Shown, the query builds its rows, whose cells make the columns the table is made of.
+                oView.TreeView.RootRow.SubRowsExpanded = True
                 oListBlock = oView.TreeView.RootRow.ExecutedQueries.Item(0)
             End If
             Me.InsertListBlock(oListBlock)

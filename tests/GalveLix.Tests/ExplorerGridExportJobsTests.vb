@@ -510,32 +510,33 @@ Public Class ExplorerGridExportJobsTests
     Public Sub PinOutTableOfTheSelectedComponentListsItsPortsOnThePickedSheet()
         Using Fixture As New VeltaNoTestSession
             Fixture.Start()
-            Dim ComponentClass As VeltaNoClass = Fixture.Session.Environment(True).GetClassByName("Component")
             Dim Editor As VeltaNoEditorForm = Fixture.OpenEditor()
             Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
             Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Project)
-            Fixture.SelectInTree(Project)
-            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|Component")
-            VeltaNoTestSession.RunRibbonFunction(Editor, "ExecuteQuery|Components")
-            Dim Component As VeltaNoWorkObject = Project.ChildrenWorkObjects.List.OfType(Of VeltaNoWorkObject).Single(Function(Child) Child.Class Is ComponentClass)
-            For Each Port As Integer In {1, 2}
-                Fixture.SelectInTree(Component)
-                ' The class is asked for (the port class or one derived from it).
-                Fixture.ExplorerAnswers.Enqueue("Connection port")
-                VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|Connection port")
-            Next
+            ' The component symbol placed from the library makes its component, a port for each of its two connection points.
+            Fixture.PickThumbnail(Fixture.LibrarySymbols()(0))
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(400, 300))
+            Dim Component As VeltaNoWorkObject = Sheet.Children.List.OfType(Of VeltaNoWorkBlock).Single.RepresentedWorkObject
             Assert.Equal(2, Component.ConnectionPorts.Count)
+            ' The user names the ports (their "Name" property).
+            For Each Port As VeltaNoConnectionPort In Component.ConnectionPorts.List
+                Port.Class("Name", True).SetValue(Port, "A" & Component.ConnectionPorts.List.IndexOf(Port) + 1)
+            Next
 
-            ' "Insert pin-out table for selected item": the sheet is picked in the explorer, a click places the table.
-            Fixture.SelectInTree(Project)
-            Fixture.SelectInTree(Component)
+            ' "Insert pin-out table for selected item", the symbol selected with a click (the mouse coming from elsewhere): the sheet is picked in the explorer, a click places the table.
+            VeltaNoTestSession.RunRibbonFunction(Editor, "SelectionMode")
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(2, 2))
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(400, 300))
             Fixture.ExplorerAnswers.Enqueue(Sheet.DisplayedLabel)
             VeltaNoTestSession.RunRibbonFunction(Editor, "InsertPinOutTable")
             Assert.True(Fixture.Display().SourceVeltaNoObject Is Sheet)
             VeltaNoTestSession.Click(Fixture.Display(), New Point(150, 150))
             Dim Table As VeltaNoListBlock = Sheet.Children.List.OfType(Of VeltaNoListBlock).Single
+            Assert.Equal(Fixture.Display().RootGraphicalEditorItem.GetScaledMousePosition(New Point(150, 150), True), Table.StoredPosition)
             Assert.Equal("GetConnectionPorts", Table.Query)
             Assert.True(Table.Rows.Select(Function(Row) Row.SourceObject).SequenceEqual(Component.ConnectionPorts.List.Cast(Of VeltaNoObject)))
+            ' The table shows the ports' names (a column lists them, row by row).
+            Assert.Contains(Table.Columns.List.Cast(Of VeltaNoListBlockColumn), Function(Column) Table.Rows.Select(Function(Row) Column.TextValues(Row)).SequenceEqual({"A1", "A2"}))
         End Using
     End Sub
 
