@@ -451,7 +451,7 @@ Partial Public Class VeltaNoGraphicalDisplay : Inherits PictureBox : Implements 
         Return ResultPosition
     End Function
     Public Sub ZoomWindow(FirstPoint As Point, SecondPoint As Point)
-        Dim DisplayRectangle = GetRectangleFromTwoPoints(FirstPoint, SecondPoint)
+        Dim DisplayRectangle = GetRectangleFromTwoPoints(FirstPoint, SecondPoint, False)
         ' A rectangle with zero width or height would give an infinite scale, so the zoom is left
         ' unchanged.
         If DisplayRectangle.Width = 0 Or DisplayRectangle.Height = 0 Then Exit Sub
@@ -478,7 +478,7 @@ Partial Public Class VeltaNoGraphicalDisplay : Inherits PictureBox : Implements 
         ' Leftover space is split evenly to centre the rectangle. In the example above, (600 -
         ' 400) / 2 leaves a 100 pixel margin above and below.
         Dim ModelGraphicalDisplayOffSetX As Integer = CInt((Width - (DisplayRectangle.Width * ZoomRatio)) / 2) - GraphicalDisplayOffSetX
-        Dim ModelGraphicalDisplayOffSetY As Integer = CInt((Height - (DisplayRectangle.Height * ZoomRatio)) / 2) - GraphicalDisplayOffSetX
+        Dim ModelGraphicalDisplayOffSetY As Integer = CInt((Height - (DisplayRectangle.Height * ZoomRatio)) / 2) - GraphicalDisplayOffSetY
 
         OffSet = New Point(-NewOffSet.X + ModelGraphicalDisplayOffSetX, -NewOffSet.Y + ModelGraphicalDisplayOffSetY)
         Invalidate()

@@ -360,8 +360,13 @@ Public Class DrawingJobsTests
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ZoomAll")
             Assert.Equal(Whole, Display.ZoomRatio)
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ZoomWindow")
+            Dim Window = Display.RootGraphicalEditorItem.GetScaledMousePosition(New Point(150, 140), False)
             Drag(Display, New Point(100, 100), New Point(200, 180))
             Assert.True(Display.ZoomRatio > 3 * Whole)
+            ' The dragged window's centre is at the display's centre (within two pixels).
+            Dim Centre = Display.RootGraphicalEditorItem.GetScaledMousePosition(New Point(Display.Width \ 2, Display.Height \ 2), False)
+            Assert.InRange(Centre.X, Window.X - 2 / Display.ZoomRatio, Window.X + 2 / Display.ZoomRatio)
+            Assert.InRange(Centre.Y, Window.Y - 2 / Display.ZoomRatio, Window.Y + 2 / Display.ZoomRatio)
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ZoomAll")
 
             ' Grid shown, axis snap off, then grid snap on: clicked points land on the grid.
