@@ -84,10 +84,9 @@ Partial Public Class VeltaNoGraphicalDisplay : Inherits PictureBox : Implements 
     Private Function GetConnectionAtPosition(CurrentPosition As Point) As VeltaNoConnection
         Dim ResultConnection As VeltaNoConnection = Nothing
         Try
-            Dim MainGraphicalObject = RootGraphicalEditorItem.SourceVeltaNoGraphicalObject
 
             ' Any hit that is not a connection, and any exception, yields Nothing.
-            ResultConnection = TryCast(MainGraphicalObject.HitTest(MainGraphicalObject.GetNaturalGraphicalContext, CurrentPosition, Nothing, ZoomRatio, GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems), VeltaNoConnection)
+            ResultConnection = TryCast(RootGraphicalEditorItem.HitTest(GetOffSetPosition(RootGraphicalEditorItem.GetPositionRelativeToGraphicalDisplay(CurrentPosition, True)))?.SourceVeltaNoObject, VeltaNoConnection)
         Catch ex As Exception
             ResultConnection = Nothing
         End Try
