@@ -383,6 +383,16 @@ Public Class VeltaNoWorkBlock
             Return Session.ConnectionPointsDisplay
         End Get
     End Property
+
+    Public Overrides Sub Draw(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean, ByVal BackColor As Color, Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal ForThumbnail As Boolean = False, Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
+        MyBase.Draw(Context, GraphicalDisplayGraphics, ZoomRatio, ShowGrid, BackColor, DrawingAreaOffSet, ConsiderScale, ForThumbnail, ShowEmptyAttributeNames, SourceScale, SourcePosition, MarginOffSet)
+        If Not DrawConnectionPoints Or ForThumbnail Or Not Displayed Then Exit Sub
+        For Each ConnectionPoint As VeltaNoConnectionPoint In ConnectionPoints.List
+            Dim ObjectContext As New VeltaNoDictionary(Context)
+            ObjectContext.Add(ConnectionPoint, "")
+            ConnectionPoint.Draw(ObjectContext, GraphicalDisplayGraphics, ZoomRatio, ShowGrid, BackColor, DrawingAreaOffSet, ConsiderScale, False, ShowEmptyAttributeNames, SourceScale, SourcePosition, MarginOffSet)
+        Next
+    End Sub
 #End Region
 
 #Region "Structure"

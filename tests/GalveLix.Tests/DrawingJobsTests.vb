@@ -444,6 +444,14 @@ Public Class DrawingJobsTests
         End Try
     End Sub
 
+    ''' <summary>The display's pixels around a display position, as its paint draws them.</summary>
+    Private Shared Function PixelsAround(Display As VeltaNoGraphicalDisplay, P As Point) As List(Of Integer)
+        Using Picture As New Bitmap(Display.Width, Display.Height)
+            Display.DrawToBitmap(Picture, New Rectangle(0, 0, Display.Width, Display.Height))
+            Return (From X In Enumerable.Range(P.X - 4, 9) From Y In Enumerable.Range(P.Y - 4, 9) Select Picture.GetPixel(X, Y).ToArgb).ToList
+        End Using
+    End Function
+
     <Fact>
     Public Sub SymbolPlacedFromTheLibraryCreatesOrLinksItsComponent()
         Using Fixture As New VeltaNoTestSession
@@ -477,6 +485,16 @@ Public Class DrawingJobsTests
             Assert.Same(Component, Second.RepresentedWorkObject)
             ' The component made for the second symbol before the link is gone again.
             Assert.Single(Project.ChildrenWorkObjects.List.OfType(Of VeltaNoWorkObject).Where(Function(Child) Child.Class.Name = "Component"))
+
+            ' Zoomed in, "Show/Hide connection points" draws the symbol's points where they lie.
+            Dim Display = Fixture.Display()
+            Move(Display, New Point(150, 150))
+            VeltaNoTestSession.Raise(Fixture.Editor, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 150, 150, 360))
+            Dim Pin = Display.RootGraphicalEditorItem.GetPositionRelativeToGraphicalDisplay(CType(First.ConnectionPoints.List(0), VeltaNoConstructionPoint).DisplayedPosition(Sheet), True)
+            Dim Hidden = PixelsAround(Display, Pin)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ShowOrHideConnectionPoints")
+            Assert.True(Fixture.Session.ConnectionPointsDisplay)
+            Assert.NotEqual(Hidden, PixelsAround(Display, Pin))
         End Using
     End Sub
 
