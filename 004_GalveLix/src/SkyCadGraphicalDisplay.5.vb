@@ -84,10 +84,9 @@ Partial Public Class VeltaNoGraphicalDisplay : Inherits PictureBox : Implements 
     Private Function GetConnectionAtPosition(CurrentPosition As Point) As VeltaNoConnection
         Dim ResultConnection As VeltaNoConnection = Nothing
         Try
-            Dim MainGraphicalObject = RootGraphicalEditorItem.SourceVeltaNoGraphicalObject
 
             ' Any hit that is not a connection, and any exception, yields Nothing.
-            ResultConnection = TryCast(MainGraphicalObject.HitTest(MainGraphicalObject.GetNaturalGraphicalContext, CurrentPosition, Nothing, ZoomRatio, GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems), VeltaNoConnection)
+            ResultConnection = TryCast(RootGraphicalEditorItem.HitTest(GetOffSetPosition(RootGraphicalEditorItem.GetPositionRelativeToGraphicalDisplay(CurrentPosition, True)))?.SourceVeltaNoObject, VeltaNoConnection)
         Catch ex As Exception
             ResultConnection = Nothing
         End Try
@@ -451,7 +450,7 @@ Partial Public Class VeltaNoGraphicalDisplay : Inherits PictureBox : Implements 
         Return ResultPosition
     End Function
     Public Sub ZoomWindow(FirstPoint As Point, SecondPoint As Point)
-        Dim DisplayRectangle = GetRectangleFromTwoPoints(FirstPoint, SecondPoint)
+        Dim DisplayRectangle = GetRectangleFromTwoPoints(FirstPoint, SecondPoint, False)
         ' A rectangle with zero width or height would give an infinite scale, so the zoom is left
         ' unchanged.
         If DisplayRectangle.Width = 0 Or DisplayRectangle.Height = 0 Then Exit Sub
@@ -478,7 +477,7 @@ Partial Public Class VeltaNoGraphicalDisplay : Inherits PictureBox : Implements 
         ' Leftover space is split evenly to centre the rectangle. In the example above, (600 -
         ' 400) / 2 leaves a 100 pixel margin above and below.
         Dim ModelGraphicalDisplayOffSetX As Integer = CInt((Width - (DisplayRectangle.Width * ZoomRatio)) / 2) - GraphicalDisplayOffSetX
-        Dim ModelGraphicalDisplayOffSetY As Integer = CInt((Height - (DisplayRectangle.Height * ZoomRatio)) / 2) - GraphicalDisplayOffSetX
+        Dim ModelGraphicalDisplayOffSetY As Integer = CInt((Height - (DisplayRectangle.Height * ZoomRatio)) / 2) - GraphicalDisplayOffSetY
 
         OffSet = New Point(-NewOffSet.X + ModelGraphicalDisplayOffSetX, -NewOffSet.Y + ModelGraphicalDisplayOffSetY)
         Invalidate()

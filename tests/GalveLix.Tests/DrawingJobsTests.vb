@@ -360,8 +360,13 @@ Public Class DrawingJobsTests
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ZoomAll")
             Assert.Equal(Whole, Display.ZoomRatio)
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ZoomWindow")
+            Dim Window = Display.RootGraphicalEditorItem.GetScaledMousePosition(New Point(150, 140), False)
             Drag(Display, New Point(100, 100), New Point(200, 180))
             Assert.True(Display.ZoomRatio > 3 * Whole)
+            ' The dragged window's centre is at the display's centre (within two pixels).
+            Dim Centre = Display.RootGraphicalEditorItem.GetScaledMousePosition(New Point(Display.Width \ 2, Display.Height \ 2), False)
+            Assert.InRange(Centre.X, Window.X - 2 / Display.ZoomRatio, Window.X + 2 / Display.ZoomRatio)
+            Assert.InRange(Centre.Y, Window.Y - 2 / Display.ZoomRatio, Window.Y + 2 / Display.ZoomRatio)
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ZoomAll")
 
             ' Grid shown, axis snap off, then grid snap on: clicked points land on the grid.
@@ -439,6 +444,14 @@ Public Class DrawingJobsTests
         End Try
     End Sub
 
+    ''' <summary>The display's pixels around a display position, as its paint draws them.</summary>
+    Private Shared Function PixelsAround(Display As VeltaNoGraphicalDisplay, P As Point) As List(Of Integer)
+        Using Picture As New Bitmap(Display.Width, Display.Height)
+            Display.DrawToBitmap(Picture, New Rectangle(0, 0, Display.Width, Display.Height))
+            Return (From X In Enumerable.Range(P.X - 4, 9) From Y In Enumerable.Range(P.Y - 4, 9) Select Picture.GetPixel(X, Y).ToArgb).ToList
+        End Using
+    End Function
+
     <Fact>
     Public Sub SymbolPlacedFromTheLibraryCreatesOrLinksItsComponent()
         Using Fixture As New VeltaNoTestSession
@@ -472,6 +485,16 @@ Public Class DrawingJobsTests
             Assert.Same(Component, Second.RepresentedWorkObject)
             ' The component made for the second symbol before the link is gone again.
             Assert.Single(Project.ChildrenWorkObjects.List.OfType(Of VeltaNoWorkObject).Where(Function(Child) Child.Class.Name = "Component"))
+
+            ' Zoomed in, "Show/Hide connection points" draws the symbol's points where they lie.
+            Dim Display = Fixture.Display()
+            Move(Display, New Point(150, 150))
+            VeltaNoTestSession.Raise(Fixture.Editor, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 150, 150, 360))
+            Dim Pin = Display.RootGraphicalEditorItem.GetPositionRelativeToGraphicalDisplay(CType(First.ConnectionPoints.List(0), VeltaNoConstructionPoint).DisplayedPosition(Sheet), True)
+            Dim Hidden = PixelsAround(Display, Pin)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ShowOrHideConnectionPoints")
+            Assert.True(Fixture.Session.ConnectionPointsDisplay)
+            Assert.NotEqual(Hidden, PixelsAround(Display, Pin))
         End Using
     End Sub
 
@@ -492,15 +515,15 @@ Public Class DrawingJobsTests
             Next
             Dim Ends = Sheet.Children.List.OfType(Of VeltaNoWorkBlock).Select(Function(Block) Display.RootGraphicalEditorItem.GetPositionRelativeToGraphicalDisplay(CType(Block.ConnectionPoints.List(1), VeltaNoConstructionPoint).DisplayedPosition(Sheet), True)).ToList
 
-            ' One phase: from the first symbol's right point to a corner; a second wire from there
-            ' to the other symbol.
+            ' One phase: from the first symbol's right point to a corner, then on to the other
+            ' symbol. (Mono's outline hit test leaves out a wire's round end caps: this corner's
+            ' pixel lies on the wire.)
             Fixture.PickThumbnail(Thumbnails(1))
-            Dim Corner As New Point(Ends(0).X + 60, (Ends(0).Y + Ends(1).Y) \ 2)
+            Dim Corner As New Point(Ends(0).X + 70, Ends(0).Y)
             Move(Display, New Point(2, 2))
             VeltaNoTestSession.Click(Display, Ends(0))
             VeltaNoTestSession.Click(Display, Corner)
-            Fixture.PickThumbnail(Thumbnails(1))
-            VeltaNoTestSession.Click(Display, Corner)
+            ' The wire ended on a free point: the next click continues it from there.
             VeltaNoTestSession.Click(Display, Ends(1))
             Dim Joined = Sheet.Children.List.OfType(Of VeltaNoConnection).ToList
             Assert.Equal(2, Joined.Count)
