@@ -91,7 +91,6 @@ Work field classes > Component
 Component : Quantity=1
 Component ! Quantity property = Quantity
 Component ! Allow save = TRUE
-Work field classes > Control
 Work field classes > Location
 Location : Requires junctions, Try merge on System use
 Location ! Id Property = Name
@@ -229,7 +228,11 @@ Wire duct ! Stretchable = TRUE
 Location < Rail
 Location < Wire duct
 Work field classes > Net
-Net ! ID Property = Name
+Net : Number
+Net ! ID Property = Number
+Net ! Control uniqueness = TRUE
+Net ! Numbering format = Standard basic numbering format
+Net > Control
 Net > Cable
 Cable : Wire numbering type, Flip, List of values for wire numbering, Twisted group, Length
 Cable ! Id Property = Tag
@@ -356,7 +359,7 @@ Connector ! Default Query = Connector pins"
                     Dim SymbolPoint As New VeltaNoConnectionPoint(ComponentSymbol, X, 0)
                 Next
                 Dim DefaultWire As New VeltaNoConnection(Folders(1))
-                DefaultWire.EquipotentialClass = Environment.GetClassByName("Net")
+                DefaultWire.EquipotentialClass = Environment.GetClassByName("Control")
             Next
             ' The channel symbol of every kind of PLC channel (one connection point) that the block
             ' generator places on module blocks.

@@ -506,10 +506,17 @@ Public Class DrawingJobsTests
             Assert.Equal(2, Joined.Count)
             Assert.Equal(Model(Display, Ends(0)), Joined(0).StoredPosition)
             Assert.True(Joined(0).IsPoint1Connected)
-            ' A wire of its own elsewhere.
+            ' A wire of its own elsewhere: a named connection (its net's number as its text),
+            ' copied from its tab and pasted on the sheet.
             Fixture.PickThumbnail(Thumbnails(1))
-            VeltaNoTestSession.Click(Display, New Point(100, 400))
-            VeltaNoTestSession.Click(Display, New Point(200, 400))
+            Fixture.Answers.Enqueue("Mains")
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateNewConnection")
+            Fixture.SelectRows(Nothing, Fixture.Editor.MainEditorContainer.ViewTray.ActiveView.RootObject)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Copy")
+            Fixture.Editor.MainEditorContainer.ViewTray.ViewTabTray.Tabs.Cast(Of GalveLix.VeltaNoViewTab).Single(Function(Tab) Tab.View.RootObject Is Sheet).Activate()
+            Fixture.Display().RootGraphicalEditorItem.Selected = True
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Paste")
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(150, 420))
             Dim Alone = Sheet.Children.List.OfType(Of VeltaNoConnection).Except(Joined).Single
 
             ' The nets are built when the project is renumbered.
@@ -518,6 +525,11 @@ Public Class DrawingJobsTests
             Assert.NotNull(Joined(0).AssociatedEquipotential)
             Assert.Same(Joined(0).AssociatedEquipotential, Joined(1).AssociatedEquipotential)
             Assert.NotSame(Joined(0).AssociatedEquipotential, Alone.AssociatedEquipotential)
+            Dim Numbers = {Joined(0), Joined(1), Alone}.Select(Function(Wire) Wire.AssociatedEquipotential.GetWorkIDValue).ToList
+            Assert.DoesNotContain("", Numbers)
+            Assert.Equal(Numbers(0), Numbers(1))
+            Assert.NotEqual(Numbers(0), Numbers(2))
+            Assert.Equal(Numbers(2), Alone.ConnectionText.Value(True))
         End Using
     End Sub
 

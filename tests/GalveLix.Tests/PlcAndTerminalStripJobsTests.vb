@@ -253,17 +253,17 @@ Public Class PlcAndTerminalStripJobsTests
     End Sub
 
     <Fact>
-    Public Sub TerminalsAreSortedByTheNamesOfTheirNets()
+    Public Sub TerminalsAreSortedByTheNumbersOfTheirNets()
         Using Fixture As New VeltaNoTestSession
             Fixture.Start()
             Fixture.OpenEditor()
             Dim Sheet As VeltaNoSheet = Nothing
             Dim Strip As VeltaNoTerminalStrip = WiredStrip(Fixture, True, Sheet)
             Dim Terminals As List(Of VeltaNoTerminal) = Strip.ChildrenTerminals.List.Cast(Of VeltaNoTerminal).ToList()
-            ' The user names the nets: W2 for the first two terminals, W1 for the third.
+            ' The user numbers the nets: W2 for the first two terminals, W1 for the third.
             For Each Terminal As VeltaNoTerminal In Terminals
                 Dim Net As VeltaNoEquipotential = Junction(Terminal).GetEquipotential()
-                Net.Class.PropertyDefinition("Name").SetValue(Net, If(Terminal Is Terminals(2), "W1", "W2"), True)
+                Net.Class.PropertyDefinition("Number").SetValue(Net, If(Terminal Is Terminals(2), "W1", "W2"), True)
             Next
             Fixture.SelectRows(Nothing, Terminals.ToArray())
             Run(Fixture, "cstSortTerminalsByWireNumber")
