@@ -79,6 +79,10 @@ Library : Symbol standard, Folder alphabetical sort
 Library ! Allow save = TRUE
 Root class > Revision
 Revision : Approved by, Date, Number, Status=Open
+Numbering format Revision numbering format = <#> ; Global
+Revision ! ID Property = Number
+Revision ! Control uniqueness = TRUE
+Revision ! Numbering format = Revision numbering format
 Revision > Revision branch
 Root class > Option
 Option : Option family
@@ -329,6 +333,8 @@ Connector ! Default Query = Connector pins"
         Dim ConnectionText As New VeltaNoTextTemplate(Environment.GetClassByName("Connection"), "Connection text")
         ConnectionText.Value = ""
         ConnectionText.AddAtCreation = True
+        ' The closing date of a revision is stored as ticks, which a Date property shows as a date.
+        Environment.GetClassByName("Revision")("Date", True).PropertyType = VeltaNoSetting.Types.Date
 
         Dim LibraryClass As VeltaNoClass = Environment.GetClassByName("Library")
         For Each LibraryName As String In LibraryNames

@@ -208,6 +208,8 @@ Public Class LibraryAndCatalogueJobsTests
             EditCell(Editor, First, "Description", "First issue")
             EditCell(Editor, First, "Status", "Closed")
             Assert.Equal(VeltaNoRevision.RevisionStatus.Closed, First.Status)
+            ' The closing date, as the Date cell shows it.
+            Assert.Equal(Date.Today.ToString("d"), VeltaNoTestSession.FindRow(Editor.MainEditorContainer.MainView.TreeView.RootRow, First).GetCellFromValueHolderName("Date").Value)
 
             Fixture.SelectInTree(Session)
             Fixture.SelectInTree(Project)
@@ -217,12 +219,15 @@ Public Class LibraryAndCatalogueJobsTests
             Dim Second As VeltaNoRevision = Tools.CurrentRevision
             Assert.NotSame(First, Second)
             Assert.Equal(VeltaNoRevision.RevisionStatus.Open, Second.Status)
+            Assert.Equal({"1", "2"}, {First.Number, Second.Number})
 
             Fixture.SelectInTree(Project)
             Fixture.DialogHandler = Function(Box) ClickMessageButton(Box, "Yes")
             VeltaNoTestSession.RunRibbonFunction(Editor, "ResetRevisions")
             Fixture.DialogHandler = Nothing
             Assert.Same(Second, Assert.Single(Tools.AllRevisions.List))
+            ' The kept revision is renamed the first.
+            Assert.Equal("1", Second.Number)
         End Using
     End Sub
 
