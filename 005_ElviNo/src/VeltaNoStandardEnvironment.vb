@@ -79,6 +79,10 @@ Library : Symbol standard, Folder alphabetical sort
 Library ! Allow save = TRUE
 Root class > Revision
 Revision : Approved by, Date, Number, Status=Open
+Numbering format Revision numbering format = <#> ; Global
+Revision ! ID Property = Number
+Revision ! Control uniqueness = TRUE
+Revision ! Numbering format = Revision numbering format
 Revision > Revision branch
 Root class > Option
 Option : Option family
@@ -91,7 +95,6 @@ Work field classes > Component
 Component : Quantity=1
 Component ! Quantity property = Quantity
 Component ! Allow save = TRUE
-Work field classes > Control
 Work field classes > Location
 Location : Requires junctions, Try merge on System use
 Location ! Id Property = Name
@@ -230,7 +233,11 @@ Wire duct ! Stretchable = TRUE
 Location < Rail
 Location < Wire duct
 Work field classes > Net
-Net ! ID Property = Name
+Net : Number
+Net ! ID Property = Number
+Net ! Control uniqueness = TRUE
+Net ! Numbering format = Standard basic numbering format
+Net > Control
 Net > Cable
 Cable : Wire numbering type, Flip, List of values for wire numbering, Twisted group, Length
 Cable ! Id Property = Tag
@@ -327,6 +334,8 @@ Connector ! Default Query = Connector pins"
         Dim ConnectionText As New VeltaNoTextTemplate(Environment.GetClassByName("Connection"), "Connection text")
         ConnectionText.Value = ""
         ConnectionText.AddAtCreation = True
+        ' The closing date of a revision is stored as ticks, which a Date property shows as a date.
+        Environment.GetClassByName("Revision")("Date", True).PropertyType = VeltaNoSetting.Types.Date
 
         Dim LibraryClass As VeltaNoClass = Environment.GetClassByName("Library")
         For Each LibraryName As String In LibraryNames
@@ -357,7 +366,7 @@ Connector ! Default Query = Connector pins"
                     Dim SymbolPoint As New VeltaNoConnectionPoint(ComponentSymbol, X, 0)
                 Next
                 Dim DefaultWire As New VeltaNoConnection(Folders(1))
-                DefaultWire.EquipotentialClass = Environment.GetClassByName("Net")
+                DefaultWire.EquipotentialClass = Environment.GetClassByName("Control")
             Next
             ' The channel symbol of every kind of PLC channel (one connection point) that the block
             ' generator places on module blocks.
