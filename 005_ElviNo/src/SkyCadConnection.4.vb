@@ -511,6 +511,8 @@ Partial Public Class VeltaNoConnection
         If MyPath.IsOutlineVisible(AbsoluteMousePosition, MyPen, GraphicalDisplayGraphics) Then
             Result = Me
         End If
+        ' The pen's round caps cover the wire's ends (Mono's outline test leaves them out).
+        If Result Is Nothing AndAlso {MyPath.PathPoints.First, MyPath.PathPoints.Last}.Any(Function(EndPoint) Math.Sqrt((EndPoint.X - AbsoluteMousePosition.X) ^ 2 + (EndPoint.Y - AbsoluteMousePosition.Y) ^ 2) <= MyPen.Width / 2) Then Result = Me
         MyPen.Dispose()
         MyPath.Dispose()
         Return Result

@@ -516,10 +516,9 @@ Public Class DrawingJobsTests
             Dim Ends = Sheet.Children.List.OfType(Of VeltaNoWorkBlock).Select(Function(Block) Display.RootGraphicalEditorItem.GetPositionRelativeToGraphicalDisplay(CType(Block.ConnectionPoints.List(1), VeltaNoConstructionPoint).DisplayedPosition(Sheet), True)).ToList
 
             ' One phase: from the first symbol's right point to a corner, then on to the other
-            ' symbol. (Mono's outline hit test leaves out a wire's round end caps: this corner's
-            ' pixel lies on the wire.)
+            ' symbol.
             Fixture.PickThumbnail(Thumbnails(1))
-            Dim Corner As New Point(Ends(0).X + 70, Ends(0).Y)
+            Dim Corner As New Point(Ends(0).X + 60, Ends(0).Y)
             Move(Display, New Point(2, 2))
             VeltaNoTestSession.Click(Display, Ends(0))
             VeltaNoTestSession.Click(Display, Corner)
