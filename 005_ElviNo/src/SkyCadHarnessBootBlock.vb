@@ -283,15 +283,7 @@ Public Class VeltaNoHarnessBootBlock
         'DESIN DES POINTS DE CONNEXION
         '================================================================================================================================================
         If DrawConnectionPoints And Not ForThumbnail Then
-
-            For Each ConnectionPoint As VeltaNoConnectionPoint In ConnectionPoints.List
-
-                Dim ObjectContext As New VeltaNoDictionary(Context)
-                ObjectContext.Add(ConnectionPoint, "")
-
-                ConnectionPoint.Draw(ObjectContext, GraphicalDisplayGraphics, ZoomRatio, ShowGrid, BackColor, DrawingAreaOffSet, ConsiderScale, False, ShowEmptyAttributeNames, SourceScale, SourcePosition, MarginOffSet)
-
-            Next
+            DrawTheConnectionPoints(Context, GraphicalDisplayGraphics, ZoomRatio, ShowGrid, BackColor, DrawingAreaOffSet, ConsiderScale, ShowEmptyAttributeNames, SourceScale, SourcePosition, MarginOffSet)
         End If
 
     End Sub

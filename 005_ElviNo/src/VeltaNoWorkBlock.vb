@@ -386,7 +386,11 @@ Public Class VeltaNoWorkBlock
 
     Public Overrides Sub Draw(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean, ByVal BackColor As Color, Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal ConsiderScale As Boolean = True, Optional ByVal ForThumbnail As Boolean = False, Optional ByVal ShowEmptyAttributeNames As Boolean = False, Optional ByVal SourceScale As Single = 1, Optional ByVal SourcePosition As Point = Nothing, Optional ByVal MarginOffSet As Point = Nothing)
         MyBase.Draw(Context, GraphicalDisplayGraphics, ZoomRatio, ShowGrid, BackColor, DrawingAreaOffSet, ConsiderScale, ForThumbnail, ShowEmptyAttributeNames, SourceScale, SourcePosition, MarginOffSet)
-        If Not DrawConnectionPoints Or ForThumbnail Or Not Displayed Then Exit Sub
+        If DrawConnectionPoints And Not ForThumbnail And Displayed Then DrawTheConnectionPoints(Context, GraphicalDisplayGraphics, ZoomRatio, ShowGrid, BackColor, DrawingAreaOffSet, ConsiderScale, ShowEmptyAttributeNames, SourceScale, SourcePosition, MarginOffSet)
+    End Sub
+
+    ''' <summary>Draws the block's connection points, each in the block's context.</summary>
+    Protected Sub DrawTheConnectionPoints(ByVal Context As VeltaNoDictionary, ByVal GraphicalDisplayGraphics As Graphics, ByVal ZoomRatio As Single, ByVal ShowGrid As Boolean, ByVal BackColor As Color, ByVal DrawingAreaOffSet As Point, ByVal ConsiderScale As Boolean, ByVal ShowEmptyAttributeNames As Boolean, ByVal SourceScale As Single, ByVal SourcePosition As Point, ByVal MarginOffSet As Point)
         For Each ConnectionPoint As VeltaNoConnectionPoint In ConnectionPoints.List
             Dim ObjectContext As New VeltaNoDictionary(Context)
             ObjectContext.Add(ConnectionPoint, "")
