@@ -287,7 +287,7 @@ Public Class LibraryAndCatalogueJobsTests
 
             ' The top folder's header dragged below the last folder moves it to the end.
             Panel.Refresh()
-            Dim Tray As PictureBox = GetType(GalveLix.VeltaNoLibraryEditor).GetProperty("LibraryFolderTray", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Panel)
+            Dim Tray As PictureBox = Fixture.LibraryFolderTray()
             Dim Folders As List(Of VeltaNoLibraryFolder) = Symbols.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).ToList
             Drag(Tray, New Point(Folders.First.Left + 20, Folders.First.Top + 5), New Point(Folders.Last.Left + 20, Folders.Last.Bottom + 3))
             Assert.Equal(Folders.First.Name, Symbols.LibraryFolders.List.Cast(Of VeltaNoLibraryFolder).Last.Name)
@@ -452,8 +452,7 @@ Public Class LibraryAndCatalogueJobsTests
             Dim Errors As New List(Of Exception)
             Dim Watch As New Threading.ThreadExceptionEventHandler(Sub(Sender, Args) Errors.Add(Args.Exception))
             AddHandler Application.ThreadException, Watch
-            Dim Tray As Control = GetType(GalveLix.VeltaNoLibraryEditor).GetProperty("LibraryFolderTray", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Editor.MainEditorContainer.LibraryEditor)
-            VeltaNoTestSession.Click(Tray, New Point(Relays.HeaderDisplayedArea.X + 20, Relays.HeaderDisplayedArea.Y + 5), MouseButtons.Right)
+            VeltaNoTestSession.Click(Fixture.LibraryFolderTray(), New Point(Relays.HeaderDisplayedArea.X + 20, Relays.HeaderDisplayedArea.Y + 5), MouseButtons.Right)
             Fixture.ClosedWindows.Clear()
             Fixture.MessageAnswers.Enqueue("Yes")
             Editor.SetRibbon()

@@ -243,9 +243,14 @@ Public Class VeltaNoTestSession
         Dim Panel As VeltaNoLibraryEditor = Editor.MainEditorContainer.LibraryEditor
         Dim Folder As VeltaNoLibraryFolder = Panel.CurrentLibrary.GetLibraryFolderByName("Symbols")
         Dim Header As Rectangle = Folder.HeaderDisplayedArea
-        Click(CType(GetType(VeltaNoLibraryEditor).GetProperty("LibraryFolderTray", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Panel), Control), New Point(Header.X + 20, Header.Y + Header.Height \ 2))
+        Click(LibraryFolderTray(), New Point(Header.X + 20, Header.Y + Header.Height \ 2))
         Dim Thumbnails As List(Of VeltaNoGraphicalObject) = Folder.GetAllThumbnails.List.Cast(Of VeltaNoGraphicalObject).ToList
         Return {Thumbnails.OfType(Of VeltaNoWorkBlock).Single, Thumbnails.OfType(Of VeltaNoConnection).Single}
+    End Function
+
+    '''<summary>The library panel's tray of folders, where the folders' headers are clicked.</summary>
+    Public Function LibraryFolderTray() As PictureBox
+        Return CType(GetType(VeltaNoLibraryEditor).GetProperty("LibraryFolderTray", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Editor.MainEditorContainer.LibraryEditor), PictureBox)
     End Function
 
     ''' <summary>A left click on the display at a pixel position, raised as WinForms raises it.</summary>
