@@ -131,7 +131,7 @@ Partial Public Class VeltaNoEditorForm
                 Exit Sub
             End If
         End If
-        SourceRowBlock.SpaceObjectsEvenly(ElementsToSpace, Orientation, TheDistance)
+        SourceRowBlock.SpaceObjectsEvenly(ElementsToSpace, Orientation, CInt(ElviNo.VeltaNoSetting.ConvertMeasurementValue(TheDistance)))
     End Sub
 
     ''' <summary>

@@ -132,8 +132,8 @@ Public Class PanelLayoutJobsTests
             Assert.Equal(Instances, Editor.SelectedGraphicaObjects.Select(Function(Item) Item.SourceVeltaNoObject).OrderBy(Function(Instance) Instances.IndexOf(Instance)))
             Editor.SetRibbon()
             Dim Start As Point() = Instances.Select(Function(Instance) Instance.StoredPosition).ToArray
-            ' Spaced 500 apart: the second starts 500 after the first (4000 wide) ends; the first stays.
-            Fixture.Answers.Enqueue("500")
+            ' Spaced 5 mm apart, typed in the session's units: the second starts 500 stored units after the first (4000 wide) ends; the first stays.
+            Fixture.Answers.Enqueue("5")
             VeltaNoTestSession.RunRibbonFunction(Editor, "SpaceHorzontally")
             Assert.Equal(Start(0), Instances(0).StoredPosition)
             Assert.Equal(New Point(Start(0).X + 4500, Start(1).Y), Instances(1).StoredPosition)
