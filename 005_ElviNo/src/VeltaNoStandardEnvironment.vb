@@ -367,6 +367,7 @@ Connector ! Default Query = Connector pins"
                 Next
                 Dim DefaultWire As New VeltaNoConnection(Folders(1))
                 DefaultWire.EquipotentialClass = Environment.GetClassByName("Control")
+                DefaultWire.ConnectionText.Value = "<r:Parent.GetNet.Number>" ' shows its net's number, as a named connection's wire
             Next
             ' The channel symbol of every kind of PLC channel (one connection point) that the block
             ' generator places on module blocks.

@@ -552,6 +552,8 @@ Public Class DrawingJobsTests
             Assert.Equal(Numbers(0), Numbers(1))
             Assert.NotEqual(Numbers(0), Numbers(2))
             Assert.Equal(Numbers(2), Alone.ConnectionText.Value(True))
+            ' The default wire shows its net's number too.
+            Assert.Equal(Numbers(0), Joined(0).ConnectionText.Value(True))
         End Using
     End Sub
 
