@@ -189,6 +189,7 @@ Connection point group > Pin
 Connection point group > NO
 NO ! Text prefix = NO
 Connection point group > NC
+NC ! Text prefix = NC
 Connection port group > I-O
 I-O : Description, Name, Address, Requires terminals, Connected to, Module block, Required item tag, Required wire numbers, Required Location, Required Owner PLC, Required Module, Required Junction Box, Required Terminals, Required location for connected item
 I-O ! ID Property = Name
