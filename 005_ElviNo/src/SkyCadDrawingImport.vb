@@ -64,7 +64,7 @@ Public Class VeltaNoDrawingImport
                     Me._Model = DxfReader.Read(Me.DrawingFilePath)
             End Select
         Catch ex As Exception
-            Session.ShowMessage("Error attempting to read the file <strong>FilePath</strong>.", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Session.ShowMessage("Error attempting to read the file <strong>" & Me.DrawingFilePath & "</strong>.", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Me._CreationError = True
             Return
         End Try

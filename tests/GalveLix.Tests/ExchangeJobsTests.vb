@@ -131,7 +131,7 @@ Public Class ExchangeJobsTests
             Assert.Equal(2, Messages.Count)
             Assert.StartsWith("The selected file is not valid.", Messages(0))
             Assert.EndsWith("Import process is compitible with DWG or DXF files only.", Messages(0))
-            Assert.Equal("Error attempting to read the file FilePath.", Messages(1))
+            Assert.Equal("Error attempting to read the file " & Binary & ".", Messages(1))
             Assert.Equal(0, Session.Children.List.OfType(Of VeltaNoGraphicalBlock).Count)
         End Using
     End Sub
