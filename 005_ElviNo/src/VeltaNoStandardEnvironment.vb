@@ -189,6 +189,7 @@ Connection point group > Pin
 Connection point group > NO
 NO ! Text prefix = NO
 Connection point group > NC
+NC ! Text prefix = NC
 Connection port group > I-O
 I-O : Description, Name, Address, Requires terminals, Connected to, Module block, Required item tag, Required wire numbers, Required Location, Required Owner PLC, Required Module, Required Junction Box, Required Terminals, Required location for connected item
 I-O ! ID Property = Name
@@ -367,6 +368,7 @@ Connector ! Default Query = Connector pins"
                 Next
                 Dim DefaultWire As New VeltaNoConnection(Folders(1))
                 DefaultWire.EquipotentialClass = Environment.GetClassByName("Control")
+                DefaultWire.ConnectionText.Value = "<r:Parent.GetNet.Number>" ' shows its net's number, as a named connection's wire
             Next
             ' The channel symbol of every kind of PLC channel (one connection point) that the block
             ' generator places on module blocks.
