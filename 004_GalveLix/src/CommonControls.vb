@@ -213,7 +213,7 @@ Public Class VeltaNoQuickSetupMessageBox
 		Me.Hide()
 	End Sub
 	Protected Overridable Sub SizeWindow(Optional ByVal FromDerivedClass As Boolean = False)
-		Me.TextDisplay.Refresh()
+		If _PlainTextDisplay Is Nothing Then Me.TextDisplay.Refresh()
 		Dim ScrollRectangle As Rectangle = If(Me.TextDisplay.Document Is Nothing, VeltaNoPlainTextDisplay.GetArea(Me.TextDisplay, _PlainTextDisplay), Me.TextDisplay.Document.Body.ScrollRectangle)
 		Dim MaxSize As New Size(ScrollRectangle.Width, ScrollRectangle.Height)
 		Me.TextDisplay.Size = MaxSize

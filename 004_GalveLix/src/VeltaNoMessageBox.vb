@@ -342,7 +342,7 @@ Public Class VeltaNoMessageBox
     Protected Overridable Sub SizeWindow(Optional ByVal FromDerivedClass As Boolean = False)
 
         'Size window so that all of the text is visible
-        TextDisplay.Refresh()
+        If _PlainTextDisplay Is Nothing Then TextDisplay.Refresh()
         ' The browser is sized to its full content. It is capped at 500 high and 750 wide, with
         ' scroll bars switched on past those limits.
         Dim SR As Rectangle = If(TextDisplay.Document Is Nothing, VeltaNoPlainTextDisplay.GetArea(TextDisplay, _PlainTextDisplay), TextDisplay.Document.Body.ScrollRectangle)

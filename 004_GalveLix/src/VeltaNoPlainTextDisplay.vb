@@ -44,6 +44,7 @@ Friend NotInheritable Class VeltaNoPlainTextDisplay
             PlainTextLabel.Font = New Font("Calibri", 12)
             PlainTextLabel.ForeColor = Color.FromArgb(255, 78, 78, 78)
             Browser.Parent.Controls.Add(PlainTextLabel)
+            Dim BoxWindow As IntPtr = Browser.Parent.Handle ' made first: Mono reloads a browser hidden while its box has no window
             Browser.Visible = False
             BrowserRendersNothing = True
         End If

@@ -275,8 +275,13 @@ Public Class SessionJobsTests
             Assert.Equal({VeltaNoTestSession.EnvironmentName}, EnvironmentNames(Session))
             Assert.Contains(Fixture.ClosedWindows, Function(Window) Window.StartsWith("VeltaNoMessageBox"))
 
-            ' An environments folder that is gone: the environment is not created.
-            Session.CurrentEnvironmentsPath = Path.Combine(Fixture.Folder, "Missing")
+            ' An environments folder that is gone: the environment is not created. Its message box is
+            ' made while another browser goes away (as the collector finalizes an earlier box's).
+            Using Other As New Timer With {.Interval = 1}
+                AddHandler Other.Tick, Sub() Call New WebBrowser().Dispose()
+                Other.Start()
+                Session.CurrentEnvironmentsPath = Path.Combine(Fixture.Folder, "Missing")
+            End Using
             Assert.True(Session.CreateEnvironment("Third environment").CreationError)
             Assert.False(Directory.Exists(Path.Combine(Fixture.Folder, "Missing")))
         End Using
