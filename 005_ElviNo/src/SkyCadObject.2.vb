@@ -63,13 +63,15 @@
 
     Public Overridable ReadOnly Property Settings() As VeltaNoDictionary
         Get
-            ' The cache is built once from child settings. An exception while the cache is still
-            ' Nothing retries the loop. Once the dictionary exists, an exception is rethrown and
-            ' the cache stays as far as it was filled.
+            ' The cache is built once from child settings, and is only stored once it is full: a
+            ' save thread and the UI may both read it while the other rebuilds it. An exception
+            ' before the dictionary exists retries the loop. Once it exists, an exception is
+            ' rethrown and nothing is cached.
+            Dim NewSettings As VeltaNoDictionary = Nothing
             Do
                 Try
                     If _CashedSettings Is Nothing Then
-                        _CashedSettings = New VeltaNoDictionary
+                        NewSettings = New VeltaNoDictionary
                         Dim MyChild As VeltaNoBaseObject
                         Dim ChildKey As String
                         For Each MyChild In Children.List
@@ -78,15 +80,16 @@
                                 ' Keys drop spaces. GetSettingByName drops them too, so "Drawing
                                 ' Number" and "DrawingNumber" find the same entry.
                                 ChildKey = MyObject.Name.Replace(" ", "")
-                                _CashedSettings.Add(MyObject, ChildKey)
+                                NewSettings.Add(MyObject, ChildKey)
                             End If
                         Next
+                        _CashedSettings = NewSettings
                     End If
                     If _CashedSettings IsNot Nothing Then
                         Exit Do
                     End If
                 Catch ex As Exception
-                    If _CashedSettings IsNot Nothing Then
+                    If NewSettings IsNot Nothing Then
                         Throw ex
                     End If
                 End Try

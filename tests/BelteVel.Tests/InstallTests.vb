@@ -146,12 +146,17 @@ Public Class InstallTests
     End Sub
 
     Private Shared Function Xdotool(ByVal Arguments As String, Optional ByVal MustSucceed As Boolean = True) As String
-        Using Tool As Process = Process.Start(New ProcessStartInfo("timeout", "30 xdotool " & Arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-            Dim Output As String = Tool.StandardOutput.ReadToEnd()
-            Tool.WaitForExit()
-            If MustSucceed Then Assert.True(Tool.ExitCode = 0, "xdotool " & Arguments & " failed")
-            Return Output.Trim
-        End Using
+        ' A window that closes while xdotool walks the window tree ends it with BadWindow: a command
+        ' that must succeed is run again, up to three times.
+        For Attempt As Integer = 1 To 3
+            Using Tool As Process = Process.Start(New ProcessStartInfo("timeout", "30 xdotool " & Arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+                Dim Output As String = Tool.StandardOutput.ReadToEnd()
+                Tool.WaitForExit()
+                If Tool.ExitCode = 0 OrElse Not MustSucceed Then Return Output.Trim
+            End Using
+        Next
+        Assert.True(False, "xdotool " & Arguments & " failed")
+        Return ""
     End Function
 
 End Class
