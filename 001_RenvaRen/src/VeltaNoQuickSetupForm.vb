@@ -555,12 +555,13 @@ Public Class VeltaNoQuickSetupForm
 
         NewMessageBox.ShowDialog()
         MessageBoxResponse = NewMessageBox.Response
-        Me.IECButton.ClickedOn = False
+        NewMessageBox.Dispose()
 
         ' The response is the chosen text, so this literal must match the one added to Choices
         ' above. Any other response keeps the wizard open. On this path SaveProcessResults is
         ' never called, so SetupResult is not marked SetupSucceeded.
         If MessageBoxResponse = "Run VeltaNo using default settings" Then
+            Me.IECButton.ClickedOn = False
             Me.Close()
         End If
 
