@@ -67,7 +67,9 @@ Public Class VeltaNoQuickSetupLogoSelector
                 ' the message below is shown. Image.FromFile keeps the file open while the image
                 ' exists.
                 Dim NewImage As Image = System.Drawing.Image.FromFile(ImageBrowser.FileName)
+                Dim OldImage As Image = Me.BackgroundImage
                 Me.BackgroundImage = NewImage
+                If OldImage IsNot Nothing Then OldImage.Dispose()
                 Me.BorderStyle = Windows.Forms.BorderStyle.None
                 Me.BackColor = Color.Transparent
 
