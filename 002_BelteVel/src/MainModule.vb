@@ -50,6 +50,7 @@ Module MainModule
 
         ' Polls every 100 ms until the worker thread has ended.
         Do
+            Application.DoEvents()
             Thread.Sleep(100)
             If Not _InstallThread.IsAlive Then Exit Do
         Loop
@@ -118,6 +119,7 @@ Module MainModule
                                                        "Please try runing install once again."
             _InstallForm.InstallProcess.URLREdirectAfterError = ""
             _InstallForm.InstallErrorOccured = True
+            MessageBox.Show(_InstallForm.InstallProcess.ErrorMessage, "VeltaNo Electrical install", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End
         End If
 
