@@ -244,6 +244,7 @@ Partial Public Class VeltaNoInstallForm
         If _UnsistalForm.EnvironmentAndSettingsCheckBox.CheckState = Windows.Forms.CheckState.Checked Then
             _InstallProcess.WithEnvironmentAndSttings = True
         End If
+        _UnsistalForm.Dispose()
 
         _InstallThread = New System.Threading.Thread(New System.Threading.ThreadStart(AddressOf _InstallProcess.StartUninstall))
         InstallThread = _InstallThread
