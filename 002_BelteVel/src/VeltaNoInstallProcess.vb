@@ -350,18 +350,20 @@ Public Class VeltaNoInstallProcess
     End Property
 #End Region
     ''' <summary>
-    ''' End stops the whole process at once. Nothing the caller runs after New executes, and the
-    ''' ErrorMessage set by the failed check is not read from here.
+    ''' End stops the whole process at once. Nothing the caller runs after New executes, so the
+    ''' ErrorMessage set by the failed check is shown here before End.
     ''' </summary>
     Sub New(ByVal InstallForAllUsers As Boolean)
         _InstallForAllUsers = InstallForAllUsers
 
         If SetInstallFolderValues() = False Then
+            MessageBox.Show(ErrorMessage, cstApplicationName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End
         End If
 
 
         If CheckUserWrites() = False Then
+            MessageBox.Show(ErrorMessage, cstApplicationName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End
         End If
     End Sub
@@ -395,7 +397,7 @@ Public Class VeltaNoInstallProcess
         ' For each folder, a GUID-named file is created and then deleted, so no existing file is
         ' touched. Both steps must succeed. CreateDirectory makes the folder first if it is
         ' missing, and this is how TempFolderPath comes to exist before the zip is written to it.
-        For i As Integer = 0 To 4
+        For i As Integer = 0 To 5
             Select Case i
                 Case 0
                     Path = ProgramFilesFolderPath
@@ -847,11 +849,11 @@ Public Class VeltaNoInstallProcess
         Dim VeltaNoEnvironmentTempFilesPath As String = TempInstallFolderPath & cstStandardEnvronmentName
         Dim StandardEnvironmentFiles As List(Of String) = ListEnvironmentFiles(VeltaNoEnvironmentTempFilesPath)
 
-        ' Spreads 98 points of progress over every file for each entry in UserNames. The +1 after
+        ' Spreads 98 points of progress over every file. The +1 after
         ' extraction and the +1 after moving the program files make up the rest of 100. For
-        ' example, 490 files and 2 names give 0.1 per file. The setter never lets the total go
+        ' example, 490 files give 0.2 per file. The setter never lets the total go
         ' above 100.
-        Dim ValueProgressIncrement As Double = 98 / (StandardEnvironmentFiles.Count * UserNames.Count)
+        Dim ValueProgressIncrement As Double = 98 / StandardEnvironmentFiles.Count
 
         ' Both flags come from the ProductVersion read before the old program folder was deleted.
         ' An empty version, meaning nothing was installed, sets both to False, so no existing
@@ -1431,7 +1433,7 @@ Public Class VeltaNoInstallProcess
             Dim VeltanoAppName As String = My.Application.Info.AssemblyName
             Dim keyPath As String = "HKEY_LOCAL_MACHINE\"
             Dim subKey As String = "Software\Microsoft\Internet Explorer\Main\FeatureControl\FEATURE_BROWSER_EMULATION"
-            Dim value As String = CStr(Registry.CurrentUser.OpenSubKey(subKey).GetValue(VeltanoAppName & ".exe"))
+            Dim value As String = CStr(Registry.GetValue(keyPath & subKey, VeltanoAppName & ".exe", Nothing))
             If value Is Nothing OrElse CInt(value) <> EmulationCode Then
                 Registry.SetValue(keyPath & subKey, VeltanoAppName & ".exe", EmulationCode)
                 Registry.SetValue(keyPath & subKey, VeltanoAppName & ".vshost.exe", EmulationCode)
