@@ -70,9 +70,15 @@ Public Class VeltaNoUninstallForm
     End Sub
 
     ''' <summary>
-    ''' The choice is taken when the button is pressed, not when it is released.
+    ''' With the mouse, the choice is taken when the left button is pressed, not when it is released.
     ''' </summary>
     Private Sub OKButton_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles OKButton.MouseDown
+        If e.Button = MouseButtons.Left Then
+            CloseWindow(False)
+        End If
+    End Sub
+
+    Private Sub OKButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles OKButton.Click
         CloseWindow(False)
     End Sub
 
