@@ -210,6 +210,9 @@ Public Class VeltaNoStackTraceLogRequestThread
             Response.Close()
         Catch ex As Exception
             _CurrentException = ex
+        Finally
+            If reader IsNot Nothing Then reader.Close()
+            If Response IsNot Nothing Then Response.Close()
         End Try
     End Sub
 
@@ -320,6 +323,8 @@ Public Class VeltaNoConfirmRequestThread
             StreamWebResponse = Reply
         Catch ex As Exception
             _CurrentException = ex
+        Finally
+            If Response IsNot Nothing Then Response.Close()
         End Try
 
     End Sub
