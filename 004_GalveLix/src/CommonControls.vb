@@ -177,9 +177,13 @@ Public Class VeltaNoQuickSetupMessageBox
 	Private Sub SetMessageIcon(IconName As String)
 		Select Case IconName
 			Case "ExclamationIconSmall"
-				Me._MessageIcon = VeltaNoGlobalStuff.Session.StandardModeSystemIcons("InformationIconSmall")
+				Me._MessageIcon = VeltaNoGlobalStuff.Session.StandardModeSystemIcons("ExclamationIconSmall")
 			Case "QuestionIconSmall"
 				Me._MessageIcon = VeltaNoGlobalStuff.Session.StandardModeSystemIcons("QuestionIconSmall")
+			Case "ErrorIconSmall"
+				Me._MessageIcon = VeltaNoGlobalStuff.Session.StandardModeSystemIcons("ErrorIconSmall")
+			Case "InformationIconSmall"
+				Me._MessageIcon = VeltaNoGlobalStuff.Session.StandardModeSystemIcons("InformationIconSmall")
 		End Select
 	End Sub
 
@@ -323,7 +327,7 @@ Public Class VeltaNoQuickSetupMessageBoxButton
 
 	Public Sub New(ByVal ParentTray As VeltaNoQuickSetupMessageBoxButtonsTray, Text As String)
 		Me._ParentTray = ParentTray
-		Me._PromptID = Me.PromptID
+		Me._PromptID = Text
 		Me._Prompt = Text
 
 		Me.SetSize()
