@@ -40,6 +40,9 @@ Partial Public Class VeltaNoEditorForm
         Controls.Remove(LeftPadding)
         Controls.Remove(RightPadding)
 
+        Controls.Add(LeftPadding)
+        Controls.Add(RightPadding)
+
         LeftPadding.BringToFront()
         RightPadding.BringToFront()
 
