@@ -40,7 +40,7 @@ Public Class VeltaNoExplorerForm
 
         MyBase.New(RootObject.Session)
         ' Stored so the closing handler saves the window size under the same query the size was
-        ' read with. Only this constructor sets the field.
+        ' read with. The view-wrapping constructor leaves the field unset.
         Me._InitialQuery = InitialQuery
         Me.InitialiseExplorerView(RootObject, InitialViewSetup, InitialGridViewSetup, EditPropertyName, InitialQuery, ActiveRibbonTab, False, DefaultSelectAll, Modal)
         Me.FinaliseInitialisationForRootObject(RootObject, InitialViewSetup, InitialGridViewSetup, EditPropertyName, InitialQuery, ActiveRibbonTab, False, DefaultSelectAll)
@@ -58,6 +58,7 @@ Public Class VeltaNoExplorerForm
         'Allowed selection modes a those of selection script editor
         MyBase.New(RootObject.Session)
 
+        Me._InitialQuery = InitialQuery
         ' Input mode is always modal, so the OK item is offered and SelectionCancelled is
         ' meaningful to the caller.
         Me.InitialiseExplorerView(RootObject, VeltaNoViewSetups.Default, TreeViewSetups.Query, "", InitialQuery, "", True, False, True)
@@ -603,9 +604,9 @@ Public Class VeltaNoExplorerForm
         Me.SuspendLayout()
 
         MyBase.AddToSelectedItems(Item, SkipSetRibbon, DontClearSelection, FromMultiSelection)
-        ' In input mode the text box shows the label of the item added last. Its source object
-        ' must not be Nothing here.
-        If ForUserInput Then Me.UserInputPanel.TextBox.Text = Item.SourceVeltaNoObject.DisplayedLabel(False)
+        ' In input mode the text box shows the label of the item added last that has a source
+        ' object.
+        If ForUserInput AndAlso Item IsNot Nothing AndAlso Item.SourceVeltaNoObject IsNot Nothing Then Me.UserInputPanel.TextBox.Text = Item.SourceVeltaNoObject.DisplayedLabel(False)
 
         Me.ResumeLayout(False)
 
