@@ -69,7 +69,7 @@ Public Class VeltaNoPanelExpandButton
             Dim ResultPath As New GraphicsPath
             Dim UpperLeft_X, UpperMiddle_X, UpperRight_X, UpperMiddle_X2 As Integer
             ' The chevrons are 10 px tall, centred on this Y.
-            Dim ButtonMiddleY = Me.Top + CInt(Me.Height / 2)
+            Dim ButtonMiddleY = CInt(Me.Height / 2)
 
             Dim UpperLeft_Y = ButtonMiddleY - 5
             Dim LowerLeft_Y = ButtonMiddleY + 5
@@ -278,9 +278,9 @@ Public Class VeltaNoPanelExpandButton
     ''' </summary>
     Private Sub DrawArrows(ByVal ExpandButtonGraphics As Graphics, Optional ByVal MouseOver As Boolean = False)
         Dim ArrowTopMiddleY = CInt(Me.Height / 2) - 20
-        If ArrowTopMiddleY < Me.Top Then Exit Sub
+        If ArrowTopMiddleY < 0 Then Exit Sub
         Dim ArrowBottomMiddleY = CInt(Me.Height / 2) + 20
-        If ArrowBottomMiddleY > Me.Bottom Then Exit Sub
+        If ArrowBottomMiddleY > Me.Height Then Exit Sub
         Dim ArrowMiddleX = ButtonMiddleX
         Dim ArrowTopMiddlePoint = New Point(ArrowMiddleX, 15)
         Dim ArrowCenterMiddlePoint = New Point(ArrowMiddleX, ArrowTopMiddleY)
@@ -294,7 +294,9 @@ Public Class VeltaNoPanelExpandButton
             Dim ArrowBottomLastPoint = New Point(ArrowMiddleX, Me.Height - 15)
             ExpandButtonGraphics.DrawLine(ArrowPen, ArrowBottomMiddlePoint, ArrowBottomLastPoint)
 
-            ExpandButtonGraphics.DrawPath(ArrowPen, ArrowsPath)
+            Using ChevronsPath As GraphicsPath = ArrowsPath
+                ExpandButtonGraphics.DrawPath(ArrowPen, ChevronsPath)
+            End Using
         End Using
 
     End Sub
