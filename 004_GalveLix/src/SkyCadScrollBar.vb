@@ -39,6 +39,7 @@ Public Class VeltaNoScrollBar
             Else
                 Me.Show()
                 If _Ratio <= 0 Then _Ratio = OldRatio
+                If Slider.Position > 1 Then Slider.Position = 1
                 Slider.Invalidate()
                 Me.Invalidate()
                 Me.Update()
@@ -529,8 +530,9 @@ Public Class VeltaNoScrollBar
                 SliderGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
                 SliderGraphics.DrawLine(SliderLinePen, Start, [End])
                 'Main Border
-                Dim SliderBorderPath As GraphicsPath = Me.GetSliderBorderPath
-                SliderGraphics.DrawPath(SliderBorderPen, SliderBorderPath)
+                Using SliderBorderPath As GraphicsPath = Me.GetSliderBorderPath
+                    SliderGraphics.DrawPath(SliderBorderPen, SliderBorderPath)
+                End Using
 
             Catch ex As Exception
             Finally
