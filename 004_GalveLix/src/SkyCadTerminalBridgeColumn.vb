@@ -73,7 +73,7 @@ Public Class VeltaNoTerminalBridgeColumn
         Me._OrderedCells = New List(Of VeltaNoGridCell)
         Dim OrderCells As New SortedList(Of Integer, VeltaNoGridCell)
         For Each Cell As VeltaNoGridCell In Me._Cells
-          Dim Index As Integer = Cell.ParentRow.Top
+          Dim Index As Integer = If(Cell.ParentRow Is Nothing, Integer.MinValue, Cell.ParentRow.Top)
           While OrderCells.ContainsKey(Index)
             Index += 1
           End While
