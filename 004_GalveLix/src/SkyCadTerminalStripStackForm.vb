@@ -336,6 +336,7 @@ Partial Public Class VeltaNoTerminalStripStackForm
             ' leaving a box or entering another removes the shown tip.
             If _ToolTipHelp Is Nothing = False Then
                 _ToolTipHelp.Hide(Me)
+                _ToolTipHelp.Dispose()
                 _ToolTipHelp = Nothing
             End If
         End Set
@@ -618,6 +619,7 @@ Partial Public Class VeltaNoTerminalStripStackForm
     Private Sub _SequentialPictureBox_MouseEnter(sender As Object, e As EventArgs) Handles _SequentialPictureBox.MouseEnter
         ToolTipText = "Sequential"
         MouseOverItem = sender
+        ToolTipTimer.Stop()
     End Sub
     Private Sub _SequentialPictureBox_MouseLeave(sender As Object, e As EventArgs) Handles _SequentialPictureBox.MouseLeave
         ToolTipText = ""
