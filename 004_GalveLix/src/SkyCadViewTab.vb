@@ -266,7 +266,7 @@ Public Class VeltaNoViewTabTrayScrollButton
       If _CachedDisplayedArea.IsEmpty Then
         _CachedDisplayedArea = New Rectangle With {.Width = 18 * VeltaNoCommonControlTools.GetWindowsTextScalingRatio,
                                                   .Height = ParentViewTabTray.TabsHeightValue,
-                                                  .Y = (ParentViewTabTray.TabsTopValue + ParentViewTabTray.TabsHeightValue) / 2 - (_CachedDisplayedArea.Height / 2)}
+                                                  .Y = ParentViewTabTray.TabsTopValue}
       End If
       If Orientation = Orientations.Right Then
         ' The right arrow sits left of the menu icon with a 5-unit gap. Example at scale 1 with
