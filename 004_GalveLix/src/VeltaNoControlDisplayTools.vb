@@ -34,7 +34,7 @@ Public Class VeltaNoControlDisplayTools
 
     Public Shared Sub SetFontForSubControls(ByVal ParentControl As Control, ByVal CurrentFont As Font)
         For Each Walker As Control In ParentControl.Controls
-            Walker.Font = ParentControl.Font
+            Walker.Font = CurrentFont
         Next
     End Sub
 
@@ -85,6 +85,7 @@ Public Class VeltaNoControlDisplayTools
                 'Some versions of windows 7 container graphics do not draw smooth modes correctly
             End Try
         End Using
+        RoundedPath.Dispose()
     End Sub
 
     Public Shared Function GetGridItemRegion(ByVal GridItem As IVeltaNoTreeViewItem) As Region
