@@ -60,7 +60,7 @@ Public MustInherit Class VeltaNoDropDown : Inherits PictureBox : Implements IVel
             If Me.ComboBox Then
                 ' In combo box mode, a String value is copied into the editable text box. Any
                 ' other value type hides the box.
-                If SelectedItem.Value.GetType = GetType(String) Then
+                If SelectedItem IsNot Nothing AndAlso SelectedItem.Value.GetType = GetType(String) Then
                     Me.TextBox.Text = SelectedItem.Value
                     ShowTextBox()
                 Else
@@ -126,6 +126,7 @@ Public MustInherit Class VeltaNoDropDown : Inherits PictureBox : Implements IVel
             ' Items are stacked in sorted key order, each starting at the previous item's bottom.
             ' Three items 20 pixels high sit at 0, 20 and 40, giving a list height of 60.
             ThisItemTop = Item.Bottom
+            RemoveHandler Item.ItemClicked, AddressOf ItemClicked
             AddHandler Item.ItemClicked, AddressOf ItemClicked
         Next
         Me.ExpandedView.Width = Me.Width
@@ -140,6 +141,10 @@ Public MustInherit Class VeltaNoDropDown : Inherits PictureBox : Implements IVel
 
     Protected Sub CollapseList()
         Me.Controls.Remove(_ExpandedView)
+        If _ExpandedView IsNot Nothing Then
+            _ExpandedView.RealArea.Controls.Clear()
+            _ExpandedView.Dispose()
+        End If
         ' The container is released, so the next ExpandList builds a new one.
         _ExpandedView = Nothing
         SizeControlBasedOnContent(Me, False)
@@ -362,8 +367,9 @@ Public MustInherit Class VeltaNoDropDown : Inherits PictureBox : Implements IVel
             Case True
 
             Case False
-                ' Hiding the text box while an item is selected marks the edit as cancelled.
-                Cancel = True
+                ' Hiding the text box while an item is selected marks the edit as cancelled,
+                ' unless a plain Enter committed it.
+                If Not EnterKeyedInInTextBox Then Cancel = True
         End Select
 
     End Sub
