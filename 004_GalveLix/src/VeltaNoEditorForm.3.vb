@@ -254,6 +254,7 @@ Partial Public Class VeltaNoEditorForm
                     End Try
                     Exit While
                 Else
+                    CloseUserFunctionCall(RibbonItem.FunctionCall, False)
                     Exit Sub
                 End If
             End While
@@ -401,8 +402,8 @@ Partial Public Class VeltaNoEditorForm
         Dim NewComponentWorkObject As VeltaNoWorkObject = VeltaNoWorkObject.CreateNewWorkObject(Session, TargetWorkFieldClass.Name, Nothing, False)
         If NewComponentWorkObject Is Nothing Then Exit Sub
 
-        ' The part number becomes the catalogue ID before the view opens.
-        NewComponentWorkObject.CatalogueIDProperty.SetValue(NewComponentWorkObject, CatalogueID, True, False)
+        ' When the class defines a catalogue ID property, the part number becomes the catalogue ID before the view opens.
+        If NewComponentWorkObject.CatalogueIDProperty IsNot Nothing Then NewComponentWorkObject.CatalogueIDProperty.SetValue(NewComponentWorkObject, CatalogueID, True, False)
         Dim SourceView As VeltaNoView = MainEditorContainer.ViewTray.AddView(NewComponentWorkObject, Nothing, True, False, False)
     End Sub
 
