@@ -131,7 +131,7 @@ Partial Public Class VeltaNoEditorForm : Inherits VeltaNoForm
             End If
 
             'Look for a selected layout representation
-            If IsNothing(SourceLayoutBlock) Then
+            If IsNothing(SourceLayoutBlock) AndAlso SelectedVeltaNoUIItems.Count > 0 Then
 
                 'Find a representation in the selected items and insert it
                 Dim tmpLayoutInstance = TryCast(SelectedVeltaNoUIItems.InnerList(0).SourceVeltaNoObject.CorrespondingExplorableObject, VeltaNoLayoutInstance)
@@ -147,7 +147,7 @@ Partial Public Class VeltaNoEditorForm : Inherits VeltaNoForm
 
             ' A layout block without a root work object cannot be placed, so the command ends
             ' here.
-            If IsNothing(SourceLayoutBlock) OrElse IsNothing(SourceLayoutBlock.RootWorkObject) Then Exit Sub
+            If Not IsNothing(SourceLayoutBlock) AndAlso IsNothing(SourceLayoutBlock.RootWorkObject) Then Exit Sub
         End If
         If IsNothing(SourceLayoutBlock) Then
             If Not IsNothing(MainEditorContainer.ViewTray.ActiveView) Then
@@ -276,15 +276,24 @@ Partial Public Class VeltaNoEditorForm : Inherits VeltaNoForm
     ''' </summary>
     Private Sub AddConnectionPointGroupToWorkBlock()
         Me.InitialiseUserFunctionCall("AddConnectionPointGroupToWorkBlock", True)
-        If Not IsSelectedObjectWorkBlock() Then Exit Sub
+        If Not IsSelectedObjectWorkBlock() Then
+            Me.CloseUserFunctionCall("AddConnectionPointGroupToWorkBlock", False)
+            Exit Sub
+        End If
 
         Dim TmpClass As VeltaNoClass = VeltaNoGlobalStuff.Session.Environment(True).GetClassByName("Connection point group")
         Dim SheetsQuery As VeltaNoExplorerQuery = TmpClass.ExplorerQueries(Nothing)("SubClassList")
         Dim ExplorerResult = ShowExplorer(TmpClass, VeltaNoViewSetups.CreateObjects, TreeViewSetups.Hierarchy, "", SheetsQuery, True, "", False, False, False, False)
-        If ExplorerResult Is Nothing OrElse ExplorerResult.Count = 0 Then Exit Sub
+        If ExplorerResult Is Nothing OrElse ExplorerResult.Count = 0 Then
+            Me.CloseUserFunctionCall("AddConnectionPointGroupToWorkBlock", False)
+            Exit Sub
+        End If
 
         Dim TmpClass1 = TryCast(ExplorerResult(0), VeltaNoClass)
-        If IsNothing(TmpClass1) Then Exit Sub
+        If IsNothing(TmpClass1) Then
+            Me.CloseUserFunctionCall("AddConnectionPointGroupToWorkBlock", False)
+            Exit Sub
+        End If
 
         For Each TmpSelectedVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
             Dim TmpWorkBlock As VeltaNoWorkBlock
