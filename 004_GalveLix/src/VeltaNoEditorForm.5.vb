@@ -304,6 +304,8 @@ Partial Public Class VeltaNoEditorForm
             ' matched here.
             TempImage.RotateFlip(Drawing.RotateFlipType.RotateNoneFlipY)
             TempImage.Save(CataloguePackageTmpFolderPath & IO.Path.DirectorySeparatorChar & "LayoutImage.jpg", Drawing.Imaging.ImageFormat.Jpeg)
+            DG.Dispose()
+            TempImage.Dispose()
             TmpGraphicalDisplay.Dispose()
             TmpContainer.Dispose()
         Catch ex As Exception
@@ -346,6 +348,8 @@ Partial Public Class VeltaNoEditorForm
             GraphicalBlock.Draw(GraphicalBlockToDraw, DG, TmpGraphicalDisplay.ZoomRatio, False, Drawing.Color.Transparent, GraphicalDisplayDrawingOrigin, True, False, False, 1.0F, New Drawing.Point, New Drawing.Point)
             TempImage.RotateFlip(Drawing.RotateFlipType.RotateNoneFlipY)
             TempImage.Save(GraphicalBlock.Environment(True).ImagesPath & IO.Path.DirectorySeparatorChar & GraphicalBlock.Name & ".png", Drawing.Imaging.ImageFormat.Png)
+            DG.Dispose()
+            TempImage.Dispose()
             TmpGraphicalDisplay.Dispose()
             TmpContainer.Dispose()
         Catch ex As Exception
@@ -404,6 +408,8 @@ Partial Public Class VeltaNoEditorForm
             ' The image spans the displayed area from its left-bottom corner to its right-top
             ' corner.
             Dim CurrentImageObject As New ElviNo.VeltaNoImageObject(LayoutBlock, New Drawing.Point(LayoutBlock.DisplayedArea.Left, LayoutBlock.DisplayedArea.Bottom), New Drawing.Point(LayoutBlock.DisplayedArea.Right, LayoutBlock.DisplayedArea.Top), "Image object", TimpImageFileFullPath, False, False, False)
+            DG.Dispose()
+            TempImage.Dispose()
             TmpGraphicalDisplay.Dispose()
             TmpContainer.Dispose()
         Catch ex As Exception
@@ -448,7 +454,8 @@ Partial Public Class VeltaNoEditorForm
             TempImage.RotateFlip(Drawing.RotateFlipType.RotateNoneFlipY)
             Dim TimpImageFileFullPath As String = LayoutBlock.Environment(True).ImagesPath & IO.Path.DirectorySeparatorChar & Guid.NewGuid.ToString & ".png"
             TempImage.Save(TimpImageFileFullPath, Drawing.Imaging.ImageFormat.Png)
-            For Each CurrentGraphicalObject As ElviNo.VeltaNoGraphicalObject In LayoutBlock.ChildrenGraphicalObjects.List
+            Dim LayoutContents As New ElviNo.VeltaNoDictionary(LayoutBlock.ChildrenGraphicalObjects)
+            For Each CurrentGraphicalObject As ElviNo.VeltaNoGraphicalObject In LayoutContents.List
                 Dim CurrentTextObject As ElviNo.VeltaNoTextObject = TryCast(CurrentGraphicalObject, ElviNo.VeltaNoTextObject)
                 If CurrentTextObject Is Nothing Then
                     CurrentGraphicalObject.DeleteObject(True, False, False, False)
@@ -456,6 +463,8 @@ Partial Public Class VeltaNoEditorForm
             Next
             LayoutBlock.ActiveLayer = ElviNo.VeltaNoLayoutBlock.Layers.ElectricalPlan
             Dim CurrentImageObject As New ElviNo.VeltaNoImageObject(LayoutBlock, New Drawing.Point(LayoutBlock.DisplayedArea.Left, LayoutBlock.DisplayedArea.Bottom), New Drawing.Point(LayoutBlock.DisplayedArea.Right, LayoutBlock.DisplayedArea.Top), "Image object", TimpImageFileFullPath, False, False, False)
+            DG.Dispose()
+            TempImage.Dispose()
             TmpGraphicalDisplay.Dispose()
             TmpContainer.Dispose()
         Catch ex As Exception
