@@ -68,6 +68,8 @@ Partial Public Class VeltaNoEditorForm
                 Else
                     Exit Do
                 End If
+            Else
+                Exit Do
             End If
         Loop
         'Creating a connection
@@ -215,9 +217,9 @@ Partial Public Class VeltaNoEditorForm
     Private Sub SetBlockInsertionPoint(ByVal RibbonItem As ElviNo.VeltaNoRibbonItem)
         ' Or evaluates both checks even when the first is already true.
         If Me.IsSelectedGraphicalItemLayoutBlock() Or Me.IsSelectedRowLayoutBlock() Then
-            ElviNo.VeltaNoGlobalStuff.Session.InitialiseUserFunctionCall(RibbonItem.FunctionCall)
             Dim SelectedLayout = TryCast(Me.GetSelectedGraphicalObject(), ElviNo.VeltaNoLayoutBlock)
             If SelectedLayout IsNot Nothing Then
+                ElviNo.VeltaNoGlobalStuff.Session.InitialiseUserFunctionCall(RibbonItem.FunctionCall)
                 Dim Selector As New VeltaNoLayoutInsertionPointSelector()
                 Selector.ShowDialog()
                 Dim IsManualDefiniton As Boolean = False
