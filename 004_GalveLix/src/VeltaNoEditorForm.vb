@@ -98,7 +98,7 @@ Partial Public Class VeltaNoEditorForm
                 Me.CreateTitleBlock()
                 Exit Sub
             Case cstMoveConnectionTextOnAxis
-                CurrentView.GraphicalDisplay.InitialiseConnectionNumberOnAxis(RibbonItem)
+                If CurrentView Is Nothing = False Then CurrentView.GraphicalDisplay.InitialiseConnectionNumberOnAxis(RibbonItem)
                 Exit Sub
             Case cstCreateTextFromTemplate
                 Me.CreateTextFromTemplate()
@@ -143,7 +143,7 @@ Partial Public Class VeltaNoEditorForm
                 Me.SetFormatPainter(RibbonItem)
                 Exit Sub
             Case cstAlignObjects
-                CurrentView.GraphicalDisplay.InitialiseAlignObjects(RibbonItem)
+                If CurrentView Is Nothing = False Then CurrentView.GraphicalDisplay.InitialiseAlignObjects(RibbonItem)
                 Exit Sub
             Case cstInsertSystemSubSchematic
                 Me.SetGraphicalObjectToImplement(RibbonItem)
