@@ -32,6 +32,8 @@ Public Class VeltaNoExplorerForm
                    Optional ByVal Prompt As String = "Enter value:", Optional ByVal DefaultValue As String = "")
         MyBase.New(RootObject.Session)
 
+        Me._InitialQuery = InitialQuery
+
         Me.InitialiseExplorerView(RootObject, Nothing, ElviNo.VeltaNoInterfaces.TreeViewSetups.ExecuteQuery, _
                                   "", InitialQuery, "", True, False, True)
         Me.FinaliseInitialisationForRootObject(RootObject, Nothing, ElviNo.VeltaNoInterfaces.TreeViewSetups.ExecuteQuery, _
@@ -517,9 +519,11 @@ Public Class VeltaNoExplorerForm
         ' Try to set the name as the text to insert
         If ForUserInput Then
 
-            ' Requires the selected item to have a source object. Its label becomes the value
+            ' Only an item with a source object sets the text. Its label becomes the value
             ' returned through UserInputReturnValue.
-            UserInputPanel.TextBox.Text = Item.SourceVeltaNoObject.DisplayedLabel(False)
+            If Item IsNot Nothing AndAlso Item.SourceVeltaNoObject IsNot Nothing Then
+                UserInputPanel.TextBox.Text = Item.SourceVeltaNoObject.DisplayedLabel(False)
+            End If
 
         End If
 
