@@ -118,9 +118,11 @@ Partial Public Class VeltaNoGraphicalDisplay
         Dim KeepDictionaries As Boolean = True
         Dim CreatedSubSchematic As New VeltaNoGraphicalGrouping(Session.SavingFolder, SelectedGraphicalObjects, False, False, KeepDictionaries, BlockPosition)
         If CreatedSubSchematic Is Nothing Then
+            Session.SuspendRefresh = False
             Exit Sub
         End If
         If Not CreatedSubSchematic.IsValid Then
+            Session.SuspendRefresh = False
             Exit Sub
         End If
         If CreatedSubSchematic.CreationError Then
@@ -128,6 +130,7 @@ Partial Public Class VeltaNoGraphicalDisplay
             Session.ShowMessage("An error occured while attempting to create sub-schematic." + vbCrLf + vbCrLf + "Block creation cancelled.", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Session.Undo()
             Invalidate()
+            Session.SuspendRefresh = False
             Exit Sub
         End If
 
@@ -483,7 +486,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                 If Session.ActiveUI.SourceNavigationObject IsNot Nothing Then
                     For Each NavigationElement As VeltaNoGraphicalElement In Session.ActiveUI.SourceNavigationObject.NavigationObjects.List
                         If NavigationElement.TopLevelParentGraphicalElement Is RootGraphicalEditorItem.SourceVeltaNoGraphicalElement Then
-                            For Each NavigationContext As VeltaNoDictionary In MainVeltaNoGraphicalElement.GetGraphicalContextForObject(SelectedGraphicalElement)
+                            For Each NavigationContext As VeltaNoDictionary In MainVeltaNoGraphicalElement.GetGraphicalContextForObject(NavigationElement)
                                 Dim IndirectlySelectedNavigationItem As New VeltaNoIndirectlySelectedGraphicalEditorItem(NavigationElement, Me)
                                 If IndirectlySelectedNavigationItem.MouseOverLocationFlag(CurrentMousePosition) Then
                                     MouseOverLocationFlag = IndirectlySelectedNavigationItem
