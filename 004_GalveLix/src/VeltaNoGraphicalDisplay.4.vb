@@ -126,8 +126,9 @@ Partial Public Class VeltaNoGraphicalDisplay
 
         Catch Ex As Exception
 
+        Finally
+            CloseGraphicalEditorUserFunctionCall("SelectOrInsertOPR")
         End Try
-        CloseGraphicalEditorUserFunctionCall("SelectOrInsertOPR")
     End Sub
 
 
@@ -217,7 +218,10 @@ Partial Public Class VeltaNoGraphicalDisplay
 
                 Case ParentLayoutBlock IsNot Nothing
                     ' A layout block cannot be inserted into itself.
-                    If ParentLayoutBlock Is PendingLayout Then Return Nothing
+                    If ParentLayoutBlock Is PendingLayout Then
+                        CloseGraphicalEditorUserFunctionCall("InsertPendingLayout")
+                        Return Nothing
+                    End If
 
 
                     LayoutElementToInsert = VeltaNoLayoutInstance.GetLayoutInstance(ParentLayoutBlock, PendingLayout, Me.LastScaledMousePosition, ParentLayoutBlock.GetNaturalGraphicalContext)
@@ -440,13 +444,16 @@ Partial Public Class VeltaNoGraphicalDisplay
 
         If ParentSheet Is Nothing AndAlso ParentGroup Is Nothing Then
             Session.ShowMessage("Graphical groupings can only be implemented within a sheet or another graphical grouping.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            CloseGraphicalEditorUserFunctionCall("InsertGraphicalObjectToImplement")
             Exit Sub
         End If
 
         Dim ParentEditorForm As VeltaNoEditorForm = GetView.ParentVeltaNoEditorForm
 
-        If ParentEditorForm Is Nothing Then Exit Sub
-        If ParentEditorForm.GraphicalObjectsToImplement.Count = 0 Then Exit Sub
+        If ParentEditorForm Is Nothing OrElse ParentEditorForm.GraphicalObjectsToImplement.Count = 0 Then
+            CloseGraphicalEditorUserFunctionCall("InsertGraphicalObjectToImplement")
+            Exit Sub
+        End If
 
         Dim GraphicalObjectToImplement As VeltaNoGraphicalObject = TryCast(ParentEditorForm.GraphicalObjectsToImplement.List(0), VeltaNoGraphicalObject)
 
@@ -466,7 +473,10 @@ Partial Public Class VeltaNoGraphicalDisplay
         Session.InitialiseUserFunctionCall("SetGraphicalBlockInsertionPoint", True)
 
         Dim TargetGraphicalBlock As VeltaNoGraphicalBlock = TryCast(MainVeltaNoGraphicalElement, VeltaNoGraphicalBlock)
-        If TargetGraphicalBlock Is Nothing Then Exit Sub
+        If TargetGraphicalBlock Is Nothing Then
+            CloseGraphicalEditorUserFunctionCall("SetGraphicalBlockInsertionPoint")
+            Exit Sub
+        End If
 
         ' SetInsertionPoint returns the previous insertion point. The view is panned by that point
         ' scaled by ZoomRatio, with X negated and Y kept. An old point of (20, 10) at zoom 2 pans
@@ -520,6 +530,9 @@ Partial Public Class VeltaNoGraphicalDisplay
 
 
         Catch ex As Exception
+            VeltaNoConstructionPoint.ConstructionPointMouseDelta = New Point(0, 0)
+            VeltaNoConstructionPoint.MouseCapturedConstructionPoint = Nothing
+            CloseGraphicalEditorUserFunctionCall("Error On VeltaNoGraphicalDisplay.InsertNewRail")
         End Try
     End Sub
     Private Sub InsertNewWireDuct()
