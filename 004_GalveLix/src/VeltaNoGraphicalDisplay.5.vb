@@ -390,11 +390,14 @@ Partial Class VeltaNoGraphicalDisplay
         'make sure the drawing area is empty
         GraphicalDisplayGraphics.FillRectangle(BackColorBrush, Me.DisplayRectangle)
         Draw(GraphicalDisplayGraphics, True)
+        GraphicalDisplayGraphics.Dispose()
         'flip the bitmap vertically
         CurrentBitMap.RotateFlip(RotateFlipType.RotateNoneFlipY)
         ' None draws the frozen bitmap unscaled at the top-left.
         Me.BackgroundImageLayout = ImageLayout.None
+        Dim PreviousBackgroundImage As Image = Me.BackgroundImage
         Me.BackgroundImage = CurrentBitMap
+        If PreviousBackgroundImage IsNot Nothing Then PreviousBackgroundImage.Dispose()
     End Sub
 
     Public Sub ThawControlDrawing() Implements IVeltaNoScrollableControl.ThawControlDrawing
