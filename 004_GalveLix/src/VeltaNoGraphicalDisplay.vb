@@ -101,7 +101,7 @@ Partial Public Class VeltaNoGraphicalDisplay
             End If
             ' While the session suspends refresh, the parent container is not invalidated, and the
             ' new source only shows on a later repaint.
-            If Not VeltaNoGlobalStuff.Session.SuspendRefresh Then
+            If Not VeltaNoGlobalStuff.Session.SuspendRefresh AndAlso Me.ParentVeltaNoContainer IsNot Nothing Then
                 Me.ParentVeltaNoContainer.Invalidate()
             End If
         End Set
@@ -495,9 +495,9 @@ Partial Public Class VeltaNoGraphicalDisplay
     Private _ZoomWindowEnabled As Boolean = False
     Public Property ZoomWindowEnabled() As Boolean
         Get
-            ' The zoom-window state lives on the parent form, not in the local field, and GetView
-            ' is not checked for Nothing here.
-            If GetView.ParentVeltaNoForm Is Nothing Then
+            ' The zoom-window state lives on the parent form, not in the local field, and without a
+            ' view or form the getter returns False.
+            If GetView Is Nothing OrElse GetView.ParentVeltaNoForm Is Nothing Then
                 Return False
             End If
             Return GetView.ParentVeltaNoForm.ZoomWindowEnabled
