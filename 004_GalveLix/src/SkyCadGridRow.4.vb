@@ -446,7 +446,7 @@ Partial Public Class VeltaNoGridRow
 
     Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements IVeltaNoGridRowItem.CloseUserFunctionCall, IVeltaNoMenuCaller.CloseUserFunctionCall
 
-        VeltaNoSession.SharedCloseFunctionCall(FunctionCall, False)
+        VeltaNoSession.SharedCloseFunctionCall(FunctionCall, ForceRefresh)
 
     End Sub
 

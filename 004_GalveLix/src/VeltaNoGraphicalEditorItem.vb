@@ -737,7 +737,7 @@ Public Class VeltaNoGraphicalEditorItem
     '########################################################################
     ''Added May 2011: currently only used from graphical objects in LibraryEditor.
     Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements VeltaNoInterfaces.IVeltaNoGraphicalEditorItem.CloseUserFunctionCall, IVeltaNoMenuCaller.CloseUserFunctionCall
-        VeltaNoSession.SharedCloseFunctionCall(FunctionCall, False)
+        VeltaNoSession.SharedCloseFunctionCall(FunctionCall, ForceRefresh)
     End Sub
     '########################################################################
     Public Sub ExecuteFunctionCall(ByVal RibbonItem As ElviNo.VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False) Implements VeltaNoInterfaces.IVeltaNoGraphicalEditorItem.ExecuteFunctionCall, IVeltaNoMenuCaller.ExecuteFunctionCall
@@ -1035,15 +1035,17 @@ Public Class VeltaNoGraphicalEditorItem
             If SelectedWorkBlock Is Nothing Then Continue For
 
 
+            Dim SelectedGraphicalConnectorPin As VeltaNoGraphicalConnectorPin = TryCast(SelectedWorkBlock, VeltaNoGraphicalConnectorPin)
             Select Case True
                 Case TypeOf SelectedWorkBlock Is VeltaNoGraphicalTerminalJunction
                     Dim VeltaNoTerminalJunction As VeltaNoTerminalJunction = TryCast(SelectedWorkBlock.RepresentedWorkObject, VeltaNoTerminalJunction)
-                    If VeltaNoTerminalJunction Is Nothing Then Exit Sub
+                    If VeltaNoTerminalJunction Is Nothing Then Continue For
                     SourceVeltaNoWorkObject = VeltaNoTerminalJunction.ParentTerminal
-                Case SourceGraphicalConnectorPin IsNot Nothing
-                    If Not SourceGraphicalConnectorPin.RepresentedPin Is Nothing Then
-                        If Not SourceGraphicalConnectorPin.RepresentedPin.ParentConnector Is Nothing Then
-                            SourceVeltaNoWorkObject = SourceGraphicalConnectorPin.RepresentedPin.ParentConnector
+                Case SelectedGraphicalConnectorPin IsNot Nothing
+                    SourceVeltaNoWorkObject = Nothing
+                    If Not SelectedGraphicalConnectorPin.RepresentedPin Is Nothing Then
+                        If Not SelectedGraphicalConnectorPin.RepresentedPin.ParentConnector Is Nothing Then
+                            SourceVeltaNoWorkObject = SelectedGraphicalConnectorPin.RepresentedPin.ParentConnector
                         Else
                             SourceVeltaNoWorkObject = Nothing
                         End If
@@ -1268,7 +1270,7 @@ Public Class VeltaNoGraphicalEditorItem
 
         Dim SourceVeltaNoLayoutInstance As VeltaNoLayoutInstance = TryCast(SourceVeltaNoObject, VeltaNoLayoutInstance)
         If SourceVeltaNoLayoutInstance IsNot Nothing AndAlso SourceVeltaNoLayoutInstance.InstanceOf IsNot Nothing Then
-            If SourceVeltaNoLayoutInstance.InstanceOf.ParentWorkObject.CatalogueIDProperty IsNot Nothing Then
+            If SourceVeltaNoLayoutInstance.InstanceOf.ParentWorkObject IsNot Nothing AndAlso SourceVeltaNoLayoutInstance.InstanceOf.ParentWorkObject.CatalogueIDProperty IsNot Nothing Then
 
                 'Added for multi-select properties
                 Dim HomeTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Home")
