@@ -1220,7 +1220,7 @@ Public Class VeltaNoGridCell
         Continue For
       End If
 
-      If SelectedVeltaNoGridCell.SourceVeltaNoValueHolder Is Nothing Then
+      If SelectedVeltaNoGridCell.SourceVeltaNoValueHolder Is Nothing OrElse SelectedVeltaNoGridCell.ReadOnly Then
         Continue For
       End If
 
@@ -1242,12 +1242,13 @@ Public Class VeltaNoGridCell
   Public Sub Copy() Implements IVeltaNoTreeViewItem.Copy
     Try
       My.Computer.Clipboard.Clear()
+      VeltaNoGlobalStuff.Session.ClipBoard.CopiedVeltaNoObjectTypeValueHolderValue = ""
 
       ' Clipboard.SetText throws on an empty string, and the catch below swallows it. Copying an
       ' empty cell therefore leaves the clipboard cleared and does not store an object value.
       Call My.Computer.Clipboard.SetText(Me.Value)
 
-      If (Not Me.SourceVeltaNoValueHolder Is Nothing) AndAlso (Me.SourceVeltaNoValueHolder.ValueType = VeltaNoSetting.Types.VeltaNoObject) Or (Me.SourceVeltaNoValueHolder.ValueType = VeltaNoSetting.Types.LibraryObject) Then
+      If (Not Me.SourceVeltaNoValueHolder Is Nothing) AndAlso ((Me.SourceVeltaNoValueHolder.ValueType = VeltaNoSetting.Types.VeltaNoObject) Or (Me.SourceVeltaNoValueHolder.ValueType = VeltaNoSetting.Types.LibraryObject)) Then
         ' For object-type values, the holder's unprocessed value is kept on the session
         ' clipboard. Paste prefers it over the clipboard text.
         VeltaNoGlobalStuff.Session.ClipBoard.CopiedVeltaNoObjectTypeValueHolderValue = Me.SourceVeltaNoValueHolder.GetValue(Me.ParentRow.SourceVeltaNoObject, False)
@@ -1307,7 +1308,7 @@ Public Class VeltaNoGridCell
             Call SelectedVeltaNoGridCell.SourceVeltaNoValueHolder.SetValue(SelectedVeltaNoGridCell.ParentRow.SourceVeltaNoObject, ClipBoardText, True, False)
           Case Else
 
-            Me._Value = ClipBoardText
+            SelectedVeltaNoGridCell._Value = ClipBoardText
         End Select
       Next
     Catch ex As Exception
@@ -1683,6 +1684,7 @@ Public Class VeltaNoGridCell
       If RefreshedObject Is Nothing Then
         Me._SourceVeltaNoValueHolder = Nothing
         Call Me.Remove()
+        Return GridGraphics
       Else
         Me._SourceVeltaNoValueHolder = DirectCast(RefreshedObject, IVeltaNoValueHolder)
       End If
@@ -1786,7 +1788,9 @@ Public Class VeltaNoGridCell
       If Me.ParentRow.FieldsExpanded Then
         GridGraphics.DrawRectangle(Blackpen, NewArea.Left, NewArea.Top, NewArea.Width, NewArea.Height)
       End If
+      Lightbrush.Dispose()
     End If
+    Blackpen.Dispose()
   End Sub
 
   Private Sub DrawBackGround(ByVal GridGraphics As System.Drawing.Graphics, ByVal ForSelection As Boolean)
@@ -1812,6 +1816,7 @@ Public Class VeltaNoGridCell
       Dim Graypen As New Drawing.Pen(Me.ParentTreeView.CellHeaderBorderColor, 1)
       GridGraphics.DrawRectangle(Graypen, Me.Left, Me.Top - Me.ParentTreeView.VerticalOffSet, Me.Width, Me.Height)
       Graypen.Dispose()
+      Blackpen.Dispose()
     Else
       Dim Graypen As New Drawing.Pen(Me.ParentTreeView.GridLineColor, Me.ParentTreeView.GridLineWidth)
 
@@ -2373,7 +2378,7 @@ Public Class VeltaNoGridCell
   End Function
 
   Public Sub CloseUserFunctionCall(ByVal FunctionCall As String, Optional ByVal ForceRefresh As Boolean = False) Implements IVeltaNoMenuCaller.CloseUserFunctionCall
-    VeltaNoSession.SharedCloseFunctionCall(FunctionCall, False)
+    VeltaNoSession.SharedCloseFunctionCall(FunctionCall, ForceRefresh)
   End Sub
 
   Public Function CanPasteOn(ByVal GridItemToPasteOn As IVeltaNoUIItem) As Boolean Implements IVeltaNoTreeViewItem.CanPasteOn
@@ -2492,7 +2497,7 @@ Public Class VeltaNoGridCell
         Dim ParentTreeView As VeltaNoTreeView = Me.ParentTreeView()
 
         If Not ParentTreeView Is Nothing Then
-          Me.ParentRow.Cells.Remove(Me)
+          Me.Remove()
           ParentTreeView.ResetDisplay(False)
         End If
       Else
