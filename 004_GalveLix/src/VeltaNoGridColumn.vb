@@ -922,10 +922,10 @@ Public Class VeltaNoGridColumn
 
     Sub Draw(GridGraphics As Graphics, Optional MouseOver As Boolean = False)
         ' Drawing is skipped when the tree view reports that no display reset is needed.
+        If ParentQuery Is Nothing Then Exit Sub
         If ParentQuery.ParentTreeView.ShouldResetDisplay(True) = False Then
             Exit Sub
         End If
-        If ParentQuery Is Nothing Then Exit Sub
         ' Hidden columns are not drawn at all unless hidden columns are shown.
         If Hidden = True And ParentQuery.ShowHiddenColumns = False Then Exit Sub
         GridGraphics.SmoothingMode = SmoothingMode.AntiAlias
