@@ -52,11 +52,11 @@ Partial Public Class VeltaNoGridRow
             Case "OpenSystem"
                 If InitialiseUserFunctionCall("OpenSystem", False) Then
                     ' Initialise runs before the editability check here, so CloseUserFunctionCall
-                    ' only runs when the object is editable.
+                    ' runs whether or not the object is editable.
                     If SourceVeltaNoObject.IsObjectEditableForUser("'" & SourceVeltaNoObject.DisplayedLabel(False) & "' is revision locked.  Can't add object from catalogue.") Then
                         AddFromCatalogue(SourceVeltaNoObject, "System")
-                        CloseUserFunctionCall("OpenSystem", False)
                     End If
+                    CloseUserFunctionCall("OpenSystem", False)
                 End If
             Case cstOpenSavedObject
                 If SourceVeltaNoObject.IsObjectEditableForUser("'" & SourceVeltaNoObject.DisplayedLabel(False) & "' is revision locked.  Can't add object from catalogue.") Then
@@ -119,7 +119,7 @@ Partial Public Class VeltaNoGridRow
             Case "ResetLink"
                 InitialiseUserFunctionCall("ResetLink", False)
                 ResetLinkedObjects()
-                CloseUserFunctionCall("ResetLinkedObjects", False)
+                CloseUserFunctionCall("ResetLink", False)
             Case "UpdateCabling"
                 If InitialiseUserFunctionCall("UpdateCabling", True) Then
                     UpdateCabling()
@@ -142,7 +142,7 @@ Partial Public Class VeltaNoGridRow
             Case "AddAssemblySubPart"
                 InitialiseUserFunctionCall("AddAssemblySubPart", False)
                 AddAssemblySubPart()
-                CloseUserFunctionCall("MakeAssembly", False)
+                CloseUserFunctionCall("AddAssemblySubPart", False)
             Case "AddSystem"
                 If InitialiseUserFunctionCall("AddSystem", True) Then
                     AddSystem(RibbonItem)
@@ -174,7 +174,7 @@ Partial Public Class VeltaNoGridRow
             Case "AddGraphicalGroupingToSystemFolder"
                 If InitialiseUserFunctionCall("AddGraphicalGroupingToSystemFolder", True) Then
                     AddGraphicalGroupingToSystemFolder(RibbonItem)
-                    CloseUserFunctionCall("InsertGroudTerminal", False)
+                    CloseUserFunctionCall("AddGraphicalGroupingToSystemFolder", False)
                 End If
             Case cstHideFromCatalogue
                 InitialiseUserFunctionCall(cstHideFromCatalogue, True)
@@ -248,7 +248,7 @@ Partial Public Class VeltaNoGridRow
     End Sub
 
     ''' <summary>
-    ''' Any exception is swallowed, so a failed revision creation gives the user no feedback.
+    ''' Any exception is shown to the user and is not rethrown.
     ''' </summary>
     Private Sub CreateRevision(Optional ForInternalRevision As Boolean = False)
         Try
@@ -276,6 +276,7 @@ Partial Public Class VeltaNoGridRow
             If ForInternalRevision Then InternalRevisionName = "Internal revision"
             RootWorkObject.ConfigurationTools(Nothing, False).CreateRevision("", SourceRevision, True, False, InternalRevisionName)
         Catch ex As Exception
+            VeltaNoGlobalStuff.Session.ShowMessage("There was an issue creating the revision." & vbCrLf & vbCrLf & "Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
@@ -321,7 +322,7 @@ Partial Public Class VeltaNoGridRow
     End Sub
 
     ''' <summary>
-    ''' Non-location selections are ignored. An exception anywhere in the merge is swallowed.
+    ''' Non-location selections are ignored. An exception anywhere in the merge is shown to the user.
     ''' </summary>
     Private Sub TryMergeLocations()
         If Not AreSelectedItemsLocations() Then Exit Sub
@@ -364,6 +365,8 @@ Partial Public Class VeltaNoGridRow
             Next
             VeltaNoGlobalStuff.Session.SuspendRefresh = False
         Catch ex As Exception
+            VeltaNoGlobalStuff.Session.SuspendRefresh = False
+            VeltaNoUI.ShowMessage("There was an issue merging the selected locations." & vbCrLf & vbCrLf & "Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
