@@ -16,7 +16,7 @@ Partial Public Class VeltaNoGridRow
 
     ''' <summary>
     ''' Sets "Displayed in catalogue" to false on each selected row's work object and removes the
-    ''' row. Any exception ends the loop silently, and rows already handled stay hidden and removed.
+    ''' row. Any exception ends the loop with a warning, and rows already handled stay hidden and removed.
     ''' </summary>
     Private Sub HideSelectedItemsFromCatalogue()
 
@@ -25,7 +25,7 @@ Partial Public Class VeltaNoGridRow
             Dim CurrentForm As VeltaNoForm = TryCast(GetView.ParentVeltaNoUI, VeltaNoForm)
             If CurrentForm Is Nothing Then Exit Sub
 
-            For Each item As IVeltaNoUIItem In CurrentForm.SelectedVeltaNoUIItems.InnerList
+            For Each item As IVeltaNoUIItem In New List(Of IVeltaNoUIItem)(CurrentForm.SelectedVeltaNoUIItems.InnerList)
 
                 Dim currentrow As VeltaNoGridRow = TryCast(item, VeltaNoGridRow)
 
@@ -51,6 +51,8 @@ Partial Public Class VeltaNoGridRow
             Next
 
         Catch ex As Exception
+
+            VeltaNoGlobalStuff.Session.ShowMessage("Not all selected items could be hidden from the catalogue: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Warning)
 
         End Try
 
@@ -554,7 +556,7 @@ Partial Public Class VeltaNoGridRow
 
         Dim sheetsqueryribbonitem As VeltaNoRibbonItem = ParentQuery.ParentTreeView.ParentVeltaNoContainer.ParentVeltaNoForm.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("ExecuteQuery|Sub parts")
 
-        If sheetsqueryribbonitem.Status = VeltaNoRibbonItem.Statuses.ItemClicked Then
+        If sheetsqueryribbonitem IsNot Nothing AndAlso sheetsqueryribbonitem.Status = VeltaNoRibbonItem.Statuses.ItemClicked Then
 
             sheetsqueryribbonitem.IconOrMenuClicked()
 
@@ -595,13 +597,13 @@ Partial Public Class VeltaNoGridRow
         ' When more than one sheet was created and the Sheets query is not clicked, it is clicked
         ' here. If that click leaves its status at ItemClicked, the check below clicks it a second
         ' time.
-        If newworkobjects.Count > 1 AndAlso sheetsqueryribbonitem.Status = VeltaNoRibbonItem.Statuses.ItemNotClicked Then
+        If newworkobjects.Count > 1 AndAlso sheetsqueryribbonitem IsNot Nothing AndAlso sheetsqueryribbonitem.Status = VeltaNoRibbonItem.Statuses.ItemNotClicked Then
 
             sheetsqueryribbonitem.IconOrMenuClicked()
 
         End If
 
-        If sheetsqueryribbonitem.Status = VeltaNoRibbonItem.Statuses.ItemClicked Then
+        If sheetsqueryribbonitem IsNot Nothing AndAlso sheetsqueryribbonitem.Status = VeltaNoRibbonItem.Statuses.ItemClicked Then
 
             sheetsqueryribbonitem.IconOrMenuClicked()
 
