@@ -1143,7 +1143,7 @@ Public Class VeltaNoGridRowExecutedQuery
 
         Select Case True
             ' Visibility follows the saved layout.
-            Case IsColumnDisplayed(Column.Name.Trim().ToUpper) : Column.Hidden = False
+            Case IsColumnDisplayed(Column.Name) : Column.Hidden = False
             Case Else : Column.Hidden = True
         End Select
 
@@ -2284,6 +2284,8 @@ ColumnIndexVerified:
         ' The children-changed event is raised once after all moves, not once per item.
         ParentRow.SourceVeltaNoObject.RaiseEvent_ObjectChildrenChanged()
         VeltaNoGlobalStuff.Session.CloseUserFunctionCall(MovingFunction, True)
+
+        Result = True
 
         Return Result
 
