@@ -102,9 +102,9 @@ Public Class VeltaNoIndirectlySelectedGraphicalEditorItem : Inherits VeltaNoGrap
         If SourceVeltaNoObject Is ParentGraphicalDisplay.RootGraphicalEditorItem.SourceVeltaNoObject Then Return
         Dim RelativeIconLocation = IconLocation
 
+        If Not SourceConnection Is Nothing Then Return
         Dim CurrentSmothingMode = ControlGraphics.SmoothingMode
         ControlGraphics.SmoothingMode = Drawing2D.SmoothingMode.Default
-        If Not SourceConnection Is Nothing Then Return
         ' Shifts left by half the icon width, so the icon is centred on IconLocation.
         RelativeIconLocation.Offset(New Point(-ParentGraphicalDisplay.LocationFlagIcon.Width / 2, 0))
         ControlGraphics.DrawImage(ParentGraphicalDisplay.LocationFlagIcon, RelativeIconLocation)
