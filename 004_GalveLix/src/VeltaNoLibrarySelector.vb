@@ -125,11 +125,11 @@ Public Class VeltaNoLibrarySelector
             Return _SuspendRefresh
         End Get
         Set(value As Boolean)
-            ' Only a change to True is stored, and it triggers a refresh. Any other assignment
-            ' leaves the value unchanged.
+            ' Every change is stored, and a change back to False triggers a refresh. Assigning the
+            ' current value does nothing.
             If _SuspendRefresh = value Then Exit Property
-            If value = True Then
-                _SuspendRefresh = value
+            _SuspendRefresh = value
+            If value = False Then
                 Refresh()
             End If
         End Set
