@@ -495,6 +495,7 @@ Public Class VeltaNoMessageBox
         If Me.RibbonItem IsNot Nothing Then
             ' The Contains check keeps the list free of duplicates, so auto-repeat KeyDown events
             ' add nothing. Keys stay in first-press order, e.g. "ControlKey + ShiftKey + S".
+            UpdatePressedKeys()
             If Not PressedKeys.Contains(e.KeyCode) Then PressedKeys.Add(e.KeyCode)
             UpdateKeyBoardShortCutMessage()
         Else
@@ -505,7 +506,6 @@ Public Class VeltaNoMessageBox
 
     Private Sub VeltaNoMessageBox_KeyUp(sender As Object, e As KeyEventArgs) Handles Me.KeyUp
         If Me.RibbonItem IsNot Nothing Then
-            If PressedKeys.Contains(e.KeyCode) Then PressedKeys.Remove(e.KeyCode)
             UpdateKeyBoardShortCutMessage()
         End If
     End Sub
