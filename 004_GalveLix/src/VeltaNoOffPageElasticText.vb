@@ -68,7 +68,9 @@ Public Class VeltaNoOffPageElasticText
         Dim GP As New GraphicsPath
         Dim P As Point
         Dim InsertionPoint As Point
-        GP.AddString(Value, Font.FontFamily, FontStyle.Regular, Font.Size, P, StringFormat)
+        Using SF As StringFormat = StringFormat
+            GP.AddString(Value, Font.FontFamily, FontStyle.Regular, Font.Size, P, SF)
+        End Using
         ' Despite its name, this matrix mirrors Y and shifts by the text height, so the text reads
         ' upright on the Y-up display. y = 0 maps to the height, and y = height maps to 0.
         Dim Identity = New Matrix(1, 0, 0, -1, 0, GP.GetBounds.Height)
