@@ -274,7 +274,10 @@ Partial Public Class VeltaNoPLCEditorRibbonTemplateGenerator
     ''' </summary>
     Private Function AddBlockGeneratorIconIfNeeded(ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate) As VeltaNoMenuAndRibbonTemplate
         Dim CurrentTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab(cstRibbonTabName)
-        Dim CurrentView As VeltaNoView = Me.CurrentEditor.MainEditorContainer.ViewTray.ActiveView
+        Dim CurrentView As VeltaNoView = Nothing
+        If Me.CurrentEditor.MainEditorContainer IsNot Nothing AndAlso Me.CurrentEditor.MainEditorContainer.ViewTray IsNot Nothing Then
+            CurrentView = Me.CurrentEditor.MainEditorContainer.ViewTray.ActiveView
+        End If
         If CurrentView IsNot Nothing Then
             Dim CurentBlock As VeltaNoWorkObject = CurrentView.TreeView.RootRow.SourceVeltaNoWorkObject
             If CurentBlock IsNot Nothing AndAlso CurentBlock.IsValid = True AndAlso CurentBlock.Class.IsSubClassOf("Work field classes", True) Then
