@@ -1007,6 +1007,9 @@ Public Class VeltaNoQuickSetupForm
     ''' </summary>
     Private Sub ScrollNext()
 
+        ' The symbol frame is not left before a standard is chosen, even while the tray still scrolls
+        If CurrentFrameIndex = 1 AndAlso IEEEButton.ClickedOn = False And IECButton.ClickedOn = False And AusButton.ClickedOn = False Then Exit Sub
+
         If CurrentFrameIndex < FrameChain.Count - 1 Then
 
             CurrentFrameIndex += 1
@@ -1243,9 +1246,7 @@ Public Class VeltaNoQuickSetupForm
         ' The response is the text of the chosen option and is compared against
         ' MessageBoxOptionsNames.
         Dim Responce As String = Box.Response
-
-        ' Reset the variable, as this one led to a bug in the lauch of the form
-        Me.IECButton.ClickedOn = False
+        Box.Dispose()
 
         ' Process the result
         Select Case Responce
@@ -1253,6 +1254,8 @@ Public Class VeltaNoQuickSetupForm
             ' Only "Run VeltaNo using current settings" lets the close go ahead.
             Case MessageBoxOptionsNames(1)
                 ' Dont stop the close funciton
+                ' Reset the variable, as this one led to a bug in the lauch of the form
+                Me.IECButton.ClickedOn = False
 
             ' Any other response continues the setup
             Case Else
