@@ -49,6 +49,10 @@ Public Class VeltaNoQuickSetupTextBox
         Application.AddMessageFilter(myFilter)
     End Sub
 
+    Private Sub _MainTextBox_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles _MainTextBox.Disposed
+        Application.RemoveMessageFilter(myFilter)
+    End Sub
+
 
     Private Property myFilter() As Filter
         Get
@@ -149,6 +153,7 @@ Public Class VeltaNoQuickSetupTextBox
         End Get
         Set(ByVal value As String)
             MainTextBox.Text = value
+            BackGroundPictureBox.Invalidate()
         End Set
     End Property
 
@@ -244,7 +249,7 @@ Public Class VeltaNoQuickSetupTextBox
 
         Private Const WM_LBUTTONDOWN As Integer = &H201
         Private Const WM_RBUTTONDOWN As Integer = &H204
-        Private Const WM_XBUTTONDOWN As Integer = &H208
+        Private Const WM_XBUTTONDOWN As Integer = &H20B
 
         Public Sub New(ByVal CurrentTextBox As TextBox, ByVal CurrentPictureBox As PictureBox)
             Me.CurrentTextBox = CurrentTextBox
