@@ -83,6 +83,7 @@ Public Class VeltaNoTextValueEditor
         MyBase.Dispose(disposing)
         If disposing AndAlso myFilter IsNot Nothing Then
             Application.RemoveMessageFilter(myFilter)
+            myFilter.Detach()
             myFilter = Nothing
         End If
     End Sub
@@ -188,7 +189,7 @@ Public Class VeltaNoTextValueEditor
         Dim CurrentValue As String = Cell.SourceVeltaNoValueHolder.GetValue(Cell.ParentRow.SourceVeltaNoObject, True)
         Dim CurrentDate As Date
 
-        If Not VerifyValueFormat(CurrentValue, Cell.SourceVeltaNoValueHolder.ValueType) Then
+        If VerifyValueFormat(CurrentValue, Cell.SourceVeltaNoValueHolder.ValueType) Then
             Try
                 CurrentDate = CDate(GetDisplayedValue(Cell.SourceVeltaNoValueHolder.GetValue(Cell.ParentRow.SourceVeltaNoObject, True), VeltaNoSetting.Types.Date))
             Catch ex As Exception
@@ -303,7 +304,7 @@ Public Class VeltaNoTextValueEditor
             ExpandList()
 
         Catch ex As Exception
-
+            Session.ShowMessage("Incorrect value format.", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Sub
@@ -432,7 +433,7 @@ Public Class VeltaNoTextValueEditor
 
         'Initialisation is complete...
         'Get value
-        Dim ObjectValue As String = SourceGridCell.SourceVeltaNoValueHolder.GetValue(SourceGridCell.ParentRow.SourceVeltaNoObject, True)
+        Dim ObjectValue As String = SourceGridCell.SourceVeltaNoValueHolder.GetValue(SourceGridCell.ParentRow.SourceVeltaNoObject, False)
 
         'if escape or list down etc...
         If Not Cancel And Not Me.Visible Then '...prevents this code being called multiple times?
@@ -552,7 +553,7 @@ Public Class VeltaNoTextValueEditor
 
             'freeze workid if needed.
             FreezeWorkIDIfNeeded(ObjectValue)
-            Session.CloseUserFunctionCall("TextEditorEdit")
+            Session.CloseUserFunctionCall("Value manually entered")
 
         End If
 
@@ -613,7 +614,7 @@ Public Class VeltaNoTextValueEditor
 
         Const WM_LBUTTONDOWN As Integer = &H201
         Const WM_RBUTTONDOWN As Integer = &H204
-        Const WM_XBUTTONDOWN As Integer = &H208
+        Const WM_XBUTTONDOWN As Integer = &H20B
 
         Public Function PreFilterMessage(ByRef m As System.Windows.Forms.Message) As Boolean Implements System.Windows.Forms.IMessageFilter.PreFilterMessage
 
@@ -635,6 +636,11 @@ Public Class VeltaNoTextValueEditor
 
         Private Sub cntrlsParentForm_Deactivate(ByVal sender As Object, ByVal e As System.EventArgs) Handles cntrlsParentForm.Deactivate
             Me.cntrl.Hide()
+        End Sub
+
+        Friend Sub Detach()
+            cntrlsParentForm = Nothing
+            cntrl = Nothing
         End Sub
 
         ''' <summary>
