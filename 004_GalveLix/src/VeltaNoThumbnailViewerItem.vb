@@ -116,7 +116,7 @@ Public Class VeltaNoThumbnailViewerItem
             If value = Selected Then Exit Property
 
             'Trap when no active view e.g. no editor open or no controller set
-            If GetView.ParentVeltaNoUI Is Nothing Then Exit Property
+            If GetView Is Nothing OrElse GetView.ParentVeltaNoUI Is Nothing Then Exit Property
 
             If value Then
                 'Add to list of selected
@@ -180,7 +180,7 @@ Public Class VeltaNoThumbnailViewerItem
 
     Public ReadOnly Property ThumbnailArea() As System.Drawing.Rectangle
         Get
-            ParentThumbnailViewer.GetThumnailArea(SourceGraphicalObject)
+            Return ParentThumbnailViewer.GetThumnailArea(SourceGraphicalObject)
         End Get
     End Property
 
@@ -758,7 +758,7 @@ Public Class VeltaNoThumbnailViewerItem
 
         ' A multi-selection gives Nothing, so several thumbnails are never opened or edited at
         ' once.
-        If CurrentEditorForm.SelectedVeltaNoUIItems.Count > 1 Then Return Nothing
+        If CurrentEditorForm.SelectedVeltaNoUIItems.Count <> 1 Then Return Nothing
 
         Dim SelectedThumbnailViewerItem As VeltaNoThumbnailViewerItem
         ' Reads the first selected item of the editor form, which need not be this item.
@@ -786,7 +786,7 @@ Public Class VeltaNoThumbnailViewerItem
             Return Nothing
         End If
 
-        If CurrentEditorForm.SelectedVeltaNoUIItems.Count > 1 Then Return Nothing
+        If CurrentEditorForm.SelectedVeltaNoUIItems.Count <> 1 Then Return Nothing
 
         Dim SelectedThumbnailViewerItem As VeltaNoThumbnailViewerItem
         SelectedThumbnailViewerItem = TryCast(CurrentEditorForm.SelectedVeltaNoUIItems.InnerList(0), VeltaNoThumbnailViewerItem)
