@@ -1037,7 +1037,7 @@ Public Class VeltaNoTreeView
 
   Public Sub RefreshTreeView() Implements IVeltaNoTreeView.RefreshTreeView
     ' The source object is refreshed even when none of the checks below allow a display reset.
-    RootRow.RefreshSourceObject()
+    If RootRow IsNot Nothing Then RootRow.RefreshSourceObject()
     If Not ShouldResetDisplay() Then
       Exit Sub
     End If
@@ -1121,7 +1121,7 @@ Public Class VeltaNoTreeView
     If Row.SubRowsExpanded Then
       For Each Query As VeltaNoGridRowExecutedQuery In Row.ExecutedQueries
         For Each SubRow As VeltaNoGridRow In Query.Rows
-          If Row.Displayed Then
+          If SubRow.Displayed Then
             SetFarthestRowHeaderRight(SubRow)
           End If
         Next
@@ -1616,11 +1616,15 @@ Public Class VeltaNoTreeView
     End If
     ' The drop point is in screen coordinates. MouseOverPosition adds VerticalOffSet for hit
     ' testing. CurrentAbsoluteMousePosition leaves it out for the edge checks of auto-scroll.
-    Dim ScreenLocation As Point = Me.PointToScreen(Me.Location)
+    Dim ScreenLocation As Point = Me.PointToScreen(New Point(0, 0))
     MouseOverPosition = New Point(e.X - ScreenLocation.X, e.Y - ScreenLocation.Y + VerticalOffSet)
     DragOccuring = True
     CurrentAbsoluteMousePosition = New Point(e.X - ScreenLocation.X, e.Y - ScreenLocation.Y)
     SetAutoScrollDelta()
+    If VeltaNoGlobalStuff.Session.DraggedGridItem Is Nothing Then
+      e.Effect = DragDropEffects.None
+      Exit Sub
+    End If
     ' Over a valid reorder position the drop is accepted at once, and no target item is
     ' highlighted.
     If RowMovingPosition.Reset(MouseOverPosition) Then
@@ -1645,6 +1649,8 @@ Public Class VeltaNoTreeView
           If DroppableOverObjectt IsNot Nothing Then
             If DroppableOverObjectt.ValueType = DraggedObject.ValueType Then
               e.Effect = DragDropEffects.All
+            Else
+              e.Effect = DragDropEffects.None
             End If
           Else
             e.Effect = DragDropEffects.None
