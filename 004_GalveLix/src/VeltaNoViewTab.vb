@@ -220,7 +220,7 @@ Public Class VeltaNoViewTab
         End Get
     End Property
     Private _DisplayedLabel As String
-    Public ReadOnly Property DisplayedLabel(Optional ByVal Extended As Boolean = False) As String
+    Public ReadOnly Property DisplayedLabel(Optional ByVal Extended As Boolean? = Nothing) As String
         Get
             Try
                 ' The label is cached until RefreshTab clears it. A failed build caches "" rather
@@ -249,8 +249,9 @@ Public Class VeltaNoViewTab
                 _DisplayedLabel = ""
             End Try
 
-            ' The root object prefix is not cached and is recomputed on every call.
-            If AreMultipleRootObjectsOpen() Then
+            ' The root object prefix is not cached and is recomputed on every call. Without an
+            ' argument it is added while several root objects are open.
+            If If(Extended, AreMultipleRootObjectsOpen()) Then
                 If Not View.TreeView.RootRow.SourceVeltaNoObject.IsRootObject Then
                     If View.TreeView.RootRow.SourceVeltaNoObject.RootWorkObject IsNot Nothing Then
                         Return View.TreeView.RootRow.SourceVeltaNoObject.RootObject.DisplayedLabel(False) & " - " & _DisplayedLabel
@@ -348,11 +349,13 @@ Public Class VeltaNoViewTab
         Else
             DisplayedTextFont = ParentTabTray.Font
         End If
-        ViewTrayGraphics.DrawString(DisplayedLabel(False), DisplayedTextFont, ParentTabTray.FontBrush, TextOrigin)
+        ViewTrayGraphics.DrawString(DisplayedLabel(AreMultipleRootObjectsOpen()), DisplayedTextFont, ParentTabTray.FontBrush, TextOrigin)
     End Sub
     Private Sub DrawTabContour(ByVal ViewTrayGraphics As Graphics)
         If Not IsActiveTab Then Exit Sub
-        ViewTrayGraphics.DrawPath(ParentTabTray.ContourPen, TabPath)
+        Using ContourPath As GraphicsPath = TabPath
+            ViewTrayGraphics.DrawPath(ParentTabTray.ContourPen, ContourPath)
+        End Using
     End Sub
     Private Sub DrawIcon(ByVal ViewTrayGraphics As Graphics)
         Dim Rect As Rectangle = IconArea
@@ -386,7 +389,9 @@ Public Class VeltaNoViewTab
                 End If
         End Select
         Dim Brush As New Drawing.SolidBrush(TabBackgroundColour)
-        ViewTrayGraphics.FillPath(Brush, TabPath)
+        Using BackgroundPath As GraphicsPath = TabPath
+            ViewTrayGraphics.FillPath(Brush, BackgroundPath)
+        End Using
         Brush.Dispose()
     End Sub
     Private Sub DrawCloseButton(ByVal ViewTrayGraphics As Graphics)
@@ -399,8 +404,8 @@ Public Class VeltaNoViewTab
         Else
             Pen = ParentTabTray.TabCloseXPen
         End If
-        Using CloseButtonXPath
-            ViewTrayGraphics.DrawPath(Pen, CloseButtonXPath)
+        Using XPath As GraphicsPath = CloseButtonXPath
+            ViewTrayGraphics.DrawPath(Pen, XPath)
         End Using
     End Sub
     Public Sub Remove(Optional ByVal NoInvalidate As Boolean = False)
