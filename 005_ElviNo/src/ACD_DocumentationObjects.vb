@@ -111,13 +111,13 @@ Public Class VeltaNoQueryParameterDocumentation
     Public Property Examples() As String
         Get
             Try
-                Return Me.GetSettingByName("Examples").Value
+                Return Me.GetSettingByName("Example").Value
             Catch ex As Exception
                 Return ""
             End Try
         End Get
         Set(ByVal value As String)
-            Me.GetSettingByName("Examples").Value = value
+            Me.GetSettingByName("Example").Value = value
         End Set
     End Property
     ''' <summary>
