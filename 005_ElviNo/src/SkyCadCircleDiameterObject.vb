@@ -94,7 +94,7 @@ Public Class VeltaNoCircleDiameterObject
 
         Dim AddedPoint = TryCast(AddedObject, VeltaNoConstructionPoint)
 
-        If AddedPoint Is Nothing Then _CashedPoint1 = Nothing
+        If AddedPoint IsNot Nothing Then _CashedPoint1 = Nothing
     End Sub
 
     Public Overrides Sub RemoveObjectFromChildrenCashes(RemovedObject As VeltaNoObject)
@@ -102,7 +102,7 @@ Public Class VeltaNoCircleDiameterObject
 
         Dim RemovedPoint = TryCast(RemovedObject, VeltaNoConstructionPoint)
 
-        If RemovedPoint Is Nothing Then _CashedPoint1 = Nothing
+        If RemovedPoint IsNot Nothing Then _CashedPoint1 = Nothing
     End Sub
 
     Protected Overrides Function GetDisplayedArea() As Rectangle
@@ -112,7 +112,7 @@ Public Class VeltaNoCircleDiameterObject
     End Function
 
     Protected Overrides Function GetDrawingPath(Optional ZoomRatio As Single = 1.0F) As Drawing2D.GraphicsPath
-        If ConstructionPoints.Count = 0 Then Return Nothing
+        If Point1 Is Nothing Then Return Nothing
 
         Dim DrawingPath As New Drawing2D.GraphicsPath
         Dim myPoint1 As Point = Nothing
