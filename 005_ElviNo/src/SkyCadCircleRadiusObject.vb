@@ -93,7 +93,7 @@ Public Class VeltaNoCircleRadiusObject
 
         Dim AddedPoint = TryCast(AddedObject, VeltaNoConstructionPoint)
 
-        If AddedPoint Is Nothing Then _CashedPoint1 = Nothing
+        If AddedPoint IsNot Nothing Then _CashedPoint1 = Nothing
     End Sub
 
     Public Overrides Sub RemoveObjectFromChildrenCashes(RemovedObject As VeltaNoObject)
@@ -101,7 +101,7 @@ Public Class VeltaNoCircleRadiusObject
 
         Dim RemovedPoint = TryCast(RemovedObject, VeltaNoConstructionPoint)
 
-        If RemovedPoint Is Nothing Then _CashedPoint1 = Nothing
+        If RemovedPoint IsNot Nothing Then _CashedPoint1 = Nothing
     End Sub
 
     Protected Overrides Function GetDisplayedArea() As Rectangle
@@ -111,7 +111,7 @@ Public Class VeltaNoCircleRadiusObject
     End Function
 
     Protected Overrides Function GetDrawingPath(Optional ZoomRatio As Single = 1.0F) As Drawing2D.GraphicsPath
-        If ConstructionPoints.Count = 0 Then Return Nothing
+        If Point1 Is Nothing Then Return Nothing
 
         Dim DrawingPath As New Drawing2D.GraphicsPath
         Dim myCenter As Point = Nothing
