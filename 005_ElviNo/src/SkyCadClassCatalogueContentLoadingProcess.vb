@@ -46,6 +46,9 @@ Public Class VeltaNoClassCatalogueContentLoadingProcess
 
         End Select
 
+        If Me.OccuredException IsNot Nothing Then
+            Throw OccuredException
+        End If
 
         ' Runs after both the inline and the threaded load. It is skipped when an exception was
         ' rethrown above.
