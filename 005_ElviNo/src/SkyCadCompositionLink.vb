@@ -147,7 +147,7 @@ Public Class VeltaNoCompositionLink
     Public Overrides ReadOnly Property Environment(Optional ByVal LoadIfEmpty As Boolean = True) As VeltaNoEnvironment
         Get
             If Me(False) IsNot Nothing Then
-                Return Me(False).Environment(True)
+                Return Me(False).Environment(LoadIfEmpty)
             Else
                 Return Nothing
             End If
@@ -461,6 +461,7 @@ Public Class VeltaNoCompositionLink
             Writer.Write(_ParentID)
             Writer.Write(_ParentDictionaryindex)
         End If
+        Return True
     End Function
     Public Overrides Function LoadFromStream(FileVersion As Integer, ByRef Reader As BinaryReader, CurrentInstanceID As String) As VeltaNoIO.VeltaNoLoadedObjectStatuses
         Dim ReadingResult As VeltaNoIO.VeltaNoLoadedObjectStatuses = MyBase.LoadFromStream(FileVersion, Reader, CurrentInstanceID)
