@@ -71,9 +71,9 @@ Public Class VeltaNoConfigurationCarrier
         For Each ConfigOptionID In ConfigurationList
             If ConfigurationSet.Contains(ConfigOptionID) Then
                 myValidOptionCounter += 1
-            ElseIf Not ExistingOptionIDs.Contains(ConfigOptionID) Then
+            ElseIf ExistingOptionIDs Is Nothing OrElse Not ExistingOptionIDs.Contains(ConfigOptionID) Then
                 _ExistingOptionIDs = Nothing
-                If Not ExistingOptionIDs.Contains(ConfigOptionID) Then
+                If ExistingOptionIDs Is Nothing OrElse Not ExistingOptionIDs.Contains(ConfigOptionID) Then
                     myValidOptionCounter += 1
                 End If
             End If
