@@ -249,7 +249,8 @@ Partial Public Class VeltaNoConnection
                 Next
                 MostSecondConnection.DeleteObject(False, True, False, False)
 
-                While RemainingGraphicalObject IsNot Nothing AndAlso RemainingGraphicalObject IsNot Me.TopLevelParentGraphicalObject
+                RemainingGraphicalObject = MostFirstConnection.ParentGraphicalObject
+                While RemainingGraphicalObject IsNot Nothing AndAlso RemainingGraphicalObject IsNot MostFirstConnection.TopLevelParentGraphicalObject
                     Dim GraphicalObjectOffset = New Point(0 - RemainingGraphicalObject.Position.StoredPosition.X, 0 - RemainingGraphicalObject.Position.StoredPosition.Y)
                     AbsolutePoint.Offset(GraphicalObjectOffset)
                     RemainingGraphicalObject = RemainingGraphicalObject.ParentGraphicalObject
