@@ -229,6 +229,7 @@ Partial Public Class VeltaNoConnection
                 Case OrthogonalModes.None
                     _CashedOrthogonalPropertyDefinition.SetValue(Me, cstOrthogonalNone, True, False)
             End Select
+            _CashedOrthogonalPropertyDefinition = Nothing
         End Set
     End Property
 
