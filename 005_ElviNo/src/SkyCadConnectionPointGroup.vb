@@ -246,11 +246,13 @@ Public Class VeltaNoConnectionPointGroup
         MyBase.AddToLinkCash(LinkToAdd)
         ' Any link change can alter the "Represents" target, so the cached group is dropped.
         Me._RepresentedConnectionPortGroup = Nothing
+        Me._GroupedConnectionPointsCashed = False
     End Sub
     Public Overrides Sub RemoveFromLinkCash(ByVal LinkToRemove As VeltaNoRelationalLink)
         MyBase.RemoveFromLinkCash(LinkToRemove)
         ' Same as on add: removing a link can remove the "Represents" target.
         Me._RepresentedConnectionPortGroup = Nothing
+        Me._GroupedConnectionPointsCashed = False
     End Sub
 
     Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
