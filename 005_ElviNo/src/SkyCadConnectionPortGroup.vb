@@ -37,7 +37,7 @@ Public Class VeltaNoConnectionPortGroup
 
     MyBase.New(Parent, ClassName, Nothing, False, False, True, Nothing, False, Nothing)
 
-    Me.Type = AssociatedConnectionPointGroupClass.Name
+    If Not AssociatedConnectionPointGroupClass Is Nothing Then Me.Type = AssociatedConnectionPointGroupClass.Name
     Me.FlowThrough = False
     If Not AssociatedConnectionPointGroupClass Is Nothing Then
       CreateDefaultConnectionPorts(AssociatedConnectionPointGroupClass)
@@ -555,15 +555,19 @@ Public Class VeltaNoConnectionPortGroup
         ' A candidate must have the same number of grouped ports as this group.
         If Not PortGroup Is Nothing AndAlso PortGroup.GroupedConnectionPorts.Count = Me.GroupedConnectionPorts.Count Then
           Dim CompatibleWorkIDCounter As Integer = 0
+          Dim MatchedPotentialPorts As New HashSet(Of VeltaNoConnectionPort)
 
           'We must narrow the search : the work ID of the connection port should match
           For Each ConnectionPort As VeltaNoConnectionPort In Me.GroupedConnectionPorts.List
             For Each PotentialPort As VeltaNoConnectionPort In PortGroup.GroupedConnectionPorts.List
-              ' Work IDs are compared trimmed and case-insensitively. The counter counts matching
-              ' pairs, not distinct ports. For example, ports A,A against a candidate A,B give 2
-              ' matches, which equals the port count.
-              If ConnectionPort.WorkIDProperty.GetValue(ConnectionPort, True).Trim.ToUpper = PotentialPort.WorkIDProperty.GetValue(PotentialPort, True).Trim.ToUpper Then
+              ' Work IDs are compared trimmed and case-insensitively. Each candidate port is matched
+              ' at most once, so the counter counts distinct matched ports. For example, ports A,A
+              ' against a candidate A,B give 1 match, which is less than the port count.
+              If Not MatchedPotentialPorts.Contains(PotentialPort) AndAlso
+                 ConnectionPort.WorkIDProperty.GetValue(ConnectionPort, True).Trim.ToUpper = PotentialPort.WorkIDProperty.GetValue(PotentialPort, True).Trim.ToUpper Then
+                MatchedPotentialPorts.Add(PotentialPort)
                 CompatibleWorkIDCounter += 1
+                Exit For
               End If
             Next
           Next
