@@ -254,7 +254,7 @@ Public Class VeltaNoConnector
             Case cstSwitchConnectorGender
                 If Not InitialiseUserFunctionCall(cstSwitchConnectorGender, False) Then Exit Sub
                 SwitchConnectorGender()
-                CloseUserFunctionCall(cstRenumberConnectorPins)
+                CloseUserFunctionCall(cstSwitchConnectorGender)
                 Exit Sub
 
         End Select
@@ -438,7 +438,7 @@ Public Class VeltaNoConnector
         Dim _List As Dictionary(Of VeltaNoConnector, VeltaNoConnector) = ConnectorAssociations(ParentRootWorkObject)
 
         'testing if list already contains the original connector "Rooticular edition"
-        If _List.ContainsKey(SourceConnector) AndAlso _List(SourceConnector).IsValid Then
+        If SourceConnector IsNot Nothing AndAlso _List.ContainsKey(SourceConnector) AndAlso _List(SourceConnector).IsValid Then
             'if yes : checking if the corresponding connector has been freed
             'we return the connector
             _Connector = _List(SourceConnector)
@@ -453,10 +453,12 @@ Public Class VeltaNoConnector
                 'if yes : checking if the corresponding connector has been freed
                 'we return the connector
                 'we return the connector
-                If _List.ContainsKey(SourceConnector) Then _List.Remove(SourceConnector)
-                ' The old entry is removed first because Dictionary.Add throws on an existing
-                ' key. This is how a connector that is no longer valid gets replaced.
-                _List.Add(SourceConnector, _AssociatedConnector)
+                If SourceConnector IsNot Nothing Then
+                    If _List.ContainsKey(SourceConnector) Then _List.Remove(SourceConnector)
+                    ' The old entry is removed first because Dictionary.Add throws on an existing
+                    ' key. This is how a connector that is no longer valid gets replaced.
+                    _List.Add(SourceConnector, _AssociatedConnector)
+                End If
 
                 _Connector = _AssociatedConnector
             End If
@@ -511,7 +513,7 @@ Public Class VeltaNoConnector
                 'THIS ALSO ENSURE THAT WHEN WE START NUMBERING ONLY THE COMPONENTS
                 'ARE FROZEN
                 For Each _Component As VeltaNoWorkObject In _InitComponentList.List
-                    _Component.WorkIDProperty.SetValue(Me, "")
+                    _Component.WorkIDProperty.SetValue(_Component, "")
                 Next
 
                 '-------------------------------------------------
