@@ -147,8 +147,19 @@ Public Class VeltaNoDWGTools
 
         ' Runs after all entities are added, so the extents cover all of them.
         NewDWGFile.ZoomExtents()
-        ' Declares the drawing's insertion unit as microns.
-        NewDWGFile.Header.InsUnits = WW.Cad.Model.DrawingUnits.Microns
+        ' Declares the drawing's insertion unit as the session unit that the coordinates are written in.
+        Select Case VeltaNoGlobalStuff.Session.Units
+            Case "mm"
+                NewDWGFile.Header.InsUnits = WW.Cad.Model.DrawingUnits.Millimeters
+            Case "cm"
+                NewDWGFile.Header.InsUnits = WW.Cad.Model.DrawingUnits.Centimeters
+            Case "m"
+                NewDWGFile.Header.InsUnits = WW.Cad.Model.DrawingUnits.Meters
+            Case "in"
+                NewDWGFile.Header.InsUnits = WW.Cad.Model.DrawingUnits.Inches
+            Case Else
+                NewDWGFile.Header.InsUnits = WW.Cad.Model.DrawingUnits.Microns
+        End Select
         Return NewDWGFile
     End Function
     Private Function WritePolyline(model As WW.Cad.Model.DxfModel, ExportedObject As VeltaNoExportedObject) As WW.Cad.Model.DxfModel
@@ -424,8 +435,8 @@ Public Class VeltaNoDWGTools
             NewHatch.BoundaryPaths.Add(NewPath)
             Dim NewEllipse2 As New WW.Cad.Model.Entities.DxfHatch.BoundaryPath.EllipseEdge
             NewEllipse2.Center = New WW.Math.Point2D(PointFList.Item(0).X, PointFList.Item(0).Y)
-            NewEllipse2.MajorAxisEndPoint = New WW.Math.Vector2D((NewEllipse.DisplayedAreaWidth * Me.ScalingFactor(Purposes.Export) * Math.Cos((NewEllipse.Angle * Math.PI) / 180)) / 2, (NewEllipse.DisplayedAreaWidth * Me.ScalingFactor(Purposes.Export) * Math.Sin((NewEllipse.Angle * Math.PI) / 180)) / 2)
-            NewEllipse2.MinorToMajorRatio = NewEllipse.DisplayedAreaHeight / NewEllipse.DisplayedAreaWidth
+            NewEllipse2.MajorAxisEndPoint = New WW.Math.Vector2D((RatioHeight * Math.Cos((EllipsisAngle * Math.PI) / 180)) / 2, (RatioHeight * Math.Sin((EllipsisAngle * Math.PI) / 180)) / 2)
+            NewEllipse2.MinorToMajorRatio = RatioWidth / RatioHeight
             NewEllipse2.CounterClockWise = True
             NewEllipse2.StartAngle = 0.0
             NewEllipse2.EndAngle = (Math.PI * 2)
@@ -581,6 +592,7 @@ Public Class VeltaNoDWGTools
             ReferencePoint = CurrentPoint
         Next
 
+        If Angle = 0 Then Return 1
         Return -CInt(Angle / Math.Abs(Angle))
     End Function
     ''' <summary>
@@ -900,6 +912,7 @@ Public Class VeltaNoDWGTools
 
             Dim StartingPoint As Point
             For Each OnePolyline In Polylines
+                CurrentPoints = New List(Of Point)
                 For Each CurrentVector In OnePolyline
                     Dim CurrentPoint3D As WW.Math.Point3D = CType(CurrentVector, WW.Math.Point3D)
                     If CurrentPoints.Count = 0 Then

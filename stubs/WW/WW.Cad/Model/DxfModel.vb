@@ -14,6 +14,10 @@ Namespace WW.Cad.Model
     ''' <summary>The drawing's insertion units, as the header variable $INSUNITS numbers them.</summary>
     Public Enum DrawingUnits
         Unitless = 0
+        Inches = 1
+        Millimeters = 4
+        Centimeters = 5
+        Meters = 6
         Microns = 13
     End Enum
 
