@@ -467,7 +467,7 @@ Public MustInherit Class VeltaNoDrawingObject
             Dim HighLightedColor = Color.FromArgb(128, FillColor.R, FillColor.G, FillColor.B)
             Dim NewBrush = New SolidBrush(HighLightedColor)
             GraphicalDisplayGraphics.FillPath(NewBrush, ScaledAndTranslatedGraphicalPath)
-
+            NewBrush.Dispose()
         End If
         GraphicalDisplayGraphics.DrawPath(LinePen(ZoomRatio, Nothing), ScaledAndTranslatedGraphicalPath)
         Dim ShadowPen As New Pen(AlternativeDarkodeDottedLineColor(BackColor), CInt(LineWidth * ZoomRatio))
@@ -479,6 +479,7 @@ Public MustInherit Class VeltaNoDrawingObject
         Catch ex As Exception
 
         End Try
+        ShadowPen.Dispose()
         ScaledAndTranslatedGraphicalPath.Dispose()
 
         ' Construction points are drawn only when no point is being dragged and the context's
