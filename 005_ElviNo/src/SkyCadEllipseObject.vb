@@ -94,7 +94,7 @@ Public Class VeltaNoEllipseObject
 
         Dim AddedPoint = TryCast(AddedObject, VeltaNoConstructionPoint)
 
-        If AddedPoint Is Nothing Then _CashedPoint1 = Nothing
+        If AddedPoint IsNot Nothing Then _CashedPoint1 = Nothing
     End Sub
 
     Public Overrides Sub RemoveObjectFromChildrenCashes(RemovedObject As VeltaNoObject)
@@ -102,7 +102,7 @@ Public Class VeltaNoEllipseObject
 
         Dim RemovedPoint = TryCast(RemovedObject, VeltaNoConstructionPoint)
 
-        If RemovedPoint Is Nothing Then _CashedPoint1 = Nothing
+        If RemovedPoint IsNot Nothing Then _CashedPoint1 = Nothing
     End Sub
 
     Protected Overrides Function GetDisplayedArea() As Rectangle
@@ -114,8 +114,8 @@ Public Class VeltaNoEllipseObject
     End Function
 
     Protected Overrides Function GetDrawingPath(Optional ZoomRatio As Single = 1.0F) As Drawing2D.GraphicsPath
-        ' Without construction points there is no shape, and Nothing is returned.
-        If ConstructionPoints.Count = 0 Then Return Nothing
+        ' Without a second construction point there is no shape, and Nothing is returned.
+        If Point1 Is Nothing Then Return Nothing
 
         Dim DrawingPath As New Drawing2D.GraphicsPath
         Dim StartPoint As Point = Nothing
