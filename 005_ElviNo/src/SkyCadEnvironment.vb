@@ -301,6 +301,7 @@ Partial Public Class VeltaNoEnvironment : Inherits VeltaNoObject
             _TextSizeAdjustmentSetting = GetSettingByName("Text Size Adjustment")
 
             _TextSizeAdjustmentSetting(True) = value.ToString()
+            _CashedTextSizeAdjustment = value
         End Set
     End Property
 
@@ -321,6 +322,7 @@ Partial Public Class VeltaNoEnvironment : Inherits VeltaNoObject
             Dim Setting As VeltaNoSetting = Me.GetSettingByName("Initial revision class")
             ' Nothing is stored as an empty path.
             If value IsNot Nothing Then Setting(True) = value.HierarchicalPathByString Else Setting(True) = ""
+            _InitialRevisionClass = Nothing
         End Set
     End Property
 
