@@ -258,7 +258,7 @@ Public Class VeltaNoExplorerQueryCell
         Dim ExplorerQueryCellPackage As VeltaNoExplorerQueryCell = CurrentQueryPackage.AddQueryCell(Name, ColumnHeaderText, "")
         If ExplorerQueryCellPackage Is Nothing Then Return PackagedObjects
         ExplorerQueryCellPackage.Query = Query
-        PackagedObjects.Add(ExplorerQueryCellPackage, "")
+        PackagedObjects.Add(ExplorerQueryCellPackage, ID)
 
         'Return packaged objects
         Return PackagedObjects
