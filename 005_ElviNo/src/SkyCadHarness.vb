@@ -415,7 +415,7 @@ Public Class VeltaNoHarness
             End If
         Next
 
-        Return Results
+        Return InterconnectedPorts
     End Function
 
     Private Function GetHarnessContent(Optional ByVal Unfiltered As Boolean = False) As List(Of VeltaNoObject)
@@ -646,7 +646,7 @@ Public Class VeltaNoHarness
 
         For Each CurParentree As VeltaNoWorkObject In CurrentConnectedWorkObject.AllWorkObjects(Nothing, True, False).List
             Dim CurAncestorWorkObject As VeltaNoWorkObject = CurParentree
-            Do While Not CurrentConnectedWorkObject.IsRootObject
+            Do While Not CurAncestorWorkObject.IsRootObject
                 Results = CurAncestorWorkObject.CorrespondingHarnessConnectionPoints(Nothing)
                 ' The first ancestor with a non-empty set of harness connection points wins.
                 If Results IsNot Nothing AndAlso Results.Count > 0 Then
@@ -730,7 +730,7 @@ Public Class VeltaNoHarness
                                             Next
                                         End If
                                         'If it is not new, we don't need to treat it a second time!
-                                        Exit For
+                                        Continue For
                                     End If
                                 Next
                             End If
