@@ -486,7 +486,7 @@ Public Class VeltaNoHarnessBootBlock
 
         ' With fewer than two connections an empty path is returned and cached. Draw and
         ' DrawSelected never use the shape in that case.
-        If ConnectedConnections.Count < 2 Then
+        If ConnectedConnections.Count < 2 OrElse BootExtremityPath Is Nothing Then
 
             Return GraphicsPath
         End If
