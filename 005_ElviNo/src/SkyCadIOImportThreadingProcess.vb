@@ -60,6 +60,16 @@ Public Class VeltaNoIOImportThreadingProcess
                         If LocalThread.IsAlive = False Then Exit While
                     End While
                 Catch ex As Exception
+                    ' Keeps the flag and progress bar in place until the worker thread has
+                    ' finished, then passes the error on.
+                    While LocalThread.IsAlive
+                        Try
+                            Application.DoEvents()
+                        Catch
+                        End Try
+                        Threading.Thread.Sleep(10)
+                    End While
+                    Throw
                 Finally
                     ' Runs even if the wait loop throws, so the flag is always cleared and the
                     ' progress bar released.
@@ -73,6 +83,9 @@ Public Class VeltaNoIOImportThreadingProcess
                 End If
             Case True
                 ImportIOs()
+                If OccuredException IsNot Nothing Then
+                    Throw OccuredException
+                End If
         End Select
     End Sub
 
