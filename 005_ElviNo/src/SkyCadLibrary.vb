@@ -1002,9 +1002,8 @@ Partial Public Class VeltaNoLibrary
 #Region "   Menus and execution    "
 
     Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
-        ' A template must be passed in. A Nothing argument stays Nothing, and GetOrCreateTab below
-        ' is called on it.
-        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = Nothing
+        ' When no template is passed in, a new one is created before GetOrCreateTab below.
+        If UIMenuAndRibbonTemplate Is Nothing Then UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
         Dim CreateSectionTab As VeltaNoRibbonTab
         CreateSectionTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Create/Add")
         Dim ItemCreationSection As VeltaNoRibbonTabSection
@@ -1037,6 +1036,7 @@ Partial Public Class VeltaNoLibrary
                     Session.CloseUserFunctionCall(RibbonItem.FunctionCall, False)
                     Exit Sub
                 End If
+                MyBase.ExecuteFunctionCall(RibbonItem, MultiItems)
 
             Case cstCreateLibraryFolder
                 InitialiseUserFunctionCall(cstCreateLibraryFolder, False)
