@@ -51,13 +51,16 @@ Public Class VeltaNoLibraryFolderLoadingThreadingProcess
                 Catch ex As Exception
                 Finally
                     ThreadingInProcess = False
-                    Me.ProgressBar.Dispose()
+                    If Me.ProgressBar IsNot Nothing Then Me.ProgressBar.Dispose()
                 End Try
                 If OccuredException IsNot Nothing Then
                     Throw OccuredException
                 End If
             Case True
                 LoadThumbnails()
+                If OccuredException IsNot Nothing Then
+                    Throw OccuredException
+                End If
         End Select
     End Sub
     Private Sub LoadThumbnails()
@@ -73,6 +76,7 @@ Public Class VeltaNoLibraryFolderLoadingThreadingProcess
             ' Kept for the constructor to rethrow on the calling thread after the wait loop and
             ' cleanup.
             OccuredException = ex
+            LibraryFolderContentLoading = False
             If Session.LastStackTrace.Trim() = "" Then
                 Session.LastStackTrace = ex.StackTrace
             End If
