@@ -139,8 +139,8 @@ Public Class VeltaNoLineSegmentObject
 
 	Protected Overrides Function GetDrawingPath(Optional ZoomRatio As Single = 1) As GraphicsPath
 
-		' With no construction points yet, callers get no path.
-		If Me.ConstructionPoints.Count = 0 Then
+		' With fewer than two construction points yet, callers get no path.
+		If Me.ConstructionPoints.Count < 2 Then
 			Return Nothing
 		End If
 
