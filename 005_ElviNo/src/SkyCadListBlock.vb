@@ -255,14 +255,15 @@ Public Class VeltaNoListBlock
         Get
             If _CashedFontSizePropertyDefinition Is Nothing Then
                 _CashedFontSizePropertyDefinition = Me.Class.PropertyDefinition("Font size")
-                _CashedFontSize = _CashedFontSizePropertyDefinition.GetValue(Me)
+                Dim StoredFontSize As Single = CSng(_CashedFontSizePropertyDefinition.GetValue(Me))
                 ' The stored size is multiplied by 10 and by the environment text size adjustment.
                 ' The field is an Integer, so the result is rounded. Example: a stored 2.5 with
                 ' adjustment 1 reads as 25.
-                _CashedFontSize *= 10 'To be able to extract different font sizes
+                StoredFontSize *= 10 'To be able to extract different font sizes
                 If Me.Environment Is Nothing = False Then
-                    _CashedFontSize *= Me.Environment.TextSizeAdjustment
+                    StoredFontSize *= Me.Environment.TextSizeAdjustment
                 End If
+                _CashedFontSize = CInt(StoredFontSize)
             End If
             Return _CashedFontSize
         End Get
@@ -310,7 +311,7 @@ Public Class VeltaNoListBlock
                     _CashedWidth += CachedColumn.Width
                 Next
                 If _CashedWidth < CInt(Me.HeaderDisplayedArea.Width / Me.Scale) Then
-                    _CashedWidth = Me.HeaderDisplayedArea.Width
+                    _CashedWidth = CInt(Me.HeaderDisplayedArea.Width / Me.Scale)
                 End If
             End If
             Return _CashedWidth
@@ -348,6 +349,7 @@ Public Class VeltaNoListBlock
         Get
             If _StringFormatCashed = False Then
                 _CashedStringFormat = New StringFormat()
+                _StringFormatCashed = True
             End If
             Return _CashedStringFormat
         End Get
@@ -875,8 +877,10 @@ Public Class VeltaNoListBlock
                         TextsGraphicsPath.AddPath(GraphicsPath, False)
                     End If
                     GraphicsPath.Dispose()
-                    Y -= Row.Height
+                Else
+                    SampleGraphicsPath.Dispose()
                 End If
+                Y -= Row.Height
             Next
             ' Text positions stay in unscaled units; the scale is applied when drawing, unlike the
             ' line paths.
@@ -1136,6 +1140,9 @@ Public Class VeltaNoListBlock
             'Discard the object of the exported list objects.
             Return AlreadyExportedObjects
         End If
+        If AlreadyExportedObjects Is Nothing Then
+            AlreadyExportedObjects = New List(Of VeltaNoExportedObject)
+        End If
         ' An exception in any step drops that step and the later ones, but the base export still
         ' runs.
         Try
@@ -1170,8 +1177,8 @@ Public Class VeltaNoListBlock
             Dim LoopedPointList As New Generic.List(Of Point)
             LoopedPointList.Add(New Point(CInt(LoopedLocationPoint.X), CInt(LoopedLocationPoint.Y)))
             LoopedPointList.Add(New Point(CInt(LoopedOppositePoint.X), CInt(LoopedOppositePoint.Y)))
-            ' AlreadyExportedObjects must not be Nothing here; only the text export creates the
-            ' list.
+            ' AlreadyExportedObjects must not be Nothing here; GetExportedObjects creates the
+            ' list before this runs.
             AlreadyExportedObjects.Add(New VeltaNoExportedPolyLineObject(LoopedPointList, ContourPen(ZoomRatio).Color, ContourPen(ZoomRatio).Width, Me.ContourLineStyle, False, False, Color.White))
         Next
         ResultingPath.Dispose()
