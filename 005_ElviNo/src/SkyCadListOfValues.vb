@@ -126,9 +126,9 @@ Public Class VeltaNoListOfValues
 
     ' Sub called to add a new value to the list
     Public Sub AddValue(ByVal NewValue As String)
-        ' Presence is a substring test on the whole text. For example, with Values "Red" CrLf
-        ' "Blue", AddValue("Re") adds nothing.
-        If Not Me.Values.Contains(NewValue) Then
+        ' Presence is an exact match against each entry. For example, with Values "Red" CrLf
+        ' "Blue", AddValue("Red") adds nothing.
+        If Array.IndexOf(Me.ValuesArray, NewValue) < 0 Then
             ' The separator is added only when text already exists, so adding "B" to "A" gives "A"
             ' CrLf "B".
             If Not Me.Values.Trim = "" Then Me.Values += ControlChars.CrLf
@@ -148,8 +148,8 @@ Public Class VeltaNoListOfValues
 
         ' Get the environment in which the list of values is stored.
         Dim ParentEnvironment As VeltaNoEnvironment = TryCast(Me.Parent(False), VeltaNoEnvironment)
-        ' A list that is not stored in an environment returns Nothing, not the dictionary.
-        If ParentEnvironment Is Nothing Then Return Nothing
+        ' A list that is not stored in an environment returns the dictionary as it is.
+        If ParentEnvironment Is Nothing Then Return PackagedObjects
 
         ' Package the parent environment.
         PackagedObjects = ParentEnvironment.Package(SourceObjectToPackage, PackagedObjects)
