@@ -376,7 +376,7 @@ Public Class VeltaNoLocation
 
     Public Overrides Sub ExecuteFunctionCall(ByVal RibbonItem As VeltaNoRibbonItem, Optional ByVal MultiItems As Boolean = False)
         Dim strElementaryFunctionCall As String = RibbonItem.GetElementaryFunctionCall
-        MyBase.ExecuteFunctionCall(RibbonItem)
+        MyBase.ExecuteFunctionCall(RibbonItem, MultiItems)
         Return
     End Sub
 
@@ -417,7 +417,7 @@ Public Class VeltaNoLocation
     End Function
 
     ''' <summary>
-    ''' The result is decided by substring containment of the hierarchical path strings. When
+    ''' The result is decided by object containment through IsSubObjectOf. When
     ''' the two objects are the same, only IncludeItself decides the answer.
     ''' </summary>
     Public Function IsSubLocationOf(ByVal SourceLocation As VeltaNoLocation, Optional ByVal IncludeItself As Boolean = True) As Boolean
@@ -432,7 +432,7 @@ Public Class VeltaNoLocation
             End Select
         End If
 
-        Return HierarchicalPathByString.Contains(SourceLocation.HierarchicalPathByString)
+        Return IsSubObjectOf(SourceLocation)
     End Function
 
     ''' <summary>
@@ -449,7 +449,7 @@ Public Class VeltaNoLocation
         If objLocation Is Nothing Then Return False
 
         Try
-            If HierarchicalPathByString.Contains(objLocation.HierarchicalPathByString) Then Return True
+            If IsSubLocationOf(objLocation) Then Return True
         Catch ex As Exception
 
         End Try
@@ -955,7 +955,7 @@ Public Class VeltaNoLocation
 
             DeleteObject(, False)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
