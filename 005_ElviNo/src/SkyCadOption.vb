@@ -831,7 +831,7 @@ Public Class VeltaNoOption
                             "VeltaNo",
                             MessageBoxButtons.OK,
                             MessageBoxIcon.Hand)
-            Me.DeleteObject(True, True, False, False)
+            NewOption.DeleteObject(True, True, False, False)
             NewOption = Nothing
         End If
         Return NewOption
