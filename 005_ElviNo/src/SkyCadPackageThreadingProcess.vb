@@ -62,6 +62,15 @@ Public Class VeltaNoPackageThreadingProcess
                         If LocalThread.IsAlive = False Then Exit While
                     End While
                 Catch ex As Exception
+                    ' Keep waiting for the worker before the progress display is disposed.
+                    While LocalThread.IsAlive
+                        Try
+                            Application.DoEvents()
+                        Catch
+                        End Try
+                        Threading.Thread.Sleep(10)
+                    End While
+                    Throw
                 Finally
                     ThreadingInProcess = False
                     ' Disposed in Finally so the progress display closes even when the wait loop
@@ -73,6 +82,9 @@ Public Class VeltaNoPackageThreadingProcess
                 End If
             Case True
                 Package()
+                If OccuredException IsNot Nothing Then
+                    Throw OccuredException
+                End If
         End Select
     End Sub
 
