@@ -148,6 +148,10 @@ Public Class VeltaNoPhantomDrawingObjects
         ' Paths are disposed whatever the value of disposing.
         If Not Me.disposedValue Then
             If disposing Then
+                If _LinePen IsNot Nothing Then
+                    _LinePen.Dispose()
+                    _LinePen = Nothing
+                End If
             End If
 
             'Dispose of everything
