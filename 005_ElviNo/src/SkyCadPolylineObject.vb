@@ -269,13 +269,14 @@ Public Class VeltaNoPolylineObject
 		If Me.Fill = True Then
 			Dim MyBrush As New SolidBrush(Me.FillColor)
 			GraphicalDisplayGraphics.FillPath(MyBrush, ScaledPath)
+			MyBrush.Dispose()
 		End If
 
 		If Me.DrawLine = True Then
 			Me.DrawScaledPolylinePath(GraphicalDisplayGraphics, ScaledPath, Me(ZoomRatio, Context))
-			ScaledPath.Dispose()
-			ScaledPath = Nothing
 		End If
+		ScaledPath.Dispose()
+		ScaledPath = Nothing
 
 	End Sub
 
@@ -346,6 +347,7 @@ Public Class VeltaNoPolylineObject
 			SemiTransparentColor = Color.FromArgb(128, CInt(Me.FillColor.R), CInt(Me.FillColor.G), CInt(Me.FillColor.B))
 			Dim MyBrush As New SolidBrush(SemiTransparentColor)
 			GraphicalDisplayGraphics.FillPath(MyBrush, ScaledPath)
+			MyBrush.Dispose()
 		End If
 		' Draw on line
 		Me.DrawScaledPolylinePath(GraphicalDisplayGraphics, ScaledPath, Me(ZoomRatio, Nothing))
@@ -362,6 +364,7 @@ Public Class VeltaNoPolylineObject
 		MyPen.DashCap = System.Drawing.Drawing2D.DashCap.Round
 
 		Me.DrawScaledPolylinePath(GraphicalDisplayGraphics, ScaledPath, MyPen)
+		MyPen.Dispose()
 
 		ScaledPath.Dispose()
 		ScaledPath = Nothing
