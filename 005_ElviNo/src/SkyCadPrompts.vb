@@ -79,18 +79,24 @@ Public Class VeltaNoPrompts
 
     ''' <summary>
     ''' Resolves "[P:ID]" markers one at a time. Example: "[P:Save] now" gives StartIndex 0 and
-    ''' EndIndex 7, so "[P:Save]" is replaced with GetPrompt("Save"). The marker must hold the first
-    ''' "]" in the text. A prompt must not reach itself through sub-prompts, or this loop never
+    ''' EndIndex 7, so "[P:Save]" is replaced with GetPrompt("Save"). The marker ends at the first
+    ''' "]" after its prefix. A prompt must not reach itself through sub-prompts, or this loop never
     ''' ends.
     ''' </summary>
     Private Function ReplaceSubPrompts(ByVal CurrentPrompt As String) As String
         While True
             If CurrentPrompt.Contains(cstSubPromptPrefix) Then
                 Dim StartIndex = CurrentPrompt.IndexOf(cstSubPromptPrefix, 0)
-                Dim EndIndex = CurrentPrompt.IndexOf(cstSubPromptSuffix, 0)
+                Dim EndIndex = CurrentPrompt.IndexOf(cstSubPromptSuffix, StartIndex)
+                If EndIndex < 0 Then Return CurrentPrompt
                 Dim TempToReplace = CurrentPrompt.Substring(StartIndex, EndIndex - StartIndex + 1)
                 Dim TempToLookFor = TempToReplace.Substring(cstSubPromptPrefix.Length, TempToReplace.Length - (cstSubPromptPrefix.Length + 1))
-                CurrentPrompt = CurrentPrompt.Replace(TempToReplace, GetPrompt(TempToLookFor))
+                Dim SavedVariables As New Dictionary(Of String, String)(Me.Variables)
+                Dim SubPromptText = GetPrompt(TempToLookFor)
+                For Each SavedVariable In SavedVariables
+                    Me.Variables(SavedVariable.Key) = SavedVariable.Value
+                Next
+                CurrentPrompt = CurrentPrompt.Replace(TempToReplace, SubPromptText)
             Else
                 Return CurrentPrompt
             End If
