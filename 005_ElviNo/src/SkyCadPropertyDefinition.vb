@@ -637,9 +637,8 @@ Partial Public Class VeltaNoPropertyDefinition
     Dim ClonedPropertyDefinition As VeltaNoPropertyDefinition = ParentClass.AddPropertyDefinition(Me.Name, Me.PropertyType, Me.PropertyDefaultValue(True), MyBase.IsSystem, MyBase.[ReadOnly], False, Me.ObjectID)
     If ClonedPropertyDefinition Is Nothing Then Return Nothing
     For Each CurrSetting As VeltaNoSetting In Me.Settings.List
-      ' Every setting whose value differs from Name is copied as raw text. This also skips any
-      ' other setting whose value equals the name.
-      If CurrSetting.ValueString(True) <> Me.Name Then
+      ' Every setting other than Name is copied as raw text.
+      If CurrSetting.Name <> "Name" Then
         ClonedPropertyDefinition.AddSetting(CurrSetting.Name, CurrSetting.ValueType, CurrSetting.ValueString(False), CurrSetting.[ReadOnly], True, CurrSetting.Displayed, False)
       End If
     Next
