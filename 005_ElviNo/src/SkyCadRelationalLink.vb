@@ -159,6 +159,7 @@ Public Class VeltaNoRelationalLink
                     IsDeleted = True
                     Return False
                 End If
+                Return False
             End If
 
             Select Case True
@@ -384,12 +385,12 @@ Public Class VeltaNoRelationalLink
             Case OriginalObject Is Source
                 ClonedLink._Source = ClonedObject
                 If Not ClonedLink._Source Is Nothing Then
-                    ClonedLink._Source.AddToLinkedObjects(ClonedLink, ClonedLink._Source.GetDictionaryIndexforRelation(Me))
+                    ClonedLink._Source.AddToLinkedObjects(ClonedLink, OriginalObject.GetDictionaryIndexforRelation(Me))
                 End If
             Case OriginalObject Is Destination
                 ClonedLink._Destination = ClonedObject
                 If Not ClonedLink._Destination Is Nothing Then
-                    ClonedLink._Destination.AddToLinkedObjects(ClonedLink, ClonedLink._Destination.GetDictionaryIndexforRelation(Me))
+                    ClonedLink._Destination.AddToLinkedObjects(ClonedLink, OriginalObject.GetDictionaryIndexforRelation(Me))
                 End If
         End Select
     End Sub
@@ -627,7 +628,7 @@ Public Class VeltaNoRelationalLink
             _DestinationDictionaryIndex = SourceLink._DestinationDictionaryIndex
             _SourceID = SourceLink._SourceID
             _SourceDictionaryIndex = SourceLink._SourceDictionaryIndex
-            _CommonParentID = SourceLink._CommonID
+            _CommonParentID = SourceLink._CommonParentID
             _CardinalityRuleID = SourceLink._CardinalityRuleID
             _SubContextualLinkIDs = SourceLink._SubContextualLinkIDs
             _ContextualLinkID = SourceLink._ContextualLinkID
@@ -729,10 +730,10 @@ Public Class VeltaNoRelationalLink
         If Not CardinalityRule Is Nothing Then CardinalityRuleName = CardinalityRule.Name
         Dim NewLink As VeltaNoRelationalLink = Nothing
         Select Case True
-            Case MappedObjects.ContainsKey(SourceObject)
+            Case Not SourceObject Is Nothing AndAlso MappedObjects.ContainsKey(SourceObject)
                 Dim NewObject As VeltaNoObject = MappedObjects(SourceObject)
                 NewLink = NewObject.LinkWith(Destination, CardinalityRuleName, NewContextualLink, False)
-            Case MappedObjects.ContainsKey(DestinationObject)
+            Case Not DestinationObject Is Nothing AndAlso MappedObjects.ContainsKey(DestinationObject)
                 Dim NewObject As VeltaNoObject = MappedObjects(DestinationObject)
                 NewLink = Source.LinkWith(NewObject, CardinalityRuleName, NewContextualLink, False)
         End Select
@@ -943,6 +944,7 @@ Public Class VeltaNoRelationalLink
             If _ContextualLinkID Is Nothing Then _ContextualLinkID = ""
             Writer.Write(_ContextualLinkID)
         End If
+        Return True
     End Function
 
     ''' <summary>
@@ -1073,8 +1075,8 @@ Public Class VeltaNoRelationalLink
             _SourceDictionaryIndex = CType(ObjectSnapShot.ReadItem, Integer)
             OId = CType(ObjectSnapShot.ReadItem, String)
             _CommonParent = SetReference(OId, LoadedVeltaNoBaseObjects, ExtendedObjectsCollection)
+            Dim RuleId As String = CType(ObjectSnapShot.ReadItem, String)
             If Not CurrentEnvironment Is Nothing Then
-                Dim RuleId As String = CType(ObjectSnapShot.ReadItem, String)
                 If RuleId <> "" Then
                     ' A rule that is neither loaded nor extended is looked up by ID in the
                     ' environment.
