@@ -371,7 +371,7 @@ Public Class VeltaNoRevision
                 ' Initialise the description.
                 Me.Description = ""
                 Me.ApprovedBy = ""
-                Me.ClosedDate = Today
+                Me.Class("Date", True).SetValue(Me, "", True, False)
             End If
         End If
 
@@ -633,6 +633,7 @@ Public Class VeltaNoRevision
             ' A change on an external reference is undone.
             Session.ShowMessage("Can't modify a revision on an external reference (when sub-object comes from the catalogue).", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Session.Undo(True)
+            Exit Sub
         End If
         ' Verify the information provided by the Incoming value holder
         If Not Me.CheckIfRevisionBeingClosed(ValueHolder) Then
