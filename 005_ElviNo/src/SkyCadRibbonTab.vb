@@ -520,7 +520,9 @@ Public Class VeltaNoRibbonTab
 
     Public Sub DrawTabContour(ByVal RibbonGraphics As Graphics)
         If Not Displayed Then Exit Sub
-        RibbonGraphics.DrawPath(ContourPen, BorderPath)
+        Using ContourPath As GraphicsPath = BorderPath
+            RibbonGraphics.DrawPath(ContourPen, ContourPath)
+        End Using
     End Sub
 
     Private Sub DrawBottomThroughLines(ByVal RibbonGraphics As Graphics, ByVal RibbonWidth As Integer)
@@ -539,11 +541,11 @@ Public Class VeltaNoRibbonTab
         Dim gp As New GraphicsPath()
         ' This is an open path: up the left side, across two rounded top corners, and down the
         ' right side. It has no bottom edge, so the tab stays open towards its sections.
-        gp.AddLine(area.Left, area.Height, area.Left, radius)
+        gp.AddLine(area.Left, area.Bottom - 1, area.Left, area.Top + radius)
         gp.AddArc(area.Left, area.Top, radius * 2, radius * 2, 180, 90)
         ' The right side uses Right - 1 so the outline stays inside the tab's own width.
         gp.AddArc(area.Right - (radius * 2) - 1, area.Top, radius * 2, radius * 2, 270, 90)
-        gp.AddLine(area.Right - 1, radius, area.Right - 1, area.Height)
+        gp.AddLine(area.Right - 1, area.Top + radius, area.Right - 1, area.Bottom - 1)
         Return gp
     End Function
 
