@@ -81,11 +81,11 @@ Public Class VeltaNoRibbonTabSection
                 Case Else
                     ' Each call walks back through the previous displayed sections' DisplayedArea,
                     ' so the cost grows with the section's position. With no previous displayed
-                    ' section, the section starts at x = 5.
+                    ' section, the section starts where the first section would.
                     Dim section As VeltaNoRibbonTabSection = ParentRibbonTab.PreviousDisplayedSection(ind)
                     ' The 20-pixel gap leaves room for the separator drawn by Draw.
                     If section IsNot Nothing Then Return ParentRibbonTab.PreviousDisplayedSection(ind).DisplayedArea.Right + 20 _
-                    Else Return 5
+                    Else Return ParentRibbonTab.ItemsTrayOffSet + 5
             End Select
         End Get
     End Property
