@@ -215,7 +215,7 @@ Public Class VeltaNoSelectedUIItemList
             If ReferenceDictionary IsNot Nothing Then
                 Dim Difference = ReferenceDictionary.Count - _ParenthoodReferenceDictionary.Count
                 For Index = 1 To Difference
-                    ReferenceDictionary.Remove(ReferenceDictionary.List.Item(ReferenceDictionary.Count - Index))
+                    ReferenceDictionary.Remove(ReferenceDictionary.List.Item(ReferenceDictionary.Count - 1))
                 Next
                 Dim TempDictionary As New VeltaNoDictionary
                 For Index = _ParenthoodReferenceDictionary.Count - 1 To 0 Step -1
