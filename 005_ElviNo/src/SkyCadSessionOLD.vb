@@ -245,6 +245,7 @@ Partial Public Class VeltaNoSession
             InvertGraphicsCoordinates(e.Graphics, CurrentGraphicalObject)
 
         Catch ex As Exception
+            VeltaNoGlobalStuff.DrawForPrint = False
             ' Any error empties the queue, so a later page event stops printing instead of
             ' retrying the same object.
             ObjectsToPrint.Clear()
