@@ -227,7 +227,7 @@ Public Class VeltaNoSessionSettings
 
     Public ReadOnly Property SyncRoot As Object Implements System.Collections.ICollection.SyncRoot
         Get
-            Return Nothing
+            Return DirectCast(Me.Settings, System.Collections.ICollection).SyncRoot
         End Get
     End Property
 
