@@ -73,7 +73,7 @@ Public Class VeltaNoSplineObject
             myControlPoints(I) = myEndPoint
         Next
 
-        DrawingPath.AddCurve(myControlPoints)
+        If cnt > 0 Then DrawingPath.AddCurve(myControlPoints)
 
         ' CloseFigure joins the last point back to the first.
         If Closed Then DrawingPath.CloseFigure()
