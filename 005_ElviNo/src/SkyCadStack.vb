@@ -12,7 +12,10 @@ Public Class VeltaNoStack
 #End Region
 
 #Region "contained overrides"
-
+    Public Shadows Sub Clear()
+        MyBase.Clear()
+        Me._InnerHashSet.Clear()
+    End Sub
 #End Region
 
 #Region "Exposed Properties"
