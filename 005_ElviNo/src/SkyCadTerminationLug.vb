@@ -146,6 +146,7 @@ Public Class VeltaNoTerminationLug
             Select Case True
                 Case Me.Class Is Nothing
                     Me.DeleteObject(True, True, False, False)
+                    Exit Sub
 
                 Case Me.Class.IsSubClassOf("Harness terminal connection", True)
                     ' If the named query is absent, SelectQuery stays Nothing and the explorer is
@@ -166,6 +167,7 @@ Public Class VeltaNoTerminationLug
 
                 Case Else
                     Me.DeleteObject(True, True, False, False)
+                    Exit Sub
             End Select
 
 
