@@ -96,7 +96,9 @@ Partial Public Class VeltaNoWorkObject
                 Dim connector As VeltaNoConnector = TryCast(workObject, VeltaNoConnector)
                 If connector IsNot Nothing Then
                     For Each pin As VeltaNoConnectorPin In connector.ChildrenPins.List
-                        representationCount += pin.LinkedWorkBlocks.Count
+                        For Each pinBlock As VeltaNoWorkBlock In pin.LinkedWorkBlocks.List
+                            If Not pinBlock.RepresentationBlock Then representationCount += 1
+                        Next
                     Next
                 End If
                 For Each layoutBlock As VeltaNoLayoutBlock In workObject.ChildrenLayouts.List
