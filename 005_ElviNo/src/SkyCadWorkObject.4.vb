@@ -73,7 +73,7 @@ Partial Public Class VeltaNoWorkObject
 
         Dim tmpFirstWorkObjectWithID As VeltaNoWorkObject = Me.FirstWorkFieldObjectWithIDUp(True)
         If tmpFirstWorkObjectWithID Is Nothing Then
-            tmpIDValue = ""
+            Return ""
         Else
             tmpIDValue = tmpFirstWorkObjectWithID.WorkIDProperty.GetValue(tmpFirstWorkObjectWithID, True)
         End If
@@ -238,9 +238,9 @@ Partial Public Class VeltaNoWorkObject
                         If tmpParentObject.EvaluateEquation(QueryParameters.WhereClause, tmpParentObject) <> cstVeltaNoFALSE Then
                             QueryResult.ResultList.Add(tmpCurrentInstance)
                             Dim tmpParentDisplayedLabel As String = tmpParentObject.DisplayedLabelV2(Nothing, True, "-")
-                            ' A label is appended only when its text is not already in the result,
+                            ' A label is appended only when it is not already one of the listed labels,
                             ' so each parent appears once.
-                            If Not QueryResult(True).Contains(tmpParentDisplayedLabel) Then
+                            If Array.IndexOf(QueryResult(True).Split(New String() {" " & QueryParameters.Separator & " "}, StringSplitOptions.None), tmpParentDisplayedLabel) < 0 Then
                                 If QueryResult(True) <> "" Then
                                     QueryResult(True) &= " " & QueryParameters.Separator & " "
                                 End If
