@@ -122,7 +122,7 @@ Partial Public Class VeltaNoWorkObject
                 End If
             Next
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
