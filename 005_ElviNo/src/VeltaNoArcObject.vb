@@ -242,6 +242,7 @@ Partial Public Class VeltaNoArcObject
 
             Case ArcCalculationResult.Line
               NewPath.AddLine(StartPoint, EndPoint1)
+              NewPath.AddLine(EndPoint1, EndPoint2)
 
             Case ArcCalculationResult.Arc
               _RelativeCenter = CenterPoint
@@ -431,7 +432,7 @@ Partial Public Class VeltaNoArcObject
     End If
 
     ' Test if the arc is indeed a line
-    If (Math.Abs(m1Normal - m2Normal) < 0.01) And m1NormalDone And m2NormalDone Then
+    If ((Math.Abs(m1Normal - m2Normal) < 0.01) And m1NormalDone And m2NormalDone) OrElse (Not m1NormalDone And Not m2NormalDone) Then
       Return ArcCalculationResult.Line
     End If
 
