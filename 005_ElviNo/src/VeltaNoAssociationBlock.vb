@@ -123,7 +123,7 @@ Partial Public Class VeltaNoAssociationBlock
 
         Dim oldScale As Single = 1.0
         Me.GetScaleFactors(Context, ZoomRatio, ConsiderScale:=ConsiderScale, Scale:=oldScale)
-        Dim oldPath As Drawing2D.GraphicsPath = Me.GetScaledAndTranslatedPath(CType(Me.BlockPath.Clone, Drawing2D.GraphicsPath), ZoomRatio, ZoomRatio, oldContextAngle, oldContextPosition)
+        Dim oldPath As Drawing2D.GraphicsPath = Me.GetScaledAndTranslatedPath(CType(Me.BlockPath.Clone, Drawing2D.GraphicsPath), oldScale, ZoomRatio, oldContextAngle, oldContextPosition)
 
         oldPath = GetPathOffSetted(oldPath, ZoomRatio * contextParentElement.Scale, MarginOffSet)
 
@@ -170,6 +170,8 @@ Partial Public Class VeltaNoAssociationBlock
         If Me.TopLevelParentGraphicalElement Is RootGraphicalElement Then oldPath = GetPathOffSetted(oldPath)
 
         If oldPath.IsVisible(SourcePoint) = True Then oldResult = True
+
+        oldPath.Dispose()
 
         Return oldResult
     End Function
@@ -481,6 +483,8 @@ Partial Public Class VeltaNoAssociationBlock
 
         GraphicalDisplayGraphics.DrawPath(backGroundPen, oldPath)
 
+        backGroundPen.Dispose()
+
         oldPath.Dispose()
 
         'Draw construction points
@@ -525,6 +529,7 @@ Partial Public Class VeltaNoAssociationBlock
         End If
 
         Me._BlockTextCashed = False
+        Me._CardinalityRuleNameCashed = False
 
         Me._CashedBackGroundColor = Nothing
         If Me._CashedBackGroundBrush Is Nothing = False Then
@@ -809,7 +814,7 @@ Partial Public Class VeltaNoAssociationBlock
             End If
 
             If objectHasRightClass = False Then
-                MyBase.Session.ActiveUI.ShowMessage("You must select a " + Me.WorkObjectClass.Name + ".", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                MyBase.Session.ActiveUI.ShowMessage("You must select a " + If(Me.WorkObjectClass Is Nothing, "work object", Me.WorkObjectClass.Name) + ".", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 Me.DeleteObject(False, False, False, False)
                 Exit Sub
             End If
@@ -854,7 +859,7 @@ Partial Public Class VeltaNoAssociationBlock
                 Exit Sub
         End Select
 
-        MyBase.ExecuteFunctionCall(RibbonItem)
+        MyBase.ExecuteFunctionCall(RibbonItem, MultiItems)
     End Sub
     ''' <summary>
     ''' Creates and links a new work object only when a class is configured and no "Represents" link
@@ -998,7 +1003,7 @@ Partial Public Class VeltaNoAssociationBlock
         Return newList
     End Function
     Public Overrides Sub SetPositionedGraphicsPath(ByVal Purpose As VeltaNoPhantomDrawingObjects.Purposes)
-        Dim oldLocalGraphicsPath As Drawing2D.GraphicsPath = CType(Me.GetBlockPath.Clone, Drawing2D.GraphicsPath)
+        Dim oldLocalGraphicsPath As Drawing2D.GraphicsPath = Me.GetBlockPath
         Dim oldContextAngle As Integer = Me.GetCombinedAngles(Me.GetNaturalGraphicalContext)
 
         'As blocks cant be scaled for now, the parentscale will be used.
