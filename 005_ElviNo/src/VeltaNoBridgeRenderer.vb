@@ -59,8 +59,8 @@ Public Class VeltaNoBridgeRenderer
 
                 For Each Family As VeltaNoDictionary In BridgeFamilyCollection
 
+                    Dim BridgeGP As GraphicsPath = New GraphicsPath()
                     Try
-                        Dim BridgeGP As GraphicsPath = New GraphicsPath()
                         Dim BridgeStart As VeltaNoTerminalJunction = Nothing
                         Dim BridgeEnd As VeltaNoTerminalJunction = Nothing
 
@@ -93,9 +93,12 @@ Public Class VeltaNoBridgeRenderer
                         ' is left out entirely, dots included.
                         If Not pStart.Equals(pEnd) Then
                             _BridgeFamilyGraphicsPathsCollection.Add(Family, BridgeGP)
+                        Else
+                            BridgeGP.Dispose()
                         End If
 
                     Catch ex As Exception
+                        BridgeGP.Dispose()
                     End Try
 
                 Next
@@ -300,7 +303,7 @@ Public Class VeltaNoBridgeRenderer
 
     ''' <summary>
     ''' Every junction of every family must already have a dot. A missing one throws, and the Catch
-    ''' then ends the whole export, returning only the objects added so far.
+    ''' then skips the rest of that family and continues with the next one.
     ''' </summary>
     Public Function GetExportedObjects(ByVal GraphicalContext As VeltaNoDictionary, Optional ByVal AlreadyExportedObjects As List(Of VeltaNoExportedObject) = Nothing) As List(Of VeltaNoExportedObject)
         If AlreadyExportedObjects Is Nothing Then
@@ -316,6 +319,7 @@ Public Class VeltaNoBridgeRenderer
             IndexDotRectangle.Height = IndexDotRectangle.Width
 
             For Each Family As VeltaNoDictionary In BridgeFamilyCollection
+                Try
                 Dim BridgeGP As GraphicsPath = New GraphicsPath()
 
                 For Each Txml As VeltaNoTerminalJunction In Family.List
@@ -346,7 +350,9 @@ Public Class VeltaNoBridgeRenderer
                 Dim PolyLineCoordinatesList As List(Of Point) = New List(Of Point)()
                 PolyLineCoordinatesList.Add(pStartScale)
                 PolyLineCoordinatesList.Add(pEndScale)
-                AlreadyExportedObjects.Add(New VeltaNoExportedPolyLineObject(PolyLineCoordinatesList, Color.White, CInt(ParentTSHeader.BridgeLineWidth * ParentTSHeader.GetContextScale(GraphicalContext, False)), VeltaNoDrawingObject.LineStyles.Plain, False, False, Color.White))
+                AlreadyExportedObjects.Add(New VeltaNoExportedPolyLineObject(PolyLineCoordinatesList, ParentTSHeader.BridgeLineColor, CInt(ParentTSHeader.BridgeLineWidth * ParentTSHeader.GetContextScale(GraphicalContext, False)), VeltaNoDrawingObject.LineStyles.Plain, False, False, Color.White))
+                Catch ex As Exception
+                End Try
             Next
 
         Catch ex As Exception
