@@ -344,7 +344,7 @@ Public Class VeltaNoCableIndicator
             ' from GetGraphicsPath.
             Dim TmpPoint1LastPosition As Point = VeltaNoGraphicalObject.GetRotatedPoint(Point1.StoredPosition, -InducedAngle)
 
-            If Point1.StoredPosition.X > 0 Then
+            If TmpPoint1LastPosition.X > 0 Then
                 'point 1 is positive
                 MinX = 0 : MaxX = TmpPoint1LastPosition.X
             Else
@@ -1061,7 +1061,7 @@ Public Class VeltaNoCableIndicator
                     ' Top-most cables are compared, so wires in nested cables count as the same
                     ' cable. The first wire with a parent cable sets the candidate.
                     tmp_HarnessCable = tmp_Wire.ParentCable.TopMostCable
-                ElseIf tmp_Wire.ParentCable.TopMostCable IsNot tmp_HarnessCable Then
+                ElseIf tmp_Wire.ParentCable IsNot Nothing AndAlso tmp_Wire.ParentCable.TopMostCable IsNot tmp_HarnessCable Then
                     'set connection as invalid
                     tmp_HarnessCable = Nothing : tmp_CableConnectionError = True
                     ' Wires from two different top-most cables leave no single cable to choose.
