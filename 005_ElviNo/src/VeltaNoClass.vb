@@ -99,6 +99,7 @@
         ' The list type and raw list below are applied to an existing definition as well, whatever
         ' Update says.
         Dim NewPropertyDef As VeltaNoPropertyDefinition = AddPropertyDefinition(Name, Type, DefaultValue, IsSystem, [ReadOnly], Update, PropertyDefObjectID)
+        If NewPropertyDef Is Nothing Then Return Nothing
         NewPropertyDef.PropertyListType = ListType
         NewPropertyDef(False, Nothing) = RawList
         Return (NewPropertyDef)
@@ -254,7 +255,7 @@
             For Each CurrentChildObject As VeltaNoBaseObject In Me.Children.List
                 Dim CustomQuery As VeltaNoCustomQuery = TryCast(CurrentChildObject, VeltaNoCustomQuery)
                 If Not CustomQuery Is Nothing Then Result.Add(CustomQuery, CustomQuery.Name)
-                If VeltaNoObject.VeltaNoTypeTest(CurrentChildObject, GetType(VeltaNoCustomQuery)) Then
+                If CustomQuery Is Nothing AndAlso VeltaNoObject.VeltaNoTypeTest(CurrentChildObject, GetType(VeltaNoCustomQuery)) Then
                     Dim BaseObject As VeltaNoObject = CurrentChildObject
                     Result.Add(BaseObject, BaseObject.GetSettingByName("Name").Value(True))
                 End If
@@ -1078,7 +1079,7 @@
         If Not Me.IsSubClassOf("Sheet") Then Return ("")
         Dim WidthPropDef As VeltaNoPropertyDefinition = Me.GetPropertyDefinitionByName("Width", True)
         Dim HeightPropDef As VeltaNoPropertyDefinition = Me.GetPropertyDefinitionByName("Height", True)
-        Return VeltaNoSetting.GetDisplayedValue(WidthPropDef.InitialValue, WidthPropDef.ValueType, Nothing, True) & " x " & VeltaNoSetting.GetDisplayedValue(HeightPropDef.InitialValue, WidthPropDef.ValueType, Nothing, True)
+        Return VeltaNoSetting.GetDisplayedValue(WidthPropDef.InitialValue, WidthPropDef.ValueType, Nothing, True) & " x " & VeltaNoSetting.GetDisplayedValue(HeightPropDef.InitialValue, HeightPropDef.ValueType, Nothing, True)
     End Function
 
     Private Function GetGraphicalBlocks() As List(Of VeltaNoObject)
@@ -1260,7 +1261,7 @@
         Dim SpecificPropDef As VeltaNoDictionary = Me.SpecificPropertyDefinitions
         For Each CurrentChildObject As VeltaNoBaseObject In Me.AllPropertyDefinitions.List
             Dim CurrentPropertyDefinition As VeltaNoPropertyDefinition = CurrentChildObject
-            If Not SpecificPropDef.ContainsKey(CurrentPropertyDefinition.Name) Then Result.Add(CurrentPropertyDefinition)
+            If Not SpecificPropDef.ContainsKey(CurrentPropertyDefinition.CleanName) Then Result.Add(CurrentPropertyDefinition)
         Next
         Return (Result)
     End Function
@@ -1379,7 +1380,7 @@
             Dim NewClass As VeltaNoClass = TryCast(AddedObject, VeltaNoClass)
             If Not NewClass Is Nothing AndAlso Not _CashedSubClasses.ContainsKey(NewClass.ID) Then _CashedSubClasses.Add(NewClass, "")
         End If
-        If Not _CashedPropertyDefinitions Is Nothing Then
+        If Not _CashedPropertyDefinitions Is Nothing OrElse Not _CashedSpecificPropertyDefinitions Is Nothing Then
             Dim NewPropDef As VeltaNoPropertyDefinition = TryCast(AddedObject, VeltaNoPropertyDefinition)
             If Not NewPropDef Is Nothing Then Me.ResetCashedValues(True)
         End If
@@ -1553,7 +1554,7 @@
         End If
         For Each CurrentQuery As VeltaNoCustomQuery In Me.SpecificCustomQueries().List
             Dim CleanCustomQueryName As String = CurrentQuery.Name.ToUpper.Replace(" ", "")
-            If Not TmpList.ContainsKey(CurrentQuery.Name) Then
+            If Not TmpList.ContainsKey(CleanCustomQueryName) Then
                 TmpList.Add(CurrentQuery, CleanCustomQueryName)
             Else
                 TmpList.Replace(CurrentQuery, CleanCustomQueryName)
@@ -1762,7 +1763,7 @@ TryAgain:
 TryAgain:
         NewName = Session.GetUserInput_OLD("Enter name for new property definition:", NewName, MessageBoxButtons.OKCancel, MessageBoxIcon.Question)
         If String.IsNullOrWhiteSpace(NewName) Then Exit Sub
-        If Me.SpecificPropertyDefinitions.ContainsKey(NewName) Then
+        If Me.SpecificPropertyDefinitions.ContainsKey(NewName.Replace(" ", "")) Then
             Session.ShowMessage("A property definition named '" & NewName & "' already exists.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             GoTo TryAgain
         End If
