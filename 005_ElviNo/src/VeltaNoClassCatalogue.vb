@@ -237,7 +237,8 @@ Public Class VeltaNoClassCatalogue
         If _ChildrenWorkObjectCashed Then
             Dim AddedVeltaNoWorkObject = TryCast(AddedObject, VeltaNoWorkObject)
             If Not AddedVeltaNoWorkObject Is Nothing Then
-                If Not CatalogueItem(AddedVeltaNoWorkObject.ID) Is Nothing Then _CashedCatalogueItems.Add(AddedVeltaNoWorkObject, "")
+                If Not _CashedChildrenWorkObject.ContainsKey(AddedVeltaNoWorkObject.ID) Then _CashedChildrenWorkObject.Add(AddedVeltaNoWorkObject, "")
+                _CashedCatalogueItems = Nothing
             End If
 
         End If
@@ -250,7 +251,8 @@ Public Class VeltaNoClassCatalogue
         If _ChildrenWorkObjectCashed Then
             Dim RemovedVeltaNoWorkObject = TryCast(RemovedObject, VeltaNoWorkObject)
             If Not RemovedVeltaNoWorkObject Is Nothing Then
-                If _CashedCatalogueItems.ContainsKey(RemovedVeltaNoWorkObject.ID) Then _CashedCatalogueItems.Remove(RemovedVeltaNoWorkObject)
+                If _CashedChildrenWorkObject.ContainsKey(RemovedVeltaNoWorkObject.ID) Then _CashedChildrenWorkObject.Remove(RemovedVeltaNoWorkObject)
+                _CashedCatalogueItems = Nothing
             End If
 
         End If
@@ -471,9 +473,9 @@ Public Class VeltaNoClassCatalogue
 
         'Now delete the old folder
         Try
-            ' The delete is recursive, so anything still in the source folder, including files
-            ' skipped above, goes with it. Failures are ignored.
-            Directory.Delete(CatalogueToMerge.Path, True)
+            ' The folder is deleted only when no item file remains in it, so files skipped
+            ' above are kept. Failures are ignored.
+            If Directory.GetFiles(CatalogueToMerge.Path).Length = 0 Then Directory.Delete(CatalogueToMerge.Path, True)
         Catch ex As Exception
         End Try
         ' A loaded catalogue reads its folder again, so the moved items are listed at once.
