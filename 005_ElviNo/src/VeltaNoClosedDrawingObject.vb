@@ -69,6 +69,7 @@ Public Class VeltaNoClosedDrawingObject
         Case True : _CashedDrawLinePropertyDefinition.SetValue(Me, cstVeltaNoTRUE, True, False)
         Case Else : _CashedDrawLinePropertyDefinition.SetValue(Me, cstVeltaNoFALSE, True, False)
       End Select
+      _CashedDrawLine = Value
     End Set
   End Property
 
@@ -175,6 +176,7 @@ Public Class VeltaNoClosedDrawingObject
   Public Overrides Function ResetCashedValues(ByVal ResetChildrenCash As Boolean, Optional ByRef AlreadyResetObjects As System.Collections.Generic.HashSet(Of String) = Nothing) As Boolean
     SyncLock Me
       If Not MyBase.ResetCashedValues(ResetChildrenCash, AlreadyResetObjects) Then Return False
+      _CashedDrawLinePropertyDefinition = Nothing
       _CashedFillPropertyDefinition = Nothing
       _CashedFillColorPropertyDefinition = Nothing
       _CashedFillColorTransparencyPropertyDefinition = Nothing
