@@ -37,6 +37,8 @@ Public Sub New(ByVal SourceOption As VeltaNoOption, ByVal ActionType As Configur
 					If Not LocalThread.IsAlive Then Exit Do
 				Loop
 			Catch ex As Exception
+				LocalThread.Join()
+				If Me.OccuredException Is Nothing Then Me.OccuredException = ex
 			Finally
 				' Cleared in Finally so that a later process can start its own thread even if the
 				' pump loop threw.
@@ -122,7 +124,7 @@ End Sub
 			' member stays active.
 			If Me.SourceOption.ParentOption.IsOptionFamily Then
 				For Each subOption As VeltaNoOption In Me.SourceOption.ParentOption.SubOptions.List
-					If subOption Is Me Then Continue For
+					If subOption Is Me.SourceOption Then Continue For
 					subOption.Deactivate(True)
 				Next
 			End If
