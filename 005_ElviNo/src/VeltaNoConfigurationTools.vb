@@ -838,7 +838,7 @@ Public Class VeltaNoConfigurationTools
                 End If
 
             Case cstOrOperator
-                If InitialiseUserFunctionCall(cstAndOperator, True) Then
+                If InitialiseUserFunctionCall(cstOrOperator, True) Then
                     Select Case RibbonItem.Status
                         Case VeltaNoRibbonItem.Statuses.Active
                             SetBooleanOperator(BooleanOperators.OR)
@@ -990,8 +990,8 @@ Public Class VeltaNoConfigurationTools
         If _CashedStoredConfigurations IsNot Nothing Then
             Dim XAddedObject As VeltaNoStoredConfiguration = TryCast(AddedObject, VeltaNoStoredConfiguration)
             If XAddedObject IsNot Nothing Then
-                If Not _CashedStoredConfigurations.ContainsKey(XAddedObject.ID) Then
-                    _CashedStoredConfigurations.Add(XAddedObject, "")
+                If Not _CashedStoredConfigurations.ContainsKey(XAddedObject.Name) Then
+                    _CashedStoredConfigurations.Add(XAddedObject, XAddedObject.Name)
                 End If
             End If
         End If
@@ -1002,7 +1002,7 @@ Public Class VeltaNoConfigurationTools
         If _CashedStoredConfigurations IsNot Nothing Then
             Dim XRemovedObject As VeltaNoStoredConfiguration = TryCast(RemovedObject, VeltaNoStoredConfiguration)
             If XRemovedObject IsNot Nothing Then
-                If _CashedStoredConfigurations.ContainsKey(XRemovedObject.ID) Then
+                If _CashedStoredConfigurations.KeyOf(XRemovedObject) IsNot Nothing Then
                     _CashedStoredConfigurations.Remove(XRemovedObject)
                 End If
             End If
