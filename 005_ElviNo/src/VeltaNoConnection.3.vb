@@ -224,6 +224,7 @@ Partial Public Class VeltaNoConnection
 
         GraphicalDisplayGraphics.DrawPath(FakeArrowLinePen, ConnectionPath)
         ConnectionPath.Dispose()
+        FakeArrowLinePen.Dispose()
 
     End Sub
 
@@ -374,9 +375,8 @@ Partial Public Class VeltaNoConnection
                                                                             commentangle, ElementPosition, TextPosition)
 
         backgroundpath = Me.GetPathOffSetted(backgroundpath, ZoomRatio * TempObject.Scale(), MarginOffSet)
-        ' The fill uses the brush of ConnectionText, so ConnectionText must exist here even though
-        ' only WireText is checked.
-        GraphicalDisplayGraphics.FillPath(Me.ConnectionText.TextBrush, backgroundpath)
+        ' The fill uses the brush of ConnectionText when it exists, else that of WireText.
+        GraphicalDisplayGraphics.FillPath(If(Me.ConnectionText, WireText).TextBrush, backgroundpath)
         backgroundpath.Dispose()
 
 
