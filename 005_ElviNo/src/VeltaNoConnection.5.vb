@@ -142,7 +142,7 @@ Partial Public Class VeltaNoConnection
                 If UncastObjects Is Nothing OrElse UncastObjects.Count = 0 Then Return
                 Dim SCWO = TryCast(UncastObjects(0), VeltaNoWorkObject)
                 If SCWO Is Nothing Then Return
-                If Not SCWO.Class.IsSubClassOf(Me.NetBranchClass.Name, True) Then
+                If Not SCWO.Class.IsSubClassOf(CatClass.Name, True) Then
                     Session.ActiveUI.ShowMessage("The catalogue object you selected it incompatible with current object.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                     Return
                 End If
@@ -166,7 +166,7 @@ Partial Public Class VeltaNoConnection
             Case IsCableConnection
                 Try
                     If CurrentCatalogueItem Is Nothing Then
-                        Dim queryForCat = Me.Class.ExplorerQueries(Nothing)("Catalogue")
+                        Dim queryForCat = Me.EquipotentialClass.ExplorerQueries(Nothing)("Catalogue")
                         Dim UncastObjects = Session.ActiveUI.ShowExplorer(Me.EquipotentialClass, VeltaNoInterfaces.VeltaNoViewSetups.Experimental, VeltaNoInterfaces.TreeViewSetups.ExploreAsUserListTreeView, "", queryForCat, True, "", False, False, False, False)
                         If UncastObjects Is Nothing OrElse UncastObjects.Count = 0 Then Return
                         Dim SCWO = TryCast(UncastObjects(0), VeltaNoWorkObject)
@@ -184,6 +184,8 @@ Partial Public Class VeltaNoConnection
                         ConnexNet.GetOrCreateNet(Me)
                     End If
                 Catch ex As Exception
+                    Session.ShowMessage("The catalogue item could not be assigned to this cable connection." + vbCrLf + vbCrLf + "Error detail: " + ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    Return
                 End Try
                 If Me.RepresentedCable IsNot Nothing AndAlso CurrentCatalogueItem IsNot Nothing Then
                     ' File paths are compared trimmed and upper-cased, so an item that is already
@@ -448,6 +450,7 @@ Partial Public Class VeltaNoConnection
             Dim Link = DirectCast(Links(0), VeltaNoRelationalLink)
 
             Link.DeleteObject(True)
+            Success = True
             Link.ResetCashedValues(True, Nothing)
             Net.ResetCachedLinksAndObjects(Nothing)
             Net.ResetCashedValues(True, Nothing)
