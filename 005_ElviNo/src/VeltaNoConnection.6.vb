@@ -101,8 +101,9 @@ Partial Public Class VeltaNoConnection
                 End If
             End If
         Catch ex As Exception
+            Return False
         End Try
-        ' Exceptions are swallowed above, so callers also get True after a failure.
+        ' Callers get False after an exception above.
         Return True
     End Function
 
