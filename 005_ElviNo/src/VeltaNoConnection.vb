@@ -376,7 +376,7 @@ Partial Public Class VeltaNoConnection
 		Get
 			For Each linkedObject As VeltaNoObject In Me.LinkedObjects(VeltaNoRelationalLink.LinkDirections.FROM, "WiredWith").List
 				Dim wire As VeltaNoWire = TryCast(linkedObject, VeltaNoWire)
-				Return wire
+				If wire IsNot Nothing Then Return wire
 			Next
 			Return Nothing
 		End Get
