@@ -261,11 +261,8 @@ Public Class VeltaNoConnectionGroup
 
         'checks if the net branches have been cashed
 
-        If CashedNetBranchConnectionGroups Is Nothing Then
-            _CashedNetBranchConnectionGroups = New List(Of VeltaNoNetBranchConnectionGroup)
-        Else
-            Return _CashedNetBranchConnectionGroups
-        End If
+        Dim NetBranchConnectionGroupsResult As New List(Of VeltaNoNetBranchConnectionGroup)
+        If Not OverrideNetBranchClass AndAlso Not CashedNetBranchConnectionGroups Is Nothing Then Return _CashedNetBranchConnectionGroups
         Try
             For Each NetConnectionSubGroup As VeltaNoConnectionSubGroup In NetConnectionSubGroups
                 ' The first true case wins, so a subgroup that is both harness and cable is
@@ -273,19 +270,20 @@ Public Class VeltaNoConnectionGroup
                 Select Case True
                     Case NetConnectionSubGroup.IsHarness, _
                          NetConnectionSubGroup.IsShield
-                        _CashedNetBranchConnectionGroups = NetConnectionSubGroup.GetNetBranchConnectionGroupsForHarness(_CashedNetBranchConnectionGroups, OverrideNetBranchClass)
+                        NetBranchConnectionGroupsResult = NetConnectionSubGroup.GetNetBranchConnectionGroupsForHarness(NetBranchConnectionGroupsResult, OverrideNetBranchClass)
                     ' Cable subgroups add no net branches.
                     Case NetConnectionSubGroup.IsCable 'If Cable, we do not handle yet its connection (may be modified in the future)
                         Continue For
                     Case Else 'If wire, we try to simplify as much as possible the representantion using net branches
-                        _CashedNetBranchConnectionGroups = NetConnectionSubGroup.GetNetBranchConnectionGroupsForSingleWire(_CashedNetBranchConnectionGroups, OverrideNetBranchClass)
+                        NetBranchConnectionGroupsResult = NetConnectionSubGroup.GetNetBranchConnectionGroupsForSingleWire(NetBranchConnectionGroupsResult, OverrideNetBranchClass)
                 End Select
             Next
         Catch ex As Exception
             ' Any exception gives the caller an empty list.
             Return New List(Of VeltaNoNetBranchConnectionGroup)
         End Try
-        Return _CashedNetBranchConnectionGroups
+        If Not OverrideNetBranchClass Then _CashedNetBranchConnectionGroups = NetBranchConnectionGroupsResult
+        Return NetBranchConnectionGroupsResult
     End Function
     Public Function GetNetBranchGroupsForConnection(ByVal SourceConnection As VeltaNoConnection) As List(Of VeltaNoNetBranchConnectionGroup)
         'gets the net branches controlling this connection
@@ -325,7 +323,7 @@ Public Class VeltaNoConnectionGroup
             ' list are not checked against it.
             If CurrentList.ContainsKey(currentConnection) Then Return CurrentList(currentConnection)
         Next
-        Return New VeltaNoConnectionGroup(ConnectionList, Net)
+        Return New VeltaNoConnectionGroup(ConnectionList, Net, FlowThrough)
     End Function
     Public Shared Sub AddToCashedConnectionGroups(ByVal ConnectionList As List(Of VeltaNoConnection), _
                                                   ByVal CurrentConnectionGroup As VeltaNoConnectionGroup, _
@@ -361,10 +359,15 @@ Public Class VeltaNoConnectionGroup
 #Region "Constructors"
     Public Sub New(ByVal GroupedConnections As List(Of VeltaNoConnection), _
                    ByVal Net As VeltaNoEquipotential)
+        Me.New(GroupedConnections, Net, True)
+    End Sub
+    Private Sub New(ByVal GroupedConnections As List(Of VeltaNoConnection), _
+                    ByVal Net As VeltaNoEquipotential, _
+                    ByVal FlowThrough As Boolean)
         _Connections = GroupedConnections
         _Net = Net
-        ' Always registered in the flow-through cache.
-        AddToCashedConnectionGroups(_Connections, Me, True) 'flow through connection nodes
+        ' Registered in the cache matching FlowThrough.
+        AddToCashedConnectionGroups(_Connections, Me, FlowThrough) 'flow through connection nodes
         ' Does nothing unless a net was passed, because ProcessNetBranches exits when Net is
         ' Nothing.
         ProcessNetBranches()
@@ -380,7 +383,7 @@ Public Class VeltaNoConnectionGroup
         'Chooses the reference connector and obtains the associated connection node
         Dim ReferenceConnectionPoint As VeltaNoConnectionPoint = DirectCast(ReferenceConnection.Position, VeltaNoConnectionPoint)
         If ReferenceConnectionPoint Is Nothing Then Exit Sub
-        If ReferenceConnectionPoint.TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(ReferenceConnectionPoint.Index(ReferenceConnectionPoint.TopLevelParentGraphicalObject)) Then ReferenceConnectionPoint.TopLevelParentGraphicalObject.ListConnectionPointsByPosition(ReferenceConnectionPoint.TopLevelParentGraphicalObject.ListAllConnectionPoints(Nothing))
+        If Not ReferenceConnectionPoint.TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(ReferenceConnectionPoint.Index(ReferenceConnectionPoint.TopLevelParentGraphicalObject)) Then ReferenceConnectionPoint.TopLevelParentGraphicalObject.ListConnectionPointsByPosition(ReferenceConnectionPoint.TopLevelParentGraphicalObject.ListAllConnectionPoints(Nothing))
         Dim ConnectionPoints As VeltaNoDictionary = ReferenceConnectionPoint.TopLevelParentGraphicalObject.ConnectionPointPositionList.Item(ReferenceConnectionPoint.Index(ReferenceConnectionPoint.TopLevelParentGraphicalElement))
         If ConnectionPoints Is Nothing Then Exit Sub
         ' Replaces the single-connection list with every connection reached from the reference
