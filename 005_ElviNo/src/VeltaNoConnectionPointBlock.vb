@@ -328,7 +328,7 @@ Public Class VeltaNoConnectionPointBlock
         If ParentGraphicalIO IsNot Nothing Then
             Call ParentGraphicalIO.Explore("")
         Else
-            If ChildConnectionPoint.RepresentedConnectionPort IsNot Nothing Then
+            If ChildConnectionPoint IsNot Nothing AndAlso ChildConnectionPoint.RepresentedConnectionPort IsNot Nothing Then
                 Call ChildConnectionPoint.RepresentedConnectionPort.Explore("")
             Else
                 Call MyBase.Explore(PropertyName)
@@ -477,7 +477,7 @@ Public Class VeltaNoConnectionPointBlock
 
         ' A block without a represented port copies only itself. Otherwise the port is copied too
         ' and registered as a secondary clipboard object.
-        If ChildConnectionPoint.RepresentedConnectionPort IsNot Nothing Then
+        If ChildConnectionPoint IsNot Nothing AndAlso ChildConnectionPoint.RepresentedConnectionPort IsNot Nothing Then
             Call ChildConnectionPoint.RepresentedConnectionPort.Copy(False, True)
             Call Session.ClipBoard.SecondaryObjects.Add(ChildConnectionPoint.RepresentedConnectionPort)
         End If
