@@ -71,6 +71,7 @@ Public Class VeltaNoConnectionPort
     Public Property AssociatedConnectionPortGroup As VeltaNoConnectionPortGroup
         Get
             If Not _AssociatedConnectionPortGroupCashed Then
+                _CashedAssociatedConnectionPortGroup = Nothing
                 ' The group comes from a FROM "GroupedIn" link. Only the first linked object
                 ' is considered; if it is not a group, the result is Nothing.
                 Dim AssociatedGroupedObjects As List(Of VeltaNoObject) = GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.FROM, "GroupedIn")
@@ -82,7 +83,7 @@ Public Class VeltaNoConnectionPort
             Return _CashedAssociatedConnectionPortGroup
         End Get
         Set(value As VeltaNoConnectionPortGroup)
-            If value Is _CashedAssociatedConnectionPortGroup Then Exit Property
+            If value Is AssociatedConnectionPortGroup Then Exit Property
             ' Assigning Nothing unlinks from the group currently cached; any other value adds
             ' a "GroupedIn" link.
             If True = (value Is Nothing) Then
@@ -758,7 +759,7 @@ Public Class VeltaNoConnectionPort
         ' The graphical route is used only when the connection point's work block has
         ' WireNumberingFollowThrough set. Only the first connection found at the point is
         ' considered.
-        If LinkedConnectionPoint.ParentWorkBlock IsNot Nothing AndAlso LinkedConnectionPoint.ParentWorkBlock.WireNumberingFollowThrough Then
+        If LinkedConnectionPoint IsNot Nothing AndAlso LinkedConnectionPoint.ParentWorkBlock IsNot Nothing AndAlso LinkedConnectionPoint.ParentWorkBlock.WireNumberingFollowThrough Then
             Dim ConnectionPoints As Dictionary(Of VeltaNoConnectionPoint, VeltaNoConnection) = LinkedConnectionPoint.GetConnectedConnections(False)
             If ConnectionPoints.Count > 0 Then
                 Dim TmpConnection As VeltaNoConnection = ConnectionPoints.Values(0)
@@ -880,7 +881,7 @@ Public Class VeltaNoConnectionPort
             Dim OpposedConnectionPort As VeltaNoConnectionPort = GetOpposedConnectionPort()
             If OpposedConnectionPort IsNot Nothing Then
                 If OpposedConnectionPort.ConnectedNet IsNot Nothing Then
-                    If OpposedConnectionPort.ConnectedNet.Class Is EquiNet.Class Then
+                    If EquiNet IsNot Nothing AndAlso OpposedConnectionPort.ConnectedNet.Class Is EquiNet.Class Then
                         OpposedConnectionPort.RenumberConnectedNet(StartPort, ProcessedNets, ProcessedPorts, CurrentNumberingFormat)
                     End If
                 End If
@@ -1077,7 +1078,7 @@ Public Class VeltaNoConnectionPort
         Dim TmpParent As VeltaNoWorkObject = GetPertinentHarnessParent()
         ' Elements of the harness parent are gathered as well, so everything under one harness
         ' element is treated as interconnected.
-        If TmpParent IsNot Nothing Then AlreadyListedItems = TmpParent.GetInterconnectedElements(AlreadyListedItems)
+        If TmpParent IsNot Nothing AndAlso TmpParent IsNot Me Then AlreadyListedItems = TmpParent.GetInterconnectedElements(AlreadyListedItems)
 
         If RootWorkObject.WireListByConnectedPorts.ContainsKey(Me) Then
             For Each LinkedWire As IVeltaNoBasicWire In RootWorkObject.WireListByConnectedPorts.Item(Me).List
