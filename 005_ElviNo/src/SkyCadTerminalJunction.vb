@@ -782,7 +782,7 @@ Partial Public Class VeltaNoTerminalJunction
                     Dim ConnectionNumber As String = Connection.GetDisplayedNumber
                     ' Numbers are joined with Separator and repeats are left out. For example,
                     ' two connections numbered 101 and 102 give "101/102".
-                    If Not ReturnValue.Contains(ConnectionNumber) Then
+                    If ConnectionNumber <> "" AndAlso Array.IndexOf(ReturnValue.Split(New String() {Separator}, StringSplitOptions.None), ConnectionNumber) < 0 Then
                         If ReturnValue.Trim <> "" Then
                             ReturnValue &= Separator
                         End If

@@ -423,9 +423,9 @@ Public Class VeltaNoConnectorPin
                 For Each ConnectionPoint As KeyValuePair(Of VeltaNoConnectionPoint, VeltaNoConnection) In ConnectionsDictionary
                     Dim Connection As VeltaNoConnection = ConnectionPoint.Value
                     Dim ConnectedElementLabel As String = Connection.GetDisplayedNumber
-                    ' Same substring test as in GetConnectedConnectionTextValues. A label
-                    ' contained in the text gathered so far is not added again.
-                    If Not ResultString.Contains(ConnectedElementLabel) Then
+                    ' Same whole-label test as in GetConnectedConnectionTextValues. A label
+                    ' already gathered, or an empty one, is not added again.
+                    If ConnectedElementLabel <> "" AndAlso Array.IndexOf(ResultString.Split(New String() {Separator}, StringSplitOptions.None), ConnectedElementLabel) < 0 Then
                         If ResultString.Trim <> "" Then ResultString += Separator
                         ResultString += ConnectedElementLabel
                     End If
@@ -572,9 +572,9 @@ Public Class VeltaNoConnectorPin
                 For Each ConnectionPoint As KeyValuePair(Of VeltaNoConnectionPoint, VeltaNoConnection) In ConnectionsDictionary
                     Dim Connection As VeltaNoConnection = ConnectionPoint.Value
                     Dim ConnectedElementLabel As String = Connection.GetDisplayedNumber
-                    ' The duplicate test is a substring test. With "W12" already present, a
-                    ' label "W1" is skipped.
-                    If Not ResultString.Contains(ConnectedElementLabel) Then
+                    ' The duplicate test compares whole labels between separators. With
+                    ' "W12" already present, a label "W1" is still added; an empty one is not.
+                    If ConnectedElementLabel <> "" AndAlso Array.IndexOf(ResultString.Split(New String() {Separator}, StringSplitOptions.None), ConnectedElementLabel) < 0 Then
                         If ResultString.Trim <> "" Then ResultString += Separator
                         ResultString += ConnectedElementLabel
                     End If
