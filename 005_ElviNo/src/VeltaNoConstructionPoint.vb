@@ -75,10 +75,10 @@ Public Class VeltaNoConstructionPoint
                                                                  Optional ByVal SourceAngle As Integer = 0) As Point
         Get
             Try
-                ' The cache key is only the root element. The first result stored for a root is
-                ' returned for any later NoRotation, ConsiderScale or SourceAngle until the cache
-                ' is rebuilt by a reset.
-                If _CashedDisplayedPositions.ContainsKey(RootGraphicalElement) Then
+                ' The cache key is only the root element, so only results computed with the
+                ' default NoRotation, ConsiderScale and SourceAngle are stored and reused until the
+                ' cache is rebuilt by a reset.
+                If NoRotation = False AndAlso ConsiderScale AndAlso SourceAngle = 0 AndAlso _CashedDisplayedPositions.ContainsKey(RootGraphicalElement) Then
                     Return _CashedDisplayedPositions(RootGraphicalElement)
                 End If
                 Dim Result As Point
@@ -105,7 +105,7 @@ Public Class VeltaNoConstructionPoint
                     End If
                     Result = GetRotatedPointEx(ParentPoint, ConstructionPosition, CombinedAngle)
                 End If
-                _CashedDisplayedPositions.Add(RootGraphicalElement, Result)
+                If NoRotation = False AndAlso ConsiderScale AndAlso SourceAngle = 0 Then _CashedDisplayedPositions.Add(RootGraphicalElement, Result)
                 Return Result
             Catch ex As Exception
                 Return Nothing
