@@ -24,14 +24,14 @@ Public Sub New(ByVal ParentObject As VeltaNoObject, ByVal CopiedSourceObjects As
 	Me._ForCut = ForCut
 	Me._LocalThread = New Thread(AddressOf Me.Copy)
 
-	' A nested process runs the copy inline on the calling thread. Failures are then only recorded
-	' in OccuredException.
+	' A nested process runs the copy inline on the calling thread. Failures are recorded in
+	' OccuredException and rethrown after the copy.
 	Select Case ThreadingInProcess
 		Case True
 			Me.Copy()
 		Case Else
 			' NoneAsynchronusPaste forces an inline copy even for the outermost process. No worker
-			' starts, ThreadingInProcess stays unset and a failure is not rethrown here.
+			' starts and ThreadingInProcess stays unset; a failure is rethrown after the copy.
 			Select Case VeltaNoGlobalStuff.Session.ClipBoard.NoneAsynchronusPaste
 				Case True
 					Me.Copy()
@@ -49,11 +49,12 @@ Public Sub New(ByVal ParentObject As VeltaNoObject, ByVal CopiedSourceObjects As
 						ThreadingInProcess = False
 						ProgressBar.Dispose()
 					End Try
-					' Rethrown on the calling thread only on the worker path, after the flag is
+					' On the worker path, rethrown on the calling thread after the flag is
 					' reset and the progress display is disposed.
 					If OccuredException IsNot Nothing Then Throw Me.OccuredException
 			End Select
 	End Select
+	If OccuredException IsNot Nothing Then Throw Me.OccuredException
 End Sub
 
 #Region "Properties"
