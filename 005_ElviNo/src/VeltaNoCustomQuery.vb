@@ -114,8 +114,6 @@ Public Class VeltaNoCustomQuery
         'Reset cash
         PackagedClass.ResetCashedValues(True)
 
-        PackagedObjects.Add(NewCustomQuery, "")
-
         Return PackagedObjects
 
     End Function
