@@ -60,7 +60,8 @@ Partial Public Class VeltaNoDWGImportThreadingProcess
         End If
 
         ' A Nothing result from the explorer ends construction before any thread starts.
-        If VeltaNoGlobalStuff.Session.ActiveUI.ShowExplorer(DrawingImport,
+        If VeltaNoGlobalStuff.Session.ActiveUI IsNot Nothing AndAlso
+           VeltaNoGlobalStuff.Session.ActiveUI.ShowExplorer(DrawingImport,
                                                               VeltaNoInterfaces.VeltaNoViewSetups.List,
                                                               VeltaNoInterfaces.TreeViewSetups.NewTV4,
                                                               "",
