@@ -222,6 +222,7 @@ Partial Public Class VeltaNoEnvironment
         End If
         '
         ' Loop object in class
+        If C.Catalogue Is Nothing Then Exit Sub
         Dim F As String
 
         For Each F In Directory.GetFiles(C.Catalogue.Path)
@@ -326,6 +327,7 @@ Partial Public Class VeltaNoEnvironment
         ' Create class settings 
         Dim C As VeltaNoClass
         C = GetClassByName("Terminal junction")
+        If C Is Nothing Then Exit Sub
         C.AddSetting("ID Property", VeltaNoSetting.Types.Text, "Name", False, True, True, False)
         C.AddSetting("Control uniqueness", VeltaNoSetting.Types.Boolean, cstVeltaNoTRUE, False, True, True, False)
         Dim N As VeltaNoNumberingFormat
@@ -360,6 +362,7 @@ Partial Public Class VeltaNoEnvironment
         End If
         '
         ' List files
+        If C.Catalogue Is Nothing Then Exit Sub
         Dim Files() As String
         Files = Directory.GetFiles(C.Catalogue.Path)
 
@@ -576,6 +579,7 @@ Partial Public Class VeltaNoEnvironment
         ' Add properties to table of content
         Dim C As VeltaNoClass
         C = GetClassByName("Terminal strip")
+        If C Is Nothing Then Exit Sub
         ' The visible order is Ref. 2, Connected to Side A 3, Side A Label 4, Side B Label 5,
         ' Connected to Side B 6, then Wire number 10 and Wire type 11.
         C.SetTreeViewColumnOrderAndDisplay("Stacked terminals",
@@ -601,20 +605,24 @@ Partial Public Class VeltaNoEnvironment
         Dim C As VeltaNoClass
         C = GetClassByName("Project")
         ' Project and System get the same five-column layout below, so keep the two in step.
-        C.SetTreeViewColumnOrderAndDisplay("Table of contents",
-            "Name:Class name;Index:0;Hidden:True;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
-            "Name:Description;Index:2;Hidden:True;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
-            "Name:Number;Index:3;Hidden:False;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
-            "Name:Title;Index:4;Hidden:False;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
-            "Name:Folder;Index:1;Hidden:False;Inclusive:FALSE;BridgeColumn:False")
+        If C IsNot Nothing Then
+            C.SetTreeViewColumnOrderAndDisplay("Table of contents",
+                "Name:Class name;Index:0;Hidden:True;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
+                "Name:Description;Index:2;Hidden:True;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
+                "Name:Number;Index:3;Hidden:False;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
+                "Name:Title;Index:4;Hidden:False;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
+                "Name:Folder;Index:1;Hidden:False;Inclusive:FALSE;BridgeColumn:False")
+        End If
         Dim S As VeltaNoClass
         S = GetClassByName("System")
-        S.SetTreeViewColumnOrderAndDisplay("Table of contents",
-            "Name:Class name;Index:0;Hidden:True;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
-            "Name:Description;Index:2;Hidden:True;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
-            "Name:Number;Index:3;Hidden:False;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
-            "Name:Title;Index:4;Hidden:False;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
-            "Name:Folder;Index:1;Hidden:False;Inclusive:FALSE;BridgeColumn:False")
+        If S IsNot Nothing Then
+            S.SetTreeViewColumnOrderAndDisplay("Table of contents",
+                "Name:Class name;Index:0;Hidden:True;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
+                "Name:Description;Index:2;Hidden:True;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
+                "Name:Number;Index:3;Hidden:False;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
+                "Name:Title;Index:4;Hidden:False;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
+                "Name:Folder;Index:1;Hidden:False;Inclusive:FALSE;BridgeColumn:False")
+        End If
     End Sub
 
 End Class
