@@ -466,14 +466,15 @@ Partial Public Class VeltaNoEnvironment
         If UnderC.Catalogue IsNot Nothing Then
             ' Directory.GetFiles lists every file in the top folder only, with no extension
             ' filter. Each file is loaded, re-saved and removed from the session. A file that does
-            ' not load as a VeltaNoConnection leaves Connection as Nothing, and the exception that
-            ' follows ends this method.
+            ' not load as a VeltaNoConnection leaves Connection as Nothing and is skipped.
             Dim ConnectionFiles() As String = Directory.GetFiles(UnderC.Catalogue.Path)
             For Each FileName As String In ConnectionFiles
                 Dim Connection As VeltaNoConnection = TryCast(VeltaNoIO.LoadObjectStructure(VeltaNoIO.VeltaNoIOTypes.File, Me.Session, FileName, False, "", False, False, False), VeltaNoConnection)
 
-                Connection.Save(True, True, False, False, False)
-                Me.Session.RemoveChild(Connection, True)
+                If Connection IsNot Nothing Then
+                    Connection.Save(True, True, False, False, False)
+                    Me.Session.RemoveChild(Connection, True)
+                End If
 
             Next
         End If
@@ -509,13 +510,15 @@ Partial Public Class VeltaNoEnvironment
         If UnderC.Catalogue IsNot Nothing Then
             ' Same pattern as the Connection catalogue: every file in the top folder is loaded,
             ' re-saved and detached. A file that is not a VeltaNoTitleBlock makes Title Nothing
-            ' and throws.
+            ' and is skipped.
             Dim TitleBlockFiles() As String = Directory.GetFiles(UnderC.Catalogue.Path)
             For Each FileName As String In TitleBlockFiles
                 Dim Title As VeltaNoTitleBlock = TryCast(VeltaNoIO.LoadObjectStructure(VeltaNoIO.VeltaNoIOTypes.File, Me.Session, FileName, False, "", False, False, False), VeltaNoTitleBlock)
 
-                Title.Save(True, True, False, False, False)
-                Me.Session.RemoveChild(Title, True)
+                If Title IsNot Nothing Then
+                    Title.Save(True, True, False, False, False)
+                    Me.Session.RemoveChild(Title, True)
+                End If
 
             Next
         End If
