@@ -395,7 +395,7 @@ Imports WW.Cad.Model.Tables
         Else
           CurrentDarkModeImage = CurrentDarkModeImage
         End If
-        _DarkModeIcons.Add(CurrentIcon.Key, CurrentDarkModeImage)
+        _DarkModeIcons(CurrentIcon.Key) = CurrentDarkModeImage
       Next
     End Sub
 
