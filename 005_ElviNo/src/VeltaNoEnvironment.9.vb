@@ -89,6 +89,7 @@ Partial Public Class VeltaNoEnvironment
             End If
 
         Catch ex As Exception
+            VeltaNoGlobalStuff.Session.ShowMessage("A problem occured trying to make a backup copy of the library " & LibraryName & "." & vbCrLf & "No copy was made." & vbCrLf & vbCrLf & "Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Stop)
         End Try
 
     End Sub
