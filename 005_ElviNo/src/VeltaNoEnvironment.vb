@@ -71,7 +71,7 @@ Imports System.IO
         If EnvName.Trim = "" Then
             EnvName = InputBox("Please enter a name for the environment to create:", "VeltaNo")
             ' Cancelling the InputBox gives an empty string, and creation stops here.
-            If EnvName = "" Then Exit Sub
+            If EnvName = "" Then _CreationError = True : Exit Sub
         End If
         'Verify if the environment directory already exists
         If IO.Directory.Exists(ParentDirectory & Path.DirectorySeparatorChar & EnvName) Then
@@ -94,8 +94,9 @@ Imports System.IO
             If IO.Directory.Exists(ParentDirectory & Path.DirectorySeparatorChar & EnvName) Then _
                 IO.Directory.Delete(ParentDirectory & Path.DirectorySeparatorChar & EnvName, True)
         Catch ex As Exception
-            ' A failed delete is only reported; the answer is ignored and creation goes on.
-            Session.ShowMessage("The directory named " & EnvName & " could not be deleted. <br><br>Error detail:" & ex.Message, MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
+            ' A failed delete is reported; answering No flags a creation error.
+            If Session.ShowMessage("The directory named " & EnvName & " could not be deleted. <br><br>Error detail:" & ex.Message, MessageBoxButtons.YesNo, MessageBoxIcon.Warning) = DialogResult.No Then _
+                _CreationError = True : Exit Sub
         End Try
         'Create the environment directory
         IO.Directory.CreateDirectory(ParentDirectory & Path.DirectorySeparatorChar & EnvName)
