@@ -102,7 +102,7 @@ Public Class VeltaNoExcelApplication
             Dim Current As Microsoft.Office.Interop.Excel.Application = CType(ExcelApplication, Microsoft.Office.Interop.Excel.Application)
 
             'Because of the ambiguity of the name, we'll have to fully declare the method.
-            NewWorkBook = Current.Workbooks.Open(FileName, ReadOnlyMode, , , , , , , , , , , , , )
+            NewWorkBook = Current.Workbooks.Open(FileName, , ReadOnlyMode, , , , , , , , , , , , )
 
         Catch ex As Exception
             VeltaNoGlobalStuff.Session.ShowMessage("There was a problem opening the file: " & ControlChars.NewLine & FileName & ControlChars.NewLine & _
