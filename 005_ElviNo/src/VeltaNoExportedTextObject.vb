@@ -108,7 +108,7 @@ Public Class VeltaNoExportedTextObject
     Public Overrides Function SaveToFile(ByRef CurrentTextStream As IO.StreamWriter) As Boolean
         If Not MyBase.SaveToFile(CurrentTextStream) Then Return False
 
-        CurrentTextStream.WriteLine(Me.Value.Replace(ControlChars.NewLine, cstCarrageReturn))
+        CurrentTextStream.WriteLine(Me.Value.Replace(ControlChars.NewLine, cstCarrageReturn).Replace(ControlChars.Lf, cstCarrageReturn).Replace(ControlChars.Cr, cstCarrageReturn))
         CurrentTextStream.WriteLine(Me.FontName.ToString)
         CurrentTextStream.WriteLine(Me.Size.ToString)
         CurrentTextStream.WriteLine(Me.Angle.ToString)
