@@ -273,11 +273,11 @@ Public Class VeltaNoFolder
         MyBase.Copy(ClearCopiedObjectList, ForceCTRLPressed)
 
         For Each ChildFolder As VeltaNoFolder In ChildrenFolders.List
-            ChildFolder.Copy(ClearCopiedObjectList, ForceCTRLPressed)
+            ChildFolder.Copy(False, True)
         Next
 
         For Each ChildSheet As VeltaNoSheet In ChildrenSheets.List
-            ChildSheet.Copy(ClearCopiedObjectList, ForceCTRLPressed)
+            ChildSheet.Copy(False, True)
         Next
     End Sub
 
