@@ -438,6 +438,7 @@ Public Class VeltaNoGraphicalBlock
         Get
             If _BackGroundBrush Is Nothing Then
                 _BackGroundBrush = New SolidBrush(BackGroundColor)
+                If _BackGroundBrushForPrint IsNot Nothing Then _BackGroundBrushForPrint.Dispose()
                 _BackGroundBrushForPrint = New SolidBrush(Color.White)
             End If
 
@@ -993,6 +994,7 @@ Public Class VeltaNoGraphicalBlock
             Case ReferencePropertyDefinition Is _CashedUseDrawingColorPropertyDefinition
                 _CashedUseDrawingColorPropertyDefinition = Nothing
                 ResetGraphicalCashes(False)
+            Case Else
                 If ReferencePropertyDefinition Is _CashedDrawContourPropertyDefinition Then ResetCashedValues(False)
                 If ReferencePropertyDefinition Is _CashedContourColorPropertyDefinition Then ResetCashedValues(False)
                 If ReferencePropertyDefinition Is _CashedContourLineStylePropertyDefinition Then ResetCashedValues(False)
