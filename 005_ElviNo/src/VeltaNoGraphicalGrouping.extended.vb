@@ -1254,12 +1254,14 @@ Partial Public Class VeltaNoGraphicalGrouping
         NewObject = CloningObject.ClonedObjects
         'we know the immplemented object is an uniquue ObjectWithLinkedGraphicalObjects
         If NewObject Is Nothing OrElse NewObject.Count = 0 Then
+            IsImplementing = False
             Return Nothing
         End If
 
         ' Only the first cloned object is used, and only if it is a grouping.
         Dim ImplementedObject As VeltaNoGraphicalGrouping = TryCast(NewObject(0), VeltaNoGraphicalGrouping)
         If ImplementedObject Is Nothing Then
+            IsImplementing = False
             Return Nothing
         End If
 
@@ -1299,7 +1301,7 @@ Partial Public Class VeltaNoGraphicalGrouping
         End If
         Dim PastedObjects As List(Of VeltaNoObject) = Paste(True, False, False, Nothing)
         ' If nothing was pasted, the original is left in place.
-        If PastedObjects.Count = 0 Then Exit Sub
+        If PastedObjects Is Nothing OrElse PastedObjects.Count = 0 Then Exit Sub
         Dim NewGraphicalObject As VeltaNoGraphicalObject = TryCast(PastedObjects.Item(0), VeltaNoGraphicalObject)
         If NewGraphicalObject Is Nothing Then Exit Sub
         NewGraphicalObject.Position.RelativeX(1, False) = DeltaX
@@ -1336,7 +1338,7 @@ Partial Public Class VeltaNoGraphicalGrouping
                 CurrentConnection.DeleteObject(RaiseRefresh, False, OverrideSystemObject, DeleteFromCutOperation)
             Next
         End If
-        MyBase.DeleteObject(RaiseRefresh, OverrideSystemObject, False, False)
+        MyBase.DeleteObject(RaiseRefresh, False, OverrideSystemObject, DeleteFromCutOperation)
         If CType(Me, VeltaNoObject).RootObject IsNot Nothing Then
             CType(Me, VeltaNoObject).RootObject.ResetCashedValues(True)
         End If
@@ -1420,6 +1422,7 @@ Partial Public Class VeltaNoGraphicalGrouping
             End Select
         Next
         For Each CurrentLocation As VeltaNoLocation In NewLocationsCollection.List
+            If ReturnValue.ContainsKey(CurrentLocation) Then Continue For
             ' Created directly in this grouping, not in the parent system.
             Dim NewLocation As VeltaNoLocation = CType(VeltaNoWorkObject.CreateNewWorkObject(Me, "Location", Nothing, False), VeltaNoLocation)
             'keep the same ID:
@@ -1472,6 +1475,7 @@ Partial Public Class VeltaNoGraphicalGrouping
             End Select
         Next
         For Each CurrentConnector As VeltaNoConnector In NewConnectorsCollection.List
+            If ReturnValue.ContainsKey(CurrentConnector) Then Continue For
             ' Cleared for each connector so every paste yields just that one connector.
             Session.ClipBoard.Clear()
             CType(CurrentConnector, VeltaNoWorkObject).Copy(False, True)
@@ -1540,6 +1544,7 @@ Partial Public Class VeltaNoGraphicalGrouping
             End Select
         Next
         For Each CurrentTerminalStrip As VeltaNoTerminalStrip In NewTerminalStripsCollection.List
+            If ReturnValue.ContainsKey(CurrentTerminalStrip) Then Continue For
             ' MappedLocations comes from MapLocations, which is why that step runs first.
             If MappedLocations.ContainsKey(CurrentTerminalStrip.TopMostLocation) Then
                 Dim DestinationworkObject As VeltaNoLocation = MappedLocations.Item(CurrentTerminalStrip.TopMostLocation)
@@ -1806,7 +1811,7 @@ Partial Public Class VeltaNoGraphicalGrouping
         MyBase.Move(Context, InputRelativeDelta, ZoomRatio, SnapStatus, MovedObjects, ParentMove, MustRaiserefresh)
         ' During a user action the connection update is skipped. Otherwise the top-level object
         ' updates its connections after every move.
-        If Not Session.ActiveUI.UserActionInProcess Then
+        If Session.ActiveUI Is Nothing OrElse Not Session.ActiveUI.UserActionInProcess Then
             TopLevelParentGraphicalObject.UpdateConnections()
         End If
 
