@@ -104,6 +104,7 @@ Public Class VeltaNoGraphicalIO
     Public Overrides Function ResetCashedValues(ByVal ResetChildrenCash As Boolean, Optional ByRef AlreadyResetObjects As HashSet(Of String) = Nothing) As Boolean
         If MyBase.ResetCashedValues(ResetChildrenCash, AlreadyResetObjects) = False Then Return False
         _CashedRepresentedChannel = Nothing
+        _CashedIOConnectionPointGroup = Nothing
         Return True
     End Function
 
@@ -163,6 +164,7 @@ Public Class VeltaNoGraphicalIO
                 Else
                     'do nothing
                 End If
+                If LinkedConnectionPointBlock Is Nothing Then Continue For
                 'Link the Linked connection point block with the connection point group
                 LinkedConnectionPointBlock.Position.LinkWith(ConnectionPointGroup, "GroupedIn", Nothing, True)
                 'rename the new connection point block so that it points to the new connection port
@@ -191,6 +193,7 @@ Public Class VeltaNoGraphicalIO
                 Else
                     'do nothing
                 End If
+                If LinkedConnectionPointBlock Is Nothing Then Continue For
                 'Link the Linked connection point block with the connection point group
                 LinkedConnectionPointBlock.Position.LinkWith(ConnectionPointGroup, "GroupedIn", Nothing, True)
                 'rename the new connection point block so that it points to the new connection port
