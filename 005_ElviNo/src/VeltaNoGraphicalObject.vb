@@ -946,7 +946,7 @@ Public MustInherit Class VeltaNoGraphicalObject
         End If
 
         If ReferencePropertyDefinition Is _CashedSubSelectablePropertyDefinition Then
-            _CashedDisplayedPropertyDefinition = Nothing
+            _CashedSubSelectablePropertyDefinition = Nothing
         End If
     End Sub
 
@@ -1545,9 +1545,9 @@ Public MustInherit Class VeltaNoGraphicalObject
         For Each SelectedObject As VeltaNoInterfaces.IVeltaNoUIItem In SelectedObjects
 
             Dim VeltaNoItem As VeltaNoInterfaces.IVeltaNoGraphicalEditorItem = TryCast(SelectedObject, VeltaNoInterfaces.IVeltaNoGraphicalEditorItem)
-            ' The first selected item that is not an editor item ends the search with False,
-            ' even if later items would match.
-            If VeltaNoItem Is Nothing Then Return False
+            ' Selected items that are not editor items are skipped, and the search goes on
+            ' with the next item.
+            If VeltaNoItem Is Nothing Then Continue For
 
             If VeltaNoItem.SourceVeltaNoObject Is Me Then Return True
         Next
@@ -1634,8 +1634,8 @@ Public MustInherit Class VeltaNoGraphicalObject
         Dim TempPosition As Point = Me.StoredPosition
         Dim TempAngle As Integer = Me.Angle
         ' Position and angle are zeroed while the base save runs, so the saved definition sits
-        ' at the origin with no rotation. Afterwards the position is written back onto the
-        ' object returned by RefreshObject.
+        ' at the origin with no rotation. Afterwards the position and angle are written back
+        ' onto the object returned by RefreshObject.
         Me.StoredPosition = New Point(0, 0)
         Me.Angle = 0
 
@@ -1646,6 +1646,7 @@ Public MustInherit Class VeltaNoGraphicalObject
         Dim SavedGraphicalObject As VeltaNoGraphicalObject = TryCast(Me.RefreshObject, VeltaNoGraphicalObject)
 
         If SavedGraphicalObject IsNot Nothing Then SavedGraphicalObject.StoredPosition = TempPosition
+        If SavedGraphicalObject IsNot Nothing Then SavedGraphicalObject.Angle = TempAngle
 
         If ShowMessageSavedOK And ReturnValue Then
             Session.Prompts.Variables.Add("CatalogueID", SavedGraphicalObject.CatalogueIDProperty.getvalue(SavedGraphicalObject, True))
@@ -1764,6 +1765,7 @@ Public MustInherit Class VeltaNoGraphicalObject
                                             MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
 
                                             Session.Undo()
+                                            Session.UpdateConnectionsInProgress = False
                                             Exit Sub
                                         End If
 
@@ -2242,6 +2244,7 @@ Public MustInherit Class VeltaNoGraphicalObject
 
             End If
         Next
+        GP.Dispose()
     End Sub
 
     ''' <summary> Returns the export dots to be printed by the PDF branch of VeltaNo.</summary>  
@@ -2603,7 +2606,7 @@ Public MustInherit Class VeltaNoGraphicalObject
             End If
         End If
 
-        MyBase.DeleteObject(RaiseRefresh, ConfirmationMessage, OverrideSystemObject, False)
+        MyBase.DeleteObject(RaiseRefresh, ConfirmationMessage, OverrideSystemObject, DeleteFromCutOperation)
     End Sub
 
     ''' <summary> Called just before inserting the thumbnail into a block.</summary>  
