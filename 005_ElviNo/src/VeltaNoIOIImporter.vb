@@ -227,7 +227,7 @@ Public Class VeltaNoIOIImporter
         If UsedSystemColumnIndexes Is Nothing Then UsedSystemColumnIndexes = New List(Of String)
         ' Columns are built from a single character, so only one-letter column names are produced.
         Dim CurrentCharCode As Integer = Convert.ToInt32("A"c)
-        While True
+        While CurrentCharCode <= Convert.ToInt32("Z"c)
             Dim CurrentColumn As Char = ChrW(CurrentCharCode)
             Dim lbl As String = CStr(WorkSheet(CurrentColumn & "1").Value)
             If lbl Is Nothing Then Exit While
@@ -248,7 +248,7 @@ Public Class VeltaNoIOIImporter
         Dim Result As New List(Of VeltaNoStoredIOImporterColumnIndex)
         If UsedSystemColumnIndexes Is Nothing OrElse UsedSystemColumnIndexes.Count = 0 Then Return Result
         Dim CurrentCharCode As Integer = Convert.ToInt32("A"c)
-        While True
+        While CurrentCharCode <= Convert.ToInt32("Z"c)
             Dim CurrentColumn As Char = ChrW(CurrentCharCode)
             Dim lbl As String = CStr(WorkSheet(CurrentColumn & "1").Value)
             If lbl Is Nothing Then Exit While
