@@ -102,6 +102,7 @@ Public Class VeltaNoImageObject
             ' folder moves.
             Val.SetValue(Me, Environment.TruncateImageEnvPathFromFilePath(value), True, False)
             ' Clearing the cache makes the next ObjectImage read load the new file.
+            If _CashedImage Is Nothing = False Then _CashedImage.Dispose()
             _CashedImage = Nothing
         End Set
     End Property
@@ -140,6 +141,7 @@ Public Class VeltaNoImageObject
         End Try
         ' Width over height. For example, an 800 x 600 picture gives 1.333.
         _LastSelectedImageImageRatio = TempImage.Width / TempImage.Height
+        TempImage.Dispose()
     End Sub
 
     '-------------------
@@ -316,7 +318,7 @@ Public Class VeltaNoImageObject
             End If
             ' Only the temporary grey copy is disposed. The cached image must survive for the
             ' next paint.
-            If Not GreyScaleImage Is ObjectImage Then
+            If Not GreyScaleImage Is Nothing AndAlso Not GreyScaleImage Is ObjectImage Then
                 GreyScaleImage.Dispose()
             End If
 
@@ -375,7 +377,7 @@ Public Class VeltaNoImageObject
         GraphicalDisplayGraphics = ApplyRotation(GraphicalDisplayGraphics, Angle, ZoomRatio, Position, TempOffSet, ObjectOffSet)
         ' Draws the picture again under the selection marks without the print or dark-mode
         ' handling used in Draw.
-        GraphicalDisplayGraphics.DrawImage(Me.ObjectImage, DestinationBounds)
+        If Not Me.ObjectImage Is Nothing Then GraphicalDisplayGraphics.DrawImage(Me.ObjectImage, DestinationBounds)
         GraphicalDisplayGraphics = RemoveRotation(GraphicalDisplayGraphics, Angle, ZoomRatio, Position, TempOffSet, ObjectOffSet)
 
         LocalDrawingPath.Dispose()
@@ -582,7 +584,6 @@ Public Class VeltaNoImageObject
                 Me.VFlipped = Not Me.VFlipped
                 If Not _CashedImage Is Nothing Then _CashedImage.RotateFlip(RotateFlipType.RotateNoneFlipY)
         End Select
-        ApplyFlipToLoadedImage()
     End Sub
     ''' <summary>
     ''' Rotate180FlipX equals a vertical flip. An image with VFlipped off is therefore turned
@@ -730,6 +731,7 @@ Public Class VeltaNoImageObject
             ' are ignored.
             If System.IO.File.Exists(DestinationFilePath) = False Then
                 Try
+                    System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(DestinationFilePath))
                     System.IO.File.Copy(SourceFilePath, DestinationFilePath, True)
                 Catch ex As Exception
                 End Try
@@ -750,10 +752,11 @@ Public Class VeltaNoImageObject
                                                          New Single() {0, 0, 0, 0, 1}})
         ' Works on a copy so the cached image keeps its colours for screen drawing.
         Dim grayImage As New Bitmap(SourceBmp)
-        Dim attrs As ImageAttributes = New ImageAttributes()
-        attrs.SetColorMatrix(colorMatrix)
-        Using g As Graphics = Graphics.FromImage(grayImage)
-            g.DrawImage(grayImage, New Rectangle(0, 0, grayImage.Width, grayImage.Height), 0, 0, grayImage.Width, grayImage.Height, GraphicsUnit.Pixel, attrs)
+        Using attrs As ImageAttributes = New ImageAttributes()
+            attrs.SetColorMatrix(colorMatrix)
+            Using g As Graphics = Graphics.FromImage(grayImage)
+                g.DrawImage(grayImage, New Rectangle(0, 0, grayImage.Width, grayImage.Height), 0, 0, grayImage.Width, grayImage.Height, GraphicsUnit.Pixel, attrs)
+            End Using
         End Using
 
         Return grayImage
