@@ -30,7 +30,7 @@ Partial Public Class VeltaNoLayoutInstance
         ' Any instance the block already reports is deleted first, without confirmation, before
         ' this one is linked to it.
         If InstancedLayoutBlock.LayoutInstance IsNot Nothing Then
-            InstancedLayoutBlock.LayoutInstance.DeleteObject(True, False, False, False)
+            InstancedLayoutBlock.LayoutInstance.DeleteObject(True, False, False, True)
 
         End If
 
@@ -735,6 +735,8 @@ Partial Public Class VeltaNoLayoutInstance
                     End If
                 End If
             End If
+        Else
+            MyBase.DeleteObject(RaiseRefresh, ConfirmationMessage, OverrideSystemObject, False)
         End If
 
     End Sub
@@ -885,7 +887,7 @@ Partial Public Class VeltaNoLayoutInstance
                         Exit Select
                     ' An instance is relocated only when its block's top-most location differs
                     ' from that of the parent block's location.
-                    Case LayInst.InstanceOf.LocatedIn(False).TopMostLocation Is ParentLayoutBlock.LocatedIn(False).TopMostLocation
+                    Case LayInst.InstanceOf.LocatedIn(False) IsNot Nothing AndAlso LayInst.InstanceOf.LocatedIn(False).TopMostLocation Is ParentLayoutBlock.LocatedIn(False).TopMostLocation
                         Exit Select
                     Case LayInst.InstanceOf.ParentWorkObject Is Nothing
                         Exit Select
