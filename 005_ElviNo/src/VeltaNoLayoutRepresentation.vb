@@ -94,9 +94,9 @@ Public Class VeltaNoLayoutRepresentation
             Return _CashedShowDrillHolePattern
         End Get
         Set(ByVal Value As Boolean)
-            ' The comparison uses the cached Boolean, not the getter, so the stored value is
-            ' not reloaded here. A write happens only when the value differs from that field.
-            If Value = _CashedShowDrillHolePattern Then Exit Property
+            ' The comparison uses the getter, so the stored value is reloaded first when its
+            ' cache has been cleared. A write happens only when the value differs from it.
+            If Value = ShowDrillHolePattern Then Exit Property
             Select Case Value
                 Case True
                     [Class]("Show drillhole pattern", True).SetValue(Me, cstVeltaNoTRUE, True, False)
@@ -122,9 +122,9 @@ Public Class VeltaNoLayoutRepresentation
             Return _CashedShowDimensions
         End Get
         Set(ByVal Value As Boolean)
-            ' Same rule as ShowDrillHolePattern: the comparison uses the cached field, and
+            ' Same rule as ShowDrillHolePattern: the comparison uses the getter, and
             ' clearing the definition forces a reload.
-            If Value = _CashedShowDimensions Then Exit Property
+            If Value = ShowDimensions Then Exit Property
             Select Case Value
                 Case True
                     [Class]("Show dimensions", True).SetValue(Me, cstVeltaNoTRUE, True, False)
@@ -185,7 +185,7 @@ Public Class VeltaNoLayoutRepresentation
             ' An exception while writing is swallowed, and the definition cache then stays as
             ' it was.
             Try
-                ' Unlike the other two setters, this compares with the getter, so the stored
+                ' Like the other two setters, this compares with the getter, so the stored
                 ' value is reloaded first when its cache has been cleared.
                 If Value = PartialLayoutView Then Exit Property
                 Select Case Value
@@ -416,7 +416,11 @@ Public Class VeltaNoLayoutRepresentation
             ScaledRectanglegraphicPath = GetPathOffSetted(ScaledRectanglegraphicPath, ZoomRatio * CurrentGraphicalElement.Scale(1), MarginOffSet)
             ' Intersect keeps any clip the caller already set. Everything drawn below, the
             ' block included, is limited to the cropped area.
-            GraphicalDisplayGraphics.SetClip(New Region(ScaledRectanglegraphicPath), Drawing2D.CombineMode.Intersect)
+            Using ClipRegion As New Region(ScaledRectanglegraphicPath)
+                GraphicalDisplayGraphics.SetClip(ClipRegion, Drawing2D.CombineMode.Intersect)
+            End Using
+            ScaledRectanglegraphicPath.Dispose()
+            RectangleGraphicsPath.Dispose()
         End If
 
 
@@ -487,6 +491,7 @@ Public Class VeltaNoLayoutRepresentation
         ' BackColor.
         If BrushForHighlight Is Nothing Then BrushToUse = RepresentationOf.HighlightedBrush(BackColor) Else BrushToUse = BrushForHighlight
         GraphicalDisplayGraphics.FillPath(BrushToUse, ScaledRectanglegraphicPath)
+        ScaledRectanglegraphicPath.Dispose()
         RectangleGraphicsPath.Dispose()
     End Sub
 
@@ -544,14 +549,13 @@ Public Class VeltaNoLayoutRepresentation
         If RepresentationOf IsNot Nothing Then BlockArea = RepresentationOf.DisplayedArea
 
         If PartialLayoutView Then
-            ' The lower-left handle is an offset from the block's origin. The right and top
-            ' edges land on the top-right handle's stored coordinates, because width and
-            ' height subtract the already shifted X and Y. Example: a block at (10, 20) with
-            ' lower-left (5, 5) and top-right (100, 80) gives X 15, Y 25, width 85, height 55.
+            ' Both handles are offsets from the block's origin, so width and height are the
+            ' distance between the two handles. Example: a block at (10, 20) with
+            ' lower-left (5, 5) and top-right (100, 80) gives X 15, Y 25, width 95, height 75.
             BlockArea.X += LowerLeftSizingHandle.StoredPosition.X
             BlockArea.Y += LowerLeftSizingHandle.StoredPosition.Y
-            BlockArea.Width = TopRightSizingHandle.StoredPosition.X - BlockArea.X
-            BlockArea.Height = TopRightSizingHandle.StoredPosition.Y - BlockArea.Y
+            BlockArea.Width = TopRightSizingHandle.StoredPosition.X - LowerLeftSizingHandle.StoredPosition.X
+            BlockArea.Height = TopRightSizingHandle.StoredPosition.Y - LowerLeftSizingHandle.StoredPosition.Y
 
             ' While a handle is dragged, the live mouse delta is applied before it is stored,
             ' so the crop follows the mouse. The delta is divided by Scale(1) to get block
