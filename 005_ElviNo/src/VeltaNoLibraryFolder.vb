@@ -859,17 +859,18 @@ Partial Public Class VeltaNoLibraryFolder
                     NewParent = Me
                 End If
             Case ThumbnailSizes.Medium
-                If Me.MediumThumbnails.ContainsKey(Thumbnail.ID) = False Then
+                If Me.MediumThumbnails.ContainsKey(Thumbnail.ID) = False AndAlso Not Me.MediumThumbnailsFolder Is Nothing Then
                     Thumbnail.Cut(False)
                     NewParent = Me.MediumThumbnailsFolder
                 End If
             Case ThumbnailSizes.Large
-                If Me.LargeThumbnails.ContainsKey(Thumbnail.ID) = False Then
+                If Me.LargeThumbnails.ContainsKey(Thumbnail.ID) = False AndAlso Not Me.LargeThumbnailsFolder Is Nothing Then
                     Thumbnail.Cut(False)
 
                     NewParent = Me.LargeThumbnailsFolder
                 End If
         End Select
+        If NewParent Is Nothing Then Return Thumbnail
         Dim NewCollection As List(Of VeltaNoObject) = NewParent.Paste
         ' An empty or failed paste returns the original reference, even though it may already have
         ' been cut.
@@ -1110,9 +1111,10 @@ Partial Public Class VeltaNoLibraryFolder
     ''' <summary>
     ''' Loads a file as an object under the session saving folder. If it is graphical, it is copied
     ''' to the internal clipboard and pasted here. The loaded object is then detached from the
-    ''' saving folder whether or not it was pasted. Any error ends the action silently.
+    ''' saving folder whether or not it was pasted. Any error ends the action with a warning.
     ''' </summary>
     Private Sub AddExistingGraphicalObject()
+        Dim LoadedObject As VeltaNoObject = Nothing
         Try
 
             ' The file dialog opens on the catalogue path of the "Work block" class.
@@ -1120,7 +1122,7 @@ Partial Public Class VeltaNoLibraryFolder
             Dim FilePath As String = Session.ActiveUI.ShowOpenFileDialog(DefaultFolder, "VeltaNo file |.VeltaNoFile")
             ' A cancelled dialog or a path that no longer exists ends the action.
             If FilePath Is Nothing OrElse System.IO.File.Exists(FilePath) = False Then Exit Sub
-            Dim LoadedObject As VeltaNoObject = VeltaNoIO.LoadObjectStructure(VeltaNoIO.VeltaNoIOTypes.File, Session.SavingFolder, FilePath, False, "")
+            LoadedObject = VeltaNoIO.LoadObjectStructure(VeltaNoIO.VeltaNoIOTypes.File, Session.SavingFolder, FilePath, False, "")
             Dim LoadedGraphicalObject As VeltaNoGraphicalObject = TryCast(LoadedObject, VeltaNoGraphicalObject)
 
             If Not LoadedGraphicalObject Is Nothing Then
@@ -1130,7 +1132,11 @@ Partial Public Class VeltaNoLibraryFolder
             If Not LoadedObject Is Nothing Then LoadedObject.RemoveParent(Session.SavingFolder, True)
 
         Catch ex As Exception
-
+            Try
+                If Not LoadedObject Is Nothing Then LoadedObject.RemoveParent(Session.SavingFolder, True)
+            Catch
+            End Try
+            Session.ShowMessage(ex.Message, System.Windows.Forms.MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
 
     End Sub
@@ -1241,7 +1247,7 @@ Partial Public Class VeltaNoLibraryFolder
 
     Public Overrides Sub RaiseEvent_ObjectValueChanged(Optional ByVal ValueHolder As VeltaNoInterfaces.IVeltaNoValueHolder = Nothing)
         MyBase.RaiseEvent_ObjectValueChanged(ValueHolder)
-        Me.ParentLibrary.RaiseEvent_ObjectValueChanged()
+        If Not Me.ParentLibrary Is Nothing Then Me.ParentLibrary.RaiseEvent_ObjectValueChanged()
         If Not ValueHolder Is Nothing Then
             ' A change to "Display as list" refreshes the editor and the ribbon, so the ribbon
             ' toggle matches the new state.
