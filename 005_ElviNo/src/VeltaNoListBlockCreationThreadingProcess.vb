@@ -30,7 +30,8 @@ Public Class VeltaNoListBlockCreationThreadingProcess
                         If Not LocalThread.IsAlive Then Exit Do
                     Loop
                 Catch ex As Exception
-
+                    LocalThread.Join()
+                    Throw
                 Finally
                     ThreadingInProcess = False
                     ProgressBar.Dispose()
