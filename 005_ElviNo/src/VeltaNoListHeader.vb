@@ -120,7 +120,7 @@ Partial Public Class VeltaNoListHeader
             Return _CashedUseListItemFromWorkObject
         End Get
         Set(ByVal value As Boolean)
-            If value = _CashedUseListItemFromWorkObject Then Exit Property
+            If value = UseListItemFromWorkObject Then Exit Property
             Select Case value
                 Case True
                     [Class]("Use List item block from work object", True).SetValue(Me, cstVeltaNoTRUE, True, False)
