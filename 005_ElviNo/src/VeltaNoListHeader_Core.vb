@@ -387,7 +387,7 @@ Partial Public Class VeltaNoListHeader
                 ' by the item width and are not rotated.
                 TempPoint.Offset(New Point(CType((SinAngle * CurrentListItemBlock.DisplayedArea.Height), Integer), CType((CosAngle * -CurrentListItemBlock.DisplayedArea.Height), Integer)))
             Case VeltaNoGraphicalBlock.ExpandDirections.Up
-                TempPoint.Offset(New Point(CType((SinAngle * CurrentListItemBlock.DisplayedArea.Height), Integer), CType((CosAngle * CurrentListItemBlock.DisplayedArea.Height), Integer)))
+                TempPoint.Offset(New Point(CType((SinAngle * -CurrentListItemBlock.DisplayedArea.Height), Integer), CType((CosAngle * CurrentListItemBlock.DisplayedArea.Height), Integer)))
             Case VeltaNoGraphicalBlock.ExpandDirections.Right
                 TempPoint.Offset(New Point(-CurrentListItemBlock.DisplayedArea.Width, 0))
             Case VeltaNoGraphicalBlock.ExpandDirections.Left
