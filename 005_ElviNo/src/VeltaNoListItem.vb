@@ -124,7 +124,7 @@ Public Class VeltaNoListItem
             CurrentContext.Add(CurrentgraphicalObject, "")
             CurrentgraphicalObject.Draw(CurrentContext, GraphicalDisplayGraphics, ZoomRatio, ShowGrid, BackColor, DrawingAreaOffSet, ConsiderScale, False, False, SourceScale, SourcePosition, MarginOffSet)
             ' Turns the bypass flag off again after a text object switched it on.
-            If Not IsCashing Then
+            If CurrentTextObject IsNot Nothing AndAlso Not IsCashing Then
                 VeltaNoQueryResult.ByPassCashedValue = False
             End If
         Next
@@ -205,15 +205,17 @@ Public Class VeltaNoListItem
         ' When the base returns False, nothing here is reset and False is passed on.
         If Not MyBase.ResetCashedValues(ResetChildrenCash, AlreadyResetObjects) Then Return False
         _CashedListedObjectClassPropertyDefinition = Nothing
+        _CashedListedObjectClass = Nothing
         If _CashedtextGraphicsPathsPerListedObject IsNot Nothing Then _CashedtextGraphicsPathsPerListedObject.ResetCashedValues()
         Return True
     End Function
 
     Public Overrides Sub UpdateCashedProperty(ReferencePropertyDefinition As VeltaNoPropertyDefinition)
         MyBase.UpdateCashedProperty(ReferencePropertyDefinition)
-        ' Only the stored property definition is dropped here.
+        ' The stored property definition and the cached class are dropped here.
         If ReferencePropertyDefinition Is _CashedListedObjectClassPropertyDefinition Then
             _CashedListedObjectClassPropertyDefinition = Nothing
+            _CashedListedObjectClass = Nothing
         End If
     End Sub
 
