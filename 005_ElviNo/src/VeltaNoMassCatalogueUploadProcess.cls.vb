@@ -26,10 +26,13 @@ Public Class VeltaNoMassCatalogueUploadProcess
 
         _LocalThread = New System.Threading.Thread(AddressOf MassUpload)
         ' If another process already holds the flag, the upload runs on the calling thread. In
-        ' that case no completion message is shown and an exception is only stored in
-        ' OccuredException.
+        ' that case no completion message is shown and an exception stored in OccuredException
+        ' is rethrown.
         If VeltaNoThreadingProcess.ThreadingInProcess = True Then
             MassUpload()
+            If OccuredException IsNot Nothing Then
+                Throw OccuredException
+            End If
         Else
             VeltaNoThreadingProcess.ThreadingInProcess = True
             LocalThread.Start()
