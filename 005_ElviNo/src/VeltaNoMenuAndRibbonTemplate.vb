@@ -470,8 +470,8 @@ Public Class VeltaNoMenuAndRibbonTemplate
 
     Public Sub PositionTabLast(ByVal TabName As String)
         Dim Tab As VeltaNoRibbonTab
-        ' An unmatched name resolves to the first tab, which is then the one moved last.
-        Tab = GetRibbonTabByName(TabName, False)
+        ' An unmatched name finds no tab, and nothing is moved.
+        Tab = GetRibbonTabByName(TabName, True)
         If Tab Is Nothing Then Exit Sub
         If Tabs.IndexOf(Tab) = Tabs.Count - 1 Then Exit Sub
         Tabs.Remove(Tab)
@@ -511,8 +511,9 @@ Public Class VeltaNoMenuAndRibbonTemplate
 
             'MidTabs
             MidTabs = Me.MidTabs
-            For TabIndex = Tabs.Count - 1 To 0 Step -1
-                Dim Tab As VeltaNoRibbonTab = Tabs(TabIndex)
+            Dim TabsBeforeMidOrdering As New List(Of VeltaNoRibbonTab)(Tabs)
+            For TabIndex = TabsBeforeMidOrdering.Count - 1 To 0 Step -1
+                Dim Tab As VeltaNoRibbonTab = TabsBeforeMidOrdering(TabIndex)
                 ' This test compares names exactly, while GetRibbonTabByName ignores case and
                 ' surrounding spaces.
                 If Not TabNames.Contains(Tab.Name) AndAlso Not MidTabs.Contains(Tab.Name) AndAlso Not FirstTabs.Contains(Tab.Name) Then
@@ -552,7 +553,7 @@ Public Class VeltaNoMenuAndRibbonTemplate
             Next
 
             'Finally, the keyboard shortcut
-            Dim KeyboardShortcutTab As VeltaNoRibbonTab = GetRibbonTabByName("Keyboard shortcuts")
+            Dim KeyboardShortcutTab As VeltaNoRibbonTab = GetRibbonTabByName("Keyboard shortcuts", True)
             If KeyboardShortcutTab IsNot Nothing Then
                 Tabs.Remove(KeyboardShortcutTab)
                 Tabs.Add(KeyboardShortcutTab)
