@@ -10,7 +10,7 @@ Public Class VeltaNoNewVersionInfo
     ''' This value is reported when the form closes without a button click, since only the click
     ''' handlers change it.
     ''' </summary>
-    Private _UserResponse As UserResponses = UserResponses.Yes
+    Private _UserResponse As UserResponses = UserResponses.NextTime
 
     Public Sub New(YourVersion As String, AvailableVersion As String)
         InitializeComponent()
