@@ -274,6 +274,7 @@ Public Class VeltaNoOPR
 
         'This function is fundamental and is in charge of keeping different works objects associated to the same electrical pe on different sheets connected.
         If SingleWireConnectionGroup Is Nothing Then SingleWireConnectionGroup = New VeltaNoDictionary
+        If ProcessedConnectionPoints Is Nothing Then ProcessedConnectionPoints = New VeltaNoDictionary
         If ProcessedConnections Is Nothing Then ProcessedConnections = New VeltaNoDictionary
         Dim PortsAreConnected As Boolean = False
         ' This walks every linked object and filters OPRs with TryCast, rather than reading the
