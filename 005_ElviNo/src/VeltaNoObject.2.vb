@@ -459,7 +459,7 @@ Partial Public Class VeltaNoObject
             Dim compositelink1 As VeltaNoCompositionLink = CType(_Children.List.Item(i), VeltaNoCompositionLink)
             Dim compositelink2 As VeltaNoCompositionLink = CType(CompareObject._Children.List.Item(i), VeltaNoCompositionLink)
 
-            If compositelink1(False).ID <> compositelink2(False).ID Then Return False
+            If compositelink1.Child.ID <> compositelink2.Child.ID Then Return False
         Next
 
         '****
@@ -779,7 +779,7 @@ Partial Public Class VeltaNoObject
             ' that object is returned.
             OptionedObject.ResetParentsAndChildrenOnClonedObject()
             For Each UndeletedLink As VeltaNoRelationalLink In UndeletedLinkCollection
-                UndeletedLink.GetorCreateObjectBornedForActiveOptions(ContextualConfigurationTools, ColoredObject, Me, True)
+                UndeletedLink.GetorCreateObjectBornedForActiveOptions(ContextualConfigurationTools, OptionedObject, ColoredObject, True)
             Next
             For Each CompositionLink As VeltaNoCompositionLink In ChildrenCompositionLinks
                 CompositionLink.GetorCreateCompositionLinkBornedForActiveOptions(ContextualConfigurationTools, OptionedObject, Nothing, True)
