@@ -58,11 +58,11 @@ Partial Public Class VeltaNoObject
         AssociatedObjects = SourceVeltaNoObject.GetLinkedObjects(VeltaNoRelationalLink.LinkDirections.NONE, "LayoutInstanceOf")
         For Each MyAssociatedObject As VeltaNoObject In AssociatedObjects
             Dim MyAssociatedLayoutBlock As VeltaNoLayoutBlock = TryCast(MyAssociatedObject, VeltaNoLayoutBlock)
-            ' The first linked object that is not a layout block ends the search with False, even
-            ' if later links would match.
+            ' Linked objects that are not layout blocks are skipped, and the search goes on with
+            ' later links.
             Select Case True
                 Case MyAssociatedLayoutBlock Is Nothing
-                    Return False
+                    Continue For
                 Case MyAssociatedObject Is Me
                     Return True
                 ' A layout block whose parent is this object also counts as a match.
@@ -251,20 +251,19 @@ Partial Public Class VeltaNoObject
             Case "MoveDisallowed"
                 Return MoveExecuted
             Case "MoveSheetClass"
-                MoveSheetClass(SubRowMovedObject, ObjectAtRequestedPosition, RefreshUI)
+                MoveExecuted = MoveSheetClass(SubRowMovedObject, ObjectAtRequestedPosition, RefreshUI)
             Case "MovePropertyDefinition"
-                TryExecuteMovePropertyDefinition(SubRowMovedObject, ObjectAtRequestedPosition, RefreshUI)
+                MoveExecuted = TryExecuteMovePropertyDefinition(SubRowMovedObject, ObjectAtRequestedPosition, RefreshUI)
             Case "MovePLCModuleChannel"
-                TryExecuteMovePLCModuleChannel(SubRowMovedObject, ObjectAtRequestedPosition, RefreshUI)
+                MoveExecuted = TryExecuteMovePLCModuleChannel(SubRowMovedObject, ObjectAtRequestedPosition, RefreshUI)
             Case "MoveOption"
-                TryExecuteMoveOption(SubRowMovedObject, ObjectAtRequestedPosition, RefreshUI)
+                MoveExecuted = TryExecuteMoveOption(SubRowMovedObject, ObjectAtRequestedPosition, RefreshUI)
             Case "MoveCableWire"
-                TryExecuteMoveCableWire(SubRowMovedObject, ObjectAtRequestedPosition, RefreshUI)
+                MoveExecuted = TryExecuteMoveCableWire(SubRowMovedObject, ObjectAtRequestedPosition, RefreshUI)
             Case Else
                 MoveExecuted = MoveChild(SubRowMovedObject, ObjectAtRequestedPosition, RefreshUI)
         End Select
-        ' Only the default branch reports its result; the named moves return False whatever their
-        ' helper does.
+        ' Every branch reports the result of its move.
         Return MoveExecuted
     End Function
 
