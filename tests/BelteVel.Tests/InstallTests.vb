@@ -145,6 +145,34 @@ Public Class InstallTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The uninstaller's question, as a user answers it: a right click on OK leaves it open; Tab
+    ''' to OK and Space confirm the uninstall.
+    ''' </summary>
+    <Fact>
+    Public Sub OnlyAPressOfOKConfirmsTheUninstall()
+        Using Question As New VeltaNoUninstallForm
+            Dim RightClickLeftItOpen As Boolean = False
+            Dim User As New Threading.Thread(Sub()
+                                                 Dim Window As String = Xdotool("search --sync --onlyvisible --name ""^VeltaNoUninstallForm$""", False).Split(ChrW(10))(0)
+                                                 ' The OK button lies at 301,162 (106 x 34) in the window.
+                                                 Xdotool("mousemove --window " & Window & " 354 179 click 3", False)
+                                                 Threading.Thread.Sleep(2000)
+                                                 RightClickLeftItOpen = Xdotool("search --onlyvisible --name ""^VeltaNoUninstallForm$""", False) = Window
+                                                 Xdotool("windowfocus --sync " & Window & " key Tab space", False)
+                                                 ' Left open, it is cancelled with Escape, so no test waits on it.
+                                                 Threading.Thread.Sleep(2000)
+                                                 If Xdotool("search --onlyvisible --name ""^VeltaNoUninstallForm$""", False) = Window Then Xdotool("windowfocus --sync " & Window & " key Escape", False)
+                                             End Sub) With {.IsBackground = True}
+            User.Start()
+            Question.ShowDialog()
+            User.Join()
+
+            Assert.True(RightClickLeftItOpen, "a right click on OK answered the question")
+            Assert.False(Question.CancelClicked, "Tab and Space on OK did not confirm")
+        End Using
+    End Sub
+
     Private Shared Function Xdotool(ByVal Arguments As String, Optional ByVal MustSucceed As Boolean = True) As String
         ' A window that closes while xdotool walks the window tree ends it with BadWindow: a command
         ' that must succeed is run again, up to three times.
