@@ -223,6 +223,25 @@ Public Class ExplorerGridExportJobsTests
     End Sub
 
     <Fact>
+    Public Sub DeleteOnSeveralCellsLeavesTheReadOnlyOnes()
+        Using Fixture As New VeltaNoTestSession
+            Dim Project As VeltaNoWorkObject = StartOnProjectWithTwoLocations(Fixture)
+            Dim Grid As VeltaNoGridRowExecutedQuery = OpenLocationList(Fixture, Project)
+            Dim First As VeltaNoGridRow = Grid.Rows(0), Second As VeltaNoGridRow = Grid.Rows(1)
+            ' A value that holds a query shows its result and is read-only in the grid.
+            TypeInCell(DescriptionCell(First), "<r:Name>")
+            TypeInCell(DescriptionCell(Second), "Pump house")
+            Assert.True(DescriptionCell(First).ReadOnly)
+
+            DoubleClickOn(DescriptionCell(First), Grid.ParentTreeView)
+            Fixture.Editor.AddToSelectedItems(DescriptionCell(Second), False, True)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Delete")
+            Assert.Equal("", ValueOf(Second.SourceVeltaNoObject, "Description"))
+            Assert.Equal("<r:Name>", DescriptionCell(First).SourceVeltaNoValueHolder.GetValue(First.SourceVeltaNoObject, False))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub NavigateOpensTheSheetOfTheComponentsSymbolAndWarnsWhenItHasNone()
         Using Fixture As New VeltaNoTestSession
             Fixture.Start()

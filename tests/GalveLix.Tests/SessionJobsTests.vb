@@ -237,6 +237,31 @@ Public Class SessionJobsTests
     End Function
 
     <Fact>
+    Public Sub IecChosenInTheQuickSetupStaysWhenTheUserGoesOnAfterAskingToClose()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Turn As Integer = 0
+            ' IEC is chosen, closing is asked and "Continue setup" answered, then the user goes on
+            ' to the end; a setup that cannot go on is left with "Run VeltaNo using current settings".
+            Fixture.DialogHandler = Function(Form)
+                                        If TypeOf Form IsNot GalveLix.VeltaNoQuickSetupForm Then Return False
+                                        Dim Press = Sub(Name As String) VeltaNoTestSession.Raise(Form.GetType.GetProperty(Name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Form, Nothing), "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+                                        Turn += 1
+                                        If Turn = 1 Then Press("_NextButton") : Press("_IECButton") : Return False
+                                        If Turn > 2 Then Return False
+                                        Press("_NextButton") : Press("_NextButton") : Press("_NextButton")
+                                        Return True
+                                    End Function
+            Fixture.MessageAnswers.Enqueue("Continue setup")
+            Fixture.MessageAnswers.Enqueue("Run VeltaNo using current settings")
+            Fixture.SelectInTree(Session)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "RunQuickSetup")
+            Assert.Equal("IEC Symbol library", Session.DefaultLibrary)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EnvironmentsAreCreatedListedClosedOpenedAndDeleted()
         Using Fixture As New VeltaNoTestSession
             Dim Session As VeltaNoSession = Fixture.Start()
