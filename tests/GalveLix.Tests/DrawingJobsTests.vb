@@ -147,6 +147,22 @@ Public Class DrawingJobsTests
         End Using
     End Sub
 
+    ''' <summary>An arc whose three clicks lie in a row is drawn as the line from the first to the last.</summary>
+    <Fact>
+    Public Sub AnArcClickedInARowIsDrawnAsItsLine()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Sheet = OpenSheet(Fixture)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateArc")
+            For Each Click In {New Point(100, 200), New Point(160, 200), New Point(220, 200)}
+                VeltaNoTestSession.Click(Fixture.Display(), Click)
+            Next
+            Dim Arc = Assert.Single(Sheet.Children.List.OfType(Of VeltaNoArcObject))
+            Assert.Equal(New Rectangle(0, 0, Points(Arc)(2).X, 0), Arc.DisplayedArea)
+        End Using
+    End Sub
+
     ''' <summary>Draws two rectangles by their corners (display pixels).</summary>
     Private Shared Function TwoRectangles(Fixture As VeltaNoTestSession, Sheet As VeltaNoSheet) As VeltaNoRectangleObject()
         VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateRectangle")
