@@ -655,4 +655,23 @@ Public Class ExplorerGridExportJobsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ExplorerAskingForAValueKeepsTheSizeItWasLeftAtUnderItsQuery()
+        Using Fixture As New VeltaNoTestSession
+            Dim Project As VeltaNoWorkObject = StartOnProjectWithTwoLocations(Fixture)
+            Dim Query As VeltaNoExplorerQuery = Project.ExplorerQueries(Nothing)("All Locations")
+            ' The user widens the explorer that asks for a value, then closes it.
+            Dim LeftAt As Size
+            Fixture.DialogHandler = Function(Window As Form)
+                                        If TypeOf Window IsNot VeltaNoExplorerForm Then Return False
+                                        Window.Size = Window.Size + New Size(40, 30)
+                                        LeftAt = Window.Size
+                                        Window.Close()
+                                        Return True
+                                    End Function
+            Fixture.Editor.GetUserInput(Project, Query)
+            Assert.Equal(LeftAt, Fixture.Session.GetLastExplorerSize(Query))
+        End Using
+    End Sub
+
 End Class
