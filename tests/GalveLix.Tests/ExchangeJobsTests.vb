@@ -59,6 +59,9 @@ Public Class ExchangeJobsTests
             Next
             Assert.True(File.Exists(Path.Combine(DxfFolder, "Referenced images", "Logo.png")))
             Assert.Contains("Pump 1", File.ReadAllText(Path.Combine(DxfFolder, "Alpha_6 - .dxf")))
+            ' The coordinates are written in the session's unit (mm), and the header's $INSUNITS says so (4).
+            Dim Header As String() = File.ReadAllLines(Path.Combine(DxfFolder, "Alpha_1 - .dxf"))
+            Assert.Equal("4", Header(Array.IndexOf(Header, "$INSUNITS") + 2).Trim)
 
             Dim Exported As Date = File.GetLastWriteTime(Path.Combine(DxfFolder, "Alpha_1 - .dxf"))
             VeltaNoTestSession.RunRibbonFunction(Editor, "ExportWorkObjectToDXF")
