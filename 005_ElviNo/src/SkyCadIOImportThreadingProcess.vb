@@ -60,15 +60,8 @@ Public Class VeltaNoIOImportThreadingProcess
                         If LocalThread.IsAlive = False Then Exit While
                     End While
                 Catch ex As Exception
-                    ' Keeps the flag and progress bar in place until the worker thread has
-                    ' finished, then passes the error on.
-                    While LocalThread.IsAlive
-                        Try
-                            Application.DoEvents()
-                        Catch
-                        End Try
-                        Threading.Thread.Sleep(10)
-                    End While
+                    ' Passes the error on once the worker thread has finished.
+                    WaitForLocalThread()
                     Throw
                 Finally
                     ' Runs even if the wait loop throws, so the flag is always cleared and the

@@ -63,13 +63,7 @@ Public Class VeltaNoPackageThreadingProcess
                     End While
                 Catch ex As Exception
                     ' Keep waiting for the worker before the progress display is disposed.
-                    While LocalThread.IsAlive
-                        Try
-                            Application.DoEvents()
-                        Catch
-                        End Try
-                        Threading.Thread.Sleep(10)
-                    End While
+                    WaitForLocalThread()
                     Throw
                 Finally
                     ThreadingInProcess = False

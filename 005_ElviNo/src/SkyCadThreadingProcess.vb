@@ -183,6 +183,20 @@ Public MustInherit Class VeltaNoThreadingProcess
         If Not ThreadingInProcess Then VeltaNoGlobalStuff.Session.InvalidateGUIS()
     End Sub
 
+    ''' <summary>
+    ''' Pumps messages every 10 ms until the worker thread has finished, ignoring what a message
+    ''' handler throws, so the flag and progress display stay in place under the running worker.
+    ''' </summary>
+    Protected Sub WaitForLocalThread()
+        While LocalThread.IsAlive
+            Try
+                Application.DoEvents()
+            Catch
+            End Try
+            Threading.Thread.Sleep(10)
+        End While
+    End Sub
+
 #End Region
 
 #Region "Private Methods"

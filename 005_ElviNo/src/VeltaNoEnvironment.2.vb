@@ -605,24 +605,20 @@ Partial Public Class VeltaNoEnvironment
         Dim C As VeltaNoClass
         C = GetClassByName("Project")
         ' Project and System get the same five-column layout below, so keep the two in step.
-        If C IsNot Nothing Then
-            C.SetTreeViewColumnOrderAndDisplay("Table of contents",
-                "Name:Class name;Index:0;Hidden:True;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
-                "Name:Description;Index:2;Hidden:True;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
-                "Name:Number;Index:3;Hidden:False;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
-                "Name:Title;Index:4;Hidden:False;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
-                "Name:Folder;Index:1;Hidden:False;Inclusive:FALSE;BridgeColumn:False")
-        End If
+        If C IsNot Nothing Then C.SetTreeViewColumnOrderAndDisplay("Table of contents",
+            "Name:Class name;Index:0;Hidden:True;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
+            "Name:Description;Index:2;Hidden:True;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
+            "Name:Number;Index:3;Hidden:False;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
+            "Name:Title;Index:4;Hidden:False;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
+            "Name:Folder;Index:1;Hidden:False;Inclusive:FALSE;BridgeColumn:False")
         Dim S As VeltaNoClass
         S = GetClassByName("System")
-        If S IsNot Nothing Then
-            S.SetTreeViewColumnOrderAndDisplay("Table of contents",
-                "Name:Class name;Index:0;Hidden:True;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
-                "Name:Description;Index:2;Hidden:True;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
-                "Name:Number;Index:3;Hidden:False;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
-                "Name:Title;Index:4;Hidden:False;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
-                "Name:Folder;Index:1;Hidden:False;Inclusive:FALSE;BridgeColumn:False")
-        End If
+        If S IsNot Nothing Then S.SetTreeViewColumnOrderAndDisplay("Table of contents",
+            "Name:Class name;Index:0;Hidden:True;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
+            "Name:Description;Index:2;Hidden:True;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
+            "Name:Number;Index:3;Hidden:False;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
+            "Name:Title;Index:4;Hidden:False;Inclusive:FALSE;BridgeColumn:False" & vbCrLf &
+            "Name:Folder;Index:1;Hidden:False;Inclusive:FALSE;BridgeColumn:False")
     End Sub
 
 End Class
