@@ -94,7 +94,7 @@ Partial Public Class VeltaNoObject
 
         ResetValidationStatus(ResetObjectsSoFar)
         For Each link As VeltaNoCompositionLink In _Parents.List
-            link(False).ResetCashedValues(False)
+            If link(False) IsNot Nothing Then link(False).ResetCashedValues(False)
         Next
         For Each link As VeltaNoRelationalLink In _RelationalLinks.List
             Dim linkedObject As VeltaNoObject = link.GetLinkedObject(Me)
@@ -113,10 +113,10 @@ Partial Public Class VeltaNoObject
         For Each val As String In values
             Dim values_Parts() As String = val.Split("\"c)
             If values_Parts.GetUpperBound(0) > 0 Then
-                ' This is a substring test and the first matching line wins. For the line
-                ' "A12\B7", SourceID "A1" also matches and the result is "B7\" with the
+                ' This is an exact match test and the first matching line wins. For the line
+                ' "A12\B7", SourceID "A12" matches and the result is "B7\" with the
                 ' trailing "\" added back.
-                If values_Parts(0).Contains(SourceID) Then
+                If values_Parts(0) = SourceID Then
                     Return values_Parts(1) + "\"
                 End If
             End If
