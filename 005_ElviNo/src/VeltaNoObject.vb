@@ -300,7 +300,7 @@ Partial Public Class VeltaNoObject
         End If
 
         'Determine if the root of the object to delete is locked or not
-        If Me.IsObjectRevisionLocked(RootObject.ConfigurationTools(Nothing, False), False) = VeltaNoBaseObject.RevisionLockStatuses.Locked Then
+        If RootObject IsNot Nothing AndAlso Me.IsObjectRevisionLocked(RootObject.ConfigurationTools(Nothing, False), False) = VeltaNoBaseObject.RevisionLockStatuses.Locked Then
             ' A locked root blocks removing links, not just deleting objects. The message text
             ' reads "delete" in both places.
             Session.ShowMessage(RootObject.DisplayedLabel(False) & " is revision locked.  Can't delete object.", System.Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Exclamation)
@@ -327,6 +327,8 @@ Partial Public Class VeltaNoObject
             'items of the deleted link
             Link.Source.RaiseEvent_ObjectValueChanged(Nothing)
             Link.Destination.RaiseEvent_ObjectValueChanged(Nothing)
+
+            Result = True
 
         End If
 
@@ -443,7 +445,7 @@ Partial Public Class VeltaNoObject
                         QueryParameters.Scope.Trim.ToUpper = "RestrictedWithLast".ToUpper Then
             ' The last revision is appended only if the filter dropped it, so it never appears
             ' twice.
-            If Not Results.Contains(LastRevision) Then
+            If LastRevision IsNot Nothing AndAlso Not Results.Contains(LastRevision) Then
                 Results.Add(LastRevision)
             End If
         End If
@@ -478,7 +480,7 @@ Partial Public Class VeltaNoObject
 
         If Not QueryParameters Is Nothing AndAlso _
                         QueryParameters.Scope.Trim.ToUpper = "RestrictedWithLast".ToUpper Then
-            If Not Results.Contains(LastRevision) Then
+            If LastRevision IsNot Nothing AndAlso Not Results.Contains(LastRevision) Then
                 Results.Add(LastRevision)
             End If
         End If
@@ -840,7 +842,7 @@ Retry:
             Dim result As New VeltaNoDictionary
             For Each Link As VeltaNoCompositionLink In _Children.List
                 If Link.IsValid(FullConf, False) Then
-                    If Link.Child.IsValid(FullConf, False) Then
+                    If Link.Child IsNot Nothing AndAlso Link.Child.IsValid(FullConf, False) Then
                         result.Add(Link.Child, "")
                     End If
                 End If
