@@ -44,7 +44,8 @@ Partial Public Class VeltaNoPLCGenerationThreadingProcess
                     Loop
 
                 Catch ex As Exception
-
+                    WaitForLocalThread()
+                    Throw
                 Finally
                     ' Done in Finally so the shared flag is cleared even if pumping throws.
                     ' Otherwise every later process would run inline.
