@@ -42,14 +42,14 @@ Public Class VeltaNoPLCIO
             Dim CurParent As VeltaNoObject = Parent(False)
             ' Walks up the parents until a PLC is found; the walk stops at the session or at a
             ' missing parent and then returns Nothing.
-            Do
+            Do While Not CurParent Is Nothing AndAlso Not CurParent Is Session
                 Dim AsPLC As VeltaNoPLC = TryCast(CurParent, VeltaNoPLC)
                 If AsPLC IsNot Nothing Then
                     Return AsPLC
                 Else
                     CurParent = CurParent.Parent(False)
                 End If
-            Loop While Not CurParent Is Nothing AndAlso Not CurParent Is Session
+            Loop
             Return Nothing
         End Get
     End Property
@@ -66,7 +66,8 @@ Public Class VeltaNoPLCIO
             End If
         End Get
         Set(ByVal value As String)
-            [Class].GetOverloadedSettingByName("Prefix")(True) = value
+            Dim PrefixDSetting As VeltaNoSetting = [Class].GetOverloadedSettingByName("Prefix")
+            If PrefixDSetting IsNot Nothing Then PrefixDSetting(True) = value
         End Set
     End Property
     Public Overloads Property Description(Optional ByVal ProcessQueries As Boolean = True) As String
