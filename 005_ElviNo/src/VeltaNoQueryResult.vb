@@ -36,7 +36,7 @@ Public Class VeltaNoQueryResult
             ' Sorting runs before the displayed lists are rebuilt, because SortResultList also
             ' refills them in sorted order.
             If SortingQuery.Trim <> "" Then
-                SortResultList()
+                SortResultList(SortingQuery, True)
             End If
             SetDisplayedObjects()
         End Set
@@ -529,7 +529,7 @@ Public Class VeltaNoQueryResult
         QueryresultsRefreshing = True
         ' Requery
         For Each CurrentQueryResult As VeltaNoQueryResult In QueryResultsToRefresh
-            CurrentQueryResult.Requery(Nothing, Nothing, False)
+            CurrentQueryResult.Requery(Nothing, Nothing, True)
         Next
         ' Cleanup
         QueryresultsRefreshing = False
@@ -548,6 +548,7 @@ Public Class VeltaNoQueryResult
     ''' is left unchanged.
     ''' </summary>
     Public Sub InitialiseQueryResult()
+        UnHookRefreshHandlers()
         _Owner = Nothing
         _SourceVeltaNoObject = Nothing
         _ResultList = New List(Of VeltaNoObject)
