@@ -159,7 +159,7 @@ Public Class VeltaNoRail
                 Exit Sub
         End Select
 
-        MyBase.ExecuteFunctionCall(RibbonItem)
+        MyBase.ExecuteFunctionCall(RibbonItem, MultiItems)
     End Sub
 
     ''' <summary>
@@ -226,6 +226,7 @@ Public Class VeltaNoRail
         End If
 
         _CashedLengthPropertyDefinition = Nothing
+        _CashedJustificationPropertyDefinition = Nothing
 
         Return True
     End Function
