@@ -36,6 +36,8 @@ Public Class VeltaNoRenumberingThreadingProcess
 						If Not LocalThread.IsAlive Then Exit Do
 					Loop
 				Catch ex As Exception
+					WaitForLocalThread()
+					Throw
 				Finally
 					ThreadingInProcess = False
 					ProgressBar.Dispose()
@@ -47,9 +49,10 @@ Public Class VeltaNoRenumberingThreadingProcess
 					Throw Me.OccuredException
 				End If
 			Case True
-				' Nested calls renumber inline, and failures are only recorded in
-				' OccuredException.
+				' Nested calls renumber inline; failures are recorded in
+				' OccuredException and then rethrown to the caller.
 				Me.RenumberStructure()
+				If Me.OccuredException IsNot Nothing Then Throw Me.OccuredException
 		End Select
 	End Sub
 
