@@ -211,9 +211,6 @@ Public Class VeltaNoRevisionCloud
             'Calculate the lenght of the line
             Dim _currentLineLenght As Integer = CInt(VeltaNoGraphicalObject.GetDistanceBetweenPoints(_point1, _point2))
 
-            ' Create a special border path for the curve
-            Dim _circlesPath As New System.Drawing.Drawing2D.GraphicsPath()
-
             ' Segments which we will concave and make "between" circle bulges
             Dim _basicSegmentLineLenght As Integer = _currentLineLenght - 2 * MaxBorderArcRadius
             ' Worked example with length 100 and radius 10: the inner span is 100 - 20 = 80,
@@ -225,6 +222,9 @@ Public Class VeltaNoRevisionCloud
 
             ' recalculate circle for used "line lenght" so all cirle's will fit
             Dim circleBulgeRadius As Integer = CInt(((_basicSegmentLineLenght / _betweenCircleSegmentsCount)) / 2)
+
+            ' Create a special border path for the curve
+            Dim _circlesPath As New System.Drawing.Drawing2D.GraphicsPath()
 
             ' Draw inpaint circles over joint segments
             ' Draw usual circles bounds with shift exact on circle radius
@@ -396,6 +396,9 @@ Public Class VeltaNoRevisionCloud
         End If
         _contextOuterPath.Dispose()
         GraphicalDisplayGraphics.ResetClip()
+        _contextClipPath.Dispose()
+        _clipPath.Dispose()
+        _outerDrawingPath.Dispose()
     End Sub
 
     ''' <summary>
@@ -460,6 +463,7 @@ Public Class VeltaNoRevisionCloud
         _dashPen.DashPattern = New Single() {4, 2}
         _dashPen.DashCap = Drawing2D.DashCap.Round
         GraphicalDisplayGraphics.DrawPath(_dashPen, _outerDrawingPath)
+        _dashPen.Dispose()
         _outerDrawingPath.Dispose()
         _clipOuterPath.Dispose()
         GraphicalDisplayGraphics.ResetClip()
@@ -508,7 +512,10 @@ Public Class VeltaNoRevisionCloud
             _outerCloudPath = GetPathOffSetted(_outerCloudPath, ZoomRatio * _rootObject.Scale(1.0F), MarginOffSet)
             ' IsVisible tests the filled area, which treats the figure as closed even though
             ' CloseFigure is not called on this path.
-            If _outerCloudPath.IsVisible(AbsoluteMousePosition) Then
+            Dim _isInside As Boolean = _outerCloudPath.IsVisible(AbsoluteMousePosition)
+            _outerCloudPath.Dispose()
+            _clipPath.Dispose()
+            If _isInside Then
                 'The click was on internal portion of the revision cloud, don't select it
                 Return Nothing
             End If
