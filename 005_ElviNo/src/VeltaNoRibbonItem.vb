@@ -574,7 +574,7 @@ Public Class VeltaNoRibbonItem
     Public ReadOnly Property DisplayedActiveArea() As Rectangle
         Get
             If _DisplayedActiveArea.IsEmpty Then
-                _DisplayedActiveArea.X = DisplayedArea.Left + 2
+                _DisplayedActiveArea.X = Left + 2
                 _DisplayedActiveArea.Y = Top + 2
                 _DisplayedActiveArea.Width = DisplayedArea.Width - 4
                 _DisplayedActiveArea.Height = DisplayedArea.Height - 4
@@ -596,7 +596,7 @@ Public Class VeltaNoRibbonItem
             If _DisplayedTextArea.IsEmpty Then
 
                 Dim TextSize As Size = MeasureText(ItemShortText, ItemFont)
-                _DisplayedTextArea.X = DisplayedIconArea.Right + ItemTextSpacer
+                _DisplayedTextArea.X = DisplayedIconArea.Right - ParentRibbonTabSection.ParentRibbonTab.ItemsTrayOffSet + ItemTextSpacer
                 _DisplayedTextArea.Y = Top + (CInt(Height / 2) - CInt(TextSize.Height / 2))
                 _DisplayedTextArea.Width = ItemTextSpacer + TextSize.Width + ItemTextSpacer
                 _DisplayedTextArea.Height = TextSize.Height
@@ -1101,6 +1101,7 @@ Public Class VeltaNoRibbonItem
         Catch ex As Exception
         Finally
             MouseOvercolorBrush.Dispose()
+            BorderPath.Dispose()
         End Try
 
     End Sub
