@@ -638,7 +638,7 @@ Partial Public Class VeltaNoSession
             Try
                 Select Case value.Trim()        'To be safe
                     Case "mm", "cm", "m", "in"
-                        GetSettingByName(cstVeltaNoSettingLastDrawingImportUnitsUsed)(True) = value
+                        GetSettingByName(cstVeltaNoSettingLastDrawingImportUnitsUsed)(True) = value.Trim()
                     Case "in."
                         GetSettingByName(cstVeltaNoSettingLastDrawingImportUnitsUsed)(True) = "in"
                     Case Else
