@@ -100,6 +100,7 @@ Partial Public Class VeltaNoSession
         ReverseYMatrix.Translate(0, -GraphicalDisplayGraphics.ClipBounds.Height)
         ' This replaces any transform already on the Graphics instead of combining with it.
         GraphicalDisplayGraphics.Transform = ReverseYMatrix
+        ReverseYMatrix.Dispose()
     End Sub
     Public Sub InvertGraphicsCoordinatesPrint(ByVal GraphicalDisplayGraphics As System.Drawing.Graphics, ByVal PageBounds As System.Drawing.Rectangle)
         'Translatemode to correct for the image reversal
@@ -108,6 +109,7 @@ Partial Public Class VeltaNoSession
         ' printed page.
         ReverseYMatrix.Translate(0, -PageBounds.Height)
         GraphicalDisplayGraphics.Transform = ReverseYMatrix
+        ReverseYMatrix.Dispose()
     End Sub
     Public Overrides Function CanPasteOn(ByVal ObjectToPasteOn As VeltaNoObject) As AllowAsChildStatuses
         Dim IsSheet As Boolean = True
