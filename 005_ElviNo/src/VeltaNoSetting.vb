@@ -800,7 +800,7 @@ Imports VeltaNoInterfaces
 
                     queryEndPos = queryEndPos + 1
 
-                    queryEndPos = UnInterpretedValue.IndexOf(">", queryEndPos + 1)
+                    queryEndPos = UnInterpretedValue.IndexOf(">", queryEndPos)
                 End While
                 ' An unclosed "<r:" stops processing; it and everything after it stay as typed.
                 If queryEndPos = -1 Then Exit While
