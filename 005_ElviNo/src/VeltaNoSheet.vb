@@ -474,7 +474,7 @@ Partial Public Class VeltaNoSheet
     Public Overrides Sub RemoveObjectFromChildrenCashes(ByVal RemovedObject As VeltaNoObject)
         MyBase.RemoveObjectFromChildrenCashes(RemovedObject)
 
-        If _CashedTitleBlock Is Nothing Then
+        If _CashedTitleBlock IsNot Nothing Then
             'is a title block?
             Dim xTitleBlock As VeltaNoTitleBlock = TryCast(RemovedObject, VeltaNoTitleBlock)
             If xTitleBlock Is _CashedTitleBlock Then _CashedTitleBlock = Nothing
@@ -953,7 +953,9 @@ Partial Public Class VeltaNoSheet
         Try
             PrintPreviewDialog1.ShowDialog()
         Catch ex As Exception
-
+            MessageBox.Show("Error showing print preview." & vbNewLine & "Error detail: " & ex.Message)
+        Finally
+            PrintPreviewDialog1.Dispose()
         End Try
         Session.CurrentPrintDocument.PrintController = PrinterController
         Session.ObjectsToPrint.Clear()
