@@ -228,7 +228,8 @@ Partial Public Class VeltaNoSingleWire
             ' stored value.
             If _CashedFlippedPropertyDefinition Is Nothing Then
                 _CashedFlippedPropertyDefinition = Me.Class.Item("Flipped")
-                Dim Value As String = _CashedFlippedPropertyDefinition.GetValue(Me)
+                Dim Value As String = ""
+                If _CashedFlippedPropertyDefinition IsNot Nothing Then Value = _CashedFlippedPropertyDefinition.GetValue(Me)
                 ' Any stored value other than cstVeltaNoTRUE, including an empty one, reads as not
                 ' flipped.
                 If Value = VeltaNoObject.cstVeltaNoTRUE Then
@@ -614,7 +615,7 @@ Partial Public Class VeltaNoSingleWire
                 Exit Sub
         End Select
 
-        MyBase.ExecuteFunctionCall(RibbonItem)
+        MyBase.ExecuteFunctionCall(RibbonItem, MultiItems)
     End Sub
 
     Private Sub FlipWire(ByVal RibbonItem As VeltaNoRibbonItem)
