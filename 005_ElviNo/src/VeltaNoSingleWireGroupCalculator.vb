@@ -170,7 +170,7 @@ Public Class VeltaNoSingleWireGroupCalculator
         Dim DefaultConnectionPoint As VeltaNoConnectionPoint = PortToConnect.LinkedConnectionPoint
         If DefaultConnectionPoint Is Nothing Then Return Nothing
 
-        If DefaultConnectionPoint.TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(DefaultConnectionPoint.Index(DefaultConnectionPoint.TopLevelParentGraphicalObject)) Then
+        If Not DefaultConnectionPoint.TopLevelParentGraphicalObject.ConnectionPointPositionList.ContainsKey(DefaultConnectionPoint.Index(DefaultConnectionPoint.TopLevelParentGraphicalObject)) Then
             DefaultConnectionPoint.TopLevelParentGraphicalObject.ListConnectionPointsByPosition(DefaultConnectionPoint.TopLevelParentGraphicalObject.ListAllConnectionPoints(Nothing))
         End If
 
