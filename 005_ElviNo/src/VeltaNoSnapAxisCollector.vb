@@ -276,7 +276,9 @@ Public Class VeltaNoSnapAxisCollector
                     = New Point(ScaledMousePosition.X - MousePositionBeforeClickAndDrag.X,
                                 ScaledMousePosition.Y - MousePositionBeforeClickAndDrag.Y)
 
-                SnapAxisList = ParentGraphicalElement.OwnedSnapAxis(GraphicalContext)
+                If ParentGraphicalElement IsNot Nothing Then
+                    SnapAxisList = ParentGraphicalElement.OwnedSnapAxis(GraphicalContext)
+                End If
 
             End If
 
