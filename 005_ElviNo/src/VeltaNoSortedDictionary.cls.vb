@@ -59,7 +59,7 @@ Public Class VeltaNoSortedDictionary
             IndexedObjects(Key).Add(BaseObject)
             StringSorter.Add(Key)
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
