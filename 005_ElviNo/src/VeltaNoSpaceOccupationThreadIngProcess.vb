@@ -26,7 +26,8 @@ Public Class VeltaNoSpaceOccupationThreadIngProcess
                         If Not LocalThread.IsAlive Then Exit Do
                     Loop
                 Catch ex As Exception
-
+                    WaitForLocalThread()
+                    Throw
                 Finally
                     ThreadingInProcess = False
                     ProgressBar.Dispose()
