@@ -15,14 +15,14 @@ Public Class VeltaNoStretchableLayoutBlock
 
     Public Sub New(ByVal Parent As VeltaNoObject, _
              Optional ByVal Height As Integer = 4000, _
-             Optional ByVal GraphicalBlockClassName As String = "Stretchable layout block", _
+             Optional ByVal GraphicalBlockClassName As String = "Layout block", _
              Optional ByVal IsSystem As Boolean = False, _
              Optional ByVal [ReadOnly] As Boolean = False, _
              Optional ByVal FromDerivedClass As Boolean = False, _
              Optional ByVal ReferencePoint As Point = Nothing, _
              Optional ByVal ParentWorkObject As VeltaNoWorkObject = Nothing)
 
-        Call MyBase.New(Parent, 4000, Height, "Layout block", False, False, False, ReferencePoint, Nothing)
+        Call MyBase.New(Parent, 4000, Height, GraphicalBlockClassName, IsSystem, [ReadOnly], True, ReferencePoint, ParentWorkObject)
 
         _WidthCashed = False
         ' The position is set at the origin before Point1 is created, so Point1's coordinates are
