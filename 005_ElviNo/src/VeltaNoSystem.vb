@@ -125,7 +125,7 @@ Public Class VeltaNoSystem : Inherits VeltaNoWorkObject
                     ParentLinkPLCIO.ClearIOInfo()
             End Select
         Next
-        MyBase.DeleteObject(RaiseRefresh, ConfirmationMessage, OverrideSystemObject)
+        MyBase.DeleteObject(RaiseRefresh, ConfirmationMessage, OverrideSystemObject, DeleteFromCutOperation)
         System.ResetCashedValues(True)
     End Sub
 
