@@ -27,7 +27,8 @@ Partial Public Class VeltaNoTStripResolveThreadingProcess
                         If Not LocalThread.IsAlive Then Exit Do
                     Loop
                 Catch ex As Exception
-
+                    WaitForLocalThread()
+                    Throw
                 Finally
                     VeltaNoThreadingProcess.ThreadingInProcess = False
                     Me.ProgressBar.Dispose()
@@ -41,6 +42,10 @@ Partial Public Class VeltaNoTStripResolveThreadingProcess
 
             Case True
                 ResolveConnectivity()
+                If Me.OccuredException IsNot Nothing Then
+                    VeltaNoThreadingProcess.ExceptionStackTrace = Me.OccuredException.StackTrace
+                    Throw Me.OccuredException
+                End If
         End Select
 
     End Sub
