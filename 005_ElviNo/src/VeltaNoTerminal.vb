@@ -319,6 +319,7 @@ Public Class VeltaNoTerminal
         DestinationPosition -= 1
         'Make sure the new position is not to far
         If DestinationPosition > Me.ParentTerminalStrip.ChildrenTerminals.Count - 1 Then DestinationPosition = Me.ParentTerminalStrip.ChildrenTerminals.Count - 1
+        If DestinationPosition < 0 Then DestinationPosition = 0
         ' Worked example with five terminals and this one at index 1. Entering 4 gives 3, which is
         ' after the actual position, so it becomes 4 and the terminal lands before the element at
         ' index 4. Entering 5 or more gives 4, then 5, which is past the end.
@@ -518,7 +519,7 @@ Public Class VeltaNoTerminal
         Catch ex As Exception
             Level = 1
         End Try
-        If Not Me.Junctions.Count < Level Then
+        If Level > 0 AndAlso Not Me.Junctions.Count < Level Then
             ' Level counts back from the last junction. With three junctions, Level 1 gives index
             ' 2 and Level 3 gives index 0. A Level above the junction count returns an empty list,
             ' and an unreadable Level falls back to 1.
