@@ -423,6 +423,8 @@ Partial Public Class VeltaNoTerminalStrip
             End If
         Next
         _CashedFilterByLocationsPropertyDefinition = Nothing
+        _CashedShowUnresolvedConnectivityInfoPropertyDefinition = Nothing
+        _CashedShowNCForNotConnectedPropertyDefinition = Nothing
         _CashedSubJunctions = Nothing
         _CashedChildrenJunctions = Nothing
 
@@ -733,9 +735,9 @@ Partial Public Class VeltaNoTerminalStrip
                 Me.ShowOrHideUnresolvedConnectivityInfo()
                 Session.CloseUserFunctionCall(cstShowOrHideUnresolvedConnectivityInfo, False)
             Case cstShowOrHideNCForNotConnected
-                Session.InitialiseUserFunctionCall(cstShowOrHideUnresolvedConnectivityInfo, True)
+                Session.InitialiseUserFunctionCall(cstShowOrHideNCForNotConnected, True)
                 Me.ShowOrHideNCForNotConnected()
-                Session.CloseUserFunctionCall(cstShowOrHideUnresolvedConnectivityInfo, False)
+                Session.CloseUserFunctionCall(cstShowOrHideNCForNotConnected, False)
             Case cstResolveConnectedToOnTerminals
                 Session.InitialiseUserFunctionCall(cstResolveConnectedToOnTerminals, True)
                 Me.ResolveConnectedToOnTerminals()
