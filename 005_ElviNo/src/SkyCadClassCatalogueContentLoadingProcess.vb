@@ -34,7 +34,8 @@ Public Class VeltaNoClassCatalogueContentLoadingProcess
                         If LocalThread.IsAlive = False Then Exit Do
                     Loop
                 Catch ex As Exception
-
+                    WaitForLocalThread()
+                    Throw
                 Finally
                     VeltaNoThreadingProcess.ThreadingInProcess = False
                     Me.ProgressBar.Dispose()

@@ -47,7 +47,8 @@ Public Class VeltaNoClosingSubElementsRevisionThreadingProcess
                         If LocalThread.IsAlive = False Then Exit Do
                     Loop
                 Catch ex As Exception
-
+                    WaitForLocalThread()
+                    Throw
                 Finally
                     ' Cleared in Finally so a failure in the wait loop does not leave later
                     ' processes running inline.

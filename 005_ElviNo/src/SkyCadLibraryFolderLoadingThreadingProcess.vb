@@ -49,6 +49,8 @@ Public Class VeltaNoLibraryFolderLoadingThreadingProcess
                         If LocalThread.IsAlive = False Then Exit While
                     End While
                 Catch ex As Exception
+                    WaitForLocalThread()
+                    Throw
                 Finally
                     ThreadingInProcess = False
                     If Me.ProgressBar IsNot Nothing Then Me.ProgressBar.Dispose()

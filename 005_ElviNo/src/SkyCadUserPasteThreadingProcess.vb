@@ -31,7 +31,8 @@ Public Class VeltaNoUserPasteThreadingProcess
                         If LocalThread.IsAlive = False Then Exit Do
                     Loop
                 Catch ex As Exception
-
+                    WaitForLocalThread()
+                    Throw
                 Finally
                     VeltaNoThreadingProcess.ThreadingInProcess = False
                     Me.ProgressBar.Dispose()

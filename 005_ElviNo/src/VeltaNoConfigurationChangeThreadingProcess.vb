@@ -37,7 +37,7 @@ Public Sub New(ByVal SourceOption As VeltaNoOption, ByVal ActionType As Configur
 					If Not LocalThread.IsAlive Then Exit Do
 				Loop
 			Catch ex As Exception
-				LocalThread.Join()
+				WaitForLocalThread()
 				If Me.OccuredException Is Nothing Then Me.OccuredException = ex
 			Finally
 				' Cleared in Finally so that a later process can start its own thread even if the

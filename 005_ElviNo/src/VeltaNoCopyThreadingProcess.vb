@@ -45,6 +45,8 @@ Public Sub New(ByVal ParentObject As VeltaNoObject, ByVal CopiedSourceObjects As
 							If Not LocalThread.IsAlive Then Exit Do
 						Loop
 					Catch ex As Exception
+						WaitForLocalThread()
+						Throw
 					Finally
 						ThreadingInProcess = False
 						ProgressBar.Dispose()

@@ -94,6 +94,8 @@ Partial Public Class VeltaNoDWGImportThreadingProcess
                         End If
                     Loop
                 Catch ex As Exception
+                    WaitForLocalThread()
+                    If OccuredException Is Nothing Then OccuredException = ex
                 Finally
                     VeltaNoThreadingProcess.ThreadingInProcess = False
                 End Try

@@ -39,6 +39,8 @@ Public Class VeltaNoFileLoadingThreadingProcess
                         If Not LocalThread.IsAlive Then Exit Do
                     Loop
                 Catch ex As Exception
+                    WaitForLocalThread()
+                    Throw
                 Finally
                     ThreadingInProcess = False
                     ProgressBar.Dispose()

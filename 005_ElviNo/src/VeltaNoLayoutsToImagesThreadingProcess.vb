@@ -29,7 +29,8 @@ Public Class VeltaNoLayoutsToImagesThreadingProcess
                         If LocalThread.IsAlive = False Then Exit Do
                     Loop
                 Catch ex As Exception
-
+                    WaitForLocalThread()
+                    Throw
                 Finally
                     VeltaNoThreadingProcess.ThreadingInProcess = False
                     Me.ProgressBar.Dispose()

@@ -30,7 +30,7 @@ Public Class VeltaNoListBlockCreationThreadingProcess
                         If Not LocalThread.IsAlive Then Exit Do
                     Loop
                 Catch ex As Exception
-                    LocalThread.Join()
+                    WaitForLocalThread()
                     Throw
                 Finally
                     ThreadingInProcess = False

@@ -47,6 +47,8 @@ Public Class VeltaNoMassCatalogueUploadProcess
                     End If
                 Loop
             Catch ex As Exception
+                WaitForLocalThread()
+                Throw
             Finally
                 ' Runs in Finally so the flag is cleared even if message pumping throws.
                 VeltaNoThreadingProcess.ThreadingInProcess = False

@@ -36,6 +36,8 @@ Public Class VeltaNoPasteGraphicalObjectsThreadingProcess
                         End If
                     Loop
                 Catch ex As Exception
+                    WaitForLocalThread()
+                    Throw
                 Finally
                     ' Cleared in Finally so later processes can start their own threads.
                     VeltaNoThreadingProcess.ThreadingInProcess = False

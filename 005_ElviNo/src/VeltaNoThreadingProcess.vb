@@ -41,6 +41,8 @@ Public Class VeltaNoPackageImportThreadingProcess
                     End If
                 Loop
             Catch ex As System.Exception
+                Me.WaitForLocalThread()
+                If Me.OccuredException Is Nothing Then Me.OccuredException = ex
             Finally
                 ' The flag is cleared in Finally, so an exception raised by a message handler
                 ' during DoEvents cannot leave later processes stuck on the inline path.
@@ -153,6 +155,8 @@ Public Class VeltaNoWorkObjectExportThreadingProcess
                     End If
                 Loop
             Catch ex As System.Exception
+                Me.WaitForLocalThread()
+                If Me.OccuredException Is Nothing Then Me.OccuredException = ex
             Finally
                 VeltaNoThreadingProcess.ThreadingInProcess = False
                 Me.ProgressBar.Dispose()
@@ -166,6 +170,9 @@ Public Class VeltaNoWorkObjectExportThreadingProcess
             'thread killed by returning while loop
             'No thread engaged on call
             Me.ExportWorkObject()
+            If Not (Me.OccuredException Is Nothing) Then
+                Throw Me.OccuredException
+            End If
         End If
         'Final display
         If Me.ExportResult = True And SilentMode = False Then _
@@ -248,6 +255,8 @@ Public Class VeltaNoRevisionResetThreadingProcess
                         End If
                     Loop
                 Catch ex1 As System.Exception
+                    Me.WaitForLocalThread()
+                    If Me.OccuredException Is Nothing Then Me.OccuredException = ex1
                 Finally
                     VeltaNoThreadingProcess.ThreadingInProcess = False
                     Me.ProgressBar.Dispose()
@@ -323,6 +332,8 @@ Public Class VeltaNoAutomaticSaveThreadingProcess
                         End If
                     Loop
                 Catch ex1 As System.Exception
+                    Me.WaitForLocalThread()
+                    If Me.OccuredException Is Nothing Then Me.OccuredException = ex1
                 Finally
                     VeltaNoThreadingProcess.ThreadingInProcess = False
                     Me.ProgressBar.Dispose()
@@ -508,6 +519,8 @@ Public Class VeltaNoDWGExportThreadingProcess
                         End If
                     Loop
                 Catch ex1 As System.Exception
+                    Me.WaitForLocalThread()
+                    If Me.OccuredException Is Nothing Then Me.OccuredException = ex1
                 Finally
                     VeltaNoThreadingProcess.ThreadingInProcess = False
                 End Try
@@ -648,6 +661,8 @@ Public Class VeltaNoFileSavingThreadingProcess
                         End If
                     Loop
                 Catch ex1 As System.Exception
+                    Me.WaitForLocalThread()
+                    If Me.OccuredException Is Nothing Then Me.OccuredException = ex1
                 Finally
                     VeltaNoThreadingProcess.ThreadingInProcess = False
                     Me.ProgressBar.Dispose()
@@ -768,6 +783,8 @@ Public Class VeltaNoGroupStackThreadingProcess
                         End If
                     Loop
                 Catch ex1 As System.Exception
+                    Me.WaitForLocalThread()
+                    If Me.OccuredException Is Nothing Then Me.OccuredException = ex1
                 Finally
                     VeltaNoThreadingProcess.ThreadingInProcess = False
                     Me.ProgressBar.Dispose()

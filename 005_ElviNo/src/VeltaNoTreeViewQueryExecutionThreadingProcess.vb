@@ -67,7 +67,8 @@ Public Class VeltaNoTreeViewQueryExecutionThreadingProcess
                         If LocalThread.IsAlive = False Then Exit Do
                     Loop
                 Catch ex As Exception
-
+                    WaitForLocalThread()
+                    Throw
                 Finally
                     VeltaNoThreadingProcess.ThreadingInProcess = False
                     Me.ProgressBar.Dispose()
