@@ -19,9 +19,10 @@ Partial Public Class VeltaNoTimeMachine
         End Get
     End Property
     Private _StoredFilesInfo As XmlDocument = Nothing
+    Private _StoredFilesInfoLoadFailed As Boolean = False
     ''' <summary>
-    ''' Loaded once. An index file that fails to load is deleted, with delete errors ignored, and
-    ''' replaced by an empty document, so every existing copy becomes unlisted. The index path is
+    ''' Loaded once. An index file that fails to load is left on disk and replaced in memory by an
+    ''' empty document; copies are then kept and the index file is not overwritten. The index path is
     ''' joined without a separator, unlike the copy paths.
     ''' </summary>
     Private ReadOnly Property StoredFilesInfo As XmlDocument
@@ -33,12 +34,7 @@ Partial Public Class VeltaNoTimeMachine
                         _StoredFilesInfo.Load(ParentEnvironment.TimeMachinesPath & cstFilesInfoFilePath)
                     End If
                 Catch ex As Exception
-                    Try
-                        If IO.File.Exists(ParentEnvironment.TimeMachinesPath & cstFilesInfoFilePath) Then
-                            System.IO.File.Delete(ParentEnvironment.TimeMachinesPath & cstFilesInfoFilePath)
-                        End If
-                    Catch exFile As Exception
-                    End Try
+                    _StoredFilesInfoLoadFailed = True
                     _StoredFilesInfo = Nothing
                 End Try
                 If _StoredFilesInfo Is Nothing Then
@@ -89,7 +85,7 @@ Partial Public Class VeltaNoTimeMachine
                         Next
                         ' A file is deleted only when no index entry matched it; delete errors are
                         ' ignored.
-                        If Not _FileIsOrphan Then
+                        If Not _FileIsOrphan AndAlso Not _StoredFilesInfoLoadFailed Then
                             Try
                                 IO.File.Delete(_StoredFilePath)
                             Catch exFile As Exception
@@ -241,6 +237,7 @@ Partial Public Class VeltaNoTimeMachine
         End Try
     End Function
     Public Sub SaveToXml()
+        If _StoredFilesInfoLoadFailed Then Return
         If Not VeltaNoFileSystem.SaveToXML(StoredFilesInfo, ParentEnvironment.TimeMachinesPath & cstFilesInfoFilePath) Then
             ParentEnvironment.Session.ShowMessage("An error occured trying to save time machine file information.", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Hand)
         End If
