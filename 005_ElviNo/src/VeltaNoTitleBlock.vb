@@ -224,7 +224,7 @@ Partial Public Class VeltaNoTitleBlock
         Set(ByVal value As FontFamily)
             ' The old family is disposed and both cache fields cleared, so the next read
             ' builds a new family from the stored name.
-            [Class].Item("Coordinates font", True).SetValue(Me, value.ToString)
+            [Class].Item("Coordinates font", True).SetValue(Me, value.Name)
             If _CashedCoordinatesFont IsNot Nothing Then
                 _CashedCoordinatesFont.Dispose()
             End If
@@ -427,6 +427,7 @@ Partial Public Class VeltaNoTitleBlock
         Get
             If _StringFormatCashed = False Then
                 _CashedStringFormat = New StringFormat()
+                _StringFormatCashed = True
 
                 ' Standard labels are centred on their anchor point. Line numbers start at it,
                 ' which together with LineNumberOffSet gives a left-aligned column of numbers.
@@ -1359,6 +1360,7 @@ ByVal SnapStatus As VeltaNoGraphicalElement.GridSnapStatuses, Optional ByVal Mov
                 ResetGraphicalCashes()
             Case ReferencePropertyDefinition Is _CashedUseLineNumbersPropertyDefinition
                 _CashedUseLineNumbersPropertyDefinition = Nothing
+                _StringFormatCashed = False
                 ResetGraphicalCashes()
             Case ReferencePropertyDefinition Is _CashedRowTopOffSetPropertyDefinition
                 _CashedRowTopOffSetPropertyDefinition = Nothing
@@ -1569,7 +1571,8 @@ Optional ByVal DrawingAreaOffSet As Point = Nothing, Optional ByVal ConsiderScal
 
             Dim ScaledandTranslatedContourPath As GraphicsPath = GetScaledAndTranslatedPath(FullSeparatorsPath, ZoomRatio, ZoomRatio, 0, New Point(0, 0), ScaledDrawingAreaOffSet)
 
-            GraphicalDisplayGraphics.DrawPath(ContourPen(ZoomRatio, Nothing), FullSeparatorsPath)
+            GraphicalDisplayGraphics.DrawPath(ContourPen(ZoomRatio, Nothing), ScaledandTranslatedContourPath)
+            ScaledandTranslatedContourPath.Dispose()
         End If
 
 
@@ -1643,7 +1646,7 @@ ByVal SheetDisplayedarea As Rectangle) As List(Of VeltaNoExportedObject)
                 Dim PointList As New List(Of Point)
                 Dim StarttPoint As New Point(CInt(FullSeparatorsPath.PathPoints(i).X), CInt(FullSeparatorsPath.PathPoints(i).Y))
                 Dim EndPoint As New Point(CInt(FullSeparatorsPath.PathPoints(i + 1).X), CInt(FullSeparatorsPath.PathPoints(i + 1).Y))
-                If OverlapCoordinates And HitTest(GraphicalContext, StarttPoint, Nothing, 1, Nothing, True, True, 1, False, Nothing, Nothing) Is Nothing Then
+                If Not OverlapCoordinates OrElse HitTest(GraphicalContext, StarttPoint, Nothing, 1, Nothing, True, True, 1, False, Nothing, Nothing) Is Nothing Then
                     PointList.Add(StarttPoint)
                     PointList.Add(EndPoint)
                     ExportedObjectsList.Add(New VeltaNoExportedPolyLineObject(PointList, ContourPen(1.0, Nothing).Color, ContourPen(1.0, Nothing).Width, VeltaNoDrawingObject.LineStyles.Plain, False, False, Color.Transparent))
@@ -1763,7 +1766,8 @@ ByVal SheetDisplayedarea As Rectangle) As List(Of VeltaNoExportedObject)
         End If
         FullNumbersPath.Dispose()
         Dim ScaledandTranslatedContourPath As GraphicsPath = GetScaledAndTranslatedPath(FullSeparatorsPath, ZoomRatio, ZoomRatio, 0, New Point(0, 0), ScaledDrawingAreaOffSet)
-        GraphicalDisplayGraphics.FillPath(CoordinatesTextBrush, FullSeparatorsPath)
+        GraphicalDisplayGraphics.FillPath(CoordinatesTextBrush, ScaledandTranslatedContourPath)
+        ScaledandTranslatedContourPath.Dispose()
     End Sub
     ''' <summary>
     ''' Export counterpart of DrawRowNumbers. Labels become text objects anchored at the row
@@ -1877,7 +1881,8 @@ ByVal SheetDisplayedarea As Rectangle) As List(Of VeltaNoExportedObject)
             FullSeparatorsPath.AddPath(SingleSeparatorPath, False)
             SingleSeparatorPath.Dispose()
             Dim ScaledandTranslatedContourPath As GraphicsPath = GetScaledAndTranslatedPath(FullSeparatorsPath, ZoomRatio, ZoomRatio, 0, New Point(0, 0), ScaledDrawingAreaOffSet)
-            GraphicalDisplayGraphics.DrawPath(ContourPen(ZoomRatio, Nothing), FullSeparatorsPath)
+            GraphicalDisplayGraphics.DrawPath(ContourPen(ZoomRatio, Nothing), ScaledandTranslatedContourPath)
+            ScaledandTranslatedContourPath.Dispose()
         End If
     End Sub
 
@@ -1936,6 +1941,7 @@ ByVal SheetDisplayedarea As Rectangle) As List(Of VeltaNoExportedObject)
             SinglePath.Transform(TranslationMatrix)
             TranslationMatrix.Dispose()
             FullNumbersPath.AddPath(SinglePath, False)
+            SinglePath.Dispose()
 
         Next
         FullSeparatorsPath.AddPath(FullNumbersPath, False)
@@ -1946,7 +1952,8 @@ ByVal SheetDisplayedarea As Rectangle) As List(Of VeltaNoExportedObject)
         FullSeparatorsPath.AddPath(FullNumbersPath, False)
         FullNumbersPath.Dispose()
         Dim ScaledandTranslatedContourPath As GraphicsPath = GetScaledAndTranslatedPath(FullSeparatorsPath, ZoomRatio, ZoomRatio, 0, New Point(0, 0), ScaledDrawingAreaOffSet)
-        GraphicalDisplayGraphics.FillPath(CoordinatesTextBrush, FullSeparatorsPath)
+        GraphicalDisplayGraphics.FillPath(CoordinatesTextBrush, ScaledandTranslatedContourPath)
+        ScaledandTranslatedContourPath.Dispose()
     End Sub
     Private Function GetExportedColumnNumbers(ByVal GraphicalContext As VeltaNoDictionary, ByVal AlreadyExportedObjects As List(Of VeltaNoExportedObject), ByVal ColumnWidth As Integer, ByVal StartPosition As Integer, _
 ByVal SheetDisplayedarea As Rectangle) As List(Of VeltaNoExportedObject)
@@ -2519,12 +2526,14 @@ ByVal SheetDisplayedarea As Rectangle) As List(Of VeltaNoExportedObject)
         If Printable = False Then Return AlreadyExportedObjects
         ' The frame and coordinates are exported only when the parent is a sheet.
         If ParentIsSheet() Then
-            AlreadyExportedObjects = GetExportedColumnSeparators(GraphicalContext, AlreadyExportedObjects, GetColumnWidth(), 0, ParentSheet.DisplayedArea)
-            AlreadyExportedObjects = GetExportedColumnNumbers(GraphicalContext, AlreadyExportedObjects, GetColumnWidth(), 0, ParentSheet.DisplayedArea)
+            If ShowCoordinates Then
+                AlreadyExportedObjects = GetExportedColumnSeparators(GraphicalContext, AlreadyExportedObjects, GetColumnWidth(), 0, ParentSheet.DisplayedArea)
+                AlreadyExportedObjects = GetExportedColumnNumbers(GraphicalContext, AlreadyExportedObjects, GetColumnWidth(), 0, ParentSheet.DisplayedArea)
 
-            AlreadyExportedObjects = GetExportedRowSeparators(GraphicalContext, AlreadyExportedObjects, GetRowHeight(), 0, ParentSheet.DisplayedArea)
-            AlreadyExportedObjects = GetExportedRowNumbers(GraphicalContext, AlreadyExportedObjects, GetRowHeight(), 0, ParentSheet.DisplayedArea)
-            ' Only the frame depends on DrawContour here; the coordinates above are exported
+                AlreadyExportedObjects = GetExportedRowSeparators(GraphicalContext, AlreadyExportedObjects, GetRowHeight(), 0, ParentSheet.DisplayedArea)
+                AlreadyExportedObjects = GetExportedRowNumbers(GraphicalContext, AlreadyExportedObjects, GetRowHeight(), 0, ParentSheet.DisplayedArea)
+            End If
+            ' Only the frame depends on DrawContour here; shown coordinates are exported
             ' either way.
             If DrawContour = True Then
                 Dim PointList As New List(Of Point)
