@@ -102,9 +102,8 @@ Public Class VeltaNoTooTipsManager
             If Me.CurrentSession.CurrentView.LatestViewState.ServerResponseOK = False Then Exit Function
         End If
 
-        ' The ID name is searched anywhere in the stored text, not compared against each list
-        ' entry.
-        If Me.AlreadyDisplayedToolTips.Contains(ToolTipID.ToString) Then Exit Function
+        ' The ID name is compared against each list entry.
+        If Array.IndexOf(Me.AlreadyDisplayedToolTips.Split(";"c), ToolTipID.ToString) >= 0 Then Exit Function
 
 
         Select Case ToolTipID
