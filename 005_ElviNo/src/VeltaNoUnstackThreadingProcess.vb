@@ -30,7 +30,8 @@ Partial Public Class VeltaNoUnstackThreadingProcess
 
 
                 Catch ex As Exception
-
+                    WaitForLocalThread()
+                    Throw
                 Finally
                     VeltaNoThreadingProcess.ThreadingInProcess = False
                     Me.ProgressBar.Dispose()
