@@ -888,6 +888,7 @@ Public Class VeltaNoWire
 
     Public Sub ResetLength()
         _CashedDerivedLength = -1
+        _DerivedLengthCashed = False
     End Sub
 
     Public Function GetHarnessRouteConnections() As VeltaNoDictionary
