@@ -53,7 +53,7 @@ Public Class VeltaNoWiringImporter
                 Do While Not ImportedFile.EndOfData
                     Try
                         ' A row with fewer than two fields throws. This shows the message and
-                        ' stops reading, yet the function still returns True.
+                        ' stops reading, and the function returns False.
                         Dim CurrentRow As String() = ImportedFile.ReadFields
                         If IsHeaderline = True Then
                             Dim IOType As String = CurrentRow(0)
@@ -69,7 +69,7 @@ Public Class VeltaNoWiringImporter
                         End If
                     Catch ex As Exception
                         VeltaNoGlobalStuff.Session.ShowMessage("An error occured trying to read IO list.", MessageBoxButtons.OK, MessageBoxIcon.Error)
-                        Exit Do
+                        Return False
                     End Try
                 Loop
 
