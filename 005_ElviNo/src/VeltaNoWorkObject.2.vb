@@ -332,9 +332,9 @@ Partial Public Class VeltaNoWorkObject
     End Function
     Private Function GetFirstElementWithIDUp() As List(Of VeltaNoObject)
         Dim AllWorkIDs As New List(Of VeltaNoObject)
-        ' Existence is tested with the ID-only search, but the object added comes from the
-        ' stricter search, so it can be a higher ancestor.
-        If FirstWorkFieldObjectWithIDUp() IsNot Nothing Then
+        ' Existence is tested with the stricter search, which is also where the object added
+        ' comes from, so it can be a higher ancestor.
+        If FirstWorkFieldObjectWithIDUp(False) IsNot Nothing Then
             AllWorkIDs.Add(FirstWorkFieldObjectWithIDUp(False))
         End If
         Return AllWorkIDs
@@ -452,6 +452,8 @@ Partial Public Class VeltaNoWorkObject
         Try
             For Each wf As VeltaNoWorkObject In Me.ChildrenWorkObjects.List
                 Select Case True
+                    Case wf.Class Is Nothing
+
                     Case wf.Class.IsSubClassOf("Folder")
                         Dim Folder As VeltaNoFolder = TryCast(wf, VeltaNoFolder)
                         If Not Folder Is Nothing Then
