@@ -141,14 +141,17 @@ Partial Public Class VeltaNoWorkObject
         ' This shared flag is set for the duration of the copy so that property code can tell a
         ' catalogue transfer is running.
         VeltaNoProperty.CataloguePropertyTransfertInProcess = True
-        For Each propDefinition As IVeltaNoValueHolder In CatalogueItem.Class.AllPropertyDefinitions.List
-            If propDefinition.Priority = VeltaNoPropertyDefinition.Priorities.Catalogue Then
-                ' The property is looked up by the catalogue definition's name on Me's class.
-                Dim Prop As IVeltaNoValueHolder = Me.Class(propDefinition.Name, True)
-                Prop.SetValue(Me, propDefinition.GetValue(CatalogueItem, False), True)
-            End If
-        Next
-        VeltaNoProperty.CataloguePropertyTransfertInProcess = False
+        Try
+            For Each propDefinition As IVeltaNoValueHolder In CatalogueItem.Class.AllPropertyDefinitions.List
+                If propDefinition.Priority = VeltaNoPropertyDefinition.Priorities.Catalogue Then
+                    ' The property is looked up by the catalogue definition's name on Me's class.
+                    Dim Prop As IVeltaNoValueHolder = Me.Class(propDefinition.Name, True)
+                    If Not Prop Is Nothing Then Prop.SetValue(Me, propDefinition.GetValue(CatalogueItem, False), True)
+                End If
+            Next
+        Finally
+            VeltaNoProperty.CataloguePropertyTransfertInProcess = False
+        End Try
     End Sub
     Private Function GetSecondLevelMappedObjects(ByVal MappedCatalogueSubObjects As Dictionary(Of VeltaNoWorkObject, VeltaNoWorkObject), ByVal ClonedObjectsCollection As VeltaNoCloningDictionary) As Dictionary(Of VeltaNoWorkObject, VeltaNoWorkObject)
         Dim ClonedCatalogueItemMappedObjects As New Dictionary(Of VeltaNoWorkObject, VeltaNoWorkObject)
