@@ -99,17 +99,17 @@ Partial Public Class VeltaNoWorkObject
 
         If _CashedExistingProperties IsNot Nothing Then
             Dim prop As VeltaNoProperty = TryCast(RemovedObject, VeltaNoProperty)
-            If prop IsNot Nothing AndAlso _CashedExistingProperties.ContainsKey(prop.Definition.CleanName) Then
+            If prop IsNot Nothing AndAlso prop.Definition IsNot Nothing AndAlso _CashedExistingProperties.ContainsKey(prop.Definition.CleanName) Then
                 _CashedExistingProperties.Remove(prop)
             End If
         End If
 
         Dim ListItem As VeltaNoListItem = TryCast(RemovedObject, VeltaNoListItem)
-        ' The flag stays True while the block becomes Nothing, so the cached answer becomes "no
-        ' list item" rather than a fresh scan.
+        ' The flag is cleared while the block becomes Nothing, so the next request does a fresh
+        ' scan.
         If ListItem IsNot Nothing AndAlso ListItem Is _CashedListItemBlock Then
             _CashedListItemBlock = Nothing
-            _ListItemBlockCashed = True
+            _ListItemBlockCashed = False
         End If
 
 
@@ -333,10 +333,10 @@ Partial Public Class VeltaNoWorkObject
                     Exit For
                 End If
             Next
-            ' This loop runs after the ObjectID loop and overwrites its choice. A work ID match
-            ' against the point's DefaultLabel therefore takes precedence over an ObjectID match.
+            ' This loop runs after the ObjectID loop and only picks a port when that loop found
+            ' none. An ObjectID match therefore takes precedence over a work ID match.
             For Each Pt As VeltaNoConnectionPort In PossibleConnectionPort
-                If Pt.WorkIDProperty IsNot Nothing AndAlso Pt.WorkIDProperty.GetValue(Pt, True).Trim.ToUpper = ConnectionPointToLinkWith.DefaultLabel.Trim.ToUpper Then
+                If ConnectionPortToLinkWith Is Nothing AndAlso Pt.WorkIDProperty IsNot Nothing AndAlso Pt.WorkIDProperty.GetValue(Pt, True).Trim.ToUpper = ConnectionPointToLinkWith.DefaultLabel.Trim.ToUpper Then
                     ConnectionPortToLinkWith = Pt
                     Exit For
                 End If
