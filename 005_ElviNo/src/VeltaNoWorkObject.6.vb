@@ -207,7 +207,7 @@ Partial Public Class VeltaNoWorkObject
 
     Public Function UnassignedIOs(Optional ByVal ClassName As String = "I-O") As VeltaNoDictionary
         Dim R As New VeltaNoDictionary
-        For Each CurIO As VeltaNoPLCIO In GetAllIOs("I-O")
+        For Each CurIO As VeltaNoPLCIO In GetAllIOs(ClassName)
             If CurIO.ParentPLC Is Nothing Then R.Add(CurIO, "")
         Next
         Return R
@@ -382,7 +382,7 @@ Partial Public Class VeltaNoWorkObject
         Dim SystemSafeFileName = VeltaNoFileSystem.ReplaceSystemCharactersWithUnderscore(System.IO.Path.GetFileNameWithoutExtension(FilePathOrFileName))
         ' The file name is sanitised the same way as the ID before comparing, so characters that a
         ' file name cannot hold do not count as a difference.
-        If SystemSafeCatalogueID.Trim.ToUpper <> SystemSafeFileName Then
+        If SystemSafeCatalogueID.Trim.ToUpper <> SystemSafeFileName.Trim.ToUpper Then
             ' The flag is raised only for the duration of this write, so code reacting to the
             ' catalogue ID change can tell that it comes from file name synchronisation.
             SynchronisingCatalogueIDWithFilePath = True
