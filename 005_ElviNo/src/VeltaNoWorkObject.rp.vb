@@ -298,8 +298,8 @@ Partial Public Class VeltaNoWorkObject
     Public Function MakePictureForOnLineCatalogue(CataloguePackageTmpFolderPath As String) As Boolean
         ' No image means there is nothing to export, which counts as success.
         If Me.WorkObjectImage Is Nothing Then Return True
+        Dim NewPicture As System.Drawing.Image = Nothing
         Try
-            Dim NewPicture As System.Drawing.Image = Nothing
             ' A square image takes the False branch and becomes 1000x1000.
             Select Case Me.WorkObjectImage.Width > Me.WorkObjectImage.Height
                 Case True
@@ -316,6 +316,7 @@ Partial Public Class VeltaNoWorkObject
             NewPicture.Dispose()
             Return True
         Catch ex As Exception
+            If NewPicture IsNot Nothing Then NewPicture.Dispose()
             Return False
         End Try
     End Function
@@ -339,9 +340,9 @@ Partial Public Class VeltaNoWorkObject
         Dim streamWriter As System.IO.StreamWriter = Nothing
         Try
 
-            ' The second argument opens the file for appending, so any MetaData.xml already in the
-            ' folder keeps its content and this document is written after it.
-            streamWriter = My.Computer.FileSystem.OpenTextFileWriter(cstXMLpath, True)
+            ' The second argument opens the file for overwriting, so any MetaData.xml already in the
+            ' folder is replaced by this document.
+            streamWriter = My.Computer.FileSystem.OpenTextFileWriter(cstXMLpath, False)
             streamWriter.WriteLine("<?xml version=""1.0""?>")
             streamWriter.WriteLine("<VeltaNoCataloguePartMetaData xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"">")
             streamWriter.WriteLine("  <VeltaNoCataloguePartInfo>")
