@@ -70,7 +70,7 @@
                 Dim LibrarySetting = AddSetting("Current library Name", VeltaNoSetting.Types.Text, "", True)
                 'if the library setting is already defined, overwrite the actual value with the parameter one, otherwise use the setting name
                 LibrarySetting.Value = value.Name
-            Else
+            ElseIf RootWorkObject IsNot Nothing Then
                 ' Non-root objects forward the assignment, so the library and its setting live
                 ' only on the root object.
                 RootWorkObject.CurrentLibrary = value
@@ -378,7 +378,11 @@
                 _CashedStoredOrderNumberPropertyDefinition = [Class].PropertyDefinition("Stored order number")
                 ' The value is read only when the definition is fetched. The setter clears the
                 ' definition so that the next read picks up the new value.
-                _CashedStoredOrderNumber = _CashedStoredOrderNumberPropertyDefinition.GetValue(Me)
+                If _CashedStoredOrderNumberPropertyDefinition IsNot Nothing Then
+                    _CashedStoredOrderNumber = _CashedStoredOrderNumberPropertyDefinition.GetValue(Me)
+                Else
+                    _CashedStoredOrderNumber = ""
+                End If
             End If
             Return _CashedStoredOrderNumber
         End Get
@@ -415,10 +419,12 @@
         Set(ByVal value As Boolean)
             ' The value is stored as the VeltaNo TRUE/FALSE text constants, which the getter
             ' compares against.
-            If value = True Then
-                [Class].PropertyDefinition("Modify built system").SetValue(Me, VeltaNoObject.cstVeltaNoTRUE)
+            Dim ModifyBuiltSystemPropertyDefinition = [Class].PropertyDefinition("Modify built system")
+            If ModifyBuiltSystemPropertyDefinition Is Nothing Then
+            ElseIf value = True Then
+                ModifyBuiltSystemPropertyDefinition.SetValue(Me, VeltaNoObject.cstVeltaNoTRUE)
             Else
-                [Class].PropertyDefinition("Modify built system").SetValue(Me, VeltaNoObject.cstVeltaNoFALSE)
+                ModifyBuiltSystemPropertyDefinition.SetValue(Me, VeltaNoObject.cstVeltaNoFALSE)
             End If
             ' Clearing the definition makes the next read fetch the written value.
             _CashedModifyBuiltSystemPropertyDefinition = Nothing
@@ -576,8 +582,8 @@
     Public ReadOnly Property ExistingProperties() As VeltaNoDictionary
         Get
             If _CashedExistingProperties Is Nothing Then
-                ' The loop repeats the whole build only when the exception occurs before the
-                ' dictionary is assigned. A failure after assignment is rethrown.
+                ' The loop repeats the whole build when the enumeration is modified while it
+                ' runs. Any other failure clears the cache and is rethrown.
                 Do
                     Try
                         _CashedExistingProperties = New VeltaNoDictionary
@@ -601,7 +607,8 @@
                     Catch ex As Exception
                         'it's possible that while enumerating the properties we get a modification from a 
                         'remote script that sets, listing has already started.
-                        If _CashedExistingProperties IsNot Nothing Then
+                        _CashedExistingProperties = Nothing
+                        If Not TypeOf ex Is InvalidOperationException Then
                             Throw ex
                         End If
                         Continue Do
