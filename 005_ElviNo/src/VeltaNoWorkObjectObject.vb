@@ -157,6 +157,7 @@ Partial Public Class VeltaNoWorkObject
             Session.ActiveUI.ShowMessage("The project <strong>" & CatalogueID & "</strong> was successfully converted to a System.", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
 
         Catch ex As Exception
+            Session.ShowMessage("An error was encountered trying to convert the project to a System.<br><br>Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
@@ -324,7 +325,7 @@ Partial Public Class VeltaNoWorkObject
 
         'Create the graphical objects in the package library
         For Each g As VeltaNoGraphicalObject In packagedWorkObjectsToCopy.List
-            If newLibrary.IsGraphicalObjectInLibrary(g) = False Then
+            If newLibrary Is Nothing = False AndAlso newLibrary.IsGraphicalObjectInLibrary(g) = False Then
                 newLibrary.ReplaceOrAddGraphicalObject(g, newFolder, False, "")
             End If
         Next
@@ -359,6 +360,8 @@ Partial Public Class VeltaNoWorkObject
 
         Try
             Dim test As Boolean = VeltaNoIO.CreatePackageFile(package2Build.EnvironmentPath, ExportFilePath)
+            ' CreatePackageFile has already told the user of the failure.
+            If test = False Then Return False
         Catch ex As Exception
             Session.ShowMessage("An error was encountered trying to create package file:" & PackageInfoPath & ".<br><br>Error detail: " & ex.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
