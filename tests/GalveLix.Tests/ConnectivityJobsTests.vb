@@ -85,6 +85,21 @@ Public Class ConnectivityJobsTests
     End Sub
 
     <Fact>
+    Public Sub TerminalMovedToPositionZeroGoesFirst()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Strip As VeltaNoTerminalStrip = StripWithTerminals(Fixture)
+            Dim Terminals As List(Of VeltaNoTerminal) = Strip.ChildrenTerminals.List.Cast(Of VeltaNoTerminal).ToList()
+            ' The last terminal, moved to the position the user types: 0, before the first one.
+            Fixture.SelectRows(Nothing, Terminals(2))
+            Fixture.Answers.Enqueue("0")
+            Run(Fixture, "MoveToPosition")
+            Assert.Equal({Terminals(2), Terminals(0), Terminals(1)}, Strip.ChildrenTerminals.List.Cast(Of VeltaNoTerminal))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub StackedStripIsNotSortedAndAnIOListWithoutDescriptionsIsRefused()
         Using Fixture As New VeltaNoTestSession
             Fixture.Start()
