@@ -291,6 +291,30 @@ Public Class ExchangeJobsTests
     End Sub
 
     ''' <summary>
+    ''' A time machine index that can no longer be read (cut short, as a save stopped midway leaves
+    ''' it) costs no stored copy: the next start keeps every copy in the folder.
+    ''' </summary>
+    <Fact>
+    Public Sub StoredCopiesOutliveAnUnreadableIndex()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = SavedProject(Fixture, "Alpha")
+            Fixture.SelectInTree(Project)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "Save")
+            Dim Folder As String = Session.Environment(True).TimeMachinesPath
+            Dim Index As String = Path.Combine(Folder, "FilesInfo.config")
+            Dim Copies As String() = Directory.GetFiles(Folder).Where(Function(Copy) Copy <> Index).ToArray()
+            Assert.NotEmpty(Copies)
+            Fixture.CloseEditor()
+            Session.Quit()
+            File.WriteAllText(Index, File.ReadAllText(Index).Substring(0, 40))
+            Fixture.Start()
+            Assert.All(Copies, Sub(Copy) Assert.True(File.Exists(Copy), Copy))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' Job 5, catalogue upgrade: an environment last upgraded by a version older than 1.1.6, its
     ''' catalogue in the nested folders of those versions, has the 1.1.6 structure step re-save
     ''' every catalogue part (here a component made and saved from the ribbon) through the
