@@ -71,6 +71,35 @@ Public Class ExchangeJobsTests
     End Sub
 
     ''' <summary>
+    ''' A sheet's title block is exported as the sheet shows it: the coordinates of a new block are
+    ''' hidden, and none are in the file; once shown, their row separators are exported as the
+    ''' column ones are (the class's 8 columns and 6 rows, in both bands).
+    ''' </summary>
+    <Fact>
+    Public Sub TitleBlockCoordinatesAreExportedAsTheSheetShowsThem()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Fixture.DialogHandler = AnswerMessages(New List(Of String), "Previously exported")
+            Dim Project As VeltaNoWorkObject = SavedProject(Fixture, "Alpha")
+            Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Project)
+            Dim Drawn As New List(Of VeltaNoGraphicalObject) From {New VeltaNoLineSegmentObject(Sheet, New Point(1000, 1000), New Point(5000, 0))}
+            Dim TitleBlock As VeltaNoTitleBlock = CType(VeltaNoGraphicalBlock.CreateBlock(Sheet, Drawn, Sheet, Session.Environment(True).GetClassByName("Title Block")), VeltaNoTitleBlock)
+            Dim Dxf As String = Path.Combine(Fixture.Folder, "Alpha DXF exported files", "Alpha_1 - .dxf")
+            For Each Shown As Boolean In {False, True}
+                TitleBlock.ShowCoordinates = Shown
+                Fixture.SelectInTree(Session)
+                Fixture.SelectInTree(Project)
+                VeltaNoTestSession.RunRibbonFunction(Editor, "ExportWorkObjectToDXF")
+                Dim Entities As String() = DxfEntities(Dxf)
+                ' The block's line and its wipe-out, then 16 column and 12 row separators.
+                Assert.Equal(If(Shown, 1 + 16 + 12, 1), Entities.Count(Function(Entity) Entity = "POLYLINE"))
+                If Not Shown Then Assert.Equal({"WIPEOUT", "POLYLINE"}, Entities)
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' Job 2: the editor's DWG/DXF import reads a DXF file chosen in the open dialog, shows its
     ''' layers in the explorer with the drawing previewed on the explorer's graphical display, and
     ''' imports the entities of the layers left checked (the Notes layer is unchecked by a click on
