@@ -201,6 +201,17 @@ Public Class PanelLayoutJobsTests
                 Assert.Contains(Instance, Panel.ChildrenLayoutInstances.List.Cast(Of VeltaNoLayoutInstance))
                 Assert.Equal(New Size(Length, CInt(Drawn(1))), Instance.DisplayedArea.Size)
             Next
+            ' Left-justified from the ribbon of the rail (clicked on the panel), then undone: the rail is
+            ' no longer justified, and the same item justifies it again.
+            VeltaNoTestSession.RunRibbonFunction(Editor, "SelectionMode")
+            VeltaNoTestSession.Click(Display, New Point(300, 100))
+            Editor.SetRibbon()
+            VeltaNoTestSession.RunRibbonFunction(Editor, "SetRailJustifyLeft")
+            Assert.Equal(VeltaNoRail.RailJustifications.Left, Rail.Justification)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "Undo")
+            Assert.Equal(VeltaNoRail.RailJustifications.None, Rail.Justification)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "SetRailJustifyLeft")
+            Assert.Equal(VeltaNoRail.RailJustifications.Left, Rail.Justification)
         End Using
     End Sub
 
