@@ -248,6 +248,32 @@ Public Class ExchangeJobsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A package file that cannot be written (its folder is gone by the time it is written) is
+    ''' told as an error (a plain message box, shown while the export runs), and the export is not
+    ''' told as done. The path is handed to the export process as the ribbon's save dialog hands
+    ''' it (Mono's dialog refuses a missing folder).
+    ''' </summary>
+    <Fact>
+    Public Sub PackageThatCannotBeWrittenIsNotToldAsCreated()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Messages As New List(Of String)
+            Fixture.DialogHandler = AnswerMessages(Messages)
+            Dim Project As VeltaNoWorkObject = SavedProject(Fixture, "Alpha", Sheets:=1)
+            Dim PackageFile As String = Path.Combine(Fixture.Folder, "Gone", "Alpha.VeltaNoPackage")
+            Fixture.SelectInTree(Project)
+            Dim ClosedBefore As Integer = Fixture.ClosedWindows.Count
+            Dim Exporter As New VeltaNoWorkObjectExportThreadingProcess(Project, PackageFile)
+            Exporter.Close()
+            Assert.Contains("MessageBoxForm: VeltaNo", Fixture.ClosedWindows.Skip(ClosedBefore))
+            Assert.False(File.Exists(PackageFile))
+            Assert.False(Exporter.ExportResult)
+            Assert.DoesNotContain("Export file " & PackageFile & " successfully created.", Messages)
+        End Using
+    End Sub
+
     ''' <summary>The editor's package import refuses a file that is no package, with its message.</summary>
     <Fact>
     Public Sub PackageImportRefusesAFileThatIsNoPackage()
