@@ -332,10 +332,11 @@ Partial Public Class VeltaNoWorkObject
     End Function
     Private Function GetFirstElementWithIDUp() As List(Of VeltaNoObject)
         Dim AllWorkIDs As New List(Of VeltaNoObject)
-        ' Existence is tested with the stricter search, which is also where the object added
-        ' comes from, so it can be a higher ancestor.
-        If FirstWorkFieldObjectWithIDUp(False) IsNot Nothing Then
-            AllWorkIDs.Add(FirstWorkFieldObjectWithIDUp(False))
+        ' The stricter search (an ancestor with a quantity definition too) gives the object, so
+        ' it can be a higher ancestor than the ID-only search finds.
+        Dim FirstWithID As VeltaNoWorkObject = FirstWorkFieldObjectWithIDUp(False)
+        If FirstWithID IsNot Nothing Then
+            AllWorkIDs.Add(FirstWithID)
         End If
         Return AllWorkIDs
 
