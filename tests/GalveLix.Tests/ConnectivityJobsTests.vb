@@ -1,7 +1,7 @@
 Imports ElviNo
 
 ''' <summary>
-''' Issue 11: terminal strips, cables and harnesses, PLC and I/O, cross-references, renumbering,
+''' Terminal strips, cables and harnesses, PLC and I/O, cross-references, renumbering,
 ''' run from the editor behind the licence check as a user runs them (ribbon items, dialogs
 ''' answered).
 ''' </summary>

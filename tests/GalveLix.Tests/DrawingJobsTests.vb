@@ -2,7 +2,7 @@ Imports ElviNo
 Imports GalveLix
 
 ''' <summary>
-''' Issue 10: drawing and editing on a sheet, run from the editor behind the licence check through
+''' Drawing and editing on a sheet, run from the editor behind the licence check through
 ''' the ribbon and the graphical display's mouse and key handlers.
 ''' </summary>
 Public Class DrawingJobsTests

@@ -1,13 +1,13 @@
 Imports ElviNo
 
 ''' <summary>
-''' Issue 14: DWG/DXF export and import, wiring import, packages, time machine and restart, run
+''' DWG/DXF export and import, wiring import, packages, time machine and restart, run
 ''' from the editor behind the licence check.
 ''' </summary>
 Public Class ExchangeJobsTests
 
     ''' <summary>
-    ''' Job 1: a saved project's ribbon exports its sheets, one DXF file per sheet named after the
+    ''' A saved project's ribbon exports its sheets, one DXF file per sheet named after the
     ''' project's ID and the sheet, into "&lt;project&gt; DXF exported files" beside the project file: each
     ''' file is ASCII DXF holding its sheet's drawing (a line as a 2D polyline, a filled polyline
     ''' with its hatch, a circle, an arc, an ellipse, a text as MTEXT and an image with its frame,
@@ -100,7 +100,7 @@ Public Class ExchangeJobsTests
     End Sub
 
     ''' <summary>
-    ''' Job 2: the editor's DWG/DXF import reads a DXF file chosen in the open dialog, shows its
+    ''' The editor's DWG/DXF import reads a DXF file chosen in the open dialog, shows its
     ''' layers in the explorer with the drawing previewed on the explorer's graphical display, and
     ''' imports the entities of the layers left checked (the Notes layer is unchecked by a click on
     ''' its box) as the program's drawing objects in a graphical block named after the file, whose
@@ -169,7 +169,7 @@ Public Class ExchangeJobsTests
     End Sub
 
     ''' <summary>
-    ''' Job 3: the wiring import of a PLC's row (its "Import wiring" ribbon item, which the
+    ''' The wiring import of a PLC's row (its "Import wiring" ribbon item, which the
     ''' row dispatches to VeltaNoWiringImporter.ImportWiringFromFile and on to ImportFromCSV) reads
     ''' a semicolon list chosen in the open dialog: after the header, each row whose type is a class
     ''' of the environment becomes an I-O of the PLC with that ID, shown in the PLC's "Wiring list"
@@ -205,7 +205,7 @@ Public Class ExchangeJobsTests
     End Sub
 
     ''' <summary>
-    ''' Job 4: a saved project is packaged from its ribbon into a .VeltaNoPackage (the zipped
+    ''' A saved project is packaged from its ribbon into a .VeltaNoPackage (the zipped
     ''' package environment with PackageInfo.txt and the project in its catalogue); opened, the
     ''' package becomes an environment of its own whose project is read-only (deleting its sheet is
     ''' refused with the code's message) until its ribbon imports it into the standard environment.
@@ -290,7 +290,7 @@ Public Class ExchangeJobsTests
     End Sub
 
     ''' <summary>
-    ''' Job 5: a saved project's previous file goes to the time machine; the Time machine ribbon
+    ''' A saved project's previous file goes to the time machine; the Time machine ribbon
     ''' item lists the stored copies in the explorer (its "Stored files" query), the chosen copy is
     ''' restored over the file, and the session quits after starting VeltaNoRestarter.exe, leaving
     ''' the project to be reopened by the next start.
@@ -370,7 +370,7 @@ Public Class ExchangeJobsTests
     End Sub
 
     ''' <summary>
-    ''' Job 5, catalogue upgrade: an environment last upgraded by a version older than 1.1.6, its
+    ''' Catalogue upgrade: an environment last upgraded by a version older than 1.1.6, its
     ''' catalogue in the nested folders of those versions, has the 1.1.6 structure step re-save
     ''' every catalogue part (here a component made and saved from the ribbon) through the
     ''' catalogue upgrade process; the project, system and library catalogues are left alone.

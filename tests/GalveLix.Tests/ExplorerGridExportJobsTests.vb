@@ -3,7 +3,7 @@ Imports GalveLix
 Imports ClosedXML.Excel
 
 ''' <summary>
-''' Issue 12: explorer queries, grid editing, CSV and Excel exports, list blocks and printing, run
+''' Explorer queries, grid editing, CSV and Excel exports, list blocks and printing, run
 ''' from the editor behind the licence check on a project holding two locations.
 ''' </summary>
 Public Class ExplorerGridExportJobsTests

@@ -1,7 +1,7 @@
 Imports ElviNo
 
 ''' <summary>
-''' Issue 13: library, symbol authoring, classes and catalogue, environment commands, options and
+''' Library, symbol authoring, classes and catalogue, environment commands, options and
 ''' stored configurations, revisions; run from the editor behind the licence check as a user runs them.
 ''' </summary>
 Public Class LibraryAndCatalogueJobsTests

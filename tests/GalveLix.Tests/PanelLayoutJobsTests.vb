@@ -1,7 +1,7 @@
 Imports ElviNo
 
 ''' <summary>
-''' Issue 13, panel layout: components transferred into a panel's layout view, their position,
+''' Panel layout: components transferred into a panel's layout view, their position,
 ''' dimensions and even spacing, rails and wire ducts; run from the editor behind the licence check.
 ''' </summary>
 Public Class PanelLayoutJobsTests

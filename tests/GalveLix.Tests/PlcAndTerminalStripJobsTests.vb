@@ -1,7 +1,7 @@
 Imports ElviNo
 
 ''' <summary>
-''' Issue 11, the jobs that need symbols on sheets: commons and PLC schematics generated from a
+''' The work that needs symbols on sheets: commons and PLC schematics generated from a
 ''' module block (with the Standard Environment's channel symbols and default wire), and the
 ''' terminal strip of terminal symbols wired on a sheet (bridged, sorted, resolved, laid out), run
 ''' from the editor behind the licence check as a user runs them.

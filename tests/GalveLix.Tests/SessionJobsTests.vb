@@ -1,7 +1,7 @@
 Imports ElviNo
 
 ''' <summary>
-''' Issue 9: session, environments, projects and systems, sheets, saving and reopening, run from
+''' Session, environments, projects and systems, sheets, saving and reopening, run from
 ''' the editor behind the licence check as a user runs them (ribbon items, dialogs answered).
 ''' </summary>
 Public Class SessionJobsTests

@@ -3,7 +3,7 @@ Imports ElviNo
 Imports RenvaRen
 
 ''' <summary>
-''' Issue 7: RenvaRen's start, behind the licence check. The session is made as the splash makes it
+''' RenvaRen's start, behind the licence check. The session is made as the splash makes it
 ''' (the stand-in refuses the licence: the message is closed and Quit runs); the test then sets the
 ''' view state itself and runs the start's own steps.
 ''' </summary>
@@ -80,7 +80,7 @@ Public Class StartTests
     End Sub
 
     ''' <summary>
-    ''' Issue 14, job 6: behind the check, an environment in enhanced multi-user mode whose
+    ''' Behind the check, an environment in enhanced multi-user mode whose
     ''' collaboration folder is a file reports the sharing error; the splash's own
     ''' ManageEnhancedMultiUserEnvSharingError is answered with "Change environments path" and the
     ''' new folder, its restart message is closed; the settings file then holds the new path and
