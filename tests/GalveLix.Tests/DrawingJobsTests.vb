@@ -400,7 +400,7 @@ Public Class DrawingJobsTests
             VeltaNoTestSession.Click(Display, New Point(103, 101))
             VeltaNoTestSession.Click(Display, New Point(187, 163))
             Dim Snapped = Points(A4.Children.List.OfType(Of VeltaNoLineSegmentObject).Last)
-            Dim Grid = CInt(A4.Environment(True).GridStep)
+            Dim Grid = A4.Environment(True).GridStep
             Assert.True(Free.Any(Function(P) P.X Mod Grid <> 0 OrElse P.Y Mod Grid <> 0))
             Assert.All(Snapped, Sub(P) Assert.Equal(0, P.X Mod Grid + P.Y Mod Grid))
 
@@ -558,7 +558,7 @@ Public Class DrawingJobsTests
             Dim Alone = Sheet.Children.List.OfType(Of VeltaNoConnection).Except(Joined).Single
 
             ' The nets are built when the project is renumbered.
-            Fixture.SelectInTree(CType(Sheet.Parent, VeltaNoObject))
+            Fixture.SelectInTree(Sheet.Parent)
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "Renumber")
             Assert.NotNull(Joined(0).AssociatedEquipotential)
             Assert.Same(Joined(0).AssociatedEquipotential, Joined(1).AssociatedEquipotential)
