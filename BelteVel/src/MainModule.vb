@@ -61,18 +61,18 @@ Module MainModule
 
     Private Sub StartInstall(Optional ByVal InstallEvenIfFileVersionChange As Boolean = False)
 
-        Dim EULAFiform As VeltaNoEULAForm
+        Dim EULAForm As VeltaNoEULAForm
 
-        EULAFiform = New VeltaNoEULAForm
+        EULAForm = New VeltaNoEULAForm
 
         If InstallEvenIfFileVersionChange = False Then
-            EULAFiform.ShowDialog()
+            EULAForm.ShowDialog()
 
             ' End stops the whole process at once when the licence is declined.
-            If EULAFiform.CancelClicked Then End
+            If EULAForm.CancelClicked Then End
         End If
 
-        _InstallForm = New VeltaNoInstallForm(_InstallThread, EULAFiform.InstallForAllUsersCheckBox.Checked, InstallEvenIfFileVersionChange)
+        _InstallForm = New VeltaNoInstallForm(_InstallThread, EULAForm.InstallForAllUsersCheckBox.Checked, InstallEvenIfFileVersionChange)
         _InstallForm.Show()
 
 

@@ -30,16 +30,16 @@ Public Class VeltaNoCommonControlTools
         ' To make sure the radius isn't too big for the box we'll check it
         ' Make the radius no bigger than half the width or height.
         Dim Path As New GraphicsPath
-        Dim Ratio As Double
+        Dim MaxRadius As Double
 
         If area.Width < area.Height Then
-            Ratio = area.Width / 2
+            MaxRadius = area.Width / 2
         Else
-            Ratio = area.Height / 2
+            MaxRadius = area.Height / 2
         End If
 
-        If radius > Ratio Then
-            radius = CInt(Ratio)
+        If radius > MaxRadius Then
+            radius = CInt(MaxRadius)
         End If
 
         If radius = 0 Then

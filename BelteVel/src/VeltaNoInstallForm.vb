@@ -236,15 +236,15 @@ Partial Public Class VeltaNoInstallForm
     End Sub
 
     Private Sub Uninstall(ByRef InstallThread As System.Threading.Thread)
-        Dim _UnsistalForm As New VeltaNoUninstallForm
-        _UnsistalForm.ShowDialog()
+        Dim UninstallForm As New VeltaNoUninstallForm
+        UninstallForm.ShowDialog()
 
         ' Cancelling the uninstall dialog ends the process before any worker starts.
-        If _UnsistalForm.CancelClicked Then End
-        If _UnsistalForm.EnvironmentAndSettingsCheckBox.CheckState = Windows.Forms.CheckState.Checked Then
+        If UninstallForm.CancelClicked Then End
+        If UninstallForm.EnvironmentAndSettingsCheckBox.CheckState = Windows.Forms.CheckState.Checked Then
             _InstallProcess.WithEnvironmentAndSttings = True
         End If
-        _UnsistalForm.Dispose()
+        UninstallForm.Dispose()
 
         _InstallThread = New System.Threading.Thread(New System.Threading.ThreadStart(AddressOf _InstallProcess.StartUninstall))
         InstallThread = _InstallThread
@@ -255,7 +255,7 @@ Partial Public Class VeltaNoInstallForm
         MessageBox.Show(MessageText, "VeltaNo Electrical Install", MessageBoxButtons.OK, MessageBoxIcon.Hand)
     End Sub
 
-    Private Sub VeltaNoSplashScreen_Paint(ByVal sender As Object, _
+    Private Sub VeltaNoInstallForm_Paint(ByVal sender As Object, _
                                           ByVal e As System.Windows.Forms.PaintEventArgs) _
                                           Handles Me.Paint
         e.Graphics.SmoothingMode = SmoothingMode.AntiAlias

@@ -329,13 +329,13 @@ Public Class VeltaNoInstallProcess
         End Set
     End Property
 
-    Private _ShouldOverridesRailsAndWireducts As Boolean = False
+    Private _IsVersionOlderThan1_2_27 As Boolean = False
     Private Property IsVersionOlderThan1_2_27 As Boolean
         Get
-            Return _ShouldOverridesRailsAndWireducts
+            Return _IsVersionOlderThan1_2_27
         End Get
         Set(value As Boolean)
-            _ShouldOverridesRailsAndWireducts = value
+            _IsVersionOlderThan1_2_27 = value
         End Set
     End Property
 
@@ -858,7 +858,7 @@ Public Class VeltaNoInstallProcess
         ' Both flags come from the ProductVersion read before the old program folder was deleted.
         ' An empty version, meaning nothing was installed, sets both to False, so no existing
         ' catalogue file gets overwritten.
-        IsVersionOlderThan1_1_39 = VersionIsOlderThan39(CurrentInstalledVersion)
+        IsVersionOlderThan1_1_39 = VersionIsOlderThanV1_1_39(CurrentInstalledVersion)
         IsVersionOlderThan1_2_27 = VersionIsOlderThanV1_2_27(CurrentInstalledVersion)
 
         Dim DestinationFilePath As String = ""
@@ -1266,7 +1266,7 @@ Public Class VeltaNoInstallProcess
         End Try
     End Sub
 
-    Private Function VersionIsOlderThan39(ByVal SourceVersion As String) As Boolean
+    Private Function VersionIsOlderThanV1_1_39(ByVal SourceVersion As String) As Boolean
         If SourceVersion.Trim = "" Then Return False
 
         Dim SourceVersionParts() As String = SourceVersion.Split(".")
@@ -1287,7 +1287,7 @@ Public Class VeltaNoInstallProcess
     End Function
 
     ''' <summary>
-    ''' Uses the same three-part numeric comparison as VersionIsOlderThan39, against 1.2.27. Any
+    ''' Uses the same three-part numeric comparison as VersionIsOlderThanV1_1_39, against 1.2.27. Any
     ''' version older than 1.1.39 is also older than 1.2.27.
     ''' </summary>
     Private Function VersionIsOlderThanV1_2_27(ByVal SourceVersion As String) As Boolean
