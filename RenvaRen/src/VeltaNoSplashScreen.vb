@@ -512,10 +512,10 @@ Public Class VeltaNoSplashScreen
         Dim StartUpClass As VeltaNoStartUpClass
         ' Only the first command-line argument is used, as the element to open.
         If My.Application.CommandLineArgs.Count > 0 Then
-            StartUpClass = New VeltaNoStartUpClass(CType(My.Application.CurrentSession, ElviNo.VeltaNoSession), _
+            StartUpClass = New VeltaNoStartUpClass(My.Application.CurrentSession, _
                                                   Me, My.Application.CommandLineArgs.Item(0))
         Else
-            StartUpClass = New VeltaNoStartUpClass(CType(My.Application.CurrentSession, ElviNo.VeltaNoSession), _
+            StartUpClass = New VeltaNoStartUpClass(My.Application.CurrentSession, _
                                                   Me)
         End If
 

@@ -103,7 +103,7 @@ Public Class VeltaNoStartUpClass
         VeltaNoThreadingProcess.ThreadingInProcess = True
 
         'The old session data  has just been deleted, update the parameters in the session environment
-        Dim CurrentEnvironmentsParams As VeltaNoEnvironment = CType(Session, VeltaNoSession).Environment(True)
+        Dim CurrentEnvironmentsParams As VeltaNoEnvironment = Session.Environment(True)
 
         'Build the list of objects to open in the last open form
         Session.OpenLastOpenedElements(RequiredElementToOpen)
