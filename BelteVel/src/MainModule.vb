@@ -13,7 +13,6 @@ Module MainModule
 
     Sub Main()
 
-        Dim TmpBol As Boolean = True
 
 
         Application.EnableVisualStyles()
@@ -29,8 +28,7 @@ Module MainModule
         End If
 
         Select Case VeltaNoInstallProcess.Uninstalling
-            ' TmpBol is always True, so this branch is simply Case True.
-            Case TmpBol
+            Case True
                 StartUninstall()
             Case Else
                 StartInstall()

@@ -201,11 +201,9 @@ Public Class VeltaNoCommonControlTools
             Dim r As Integer = SourceColor.R
             Dim g As Integer = SourceColor.G
             Dim b As Integer = SourceColor.B
-            Dim NewColor As Color
             Dim Scale As Double = 2
 
-            NewColor = Color.FromArgb(Alpha, CInt(r / Scale), CInt(g / Scale), CInt(b / Scale))
-            Return NewColor
+            Return Color.FromArgb(Alpha, CInt(r / Scale), CInt(g / Scale), CInt(b / Scale))
         End If
     End Function
 
@@ -282,10 +280,8 @@ Public Class VeltaNoCommonControlTools
         If NewG > 255 Then NewG = 255
         Dim NewB As Integer = CInt(2 * (255 - b) / 3) + b
         If NewB > 255 Then NewB = 255
-        Dim NewColor As Color
-        NewColor = Color.FromArgb(Alpha, NewR, NewG, NewB)
 
-        Return NewColor
+        Return Color.FromArgb(Alpha, NewR, NewG, NewB)
     End Function
 
     ''' <summary>

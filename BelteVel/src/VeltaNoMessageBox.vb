@@ -322,8 +322,7 @@ Public Class VeltaNoMessageBox
     ''' order.
     ''' </summary>
     Public Function GetPressedKeys() As HashSet(Of Keys)
-        Dim Result As New HashSet(Of Keys)(PressedKeys)
-        Return Result
+        Return New HashSet(Of Keys)(PressedKeys)
     End Function
 
     Private Sub ClearNewShortcut()

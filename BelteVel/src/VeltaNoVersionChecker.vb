@@ -77,8 +77,7 @@ Public Class VeltaNoVersionChecker
 
                 Dim _FirstNumber() As String = _SubString.Split(New Char() {"."c})
                 ' Only the major part is kept, e.g. "11.0.9600" gives 11.
-                Dim _VersionNumber As Integer = CInt(_FirstNumber(0))
-                Return _VersionNumber
+                Return CInt(_FirstNumber(0))
             End Using
         Catch ex As Exception
             Return 0.0
