@@ -554,11 +554,11 @@ Partial Public Class VeltaNoGridRow
 
         SourceVeltaNoWorkObject.AddAssemblySubPart()
 
-        Dim sheetsqueryribbonitem As VeltaNoRibbonItem = ParentQuery.ParentTreeView.ParentVeltaNoContainer.ParentVeltaNoForm.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("ExecuteQuery|Sub parts")
+        Dim subpartsqueryribbonitem As VeltaNoRibbonItem = ParentQuery.ParentTreeView.ParentVeltaNoContainer.ParentVeltaNoForm.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("ExecuteQuery|Sub parts")
 
-        If sheetsqueryribbonitem IsNot Nothing AndAlso sheetsqueryribbonitem.Status = VeltaNoRibbonItem.Statuses.ItemClicked Then
+        If subpartsqueryribbonitem IsNot Nothing AndAlso subpartsqueryribbonitem.Status = VeltaNoRibbonItem.Statuses.ItemClicked Then
 
-            sheetsqueryribbonitem.IconOrMenuClicked()
+            subpartsqueryribbonitem.IconOrMenuClicked()
 
         End If
 
