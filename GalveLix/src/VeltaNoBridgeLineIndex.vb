@@ -3,7 +3,6 @@ Option Explicit On
 Option Infer Off
 
 Imports System.Drawing.Drawing2D
-Imports ElviNo.EnumHelper
 Imports ElviNo
 
 ''' <summary>

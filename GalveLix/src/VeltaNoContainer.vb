@@ -1,7 +1,6 @@
 Imports ElviNo
 Imports System.ComponentModel
 Imports System.Windows.Forms.VisualStyles.VisualStyleElement
-Imports ElviNo.FileTools
 Imports ElviNo.VeltaNoInterfaces
 Imports System.Windows.Forms.VisualStyles.VisualStyleElement.Button
 ''' <summary>

@@ -1,5 +1,4 @@
 Option Strict On
-Imports InputDialog
 Imports ElviNo
 
 ''' <summary>

@@ -4,7 +4,6 @@ Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
 Imports ElviNo
 Imports ElviNo.VeltaNoInterfaces
-Imports VeltaNoTypes
 
 Partial Public Class VeltaNoEditorForm
 

@@ -1,7 +1,6 @@
 Imports ElviNo
 Imports ElviNo.VeltaNoInterfaces
 Imports ElviNo.VeltaNoCollections
-Imports GalveLix.VeltaNoExplorerControls
 
 Partial Public Class VeltaNoEditorForm
 	Inherits VeltaNoForm

@@ -1,4 +1,3 @@
-Imports GalveLix.VeltaNoControl
 Imports ElviNo.VeltaNoEnumerations
 Imports WW.Cad.Model
 

@@ -9,9 +9,6 @@ Imports WW.Cad.Model
 Imports WW.Math
 Imports WW.Math.Geometry
 Imports ElviNo
-Imports VeltaNoToolkit
-Imports VeltaNoToolkit.Interface
-Imports VeltaNoLayout
 Imports RalraRia
 Imports InputDialogLibrary
 Imports ElviNo.VeltaNoGraphicalElement

@@ -1,5 +1,4 @@
 Imports ElviNo
-Imports VeltaNoTables
 Imports System.Drawing.Drawing2D
 Imports WW.Cad.Model.Entities
 Imports System.Runtime.InteropServices

@@ -5,7 +5,6 @@ Imports ElviNo.VeltaNoDrawingImport
 Imports System.Math
 Imports System.Runtime.InteropServices.Marshal
 Imports System.Security.Policy
-Imports GalveLix.Buttons
 
 
 Partial Public Class VeltaNoGraphicalDisplay

@@ -4,7 +4,6 @@ Imports ElviNo.VeltaNoInterfaces
 Imports System.Windows.Forms
 Imports System.Drawing
 Imports ElviNo.VeltaNoGlobalStuff
-Imports ElviNo.VeltaNoBmp3
 Imports ElviNo.VeltaNoDrawingObject
 Imports System.Drawing.Drawing2D
 Imports ElviNo.VeltaNoWorkObject

@@ -1,8 +1,6 @@
 Imports InputDialogLibrary
 Imports ElviNo
 Imports ElviNo.VeltaNoTooTipsManager
-Imports ElviNo.GraphicalObjects
-Imports ElviNo.WorkObjects
 Imports ElviNo.VeltaNoInterfaces
 Imports ElviNo.VeltaNoEnumerations
 Imports RalraRia

@@ -7,7 +7,6 @@ Imports System.Drawing
 Imports ElviNo
 Imports ElviNo.VeltaNoGlobalStuff
 Imports ElviNo.VeltaNoInterfaces
-Imports SharedDrawingFunctions
 
 Partial Public Class VeltaNoGridRow
     Implements IVeltaNoGridRowItem, IVeltaNoMenuCaller
