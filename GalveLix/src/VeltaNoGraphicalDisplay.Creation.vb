@@ -344,7 +344,7 @@ Partial Public Class VeltaNoGraphicalDisplay
         ' The first view that receives a click claims ViewInAction. A click in any other view
         ' drops back to idle.
         If GetView.ViewInAction Is Nothing Then
-            GetView.ViewInAction = CType(GetView, VeltaNoView)
+            GetView.ViewInAction = GetView
         ElseIf Not GetView.IsActiveView Then
             GetView.ParentVeltaNoForm.SetToIdle()
             Exit Sub
