@@ -446,8 +446,7 @@ Partial Public Class VeltaNoGraphicalDisplay : Inherits PictureBox : Implements 
             CurrentPosition.Offset(New Point(CInt(MouseDelta.X * ZoomRatio), 0 - CInt(MouseDelta.Y * ZoomRatio)))
         End If
         ' The offset is applied with opposite signs on the two axes for the same reason.
-        Dim ResultPosition = New Point(CurrentPosition.X - OffSet.X, CurrentPosition.Y + OffSet.Y)
-        Return ResultPosition
+        Return New Point(CurrentPosition.X - OffSet.X, CurrentPosition.Y + OffSet.Y)
     End Function
     Public Sub ZoomWindow(FirstPoint As Point, SecondPoint As Point)
         Dim DisplayRectangle = GetRectangleFromTwoPoints(FirstPoint, SecondPoint, False)

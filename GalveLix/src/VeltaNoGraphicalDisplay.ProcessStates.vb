@@ -204,8 +204,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                 End If
                 Dim ThumbnailItem As VeltaNoThumbnailViewerItem = TryCast(Me.GetView.ParentVeltaNoUI.SelectedVeltaNoUIItems.Item(0), VeltaNoThumbnailViewerItem)
                 If ThumbnailItem Is Nothing Then Return Nothing
-                Dim SelectedConnection As ElviNo.VeltaNoConnection = TryCast(ThumbnailItem.SourceVeltaNoObject, ElviNo.VeltaNoConnection)
-                Return SelectedConnection
+                Return TryCast(ThumbnailItem.SourceVeltaNoObject, ElviNo.VeltaNoConnection)
             Catch ex As Exception
                 Return Nothing
             End Try

@@ -660,8 +660,7 @@ Public Class VeltaNoGraphicalEditorItem
     '########################################################################
     Public Overridable Function GetPointSnappedToGrid(ByVal SourcePosition As Point, ByVal ZoomRatio As Single, Optional ByVal GraphicalContext As VeltaNoDictionary = Nothing) As Point
         Dim ScaledMousePosition As Point = GetScaledMousePosition(SourcePosition)
-        Dim ReturnPosition As Point = GetPositionRelativeToGraphicalDisplay(ScaledMousePosition)
-        Return ReturnPosition
+        Return GetPositionRelativeToGraphicalDisplay(ScaledMousePosition)
     End Function
     '########################################################################
     Private Function GetScaledSelectionArea(ByVal FirstCorner As Point, ByVal SecondCorner As Point) As Rectangle

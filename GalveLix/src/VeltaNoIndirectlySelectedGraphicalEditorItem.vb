@@ -88,8 +88,7 @@ Public Class VeltaNoIndirectlySelectedGraphicalEditorItem : Inherits VeltaNoGrap
             ' The icon is centred on the bounds and placed 150 units past the Y + Height edge. The
             ' offset is applied before conversion, so it is in element units, not pixels.
             Dim AbsoluteIconLocation As New Point(DisplayedArea.X + DisplayedArea.Width / 2, DisplayedArea.Y + DisplayedArea.Height + 150)
-            Dim RelativeIconLocation = GetPositionRelativeToGraphicalDisplay(AbsoluteIconLocation, False)
-            Return RelativeIconLocation
+            Return GetPositionRelativeToGraphicalDisplay(AbsoluteIconLocation, False)
         End Get
     End Property
 
