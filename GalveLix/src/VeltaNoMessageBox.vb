@@ -422,8 +422,7 @@ Public Class VeltaNoMessageBox
     Public Function GetPressedKeys() As HashSet(Of Keys)
         ' Returns a copy as a set, so press order is lost and later changes to the list do not
         ' affect it.
-        Dim NewSet As New HashSet(Of Keys)(PressedKeys)
-        Return NewSet
+        Return New HashSet(Of Keys)(PressedKeys)
     End Function
     Private Sub ClearNewShortcut()
 

@@ -74,12 +74,11 @@ Public Class VeltaNoPanelExpandButton
             Dim UpperLeft_Y = ButtonMiddleY - 5
             Dim LowerLeft_Y = ButtonMiddleY + 5
 
-            Dim PanelsVisible = True
             ' Select Case True takes the first case that holds. A collapsed left panel or an
             ' expanded right panel gives chevrons pointing right. With a width of 15 and a middle
             ' of 8, the first chevron runs from 4 to 9 and the second from 7 to 12. The other
             ' states point left: 8 to 3, then 11 to 6.
-            Select Case PanelsVisible
+            Select Case True
                 Case (Position = Positions.Left And AssociatedPanel.Width = 0) _
                     Or (Position = Positions.Right And AssociatedPanel.Width > 0)
                     UpperLeft_X = ButtonMiddleX - 4
@@ -317,8 +316,7 @@ Public Class VeltaNoPanelExpandButton
     ''' the stored distance. Collapsing leaves that stored distance untouched.
     ''' </summary>
     Private Sub VeltaNoPanelExpandButton_Click(sender As Object, e As EventArgs) Handles MyBase.Click
-        Dim MatchingCase = True
-        Select Case MatchingCase
+        Select Case True
             Case (AssociatedPanel.Width = 0 And Position = Positions.Left)
                 AssociatedParentSplitContainer.Panel1Collapsed = False
                 AssociatedParentSplitContainer.SplitterDistance = LastSplitterDistance

@@ -1051,10 +1051,9 @@ Public Class VeltaNoQuickSetupForm
         SetupResult.ProcessResult = VeltaNoQuickSetupResults.ProcessResults.Completed
 
         ' Save the SymbolStandard
-        Dim InitialVariable = True
         ' Select Case True picks the first case whose ClickedOn is True. IEC is checked before
         ' Australian/NZ.
-        Select Case InitialVariable
+        Select Case True
             Case IECButton.ClickedOn
                 SetupResult.SymbolStandard = VeltaNoQuickSetupResults.SymbolStandards.IEC
 
@@ -1067,8 +1066,7 @@ Public Class VeltaNoQuickSetupForm
         End Select
 
         ' Save the TB coordinates
-        Dim InitialVariable2 = True
-        Select Case InitialVariable2
+        Select Case True
             ' RungNumbering wins only if its button was clicked. Otherwise the result is Standard.
             Case RungNumberingButton.ClickedOn
                 SetupResult.TitleBlockCoordinate = VeltaNoQuickSetupResults.TitleBlockCoordinates.RungNumbering
@@ -1090,8 +1088,7 @@ Public Class VeltaNoQuickSetupForm
         LogoSelector.Width = 200
         LogoSelector.Height = 200
 
-        Dim CoreVariable = True
-        Select Case CoreVariable
+        Select Case True
             ' A missing background image means no logo was chosen. A blank logo is stored so Logo
             ' always holds an image.
             Case (LogoSelector.BackgroundImage Is Nothing)

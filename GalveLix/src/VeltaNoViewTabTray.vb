@@ -130,11 +130,10 @@ Public Class VeltaNoViewTabTray
 
                 'Selects root node (only if reactivating the same tab)
 
-                Dim SelectorCondition As Boolean = True
                 ' Select Case True: the first Case that is True wins. The graphical root is chosen
                 ' only when the graphical display is shown and has a root; otherwise the tree root
                 ' row is selected.
-                Select Case (SelectorCondition)
+                Select Case True
                     Case (Not _ActiveTab.View.GraphicalDisplay.RootGraphicalEditorItem Is Nothing AndAlso _ActiveTab.View.GraphicalDisplayShown)
                         _ActiveTab.View.GraphicalDisplay.RootGraphicalEditorItem.Selected = True
                     Case Else
@@ -190,8 +189,7 @@ Public Class VeltaNoViewTabTray
 
             If _ItemsTrayDelta <> value Then
                 _ItemsTrayDelta = value
-                Dim TestCondition As Boolean = True
-                Select Case (TestCondition)
+                Select Case True
                     ' Left equals the delta just stored, so any positive value is reset to 0. The
                     ' delta therefore stays at or below zero.
                     Case (ItemsTrayDelta > 0)
@@ -501,8 +499,7 @@ Public Class VeltaNoViewTabTray
             For IndexLoop As Integer = Tabs.Count - 1 To 0 Step -1
                 Dim TabToTest As VeltaNoViewTab = Tabs.Item(IndexLoop)
                 Dim ObjectToTest As ElviNo.VeltaNoObject = Nothing
-                Dim ViewCondition As Boolean = True
-                Select Case (ViewCondition)
+                Select Case True
                     Case TabToTest.View Is Nothing
                     Case Else
                         ObjectToTest = TabToTest.View.TreeView.RootRow.SourceVeltaNoObject.RefreshObject
@@ -530,8 +527,7 @@ Public Class VeltaNoViewTabTray
         'Makes sure the active tab's root row source VeltaNoobject 
         'still exists in the source object 
         If Not (ActiveTab Is Nothing) AndAlso Not (ActiveTab.View Is Nothing) Then
-            Dim ViewCondition As Boolean = True
-            Select Case (ViewCondition)
+            Select Case True
                 Case (ActiveTab.View.TreeView.RootRow Is Nothing)
                     ActiveTab = Nothing
                 Case (ActiveTab.View.TreeView.RootRow.SourceVeltaNoObject Is Nothing)
