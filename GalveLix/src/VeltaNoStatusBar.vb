@@ -316,7 +316,7 @@ Public Class DarkScreenLabel
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
 
         ' Opacity maps to alpha: 50 gives 50 * 255 / 100 = 127.5, which rounds to 128.
-        Using brush As New SolidBrush(Color.FromArgb(CInt(Me.Opacity * CInt(255) / 100), Me.BackColor))
+        Using brush As New SolidBrush(Color.FromArgb(CInt(Me.Opacity * 255 / 100), Me.BackColor))
             e.Graphics.FillRectangle(brush, Me.ClientRectangle)
         End Using
 

@@ -770,7 +770,7 @@ Public Class VeltaNoViewTabTray
             ' Moves one 30-pixel step in the wheel's direction whatever the magnitude: a Delta of
             ' 120 gives +30 and -240 gives -30. A zero Delta makes the division non-finite, CInt
             ' throws, and the catch resets the scroll to 0.
-            ItemsTrayDelta += CInt(e.Delta / CInt(Math.Abs(e.Delta))) * 30
+            ItemsTrayDelta += CInt(e.Delta / Math.Abs(e.Delta)) * 30
         Catch ex As Exception
             ItemsTrayDelta = 0
         End Try
