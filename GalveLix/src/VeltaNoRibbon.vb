@@ -582,7 +582,7 @@ Public Class VeltaNoRibbon
     ''' The scroll buttons own their own timers, and those are released here together with the pens,
     ''' brushes, hover timer and tooltip.
     ''' </summary>
-    Private Sub VeltaNoRibbon_V2_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+    Private Sub VeltaNoRibbon_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
 
         'Dispose the tooltiphelp
         If _ToolTipHelp IsNot Nothing Then
@@ -609,7 +609,7 @@ Public Class VeltaNoRibbon
 
     End Sub
 
-    Private Sub VeltaNoRibbon_V2_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
+    Private Sub VeltaNoRibbon_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
 
         If VeltaNoThreadingProcess.ThreadingInProcess Then
             Exit Sub
@@ -644,7 +644,7 @@ Public Class VeltaNoRibbon
 
     End Sub
 
-    Private Sub VeltaNoRibbon_V2_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
+    Private Sub VeltaNoRibbon_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
 
         Try
 
@@ -690,7 +690,7 @@ Public Class VeltaNoRibbon
 
     End Sub
 
-    Private Sub VeltaNoRibbon_V2_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
+    Private Sub VeltaNoRibbon_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
 
         If VeltaNoThreadingProcess.ThreadingInProcess Then
             Exit Sub
@@ -706,13 +706,13 @@ Public Class VeltaNoRibbon
 
     End Sub
 
-    Private Sub VeltaNoRibbon_V2_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+    Private Sub VeltaNoRibbon_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
 
         Draw(e.Graphics)
 
     End Sub
 
-    Private Sub VeltaNoRibbon_V2_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.SizeChanged
+    Private Sub VeltaNoRibbon_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.SizeChanged
         ' Clips the control to the rounded outline with radius 5. Pixels in the corners are
         ' neither painted nor hit-tested. The region is rebuilt on every resize.
         Me.Region = New Region(VeltaNoControlDisplayTools.GetRoundedRectangleGraphicsPath(Me.DisplayRectangle, 5))

@@ -392,7 +392,7 @@ Public Class VeltaNoTextValueEditor
     ''' <summary>
     ''' When the editor is visible, the icon hides it, which commits the value.
     ''' </summary>
-    Private Sub VeltaNoListTypeValueSetter_DropDownIconClicked() Handles Me.DropDownIconClicked
+    Private Sub VeltaNoTextValueEditor_DropDownIconClicked() Handles Me.DropDownIconClicked
 
         'Expand or contract the list
         If Not Me.Visible Then

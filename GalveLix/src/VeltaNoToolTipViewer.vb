@@ -451,11 +451,11 @@ Public Class VeltaNoToolTipViewer
         _ToolTipWindowShown = False
     End Sub
 #End Region 'Event functions
-#Region " VeltaNoTutorialViewer "
+#Region " VeltaNoToolTipViewer "
     ' Assigning values for text color didn't seen to work until the UseCompatibleTextRendering property
     ' has turned to false for the body text.
 #Region " Event functions "
-    Private Sub VeltaNoTutorialViewer_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
+    Private Sub VeltaNoToolTipViewer_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
         ' Pressing escape turns visibility off.
         If e.KeyCode = Keys.Escape Then Visible = False
     End Sub
@@ -463,17 +463,17 @@ Public Class VeltaNoToolTipViewer
     ''' The tray is drawn rather than being a set of controls, so the form forwards hover and clicks
     ''' to it. Any mouse button counts as a click.
     ''' </summary>
-    Private Sub VeltaNoTutorialViewer_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
+    Private Sub VeltaNoToolTipViewer_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
         If ButtonsTray.MouseOverButton IsNot Nothing Then
             ProcessButtonClick(ButtonsTray.MouseOverButton)
         End If
     End Sub
-    Private Sub VeltaNoTutorialViewer_MouseMove(sender As Object, e As MouseEventArgs) Handles MyBase.MouseMove
+    Private Sub VeltaNoToolTipViewer_MouseMove(sender As Object, e As MouseEventArgs) Handles MyBase.MouseMove
         ' Hit-testing is done by the tray from form client coordinates; the result is read back
         ' through MouseOverButton on MouseDown.
         ButtonsTray.SetMouseOverButton(e.Location)
     End Sub
-    Private Sub VeltaNoTutorialViewer_Paint(sender As Object, e As PaintEventArgs) Handles MyBase.Paint
+    Private Sub VeltaNoToolTipViewer_Paint(sender As Object, e As PaintEventArgs) Handles MyBase.Paint
         e.Graphics.SmoothingMode = SmoothingMode.AntiAlias
         ' Image area.
         Dim ImageRectangle As Rectangle = Me.DisplayRectangle
@@ -505,7 +505,7 @@ Public Class VeltaNoToolTipViewer
     Private Sub VeltaNoToolTipViewer_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         _ToolTipWindowShown = True
     End Sub
-    Private Sub VeltaNoTutorialViewer_SizeChanged(sender As Object, e As EventArgs) Handles MyBase.SizeChanged
+    Private Sub VeltaNoToolTipViewer_SizeChanged(sender As Object, e As EventArgs) Handles MyBase.SizeChanged
         ' Layout is recomputed before invalidating, so the rules in Paint use the new header
         ' position.
         SetDimensionsAndPositions()
@@ -586,5 +586,5 @@ Public Class VeltaNoToolTipViewer
 
 
 
-#End Region ' VeltaNoTutorialViewer
+#End Region ' VeltaNoToolTipViewer
 End Class

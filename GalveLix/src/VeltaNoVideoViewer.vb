@@ -180,7 +180,7 @@ Public Class VeltaNoVideoViewer
         Me.ShowDialog()
     End Sub
 
-    Private Sub VeltaNoTutorialViewer_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
+    Private Sub VeltaNoVideoViewer_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
         If e.KeyCode = Keys.Escape Then
 
             Me.Visible = False
@@ -188,7 +188,7 @@ Public Class VeltaNoVideoViewer
         End If
     End Sub
 
-    Private Sub VeltaNoTutorialViewer_MouseDown(sender As Object, e As MouseEventArgs) Handles Me.MouseDown
+    Private Sub VeltaNoVideoViewer_MouseDown(sender As Object, e As MouseEventArgs) Handles Me.MouseDown
         ' A press counts as a click on whichever tray button MouseMove last marked as hovered.
         If Not Me.ButtonsTray.MouseOverButton Is Nothing Then
             Me.ProcessButtonClick(Me.ButtonsTray.MouseOverButton)
@@ -196,11 +196,11 @@ Public Class VeltaNoVideoViewer
 
     End Sub
 
-    Private Sub VeltaNoTutorialViewer_MouseMove(sender As Object, e As MouseEventArgs) Handles Me.MouseMove
+    Private Sub VeltaNoVideoViewer_MouseMove(sender As Object, e As MouseEventArgs) Handles Me.MouseMove
         Me.ButtonsTray.SetMouseOverButton(e.Location)
     End Sub
 
-    Private Sub VeltaNoTutorialViewer_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
+    Private Sub VeltaNoVideoViewer_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
 
         e.Graphics.SmoothingMode = SmoothingMode.AntiAlias
 
@@ -240,7 +240,7 @@ Public Class VeltaNoVideoViewer
     End Sub
 
 
-    Private Sub VeltaNoTutorialViewer_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
+    Private Sub VeltaNoVideoViewer_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
         Me.SetDimensionsAndPositions()
         Me.Invalidate()
     End Sub

@@ -837,7 +837,7 @@ Public Class VeltaNoViewTabTray
     ''' <summary>
     ''' Only instance resources are released. The Shared font brushes outlive this tray.
     ''' </summary>
-    Private Sub VeltaNoViewTray_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
+    Private Sub VeltaNoViewTabTray_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
         'Disposes class specific variables
         If Not _FontTabSelected Is Nothing Then
             _FontTabSelected.Dispose()
@@ -852,7 +852,7 @@ Public Class VeltaNoViewTabTray
 
     Private _PreviousMouseDownPosition As Point
 
-    Private Sub VeltaNoViewTray_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
+    Private Sub VeltaNoViewTabTray_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
         ' All mouse and paint handlers do nothing while a threaded process runs.
         If ElviNo.VeltaNoThreadingProcess.ThreadingInProcess = True Then
             'Abort
@@ -881,7 +881,7 @@ Public Class VeltaNoViewTabTray
         Refresh()
     End Sub
 
-    Private Sub VeltaNoViewTray_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseMove
+    Private Sub VeltaNoViewTabTray_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseMove
         If ElviNo.VeltaNoThreadingProcess.ThreadingInProcess = True Then
             'Abort
             Exit Sub
@@ -931,7 +931,7 @@ Public Class VeltaNoViewTabTray
 
     End Sub
 
-    Private Sub VeltaNoViewTray_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseUp
+    Private Sub VeltaNoViewTabTray_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseUp
         If ElviNo.VeltaNoThreadingProcess.ThreadingInProcess = True Then
             'Abort
             Exit Sub
@@ -952,14 +952,14 @@ Public Class VeltaNoViewTabTray
         End If
     End Sub
 
-    Private Sub VeltaNoViewTray_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseWheel
+    Private Sub VeltaNoViewTabTray_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseWheel
         If ElviNo.VeltaNoThreadingProcess.ThreadingInProcess = True Then
             'Abort
             Exit Sub
         End If
     End Sub
 
-    Private Sub VeltaNoViewTray_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
+    Private Sub VeltaNoViewTabTray_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
         If ElviNo.VeltaNoThreadingProcess.ThreadingInProcess = True Then
             'Abort
             Exit Sub

@@ -196,7 +196,7 @@ Public Class VeltaNoWelcomeForm
 #End Region
 
 #Region " EventHandlers "
-  Private Sub VeltaNoTutorialViewer_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
+  Private Sub VeltaNoWelcomeForm_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
     ' Escape only hides the form, so the check box choice is not saved on this path.
     If e.KeyCode = Keys.Escape Then
       Visible = False
@@ -205,14 +205,14 @@ Public Class VeltaNoWelcomeForm
 
   End Sub
 
-  Private Sub VeltaNoTutorialViewer_MouseDown(sender As Object, e As MouseEventArgs) Handles Me.MouseDown
+  Private Sub VeltaNoWelcomeForm_MouseDown(sender As Object, e As MouseEventArgs) Handles Me.MouseDown
     ' Clicks go to whichever tray button the last MouseMove marked as hovered.
     If Not ButtonsTray.MouseOverButton Is Nothing Then
       ProcessButtonClick(ButtonsTray.MouseOverButton)
     End If
   End Sub
 
-  Private Sub VeltaNoTutorialViewer_MouseMove(sender As Object, e As MouseEventArgs) Handles Me.MouseMove
+  Private Sub VeltaNoWelcomeForm_MouseMove(sender As Object, e As MouseEventArgs) Handles Me.MouseMove
     ' Mouse events can arrive before the constructor has created the tray.
     If Not ButtonsTray Is Nothing Then
       ButtonsTray.SetMouseOverButton(e.Location)
@@ -220,7 +220,7 @@ Public Class VeltaNoWelcomeForm
 
   End Sub
 
-  Private Sub VeltaNoTutorialViewer_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
+  Private Sub VeltaNoWelcomeForm_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
     With e.Graphics
       .SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
 
@@ -264,7 +264,7 @@ Public Class VeltaNoWelcomeForm
     End With
   End Sub
 
-  Private Sub VeltaNoTutorialViewer_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
+  Private Sub VeltaNoWelcomeForm_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
     SetDimensionsAndPositions()
     Invalidate()
 
