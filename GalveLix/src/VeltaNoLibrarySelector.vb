@@ -69,10 +69,10 @@ Public Class VeltaNoLibrarySelector
 
     Public Property Font As Drawing.Font Implements IVeltaNoLibraryEditor.Font
         Get
-            Return _Font1
+            Return _Font
         End Get
         Set(value As Drawing.Font)
-            _Font1 = value
+            _Font = value
         End Set
     End Property
 
@@ -356,7 +356,7 @@ Public Class VeltaNoLibrarySelector
     Private _SelectionCancelled As Boolean = True
     Private _BackColor As Color = MyBase.BackColor
     Private _SuspendRefresh As Boolean = False
-    Private _Font1 As Drawing.Font
+    Private _Font As Drawing.Font
     Private Shared _DarkModeBackGroundColor, _StandardBackGroundColor As Color
     Private Shared _DarkModeSelectedBackGroundColor, _StandardSelectedBackGroundColor As Color
     Private Shared _DarkModeMouseOverBackGroundColor, _StandardMouseOverBackGroundColor As Color

@@ -484,26 +484,26 @@ Public Class VeltaNoQuickSetupForm
         ' Set frames
         For Index As Integer = 0 To 4
 
-            Dim _FrameAffector As New System.Windows.Forms.PictureBox
+            Dim Frame As New System.Windows.Forms.PictureBox
 
             ' Items are added to the list
-            Me.FrameChain.Add(_FrameAffector)
+            Me.FrameChain.Add(Frame)
 
             ' The new item is added to the FrameTray
-            Me.FrameTray.Controls.Add(_FrameAffector)
-            _FrameAffector.BackColor = Color.Transparent
-            _FrameAffector.Width = CenterPictureBox.Width
-            _FrameAffector.Top = 0
+            Me.FrameTray.Controls.Add(Frame)
+            Frame.BackColor = Color.Transparent
+            Frame.Width = CenterPictureBox.Width
+            Frame.Top = 0
             ' Frames are laid end to end, each at the previous frame's Right. Frame i is shown
             ' when the tray's Left equals -frame.Left.
             If Index = 0 Then
-                _FrameAffector.Left = 0
+                Frame.Left = 0
             Else
-                _FrameAffector.Left = FrameChain(Index - 1).Right
+                Frame.Left = FrameChain(Index - 1).Right
                 ' The tray grows to the last frame's right edge: 5 × 835 = 4175 px.
-                FrameTray.Width = _FrameAffector.Right
+                FrameTray.Width = Frame.Right
             End If
-            _FrameAffector.Height = Me.FrameTray.Height
+            Frame.Height = Me.FrameTray.Height
 
         Next
 
