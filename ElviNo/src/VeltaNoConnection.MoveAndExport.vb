@@ -47,7 +47,7 @@ Partial Public Class VeltaNoConnection
                 ' Ports without a location that are on a ground fall through and never set the
                 ' reference location.
                 Case ConnPort.LocatedIn(False) Is Nothing AndAlso
-                            TryCast(CType(ConnPort, VeltaNoConnectionPort).Parent(False), VeltaNoGround) Is Nothing
+                            TryCast(ConnPort.Parent(False), VeltaNoGround) Is Nothing
                     Return True
                 Case Else
                     If Location Is Nothing Then

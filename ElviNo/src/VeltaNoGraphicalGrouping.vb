@@ -43,7 +43,7 @@ Partial Public Class VeltaNoGraphicalGrouping
         ' through this direct call to the base numbering.
         RenumberForGrouping()
         If Not FromDerivedClass Then
-            CType(Parent, VeltaNoObject).RaiseEvent_ObjectChildAdded(Me)
+            Parent.RaiseEvent_ObjectChildAdded(Me)
         End If
     End Sub
 
@@ -536,10 +536,10 @@ Partial Public Class VeltaNoGraphicalGrouping
         MaxY += DisplayValueOffset.Y
 
         Dim NewRectangle As New Rectangle
-        NewRectangle.X = CInt(MinX)
-        NewRectangle.Y = CInt(MinY)
-        NewRectangle.Width = CInt(MaxX) - CInt(MinX)
-        NewRectangle.Height = CInt(MaxY) - CInt(MinY)
+        NewRectangle.X = MinX
+        NewRectangle.Y = MinY
+        NewRectangle.Width = MaxX - MinX
+        NewRectangle.Height = MaxY - MinY
         'in case the grouping is empty, we add a dimension:
 
         If ChildrenGraphicalObjects.Count = 0 Then
@@ -1592,7 +1592,7 @@ Partial Public Class VeltaNoGraphicalGrouping
             _SystemOwnerID = ""
         End If
 
-        Writer.Write(CType(_SystemOwnerID, String))
+        Writer.Write(_SystemOwnerID)
         Return ReturnValue
     End Function
 

@@ -1287,15 +1287,15 @@ Public Class VeltaNoLayoutBlock
                 YOffSet = CInt(Height / 2)
             Case DefaultInsertionPointPositions.CenterTop
                 XOffSet = CInt(Width / 2)
-                YOffSet = CInt(Height)
+                YOffSet = Height
             Case DefaultInsertionPointPositions.CenterBottom
                 XOffSet = CInt(Width / 2)
-                YOffSet = CInt(0)
+                YOffSet = 0
             Case DefaultInsertionPointPositions.CenterLeft
-                XOffSet = CInt(0)
+                XOffSet = 0
                 YOffSet = CInt(Height / 2)
             Case DefaultInsertionPointPositions.CenterRight
-                XOffSet = CInt(Width)
+                XOffSet = Width
                 YOffSet = CInt(Height / 2)
         End Select
 
