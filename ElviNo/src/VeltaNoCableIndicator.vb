@@ -947,8 +947,7 @@ Public Class VeltaNoCableIndicator
         ' indicator can be between these two steps at a time.
         Point1.StoredPosition = New Point(0, cstDefaultPoint1Lenght)
 
-        Dim tmp_saveOK As Boolean = MyBase.Save(Overwrite, RaiseRefresh, ShowMessageSavedOK, ForSaveAs, SkipReplace)
-        Return tmp_saveOK
+        Return MyBase.Save(Overwrite, RaiseRefresh, ShowMessageSavedOK, ForSaveAs, SkipReplace)
     End Function
     '
     Public Overrides Sub RestoredSavedSubStructure(ByVal StoredSubStructure As VeltaNoDictionary)

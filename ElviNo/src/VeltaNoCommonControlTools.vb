@@ -246,8 +246,7 @@ Public Class VeltaNoCommonControlTools
         If tmpNewG > 255 Then tmpNewG = 255
         Dim tmpNewB As Integer = CInt(2 * (255 - tmpB) / 3) + tmpB
         If tmpNewB > 255 Then tmpNewB = 255
-        Dim tmpNewColor As Color = Color.FromArgb(tmpA, tmpNewR, tmpNewG, tmpNewB)
-        Return tmpNewColor
+        Return Color.FromArgb(tmpA, tmpNewR, tmpNewG, tmpNewB)
     End Function
 
     Private Shared Function GetColorBrightness(SourceColor As Color) As Single
@@ -301,8 +300,7 @@ Public Class VeltaNoCommonControlTools
         Dim tmpNewB As Integer = 255 * tmpAdjustment
         If tmpNewB > 255 Then tmpNewB = 255
         If tmpNewB < 0 Then tmpNewB = 0
-        Dim DarkModeColor As Color = Color.FromArgb(tmpA, tmpNewR, tmpNewG, tmpNewB)
-        Return DarkModeColor
+        Return Color.FromArgb(tmpA, tmpNewR, tmpNewG, tmpNewB)
     End Function
 
 End Class

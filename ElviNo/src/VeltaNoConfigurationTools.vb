@@ -576,8 +576,7 @@ Public Class VeltaNoConfigurationTools
             RevisionClass = TryCast(Result.Item(0), VeltaNoClass)
             If RevisionClass Is Nothing Then Return Nothing
         End If
-        Dim NewRevision = TryCast(VeltaNoWorkObject.CreateNewWorkObject(Me, RevisionClass.Name, Nothing, False), VeltaNoRevision)
-        Return NewRevision
+        Return TryCast(VeltaNoWorkObject.CreateNewWorkObject(Me, RevisionClass.Name, Nothing, False), VeltaNoRevision)
     End Function
 
     Private Function GetFirstLevelRevisions(ByVal ParentObject As VeltaNoObject) As List(Of VeltaNoRevision)

@@ -1756,8 +1756,7 @@ Public Class VeltaNoConnectionPoint
         'Very odd... should be fixed at load time
         TopLevelParentGraphicalObject.ListConnectionPointsByPosition(TopLevelParentGraphicalObject.ListAllConnectionPoints())
       End If
-      Dim ConPtPos As VeltaNoDictionary = TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalObject))
-      Return ConPtPos
+      Return TopLevelParentGraphicalObject.ConnectionPointPositionList(Index(TopLevelParentGraphicalObject))
     Catch ex As Exception
       Return New VeltaNoDictionary
     End Try

@@ -2096,9 +2096,7 @@ Optional SkipExtendedAxisSnap As Boolean = False, Optional ByRef WasSnappedToExt
             Return Nothing
 
         Else
-            Dim RetVal As VeltaNoGraphicalElement = TryCast(NewObjectList.Item(0), VeltaNoGraphicalElement)
-
-            Return RetVal
+            Return TryCast(NewObjectList.Item(0), VeltaNoGraphicalElement)
 
         End If
 

@@ -2707,8 +2707,7 @@ Public MustInherit Class VeltaNoGraphicalObject
     Public Shared Function RoundPointFToPoint(ByVal SourcePointF As PointF) As Point
 
         ' CInt rounds halves to even: 2.5 becomes 2 and 3.5 becomes 4.
-        Dim Result = New Point(CInt(SourcePointF.X), CInt(SourcePointF.Y))
-        Return Result
+        Return New Point(CInt(SourcePointF.X), CInt(SourcePointF.Y))
 
     End Function
 
