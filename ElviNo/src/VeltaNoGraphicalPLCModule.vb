@@ -388,7 +388,7 @@ Partial Public Class VeltaNoGraphicalPLCModule
                     myGraphicalContext.Add(myGraphicalIO, "")
                     Dim IsSelected As VeltaNoGraphicalObject.SelectionAreaResults = myGraphicalIO.SelectionAreaHitTest(myGraphicalContext, SelectionArea, ShowEmptyAttributeNames, AlreadySelectedGraphicalContexts)
                     ' Any non-zero selection result counts as a hit.
-                    If IsSelected <> 0 Then
+                    If IsSelected <> VeltaNoGraphicalObject.SelectionAreaResults.None Then
                         IsHit = True
                     End If
                 End If
