@@ -1,12 +1,6 @@
 Option Explicit On
 Option Strict On
 
-Imports WindowsApplications.RalraRia
-Imports WWNet.Graphical
-Imports WindowsApplications
-Imports WWNet.Base
-
-
 Partial Public Class VeltaNoGraphicalGrouping
     Inherits VeltaNoGraphicalObject
 

@@ -1,12 +1,7 @@
 Option Explicit On
 Option Strict On
 
-Imports WindowsApplications.RalraRia
 Imports System.IO
-Imports WWNet.Graphical
-Imports WindowsApplications
-Imports WWNet.Base
-
 
 Partial Public Class VeltaNoGraphicalGrouping
     Inherits VeltaNoGraphicalObject
