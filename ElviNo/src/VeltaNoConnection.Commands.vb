@@ -11,8 +11,8 @@ Partial Public Class VeltaNoConnection
             Case 0
                 Return
             Case 1
-                Dim SCNB = TryCast(AssociatedNetBranches.List(0), VeltaNoNetBranch)
-                If SCNB IsNot Nothing Then SCNB.Explore("")
+                Dim NetBranch = TryCast(AssociatedNetBranches.List(0), VeltaNoNetBranch)
+                If NetBranch IsNot Nothing Then NetBranch.Explore("")
             Case Else
                 Dim CurrentSession = Session.ActiveUI
                 If CurrentSession Is Nothing Then Return
@@ -29,17 +29,17 @@ Partial Public Class VeltaNoConnection
         Dim NewConnection = TryCast(Session.ActiveUI.AskForThumbnail, VeltaNoConnection)
         Dim dic As New VeltaNoDictionary
         For Each UIItem In Session.ActiveUI.SelectedVeltaNoUIItems.InnerList
-            Dim SCC = TryCast(UIItem.SourceVeltaNoObject, VeltaNoConnection)
-            dic.Add(SCC, "")
+            Dim SelectedConnection = TryCast(UIItem.SourceVeltaNoObject, VeltaNoConnection)
+            dic.Add(SelectedConnection, "")
         Next
         Dim Extend As Boolean = False
         ' The answer is passed to the connection group lookup and decides whether the group
         ' reaches past flow-through elements.
         If Session.ShowMessage("Extend selection across flow-through elements?  (Terminals, connector pins, etc.)", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.Yes Then Extend = True
 
-        For Each scc As VeltaNoConnection In dic.List
-            If scc IsNot Nothing AndAlso scc.IsValid(False, False) Then
-                Dim cg = VeltaNoConnectionGroup.GetConnectionGroup(scc, False, Extend)
+        For Each SelectedConnection As VeltaNoConnection In dic.List
+            If SelectedConnection IsNot Nothing AndAlso SelectedConnection.IsValid(False, False) Then
+                Dim cg = VeltaNoConnectionGroup.GetConnectionGroup(SelectedConnection, False, Extend)
                 ' If the thumbnail pick did not return a connection, the method stops before
                 ' replacing anything.
                 If NewConnection Is Nothing Then Return
@@ -76,9 +76,9 @@ Partial Public Class VeltaNoConnection
         Dim Dic As New VeltaNoDictionary
         For Each UIItem In Session.ActiveUI.SelectedVeltaNoUIItems.InnerList
             If UIItem.SourceVeltaNoObject IsNot Nothing Then
-                Dim SCC = TryCast(UIItem.SourceVeltaNoObject, VeltaNoConnection)
-                If SCC IsNot Nothing Then
-                    Dic.Add(SCC, "")
+                Dim SelectedConnection = TryCast(UIItem.SourceVeltaNoObject, VeltaNoConnection)
+                If SelectedConnection IsNot Nothing Then
+                    Dic.Add(SelectedConnection, "")
                 Else
                     Session.ShowMessage("Only connections should be selected.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                     Return
@@ -87,18 +87,18 @@ Partial Public Class VeltaNoConnection
         Next
         Dim HasCable As Boolean = False
         Dim HasWire As Boolean = False
-        For Each SCC As VeltaNoConnection In Dic.List
+        For Each SelectedConnection As VeltaNoConnection In Dic.List
             ' Cable connections and wires whose branch class has a catalogue ID must not be mixed.
             ' Connections matching neither case set no flag, and if no flag gets set nothing is
             ' assigned.
             Select Case True
-                Case SCC.IsCableConnection
+                Case SelectedConnection.IsCableConnection
                     If HasWire Then
                         Session.ShowMessage("You must make sure connections of the same nature are selected.<br><br>Do not mix standard connections and cable connections in your multiple selection.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                         Return
                     Else : HasCable = True
                     End If
-                Case SCC.NetBranchClass IsNot Nothing AndAlso SCC.NetBranchClass.CatalogueIDPropertyExists
+                Case SelectedConnection.NetBranchClass IsNot Nothing AndAlso SelectedConnection.NetBranchClass.CatalogueIDPropertyExists
                     If HasCable Then
                         Session.ShowMessage("You must make sure connections of the same nature are selected.<br><br>Do not mix standard connections and cable connections in your multiple selection.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                         Return
@@ -119,13 +119,13 @@ Partial Public Class VeltaNoConnection
                 Dim queryForCat = CatClass.ExplorerQueries(Nothing)("Catalogue")
                 Dim UncastObjects = Session.ActiveUI.ShowExplorer(Me.EquipotentialClass, VeltaNoInterfaces.VeltaNoViewSetups.Experimental, VeltaNoInterfaces.TreeViewSetups.ExploreAsUserListTreeView, "", queryForCat, True, "", False, False, False, False)
                 If UncastObjects Is Nothing OrElse UncastObjects.Count = 0 Then Return
-                Dim SCWO = TryCast(UncastObjects(0), VeltaNoWorkObject)
-                If SCWO Is Nothing Then Return
-                If Not SCWO.Class.IsSubClassOf(CatClass.Name, True) Then
+                Dim PickedCatalogueItem = TryCast(UncastObjects(0), VeltaNoWorkObject)
+                If PickedCatalogueItem Is Nothing Then Return
+                If Not PickedCatalogueItem.Class.IsSubClassOf(CatClass.Name, True) Then
                     Session.ActiveUI.ShowMessage("The catalogue object you selected it incompatible with current object.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                     Return
                 End If
-                CurrentCatalogueItem = SCWO
+                CurrentCatalogueItem = PickedCatalogueItem
             Case HasWire
                 Dim CatClass As VeltaNoClass = Nothing
                 ' For wires the first connection with a net branch class decides the catalogue
@@ -140,13 +140,13 @@ Partial Public Class VeltaNoConnection
                 Dim queryForCat = CatClass.ExplorerQueries(Nothing)("Catalogue")
                 Dim UncastObjects = Session.ActiveUI.ShowExplorer(CatClass, VeltaNoInterfaces.VeltaNoViewSetups.Experimental, VeltaNoInterfaces.TreeViewSetups.ExploreAsUserListTreeView, "", queryForCat, True, "", False, False, False, False)
                 If UncastObjects Is Nothing OrElse UncastObjects.Count = 0 Then Return
-                Dim SCWO = TryCast(UncastObjects(0), VeltaNoWorkObject)
-                If SCWO Is Nothing Then Return
-                If Not SCWO.Class.IsSubClassOf(CatClass.Name, True) Then
+                Dim PickedCatalogueItem = TryCast(UncastObjects(0), VeltaNoWorkObject)
+                If PickedCatalogueItem Is Nothing Then Return
+                If Not PickedCatalogueItem.Class.IsSubClassOf(CatClass.Name, True) Then
                     Session.ActiveUI.ShowMessage("The catalogue object you selected it incompatible with current object.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                     Return
                 End If
-                CurrentCatalogueItem = SCWO
+                CurrentCatalogueItem = PickedCatalogueItem
         End Select
 
         ' Reached with no item when the selection had no cable or catalogue-capable wire, or when
@@ -169,13 +169,13 @@ Partial Public Class VeltaNoConnection
                         Dim queryForCat = Me.EquipotentialClass.ExplorerQueries(Nothing)("Catalogue")
                         Dim UncastObjects = Session.ActiveUI.ShowExplorer(Me.EquipotentialClass, VeltaNoInterfaces.VeltaNoViewSetups.Experimental, VeltaNoInterfaces.TreeViewSetups.ExploreAsUserListTreeView, "", queryForCat, True, "", False, False, False, False)
                         If UncastObjects Is Nothing OrElse UncastObjects.Count = 0 Then Return
-                        Dim SCWO = TryCast(UncastObjects(0), VeltaNoWorkObject)
-                        If SCWO Is Nothing Then Return
-                        If Not SCWO.Class.IsSubClassOf(Me.EquipotentialClass.Name, True) Then
+                        Dim PickedCatalogueItem = TryCast(UncastObjects(0), VeltaNoWorkObject)
+                        If PickedCatalogueItem Is Nothing Then Return
+                        If Not PickedCatalogueItem.Class.IsSubClassOf(Me.EquipotentialClass.Name, True) Then
                             Session.ActiveUI.ShowMessage("The catalogue object you selected it incompatible with current object.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                             Return
                         End If
-                        CurrentCatalogueItem = SCWO
+                        CurrentCatalogueItem = PickedCatalogueItem
                     End If
                     ' A cable connection may not have a cable yet. The net is then obtained or
                     ' created so that RepresentedCable can be set before the item is applied.
@@ -202,22 +202,22 @@ Partial Public Class VeltaNoConnection
                         Dim queryForCat = Me.NetBranchClass.ExplorerQueries(Nothing)("Catalogue")
                         Dim UncastObjects = Session.ActiveUI.ShowExplorer(Me.NetBranchClass, VeltaNoInterfaces.VeltaNoViewSetups.Experimental, VeltaNoInterfaces.TreeViewSetups.ExploreAsUserListTreeView, "", queryForCat, True, "", False, False, False, False)
                         If UncastObjects Is Nothing OrElse UncastObjects.Count = 0 Then Return
-                        Dim SCWO = TryCast(UncastObjects(0), VeltaNoWorkObject)
-                        If SCWO Is Nothing Then Return
-                        If Not SCWO.Class.IsSubClassOf(Me.NetBranchClass.Name, True) Then
+                        Dim PickedCatalogueItem = TryCast(UncastObjects(0), VeltaNoWorkObject)
+                        If PickedCatalogueItem Is Nothing Then Return
+                        If Not PickedCatalogueItem.Class.IsSubClassOf(Me.NetBranchClass.Name, True) Then
                             Session.ActiveUI.ShowMessage("The catalogue object you selected it incompatible with current object.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                             Return
                         End If
-                        CurrentCatalogueItem = SCWO
+                        CurrentCatalogueItem = PickedCatalogueItem
                     End If
 
                 Catch ex As Exception
                 End Try
                 If CurrentCatalogueItem IsNot Nothing Then
-                    For Each SCNB As VeltaNoNetBranch In AssociatedNetBranches.List
+                    For Each NetBranch As VeltaNoNetBranch In AssociatedNetBranches.List
                         ' Each branch is compared with the item separately, so only branches not
                         ' yet holding this item are reassigned.
-                        If SCNB IsNot Nothing AndAlso CurrentCatalogueItem.FilePath.Trim.ToUpper <> SCNB.FilePath.Trim.ToUpper Then SCNB.AssignFromCatalogue(CurrentCatalogueItem)
+                        If NetBranch IsNot Nothing AndAlso CurrentCatalogueItem.FilePath.Trim.ToUpper <> NetBranch.FilePath.Trim.ToUpper Then NetBranch.AssignFromCatalogue(CurrentCatalogueItem)
                     Next
                 End If
         End Select
@@ -432,8 +432,8 @@ Partial Public Class VeltaNoConnection
         ' Iterates over a separate dictionary built from AssociatedNetBranches, so unlinking,
         ' which changes that collection, does not disturb the loop.
         Dim LinkedNetBranches As New VeltaNoDictionary(Me.AssociatedNetBranches)
-        For Each snb As VeltaNoNetBranch In LinkedNetBranches.List
-            UnlinkFrom(snb, VeltaNoRelationalLink.LinkDirections.NONE, "", False)
+        For Each NetBranch As VeltaNoNetBranch In LinkedNetBranches.List
+            UnlinkFrom(NetBranch, VeltaNoRelationalLink.LinkDirections.NONE, "", False)
         Next
         ' Cached values are reset once, after all branches are unlinked.
         Me.ResetCashedValues(True, Nothing)

@@ -367,8 +367,8 @@ Partial Public Class VeltaNoEnvironment
         End If
         CurrentFolder.GetOrCreateQuery("Associated graphical blocks", "GetGraphicalBlocks", "Show graphical blocks associated to class.", "GraphicalObjectsLarge", False, "Show", "General", False, False, False, "")
         CurrentFolder.GetOrCreateQuery("Class queries", "GetClassQueries", "Shows the list of queries compatible with that class.", "QueryDoc", True, "Show", "General", False, False, False, "")
-        Dim wto As VeltaNoExplorerQuery = CurrentFolder.GetOrCreateQuery("Displayed Property Definitions", "GetPropertyDefinitions(Where:Displayed=True)", "Show displayed property definitions.", "PropertyDefinitions", True, "Show", "General", False, False, False, "MovePropertyDefinition")
-        wto.Hidden = True
+        Dim DisplayedPropertyDefinitionsQuery As VeltaNoExplorerQuery = CurrentFolder.GetOrCreateQuery("Displayed Property Definitions", "GetPropertyDefinitions(Where:Displayed=True)", "Show displayed property definitions.", "PropertyDefinitions", True, "Show", "General", False, False, False, "MovePropertyDefinition")
+        DisplayedPropertyDefinitionsQuery.Hidden = True
         'Session native queries
         CurrentFolder = GetOrCreateSystemQueryFolder("ElviNo.VeltaNoSession")
         CurrentFolder.GetOrCreateQuery("Work Objects", "Work Objects", "Displays all work objects that are open in the current VeltaNo Session.", "ShowProjects", False, "Show", "General", False, False, False, "")

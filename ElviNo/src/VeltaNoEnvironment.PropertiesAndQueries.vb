@@ -484,8 +484,8 @@ Partial Public Class VeltaNoEnvironment : Inherits VeltaNoObject
     ''' </summary>
     Public Function GetClassList() As List(Of VeltaNoObject)
         Dim Result As List(Of VeltaNoObject) = New List(Of VeltaNoObject)
-        For Each SCCL As KeyValuePair(Of String, VeltaNoClass) In ClassList
-            Result.Add(SCCL.Value)
+        For Each ClassEntry As KeyValuePair(Of String, VeltaNoClass) In ClassList
+            Result.Add(ClassEntry.Value)
         Next
         Return Result
     End Function
@@ -497,10 +497,10 @@ Partial Public Class VeltaNoEnvironment : Inherits VeltaNoObject
         ' Returns an empty list when the root work field class is missing, even though the loop
         ' itself tests by name.
         If RootWorkFieldClass Is Nothing = True Then Return Result
-        For Each SCCL As KeyValuePair(Of String, VeltaNoClass) In ClassList
-            Dim SKCLS As VeltaNoClass = SCCL.Value
-            If SKCLS.IsSubClassOf("Work field Classes") = True Then
-                Result.Add(SKCLS)
+        For Each ClassEntry As KeyValuePair(Of String, VeltaNoClass) In ClassList
+            Dim CurrentClass As VeltaNoClass = ClassEntry.Value
+            If CurrentClass.IsSubClassOf("Work field Classes") = True Then
+                Result.Add(CurrentClass)
             End If
         Next
         Return Result
@@ -572,8 +572,8 @@ Partial Public Class VeltaNoEnvironment : Inherits VeltaNoObject
         Dim LOVNAME As String = VeltaNoObject.RetrieveParsedQuotedValue(QueryParameters.Name)
         Dim Result As List(Of VeltaNoObject) = New List(Of VeltaNoObject)
         For Each keyvalpair In ListOfValues
-            Dim SKLOV As VeltaNoListOfValues = keyvalpair.Value
-            If SKLOV.Name.Trim.ToUpper = LOVNAME.Trim.ToUpper Or LOVNAME.Trim = "" Then Result.Add(keyvalpair.Value)
+            Dim CurrentListOfValues As VeltaNoListOfValues = keyvalpair.Value
+            If CurrentListOfValues.Name.Trim.ToUpper = LOVNAME.Trim.ToUpper Or LOVNAME.Trim = "" Then Result.Add(keyvalpair.Value)
         Next
         Return Result
     End Function
