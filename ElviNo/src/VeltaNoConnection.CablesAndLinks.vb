@@ -84,7 +84,7 @@ Partial Public Class VeltaNoConnection
                 Next
             Else
                 ' in other case, create a new wire
-                Dim F As VeltaNoWire = DirectCast(SourceCable.TopMostCable, VeltaNoCable).GetAvailableCompatibleWire(Me)
+                Dim F As VeltaNoWire = SourceCable.TopMostCable.GetAvailableCompatibleWire(Me)
                 If Not F Is Nothing Then
                     F.ImplementConnection(Me)
                     Return True

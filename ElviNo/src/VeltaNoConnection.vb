@@ -738,7 +738,7 @@ Partial Public Class VeltaNoConnection
                 If Me.Length < Me.MinimalLenghtToShowNumber Then
                     _CashedHideConnectionNumber = True
                 Else
-                    Select Case CType(_CashedHideConnectionNumberPropertyDefinition.GetValue(Me, True), String)
+                    Select Case _CashedHideConnectionNumberPropertyDefinition.GetValue(Me, True)
                         Case Is = cstVeltaNoTRUE
                             _CashedHideConnectionNumber = True
                         Case Else

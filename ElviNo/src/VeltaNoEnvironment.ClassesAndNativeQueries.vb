@@ -150,7 +150,7 @@ Partial Public Class VeltaNoEnvironment
             End If
             If ValidatingClassStructure Then
 
-                _EnvironmentElementsByID = CType(GetSubObjectsCollection(Me, Nothing, False, False, False), VeltaNoDictionary)
+                _EnvironmentElementsByID = GetSubObjectsCollection(Me, Nothing, False, False, False)
 
                 If EnvironmentElementsByID.ContainsKey(ClassID) Then
                     Return EnvironmentElementsByID(ClassID, -1)

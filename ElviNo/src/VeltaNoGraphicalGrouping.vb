@@ -256,7 +256,7 @@ Partial Public Class VeltaNoGraphicalGrouping
         'first tests subgraphical groupings:
         Dim RootGraphicalElement As VeltaNoGraphicalElement = CType(Context.List(0), VeltaNoGraphicalElement)
         Dim TestResult As VeltaNoGraphicalElement = Nothing
-        Dim SourceAngle As Integer = CType(GetContextAngle(Context, False, False), Integer)
+        Dim SourceAngle As Integer = GetContextAngle(Context, False, False)
         Dim ScaleX As Single
         Dim ScaleY As Single
         If ParentGraphicalElement IsNot Nothing And ConsiderScale Then
@@ -678,7 +678,7 @@ Partial Public Class VeltaNoGraphicalGrouping
         End If
         ScaleX *= SourceScale
         ScaleY *= SourceScale
-        Dim SourceAngle2 As Integer = CType(GetContextAngle(Context, False, False), Integer)
+        Dim SourceAngle2 As Integer = GetContextAngle(Context, False, False)
         ' The drawing offset is given in screen units and divided by the zoom: (300, 150) at zoom
         ' 1.5 becomes (200, 100).
         Dim CurrentOffSet As New Point(CInt(DrawingAreaOffSet.X / ZoomRatio), CInt(DrawingAreaOffSet.Y / ZoomRatio))

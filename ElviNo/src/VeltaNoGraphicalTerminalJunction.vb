@@ -106,7 +106,7 @@ Public Class VeltaNoGraphicalTerminalJunction
 		Get
 			Try
 				If RepresentedJunction Is Nothing OrElse RepresentedJunction.ParentTerminalStrip Is Nothing Then Return MyBase.GroupPasteIndex
-				Return DirectCast(RepresentedJunction, VeltaNoTerminalJunction).GroupPasteIndex
+				Return RepresentedJunction.GroupPasteIndex
 
 			Catch ex As Exception
 				Return MyBase.GroupPasteIndex
@@ -233,7 +233,7 @@ Public Class VeltaNoGraphicalTerminalJunction
 				Dim oNewTerminal As VeltaNoTerminal = oTerminalStrip.CreateNewTerminal(Me)
 				Dim oTerminalJunctionKernel As VeltaNoTerminalJunction = CType(oNewTerminal.Junctions.List(0), VeltaNoTerminalJunction)
 				LinkWithWorkObject(oTerminalJunctionKernel, True)
-				If (RepresentedJunction IsNot Nothing) Then DirectCast(RepresentedJunction, VeltaNoTerminalJunction).Renumber()
+				If (RepresentedJunction IsNot Nothing) Then RepresentedJunction.Renumber()
 
 				RootWorkObject.CurrentTerminalStrip = oTerminalStrip
 		End Select
