@@ -457,15 +457,15 @@ Partial Public Class VeltaNoGraphicalGrouping
     Private Function GetTabPath(ByVal RootGraphicalElement As VeltaNoGraphicalElement) As Drawing2D.GraphicsPath
         'defines a path for the tab of the grouping:
         Dim CurrentPath As New Drawing2D.GraphicsPath
-        Dim CurrentRectangleF As New Rectangle
-        CurrentRectangleF.X = DisplayedArea(RootGraphicalElement).X
-        CurrentRectangleF.Y = DisplayedArea(RootGraphicalElement).Y
-        CurrentRectangleF.Width = cstGroupingTabWidth
-        CurrentRectangleF.Height = cstGroupingTabHeight
-        Dim TopLeft As New Point(CurrentRectangleF.X, CurrentRectangleF.Y)
-        Dim BottomLeft As New Point(CurrentRectangleF.X, CurrentRectangleF.Bottom)
-        Dim BottomRight As New Point(CurrentRectangleF.Right - CInt(CurrentRectangleF.Height / 2), CurrentRectangleF.Bottom)
-        Dim TopRight As New Point(CurrentRectangleF.Right + CInt(CurrentRectangleF.Height / 2), CurrentRectangleF.Y)
+        Dim CurrentRectangle As New Rectangle
+        CurrentRectangle.X = DisplayedArea(RootGraphicalElement).X
+        CurrentRectangle.Y = DisplayedArea(RootGraphicalElement).Y
+        CurrentRectangle.Width = cstGroupingTabWidth
+        CurrentRectangle.Height = cstGroupingTabHeight
+        Dim TopLeft As New Point(CurrentRectangle.X, CurrentRectangle.Y)
+        Dim BottomLeft As New Point(CurrentRectangle.X, CurrentRectangle.Bottom)
+        Dim BottomRight As New Point(CurrentRectangle.Right - CInt(CurrentRectangle.Height / 2), CurrentRectangle.Bottom)
+        Dim TopRight As New Point(CurrentRectangle.Right + CInt(CurrentRectangle.Height / 2), CurrentRectangle.Y)
         CurrentPath.AddLine(TopLeft, BottomLeft)
         CurrentPath.AddLine(BottomLeft, BottomRight)
         CurrentPath.AddLine(BottomRight, TopRight)
