@@ -635,8 +635,8 @@ Partial Public Class VeltaNoAssociationBlock
             Else
                 Dim width As Integer = secondPoint.X - firstPoint.X
                 Dim height As Integer = secondPoint.Y - firstPoint.Y
-                Dim rectF As New Rectangle(firstPoint, New Size(width, height))
-                pathDouble1.AddRectangle(rectF)
+                Dim rect As New Rectangle(firstPoint, New Size(width, height))
+                pathDouble1.AddRectangle(rect)
             End If
 
             Return pathDouble1

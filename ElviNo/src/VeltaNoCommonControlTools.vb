@@ -258,14 +258,14 @@ Public Class VeltaNoCommonControlTools
     End Function
 
     Public Shared Function GetDarkModeIcon(SourceImage As Bitmap) As Bitmap
-        Dim tmpSize As New RectangleF
+        Dim ImageBounds As New RectangleF
         Dim DarkModeBmp As Bitmap
         If SourceImage Is Nothing Then Return Nothing
-        tmpSize.Width = SourceImage.Width
-        tmpSize.Height = SourceImage.Height
+        ImageBounds.Width = SourceImage.Width
+        ImageBounds.Height = SourceImage.Height
         ' The icon is cloned as 32bpp ARGB so the source bitmap is left unchanged. If an exception
         ' occurs, the partly converted clone is still returned.
-        DarkModeBmp = SourceImage.Clone(tmpSize, Imaging.PixelFormat.Format32bppArgb)
+        DarkModeBmp = SourceImage.Clone(ImageBounds, Imaging.PixelFormat.Format32bppArgb)
         Try
             Using fastpix As New FastPix(DarkModeBmp, False)
                 For i As Integer = 0 To DarkModeBmp.Width - 1
