@@ -98,7 +98,7 @@ Public Class VeltaNoMassCatalogueUploadProcess
                 Exit Sub
             End If
 
-            MaxProgressValue = CInt(NumberOfPartsExisting)
+            MaxProgressValue = NumberOfPartsExisting
 
             ' Check files that already exist on-line.
             ' We will only upload those that do not exist.

@@ -827,7 +827,7 @@ Partial Public Class VeltaNoObject : Inherits VeltaNoBaseObject : Implements Vel
             If TheSetting Is Nothing Then
                 Return ""
             Else
-                Return CType(TheSetting, VeltaNoSetting).CurrentValue
+                Return TheSetting.CurrentValue
             End If
         End Get
         Set(value As String)

@@ -145,7 +145,7 @@ Imports VeltaNoInterfaces
             ' Queries are resolved only when the caller asks for it and the setting's
             ' ProcessQueries flag is set; File values are then expanded to a full path if the file
             ' exists.
-            If CBool(True) = CBool(ProcessQuery) AndAlso ProcessQueries Then
+            If True = ProcessQuery AndAlso ProcessQueries Then
 
                 Return VeltaNoSetting.GetFullyNormalisedFileValue(Me, ProcessQueriesForValue(_Value))
 
@@ -216,7 +216,7 @@ Imports VeltaNoInterfaces
     Public Overloads Property RawList(Optional ByVal ProcessQuery As Boolean = True) As String
         Get
 
-            If CBool(True) = CBool(ProcessQuery) Then
+            If True = ProcessQuery Then
 
                 Return ProcessQueriesForValue(_RawList)
 

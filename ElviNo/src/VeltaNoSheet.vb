@@ -1118,7 +1118,7 @@ Partial Public Class VeltaNoSheet
             If xExtendedLabel.Trim <> "" Then
                 Dim xTempString As String = ""
                 VeltaNoSetting.SharedProcessQueriesForValue(Me, xExtendedLabel, xTempString, False)
-                If DirectCast(xTempString, String).Trim <> "" Then Return xTempString
+                If xTempString.Trim <> "" Then Return xTempString
             End If
         End If
         Return Me.DisplayedLabel()

@@ -134,7 +134,7 @@ Public Class VeltaNoSplineObject
         Dim myPoints As New List(Of Point)
 
         For Each myChildConstructionPoint As VeltaNoConstructionPoint In ConstructionPoints.List
-            Dim myConstructionPoint As VeltaNoConstructionPoint = CType(myChildConstructionPoint, VeltaNoConstructionPoint)
+            Dim myConstructionPoint As VeltaNoConstructionPoint = myChildConstructionPoint
             ' A new dictionary is created for each point and only it receives that point, so each
             ' position is resolved through its own point.
             Dim myGraphicalContext As New VeltaNoDictionary(GraphicalContext)
