@@ -104,8 +104,7 @@
         Get
             Name = Name.Replace(" ", "")
             ' TryCast yields Nothing when the entry is missing or is not a VeltaNoSetting.
-            Dim ReturnObject As VeltaNoSetting = TryCast(Settings(Name, -1), VeltaNoSetting)
-            Return ReturnObject
+            Return TryCast(Settings(Name, -1), VeltaNoSetting)
         End Get
     End Property
 

@@ -641,8 +641,7 @@ Public Class VeltaNoRelationalLink
     ''' </summary>
     Public Overrides Function CreateClonedObjects(ClonedParentObject As VeltaNoBaseObject, CommonIdManager As VeltaNoCommonIDManager, ByRef ClonedObjectCollection As VeltaNoCloningDictionary, Purpose As VeltaNoClipBoard.CloningPurpose, CurrentInstanceID As String, TopinstanceDeclared As Boolean, RootObjectSaved As VeltaNoObject, ForCut As Boolean, WithOptions As Boolean, ByRef ExternalObjectsCollection As VeltaNoDictionary) As VeltaNoBaseObject
         If _Source Is Nothing Or _Destination Is Nothing Then Return Nothing
-        Dim ClonedObject As VeltaNoBaseObject = MyBase.CreateClonedObjects(ClonedParentObject, CommonIdManager, ClonedObjectCollection, Purpose, CurrentInstanceID, TopinstanceDeclared, RootObjectSaved, ForCut, WithOptions, ExternalObjectsCollection)
-        Return ClonedObject
+        Return MyBase.CreateClonedObjects(ClonedParentObject, CommonIdManager, ClonedObjectCollection, Purpose, CurrentInstanceID, TopinstanceDeclared, RootObjectSaved, ForCut, WithOptions, ExternalObjectsCollection)
     End Function
 
     ''' <summary>

@@ -228,8 +228,7 @@ Public Class VeltaNoRibbonTab
     'ItemsTrayOffSet
     Public ReadOnly Property ItemsTrayOffSet As Integer
         Get
-            Dim MyOffSet As Integer = _ItemsTrayOffSet + ItemsTrayDelta
-            Return MyOffSet
+            Return _ItemsTrayOffSet + ItemsTrayDelta
         End Get
     End Property
 

@@ -789,9 +789,7 @@ Partial Public Class VeltaNoSession
     End Function
 
     Public Function LoadWorkObjectFromCatalogue(ByVal Type As VeltaNoIO.VeltaNoIOTypes, ByVal ParentObject As VeltaNoObject, ByVal CatalogueItem As VeltaNoWorkObject) As VeltaNoObject
-        Dim NewWorkObject As VeltaNoWorkObject = VeltaNoWorkObject.LoadWorkObject(VeltaNoIO.VeltaNoIOTypes.File, ParentObject, CatalogueItem.FilePath, False, "")
-
-        Return NewWorkObject
+        Return VeltaNoWorkObject.LoadWorkObject(VeltaNoIO.VeltaNoIOTypes.File, ParentObject, CatalogueItem.FilePath, False, "")
     End Function
 
     Public Sub ReleaseSplashScreen()

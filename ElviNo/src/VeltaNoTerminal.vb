@@ -602,8 +602,7 @@ Public Class VeltaNoTerminal
                 Case TypeOf PrimaryPasteParent Is VeltaNoGraphicalGrouping
                     Return PrimaryPasteParent
                 Case Else
-                    Dim AssociatedTerminalStrip As VeltaNoTerminalStrip = VeltaNoTerminalStrip.GetAssociatedTerminalStrip(PrimaryPasteParent.RootWorkObject, Me.ParentTerminalStrip)
-                    Return AssociatedTerminalStrip
+                    Return VeltaNoTerminalStrip.GetAssociatedTerminalStrip(PrimaryPasteParent.RootWorkObject, Me.ParentTerminalStrip)
             End Select
         End If
     End Function

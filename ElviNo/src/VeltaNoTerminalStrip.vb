@@ -903,9 +903,7 @@ Partial Public Class VeltaNoTerminalStrip
 
     Public Overrides Function Paste(Optional ByVal WithOptions As Boolean = False, Optional ByVal InternalCopy As Boolean = False,
                                     Optional ByVal RaiseRefresh As Boolean = True, Optional ByVal GraphicalContext As VeltaNoDictionary = Nothing) As List(Of VeltaNoObject)
-        Dim PastedList As List(Of VeltaNoObject) = MyBase.Paste(WithOptions, InternalCopy, RaiseRefresh, GraphicalContext)
-
-        Return PastedList
+        Return MyBase.Paste(WithOptions, InternalCopy, RaiseRefresh, GraphicalContext)
 
     End Function
 

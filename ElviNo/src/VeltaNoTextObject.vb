@@ -1488,9 +1488,7 @@ Partial Public Class VeltaNoTextObject
         Try
             GeneratedRectangle = Me.ContourPath.GetBounds()
 
-            Dim ReturnedRectangle As Rectangle = New Rectangle(GeneratedRectangle.X, GeneratedRectangle.Y, GeneratedRectangle.Width, GeneratedRectangle.Height)
-
-            Return ReturnedRectangle
+            Return New Rectangle(GeneratedRectangle.X, GeneratedRectangle.Y, GeneratedRectangle.Width, GeneratedRectangle.Height)
 
         Catch ex As Exception
             Return Nothing
