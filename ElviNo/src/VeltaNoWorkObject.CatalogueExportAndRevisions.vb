@@ -59,7 +59,7 @@ Partial Public Class VeltaNoWorkObject
             Dim blnQuiet As Boolean = False
             Dim varTimeOut As Integer = 1
             Dim cstIOselectionQuery As VeltaNoExplorerQuery
-            Dim bzTmpSelectedObjects As List(Of VeltaNoObject)
+            Dim TmpSelectedObjects As List(Of VeltaNoObject)
             Dim blnExplorerExit As Boolean
             If .GetViewerStatusForFunctionCall(cstFunctionName, blnQuiet, varTimeOut) > -1 Then Return False
             If Me.RootWorkObject Is Nothing Then Return False
@@ -70,11 +70,11 @@ Partial Public Class VeltaNoWorkObject
                     cstIOselectionQuery = Me.IOSelectionQuery
                     If cstIOselectionQuery Is Nothing Then Return False
                     'prompt to select an element
-                    bzTmpSelectedObjects = Session.ActiveUI.ShowExplorer(Me.RootWorkObject, VeltaNoInterfaces.VeltaNoViewSetups.AllModule, VeltaNoInterfaces.TreeViewSetups.FolderViewer, "", cstIOselectionQuery, True, "", False, False, blnExplorerExit, False)
-                    If bzTmpSelectedObjects Is Nothing OrElse bzTmpSelectedObjects.Count = 0 Then Return False
+                    TmpSelectedObjects = Session.ActiveUI.ShowExplorer(Me.RootWorkObject, VeltaNoInterfaces.VeltaNoViewSetups.AllModule, VeltaNoInterfaces.TreeViewSetups.FolderViewer, "", cstIOselectionQuery, True, "", False, False, blnExplorerExit, False)
+                    If TmpSelectedObjects Is Nothing OrElse TmpSelectedObjects.Count = 0 Then Return False
 
                     'for each selected IO, Assign the next missing IO of the same type from the list of existing IOs:
-                    For Each ioTmp In bzTmpSelectedObjects
+                    For Each ioTmp In TmpSelectedObjects
                         Dim SelectedIO As VeltaNoPLCIO = TryCast(ioTmp, VeltaNoPLCIO)
                         If SelectedIO IsNot Nothing Then
                             For Each varExistingIO As VeltaNoPLCIO In Me.ChildrenIOs.List
@@ -120,11 +120,11 @@ Partial Public Class VeltaNoWorkObject
     Public Function GetConnectedCables() As VeltaNoDictionary
         Try
             Dim TmpDic As New VeltaNoDictionary
-            For Each bzNet As VeltaNoEquipotential In Me.GetConnectedNets(Nothing).List
-                For Each bzConnection As VeltaNoConnection In bzNet.AssociatedConnections.List
-                    For Each bzCWireSegment As VeltaNoWire In bzConnection.AssociatedWires(Nothing).List
-                        If Not bzCWireSegment.ParentCable Is Nothing Then
-                            TmpDic.Add(bzCWireSegment.ParentCable, "")
+            For Each ConnectedNet As VeltaNoEquipotential In Me.GetConnectedNets(Nothing).List
+                For Each NetConnection As VeltaNoConnection In ConnectedNet.AssociatedConnections.List
+                    For Each WireSegment As VeltaNoWire In NetConnection.AssociatedWires(Nothing).List
+                        If Not WireSegment.ParentCable Is Nothing Then
+                            TmpDic.Add(WireSegment.ParentCable, "")
                         End If
                     Next
                 Next
@@ -172,19 +172,19 @@ Partial Public Class VeltaNoWorkObject
 
     Public Function AllComponents(Optional AlreadyListedComponents As VeltaNoSortedDictionary = Nothing) As VeltaNoSortedDictionary
         If AlreadyListedComponents Is Nothing Then AlreadyListedComponents = New VeltaNoSortedDictionary
-        For Each bzChildWorkObject As VeltaNoWorkObject In Me.ChildrenWorkObjects.List
+        For Each ChildWorkObject As VeltaNoWorkObject In Me.ChildrenWorkObjects.List
             ' A child without a class is skipped together with its whole subtree.
-            Select Case bzChildWorkObject.Class Is Nothing
+            Select Case ChildWorkObject.Class Is Nothing
                 Case True
                 Case False
-                    Select Case bzChildWorkObject.Class.IsSubClassOf("Component", True)
+                    Select Case ChildWorkObject.Class.IsSubClassOf("Component", True)
                         Case True
-                            AlreadyListedComponents.Add(bzChildWorkObject(False), bzChildWorkObject)
+                            AlreadyListedComponents.Add(ChildWorkObject(False), ChildWorkObject)
                             ' Components are searched as well, so nested components are listed.
-                            ' All levels share one dictionary keyed by bzChildWorkObject(False).
-                            AlreadyListedComponents = bzChildWorkObject.AllComponents(AlreadyListedComponents)
+                            ' All levels share one dictionary keyed by ChildWorkObject(False).
+                            AlreadyListedComponents = ChildWorkObject.AllComponents(AlreadyListedComponents)
                         Case False
-                            AlreadyListedComponents = bzChildWorkObject.AllComponents(AlreadyListedComponents)
+                            AlreadyListedComponents = ChildWorkObject.AllComponents(AlreadyListedComponents)
                     End Select
             End Select
         Next
@@ -193,19 +193,19 @@ Partial Public Class VeltaNoWorkObject
 
     Public Function AllGraphicalGroupings(Optional AlreadyListedGroupings As VeltaNoSortedDictionary = Nothing) As VeltaNoSortedDictionary
         If AlreadyListedGroupings Is Nothing Then AlreadyListedGroupings = New VeltaNoSortedDictionary
-        For Each bzChildWorkObject As VeltaNoWorkObject In Me.ChildrenWorkObjects.List
-            Dim bzGraphicalGrouping As VeltaNoGraphicalGrouping = TryCast(bzChildWorkObject, VeltaNoGraphicalGrouping)
-            Dim bzSystem As VeltaNoSystem = TryCast(bzChildWorkObject, VeltaNoSystem)
-            Dim bzFolder As VeltaNoFolder = TryCast(bzChildWorkObject, VeltaNoFolder)
+        For Each ChildWorkObject As VeltaNoWorkObject In Me.ChildrenWorkObjects.List
+            Dim ChildGrouping As VeltaNoGraphicalGrouping = TryCast(ChildWorkObject, VeltaNoGraphicalGrouping)
+            Dim ChildSystem As VeltaNoSystem = TryCast(ChildWorkObject, VeltaNoSystem)
+            Dim ChildFolder As VeltaNoFolder = TryCast(ChildWorkObject, VeltaNoFolder)
             Select Case True
-                Case Not bzGraphicalGrouping Is Nothing
+                Case Not ChildGrouping Is Nothing
                     ' Groupings are listed but not searched further. Only systems and folders are
                     ' descended into, and other children are not scanned.
-                    AlreadyListedGroupings.Add(bzGraphicalGrouping.DisplayedLabelV2(Nothing, True, "-"), bzGraphicalGrouping)
-                Case Not bzSystem Is Nothing
-                    AlreadyListedGroupings = bzSystem.AllGraphicalGroupings(AlreadyListedGroupings)
-                Case Not bzFolder Is Nothing
-                    AlreadyListedGroupings = bzFolder.AllGraphicalGroupings(AlreadyListedGroupings)
+                    AlreadyListedGroupings.Add(ChildGrouping.DisplayedLabelV2(Nothing, True, "-"), ChildGrouping)
+                Case Not ChildSystem Is Nothing
+                    AlreadyListedGroupings = ChildSystem.AllGraphicalGroupings(AlreadyListedGroupings)
+                Case Not ChildFolder Is Nothing
+                    AlreadyListedGroupings = ChildFolder.AllGraphicalGroupings(AlreadyListedGroupings)
             End Select
         Next
         Return AlreadyListedGroupings
@@ -261,22 +261,22 @@ Partial Public Class VeltaNoWorkObject
         If Me.Class Is Nothing Then Exit Sub
         If Not Me.Class.IsSubClassOf("Project", True) AndAlso Not Me.Class.IsSubClassOf("System", True) Then Exit Sub
         'Get root object:
-        Dim bzRootObject As VeltaNoWorkObject = Me.RootWorkObject
+        Dim Root As VeltaNoWorkObject = Me.RootWorkObject
         ' Only projects and systems below a root are merged into that root's locations.
-        If bzRootObject Is Nothing OrElse bzRootObject Is Me Then Exit Sub
+        If Root Is Nothing OrElse Root Is Me Then Exit Sub
         'Get the list of child locations:
-        Dim bzChildLocations As New VeltaNoDictionary
+        Dim MergeableLocations As New VeltaNoDictionary
         ' Candidates are collected first, so the merges below do not run while ChildrenLocations
         ' is being enumerated.
-        For Each bzSubLocation As VeltaNoLocation In Me.ChildrenLocations.List
-            If bzSubLocation.TryMergeOnSystemUse Then bzChildLocations.Add(bzSubLocation, "")
+        For Each SubLocation As VeltaNoLocation In Me.ChildrenLocations.List
+            If SubLocation.TryMergeOnSystemUse Then MergeableLocations.Add(SubLocation, "")
         Next
-        For Each bzChildLocation As VeltaNoLocation In bzChildLocations.List
+        For Each ChildLocation As VeltaNoLocation In MergeableLocations.List
             ' Names match trimmed and case-insensitively. Locations with no same-named root
             ' location are left as they are.
-            Dim bzRootLocation As VeltaNoLocation = bzRootObject.GetChildLocationByName(bzChildLocation.Name)
-            If Not bzRootLocation Is Nothing Then
-                bzChildLocation.MergeWith(bzRootLocation)
+            Dim RootLocation As VeltaNoLocation = Root.GetChildLocationByName(ChildLocation.Name)
+            If Not RootLocation Is Nothing Then
+                ChildLocation.MergeWith(RootLocation)
             End If
         Next
     End Sub
@@ -285,9 +285,9 @@ Partial Public Class VeltaNoWorkObject
         If SubLocationName Is Nothing OrElse SubLocationName.Trim = "" Then Return Nothing
         Try
             Dim strSubLocationName As String = SubLocationName.Trim.ToUpper
-            For Each bzChildLocation As VeltaNoLocation In Me.ChildrenLocations.List
+            For Each ChildLocation As VeltaNoLocation In Me.ChildrenLocations.List
                 ' The first match wins, and any exception yields Nothing.
-                If bzChildLocation.Name.Trim.ToUpper = strSubLocationName Then Return bzChildLocation
+                If ChildLocation.Name.Trim.ToUpper = strSubLocationName Then Return ChildLocation
             Next
         Catch ex As Exception
 
@@ -486,11 +486,11 @@ Partial Public Class VeltaNoWorkObject
 
     Public Sub SaveContextualRevisionsOfExternalReferences()
         If Not Me.IsRootObject Then Exit Sub
-        For Each bzObject As VeltaNoBaseObject In Me.GetSubObjectsCollection(Me, Nothing, False, False, False).List
+        For Each SubObject As VeltaNoBaseObject In Me.GetSubObjectsCollection(Me, Nothing, False, False, False).List
             'check if the workobject is an external reference of the above element.
-            If bzObject.ContextObject Is Me Then
+            If SubObject.ContextObject Is Me Then
                 'yes -> check if the constraint is satisfied - because doing it for ALL
-                Dim objSub As VeltaNoWorkObject = TryCast(bzObject, VeltaNoWorkObject)
+                Dim objSub As VeltaNoWorkObject = TryCast(SubObject, VeltaNoWorkObject)
                 If Not objSub Is Nothing AndAlso Not objSub.FilePath Is Nothing AndAlso Not objSub.FilePath.Trim = "" Then
                     'in descendant such as systems, localtions, ...
                     If Not objSub.ChildConfigurationTools Is Nothing Then
@@ -537,12 +537,12 @@ Partial Public Class VeltaNoWorkObject
 
     Private Function ListOpenRevisionSubSystems() As VeltaNoDictionary  'List all sub-systems who have an open revision.
         Dim TmpDico As New VeltaNoDictionary
-        For Each bzSub As VeltaNoSystem In Me.ChildrenSystems.List
+        For Each SubSystem As VeltaNoSystem In Me.ChildrenSystems.List
             'Check if the object has the required sub-object (ie: config tool with embedded revision or subpart with revision)
-            If Not bzSub.ChildConfigurationTools Is Nothing Then
+            If Not SubSystem.ChildConfigurationTools Is Nothing Then
                 'checks if the revision of the object is open
-                If Not bzSub.ChildConfigurationTools.CurrentRevision Is Nothing AndAlso bzSub.ChildConfigurationTools.CurrentRevision.Status = VeltaNoRevision.RevisionStatus.Open Then
-                    TmpDico.Add(bzSub, "")
+                If Not SubSystem.ChildConfigurationTools.CurrentRevision Is Nothing AndAlso SubSystem.ChildConfigurationTools.CurrentRevision.Status = VeltaNoRevision.RevisionStatus.Open Then
+                    TmpDico.Add(SubSystem, "")
                 End If
             End If
         Next
@@ -551,20 +551,20 @@ Partial Public Class VeltaNoWorkObject
 
     Private Function ListOpenRevisionSimpleSubElements() As Dictionary(Of String, String) 'List all items with open revision in a system that are sub-elemenst but not sub-systems with a ConfigTools.
         Dim TmpDico As New Dictionary(Of String, String)
-        For Each bzWorkObject As VeltaNoWorkObject In Me.AllWorkObjects(Nothing, False, False).List
+        For Each SubWorkObject As VeltaNoWorkObject In Me.AllWorkObjects(Nothing, False, False).List
             Select Case True
                 ' Items with a blank file path and items whose context is not Me are skipped. For
                 ' each upper-case full path, the first item keeps its revision ObjectID.
-                Case True = (bzWorkObject.FilePath.Trim = "")
+                Case True = (SubWorkObject.FilePath.Trim = "")
                     Continue For
-                Case True = (Not bzWorkObject.ContextObject Is Me)  'ignores sub-systems with a ConfigTools
+                Case True = (Not SubWorkObject.ContextObject Is Me)  'ignores sub-systems with a ConfigTools
                     Continue For
-                Case True = (Not bzWorkObject.ChildConfigurationTools Is Nothing AndAlso Not bzWorkObject.ChildConfigurationTools.CurrentRevision Is Nothing AndAlso bzWorkObject.ChildConfigurationTools.CurrentRevision.Status = VeltaNoRevision.RevisionStatus.Open)
-                    Dim KeyName As String = bzWorkObject.GetFullFilePath(Nothing).Trim.ToUpper
+                Case True = (Not SubWorkObject.ChildConfigurationTools Is Nothing AndAlso Not SubWorkObject.ChildConfigurationTools.CurrentRevision Is Nothing AndAlso SubWorkObject.ChildConfigurationTools.CurrentRevision.Status = VeltaNoRevision.RevisionStatus.Open)
+                    Dim KeyName As String = SubWorkObject.GetFullFilePath(Nothing).Trim.ToUpper
                     If Not TmpDico.ContainsKey(KeyName) Then
                         'Cashe it
                         If Not TmpDico.ContainsKey(KeyName) Then
-                            TmpDico.Add(KeyName, bzWorkObject.ChildConfigurationTools.CurrentRevision.ObjectID)
+                            TmpDico.Add(KeyName, SubWorkObject.ChildConfigurationTools.CurrentRevision.ObjectID)
                         End If
                     End If
             End Select
@@ -574,11 +574,11 @@ Partial Public Class VeltaNoWorkObject
 
     Public Overridable Function GetPertinentHarnessRepresentedPorts() As VeltaNoDictionary
         Dim TmpDico As New VeltaNoDictionary
-        For Each bzSubPort As VeltaNoConnectionPort In Me.AllSubPorts(Nothing).List
+        For Each SubPort As VeltaNoConnectionPort In Me.AllSubPorts(Nothing).List
             ' Locations are compared by reference. When Me has no location, sub-ports with no
             ' location match too.
-            If bzSubPort.LocatedIn(False) Is Me.LocatedIn(False) Then
-                TmpDico.Add(bzSubPort, "")
+            If SubPort.LocatedIn(False) Is Me.LocatedIn(False) Then
+                TmpDico.Add(SubPort, "")
             End If
         Next
         Return TmpDico
