@@ -387,7 +387,7 @@ Partial Public Class VeltaNoSession
         Get
             ' This value is not cached. A missing setting means the welcome form is shown.
             Dim CurrentSetting As VeltaNoSetting = GetSettingByName(cstVeltaNoSettingShowWelcomeForm)
-            If CurrentSetting Is Nothing Then       '#4809
+            If CurrentSetting Is Nothing Then
                 Return True
             Else
                 Dim CurrentSettingValue As String = CurrentSetting(True)        'Display value
