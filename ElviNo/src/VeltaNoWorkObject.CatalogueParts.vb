@@ -580,7 +580,7 @@ Partial Public Class VeltaNoWorkObject
 
         ' Ports, ID, links and sub-structure are all read from the child here because the child is
         ' deleted further down.
-        Dim wsc As VeltaNoDictionary = Child.RequiredPortsToMap()
+        Dim RequiredPorts As VeltaNoDictionary = Child.RequiredPortsToMap()
 
         Dim IDNumber As String = Nothing
         If Child.WorkIDProperty IsNot Nothing Then
@@ -643,7 +643,7 @@ Partial Public Class VeltaNoWorkObject
         ' answer brings the prompt back for the next unmapped port.
         Dim UserAnswer = Session.OverrideCatalogueItemControl
         Dim TransferedControl As Boolean = False
-        For Each PortToMap As VeltaNoConnectionPort In wsc.List
+        For Each PortToMap As VeltaNoConnectionPort In RequiredPorts.List
             If MappedObjects.ContainsKey(PortToMap) = False Then
 
                 If UserAnswer = False Then
