@@ -275,7 +275,7 @@ Public Class VeltaNoMenuAndRibbonTemplate
                 Select Case RibbonItem.Enabled
                     Case True
                         ' Disabled items get no icon.
-                        MenuItem = New ToolStripMenuItem(RibbonItem.Text, CType(RibbonItem.StandardModeIconImage, Image))
+                        MenuItem = New ToolStripMenuItem(RibbonItem.Text, RibbonItem.StandardModeIconImage)
                     Case Else
                         MenuItem = New ToolStripMenuItem(RibbonItem.Text)
                 End Select

@@ -16,7 +16,7 @@ Partial Public Class VeltaNoWorkBlock
             Dim Definition As VeltaNoPropertyDefinition = Me.Class("Channel auto creation spacing", True)
             If Definition Is Nothing Then Return 2
             Dim Spacing As Integer
-            If Integer.TryParse(CStr(Definition.GetValue(Me, True)).Trim, Spacing) Then Return Spacing
+            If Integer.TryParse(Definition.GetValue(Me, True).Trim, Spacing) Then Return Spacing
             Return 2
         End Get
     End Property

@@ -323,7 +323,7 @@ Public Class VeltaNoWorkBlock
     Private Function GetBooleanProperty(ByVal PropertyName As String, ByVal DefaultValue As Boolean) As Boolean
         Dim Definition As VeltaNoPropertyDefinition = Me.Class(PropertyName, True)
         If Definition Is Nothing Then Return DefaultValue
-        Return CStr(Definition.GetValue(Me, True)).Trim.ToUpper = cstVeltaNoTRUE
+        Return Definition.GetValue(Me, True).Trim.ToUpper = cstVeltaNoTRUE
     End Function
 
     Private Sub SetBooleanProperty(ByVal PropertyName As String, ByVal Value As Boolean)

@@ -296,7 +296,7 @@ Partial Public Class VeltaNoWorkObject
             If CatalogueIDProperty Is Nothing Then Exit Sub
 
             'CatalogueItem ID  value must be defined
-            Dim CatalogueItemID As String = CType(CatalogueIDProperty.GetValue(Me), String).Trim
+            Dim CatalogueItemID As String = CatalogueIDProperty.GetValue(Me).Trim
 
             'First Check Thatt PartID is not empty
             If CatalogueItemID = "" Then Exit Sub
@@ -447,7 +447,7 @@ Partial Public Class VeltaNoWorkObject
                     End If
 
                     'Override with class name in case Default ID Property is empty (ex connection)
-                    If DefaultIDProperty Is Nothing OrElse CType(DefaultIDProperty.GetValue(ObjectToReadFrom), String).Trim = "" Then
+                    If DefaultIDProperty Is Nothing OrElse DefaultIDProperty.GetValue(ObjectToReadFrom).Trim = "" Then
                         ' An empty ID value falls back to the "Class name" property, so
                         ' connections and similar objects still get a label.
                         DefaultIDProperty = Me.Class("Class name")
@@ -458,7 +458,7 @@ Partial Public Class VeltaNoWorkObject
 
                 'Get ID From SelectedDefault ID Properties
                 If DefaultIDProperty Is Nothing = False Then
-                    ID = CType(DefaultIDProperty.GetValue(ObjectToReadFrom), String)
+                    ID = DefaultIDProperty.GetValue(ObjectToReadFrom)
 
                     'If Catalogue default id label is has been used, put class name before ID Value, except for new project
                     If Me.IsRootObject = False AndAlso DefaultIDProperty Is Me.CatalogueIDProperty Then
@@ -635,7 +635,7 @@ Partial Public Class VeltaNoWorkObject
 
             ' Only the exact cstVeltaNoTRUE value counts as frozen. Any other value, or a
             ' missing property, reads as False.
-            Select Case CType(_CashedWorkIDFrozenPropertyDefinition.GetValue(Me), String)
+            Select Case _CashedWorkIDFrozenPropertyDefinition.GetValue(Me)
                 Case cstVeltaNoTRUE
                     Return True
             End Select
