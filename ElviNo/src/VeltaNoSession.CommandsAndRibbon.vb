@@ -537,9 +537,7 @@ Public Class VeltaNoSession
             WorkObjectClass = TryCast(ObjectList(0), VeltaNoClass)
             If WorkObjectClass Is Nothing Then Return Nothing
         End If
-        Dim NewWorkObject As VeltaNoWorkObject
-        NewWorkObject = VeltaNoWorkObject.CreateNewWorkObject(Me, WorkObjectClass.Name, Nothing, False)
-        Return NewWorkObject
+        Return VeltaNoWorkObject.CreateNewWorkObject(Me, WorkObjectClass.Name, Nothing, False)
     End Function
 
     Public Sub CloseEnvironments()

@@ -267,9 +267,7 @@ Partial Public Class VeltaNoSession
         Get
             ' This value is not cached and returns the raw stored string.
             Dim CurrentSetting As VeltaNoSetting = GetSettingByName(cstVeltaNoSettingLatestVersionDownloadDecline)
-            Dim CurrentSettingValue As String = CurrentSetting(True)
-
-            Return CurrentSettingValue
+            Return CurrentSetting(True)
         End Get
         Set(value As String)
             Dim CurrentSetting As VeltaNoSetting = GetSettingByName(cstVeltaNoSettingLatestVersionDownloadDecline)

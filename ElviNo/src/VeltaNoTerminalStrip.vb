@@ -876,9 +876,7 @@ Partial Public Class VeltaNoTerminalStrip
 
     Public Function CreateNewTerminal(Optional ByVal ReferenceJunctionWorkBlock As VeltaNoGraphicalTerminalJunction = Nothing) As VeltaNoTerminal
 
-        Dim LoNewTerminal As VeltaNoTerminal
-        LoNewTerminal = New VeltaNoTerminal(Me, "Terminal", ReferenceJunctionWorkBlock, False, False, False, False)
-        Return LoNewTerminal
+        Return New VeltaNoTerminal(Me, "Terminal", ReferenceJunctionWorkBlock, False, False, False, False)
 
 
     End Function
