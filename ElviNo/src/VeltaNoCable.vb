@@ -4,7 +4,6 @@ Imports WW.Cad.Drawing.GDI
 Imports System.Windows.Forms
 Imports WW.Math
 Imports RalraRia
-Imports VeltaNoInterfaces
 Imports WW.Cad.IO
 
 Partial Public Class VeltaNoCable

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports VeltaNoInterfaces
 Imports WW.Cad.IO
 Imports WW.Cad.Model
 Imports RalraRia

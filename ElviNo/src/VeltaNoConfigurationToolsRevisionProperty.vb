@@ -1,5 +1,4 @@
 Imports System.Runtime.InteropServices
-Imports ElviNo.VeltaNoSecurity
 Imports WW.Cad.Model.Entities
 
 ''' <summary>

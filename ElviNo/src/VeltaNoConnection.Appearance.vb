@@ -3,7 +3,6 @@ Imports System.Collections.Generic
 Imports System.Drawing
 Imports System.Drawing.Drawing2D
 Imports System.Math
-Imports ElviNo.Constants
 Partial Public Class VeltaNoConnection
 	Inherits VeltaNoGraphicalBlock
 	Implements VeltaNoInterfaces.IVeltaNoConnectionPointCarrier

@@ -11,7 +11,6 @@ Imports WW.Cad.Model.Objects
 Imports WW.Cad.Model.Tables
 Imports WW.Drawing
 Imports WW.Math
-Imports VeltaNoInterfaces
 Imports System.Drawing.Drawing2D
 Imports System.Drawing.Brush
 Imports System.Drawing.Imaging

@@ -1,6 +1,5 @@
 Imports System.Drawing
 Imports System.Windows.Forms
-Imports VeltaNoInterfaces
 Partial Public Class VeltaNoConnection
     Inherits VeltaNoGraphicalBlock
     Implements IVeltaNoConnectionPointCarrier

@@ -2,9 +2,6 @@ Imports System.Drawing.Drawing2D
 Imports System.Windows.Forms
 Imports System.Drawing
 Imports WW
-Imports VeltaNoInterfaces
-Imports VeltaNoEnums
-Imports VeltaNoGraphicalObjects
 Imports RalraRia
 
 Partial Public Class VeltaNoConnection

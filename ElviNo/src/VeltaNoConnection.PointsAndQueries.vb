@@ -2,7 +2,6 @@ Imports System.Drawing
 Imports System.Drawing.Drawing2D
 Imports System.Math
 Imports System.Runtime.InteropServices
-Imports VeltaNoInterfaces
 
 Partial Public Class VeltaNoConnection
     Inherits VeltaNoGraphicalBlock

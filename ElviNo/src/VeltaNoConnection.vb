@@ -5,7 +5,6 @@ Imports WW.Cad.Model
 Imports WW.Cad.Model.Tables
 Imports WW.Cad.Model.Entities
 Imports WW.Math
-Imports VeltaNoInterfaces
 Imports System
 Imports System.Drawing
 Imports System.Drawing.Drawing2D

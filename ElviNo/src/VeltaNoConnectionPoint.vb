@@ -2,7 +2,6 @@ Imports System.Drawing
 Imports System.Drawing.Drawing2D
 Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
-Imports VeltaNoInterfaces
 
 ''' <summary>
 ''' A connection point on a wire, a component block, an OPR, a cable indicator or a harness block.

@@ -1,6 +1,5 @@
 Imports WW.Cad.Drawing
 Imports WW.Cad.Model.Entities
-Imports ElviNo.GeneralTools
 Imports WW.Drawing
 Imports WW.Math.Geometry
 Imports WW.Math

@@ -1,4 +1,3 @@
-Imports ElviNo.GeneralTools
 
 ''' <summary>
 ''' Maps each connection port wired to the parent strip's junctions to the junctions using it and to

@@ -1,6 +1,5 @@
 Imports System.Drawing
 Imports System.IO
-Imports VeltaNoInterfaces
 Imports WW.Cad.IO
 Imports WW.Cad.Model
 

@@ -1,9 +1,7 @@
 Imports WW.Cad.Model
 Imports RalraRia
-Imports VeltaNoInterfaces
 Imports System.IO
 Imports WW.Cad.IO
-Imports VeltaNoInterfaces.IVeltaNoObject
 
 
 Public Class VeltaNoExcelCellValue

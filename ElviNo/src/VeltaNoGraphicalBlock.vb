@@ -1,4 +1,3 @@
-Imports VeltaNoInterfaces
 Imports WW.Math
 Imports WW.Math.Point2D
 Imports System.Drawing.Drawing2D

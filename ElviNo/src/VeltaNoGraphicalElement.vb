@@ -1,10 +1,6 @@
-Imports VeltaNoInterfaces
 Imports WW.Cad.Base
 Imports WW.Cad.Drawing
-Imports VeltaNoDAL
 Imports System.ComponentModel
-Imports VeltaNoExport
-Imports VeltaNoDocumentMgtInterfaces
 Imports WW.Drawing
 Imports System.Reflection
 Imports System.Drawing

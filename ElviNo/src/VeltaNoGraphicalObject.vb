@@ -9,7 +9,6 @@ Imports WW.Cad.Model
 Imports WW.Cad.Model.Entities
 Imports System.Xml.XPath
 Imports System.Windows.Forms
-Imports VeltaNoInterfaces
 
 
 Public MustInherit Class VeltaNoGraphicalObject

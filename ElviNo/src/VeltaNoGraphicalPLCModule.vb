@@ -2,7 +2,6 @@ Option Strict On
 Option Explicit On
 Option Infer Off
 Imports System.Drawing.Drawing2D
-Imports VeltaNoInterfaces
 Imports System.Reflection
 Imports System.Windows.Input
 

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports VeltaNoInterfaces
 
 Public Class VeltaNoHarness
     Inherits VeltaNoEquipotential

@@ -1,4 +1,3 @@
-Imports RalraRia.VeltaNoGraphicalEditor
 
 ''' <summary>
 ''' Tree keyed by VeltaNoObject, with one level per entry of a hierarchy path.

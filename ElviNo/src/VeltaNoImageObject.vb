@@ -7,7 +7,6 @@ Imports WW.Cad.Drawing.GDI
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports System.ComponentModel
-Imports VeltaNoInterfaces
 Imports System.Drawing.Imaging
 Imports System.Windows.Forms
 

@@ -5,7 +5,6 @@ Imports System.IO
 Imports System.IO.Compression
 Imports System.Windows.Forms
 Imports ElviNo.VeltaNoIO
-Imports VeltaNoInterfaces
 Partial Public Class VeltaNoLibrary
     Inherits VeltaNoWorkObject
     Implements IVeltaNoUIItem

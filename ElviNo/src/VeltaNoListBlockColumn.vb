@@ -2,7 +2,6 @@ Imports System.Collections.Generic
 Imports System.Drawing
 Imports System.Drawing.Drawing2D
 Imports System.Windows.Forms
-Imports VeltaNoInterfaces
 
 
 ''' <summary>

@@ -1,5 +1,4 @@
 Imports System.Threading
-Imports RalraRia.VeltaNoExtensionMethods
 ''' <summary>
 ''' Builds the list block of a grid row query, on a worker thread with a progress display when no
 ''' other process is running.

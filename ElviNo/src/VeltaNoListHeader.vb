@@ -1,5 +1,4 @@
 Imports System.Drawing.Drawing2D
-Imports VeltaNoInterfaces
 Imports RalraRia
 Partial Public Class VeltaNoListHeader
 	Inherits VeltaNoWorkBlock

@@ -1,4 +1,3 @@
-Imports VeltaNoInterfaces
 Imports System.Windows.Forms
 Imports System.Drawing
 

@@ -1,4 +1,3 @@
-Imports VeltaNoInterfaces
 
 Public Class VeltaNoNetBranch
     Inherits VeltaNoWorkObject

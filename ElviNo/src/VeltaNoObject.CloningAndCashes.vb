@@ -1,8 +1,6 @@
 Option Explicit On
 Option Infer Off
 
-Imports VeltaNoInterfaces
-Imports VeltaNoInterfaces.VeltaNoFileMenuTools
 Imports ElviNo.VeltaNoProperty
 Imports System.IO
 Imports System.Windows.Forms

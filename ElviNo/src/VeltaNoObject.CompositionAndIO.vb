@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Windows.Forms
-Imports VeltaNoInterfaces
 Imports ElviNo.VeltaNoIO
 
 Partial Public Class VeltaNoObject

@@ -1,7 +1,5 @@
 Imports System.Drawing
 Imports System.Windows.Forms
-Imports VeltaNoBrowser.VeltaNoEnums
-Imports VeltaNoInterfaces
 <Serializable()>
 Public Class VeltaNoOption
     Inherits VeltaNoWorkObject

@@ -1,4 +1,3 @@
-Imports VeltaNoInterfaces
 
 ''' <summary>
 ''' Root of the options tree. It is never saved, and it cannot be cut, copied, pasted or deleted.

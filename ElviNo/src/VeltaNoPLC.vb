@@ -1,9 +1,6 @@
-Imports VeltaNoEnums
 Imports WW.Cad.Model
 Imports System.Math
-Imports VeltaNoClipBoard
 Imports System.Windows.Forms
-Imports VeltaNoStart
 
 ''' <summary>
 ''' A controller: its children include modules, couplers, accessories and sub-PLCs, and it can

@@ -1,11 +1,6 @@
 Imports WW.Cad.IO
-Imports VeltaNoEnums
-Imports VeltaNoClipBoard
-Imports VeltaNoStart
-Imports VeltaNoInterfaces
 Imports System.Math
 Imports WW.Cad.Model
-Imports VeltaNoVariables.StrWallSectionManipulation
 
 Partial Public Class VeltaNoPLCModule
     Inherits VeltaNoWorkObject

@@ -1,5 +1,4 @@
 Imports WW
-Imports VeltaNoInterfaces
 
 Partial Public Class VeltaNoPropertyDefinition
   Inherits VeltaNoObject

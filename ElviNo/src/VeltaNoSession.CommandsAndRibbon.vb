@@ -1,5 +1,4 @@
 Imports System.Drawing
-Imports VeltaNoInterfaces
 Imports RalraRia
 Imports WW
 

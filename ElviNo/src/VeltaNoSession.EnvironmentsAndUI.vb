@@ -1,5 +1,4 @@
 Imports WW.Cad.Drawing
-Imports VeltaNoInterfaces
 Imports System.Drawing.Imaging
 Imports System.IO
 Imports System.Windows.Forms

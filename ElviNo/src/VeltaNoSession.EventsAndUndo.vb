@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Windows.Forms
-Imports VeltaNoInterfaces
 Imports RalraRia
 
 Partial Public Class VeltaNoSession

@@ -1,4 +1,3 @@
-Imports VeltaNoInterfaces
 
 ''' <summary>
 ''' The backing fields the other pieces of the session read and write, and the members the

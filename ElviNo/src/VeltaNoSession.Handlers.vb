@@ -1,5 +1,4 @@
 Imports WW.Cad.Drawing.GDI
-Imports ElviNo.TransferElviNoLayer
 Imports System.Windows.Forms.Application
 
 Partial Public Class VeltaNoSession

@@ -1,6 +1,5 @@
 Imports System.IO
 Imports Microsoft.VisualBasic.FileIO
-Imports VeltaNoInterfaces
 Imports System.ComponentModel
 Imports System.Runtime.InteropServices
 

@@ -8,8 +8,6 @@ Imports WW
 Imports System.Windows.Forms
 Imports System.Drawing
 Imports System.Drawing.Printing
-Imports VeltaNoCatalogue
-Imports VeltaNoInterfaces
 Imports WW.Cad.Model
 Imports System.ComponentModel
 

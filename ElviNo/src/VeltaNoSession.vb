@@ -1,4 +1,3 @@
-Imports VeltaNoInterfaces
 Imports System.IO
 
 Partial Public Class VeltaNoSession

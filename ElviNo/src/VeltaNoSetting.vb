@@ -1,5 +1,4 @@
 Imports System.IO
-Imports VeltaNoInterfaces
 
 ''' <summary>
 ''' A named, typed setting whose value is kept as text, with an optional list of choices. The raw

@@ -1,5 +1,4 @@
 Imports System.Threading
-Imports RalraRia.VeltaNoExtensionMethods
 ''' <summary>
 ''' Builds the space-occupation graphics path collections of a session, on a worker thread with a
 ''' progress display when no other process is running.

@@ -1,5 +1,4 @@
 Imports System.Drawing.Drawing2D
-Imports RalraRia.VeltaNo_viewer
 
 Partial Public Class VeltaNoStretchableLayoutInstance
     Inherits VeltaNoLayoutInstance

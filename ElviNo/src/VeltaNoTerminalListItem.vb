@@ -1,6 +1,5 @@
 Imports System.Drawing
 Imports RalraRia
-Imports VeltaNoInterfaces
 
 ''' <summary>
 ''' List row drawn for a terminal in a terminal strip list. Drawing it also records the row in

@@ -1,5 +1,4 @@
 Imports System.Windows.Forms
-Imports VeltaNoInterfaces
 
 Public Class VeltaNoWire
     Inherits VeltaNoWorkObject

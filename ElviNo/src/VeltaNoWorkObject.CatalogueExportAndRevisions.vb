@@ -1,5 +1,4 @@
 Imports System.Windows.Forms
-Imports RalraRia.Graph3D
 
 Partial Public Class VeltaNoWorkObject
     Inherits VeltaNoObject

@@ -2,7 +2,6 @@ Imports WW.Math
 Imports WW.Cad.Model
 Imports WW.Cad.Model.Objects
 Imports System.Math
-Imports ElviNo.VeltaNoConstants
 Partial Public Class VeltaNoWorkObject
     Inherits VeltaNoObject
 

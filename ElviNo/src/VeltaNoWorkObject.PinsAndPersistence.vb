@@ -1,5 +1,4 @@
 Imports ElviNo.VeltaNoIO
-Imports VeltaNoInterfaces
 
 Partial Public Class VeltaNoWorkObject
     Inherits VeltaNoObject

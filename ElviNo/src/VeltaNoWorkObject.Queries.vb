@@ -1,4 +1,3 @@
-Imports VeltaNoInterfaces
 
 Partial Public Class VeltaNoWorkObject
     Inherits VeltaNoObject

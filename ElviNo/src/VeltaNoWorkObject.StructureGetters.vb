@@ -1,7 +1,6 @@
 Option Strict Off
 Imports System.Drawing.Drawing2D
 Imports System.Reflection.Emit
-Imports ElviNo.VeltaNoMdiParent
 Imports System.Windows.Forms
 Imports System.Collections
 

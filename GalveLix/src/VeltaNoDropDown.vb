@@ -1,6 +1,5 @@
 Imports ElviNo.VeltaNoInterfaces
 Imports ElviNo.VeltaNoCommonControlTools
-Imports ElviNo.VeltaNoFontLibrary
 Imports GalveLix.VeltaNoControlDisplayTools
 
 Public MustInherit Class VeltaNoDropDown : Inherits PictureBox : Implements IVeltaNoScrollableControl

@@ -1,7 +1,6 @@
 Imports InputDialogLibrary
 Imports ElviNo
 Imports ElviNo.VeltaNoInterfaces
-Imports RalraRia.VeltaNoClientViewer
 Imports System.Drawing.Imaging
 Imports ElviNo.VeltaNoRibbonItem
 

@@ -1,6 +1,5 @@
 Imports ElviNo
 Imports ElviNo.VeltaNoInterfaces
-Imports ElviNo.VeltaNoCollections
 
 Partial Public Class VeltaNoEditorForm
 	Inherits VeltaNoForm

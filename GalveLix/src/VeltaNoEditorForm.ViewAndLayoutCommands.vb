@@ -1,4 +1,3 @@
-Imports ElviNo.VeltaNoEnumerations
 Imports WW.Cad.Model
 
 

@@ -12,7 +12,6 @@ Imports ElviNo
 Imports RalraRia
 Imports InputDialogLibrary
 Imports ElviNo.VeltaNoGraphicalElement
-Imports ElviNo.VeltaNoDataManager
 Imports ElviNo.VeltaNoInterfaces
 
 

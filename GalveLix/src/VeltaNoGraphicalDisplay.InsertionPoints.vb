@@ -3,8 +3,6 @@ Imports System.Linq
 Imports System.Windows.Forms
 Imports ElviNo
 Imports ElviNo.VeltaNoInterfaces
-Imports ElviNo.VeltaNoObjectInterfaces
-Imports ElviNo.VeltaNoUIInterfaces
 
 Partial Public Class VeltaNoGraphicalDisplay : Inherits PictureBox : Implements IVeltaNoScrollableControl, IVeltaNoGraphicalDisplay
 

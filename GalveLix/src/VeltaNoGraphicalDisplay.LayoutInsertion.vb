@@ -1,9 +1,6 @@
 Imports ElviNo
 Imports ElviNo.VeltaNoGlobalStuff
-Imports ElviNo.VeltaNoConstants
-Imports ElviNo.VeltaNoLists
 Imports ElviNo.VeltaNoInterfaces
-Imports ElviNo.VeltaNoBaseTypes
 
 Partial Public Class VeltaNoGraphicalDisplay
     Inherits PictureBox

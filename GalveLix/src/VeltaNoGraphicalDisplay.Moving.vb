@@ -12,17 +12,8 @@ Imports System.Drawing.Imaging
 Imports WW.Math
 
 Imports ElviNo
-Imports ElviNo.GlobaleModule
-Imports ElviNo.VeltaNoObjectsModule
-Imports ElviNo.VeltaNoCONMDF
 Imports ElviNo.VeltaNoGlobalStuff
-Imports ElviNo.VeltaNoUtilitiesModule
-Imports ElviNo.VeltaNoAllMDF
-Imports ElviNo.VeltaNoDXFStuff
-Imports ElviNo.VeltaNoEnumerations
-Imports ElviNo.VeltaNoCollections
 Imports ElviNo.VeltaNoInterfaces
-Imports ElviNo.VeltaNoCONMDF.VeltaNoMainCONModule
 Partial Public Class VeltaNoGraphicalDisplay
     Inherits System.Windows.Forms.PictureBox
 

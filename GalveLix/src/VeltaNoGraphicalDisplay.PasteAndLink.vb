@@ -2,7 +2,6 @@ Imports InputDialogLibrary
 Imports ElviNo
 Imports ElviNo.VeltaNoTooTipsManager
 Imports ElviNo.VeltaNoInterfaces
-Imports ElviNo.VeltaNoEnumerations
 Imports RalraRia
 Imports WW.Cad.Model.Entities
 Imports WW.Cad.Base

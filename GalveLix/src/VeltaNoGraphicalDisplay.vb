@@ -7,17 +7,9 @@ Imports WW.Math.Interfaces
 Imports WW.Cad.Drawing.GDI
 Imports ElviNo
 Imports ElviNo.VeltaNoInterfaces
-Imports ElviNo.VeltaNoCablingGlobalStuff
 Imports System.Drawing
-Imports RalraRia.GraphicDisplayFilter
 Imports ElviNo.VeltaNoGlobalStuff
-Imports ElviNo.VeltaNoHVACGlobalStuff
 Imports InputDialogLibrary.InputDialog
-Imports ElviNo.VeltaNoStringClass
-Imports ElviNo.VeltaNoPowerGlobalStuff
-Imports ElviNo.VeltaNoPNIDGlobalStuff
-Imports RalraRia.VeltaNoActionResult
-Imports RalraRia.FreeSelection
 Imports GalveLix.VeltaNoControlDisplayTools
 
 Partial Public Class VeltaNoGraphicalDisplay

@@ -1,14 +1,12 @@
 Imports System.Drawing.Drawing2D
 Imports ElviNo.VeltaNoObject
 Imports ElviNo.VeltaNoInterfaces
-Imports ElviNo.VeltaNoDevice
 Imports System.Math
 Imports ElviNo.VeltaNoCommonControlTools
 Imports ElviNo.VeltaNoSetting
 Imports ElviNo.VeltaNoTerminal
 Imports ElviNo.VeltaNoRibbonItem
 Imports ElviNo.VeltaNoMenuAndRibbonTemplate
-Imports ElviNo.VeltaNoGraphicsMethods
 Imports ElviNo.VeltaNoSession
 
 

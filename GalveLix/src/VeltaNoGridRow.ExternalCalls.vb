@@ -4,9 +4,7 @@ Imports System.Windows.Forms.Control
 Imports System.Windows.Forms.Cursors
 
 Imports ElviNo
-Imports ElviNo.VeltaNoNativeFiles
 Imports ElviNo.VeltaNoGlobalStuff
-Imports ElviNo.VeltaNoFileTools
 Imports ElviNo.VeltaNoInterfaces
 
 Imports WW.Cad.Model

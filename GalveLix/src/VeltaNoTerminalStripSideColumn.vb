@@ -2,7 +2,6 @@ Option Strict On
 Option Explicit On
 Option Infer Off
 
-Imports ElviNo.EnumHelper
 Imports ElviNo
 
 ''' <summary>
