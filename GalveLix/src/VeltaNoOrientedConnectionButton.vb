@@ -59,9 +59,8 @@ Public Class VeltaNoOrientedConnectionButton
     End Property
 
     Public Sub Draw(ByVal GraphicalDisplayGraphics As Graphics)
-        ' DefaultMode is only the constant True, so the first Case runs when DarkMode is on: light
+        ' The first Case runs when DarkMode is on: light
         ' grey (230) lines in dark mode, dark grey (78) otherwise.
-        Dim DefaultMode = True
         ' Order matters: the stubs go first, then the oriented drawing paints the inner square
         ' over their centre, then the translucent hover fill, and the border last so it stays on
         ' top.
@@ -72,7 +71,7 @@ Public Class VeltaNoOrientedConnectionButton
         Dim RoundedRectPath = VeltaNoControlDisplayTools.GetRoundedRectangleGraphicsPath(New Rectangle() With {.Width = Width, .Height = Height, .X = Position.X, .Y = Position.Y}, 5)
         Dim pen_RoundedRect As Pen
         Select Case VeltaNoGlobalStuff.Session.DarkMode
-            Case Is = DefaultMode
+            Case True
                 pen_RoundedRect = New Pen(Color.FromArgb(255, 230, 230, 230), 2)
             Case Else
                 pen_RoundedRect = New Pen(Color.FromArgb(255, 78, 78, 78), 2)
@@ -83,13 +82,12 @@ Public Class VeltaNoOrientedConnectionButton
     End Sub
 
     Private Sub DrawMouseOver(ByVal GraphicalDisplayGraphics As Graphics)
-        Dim DefaultMode = True
         ' Reference comparison: only the button the parent window reports as hovered is tinted.
         If ParentOrientedConnectionWindow.MouseOverButton Is Me Then
             Dim RoundedRectPath = VeltaNoControlDisplayTools.GetRoundedRectangleGraphicsPath(New Rectangle() With {.Width = Width, .Height = Height, .X = Position.X, .Y = Position.Y}, 5)
             Dim brush_RoundedRect As SolidBrush
             Select Case VeltaNoGlobalStuff.Session.DarkMode
-                Case Is = DefaultMode
+                Case True
                     brush_RoundedRect = New SolidBrush(VeltaNoCommonControlTools.GetDarkModeColor(Color.FromArgb(120, 78, 78, 78), False, False))
                 Case Else
                     ' Alpha 120, so the drawing underneath stays visible through the hover fill.
@@ -120,10 +118,9 @@ Public Class VeltaNoOrientedConnectionButton
     ''' example, 1011 draws three stubs.
     ''' </summary>
     Private Sub DrawOrientablePossibility(ByVal GraphicalDisplayGraphics As Graphics)
-        Dim DefaultMode = True
         Dim LinePenDarkMode As Pen
         Select Case VeltaNoGlobalStuff.Session.DarkMode
-            Case Is = DefaultMode
+            Case True
                 LinePenDarkMode = New Pen(Color.FromArgb(255, 230, 230, 230), 2)
             Case Else
                 LinePenDarkMode = New Pen(Color.FromArgb(255, 78, 78, 78), 2)
@@ -165,12 +162,11 @@ Public Class VeltaNoOrientedConnectionButton
     ''' two of its edges. 10 draws the full horizontal line and 1 the full vertical line.
     ''' </summary>
     Private Sub DrawOrientedConnection(ByVal GraphicalDisplayGraphics As Graphics)
-        Dim DefaultMode = True
         Dim darkmodeBrush As SolidBrush
         Dim LinePenDarkMode As Pen
         If Orientation = 0 Then
             Select Case VeltaNoGlobalStuff.Session.DarkMode
-                Case Is = DefaultMode
+                Case True
                     darkmodeBrush = New SolidBrush(Color.FromArgb(255, 230, 230, 230))
                 Case Else
                     darkmodeBrush = New SolidBrush(Color.FromArgb(255, 78, 78, 78))
@@ -184,7 +180,7 @@ Public Class VeltaNoOrientedConnectionButton
                 GraphicalDisplayGraphics.FillRectangle(BackgroundBrush, OrientedDisplayArea)
             End Using
             Select Case VeltaNoGlobalStuff.Session.DarkMode
-                Case Is = DefaultMode
+                Case True
                     LinePenDarkMode = New Pen(Color.FromArgb(255, 230, 230, 230), 2)
                 Case Else
                     LinePenDarkMode = New Pen(Color.FromArgb(255, 78, 78, 78), 2)
