@@ -386,7 +386,6 @@ Public Class VeltaNoLocation
     ''' constant to QueryResult(True) instead of ResultList.
     ''' </summary>
     Public Overrides Function EvaluateQuery(ByVal BaseQuery As String, ByVal QueryParameters As VeltaNoQueryParameters, ByVal QueryResult As VeltaNoQueryResult) As VeltaNoQueryResult
-        Dim blnTRUE As Boolean = True
         Dim objList As New List(Of VeltaNoObject)
         Select Case BaseQuery
             Case "GETTERMINALSTRIPS"
@@ -403,7 +402,7 @@ Public Class VeltaNoLocation
                 QueryResult.ResultList = GetFuseList()
             Case "IsSubLocationOf".ToUpper
                 Select Case IsSubLocationOf(QueryParameters.LocationQuery)
-                    Case blnTRUE
+                    Case True
                         QueryResult(True) = VeltaNoObject.cstVeltaNoTRUE
                     Case Else
                         QueryResult(True) = VeltaNoObject.cstVeltaNoFALSE
@@ -421,11 +420,10 @@ Public Class VeltaNoLocation
     ''' the two objects are the same, only IncludeItself decides the answer.
     ''' </summary>
     Public Function IsSubLocationOf(ByVal SourceLocation As VeltaNoLocation, Optional ByVal IncludeItself As Boolean = True) As Boolean
-        Dim blnTRUE As Boolean = True
         If SourceLocation Is Nothing Then Return False
         If Me Is SourceLocation Then
             Select Case IncludeItself
-                Case blnTRUE
+                Case True
                     Return True
                 Case Else
                     Return False
@@ -500,9 +498,8 @@ Public Class VeltaNoLocation
         Try
             If RootWorkObject Is Nothing Then Return objReturnedList
             For Each objPartObject As VeltaNoWorkObject In RootWorkObject.GetPartsList
-                Dim blnTRUE As Boolean = True
 
-                Select Case blnTRUE
+                Select Case True
                     Case objPartObject Is Me
                         objReturnedList.Add(objPartObject)
 
@@ -680,8 +677,7 @@ Public Class VeltaNoLocation
 
         For Each objSubObject As VeltaNoWorkObject In AllWorkObjects().List
             For Each objSubLayoutBlock As VeltaNoLayoutBlock In objSubObject.ChildrenLayouts.List
-                Dim blnTRUE As Boolean = True
-                Select Case blnTRUE
+                Select Case True
                     Case objSubLayoutBlock Is SourceLayoutBlock
                         Continue For
 
@@ -886,8 +882,7 @@ Public Class VeltaNoLocation
     Public Overrides Function Save(Optional ByVal Overwrite As Boolean = True, Optional ByVal RaiseRefresh As Boolean = True, Optional ByVal ShowMessageSavedOK As Boolean = True, Optional ByVal ForSaveAs As Boolean = False, Optional ByVal SkipReplace As Boolean = False) As Boolean
         Dim blnDisplayMessageSavingAs As Boolean = False
         For Each objSubObject As VeltaNoBaseObject In GetSubObjectsCollection(Me).List
-            Dim blnTRUE As Boolean = True
-            Select Case blnTRUE
+            Select Case True
                 Case TypeOf objSubObject Is VeltaNoRail
                     blnDisplayMessageSavingAs = True
                     Exit For
@@ -942,8 +937,7 @@ Public Class VeltaNoLocation
             For Each objConnectedObject As VeltaNoObject In objRepresentationsToDelete.List
                 Dim objWorkBlock As VeltaNoWorkBlock = TryCast(objConnectedObject, VeltaNoWorkBlock)
                 Dim objAssociationBlock As VeltaNoAssociationBlock = TryCast(objConnectedObject, VeltaNoAssociationBlock)
-                Dim blnTRUE As Boolean = True
-                Select Case blnTRUE
+                Select Case True
                     Case Not objWorkBlock Is Nothing
                         objWorkBlock.RepresentedWorkObject = LocationToMergeWith
 

@@ -197,11 +197,10 @@ Partial Public Class VeltaNoWorkObject
                 RenumberedConnectorPins.Add(ConnectorPin, "")
             Else
                 ModifiedConnectors.Add(ConnectionPort.ParentConnectorPin.ParentConnector, "")
-                Dim LocalPinIsLinkedByPlug As Boolean = True
-                ' This is Select Case True, so only the first case whose test is True runs. A plug
+                ' Only the first case whose test is True runs. A plug
                 ' pin facing a non-jack pin matches the first case and is not marked renumbered,
                 ' so it falls through to the reset loop below.
-                Select Case LocalPinIsLinkedByPlug
+                Select Case True
 
                     Case Is = (ConnectorPin.ParentConnector IsNot Nothing AndAlso ConnectorPin.ParentConnector.Gender = VeltaNoConnector.ConnectorGenders.Plug)
                         If (ConnectionPort.ParentConnectorPin.ParentConnector IsNot Nothing _
