@@ -631,13 +631,13 @@ Partial Public Class VeltaNoGridRow
 
         Dim itemscount As Integer = workobject.ImportIOList(VeltaNoGlobalStuff.Session.CurrentLibrary)
 
-        Dim termstripitemsrqibbonitem As VeltaNoRibbonItem = view.ParentVeltaNoForm.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("ExecuteQuery|UnassignedIOs")
+        Dim unassignediosqueryribbonitem As VeltaNoRibbonItem = view.ParentVeltaNoForm.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("ExecuteQuery|UnassignedIOs")
 
-        If termstripitemsrqibbonitem IsNot Nothing Then
+        If unassignediosqueryribbonitem IsNot Nothing Then
 
-            If termstripitemsrqibbonitem.Status = VeltaNoRibbonItem.Statuses.ItemClicked Then
+            If unassignediosqueryribbonitem.Status = VeltaNoRibbonItem.Statuses.ItemClicked Then
 
-                termstripitemsrqibbonitem.IconOrMenuClicked()
+                unassignediosqueryribbonitem.IconOrMenuClicked()
 
             End If
 
@@ -818,14 +818,14 @@ Partial Public Class VeltaNoGridRow
         currentworkobject.CreateTerminalStrip()
 
         Dim view As VeltaNoView = TryCast(GetView, VeltaNoView)
-        Dim termstripsrqibbonitem As VeltaNoRibbonItem = view.ParentVeltaNoForm.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("ExecuteQuery|Terminal Strips")
+        Dim termstripsqueryribbonitem As VeltaNoRibbonItem = view.ParentVeltaNoForm.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("ExecuteQuery|Terminal Strips")
 
-        If termstripsrqibbonitem IsNot Nothing Then
+        If termstripsqueryribbonitem IsNot Nothing Then
 
             ' The Terminal Strips query is clicked again only while its status is ItemClicked.
-            If termstripsrqibbonitem.Status = VeltaNoRibbonItem.Statuses.ItemClicked Then
+            If termstripsqueryribbonitem.Status = VeltaNoRibbonItem.Statuses.ItemClicked Then
 
-                termstripsrqibbonitem.IconOrMenuClicked()
+                termstripsqueryribbonitem.IconOrMenuClicked()
 
             End If
 
