@@ -124,6 +124,7 @@ Partial Public Class VeltaNoGraphicalDisplay
         Dim FinalResult As Rectangle = GetRectangleFromTwoPoints(FirstPoint, SecondPoint, False)
         Dim ScaledLocation As Point = FinalResult.Location
         ScaledLocation.Offset(MainVeltaNoGraphicalElement.GetCurrentOffset)
+        FinalResult.Location = ScaledLocation
         Return FinalResult
     End Function
 
