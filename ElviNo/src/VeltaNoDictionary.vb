@@ -75,6 +75,7 @@ Public Class VeltaNoDictionary
             If _Signature Is Nothing Then
                 _Signature = ""
                 For Each CurrentBaseObject As VeltaNoBaseObject In _InnerList
+                    If CurrentBaseObject Is Nothing Then Continue For
                     If _Signature <> "" Then _Signature &= "|"
                     _Signature &= CurrentBaseObject.ID
                 Next
@@ -282,6 +283,7 @@ Public Class VeltaNoDictionary
     Public Sub Position(BaseObject As VeltaNoBaseObject, Index As Integer)
         ' Index past Count pads the list with Nothing gaps so the object lands exactly at Index. A
         ' gap at Index is filled in place. An occupied slot sends the object to the end instead.
+        _Signature = Nothing
         Select Case True
             Case Index = -1
                 Me.Add(BaseObject)
