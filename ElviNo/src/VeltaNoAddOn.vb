@@ -21,7 +21,7 @@ Public MustInherit Class VeltaNoAddOn
         Return VeltaNoSession.SharedInitialiseFunctionCall(FunctionCall, SuspendRefresh)
     End Function
     Public Sub CloseUserFunctionCall(FunctionCall As String, Optional ForceRefresh As Boolean = False) Implements VeltaNoInterfaces.IVeltaNoMenuCaller.CloseUserFunctionCall
-        VeltaNoSession.SharedCloseFunctionCall(FunctionCall, False)
+        VeltaNoSession.SharedCloseFunctionCall(FunctionCall, ForceRefresh)
     End Sub
 
 End Class

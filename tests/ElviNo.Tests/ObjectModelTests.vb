@@ -31,4 +31,21 @@ Public Class ObjectModelTests
         Assert.Equal(Objects(0).ID & "|" & Objects(1).ID, Links.Signature)
     End Sub
 
+    ''' <summary>
+    ''' An add-on that closes its call with ForceRefresh gets the full refresh: the classes waiting
+    ''' for their property display are brought up to date in the editor.
+    ''' </summary>
+    <Fact>
+    Public Sub AddOnCallClosedWithForceRefreshRefreshesTheEditor()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim AddOn As VeltaNoAddOn = Fixture.Session.Addon
+            Assert.True(AddOn.InitialiseUserFunctionCall("AddOnCall"))
+            Fixture.Session.ClassesToUpdateInUI.Add(Fixture.Session.Environment(True).GetClassByName("Project"), "")
+            AddOn.CloseUserFunctionCall("AddOnCall", True)
+            Assert.Equal(0, Fixture.Session.ClassesToUpdateInUI.Count)
+        End Using
+    End Sub
+
 End Class
