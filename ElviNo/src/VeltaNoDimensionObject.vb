@@ -23,7 +23,8 @@ Public Class VeltaNoDimensionObject
         MyBase.New(Parent, "Dimension", IsSystem, [ReadOnly], True)
         SetPosition(Position, False)
         Dim FirstConstructionPoint As New VeltaNoConstructionPoint(Me, "Construction Point", Point1.X, Point1.Y, False, False, False)
-        Dim SecondConstructionPoint As New VeltaNoConstructionPoint(Me, "Construction Point", Point2.X, Point2.Y, False, False, False)
+        ' Point2 is the dimension text's position, as the third click of the interactive path makes it.
+        CreateDimensionText.SetPosition(Point2)
         ' An empty colour or a width of -1 keeps the default.
         If Not LineColor.IsEmpty Then Me.DrawingLineColor = LineColor
         Me.LineStyle = LineStyle

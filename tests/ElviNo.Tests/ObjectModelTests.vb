@@ -48,4 +48,31 @@ Public Class ObjectModelTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A dimension made with its points measures from its position to Point1, with its length text
+    ''' at Point2, as one drawn with three clicks: it draws, and a window around the three is a
+    ''' complete selection.
+    ''' </summary>
+    <Fact>
+    Public Sub DimensionMadeWithItsPointsDrawsItsLengthAtPoint2()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Sheet As VeltaNoSheet = Fixture.CreateSheet(Fixture.CreateProject())
+            Dim Dimension As New VeltaNoDimensionObject(Sheet, New Point(5000, 5000), New Point(3000, 0), New Point(1500, -1000))
+            Assert.Equal({New Point(5000, 5000), New Point(3000, 0)}, Dimension.ConstructionPoints.List.Cast(Of VeltaNoConstructionPoint).Select(Function(Point) Point.StoredPosition))
+            Dim Text As VeltaNoTextObject = Assert.Single(Dimension.Children.List.OfType(Of VeltaNoTextObject))
+            Assert.Equal(New Point(1500, -1000), Text.StoredPosition)
+            Assert.EndsWith(" mm", Text.Value)
+
+            Dim Context As New VeltaNoDictionary
+            Context.Add(Sheet)
+            Context.Add(Dimension)
+            Using Image As New Bitmap(400, 400), Canvas As Graphics = Graphics.FromImage(Image)
+                Dimension.Draw(Context, Canvas, 0.02F, False, Color.White)
+            End Using
+            Assert.Equal(VeltaNoGraphicalObject.SelectionAreaResults.Complete, Dimension.SelectionAreaHitTest(Context, New Rectangle(4000, 3000, 5000, 3000), False))
+        End Using
+    End Sub
+
 End Class
