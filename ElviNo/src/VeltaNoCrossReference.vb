@@ -129,7 +129,7 @@ Public Class VeltaNoCrossReference
 
     ''' <summary>
     ''' -1 means not yet measured. The first measured single-line height is used as the stacking
-    ''' step. Only this getter assigns it, so it is kept for the object's lifetime.
+    ''' step. Each draw and export sets it back to -1, so it follows the text's current size.
     ''' </summary>
     Private _CashedCrossrefPositionOffSet As Integer = -1
     Private ReadOnly Property CrossrefPositionOffSet As Integer
@@ -339,6 +339,7 @@ Public Class VeltaNoCrossReference
 
                 ' This restarts the hit area for this draw.
                 ProcessedDisplayedArea = Nothing
+                _CashedCrossrefPositionOffSet = -1
                 ' Lines are deduplicated by their final text, so groups on the same sheet position
                 ' with the same prefix show once.
                 Dim AlreadyDisplayedHook As New HashSet(Of String)
@@ -506,8 +507,8 @@ Public Class VeltaNoCrossReference
         ' units. With DisplayedArea.Y 100 and height 12, the first line gives Y 100 and height 12.
         ' The second gives HeightOffSet -24, Y 88 and height 24.
         _ProcessedDisplayedArea.Y = DisplayedArea.Y + HeightOffSet + CrossrefPositionOffSet
-        ' Within one draw, X only moves left and Width only grows.
-        If DisplayedArea.X < _ProcessedDisplayedArea.X Then
+        ' Within one draw, X starts at the first line's X, then only moves left and Width only grows.
+        If _ProcessedDisplayedArea.Width = 0 OrElse DisplayedArea.X < _ProcessedDisplayedArea.X Then
             _ProcessedDisplayedArea.X = DisplayedArea.X
         End If
         If _ProcessedDisplayedArea.Width < DisplayedArea.Width Then
@@ -543,6 +544,7 @@ Public Class VeltaNoCrossReference
             Dim IndexForOffset As Integer = 0
 
             ProcessedDisplayedArea = Nothing
+            _CashedCrossrefPositionOffSet = -1
 
             For Each ControlPointGroup As VeltaNoWorkObject In CrossRefConnectionPointGroups
                 Dim CrooWorkObject As VeltaNoWorkObject = ControlPointGroup

@@ -385,6 +385,19 @@ Public Class ConnectivityJobsTests
             PointAndClick(Fixture.Display(), New Point(154, 154))
             Run(Fixture, "Navigate")
             Assert.Same(Sheets(1), Fixture.Display().RootGraphicalEditorItem.SourceVeltaNoGraphicalElement)
+            ' Its text made larger (size 120) and drawn: a click near the text's top right corner, seen at zoom 1, finds it.
+            Dim Context As New VeltaNoDictionary
+            Context.Add(Blocks(0).TopLevelParentGraphicalElement)
+            Context.Add(Blocks(0))
+            Context.Add(CrossReference)
+            CrossReference.FontSize = 1200
+            Using Frame As New Bitmap(100, 100), Painter As Graphics = Graphics.FromImage(Frame)
+                CrossReference.Draw(Context, Painter, 1, False, Color.White)
+            End Using
+            Dim Corner As Point = CrossReference.GetContextPosition(Context)
+            Corner.Offset(CrossReference.DisplayedArea.Right - 20, CrossReference.DisplayedArea.Bottom - 20)
+            Assert.Same(CrossReference, CrossReference.HitTest(Context, Corner, Nothing, 1, Nothing))
+            CrossReference.FontSize = 200
 
             ' "Reset link" on the contact: the coil's cross reference shows nothing, and the coil, alone, offers no reset.
             PointAndClick(Fixture.Display(), New Point(150, 150))
