@@ -397,18 +397,21 @@ Public Class VeltaNoExcelExport
         Else
             Wbk = VeltaNoExcelApplication.ExcelApplication.Workbooks.Add
         End If
+        ' A template file that is no longer there gives a blank workbook, as no template does.
+        If Wbk Is Nothing Then Wbk = VeltaNoExcelApplication.ExcelApplication.Workbooks.Add
 
         Dim Strt_Cell As String = StartCell
         ' An empty start cell places the grid at A1.
         If Strt_Cell.Trim = "" Then Strt_Cell = "A1"
 
-        Dim End_Cell As String = GetEndCellbasedOnArrayToExport(Strt_Cell, GridArray)
+        ' A query with no results gives no grid (Nothing), and no grid is written.
+        Dim End_Cell As String = If(GridArray Is Nothing, "", GetEndCellbasedOnArrayToExport(Strt_Cell, GridArray))
 
         Dim MySheet = Wbk.ActiveSheet
 
         ' Writes the whole grid in one assignment. The range bounds come from the array
         ' dimensions, so the sizes match.
-        DirectCast(MySheet.Range(Strt_Cell, End_Cell), Object).Value = GridArray
+        If GridArray IsNot Nothing Then DirectCast(MySheet.Range(Strt_Cell, End_Cell), Object).Value = GridArray
 
         'Per cell value object, write the result of its value query at its cell address
         For Each Obj As VeltaNoObject In Children.List

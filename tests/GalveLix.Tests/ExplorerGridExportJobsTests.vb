@@ -365,6 +365,39 @@ Public Class ExplorerGridExportJobsTests
     End Sub
 
     ''' <summary>
+    ''' The export a grid row runs (GenerateExportDocument on the row's object) for a query that
+    ''' finds nothing, with a template file that has been moved away: the cell values are written in
+    ''' a blank workbook, with no grid.
+    ''' </summary>
+    <Fact>
+    Public Sub ExcelExportOfAQueryWithoutResultsWritesItsCellValuesInABlankBookWhenTheTemplateIsGone()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Dim Query As VeltaNoExplorerQuery = Fixture.Session.Environment(True).GetClassByName("Project").AddExplorerQuery("Location list", "GetAllLocations", "Locations of the project", "", True)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.OpenEditor(), "CreateSubItem|Project")
+            Dim Project As VeltaNoWorkObject = Fixture.Session.GetProjects().Cast(Of VeltaNoWorkObject).Single
+            Dim Settings As VeltaNoExcelExport = CType(Query.CreateExportFormat(VeltaNoExplorerQuery.ExportTypes.Excel), VeltaNoExcelExport)
+            Settings.TemplateFile = Path.Combine(Fixture.Folder, "Moved report.xlsx")
+            Settings.StartCell = "B4"
+            Dim Summary As VeltaNoExcelCellValue = Settings.CreateCellValue()
+            Summary.CellAddress = "A2"
+            Summary.CellValue = "Class.Name"
+
+            Settings.GenerateExportDocument(Project)
+            Dim Written As String = CType(VeltaNoExcelApplication.ExcelApplication, Microsoft.Office.Interop.Excel.Application).ActiveWorkbook.FullName
+            Try
+                Using Book As New XLWorkbook(Written)
+                    Dim Sheet As IXLWorksheet = Book.Worksheets.Single
+                    Assert.Equal("Project", Sheet.Cell("A2").GetString)
+                    Assert.True(Sheet.Cell("B4").IsEmpty)
+                End Using
+            Finally
+                File.Delete(Written)
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' A project with an A3 sheet and an A4 sheet holding a red rectangle (drawn with the mouse),
     ''' both made with "CreateSheet" and its size explorer; the A4 sheet's tab is left active.
     ''' </summary>
