@@ -61,7 +61,8 @@ Public Class VeltaNoCSVExport
 
         'Process the quotes.
         Dim CSVString = ""
-        For RowIndex = 0 To CSVArray.GetUpperBound(0)
+        ' A query with no results gives no array (Nothing), and the file is written empty.
+        For RowIndex = 0 To If(CSVArray Is Nothing, -1, CSVArray.GetUpperBound(0))
             Dim CurrentLine = ""
             For ColumnIndex = 0 To CSVArray.GetUpperBound(1)
                 If ColumnIndex > 0 Then

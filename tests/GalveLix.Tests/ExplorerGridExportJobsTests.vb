@@ -398,6 +398,24 @@ Public Class ExplorerGridExportJobsTests
     End Sub
 
     ''' <summary>
+    ''' The CSV export a grid row runs for a query that finds nothing writes an empty file.
+    ''' </summary>
+    <Fact>
+    Public Sub CsvExportOfAQueryWithoutResultsWritesAnEmptyFile()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Dim Query As VeltaNoExplorerQuery = Fixture.Session.Environment(True).GetClassByName("Project").AddExplorerQuery("Location list", "GetAllLocations", "Locations of the project", "", True)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.OpenEditor(), "CreateSubItem|Project")
+            Dim Project As VeltaNoWorkObject = Fixture.Session.GetProjects().Cast(Of VeltaNoWorkObject).Single
+            Dim CsvFile As String = Path.Combine(Fixture.Folder, "Locations.csv")
+            Fixture.FileAnswers.Enqueue(CsvFile)
+
+            Query.CreateExportFormat(VeltaNoExplorerQuery.ExportTypes.CSV).GenerateExportDocument(Project)
+            Assert.Equal("", File.ReadAllText(CsvFile))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' A project with an A3 sheet and an A4 sheet holding a red rectangle (drawn with the mouse),
     ''' both made with "CreateSheet" and its size explorer; the A4 sheet's tab is left active.
     ''' </summary>
