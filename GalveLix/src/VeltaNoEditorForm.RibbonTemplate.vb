@@ -429,7 +429,7 @@ Partial Public Class VeltaNoEditorForm
 								PositioningLayoutInstanceSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Specific, True, "SpecifyPosition", VeltaNoRibbonItem.Sizes.Large, "Specify position", Me, cstSpecifyPosition, True)
 							End If
 
-							Dim SelectedLayoutInstance As VeltaNoLayoutInstance = TryCast(SelectedVeltaNoUIItems(0).SourceVeltaNoObject, VeltaNoLayoutInstance)
+							Dim SelectedLayoutInstance As VeltaNoLayoutInstance = If(SelectedVeltaNoUIItems.Count > 0, TryCast(SelectedVeltaNoUIItems(0).SourceVeltaNoObject, VeltaNoLayoutInstance), Nothing)
 							If SelectedLayoutInstance IsNot Nothing Then
 								Dim LayoutLinkSection = LayoutToolsTab.GetOrCreateSection("Link with")
 								Dim LinkLayoutInstanceRibbonItem = LayoutLinkSection.GetorCreateRibbonItem(VeltaNoRibbonItem.MulipleCallersStatuses.Specific, True, cstLink, VeltaNoRibbonItem.Sizes.Large, "Link with", Me, cstLinkWith, True, True, , True)

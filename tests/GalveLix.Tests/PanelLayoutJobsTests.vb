@@ -111,6 +111,12 @@ Public Class PanelLayoutJobsTests
             Next
             ' Laid out parts are no longer offered.
             Assert.Equal(0, Panel.ParentLocation.ElementsToLayout(Panel).Count)
+            ' With nothing selected (as a Ctrl-drag copy whose count is cancelled leaves it), the
+            ' whole ribbon is built: the panel's dimension tools too, and no part's link item.
+            Editor.SelectedVeltaNoUIItems.Clear()
+            Editor.SetRibbon()
+            Assert.NotNull(Editor.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("ShowDimensions"))
+            Assert.Null(Editor.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("LinkWith"))
         End Using
     End Sub
 
