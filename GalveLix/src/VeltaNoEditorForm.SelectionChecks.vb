@@ -169,11 +169,11 @@ Partial Public Class VeltaNoEditorForm
         Dim VeltaNoGraphicalEditorItem As VeltaNoGraphicalEditorItem = TryCast(SelectedVeltaNoUIItems(0), VeltaNoGraphicalEditorItem)
         Dim VeltaNoThumbnailViewerItem As VeltaNoThumbnailViewerItem = TryCast(SelectedVeltaNoUIItems(0), VeltaNoThumbnailViewerItem)
         If VeltaNoGraphicalEditorItem Is Nothing And VeltaNoThumbnailViewerItem Is Nothing Then Return RetValue
-        Dim VeltaNoGraphicalObject As VeltaNoGraphicalObject = TryCast(VeltaNoGraphicalEditorItem.SourceVeltaNoObject, VeltaNoGraphicalObject)
+        Dim VeltaNoGraphicalObject As VeltaNoGraphicalObject = TryCast(SelectedVeltaNoUIItems(0).SourceVeltaNoObject, VeltaNoGraphicalObject)
         If VeltaNoGraphicalObject Is Nothing Then Return RetValue
         If Not VeltaNoGraphicalObject.AllowRotate Then Return RetValue
         Dim VeltaNoView As VeltaNoView = TryCast(ActiveView, VeltaNoView)
-        If VeltaNoView.GraphicalDisplay.ObjectInCreation IsNot Nothing Then Return RetValue
+        If VeltaNoView IsNot Nothing AndAlso VeltaNoView.GraphicalDisplay.ObjectInCreation IsNot Nothing Then Return RetValue
 
 
         Return True

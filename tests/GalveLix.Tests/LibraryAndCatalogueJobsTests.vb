@@ -578,6 +578,8 @@ Public Class LibraryAndCatalogueJobsTests
             Next
             Dim Thumbnail As VeltaNoGraphicalObject = Assert.Single(Relays.GetAllThumbnails.List.Cast(Of VeltaNoGraphicalObject))
             Assert.Equal(VeltaNoLibraryFolder.ThumbnailSizes.Small, Relays.GetThumbnailSize(Thumbnail))
+            ' The editor's rotate check allows the picked thumbnail, as a selected block.
+            Assert.True(Editor.CheckForRotateEnable())
             For Each Rotation In {"Rotate90Left", "Rotate90Left", "Rotate90Right"}
                 VeltaNoTestSession.RunRibbonFunction(Editor, Rotation)
             Next
