@@ -129,8 +129,8 @@ Partial Public Class VeltaNoLibraryEditor
             Dim ParentLibrarySelector As VeltaNoLibrarySelector = TryCast(Session.ActiveUI, VeltaNoLibrarySelector)
             ' Layout goes ahead only when exactly one holds: the active UI is a library selector,
             ' or this editor sits on an editor form.
-            If Not ParentLibrarySelector Is Nothing AndAlso Not ParentVeltaNoEditorForm Is Nothing Then Exit Sub
-            If ParentLibrarySelector Is Nothing AndAlso ParentVeltaNoEditorForm Is Nothing Then Exit Sub
+            If Not ParentLibrarySelector Is Nothing AndAlso Not ParentVeltaNoEditorForm Is Nothing Then Exit Try
+            If ParentLibrarySelector Is Nothing AndAlso ParentVeltaNoEditorForm Is Nothing Then Exit Try
             Dim NewThumbnailViewer As VeltaNoThumbnailViewer = Nothing
             Dim NewThumbnailViewerContainer As VeltaNoContainer = Nothing
             If Not CurrentLibrary Is Nothing Then

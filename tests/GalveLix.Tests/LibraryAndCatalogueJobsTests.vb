@@ -518,6 +518,29 @@ Public Class LibraryAndCatalogueJobsTests
         Return True
     End Function
 
+    <Fact>
+    Public Sub LibrarySelectorLaysItsPanelOutAndIsCancelled()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            ' The selector's library panel, sized while the selector is made and shown, still lays
+            ' out when asked (its layout is not left suspended).
+            Dim LaidOut As Boolean = False
+            Fixture.DialogHandler = Function(Dialog)
+                                        Dim Selector As GalveLix.VeltaNoLibrarySelector = TryCast(Dialog, GalveLix.VeltaNoLibrarySelector)
+                                        If Selector Is Nothing OrElse Not Selector.Visible Then Return False
+                                        Fixture.DialogHandler = Nothing
+                                        Dim Panel As Control = CType(Selector.LibraryEditor, Control)
+                                        AddHandler Panel.Layout, Sub() LaidOut = True
+                                        Panel.PerformLayout()
+                                        Selector.Close()
+                                        Return True
+                                    End Function
+            Assert.Null(Editor.AskForLibraryFolder())
+            Assert.True(LaidOut)
+        End Using
+    End Sub
+
     Private Shared Function ExpandAndValidate(Selector As GalveLix.VeltaNoLibrarySelector, Folder As VeltaNoLibraryFolder) As Boolean
         Folder.Expanded = True
         Selector.ValidateSelection()
