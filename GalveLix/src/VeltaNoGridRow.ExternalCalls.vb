@@ -480,8 +480,8 @@ EndOfGetQueryResultForEachListviewItem:
 
                 ParentQuery.ParentTreeView.SuspendTreeViewRefresh = True
 
-                ' If the query is not known to this object, the function leaves here.
-                If Not SourceVeltaNoObject.ExplorerQueries.ContainsKey(RibbonItem.ExplorerQuery.Name) Then Exit Function
+                ' If the query is not known to this object, nothing is removed.
+                If Not SourceVeltaNoObject.ExplorerQueries.ContainsKey(RibbonItem.ExplorerQuery.Name) Then GoTo EndOfRemoveQueryResult
 
                 Dim ExplorerQueries As Dictionary(Of String, VeltaNoExplorerQuery) =
                     SourceVeltaNoObject.ExplorerQueries()
@@ -500,7 +500,7 @@ EndOfGetQueryResultForEachListviewItem:
                     ExecutedQuery.Remove()
                 End If
 
-
+EndOfRemoveQueryResult:
                 ParentQuery.ParentTreeView.SuspendTreeViewRefresh = False
                 ParentQuery.ParentTreeView.ResetDisplay()
 
