@@ -702,7 +702,7 @@ Public Class VeltaNoRibbon
         End If
 
         'HitTest
-        RibbonTemplate.HitTest(e.Location, VeltaNoMenuAndRibbonTemplate.VeltaNoRibbonMouseActions.MouseUp)
+        If Not RibbonTemplate Is Nothing Then RibbonTemplate.HitTest(e.Location, VeltaNoMenuAndRibbonTemplate.VeltaNoRibbonMouseActions.MouseUp)
 
     End Sub
 
