@@ -225,7 +225,7 @@ Public Class VeltaNoThumbnailViewer
                 CurrentLibraryFolder.CurrentThumnailViewerHeight = ParentVeltaNoContainer.Height
             End If
 
-            If Me.Height = 0 Then
+            If Me.Height = 0 OrElse Not CurrentLibraryFolder.Expanded Then
                 Me.Visible = False
             Else
                 Me.Visible = True
