@@ -607,12 +607,13 @@ Public Class VeltaNoExplorerQuery
         ' When the base reset reports False, this class's caches are left untouched and False is
         ' passed on.
         If MyBase.ResetCashedValues(ResetChildrenCash, AlreadyResetObjects) = False Then Return False
-        ' Only these cached values are cleared here. The Hidden and ShowIndexAsRowValue flags are
-        ' refreshed through their own setters.
+        ' Only these cached values are cleared here. The Hidden flag is refreshed through its own
+        ' setter.
         _CashedQueryCells = Nothing
         _CashedSecondaryQueryName = Nothing
 
         _ExpandTreeCashed = False
+        _ShowIndexAsRowValueCashed = False
         _UseExtendedLabelCashed = False
         _ShowSubColumnHeadersCashed = False
         _AllowColumnSortCashed = False
