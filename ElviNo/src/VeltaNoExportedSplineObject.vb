@@ -1,5 +1,6 @@
 ''' <summary>
-''' Spline record: the drawing-object fields followed by one line for the closed flag.
+''' Spline record: the drawing-object fields, then closed flag, fill flag and fill colour as an
+''' ARGB integer.
 ''' </summary>
 Public Class VeltaNoExportedSplineObject
     Inherits VeltaNoExportedDrawingObject
@@ -38,18 +39,27 @@ Public Class VeltaNoExportedSplineObject
     End Property
 
     ''' <summary>
-    ''' Only Closed is written after the base fields. LoadFromFile must read exactly one more line,
-    ''' or the next object in the stream is misread.
+    ''' Closed, Fill and FillColor are written after the base fields, as the polyline writes them.
+    ''' Files written before held Closed only: LoadFromFile reads the fill lines only when the next
+    ''' line is a fill flag ("True"/"False"), not the type name that starts the next object.
     ''' </summary>
     Public Overrides Function SaveToFile(ByRef CurrentTextStream As System.IO.StreamWriter) As Boolean
         If Not MyBase.SaveToFile(CurrentTextStream) Then Return False
         CurrentTextStream.WriteLine(Closed.ToString())
+        'Fill
+        CurrentTextStream.WriteLine(_Fill.ToString())
+        CurrentTextStream.WriteLine(_FillColor.ToArgb().ToString())
         Return True
     End Function
 
     Public Overrides Function LoadFromFile(ByRef CurrentTextStream As System.IO.StreamReader) As Boolean
         If Not MyBase.LoadFromFile(CurrentTextStream) Then Return False
         _Closed = CType(CurrentTextStream.ReadLine(), Boolean)
+        Select Case CurrentTextStream.Peek()
+            Case AscW("T"c), AscW("F"c)
+                _Fill = CType(CurrentTextStream.ReadLine(), Boolean)
+                _FillColor = Drawing.Color.FromArgb(CType(CurrentTextStream.ReadLine(), Integer))
+        End Select
         Return True
     End Function
 

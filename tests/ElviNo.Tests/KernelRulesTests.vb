@@ -24,4 +24,42 @@ Public Class KernelRulesTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A filled spline written to the exported-objects text and read back keeps its fill and fill
+    ''' colour, and the record after it still reads; a spline record written before (closed flag
+    ''' last) still reads, unfilled, with the record after it.
+    ''' </summary>
+    <Fact>
+    Public Sub ExportedSplineKeepsItsFillAndOldRecordsStillRead()
+        Dim Points As New List(Of Point) From {New Point(0, 0), New Point(100, 50), New Point(200, 0)}
+        Dim Circle As New VeltaNoExportedCircleObject(Points, 75, Color.Blue, 1, VeltaNoDrawingObject.LineStyles.Plain, False, Color.White)
+        Dim Written As New IO.MemoryStream
+        Using Writer As New IO.StreamWriter(Written)
+            Dim Spline As New VeltaNoExportedSplineObject(Points, Color.Black, 2, VeltaNoDrawingObject.LineStyles.Plain, True, True, Color.Red)
+            Spline.SaveToFile(Writer)
+            Circle.SaveToFile(Writer)
+        End Using
+        Dim Old As New IO.MemoryStream
+        Using Writer As New IO.StreamWriter(Old)
+            Writer.WriteLine(GetType(VeltaNoExportedSplineObject).FullName)
+            Writer.WriteLine("1")
+            Writer.WriteLine("10") : Writer.WriteLine("20")
+            Writer.WriteLine(Color.Black.ToArgb().ToString()) : Writer.WriteLine("2") : Writer.WriteLine(CInt(VeltaNoDrawingObject.LineStyles.Plain).ToString())
+            Writer.WriteLine("True")
+            Circle.SaveToFile(Writer)
+        End Using
+
+        For Each Stream As IO.MemoryStream In {Written, Old}
+            Using Reader As New IO.StreamReader(New IO.MemoryStream(Stream.ToArray()))
+                Dim Spline As VeltaNoExportedSplineObject = Assert.IsType(Of VeltaNoExportedSplineObject)(VeltaNoExportedObject.GetObjectFromStream(Reader))
+                Dim ReadCircle As VeltaNoExportedCircleObject = Assert.IsType(Of VeltaNoExportedCircleObject)(VeltaNoExportedObject.GetObjectFromStream(Reader))
+                Assert.True(Spline.Closed)
+                Assert.Equal(Stream Is Written, Spline.Filled)
+                Assert.Equal(If(Stream Is Written, Color.Red.ToArgb(), 0), Spline.FillColor.ToArgb())
+                Assert.Equal(75, ReadCircle.Radius)
+                Assert.True(Reader.EndOfStream)
+            End Using
+        Next
+    End Sub
+
 End Class
