@@ -48,7 +48,8 @@ Public Class VeltaNoHierarchicalHashSet
             Dim CurrentObject As VeltaNoObject = ObjectHierarchy.List.Item(0)
             ObjectHierarchy.Remove(CurrentObject)
             Dim CurrentHashset As VeltaNoHierarchicalHashSet = Nothing
-            If Me.SubObjects.Count = 0 Then Exit Sub
+            ' An entry already added whole (no sub-entries) stays whole: a longer path adds nothing.
+            If Me.SubObjects.ContainsKey(CurrentObject) AndAlso Me.SubObjects.Item(CurrentObject).SubObjects.Count = 0 Then Exit Sub
             If Not Me.SubObjects.ContainsKey(CurrentObject) Then
                 CurrentHashset = New VeltaNoHierarchicalHashSet
                 Me.SubObjects.Add(CurrentObject, CurrentHashset)
