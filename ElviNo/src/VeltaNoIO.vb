@@ -52,6 +52,7 @@ Public Class VeltaNoIO
         If IsPackageFile(FilePath) Then
             FilePath = ExtractPackageFile(FilePath)
             If FilePath Is Nothing Then
+                VeltaNoSession.DataStructureChanged = False
                 Return Nothing
             End If
         End If
@@ -93,7 +94,7 @@ Public Class VeltaNoIO
                 LoadedFile = Nothing
         End Select
 
-        If LoadedFile Is Nothing Then Return Nothing
+        If LoadedFile Is Nothing Then VeltaNoSession.DataStructureChanged = False : Return Nothing
         If ParentObject Is Nothing Then Return Nothing
 
         'Set reset id
@@ -121,6 +122,7 @@ Public Class VeltaNoIO
                         Case work.Class Is Nothing
                             ParentObject.RemoveChild(work, True)
 
+                            VeltaNoSession.DataStructureChanged = False
                             Return Nothing
                         Case work.CatalogueIDProperty IsNot Nothing
                             ' The catalogue ID is rewritten to match the file name, so a file

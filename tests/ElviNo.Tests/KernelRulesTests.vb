@@ -62,4 +62,15 @@ Public Class KernelRulesTests
         Next
     End Sub
 
+    ''' <summary>A load of a file that cannot be read ends with the structure-changed flag down again.</summary>
+    <Fact>
+    Public Sub FailedLoadLeavesNoStructureChangeRaised()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Missing As String = Path.Combine(Fixture.Folder, "Missing.VeltaNoFile")
+            Assert.Null(VeltaNoIO.LoadObjectStructure(VeltaNoIO.VeltaNoIOTypes.File, Session, Missing))
+            Assert.False(VeltaNoSession.DataStructureChanged)
+        End Using
+    End Sub
+
 End Class
