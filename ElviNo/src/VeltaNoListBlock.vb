@@ -482,7 +482,7 @@ Public Class VeltaNoListBlock
 
     Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
         If UIMenuAndRibbonTemplate Is Nothing Then
-            UIMenuAndRibbonTemplate = Nothing
+            UIMenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
         End If
         Dim CreateTab As VeltaNoRibbonTab = UIMenuAndRibbonTemplate.GetOrCreateTab("Create/Add")
 
