@@ -367,10 +367,10 @@ Public Class ExplorerGridExportJobsTests
     ''' <summary>
     ''' The export a grid row runs (GenerateExportDocument on the row's object) for a query that
     ''' finds nothing, with a template file that has been moved away: the cell values are written in
-    ''' a blank workbook, with no grid.
+    ''' a blank workbook, with no grid. The CSV export of that query writes an empty file.
     ''' </summary>
     <Fact>
-    Public Sub ExcelExportOfAQueryWithoutResultsWritesItsCellValuesInABlankBookWhenTheTemplateIsGone()
+    Public Sub ExportsOfAQueryWithoutResultsWriteNoGridAndExcelUsesABlankBookWhenTheTemplateIsGone()
         Using Fixture As New VeltaNoTestSession
             Fixture.Start()
             Dim Query As VeltaNoExplorerQuery = Fixture.Session.Environment(True).GetClassByName("Project").AddExplorerQuery("Location list", "GetAllLocations", "Locations of the project", "", True)
@@ -394,22 +394,9 @@ Public Class ExplorerGridExportJobsTests
             Finally
                 File.Delete(Written)
             End Try
-        End Using
-    End Sub
 
-    ''' <summary>
-    ''' The CSV export a grid row runs for a query that finds nothing writes an empty file.
-    ''' </summary>
-    <Fact>
-    Public Sub CsvExportOfAQueryWithoutResultsWritesAnEmptyFile()
-        Using Fixture As New VeltaNoTestSession
-            Fixture.Start()
-            Dim Query As VeltaNoExplorerQuery = Fixture.Session.Environment(True).GetClassByName("Project").AddExplorerQuery("Location list", "GetAllLocations", "Locations of the project", "", True)
-            VeltaNoTestSession.RunRibbonFunction(Fixture.OpenEditor(), "CreateSubItem|Project")
-            Dim Project As VeltaNoWorkObject = Fixture.Session.GetProjects().Cast(Of VeltaNoWorkObject).Single
             Dim CsvFile As String = Path.Combine(Fixture.Folder, "Locations.csv")
             Fixture.FileAnswers.Enqueue(CsvFile)
-
             Query.CreateExportFormat(VeltaNoExplorerQuery.ExportTypes.CSV).GenerateExportDocument(Project)
             Assert.Equal("", File.ReadAllText(CsvFile))
         End Using
