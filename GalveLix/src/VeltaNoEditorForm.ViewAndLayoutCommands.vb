@@ -83,10 +83,10 @@ Partial Public Class VeltaNoEditorForm
                 ' first, so the connector table opens with all of them selected.
                 Dim Pins As New ElviNo.VeltaNoDictionary
                 For Each UI As ElviNo.VeltaNoInterfaces.IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
-                    GraphicalConnectorPin = TryCast(UI.SourceVeltaNoObject, ElviNo.VeltaNoGraphicalConnectorPin)
-                    If GraphicalConnectorPin IsNot Nothing Then
-                        If GraphicalConnectorPin.RepresentedPin IsNot Nothing Then
-                            If GraphicalConnectorPin.RepresentedPin.ParentConnector IsNot Nothing Then Pins.Add(GraphicalConnectorPin.RepresentedPin, "")
+                    Dim SelectedGraphicalPin As ElviNo.VeltaNoGraphicalConnectorPin = TryCast(UI.SourceVeltaNoObject, ElviNo.VeltaNoGraphicalConnectorPin)
+                    If SelectedGraphicalPin IsNot Nothing Then
+                        If SelectedGraphicalPin.RepresentedPin IsNot Nothing Then
+                            If SelectedGraphicalPin.RepresentedPin.ParentConnector IsNot Nothing Then Pins.Add(SelectedGraphicalPin.RepresentedPin, "")
                         End If
                     End If
                 Next
@@ -136,9 +136,9 @@ Partial Public Class VeltaNoEditorForm
                 Dim TerminalStrips As New ElviNo.VeltaNoDictionary
                 Dim Junctions As New ElviNo.VeltaNoDictionary
                 For Each UI As ElviNo.VeltaNoInterfaces.IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
-                    GraphicalTerminalJunction = TryCast(UI.SourceVeltaNoObject, ElviNo.VeltaNoGraphicalTerminalJunction)
-                    If GraphicalTerminalJunction IsNot Nothing Then
-                        Dim ThisJunction As ElviNo.VeltaNoTerminalJunction = GraphicalTerminalJunction.GetRepresentedJunction
+                    Dim SelectedGraphicalJunction As ElviNo.VeltaNoGraphicalTerminalJunction = TryCast(UI.SourceVeltaNoObject, ElviNo.VeltaNoGraphicalTerminalJunction)
+                    If SelectedGraphicalJunction IsNot Nothing Then
+                        Dim ThisJunction As ElviNo.VeltaNoTerminalJunction = SelectedGraphicalJunction.GetRepresentedJunction
                         If ThisJunction IsNot Nothing Then
                             If ThisJunction.ParentTerminal IsNot Nothing Then
                                 Junctions.Add(ThisJunction, "")
@@ -191,15 +191,15 @@ Partial Public Class VeltaNoEditorForm
                 Dim TerminalStrips As New ElviNo.VeltaNoDictionary
                 Dim Junctions As New ElviNo.VeltaNoDictionary
                 For Each UI As ElviNo.VeltaNoInterfaces.IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
-                    ConnectionPointBlock = TryCast(UI.SourceVeltaNoObject, ElviNo.VeltaNoConnectionPointBlock)
-                    If ConnectionPointBlock IsNot Nothing Then
-                        If ConnectionPointBlock.RepresentedTerminalJunction IsNot Nothing Then
+                    Dim SelectedConnectionPointBlock As ElviNo.VeltaNoConnectionPointBlock = TryCast(UI.SourceVeltaNoObject, ElviNo.VeltaNoConnectionPointBlock)
+                    If SelectedConnectionPointBlock IsNot Nothing Then
+                        If SelectedConnectionPointBlock.RepresentedTerminalJunction IsNot Nothing Then
                             ' Several selected connection point blocks can represent the same
                             ' junction. Checking the ID adds each junction and its terminal
                             ' once.
-                            If Junctions.ContainsKey(ConnectionPointBlock.RepresentedTerminalJunction.ID) = False Then
-                                Junctions.Add(ConnectionPointBlock.RepresentedTerminalJunction, "")
-                                If ConnectionPointBlock.RepresentedTerminalJunction.ParentTerminal IsNot Nothing Then TerminalStrips.Add(ConnectionPointBlock.RepresentedTerminalJunction.ParentTerminal)
+                            If Junctions.ContainsKey(SelectedConnectionPointBlock.RepresentedTerminalJunction.ID) = False Then
+                                Junctions.Add(SelectedConnectionPointBlock.RepresentedTerminalJunction, "")
+                                If SelectedConnectionPointBlock.RepresentedTerminalJunction.ParentTerminal IsNot Nothing Then TerminalStrips.Add(SelectedConnectionPointBlock.RepresentedTerminalJunction.ParentTerminal)
                             End If
                         End If
                     End If

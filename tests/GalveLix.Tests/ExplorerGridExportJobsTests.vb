@@ -242,6 +242,49 @@ Public Class ExplorerGridExportJobsTests
     End Sub
 
     <Fact>
+    Public Sub TerminalStripViewOpensForASelectionStartingWithATerminal()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Dim Editor As VeltaNoEditorForm = Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            Fixture.SelectInTree(Project)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "CreateSubItem|Location")
+            ' A terminal symbol (a "Junction" group of two points) drawn into a library folder.
+            Dim Folder As New VeltaNoLibraryFolder(Editor.MainEditorContainer.LibraryEditor.CurrentLibrary, "Terminals")
+            Dim Symbol As New VeltaNoGraphicalTerminalJunction(Folder, Nothing, Nothing)
+            Dim Frame As New VeltaNoRectangleObject(Symbol, New Point(-300, -300), New Point(600, 600))
+            Symbol.WorkObjectClass = Fixture.Session.Environment(True).GetClassByName("Terminal junction")
+            Dim Group As New VeltaNoConnectionPointGroup(Symbol, "Junction")
+            For Each X As Integer In {-200, 200}
+                Dim Point As New VeltaNoConnectionPoint(Symbol, X, 0)
+                Point.LinkWith(Group, "GroupedIn")
+            Next
+            Dim Motor As VeltaNoGraphicalObject = Fixture.LibrarySymbols()(0)
+            Folder.Expanded = True
+            Editor.MainEditorContainer.LibraryEditor.SetThumbnailViewer(Nothing)
+            Application.DoEvents()
+            ' Placed on a sheet with a motor; the terminal clicked first, the motor added after.
+            Fixture.CreateSheet(Project)
+            Dim Selected As New List(Of IVeltaNoUIItem)
+            For Each Place As Point In {New Point(150, 150), New Point(350, 150)}
+                Fixture.PickThumbnail(If(Place.X = 150, CType(Symbol, VeltaNoGraphicalObject), Motor))
+                VeltaNoTestSession.Click(Fixture.Display(), Place)
+            Next
+            VeltaNoTestSession.RunRibbonFunction(Editor, "SelectionMode")
+            For Each Place As Point In {New Point(150, 150), New Point(350, 150)}
+                VeltaNoTestSession.Click(Fixture.Display(), Place)
+                Selected.Add(Editor.SelectedVeltaNoUIItems.InnerList(0))
+            Next
+            Editor.AddToSelectedItems(Selected(0), True)
+            Editor.AddToSelectedItems(Selected(1), True, True)
+            Dim Terminal As VeltaNoGraphicalTerminalJunction = Assert.IsType(Of VeltaNoGraphicalTerminalJunction)(Editor.SelectedVeltaNoUIItems.InnerList(0).SourceVeltaNoObject)
+            Assert.Equal(2, Editor.SelectedVeltaNoUIItems.Count)
+            Editor.OpenTerminalStripView()
+            Assert.Same(Terminal.RepresentedJunction.ParentTerminalStrip, Editor.MainEditorContainer.ViewTray.ActiveView.RootObject)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub NavigateOpensTheSheetOfTheComponentsSymbolAndWarnsWhenItHasNone()
         Using Fixture As New VeltaNoTestSession
             Fixture.Start()
