@@ -493,33 +493,38 @@ Partial Public Class VeltaNoEditorForm
             Return
         End If
         ' While SuspendRefresh is True, Refresh returns at once, so the views opened below do not
-        ' each repaint the window. It is set back to False at the end of this method.
+        ' each repaint the window. It is set back to False at the end of this method, as is
+        ' IsAutomaticallyOpeningViews, also when restoring a view throws.
         VeltaNoGlobalStuff.Session.SuspendRefresh = True
-        RootGridRow.SetQueriesAtItemLoad(StateArray(0))
-        IsAutomaticallyOpeningViews = True
-        Dim ViewToBeActivated As VeltaNoView = Nothing
-        ' Entries are replayed from the last one down to index 1, and index 0 has already been
-        ' applied to the main tree row. When several entries report True, the one with the lowest
-        ' index ends up as the tab to activate.
-        For CurrentIndex = StateArray.GetUpperBound(0) To 1 Step -1
-            Dim CurrentStateArray = StateArray(CurrentIndex).Split(";"c)
-            ' The first ';' field of each entry is a hierarchical path. Entries whose object can
-            ' no longer be found by that path are skipped.
-            Dim CurrentVeltaNoObject = VeltaNoGlobalStuff.Session.GetObjectByHierarchicalPath(CurrentStateArray(0))
-            If CurrentVeltaNoObject IsNot Nothing Then
-                Dim NewView = MainEditorContainer.ViewTray.AddView(CurrentVeltaNoObject, , , False)
-                If NewView.TreeView.RootRow.SetQueriesAtItemLoad(StateArray(CurrentIndex)) Then
-                    ViewToBeActivated = NewView
+        Try
+            RootGridRow.SetQueriesAtItemLoad(StateArray(0))
+            IsAutomaticallyOpeningViews = True
+            Dim ViewToBeActivated As VeltaNoView = Nothing
+            ' Entries are replayed from the last one down to index 1, and index 0 has already been
+            ' applied to the main tree row. When several entries report True, the one with the lowest
+            ' index ends up as the tab to activate.
+            For CurrentIndex = StateArray.GetUpperBound(0) To 1 Step -1
+                Dim CurrentStateArray = StateArray(CurrentIndex).Split(";"c)
+                ' The first ';' field of each entry is a hierarchical path. Entries whose object can
+                ' no longer be found by that path are skipped.
+                Dim CurrentVeltaNoObject = VeltaNoGlobalStuff.Session.GetObjectByHierarchicalPath(CurrentStateArray(0))
+                If CurrentVeltaNoObject IsNot Nothing Then
+                    Dim NewView = MainEditorContainer.ViewTray.AddView(CurrentVeltaNoObject, , , False)
+                    If NewView.TreeView.RootRow.SetQueriesAtItemLoad(StateArray(CurrentIndex)) Then
+                        ViewToBeActivated = NewView
+                    End If
+                    NewView.ParentViewTab.RefreshTab()
                 End If
-                NewView.ParentViewTab.RefreshTab()
+            Next
+            IsAutomaticallyOpeningViews = False
+            If ViewToBeActivated IsNot Nothing Then
+                MainEditorContainer.ViewTray.ViewTabTray.ActiveTab = ViewToBeActivated.ParentViewTab
             End If
-        Next
-        IsAutomaticallyOpeningViews = False
-        If ViewToBeActivated IsNot Nothing Then
-            MainEditorContainer.ViewTray.ViewTabTray.ActiveTab = ViewToBeActivated.ParentViewTab
-        End If
-        ShowOptionsViewIfNeeded()
-        VeltaNoGlobalStuff.Session.SuspendRefresh = False
+            ShowOptionsViewIfNeeded()
+        Finally
+            IsAutomaticallyOpeningViews = False
+            VeltaNoGlobalStuff.Session.SuspendRefresh = False
+        End Try
     End Sub
 
     Public Sub InitaliseZoomAllForAllViews()

@@ -67,6 +67,12 @@ Public Class SessionJobsTests
             ' Sizes in the model's unit, hundredths of a millimetre.
             Assert.Equal({"1:A3:42000x29700", "2:A4:29700x21000"}, Sheets(Opened).Select(Function(Sheet) Sheet.WorkIDProperty.GetValue(Sheet, True) & ":" & Sheet.Class.Name & ":" & Sheet.Width & "x" & Sheet.Height))
             Assert.Single(Opened.ChildrenWorkObjects.List.OfType(Of VeltaNoSystem))
+            ' A saved view state whose tab names an object where a query belongs fails to restore;
+            ' refreshing is not left suspended.
+            Opened.UIStateWhenLastClosed = vbNewLine & Opened.HierarchicalPathByString & ";" & Opened.HierarchicalPathByString
+            Record.Exception(Sub() Editor.SetUIStatsForWorkObject(Opened))
+            Assert.False(Session.SuspendRefresh)
+            Assert.False(Editor.IsAutomaticallyOpeningViews)
         End Using
     End Sub
 
