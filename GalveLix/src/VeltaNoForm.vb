@@ -2510,10 +2510,9 @@ Partial Public MustInherit Class VeltaNoForm
     End Sub
     ''' <summary>
     ''' Extends a cell selection down one column, so every selected cell must share
-    ''' SelectedCell's column. The walk starts at the cell after SelectedCell and stops at the
-    ''' next cell that is already selected. For example, with cells 2 and 6 selected and cell 2
-    ''' listed first, cells 3, 4 and 5 are added. When SelectedCell is the lower end, no
-    ''' selected cell follows it, and the walk runs to the last cell of the column.
+    ''' SelectedCell's column. The walk starts at the cell after the uppermost selected cell and
+    ''' stops at the next cell that is already selected. For example, with cells 2 and 6
+    ''' selected, whichever is listed first, cells 3, 4 and 5 are added.
     ''' </summary>
     Private Sub MultiSelectCellsUsingShiftForGridRowMode(SelectedCell As VeltaNoGridCell)
         Try
@@ -2533,6 +2532,9 @@ Partial Public MustInherit Class VeltaNoForm
             Next
 
             Dim StartingCellIndex As Integer = SelectedCell.Column.Cells.IndexOf(SelectedCell)
+            For Each Item As IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
+                StartingCellIndex = Math.Min(StartingCellIndex, SelectedCell.Column.Cells.IndexOf(CType(Item, VeltaNoGridCell)))
+            Next
 
             For Counter = StartingCellIndex + 1 To SelectedCell.Column.Cells.Count - 1 Step 1
                 Dim ReferenceCell As VeltaNoGridCell = SelectedCell.Column.Cells.Item(Counter)

@@ -242,6 +242,29 @@ Public Class ExplorerGridExportJobsTests
     End Sub
 
     <Fact>
+    Public Sub ShiftClickOnACellAboveSelectsTheCellsBetween()
+        Using Fixture As New VeltaNoTestSession
+            Dim Project As VeltaNoWorkObject = StartOnProjectWithTwoLocations(Fixture)
+            Fixture.SelectInTree(Project)
+            VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "CreateSubItem|Location")
+            Dim Grid As VeltaNoGridRowExecutedQuery = OpenLocationList(Fixture, Project)
+            Dim Cells As List(Of VeltaNoGridCell) = Grid.Rows.Select(Function(Row) DescriptionCell(Row)).ToList()
+            ' The third row's cell, then with Shift held the first row's: the second fills the range.
+            DoubleClickOn(Cells(2), Grid.ParentTreeView)
+            Process.Start("xdotool", "keydown shift").WaitForExit()
+            Application.DoEvents() : Threading.Thread.Sleep(300) : Application.DoEvents()
+            Try
+                Fixture.Editor.AddToSelectedItems(Cells(0))
+            Finally
+                Process.Start("xdotool", "keyup shift").WaitForExit()
+                Application.DoEvents() : Threading.Thread.Sleep(300) : Application.DoEvents()
+            End Try
+            Assert.Equal(3, Cells.Count)
+            Assert.True(Cells.All(Function(Cell) Fixture.Editor.SelectedVeltaNoUIItems.InnerList.Contains(Cell)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TerminalStripViewOpensForASelectionStartingWithATerminal()
         Using Fixture As New VeltaNoTestSession
             Fixture.Start()
