@@ -83,7 +83,7 @@ Partial Public Class VeltaNoGraphicalDisplay
             Dim AssociationDictionary As New VeltaNoDictionary(CType(RootGraphicalEditorItem.SourceVeltaNoGraphicalElement, VeltaNoObject).Paste)
             If AssociationDictionary Is Nothing OrElse AssociationDictionary.Count = 0 Then
                 GetView.ParentVeltaNoForm.SetToIdle()
-                Exit Sub
+                Exit Try
             End If
             ' CopyInProcess is held True only while the pasted objects are moved.
             VeltaNoGraphicalObject.CopyInProcess = True

@@ -27,4 +27,18 @@ Public Class GraphicalDisplayTransformTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PasteClickWithNothingToPasteClosesItsUserFunctionCall()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As ElviNo.VeltaNoSession = Fixture.Start()
+            Fixture.OpenEditor()
+            Fixture.CreateSheet(Fixture.CreateProject())
+            Dim Indent As Integer = Session.UserFunctionCallIndent
+            ' Nothing was copied, so the paste yields no objects.
+            Fixture.Display().PasteInitialised = True
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(200, 200))
+            Assert.Equal(Indent, Session.UserFunctionCallIndent)
+        End Using
+    End Sub
+
 End Class
