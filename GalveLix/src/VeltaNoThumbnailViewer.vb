@@ -570,9 +570,11 @@ Public Class VeltaNoThumbnailViewer
         If VeltaNoThreadingProcess.ThreadingInProcess Then Exit Sub
         Try
             ' The right button selects the item under the pointer and opens the ribbon's
-            ' contextual menu at the screen cursor position. It returns before the drag state is
-            ' reset below.
+            ' contextual menu at the screen cursor position. It clears the drag state a move with
+            ' the right button held set, so that no thumbnail move is left for the next click.
             If e.Button = MouseButtons.Right Then
+                ThumnailViewerCaptured = False
+                ThumbnailMovingPosition.Reset()
                 If MouseOverThumbnail IsNot Nothing Then
                     Dim ClickedThumbnailItem As New VeltaNoThumbnailViewerItem(MouseOverThumbnail, Me)
                     ClickedThumbnailItem.Selected = True

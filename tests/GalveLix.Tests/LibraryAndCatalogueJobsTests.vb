@@ -302,6 +302,26 @@ Public Class LibraryAndCatalogueJobsTests
             Fixture.PickThumbnail(Symbol)
             VeltaNoTestSession.RunRibbonFunction(Editor, "MakeLargeThumbnail")
             Assert.Equal(VeltaNoLibraryFolder.ThumbnailSizes.Large, Motors.GetThumbnailSize(Assert.Single(Motors.GetAllThumbnails.List.Cast(Of VeltaNoGraphicalObject))))
+            ' Two small symbols more. A move with the right button held past the last, then
+            ' released: the next click on the other only selects it and moves nothing.
+            Dim Small As New List(Of VeltaNoGraphicalObject)
+            For Each Index As Integer In {1, 2}
+                Dim Block As New VeltaNoWorkBlock(Motors, Nothing, Nothing, "Work block", WorkFieldClassName:="Component")
+                Dim BlockLine As New VeltaNoLineSegmentObject(Block, New Point(0, 0), New Point(3000, 0))
+                Small.Add(Block)
+            Next
+            Panel.SetThumbnailViewer(Nothing)
+            Application.DoEvents()
+            Dim Viewer As GalveLix.VeltaNoThumbnailViewer = Panel.ThumbnailViewers(Motors)
+            Dim Area As Rectangle = Viewer.GetThumnailArea(Small(1))
+            VeltaNoTestSession.Raise(Viewer, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, Area.X + Area.Width \ 2, Area.Y + Area.Height \ 2, 0))
+            Viewer.Capture = True
+            VeltaNoTestSession.Raise(Viewer, "OnMouseMove", New MouseEventArgs(MouseButtons.Right, 0, Area.Right + 5, Area.Y + Area.Height \ 2, 0))
+            Viewer.Capture = False
+            VeltaNoTestSession.Raise(Viewer, "OnMouseUp", New MouseEventArgs(MouseButtons.Right, 1, Area.Right + 5, Area.Y + Area.Height \ 2, 0))
+            Area = Viewer.GetThumnailArea(Small(0))
+            VeltaNoTestSession.Click(Viewer, New Point(Area.X + Area.Width \ 2, Area.Y + Area.Height \ 2))
+            Assert.Equal(Small, Motors.SmallThumbnails.List.Cast(Of VeltaNoGraphicalObject))
 
             ClickLibraryHeader(Editor)
             Fixture.ExplorerAnswers.Enqueue("IEC Symbol library")
