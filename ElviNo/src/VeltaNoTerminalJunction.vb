@@ -1371,7 +1371,7 @@ Partial Public Class VeltaNoTerminalJunction
             Case cstRemoveWiresSideB
                 Session.InitialiseUserFunctionCall(cstRemoveWiresSideB, True)
                 RemoveWireForSide(Sides.B)
-                Session.CloseUserFunctionCall(cstRemoveWiresSideA, False)
+                Session.CloseUserFunctionCall(cstRemoveWiresSideB, False)
 
             Case cstExploreTerminal
                 ExploreTerminal()
