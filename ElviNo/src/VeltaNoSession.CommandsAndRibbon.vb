@@ -171,9 +171,9 @@ Public Class VeltaNoSession
     Public Function GetProjects() As List(Of VeltaNoObject)
         Dim ObjectList As List(Of VeltaNoObject) = New List(Of VeltaNoObject)
         For Each OneChild As VeltaNoObject In Me.Children.List
-            ' Exact type comparison. Unlike GetWorkObjects, children whose type derives from
-            ' VeltaNoWorkObject are not included.
-            If OneChild.GetType Is GetType(VeltaNoWorkObject) Then
+            ' Exact type comparison, or a VeltaNoProject. Unlike GetWorkObjects, other children whose
+            ' type derives from VeltaNoWorkObject (a system, a library) are not included.
+            If OneChild.GetType Is GetType(VeltaNoWorkObject) OrElse TypeOf OneChild Is VeltaNoProject Then
                 ObjectList.Add(OneChild)
             End If
         Next

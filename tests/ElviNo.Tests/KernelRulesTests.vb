@@ -73,4 +73,15 @@ Public Class KernelRulesTests
         End Using
     End Sub
 
+    ''' <summary>A project the session makes (CreateProject) is among the session's projects.</summary>
+    <Fact>
+    Public Sub CreatedProjectIsAmongTheSessionsProjects()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Project As VeltaNoProject = Session.CreateProject("Made")
+            Assert.NotNull(Project)
+            Assert.Contains(Of VeltaNoObject)(Project, Session.GetProjects())
+        End Using
+    End Sub
+
 End Class
