@@ -454,10 +454,11 @@ Partial Public Class VeltaNoSession
             End If
 
             If Environment Is Nothing Then
-                ' Quit raises the session exit. Execution then carries on in this method.
+                ' Quit raises the session exit; no environment is cached nor returned.
                 ShowMessage("The environment could not load properly. VeltaNo will now close.", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
                 Quit(False, "")
+                Return Nothing
             End If
 
             ' ResetCashedValuesForSession sets this cache to Nothing, so it is recreated here if

@@ -62,7 +62,10 @@ Public Class KernelRulesTests
         Next
     End Sub
 
-    ''' <summary>A load of a file that cannot be read ends with the structure-changed flag down again.</summary>
+    ''' <summary>
+    ''' A load of a file that cannot be read ends with the structure-changed flag down again; an
+    ''' environment that cannot load is Nothing (its message closed, the session quits).
+    ''' </summary>
     <Fact>
     Public Sub FailedLoadLeavesNoStructureChangeRaised()
         Using Fixture As New VeltaNoTestSession
@@ -70,6 +73,7 @@ Public Class KernelRulesTests
             Dim Missing As String = Path.Combine(Fixture.Folder, "Missing.VeltaNoFile")
             Assert.Null(VeltaNoIO.LoadObjectStructure(VeltaNoIO.VeltaNoIOTypes.File, Session, Missing))
             Assert.False(VeltaNoSession.DataStructureChanged)
+            Assert.Null(Session.GetEnvironment("Missing Environment"))
         End Using
     End Sub
 
