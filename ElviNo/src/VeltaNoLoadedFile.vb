@@ -505,6 +505,7 @@ AfterClone:
         FileLoadingStackInfo.Clear()
 
         Dim FileLoadingDictionnary = GetListOfPresetObjectsFromStream(InitialInstanceID, False, CurrentObjectList, LoadedInstance)
+        If FileLoadingDictionnary Is Nothing Then Return Nothing
         Dim SubObjects As VeltaNoDictionary = FileLoadingDictionnary.GetVeltaNoDictionnary()
 
         If SubObjects Is Nothing Then
