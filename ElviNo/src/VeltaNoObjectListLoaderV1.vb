@@ -129,7 +129,9 @@ Public Class VeltaNoObjectListLoaderV1
 
             'Assume that all objects read were corrupted or the list didn't start at the root
             'So delete everything    
-            If VeltaNoLoadedFile.FileLoadingStackInfo.Count > 1 Then
+            'Purge the stack too: only the calls still loading stay on it
+            VeltaNoLoadedFile.FileLoadingStackInfo.Remove(LoadedFile.FilePath)
+            If VeltaNoLoadedFile.FileLoadingStackInfo.Count > 0 Then
                 Throw ESCE
             End If
             Return Nothing

@@ -65,7 +65,7 @@ Public Class KernelRulesTests
     ''' <summary>
     ''' A load of a file that cannot be read ends with the structure-changed flag down again; an
     ''' environment that cannot load is Nothing (its message closed, the session quits); a file whose
-    ''' objects cannot be read loads as Nothing.
+    ''' objects cannot be read loads as Nothing each time.
     ''' </summary>
     <Fact>
     Public Sub FailedLoadLeavesNoStructureChangeRaised()
@@ -75,10 +75,13 @@ Public Class KernelRulesTests
             Assert.Null(VeltaNoIO.LoadObjectStructure(VeltaNoIO.VeltaNoIOTypes.File, Session, Missing))
             Assert.False(VeltaNoSession.DataStructureChanged)
             Assert.Null(Session.GetEnvironment("Missing Environment"))
-            ' A file whose objects cannot be read loads as Nothing.
+            ' A file whose objects cannot be read: each load of it fails alike, with Nothing.
             Dim Corrupt As String = Path.Combine(Fixture.Folder, "Corrupt.VeltaNoFile")
             IO.File.WriteAllBytes(Corrupt, BitConverter.GetBytes(VeltaNoLoadedFile.cstCurrentFileVersion).Concat({CByte(1), CByte(2), CByte(3)}).ToArray())
             Assert.Null(VeltaNoIO.LoadObjectStructure(VeltaNoIO.VeltaNoIOTypes.File, Session, Corrupt))
+            For Each Attempt As Integer In {1, 2}
+                Assert.Null(New VeltaNoLoadedFile(Corrupt).GetListOfPresetObjectsFromStream("", False))
+            Next
         End Using
     End Sub
 
