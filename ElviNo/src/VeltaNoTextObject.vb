@@ -1425,6 +1425,7 @@ Partial Public Class VeltaNoTextObject
 
         _CashedTextValuePropertyDefinition = Nothing
         _CashedAlignment = TextAlignments.Left
+        _CashedAlignmentPropertyDefinition = Nothing
 
         If _CashedTextGraphicsPath IsNot Nothing Then
             _CashedTextGraphicsPath.Dispose()

@@ -72,6 +72,11 @@ Public Class ObjectModelTests
                 Dimension.Draw(Context, Canvas, 0.02F, False, Color.White)
             End Using
             Assert.Equal(VeltaNoGraphicalObject.SelectionAreaResults.Complete, Dimension.SelectionAreaHitTest(Context, New Rectangle(4000, 3000, 5000, 3000), False))
+            ' Its text right-aligned stays so after a reset of its graphical caches (as a font size change or an added child makes).
+            Text.Alignment = VeltaNoTextObject.TextAlignments.Right
+            Assert.Equal(VeltaNoTextObject.TextAlignments.Right, Text.Alignment)
+            Text.ResetGraphicalCashes()
+            Assert.Equal(VeltaNoTextObject.TextAlignments.Right, Text.Alignment)
         End Using
     End Sub
 
