@@ -791,7 +791,7 @@ Public Class VeltaNoLocation
         Next
 
         Dim objNewTerminalStrip As VeltaNoTerminalStrip = CreateNewWorkObject(Me, "Terminal Strip", Nothing)
-        If Not TerminalStripName.Trim = "" Then objNewTerminalStrip.WorkIDProperty.SetValue(objNewTerminalStrip, TerminalStripName)
+        If objNewTerminalStrip IsNot Nothing AndAlso Not TerminalStripName.Trim = "" Then objNewTerminalStrip.WorkIDProperty.SetValue(objNewTerminalStrip, TerminalStripName)
         Return objNewTerminalStrip
     End Function
 

@@ -286,7 +286,7 @@ Partial Public Class VeltaNoWorkObject
         Next
         Dim Location As VeltaNoLocation = CreateNewWorkObject(Me, "Location", Nothing, False)
         ' The new location keeps LocationName exactly as passed, untrimmed.
-        Location.Name = LocationName
+        If Location IsNot Nothing Then Location.Name = LocationName
         Return Location
     End Function
 

@@ -117,6 +117,14 @@ Public Class PanelLayoutJobsTests
             Editor.SetRibbon()
             Assert.NotNull(Editor.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("ShowDimensions"))
             Assert.Null(Editor.FormRibbon.RibbonTemplate.GetRibbonItemByFunctionCall("LinkWith"))
+            ' With the project's revision closed, no location nor terminal strip can be made: none is returned.
+            Dim Project As VeltaNoWorkObject = Panel.ParentLocation.RootWorkObject
+            Dim Revision As VeltaNoRevision = Project.ChildConfigurationTools.CurrentRevision
+            Revision.Class("Approved by", True).SetValue(Revision, "J. Smith", True, False)
+            Revision.Class("Description", True).SetValue(Revision, "First issue", True, False)
+            Revision.Status = VeltaNoRevision.RevisionStatus.Closed
+            Assert.Null(Project.GetOrCreateLocation("Plant B"))
+            Assert.Null(Panel.ParentLocation.GetOrCreateTerminalStrip("X1"))
         End Using
     End Sub
 
