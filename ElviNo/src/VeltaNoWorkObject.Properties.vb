@@ -20,11 +20,10 @@
                 If ([Class].IsSubClassOf("Project", True) OrElse _
                     [Class].IsSubClassOf("System", True)) Then
                     If _CurrentLibrary Is Nothing Then
-                        ' The name is seeded and then overwritten with the environment default on
-                        ' every first resolution, so a root Project or System always starts from
-                        ' the default library rather than a previously stored name.
+                        ' The name is seeded with the environment default only when the object
+                        ' has none stored, so a root Project or System keeps the library stored
+                        ' with it.
                         Dim LibrarySetting = AddSetting("Current library Name", VeltaNoSetting.Types.Text, Environment.DefaultLibraryName, True, False, False, True)
-                        LibrarySetting.Value = Environment.DefaultLibraryName
                         _CurrentLibrary = Environment.GetLibraryByName(LibrarySetting.Value)
                         If _CurrentLibrary Is Nothing Then
                             'no default library defined ? 

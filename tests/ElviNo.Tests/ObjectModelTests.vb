@@ -80,4 +80,24 @@ Public Class ObjectModelTests
         End Using
     End Sub
 
+    ''' <summary>A project keeps the library chosen for it: saved and opened at the next start, it reads that library, not the environment's default.</summary>
+    <Fact>
+    Public Sub ProjectReopensWithItsOwnLibrary()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            Dim Chosen As VeltaNoLibrary = Session.Environment(True).GetLibraryByName("IEC Symbol library")
+            Assert.NotSame(Chosen, Project.CurrentLibrary)
+            Project.CurrentLibrary = Chosen
+            Fixture.SelectInTree(Project)
+            Fixture.FileAnswers.Enqueue(Path.Combine(Fixture.Folder, "Beta.VeltaNoFile"))
+            VeltaNoTestSession.RunRibbonFunction(Editor, "SaveAs")
+            ' The session's default library then set back to the first (as the quick setup sets it).
+            Session.DefaultLibrary = VeltaNoStandardEnvironment.LibraryNames(0)
+            Dim Reopened As VeltaNoWorkObject = Assert.Single(Fixture.Restart().GetProjects().Cast(Of VeltaNoWorkObject))
+            Assert.Equal(Chosen.Name, Reopened.CurrentLibrary.Name)
+        End Using
+    End Sub
+
 End Class
