@@ -83,10 +83,10 @@ Partial Public Class VeltaNoEditorForm
                 ' first, so the connector table opens with all of them selected.
                 Dim Pins As New ElviNo.VeltaNoDictionary
                 For Each UI As ElviNo.VeltaNoInterfaces.IVeltaNoUIItem In SelectedVeltaNoUIItems.InnerList
-                    Dim SelectedGraphicalPin As ElviNo.VeltaNoGraphicalConnectorPin = TryCast(UI.SourceVeltaNoObject, ElviNo.VeltaNoGraphicalConnectorPin)
-                    If SelectedGraphicalPin IsNot Nothing Then
-                        If SelectedGraphicalPin.RepresentedPin IsNot Nothing Then
-                            If SelectedGraphicalPin.RepresentedPin.ParentConnector IsNot Nothing Then Pins.Add(SelectedGraphicalPin.RepresentedPin, "")
+                    GraphicalConnectorPin = TryCast(UI.SourceVeltaNoObject, ElviNo.VeltaNoGraphicalConnectorPin)
+                    If GraphicalConnectorPin IsNot Nothing Then
+                        If GraphicalConnectorPin.RepresentedPin IsNot Nothing Then
+                            If GraphicalConnectorPin.RepresentedPin.ParentConnector IsNot Nothing Then Pins.Add(GraphicalConnectorPin.RepresentedPin, "")
                         End If
                     End If
                 Next
