@@ -178,6 +178,7 @@ Public Class VeltaNoClipBoard
                             Optional ByVal GraphicalContext As VeltaNoDictionary = Nothing, _
                             Optional ByVal CloseUserFunctionCall As Boolean = True _
                             ) As List(Of VeltaNoObject)
+        Dim StackDepth As Integer = ClonedObjectsStack.Count
         Try
 
             _DeleteFromCut = False
@@ -312,6 +313,10 @@ Public Class VeltaNoClipBoard
             Return ClonedObjectsStack.Pop
 
         Catch ex As Exception
+            ' After a failure the deletion flag is lowered and this paste's entry leaves the stack,
+            ' as on success, so later deletions and pastes do not inherit them.
+            _DeleteFromCut = False
+            If ClonedObjectsStack.Count > StackDepth Then ClonedObjectsStack.Pop()
         End Try
         Return Nothing
     End Function
