@@ -28,12 +28,13 @@ Public Class VeltaNoClosingSubElementsRevisionThreadingProcess
         _LocalThread = New Threading.Thread(AddressOf CloseSubElementsRevision)
 
 
-        ' When another process is already running, the work runs inline on the current thread.
-        ' Otherwise it runs on a worker while the UI thread pumps messages every 10 ms until the
-        ' worker ends.
+        ' When another process is already running, the work runs inline on the current thread and
+        ' its stored exception is rethrown there. Otherwise it runs on a worker while the UI
+        ' thread pumps messages every 10 ms until the worker ends.
         Select Case True
             Case VeltaNoThreadingProcess.ThreadingInProcess
                 Me.CloseSubElementsRevision()
+                If Me.OccuredException IsNot Nothing Then Throw Me.OccuredException
 
             Case Else
                 VeltaNoThreadingProcess.ThreadingInProcess = True

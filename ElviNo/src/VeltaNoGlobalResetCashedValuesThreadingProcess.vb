@@ -17,6 +17,7 @@ Public Class VeltaNoGlobalResetCashedValuesThreadingProcess
         Select Case True
             Case VeltaNoThreadingProcess.ThreadingInProcess
                 Me.ResetGlobalCachedValues()
+                If Me.OccuredException IsNot Nothing Then Throw Me.OccuredException
 
             Case Else
                 VeltaNoThreadingProcess.ThreadingInProcess = True

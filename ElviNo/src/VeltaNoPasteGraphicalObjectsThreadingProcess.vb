@@ -18,7 +18,7 @@ Public Class VeltaNoPasteGraphicalObjectsThreadingProcess
         _CurrentGraphicalDisplay = CurrentGraphicalDisplay
         _LocalThread = New System.Threading.Thread(AddressOf ProcessPaste)
         ' Runs synchronously when another process holds the flag or the clipboard requests a
-        ' non-asynchronous paste. In those cases an exception is only stored, not thrown.
+        ' non-asynchronous paste. In those cases the stored exception is thrown after the Select.
         Select Case True
             Case VeltaNoThreadingProcess.ThreadingInProcess = True
                 ProcessPaste()
@@ -47,6 +47,7 @@ Public Class VeltaNoPasteGraphicalObjectsThreadingProcess
                     Throw OccuredException
                 End If
         End Select
+        If OccuredException IsNot Nothing Then Throw OccuredException
     End Sub
 
     Sub ProcessPaste()

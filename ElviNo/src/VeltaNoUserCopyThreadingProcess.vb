@@ -42,6 +42,7 @@ Public Class VeltaNoUserCopyThreadingProcess
                 End If
 
         End Select
+        If Me.OccuredException IsNot Nothing Then Throw Me.OccuredException
 
 
     End Sub

@@ -43,6 +43,7 @@ Public Class VeltaNoUserPasteThreadingProcess
                 End If
 
         End Select
+        If Me.OccuredException IsNot Nothing Then Throw Me.OccuredException
 
     End Sub
 
