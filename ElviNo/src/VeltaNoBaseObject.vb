@@ -307,8 +307,9 @@ Partial Public MustInherit Class VeltaNoBaseObject
     ''' <remarks></remarks>
     Public ReadOnly Property IsTopMostInstance As Boolean
         Get
-            ' True only when the instance ID contains no separator at all.
-            If IsRootInstance And InstanceID.Contains(cstInstanceIDSeparator) = False Then Return True Else Return False
+            ' True only when the instance ID is one segment: IDs end with the separator, so "A/" is
+            ' topmost and "A/B/" is nested.
+            If IsRootInstance And InstanceID.TrimEnd(cstInstanceIDSeparator).Contains(cstInstanceIDSeparator) = False Then Return True Else Return False
         End Get
     End Property
 
