@@ -334,9 +334,9 @@ Public Class VeltaNoCompositionLink
         ClonedObject = MyBase.CreateClonedObjects(ClonedParentObject, CommonIdManager, ClonedObjectCollection, Purpose, CurrentInstanceID, TopinstanceDeclared, RootObjectSaved, ForCut, WithOptions, ExternalObjectsCollection)
         If ClonedObject Is Nothing Then Return Nothing
         Dim ClonedChild As VeltaNoBaseObject
-        ' The child is cloned after the link, with this link as its cloned parent. The link clone
-        ' is what is returned.
-        ClonedChild = Child.CreateClonedObjects(Me, CommonIdManager, ClonedObjectCollection, Purpose, CurrentInstanceID, TopinstanceDeclared, RootObjectSaved, ForCut, WithOptions, ExternalObjectsCollection)
+        ' The child is cloned after the link, with the link clone as its cloned parent. The link
+        ' clone is what is returned.
+        ClonedChild = Child.CreateClonedObjects(ClonedObject, CommonIdManager, ClonedObjectCollection, Purpose, CurrentInstanceID, TopinstanceDeclared, RootObjectSaved, ForCut, WithOptions, ExternalObjectsCollection)
         Return ClonedObject
     End Function
     ''' <summary>
