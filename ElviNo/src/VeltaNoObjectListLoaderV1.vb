@@ -9,7 +9,8 @@ Public Class VeltaNoObjectListLoaderV1
     ''' <summary>
     ''' CurrentObjectList is passed ByRef through every nested call, so objects from all followed
     ''' files end up in the same dictionary. The outermost call returns Nothing on failure, while a
-    ''' nested call rethrows to its caller.
+    ''' nested call deletes the objects it read (they stay in that dictionary) and rethrows to its
+    ''' caller.
     ''' </summary>
     Public Shared Function GetListOfPresetObjectsFromStream(ByVal FileVersion As Integer, ByVal LoadedFile As VeltaNoLoadedFile, ByVal InitialInstanceID As String, ByVal MustUpGradeFirst As Boolean, Optional ByRef CurrentObjectList As VeltaNoFileLoadingDictionnary = Nothing, Optional LoadingInstance As VeltaNoObject = Nothing) As VeltaNoFileLoadingDictionnary
         'Each list is loaded into a separate dictionnary to remain in synchronisation with the stream
@@ -29,10 +30,12 @@ Public Class VeltaNoObjectListLoaderV1
         ' The shared stack lists files being loaded; the Contains test on the related path stops a
         ' file that refers back to one already on the stack from being loaded again.
         VeltaNoLoadedFile.FileLoadingStackInfo.Add(LoadedFile.FilePath)
+        Dim ReadObjects As New List(Of VeltaNoBaseObject)
         Try
 
             Do
                 Dim CurrentObject As VeltaNoBaseObject = VeltaNoBaseObject.GetPresetObjectFromStream(FileVersion, BinaryReader, InitialInstanceID)
+                ReadObjects.Add(CurrentObject)
                 ' The first object read becomes the context for the rest unless LoadingInstance
                 ' was given. It must be a VeltaNoObject, otherwise the cast throws and the whole
                 ' load fails.
@@ -132,6 +135,9 @@ Public Class VeltaNoObjectListLoaderV1
             'Purge the stack too: only the calls still loading stay on it
             VeltaNoLoadedFile.FileLoadingStackInfo.Remove(LoadedFile.FilePath)
             If VeltaNoLoadedFile.FileLoadingStackInfo.Count > 0 Then
+                For Each ReadObject As VeltaNoBaseObject In ReadObjects
+                    If ReadObject IsNot Nothing Then ReadObject.DeleteFromLoad()
+                Next
                 Throw ESCE
             End If
             Return Nothing

@@ -73,6 +73,23 @@ Public Class SessionJobsTests
             Record.Exception(Sub() Editor.SetUIStatsForWorkObject(Opened))
             Assert.False(Session.SuspendRefresh)
             Assert.False(Editor.IsAutomaticallyOpeningViews)
+
+            ' Closed, and its system's file cut short: the project opens again with its sheets but
+            ' without the system, and what was read of that file is deleted.
+            Fixture.MessageAnswers.Enqueue("No")
+            Fixture.SelectInTree(Opened)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "Close")
+            Dim SystemBytes As Byte() = File.ReadAllBytes(SystemFile)
+            File.WriteAllBytes(SystemFile, SystemBytes.Take(SystemBytes.Length \ 2).ToArray())
+            Fixture.SelectInTree(Session)
+            Fixture.FileAnswers.Enqueue(SavedFile)
+            VeltaNoTestSession.RunRibbonFunction(Editor, "OpenProject")
+            Dim CutShort As VeltaNoWorkObject = Assert.Single(Session.GetProjects().Cast(Of VeltaNoWorkObject))
+            Assert.Equal(2, Sheets(CutShort).Count)
+            Assert.Empty(CutShort.ChildrenWorkObjects.List.OfType(Of VeltaNoSystem))
+            Dim ReadOfSystem As List(Of VeltaNoObject) = CutShort.RootObjectList.List.OfType(Of VeltaNoObject).Where(Function(Read) Read.FullFilePathOnLoad.EndsWith("Pump.VeltaNoFile")).ToList()
+            Assert.NotEmpty(ReadOfSystem)
+            Assert.Equal(0, ReadOfSystem.Where(Function(Read) Not Read.IsDeleted).Count())
         End Using
     End Sub
 
