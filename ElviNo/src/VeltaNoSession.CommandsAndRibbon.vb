@@ -259,6 +259,7 @@ Public Class VeltaNoSession
             Case cstShowExternalConnections
                 If Me.InitialiseUserFunctionCall(cstShowExternalConnections, False) Then
                     Me.ShowExternalWiresItemClicked(RibbonItem)
+                    Me.CloseUserFunctionCall(cstShowExternalConnections, False)
                 Else
                     ' When the call cannot start, the ribbon item is shown inactive so its state
                     ' matches the unchanged setting.

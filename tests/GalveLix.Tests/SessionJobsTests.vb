@@ -406,6 +406,25 @@ Public Class SessionJobsTests
     End Sub
 
     <Fact>
+    Public Sub ExternalWiresAreShownFromTheRibbonAndTheCallEnds()
+        Using Fixture As New VeltaNoTestSession
+            Dim Session As VeltaNoSession = Fixture.Start()
+            Dim Editor = Fixture.OpenEditor()
+            Fixture.CreateSheet(Fixture.CreateProject(), "A3")
+            ' A wire drawn on the sheet, and the sheet selected: the ribbon offers to show external
+            ' wires; clicked, its command is closed.
+            Fixture.PickThumbnail(Fixture.LibrarySymbols()(1))
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(100, 200))
+            VeltaNoTestSession.Click(Fixture.Display(), New Point(300, 200))
+            Fixture.Display().RootGraphicalEditorItem.Selected = True
+            Application.DoEvents()
+            Dim Indent As Integer = Session.UserFunctionCallIndent
+            VeltaNoTestSession.RunRibbonFunction(Editor, "ShowExternalConnections")
+            Assert.Equal(Indent, Session.UserFunctionCallIndent)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AutoSaveSavesAChangedProject()
         Using Fixture As New VeltaNoTestSession
             Dim Session As VeltaNoSession = Fixture.Start()
