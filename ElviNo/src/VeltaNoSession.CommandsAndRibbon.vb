@@ -415,11 +415,11 @@ Public Class VeltaNoSession
             For Each SubObject As VeltaNoBaseObject In WorkObjectSubObjects2.List
                 Dim CompatibleListOfListOfConfigurations As List(Of List(Of String))
                 CompatibleListOfListOfConfigurations = SubObject.GetCompatibleConfigurations()
-                Dim KeyString As String = ""
-                ' Keys are option IDs concatenated with no separator. For the first list of a
-                ' sub-object, IDs "A" and "B" give "AB". A key already present is skipped, so each
+                ' Each list's key is its option IDs concatenated (each ID ends with its separator),
+                ' so IDs "A/" and "B/" give "A/B/". A key already present is skipped, so each
                 ' configuration is drawn once.
                 For Each CompatibleListOfConfigurations As List(Of String) In CompatibleListOfListOfConfigurations
+                    Dim KeyString As String = ""
                     For Each OneString As String In CompatibleListOfConfigurations
                         KeyString &= OneString
                     Next
