@@ -581,6 +581,8 @@ Partial Public Class VeltaNoSession
     End Sub
 
     Public Sub Redo()
+        ' Nothing undone since the last action: nothing to redo.
+        If RedoStack.Count = 0 Then Exit Sub
 
         ' Add an undo data stack so it will be possible to initiate an undo after a redo
         InitialiseNewUndoDataStack(True)

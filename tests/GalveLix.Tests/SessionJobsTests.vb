@@ -398,6 +398,9 @@ Public Class SessionJobsTests
             Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
             Fixture.CreateSheet(Project, "A3")
             Fixture.CreateSheet(Project, "A4")
+            ' Nothing undone yet: a redo does nothing.
+            Session.Redo()
+            Assert.Equal({"A3", "A4"}, Sheets(Project).Select(Function(Sheet) Sheet.Class.Name))
             VeltaNoTestSession.RunRibbonFunction(Editor, "Undo")
             Assert.Equal({"A3"}, Sheets(Project).Select(Function(Sheet) Sheet.Class.Name))
             VeltaNoTestSession.RunRibbonFunction(Editor, "Redo")
