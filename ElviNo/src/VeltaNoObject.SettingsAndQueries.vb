@@ -497,7 +497,7 @@
                         ParsedQuotes.Add(Key, EnclosedText)
                         '-- Replace the text in the query result
                         Query = Query.Substring(0, i - 1) & Key & Query.Substring(j + 2)
-                        i += Key.Length
+                        i += Key.Length - 2
                         Exit Do
                     End If
                     j += 1
