@@ -680,9 +680,9 @@
         If StartPosition = -1 Then
             Return Query
         End If
-        ' The key is taken to end at the last underscore in the text, so one quoted key is
-        ' resolved per call.
-        EndPosition = Query.LastIndexOf("_")
+        ' The key ends at the first underscore after the prefix, so one quoted key is resolved
+        ' per call.
+        EndPosition = Query.IndexOf("_"c, StartPosition + 1)
 
         ParsedQuoteKey = Query.Substring(StartPosition, EndPosition - StartPosition + 1)
         FinalQuery = Query.Substring(0, StartPosition) & ParsedQuotes(ParsedQuoteKey)

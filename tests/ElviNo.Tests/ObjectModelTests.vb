@@ -80,6 +80,23 @@ Public Class ObjectModelTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Queries on two linked sheets: a test comparing two quoted values reads each, and a recursive
+    ''' query over links in both directions ends, each sheet found once on its way.
+    ''' </summary>
+    <Fact>
+    Public Sub QueriesReadEachQuotedValueAndFollowLinksBack()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            Dim First As VeltaNoSheet = Fixture.CreateSheet(Project), Second As VeltaNoSheet = Fixture.CreateSheet(Project)
+            Assert.Equal("yes", First.ExecuteQuery("IF(Test:""Yes""=""Yes"";True:""yes"";False:""no"")", VeltaNoQueryResult.GetBlankQueryResult())(True))
+            First.LinkWith(Second, "CorrespondsTo")
+            Assert.Equal({Second, First}, First.ExecuteQuery("GetLinkedObjects(Recurse:TRUE)", VeltaNoQueryResult.GetBlankQueryResult()).ResultList)
+        End Using
+    End Sub
+
     ''' <summary>A project keeps the library chosen for it: saved and opened at the next start, it reads that library, not the environment's default.</summary>
     <Fact>
     Public Sub ProjectReopensWithItsOwnLibrary()
