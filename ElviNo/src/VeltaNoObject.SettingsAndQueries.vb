@@ -234,6 +234,8 @@
                     If QueryIntermediaryObjects.ContainsKey(SingleResultObject.ID) = False Then
                         QueryIntermediaryObjects.Add(SingleResultObject, "")
                     End If
+                    ' An object still being queried further up (one linked back) is not queried again.
+                    If ObjectQueryStackList.Contains(SingleResultObject) Then Continue For
                     Dim NewQueryResult As VeltaNoQueryResult = VeltaNoQueryResult.GetBlankQueryResult()
                     '- execute the query
                     Dim NewQueryResultstring As VeltaNoQueryResult
