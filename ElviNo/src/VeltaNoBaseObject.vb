@@ -1292,15 +1292,18 @@ Partial Public MustInherit Class VeltaNoBaseObject
     End Sub
 
     ''' <summary>
-    ''' Does nothing with fewer than two siblings. Otherwise the first two siblings are linked to
-    ''' each other before this object's list is cleared, so they stay connected.
+    ''' Does nothing with fewer than two siblings. Otherwise each sibling drops this object and is
+    ''' linked to the first sibling before this object's list is cleared, so they stay connected.
     ''' </summary>
     Public Sub RemoveFromCloneFamily()
         If ClonedSiblings.Count < 2 Then Return
         Dim CurrentSibbling As VeltaNoBaseObject = ClonedSiblings.List(0)
-        Dim SiblingToRemove As VeltaNoBaseObject = ClonedSiblings.List(1)
-        CurrentSibbling.ClonedSiblings.Add(SiblingToRemove, "")
-        SiblingToRemove.ClonedSiblings.Add(CurrentSibbling, "")
+        For Each SiblingToRemove As VeltaNoBaseObject In ClonedSiblings.List
+            SiblingToRemove.ClonedSiblings.Remove(Me)
+            If SiblingToRemove Is CurrentSibbling Then Continue For
+            CurrentSibbling.ClonedSiblings.Add(SiblingToRemove, "")
+            SiblingToRemove.ClonedSiblings.Add(CurrentSibbling, "")
+        Next
         ClonedSiblings.Clear()
     End Sub
     ''' <summary>

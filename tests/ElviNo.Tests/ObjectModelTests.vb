@@ -31,6 +31,19 @@ Public Class ObjectModelTests
         Assert.Equal(Objects(0).ID & "|" & Objects(1).ID, Links.Signature)
     End Sub
 
+    ''' <summary>An object leaving its clone family leaves the other members linked together, and none of them still holds it.</summary>
+    <Fact>
+    Public Sub ObjectLeavingItsCloneFamilyLeavesTheOthersTogether()
+        Dim Objects As List(Of VeltaNoBaseObject) = NewObjects(4)
+        For Each Clone As VeltaNoBaseObject In Objects.Skip(1)
+            Objects(0).AddToSibblingFamily(Clone)
+        Next
+        Objects(0).RemoveFromCloneFamily()
+        Assert.Empty(Objects(0).ClonedSiblings.List)
+        Assert.Equal({Objects(2), Objects(3)}, Objects(1).ClonedSiblings.List)
+        Assert.Equal({Objects(1)}, Objects(3).ClonedSiblings.List)
+    End Sub
+
     ''' <summary>
     ''' An add-on that closes its call with ForceRefresh gets the full refresh: the classes waiting
     ''' for their property display are brought up to date in the editor.
