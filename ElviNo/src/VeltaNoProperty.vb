@@ -44,11 +44,13 @@ Public Class VeltaNoProperty
     End Property
 
     ''' <summary>
-    ''' An unresolvable path stores "". A target under the same root is stored as a CorrespondsTo
-    ''' link and _Value is left as it was. Any other target keeps its path as text.
+    ''' A link to another target is removed first. An unresolvable path stores "". A target under
+    ''' the same root is stored as a CorrespondsTo link and _Value is left as it was. Any other
+    ''' target keeps its path as text.
     ''' </summary>
     Private Sub SetVeltaNoObjectValue(ByVal Value As String)
         Dim ReferenceObject As VeltaNoObject = Session.GetObjectByHierarchicalPath(Value)
+        If ReferenceObject IsNot Me.CorrespondsTo Then Me.CorrespondsTo = Nothing
         If ReferenceObject Is Nothing Then
             _Value = ""
             Exit Sub
@@ -943,8 +945,8 @@ Public Class VeltaNoProperty
         Me.SaveObjectForUndo(False)
 
         ' The undo snapshot is taken before the equality test, so an unchanged value still pushes
-        ' an undo entry.
-        If Me._Value = Value Then Return Me
+        ' an undo entry. A linked reference is not held in _Value, so it never counts as unchanged.
+        If Me._Value = Value AndAlso Me.CorrespondsTo Is Nothing Then Return Me
 
         Dim ConfigurationTools As VeltaNoConfigurationTools = Me.RootObject.ConfigurationTools(Nothing, False)
         ' Locked revisions reject the change silently and return Me, except while

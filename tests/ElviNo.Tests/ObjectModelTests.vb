@@ -110,6 +110,24 @@ Public Class ObjectModelTests
         End Using
     End Sub
 
+    ''' <summary>A reference property set to an object of its project follows a new target and is cleared.</summary>
+    <Fact>
+    Public Sub ReferencePropertyIsRetargetedAndCleared()
+        Using Fixture As New VeltaNoTestSession
+            Fixture.Start()
+            Fixture.OpenEditor()
+            Dim Project As VeltaNoWorkObject = Fixture.CreateProject()
+            Dim First As VeltaNoSheet = Fixture.CreateSheet(Project), Second As VeltaNoSheet = Fixture.CreateSheet(Project)
+            Dim Definition As VeltaNoPropertyDefinition = Project.Class.AddPropertyDefinition("Main sheet", VeltaNoSetting.Types.VeltaNoObject)
+            Dim Reference As VeltaNoProperty = CType(Definition.SetValue(Project, First.HierarchicalPathByString), VeltaNoProperty)
+            Assert.Equal(First.HierarchicalPathByString, Reference.GetValue(Project))
+            Reference.SetValue(Project, Second.HierarchicalPathByString)
+            Assert.Equal(Second.HierarchicalPathByString, Reference.GetValue(Project))
+            Reference.SetValue(Project, "")
+            Assert.Equal("", Reference.GetValue(Project))
+        End Using
+    End Sub
+
     ''' <summary>A project keeps the library chosen for it: saved and opened at the next start, it reads that library, not the environment's default.</summary>
     <Fact>
     Public Sub ProjectReopensWithItsOwnLibrary()
