@@ -487,9 +487,9 @@ Partial Public Class VeltaNoArcObject
         Return False
 
       ' Less than 3 constructoin points is not allowed
-      Case ConstructionPoints.Count < 3
-        ' With fewer than three points, no point may be deleted. Deleting one of three leaves two,
-        ' which draws as a line.
+      Case ConstructionPoints.Count < 3, Not InCreation
+        ' With fewer than three points, no point may be deleted. A finished arc keeps its three;
+        ' only while it is being created may its third point be taken back.
         Return False
 
     End Select

@@ -160,6 +160,9 @@ Public Class DrawingJobsTests
             Next
             Dim Arc = Assert.Single(Sheet.Children.List.OfType(Of VeltaNoArcObject))
             Assert.Equal(New Rectangle(0, 0, Points(Arc)(2).X, 0), Arc.DisplayedArea)
+            ' A finished arc keeps its three points: deleting its last one is refused.
+            CType(Arc.ConstructionPoints.List(2), VeltaNoConstructionPoint).DeleteObject()
+            Assert.Equal(3, Arc.ConstructionPoints.Count)
         End Using
     End Sub
 
