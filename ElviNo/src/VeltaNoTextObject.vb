@@ -2390,7 +2390,7 @@ Partial Public Class VeltaNoTextObject
         Dim Angle As Single = GetContextAngle(GraphicalContext, False, False)
         Dim Distance As Double = VeltaNoGraphicalObject.GetDistanceBetweenPoints(New Point(), SourceDelta)
 
-        Dim ReturnedDelta As New Point(Math.Cos(Distance), Math.Sin(Distance))
+        Dim ReturnedDelta As New Point(Distance * Math.Cos(Angle * Math.PI / 180), Distance * Math.Sin(Angle * Math.PI / 180))
 
         Return ReturnedDelta
     End Function

@@ -296,6 +296,8 @@ Public Class DrawingJobsTests
             VeltaNoTestSession.Click(Fixture.Display(), New Point(120, 120))
             Dim Text = Assert.Single(Sheet.Children.List.OfType(Of VeltaNoTextObject))
             Dim Area = Text.DisplayedArea
+            ' A drag of (30,40) filtered along the unturned text is its length, 50, along the text.
+            Assert.Equal(New Point(50, 0), Text.FilterDeltaAcordingToOrientation(New Point(30, 40), New VeltaNoDictionary(New List(Of VeltaNoObject) From {Text})))
             ' Selected by a rubber band around it.
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "SelectionMode")
             Drag(Fixture.Display(), New Point(100, 100), New Point(200, 140))
