@@ -2130,9 +2130,9 @@ Public Class VeltaNoLayoutBlock
                 Case CurrentPart.VirtualPart
                 Case CurrentPart.ChildrenLayouts.Count = 0
                     Continue For
-                ' Parts in the same top-most location as this block are not external. This test
-                ' needs ParentLocation whenever a part has a location.
-                Case Not CurrentPart.LocatedIn Is Nothing AndAlso ParentLocation.TopMostLocation Is CurrentPart.LocatedIn.TopMostLocation
+                ' Parts in the same top-most location as this block are not external. A block
+                ' with no location (LocatedIn) has every located part external.
+                Case Not CurrentPart.LocatedIn Is Nothing AndAlso Not LocatedIn Is Nothing AndAlso LocatedIn.TopMostLocation Is CurrentPart.LocatedIn.TopMostLocation
                     Continue For
                 Case Else
                     ' Layouts are sorted by label within each part; parts keep the GetPartsList

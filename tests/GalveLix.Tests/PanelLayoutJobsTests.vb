@@ -87,6 +87,8 @@ Public Class PanelLayoutJobsTests
             Dim Editor = Fixture.OpenEditor()
             Dim Parts As New List(Of VeltaNoLayoutBlock)
             Dim Panel As VeltaNoLayoutBlock = MakePanel(Fixture, Parts)
+            ' A part's layout (its parent the component, located in the panel) finds no part outside that location.
+            Assert.Empty(Parts(0).EvaluateQuery("GETEXTERNALELEMENTS", Nothing, VeltaNoQueryResult.GetBlankQueryResult).ResultList)
             ' An empty panel can't be sized on its content: a message, the size stays.
             Dim EmptySize As Integer() = {Panel.Width, Panel.Height}
             Fixture.ClosedWindows.Clear()
