@@ -598,7 +598,7 @@ Partial Public Class VeltaNoEditorForm
 			UIMenuAndRibbonTemplate.RibbonItemToCallForDoubleClick = GetRibbonItemToCallOnDoubleClick(UIMenuAndRibbonTemplate)
 		End If
 
-		If MainEditorContainer.ViewTray.ActiveView.TreeViewShown Then
+		If MainEditorContainer.ViewTray.ActiveView IsNot Nothing AndAlso MainEditorContainer.ViewTray.ActiveView.TreeViewShown Then
 			Dim SheetContainerObject As VeltaNoWorkObject = TryCast(MainEditorContainer.ViewTray.ActiveView.TreeView.RootRow.SourceVeltaNoObject, VeltaNoWorkObject)
 
 			If SheetContainerObject IsNot Nothing Then
