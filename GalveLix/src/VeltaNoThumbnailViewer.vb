@@ -202,11 +202,17 @@ Public Class VeltaNoThumbnailViewer
             If thumbnailsGroupAllThumbnails.Count = 0 Then
                 Me.Height = MinimumSize.Height
             Else
+                ' The region tops are rebuilt from the top at this width: every area is computed
+                ' in order, as Draw does, so the small and medium rows set them.
+                MediumThumbnailRegionTop = 0
+                LargeThumbnailRegionTop = 0
+                For Each CurrentThumbnail As VeltaNoGraphicalObject In thumbnailsGroupAllThumbnails.List
+                    GetThumnailArea(CurrentThumbnail)
+                Next
                 Dim LastGraphicalObject As VeltaNoGraphicalObject = thumbnailsGroupAllThumbnails.List(thumbnailsGroupAllThumbnails.Count - 1)
                 Dim LastGraphicalObjectLocation As Rectangle = GetThumnailArea(LastGraphicalObject)
                 ' The height is taken from the last item of GetAllThumbnails, so that list must
-                ' end with the lowest item. The region tops used for it come from earlier area
-                ' computations.
+                ' end with the lowest item.
                 CurrentLibraryFolder.CurrentThumnailViewerHeight = LastGraphicalObjectLocation.Bottom
                 Me.Height = CurrentLibraryFolder.CurrentThumnailViewerHeight
             End If

@@ -302,6 +302,8 @@ Public Class LibraryAndCatalogueJobsTests
             Fixture.PickThumbnail(Symbol)
             VeltaNoTestSession.RunRibbonFunction(Editor, "MakeLargeThumbnail")
             Assert.Equal(VeltaNoLibraryFolder.ThumbnailSizes.Large, Motors.GetThumbnailSize(Assert.Single(Motors.GetAllThumbnails.List.Cast(Of VeltaNoGraphicalObject))))
+            ' Alone in the folder, the large thumbnail starts at the top: the viewer is as tall as it.
+            Assert.Equal(Panel.ThumbnailViewers(Motors).GetThumnailArea(Motors.LargeThumbnails.List(0)).Height, Panel.ThumbnailViewers(Motors).Height)
             ' Two small symbols more. A move with the right button held past the last, then
             ' released: the next click on the other only selects it and moves nothing.
             Dim Small As New List(Of VeltaNoGraphicalObject)
