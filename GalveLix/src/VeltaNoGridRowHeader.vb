@@ -545,6 +545,7 @@ Public Class VeltaNoGridRowHeader
             ' A 3-pixel margin leaves a 9×9 cross inside the 15×15 button.
             Dim CloseCrossMargin As Integer = 3
             Dim CloseButtonArea As Rectangle = Me.CloseButtonArea
+            CloseButtonArea.Y -= ParentRow.ParentQuery.ParentTreeView.VerticalOffSet
             Dim CloseCrossTopLeft As System.Drawing.Point = New Point(CloseButtonArea.Left + CloseCrossMargin, CloseButtonArea.Top + CloseCrossMargin)
             Dim CloseCrossBottomRight As System.Drawing.Point = New Point(CloseButtonArea.Right - CloseCrossMargin, CloseButtonArea.Bottom - CloseCrossMargin)
             Dim CloseCrossTopRight As System.Drawing.Point = New Point(CloseButtonArea.Right - CloseCrossMargin, CloseButtonArea.Top + CloseCrossMargin)
@@ -563,7 +564,9 @@ Public Class VeltaNoGridRowHeader
     Private ReadOnly Property CloseButtonDotPath As System.Drawing.Drawing2D.GraphicsPath
         Get
             Dim CloseCrossDotPath As New Drawing2D.GraphicsPath
-            CloseCrossDotPath.AddEllipse(Me.CloseButtonArea)
+            Dim CloseButtonArea As Rectangle = Me.CloseButtonArea
+            CloseButtonArea.Y -= ParentRow.ParentQuery.ParentTreeView.VerticalOffSet
+            CloseCrossDotPath.AddEllipse(CloseButtonArea)
             Return CloseCrossDotPath
         End Get
     End Property
@@ -866,7 +869,13 @@ Public Class VeltaNoGridRowHeader
     Public Sub DrawMouseOverContour(GridGraphics As Graphics)
         Using LigthBluePen As New Pen(Color.FromArgb(255, 78, 78, 78), 1)
             GridGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
-            GridGraphics.DrawPath(LigthBluePen, RowBorderPath)
+            Using pth As System.Drawing.Drawing2D.GraphicsPath = RowBorderPath
+                Using m As New Drawing2D.Matrix
+                    m.Translate(0, -ParentRow.ParentQuery.ParentTreeView.VerticalOffSet)
+                    pth.Transform(m)
+                End Using
+                GridGraphics.DrawPath(LigthBluePen, pth)
+            End Using
         End Using
     End Sub
 

@@ -199,6 +199,19 @@ Public Class LibraryAndCatalogueJobsTests
             Fixture.SelectInTree(Stored)
             VeltaNoTestSession.RunRibbonFunction(Editor, "LoadConfiguration")
             Assert.Equal({True, False}, Options.Select(Function(Shown) Shown.IsActive))
+
+            ' Scrolled down by 8 px, the options tree draws its root row, close button included, 8 px higher.
+            Dim OptionsTree As GalveLix.VeltaNoTreeView = Editor.MainEditorContainer.OptionsView.TreeView
+            Dim Drawn As New List(Of Bitmap)
+            For Each OffSet As Integer In {0, 8}
+                OptionsTree.VerticalOffSet = OffSet
+                Drawn.Add(New Bitmap(OptionsTree.Width, 60))
+                Using Surface As Graphics = Graphics.FromImage(Drawn.Last)
+                    OptionsTree.RootRow.RowHeader.Draw(Surface)
+                End Using
+            Next
+            OptionsTree.VerticalOffSet = 0
+            Assert.True(Enumerable.Range(0, Drawn(0).Width).All(Function(X) Enumerable.Range(8, 52).All(Function(Y) Drawn(0).GetPixel(X, Y) = Drawn(1).GetPixel(X, Y - 8))))
         End Using
     End Sub
 
