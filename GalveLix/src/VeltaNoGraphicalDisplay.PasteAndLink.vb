@@ -147,6 +147,7 @@ Partial Public Class VeltaNoGraphicalDisplay
             If TypeOf (CurrentVeltaNoThumbnailViewerItem.SourceGraphicalObject) Is VeltaNoGraphicalConnectorPin Then
                 If VeltaNoGlobalStuff.Session.GetViewerStatusForFunctionCall("CreateObject:Connector pin") > -1 Then
                     CloseGraphicalEditorUserFunctionCall("CreateObject:Connector pin")
+                    InsertingThumbnail = False
                     Return Nothing
                 End If
             End If

@@ -516,6 +516,15 @@ Public Class DrawingJobsTests
             VeltaNoTestSession.RunRibbonFunction(Fixture.Editor, "ShowOrHideConnectionPoints")
             Assert.True(Fixture.Session.ConnectionPointsDisplay)
             Assert.NotEqual(Hidden, PixelsAround(Display, Pin))
+
+            ' A connector pin symbol refused at a level-1 licence is not placed, and the display repaints again.
+            Dim PinSymbol As New VeltaNoGraphicalConnectorPin(Symbol.Parent, Nothing, Nothing)
+            Fixture.Editor.MainEditorContainer.LibraryEditor.SetThumbnailViewer(Nothing)
+            Fixture.Session.CurrentView.LatestViewState = New RalraRia.VeltaNoViewState("", 1, True, "Test user", "", "", "", "", "")
+            Fixture.PickThumbnail(PinSymbol)
+            VeltaNoTestSession.Click(Display, New Point(300, 300))
+            Assert.Empty(Sheet.Children.List.OfType(Of VeltaNoGraphicalConnectorPin))
+            Assert.False(Display.InsertingThumbnail)
         End Using
     End Sub
 
