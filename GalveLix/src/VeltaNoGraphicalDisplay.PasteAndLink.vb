@@ -212,6 +212,9 @@ Partial Public Class VeltaNoGraphicalDisplay
             Return NewObject
         Catch ex As Exception
             InsertingThumbnail = False
+            ' A plain insert closes the call it opened, which also clears SuspendRefresh; the
+            ' other insertions leave that to their caller, as on success.
+            If Not (ForConnection Or ForInsertionOnAxis Or ForCableIndicatorInsertion) Then CloseGraphicalEditorUserFunctionCall("InsertPendingthumbnail")
             Return Nothing
         End Try
     End Function
