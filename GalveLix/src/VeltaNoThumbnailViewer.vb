@@ -275,11 +275,10 @@ Public Class VeltaNoThumbnailViewer
                 Case Else
 
             End Select
-            ' CInt rounds to the nearest whole number instead of truncating. At width 530 and
-            ' small size 60, 530 / 60 = 8.83 gives 9 per row. In list mode the width is Me.Width -
-            ' 10, so 400 / 390 rounds to 1 and each row holds one item. A width below half a cell
-            ' gives 0 per row, and the row calculation below then throws.
-            Dim ThumbnailsPerRow As Integer = CInt(Me.Width / ThumbnailWidth)
+            ' Only whole cells fit in a row. At width 530 and small size 60, 530 \ 60 gives 8 per
+            ' row. In list mode the width is Me.Width - 10, so each row holds one item. A width
+            ' below one cell still holds one item per row.
+            Dim ThumbnailsPerRow As Integer = Math.Max(1, Me.Width \ ThumbnailWidth)
 
             ' Medium and large rows start at MediumThumbnailRegionTop and LargeThumbnailRegionTop.
             ' These are only written when a small or medium area is computed. The area of a medium

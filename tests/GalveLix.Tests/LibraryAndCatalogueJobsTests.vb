@@ -337,6 +337,10 @@ Public Class LibraryAndCatalogueJobsTests
             Area = Viewer.GetThumnailArea(Small(0))
             VeltaNoTestSession.Click(Viewer, New Point(Area.X + Area.Width \ 2, Area.Y + Area.Height \ 2))
             Assert.Equal(Small, Motors.SmallThumbnails.List.Cast(Of VeltaNoGraphicalObject))
+            ' A viewer a pixel short of two small cells holds one per row: the second starts the next row.
+            Viewer.Width = 2 * Area.Width - 1
+            Assert.Equal(New Point(0, Area.Bottom), Viewer.GetThumnailArea(Small(1)).Location)
+            Viewer.SetDimensions()
 
             ClickLibraryHeader(Editor)
             Fixture.ExplorerAnswers.Enqueue("IEC Symbol library")
