@@ -269,7 +269,7 @@ Partial Public Class VeltaNoGraphicalDisplay
         For i As Integer = SelectedGraphicalEditorItems.Count - 1 To 0 Step -1
             Dim GreItem As VeltaNoGraphicalEditorItem = SelectedGraphicalEditorItems(i)
             ' Any Return inside this loop hands back the items already reparented by earlier
-            ' iterations. It skips the selection replacement below.
+            ' iterations, which are already selected in place of the old items.
             If GreItem Is Nothing Then Return ResultList
             ' Stretchable instances are never reparented by dragging.
             If TypeOf (GreItem.SourceVeltaNoGraphicalObject) Is VeltaNoStretchableLayoutInstance Then Return ResultList
@@ -315,8 +315,8 @@ Partial Public Class VeltaNoGraphicalDisplay
                         Dim NewPosInOldParent As Point = New Point(X, Y)
                         UIItem.SourceVeltaNoGraphicalElement.StoredPosition = NewPosInOldParent
                         ObjectItemToBeMoved = UIItem
-                        ' The old item leaves the selection before the cut. At the end the
-                        ' selection is replaced by the pasted items.
+                        ' The old item leaves the selection before the cut; the pasted item
+                        ' joins it below. At the end the selection is replaced by the pasted items.
                         GetView.ParentVeltaNoForm.SelectedVeltaNoUIItems.Remove(UIItem)
 
                     End If
@@ -344,6 +344,7 @@ Partial Public Class VeltaNoGraphicalDisplay
                         Dim UINewItem As VeltaNoGraphicalEditorItem = New VeltaNoGraphicalEditorItem(NewVeltaNoGraphicalElement, Me, dicGraphicalContext)
                         NewItemsList.Add(UINewItem)
                         ResultList.Add(UINewItem)
+                        GetView.ParentVeltaNoForm.AddToSelectedItems(UINewItem, True, True, True)
                     End If
                 End If
             End If

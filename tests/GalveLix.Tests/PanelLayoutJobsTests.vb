@@ -181,6 +181,17 @@ Public Class PanelLayoutJobsTests
                                     End Function
             VeltaNoTestSession.RunRibbonFunction(Editor, "SpecifyPosition")
             Assert.Equal(New Point(2000, Start(0).Y), Instances(0).StoredPosition)
+            ' Both dragged with the mouse over the first: the second moves into it, the first can't
+            ' (it would be inside itself); both stay selected.
+            Editor.SelectedVeltaNoUIItems.Clear()
+            Dim Target As New GalveLix.VeltaNoGraphicalEditorItem(Instances(0), Display, Instances(0).GetNaturalGraphicalContext())
+            For Each Item In {Target, New GalveLix.VeltaNoGraphicalEditorItem(Instances(1), Display, Instances(1).GetNaturalGraphicalContext())}
+                Editor.AddToSelectedItems(Item, True, True)
+            Next
+            Dim Flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+            Display.GetType.GetProperty("MouseOverItem", Flags).SetValue(Display, Target)
+            Display.GetType.GetMethod("UpdateLayoutInstancesParentBeforeMove", Flags).Invoke(Display, Nothing)
+            Assert.Equal({Panel, Parts(0)}, Editor.SelectedGraphicaObjects.Select(Function(Item) Item.SourceVeltaNoObject.Parent))
         End Using
     End Sub
 
