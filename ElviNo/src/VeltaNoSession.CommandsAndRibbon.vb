@@ -236,9 +236,10 @@ Public Class VeltaNoSession
             Case cstVersionInfo
                 Me.DisplayVersionInfo()
             Case cstCreateProjectFromTemplate
-                Me.InitialiseUserFunctionCall(cstCreateProjectFromTemplate, False)
-                Me.CreateFromTemplate("Project")
-                Me.CloseUserFunctionCall(cstCreateProjectFromTemplate, False)
+                If Me.InitialiseUserFunctionCall(cstCreateProjectFromTemplate, False) Then
+                    Me.CreateFromTemplate("Project")
+                    Me.CloseUserFunctionCall(cstCreateProjectFromTemplate, False)
+                End If
             Case cstCreateSystemFromTemplate
                 If Me.InitialiseUserFunctionCall(cstCreateSystemFromTemplate, False) Then
                     Me.CreateFromTemplate("System")
