@@ -489,12 +489,12 @@ Public Class VeltaNoSession
 
     Public Overrides Function GetRibbonTemplate(Optional ByVal UIMenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate = Nothing) As VeltaNoMenuAndRibbonTemplate
         Dim MenuAndRibbonTemplate As VeltaNoMenuAndRibbonTemplate
-        MenuAndRibbonTemplate = MyBase.GetRibbonTemplate(UIMenuAndRibbonTemplate)
         If UIMenuAndRibbonTemplate Is Nothing Then
             MenuAndRibbonTemplate = New VeltaNoMenuAndRibbonTemplate
         Else
             MenuAndRibbonTemplate = UIMenuAndRibbonTemplate
         End If
+        MenuAndRibbonTemplate = MyBase.GetRibbonTemplate(MenuAndRibbonTemplate)
         Dim HomeTab As VeltaNoRibbonTab = MenuAndRibbonTemplate.GetOrCreateTab("Home")
         Dim CreateAddTab As VeltaNoRibbonTab = MenuAndRibbonTemplate.GetOrCreateTab(Me.Prompts.GetPrompt("CreateAddRibbonTabName"))
 
