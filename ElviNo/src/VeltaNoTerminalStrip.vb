@@ -1246,7 +1246,7 @@ Partial Public Class VeltaNoTerminalStrip
         Dim VetoReplace As Boolean = False
         ' Checks run only for normal replacements. A terminal cannot be replaced by a
         ' non-terminal (silently) or by a terminal with fewer levels (with a message). A veto
-        ' returns Nothing, and the base is always called with ForSaveInContext False.
+        ' returns Nothing, and the base is called with the caller's ForSaveInContext.
         If Not ForSaveInContext Then
             Dim ChildAsTerminal As VeltaNoTerminal = TryCast(Child, VeltaNoTerminal)
             If Not ChildAsTerminal Is Nothing Then
@@ -1265,7 +1265,7 @@ Partial Public Class VeltaNoTerminalStrip
         End If
 
         If Not VetoReplace Then
-            Return MyBase.ReplaceChildWithCatalogueItem(Child, CatalogueItem, MappedObjects, RaiseRefresh, False)
+            Return MyBase.ReplaceChildWithCatalogueItem(Child, CatalogueItem, MappedObjects, RaiseRefresh, ForSaveInContext)
         Else
             Return Nothing
         End If
