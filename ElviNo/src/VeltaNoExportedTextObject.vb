@@ -138,7 +138,8 @@ Public Class VeltaNoExportedTextObject
         _Value = _Value.Replace(cstCarrageReturn, ControlChars.NewLine)
         _FontName = CurrentTextStream.ReadLine
         _Size = CInt(CurrentTextStream.ReadLine)
-        _Angle = CSng(CurrentTextStream.ReadLine)
+        ' The angle was written in the saving machine's culture, so either decimal separator reads back.
+        _Angle = CSng(VeltaNoProperty.GetRegionalisedDecimalValue(CurrentTextStream.ReadLine))
         _HorizontalAlignment = CType(CInt(CurrentTextStream.ReadLine), VeltaNoTextObject.TextAlignments)
         _Color = Color.FromArgb(CInt(CurrentTextStream.ReadLine))
         _Bold = CBool(CurrentTextStream.ReadLine)

@@ -93,6 +93,27 @@ Public Class ObjectModelTests
         End Using
     End Sub
 
+    ''' <summary>An exported text's angle saved under a comma-decimal culture reads back under a point-decimal one, and the other way round.</summary>
+    <Fact>
+    Public Sub ExportedTextReadsItsAngleSavedUnderAnotherCulture()
+        Dim Culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            For Each Cultures As String() In {({"de-DE", "en-US"}), ({"en-US", "de-DE"})}
+                Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(Cultures(0))
+                Dim Saved As New IO.MemoryStream
+                Using Writer As New IO.StreamWriter(Saved)
+                    Call New VeltaNoExportedTextObject(New List(Of Point) From {New Point(1, 2)}, "A", "Arial", 20, 22.5F, VeltaNoTextObject.TextAlignments.Left, Color.Black, False, False, False, False).SaveToFile(Writer)
+                End Using
+                Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(Cultures(1))
+                Using Reader As New IO.StreamReader(New IO.MemoryStream(Saved.ToArray()))
+                    Assert.Equal(22.5F, CType(VeltaNoExportedObject.GetObjectFromStream(Reader), VeltaNoExportedTextObject).Angle)
+                End Using
+            Next
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Culture
+        End Try
+    End Sub
+
     ''' <summary>
     ''' Queries on two linked sheets: a test comparing two quoted values reads each, and a recursive
     ''' query over links in both directions ends, each sheet found once on its way.
