@@ -399,10 +399,10 @@ Public Class VeltaNoDimensionObject
             Multiplier = CInt(Me.MeasuredLength / MeasuredAbsoluteLength)
         End If
         Dim ShiftToRight As Integer = Me.ArrowLength * Multiplier
-        ' Arrows sit inside only when the length holds three arrow lengths, so an ArrowLength of
-        ' 100 needs at least 300. Below that, a length of 250 becomes two stubs, 0 to -150 and 250
-        ' to 400.
-        If 3 * Me.ArrowLength <= MeasuredAbsoluteLength Then
+        ' Arrows sit inside only when they are inbound and the length holds three arrow lengths, so
+        ' an ArrowLength of 100 needs at least 300. Otherwise, a length of 250 becomes two stubs, 0
+        ' to -150 and 250 to 400.
+        If 3 * Me.ArrowLength <= MeasuredAbsoluteLength AndAlso Me.ArrowDisplayType = ArrowDisplayTypes.Inbound Then
             DimensionPath.StartFigure()
             DimensionPath.AddLine(New Point(0, 0), New Point(Me.MeasuredLength, 0))
         Else
@@ -427,10 +427,10 @@ Public Class VeltaNoDimensionObject
         End If
         Dim ShiftToRight As Integer = Me.ArrowLength * Multiplier
         Dim Vertical1PointLeftUp, Vertical1PointLeftDown, Vertical2PointLeftUp, Vertical2PointLeftDown As Point
-        ' This must use the same threshold as SetDimensionHorizontalLine, or the arrows and the
+        ' This must use the same test as SetDimensionHorizontalLine, or the arrows and the
         ' line disagree. Inside, for length 1000, arrow length 100 and width 60, the barbs sit at
-        ' (100, ±30) and (900, ±30). Outside, the barbs lie beyond each end.
-        If 3 * Me.ArrowLength <= MeasuredAbsoluteLength Then
+        ' (100, ±30) and (900, ±30). Outside (outbound, or too short), the barbs lie beyond each end.
+        If 3 * Me.ArrowLength <= MeasuredAbsoluteLength AndAlso Me.ArrowDisplayType = ArrowDisplayTypes.Inbound Then
             Vertical1PointLeftUp = New Point(X:=ShiftToRight, Y:=VerticalOffSet)
             Vertical1PointLeftDown = New Point(X:=ShiftToRight, Y:=-VerticalOffSet)
             Vertical2PointLeftUp = New Point(X:=Me.MeasuredLength - ShiftToRight, Y:=VerticalOffSet)

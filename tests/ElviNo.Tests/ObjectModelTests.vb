@@ -85,6 +85,10 @@ Public Class ObjectModelTests
                 Dimension.Draw(Context, Canvas, 0.02F, False, Color.White)
             End Using
             Assert.Equal(VeltaNoGraphicalObject.SelectionAreaResults.Complete, Dimension.SelectionAreaHitTest(Context, New Rectangle(4000, 3000, 5000, 3000), False))
+            ' Outbound arrows (and the dimension line's stubs) lie outside the extension line at X 5000.
+            Dimension.ArrowDisplayType = VeltaNoDimensionObject.ArrowDisplayTypes.Outbound
+            Dim Exported As List(Of VeltaNoExportedObject) = Dimension.GetExportedObjects(Context, New List(Of VeltaNoExportedObject))
+            Assert.Equal(4550, Exported.OfType(Of VeltaNoExportedPolyLineObject).SelectMany(Function(Line) Line.Points).Min(Function(Point) Point.X))
             ' Its text right-aligned stays so after a reset of its graphical caches (as a font size change or an added child makes).
             Text.Alignment = VeltaNoTextObject.TextAlignments.Right
             Assert.Equal(VeltaNoTextObject.TextAlignments.Right, Text.Alignment)
