@@ -63,8 +63,8 @@ Public Class VeltaNoExportedArcObject
         If Not MyBase.LoadFromFile(CurrentTextStream) Then Return False
         ' Reads must keep the write order of SaveToFile: radius, start angle, sweep angle.
         _Radius = CType(CurrentTextStream.ReadLine(), Integer)
-        _StartAngle = CType(CurrentTextStream.ReadLine(), Single)
-        _SweepAngle = CType(CurrentTextStream.ReadLine(), Single)
+        _StartAngle = CType(VeltaNoProperty.GetRegionalisedDecimalValue(CurrentTextStream.ReadLine()), Single)
+        _SweepAngle = CType(VeltaNoProperty.GetRegionalisedDecimalValue(CurrentTextStream.ReadLine()), Single)
         Return True
     End Function
 

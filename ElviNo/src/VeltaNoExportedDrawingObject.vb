@@ -54,9 +54,8 @@ Partial Public MustInherit Class VeltaNoExportedDrawingObject
     Public Overrides Function LoadFromFile(ByRef CurrentTextStream As System.IO.StreamReader) As Boolean
         If Not MyBase.LoadFromFile(CurrentTextStream) Then Return False
         _LineColor = Drawing.Color.FromArgb(CType(CurrentTextStream.ReadLine(), Integer))
-        ' Width is written and parsed with the current culture, so a file written where the
-        ' decimal separator is a comma may not parse where it is a dot.
-        _LineWidth = CType(CurrentTextStream.ReadLine(), Single)
+        ' Width is written in the saving machine's culture, so either decimal separator reads back.
+        _LineWidth = CType(VeltaNoProperty.GetRegionalisedDecimalValue(CurrentTextStream.ReadLine()), Single)
         ' Style is saved as its integer value, so renumbering LineStyles changes the meaning of
         ' saved files.
         _LineStyle = CType(CType(CurrentTextStream.ReadLine(), Integer), VeltaNoDrawingObject.LineStyles)

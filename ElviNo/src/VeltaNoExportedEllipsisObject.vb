@@ -77,8 +77,8 @@ Public Class VeltaNoExportedEllipsisObject
         ' field and every later object in the stream.
         _DisplayedAreaWidth = CType(CurrentTextStream.ReadLine(), Integer)
         _DisplayedAreaHeight = CType(CurrentTextStream.ReadLine(), Integer)
-        ' The angle is current-culture text, like the other Single values.
-        _Angle = CType(CurrentTextStream.ReadLine(), Single)
+        ' The angle was written in the saving machine's culture, so either decimal separator reads back.
+        _Angle = CType(VeltaNoProperty.GetRegionalisedDecimalValue(CurrentTextStream.ReadLine()), Single)
         _Fill = CType(CurrentTextStream.ReadLine(), Boolean)
         _FillColor = Drawing.Color.FromArgb(CType(CurrentTextStream.ReadLine(), Integer))
         Return True

@@ -95,7 +95,7 @@ Public Class VeltaNoExportedImageObject
         If Not MyBase.LoadFromFile(CurrentTextStream) Then Return False
         _DisplayedAreaWidth = CType(CurrentTextStream.ReadLine(), Integer)
         _DisplayedAreaHeight = CType(CurrentTextStream.ReadLine(), Integer)
-        _Angle = CType(CurrentTextStream.ReadLine(), Single)
+        _Angle = CType(VeltaNoProperty.GetRegionalisedDecimalValue(CurrentTextStream.ReadLine()), Single)
         ' The path is reloaded as text only. The image file is not opened again, so the stored
         ' original size is kept even if the file has changed.
         _ImageFilePath = CurrentTextStream.ReadLine()

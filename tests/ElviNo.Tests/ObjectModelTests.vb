@@ -97,20 +97,29 @@ Public Class ObjectModelTests
         End Using
     End Sub
 
-    ''' <summary>An exported text's angle saved under a comma-decimal culture reads back under a point-decimal one, and the other way round.</summary>
+    ''' <summary>Exported shapes' angles and line widths saved under a comma-decimal culture read back under a point-decimal one, and the other way round.</summary>
     <Fact>
-    Public Sub ExportedTextReadsItsAngleSavedUnderAnotherCulture()
+    Public Sub ExportedShapesReadTheirDecimalsSavedUnderAnotherCulture()
         Dim Culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         Try
             For Each Cultures As String() In {({"de-DE", "en-US"}), ({"en-US", "de-DE"})}
                 Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(Cultures(0))
                 Dim Saved As New IO.MemoryStream
+                Dim Pts As New List(Of Point) From {New Point(1, 2)}
                 Using Writer As New IO.StreamWriter(Saved)
-                    Call New VeltaNoExportedTextObject(New List(Of Point) From {New Point(1, 2)}, "A", "Arial", 20, 22.5F, VeltaNoTextObject.TextAlignments.Left, Color.Black, False, False, False, False).SaveToFile(Writer)
+                    Call New VeltaNoExportedTextObject(Pts, "A", "Arial", 20, 22.5F, VeltaNoTextObject.TextAlignments.Left, Color.Black, False, False, False, False).SaveToFile(Writer)
+                    Call New VeltaNoExportedEllipsisObject(Pts, 4, 3, 22.5F, Color.Black, 1.5F, VeltaNoDrawingObject.LineStyles.Plain, False, Color.Black).SaveToFile(Writer)
+                    Call New VeltaNoExportedArcObject(Pts, 4, 22.5F, 12.5F, Color.Black, 1.5F, VeltaNoDrawingObject.LineStyles.Plain).SaveToFile(Writer)
+                    Call New VeltaNoExportedImageObject(Pts, 4, 3, 22.5F, "").SaveToFile(Writer)
                 End Using
                 Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(Cultures(1))
                 Using Reader As New IO.StreamReader(New IO.MemoryStream(Saved.ToArray()))
                     Assert.Equal(22.5F, CType(VeltaNoExportedObject.GetObjectFromStream(Reader), VeltaNoExportedTextObject).Angle)
+                    Dim Ellipse As VeltaNoExportedEllipsisObject = CType(VeltaNoExportedObject.GetObjectFromStream(Reader), VeltaNoExportedEllipsisObject)
+                    Assert.Equal({22.5F, 1.5F}, {Ellipse.Angle, Ellipse.LineWidth})
+                    Dim Arc As VeltaNoExportedArcObject = CType(VeltaNoExportedObject.GetObjectFromStream(Reader), VeltaNoExportedArcObject)
+                    Assert.Equal({22.5F, 12.5F, 1.5F}, {Arc.StartAngle, Arc.SweepAngle, Arc.LineWidth})
+                    Assert.Equal(22.5F, CType(VeltaNoExportedObject.GetObjectFromStream(Reader), VeltaNoExportedImageObject).Angle)
                 End Using
             Next
         Finally
